@@ -1,0 +1,811 @@
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.DataSourcesGDB
+Imports ESRI.ArcGIS.DataSourcesRaster
+Imports ESRI.ArcGIS.Catalog
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Editor
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports System.Data
+Imports System.Data.OleDb
+Imports System.Data.SqlClient
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.ADF.CATIDs
+Imports System.Runtime.InteropServices
+
+
+
+Namespace ESRI.PRIREFEN.ApFramework
+    ''' AP Framework Specific Config Definitions ''' 
+    Public Class ApConfigWork
+        Inherits ApConfigG
+
+
+
+#Region "Defintions"
+        '*****************************************************
+
+
+        ''' Constants ''' 
+        '*****************************************************
+        Public Enum FrameWorkReturns
+            ApLayers = 0
+            ApErrorObj = 1
+        End Enum
+
+        Public Enum ApProgConstants
+            E_HYDROIDTABLENAME = 0
+            E_LAYERKEYTABLENAME = 1
+
+            E_QT = 2
+            E_OTHERS = 3
+            E_DATAPATH = 4
+        End Enum
+
+        Public Enum ApErrors
+            ''' <summary>
+            ''' Later members count up from here: E_IncorrectArguments is 20001,
+            ''' E_IncorrectFieldDefinition 20002, E_GeneralFailure 20003 and E_OtherInputFormError
+            ''' 20004. Inserting a member shifts every one after it.
+            ''' </summary>
+            E_OperationCancelled = 20000
+            E_IncorrectArguments
+            E_IncorrectFieldDefinition
+            E_GeneralFailure
+
+            E_OtherInputFormError
+        End Enum
+        Enum ApKeyConstants
+            E_Version = 0
+
+            ''' <summary>
+            ''' Every value is explicit, so E_Title to E_UseDesc run from 101 to 157 with no gaps.
+            ''' Inserting a member changes no other value.
+            ''' </summary>
+            E_Title = 101
+            E_HelpTopic = 102
+            E_MapName = 103
+            E_DefaultLocation = 104
+            E_Verify = 105
+            E_VectorLocation = 106
+            E_RasterLocation = 107
+            E_RootNodeName = 108
+            E_TemplateView = 109
+            E_ProgParams = 110
+            E_MapViews = 111
+            E_LayersNode = 112
+            E_LayerNode = 113
+            E_Fields = 114
+            E_Field = 115
+            E_TargetLocation = 116
+            E_TargetDataset = 117
+
+            E_TagName = 118
+            E_Name = 119
+            E_Alias = 120
+            E_Desc = 121
+            E_LayerType = 122
+            E_FeatureType = 123
+            E_ShapeType = 124
+            E_CanCreate = 125
+            E_Type = 126
+            E_FieldWidth = 127
+            E_Decimals = 128
+            E_AllowNull = 129
+            E_Null = 130
+
+            E_ConfigNodeName = 131
+            E_DefaultNodeName = 132
+            E_ApFunctions = 133
+            E_ApFunction = 134
+            E_HelpFileName = 135
+            E_SchemaDatabaseLocation = 136
+            E_DllPath = 137
+
+            E_DomainName = 138
+            E_SubtypeName = 139
+            E_HasZ = 140
+            E_HasM = 141
+            E_LayerKeys = 142
+            E_LayerKey = 143
+            E_Value = 144
+
+            E_UserForm = 145
+            E_UserFormdParams = 146
+            E_FORMICON = 147
+            E_FORMBGCOLOR = 148
+            E_ADDITONALPARAMS = 149
+            E_Required = 150
+            E_ForInput = 151
+
+            '' on parforms ''
+            E_Char2Pixel = 152
+            E_Gap = 153
+            E_MinLabelWidth = 154
+            E_MinInputWidth = 155
+            E_nCols = 156
+            E_UseDesc = 157
+
+
+        End Enum
+
+
+        Public Const K_ApFrameworkPROGID = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
+        Public Const lyrFilePathWBS As String = "lyrfiles\"
+        Public Const xlsFilePathWBS As String = "xlsFiles\"
+        Public Const lyrFileExt As String = ".lyr"
+
+        Public Const C_HandledErr As String = "HANDLEDERR"
+        '*****************************************************
+        Public Const C_RETURNMSG = "RETURNMSG"
+
+        Public Const SDE_SERVER As String = "SERVER"
+        Public Const SDE_INSTANCE As String = "INSTANCE"
+        Public Const SDE_DATABASE As String = "DATABASE"
+        Public Const SDE_USER As String = "USER"
+        Public Const SDE_PASSWORD As String = "PASSWORD"
+        Public Const SDE_VERSION = "VERSION"
+
+        Public Const K_MAX As String = "MAX"
+        Public Const K_MIN As String = "MIN"
+
+        Public Shared s As String
+        Public Shared i As Integer
+        Public Shared j As Integer
+#End Region
+
+#Region "TShoot/Debug"
+        '+++++++++++++++++++++++++++++
+        Public Shared Property pApProgMgr() As ApProgworkMgr
+            Get
+                Return m_apProgMgr
+            End Get
+            Set(ByVal value As ApProgworkMgr)
+                m_apProgMgr = value
+            End Set
+        End Property
+
+        Private Shared m_utilsGen As ApUtilsGen
+        Public Shared ReadOnly Property pApUtilsGen As ApUtilsGen
+            Get
+                ' The value is cached on first read from pApProgMgr, which must already be set. A
+                ' later change of manager does not refresh it.
+                If m_utilsGen Is Nothing Then
+                    m_utilsGen = ApConfigWork.pApProgMgr.pUtils
+                End If
+                Return m_utilsGen
+            End Get
+        End Property
+
+        Private Shared m_App As IApplication
+        Private Shared m_Doc As IMxDocument
+        Public Shared Property pApp() As IApplication
+            Get
+                ' This returns Nothing while no manager is set. Once filled, the cached
+                ' application is kept even if the manager changes.
+                If m_App Is Nothing Then
+                    If pApProgMgr IsNot Nothing Then
+                        m_App = pApProgMgr.pApp
+                    End If
+                End If
+                Return m_App
+            End Get
+            Set(ByVal value As IApplication)
+                Try
+                    m_App = value
+                Catch ex As Exception
+
+                End Try
+
+            End Set
+        End Property
+
+        Public Shared Property apProgMgr() As ApProgworkMgr
+            Get
+                Return pApProgMgr
+            End Get
+            Set(ByVal value As ApProgworkMgr)
+                ' This writes the same field as pApProgMgr, so the two properties are aliases.
+                ' Neither one resets the cached application or utilities.
+                m_apProgMgr = value
+            End Set
+        End Property
+
+        Private Shared m_editor As IEditor
+        Public Shared Property Editor() As IEditor
+            Get
+                ' A failed lookup is swallowed and leaves the field Nothing, so the next read
+                ' tries again. With no application, the lookup also ends in Nothing.
+                If m_editor Is Nothing Then
+                    Try
+                        Dim pUID As UID
+                        pUID = New UIDClass
+                        ' The extension is named by a ProgID string rather than a GUID.
+                        pUID.Value = "esriCore.editor"
+                        m_editor = pApp.FindExtensionByCLSID(pUID)
+                        pUID = Nothing
+                    Catch ex As Exception
+
+                    End Try
+                End If
+                Return m_editor
+            End Get
+            Set(ByVal value As IEditor)
+                m_editor = value
+            End Set
+        End Property
+
+
+#End Region
+
+
+
+        Public Shared iDebug As Integer
+        Public Shared iVerifyUIDTable As Integer
+        Public Shared bNoXmlNode As Boolean
+        Public Shared K_RootNodeName As String
+        Public Const K_GAP As String = "GAP"
+        Public Const K_MinLabelWidth As String = "MinLabelWidth"
+        Public Const K_MinInputWidth As String = "MinInputWidth"
+        Public Const K_nCOLS As String = "nCols"
+        Public Const K_Char2Pixel As String = "Char2Pixel"
+        Public Const K_UseDESC As String = "USEDESC"
+
+
+        Public Const K_S As String = "/"
+        Public Const K_ApFramework = "ApFramework"
+
+        Public Const K_XMLLocation = "XmlLocation"
+
+        Public Const K_LocationPath = "LocationPath"
+
+        Private Shared mg_MxdPath As String
+
+        Public Shared g_iFileHd As Integer
+        Public Shared g_debug As Integer
+        Public Shared C_HYDROIDTABLENAME As String
+        Public Shared C_LAYERKEYTABLENAME As String
+        Public Shared C_UNIQUEIDFIELD As String
+        Public Shared C_LAYERNAMEFIELD As String
+        Public Shared C_LAYERKEYFIELD As String
+        Public Shared C_IDNAMEFIELD As String
+        Public Shared C_IDFLDNAME As String
+        Public Shared C_UIDRECS As String
+        Public Const C_QT As String = "'"
+        Public Const C_OTHERS As String = "OTHERS"
+        Public Const C_DATAPATH As String = "DATAPATH"
+        Public Const K_FromField As String = "FromField"
+        Public Const K_ToField As String = "ToField"
+
+        Public Const ClassId As String = "efab8bd7-e3fe-4705-97cf-65c6d9a5e4db"
+        Public Const InterfaceId As String = "5ebed821-0f35-4b09-bd68-7dd60caa9d03"
+        Public Const EventsId As String = "348dcd15-4bae-4136-be43-7fba1604a6eb"
+
+        Public Shared bCreateLogFile As Boolean = True
+        Public Shared TB_UNIQUEID As String = "APUNIQUEID"
+        Public Shared FD_LASTID As String = "LASTID"
+        Public Shared FD_IDNAME As String = "IDNAME"
+        Public Shared FDV_LASTID As Integer = 0
+        Public Shared FDV_IDTYPE As Integer = 1
+        Public Shared FDV_IDNAME As String = "HYDROID"
+        Public Shared FDV_IDTYPE_OTHERs As Integer = 100
+        Public Shared FDV_IDNAME_OTHERs As String = "OTHERS"
+        Public Shared FDV_LASTID_OTHERs As Integer = 0
+        Private Shared m_UserForm As String = "USERFORM"
+
+        Public Shared K_Title As String = "Title"
+        Public Shared K_HelpTopic As String = "HelpTopic"
+        Public Shared K_MapName As String = "MapName"
+        Public Shared K_DefaultLocation As String = "DefaultLocation"
+        Public Shared K_Verify As String = "iVerify"
+        Public Shared K_VerifyWhenNull As String = "iVerifyWhenNull"
+        Public Shared K_VectorLocation As String = "VectorLocation"
+        Public Shared K_RasterLocation As String = "RasterLocation"
+        Public Shared K_SchemaDatabaseLocation As String = "SchemaDatabaseLocation"
+        Public Shared K_DllPath As String = "DllPath"
+        Public Shared K_XMLLoadDT As String = "LoadedDateTime"
+        Public Shared K_TemplateView As String = "TemplateView"
+        Public Shared K_ProgParams As String = "ProgParams"
+        Public Shared K_MapViews As String = "MapViews"
+        Public Shared K_MapView As String = "MapView"
+        Public Shared K_LayersNode As String = "ApLayers"
+        Public Shared K_LayerNode As String = "ApLayer"
+        Public Shared K_Fields As String = "ApFields"
+        Public Shared K_Field As String = "ApField"
+        Public Shared K_ConfigNodeName As String = "ConfigNodeName"
+        Public Shared K_DefaultNodeName As String = "DefaultConfig"
+        Public Shared K_ApFunctions As String = "ApFunctions"
+        Public Shared K_ApFunction As String = "ApFunction"
+        Public Shared K_HelpFileName As String = "HelpFileName"
+        Public Shared K_TargetLocation As String = "TargetLocation"
+        Public Shared K_TargetDataset As String = "TargetDataset"
+        Public Shared K_TagName As String = "TagName"
+        Public Shared K_Name As String = "Name"
+        Public Shared K_Alias As String = "AliasName"
+        Public Shared K_Desc As String = "Desc"
+        Public Shared K_LayerType As String = "LayerType"
+        Public Shared K_FeatureType As String = "FeatureType"
+        Public Shared K_ShapeType As String = "ShapeType"
+        Public Shared K_CanCreate As String = "CanCreate"
+        Public Shared K_Type As String = "Type"
+        Public Shared K_FieldWidth As String = "Length"
+        Public Shared K_Decimals As String = "Precision"
+        Public Shared K_AllowNull As String = "AllowNull"
+        Public Shared K_Null As String = "Null"
+        Public Shared K_DomainName As String = "DomainName"
+        Public Shared K_SubtypeName As String = "SubtypeName"
+        Public Shared K_HasZ As String = "HasZ"
+        Public Shared K_HasM As String = "HasM"
+        Public Shared K_LayerKeys As String = "LayerKeys"
+        Public Shared K_LayerKey As String = "LayerKey"
+        Public Shared K_Value As String = "K_Value"
+        Public Shared K_UserForm As String = "UserForm"
+        Public Shared K_UserFormdParams As String = "UserFormdParams"
+        Public Shared K_AdditionalParams As String = "AdditionalParams"
+        Public Shared K_Required As String = "Required"
+        Public Shared K_ForInput As String = "ForInput"
+
+        Public Shared Property MXDPath() As String
+            Get
+                ' An empty value and a lone backslash both count as unset. Either one triggers a
+                ' new lookup through the manager, which must be set by then.
+                If mg_MxdPath = "" OrElse mg_MxdPath = "\" Then
+                    mg_MxdPath = pApProgMgr.pUtils.GetMxdPath(pApProgMgr.pApp)
+                End If
+                ' This runs on every read, so the returned value always passes through
+                ' GetPathNameWithBackSlash, even when it was set directly.
+                mg_MxdPath = ApConfigBasic.GetPathNameWithBackSlash(mg_MxdPath)
+                Return mg_MxdPath
+            End Get
+            Set(ByVal value As String)
+                ' An empty string is ignored, so the path cannot be cleared through this setter.
+                If value <> "" Then
+                    mg_MxdPath = value
+                End If
+            End Set
+        End Property
+
+
+        ''' <summary>
+        ''' The table is shared by all callers, and assigning htConfigs replaces it for everyone.
+        ''' </summary>
+        Protected Shared m_htConfigs As Hashtable = New System.Collections.Hashtable
+        Public Shared Property htConfigs() As Hashtable
+            Get
+                Return m_htConfigs
+            End Get
+
+            Set(ByVal value As Hashtable)
+                m_htConfigs = value
+            End Set
+        End Property
+
+
+        Public Shared Function GetConfigNodeName(ConfigFileName As String) As String
+            Return CStr(HashtableGetValue(htConfigs, ConfigFileName, "", True))
+        End Function
+
+        Public Shared Function GetWorkspacePath(ByVal pWorkspace As IWorkspace,
+                                                Optional ByVal pDataset As IDataset = Nothing,
+                                                Optional ByVal sVersion As String = "") As String
+
+            ' A failed call skips to the next statement. The method returns whatever path was read
+            ' before the failure, or "" when pWorkspace is Nothing.
+            On Error Resume Next
+            Dim sPath As String = ""
+
+            If pWorkspace IsNot Nothing Then
+                sPath = pWorkspace.PathName
+                ' A remote database workspace can report an empty PathName, so the path is read
+                ' from its default version instead.
+                If sPath = "" Then
+                    If pWorkspace.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace Then
+                        Dim pVWS As IVersionedWorkspace
+                        pVWS = pWorkspace
+                        sPath = CType(pVWS.DefaultVersion, IWorkspace).PathName
+                    End If
+                End If
+                If pDataset IsNot Nothing Then
+                    Dim pVObj1 As IVersionedObject2
+                    Dim pV As IVersion
+                    pVObj1 = pDataset
+                    pV = pVObj1.Version
+                    sVersion = pV.VersionName
+
+                End If
+            End If
+            Return sPath
+        End Function
+
+        Public Shared Function HasSameBaseName(sName As String, sNameToCompare As String) As Boolean
+            On Error Resume Next
+            ' Comparison ignores case, and an exact match returns at once before any splitting.
+            sName = UCase(sName)
+            sNameToCompare = UCase(sNameToCompare)
+            If sName = sNameToCompare Then Return True
+
+            Dim s1 As String = ""
+            Dim s2 As String = ""
+            ' s1 and s2 are passed ByRef and come back holding each name's owner part.
+            sName = GetDatasetBaseName(sName, ".", s1)
+            sNameToCompare = GetDatasetBaseName(sNameToCompare, ".", s2)
+            If sName = sNameToCompare Then
+                ' A name with no owner matches any owner of the same base name, so "ROADS" matches
+                ' "GIS.ROADS". "A.ROADS" and "B.ROADS" do not match.
+                If s1 = "" Or s2 = "" Then
+                    Return True
+                End If
+                If s1 = s2 Then Return True
+                Return False
+            End If
+            Return False
+        End Function
+
+        Public Shared Function GetDatasetBaseName(ByVal DatasetName As String,
+                                                            Optional ByVal Qualifier As String = ".",
+                                                            Optional ByRef OwnerName As String = ""
+                                                 ) As String
+            Dim s As String = ""
+            ' An empty name returns "" and leaves OwnerName as the caller passed it.
+            If (DatasetName <> "") Then
+                ' InStrRev gives the 1-based position of the last qualifier, or 0 when there is
+                ' none. Example: "DB.OWNER.ROADS" gives pos 9, base name "ROADS" and owner
+                ' "DB.OWNER". "ROADS" gives pos 0, base "ROADS" and owner "".
+                Dim pos As Integer = InStrRev(DatasetName, Qualifier)
+                If (pos >= 0) Then
+                    s = Right(DatasetName, Len(DatasetName) - pos)
+                    If (pos = 0) Then
+                        OwnerName = Left(DatasetName, pos)
+                    Else
+                        OwnerName = Left(DatasetName, pos - 1)
+                    End If
+                Else
+                    s = DatasetName
+                End If
+            End If
+            Return s
+        End Function
+
+
+        Public Shared Function ReturnLength(ByVal FileName As String) As Long
+            ' Returns the length of the given file, or 0 if it does not exist
+            Dim lRet As Long
+            lRet = 0
+            If (DoesFileExist(FileName)) Then
+                lRet = FileLen(FileName)
+            End If
+
+            Return lRet
+
+        End Function
+        Public Shared Function DoesFileExist(ByVal fname As String) As Boolean
+            Dim lRet As Long
+            Dim s As String = fname
+            Return fileExist(s, lRet)
+        End Function
+
+        Public Shared Function GetXMLMapName(ByVal strMapName As String) As String
+            Dim sName As String = ""
+            Dim Ti As Long = DateTime.Now.Ticks
+            Try
+                If Not strMapName Is Nothing Then
+                    If Not strMapName = "" Then
+
+                        ' XML element names cannot begin with a digit, so a numeric map name gets
+                        ' a "Z" prefix: "123" becomes "Z123".
+                        If IsNumeric(strMapName) Then
+                            sName = "Z" + Trim(strMapName)
+                        Else
+                            ' Only spaces and hyphens are replaced, so "My Map-1" becomes
+                            ' "My_Map_1" and other characters pass through unchanged. Nothing or
+                            ' "" returns "".
+                            strMapName = strMapName.Replace(" ", "_")
+                            strMapName = strMapName.Replace("-", "_")
+                            sName = strMapName
+                        End If
+
+                    End If
+                End If
+            Catch ex As Exception
+                sName = strMapName
+                write2Log("GetXMLMapName,-2618 " + sName + ", " + ex.Message)
+            Finally
+                ' Timing is logged only when the lowest bit of ProgDebugLevel is set.
+                If (ProgDebugLevel And 1) = 1 Then write2Log("GetXMLMapName:", False, Ti)
+
+            End Try
+            Return sName
+        End Function
+
+        Public Shared Function StringReplaceChars(MainString As String, strOrg As String, strNew As String) As String
+
+
+            Dim s As String = MainString.Replace(strOrg, strNew)
+
+            Return s
+        End Function
+        '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+
+        Public Shared Function MakeSureDirectoryPathExists(sPath As String) As Integer
+            Dim bCreated As Boolean
+            Dim di As IO.DirectoryInfo = MakeSureDirExist(sPath, bCreated)
+            ' This returns 1 whether the folder was just created or already existed, and 0
+            ' otherwise.
+            If di IsNot Nothing AndAlso di.Exists Then Return 1
+            Return 0
+        End Function
+
+        Public Shared Function AddFieldIndex(ByVal pTable As ITable,
+                               ByVal strFieldName As String,
+                               Optional ByRef IndexName As String = "") As Int16
+
+            Dim pFlds As IFieldsEdit
+            Dim pField As IField
+            Dim ii As Integer
+            Try
+                pFlds = New ESRI.ArcGIS.Geodatabase.Fields
+                pFlds.FieldCount = 1
+                ii = pTable.FindField(strFieldName)
+                ' Return codes are 1 when an index is created, 0 when the field is missing or an
+                ' index of that name already exists, and -1 on error.
+                If ii = -1 Then Return 0
+                ' IndexName is ByRef, so a caller passing "" gets back the field name that was
+                ' used as the index name.
+                If IndexName = "" Then
+                    IndexName = strFieldName
+                End If
+
+                Dim pIndex As IIndex
+                ' An existing index is matched by name only, ignoring case. An index of that name
+                ' on another field still counts as present, and nothing is added.
+                pIndex = GetFieldIndexByName(pTable, IndexName)
+
+                If pIndex Is Nothing Then
+                    pField = pTable.Fields.Field(ii)
+                    pFlds.AddField(pField)
+                    pIndex = New Index
+                    Dim pIdxEdit As IIndexEdit
+                    pIdxEdit = pIndex
+                    pIdxEdit.Fields = pFlds
+                    pIdxEdit.Name = IndexName
+                    pTable.AddIndex(pIndex)
+                    ii = 1
+                Else
+                    ii = 0
+                End If
+
+            Catch ex1 As Exception
+                write2Log("AddFieldIndex,-9443 " + ex1.Message, False)
+                ii = -1
+            End Try
+            Return CShort(ii)
+        End Function
+
+        Public Shared Function GetFieldIndexByName(ByVal pTable As ITable,
+                                                    ByVal strIndexName As String
+                                                ) As IIndex
+            Dim pIndex As IIndex
+            Dim pIndexes As IIndexes
+            Dim res As IIndex = Nothing
+            Try
+                pIndexes = pTable.Indexes()
+                Dim i As Integer
+                For i = 0 To pIndexes.IndexCount - 1
+                    pIndex = pIndexes.Index(i)
+                    ' The first name match wins, ignoring case. No match, or a failure while
+                    ' reading the indexes, gives Nothing.
+                    If UCase(pIndex.Name) = UCase(strIndexName) Then
+                        res = pIndex
+                        Exit For
+                    End If
+                Next
+                Return res
+
+            Catch ex1 As Exception
+                Return Nothing
+            End Try
+        End Function
+        Public Shared Function FieldIndexExists(ByVal pTable As ITable,
+                               ByVal sIndexName As String) As Boolean
+            Dim pm As IIndex = Nothing
+            Try
+                pm = GetFieldIndexByName(pTable, sIndexName)
+            Catch ex As Exception
+                pm = Nothing
+            End Try
+            Return Not pm Is Nothing
+        End Function
+
+        Public Shared Function GetBoundingRect(ByVal pFC As IFeatureClass) As IEnvelope  ' 
+            Return GetBoundingRect(pFC, "")
+        End Function
+
+        Public Shared Function GetBoundingRect(ByVal pFC As IFeatureClass,
+                                                ByVal sWhere As String
+                                               ) As IEnvelope  '  
+
+
+            Dim pQFilter As IQueryFilter
+            Dim pCursor As IFeatureCursor = Nothing
+            Try
+                If sWhere = "" Then
+                    ' The cursor is non-recycling because the overload below keeps every feature
+                    ' in a list. A recycling cursor would hand back one reused object.
+                    pCursor = pFC.Search(Nothing, False)
+                Else
+                    Try
+                        pQFilter = New QueryFilter
+                        pQFilter.WhereClause = sWhere
+                        ' A where clause that the data source rejects drops to the catch below.
+                        ' The extent then covers every feature in the class, not the filtered
+                        ' subset.
+                        pCursor = pFC.Search(pQFilter, False)
+                    Catch
+                        pCursor = pFC.Search(Nothing, False)
+                    End Try
+                End If
+                GetBoundingRect = GetBoundingRect(pCursor)
+            Catch ex As Exception
+                write2Log(",- " + ex.ToString, False)
+                GetBoundingRect = Nothing
+            Finally
+                ' This overload opened the cursor, so it releases it here. The cursor-taking
+                ' overload leaves the release to its caller.
+                If Not pCursor Is Nothing Then
+                    Marshal.FinalReleaseComObject(pCursor)
+                    pCursor = Nothing
+                End If
+            End Try
+
+        End Function
+
+        Public Shared Function GetBoundingRect(ByVal pFCursor As IFeatureCursor) As IEnvelope
+            Dim pFeature As IFeature
+            Dim iCnt As Integer
+            Dim alFeatures As List(Of IFeature)
+
+            Try
+                alFeatures = New List(Of IFeature)
+
+                ' Every feature is held in memory before the extent is computed, so the cost is
+                ' one object per row read.
+                pFeature = pFCursor.NextFeature
+                Do Until pFeature Is Nothing
+                    alFeatures.Add(pFeature)
+                    pFeature = pFCursor.NextFeature
+                Loop
+
+                Return GetBoundingRect(alFeatures)
+
+            Catch ex As Exception
+                write2Log("GetBoundingRect,-388 " + ex.ToString, False)
+                Return Nothing
+            End Try
+
+
+        End Function
+
+        Public Shared Function GetBoundingRect(ByVal alFeatures As List(Of IFeature)) As IEnvelope  '  
+
+            ' This line sits outside the Try, so a Nothing list raises to the caller instead of
+            ' being logged.
+            Dim iCnt As Integer = alFeatures.Count
+            ' The bounds start inverted so the first coordinate read replaces them, and a failed
+            ' read at index 0 is still covered by later items. Example: points (2,5), (7,1) and
+            ' (4,9) give XMin 2, XMax 7, YMin 1 and YMax 9.
+            Dim g_X As Double = Double.MaxValue
+            Dim g_Y As Double = Double.MaxValue
+            Dim G_x1 As Double = Double.MinValue
+            Dim G_y1 As Double = Double.MinValue
+
+            Dim X As Double, Y As Double
+
+            Dim pGeom As IGeometry
+            Dim pPnt As IPoint
+            Dim pEnv1 As IEnvelope = New EnvelopeClass
+            Dim pEnv2 As IEnvelope = New EnvelopeClass
+
+            Try
+
+                ' The first feature's shape picks the branch for the whole list. In a mixed list,
+                ' every item that does not fit that branch is logged and skipped. An empty list
+                ' throws here, and the method returns the blank envelope made above.
+                pGeom = alFeatures(0).Shape
+                If TypeOf pGeom Is IPoint Then
+                    For i As Integer = 0 To (alFeatures.Count - 1)
+                        Try
+                            pPnt = alFeatures(i).Shape
+                            If i = 0 Then
+                                g_X = pPnt.X : G_x1 = pPnt.X
+                                g_Y = pPnt.Y : G_y1 = pPnt.Y
+                            Else
+                                X = pPnt.X
+                                Y = pPnt.Y
+                                If X < g_X Then g_X = X
+                                If X > G_x1 Then G_x1 = X
+                                If Y < g_Y Then g_Y = Y
+                                If Y > G_y1 Then G_y1 = Y
+                            End If
+                        Catch ex As Exception
+                            write2Log("GetBoundingRect,-432 " + ex.ToString, False)
+
+                        End Try
+                    Next
+                    ' Only the four bounds are set on the new envelope. No spatial reference is
+                    ' taken from the features.
+                    pEnv1 = New EnvelopeClass
+                    pEnv1.XMin = g_X : pEnv1.XMax = G_x1
+                    pEnv1.YMin = g_Y : pEnv1.YMax = G_y1
+                Else
+                    For i As Integer = 0 To (alFeatures.Count - 1)
+                        Try
+                            pGeom = alFeatures(i).Shape
+                            If i = 0 Then
+                                pEnv1 = pGeom.Envelope
+                                g_X = pEnv1.XMin : G_x1 = pEnv1.XMax
+                                g_Y = pEnv1.YMin : G_y1 = pEnv1.YMax
+                            Else
+                                pEnv1 = pGeom.Envelope
+                                g_X = If(pEnv1.XMin < g_X, pEnv1.XMin, g_X)
+                                G_x1 = If(pEnv1.XMax > G_x1, pEnv1.XMax, G_x1)
+                                g_Y = If(pEnv1.YMin < g_Y, pEnv1.YMin, g_Y)
+                                G_y1 = If(pEnv1.YMax > G_y1, pEnv1.YMax, G_y1)
+                            End If
+                        Catch ex As Exception
+                            write2Log("GetBoundingRect,-462 " + ex.ToString, False)
+
+                        End Try
+                    Next
+                    pEnv1 = New EnvelopeClass
+                    pEnv1.XMin = g_X : pEnv1.XMax = G_x1
+                    pEnv1.YMin = g_Y : pEnv1.YMax = G_y1
+                End If
+
+            Catch ex As Exception
+                write2Log("GetBoundingRect,-432 " + ex.ToString, False)
+
+            End Try
+
+            Return pEnv1
+        End Function
+
+
+    End Class
+
+
+    ''' <summary>
+    ''' The attribute reads ApError's own GUIDs, not the constants of the same names on
+    ''' ApConfigWork.
+    ''' </summary>
+    <ComClass(ApError.ClassId, ApError.InterfaceId, ApError.EventsId)>
+    Public Class ApError
+        Inherits Exception
+
+        ''' These  GUIDs provide the COM identity for this class 
+        ''' and its COM interfaces. If you change them, existing 
+        ''' clients will no longer be able to access the class.
+        Public Const ClassId As String = "f20ecf43-a232-4a5d-a21c-f0b95420d380"
+        Public Const InterfaceId As String = "aaf5836b-b5a9-4ab5-9dc4-03c39fe67e3a"
+        Public Const EventsId As String = "1ddda2d9-6dbf-47da-8e9d-052ae46aa95c"
+
+        Public Sub New()
+        End Sub
+
+        'Use the following methods to define the properties and methods 
+        'exposed on the default interface of the class.
+
+
+        Public Sub New(Msg As String)
+            MyBase.New(Msg)
+        End Sub
+        Public Sub New(Msg As String, innerException As Exception)
+            MyBase.New(Msg, innerException)
+        End Sub
+        Public Function GetErrMsg() As String
+            Return Message
+        End Function
+    End Class
+
+End Namespace

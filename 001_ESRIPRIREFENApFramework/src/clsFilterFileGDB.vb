@@ -1,0 +1,111 @@
+Option Strict Off
+Option Explicit On
+Imports ESRI.ArcGIS.Catalog
+
+Namespace ESRI.PRIREFEN.ApFramework
+''' <summary>
+''' Catalog filter whose choose test accepts only names whose extension is ".gdb". Display and save
+''' decisions do not use that test.
+''' </summary>
+Friend Class clsFilterFileGDB
+    Implements ESRI.ArcGIS.Catalog.IGxObjectFilter
+    '   File - clsFilterFileGDB.cls
+    '   Demo for use with the ArcObjects Developer Help for Visual Basic (<dev_ch3.htm>).
+    '   Object representing catalog filter for only File GDBs.
+    '   Derived from the Visual Basic 6 Developer Kit
+    '*****************************************************************
+
+    Private m_pBasicFilter As ESRI.ArcGIS.Catalog.IGxObjectFilter
+
+    Private Sub Class_Initialize_Renamed()
+        m_pBasicFilter = New GxFilterWorkspaces
+
+    End Sub
+
+    Public Sub New()
+        MyBase.New()
+        Class_Initialize_Renamed()
+    End Sub
+
+    Private Sub Class_Terminate_Renamed()
+
+        m_pBasicFilter = Nothing
+
+    End Sub
+
+
+#Region "IGxObjectFilter implementation"
+    ''' <summary>
+    ''' The extension is compared case-insensitively, and on rejection result is left as passed in.
+    ''' Accepting sets esriDCRChooseAndDismiss, so a double-click picks the item and closes the
+    ''' dialog.
+    ''' </summary>
+    Function IGxObjectFilter_CanChooseObject(ByVal Object_Renamed As ESRI.ArcGIS.Catalog.IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
+        Dim sTmp As String
+
+        IGxObjectFilter_CanChooseObject = False
+
+        sTmp = Object_Renamed.Name
+        If Not (LCase(GetExtension(sTmp)) = ".gdb") Then
+            Exit Function
+        End If
+
+        IGxObjectFilter_CanChooseObject = True
+        result = ESRI.ArcGIS.Catalog.esriDoubleClickResult.esriDCRChooseAndDismiss
+    End Function
+
+    ''' <summary>
+    ''' Accepts every save.
+    ''' </summary>
+    Function IGxObjectFilter_CanSaveObject(ByVal Location As ESRI.ArcGIS.Catalog.IGxObject, ByVal newObjectName As String, ByRef objectAlreadyExists As Boolean) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanSaveObject
+        IGxObjectFilter_CanSaveObject = True
+    End Function
+
+    ReadOnly Property IGxObjectFilter_Name() As String Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.Name
+        Get
+            IGxObjectFilter_Name = "File Geodatabase Filter"
+        End Get
+    End Property
+
+    ReadOnly Property IGxObjectFilter_Description() As String Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.Description
+        Get
+            IGxObjectFilter_Description = "File Geodatabases (*.gdb)"
+        End Get
+    End Property
+
+    Function IGxObjectFilter_CanDisplayObject(ByVal Object_Renamed As ESRI.ArcGIS.Catalog.IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
+        On Error GoTo Err_CanDisplayObject
+        IGxObjectFilter_CanDisplayObject = False
+        If m_pBasicFilter.CanDisplayObject(Object_Renamed) Then
+            IGxObjectFilter_CanDisplayObject = True
+        End If
+        Exit Function
+
+' An error shows a message box and leaves the result False, so the object is hidden.
+Err_CanDisplayObject:
+        MsgBox("IGxObjectFilter_CanDisplayObject - " & Err.Description)
+    End Function
+
+#End Region
+
+    ''' <summary>
+    ''' Keeps at most four characters from the last dot, dot included: "roads.gdb" gives ".gdb",
+    ''' "a.b" gives ".b", and no dot gives "".
+    ''' </summary>
+    Private Function GetExtension(ByRef sFileName As String) As String
+
+
+        Dim idx As Integer
+
+
+        idx = InStrRev(sFileName, ".")
+        If idx > 0 Then
+            GetExtension = Mid(sFileName, idx, 4)
+        Else
+            GetExtension = ""
+        End If
+
+    End Function
+
+End Class
+End Namespace

@@ -1,0 +1,143 @@
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.PRIREFEN.ApHydro
+Imports ESRI.PRIREFEN.ApFramework
+Imports System.Xml
+Imports System.Runtime.InteropServices
+
+''' <summary>
+''' The object of this class is to load layers that are used by:
+''' BaseMapDEM
+''' DEMReconditioning
+''' BaseMapH
+''' DrainageNetwork
+''' BaseMapSink
+''' </summary>
+<ComClass(CmdDataMgmtAttrib.ClassId, CmdDataMgmtAttrib.InterfaceId, CmdDataMgmtAttrib.EventsId), _
+Guid("dad0618e-a127-4dae-a689-66b8b46630da"), _
+ClassInterface(ClassInterfaceType.None), _
+ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtAttrib")> _
+Public Class CmdDataMgmtAttrib
+    Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
+
+    ''' <summary>
+    ''' These constants must equal the Guid attribute on the class. The registration key is built
+    ''' from the type GUID.
+    ''' </summary>
+    Public Const ClassId As String = "dad0618e-a127-4dae-a689-66b8b46630da"
+    Public Const InterfaceId As String = "b7ef04d5-85d0-4eb7-9216-8746e6efe0fd"
+    Public Const EventsId As String = "d96a1a4f-685f-4118-acbb-45b812ad1526"
+
+#Region "COM Registration Function(s)"
+    <ComRegisterFunction(), ComVisibleAttribute(False)> _
+    Public Shared Sub RegisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryRegistration(registerType)
+
+        'Add any COM registration code after the ArcGISCategoryRegistration() call here
+    End Sub
+
+    <ComUnregisterFunction(), ComVisibleAttribute(False)> _
+    Public Shared Sub UnregisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryUnregistration(registerType)
+
+        'Add any COM unregistration code after the ArcGISCategoryUnregistration() call here
+    End Sub
+
+#Region "ArcGIS Component Category Registrar generated code"
+    Private Shared Sub ArcGISCategoryRegistration(ByVal registerType As Type)
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        ESRI.ArcGIS.ADF.CATIDs.MxCommands.Register(regKey)
+    End Sub
+    Private Shared Sub ArcGISCategoryUnregistration(ByVal registerType As Type)
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        ESRI.ArcGIS.ADF.CATIDs.MxCommands.Unregister(regKey)
+    End Sub
+
+#End Region
+#End Region
+
+    Private m_application As IApplication
+
+    Public Sub New()
+        Try
+            m_category = "Arc Hydro Tools"
+            m_caption = "Data Management Attribute Tools"
+            m_message = "Specify existing feature classes to be used in analyses"
+            m_toolTip = "Data Management Attribute Tools"
+            m_name = MyBase.GetType.Name
+        Catch ex As Exception
+            System.Diagnostics.Trace.WriteLine(ex.Message)
+        End Try
+    End Sub
+
+    Public Overrides Sub OnCreate(ByVal hook As Object)
+        ' With no hook, m_application stays unset and no configuration is loaded.
+        If hook Is Nothing Then Return
+
+        m_application = CType(hook, IApplication)
+
+        'Disable if it is not ArcMap
+        If TypeOf hook Is IMxApplication Then
+            m_enabled = True
+        Else
+            m_enabled = False
+        End If
+
+        If m_enabled = True Then
+            If ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
+                ApConfig.init(m_application, "ArcHydroTools.xml", True, "ApR", "")
+            End If
+        End If
+    End Sub
+
+    Public Overrides Sub OnClick()
+        ' Configuration loading and logging run outside the Try. Only lookup and dialog exceptions
+        ' are caught and shown.
+        If ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
+            ApConfig.init(m_application, "ArcHydroTools.xml", True, "ApR", "")
+        End If
+
+        If (ApConfig.ProgDebugLevel And eDebugLevel.eDebugLevelCommands) = eDebugLevel.eDebugLevelCommands Then
+            ApConfig.Write2Log(MyBase.GetType.ToString & " first time chking XMLFILE is loaded=" & CStr(ApConfig.XMLLoaded("ArcHydroTools.xml")), False, -1L, True, "", Nothing)
+        End If
+
+
+        Dim sMsg As String = ""
+        Dim pApLayers As New ApLayers
+        Try
+            ' Selects the ApLayers element whose TagName is 'DataMgmtAttrib' inside the
+            ' DataMgmtCommon function configuration. If it is absent, the message names the
+            ' expected path.
+            Dim pXmlNodeParent As XmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "DataMgmtCommon", "ApLayers[@TagName='DataMgmtAttrib']", "", "")
+            If Not pXmlNodeParent Is Nothing Then
+                Dim iReturn As Integer
+                ' Same arguments as the DEM manipulation command apart from the caption. The
+                ' network command differs only in the caption and the fifth number, which is 120
+                ' there.
+                iReturn = ApConfigAHT.FindApLayersDataMgr(pXmlNodeParent, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, "Data Management", ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, 0, 1, 5, 100, 110, 0.75, 1, Nothing)
+                ' A result of 1 returns silently, a result above 1 shows sMsg, and zero or less
+                ' ends without a message.
+                If iReturn > 0 Then
+                    If iReturn <> 1 Then
+                        MsgBox(sMsg)
+                    End If
+                    Return
+                End If
+            Else
+                MsgBox("Node: DataMgmtCommon/ApLayers[@TagName='DataMgmtAttrib'] does not exist in the DataMgmtCommon function configuration under " & ApConfig.ConfigNodeName("ArcHydroTools.xml") & " node.")
+                Return
+            End If
+        Catch ex As Exception
+            ' Exception.ToString includes the type and stack trace as well as the message.
+            MsgBox(MyBase.GetType.Name & ":" & ex.ToString)
+        End Try
+
+    End Sub
+
+End Class

@@ -1,0 +1,143 @@
+Imports System.Runtime.InteropServices
+Imports ESRI.ArcGIS.ADF.BaseClasses
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ApHydro = ESRI.PRIREFEN.ApHydro
+Imports ApConfig = ESRI.PRIREFEN.ApFramework.ApConfig
+Imports ArcHydroOp = ESRI.PRIREFEN.ApHydro.ArcHydroOp
+Imports ArcHydroHelper = ESRI.PRIREFEN.ApHydro.ArcHydroHelper
+Imports WT = ESRI.PRIREFEN.WshpTools.WshpToolsOp
+Imports WTHelper = ESRI.PRIREFEN.WshpTools.WshpToolsHelper
+Imports ApFx = ESRI.PRIREFEN.ApFramework
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.DataSourcesRaster
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geoprocessing
+Imports ESRI.ArcGIS.SystemUI
+'''<summary>
+''' Data Management Watershed Delineation command class
+'''</summary>
+
+<ComClass(CmdDataMgmtWshed.ClassId, CmdDataMgmtWshed.InterfaceId, CmdDataMgmtWshed.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtWshed")> _
+Public Class CmdDataMgmtWshed
+    Inherits BaseCommand
+
+#Region "COM GUIDs"
+    ''' <summary>
+    ''' Fixed COM identity. ArcMap finds the command by these GUIDs and the ProgId, so a changed
+    ''' GUID registers a separate COM class.
+    ''' </summary>
+    Public Const ClassId As String = "b20444ac-b7e5-4e80-b4ae-6b4eeabb42e2"
+    Public Const InterfaceId As String = "44c1ca65-2bfd-4a65-93f7-0f5b5d3f4d48"
+    Public Const EventsId As String = "51d0e020-2308-40e8-85cb-660d59d59a19"
+#End Region
+
+#Region "COM Registration Function(s)"
+    <ComRegisterFunction(), ComVisibleAttribute(False)> _
+    Public Shared Sub RegisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryRegistration(registerType)
+    End Sub
+
+    <ComUnregisterFunction(), ComVisibleAttribute(False)> _
+    Public Shared Sub UnregisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryUnregistration(registerType)
+    End Sub
+
+    Private Shared Sub ArcGISCategoryRegistration(ByVal registerType As Type)
+        ' The doubled braces are literal, so the key reads
+        ' HKEY_CLASSES_ROOT\CLSID\{b20444ac-b7e5-4e80-b4ae-6b4eeabb42e2}.
+        Dim sKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        ESRI.ArcGIS.ADF.CATIDs.MxCommands.Register(sKey)
+    End Sub
+
+    Private Shared Sub ArcGISCategoryUnregistration(ByVal registerType As Type)
+        Dim sKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        ESRI.ArcGIS.ADF.CATIDs.MxCommands.Unregister(sKey)
+    End Sub
+#End Region
+    Private m_application As IApplication
+    Public Sub New()
+
+        MyBase.New()
+
+        Try
+            MyBase.m_category = "Arc Hydro Tools" 'localizable text 
+            MyBase.m_caption = "Data Management Watershed Delineation" 'localizable text 
+            MyBase.m_message = "Specify existing feature classes to be used in (watershed Delineation) analyses" 'localizable text 
+            MyBase.m_toolTip = "Data Management Watershed Delineation" 'localizable text 
+            MyBase.m_name = MyBase.GetType.Name
+
+        Catch ex As Exception
+            System.Diagnostics.Trace.WriteLine(ex.Message)
+        End Try
+    End Sub
+
+    Public Overrides Sub OnCreate(ByVal hook As Object)
+        ' A hook of Nothing leaves m_application unset and the enabled state unchanged.
+        If hook Is Nothing Then Exit Sub
+        m_application = CType(hook, IApplication)
+
+        'Disable if it is not ArcMap
+        If TypeOf hook Is IMxApplication Then
+            m_enabled = True
+        Else
+            m_enabled = False
+        End If
+
+        If m_enabled Then
+            'initialize the configuration
+            If ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
+                ' The other commands run the same check, so whichever is created first does the
+                ' init.
+                ApHydro.ApConfig.init(m_application, "ArcHydroTools.xml", True, "ApR", "")
+            End If
+        End If
+
+    End Sub
+
+    Public Overrides Sub OnClick()
+
+        ' Repeated here because OnCreate skips loading when the hook was Nothing or not ArcMap.
+        If ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
+            ApHydro.ApConfig.init(m_application, "ArcHydroTools.xml", True, "ApR", "")
+        End If
+
+        ' Bit test: a debug level of 2, 3, 6 or 7 writes the log line, while 1, 4 or 5 does not.
+        If (ApFx.ApConfigBasic.ProgDebugLevel And 2) = 2 Then ApHydro.ApConfig.Write2Log(Me.GetType().ToString + " first time chking XMLFILE is loaded=" & ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml"), False, -1, True, "", Nothing)
+        Dim sMsg As String = "" 'error message
+        'go through find layers process
+        Dim pApLayers As New ApFx.ApLayers
+
+        Try
+            ' A missing DataMgmtWshed entry returns Nothing and falls to the message below instead
+            ' of throwing.
+            Dim pmxnode As Xml.XmlNode = ApFx.ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "DataMgmtCommon", "ApLayers[@TagName='DataMgmtWshed']", "", "")
+            If pmxnode IsNot Nothing Then
+
+                Dim iret As Integer
+                ' These arguments match the watershed characteristics command. The terrain command
+                ' differs in the third (2) and the fifth (110).
+                iret = ApConfigAHT.FindApLayersDataMgr(pmxnode, ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, "Data Management", ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, 0, 1, 5, 120, 110, 0.75, 1, Nothing)
+                ' Any positive result ends the command. A result of 1 ends it silently, and other
+                ' values show sMsg. Zero or negative falls through, with nothing left to run.
+                If iret > 0 Then
+                    If iret <> 1 Then MsgBox(sMsg)
+                    Exit Sub
+                End If
+
+            Else
+                MsgBox("Node: DataMgmtCommon/ApLayers[@TagName='DataMgmtWshed'] does not exist in the DataMgmtCommon function configuration under " & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & " node.")
+            End If
+
+        Catch ex As Exception
+            ' ex.ToString includes the stack trace, not just the message.
+            MsgBox(Me.GetType.Name & ":" & ex.ToString)
+        End Try
+    End Sub
+
+
+End Class

@@ -1,0 +1,294 @@
+Imports System.Runtime.InteropServices
+Imports ESRI.ArcGIS.ADF.CATIDs
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Display
+Imports ESRI.PRIREFEN.ApHydro
+Imports ESRI.PRIREFEN.ApHydro.ApConfig
+Imports ESRI.PRIREFEN.ApHydro.RasterHelper
+Imports ESRI.PRIREFEN.ApFramework
+Imports ESRI.PRIREFEN.ApFramework.ApConfigBasic
+Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
+
+''' <summary>
+''' Summary description for CmdLongestFlowPathforAdjointCatchments.
+''' </summary>
+<ComClass(CmdLongestFlowPathforAdjointCatchments.ClassId, CmdLongestFlowPathforAdjointCatchments.InterfaceId, CmdLongestFlowPathforAdjointCatchments.EventsId), _
+ ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdLongestFlowPathforAdjointCatchments")> _
+Public Class CmdLongestFlowPathforAdjointCatchments
+    Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
+
+#Region "COM GUIDs"
+    ''' <summary>
+    ''' These GUIDs identify the command to COM and to ArcMap's command category, so they must stay
+    ''' fixed and must differ from every other registered class.
+    ''' </summary>
+    Public Const ClassId As String = "f4fd57cb-dd59-43f5-af77-d3fcee44391c"
+    Public Const InterfaceId As String = "db17b7d3-2502-4f28-a0d1-f12b2254a81a"
+    Public Const EventsId As String = "29b7334d-d9cd-4620-bd20-a453e1b3e3ac"
+#End Region
+
+#Region "COM Registration Function(s)"
+    <ComRegisterFunction(), ComVisibleAttribute(False)> _
+    Public Shared Sub RegisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryRegistration(registerType)
+    End Sub
+
+    <ComUnregisterFunction(), ComVisibleAttribute(False)> _
+    Public Shared Sub UnregisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryUnregistration(registerType)
+    End Sub
+
+#Region "ArcGIS Component Category Registrar generated code"
+    Private Shared Sub ArcGISCategoryRegistration(ByVal registerType As Type)
+        ' The doubled braces produce literal braces, giving a key like
+        ' HKEY_CLASSES_ROOT\CLSID\{f4fd57cb-dd59-43f5-af77-d3fcee44391c}.
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        ' Registering under the ArcMap commands category is what lists this command in ArcMap's
+        ' Customize dialog.
+        MxCommands.Register(regKey)
+
+    End Sub
+    Private Shared Sub ArcGISCategoryUnregistration(ByVal registerType As Type)
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        MxCommands.Unregister(regKey)
+
+    End Sub
+
+#End Region
+#End Region
+
+    Private m_application As IApplication
+
+    Public Sub New()
+        MyBase.New()
+
+        Try
+            'base class members
+            m_category = "Arc Hydro Tools" 'localizable text 
+            m_caption = "Longest Flow Path for Adjoint Catchments"   'localizable text
+            m_message = m_caption  'localizable text
+            m_toolTip = m_caption 'localizable text
+            ' GetType returns the runtime type, so the name is the class name rather than that of
+            ' BaseCommand.
+            m_name = MyBase.GetType().Name
+        Catch ex As Exception
+            System.Diagnostics.Trace.WriteLine(ex.Message)
+        End Try
+    End Sub
+
+    Public Overrides Sub OnCreate(ByVal hook As Object)
+        If hook Is Nothing Then
+            Exit Sub
+        End If
+
+        ' The hook is kept as IApplication for the framework and document-saved checks in OnClick.
+        m_application = hook
+
+        'Disable if it is not ArcMap
+        If TypeOf hook Is IMxApplication Then m_enabled = True Else m_enabled = False
+
+    End Sub
+
+    Public Overrides Sub OnClick()
+        Dim msg As String
+        Dim ch As ApLayers
+        Try
+
+            ' The framework must load before its configuration is read, so nothing else runs if it
+            ' fails.
+            If Not ApFrameworkLoaded(m_application, False, Me.GetType().ToString()) Then Exit Sub 'do not check license just load framework
+            'init basic setting, loading basic xmlfile first time.
+            If Not XMLLoaded("ArcHydroTools.xml") Then
+                initConfig("ArcHydroTools.xml", True, "Ap", ProgDebugLevel, "")
+            End If
+
+            If Not (apProgMgr.pUtils.IsDocumentSaved(m_application, "", m_caption, False)) Then Exit Sub
+
+            If (ProgDebugLevel And 2) = 2 Then
+                Write2Log(Me.GetType().ToString & " first time chking XMLFILE is loaded=" & XMLLoaded("ArcHydroTools.xml"), False, -1, True, "", Nothing)
+            End If
+
+
+            'Check for Spatial Analyst Liscense
+            CheckSpatialAnalystLicense(msg)
+            ' If the check leaves msg as Nothing, VB compares it equal to an empty string, so that
+            ' counts as licensed.
+            If (msg <> "") Then
+                MsgBox(msg, MsgBoxStyle.Information, m_caption)
+                Exit Sub
+            End If
+
+
+            'Define Layer and AttributeNeeds for Operation()
+
+            Dim msgFindLayers As String = ""
+            ' ch starts as Nothing; FindLayersR creates it and fills it with the resolved layers.
+            Dim iRetFL As Integer = FindLayersR(ch, msgFindLayers)
+            ' Return codes: 0 means run, 1 means already reported, and anything else, including 2
+            ' from an exception in FindLayersR, is shown from msgFindLayers.
+            Select Case iRetFL
+                Case 1 'find layers unsuccessful, either canceled or datalayers not found
+                    Exit Sub 'already reported in FindApLayers
+                Case 0 'Return code 0 from FindLayers means continue 
+                    Dim iRet As Integer
+                    Dim pTrackCancel As ITrackCancel
+                    pTrackCancel = New CancelTracker
+                    Dim pProgressDialog As IProgressDialog2
+                    With New ProgressDialogFactory
+                        ' The dialog shares the cancel tracker passed to the operation, so its
+                        ' Cancel button is what stops the run.
+                        pProgressDialog = .Create(pTrackCancel, 0)
+                        pProgressDialog.Description = "Generating longest flow path for adjoint catchments..."
+                        pProgressDialog.Title = m_caption
+                        pProgressDialog.Animation = esriProgressAnimationTypes.esriProgressSpiral
+                        pProgressDialog.CancelEnabled = True
+
+                    End With
+                    iRet = ArcHydroOp.LongestFlowPathForAdjointCatchments(ch, ProgDebugLevel, pTrackCancel, Nothing, msg)
+                    ' The dialog is hidden before any message box, so messages are not covered by
+                    ' it.
+                    pProgressDialog.HideDialog()
+                    pTrackCancel = Nothing
+
+                    ' A message is checked before the cancel code, so a cancelled run that also
+                    ' set msg still shows it.
+                    If msg <> "" Then
+                        MsgBox(msg, MsgBoxStyle.OkOnly, m_caption)
+                        Exit Sub
+                    End If
+                    If (iRet <> 0) AndAlso iRet = 20000 Then
+                        'user pressed cancel, no need to report to user.
+                        Exit Sub
+                    End If
+
+                    ' The refresh makes the features written to the target layer appear before
+                    ' success is reported.
+                    apProgMgr.pMxDoc.ActiveView.Refresh()
+                    MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
+                Case Else 'should not get here
+                    ApConfigG.ShowMessage(msgFindLayers, "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, 0, False, -1)
+            End Select
+
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
+        End Try
+
+    End Sub
+
+    Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
+        Dim lTicksStart As Long
+        Dim iRet As Integer
+        lTicksStart = DateTime.Now.Ticks
+        iRet = 0 'initial value
+        Dim pApLay As ApLayer
+        Dim pApFlds As ApFields
+        Dim pApFld As ApField
+        Dim icnt As Integer
+        Dim pForm As ApForm
+        icnt = 0
+        Try
+            Dim cApp = apProgMgr
+            If cApLayers Is Nothing Then
+                cApLayers = New ApLayers
+            End If
+
+            ' Each tag is resolved against the map by FindApLayers; True marks the layer as one
+            ' that must be found, and HYDROID must already exist as an integer field.
+            pApLay = cApLayers.Create("AdjointCatchment", True)
+            'specify field for AttributeNeeds()
+            pApFlds = pApLay.Fields
+            pApFld = pApFlds.Create("HYDROID", ApField.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeInteger)
+            pApFlds.Add(pApFld, pApFld.TagName)
+            cApLayers.Add(pApLay, pApLay.TagName)
+
+            pApLay = cApLayers.Create("FlowDirGrid", True)
+            cApLayers.Add(pApLay, pApLay.TagName)
+
+            ' The longest flow paths for the plain catchments are a required input here, with an
+            ' existing LENGTHDOWN double field; the catchment command writes its results to a
+            ' layer under this same tag.
+            pApLay = cApLayers.Create("LongestFlowPathCat", True)
+            'specify field for AttributeNeeds()
+            pApFlds = pApLay.Fields
+            pApFld = pApFlds.Create("LENGTHDOWN", ApField.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeDouble)
+            pApFlds.Add(pApFld, pApFld.TagName)
+            cApLayers.Add(pApLay, pApLay.TagName)
+
+            ' The output is the target layer. Its fields are not marked must-exist and are given
+            ' no type, unlike the input fields.
+            pApLay = cApLayers.Create("LongestFlowPathAdjCat", False, ApLayer.ApLayerType.apFCLayerTargrt, 3)
+            pApFlds = pApLay.Fields
+            pApFld = pApFlds.Create("HYDROID", ApField.ApFieldMustExist.apFldNotDefined)
+            pApFlds.Add(pApFld, pApFld.TagName)
+            pApFld = pApFlds.Create("DRAINID", ApField.ApFieldMustExist.apFldNotDefined)
+            pApFlds.Add(pApFld, pApFld.TagName)
+            cApLayers.Add(pApLay, pApLay.TagName)
+
+            Dim sHelpFile As String
+            Dim sCaption As String
+            Dim sMatch As String
+            Dim bCheckSysLayers As Integer
+            Dim bCheckViewActiveDF As Integer
+            Dim iMaxLayers As Integer
+            Dim iMinLayers As Integer
+            Dim iMinPercent As Integer
+            Dim dMinAutoSelectPercent As Double
+
+            Dim bAutoFind As Integer
+            sCaption = m_caption 'the name displayed on TitleBar of ApForm
+            sHelpFile = ApConfig.getExePath & ApConfigAHT.helpFileName
+            sMatch = m_caption 'print in log to provide context
+            bCheckSysLayers = 1
+            bCheckViewActiveDF = 1
+            iMaxLayers = 5
+            iMinLayers = 100
+            iMinPercent = 60
+            dMinAutoSelectPercent = 0.8
+            bAutoFind = 1
+
+            Select Case icnt
+                Case 0
+                    pForm = Nothing
+                Case Else
+                    pForm = New ApUserForm
+                    If icnt = 1 Then
+                        bAutoFind = 1
+                    Else
+                        bAutoFind = 0
+                    End If
+            End Select
+
+            ' cApLayers is passed by reference and filled in with the layers that were found. sMsg
+            ' carries any message back to OnClick.
+            iRet = FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), _
+           sMsg, sCaption, sHelpFile, sMatch, bCheckSysLayers, icnt, _
+           bCheckViewActiveDF, iMaxLayers, iMinLayers, iMinPercent, dMinAutoSelectPercent, _
+           bAutoFind, pForm, 1)
+
+            If icnt > 0 Then
+                Dim oUserForm As ApUserForm
+                oUserForm = pForm
+
+                sMsg = "The Text you enntered: " & oUserForm.txtCust.Text
+                sMsg = sMsg & vbCrLf & "oUserForm.rbAM.Checked " & oUserForm.rbAM.Checked.ToString & vbCrLf & _
+                    "oUserForm.rbPM.Checked " & oUserForm.rbPM.Checked.ToString
+
+                MsgBox(sMsg)
+                oUserForm.Close()
+                oUserForm = Nothing
+            End If
+        Catch ex As Exception
+            ' Code 2 sends OnClick to its Case Else branch, which shows this message.
+            iRet = 2
+            sMsg = "FindLayers,-192 " & ex.Message
+        End Try
+        FindLayersR = iRet
+
+    End Function
+
+End Class
