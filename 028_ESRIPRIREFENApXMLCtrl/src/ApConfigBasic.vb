@@ -9,6 +9,7 @@ Imports System.Data.OleDb
 Imports System.Data
 Imports System.Data.Common
 Imports System.Xml
+Namespace Global.ESRI.PRIREFEN.ApFramework
 
 ''' <summary>
 ''' Shared helpers for logging, files and folders, registry, hashtables, enums, XML and databases.
@@ -424,7 +425,7 @@ Public Class ApConfigBasic
     Public Shared Function write2Log(ByVal sMsg As String, ByVal bAddTime As Boolean) As Integer
         Return write2Log(sMsg, bAddTime, -1)
     End Function
-    Public Shared Function write2Log(ByVal sMsg As String, ByVal bAddTime As Boolean, ByVal nTime As Long) As Integer
+    Public Shared Function write2Log(ByVal sMsg As String, Optional ByVal bAddTime As Boolean = False, Optional ByVal nTime As Long = -1) As Integer
         Return write2Log(sMsg, bAddTime, nTime, True)
     End Function
 
@@ -2928,3 +2929,4 @@ Public Class ApConfigBasic
         Return oNodeList
     End Function
 End Class 'ApConfigBasic
+End Namespace

@@ -6,6 +6,7 @@ Imports System.Runtime.Serialization
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports System.Drawing
+Namespace Global.ESRI.PRIREFEN.ApFramework
 
 Public Class ApConfigG
     Inherits ApConfigBasic
@@ -337,3 +338,4 @@ Public Class ApConfigXML
     End Function
 
 End Class
+End Namespace
