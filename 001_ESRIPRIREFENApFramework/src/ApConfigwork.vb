@@ -57,6 +57,12 @@ Namespace ESRI.PRIREFEN.ApFramework
 
             E_OtherInputFormError
         End Enum
+        ' Kinds of default workspace read from ProgParams/LocationType (VECTOR, RASTER): 0 a
+        ' personal geodatabase (.mdb), 1 a file geodatabase (.gdb).
+        Public Enum LocationTypes
+            E_PGDB = 0
+            E_FGDB = 1
+        End Enum
         Enum ApKeyConstants
             E_Version = 0
 
@@ -158,6 +164,7 @@ Namespace ESRI.PRIREFEN.ApFramework
 
 #Region "TShoot/Debug"
         '+++++++++++++++++++++++++++++
+        Private Shared m_apProgMgr As ApProgworkMgr
         Public Shared Property pApProgMgr() As ApProgworkMgr
             Get
                 Return m_apProgMgr
@@ -546,7 +553,7 @@ Namespace ESRI.PRIREFEN.ApFramework
             Dim ii As Integer
             Try
                 pFlds = New ESRI.ArcGIS.Geodatabase.Fields
-                pFlds.FieldCount = 1
+                pFlds.FieldCount_2 = 1
                 ii = pTable.FindField(strFieldName)
                 ' Return codes are 1 when an index is created, 0 when the field is missing or an
                 ' index of that name already exists, and -1 on error.

@@ -625,7 +625,7 @@ Public Class ApField
     'Update the XMLNode based on this properties
     Public Function UpdateNode() As XmlNode
         'The hosting  field node 
-        Dim pFieldNode As Xml.XmlElement = CType(Me.oXMLNode, Xml.XmlElement)
+        Dim pFieldNode As Xml.XmlNode = CType(Me.oXMLNode, Xml.XmlElement)
         Try
             'If field node is a dummy element without any attributes, this functions
             'will add the attributes. If not, it will adjust the attributes proper to this field. 

@@ -31,6 +31,7 @@ Partial Public Class ApForm
     Protected sHelpFileName As String
 
     Protected m_pProcessor As ApInputProcessor
+    Protected m_pApProgMgr As ApProgworkMgr
     Protected dFormParams As dCollection
     ''' <summary>
     ''' Shared, so one value is held for every ApForm instance.

@@ -412,7 +412,7 @@ ReturnPoint:
         End If
     End Function
 
-    Public Function Try2OpenOrCreateFileGDB(sPath As String, sName As String, hwnd As Integer, ByRef bExist As Boolean, pConnectionProperties As IPropertySet, Optional bSilent As Boolean = True) As ESRI.ArcGIS.Geodatabase.IWorkspace2
+    Public Function Try2OpenOrCreateFileGDB(sPath As String, sName As String, hwnd As Integer, ByRef bExist As Boolean, Optional pConnectionProperties As IPropertySet = Nothing, Optional bSilent As Boolean = True) As ESRI.ArcGIS.Geodatabase.IWorkspace2
         Dim pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace2 = Nothing
         Dim pWorkspaceName As IWorkspaceName = Nothing
         Dim pName As ESRI.ArcGIS.esriSystem.IName = Nothing

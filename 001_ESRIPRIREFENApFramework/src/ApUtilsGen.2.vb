@@ -229,7 +229,7 @@ ErrHand:
         ' Shapefile workspaces get ".shp" added, so the free-name test runs against the name the
         ' shapefile will have on disk. For example, prefix "slope" tries "slope1.shp", then
         ' "slope2.shp", and so on.
-        If InStr(UCase(pWs.Category), "SHAPEFILE") > 0 Then
+        If InStr(UCase(CType(pWs, ESRI.ArcGIS.Geodatabase.IDataset).Category), "SHAPEFILE") > 0 Then
             'name conflict with shapefile REALNAME.shp and REALNAME.dbf, etc
             sSuffix = ".shp"
         Else

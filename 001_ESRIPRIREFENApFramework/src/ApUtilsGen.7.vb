@@ -415,7 +415,7 @@ Partial Public Class ApUtilsGen
          End If
 
       Catch ex As Exception
-         If (ApConfigBasic.ProgDebugLevel And DebugType.dbFunctional) = DebugType.dbFunctional Then
+         If (ApConfigBasic.ProgDebugLevel And DebugType.LogError) = DebugType.LogError Then
             write2Log("DomainGetValue,-5221 " & ex.Message, False)
          End If
          DomainGetValue = ""

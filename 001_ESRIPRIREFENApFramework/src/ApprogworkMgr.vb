@@ -669,15 +669,15 @@ Partial Public Class ApProgworkMgr
                     sTemp = "Required"
                 Case ApConfigWork.ApKeyConstants.E_ForInput
                     sTemp = "ForInput"
-                Case ApConfigWork.ApKeyConstants.E_GeneralFailure
+                Case ApConfigWork.ApErrors.E_GeneralFailure
                     sTemp = "GeneralFailure"
-                Case ApConfigWork.ApKeyConstants.E_IncorrectArguments
+                Case ApConfigWork.ApErrors.E_IncorrectArguments
                     sTemp = "IncorrectArguments"
-                Case ApConfigWork.ApKeyConstants.E_IncorrectFieldDefinition
+                Case ApConfigWork.ApErrors.E_IncorrectFieldDefinition
                     sTemp = "IncorrectFieldDefinition"
-                Case ApConfigWork.ApKeyConstants.E_OperationCancelled
+                Case ApConfigWork.ApErrors.E_OperationCancelled
                     sTemp = "OperationCancelled"
-                Case ApConfigWork.ApKeyConstants.E_OtherErrorsOnTheInputForm
+                Case ApConfigWork.ApErrors.E_OtherInputFormError
                     sTemp = "OtherErrorsOnTheInputForm"
 
                 Case ApConfigWork.ApKeyConstants.E_Char2Pixel
@@ -783,7 +783,7 @@ Partial Public Class ApProgworkMgr
         Dim pNode1 As XmlNode
         Dim pNode2 As XmlNode
         Dim pNode3 As XmlNode
-        Dim pCol As dCollection
+        Dim pCol As ApXMLCtrl.dCollection
         Try
             If Me.m_XMLinMxd Is Nothing Then
                 Me.m_XMLinMxd = New System.Xml.XmlDocument
@@ -797,12 +797,12 @@ Partial Public Class ApProgworkMgr
             pNode1 = Me.oXMLMgr.InsertNodeUnder(pRootNode, pNode1)
 
             'Add a Default TemplateView
-            pCol = New dCollection
+            pCol = New ApXMLCtrl.dCollection
             pCol.Add(ApConfigWork.K_TemplateView, ApConfigWork.K_TagName)
             pNode2 = Me.oXMLMgr.CreateNode(ApConfigWork.K_TemplateView, pCol, Xml.XmlNodeType.Element, Me.m_XMLinMxd)
             pNode2 = Me.oXMLMgr.InsertNodeUnder(pNode1, pNode2)
 
-            pCol = New dCollection
+            pCol = New ApXMLCtrl.dCollection
             pCol.Add(ApConfigWork.K_LayersNode, ApConfigWork.K_TagName)
             pNode3 = Me.oXMLMgr.CreateNode(ApConfigWork.K_LayersNode, pCol, Xml.XmlNodeType.Element, Me.m_XMLinMxd)
             pNode3 = Me.oXMLMgr.InsertNodeUnder(pNode2, pNode3)
@@ -2108,9 +2108,9 @@ Partial Public Class ApProgworkMgr
 
             End If
 
-            ' E_null and E_CreatedByBIF layers pass only when the dataset does not exist yet. An
+            ' E_CanNotCreate and E_CreatedByBIF layers pass only when the dataset does not exist yet. An
             ' existing dataset fails.
-            If oApLayer.CanCreate = ApLayer.ApLayerCreation.E_null OrElse oApLayer.CanCreate = ApLayer.ApLayerCreation.E_CreatedByBIF Then
+            If oApLayer.CanCreate = ApLayer.ApLayerCreation.E_CanNotCreate OrElse oApLayer.CanCreate = ApLayer.ApLayerCreation.E_CreatedByBIF Then
                 If Not pDataset Is Nothing Then
                     bOK = False
                 Else

@@ -25,6 +25,7 @@ Public Class frmBrowseLocation
     Private bDialogOpen As Boolean
     Private bLoading As Boolean
     Public dParams As dCollection
+    Private pProgworkMgr As ApProgworkMgr
     Private Sub UpdateLocations(Optional ByVal MapName As String = "")
         ' init sets bLoading while it fills the controls, so option changes made during that setup
         ' do not overwrite the text boxes.

@@ -23,7 +23,7 @@ Imports ESRI.ArcGIS.DisplayUI
 Imports ESRI.PRIREFEN.ApFramework
 
 
-<CLSCompliant(False)> Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     Public Shared Sub copyFiles(srcLocation As String, targetLocation As String, Optional ByVal pattern As String = "*.*", Optional ByVal bOverwrite As Boolean = False)

@@ -16,12 +16,11 @@ Imports ESRI.ArcGIS.analyst3d
 Imports ESRI.ArcGIS.NetworkAnalysis
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
 #Region "Geometry functions"
-    Public Shared Function SimplifyGeometry(ByVal inGeom As IGeometry, ByVal nFactor As Double) As IGeometry
+    Public Overloads Shared Function SimplifyGeometry(ByVal inGeom As IGeometry, ByVal nFactor As Double) As IGeometry
 
         Try
 

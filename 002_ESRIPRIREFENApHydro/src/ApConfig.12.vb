@@ -6,8 +6,7 @@ Imports ESRI.ArcGIS.NetworkAnalysis
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.PRIREFEN.ApFramework
 Imports System.Runtime.InteropServices
-<System.CLSCompliant(False)> _
-Public Class ApConfig : Inherits ApConfigWork
+Partial Public Class ApConfig : Inherits ApConfigWork
     Private Shared Sub iniConstants()
         ' Every lookup below runs under On Error Resume Next, so a failing resource lookup leaves
         ' that key unchanged and the rest still load.

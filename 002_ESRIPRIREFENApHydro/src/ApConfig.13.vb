@@ -18,8 +18,7 @@ Imports ESRI.PRIREFEN.ApFramework.ApUtilsGen
 Imports ESRI.PRIREFEN.ApFramework.ApUtilsGeoDbj
 Imports ESRI.PRIREFEN.ApFramework.ApUtilsXML
 
-<CLSCompliant(False)>
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
     ''' <summary>
     ''' Returns the existing class of the target name untouched when one is found; otherwise it

@@ -25,8 +25,7 @@ Imports ESRI.ArcGIS.DataSourcesGDB
 Imports rasLib = ESRI.ArcGIS.RAS
 Imports SDF2XML
 
-<CLSCompliantAttribute(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
     Public Shared Function UpdateSelectionSet(ByVal pFC As IFeatureClass, ByVal aOIDs() As Integer, ByVal pSelectionSet As ESRI.ArcGIS.Geodatabase.ISelectionSet, Optional ByVal pQF As ESRI.ArcGIS.Geodatabase.IQueryFilter = Nothing, Optional ByVal SelType As esriSelectionType = esriSelectionType.esriSelectionTypeHybrid, Optional ByVal SelOption As esriSelectionOption = esriSelectionOption.esriSelectionOptionEmpty) As ESRI.ArcGIS.Geodatabase.ISelectionSet
         Try
@@ -171,7 +170,7 @@ Public Class ApConfig
             Dim xmlStream As IXMLStream
             Dim xmlSerializer As IXMLSerializer
 
-            xmlWriter = New XMLWriter
+            xmlWriter = New ESRI.ArcGIS.esriSystem.XMLWriter
             xmlStream = New XMLStream
             xmlWriter.WriteTo(xmlStream)
 
@@ -204,7 +203,7 @@ Public Class ApConfig
             Dim xmlStream As IXMLStream
             Dim xmlSerializer As IXMLSerializer
 
-            xmlWriter = New XMLWriter
+            xmlWriter = New ESRI.ArcGIS.esriSystem.XMLWriter
             xmlStream = New XMLStream
             xmlWriter.WriteTo(xmlStream)
 
@@ -230,7 +229,7 @@ Public Class ApConfig
         Dim xmlReader As IXMLReader
         Dim xmlStream As IXMLStream
         Dim xmlSerializer As IXMLSerializer
-        xmlReader = New XMLReader
+        xmlReader = New ESRI.ArcGIS.esriSystem.XMLReader
         xmlStream = New XMLStream
         xmlStream.LoadFromFile(file)
         xmlReader.ReadFrom(xmlStream)

@@ -4,8 +4,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 
-<CLSCompliant(False)>
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     ''' <summary>

@@ -14,7 +14,7 @@ Imports ESRI.ArcGIS.Geometry
 ''' Shared helpers for folders, fields, row copying, layer lookup, spatial queries, subtypes and map
 ''' graphics.
 ''' </summary>
-<CLSCompliant(False)> Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 #Region "General tool"
     ''' <summary>

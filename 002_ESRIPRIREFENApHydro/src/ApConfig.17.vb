@@ -13,7 +13,7 @@ Imports ESRI.ArcGIS.DataSourcesGDB
 ''' Stateless shared helpers. Most of them catch their own errors and return Nothing, 0 or -1
 ''' instead of throwing.
 ''' </summary>
-<CLSCompliant(False)> Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     Public Shared Function MakePolygon(ByVal xMin As Double, ByVal yMin As Double, ByVal xMax As Double, ByVal yMax As Double) As IGeometry

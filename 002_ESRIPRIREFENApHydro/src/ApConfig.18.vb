@@ -21,8 +21,7 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
 ''' <summary>
 '''  This module is to include all configurations for this PRIREFEN data model
 ''' </summary>
-<CLSCompliant(False)>
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
 #Region "Experimental Methods"

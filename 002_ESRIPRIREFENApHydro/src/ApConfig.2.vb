@@ -17,7 +17,6 @@ Imports System.IO
 #End Region
 
 
-<CLSCompliant(False)>
 Partial Public Class ApConfig
     Inherits ApConfigWork
 

@@ -28,7 +28,6 @@ Imports SDF2XML
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApMedShd
 
-<CLSCompliant(False)> _
 Partial Public Class ApConfig
     Inherits ApConfigWork
 

@@ -16,7 +16,7 @@ Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 
-<CLSCompliant(False)> Partial Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
 

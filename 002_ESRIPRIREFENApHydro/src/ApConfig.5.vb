@@ -13,7 +13,6 @@ Imports ESRI.ArcGIS.SpatialAnalyst
 
 Imports ESRI.PRIREFEN.ApFramework
 
-<CLSCompliant(False)> _
 Partial Public Class ApConfig
     Inherits ApConfigWork
 

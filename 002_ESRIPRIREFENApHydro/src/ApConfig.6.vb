@@ -10,7 +10,6 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 Imports ESRI.ArcGIS.SpatialAnalyst
 Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.DataSourcesGDB
-<CLSCompliant(False)>
 Partial Public Class ApConfig
     Inherits ApConfigWork
 

@@ -14,7 +14,6 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
 
-<CLSCompliant(False)>
 Partial Public Class ApConfig
     Inherits ApConfigWork
 

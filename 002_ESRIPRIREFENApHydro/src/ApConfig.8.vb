@@ -11,8 +11,7 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.DataSourcesRaster
 
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
 

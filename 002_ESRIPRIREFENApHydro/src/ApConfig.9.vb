@@ -17,8 +17,7 @@ Imports ESRI.ArcGIS.ArcMapUI
 ''' TheApConfig.pApLogger.write2log method is used by all functions in the module for writting out objects reference, function runtime .... etc for debugging purpose.
 ''' </summary>
 ''' <remarks></remarks>
-<CLSCompliant(False)>
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     'hydro APP

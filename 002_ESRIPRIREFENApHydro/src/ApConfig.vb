@@ -19,7 +19,7 @@ Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
 ''' catchment polygons.
 ''' </summary>
 <CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
     Shared m_HelpFileName As String = "ARCHYDRO.chm"
 

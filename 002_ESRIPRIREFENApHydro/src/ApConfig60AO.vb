@@ -15,7 +15,6 @@ Imports Microsoft.VisualBasic
 ''' Create Unit patches. 
 ''' Unit patches define the input landscape that is used for hydraulic connectness analysis for EMF model.
 ''' </summary>
-<System.CLSCompliant(False)> _
 Partial Public Class ApConfig
     Inherits ApConfigWork
 

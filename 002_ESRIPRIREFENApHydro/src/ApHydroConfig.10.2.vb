@@ -16,7 +16,6 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 Imports RAS41
 
-<CLSCompliant(False)>
 Partial Public Class ApHydroConfig
     Inherits ApConfig
 #Region "Function to merge Adjoint Polygons"

@@ -4,7 +4,6 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.PRIREFEN.ApFramework.ApConfigBasic
-<CLSCompliant(False)> _
 Partial Public Class ApHydroConfig
     Inherits ApConfig
 

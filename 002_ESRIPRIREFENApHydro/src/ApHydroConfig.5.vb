@@ -19,7 +19,7 @@ Imports System.Math
 Imports ESRI.PRIREFEN.ApFramework
 
 Partial Public Class ApHydroConfig
-    Inherits ESRI.PRIREFEN.ApFramework.ApConfig
+    Inherits ESRI.PRIREFEN.ApHydro.ApConfig
 
 
     'n30a: revised heavily to using dCollection type parameters

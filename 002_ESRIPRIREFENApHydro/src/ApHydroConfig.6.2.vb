@@ -7,8 +7,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.DataSourcesRaster
 Imports ESRI.ArcGIS.DataSourcesFile
 
-<CLSCompliant(False)>
-Public Class ApHydroConfig
+Partial Public Class ApHydroConfig
     Inherits ApConfig
 
     Public Shared Function MergePolyShape(ByVal pWshFC As IFeatureClass, _

@@ -627,7 +627,7 @@ Partial Public Class ArcHydroOp
             End If
             ' Runs on every exit, including the early returns. It removes subfolders of the system
             ' temp folder whose names start with "AH".
-            ApConfigBasic.DeleteSubFolders(Path.GetTempPath, "AH", ApConfigBasic.FolderSearchType.StartsWith)
+            ApConfigBasic.DeleteSubFolders(System.IO.Path.GetTempPath, "AH", ApConfigBasic.FolderSearchType.StartsWith)
         End Try
     End Function
 

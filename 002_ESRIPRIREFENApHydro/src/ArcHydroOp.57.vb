@@ -247,7 +247,7 @@ Partial Public Class ArcHydroOp
 
             ' GetTempFileName creates a temp file and returns its path; only the base name is
             ' kept as a unique raster name.
-            Dim rasterResult As String = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+            Dim rasterResult As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
             rasterResult = tempGDBName & rasterResult
             If Not pFdrGeoDS Is Nothing Then
                 Dim sProcessExtent As String

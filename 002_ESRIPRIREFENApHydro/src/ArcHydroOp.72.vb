@@ -18,7 +18,6 @@ Imports ESRI.ArcGIS.GeoAnalyst
 Imports ESRI.ArcGIS.SpatialAnalyst
 Imports ESRI.ArcGIS.Geoprocessing
 Imports Microsoft.VisualBasic
-Imports ESRI.ArcGIS.Geodatabase.IGPMessages
 Imports System.Math
 Imports ESRI.PRIREFEN.ApHydro.GDBHelper
 Imports ESRI.PRIREFEN.ApHydro.ApHydroFunctions

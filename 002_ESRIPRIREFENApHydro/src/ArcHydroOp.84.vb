@@ -77,7 +77,7 @@ Partial Public Class ArcHydroOp
             Dim outHashTable As Hashtable
             outHashTable = New Hashtable
 
-            Dim pUtils As ApFramework.ApUtility
+            Dim pUtils As ApFramework.ApUtilsGen
             Dim pprogMgr As ApFramework.ApProgworkMgr
 
             pprogMgr = ApFramework.ApConfigWork.apProgMgr

@@ -33,7 +33,7 @@ Partial Public Class ArcHydroOp
         Dim sMsg As String
 
         Dim pApMgr As ApProgworkMgr
-        Dim pApUtils As ApUtils
+        Dim pApUtils As ApUtilsGen
         Dim sConfigfn As String
         Dim sConfigNodeName As String
         Dim node As Xml.XmlNode

@@ -60,11 +60,11 @@ Partial Public Class ArcHydroOp
 
             Dim strFieldNames As List(Of String())
 
-            Dim strFieldName As Array
+            Dim strFieldName As System.Array
 
             Dim strFieldname1 As String
 
-            Dim vTemp As Array
+            Dim vTemp As System.Array
 
             Dim l As Long
 
@@ -255,7 +255,7 @@ Partial Public Class ArcHydroOp
                                         If Not sAttrib.ContainsKey(l - 1) Then
                                             sb.Append("""" & EscapeJson(strFieldName(l - 1)) & """" & ":" & """" & EscapeJson(strFieldname1) & """")
                                         Else
-                                            Dim validvalues As Array = ApConfig.HashtableGetString(sAttrib, l - 1, "").Split(",")
+                                            Dim validvalues As System.Array = ApConfig.HashtableGetString(sAttrib, l - 1, "").Split(",")
                                             Dim vUrlprepart As String = validvalues(0)
                                             Dim vUrlendpart As String = validvalues(1)
                                             sb.Append("""" & EscapeJson(strFieldName(l - 1)) & """" & ":" & """" & EscapeJson("<a href=""" & System.Net.WebUtility.HtmlEncode(vUrlprepart & strFieldname1 & vUrlendpart) & """>" & System.Net.WebUtility.HtmlEncode(strFieldname1) & "</a>") & """")
@@ -403,7 +403,7 @@ Partial Public Class ArcHydroOp
                                         If Not sAttrib.ContainsKey(l - 1) Then
                                             sb.Append("""" & EscapeJson(strFieldName(l - 1)) & """" & ":" & """" & EscapeJson(strFieldname1) & """")
                                         Else
-                                            Dim validvalues As Array = ApConfig.HashtableGetString(sAttrib, l - 1, "").Split(",")
+                                            Dim validvalues As System.Array = ApConfig.HashtableGetString(sAttrib, l - 1, "").Split(",")
                                             Dim vUrlprepart As String = validvalues(0)
                                             Dim vUrlendpart As String = validvalues(1)
                                             sb.Append("""" & EscapeJson(strFieldName(l - 1)) & """" & ":" & """" & EscapeJson("<a href=""" & System.Net.WebUtility.HtmlEncode(vUrlprepart & strFieldname1 & vUrlendpart) & """>" & System.Net.WebUtility.HtmlEncode(strFieldname1) & "</a>") & """")

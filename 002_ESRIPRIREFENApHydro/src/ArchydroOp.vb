@@ -308,7 +308,7 @@ Partial Public Class ArcHydroOp
             ' path. Only the bare name is kept, e.g. "tmp1A2B.tmp" becomes "tmp1A2B", giving the
             ' watershed grid a name unlikely to clash. s is Shared, so it holds one value for
             ' every call.
-            s = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+            s = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
             ' The separator is added here, so tempdir must not end with one.
             s = tempdir & "\" & s
 
@@ -330,7 +330,7 @@ Partial Public Class ArcHydroOp
             ' The polygon output goes into a file geodatabase named AHTemp.gdb under tempdir,
             ' which is opened if present or created otherwise.
             pRasterWorkspace = apGen.Try2OpenOrCreateFileGDB(tempdir, "AHTemp.gdb", 0, IsExist, Nothing, True)
-            arcHydroTempWSPFullPath = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+            arcHydroTempWSPFullPath = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
             arcHydroTempWSPFullPath = pRasterWorkspace.PathName & "\" & arcHydroTempWSPFullPath
             pVarArray = New VarArray
             pVarArray.Add(s)
@@ -487,7 +487,7 @@ Partial Public Class ArcHydroOp
                 tempDir = RasterHelper.GetTempRasterWorkspace("")
             End If
 
-            arcHydroTempGridFullPath = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+            arcHydroTempGridFullPath = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
             ' No separator is inserted here, so a tempDir passed in must already end with one for
             ' the grid to be written inside that folder.
             arcHydroTempGridFullPath = tempDir & arcHydroTempGridFullPath
@@ -503,7 +503,7 @@ Partial Public Class ArcHydroOp
             Dim arcHydroTempWSPFullPath As String
             Dim pRasterWorkspace As IWorkspace
             pRasterWorkspace = apGen.Try2OpenOrCreateFileGDB(tempDir, "AHTemp.gdb", 0, IsExist, Nothing, True)
-            arcHydroTempWSPFullPath = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+            arcHydroTempWSPFullPath = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
             arcHydroTempWSPFullPath = pRasterWorkspace.PathName & "\" & arcHydroTempWSPFullPath
             pVarArray = New VarArray
             pVarArray.Add(arcHydroTempGridFullPath)

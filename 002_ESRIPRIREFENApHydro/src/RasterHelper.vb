@@ -175,7 +175,7 @@ Public Class RasterHelper
   Public Shared Function GetTempRasterWorkspace(Optional ByVal tempdir As String = "") As String
     Try
       If tempdir = "" Then
-        tempdir = Path.GetTempPath
+        tempdir = System.IO.Path.GetTempPath
       End If
 
       Dim tempcgrid As String
@@ -1561,7 +1561,7 @@ L0:
           ' The extent is twice the snap distance, so every cell that can meet the search buffer
           ' is converted and the rest of the grid is not.
           pBuff = CType(pInputPoint, ITopologicalOperator).Buffer(2 * dSnapDistance)
-          Dim stringfilename As String = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+          Dim stringfilename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
 
           geoprocessor.AddOutputsToMap = False
           geoprocessor.OverwriteOutput = True
@@ -1716,8 +1716,8 @@ L0:
           ' buffered extent and output workspace.
           pConvFlowDir = New RasterConversionOp
 
-          Dim stringfilename As String = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
-          Dim tablename As String = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+          Dim stringfilename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+          Dim tablename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
           Try
             pFeatClass = pConvFlowDir.RasterDataToPointFeatureData(pGridGeo, pWorkspace, stringfilename)
           Catch exg As Exception

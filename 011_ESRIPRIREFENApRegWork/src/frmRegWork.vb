@@ -170,15 +170,15 @@ Public Class frmRegWork
             Dim rKey As Microsoft.Win32.RegistryKey = Nothing
             ' A root without a Case leaves rKey Nothing.
             Select Case iSearch
-                Case ApConfigBasic.E_REGROOT.HKEY_CLASSES_ROOT
+                Case ApConfigBasic.E_REGROOT.Classes
                     rKey = Registry.ClassesRoot
-                Case ApConfigBasic.E_REGROOT.HKEY_LOCAL_MACHINE
+                Case ApConfigBasic.E_REGROOT.LocalMachine
                     rKey = Registry.LocalMachine
-                Case ApConfigBasic.E_REGROOT.HKEY_CURRENT_USER
+                Case ApConfigBasic.E_REGROOT.CurrentUser
                     rKey = Registry.CurrentUser
-                Case ApConfigBasic.E_REGROOT.HKEY_USERS
+                Case ApConfigBasic.E_REGROOT.Users
                     rKey = Registry.Users
-                Case ApConfigBasic.E_REGROOT.HKEY_CURRENT_CONFIG
+                Case ApConfigBasic.E_REGROOT.CurrentConfig
                     rKey = Registry.CurrentConfig
             End Select
             sMsg = "Under " & Me.cboRegBase.Text & ", searching "
@@ -418,15 +418,15 @@ Public Class frmRegWork
             iBase = EnumGetValue(GetType(ApConfigBasic.E_REGROOT), Me.cboRegBase.Items(Me.cboRegBase.SelectedIndex))
 
             Select Case iBase
-                Case ApConfigBasic.E_REGROOT.HKEY_CLASSES_ROOT
+                Case ApConfigBasic.E_REGROOT.Classes
                     rKey = Registry.ClassesRoot
-                Case ApConfigBasic.E_REGROOT.HKEY_LOCAL_MACHINE
+                Case ApConfigBasic.E_REGROOT.LocalMachine
                     rKey = Registry.LocalMachine
-                Case ApConfigBasic.E_REGROOT.HKEY_CURRENT_USER
+                Case ApConfigBasic.E_REGROOT.CurrentUser
                     rKey = Registry.CurrentUser
-                Case ApConfigBasic.E_REGROOT.HKEY_USERS
+                Case ApConfigBasic.E_REGROOT.Users
                     rKey = Registry.Users
-                Case ApConfigBasic.E_REGROOT.HKEY_CURRENT_CONFIG
+                Case ApConfigBasic.E_REGROOT.CurrentConfig
                     rKey = Registry.CurrentConfig
             End Select
 

@@ -16,8 +16,6 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
 ''' These GUIDs must stay identical to ClassId, InterfaceId and EventsId below; ArcMap finds the
 ''' registered command by this CLSID.
 ''' </summary>
-<Guid("f179e102-1cf1-4a0f-bc9d-d60a271fca03")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass("f179e102-1cf1-4a0f-bc9d-d60a271fca03", "5a7e7a8a-52c3-4ccd-a714-09e841ca5838", "670706bd-4381-467d-8177-1b90f761c107")> _
 <ProgId("ESRI.PRIREFEN.TimeSeriesMgr.CmdSCurve")> _
 Public Class CmdSCurve

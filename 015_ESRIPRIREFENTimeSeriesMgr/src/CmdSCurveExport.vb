@@ -14,9 +14,7 @@ Imports System.Xml
 
 Namespace ESRI.PRIREFEN.TimeSeriesMgr
 
-    <Guid("3442d1b9-5c62-44c7-b0f1-091888e23ab4"), _
-    ClassInterface(ClassInterfaceType.None), _
-    ComClass(CmdSCurveExport.ClassId, CmdSCurveExport.InterfaceId, CmdSCurveExport.EventsId), _
+    <ComClass(CmdSCurveExport.ClassId, CmdSCurveExport.InterfaceId, CmdSCurveExport.EventsId), _
     ProgId("ESRI.PRIREFEN.TimeSeriesMgr.CmdSCurveExport")> _
     Public Class CmdSCurveExport
         Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -21,7 +21,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
 ''' Command that transfers time-series values from source features to target features through an
 ''' intersect layer holding the area percentages.
 ''' </summary>
-<Guid("f0601f8c-801a-4264-adc6-b0fe9bf3e4bc"), ClassInterface(ClassInterfaceType.None), ComClass(CmdTSValueTrans.ClassId, CmdTSValueTrans.InterfaceId, CmdTSValueTrans.EventsId), ProgId("ESRI.PRIREFEN.TimeSeriesMgr.CmdTSValueTrans")> Public Class CmdTSValueTrans
+<ComClass(CmdTSValueTrans.ClassId, CmdTSValueTrans.InterfaceId, CmdTSValueTrans.EventsId), ProgId("ESRI.PRIREFEN.TimeSeriesMgr.CmdTSValueTrans")> Public Class CmdTSValueTrans
    Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
     'class id for component
    Public Const ClassId As String = "f0601f8c-801a-4264-adc6-b0fe9bf3e4bc"

@@ -786,7 +786,7 @@ Exit_Here:
     '=============================================================================
     Public Function InsertNodeUnder(ByRef pParentNode As XmlNode, _
                                     ByRef pNode As XmlNode, _
-                                    ByRef bClone As Boolean, _
+                                    Optional ByRef bClone As Boolean = True, _
                                     Optional pDocOfParentNode As XmlDocument = Nothing, _
                                     Optional pNodeRef As XmlNode = Nothing, _
                                     Optional IsAfter As Boolean = True) As XmlNode

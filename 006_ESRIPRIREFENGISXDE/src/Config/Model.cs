@@ -93,7 +93,11 @@ namespace ESRI.PRIREFEN.GISXDE.Config
         /// <summary>
         /// Count
         /// </summary>
-        Count
+        Count,
+        /// <summary>
+        /// Unknown
+        /// </summary>
+        Unknown
     }
 
     /// <summary>

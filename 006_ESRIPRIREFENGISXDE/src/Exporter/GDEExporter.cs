@@ -9,7 +9,6 @@ using System.Xml.Xsl;
 using ESRI.PRIREFEN.GISXDE.Config;
 using ESRI.PRIREFEN.GISXDE.Workspace;
 using ESRI.PRIREFEN.GISXDE.Model;
-using ESRI.PRIREFEN.GISXDE.Connector;
 using ESRI.PRIREFEN.GISXDE.Message;
 using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams;
 

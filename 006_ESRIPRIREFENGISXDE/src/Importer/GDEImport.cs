@@ -16,6 +16,7 @@ namespace ESRI.PRIREFEN.GISXDE.Importer
     using ESRI.PRIREFEN.GISXDE.Message;
     using ESRI.PRIREFEN.GISXDE.Config;
     using ESRI.ArcGIS.Geometry;
+    using Path = System.IO.Path;
 
     public class GDEImportFormat
     {
@@ -388,7 +389,7 @@ namespace ESRI.PRIREFEN.GISXDE.Importer
                 return wkt;
 
             Type factoryType =
-                Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+                ProgIDLookup.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
             object o = Activator.CreateInstance(factoryType);
 
             ISpatialReferenceFactory3 spatRefFactory = o as ISpatialReferenceFactory3;

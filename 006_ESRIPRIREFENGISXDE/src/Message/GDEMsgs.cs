@@ -28,7 +28,7 @@ namespace ESRI.PRIREFEN.GISXDE.Message
             if (this.Count > 0)
             {
                 foreach (GDEMsg msg in this)
-                    if (msg.Type == Config.GDEMessageType.ERROR)
+                    if (msg.Type == Config.GDEMessageType.Error)
                         msgs.Add(msg);
             }
 

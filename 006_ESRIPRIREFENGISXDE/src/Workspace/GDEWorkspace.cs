@@ -10,7 +10,7 @@ using ESRI.PRIREFEN.GISXDE.XmlUtils;
 using ESRI.PRIREFEN.GISXDE.Config;
 using ESRI.PRIREFEN.GISXDE.Model;
 
-using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Enumerations;
+using static ESRI.PRIREFEN.GISXDE.ArcGISCommun.Enumerations;
 using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces;
 using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams;
 
@@ -66,7 +66,7 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
                 throw new System.ApplicationException("Null parameter");
             }
 
-            if (wsConnectionParams.Type == WorkspaceType.unknown)
+            if (wsConnectionParams.Type == WorkspaceType.Unknown)
             {
                 throw new System.ApplicationException("Unknown Workspace Type");
             }
@@ -74,13 +74,13 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
             m_WSConnParams = wsConnectionParams;
             m_sWorkspaceName = wsName;
 
-            // EnterpriseGeodatabase and File both map to Geodatabase; anything not listed maps to
+            // Entreprise_Property_Set and Geodatabase both map to Geodatabase; anything not listed maps to
             // Unknown.
             m_Type = (wsConnectionParams.Type == WorkspaceType.Access) ? GDEWorkspaceType.Access :
                      (wsConnectionParams.Type == WorkspaceType.Coverage) ? GDEWorkspaceType.Coverage :
-                     (wsConnectionParams.Type == WorkspaceType.EnterpriseGeodatabase) ? GDEWorkspaceType.Geodatabase :
-                     (wsConnectionParams.Type == WorkspaceType.EnterpriseSDE) ? GDEWorkspaceType.Entreprise_Connection_File :
-                     (wsConnectionParams.Type == WorkspaceType.File) ? GDEWorkspaceType.Geodatabase :
+                     (wsConnectionParams.Type == WorkspaceType.Entreprise_Property_Set) ? GDEWorkspaceType.Geodatabase :
+                     (wsConnectionParams.Type == WorkspaceType.Entreprise_Connection_File) ? GDEWorkspaceType.Entreprise_Connection_File :
+                     (wsConnectionParams.Type == WorkspaceType.Geodatabase) ? GDEWorkspaceType.Geodatabase :
                      (wsConnectionParams.Type == WorkspaceType.Shapefile) ? GDEWorkspaceType.Shapefile :
                      GDEWorkspaceType.Unknown;
 

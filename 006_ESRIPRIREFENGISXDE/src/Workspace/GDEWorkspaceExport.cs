@@ -8,7 +8,6 @@ using ESRI.PRIREFEN.GISXDE.Model;
 using ESRI.PRIREFEN.GISXDE.Config;
 using ESRI.PRIREFEN.GISXDE.Workspace;
 using ESRI.PRIREFEN.GISXDE.ArcGISCommun;
-using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Geodatabase;
 using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams;
 
 namespace ESRI.PRIREFEN.GISXDE.Workspace

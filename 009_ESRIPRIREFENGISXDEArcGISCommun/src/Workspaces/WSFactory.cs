@@ -4,6 +4,7 @@ using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.Geometry;
 using ESRI.ArcGIS.esriSystem;
 using System.IO;
+using Path = System.IO.Path;
 using ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams;
 namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
 {
@@ -70,11 +71,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
                     IWorkspace ipWS = (IWorkspace)ipName.Open();
                     // The name objects and the factory are released once the workspace is open;
                     // only the opened IWorkspace is kept in the wrapper.
-                    Marshal.ReleaseComObject(ipName);
+                    ESRI.ArcGIS.ADF.ComReleaser.ReleaseCOMObject(ipName);
                     ipName = null;
-                    Marshal.ReleaseComObject(ipWSName);
+                    ESRI.ArcGIS.ADF.ComReleaser.ReleaseCOMObject(ipWSName);
                     ipWSName = null;
-                    Marshal.ReleaseComObject(gdbWSFactory);
+                    ESRI.ArcGIS.ADF.ComReleaser.ReleaseCOMObject(gdbWSFactory);
                     gdbWSFactory = null;
                     // Forcing collection and waiting for finalizers clears any remaining runtime
                     // callable wrappers before returning.
@@ -140,9 +141,6 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
 			xr.ReadFrom((IStream)xs);
             IXMLFlags xmlflags = null; xmlflags = new XMLFlagsClass();
             xmlflags.SetFlag("XMLBinary", true);
-            // This ReadObject result is discarded, and the value returned comes from the second
-            // read from the same reader.
-            serializer.ReadObject(xr, null, xmlflags);
 			return  (IGeometry) serializer.ReadObject(xr, null, xmlflags); 
 		}
         /// <summary>

@@ -132,6 +132,7 @@ Namespace ValdeRo
         esriGeometryPolyline
         esriGeometryPolygon
         esriGeometryMultiPatch
+        esriGeometryNull
     End Enum
 
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.6.1098.0"),  _

@@ -1,0 +1,34 @@
+''' <summary>
+''' The flow splits of a drainage line flow split table (FEATUREID: the line that splits,
+''' NEXTDOWNID: a line downstream of the split), kept as ApSplitters.
+''' </summary>
+Public Class ApFlowSplitMgr
+    Private ReadOnly m_Splitters As New ApSplitters
+
+    Public Sub New(ByVal pFlowSplitTable As ESRI.ArcGIS.Geodatabase.ITable)
+        Dim iFID As Integer = pFlowSplitTable.FindField("FEATUREID")
+        Dim iNID As Integer = pFlowSplitTable.FindField("NEXTDOWNID")
+        If iFID < 0 OrElse iNID < 0 Then Return
+        Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor = pFlowSplitTable.Search(Nothing, False)
+        Dim pRow As ESRI.ArcGIS.Geodatabase.IRow = pCursor.NextRow
+        Do While pRow IsNot Nothing
+            If Not IsDBNull(pRow.Value(iFID)) AndAlso Not IsDBNull(pRow.Value(iNID)) Then
+                m_Splitters.Add(CInt(pRow.Value(iFID)), CInt(pRow.Value(iNID)))
+            End If
+            pRow = pCursor.NextRow
+        Loop
+    End Sub
+
+    Public ReadOnly Property Splitters As ApSplitters
+        Get
+            Return m_Splitters
+        End Get
+    End Property
+
+    ''' <summary>The IDs of all lines that start at a flow split.</summary>
+    Public ReadOnly Property AllDownStreamLineIDs As List(Of Integer)
+        Get
+            Return m_Splitters.Splitters.Select(Function(o) o.NextDownID).Distinct().ToList()
+        End Get
+    End Property
+End Class

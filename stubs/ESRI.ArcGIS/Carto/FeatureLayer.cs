@@ -1,0 +1,52 @@
+// Stand-in for the host's ESRI.ArcGIS.Carto.FeatureLayer: keeps its feature class and name (no drawing).
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Carto
+{
+    [ProgId("esriCarto.FeatureLayer")]
+    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection
+    {
+        private string name;
+
+        /// <summary>Without a name of its own the layer shows its feature class's alias name.</summary>
+        public virtual string Name
+        {
+            get
+            {
+                if (name == null && FeatureClass != null) return FeatureClass.AliasName;
+                return name;
+            }
+            set { name = value; }
+        }
+
+        public virtual IFeatureClass FeatureClass { get; set; }
+        public virtual bool Valid { get { return FeatureClass != null; } }
+        public virtual bool Visible { get; set; } = true;
+        public virtual bool Selectable { get; set; } = true;
+        /// <summary>"Shapefile Feature Class" for a class in a folder workspace, else a geodatabase feature class.</summary>
+        public virtual string DataSourceType
+        {
+            get
+            {
+                var ds = FeatureClass as IDataset;
+                if (ds == null || ds.Workspace == null) return "";
+                return ds.Workspace.Type == esriWorkspaceType.esriFileSystemWorkspace ? "Shapefile Feature Class" : "File Geodatabase Feature Class";
+            }
+        }
+
+        // IGeoFeatureLayer, IFeatureLayerDefinition: kept, nothing is drawn.
+        public virtual IFeatureRenderer Renderer { get; set; }
+        public virtual string DefinitionExpression { get; set; } = "";
+
+        // IFeatureSelection
+        public virtual ISelectionSet SelectionSet { get; set; }
+        /// <summary>Selects the layer's features that meet the filter (a new selection replaces the old one).</summary>
+        public virtual void SelectFeatures(IQueryFilter filter, esriSelectionResultEnum method, bool justOne)
+        {
+            if (FeatureClass == null) return;
+            SelectionSet = FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, null);
+        }
+        public virtual void SelectionChanged() { }
+    }
+}

@@ -1,0 +1,12 @@
+// Stand-in for the host's ESRI.ArcGIS.Carto.IElement: a graphic element (text, picture...) with its geometry.
+using ESRI.ArcGIS.Geometry;
+
+namespace ESRI.ArcGIS.Carto
+{
+    public interface IElement
+    {
+        IGeometry Geometry { get; set; }
+        /// <summary>Puts the bounds of the element's geometry into Bounds.</summary>
+        void QueryBounds(ESRI.ArcGIS.Display.IDisplay Display, IEnvelope Bounds);
+    }
+}

@@ -1,0 +1,72 @@
+// Stand-in for the host's ESRI.ArcGIS.Carto.Map: a map (data frame) keeping its name and list of layers; also its own active view (nothing is drawn).
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geometry;
+
+namespace ESRI.ArcGIS.Carto
+{
+    [ProgId("esriCarto.Map")]
+    public class Map : IMap, IActiveView, IBasicMap, ITableCollection
+    {
+        private readonly List<ILayer> layers = new List<ILayer>();
+
+        public string Name { get; set; } = "Layers";
+        public int LayerCount { get { return layers.Count; } }
+        public bool UseSymbolLevels { get; set; }
+        public ILayer Layer(int index) { return layers[index]; }
+
+        /// <summary>The layers of the map; with a uid, those whose class answers to it (an interface name or a type name).</summary>
+        public IEnumLayer Layers(UID uid, bool recursive)
+        {
+            string filter = uid == null || uid.Value == null ? null : uid.Value.ToString();
+            var list = new List<ILayer>();
+            foreach (ILayer l in layers)
+            {
+                if (filter == null || Answers(l, filter)) list.Add(l);
+            }
+            return new EnumLayer(list);
+        }
+
+        private static bool Answers(object o, string id)
+        {
+            id = id.Trim();
+            foreach (var t in o.GetType().GetInterfaces())
+            {
+                if (string.Equals(t.FullName, id, System.StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, id, System.StringComparison.OrdinalIgnoreCase)) return true;
+                if (id.StartsWith("{") && string.Equals(t.GUID.ToString("B"), id, System.StringComparison.OrdinalIgnoreCase)) return true;
+            }
+            return string.Equals(o.GetType().FullName, id, System.StringComparison.OrdinalIgnoreCase);
+        }
+
+        /// <summary>A new layer goes to the top of the list (index 0).</summary>
+        public void AddLayer(ILayer layer) { if (layer != null) layers.Insert(0, layer); }
+        public void DeleteLayer(ILayer layer) { layers.Remove(layer); }
+        public void ClearLayers() { layers.Clear(); }
+        public ISpatialReference SpatialReference { get; set; }
+        public void ClearSelection() { }
+        public int SelectionCount { get { return 0; } }
+        public double MapScale { get; set; }
+
+        // ITableCollection: the map's standalone tables.
+        private readonly List<ESRI.ArcGIS.Geodatabase.ITable> tables = new List<ESRI.ArcGIS.Geodatabase.ITable>();
+        public int TableCount { get { return tables.Count; } }
+        public ESRI.ArcGIS.Geodatabase.ITable Table(int index) { return tables[index]; }
+        public void AddTable(ESRI.ArcGIS.Geodatabase.ITable table) { if (table != null && !tables.Contains(table)) tables.Add(table); }
+        public void RemoveTable(ESRI.ArcGIS.Geodatabase.ITable table) { tables.Remove(table); }
+
+        // The map as its own view
+        IMap IActiveView.FocusMap { get { return this; } set { } }
+        public IEnvelope Extent { get; set; }
+        public void Refresh() { }
+        public void Activate(int hWnd) { }
+        /// <summary>The view's frame in 96-dpi pixels.</summary>
+        public tagRECT ExportFrame { get { return new tagRECT { right = 800, bottom = 600 }; } }
+        /// <summary>Nothing is drawn.</summary>
+        public void Output(int hDC, int dpi, ref tagRECT pixelBounds, IEnvelope visibleBounds, object trackCancel) { }
+        public void PartialRefresh(esriViewDrawPhase phase, object data, IEnvelope envelope) { }
+        public ESRI.ArcGIS.Display.IScreenDisplay ScreenDisplay { get; } = new ESRI.ArcGIS.Display.ScreenDisplay();
+        /// <summary>The map's own graphics, kept in order as a page keeps its elements.</summary>
+        public IGraphicsContainer GraphicsContainer { get; } = new PageLayout();
+    }
+}

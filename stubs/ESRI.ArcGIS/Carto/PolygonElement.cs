@@ -1,0 +1,23 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.PolygonElement.
+using System;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Framework;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.DataSourcesRaster;
+using ESRI.ArcGIS.Catalog;
+
+namespace ESRI.ArcGIS.Carto
+{
+    [System.Runtime.InteropServices.ProgId("esriCarto.PolygonElement")]
+    public class PolygonElement : IElement, IElementProperties, IPolygonElement, IFillShapeElement
+    {
+        // A named graphic element with its geometry and symbol (nothing is drawn).
+        public IGeometry Geometry { get; set; }
+        public void QueryBounds(ESRI.ArcGIS.Display.IDisplay Display, IEnvelope Bounds) { if (Geometry != null && Bounds != null) Geometry.QueryEnvelope(Bounds); }
+        public string Name { get; set; } = "";
+        public IFillSymbol Symbol { get; set; }
+    }
+}

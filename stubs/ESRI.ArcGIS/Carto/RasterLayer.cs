@@ -1,0 +1,39 @@
+// Stand-in for the host's ESRI.ArcGIS.Carto.RasterLayer: keeps its raster, file path and name (no drawing).
+using System;
+using System.IO;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.DataSourcesRaster;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Carto
+{
+    [ProgId("esriCarto.RasterLayer")]
+    public class RasterLayer : IRasterLayer
+    {
+        public virtual string Name { get; set; }
+        public virtual bool Valid { get { return Raster != null || (FilePath != null && File.Exists(FilePath)); } }
+        public virtual bool Visible { get; set; } = true;
+        public virtual IRaster Raster { get; private set; }
+        public virtual string FilePath { get; private set; }
+
+        public virtual void CreateFromRaster(IRaster raster) { Raster = raster; }
+
+        public virtual void CreateFromDataset(IRasterDataset rasterDataset)
+        {
+            Raster = rasterDataset == null ? null : rasterDataset.CreateDefaultRaster();
+            var ds = rasterDataset as IDataset;
+            if (ds != null && Name == null) Name = ds.Name;
+        }
+
+        /// <summary>Opens the raster file (an ESRI ASCII grid here) through the raster workspace of its folder; the name is the file's name.</summary>
+        public virtual void CreateFromFilePath(string filePath)
+        {
+            FilePath = Path.GetFullPath(filePath);
+            if (Name == null) Name = Path.GetFileName(filePath);
+            Type factoryType = typeof(RasterLayer).Assembly.GetType("ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory");
+            var factory = factoryType == null ? null : Activator.CreateInstance(factoryType) as IWorkspaceFactory;
+            var ws = factory == null ? null : factory.OpenFromFile(Path.GetDirectoryName(FilePath), 0) as IRasterWorkspace;
+            if (ws != null) CreateFromDataset(ws.OpenRasterDataset(Path.GetFileName(FilePath)));
+        }
+    }
+}

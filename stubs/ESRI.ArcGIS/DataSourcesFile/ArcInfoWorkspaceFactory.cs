@@ -1,0 +1,15 @@
+// Stand-in for the host's type ESRI.ArcGIS.DataSourcesFile.ArcInfoWorkspaceFactory.
+using System;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.DataSourcesFile
+{
+    /// <summary>Opens a folder (a coverage workspace here holds shapefiles like any folder).</summary>
+    [ProgId("esriDataSourcesFile.ArcInfoWorkspaceFactory")]
+    public class ArcInfoWorkspaceFactory : WorkspaceFactoryBase
+    {
+        public override string ProgID { get { return "esriDataSourcesFile.ArcInfoWorkspaceFactory"; } }
+        public override string GetWorkspaceDescription(bool plural) { return plural ? "ArcInfo Workspaces" : "ArcInfo Workspace"; }
+    }
+}

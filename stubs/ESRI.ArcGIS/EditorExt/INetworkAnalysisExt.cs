@@ -1,0 +1,15 @@
+// Stand-in for the host's type ESRI.ArcGIS.EditorExt.INetworkAnalysisExt.
+using System;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Carto;
+
+namespace ESRI.ArcGIS.EditorExt
+{
+    public interface INetworkAnalysisExt
+    {
+        IGeometricNetwork CurrentNetwork { get; set; }
+        void AddNetwork(IGeometricNetwork network);
+        int FeatureLayerCount { get; }
+        IFeatureLayer FeatureLayer(int index);
+    }
+}

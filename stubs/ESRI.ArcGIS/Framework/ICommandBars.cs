@@ -1,0 +1,8 @@
+// Stand-in for the host's ESRI.ArcGIS.Framework.ICommandBars: finds the registered commands.
+namespace ESRI.ArcGIS.Framework
+{
+    public interface ICommandBars
+    {
+        ICommandItem Find(object identifier, bool noRecurse, bool noCreate);
+    }
+}

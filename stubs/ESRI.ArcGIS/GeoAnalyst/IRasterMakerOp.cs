@@ -1,0 +1,17 @@
+// Stand-in for the host's type ESRI.ArcGIS.GeoAnalyst.IRasterMakerOp.
+using System;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.GeoAnalyst;
+using ESRI.ArcGIS.SpatialAnalyst;
+
+namespace ESRI.ArcGIS.GeoAnalyst
+{
+    public interface IRasterMakerOp
+    {
+        IGeoDataset MakeConstant(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
+        IGeoDataset MakeRandom(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
+        IGeoDataset MakeNormal(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
+    }
+}

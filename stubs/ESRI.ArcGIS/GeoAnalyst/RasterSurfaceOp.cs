@@ -1,0 +1,22 @@
+// Stand-in for the host's type ESRI.ArcGIS.GeoAnalyst.RasterSurfaceOp.
+using System;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.GeoAnalyst;
+using ESRI.ArcGIS.SpatialAnalyst;
+
+namespace ESRI.ArcGIS.GeoAnalyst
+{
+    /// <summary>The Spatial Analyst licence is not available here: every operation fails with that message;
+    /// the analysis environment keeps its settings.</summary>
+    [ProgId("esriGeoAnalyst.RasterSurfaceOp")]
+    public class RasterSurfaceOp : RasterAnalysis, ISurfaceOp
+    {
+        public IGeoDataset Curvature(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+        public IGeoDataset Slope(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+        public IGeoDataset Aspect(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+        public IGeoDataset Contour(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+        public IGeoDataset HillShade(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+    }
+}

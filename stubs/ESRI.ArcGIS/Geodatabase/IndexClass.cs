@@ -1,0 +1,7 @@
+// Stand-in for the host's type ESRI.ArcGIS.Geodatabase.IndexClass.
+using System;
+
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public class IndexClass : Index { }
+}

@@ -1,0 +1,21 @@
+// Stand-in for the host's ESRI.ArcGIS.Geoprocessing.GPParameter: keeps what is set on it.
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    [ProgId("esriGeoprocessing.GPParameter")]
+    public class GPParameter : IGPParameter, IGPParameterEdit
+    {
+        public string Name { get; set; }
+        public string DisplayName { get; set; }
+        public IGPValue Value { get; set; }
+        public IGPDataType DataType { get; set; }
+        public IGPDomain Domain { get; set; }
+        public esriGPParameterDirection Direction { get; set; }
+        public esriGPParameterType ParameterType { get; set; }
+        public bool Enabled { get; set; } = true;
+        public bool Altered { get; set; }
+        public bool HasBeenValidated { get; set; }
+    }
+}

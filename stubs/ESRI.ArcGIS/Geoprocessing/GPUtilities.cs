@@ -1,0 +1,57 @@
+// Stand-in for the host's type ESRI.ArcGIS.Geoprocessing.GPUtilities: opens datasets named by a catalog path
+// (folder\name) through the stand-in's workspace factories. Paths are matched without regard to case, as on
+// the host's file system.
+using System;
+using System.IO;
+using System.Linq;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.DataSourcesRaster;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    [ProgId("esriGeoprocessing.GPUtilities")]
+    public class GPUtilities : IGPUtilities
+    {
+        public IFeatureClass OpenFeatureClassFromString(string catalogPath)
+        {
+            string folder, name;
+            Split(catalogPath, out folder, out name);
+            var ws = (IFeatureWorkspace)WorkspaceFactoryBase.FromProgID(null, folder).OpenFromFile(folder, 0);
+            return ws.OpenFeatureClass(name);
+        }
+
+        public IRasterDataset OpenRasterDatasetFromString(string catalogPath)
+        {
+            string folder, name;
+            Split(catalogPath, out folder, out name);
+            var ws = (IRasterWorkspace)new RasterWorkspaceFactory().OpenFromFile(folder, 0);
+            return ws.OpenRasterDataset(name);
+        }
+
+        /// <summary>The existing folder (found ignoring case) and the dataset name in it.</summary>
+        private static void Split(string catalogPath, out string folder, out string name)
+        {
+            if (string.IsNullOrEmpty(catalogPath)) throw new COMException("No catalog path is given.");
+            string[] parts = catalogPath.Replace('\\', '/').Split('/');
+            string dir = Path.IsPathRooted(catalogPath.Replace('\\', '/')) ? "/" : Directory.GetCurrentDirectory();
+            for (int i = 0; i < parts.Length - 1; i++)
+            {
+                if (parts[i].Length == 0) continue;
+                string next = Path.Combine(dir, parts[i]);
+                if (!Directory.Exists(next) && Directory.Exists(dir))
+                    next = Directory.GetDirectories(dir).FirstOrDefault(d => string.Equals(Path.GetFileName(d), parts[i], StringComparison.OrdinalIgnoreCase)) ?? next;
+                dir = next;
+            }
+            folder = dir;
+            string last = parts[parts.Length - 1];
+            name = last;
+            if (Directory.Exists(dir))
+            {
+                var file = Directory.GetFileSystemEntries(dir).FirstOrDefault(f => string.Equals(Path.GetFileNameWithoutExtension(f), Path.GetFileNameWithoutExtension(last), StringComparison.OrdinalIgnoreCase)
+                    || string.Equals(Path.GetFileName(f), last, StringComparison.OrdinalIgnoreCase));
+                if (file != null) name = Path.GetFileName(file);
+            }
+        }
+    }
+}

@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager: the geoprocessor's environment settings.
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    public interface IGPEnvironmentManager
+    {
+    }
+}

@@ -1,0 +1,10 @@
+// Stand-in for the host's type ESRI.ArcGIS.Output.ExportJPEG.
+using System.Drawing.Imaging;
+
+namespace ESRI.ArcGIS.Output
+{
+    public class ExportJPEG : ExportBase
+    {
+        protected override void Write(string path, int width, int height) { WriteImage(path, width, height, ImageFormat.Jpeg); }
+    }
+}

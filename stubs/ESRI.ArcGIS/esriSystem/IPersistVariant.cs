@@ -1,0 +1,20 @@
+// Stand-in for the host's type ESRI.ArcGIS.esriSystem.IPersistVariant.
+using System;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Carto;
+using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Framework;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.DataSourcesRaster;
+using ESRI.ArcGIS.Catalog;
+
+namespace ESRI.ArcGIS.esriSystem
+{
+    public interface IPersistVariant
+    {
+        UID ID { get; }
+        void Load(IVariantStream Stream);
+        void Save(IVariantStream Stream);
+    }
+}

@@ -1,0 +1,19 @@
+// Stand-in for the host's type ESRI.ArcGIS.esriSystem.esriProductCode.
+using System;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Carto;
+using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Framework;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.DataSourcesRaster;
+using ESRI.ArcGIS.Catalog;
+
+namespace ESRI.ArcGIS.esriSystem
+{
+    public enum esriProductCode
+    {
+        esriProductCodeViewer = 100, esriProductCodeEditor = 101, esriProductCodeProfessional = 102,
+        esriProductCodeArcView = 100, esriProductCodeArcEditor = 101, esriProductCodeArcInfo = 102
+    }
+}

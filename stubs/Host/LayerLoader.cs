@@ -1,0 +1,43 @@
+// The start program's "add data": a shapefile becomes a feature layer (through the stand-in's shapefile workspace
+// factory), an ESRI ASCII grid (.asc) a raster layer; the layer goes to the top of the focus map.
+using System;
+using System.IO;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.Carto;
+using ESRI.ArcGIS.Framework;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace Host
+{
+    public static class LayerLoader
+    {
+        public static ILayer Add(IApplication app, string path)
+        {
+            var full = Path.GetFullPath(path);
+            if (!File.Exists(full)) throw new FileNotFoundException("No such file", full);
+            ILayer layer;
+            switch (Path.GetExtension(full).ToLowerInvariant())
+            {
+                case ".shp":
+                    var factoryType = typeof(FeatureLayer).Assembly.GetType("ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory");
+                    if (factoryType == null) throw new NotSupportedException("The stand-in has no shapefile workspace factory yet.");
+                    var factory = (IWorkspaceFactory)Activator.CreateInstance(factoryType);
+                    var ws = (IFeatureWorkspace)factory.OpenFromFile(Path.GetDirectoryName(full), 0);
+                    var name = Path.GetFileNameWithoutExtension(full);
+                    layer = new FeatureLayer { FeatureClass = ws.OpenFeatureClass(name), Name = name };
+                    break;
+                case ".asc":
+                    var raster = new RasterLayer();
+                    raster.CreateFromFilePath(full);
+                    layer = raster;
+                    break;
+                default:
+                    throw new NotSupportedException("Only shapefiles (.shp) and ESRI ASCII grids (.asc) are read here: " + full);
+            }
+            var doc = (IMxDocument)app.Document;
+            doc.FocusMap.AddLayer(layer);
+            doc.UpdateContents();
+            return layer;
+        }
+    }
+}

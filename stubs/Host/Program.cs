@@ -1,0 +1,147 @@
+// The start program: loads the built parts, registers them, creates the application and starts its extensions,
+// then shows the main window, or answers from the command line:
+//   --list                      what is registered, which extensions started, the geoprocessing functions
+//   --run <ProgID|{CLSID}|name> clicks that command (OnCreate once, then OnClick when enabled)
+//   --gp <tool name> <value>... runs a geoprocessing function of a registered factory ("#" keeps a default)
+//   --add <path>                puts a layer (shapefile .shp, ESRI ASCII grid .asc) into the focus map first
+//   --doc <path>                names the open document's file first (its side files lie beside it)
+// In the command-line modes every modal dialog is recorded, closed and printed ("[dialog] title: text"); windows
+// left open are named ("[window] title"), and the status bar's message is printed ("[status] text").
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using ESRI.ArcGIS.ADF.CATIDs;
+
+namespace Host
+{
+    public static class Program
+    {
+        [STAThread]
+        public static int Main(string[] args)
+        {
+            bool list = false;
+            string run = null, gp = null, doc = null;
+            var gpValues = new List<string>();
+            var adds = new List<string>();
+            for (int i = 0; i < args.Length; i++)
+            {
+                switch (args[i])
+                {
+                    case "--list": list = true; break;
+                    case "--run": if (++i < args.Length) run = args[i]; break;
+                    case "--add": if (++i < args.Length) adds.Add(args[i]); break;
+                    case "--doc": if (++i < args.Length) doc = args[i]; break;
+                    case "--gp":
+                        if (++i < args.Length) gp = args[i];
+                        while (i + 1 < args.Length && !args[i + 1].StartsWith("--")) gpValues.Add(args[++i]);
+                        break;
+                    case "--help": case "-h": case "/?":
+                        Console.WriteLine("Host [--doc <path>] [--add <path>]... [--list | --run <ProgID> | --gp <tool> <value>...]");
+                        return 0;
+                    default:
+                        Console.Error.WriteLine("Unknown argument: " + args[i]);
+                        return 2;
+                }
+            }
+            bool commandLine = list || run != null || gp != null;
+
+            System.Windows.Forms.Application.EnableVisualStyles();
+            var watcher = commandLine ? new DialogWatcher() : null;
+            if (watcher != null) watcher.DialogSeen += d => Console.WriteLine("[dialog] " + d.Title + ": " + d.Text);
+            int rc = 0;
+            try
+            {
+                var app = Session.Start();
+                if (doc != null) Session.OpenDocument(doc);
+                foreach (var a in adds)
+                {
+                    try { var l = LayerLoader.Add(app, a); if (commandLine) Console.WriteLine("[add] " + l.Name); }
+                    catch (Exception ex) { Console.Error.WriteLine("[add] " + a + ": " + Session.Inner(ex).Message); rc = 1; }
+                }
+                if (!commandLine)
+                {
+                    System.Windows.Forms.Application.Run(new MainForm());
+                    return rc;
+                }
+                if (list) List();
+                if (run != null) rc = Math.Max(rc, Run(run));
+                if (gp != null) rc = Math.Max(rc, Gp(gp, gpValues));
+                foreach (var f in System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().Where(f => f.Visible).ToArray())
+                    Console.WriteLine("[window] " + f.Text);
+                var message = new ESRI.ArcGIS.Framework.AppRef().StatusBar[0];
+                if (!string.IsNullOrEmpty(message)) Console.WriteLine("[status] " + message);
+                Session.Stop();
+            }
+            finally
+            {
+                if (watcher != null) watcher.Dispose();
+            }
+            return rc;
+        }
+
+        private static void List()
+        {
+            Console.WriteLine("Parts loaded: " + PartLoader.Parts.Count);
+            foreach (var a in PartLoader.Parts) Console.WriteLine("  " + a.GetName().Name + "  (" + a.Location + ")");
+            foreach (var p in PartLoader.Problems) Console.WriteLine("  problem: " + p);
+            foreach (var cat in Registrations.Categories.OrderBy(c => c, StringComparer.Ordinal))
+            {
+                var types = PartLoader.Category(cat);
+                Console.WriteLine("Registered " + cat + ": " + types.Count);
+                foreach (var t in types) Console.WriteLine("  " + (PartLoader.ProgIdOf(t) ?? t.FullName) + Describe(cat, t));
+            }
+            Console.WriteLine("Extensions started: " + Session.Started.Count);
+            foreach (var s in Session.Started) Console.WriteLine("  " + s);
+            foreach (var s in Session.Failed) Console.WriteLine("  failed: " + s);
+            var fns = Geoprocessor.ListFunctions();
+            if (fns.Count > 0)
+            {
+                Console.WriteLine("Geoprocessing functions: " + fns.Count);
+                foreach (var f in fns) Console.WriteLine("  " + f);
+            }
+        }
+
+        private static string Describe(string category, Type t)
+        {
+            if (category != "MxCommands") return "";
+            try
+            {
+                var item = Session.Commands.ItemOf(t);
+                return "  [" + item.Category + "] " + item.Caption;
+            }
+            catch (Exception ex) { return "  (" + Session.Inner(ex).Message + ")"; }
+        }
+
+        private static int Run(string id)
+        {
+            var item = Session.Commands.FindItem(id);
+            if (item == null) { Console.WriteLine("[run] No command " + id + "."); return 1; }
+            try
+            {
+                if (!item.Click()) { Console.WriteLine("[run] " + id + " is not enabled."); return 1; }
+                Console.WriteLine("[run] " + id + " clicked.");
+                return 0;
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine("[run] " + id + " failed: " + Session.Inner(ex));
+                return 1;
+            }
+        }
+
+        private static int Gp(string tool, IList<string> values)
+        {
+            try
+            {
+                var messages = Geoprocessor.Run(tool, values, Console.WriteLine);
+                if (messages == null) return 1;
+                return messages.MaxSeverity == ESRI.ArcGIS.Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError ? 1 : 0;
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine("[gp] " + tool + " failed: " + Session.Inner(ex));
+                return 1;
+            }
+        }
+    }
+}

@@ -1,0 +1,101 @@
+// The start program's session: loads and registers the parts, creates the application (document, focus map,
+// command table), starts the registered extensions and the editor (which starts its own extensions), and keeps
+// the dockable windows for the application to hand out. Tests may use it: Session.Start() returns the application.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Framework;
+
+namespace Host
+{
+    public static class Session
+    {
+        private static readonly List<string> started = new List<string>();
+        private static readonly List<string> failed = new List<string>();
+
+        public static AppRef Application { get; private set; }
+        public static CommandBars Commands { get; private set; }
+        public static ESRI.ArcGIS.Editor.Editor Editor { get; private set; }
+        public static IList<DockableWindow> DockableWindows { get; private set; }
+
+        /// <summary>"Name (type)" of each extension started, editor extensions marked.</summary>
+        public static IList<string> Started { get { return started.AsReadOnly(); } }
+        /// <summary>"type: message" of each extension that failed to start.</summary>
+        public static IList<string> Failed { get { return failed.AsReadOnly(); } }
+
+        public static MxDocument Document { get { return (MxDocument)Application.Document; } }
+
+        /// <summary>Loads the parts (found from root, default: walking up from the program's folder) and starts the application.</summary>
+        public static AppRef Start(string root = null)
+        {
+            PartLoader.LoadAndRegister(root);
+            started.Clear();
+            failed.Clear();
+            AppRef.Reset();
+            Application = new AppRef();
+            Commands = new CommandBars();
+            Document.CommandBars = Commands;
+
+            foreach (var t in PartLoader.Category("MxExtension"))
+            {
+                try
+                {
+                    var ext = Activator.CreateInstance(t) as IExtension;
+                    if (ext == null) { failed.Add(t.FullName + ": not an extension"); continue; }
+                    object init = Application;
+                    ext.Startup(ref init);
+                    AppRef.AddExtension(ext, PartLoader.IdsOf(t));
+                    started.Add(ext.Name + " (" + t.FullName + ")");
+                }
+                catch (Exception ex) { failed.Add(t.FullName + ": " + Inner(ex).Message); }
+            }
+
+            Editor = new ESRI.ArcGIS.Editor.Editor();
+            var editorIds = new List<string> { ESRI.ArcGIS.Editor.Editor.ExtensionName, "esriEditor.Editor", "esriCore.Editor" };
+            editorIds.AddRange(PartLoader.IdsOf(typeof(ESRI.ArcGIS.Editor.Editor)));
+            AppRef.AddExtension(Editor, editorIds.ToArray());
+            try
+            {
+                object init = Application;
+                Editor.Startup(ref init);
+            }
+            catch (Exception ex) { failed.Add("editor: " + Inner(ex).Message); }
+            started.Add(Editor.Name + " (" + typeof(ESRI.ArcGIS.Editor.Editor).FullName + ")");
+            foreach (var e in Editor.Extensions)
+                started.Add(e.Name + " (" + e.GetType().FullName + ", editor extension)");
+
+            var windows = new List<DockableWindow>();
+            foreach (var t in PartLoader.Category("MxDockableWindows"))
+            {
+                var w = new DockableWindow(t);
+                windows.Add(w);
+                AppRef.AddDockableWindow(w, PartLoader.IdsOf(t));
+            }
+            DockableWindows = windows.AsReadOnly();
+
+            Document.FireNewDocument();
+            return Application;
+        }
+
+        /// <summary>Names the document file (a side file beside it holds the parts' settings); listeners hear OpenDocument.</summary>
+        public static void OpenDocument(string path)
+        {
+            AppRef.SetDocumentPath(path);
+            Document.FireOpenDocument();
+        }
+
+        /// <summary>Shuts the extensions down (the editor's with it).</summary>
+        public static void Stop()
+        {
+            if (Application != null) Application.Shutdown();
+        }
+
+        public static Exception Inner(Exception ex)
+        {
+            while (ex is System.Reflection.TargetInvocationException && ex.InnerException != null) ex = ex.InnerException;
+            return ex;
+        }
+    }
+}
