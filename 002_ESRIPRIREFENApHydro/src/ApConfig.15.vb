@@ -174,7 +174,7 @@ Partial Public Class ApConfig
                 ' absent. DoEvents keeps the form responsive during the long pass.
                 If nStart Mod 100 = 0 Then
                     apProgMgr.SetMsg(lCount.ToString() & " Processing " & nStart.ToString() & " of " & npoints.ToString())
-                    Application.DoEvents()
+                    System.Windows.Forms.Application.DoEvents()
                 End If
 
             End While
@@ -380,7 +380,7 @@ exitFunc:
 
                 If nStart Mod 100 = 0 Then
                     apProgMgr.SetMsg(lCount.ToString() & " Processing " & nStart.ToString() & " of " & npoints.ToString() & " NodesAdded=" & strPtDict.Count.ToString() & " " & GetDSMsg(ds, -1L, 10000000L, "0.00", "s"))
-                    Application.DoEvents()
+                    System.Windows.Forms.Application.DoEvents()
                     ' ds is reset after each report, so the time shown covers only the last 100
                     ' features.
                     ds = System.DateTime.Now.Ticks
@@ -540,7 +540,7 @@ exitFunts:
 
                 If nStart Mod 100 = 0 Then
                     apProgMgr.SetMsg(lCount.ToString() & " Processing " & nStart.ToString() & " of " & npoints.ToString() & " NodesAdded=" & ptList.Count.ToString() & " " & GetDSMsg(ds, -1L, 10000000L, "0.00", "s"))
-                    Application.DoEvents()
+                    System.Windows.Forms.Application.DoEvents()
                     ds = System.DateTime.Now.Ticks
                 End If
 

@@ -132,7 +132,7 @@ Partial Public Class ApConfig
             End If
             ' Joins on the circle OID field. The table's key is expected to be that name with
             ' "_1" appended.
-            Dim bJoined As Boolean = JoinTableToLayer(pZonalLayer, pTable, pCircles.OIDFieldName, pCircles.OIDFieldName & "_1")
+            Dim bJoined As Boolean = JoinTableToLayer(pZonalLayer, pTable, pCircles.OIDFieldName, pCircles.OIDFieldName & "_1", sMsg)
             ' After the join, field names are qualified by their table, as in
             ' !ZonalTblTemp.SUM!.
             Dim sValueSum As String = "!" & sTB & "." & sField & "!"

@@ -324,7 +324,7 @@ Partial Public Class ApHydroConfig
             Dim bCopy As Boolean, i As Integer, nFields As Integer, itheadx As Integer, _
                 sExcFields As String = "", sArea As String = ""
             Dim pFld As IField, pFields As IFields, pFeature As IFeature
-            Dim pRow2 As IRow, pFieldType As IFieldType
+            Dim pRow2 As IRow
             Dim pSrcFeature As IFeature
             Dim sname As String
 

@@ -130,10 +130,10 @@ Partial Public Class ArcHydroOp
 
             resolvedOutFileName = IIf(IsNumeric(resolvedOutFileName), resolvedOutFileName, 0)
 
-            demLayer = apLayers.GetApLayerByTagName(TagName:="DEM")
+            demLayer = apLayers.GetApLayerByTagName(sTagName:="DEM")
             demGeoDataset = CType(demLayer.pLayer, IRasterLayer).Raster
 
-            deprLayer = apLayers.GetApLayerByTagName(TagName:="Depression")
+            deprLayer = apLayers.GetApLayerByTagName(sTagName:="Depression")
             deprFLayer = deprLayer.pLayer
             deprFC = deprFLayer.FeatureClass
             deprLayer.Fields.UpdateFieldsIndex(deprFC)
@@ -150,7 +150,7 @@ Partial Public Class ArcHydroOp
             drainarea_fld_indx = deprLayer.Fields.GetApFieldByTagName("DRAINAREA").index
 
             'get Depression drainarea layer (depression drainage area polygons)
-            deprDAreaLayer = apLayers.GetApLayerByTagName(TagName:="DepressionDArea")
+            deprDAreaLayer = apLayers.GetApLayerByTagName(sTagName:="DepressionDArea")
             deprDAreaFC = CType(deprDAreaLayer.pLayer, IFeatureLayer).FeatureClass
             deprDAreaLayer.Fields.UpdateFieldsIndex(deprDAreaFC)
             hydroIDodx = deprDAreaLayer.Fields.GetApFieldByTagName("HYDROID").index

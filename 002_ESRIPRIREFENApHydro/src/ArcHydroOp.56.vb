@@ -239,8 +239,8 @@ Partial Public Class ArcHydroOp
             ' come from two separate calls on the HYDROID key.
             If oPUIDs Is Nothing Then oPUIDs = CType(CreateObject("ESRI.PRIREFEN.ApUniqueIDMgr.ApUIDGen"), ApUIDGen)
             If Not oPUIDs Is Nothing Then
-                intNewFeatID = GetNextID(pWS, "HYDROID")
-                intNewHydroID = GetNextID(pWS, "HYDROID")
+                intNewFeatID = oPUIDs.GetNextID(pWS, "HYDROID")
+                intNewHydroID = oPUIDs.GetNextID(pWS, "HYDROID")
             End If
 
 
@@ -438,7 +438,7 @@ Partial Public Class ArcHydroOp
                                            UIDlayNameFN, UIDcatHydroIDFN, UIDcatFeatIDpFN, origIDlayerFN, origIDfldFN)
 
             If oPUIDs Is Nothing Then oPUIDs = CType(CreateObject("ESRI.PRIREFEN.ApUniqueIDMgr.ApUIDGen"), ApUIDGen)
-            If Not oPUIDs Is Nothing Then intNewHydroID = GetNextID(pWS, "HYDROID")
+            If Not oPUIDs Is Nothing Then intNewHydroID = oPUIDs.GetNextID(pWS, "HYDROID")
 
             If intNewHydroID < 0 Then
                 If Not messages Is Nothing Then messages.AddWarning("HydroIDs were not correctly assigned.")

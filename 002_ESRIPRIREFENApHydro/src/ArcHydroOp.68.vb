@@ -109,7 +109,7 @@ Partial Public Class ArcHydroOp
                     lastFieldIdx = pFeatureClass.Fields.FindField(lengthDownField)
                     '  AddField for "LENGTHDOWN" 
                     If GDBHelper.AddFieldGP(pApLayer, "LENGTHDOWN", exMessage) = False Then
-                        Debug.Print("LengthDown field could not be created in " & pApLayer.Name & "." & vbCrLf & "Ignoring this layer!")
+                        System.Diagnostics.Debug.Print("LengthDown field could not be created in " & pApLayer.Name & "." & vbCrLf & "Ignoring this layer!")
                     Else
                         lastFieldIdx = pFeatureClass.Fields.FindField(lengthDownField)
                     End If
@@ -451,7 +451,7 @@ Partial Public Class ArcHydroOp
                     lastFieldIdx = pFeatureClass.Fields.FindField(lengthDownField)
                     '  AddField for "LENGTHDOWN" 
                     If GDBHelper.AddFieldGP(pApLayer, "LENGTHDOWN", exMessage) = False Then
-                        Debug.Print("LengthDown field could not be created in " & pApLayer.Name & "." & vbCrLf & "Ignoring this layer!")
+                        System.Diagnostics.Debug.Print("LengthDown field could not be created in " & pApLayer.Name & "." & vbCrLf & "Ignoring this layer!")
                     Else
                         lastFieldIdx = pFeatureClass.Fields.FindField(lengthDownField)
                     End If

@@ -1333,7 +1333,7 @@ Partial Public Class ArcHydroOp
                                         If (iapDebug And 1) = 1 Then
                                             ApConfig.Write2Log("doDelineationWork: before merge with upstream hucs lSelectUpstream= " & lSelectUpstream, True, lStartNewTicks, True, "", Nothing)
                                         End If
-                                        Dim pUpStreamCol As dCollection
+                                        Dim pUpStreamCol As Hashtable
 
                                         Dim pUpStreamsGeomBag As IGeometryBag
                                         Dim pUpStreamsGeomColl As IGeometryCollection

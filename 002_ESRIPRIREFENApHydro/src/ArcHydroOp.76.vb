@@ -60,7 +60,7 @@ Partial Public Class ArcHydroOp
         Dim pTempWorkspace As IWorkspace
         Dim pCursor As IFeatureCursor
         Dim pRasterAnalysisEnv As IRasterAnalysisEnvironment
-        Dim pFileWorkspace As ESRI.ArcGIS.Geodatabase.IRasterWorkspace2 'used for raster layers in raster folderpath
+        Dim pFileWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2 'used for raster layers in raster folderpath
         Dim pGNetwork As IGeometricNetwork
         Dim pfwLinearRef As IFeatureWorkspace
 
@@ -279,7 +279,7 @@ Partial Public Class ArcHydroOp
             End If
 
             'Open FileWorkspace of the rasters
-            pFileWorkspace = CType(gp.pUtils.OpenRasterWorkspace(sHUCLayerPath), ESRI.ArcGIS.Geodatabase.IRasterWorkspace2)
+            pFileWorkspace = CType(gp.pUtils.OpenRasterWorkspace(sHUCLayerPath), ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2)
             pWorkspace = CType(pFileWorkspace, IWorkspace)
 
 

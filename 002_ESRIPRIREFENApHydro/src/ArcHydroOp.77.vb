@@ -554,7 +554,7 @@ errorHandler:
     ''' Exceptions are caught and dropped, and no value is assigned, so the result is always
     ''' Nothing.
     ''' </summary>
-    Public Shared Function GenerateSlope(ByRef aplayers As ApLayers, ByVal slopeUnitMeasurement As String, ByVal trackCancel As ITrackCancel, ByVal messages As IGPMessage, ByRef exMessage As String) As String
+    Public Shared Function GenerateSlope(ByRef aplayers As ApLayers, ByVal slopeUnitMeasurement As String, ByVal trackCancel As ITrackCancel, ByVal messages As IGPMessages, ByRef exMessage As String) As String
         Dim pGeoProcesser As GeoProcessor
         Dim origAddOutPutToMap As Boolean
         Try

@@ -44,7 +44,7 @@ Partial Public Class ArcHydroOp
         Dim pTrgWkspGeodb As IWorkspace
         Dim pFeatureCursor As IFeatureCursor
         Dim pRasterAnEnv As IRasterAnalysisEnvironment
-        Dim pRasterWorkspace2 As ESRI.ArcGIS.Geodatabase.IRasterWorkspace2
+        Dim pRasterWorkspace2 As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2
         Dim pGeoNetwork As IGeometricNetwork
         Dim pNetworkWorkspace As IFeatureWorkspace
         Try

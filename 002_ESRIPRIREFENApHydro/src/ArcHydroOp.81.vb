@@ -173,7 +173,7 @@ Partial Public Class ArcHydroOp
                     ' it; "grids" becomes "grids\".
                     sRasterPath = IIf(Right(sRasterPath, 1) = "\", sRasterPath, sRasterPath & "\")
                     ApConfigBasic.HashtableAddValue(htParams, "RASTERDATAPATH", sRasterPath, False)
-                    pWS = CType(.pUtils.OpenRasterWorkspace(sRasterPath), ESRI.ArcGIS.Geodatabase.IRasterWorkspace2)
+                    pWS = CType(.pUtils.OpenRasterWorkspace(sRasterPath), ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2)
                     pRasterDS = CType(.pUtils.OpenRasterDataset(Trim(oApRegionLayer.Name), sRasterPath, pWS), ESRI.ArcGIS.Geodatabase.IRasterDataset)
                     pRasterLayer = New ESRI.ArcGIS.Carto.RasterLayer
                     pRasterLayer.CreateFromDataset(pRasterDS)
@@ -259,7 +259,7 @@ Partial Public Class ArcHydroOp
     ''' With bOverwrite False an existing key keeps its old value; with True the value is replaced.
     ''' Errors are swallowed and nothing is returned, so the result is always 0.
     ''' </summary>
-    Function HashtableAddValue(htParams As Hashtable, key As Object, value As Object, Optional bOverwrite As Boolean = False) As Integer
+    Shared Function HashtableAddValue(htParams As Hashtable, key As Object, value As Object, Optional bOverwrite As Boolean = False) As Integer
         Dim StartTicks As Long = DateTime.Now.Ticks
         Try
             If htParams.ContainsKey(key) Then

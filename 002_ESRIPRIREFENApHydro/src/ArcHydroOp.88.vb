@@ -117,7 +117,7 @@ Partial Public Class ArcHydroOp
             sNetworkName = ApConfig.HashtableGetString(htParams, "NetworkName", "")
             If (iDebug And 8) = 8 Then
 
-                ApConfig.Write2Log("sNetworkName " & sNetworkName, bTimeStamp:=-1)
+                ApConfig.Write2Log("sNetworkName " & sNetworkName, bAddTime:=-1)
             End If
 
             If sNetworkName = "" Then
@@ -133,7 +133,7 @@ Partial Public Class ArcHydroOp
 
             If (iDebug And 8) = 8 Then
 
-                ApConfig.Write2Log("slayers " & sLayers, bTimeStamp:=-1)
+                ApConfig.Write2Log("slayers " & sLayers, bAddTime:=-1)
             End If
 
             'for later use in this sub
@@ -248,7 +248,7 @@ Partial Public Class ArcHydroOp
                             End If
 
                         Catch ex As Exception
-                            ApConfig.Write2Log("doNHDTrace: " & ex.ToString, bTimeStamp:=-1)
+                            ApConfig.Write2Log("doNHDTrace: " & ex.ToString, bAddTime:=-1)
                         End Try
                     End If
                 End If
@@ -258,7 +258,7 @@ Partial Public Class ArcHydroOp
 
             If (iDebug And 8) = 8 Then
 
-                ApConfig.Write2Log("sNetworkIndex " & sHuc8, bTimeStamp:=-1)
+                ApConfig.Write2Log("sNetworkIndex " & sHuc8, bAddTime:=-1)
             End If
 
             If sHuc8 <> "" Then
@@ -357,7 +357,7 @@ Partial Public Class ArcHydroOp
 
             If (iDebug And 8) = 8 Then
 
-                ApConfig.Write2Log("NETWORKWORKSPACE " & sWorkingPath, bTimeStamp:=-1)
+                ApConfig.Write2Log("NETWORKWORKSPACE " & sWorkingPath, bAddTime:=-1)
             End If
             ' This stays empty when no index polygon was found.
             ApConfig.HashtableAddValue(htParams, "NETWORKWORKSPACE", sWorkingPath, True)
@@ -601,7 +601,7 @@ Partial Public Class ArcHydroOp
                                             arrID(Int(idx2)) = ID_Point
 
                                         Catch ex As Exception
-                                            ApConfig.Write2Log(ex.Message & "," & ex.StackTrace, bTimeStamp:=-1)
+                                            ApConfig.Write2Log(ex.Message & "," & ex.StackTrace, bAddTime:=-1)
                                         End Try
                                     Next
                                     ' Results are keyed by layer name so callers can select each
@@ -626,11 +626,11 @@ Partial Public Class ArcHydroOp
 
             If (iDebug And 1) = 1 Then
 
-                ApConfig.Write2Log("before GetExtentofSelectedFeatures", bTimeProfile:=True, DsTicks:=dStartTicks)
+                ApConfig.Write2Log("before GetExtentofSelectedFeatures", bAddTime:=True, nTime:=dStartTicks)
             End If
             GetExtentOfSelectedFeatures(pMap, arrayNHD, htParams, pWSNet)
             If (iDebug And 1) = 1 Then
-                ApConfig.Write2Log("after GetExtentofSelectedFeatures", bTimeProfile:=True, DsTicks:=dStartTicks)
+                ApConfig.Write2Log("after GetExtentofSelectedFeatures", bAddTime:=True, nTime:=dStartTicks)
             End If
 
         Catch ex As Exception
@@ -638,14 +638,14 @@ Partial Public Class ArcHydroOp
                 messages.AddWarning(ex.ToString)
             End If
             ApConfig.HashtableAddValue(htParams, _ClassName, ex.Message & "," & ex.StackTrace, False)
-            ApConfig.Write2Log("doNHDTrace: " & ex.ToString, bTimeStamp:=-1)
+            ApConfig.Write2Log("doNHDTrace: " & ex.ToString, bAddTime:=-1)
 
         Finally
             If (iDebug And 1) = 1 Then
-                ApConfig.Write2Log("ArcHydroOp doNHDTrace", bTimeProfile:=True, DsTicks:=dStartTicks)
+                ApConfig.Write2Log("ArcHydroOp doNHDTrace", bAddTime:=True, nTime:=dStartTicks)
             End If
             If (iDebug And 8) = 8 Then
-                ApConfig.HashtableAddValue(htParams, "ArcHydroOp_ds:", ApConfig.GetDSMsg(dStartTicks, defaultUnit:="s"), False)
+                ApConfig.HashtableAddValue(htParams, "ArcHydroOp_ds:", ApConfig.GetDSMsg(dStartTicks, sUnit:="s"), False)
             End If
             ' COM references to the network and workspace are released here rather than left to
             ' finalization. The Finally also runs on every GoTo out of the Try.

@@ -422,7 +422,7 @@ Partial Public Class ArcHydroOp
                         End If
                     Next i
 
-                    Array.Sort(dAs)
+                    System.Array.Sort(dAs)
 
                     Dim sAName As String
                     Dim sBName As String

@@ -454,7 +454,7 @@ Partial Public Class ArcHydroOp
                                             sw.WriteLine("style='font-size:9.0pt;font-family:Tahoma;color:black'>" & "&nbsp;" & WebUtility.HtmlEncode(s1) & "<o:p></o:p></span></p>")
                                         Else
                                             Dim ss1 As String
-                                            Dim sa As Array
+                                            Dim sa As System.Array
                                             Dim sTerminator As String
                                             ss1 = ApConfigBasic.HashtableGetString(htURLFields, k - 1, "")
                                             sa = ss1.Split(",")

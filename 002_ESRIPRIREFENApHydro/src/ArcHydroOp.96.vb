@@ -135,7 +135,7 @@ Partial Public Class ArcHydroOp
         Try
             If intIDs IsNot Nothing And intIDs.Length > 0 Then
                 ' Only the listed object IDs are read.
-                pFeatureCursor = pFC.GetFeatures(intIDs)
+                pFeatureCursor = pFC.GetFeatures(intIDs, False)
             End If
             GetBoundingRect = GetBoundingRect(pFeatureCursor)
 

@@ -267,7 +267,7 @@ Partial Public Class ArcHydroOp
                     If Not arrValue Is Nothing Then
 
                         strField = arrValue(0)
-                        Dim arrTitle As Array
+                        Dim arrTitle As System.Array
                         arrTitle = strField.Split("|")
 
                         ' Bulid title line
@@ -329,7 +329,7 @@ Partial Public Class ArcHydroOp
                                     If Not streamgageDfs.ContainsKey(ii - 1) Then
                                         writer.WriteLine("style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" & strField & "<o:p></o:p></span></p>")
                                     Else
-                                        Dim tmp As Array
+                                        Dim tmp As System.Array
                                         ' A linked cell's href is the prefix, the cell value and
                                         ' the suffix joined. For the entry ID,pre,post and the
                                         ' value 123, it is pre123post.
@@ -387,7 +387,7 @@ Partial Public Class ArcHydroOp
                         If Not arrValue Is Nothing Then
 
                             strField = arrValue(0)
-                            Dim arrTitle As Array
+                            Dim arrTitle As System.Array
                             arrTitle = strField.Split("|")
 
                             ' Bulid title line
@@ -456,7 +456,7 @@ Partial Public Class ArcHydroOp
                                         ' The header row repeats every column except the flow
                                         ' category, which the heading above already shows.
                                         writer.WriteLine("<tr>")
-                                        Dim arrTitleSmall As Array
+                                        Dim arrTitleSmall As System.Array
                                         Dim strTitleLine As String
                                         strTitleLine = arrValue(0)
                                         If Not strTitleLine Is Nothing Then
@@ -572,7 +572,7 @@ Partial Public Class ArcHydroOp
                     If Not arrValue Is Nothing Then
 
                         strField = arrValue(0)
-                        Dim arrTitle As Array
+                        Dim arrTitle As System.Array
                         arrTitle = strField.Split("|")
 
                         ' Bulid title line
@@ -634,7 +634,7 @@ Partial Public Class ArcHydroOp
                                     writer.WriteLine("</tr>")
 
                                     writer.WriteLine("<tr>")
-                                    Dim arrTitleSmall As Array
+                                    Dim arrTitleSmall As System.Array
                                     Dim strTitleLine As String
                                     strTitleLine = arrValue(0)
                                     If Not strTitleLine Is Nothing Then

@@ -137,7 +137,7 @@ Partial Public Class ArcHydroOp
                 Return 20003
             End If
 
-            Dim pFeatureSelection As ESRI.ArcGIS.Geodatabase.IFeatureSelection
+            Dim pFeatureSelection As ESRI.ArcGIS.Carto.IFeatureSelection
             Dim pesriSy As ESRI.ArcGIS.esriSystem.ITrackCancel
             Dim pStatusBar As ESRI.ArcGIS.Framework.IStatusBar
 

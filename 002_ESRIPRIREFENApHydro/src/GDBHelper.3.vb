@@ -852,7 +852,6 @@ Partial Public Class GDBHelper
     Public Shared Function GetStats(pTable As ITable, FieldName As String, ByRef dMax As Double, ByRef dMin As Double, ByRef dMean As Double, ByRef dSum As Double) As Long
         Dim pCursor As IFeatureCursor = Nothing
         Dim pFeature As IFeature
-        Dim ldf As IDataFilter
         Dim lFeatCount As Integer
         Dim iTicksStarted As Long = Date.Now.Ticks
         Dim i As Integer, nIndx As Integer

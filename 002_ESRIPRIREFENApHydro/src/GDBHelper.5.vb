@@ -248,7 +248,6 @@ Err:
             Dim pSSet As ISet
             Dim pTargetOC As IObjectClass
             Dim pSourceOC As IObjectClass
-            Dim pDEMDB As DEMDBEngine
 
             pRelClasses = pFeature.Class.RelationshipClasses(esriRelRole.esriRelRoleAny)
             pRelClass = pRelClasses.Next

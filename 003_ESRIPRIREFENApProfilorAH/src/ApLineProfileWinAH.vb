@@ -1,7 +1,5 @@
 Imports System.Runtime.InteropServices
 
-<Guid("afd649eb-1c5d-46f9-acfa-6c6f11f27bf6")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass("afd649eb-1c5d-46f9-acfa-6c6f11f27bf6", "689ef5a4-c05a-4fec-a6cc-51f8f51746d1", "8e4d53f8-a6ea-415a-8dd6-bc9bf9b926dd")> _
 Partial Public Class ApLineProfileWinAH
     Implements ESRI.ArcGIS.Framework.IDockableWindowDef

@@ -27,9 +27,7 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' This GUID must stay equal to ClassId, because the same value is registered under the ArcMap
 ''' commands category.
 ''' </summary>
-<Guid("d52fe19b-b899-4ee4-804f-c33e1585fe8f"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(ApToolLineProfile.ClassId, ApToolLineProfile.InterfaceId, ApToolLineProfile.EventsId), _
+<ComClass(ApToolLineProfile.ClassId, ApToolLineProfile.InterfaceId, ApToolLineProfile.EventsId), _
 ProgId("ESRI.PRIREFEN.ApProfilorAH.ApToolLineProfile")> _
 Public NotInheritable Class ApToolLineProfile
     Inherits BaseTool

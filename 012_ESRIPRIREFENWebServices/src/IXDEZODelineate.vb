@@ -19,9 +19,7 @@ Imports ESRI.ArcGIS.ArcMapUI
 ''' delineation request, previews the returned watershed and, if the user confirms, stores the
 ''' polygon and the point.
 ''' </summary>
-<Guid("c83b6273-93d0-4273-8321-825d89db2ded"),
-    ClassInterface(ClassInterfaceType.None),
-    ComClass(IXDEZODelineate.ClassId, IXDEZODelineate.InterfaceId, IXDEZODelineate.EventsId),
+<ComClass(IXDEZODelineate.ClassId, IXDEZODelineate.InterfaceId, IXDEZODelineate.EventsId),
     ProgId("ESRI.PRIREFEN.WebServices.IXDEZODelineate")>
 Public NotInheritable Class IXDEZODelineate
     Inherits BaseTool
@@ -527,31 +525,31 @@ Public NotInheritable Class IXDEZODelineate
             Dim apField As ApField
 
             ' A point layer whose fields NAME, DESCRIPTION and DRAINID are filled when saving.
-            m_apLayer = layerCol.Create("WatershedPoint", False, ApLayer.ApLayerType.ApLayerTypeFeature, _
-                                        ApLayer.ApLayerCreation.CreationDontCare, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            m_apLayer = layerCol.Create("WatershedPoint", False, ApLayer.ApLayerType.FeatureLayer, _
+                                        ApLayer.ApLayerCreation.E_CanCreateOrAppend, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             layerCol.Add(m_apLayer, m_apLayer.TagName)
             With m_apLayer.Fields
-                apField = .Create("HYDROID", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeInteger)
+                apField = .Create("HYDROID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
                 .Add(apField, apField.TagName)
-                apField = .Create("DRAINID", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeInteger)
+                apField = .Create("DRAINID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
                 .Add(apField, apField.TagName)
-                apField = .Create("NAME", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeString)
+                apField = .Create("NAME", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                 .Add(apField, apField.TagName)
-                apField = .Create("DESCRIPTION", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeString)
+                apField = .Create("DESCRIPTION", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                 .Add(apField, apField.TagName)
 
             End With
 
-            m_apLayer = layerCol.Create("Watershed", False, ApLayer.ApLayerType.ApLayerTypeFeature, _
-                                        ApLayer.ApLayerCreation.CreationDontCare, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            m_apLayer = layerCol.Create("Watershed", False, ApLayer.ApLayerType.FeatureLayer, _
+                                        ApLayer.ApLayerCreation.E_CanCreateOrAppend, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
 
             layerCol.Add(m_apLayer, m_apLayer.TagName)
             With m_apLayer.Fields
-                apField = .Create("HYDROID", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeInteger)
+                apField = .Create("HYDROID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
                 .Add(apField, apField.TagName)
-                apField = .Create("NAME", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeString)
+                apField = .Create("NAME", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                 .Add(apField, apField.TagName)
-                apField = .Create("DESCRIPTION", ApField.ApFieldMustExist.ApFieldMustExistIfShpNotCreate, esriFieldType.esriFieldTypeString)
+                apField = .Create("DESCRIPTION", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                 .Add(apField, apField.TagName)
 
             End With
@@ -561,13 +559,13 @@ Public NotInheritable Class IXDEZODelineate
             '---------------------------------------------
             Dim dCol As dCollection
             dCol = New dCollection
-            dCol.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaOperationName))
-            dCol.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaHelpFile))
-            dCol.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaHelpTopic))
-            dCol.Add(iDebugLevel, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaDebugLevel))
-            dCol.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaDebugLevel))
-            dCol.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaOperationMap))
-            dCol.Add(ApConfig.ConfigNodeName("StreamStats.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApResMetaConfigFile))
+            dCol.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            dCol.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            dCol.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            dCol.Add(iDebugLevel, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            dCol.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            dCol.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            dCol.Add(ApConfig.ConfigNodeName("StreamStats.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
             ' The returned collection holds the layers at index 0 and an ApError at index 1;
             ' Nothing means the lookup failed.
             dCol = ApConfigWork.apProgMgr.GetApLayersByCollection(layerCol, dCol)

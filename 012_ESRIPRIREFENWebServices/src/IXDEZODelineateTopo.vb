@@ -19,8 +19,6 @@ Imports ESRI.PRIREFEN.ApFramework
 
 
 
-<Guid("2da0e097-2878-41c4-9601-aacd0741ad97")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(IXDEZODelineateTopo.ClassId, IXDEZODelineateTopo.InterfaceId, IXDEZODelineateTopo.EventsId), _
 ProgId("ESRI.PRIREFEN.WebServices.IXDEZODelineateTopo")> _
 Public NotInheritable Class IXDEZODelineateTopo
@@ -660,8 +658,8 @@ Public NotInheritable Class IXDEZODelineateTopo
             Dim pApL As ApLayer
             pApL = AplayerCollection.Create("WatershedPoint", _
                                              False, _
-                                             ApLayer.ApLayerType.eApDataAndTableLayer, _
-                                             ApLayer.ApLayerCreation.eApCreateAlways, _
+                                             ApLayer.ApLayerType.FeatureLayerOrTable, _
+                                             ApLayer.ApLayerCreation.E_CanCreateOrAppend, _
                                              Nothing, esriGeometryType.esriGeometryPoint, _
                                              esriFeatureType.esriFTSimple, _
                                              False)
@@ -669,39 +667,39 @@ Public NotInheritable Class IXDEZODelineateTopo
             Dim pApFields As ApFields
             pApFields = pApL.Fields
             ' The tags registered here are the ones OnMouseUp looks fields up by.
-            apFld = pApFields.Create("HYDROID", ApField.ApFieldMustExist.eApIntersect, esriFieldType.esriFieldTypeInteger)
+            apFld = pApFields.Create("HYDROID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(apFld, apFld.TagName)
-            apFld = pApFields.Create("DRAINID", ApField.ApFieldMustExist.eApIntersect, esriFieldType.esriFieldTypeInteger)
+            apFld = pApFields.Create("DRAINID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(apFld, apFld.TagName)
-            apFld = pApFields.Create("NAME", ApField.ApFieldMustExist.eApIntersect, esriFieldType.esriFieldTypeString)
+            apFld = pApFields.Create("NAME", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
             pApFields.Add(apFld, apFld.TagName)
 
-            apFld = pApFields.Create("DESCRIPTION", ApField.ApFieldMustExist.eApIntersect, esriFieldType.esriFieldTypeString)
+            apFld = pApFields.Create("DESCRIPTION", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
             pApFields.Add(apFld, apFld.TagName)
 
             pApL = AplayerCollection.Create("Watershed", _
                                              False, _
-                                             ApLayer.ApLayerType.eApDataAndTableLayer, _
-                                             ApLayer.ApLayerCreation.eApCreateAlways, _
+                                             ApLayer.ApLayerType.FeatureLayerOrTable, _
+                                             ApLayer.ApLayerCreation.E_CanCreateOrAppend, _
                                              Nothing, esriGeometryType.esriGeometryPolygon, _
                                              esriFeatureType.esriFTSimple, _
                                              False)
             AplayerCollection.Add(pApL, pApL.TagName)
             pApFields = pApL.Fields
-            apFld = pApFields.Create("HYDROID", ApField.ApFieldMustExist.eApIntersect, esriFieldType.esriFieldTypeInteger)
+            apFld = pApFields.Create("HYDROID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(apFld, apFld.TagName)
-            apFld = pApFields.Create("NAME", ApField.ApFieldMustExist.eApIntersect, esriFieldType.esriFieldTypeString)
+            apFld = pApFields.Create("NAME", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
             pApFields.Add(apFld, apFld.TagName)
 
             Dim resultHash As dCollection
             resultHash = New dCollection
-            resultHash.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eCaption))
-            resultHash.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpFile))
-            resultHash.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpTopic))
-            resultHash.Add(tmpInt, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eSilent))
-            resultHash.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eSilent))
-            resultHash.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eInputMap))
-            resultHash.Add(ApConfig.ConfigNodeName("StreamStats.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eFunctionToUse))
+            resultHash.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            resultHash.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            resultHash.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            resultHash.Add(tmpInt, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            resultHash.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            resultHash.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            resultHash.Add(ApConfig.ConfigNodeName("StreamStats.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
             resultHash = ApConfigWork.apProgMgr.GetApLayersByCollection(AplayerCollection, resultHash)
             If resultHash Is Nothing Then
                 sMessage = "Problem with input themes.  Operation cancelled!"
@@ -714,9 +712,9 @@ Public NotInheritable Class IXDEZODelineateTopo
                 Dim pMyError As ApError = resultHash.GetValue(CStr(1))
                 If Not pMyError Is Nothing Then
                     sMessage = "Problem with input themes.  Operation cancelled!"
-                    ' When the error is eRequiredDItemNoSet no exception is raised, and m_apLayers
+                    ' When the error is E_OperationCancelled no exception is raised, and m_apLayers
                     ' is left Nothing.
-                    If pMyError.Message <> CStr(eErrors.eRequiredDItemNoSet) Then
+                    If pMyError.Message <> CStr(ApConfigWork.ApErrors.E_OperationCancelled) Then
                         sMessage = pMyError.ToString & " " & sMessage
                         Throw New ApplicationException(sMessage)
                     End If

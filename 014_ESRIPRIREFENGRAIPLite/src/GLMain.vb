@@ -14,7 +14,7 @@ Imports ESRI.ArcGIS.Geodatabase
 ' It can also perform the command action by overriding the OnClick method.
 ' This assembly is registered for COM.
 '------------------------------------------------------------------------------
-<Guid("fe365cd2-832f-45c6-aee0-53161d9e65e2"), ClassInterface(ClassInterfaceType.None), ComClass(GLMain.ClassId, GLMain.InterfaceId, GLMain.EventsId), ProgId("ESRI.PRIREFEN.GRAIPLite.GLMain")> _
+<ComClass(GLMain.ClassId, GLMain.InterfaceId, GLMain.EventsId), ProgId("ESRI.PRIREFEN.GRAIPLite.GLMain")> _
 Public Class GLMain
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

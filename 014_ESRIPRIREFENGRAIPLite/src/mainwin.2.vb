@@ -144,7 +144,6 @@ Partial Public Class MainWin
 End Class
 
 <ComClass("647929b5-8d03-4957-92d1-05ef00fcc21c", "bb8ae2d7-ad11-4d53-a4e8-2790a4cfb8a5", "da7cae1e-d1b9-4f86-8556-73fe6ca32d3a")> _
-<Runtime.InteropServices.Guid("647929b5-8d03-4957-92d1-05ef00fcc21c")> _
 Public Class toolbar
     Implements ESRI.ArcGIS.SystemUI.IToolBarDef
 

@@ -135,7 +135,7 @@ Public Class ApCommand
         Dim meTick As Long = DateTime.Now.Ticks
         Dim retValue As Integer = 0
         Try
-            Dim qaMode As Integer = apProgMgr.RunMode
+            Dim qaMode As Integer = CObj(apProgMgr).RunMode
             ' cApLayers is ByRef, so a caller that passes Nothing gets the new collection back.
             If cApLayers Is Nothing Then
                 cApLayers = New ApLayers
@@ -145,14 +145,14 @@ Public Class ApCommand
             Dim cApField As ApField
             cApLayer = cApLayers.Create("ProjectPoint", True, Nothing, Nothing, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             cApLayers.Add(cApLayer, cApLayer.TagName)
-            cApLayer = cApLayers.Create("Centroid", True, ApLayer.ApLayerType.Centroid, Nothing, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            cApLayer = cApLayers.Create("Centroid", True, ApLayer.ApLayerType.FeatureLayer, Nothing, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             cApLayers.Add(cApLayer, cApLayer.TagName)
             cApLayer = cApLayers.Create("River", True, Nothing, Nothing, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             ' The ISHEAD and ISDONE fields go on River before River is added to the collection.
             cApFields = cApLayer.Fields
-            cApField = cApFields.Create("ISHEAD")
+            cApField = cApFields.Create("ISHEAD", ApField.ApFieldMustExist.E_Yes)
             cApFields.Add(cApField, cApField.TagName)
-            cApField = cApFields.Create("ISDONE")
+            cApField = cApFields.Create("ISDONE", ApField.ApFieldMustExist.E_Yes)
             cApFields.Add(cApField, cApField.TagName)
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
@@ -167,9 +167,9 @@ Public Class ApCommand
                 cApLayer = cApLayers.Create("Subbasin", True, Nothing, Nothing, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
                 cApLayers.Add(cApLayer, cApLayer.TagName)
             End If
-            cApLayer = cApLayers.Create("HMSLink", False, Nothing, ApLayer.ApLayerCreation.CreateFromTemplate, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, True, "HMSLink")
+            cApLayer = cApLayers.Create("HMSLink", False, Nothing, ApLayer.ApLayerCreation.E_CanCreateOrAppend, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, True, "HMSLink")
             cApLayers.Add(cApLayer, cApLayer.TagName)
-            cApLayer = cApLayers.Create("HMSNode", False, Nothing, ApLayer.ApLayerCreation.CreateFromTemplate, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, True, "HMSNode")
+            cApLayer = cApLayers.Create("HMSNode", False, Nothing, ApLayer.ApLayerCreation.E_CanCreateOrAppend, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, True, "HMSNode")
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
             Dim sUserMsg As String = "Testing Input Layers."

@@ -157,13 +157,13 @@ Public Class CmdIDTransfer
             Dim pField As ApField
             ' The intersection layer must already carry these four fields. The PCT fields take 5
             ' decimals because they hold fractions.
-            pField = pFields.Create("KEYFROM", ApField.ApFieldMustExist.AllApTrue, esriFieldType.esriFieldTypeDouble, "KEYFROM", "KEYFROM", 10, 0)
+            pField = pFields.Create("KEYFROM", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, "KEYFROM", "KEYFROM", 10, 0)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("KEYTO", ApField.ApFieldMustExist.AllApTrue, esriFieldType.esriFieldTypeDouble, "KEYTO", "KEYTO", 10, 0)
+            pField = pFields.Create("KEYTO", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, "KEYTO", "KEYTO", 10, 0)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("PCTFROM", ApField.ApFieldMustExist.AllApTrue, esriFieldType.esriFieldTypeDouble, "PCTFROM", "PCTFROM", 10, 5)
+            pField = pFields.Create("PCTFROM", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, "PCTFROM", "PCTFROM", 10, 5)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("PCTTO", ApField.ApFieldMustExist.AllApTrue, esriFieldType.esriFieldTypeDouble, "PCTTO", "PCTTO", 10, 5)
+            pField = pFields.Create("PCTTO", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, "PCTTO", "PCTTO", 10, 5)
             pFields.Add(pField, pField.TagName)
             aLayer.Fields = pFields
             aLayers.Add(aLayer, aLayer.TagName)

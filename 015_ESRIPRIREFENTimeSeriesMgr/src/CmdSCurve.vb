@@ -160,23 +160,23 @@ Public Class CmdSCurve
 
             Dim pApLayer As ApLayer
             ' The drainage area layer is copied as a template and named HydroResponseUnit.
-            pApLayer = pLayers.Create(pTSProcessor.LN_DRAINAGEAREA, True, ApLayer.ApLayerType.eFeatureLayer,
-                                      ApLayer.ApLayerCreation.eCopyLayerAsTemplateRequireFunctionParameter,
+            pApLayer = pLayers.Create(pTSProcessor.LN_DRAINAGEAREA, True, ApLayer.ApLayerType.FeatureLayer,
+                                      ApLayer.ApLayerCreation.E_CanCreateAndClear,
                                       pEmptyFields, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny,
                                       esriFeatureType.esriFTSimple, False, TSDispLayerName)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
             'create time series record table
-            pApLayer = pLayers.Create(pTSProcessor.LN_TIMESERIES, True, ApLayer.ApLayerType.eTableDBF)
+            pApLayer = pLayers.Create(pTSProcessor.LN_TIMESERIES, True, ApLayer.ApLayerType.TableLayer)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
             ' The target table is imported from a file database rather than created empty like the
             ' other tables.
-            pApLayer = pLayers.Create(pTSProcessor.LN_TSTARGET, False, ApLayer.ApLayerType.eTableDBF, ApLayer.ApLayerCreation.eImportFromAFileDatabase)
+            pApLayer = pLayers.Create(pTSProcessor.LN_TSTARGET, False, ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
             'create program table "variable definition"
-            pApLayer = pLayers.Create(pTSProcessor.LN_VARIABLEDEFINITION, True, ApLayer.ApLayerType.eTableDBF)
+            pApLayer = pLayers.Create(pTSProcessor.LN_VARIABLEDEFINITION, True, ApLayer.ApLayerType.TableLayer)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
             Dim sQuery As String = ""
@@ -188,17 +188,17 @@ Public Class CmdSCurve
 
             ' Each key comes from a resource string, so the values reach the layer selection under
             ' keys the framework looks up.
-            colLayersByType.Add(m_caption, docExt.GetResString(ApConfigWork.ApKeyConstants.eBoxCaption))
+            colLayersByType.Add(m_caption, docExt.GetResString(ApConfigWork.ApKeyConstants.E_Title))
 
-            sProcessLayer = docExt.GetFunctionParam(sConfigNodeName, K_FUNCTIONNAME, docExt.GetResString(ApConfigWork.ApKeyConstants.eHelpTopicID), "", "")
+            sProcessLayer = docExt.GetFunctionParam(sConfigNodeName, K_FUNCTIONNAME, docExt.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic), "", "")
             ' With no help topic configured, the command caption serves as the topic.
             sProcessLayer = IIf(sProcessLayer = "", m_caption, sProcessLayer)
             sProcessLayer = ApConfigBasic.ConstructHelpTopic(sProcessLayer)
-            colLayersByType.Add(ApConfigTSMgr.helpFileName, docExt.GetResString(ApConfigWork.ApKeyConstants.eHelpFileName))
-            colLayersByType.Add(sProcessLayer, docExt.GetResString(ApConfigWork.ApKeyConstants.eHelpTopicID))
-            colLayersByType.Add(iLayerType, docExt.GetResString(ApConfigWork.ApKeyConstants.eLayerType))
-            colLayersByType.Add(sDocName, docExt.GetResString(ApConfigWork.ApKeyConstants.eDocumentName))
-            colLayersByType.Add(sConfigNodeName, docExt.GetResString(ApConfigWork.ApKeyConstants.eConfigNodeName))
+            colLayersByType.Add(ApConfigTSMgr.helpFileName, docExt.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            colLayersByType.Add(sProcessLayer, docExt.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            colLayersByType.Add(iLayerType, docExt.GetResString(ApConfigWork.ApKeyConstants.E_LayerType))
+            colLayersByType.Add(sDocName, docExt.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            colLayersByType.Add(sConfigNodeName, docExt.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
 
             'create a rass layer list and display

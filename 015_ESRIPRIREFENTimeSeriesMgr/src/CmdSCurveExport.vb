@@ -154,41 +154,41 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
                 Dim pApLyr As ApLayer
                 ' The drainage area layer must have the HYDROID and Name fields, otherwise the
                 ' layer selection is rejected.
-                pApLyr = pApLyrs.Create(pTSProcessor.LN_DRAINAGEAREA, True, ApLayer.ApLayerType.eFeatureClassOrShapeFile, 0, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False, TSDispLayerName)
+                pApLyr = pApLyrs.Create(pTSProcessor.LN_DRAINAGEAREA, True, ApLayer.ApLayerType.FeatureLayer, 0, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False, TSDispLayerName)
                 Dim gpFlds As ApFields = pApLyr.Fields
 
                 Dim pfld As New ApField
                 pfld.Name = "HYDROID"
                 pfld.FieldType = esriFieldType.esriFieldTypeInteger
-                pfld.MustExist = esriApEnsureType.eEnsureFFExists
+                pfld.MustExist = ApField.ApFieldMustExist.E_Yes
                 gpFlds.Add(pfld, pfld.Name) 'this field name depends on , can not use HYDROID all the time
                 pfld = New ApField
                 pfld.Name = "Name"
                 pfld.FieldType = esriFieldType.esriFieldTypeInteger
-                pfld.MustExist = esriApEnsureType.eEnsureFFExists
+                pfld.MustExist = ApField.ApFieldMustExist.E_Yes
                 gpFlds.Add(pfld, pfld.Name)
                 pApLyrs.Add(pApLyr, pApLyr.TagName)
 
-                pApLyr = pApLyrs.Create(pTSProcessor.LN_TSSCurveExport, True, ApLayer.ApLayerType.eTable) 'also need to add default field in the table
+                pApLyr = pApLyrs.Create(pTSProcessor.LN_TSSCurveExport, True, ApLayer.ApLayerType.TableLayer) 'also need to add default field in the table
                 pApLyr.Desc = "Source TS Table:"
                 pApLyrs.Add(pApLyr, pApLyr.TagName)
-                pApLyr = pApLyrs.Create(pTSProcessor.LN_VARIABLEDEFINITION, True, ApLayer.ApLayerType.eTable) 'also need to add default field in the table
+                pApLyr = pApLyrs.Create(pTSProcessor.LN_VARIABLEDEFINITION, True, ApLayer.ApLayerType.TableLayer) 'also need to add default field in the table
                 pApLyrs.Add(pApLyr, pApLyr.TagName)
 
                 Dim strErrorMSG As String = ""
-                Dim iHasError As Short = enumMsgCode.eMsgCodeDefault
+                Dim iHasError As Short = 0
                 Dim aCollection As New ApFramework.dCollection
                 Dim strMxDoc As String = pProgworkMgr.GetElementName(m_pMxDoc.FocusMap)
-                aCollection.Add(m_caption, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eToolName))
-                Dim strToolHelp As String = pProgworkMgr.GetFunctionParam(strTSConfig, K_FUNCTIONNAME, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpTopic), "", "")
+                aCollection.Add(m_caption, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+                Dim strToolHelp As String = pProgworkMgr.GetFunctionParam(strTSConfig, K_FUNCTIONNAME, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic), "", "")
                 ' If the help topic is empty, the caption is used as the topic name.
                 strToolHelp = IIf(strToolHelp = "", m_caption, strToolHelp) 'if no function name in the xml file
                 strToolHelp = ApConfigBasic.ConstructHelpTopic(strToolHelp)
-                aCollection.Add(ApConfigTSMgr.helpFileName, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpFile))
-                aCollection.Add(strToolHelp, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpTopic))
-                aCollection.Add(iHasError, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eHasError))
-                aCollection.Add(strMxDoc, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eWorkspaceFName))
-                aCollection.Add(strTSConfig, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.eConfigFile))
+                aCollection.Add(ApConfigTSMgr.helpFileName, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+                aCollection.Add(strToolHelp, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+                aCollection.Add(iHasError, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_Value))
+                aCollection.Add(strMxDoc, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+                aCollection.Add(strTSConfig, pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
                 ' The call returns an array whose first element holds the resolved layers. If it
                 ' is Nothing or empty, the command ends without a message.
                 pApLyrs = pProgworkMgr.GetApLayersByCollection(pApLyrs, aCollection).GetValue(0)

@@ -168,53 +168,53 @@ Public Class CmdTSDisplay
 
             ' The link field must exist as an integer in the display layer. DISPFIELD is declared
             ' with Ignore, so it is not required to exist.
-            pApField = pApLayerFields.Create(tsFromField, ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create(tsFromField, ApField.ApFieldMustExist.E_Yes, _
                 esriFieldType.esriFieldTypeInteger, tsFromField, tsFromField, 10, 0)
             pApLayerFields.Add(pApField, pApField.TagName)
-            pApField = pApLayerFields.Create(DispFieldName, ApField.ApFieldMustExist.Ignore, _
+            pApField = pApLayerFields.Create(DispFieldName, ApField.ApFieldMustExist.E_NOT, _
                 esriFieldType.esriFieldTypeDouble, DispFieldName, DispFieldName, 12, 4)
             pApLayerFields.Add(pApField, pApField.TagName)
           
             ' The display layer must be a polygon layer of simple features carrying the two fields
             ' above.
             pApLayer = apLayers.Create(pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_TSDISPLAY), True, _
-               ApLayer.ApLayerType.tPolygon, ApLayer.ApLayerCreation.Existing_Layer_Defined_By_FieldDictionary, _
+               ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate, _
                pApLayerFields, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, _
                False, TSDispLayerName)
             pApLayer.Desc = "Target Layer"
             apLayers.Add(pApLayer, pApLayer.TagName)
             ' The time series table must have FEATUREID, VARID, TSTIME and TSVALUE with these
             ' types.
-            pApLayer = apLayers.Create("TSTABLE", True, ApLayer.ApLayerType.tGeneric) 'The name of the section in our configuration xml file.
+            pApLayer = apLayers.Create("TSTABLE", True, ApLayer.ApLayerType.TableLayer) 'The name of the section in our configuration xml file.
             pApLayerFields = pApLayer.Fields
-            pApField = pApLayerFields.Create("FEATUREID", ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create("FEATUREID", ApField.ApFieldMustExist.E_Yes, _
                      esriFieldType.esriFieldTypeInteger)
 
             pApLayerFields.Add(pApField, pApField.TagName)
-            pApField = pApLayerFields.Create("VARID", ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create("VARID", ApField.ApFieldMustExist.E_Yes, _
                      esriFieldType.esriFieldTypeInteger)
 
             pApLayerFields.Add(pApField, pApField.TagName)
-            pApField = pApLayerFields.Create("TSTIME", ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create("TSTIME", ApField.ApFieldMustExist.E_Yes, _
                      esriFieldType.esriFieldTypeDate)
             pApLayerFields.Add(pApField, pApField.TagName)
 
-            pApField = pApLayerFields.Create("TSVALUE", ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create("TSVALUE", ApField.ApFieldMustExist.E_Yes, _
                       esriFieldType.esriFieldTypeDouble)
 
             pApLayerFields.Add(pApField, pApField.TagName)
             apLayers.Add(pApLayer, pApLayer.TagName)
-            pApLayer = apLayers.Create("VariableDefinition", True, ApLayer.ApLayerType.tGeneric) 'The name of the section in our configuration xml file.
+            pApLayer = apLayers.Create("VariableDefinition", True, ApLayer.ApLayerType.TableLayer) 'The name of the section in our configuration xml file.
             ' Unlike the other two, the variable definition table is marked as allowed to be null.
             ' When it is given, its HYDROID and VARNAME fields must exist.
             pApLayer.AllowNull = True
             pApLayer.ForInput = True
             pApLayerFields = pApLayer.Fields
-            pApField = pApLayerFields.Create("HYDROID", ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create("HYDROID", ApField.ApFieldMustExist.E_Yes, _
                                            esriFieldType.esriFieldTypeInteger)
 
             pApLayerFields.Add(pApField, pApField.TagName)
-            pApField = pApLayerFields.Create("VARNAME", ApField.ApFieldMustExist.MustExist, _
+            pApField = pApLayerFields.Create("VARNAME", ApField.ApFieldMustExist.E_Yes, _
                                             esriFieldType.esriFieldTypeString)
             pApLayerFields.Add(pApField, pApField.TagName)
             apLayers.Add(pApLayer, pApLayer.TagName)
@@ -231,21 +231,21 @@ Public Class CmdTSDisplay
             Dim sMapName As String
             pMap = m_pMxDoc.FocusMap
             sMapName = pApProgMgr.GetElementName(pMap)
-            pCollection.Add(m_caption, pApProgMgr.GetResString(ApKeyConstants.eLayerName))
-            sValue = pApProgMgr.GetFunctionParam(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), "TimeSeriesDisplay", pApProgMgr.GetResString(ApKeyConstants.eHelpTopic), "", "")
+            pCollection.Add(m_caption, pApProgMgr.GetResString(ApKeyConstants.E_Title))
+            sValue = pApProgMgr.GetFunctionParam(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), "TimeSeriesDisplay", pApProgMgr.GetResString(ApKeyConstants.E_HelpTopic), "", "")
             ' An empty help topic falls back to the command caption.
             sValue = CStr(IIf(sValue = "", m_caption, sValue))
             sValue = ApConfigBasic.ConstructHelpTopic(sValue)
-            pCollection.Add(ApConfigTSMgr.helpFileName, pApProgMgr.GetResString(ApKeyConstants.eHelpFile))
-            pCollection.Add(sValue, pApProgMgr.GetResString(ApKeyConstants.eHelpTopic))
-            pCollection.Add(iverify, pApProgMgr.GetResString(ApKeyConstants.eVerify))
-            pCollection.Add(sMapName, pApProgMgr.GetResString(ApKeyConstants.eMapName))
-            pCollection.Add(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), pApProgMgr.GetResString(ApKeyConstants.eXMLName))
+            pCollection.Add(ApConfigTSMgr.helpFileName, pApProgMgr.GetResString(ApKeyConstants.E_HelpFileName))
+            pCollection.Add(sValue, pApProgMgr.GetResString(ApKeyConstants.E_HelpTopic))
+            pCollection.Add(iverify, pApProgMgr.GetResString(ApKeyConstants.E_Verify))
+            pCollection.Add(sMapName, pApProgMgr.GetResString(ApKeyConstants.E_MapName))
+            pCollection.Add(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), pApProgMgr.GetResString(ApKeyConstants.E_ConfigNodeName))
 
             ApRslts = pApProgMgr.GetApLayersByCollection(apLayers, pCollection)
             ' Layers come back under the eLayers key. A Nothing result sends the command to the
             ' Else branch, which reads an error instead.
-            apLayers = CType(ApRslts.GetValue(CStr(pApProgMgr.ApArgReturns.eLayers)), ApLayers)
+            apLayers = CType(ApRslts.GetValue(CStr(ApConfigWork.FrameWorkReturns.ApLayers)), ApLayers)
             If Not apLayers Is Nothing Then
                 ' An empty layer set ends the command without a message.
                 If apLayers.Count = 0 Then Return
@@ -345,7 +345,7 @@ Public Class CmdTSDisplay
                 End If
                 ' Each entry is stored under the processor's parameter name or a resource string.
                 ' TSTABLE is the only literal key.
-                argsArray.Add(pTSDispLayer, pApProgMgr.GetResString(ApKeyConstants.eDisplayLayer))
+                argsArray.Add(pTSDispLayer, pApProgMgr.GetResString(ApKeyConstants.E_LayerNode))
                 argsArray.Add(DispFieldName, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_DISPFIELD))
                 argsArray.Add(LinkFieldE, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_LINKFIELD))
                 argsArray.Add(pTSTable, "TSTABLE")
@@ -361,8 +361,8 @@ Public Class CmdTSDisplay
                 argsArray.Add(MapTopVerticalMargin, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_YMARGIN))
                 argsArray.Add(NumberFormat, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_NUMBERFORMAT))
                 argsArray.Add(ColorRampAlgorithm, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_COLORRAMPALGORITHM))
-                argsArray.Add(ApConfigTSMgr.helpFileName, pApProgMgr.GetResString(ApKeyConstants.eHelpFile))
-                argsArray.Add(sValue, pApProgMgr.GetResString(ApKeyConstants.eHelpTopic))
+                argsArray.Add(ApConfigTSMgr.helpFileName, pApProgMgr.GetResString(ApKeyConstants.E_HelpFileName))
+                argsArray.Add(sValue, pApProgMgr.GetResString(ApKeyConstants.E_HelpTopic))
                 pTSProcessor.ISFGDB = bIsFGdb
                 'call it
                 Dim initwell As Integer = pTSProcessor.Init(pApProgMgr, argsArray, True, m_caption)
@@ -397,7 +397,7 @@ Public Class CmdTSDisplay
                 ' differs from the no-error code.
                 pError = CType(ApRslts.GetValue(CStr(1)), ApError)
                 If Not pError Is Nothing Then
-                    If pError.Message <> CStr(pApProgMgr.ApArgReturns.eNoError) Then
+                    If pError.Message <> CStr(ApConfigWork.ApErrors.E_OperationCancelled) Then
                         MsgBox(pError.ToString() & "No ApLayers Returned.", , m_caption)
                     End If
                 End If

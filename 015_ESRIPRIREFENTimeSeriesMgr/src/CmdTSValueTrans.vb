@@ -159,39 +159,39 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
             End If
 
             'ProjectPoint
-            pApLayer = cApLayers.Create("ProjectPoint", True, ApLayer.ApLayerType.eGeneric, , , esriGeometryType.esriGeometryPoint)
+            pApLayer = cApLayers.Create("ProjectPoint", True, ApLayer.ApLayerType.FeatureLayer, Nothing, Nothing, esriGeometryType.esriGeometryPoint)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             'end points
-            pApLayer = cApLayers.Create("Centroid", True, ApLayer.ApLayerType.eBoundary, , , esriGeometryType.esriGeometryPoint)
+            pApLayer = cApLayers.Create("Centroid", True, ApLayer.ApLayerType.FeatureLayer, Nothing, Nothing, esriGeometryType.esriGeometryPoint)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             ' River
-            pApLayer = cApLayers.Create("River", True, ApLayer.ApLayerType.eGeneric, , , esriGeometryType.esriGeometryPolyline)
+            pApLayer = cApLayers.Create("River", True, ApLayer.ApLayerType.FeatureLayer, Nothing, Nothing, esriGeometryType.esriGeometryPolyline)
             With pApLayer.Fields
-                pApField = .Create("ISHEAD", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeSmallInteger)
+                pApField = .Create("ISHEAD", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeSmallInteger)
                 .Add(pApField, pApField.TagName)
 
-                pApField = .Create("ISDONE", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeSmallInteger)
+                pApField = .Create("ISDONE", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeSmallInteger)
                 .Add(pApField, pApField.TagName)
             End With
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             ' TerrainLayer = DEM
-            pApLayer = cApLayers.Create("TerrainLayer", True, ApLayer.ApLayerType.eTerrain)
+            pApLayer = cApLayers.Create("TerrainLayer", True, ApLayer.ApLayerType.RasterLayer)
             pApLayer.AllowNull = False
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             If iStat = 0 Then
                 'SubBasin
-                pApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.eGeneric, , , esriGeometryType.esriGeometryPolygon)
+                pApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.FeatureLayer, Nothing, Nothing, esriGeometryType.esriGeometryPolygon)
                 cApLayers.Add(pApLayer, pApLayer.TagName)
             End If
 
-            pApLayer = cApLayers.Create("HMSLink", False, ApLayer.ApLayerType.eGeneric, ApLayer.ApLayerCreation.eNoTemplate, , esriGeometryType.esriGeometryPolyline, , True, "HMSLink")
+            pApLayer = cApLayers.Create("HMSLink", False, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, True, "HMSLink")
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = cApLayers.Create("HMSNode", False, ApLayer.ApLayerType.eGeneric, ApLayer.ApLayerCreation.eNoTemplate, , esriGeometryType.esriGeometryPoint, , True, "HMSNode")
+            pApLayer = cApLayers.Create("HMSNode", False, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, True, "HMSNode")
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             Dim sModuleDescription As String = "Testing Input Layers."
@@ -340,19 +340,19 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
         pApLayer = pApLayers.Create("TSINT", True)
         pApFields = New ApFields
 
-        pApField = pApFields.Create("KEYFROM", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeDouble, _
+        pApField = pApFields.Create("KEYFROM", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, _
                   "KEYFROM", "KEYFROM", 10, 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
-        pApField = pApFields.Create("KEYTO", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeDouble, _
+        pApField = pApFields.Create("KEYTO", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, _
                   "KEYTO", "KEYTO", 10, 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
-        pApField = pApFields.Create("PCTFROM", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeDouble, _
+        pApField = pApFields.Create("PCTFROM", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, _
                   "PCTFROM", "PCTFROM", 10, 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
-        pApField = pApFields.Create("PCTTO", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeDouble, _
+        pApField = pApFields.Create("PCTTO", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, _
                   "PCTTO", "PCTTO", 10, 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
@@ -360,24 +360,24 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
 
         pApLayers.Add(pApLayer, pApLayer.TagName)
 
-        pApLayer = pApLayers.Create("TSTABLE", True, ApLayer.ApLayerType.eTable)
+        pApLayer = pApLayers.Create("TSTABLE", True, ApLayer.ApLayerType.TableLayer)
         pApLayers.Add(pApLayer, pApLayer.TagName)
 
-        pApLayer = pApLayers.Create("TSTARGET", False, ApLayer.ApLayerType.eTable, ApLayer.ApLayerCreation.eGDB_Table)
+        pApLayer = pApLayers.Create("TSTARGET", False, ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
         pApFields = New ApFields
-        pApField = pApFields.Create("FEATUREID", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeInteger, _
+        pApField = pApFields.Create("FEATUREID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger, _
                                "FEATUREID", "FEATUREID", 8, 0, "FEATUREID", 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
-        pApField = pApFields.Create("VARID", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeInteger, _
+        pApField = pApFields.Create("VARID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger, _
                                "VARID", "VARID", 8, 0, "VARID", 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
-        pApField = pApFields.Create("TSTIME", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeDate, _
+        pApField = pApFields.Create("TSTIME", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDate, _
                              "TSTIME", "TSTIME", 22, 0, "TSTIME", 0)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
-        pApField = pApFields.Create("TSVALUE", ApField.ApFieldMustExist.eTrue, esriFieldType.esriFieldTypeDouble, _
+        pApField = pApFields.Create("TSVALUE", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble, _
                            "TSVALUE", "TSVALUE", 12, 5, "TSVALUE", 1)
         pApFields.Add(pApField, pApField.TagName) 'we need a key  as tagname
 
@@ -386,16 +386,16 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
 
         sApResults = New dCollection
         sMapName = pApProgworkMgr.GetElementName(m_pMxDoc.FocusMap)
-        sApResults.Add(m_caption, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exTitleName))
+        sApResults.Add(m_caption, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
         sXMLPath = pApProgworkMgr.GetFunctionParam(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), _
-         K_FUNCTIONNAME, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exAppMsg), "", "")
+         K_FUNCTIONNAME, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic), "", "")
         sXMLPath = IIf(sXMLPath = "", m_caption, sXMLPath)
         sXMLPath = ApConfigBasic.ConstructHelpTopic(sXMLPath)
-        sApResults.Add(ApConfigTSMgr.helpFileName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exDocName))
-        sApResults.Add(sXMLPath, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exAppMsg))
-        sApResults.Add(1, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exmHolderCnt))
-        sApResults.Add(sMapName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exLayerName))
-        sApResults.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exCfgXMLName))
+        sApResults.Add(ApConfigTSMgr.helpFileName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+        sApResults.Add(sXMLPath, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+        sApResults.Add(1, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_nCols))
+        sApResults.Add(sMapName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+        sApResults.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
         ' GetApLayersByCollection returns a collection of results; element 0 holds the resolved
         ' layers. Nothing or an empty result aborts below.
@@ -524,8 +524,8 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
             cArgsGet.Add("VARNAME", pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_TSVARNAMEFIELD))
             cArgsGet.Add(sSourceTSTimeFld, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_TSTIMEFIELD))
             cArgsGet.Add(sSourceTSValueFld, pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_TSVALUEFIELD))
-            cArgsGet.Add(ApConfigTSMgr.helpFileName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exDocName))
-            cArgsGet.Add(sXMLPath, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.exAppMsg))
+            cArgsGet.Add(ApConfigTSMgr.helpFileName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            cArgsGet.Add(sXMLPath, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
 
 
             ' A nonzero return from Init aborts the run before any dialog or edit session starts.

@@ -493,7 +493,7 @@ ErrHandler:
                             sDataName = "" & pRow.Value(FromFielIndex)
                             ' The field name is TSFLD plus the index, matching the ToField suffix
                             ' built in GetdTS2Fld.
-                            pField = GetTSApFields.Create(sDataName, ApField.ApFieldMustExist.Must_Exist, _
+                            pField = GetTSApFields.Create(sDataName, ApField.ApFieldMustExist.E_Yes, _
                             esriFieldType.esriFieldTypeDouble, sFieldName, CStr(nIndex), 12, 4, sFieldName, 1)
 
                             GetTSApFields.Add(pField, pField.TagName)

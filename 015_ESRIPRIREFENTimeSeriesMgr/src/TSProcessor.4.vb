@@ -21,7 +21,6 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
 
 Namespace ESRI.PRIREFEN.TimeSeriesMgr
 Partial Public Class TSProcessor
-    Private Const HELP_PARTIALKEY = 261
     '---private variables
 
     Public Function FillTSTable(ByVal sDataType As String, ByVal pTable As ITable,
@@ -317,7 +316,7 @@ L0:
             ' Table names are the base name, the index header and a counter starting at 1.
             sTableName = sTableName & GetParamConst(ParameterConst.E_TSINDEXHD)
             oFields = New ApFields
-            pNewApField = oFields.Create(m_pLinkField.ToField, ApField.ApFieldMustExist.mFld_Must,
+            pNewApField = oFields.Create(m_pLinkField.ToField, ApField.ApFieldMustExist.E_Yes,
                                          esriFieldType.esriFieldTypeInteger,
                                          m_pLinkField.ToField, m_pLinkField.ToField, 12, 0,
                                          m_pLinkField.ToField, 1)
@@ -351,7 +350,7 @@ L0:
                         End If
                         '----link this new table
                         oFields = New ApFields
-                        pNewApField = oFields.Create(m_pLinkField.ToField, ApField.ApFieldMustExist.mFld_Must,
+                        pNewApField = oFields.Create(m_pLinkField.ToField, ApField.ApFieldMustExist.E_Yes,
                                                      esriFieldType.esriFieldTypeInteger,
                                                      m_pLinkField.ToField, m_pLinkField.ToField,
                                                      12, 0, m_pLinkField.ToField, _

@@ -76,7 +76,7 @@ Partial Public Class TSProcessor
             Dim pFields As ApFields
             Dim pField As ApField
             pFields = New ApFields
-            pField = pFields.Create("KEYFROM", ApField.ApFieldMustExist.Yes, esriFieldType.esriFieldTypeInteger, _
+            pField = pFields.Create("KEYFROM", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger, _
                                     "KEYFROM", "KEYFROM")
 
             'Add the field
@@ -84,17 +84,17 @@ Partial Public Class TSProcessor
 
             'configure other fields
             'KEYTO
-            pField = pFields.Create("KEYTO", ApField.ApFieldMustExist.Yes, esriFieldType.esriFieldTypeInteger, _
+            pField = pFields.Create("KEYTO", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger, _
                                     "KEYTO", "KEYTO")
             pFields.Add(pField, pField.TagName)
 
             'PCTFROM
-            pField = pFields.Create("PCTFROM", ApField.ApFieldMustExist.Yes, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, _
+            pField = pFields.Create("PCTFROM", ApField.ApFieldMustExist.E_Yes, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, _
                                    "PCTFROM", "PCTFROM", 10, 5)
             pFields.Add(pField, pField.TagName)
 
             'PCTTo
-            pField = pFields.Create("PCTTO", ApField.ApFieldMustExist.Yes, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, _
+            pField = pFields.Create("PCTTO", ApField.ApFieldMustExist.E_Yes, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, _
                                    "PCTTO", "PCTTO", 10, 5)
             pFields.Add(pField, pField.TagName)
 
@@ -102,8 +102,8 @@ Partial Public Class TSProcessor
             Dim pLayer As ApLayer = New ApLayer
             pLayer.TagName = GetParamConst(ParameterConst.E_TSIntFeatureClass)
             pLayer.ShapeType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon
-            pLayer.LayerType = ApLayer.ApLayerType.atPoly
-            pLayer.CanCreate = ApLayer.ApLayerCreation.LayerCreationUser
+            pLayer.LayerType = ApLayer.ApLayerType.FeatureLayer
+            pLayer.CanCreate = ApLayer.ApLayerCreation.E_CanNotCreate
             pLayer.FeatureType = esriFeatureType.esriFTSimple
 
             Dim pFC As IFeatureLayer = New FeatureLayer

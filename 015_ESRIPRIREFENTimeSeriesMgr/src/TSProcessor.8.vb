@@ -127,7 +127,7 @@ Partial Public Class TSProcessor
             System.Windows.Forms.Application.DoEvents()
             pTSSTEP = New ApLayer
             pTSSTEP.Name = TSTBL
-            pTSSTEP.LayerType = ApLayer.ApLayerType.E_TABLE
+            pTSSTEP.LayerType = ApLayer.ApLayerType.TableLayer
             pTSSTEP.ForInput = False
             With pTSSTEP.Fields
                 pField = New ApField
@@ -156,9 +156,9 @@ Partial Public Class TSProcessor
             End With
 
             bLayerExist = False
-            iStatus = pProgMgr.pUtils.CreateFeatureLayerFromApLayer(pTSSTEP, pWorkspace, "OID", "SHAPE", Nothing, Nothing, Nothing, Nothing, "", 0, bLayerExist)
-            ' The result is the table behind pTSSTEP as given by CreateFeatureLayerFromApLayer,
-            ' whether it was just created or already existed.
+            pTSSTEP.pTable = pProgMgr.pUtils.GetpTableInWorkspace(pWorkspace, pTSSTEP.Name)
+            If pTSSTEP.pTable Is Nothing Then pTSSTEP.pTable = pProgMgr.pUtils.CreatepTableWithApFields(pWorkspace, pTSSTEP.Name, pTSSTEP.Fields)
+            ' The result is the table behind pTSSTEP, whether it was just created or already existed.
             CreateTSTimeStepTBL = pTSSTEP.pTable
 
             Write2Log(pTSSTEP.Name & " is created.", , dsDebug)

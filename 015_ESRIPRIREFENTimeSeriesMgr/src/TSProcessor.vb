@@ -424,7 +424,7 @@ L0:
             strCon = dParams.GetValueString(GetParamConst(ParameterConst.E_STRCON), "")
             If bForDisplay = True Then
 
-                m_pApLayer = dParams.GetValue(pProgMgr.GetResString(ApConfigWork.ApKeyConstants.KEY_AFFECTED_LAYER))
+                m_pApLayer = dParams.GetValue(pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_LayerNode))
                 ' Display mode cannot go on without the affected layer.
                 If m_pApLayer Is Nothing Then
                     bthrowWorkspace = True
@@ -504,8 +504,8 @@ L0:
             If IsNumeric(sVal) = True Then intPointSize = CInt(sVal)
             sVal = dParams.GetValueString(GetParamConst(ParameterConst.E_LineSize), "")
             If IsNumeric(sVal) = True Then intLineSize = CInt(sVal)
-            sHelpTopic = dParams.GetValueString(pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.KEY_HelpTopicID), "")
-            sHelpFileName = dParams.GetValueString(pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.KEY_HelpFile), "")
+            sHelpTopic = dParams.GetValueString(pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic), "")
+            sHelpFileName = dParams.GetValueString(pProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName), "")
             NumberFormat = dParams.GetValueString(GetParamConst(ParameterConst.E_NUMBERFORMAT), "")
             InitEvents()
             '   if we got this far then everything is okay

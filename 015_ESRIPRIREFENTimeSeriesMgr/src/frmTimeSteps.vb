@@ -346,7 +346,7 @@ Friend Class frmTimeSteps
                 pDispRC.DisplayRelationshipClass(pRelCls, esriJoinType.esriLeftOuterJoin)
             End If
             sLayerName = "Data: " & cboTSTypeID.Text & " TimeStep:" & cboTSDateTime.Text
-            bImage = pTSProcessor.SetField4ClassBreaksRenderer(pLinkTSField.ToField, nBreaks, _
+            pTSProcessor.SetField4ClassBreaksRenderer(pLinkTSField.ToField, nBreaks, _
                         pTSProcessor.GetFeatureLayer(), cboTSTypeID.Text, cboTSDateTime.Text, sLayerName, bUpdate, pStartColor, pEndColor)
             ' Remembered so Timer1 continues from the step the user picked.
             iTimeStepIndex = CShort(cboTSDateTime.SelectedIndex)
@@ -394,7 +394,7 @@ Friend Class frmTimeSteps
 
             ' The time-series table is looked up in the workspace of the display layer, and
             ' nothing else.
-            pWrkSpace = pTSProcessor.pFeatureLayer.FeatureClass.Workspace
+            pWrkSpace = CType(pTSProcessor.pFeatureLayer.FeatureClass, IDataset).Workspace
             Dim pFWS As IFeatureWorkspace
             pFWS = pWrkSpace
 

@@ -51,6 +51,10 @@ namespace Host
         private void BuildMenu()
         {
             var file = new ToolStripMenuItem("&File");
+            file.DropDownItems.Add("&Open...", null, (s, e) => OpenOrSave(true));
+            file.DropDownItems.Add("&Save", null, (s, e) => { if (Session.DocumentPath == null) OpenOrSave(false); else Guard(() => Session.SaveDocument(Session.DocumentPath)); });
+            file.DropDownItems.Add("Save &As...", null, (s, e) => OpenOrSave(false));
+            file.DropDownItems.Add(new ToolStripSeparator());
             file.DropDownItems.Add("&Add Data...", null, (s, e) => AddData());
             file.DropDownItems.Add(new ToolStripSeparator());
             file.DropDownItems.Add("E&xit", null, (s, e) => Close());
@@ -189,6 +193,19 @@ namespace Host
             {
                 if (dlg.ShowDialog(this) != DialogResult.OK) return;
                 foreach (var f in dlg.FileNames) Guard(() => LayerLoader.Add(new AppRef(), f));
+            }
+            RefreshLayers();
+        }
+
+        /// <summary>Names the document's file: open lets the extensions load what they saved with it, save lets them save.</summary>
+        private void OpenOrSave(bool open)
+        {
+            using (FileDialog dlg = open ? (FileDialog)new OpenFileDialog() : new SaveFileDialog())
+            {
+                dlg.Filter = "Map documents (*.mxd)|*.mxd|All files (*.*)|*.*";
+                if (dlg.ShowDialog(this) != DialogResult.OK) return;
+                if (open) Guard(() => Session.OpenDocument(dlg.FileName));
+                else Guard(() => Session.SaveDocument(dlg.FileName));
             }
             RefreshLayers();
         }

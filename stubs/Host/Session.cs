@@ -79,11 +79,44 @@ namespace Host
             return Application;
         }
 
-        /// <summary>Names the document file (a side file beside it holds the parts' settings); listeners hear OpenDocument.</summary>
+        private static readonly Dictionary<string, List<object>> saved = new Dictionary<string, List<object>>(StringComparer.OrdinalIgnoreCase);
+
+        /// <summary>Opens a document by its file's name (the file is not read): each extension that persists (IPersistVariant)
+        /// loads what it saved with this document in this program (nothing the first time - its side files lie beside the
+        /// document), then listeners hear OpenDocument.</summary>
         public static void OpenDocument(string path)
         {
             AppRef.SetDocumentPath(path);
+            foreach (var e in AppRef.Extensions.OfType<IPersistVariant>())
+            {
+                List<object> values;
+                if (!saved.TryGetValue(Key(path, e), out values)) values = new List<object>();
+                e.Load(new VariantStream(new List<object>(values)));
+            }
             Document.FireOpenDocument();
+        }
+
+        /// <summary>Saves the document under its file's name: each extension that persists writes its values (kept by the program).</summary>
+        public static void SaveDocument(string path)
+        {
+            AppRef.SetDocumentPath(path);
+            foreach (var e in AppRef.Extensions.OfType<IPersistVariant>())
+            {
+                var stream = new VariantStream();
+                e.Save(stream);
+                saved[Key(path, e)] = stream.Values;
+            }
+        }
+
+        /// <summary>The open document's file, null when the document was never named.</summary>
+        public static string DocumentPath
+        {
+            get { var t = Application.Templates; return t.Count > 1 ? t.Item(t.Count - 1) : null; }
+        }
+
+        private static string Key(string path, object extension)
+        {
+            return System.IO.Path.GetFullPath(path) + "|" + extension.GetType().FullName;
         }
 
         /// <summary>Shuts the extensions down (the editor's with it).</summary>

@@ -81,9 +81,7 @@ namespace ESRI.PRIREFEN.GISXDE.Config
             //Read GDE Data Properties file
             m_GDEDataProperties = XMLFile.ReadXMLContent(Resources.GDEDataProperties);
 
-            // This checks the same two documents as the previous test, so a null
-            // m_GDEDataProperties still passes.
-            if (m_Config == null || m_Elements == null)
+            if (m_GDEDataProperties == null)
             {
                 sMsg = "Unable to parse GDE Data Properties file";
                 AddErrorMessage(sMsg);

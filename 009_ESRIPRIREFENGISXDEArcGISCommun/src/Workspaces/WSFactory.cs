@@ -71,11 +71,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
                     IWorkspace ipWS = (IWorkspace)ipName.Open();
                     // The name objects and the factory are released once the workspace is open;
                     // only the opened IWorkspace is kept in the wrapper.
-                    ESRI.ArcGIS.ADF.ComReleaser.ReleaseCOMObject(ipName);
+                    Marshal.ReleaseComObject(ipName);
                     ipName = null;
-                    ESRI.ArcGIS.ADF.ComReleaser.ReleaseCOMObject(ipWSName);
+                    Marshal.ReleaseComObject(ipWSName);
                     ipWSName = null;
-                    ESRI.ArcGIS.ADF.ComReleaser.ReleaseCOMObject(gdbWSFactory);
+                    Marshal.ReleaseComObject(gdbWSFactory);
                     gdbWSFactory = null;
                     // Forcing collection and waiting for finalizers clears any remaining runtime
                     // callable wrappers before returning.

@@ -106,9 +106,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
             }
             catch (System.Exception ex)
             {
-                // The message of this wrapper exception is empty; the details are kept only in the
-                // inner exception.
-                throw new System.Exception(String.Format("", ex.Message), ex);
+                throw new System.Exception(String.Format("Checkin errored: {0}", ex.Message), ex);
             }
         }
 

@@ -10,5 +10,6 @@ namespace ESRI.ArcGIS.ArcMapUI
         IPageLayout PageLayout { get; set; }
         void UpdateContents();
         IMaps Maps { get; }
+        IContentsView CurrentContentsView { get; set; }
     }
 }

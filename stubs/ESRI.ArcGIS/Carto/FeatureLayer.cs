@@ -48,5 +48,16 @@ namespace ESRI.ArcGIS.Carto
             SelectionSet = FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, null);
         }
         public virtual void SelectionChanged() { }
+        /// <summary>Adds the feature to the selection (an empty one of the feature class where there is none).</summary>
+        public virtual void Add(IFeature feature)
+        {
+            if (SelectionSet == null) Clear();
+            if (SelectionSet != null && feature != null) SelectionSet.Add(feature.OID);
+        }
+        /// <summary>Leaves an empty selection.</summary>
+        public virtual void Clear()
+        {
+            SelectionSet = FeatureClass?.Select(null, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionEmpty, null);
+        }
     }
 }

@@ -8,5 +8,7 @@ namespace ESRI.ArcGIS.Carto
         void SelectFeatures(IQueryFilter filter, esriSelectionResultEnum method, bool justOne);
         void SelectionChanged();
         ISelectionSet SelectionSet { get; set; }
+        void Add(IFeature feature);
+        void Clear();
     }
 }

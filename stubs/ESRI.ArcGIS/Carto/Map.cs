@@ -7,8 +7,11 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.Map")]
-    public class Map : IMap, IActiveView, IBasicMap, ITableCollection
+    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IActiveViewEvents_Event
     {
+        public event IActiveViewEvents_SelectionChangedEventHandler SelectionChanged;
+        public event IActiveViewEvents_FocusMapChangedEventHandler FocusMapChanged;
+
         private readonly List<ILayer> layers = new List<ILayer>();
 
         public string Name { get; set; } = "Layers";

@@ -7,8 +7,11 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.PageLayout")]
-    public class PageLayout : IPageLayout, IActiveView, IGraphicsContainer, IGraphicsContainerSelect
+    public class PageLayout : IPageLayout, IActiveView, IGraphicsContainer, IGraphicsContainerSelect, IActiveViewEvents_Event
     {
+        public event IActiveViewEvents_SelectionChangedEventHandler SelectionChanged;
+        public event IActiveViewEvents_FocusMapChangedEventHandler FocusMapChanged;
+
         private readonly List<IElement> elements = new List<IElement>();
         private readonly List<IElement> selected = new List<IElement>();
         private int position;

@@ -19,5 +19,8 @@ namespace ESRI.ArcGIS.Display
         void DrawPoint(IGeometry Point);
         void DrawPolyline(IGeometry Polyline);
         void DrawPolygon(IGeometry Polygon);
+        int hDC { get; }
+        void DrawText(IGeometry Geometry, string Text);
+        void DrawRectangle(IEnvelope rectangle);
     }
 }

@@ -14,5 +14,6 @@ namespace ESRI.ArcGIS.Display
     {
         IEnvelope VisibleBounds { get; set; }
         tagRECT DeviceFrame { get; set; }
+        IPoint ToMapPoint(int x, int y);
     }
 }

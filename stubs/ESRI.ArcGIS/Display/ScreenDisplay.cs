@@ -22,5 +22,8 @@ namespace ESRI.ArcGIS.Display
         public void DrawPoint(IGeometry Point) { }
         public void DrawPolyline(IGeometry Polyline) { }
         public void DrawPolygon(IGeometry Polygon) { }
+        public int hDC { get { return 0; } }
+        public void DrawText(IGeometry Geometry, string Text) { }
+        public void DrawRectangle(IEnvelope rectangle) { }
     }
 }

@@ -9,7 +9,7 @@ namespace ESRI.ArcGIS.Geodatabase
     /// <summary>A where clause (SQL-like, evaluated by System.Data's expression engine), the subfields and an
     /// optional ORDER BY postfix.</summary>
     [ProgId("esriGeodatabase.QueryFilter")]
-    public class QueryFilter : IQueryFilter, IQueryFilterDefinition, ESRI.ArcGIS.esriSystem.IClone
+    public class QueryFilter : IQueryFilter2, IQueryFilterDefinition, ESRI.ArcGIS.esriSystem.IClone
     {
         private readonly Dictionary<string, ISpatialReference> outputSR = new Dictionary<string, ISpatialReference>(StringComparer.OrdinalIgnoreCase);
         public string WhereClause { get; set; } = "";

@@ -69,7 +69,7 @@ namespace ESRI.ArcGIS.Geometry
         public bool IsIdentical(IClone other) { return ReferenceEquals(this, other); }
 
         // ITopologicalOperator through NetTopologySuite.
-        public bool IsKnownSimple { get; private set; }
+        public bool IsKnownSimple { get; set; }
         public bool IsKnownSimple_2 { set { IsKnownSimple = value; } }
         public bool IsSimple { get { return IsEmpty || Nts.ToNts(this).IsValid; } }
         public virtual void Simplify() { IsKnownSimple = true; }

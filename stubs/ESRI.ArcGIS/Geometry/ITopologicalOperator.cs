@@ -5,7 +5,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     public interface ITopologicalOperator
     {
-        bool IsKnownSimple { get; }
+        bool IsKnownSimple { get; set; }
         bool IsKnownSimple_2 { set; }
         IGeometry Boundary { get; }
         IGeometry Buffer(double distance);

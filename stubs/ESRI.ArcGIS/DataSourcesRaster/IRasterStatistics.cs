@@ -1,8 +1,8 @@
-// Stand-in for the host's type ESRI.ArcGIS.Geodatabase.IRasterStatistics.
+// Stand-in for the host's type ESRI.ArcGIS.DataSourcesRaster.IRasterStatistics.
 using System;
 using ESRI.ArcGIS.Geometry;
 
-namespace ESRI.ArcGIS.Geodatabase
+namespace ESRI.ArcGIS.DataSourcesRaster
 {
     public interface IRasterStatistics
     {

@@ -1,0 +1,36 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.ClassBreaksRenderer.
+using System;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Carto;
+
+namespace ESRI.ArcGIS.Carto
+{
+    [System.Runtime.InteropServices.ProgId("esriCarto.ClassBreaksRenderer")]
+    public class ClassBreaksRenderer : IClassBreaksRenderer, IFeatureRenderer, ILegendInfo
+    {
+        // Keeps its field, breaks, symbols and labels; setting BreakCount resizes them, keeping what fits.
+        private int count;
+        private readonly ILegendGroup[] groups = { new LegendGroup() };
+        public string Field { get; set; } = "";
+        public double MinimumBreak { get; set; }
+        public int BreakCount
+        {
+            get { return count; }
+            set
+            {
+                count = Math.Max(0, value);
+                ISymbol[] s = Symbol; double[] b = Break; string[] l = Label;
+                System.Array.Resize(ref s, count); System.Array.Resize(ref b, count); System.Array.Resize(ref l, count);
+                Symbol = s; Break = b; Label = l;
+            }
+        }
+        public ISymbol[] Symbol { get; private set; } = new ISymbol[0];
+        public double[] Break { get; private set; } = new double[0];
+        public string[] Label { get; private set; } = new string[0];
+        public ILegendGroup[] LegendGroup { get { return groups; } }
+        public object LegendItem { get; set; }
+    }
+}

@@ -1,0 +1,12 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.ClassBreaksRendererClass.
+using System;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Carto;
+
+namespace ESRI.ArcGIS.Carto
+{
+    public class ClassBreaksRendererClass : ClassBreaksRenderer { }
+}

@@ -1,0 +1,12 @@
+// Stand-in for the host's type ESRI.ArcGIS.Display.ISimpleTextSymbol.
+using System;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geometry;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Carto;
+
+namespace ESRI.ArcGIS.Display
+{
+    public interface ISimpleTextSymbol : ITextSymbol { }
+}

@@ -1,0 +1,10 @@
+// Stands in for Steema.TeeChart.Drawing.ChartFont: a chart text's font settings.
+namespace Steema.TeeChart.Drawing
+{
+    public class ChartFont
+    {
+        public bool Bold { get; set; }
+        public System.Drawing.GraphicsUnit Unit { get; set; } = System.Drawing.GraphicsUnit.Point;
+        public Shadow Shadow { get; } = new Shadow();
+    }
+}

@@ -1,0 +1,9 @@
+// Stands in for Steema.TeeChart.Drawing.Shadow: a shadow's visibility and fill.
+namespace Steema.TeeChart.Drawing
+{
+    public class Shadow
+    {
+        public bool Visible { get; set; }
+        public ChartBrush Brush { get; } = new ChartBrush();
+    }
+}

@@ -1,0 +1,11 @@
+// Stands in for Steema.TeeChart.Panel: the chart's background panel and its margins.
+namespace Steema.TeeChart
+{
+    public class Panel : Drawing.Shape
+    {
+        public double MarginLeft { get; set; }
+        public double MarginTop { get; set; }
+        public double MarginRight { get; set; }
+        public double MarginBottom { get; set; }
+    }
+}

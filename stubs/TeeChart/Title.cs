@@ -1,0 +1,8 @@
+// Stands in for Steema.TeeChart.Title: a chart header/footer text.
+namespace Steema.TeeChart
+{
+    public class Title : Drawing.TextShape
+    {
+        public bool AdjustFrame { get; set; } = true;
+    }
+}
