@@ -133,6 +133,33 @@ Namespace ESRI.PRIREFEN.ApFramework
             E_MinInputWidth = 155
             E_nCols = 156
             E_UseDesc = 157
+            ' Names part 002 uses: the dialog keys of its generic input form, the root and
+            ' default node names, and the unique ID table names (E_UniqueIdTable, E_LayerKeyTable).
+            K_GenericName = E_UseDesc
+            K_GenericTitle = E_Title
+            K_GenericHelpFile = E_HelpFileName
+            K_GenericHelpTopic = E_HelpTopic
+            K_GenericVerify = E_Verify
+            K_GenericMapName = E_MapName
+            K_GenericConfigNodeName = E_ConfigNodeName
+            K_GenericNumberColumns = E_nCols
+            K_GenericGapSize = E_Gap
+            K_GenericMinLabelWidth = E_MinLabelWidth
+            K_GenericMinInputWidth = E_MinInputWidth
+            K_GenericCharacter2Width = E_Char2Pixel
+            PROJECTNAMES = E_RootNodeName
+            key_ResN_DefaultConfig1 = E_DefaultNodeName
+            K_VectorCatalog_NotDef = 158
+            E_UniqueIdTable = 159
+            E_LayerKeyTable = 160
+            ApPath_Key = E_UniqueIdTable
+            ProgworkKeyword = E_UniqueIdTable
+            cnstAppUniqueIdTableKey = E_UniqueIdTable
+            K_StrLayersKey = E_UniqueIdTable
+            ApUidConfig_Key = E_LayerKeyTable
+            UniqueidKeyword = E_LayerKeyTable
+            cnstAppUniqueIdTableHydroidTrackerName = E_LayerKeyTable
+            K_StrLayersValue = E_LayerKeyTable
 
 
         End Enum

@@ -470,6 +470,8 @@ Public Class ApField
         E_Yes = 1
         E_Check = 2
         E_CheckOrCreate = 3
+        Must = E_Yes
+        ApOptional = E_Check
     End Enum
     ''' <summary>
     ''' Holds an ApFieldMustExist value as a Short. Nothing here checks that it is in the range 0 to

@@ -46,6 +46,23 @@ Partial Public Class ApLayer
         MosaicLayer = 17
         AnyLayer = 100
         Unknown = -1
+        ' Names part 002 uses, each the value its name stands for.
+        Features = FeatureLayer
+        VectorLayer = FeatureLayer
+        OutputLayer = FeatureLayer
+        ExportData = FeatureLayer
+        EngineLayer = FeatureLayer
+        ExistingLayer = FeatureLayer
+        ApFeatureLayer = FeatureLayer
+        ApFeatureLayerType = FeatureLayer
+        EsriFeatureLayer = FeatureLayer
+        ApRasterLayer = RasterLayer
+        ApRasterLayerType = RasterLayer
+        EsriRasterLayer = RasterLayer
+        ApAnnoLayer = CoverageAnnotationLayer
+        ApTable = TableLayer
+        ApStandAloneTable = TableLayer
+        TableView = TableLayer
     End Enum
     Public Enum ApLayerCreation
         E_CanNotCreate = 0
@@ -60,7 +77,14 @@ Partial Public Class ApLayer
         E_CanCreateOrAppendVerboseNC = 9
         E_CanCreateAndClearVerboseNC = 10
         E_CannotExistNoCheck = 11
-
+        ' Names part 002 uses: the output layers it makes are created or appended to; FeatureLayer
+        ' and AsPolygon add nothing to the value they are combined with (the shape is ShapeType's).
+        Optional_ = E_CanCreateOrAppend
+        ExistOnDisk = E_CanCreateOrAppend
+        AsPoint = E_CanCreateOrAppend
+        AddPossible = E_CanCreateOrAppend
+        FeatureLayer = E_CanNotCreate
+        AsPolygon = E_CanNotCreate
     End Enum
     Public Enum ApLocationType
         VectorLocation = 0

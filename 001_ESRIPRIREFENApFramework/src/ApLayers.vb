@@ -608,6 +608,9 @@ Public Class ApLayers
     ''' empty SubTypeName, E_HasNot for both Z and M, empty LayerKey, and AllowNullWhenExist True.
     ''' The new layer is returned but never added to this collection.
     ''' </summary>
+    Public Function Create(ByVal TagName As String) As ApLayer
+        Return Create(TagName, True)
+    End Function
     Public Function Create(ByVal TagName As String, ByVal ForInput As Boolean) As ApLayer
         Return Create(TagName, ForInput, ApLayer.ApLayerType.FeatureLayer)
     End Function

@@ -692,6 +692,10 @@ Partial Public Class ApProgworkMgr
                     sTemp = "nCols"
                 Case ApConfigWork.ApKeyConstants.E_UseDesc
                     sTemp = "USEDESC"
+                Case ApConfigWork.ApKeyConstants.E_UniqueIdTable
+                    sTemp = ApConfigWork.C_HYDROIDTABLENAME
+                Case ApConfigWork.ApKeyConstants.E_LayerKeyTable
+                    sTemp = ApConfigWork.C_LAYERKEYTABLENAME
                 Case ApConfigWork.ApKeyConstants.E_Version
                     sTemp = Me.GetType.FullName & vbCrLf & System.Reflection.Assembly.GetExecutingAssembly.Location & vbCrLf & "Compiled at 7/7/2011 3:39:05 PM"
             End Select

@@ -139,7 +139,7 @@ Partial Public Class ArcHydroOp
 
             Dim pFeatureSelection As ESRI.ArcGIS.Carto.IFeatureSelection
             Dim pesriSy As ESRI.ArcGIS.esriSystem.ITrackCancel
-            Dim pStatusBar As ESRI.ArcGIS.Framework.IStatusBar
+            Dim pStatusBar As ESRI.ArcGIS.esriSystem.IStatusBar
 
             Try
                 If trackcancel Is Nothing = False Then

@@ -424,7 +424,7 @@ Public NotInheritable Class ApToolLineProfile
             End If
 
             Dim pMxApp As ESRI.ArcGIS.ArcMapUI.IMxApplication = m_app
-            Dim pDisplayTrans As ESRI.ArcGIS.Geometry.IDisplayTransformation = pMxApp.Display.FocusScreen.DisplayTransformation
+            Dim pDisplayTrans As ESRI.ArcGIS.Display.IDisplayTransformation = pMxApp.Display.FocusScreen.DisplayTransformation
             ' The click point is buffered by the document search tolerance, so a click near a line
             ' still finds it. Only the first feature the cursor returns is used.
             pointGeometry = CType(pDisplayTrans.ToMapPoint(X, Y), ITopologicalOperator).Buffer(searchTolPixel)

@@ -53,6 +53,12 @@ Public Class ApConfigAHT
     ''used to qualify it is a sub type threshold not original documentation for Arc Water
     Public Const UniqueIDMgrName As String = "ApUniqueIDMgrExt.UniqueIDMgr"
     Public Const ConfigFileName As String = "ArcHydroTools.xml"
+    ' The configuration file of this part's commands, under the names they use.
+    Public Shared sXMLFileName As String = ConfigFileName
+    Public Shared strConfig As String = ConfigFileName
+    Public Enum ApFieldFindFlags
+        ApFlag_LayerSort = 1
+    End Enum
 
     Public Const K_POINTDELINEATION As String = "PointDelineation"
     Public Const K_GPBURNSTREAMSLOPE_NAME As String = "BurnStreamSlope"
@@ -148,7 +154,7 @@ Public Class ApConfigAHT
             Dim iUseDescName As Integer = 1
 
             Dim cDlg As ApForm = Nothing
-            Dim ConfigNodeName = ApConfig.get_ConfigNodeName(ApConfig.getExePath & ConfigFileName)
+            Dim ConfigNodeName = ApConfig.ConfigNodeName(ApConfig.getExePath & ConfigFileName)
 
             ' iUseCustForm is 0 here, so the default dialog is always used.
             If (iUseCustForm = 0) Then
@@ -206,7 +212,7 @@ Public Class ApConfigAHT
             Return False
         End If
 
-        Return ApConfig.FindApLayers(cApLayers, ApConfig.get_ConfigNodeName(ConfigFileName), sMsg, _
+        Return ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName(ConfigFileName), sMsg, _
                                                sTitle, sHelpFileName, sHelpTopic, iVerify, _
                                                iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, _
                                                iUseDescName, oApForm, 1)
@@ -692,7 +698,7 @@ Public Class ApConfigAHT
         ' On an exception, the empty collection created above is returned.
         Try
             Dim xNodetmp As XmlNode
-            xNodetmp = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.get_ConfigNodeName(ConfigFileName), _
+            xNodetmp = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(ConfigFileName), _
                           K_NSSPARAMS, "LPGAGEEXTR_PARAMS", "", "")
 
             xNode = ApConfigWork.pApProgMgr.XMLMgr.GetChildNodeByName(xNodetmp, "ApLayers", True)
@@ -707,9 +713,9 @@ Public Class ApConfigAHT
 
         Dim rpath As String()
         Dim rname As String
-        Dim xlsLocation As String = pProgmgr.GetFunctionParam(ApConfig.get_ConfigNodeName(ConfigFileName), _
+        Dim xlsLocation As String = pProgmgr.GetFunctionParam(ApConfig.ConfigNodeName(ConfigFileName), _
              FUNCTIONNAME, ExcelLocation, "", "")
-        rname = pProgmgr.GetFunctionParam(ApConfig.get_ConfigNodeName(ConfigFileName), _
+        rname = pProgmgr.GetFunctionParam(ApConfig.ConfigNodeName(ConfigFileName), _
             FUNCTIONNAME, ExcelFilename, "", "")
         ' An empty workbook name gets a default that depends on which parameter name was asked
         ' for.

@@ -16,7 +16,6 @@ Imports ESRI.ArcGIS.ArcMapUI
 ''' The progId is automatically generated and by convention it should be one continuous string.  RECOMMENDED:Your project name and class name separate by a dot.ClassName</remarks>
 <Guid("8ea3a24d-d5a2-4606-abd8-1c04a03128d1"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass("8ea3a24d-d5a2-4606-abd8-1c04a03128d1", "5dd592b5-f289-499a-9e66-0b360e5c5e1e","aaaea01f-d888-42b8-91cb-89240d571d3e"), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.ApToolBar")> _
 Public NotInheritable Class ApToolBar
   Inherits BaseToolbar

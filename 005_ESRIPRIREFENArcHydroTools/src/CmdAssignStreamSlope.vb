@@ -17,7 +17,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <Guid("779bcbf7-2763-475a-9c9d-9991ae0c3c54"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdAssignStreamSlope.ClassId, CmdAssignStreamSlope.InterfaceId, CmdAssignStreamSlope.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdAssignStreamSlope")> _
 Public Class CmdAssignStreamSlope
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -16,7 +16,7 @@ Imports System.Windows.Forms
 ''' grid. Registering in the MxCommands category is what lists it among ArcMap commands.
 ''' </summary>
 <Guid("7f979257-313c-438f-aa90-9a7bfd6326e4"), _
-ClassInterface(ClassInterfaceType.None), ComClass(CmdBatchWatershedDelineationforPolygons.ClassId, CmdBatchWatershedDelineationforPolygons.InterfaceId, CmdBatchWatershedDelineationforPolygons.EventsId), _
+ClassInterface(ClassInterfaceType.None), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdBatchWatershedDelineationforPolygons")> _
 Public Class CmdBatchWatershedDelineationforPolygons
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -26,7 +26,6 @@ Imports Microsoft.Office.Interop
 ''' </summary>
 <Guid("45bf6900-1946-44fc-8224-bf8ebd273b8a"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(CmdBatchWshDelineation.ClassId, CmdBatchWshDelineation.InterfaceId, CmdBatchWshDelineation.EventsId), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdBatchWshDelineation")> _
 Public Class CmdBatchWshDelineation
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -24,7 +24,6 @@ Imports ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 ''' </summary>
 <Guid("4ceb4af7-0372-4989-8f19-2c2fe7e153b2"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdBuildWalls.ClassId, CmdBuildWalls.InterfaceId, CmdBuildWalls.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdBuildWalls")> _
 Public Class CmdBuildWalls
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -16,7 +16,7 @@ Imports System.Windows.Forms
 ''' ArcMap command that burns stream slopes into a DEM and adds the result to the map as a
 ''' symbolized raster layer.
 ''' </summary>
-<Guid("87817347-dca7-4311-ad11-5cbf274f3f10"), ClassInterface(ClassInterfaceType.None), ComClass(CmdBurnStreamSlope.ClassId, CmdBurnStreamSlope.InterfaceId, CmdBurnStreamSlope.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdBurnStreamSlope")> Public Class CmdBurnStreamSlope
+<Guid("87817347-dca7-4311-ad11-5cbf274f3f10"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdBurnStreamSlope")> Public Class CmdBurnStreamSlope
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
     'Registry Functions

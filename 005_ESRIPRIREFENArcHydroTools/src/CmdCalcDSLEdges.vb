@@ -23,7 +23,6 @@ Imports ESRI.PRIREFEN.ApHydro
 '''------------------------------------------------------------------------------
 <Guid("28ec99ed-868a-495a-a770-032a707ea9b5"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdCalcDSLEdges.ClassId, CmdCalcDSLEdges.InterfaceId, CmdCalcDSLEdges.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdCalcDSLEdges")> _
  Public Class CmdCalcDSLEdges
     Inherits BaseCommand

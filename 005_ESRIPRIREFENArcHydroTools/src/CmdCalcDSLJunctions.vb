@@ -24,7 +24,6 @@ Imports ESRI.PRIREFEN.ApHydro
 '''------------------------------------------------------------------------------
 <Guid("2128a224-1e77-4327-99bd-781a7e57f6f8"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdCalcDSLJunctions.ClassId, CmdCalcDSLJunctions.InterfaceId, CmdCalcDSLJunctions.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdCalcDSLJunctions")> _
  Public Class CmdCalcDSLJunctions
     Inherits BaseCommand

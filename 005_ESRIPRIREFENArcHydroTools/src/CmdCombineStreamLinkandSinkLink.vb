@@ -14,6 +14,7 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApHydro
 
 ''' <summary>
@@ -22,7 +23,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' </summary>
 <System.Runtime.InteropServices.Guid("768650ca-cac4-4e73-8656-4e46d5204941")> _
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
-<Microsoft.VisualBasic.ComClass("768650ca-cac4-4e73-8656-4e46d5204941", "71354986-89eb-4d1f-ad5f-3b03897d8cef", "28f5c4cb-d415-4fee-92bf-7af805805899")> _
 <System.Runtime.InteropServices.ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdCombineStreamLinkandSinkLink")> _
 Public Class CmdCombineStreamLinkandSinkLink
     Inherits BaseCommand

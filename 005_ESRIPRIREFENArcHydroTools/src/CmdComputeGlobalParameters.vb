@@ -13,6 +13,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.ADF
 Imports ESRI.ArcGIS.ADF.BaseClasses

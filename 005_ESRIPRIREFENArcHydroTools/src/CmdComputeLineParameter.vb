@@ -14,6 +14,7 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Editor
 

@@ -12,8 +12,7 @@ Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.ArcGIS.Geoprocessing
 
-<ComClass(CmdComputeNSSParameters.ClassId, CmdComputeNSSParameters.InterfaceId, CmdComputeNSSParameters.EventsId), _
-    Guid("168d2e49-11f6-4abf-befd-d160b475a159"), _
+<Guid("168d2e49-11f6-4abf-befd-d160b475a159"), _
     ClassInterface(ClassInterfaceType.None), _
     ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdComputeNSSParameters")> _
 Public Class CmdComputeNSSParameters

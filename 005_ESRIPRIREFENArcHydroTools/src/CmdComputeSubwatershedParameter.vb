@@ -10,13 +10,13 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApHydro
 ''' <summary>
 ''' This Guid must stay equal to ClassId, since both identify the same COM class.
 ''' </summary>
 <Guid("21420b59-77e6-4d84-aff1-b73996a09229")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(CmdComputeSubwatershedParameter.ClassId, CmdComputeSubwatershedParameter.InterfaceId, CmdComputeSubwatershedParameter.EventsId)> _
 Public Class CmdComputeSubwatershedParameter
     Inherits BaseCommand
 

@@ -33,7 +33,6 @@ Imports ESRI.PRIREFEN.ApHydro.ArcHydroOp
 '''------------------------------------------------------------------------------
 <Guid("1eee7774-460d-48fc-a0af-311b16d46268"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdConsolidateAttributes.ClassId, CmdConsolidateAttributes.InterfaceId, CmdConsolidateAttributes.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdConsolidateAttributes")> _
  Public Class CmdConsolidateAttributes
     Inherits BaseCommand

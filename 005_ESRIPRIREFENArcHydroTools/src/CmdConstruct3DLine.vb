@@ -18,8 +18,7 @@ Imports System.Runtime.InteropServices
 ''' which comes from this attribute, so changing only one of them registers a key that does not
 ''' match the COM class.
 ''' </summary>
-<ComClass(CmdConstruct3DLine.ClassId, CmdConstruct3DLine.InterfaceId, CmdConstruct3DLine.EventsId), _
-Guid("a48557e1-89e8-430d-831f-c3075ca614a9"), _
+<Guid("a48557e1-89e8-430d-831f-c3075ca614a9"), _
 ClassInterface(ClassInterfaceType.None), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdConstruct3DLine")> _
 Public Class CmdConstruct3DLine

@@ -26,7 +26,6 @@ Imports ESRI.ArcGIS.Geoprocessing
 ''' </summary>
 <Guid("bf319a04-022b-49de-bb27-7ec0473e4d0a"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(CmdCreateDrainageLineStructures.ClassId, CmdCreateDrainageLineStructures.InterfaceId, CmdCreateDrainageLineStructures.EventsId), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdCreateDrainageLineStructures")> _
 Public Class CmdCreateDrainageLineStructures
     Inherits BaseCommand

@@ -23,7 +23,6 @@ Imports ESRI.PRIREFEN.WshpTools.WshpHydroOp
 ''' </summary>
 <Guid("4d6b1bc2-a330-42d8-a163-66d899a412c3"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(CmdCreateSinkStructures.ClassId, CmdCreateSinkStructures.InterfaceId, CmdCreateSinkStructures.EventsId), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdCreateSinkStructures")> _
 Public Class CmdCreateSinkStructures
     Inherits BaseCommand

@@ -17,8 +17,7 @@ Imports System.Runtime.InteropServices
 ''' DrainageNetwork
 ''' BaseMapSink
 ''' </summary>
-<ComClass(CmdDataMgmtAttrib.ClassId, CmdDataMgmtAttrib.InterfaceId, CmdDataMgmtAttrib.EventsId), _
-Guid("dad0618e-a127-4dae-a689-66b8b46630da"), _
+<Guid("dad0618e-a127-4dae-a689-66b8b46630da"), _
 ClassInterface(ClassInterfaceType.None), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtAttrib")> _
 Public Class CmdDataMgmtAttrib

@@ -17,8 +17,7 @@ Imports System.Runtime.InteropServices
 ''' DrainageNetwork
 ''' BaseMapSink
 ''' </summary>
-<ComClass(CmdDataMgmtDEMManip.ClassId, CmdDataMgmtDEMManip.InterfaceId, CmdDataMgmtDEMManip.EventsId), _
-Guid("f8312b04-c1ec-4344-b850-df14b1fc28f4"), _
+<Guid("f8312b04-c1ec-4344-b850-df14b1fc28f4"), _
 ClassInterface(ClassInterfaceType.None), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtDEMManip")> _
 Public Class CmdDataMgmtDEMManip

@@ -17,8 +17,7 @@ Imports System.Runtime.InteropServices
 ''' DrainageNetwork
 ''' BaseMapSink
 ''' </summary>
-<ComClass(CmdDataMgmtNet.ClassId, CmdDataMgmtNet.InterfaceId, CmdDataMgmtNet.EventsId), _
-Guid("42d9889f-e16b-4b56-900b-936a410143ce"), _
+<Guid("42d9889f-e16b-4b56-900b-936a410143ce"), _
 ClassInterface(ClassInterfaceType.None), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtNet")> _
 Public Class CmdDataMgmtNet

@@ -15,8 +15,7 @@ Imports System.Xml
 ''' value must equal ClassId.
 ''' </summary>
 <Guid("b3eabc6f-02f4-4da1-90ea-3243c83b1b1b"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(CmdDataMgmtTerMorphology.ClassId, CmdDataMgmtTerMorphology.InterfaceId, CmdDataMgmtTerMorphology.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtTerMorphology")> _
+ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDataMgmtTerMorphology")> _
 Public Class CmdDataMgmtTerMorphology
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -21,7 +21,6 @@ Imports ESRI.PRIREFEN.ApHydro.ApConfig
 ''' </summary>
 <Guid("c1f7be5d-c6d9-4c52-8342-3f2d88546eb4")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass("c1f7be5d-c6d9-4c52-8342-3f2d88546eb4", "036d7072-832f-4153-b234-22cb300c7aff", "7db1e17d-1c26-48c3-b090-5faf5ae2a9a8")> _
 <ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDelineatefromMultipleInletsandOutlets")> _
 Public Class CmdDelineatefromMultipleInletsandOutlets
     Inherits BaseCommand

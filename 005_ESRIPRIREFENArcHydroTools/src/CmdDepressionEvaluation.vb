@@ -19,7 +19,6 @@ Imports ESRI.PRIREFEN.ApHydro.ApConfig
 ''' </summary>
 <Guid("0772fac4-3b0f-4738-a38d-7809509ac964")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass("0772fac4-3b0f-4738-a38d-7809509ac964", "8db49725-c191-4f8c-8eae-b254c362fe71", "0374329a-1e04-45a7-b687-4cb42a096213")> _
 <ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDepressionEvaluation")> _
 Public Class CmdDepressionEvaluation
     Inherits BaseCommand

@@ -16,8 +16,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' because both name the same CLSID.
 ''' </summary>
 <Guid("ea5cdb69-ba6a-45f6-8fe2-4b00f17ce545"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdDrainageAreaCharacterization.ClassId, CmdDrainageAreaCharacterization.InterfaceId, CmdDrainageAreaCharacterization.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDrainageAreaCharacterization")> _
+ ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDrainageAreaCharacterization")> _
 Public Class CmdDrainageAreaCharacterization
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -26,7 +26,6 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' </summary>
 <Guid("81976e2f-bc46-4499-af46-4f6667909f77")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(CmdDrainageLineProcessing.ClassId, CmdDrainageLineProcessing.InterfaceId, CmdDrainageLineProcessing.EventsId)> _
 <ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdDrainageLineProcessing")> _
   Public Class CmdDrainageLineProcessing
   Inherits BaseCommand

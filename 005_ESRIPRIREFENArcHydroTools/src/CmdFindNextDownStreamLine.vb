@@ -19,7 +19,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' </summary>
 <Guid("d895682a-e9e4-4831-ac8c-e236f3aab2c4"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdFindNextDownStreamLine.ClassId, CmdFindNextDownStreamLine.InterfaceId, CmdFindNextDownStreamLine.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNextDownStreamIDSameFC")> _
 Public Class CmdFindNextDownStreamLine
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -22,7 +22,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' The Guid here repeats ClassId. Change both together, since registration builds the CLSID key
 ''' from the type's GUID.
 ''' </summary>
-<Guid("fda74348-c1e3-4aa9-b72e-e9c0acfd9e37"), ClassInterface(ClassInterfaceType.None), ComClass(CmdFindNextDownstreamJunction.ClassId, CmdFindNextDownstreamJunction.InterfaceId, CmdFindNextDownstreamJunction.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdFindNextDownstreamJunction")> _
+<Guid("fda74348-c1e3-4aa9-b72e-e9c0acfd9e37"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdFindNextDownstreamJunction")> _
 Public Class CmdFindNextDownstreamJunction
     Inherits BaseCommand
 

@@ -27,7 +27,6 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' </summary>
 <Guid("c3522310-7d01-49cf-9a3f-c113a4ac2322")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(CmdFlowAccumulation.ClassId, CmdFlowAccumulation.InterfaceId, CmdFlowAccumulation.EventsId)> _
 <ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdFlowAccumulation")> _
   Public Class CmdFlowAccumulation
     Inherits BaseCommand

@@ -15,7 +15,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' </summary>
 <Guid("6dd12006-16c3-4921-8168-f332e230885e"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdHydroNetworkGeneration.ClassId, CmdHydroNetworkGeneration.InterfaceId, CmdHydroNetworkGeneration.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdHydroNetworkGeneration")> _
 Public Class CmdHydroNetworkGeneration
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -6,6 +6,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -19,8 +20,6 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' </summary>
 <Guid("4d3a7c8e-7659-475d-af40-17a4387947fc"), _
    ClassInterface(ClassInterfaceType.None), _
-   ComClass("4d3a7c8e-7659-475d-af40-17a4387947fc", _
-   "930b35c7-1ebd-449f-ba2b-90cc0ba6e6cd", "d501fe3e-a0c4-491c-96f6-d735440941af"), _
    ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdLongestFlowPathVELVATECMethod")> _
 Public Class CmdLongestFlowPathVELVATECMethod
     Inherits BaseCommand

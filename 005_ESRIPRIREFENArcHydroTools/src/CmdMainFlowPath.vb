@@ -6,6 +6,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -19,8 +20,6 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' </summary>
 <Guid("1da99d8d-8e92-406e-9aee-1d34bb7dccd8"), _
    ClassInterface(ClassInterfaceType.None), _
-   ComClass("1da99d8d-8e92-406e-9aee-1d34bb7dccd8", _
-   "ff5d7e99-3e3e-4b3e-82e0-3d06d3370ddd", "b74efbcb-44ad-47ae-b23e-459f557e9890"), _
    ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdMainFlowPath")> _
 Public Class CmdMainFlowPath
     Inherits BaseCommand

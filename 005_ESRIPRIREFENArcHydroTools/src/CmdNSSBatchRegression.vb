@@ -11,6 +11,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 
 <ComClass(CmdNSSBatchRegression.ClassId, CmdNSSBatchRegression.InterfaceId, CmdNSSBatchRegression.EventsId)> _
 <ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNSSBatchRegression")> _

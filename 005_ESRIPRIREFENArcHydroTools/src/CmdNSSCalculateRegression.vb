@@ -14,6 +14,7 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApHydro
 
 ''' <summary>
@@ -22,7 +23,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' </summary>
 <System.Runtime.InteropServices.Guid("126202de-858f-4fa3-b2ac-6fe364d0cb91")> _
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
-<Microsoft.VisualBasic.ComClass("126202de-858f-4fa3-b2ac-6fe364d0cb91", "b9b859f9-b23a-422c-99f9-c006e34b3bda", "d46c1fe3-eada-43a2-94a2-47f008b9356e")> _
 <System.Runtime.InteropServices.ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdCalculateRegression")> _
 Public Class CmdNSSCalculateRegression
     Inherits BaseCommand

@@ -11,10 +11,10 @@ Imports System.Windows.Forms
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 
 <System.Runtime.InteropServices.Guid("4e0d2682-b7f5-477e-9c0c-aa1d7bb49d76"), _
 System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None), _
-Microsoft.VisualBasic.ComClass("4e0d2682-b7f5-477e-9c0c-aa1d7bb49d76", "61dcc3c3-0d5e-451e-b5f5-1cbd70d04827", "678dc12e-d300-44f7-9f4d-6c22159c4d27"), _
 System.Runtime.InteropServices.ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNSSGageSelection")> _
 Public Class CmdNSSGageSelection
     Inherits BaseCommand

@@ -24,7 +24,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' </summary>
 <Guid("417bd6f4-4e6d-436a-842c-6c60e37fb816"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(CmdNSSLPGageExtrapolation.ClassId, CmdNSSLPGageExtrapolation.InterfaceId, CmdNSSLPGageExtrapolation.EventsId), _
 ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNSSLPGageExtrapolation")> _
 Public Class CmdNSSLPGageExtrapolation
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -5,6 +5,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.ArcGIS.Geodatabase
@@ -18,7 +19,6 @@ Imports ESRI.ArcGIS.ADF
 ''' </summary>
 <Guid("77320fe4-6d4c-4693-87de-159d5b5dff68"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdNSSRemoveWatershed.ClassId, CmdNSSRemoveWatershed.InterfaceId, CmdNSSRemoveWatershed.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNSSRemoveWatershed")> _
 Public Class CmdNSSRemoveWatershed
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

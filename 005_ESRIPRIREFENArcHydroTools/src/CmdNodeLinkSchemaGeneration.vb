@@ -18,7 +18,7 @@ Imports ESRI.ArcGIS.Geometry
 ''' The Guid here repeats ClassId. Change both together, since registration builds the CLSID key
 ''' from the type's GUID.
 ''' </summary>
-<Guid("7f398446-f8e9-4de4-b6de-46a76f1385b7"), ClassInterface(ClassInterfaceType.None), ComClass(CmdNodeLinkSchemaGeneration.ClassId, CmdNodeLinkSchemaGeneration.InterfaceId, CmdNodeLinkSchemaGeneration.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNodeLinkSchemaGeneration")> _
+<Guid("7f398446-f8e9-4de4-b6de-46a76f1385b7"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdNodeLinkSchemaGeneration")> _
 Public Class CmdNodeLinkSchemaGeneration
     Inherits BaseCommand
 

@@ -11,6 +11,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 
 ''' <summary>
 ''' Command that fills DRAINAREA on drainage lines from catchment data, behind a cancellable
@@ -18,7 +19,6 @@ Imports ESRI.PRIREFEN.WshpTools
 ''' </summary>
 <Guid("94286bc9-362b-4e31-9fa2-0ee649633403"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(CmdPopulateDrainAreaforDL.ClassId, CmdPopulateDrainAreaforDL.InterfaceId, CmdPopulateDrainAreaforDL.EventsId), _
  ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdPopulateDrainAreaforDL")> _
 Public Class CmdPopulateDrainAreaforDL
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

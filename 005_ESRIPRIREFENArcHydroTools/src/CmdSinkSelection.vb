@@ -16,6 +16,7 @@ Imports ESRI.ArcGIS.GeoAnalyst
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.ArcGIS.SpatialAnalyst
 
@@ -24,7 +25,7 @@ Imports ESRI.ArcGIS.SpatialAnalyst
 ''' ArcMap toolbar command that asks the user for sink limits and then runs sink selection on the
 ''' DerangedPoly layer.
 ''' </summary>
-<Guid("e27f3d4c-ce82-4696-bcf7-704ea307d8a9"), ClassInterface(ClassInterfaceType.None), ComClass(CmdSinkSelection.ClassId, CmdSinkSelection.InterfaceId, CmdSinkSelection.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdSinkSelection")> _
+<Guid("e27f3d4c-ce82-4696-bcf7-704ea307d8a9"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdSinkSelection")> _
 Public Class CmdSinkSelection
     Inherits BaseCommand
 

@@ -18,7 +18,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' ArcMap command that runs the 3D line smoothing on the Line3D layer and writes to SmoothLine3D.
 ''' COM exposes it under ClassId and the ProgId so ArcMap can list it among its commands.
 ''' </summary>
-<Guid("2d625950-b076-4938-861a-c74dadfd671c"), ClassInterface(ClassInterfaceType.None), ComClass(CmdSmooth3DLine.ClassId, CmdSmooth3DLine.InterfaceId, CmdSmooth3DLine.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdSmooth3DLine")> Public Class CmdSmooth3DLine
+<Guid("2d625950-b076-4938-861a-c74dadfd671c"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdSmooth3DLine")> Public Class CmdSmooth3DLine
     Inherits BaseCommand
 
 #Region "COM Registration Function(s)"

@@ -19,7 +19,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' ArcMap command that passes the Area layer to StoreAreaOutletsByNextDownstreamArea. COM exposes
 ''' it under ClassId and the ProgId.
 ''' </summary>
-<Guid("e8f72c53-561e-449d-af30-44a838c7ff3f"), ClassInterface(ClassInterfaceType.None), ComClass(CmdStoreAreaOutletsByNextDownstreamArea.ClassId, CmdStoreAreaOutletsByNextDownstreamArea.InterfaceId, CmdStoreAreaOutletsByNextDownstreamArea.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdStoreAreaOutletsByNextDownstreamArea")> Public Class CmdStoreAreaOutletsByNextDownstreamArea
+<Guid("e8f72c53-561e-449d-af30-44a838c7ff3f"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdStoreAreaOutletsByNextDownstreamArea")> Public Class CmdStoreAreaOutletsByNextDownstreamArea
     Inherits BaseCommand
 
 #Region "COM Registration Function(s)"

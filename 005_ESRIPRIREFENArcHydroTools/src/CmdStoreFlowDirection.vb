@@ -16,6 +16,7 @@ Imports ESRI.ArcGIS.GeoAnalyst
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.EditorExt
 Imports ESRI.PRIREFEN.ApFramework
 
@@ -24,7 +25,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' ArcMap toolbar command that writes flow direction into FLOWDIR on the edge layers the user picks
 ''' from the current utility network.
 ''' </summary>
-<Guid("3e4848ba-4c88-4da8-a797-f4518f8a8fb3"), ClassInterface(ClassInterfaceType.None), ComClass(CmdStoreFlowDirection.ClassId, CmdStoreFlowDirection.InterfaceId, CmdStoreFlowDirection.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdStoreFlowDirection")> _
+<Guid("3e4848ba-4c88-4da8-a797-f4518f8a8fb3"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdStoreFlowDirection")> _
 Public Class CmdStoreFlowDirection
     Inherits BaseCommand
 

@@ -23,7 +23,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' ArcMap command that builds the StreamGrid raster from FlowAccGrid, using a cell-count threshold
 ''' entered on FormStreamDefinition.
 ''' </summary>
-<Guid("ed24dbc2-3754-40d9-aa21-04143bfa9978"), ClassInterface(ClassInterfaceType.None), ComClass(CmdStreamDefinition.ClassId, CmdStreamDefinition.InterfaceId, CmdStreamDefinition.EventsId), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdStreamDefinition")> Public Class CmdStreamDefinition
+<Guid("ed24dbc2-3754-40d9-aa21-04143bfa9978"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.ArcHydroTools.CmdStreamDefinition")> Public Class CmdStreamDefinition
     Inherits BaseCommand
 
 #Region "COM Registration Function(s)"

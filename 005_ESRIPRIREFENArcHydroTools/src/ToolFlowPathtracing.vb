@@ -5,6 +5,7 @@ Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Carto
@@ -19,7 +20,6 @@ Imports System.IO
 
 <Guid("1a800a30-fe79-4590-806d-5ea30f343966")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(ToolFlowPathtracing.ClassId, ToolFlowPathtracing.InterfaceId, ToolFlowPathtracing.EventsId)> _
 Public NotInheritable Class ToolFlowPathtracing
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool
 

@@ -24,7 +24,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' </summary>
 <Guid("ff36b12b-206f-4994-8962-b1ce9e651e13"),
  ClassInterface(ClassInterfaceType.None),
- ComClass(ToolGlobalDelineation.ClassId, ToolGlobalDelineation.InterfaceId, ToolGlobalDelineation.EventsId),
  ProgId("ESRI.PRIREFEN.ArcHydroTools.ToolGlobalDelineation")>
 Public NotInheritable Class ToolGlobalDelineation
     Inherits BaseTool

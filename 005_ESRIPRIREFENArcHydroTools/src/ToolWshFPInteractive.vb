@@ -16,7 +16,6 @@ Imports ESRI.PRIREFEN.ApFramework
 
 <ClassInterface(ClassInterfaceType.None)> _
 <Guid("43ef3cef-914d-4b9b-a9c0-8861f510b2a6")> _
-<ComClass("43ef3cef-914d-4b9b-a9c0-8861f510b2a6", "da41890a-6240-40e9-9d03-094abfe1d14c", "9b1a8d32-c841-4175-95b4-b17df516d5ed")> _
 <ProgId("ESRI.PRIREFEN.ArcHydroTools.ToolWshFPInteractive")> _
 Public NotInheritable Class ToolWshFPInteractive
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool

@@ -15,6 +15,7 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.WshpTools
+Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports System.IO
 
 

@@ -23,9 +23,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' the tool ran, it records a LinkGrid entry, copied from StreamLink, in the project configuration.
 ''' </summary>
 <ComClass(StreamSegmentation.ClassId, StreamSegmentation.InterfaceId, StreamSegmentation.EventsId), _
-ProgId("ESRI.PRIREFEN.FendeTo.StreamSegmentation"), _
-ClassInterface(ClassInterfaceType.None), _
-Guid("04d36263-2911-4abd-835e-046c3e618220")> Public NotInheritable Class StreamSegmentation
+ProgId("ESRI.PRIREFEN.FendeTo.StreamSegmentation")> Public NotInheritable Class StreamSegmentation
     Inherits BaseCommand
 
 #Region "COM GUIDs"

@@ -16,7 +16,7 @@ Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 Imports System.Runtime.InteropServices
 
-<Guid("E9A75410-B773-4CE1-9555-D4252674363C"), ClassInterface(ClassInterfaceType.None), ComClass(AddProjectPoints.ClassId, AddProjectPoints.InterfaceId, AddProjectPoints.EventsId)> _
+<ComClass(AddProjectPoints.ClassId, AddProjectPoints.InterfaceId, AddProjectPoints.EventsId)> _
 Public NotInheritable Class AddProjectPoints : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool
 
 #Region "COM GUIDs"

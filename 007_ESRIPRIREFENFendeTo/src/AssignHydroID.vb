@@ -15,9 +15,7 @@ Imports ESRI.ArcGIS.ADF
 ''' The Guid attribute must stay equal to ClassId, because registration builds its registry key from
 ''' registerType.GUID, which comes from this attribute.
 ''' </summary>
-<Guid("29051ea7-a470-4b6b-a206-6b60f2261a2a"), _
- ClassInterface(ClassInterfaceType.None), _
- Microsoft.VisualBasic.ComClass(AssignHydroID.ClassId, _
+<Microsoft.VisualBasic.ComClass(AssignHydroID.ClassId, _
                                 AssignHydroID.InterfaceId, _
                                 AssignHydroID.EventsId), _
  ProgId("ESRI.PRIREFEN.FendeTo.AssignHydroID")> _

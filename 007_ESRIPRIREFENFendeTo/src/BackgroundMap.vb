@@ -16,9 +16,7 @@ Imports System.Xml
 Imports System.Threading
 Imports System.Runtime.InteropServices
 
-<Guid("8F4CCEC8-2A82-4465-90DD-5CF7E1982EC5"), _
- ClassInterface(ClassInterfaceType.None), _
- Microsoft.VisualBasic.ComClass(BackgroundMap.ClassId, BackgroundMap.InterfaceId, BackgroundMap.EventsId)> _
+<Microsoft.VisualBasic.ComClass(BackgroundMap.ClassId, BackgroundMap.InterfaceId, BackgroundMap.EventsId)> _
 Public Class BackgroundMap
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -15,9 +15,7 @@ Imports ESRI.ArcGIS.ADF
 ''' The Guid attribute must stay equal to ClassId, because registration builds its registry key from
 ''' registerType.GUID, which comes from this attribute.
 ''' </summary>
-<Guid("C324E4F0-E2A6-4CBE-B996-871EB9CD6FB9"), _
- ClassInterface(ClassInterfaceType.None), _
- Microsoft.VisualBasic.ComClass(BasinAutoName.ClassId, _
+<Microsoft.VisualBasic.ComClass(BasinAutoName.ClassId, _
                                 BasinAutoName.InterfaceId, _
                                 BasinAutoName.EventsId), _
  ProgId("ESRI.PRIREFEN.FendeTo.BasinAutoName")> _

@@ -15,9 +15,7 @@ Imports ESRI.ArcGIS.ADF
 ''' The Guid attribute must stay equal to ClassId, because registration builds its registry key from
 ''' registerType.GUID, which comes from this attribute.
 ''' </summary>
-<Guid("2CCDC2BF-2044-47E0-B62D-F116A837C21F"), _
- ClassInterface(ClassInterfaceType.None), _
- Microsoft.VisualBasic.ComClass(BasinCentroid.ClassId, _
+<Microsoft.VisualBasic.ComClass(BasinCentroid.ClassId, _
                                 BasinCentroid.InterfaceId, _
                                 BasinCentroid.EventsId), _
  ProgId("ESRI.PRIREFEN.FendeTo.BasinCentroid")> _

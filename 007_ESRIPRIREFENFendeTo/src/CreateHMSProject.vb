@@ -9,7 +9,6 @@ Imports ESRI.ArcGIS.Geodatabase
 ''' <summary>
 ''' Must stay equal to ClassId below, because the COM class is registered under this GUID.
 ''' </summary>
-<Runtime.InteropServices.Guid("DCE6BBA9-6EEF-41DB-951C-8FC1819A1D27")> _
 <ComClass(CreateHMSProject.ClassId, CreateHMSProject.InterfaceId, CreateHMSProject.EventsId)> _
 Public Class CreateHMSProject
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -20,8 +20,6 @@ Imports System.Windows.Forms
 ''' </summary>
 <ComClass(DEMReconditioning.ClassId, DEMReconditioning.InterfaceId, DEMReconditioning.EventsId)> _
 <ProgId("ESRI.PRIREFEN.FendeTo.DEMReconditioning")> _
-<Guid("c50f9f43-8172-45e2-9cbc-58c7e1755c59")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public NotInheritable Class DEMReconditioning
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

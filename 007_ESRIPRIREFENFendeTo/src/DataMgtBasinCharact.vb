@@ -7,7 +7,6 @@ Imports ESRI.ArcGIS.Framework
 ''' <summary>
 ''' Must stay equal to ClassId below, because the COM class is registered under this GUID.
 ''' </summary>
-<Runtime.InteropServices.Guid("1F840283-4695-4907-AEA5-8F944A225866")> _
 <ComClass(DataMgtBasinCharact.ClassId, DataMgtBasinCharact.InterfaceId, DataMgtBasinCharact.EventsId)> _
 Public Class DataMgtBasinCharact
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -7,7 +7,6 @@ Imports ESRI.ArcGIS.Framework
 ''' <summary>
 ''' Must stay equal to ClassId below, because the COM class is registered under this GUID.
 ''' </summary>
-<Runtime.InteropServices.Guid("CADAB72D-9B26-4690-8715-8153C01F793A")> _
 <ComClass(DataMgtBasinProcessing.ClassId, DataMgtBasinProcessing.InterfaceId, DataMgtBasinProcessing.EventsId)> _
 Public Class DataMgtBasinProcessing
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

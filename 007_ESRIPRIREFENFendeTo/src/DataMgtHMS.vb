@@ -11,7 +11,7 @@ Imports System.Xml
 ''' Toolbar command that checks the map document is saved, reloads the GeoHMS configuration and
 ''' resolves the control layers listed for DataManagementHMS.
 ''' </summary>
-<Guid("F6835239-A984-477E-9578-D16CBD201D0E"), ClassInterface(ClassInterfaceType.None), ComClass(DataMgtHMS.ClassId, DataMgtHMS.InterfaceId, DataMgtHMS.EventsId)> _
+<ComClass(DataMgtHMS.ClassId, DataMgtHMS.InterfaceId, DataMgtHMS.EventsId)> _
 Public Class DataMgtHMS
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -12,7 +12,7 @@ Imports System.Xml
 ''' configuration, find the control layers. It reads the layer list from the
 ''' DataManagementHydroParameters entry.
 ''' </summary>
-<Guid("CBC26DB3-E2BA-403D-BFA0-CD185F4424FA"), ClassInterface(ClassInterfaceType.None), ComClass(DataMgtHydroParams.ClassId, DataMgtHydroParams.InterfaceId, DataMgtHydroParams.EventsId)> _
+<ComClass(DataMgtHydroParams.ClassId, DataMgtHydroParams.InterfaceId, DataMgtHydroParams.EventsId)> _
 Public Class DataMgtHydroParams
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -11,7 +11,7 @@ Imports System.Xml
 ''' Data Management command for project setup. It needs a saved document and a configuration that
 ''' loads, then resolves the control layers of the DataManagementProjectSetup entry.
 ''' </summary>
-<Guid("21685231-621e-461c-9341-0bb6116117ca"), ClassInterface(ClassInterfaceType.None), ComClass(DataMgtProjectSetup.ClassId, DataMgtProjectSetup.InterfaceId, DataMgtProjectSetup.EventsId)> _
+<ComClass(DataMgtProjectSetup.ClassId, DataMgtProjectSetup.InterfaceId, DataMgtProjectSetup.EventsId)> _
 Public Class DataMgtProjectSetup
   Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

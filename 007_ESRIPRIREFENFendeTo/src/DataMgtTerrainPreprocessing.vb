@@ -12,7 +12,7 @@ Imports System.Xml
 ''' Data Management command for terrain preprocessing. It copies the hydro layer settings for the
 ''' current map, then resolves its control layers.
 ''' </summary>
-<Guid("cba59984-fc6a-4140-94ca-fa1c803f3c69"), ClassInterface(ClassInterfaceType.None), ComClass(DataMgtTerrainPreprocessing.ClassId, DataMgtTerrainPreprocessing.InterfaceId, DataMgtTerrainPreprocessing.EventsId)> _
+<ComClass(DataMgtTerrainPreprocessing.ClassId, DataMgtTerrainPreprocessing.InterfaceId, DataMgtTerrainPreprocessing.EventsId)> _
 Public Class DataMgtTerrainPreprocessing
   Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -11,7 +11,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' command to COM. Change the Guid and ClassId together.
 ''' </summary>
 <ComClass(FlowAccumulation.ClassId, FlowAccumulation.InterfaceId, FlowAccumulation.EventsId), _
- Guid("fdbf2c1d-3bc3-4f56-a6be-6f1171d1058e"), _
  ProgId("ESRI.PRIREFEN.FendeTo.FlowAccumulation")> _
 Public NotInheritable Class FlowAccumulation : Inherits BaseCommand
 

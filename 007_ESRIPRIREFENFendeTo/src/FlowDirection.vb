@@ -11,7 +11,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' identical.
 ''' </summary>
 <ComClass(FlowDirection.ClassId, FlowDirection.InterfaceId, FlowDirection.EventsId), _
-   Guid("f1be1519-b1be-40f4-ad0a-49946423a6f0"), _
    ProgId("ESRI.PRIREFEN.FendeTo.FlowDirection")> _
 Public NotInheritable Class FlowDirection : Inherits BaseCommand
 

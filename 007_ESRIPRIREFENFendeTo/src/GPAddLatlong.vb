@@ -287,24 +287,24 @@ Public Class GPAddLatLong
         End Try
     End Sub
 
-    Function GetRenderer1(pParam As Geoprocessing.IGPParameter) As Object Implements Geoprocessing.IGPFunction.GetRenderer
+    Function GetRenderer1(pParam As Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 
 
-    ReadOnly Property ParameterInfo1() As esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    ReadOnly Property ParameterInfo1() As esriSystem.IArray
         Get
             Return Me.ParameterInfo
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID1() As esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    ReadOnly Property DialogCLSID1() As esriSystem.UID
         Get
             Return Me.DialogCLSID
         End Get
     End Property
 
-    ReadOnly Property DisplayName1() As String Implements Geoprocessing.IGPFunction.DisplayName
+    ReadOnly Property DisplayName1() As String
         Get
             Return Me.DisplayName
         End Get
@@ -313,40 +313,40 @@ Public Class GPAddLatLong
     Sub Execute1(paramvalues As esriSystem.IArray, _
                 trackcancel As esriSystem.ITrackCancel, _
                 envMgr As Geoprocessing.IGPEnvironmentManager, _
-                message As esriGeodatabase.IGPMessages) Implements Geoprocessing.IGPFunction.Execute
+                message As esriGeodatabase.IGPMessages)
         ' IGPFunction callers go through the same code path as IGPFunction2 callers.
         Call Me.Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
 
-    ReadOnly Property FullName1() As esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    ReadOnly Property FullName1() As esriSystem.IName
         Get
             Return Me.FullName
         End Get
     End Property
 
-    ReadOnly Property HelpContext1() As Integer Implements Geoprocessing.IGPFunction.HelpContext
+    ReadOnly Property HelpContext1() As Integer
         Get
             Return Me.HelpContext
         End Get
     End Property
 
-    ReadOnly Property HelpFile1() As String Implements Geoprocessing.IGPFunction.HelpFile
+    ReadOnly Property HelpFile1() As String
         Get
             Return Me.HelpFile
         End Get
     End Property
 
-    Function IsLicensed1() As Boolean Implements Geoprocessing.IGPFunction.IsLicensed
+    Function IsLicensed1() As Boolean
         Return Me.IsLicensed()
     End Function
 
-    ReadOnly Property MetadataFile1() As String Implements Geoprocessing.IGPFunction.MetadataFile
+    ReadOnly Property MetadataFile1() As String
         Get
             Return Me.MetadataFile
         End Get
     End Property
 
-    ReadOnly Property Name1() As String Implements Geoprocessing.IGPFunction.Name
+    ReadOnly Property Name1() As String
         Get
             Return Me.Name
         End Get
@@ -354,7 +354,7 @@ Public Class GPAddLatLong
 
     Function Validate1(paramvalues As esriSystem.IArray, _
                         updateValues As Boolean, _
-                        envMgr As Geoprocessing.IGPEnvironmentManager) As esriGeodatabase.IGPMessages Implements Geoprocessing.IGPFunction.Validate
+                        envMgr As Geoprocessing.IGPEnvironmentManager) As esriGeodatabase.IGPMessages
         Return Me.Validate(paramvalues, updateValues, envMgr)
     End Function
 

@@ -39,60 +39,60 @@ Public Class GPBasinCentroid
     Private Const K_FIFTYPERCENT_AREA_METHOD = "Fifty percent area"
 
 #Region "GPFunction Interface implementation"
-    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    ReadOnly Property Name() As String
         Get
             Return "BasinCentroid"
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    ReadOnly Property DisplayName() As String
         Get
             Return "Basin Centroid"
         End Get
     End Property
 
-    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
             Dim pGPFactoryName As IGPFunctionFactory = New GPFunctionFactoryGeoHMS
             Return pGPFactoryName.GetFunctionName("BasinCentroid")
         End Get
     End Property
 
-    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         'not implemented
         Return Nothing
     End Function
 
-    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    ReadOnly Property HelpContext() As Integer
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    ReadOnly Property HelpFile() As String
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Public Function IsLicensed() As Boolean
         Return True
     End Function
 
-    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    ReadOnly Property MetadataFile() As String
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
             'return nothing for ArcGIS Desktop tools
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Try
                 'get the utilities object
@@ -222,7 +222,7 @@ Public Class GPBasinCentroid
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                                          ByVal updateValues As Boolean, _
-                                         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+                                         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Try
             'do validation using default validation method
             If m_parameters Is Nothing Then
@@ -375,7 +375,7 @@ Public Class GPBasinCentroid
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                                     ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                                     ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                                    ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+                                    ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         Try
             'get the configuration file
             '============================================================================================

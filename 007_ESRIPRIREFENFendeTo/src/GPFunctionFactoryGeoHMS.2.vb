@@ -4,8 +4,7 @@ Imports System.Runtime.InteropServices
 ''' The Guid must equal the class ID in ComClass. Registration reads registerType.GUID, so changing
 ''' one without the other registers a key the COM class does not use.
 ''' </summary>
-<Guid("4ab6c721-c2f7-43e8-b22f-c6cd2cb6c2d0") _
-, ComClass("4ab6c721-c2f7-43e8-b22f-c6cd2cb6c2d0", "a3f7ed00-2594-4d20-bf20-e12e0d3768bd", "a84b0ca5-96f0-4356-8f1e-ca5d944ee958") _
+<ComClass("4ab6c721-c2f7-43e8-b22f-c6cd2cb6c2d0", "a3f7ed00-2594-4d20-bf20-e12e0d3768bd", "a84b0ca5-96f0-4356-8f1e-ca5d944ee958") _
 , ProgId("ESRI.PRIREFEN.FendeTo.GPFunctionFactoryGeoHMS")> _
 Public Class GPFunctionFactoryGeoHMS
     Implements ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory

@@ -29,58 +29,58 @@ Public Class GPRiverAutoName
     Dim m_outputIndex As Integer
 
 #Region "IGPFunction2 Members"
-    ReadOnly Property Name() As String Implements Geoprocessing.IGPFunction.Name
+    ReadOnly Property Name() As String
         Get
             Return "RiverAutoName"
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String Implements Geoprocessing.IGPFunction.DisplayName
+    ReadOnly Property DisplayName() As String
         Get
             Return "River Auto Name"
         End Get
     End Property
 
-    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements Geoprocessing.IGPFunction.FullName
+    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
             Dim factory As IGPFunctionFactory = New GPFunctionFactoryGeoHMS
             Return factory.GetFunctionName("RiverAutoName")
         End Get
     End Property
 
-    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements Geoprocessing.IGPFunction.GetRenderer
+    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 
-    ReadOnly Property HelpContext() As Integer Implements Geoprocessing.IGPFunction.HelpContext
+    ReadOnly Property HelpContext() As Integer
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String Implements Geoprocessing.IGPFunction.HelpFile
+    ReadOnly Property HelpFile() As String
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Function IsLicensed() As Boolean Implements Geoprocessing.IGPFunction.IsLicensed
+    Function IsLicensed() As Boolean
         Return True
     End Function
 
-    ReadOnly Property MetadataFile() As String Implements Geoprocessing.IGPFunction.MetadataFile
+    ReadOnly Property MetadataFile() As String
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements Geoprocessing.IGPFunction.DialogCLSID
+    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property ParameterInfo() As IArray Implements Geoprocessing.IGPFunction.ParameterInfo
+    ReadOnly Property ParameterInfo() As IArray
         Get
             Try
                 If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
@@ -126,7 +126,7 @@ Public Class GPRiverAutoName
         End Get
     End Property
 
-    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As Geoprocessing.IGPEnvironmentManager) As IGPMessages Implements Geoprocessing.IGPFunction.Validate
+    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As Geoprocessing.IGPEnvironmentManager) As IGPMessages
         Try
             ' Validate can run before ParameterInfo has been read, and ParameterInfo is also where
             ' m_gpUtilities is created. InternalValidate below needs both.
@@ -144,7 +144,7 @@ Public Class GPRiverAutoName
         End Try
     End Function
 
-    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As Geoprocessing.IGPEnvironmentManager) Implements Geoprocessing.IGPFunction.UpdateParameters
+    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As Geoprocessing.IGPEnvironmentManager) Implements Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' The current values replace the stored parameter list, so the following
             ' InternalValidate checks against what the user has entered.
@@ -183,7 +183,7 @@ Public Class GPRiverAutoName
         End Try
     End Sub
 
-    Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements Geoprocessing.IGPFunction.UpdateMessages
+    Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Dim gpMessage As IGPMessage = Messages
             If gpMessage.IsError Then Exit Sub
@@ -193,7 +193,7 @@ Public Class GPRiverAutoName
         End Try
     End Sub
 
-    Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As esriSystem.ITrackCancel, ByVal envMgr As Geoprocessing.IGPEnvironmentManager, ByVal message As IGPMessages) Implements Geoprocessing.IGPFunction.Execute
+    Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As esriSystem.ITrackCancel, ByVal envMgr As Geoprocessing.IGPEnvironmentManager, ByVal message As IGPMessages)
         Try
             m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "BrinoDor.xml")
             If m_apProgMgr Is Nothing Then

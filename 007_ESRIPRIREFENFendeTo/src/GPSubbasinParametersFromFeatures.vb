@@ -782,68 +782,68 @@ Public Class GPSubbasinParametersFromFeatures
     ''' The IGPFunction members forward to their IGPFunction2 counterparts, so both interfaces
     ''' behave the same.
     ''' </summary>
-    Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction.GetRenderer
+    Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         Return Nothing
     End Function
 
-    ReadOnly Property ParameterInfo1() As IArray Implements IGPFunction.ParameterInfo
+    ReadOnly Property ParameterInfo1() As IArray
         Get
             Return ParameterInfo
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID1() As UID Implements IGPFunction.DialogCLSID
+    ReadOnly Property DialogCLSID1() As UID
         Get
             Return DialogCLSID
         End Get
     End Property
 
-    ReadOnly Property DisplayName1() As String Implements IGPFunction.DisplayName
+    ReadOnly Property DisplayName1() As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Sub Execute1(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction.Execute
+    Sub Execute1(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
 
-    ReadOnly Property FullName1() As IName Implements IGPFunction.FullName
+    ReadOnly Property FullName1() As IName
         Get
             Dim pName As IName = FullName
             Return pName
         End Get
     End Property
 
-    ReadOnly Property HelpContext1() As Integer Implements IGPFunction.HelpContext
+    ReadOnly Property HelpContext1() As Integer
         Get
             Return HelpContext
         End Get
     End Property
 
-    ReadOnly Property HelpFile1() As String Implements IGPFunction.HelpFile
+    ReadOnly Property HelpFile1() As String
         Get
             Return HelpFile
         End Get
     End Property
 
-    Function IsLicensed1() As Boolean Implements IGPFunction.IsLicensed
+    Function IsLicensed1() As Boolean
         Return IsLicensed()
     End Function
 
-    ReadOnly Property MetadataFile1() As String Implements IGPFunction.MetadataFile
+    ReadOnly Property MetadataFile1() As String
         Get
             Return MetadataFile
         End Get
     End Property
 
-    ReadOnly Property Name1() As String Implements IGPFunction.Name
+    ReadOnly Property Name1() As String
         Get
             Return Name
         End Get
     End Property
 
-    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction.Validate
+    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 

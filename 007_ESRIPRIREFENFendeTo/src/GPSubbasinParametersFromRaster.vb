@@ -681,7 +681,7 @@ Public Class GPSubbasinParametersFromRaster
 #End Region
 
 #Region "IGPFunction Members"
-    Public Function GetRenderer1(ByVal pParam As Geoprocessing.IGPParameter) As Object Implements Geoprocessing.IGPFunction.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 
@@ -689,63 +689,63 @@ Public Class GPSubbasinParametersFromRaster
     ''' The IGPFunction members forward to their IGPFunction2 counterparts, so both interfaces
     ''' behave the same.
     ''' </summary>
-    Public ReadOnly Property ParameterInfo1() As IArray Implements Geoprocessing.IGPFunction.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
             Return ParameterInfo
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID1() As UID Implements Geoprocessing.IGPFunction.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As UID
         Get
             Return DialogCLSID
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements Geoprocessing.IGPFunction.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements Geoprocessing.IGPFunction.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
 
-    Public ReadOnly Property FullName1() As IName Implements Geoprocessing.IGPFunction.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
             Return FullName
         End Get
     End Property
 
-    Public ReadOnly Property HelpContext1() As Integer Implements Geoprocessing.IGPFunction.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
             Return HelpContext
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements Geoprocessing.IGPFunction.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
             Return HelpFile
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements Geoprocessing.IGPFunction.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Return IsLicensed()
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements Geoprocessing.IGPFunction.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
             Return MetadataFile
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements Geoprocessing.IGPFunction.Name
+    Public ReadOnly Property Name1() As String
         Get
             Return Name
         End Get
     End Property
 
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements Geoprocessing.IGPFunction.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 #End Region

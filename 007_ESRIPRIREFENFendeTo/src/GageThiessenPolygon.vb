@@ -9,7 +9,7 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.GeoprocessingUI
 
 <ComClass(GageThiessenPolygon.ClassId, GageThiessenPolygon.InterfaceId, GageThiessenPolygon.EventsId), _
- Guid("ea7cbc98-61a9-4c3a-b05d-7fdd336151ab"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.FendeTo.GageThiessenPolygon")> _
+ ProgId("ESRI.PRIREFEN.FendeTo.GageThiessenPolygon")> _
 Public NotInheritable Class GageThiessenPolygon
     Inherits BaseCommand
 

@@ -10,10 +10,8 @@ Imports System.Windows.Forms
 ''' The Guid here must equal ClassId, because registration builds the registry key from
 ''' registerType.GUID.
 ''' </summary>
-<Guid("F3086C84-EA8D-4B92-9B83-2B1076FA52C8")> _
 <ComClass(GenerateASCIIGrid.ClassId, GenerateASCIIGrid.InterfaceId, GenerateASCIIGrid.EventsId)> _
 <ProgId("ESRI.PRIREFEN.FendeTo.GenerateASCIIGrid")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public NotInheritable Class GenerateASCIIGrid
     Inherits BaseCommand
 

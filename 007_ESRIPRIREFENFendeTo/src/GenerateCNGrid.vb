@@ -13,8 +13,6 @@ Imports ESRI.ArcGIS.esriSystem
 <ComClass(GenerateCNGrid.ClassId, _
             GenerateCNGrid.InterfaceId, GenerateCNGrid.EventsId)> _
 <ProgId("ESRI.PRIREFEN.FendeTo.GenerateCNGrid")> _
-<ClassInterface(ClassInterfaceType.None)> _
-<Guid("c438e426-3d67-4405-9ed8-e4714dc28b02")> _
 Public NotInheritable Class GenerateCNGrid
     Inherits BaseCommand
 

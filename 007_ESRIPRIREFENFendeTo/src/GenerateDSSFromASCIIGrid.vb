@@ -9,9 +9,7 @@ Imports ESRI.ArcGIS.esriSystem
 ''' <summary>
 ''' The Guid attribute must equal ClassId, since the registry key is built from registerType.GUID.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(GenerateDSSFromASCIIGrid.ClassId, GenerateDSSFromASCIIGrid.InterfaceId, GenerateDSSFromASCIIGrid.EventsId)> _
-<Guid("e1492553-dcea-448c-b036-67918b881af8")> _
 <ProgId("ESRI.PRIREFEN.FendeTo.GenerateDSSFromASCIIGrid")> _
 Public NotInheritable Class GenerateDSSFromASCIIGrid
     Inherits BaseCommand

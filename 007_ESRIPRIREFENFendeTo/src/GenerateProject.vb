@@ -30,9 +30,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' project points, clips the terrain and flow grids to it, then creates streams, river lines,
 ''' subbasins, project points and header tables in a new map.
 ''' </summary>
-<ComClass(GenerateProject.ClassId, GenerateProject.InterfaceId, GenerateProject.EventsId), _
- Guid("D9F41493-70A2-4EB5-9EDF-224AA0568F7B"), _
- ClassInterface(ClassInterfaceType.None)> _
+<ComClass(GenerateProject.ClassId, GenerateProject.InterfaceId, GenerateProject.EventsId)> _
 Public NotInheritable Class GenerateProject
     Inherits BaseCommand
 

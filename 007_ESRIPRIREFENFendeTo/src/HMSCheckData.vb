@@ -18,9 +18,7 @@ Imports ESRI.ArcGIS.Editor
 ''' ClassId must equal the Guid attribute value. Changing these identifiers registers the command as
 ''' a different COM class.
 ''' </summary>
-<ComClass(HMSCheckData.ClassId, HMSCheckData.InterfaceId, HMSCheckData.EventsId), _
-Guid("84DB744A-A514-4C85-BB47-312B5D97A749"), _
-ClassInterface(ClassInterfaceType.None)> _
+<ComClass(HMSCheckData.ClassId, HMSCheckData.InterfaceId, HMSCheckData.EventsId)> _
 Public Class HMSCheckData
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -20,7 +20,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' The Guid attribute and ClassId hold the same value and, with the interface and events IDs,
 ''' identify this command in COM registration, so they must be kept in step.
 ''' </summary>
-<Guid("13392C46-2AC1-4963-AE59-AB8AD0A05A94"), ClassInterface(ClassInterfaceType.None), ComClass(HMSLegend.ClassId, HMSLegend.InterfaceId, HMSLegend.EventsId)> _
+<ComClass(HMSLegend.ClassId, HMSLegend.InterfaceId, HMSLegend.EventsId)> _
 Public Class HMSLegend
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

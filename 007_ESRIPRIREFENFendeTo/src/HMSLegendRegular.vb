@@ -20,7 +20,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' The Guid attribute and ClassId hold the same value and, with the interface and events IDs,
 ''' identify this command in COM registration, so they must be kept in step.
 ''' </summary>
-<Guid("37865F54-9E9C-4C78-A7CF-7CEDB0633027"), ClassInterface(ClassInterfaceType.None), ComClass(HMSLegendRegular.ClassId, HMSLegendRegular.InterfaceId, HMSLegendRegular.EventsId)> _
+<ComClass(HMSLegendRegular.ClassId, HMSLegendRegular.InterfaceId, HMSLegendRegular.EventsId)> _
 Public Class HMSLegendRegular
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -14,8 +14,7 @@ Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApFramework
 Imports System.Runtime.InteropServices
 
-<Guid("23AA006E-C5E5-4211-A258-5449D61E9745"), _
-  ClassInterface(ClassInterfaceType.None), ComClass(HMSSchematicTopo.ClassId, HMSSchematicTopo.InterfaceId, HMSSchematicTopo.EventsId)> _
+<ComClass(HMSSchematicTopo.ClassId, HMSSchematicTopo.InterfaceId, HMSSchematicTopo.EventsId)> _
     Partial Public Class HMSSchematicTopo
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -12,9 +12,7 @@ Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.DataSourcesGDB
 Imports ESRI.PRIREFEN.ApFramework
 
-<Guid("5AD9919B-ED84-42D5-A02F-3D5D40ABC038"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(ImportBasinFile.ClassId, ImportBasinFile.InterfaceId, ImportBasinFile.EventsId)> _
+<ComClass(ImportBasinFile.ClassId, ImportBasinFile.InterfaceId, ImportBasinFile.EventsId)> _
 Public Class ImportBasinFile
     Inherits BaseCommand
 

@@ -8,9 +8,7 @@ Imports ESRI.ArcGIS.SystemUI
 ''' The Guid attribute and ClassId carry the same value. Registration builds its key from
 ''' registerType.GUID, so both must change together.
 ''' </summary>
-<Guid("79f0e0e0-38de-4266-ae91-74787dcb0ffc"), _
-ProgId("ESRI.PRIREFEN.FendeTo.MenuTerrainPreprocessing"), _
-ClassInterface(ClassInterfaceType.None), _
+<ProgId("ESRI.PRIREFEN.FendeTo.MenuTerrainPreprocessing"), _
 ComClass(MenuTerrainPreprocessing.ClassId, MenuTerrainPreprocessing.InterfaceId, MenuTerrainPreprocessing.EventsId)> _
 Public NotInheritable Class MenuTerrainPreprocessing
     Inherits BaseMenu

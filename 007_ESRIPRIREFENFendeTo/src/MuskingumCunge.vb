@@ -16,9 +16,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' <summary>
 ''' The Guid attribute and ClassId hold the same value and must stay identical.
 ''' </summary>
-<Guid("D2C81AA5-23BD-4C72-BB0C-2BBFB1C94E3E")> _
 <ComClass(MuskingumCunge.ClassId, MuskingumCunge.InterfaceId, MuskingumCunge.EventsId)> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public Class MuskingumCunge
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

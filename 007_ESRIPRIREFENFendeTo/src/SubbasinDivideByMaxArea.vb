@@ -21,9 +21,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ''' Asks for a maximum subbasin area as a cell count and has HMSFunctions.SubbasinDivideByMaxCells
 ''' split the larger subbasins inside an edit session.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None), _
-ComClass(SubbasinDivideByMaxArea.ClassId, SubbasinDivideByMaxArea.InterfaceId, SubbasinDivideByMaxArea.EventsId), _
-Guid("14a7b6e8-18b7-426a-8528-d4392b5ed49b")> _
+<ComClass(SubbasinDivideByMaxArea.ClassId, SubbasinDivideByMaxArea.InterfaceId, SubbasinDivideByMaxArea.EventsId)> _
 Public Class SubbasinDivideByMaxArea
     Inherits BaseCommand
 

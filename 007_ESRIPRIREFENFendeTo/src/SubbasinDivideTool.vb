@@ -35,9 +35,7 @@ Imports ESRI.PRIREFEN.ApHydro.HspfBinFactory
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 Imports ESRI.PRIREFEN.ApUniqueIDMgrExt
 
-<Guid("B44C724D-7830-49B0-8059-A6767D4C748F"), _
-  ClassInterface(ClassInterfaceType.None), _
-  ComClass(SubbasinDivideTool.ClassId, SubbasinDivideTool.InterfaceId, SubbasinDivideTool.EventsId)> _
+<ComClass(SubbasinDivideTool.ClassId, SubbasinDivideTool.InterfaceId, SubbasinDivideTool.EventsId)> _
 Partial Public Class SubbasinDivideTool
 #Region "Registration"
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool

@@ -12,8 +12,6 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.GeoprocessingUI
 
 <ComClass(SubbasinParamFromFeatures.ClassId, SubbasinParamFromFeatures.InterfaceId, SubbasinParamFromFeatures.EventsId), _
-   Guid("6afc1fe3-a17f-431d-8f48-804ccbe5e1fe"), _
-   ClassInterface(ClassInterfaceType.None), _
    ProgId("ESRI.PRIREFEN.FendeTo.SubbasinParamFromFeatures")> _
    Public NotInheritable Class SubbasinParamFromFeatures
     Inherits BaseCommand

@@ -7,8 +7,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.esriSystem
 
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
 #Region "Namespace function"
@@ -189,7 +188,7 @@ Public Class ApConfig
     End Function
 
     Public Overloads Shared Sub ShowErrMsgGP(ByRef message As ESRI.ArcGIS.Geodatabase.IGPMessages, ByVal sErrMsg As String, _
-                                             ByVal errNumber As Integer, Optional ByRef pLogger As ApFramework.ApLogger = Nothing)
+                                             ByVal errNumber As Integer, Optional ByRef pLogger As ApHydro.ApLogger = Nothing)
         Try
             If Not message Is Nothing Then
                 message.AddError(errNumber, sErrMsg)
@@ -210,7 +209,7 @@ Public Class ApConfig
                                           ByVal sMsg As String, _
                                           Optional ByVal bWarning As Boolean = False, _
                                           Optional ByVal bWrite2Log As Boolean = True, _
-                                          Optional ByRef pLogger As ApFramework.ApLogger = Nothing, _
+                                          Optional ByRef pLogger As ApHydro.ApLogger = Nothing, _
                                           Optional ByVal debugLevel As Integer = 3)
         Try
             If Not message Is Nothing Then

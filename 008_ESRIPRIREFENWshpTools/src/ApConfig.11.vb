@@ -7,8 +7,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
 
 
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
   Inherits ESRI.PRIREFEN.ApFramework.ApConfigWork
   ''' <summary>
   ''' Returns False if any step throws; the geoprocessor settings are restored either way.

@@ -12,8 +12,7 @@ Imports System.Data.OleDb
 Imports System.Runtime.InteropServices
 Imports System.Data.SqlClient
 
-<CLSCompliant(False)>
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     Public Shared Function JoinTableToLayer(ByVal pFeatureLayer As ESRI.ArcGIS.Carto.IGeoFeatureLayer, ByVal pTable As ESRI.ArcGIS.Geodatabase.ITable, ByVal sLayerField As String, ByVal sTableField As String, ByRef exMessage As String) As Boolean

@@ -25,11 +25,9 @@ Imports System.Data.SqlClient
 Imports System.ComponentModel
 Imports ESRI.ArcGIS.DataManagementTools
 
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
-    Shared mAppDebugLevel As Integer
     Public Shared Property AppDebugLevel() As Integer
         Get
             Return mAppDebugLevel
@@ -475,7 +473,6 @@ Public Class ApConfig
         End If
     End Function
 
-    Shared m_HelpFileName As String
     Public Shared ReadOnly Property helpFileName() As String
         Get
             helpFileName = m_HelpFileName
@@ -513,7 +510,7 @@ Public Class ApConfig
                         Exit For
                     End If
                 Else
-                    If pApLayer.LayerType = ApLayer.ApLayerType.File Then
+                    If pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         ' A File layer must be valid unless AllowNull is set.
                         If Not tmpLayer Is Nothing AndAlso Not tmpLayer.Valid AndAlso Not pApLayer.AllowNull Then
                             sMsg = sMsg + " " + pApLayer.Name + "'s pLayer is not valid."
@@ -521,7 +518,7 @@ Public Class ApConfig
                             Exit For
                         End If
                     Else
-                        If pApLayer.pLayer Is Nothing AndAlso pApLayer.LayerType = ApLayer.ApLayerType.Geodatabase Then
+                        If pApLayer.pLayer Is Nothing AndAlso pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                             If Not (pApLayer.AllowNull) Then
                                 allLayersOk = False
                                 Exit For

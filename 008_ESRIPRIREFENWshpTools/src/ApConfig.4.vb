@@ -7,7 +7,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-<System.CLSCompliant(False)> Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     Public Shared Function initConfig(ByVal configFileName As String, Optional ByVal bCreateLog As Boolean = False, Optional ByVal LogFileHd As String = "Ap", Optional ByVal iDebug As Int32 = 0, Optional ByVal LogFilePath As String = "") As Boolean
@@ -57,7 +57,7 @@ Imports ESRI.ArcGIS.Geometry
                 End If
                 ' The retry from the executable folder also runs when the first load reported no
                 ' parameters or returned an empty node name.
-                If ConfigNodeName = ApConfigWork.pApProgMgr.GetResString(ApKeyConstants.cNoParameters) Or ConfigNodeName = "" Then
+                If ConfigNodeName = ApConfigWork.pApProgMgr.GetResString(ApKeyConstants.K_VectorCatalog_NotDef) Or ConfigNodeName = "" Then
                     ConfigNodeName = ApConfigWork.pApProgMgr.LoadXml(sExePath & configFileName)
                 End If
 

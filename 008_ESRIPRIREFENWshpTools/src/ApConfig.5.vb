@@ -3,8 +3,7 @@ Imports System.Reflection
 ''' <summary>
 ''' ArcMap related utilities
 ''' </summary>
-<CLSCompliant(False)>
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     ''' <summary>
@@ -287,7 +286,7 @@ Public Class ApConfig
     ''' </summary>
     ''' <param name="pApp">IN. pApp for the currented document</param>
     ''' <remarks></remarks>
-    Public Shared Sub init(ByVal pApp As ESRI.ArcGIS.Framework.IApplication)
+    Public Overloads Shared Sub init(ByVal pApp As ESRI.ArcGIS.Framework.IApplication)
         ' Nothing is ignored so a previously set application is kept.
         If pApp Is Nothing = False Then
             ApConfigWork.pApp = pApp

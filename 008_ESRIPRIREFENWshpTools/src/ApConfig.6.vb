@@ -15,7 +15,6 @@ Imports ESRI.PRIREFEN.ApHydro
 Imports System.IO
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 
-<CLSCompliant(False)>
 Partial Public Class ApConfig
     Inherits ApConfigWork
 
@@ -208,7 +207,7 @@ Partial Public Class ApConfig
         GetApplicationNames = New ArrayList
         Try
             If Not apProgMgr Is Nothing Then
-                Dim sName As String = apProgMgr.GetResString(ApKeyConstants.K_ApRootNodeName)
+                Dim sName As String = apProgMgr.GetResString(ApKeyConstants.E_RootNodeName)
                 Dim appNode As XmlNode = apProgMgr.XMLMgr.GetNodeByName(sName)
                 If Not appNode Is Nothing Then
                     Dim funcList As XmlNodeList = appNode.ChildNodes
@@ -247,61 +246,61 @@ Partial Public Class ApConfig
         ' With Resume Next, a failed lookup leaves that constant as it was and moves on to the
         ' next one.
         On Error Resume Next
-        K_Title = apProgMgr.GetResString(ApKeyConstants.K_ApTitle)
-        K_HelpTopic = apProgMgr.GetResString(ApKeyConstants.K_ApHelpTxt)
-        K_MapName = apProgMgr.GetResString(ApKeyConstants.K_ApMapName)
-        K_DefaultLocation = apProgMgr.GetResString(ApKeyConstants.K_ApDefaultLocation)
-        K_Verify = apProgMgr.GetResString(ApKeyConstants.K_ApVerify)
-        K_VectorLocation = apProgMgr.GetResString(ApKeyConstants.K_ApVectorLocation)
-        K_RasterLocation = apProgMgr.GetResString(ApKeyConstants.K_ApRasterLocation)
-        K_SchemaDatabaseLocation = apProgMgr.GetResString(ApKeyConstants.K_ApSchemaDatabaseLocation)
-        K_DllPath = apProgMgr.GetResString(ApKeyConstants.K_DllPath)
+        K_Title = apProgMgr.GetResString(ApKeyConstants.E_Title)
+        K_HelpTopic = apProgMgr.GetResString(ApKeyConstants.E_HelpTopic)
+        K_MapName = apProgMgr.GetResString(ApKeyConstants.E_MapName)
+        K_DefaultLocation = apProgMgr.GetResString(ApKeyConstants.E_DefaultLocation)
+        K_Verify = apProgMgr.GetResString(ApKeyConstants.E_Verify)
+        K_VectorLocation = apProgMgr.GetResString(ApKeyConstants.E_VectorLocation)
+        K_RasterLocation = apProgMgr.GetResString(ApKeyConstants.E_RasterLocation)
+        K_SchemaDatabaseLocation = apProgMgr.GetResString(ApKeyConstants.E_SchemaDatabaseLocation)
+        K_DllPath = apProgMgr.GetResString(ApKeyConstants.E_DllPath)
 
-        K_RootNodeName = apProgMgr.GetResString(ApKeyConstants.K_ApRootNodeName)
-        K_TemplateView = apProgMgr.GetResString(ApKeyConstants.K_ApTemplateView)
-        K_ProgParams = apProgMgr.GetResString(ApKeyConstants.K_ApProgParams)
-        K_MapViews = apProgMgr.GetResString(ApKeyConstants.K_ApViews)
-        K_LayersNode = apProgMgr.GetResString(ApKeyConstants.K_Layers)
-        K_LayerNode = apProgMgr.GetResString(ApKeyConstants.K_Layer)
-        K_Fields = apProgMgr.GetResString(ApKeyConstants.K_Fields)
-        K_Field = apProgMgr.GetResString(ApKeyConstants.K_FieldChild)
+        K_RootNodeName = apProgMgr.GetResString(ApKeyConstants.E_RootNodeName)
+        K_TemplateView = apProgMgr.GetResString(ApKeyConstants.E_TemplateView)
+        K_ProgParams = apProgMgr.GetResString(ApKeyConstants.E_ProgParams)
+        K_MapViews = apProgMgr.GetResString(ApKeyConstants.E_MapViews)
+        K_LayersNode = apProgMgr.GetResString(ApKeyConstants.E_LayersNode)
+        K_LayerNode = apProgMgr.GetResString(ApKeyConstants.E_LayerNode)
+        K_Fields = apProgMgr.GetResString(ApKeyConstants.E_Fields)
+        K_Field = apProgMgr.GetResString(ApKeyConstants.E_Field)
 
-        K_TargetLocation = apProgMgr.GetResString(ApKeyConstants.K_ApTargetLocation)
-        K_TargetDataset = apProgMgr.GetResString(ApKeyConstants.K_ApTargetDataset)
-        K_TagName = apProgMgr.GetResString(ApKeyConstants.K_ApTagName)
-        K_Name = apProgMgr.GetResString(ApKeyConstants.K_ApName)
-        K_Alias = apProgMgr.GetResString(ApKeyConstants.K_ApAlias)
-        K_Desc = apProgMgr.GetResString(ApKeyConstants.K_ApDesc)
-        K_LayerType = apProgMgr.GetResString(ApKeyConstants.K_ApLayerType)
-        K_FeatureType = apProgMgr.GetResString(ApKeyConstants.K_ApFeatureType)
-        K_ShapeType = apProgMgr.GetResString(ApKeyConstants.K_ApShapeTypeChild)
-        K_CanCreate = apProgMgr.GetResString(ApKeyConstants.K_ApCanCreate)
-        K_Type = apProgMgr.GetResString(ApKeyConstants.K_ApType)
-        K_FieldWidth = apProgMgr.GetResString(ApKeyConstants.K_ApFieldWidth)
-        K_Decimals = apProgMgr.GetResString(ApKeyConstants.K_ApDecimals)
-        K_AllowNull = apProgMgr.GetResString(ApKeyConstants.K_ApAllowNull)
-        K_Null = apProgMgr.GetResString(ApKeyConstants.K_ApNull)
-        K_DomainName = apProgMgr.GetResString(ApKeyConstants.K_ApDomainName)
-        K_SubtypeName = apProgMgr.GetResString(ApKeyConstants.K_ApSubtypeName)
+        K_TargetLocation = apProgMgr.GetResString(ApKeyConstants.E_TargetLocation)
+        K_TargetDataset = apProgMgr.GetResString(ApKeyConstants.E_TargetDataset)
+        K_TagName = apProgMgr.GetResString(ApKeyConstants.E_TagName)
+        K_Name = apProgMgr.GetResString(ApKeyConstants.E_Name)
+        K_Alias = apProgMgr.GetResString(ApKeyConstants.E_Alias)
+        K_Desc = apProgMgr.GetResString(ApKeyConstants.E_Desc)
+        K_LayerType = apProgMgr.GetResString(ApKeyConstants.E_LayerType)
+        K_FeatureType = apProgMgr.GetResString(ApKeyConstants.E_FeatureType)
+        K_ShapeType = apProgMgr.GetResString(ApKeyConstants.E_ShapeType)
+        K_CanCreate = apProgMgr.GetResString(ApKeyConstants.E_CanCreate)
+        K_Type = apProgMgr.GetResString(ApKeyConstants.E_Type)
+        K_FieldWidth = apProgMgr.GetResString(ApKeyConstants.E_FieldWidth)
+        K_Decimals = apProgMgr.GetResString(ApKeyConstants.E_Decimals)
+        K_AllowNull = apProgMgr.GetResString(ApKeyConstants.E_AllowNull)
+        K_Null = apProgMgr.GetResString(ApKeyConstants.E_Null)
+        K_DomainName = apProgMgr.GetResString(ApKeyConstants.E_DomainName)
+        K_SubtypeName = apProgMgr.GetResString(ApKeyConstants.E_SubtypeName)
 
-        K_ConfigNodeName = apProgMgr.GetResString(ApKeyConstants.K_ApConfigNodeName)
-        K_DefaultNodeName = apProgMgr.GetResString(ApKeyConstants.K_ApDefaultNodeName)
+        K_ConfigNodeName = apProgMgr.GetResString(ApKeyConstants.E_ConfigNodeName)
+        K_DefaultNodeName = apProgMgr.GetResString(ApKeyConstants.E_DefaultNodeName)
 
-        K_ApFunctions = apProgMgr.GetResString(ApKeyConstants.K_ApFunctions)
-        K_ApFunction = apProgMgr.GetResString(ApKeyConstants.K_ApFunctionChild)
-        K_HelpFileName = apProgMgr.GetResString(ApKeyConstants.K_ApHelpFilename)
+        K_ApFunctions = apProgMgr.GetResString(ApKeyConstants.E_ApFunctions)
+        K_ApFunction = apProgMgr.GetResString(ApKeyConstants.E_ApFunction)
+        K_HelpFileName = apProgMgr.GetResString(ApKeyConstants.E_HelpFileName)
 
-        K_HasZ = apProgMgr.GetResString(ApKeyConstants.K_ApHasZ)
-        K_HasM = apProgMgr.GetResString(ApKeyConstants.K_ApHasM)
+        K_HasZ = apProgMgr.GetResString(ApKeyConstants.E_HasZ)
+        K_HasM = apProgMgr.GetResString(ApKeyConstants.E_HasM)
 
-        K_Value = apProgMgr.GetResString(ApKeyConstants.K_ApValue)
+        K_Value = apProgMgr.GetResString(ApKeyConstants.E_Value)
 
         ' dialog form name
-        K_UserForm = apProgMgr.GetResString(ApKeyConstants.K_ApUserForm)
-        K_UserFormdParams = apProgMgr.GetResString(ApKeyConstants.K_ApUserFormParams)
-        K_AdditionalParams = apProgMgr.GetResString(ApKeyConstants.K_ApAdditionalParams)
-        K_Required = apProgMgr.GetResString(ApKeyConstants.K_ApRequired)
-        K_ForInput = apProgMgr.GetResString(ApKeyConstants.K_ApForInput)
+        K_UserForm = apProgMgr.GetResString(ApKeyConstants.E_UserForm)
+        K_UserFormdParams = apProgMgr.GetResString(ApKeyConstants.E_UserFormdParams)
+        K_AdditionalParams = apProgMgr.GetResString(ApKeyConstants.E_ADDITONALPARAMS)
+        K_Required = apProgMgr.GetResString(ApKeyConstants.E_Required)
+        K_ForInput = apProgMgr.GetResString(ApKeyConstants.E_ForInput)
 
     End Sub
 #End Region

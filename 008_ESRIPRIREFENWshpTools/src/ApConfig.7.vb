@@ -2,7 +2,7 @@ Imports System.Xml
 Imports ESRI.PRIREFEN.ApFramework
 Imports System.Windows.Forms
 
-<CLSCompliant(False)> Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     Public Shared Function GetClosestFeature(ByVal pPoint As ESRI.ArcGIS.Geometry.IPoint, ByVal fcLine As ESRI.ArcGIS.Geodatabase.IFeatureClass, ByVal nSearchDist As Double, _
@@ -134,7 +134,7 @@ Imports System.Windows.Forms
     End Function
 
     Public Shared Function GetPLayers(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByRef cApLayers As ApLayers, ByVal pApProgMgr As ApProgworkMgr, _
-                                      Optional ByVal pFWorkspace As ESRI.ArcGIS.Geodatabase.IFeatureWorkspace = Nothing, Optional ByVal pRWorkspace As ESRI.ArcGIS.Geodatabase.IRasterWorkspace2 = Nothing) As Integer
+                                      Optional ByVal pFWorkspace As ESRI.ArcGIS.Geodatabase.IFeatureWorkspace = Nothing, Optional ByVal pRWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2 = Nothing) As Integer
         '1. open all layers in maps
         '2. open all layers from database
         Dim nStart As Long = Date.Now.Ticks
@@ -159,7 +159,7 @@ Imports System.Windows.Forms
                 For Each pApLayer In cApLayers.Values
                     ' Configured layers that already have a layer or a table are left alone.
                     If pApLayer.pLayer Is Nothing AndAlso pApLayer.pTable Is Nothing Then
-                        If pApLayer.LayerType = ApLayer.ApLayerType.eFeatureLayer Then
+                        If pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                             pFClass = pApProgMgr.pUtils.OpenFeatureClass(pFWorkspace, pApLayer.Name)
                             If Not pFClass Is Nothing Then
                                 ' The new feature layer is named after the class alias. The raster
@@ -167,7 +167,7 @@ Imports System.Windows.Forms
                                 pFLayer = New ESRI.ArcGIS.Carto.FeatureLayer : pFLayer.FeatureClass = pFClass : pFLayer.Name = pFClass.AliasName
                                 pApLayer.pLayer = pFLayer
                             End If
-                        ElseIf pApLayer.LayerType = ApLayer.ApLayerType.eRasterLayer Then
+                        ElseIf pApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                             ' Rasters are opened only when pFWorkspace is set. pRWorkspace may
                             ' still be Nothing here.
                             pRasFL = pApProgMgr.pUtils.OpenRasterDataset(pApLayer.Name, "", pRWorkspace)

@@ -34,8 +34,7 @@ Imports System.Runtime.InteropServices
 ''' 15 Sep 2014: remove Inherited items to apConfigWork (updated Ap Framework KB)
 ''' 25 Sep 2014: Add IsAlphaNumeric string validation function
 ''' </remarks>
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     ''' <summary>
@@ -201,9 +200,9 @@ Public Class ApConfig
             ' is forced to 1.
             If iUseCustForm > 0 AndAlso oApForm IsNot Nothing Then
                 dParams.Add(oApForm, K_UserForm)
-                dParams.Add(iUseDescName, pApProgMgr.GetResString(ApKeyConstants.esrUseDescName))
+                dParams.Add(iUseDescName, pApProgMgr.GetResString(ApKeyConstants.E_UseDesc))
             Else
-                dParams.Add(1, pApProgMgr.GetResString(ApKeyConstants.esrUseDescName))
+                dParams.Add(1, pApProgMgr.GetResString(ApKeyConstants.E_UseDesc))
             End If
             ' check these values
             If nCols < 0 Or nCols > 4 Then nCols = 1
@@ -215,17 +214,17 @@ Public Class ApConfig
             sHelpTopic = ApConfigBasic.ConstructHelpTopic(sHelpTopic)
             ' format dParams
 
-            dParams.Add(sTitle, pApProgMgr.GetResString(ApKeyConstants.esrTitle))
-            dParams.Add(sHelpFileName, pApProgMgr.GetResString(ApKeyConstants.esrHelpFileName))
-            dParams.Add(sHelpTopic, pApProgMgr.GetResString(ApKeyConstants.esrHelpTopic))
-            dParams.Add(iVerify, pApProgMgr.GetResString(ApKeyConstants.esrVerify))
-            dParams.Add(pApProgMgr.pMap.Name, pApProgMgr.GetResString(ApKeyConstants.esrMapName))
-            dParams.Add(ConfigNodeName, pApProgMgr.GetResString(ApKeyConstants.esrConfigNodeName))
-            dParams.Add(nCols, pApProgMgr.GetResString(ApKeyConstants.esrGUI_cols))
-            dParams.Add(iGap, pApProgMgr.GetResString(ApKeyConstants.esrGUI_gap))
-            dParams.Add(iMinLabelWidth, pApProgMgr.GetResString(ApKeyConstants.esrGUI_MinLabelWidth))
-            dParams.Add(iMinInputWidth, pApProgMgr.GetResString(ApKeyConstants.esrGUI_MinColWidth))
-            dParams.Add(dChar2Width, pApProgMgr.GetResString(ApKeyConstants.esrGUI_Char2Width))
+            dParams.Add(sTitle, pApProgMgr.GetResString(ApKeyConstants.E_Title))
+            dParams.Add(sHelpFileName, pApProgMgr.GetResString(ApKeyConstants.E_HelpFileName))
+            dParams.Add(sHelpTopic, pApProgMgr.GetResString(ApKeyConstants.E_HelpTopic))
+            dParams.Add(iVerify, pApProgMgr.GetResString(ApKeyConstants.E_Verify))
+            dParams.Add(pApProgMgr.pMap.Name, pApProgMgr.GetResString(ApKeyConstants.E_MapName))
+            dParams.Add(ConfigNodeName, pApProgMgr.GetResString(ApKeyConstants.E_ConfigNodeName))
+            dParams.Add(nCols, pApProgMgr.GetResString(ApKeyConstants.E_nCols))
+            dParams.Add(iGap, pApProgMgr.GetResString(ApKeyConstants.E_Gap))
+            dParams.Add(iMinLabelWidth, pApProgMgr.GetResString(ApKeyConstants.E_MinLabelWidth))
+            dParams.Add(iMinInputWidth, pApProgMgr.GetResString(ApKeyConstants.E_MinInputWidth))
+            dParams.Add(dChar2Width, pApProgMgr.GetResString(ApKeyConstants.E_Char2Pixel))
             dParams.Add(iVerifyWhenNull, K_VerifyWhenNull)
             iFind = ApConfig.FindApLayers(cApLayers, dParams, sMsg)
         Catch ex As Exception

@@ -17,8 +17,7 @@ Imports System.Math
 ''' ApConfig class holds major GIS extension attributes and commonn function
 ''' </summary>
 ''' <remarks></remarks>
-<CLSCompliant(False)> _
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
     ''' <summary>
     ''' Returns an empty string on success and the exception text on failure. The results come

@@ -515,6 +515,7 @@ Partial Public Class ApConfig
 
             'Step 3: Get the unit patch zonal values....
             'Step 3.5 Do a join and then calculate 
+            Dim strPolygonFile As String = pApEFMUnitPatchLayer.FullDataPathFC
             Dim strMsg As String = "Circle polygons are created and saved to " & strPolygonFile & ". Getting Zonal Values.... dt=" & ApConfigBasic.GetDSMsg(ticksLast, , , , "s")
             SetMsg(strMsg)
             ticksLast = Date.Now.Ticks

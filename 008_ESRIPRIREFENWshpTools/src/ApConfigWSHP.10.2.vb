@@ -15,8 +15,7 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.Framework
 Imports atcUtility
 
-<CLSCompliant(False)>
-Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
 
     ''' <summary>

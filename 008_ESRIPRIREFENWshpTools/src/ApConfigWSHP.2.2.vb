@@ -2,8 +2,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.GeoAnalyst
 
-<CLSCompliant(False)>
-Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
 
     ''' <summary>

@@ -2,8 +2,7 @@ Imports ESRI.ArcGIS.Carto, ESRI.ArcGIS.Geodatabase, ESRI.ArcGIS.Geometry, ESRI.A
 Imports ESRI.ArcGIS.Display
 Imports ESRI.PRIREFEN.ApFramework
 
-<CLSCompliant(False)> _
-Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
 
     ''' <summary>

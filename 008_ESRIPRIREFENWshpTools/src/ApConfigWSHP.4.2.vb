@@ -17,8 +17,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 
-<CLSCompliant(False)> _
-Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
 
 

@@ -1,5 +1,4 @@
-<CLSCompliant(False)> _
-Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
 
     ''' <summary>

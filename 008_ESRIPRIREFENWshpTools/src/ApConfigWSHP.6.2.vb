@@ -14,7 +14,7 @@ Imports ESRI.ArcGIS.SpatialAnalyst
 Imports ESRI.ArcGIS.DataSourcesRaster
 
 
-<System.CLSCompliant(False)> Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
     ''' <summary>
     ''' Returns pRaster clipped to pPolygon, which GetPolygons first splits into pieces. A single

@@ -21,7 +21,7 @@ Imports ESRI.PRIREFEN.ApHydro
 Imports System.Windows.Forms
 
 Partial Public Class ApConfigWSHP
-    Inherits ESRI.PRIREFEN.ApFramework.ApConfig
+    Inherits ApConfig
 
     Public Const WshDispFormat As String = "FORMAT"
 

@@ -24,7 +24,6 @@ Imports ESRI.ArcGIS.DataSourcesGDB
 Imports ESRI.ArcGIS.Catalog.DatasetComponentUI
 Imports ESRI.ArcGIS.Geoprocessor
 
-<CLSCompliant(False)>
 Partial Public Class ApConfigWSHP
     Inherits ApConfig
 

@@ -6,8 +6,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.ArcGIS.Geoprocessing
 
-<System.CLSCompliant(False)>
-Public Class ApConfigWSHP
+Partial Public Class ApConfigWSHP
     Inherits ApConfig
 
     ''' <summary>

@@ -9,7 +9,6 @@ Imports ESRI.ArcGIS.GeoAnalyst
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.PRIREFEN.ApFramework
 
-<CLSCompliant(False)> _
 Partial Public Class ApConfigWSHP
     Inherits ApConfig
 

@@ -29,7 +29,7 @@ Imports Microsoft.Office.Interop.Excel
 Imports System.Data
 
 Partial Public Class ApConfigWSHP
-    Inherits ESRI.PRIREFEN.ApFramework.ApConfig
+    Inherits ApConfig
 
 #Region "Global Variables and Constants"
 

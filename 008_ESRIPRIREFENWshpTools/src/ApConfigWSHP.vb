@@ -21,7 +21,7 @@ Imports System.Drawing
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 
 Partial Public Class ApConfigWSHP
-    Inherits ESRI.PRIREFEN.ApFramework.ApConfig
+    Inherits ApConfig
 
     ''' <summary>
     ''' Returns a dCollection with the simplified watershed under "PourWSh" and the outlet points
@@ -585,7 +585,7 @@ errorHandler:
         pApFieldHydroID = oLayer.Fields.GetApFieldByTagName("HYDROID")
         If pApFieldHydroID Is Nothing Then
             pApFields = New ApFields
-            pApFieldHydroID = pApFields.Create("HYDROID", ApField.ApFieldMustExist.Optional, esriFieldType.esriFieldTypeInteger, "HydroID", "HydroID", 8, 0, "HydroID", 0)
+            pApFieldHydroID = pApFields.Create("HYDROID", ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, "HydroID", "HydroID", 8, 0, "HydroID", 0)
             pApFields.Add(pApFieldHydroID, pApFieldHydroID.Name)
             'refresh and see if the field was added
             Call ApConfigWork.apProgMgr.pUtils.AllFieldsOk(pApp, oLayer, pApFields, Nothing, "")
@@ -595,7 +595,7 @@ errorHandler:
             pApFieldGridID = oLayer.Fields.GetApFieldByTagName(FN_GRIDID)
             If pApFieldGridID Is Nothing Then
                 pApFields = New ApFields
-                pApFieldGridID = pApFields.Create(FN_GRIDID, ApField.ApFieldMustExist.Optional, esriFieldType.esriFieldTypeInteger, "GridID", "GridID", 8, 0, "GridID", 0)
+                pApFieldGridID = pApFields.Create(FN_GRIDID, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, "GridID", "GridID", 8, 0, "GridID", 0)
                 pApFields.Add(pApFieldGridID, pApFieldGridID.Name)
                 'refresh and see if the field was added
                 Call ApConfigWork.apProgMgr.pUtils.AllFieldsOk(pApp, oLayer, pApFields, Nothing, "")
@@ -603,7 +603,7 @@ errorHandler:
             iIndexGridID = pFCTo.FindField(pApFieldGridID.Name)
             If iIndexGridID < 0 Then
                 pApFields = New ApFields
-                pApFieldGridID = pApFields.Create(FN_GRIDID, ApField.ApFieldMustExist.Optional, esriFieldType.esriFieldTypeInteger, "GridID", "GridID", 8, 0, "GridID", 0)
+                pApFieldGridID = pApFields.Create(FN_GRIDID, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, "GridID", "GridID", 8, 0, "GridID", 0)
                 pApFields.Add(pApFieldGridID, pApFieldGridID.Name)
                 Call ApConfigWork.apProgMgr.pUtils.AllFieldsOk(pApp, oLayer, pApFields, Nothing, "")
             End If
@@ -622,7 +622,7 @@ errorHandler:
         iIndexHydroID = pFCTo.FindField(pApFieldHydroID.Name)
         If iIndexHydroID < 0 Then
             pApFields = New ApFields
-            pApFieldHydroID = pApFields.Create("HYDROID", ApField.ApFieldMustExist.Optional, esriFieldType.esriFieldTypeInteger, "HydroID", "HydroID", 8, 0, "HydroID", 0)
+            pApFieldHydroID = pApFields.Create("HYDROID", ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, "HydroID", "HydroID", 8, 0, "HydroID", 0)
             pApFields.Add(pApFieldHydroID, pApFieldHydroID.Name)
             'refresh and see if the field was added
             Call ApConfigWork.apProgMgr.pUtils.AllFieldsOk(pApp, oLayer, pApFields, Nothing, "")

@@ -13,7 +13,6 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
 Imports System.Xml.Serialization
 Imports ESRI.PRIREFEN.ApHydro
 Imports ESRI.ArcGIS.Geometry
-<CLSCompliant(False)> _
 Partial Public Class ApConfig
     Inherits ApFramework.ApConfigWork
 #Region "Internal Constants"
@@ -36,7 +35,7 @@ Partial Public Class ApConfig
     ''' the format of the node text is "DisplayField Value (TagName Value, HucField Value)" if HucField exists
     ''' or "DisplayField Value (TagName Value)" if the HucField does not exist
     ''' </remarks>
-    Public Shared Sub addNode2TreeView(ByRef oTreeView As TreeView, ByRef oElem As XmlNode, Optional ByRef oTreeNode As TreeNode = Nothing, _
+    Public Overloads Shared Sub addNode2TreeView(ByRef oTreeView As TreeView, ByRef oElem As XmlNode, Optional ByRef oTreeNode As TreeNode = Nothing, _
                     Optional ByVal arExclude As String() = Nothing, Optional ByVal DisplayField As String = "TagName" _
                     , Optional ByVal arSkipNodeNames As String() = Nothing _
                                 )
@@ -569,7 +568,7 @@ Partial Public Class ApConfig
             sPath = apProgMgr.GetVectorLocation(ConfigName, MapName)
             ' A "not found" result from the configuration is replaced with an empty string, so
             ' the browse dialog opens without a starting path.
-            If sPath = apProgMgr.GetResString(ApFramework.ApConfigWork.ApKeyConstants.apkConst_NotFound) Then sPath = ""
+            If sPath = apProgMgr.GetResString(ApFramework.ApConfigWork.ApKeyConstants.K_VectorCatalog_NotDef) Then sPath = ""
             If pApp Is Nothing Then
                 hwn = 0
             Else

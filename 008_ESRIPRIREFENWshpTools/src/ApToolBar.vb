@@ -11,7 +11,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <Guid("f60211d0-b587-4dad-8d3e-ef0b274868ff")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(ApToolBar.ClassId, ApToolBar.InterfaceId, ApToolBar.EventsId)> _
 <ProgId("ESRI.PRIREFEN.WSHPTools.ApToolBar")> _
 Public NotInheritable Class ApToolBar
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseToolbar

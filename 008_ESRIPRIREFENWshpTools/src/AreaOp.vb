@@ -13,7 +13,6 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' </summary>
 <ClassInterface(ClassInterfaceType.None)> _
 <Guid("3859afe1-55cc-4eca-aa5d-5d29d1daab7f")> _
-<ComClass(AreaOp.ClassId, AreaOp.InterfaceId, AreaOp.EventsId)> _
 <ProgId("ESRI.PRIREFEN.WSHPTools.AreaOp")> _
 Public Class AreaOp
     Implements IWSHParamOp

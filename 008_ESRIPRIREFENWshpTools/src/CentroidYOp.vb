@@ -13,7 +13,6 @@ Imports System.Runtime.InteropServices
 ''' point in the Centroid layer with a new one.
 ''' </summary>
 <ComClass(CentroidYOp.ClassId, CentroidYOp.InterfaceId, CentroidYOp.EventsId), _
-    ClassInterface(ClassInterfaceType.None), _
     ProgId("ESRI.PRIREFEN.WSHPTools.CentroidYOp")> _
 Public Class CentroidYOp
     Implements IWSHParamOp

@@ -337,8 +337,8 @@ Public Class CmdComputeLocalParameters
                 m_pMxDoc = CType(m_application.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
                 sElementName = m_pProgmgr.GetElementName(m_pMxDoc.FocusMap())
 
-                cParas.Add(m_caption, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.DLGCAPTION))
-                m_sHelpTopic = m_pProgmgr.GetFunctionParam(sConfigNodeName, K_FUNCTIONNAME, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.HELPTOPIC))
+                cParas.Add(m_caption, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+                m_sHelpTopic = m_pProgmgr.GetFunctionParam(sConfigNodeName, K_FUNCTIONNAME, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
                 m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
                 m_sHelpTopic = ApConfigBasic.ConstructHelpTopic(m_sHelpTopic)
 
@@ -346,13 +346,13 @@ Public Class CmdComputeLocalParameters
                     m_sHelpTopic = m_sHelpTopic & ".htm"
                 End If
 
-                cParas.Add(ApConfigWSHP.helpFileName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.HTMLPATH))
-                cParas.Add(m_sHelpTopic, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.HELPTOPIC))
+                cParas.Add(ApConfigWSHP.helpFileName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+                cParas.Add(m_sHelpTopic, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
 
 
-                cParas.Add(0, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.SELECTIONMODE))
-                cParas.Add(sElementName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.ELEMENTNAME))
-                cParas.Add(sConfigNodeName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.CONFIGKEYNODE))
+                cParas.Add(0, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+                cParas.Add(sElementName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Name))
+                cParas.Add(sConfigNodeName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
                 ' Selection mode 0: this first dialog binds the parameter layer; the first
                 ' returned collection replaces cLayers.
                 cLayers = m_pProgmgr.GetApLayersByCollection(cLayers, cParas).GetValue(0)
@@ -441,7 +441,7 @@ Public Class CmdComputeLocalParameters
                                 sApLayerKeyName = ds.GetValueString("APLAYER", "")
                                 'first check if there is an ApLyr corresponding to the additional param info ApLayer
                                 If sApLayerKeyName <> "" Then
-                                    pLayer = cLayers.Create(sApLayerKeyName, True, ApLayer.ApLayerType.rastertype)
+                                    pLayer = cLayers.Create(sApLayerKeyName, True, ApLayer.ApLayerType.RasterLayer)
                                     cLayers.Add(pLayer, pLayer.TagName)
                                 Else
                                     'If there is only 1 apLayer then creat ApLayer for that
@@ -460,7 +460,7 @@ Public Class CmdComputeLocalParameters
                                             ' With several candidate layers the user chooses one
                                             ' raster, which is recorded under the field's
                                             ' TagName as APLAYER.
-                                            pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.rastertype, ApLayer.ApLayerCreation.lcCreateNew, , , , True, True)
+                                            pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, , , , True, True)
                                             ds.SetValue(pApFld.TagName, "APLAYER")
                                             ds.SetValue("", "DATASET")
                                             ds.SetValue("1", "LAYERTYPE")
@@ -503,7 +503,7 @@ Public Class CmdComputeLocalParameters
                                             End If
 
                                             'this is to make sure only the inputlayers are visible to user
-                                            If Not pFldApLayer.ForInput Then pFldApLayer.CanCreate = ApLayer.ApLayerCreation.lcCreateifFieldNotfound
+                                            If Not pFldApLayer.ForInput Then pFldApLayer.CanCreate = ApLayer.ApLayerCreation.E_CanCreateOrAppend
                                             If Not bVisible Then
                                                 cLayers.Add(pFldApLayer, pFldApLayer.TagName)
                                             End If
@@ -523,7 +523,7 @@ Public Class CmdComputeLocalParameters
                                     Next
                                 End If
                             Else
-                                pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.rastertype, ApLayer.ApLayerCreation.lcCreateNew, , , , True, True)
+                                pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, , , , True, True)
                                 ' Appends APLAYER, RASTER and LAYERTYPE entries keyed by the
                                 ' field's TagName to the field's additional-parameter string.
                                 pApFld.AdditionalParams = pApFld.AdditionalParams & ";" & "APLAYER" & "=" & pApFld.TagName & ";" & "RASTER" & "=" & pApFld.TagName & ";" & "LAYERTYPE" & "=" & "1"
@@ -540,8 +540,8 @@ Public Class CmdComputeLocalParameters
                     m_pMxDoc = CType(m_application.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
                     sElementName = m_pProgmgr.GetElementName(m_pMxDoc.FocusMap())
 
-                    cParas.Add(m_caption, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.DLGCAPTION))
-                    m_sHelpTopic = m_pProgmgr.GetFunctionParam(sConfigNodeName, K_FUNCTIONNAME, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.HELPTOPIC))
+                    cParas.Add(m_caption, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+                    m_sHelpTopic = m_pProgmgr.GetFunctionParam(sConfigNodeName, K_FUNCTIONNAME, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
                     m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
                     m_sHelpTopic = ApConfigBasic.ConstructHelpTopic(m_sHelpTopic)
 
@@ -549,14 +549,14 @@ Public Class CmdComputeLocalParameters
                         m_sHelpTopic = m_sHelpTopic & ".htm"
                     End If
 
-                    cParas.Add(ApConfigWSHP.helpFileName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.HTMLPATH))
-                    cParas.Add(m_sHelpTopic, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.HELPTOPIC))
+                    cParas.Add(ApConfigWSHP.helpFileName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+                    cParas.Add(m_sHelpTopic, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
 
                     'If User does not select any layer as selected layer, then the function will take 
                     'all the features as the target feature, user will be asked for confirmation in this case
-                    cParas.Add(1, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.SELECTIONMODE))
-                    cParas.Add(sElementName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.ELEMENTNAME))
-                    cParas.Add(sConfigNodeName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.CONFIGKEYNODE))
+                    cParas.Add(1, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+                    cParas.Add(sElementName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Name))
+                    cParas.Add(sConfigNodeName, m_pProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
                     cLayers = m_pProgmgr.GetApLayersByCollection(cLayers, cParas).GetValue(0)
                     cParas = Nothing
                     If cLayers Is Nothing Then
@@ -569,7 +569,7 @@ Public Class CmdComputeLocalParameters
                     Dim minCellSize As Double = 0
                     'ideally this should be the first from the NATLCLASS param
                     For Each pLayer In cLayers.Values
-                        If pLayer.LayerType = ApLayer.ApLayerType.rastertype Then
+                        If pLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
 
                             'This is a hack for getting user selected grid
                             pRasterLayer = pLayer.pLayer

@@ -170,23 +170,23 @@ Public Class CmdLines3DPrepro
 
                 pApLayer = cApLayers.Create("Line2D", True)
                 With pApLayer.Fields
-                    pApField = .Create("HYDROID", ApField.ApFieldMustExist.sMustExist)
+                    pApField = .Create("HYDROID", ApField.ApFieldMustExist.E_Yes)
                     .Add(pApField, pApField.TagName)
                 End With
                 cApLayers.Add(pApLayer, pApLayer.TagName)
 
                 pApLayer = cApLayers.Create("CUPolygon", True)
                 With pApLayer.Fields
-                    pApField = .Create("NAME", ApField.ApFieldMustExist.sMustExist)
+                    pApField = .Create("NAME", ApField.ApFieldMustExist.E_Yes)
                     .Add(pApField, pApField.TagName)
                 End With
                 cApLayers.Add(pApLayer, pApLayer.TagName)
 
                 ' Line3D may be created or overwritten, and LINE2DID is created if missing; the
                 ' Line2D and CUPolygon inputs and their fields must already exist.
-                pApLayer = cApLayers.Create("Line3D", False, ApLayer.ApLayerType.sFeatureLayer, ApLayer.ApLayerCreation.sCreateOverwrite)
+                pApLayer = cApLayers.Create("Line3D", False, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear)
                 With pApLayer.Fields
-                    pApField = .Create("LINE2DID", ApField.ApFieldMustExist.sCreate)
+                    pApField = .Create("LINE2DID", ApField.ApFieldMustExist.E_CheckOrCreate)
                     .Add(pApField, pApField.TagName)
                 End With
                 cApLayers.Add(pApLayer, pApLayer.TagName)
@@ -245,7 +245,7 @@ Public Class CmdLines3DPrepro
 
         Try
             pApLayer = cApLayers.GetApLayerByTagName("Line2D")
-            pApLayer.CanCreate = ApLayer.ApLayerCreation.sCreate
+            pApLayer.CanCreate = ApLayer.ApLayerCreation.E_CanCreateOrAppend
             pFLine2D = pApLayer.pLayer
 
             Dim pFCline2D As IFeatureClass = pFLine2D.FeatureClass

@@ -18,7 +18,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' ArcMap command registered through COM; OnCreate leaves it disabled in any other application.
 ''' </summary>
 <ComClass(CmdPoints3DPrepro.ClassId, CmdPoints3DPrepro.InterfaceId, CmdPoints3DPrepro.EventsId), _
- ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.WshpTools.CmdPoints3DPrepro")> _
+ ProgId("ESRI.PRIREFEN.WshpTools.CmdPoints3DPrepro")> _
 Public Class CmdPoints3DPrepro
 Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
@@ -198,19 +198,19 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                 If cApLayers Is Nothing Then cApLayers = New ApLayers
                 pApLayer = cApLayers.Create("Point2D", True)
                 With pApLayer.Fields
-                    pField = .Create("HYDROID", ApField.ApFieldMustExist.FieldMustAlreadyExist)
+                    pField = .Create("HYDROID", ApField.ApFieldMustExist.E_Yes)
                     .Add(pField, pField.TagName)
                 End With 'pApLayer.Fields
                 cApLayers.Add(pApLayer, pApLayer.TagName)
                 pApLayer = cApLayers.Create("CUPolygon", True)
                 With pApLayer.Fields
-                    pField = .Create("NAME", ApField.ApFieldMustExist.FieldMustAlreadyExist)
+                    pField = .Create("NAME", ApField.ApFieldMustExist.E_Yes)
                     .Add(pField, pField.TagName)
                 End With 'pApLayer.Fields
                 cApLayers.Add(pApLayer, pApLayer.TagName)
-                pApLayer = cApLayers.Create("Point3D", , ApLayer.ApLayerType.TypeAny, ApLayer.ApLayerCreation.CreateIfNotExist)
+                pApLayer = cApLayers.Create("Point3D", , ApLayer.ApLayerType.AnyLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
                 With pApLayer.Fields
-                    pField = .Create("POINT2DID", ApField.ApFieldMustExist.FieldMustAlreadyExistOrCreateIt)
+                    pField = .Create("POINT2DID", ApField.ApFieldMustExist.E_CheckOrCreate)
                     .Add(pField, pField.TagName)
                 End With 'pApLayer.Fields
                 cApLayers.Add(pApLayer, pApLayer.TagName)
@@ -232,7 +232,7 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                 Else
                     ApForm = New ApUserForm
                     If glApUsage = ApLayer.ApUsage.ApSelectiveBase Then
-                        uCreateScratch = ApLayer.ApLayerCreation.UseCurrentSelectedLayersIfPossible
+                        uCreateScratch = ApLayer.ApLayerCreation.E_CanNotCreate
                     Else
                         uCreateScratch = 0
                     End If

@@ -118,7 +118,7 @@ Public Class CopyFieldOp
             For Each pApInputLayer In pApField.ApLayers.Values
                 sApLayerName = pApInputLayer.TagName
                 If Trim(UCase(sApLayerName)) <> Trim(UCase("RelatedParams")) Then
-                    If pApInputLayer.LayerType = ApLayer.ApLayerType.GeoDatabaseFeatureLayer Then
+                    If pApInputLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         sInputLayerTagName = sApLayerName
                     End If
                 End If

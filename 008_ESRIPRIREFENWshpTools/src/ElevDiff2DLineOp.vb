@@ -15,7 +15,6 @@ Imports Microsoft.Office.Interop
 ''' </summary>
 <ClassInterface(ClassInterfaceType.None), _
 Guid("87a57e96-e742-4066-9dc9-790e6a948ef8"), _
-ComClass(ElevDiff2DLineOp.ClassId, ElevDiff2DLineOp.InterfaceId, ElevDiff2DLineOp.EventsId), _
 ProgId("ESRI.PRIREFEN.WSHPTools.ElevDiff2DLineOp")> _
 Public Class ElevDiff2DLineOp
     Implements IWSHParamOp
@@ -153,7 +152,7 @@ Public Class ElevDiff2DLineOp
 
                 sLayerTagName = pApLayer.TagName
                 If Trim(UCase(sLayerTagName)) <> Trim(UCase("RelatedParams")) Then
-                    If (pApLayer.LayerType = ApLayer.ApLayerType.Raster) Then
+                    If (pApLayer.LayerType = ApLayer.ApLayerType.RasterLayer) Then
                         sElevLayer = sLayerTagName
                     ElseIf (pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer) Then
                         sLineTdownLayer = sLayerTagName

@@ -163,7 +163,7 @@ Partial Public Class ExtractParams
                                     ' not computable.
                                     If aplayersD.Count = 1 Then
                                         For Each depApLayer In aplayersD.Values()
-                                            If depApLayer.LayerType = ApLayer.ApLayerType.Raster Then
+                                            If depApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                                                 Dim sDepTargetLoc As String = depApLayer.TargetLocation
                                                 Dim sDepTargetDat As String = depApLayer.TargetDataset
                                                 Dim nTemp As Integer
@@ -315,7 +315,7 @@ Partial Public Class ExtractParams
                                                         ' A Dataset type counts as found once pTable is set,
                                                         ' even though it has no pLayer. This check is
                                                         ' repeated after each search step.
-                                                        If depApLayer.LayerType = ApLayer.ApLayerType.Dataset And Not depApLayer.pTable Is Nothing Then
+                                                        If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer And Not depApLayer.pTable Is Nothing Then
                                                             haveLayer = True
                                                         End If
                                                         If haveLayer = False Then
@@ -326,9 +326,9 @@ Partial Public Class ExtractParams
                                                             ' Example: sPath "C:\ws\" and sCuName "cu1" give
                                                             ' "C:\ws\cu1\cu1.gdb" and then "C:\ws\cu1\cu1.mdb".
                                                             If depApLayer.pLayer Is Nothing Then
-                                                                If depApLayer.LayerType = ApLayer.ApLayerType.Raster Then
+                                                                If depApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                                                                     ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, sPath & sCuName)
-                                                                ElseIf depApLayer.LayerType = ApLayer.ApLayerType.Table Or depApLayer.LayerType = ApLayer.ApLayerType.Dataset Then
+                                                                ElseIf depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Or depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                                                                     If apu.Try2OpenFileGDB(sPath & sCuName & "\" & sCuName & ".gdb") IsNot Nothing Then
                                                                         ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, sPath & sCuName & "\" & sCuName & ".gdb")
                                                                     End If
@@ -340,7 +340,7 @@ Partial Public Class ExtractParams
                                                                 haveLayer = True
                                                             End If
                                                         End If
-                                                        If depApLayer.LayerType = ApLayer.ApLayerType.Dataset And Not depApLayer.pTable Is Nothing Then
+                                                        If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer And Not depApLayer.pTable Is Nothing Then
                                                             haveLayer = True
                                                         End If
 
@@ -350,7 +350,7 @@ Partial Public Class ExtractParams
                                                         If haveLayer = False Then
                                                             ' Look for NON-Raster Datasets i.e. Vectors or Tables in your dataset conductor Map Document
 
-                                                            If depApLayer.LayerType = ApLayer.ApLayerType.Dataset Then
+                                                            If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                                                                 ' If the dependent Ap Layer is a Dataset look for the table in the map
 
                                                                 If Not pMap Is Nothing Then
@@ -377,7 +377,7 @@ Partial Public Class ExtractParams
                                                         ' of the CU polygon layer, then VECTORDATAPATH.
                                                         If haveLayer = False Then
                                                             If depApLayer.pLayer Is Nothing Then
-                                                                If depApLayer.LayerType = ApLayer.ApLayerType.Raster Then
+                                                                If depApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                                                                     ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, sPath)
                                                                     If depApLayer.pLayer Is Nothing Then
                                                                         If rasterADataPath <> "" Then
@@ -404,7 +404,7 @@ Partial Public Class ExtractParams
                                                                         End If
                                                                         ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, sDepLocPath)
                                                                     End If
-                                                                    If depApLayer.LayerType = ApLayer.ApLayerType.Dataset And Not depApLayer.pTable Is Nothing Then haveLayer = True
+                                                                    If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer And Not depApLayer.pTable Is Nothing Then haveLayer = True
                                                                     If depApLayer.pLayer Is Nothing Then
                                                                         If vectorADataPath <> "" Then
                                                                             ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, vectorADataPath)
@@ -428,7 +428,7 @@ Partial Public Class ExtractParams
                                                                 ' It uses the pour point watershed layer's location,
                                                                 ' or K_TargetLocation from htParams when that
                                                                 ' location is empty.
-                                                                If depApLayer.LayerType = ApLayer.ApLayerType.Table Or depApLayer.LayerType = ApLayer.ApLayerType.Dataset Then
+                                                                If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Or depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                                                                     sDtargetDat = oApPourWshlayer.TargetDataset
                                                                     sDtargetLoc = oApPourWshlayer.TargetLocation
                                                                     'get the dataset and location from the pour point layer 
@@ -482,7 +482,7 @@ Partial Public Class ExtractParams
                                                                             End If
                                                                         End If
                                                                     End If
-                                                                    If depApLayer.LayerType = ApLayer.ApLayerType.Dataset And Not depApLayer.pTable Is Nothing Then haveLayer = True
+                                                                    If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer And Not depApLayer.pTable Is Nothing Then haveLayer = True
                                                                 End If
                                                             End If
                                                         End If
@@ -491,7 +491,7 @@ Partial Public Class ExtractParams
                                                             ' A missing Dataset-type input always fails the
                                                             ' parameter. Other types fail only when no layer was
                                                             ' found.
-                                                            If depApLayer.LayerType = ApLayer.ApLayerType.Dataset Then
+                                                            If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                                                                 ' Only will check for NON-Spatial Datasets, i.e. Tables...
                                                                 'not allowing the Dataset to be a Vector File or Shapefiles, since we are looking for
                                                                 ' Non-Spatial Datasets.
@@ -509,10 +509,10 @@ Partial Public Class ExtractParams
                                                     Try
 
 
-                                                        If depApLayer.LayerType = ApLayer.ApLayerType.Table Then
+                                                        If depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                                                             'may need fids, case is an output Table,
                                                             ' supporting data for table
-                                                            depApLayer.CanCreate = ApLayer.ApLayerCreation.Both
+                                                            depApLayer.CanCreate = ApLayer.ApLayerCreation.E_CanCreateOrAppend
                                                             Dim dac As IFeatureWorkspace = Nothing
                                                             ' The output location comes from K_TargetLocation in
                                                             ' htParams when it opens as a feature workspace.
@@ -555,7 +555,7 @@ Partial Public Class ExtractParams
                                                             ' here; it is only flagged so that the tool can
                                                             ' create it.
                                                             If Trim(UCase(sCustomOpName)) = "ESRI.PRIREFEN.WSHPTOOLS.GPTOOLOP" Then
-                                                                depApLayer.CanCreate = ApLayer.ApLayerCreation.GPToolCreate
+                                                                depApLayer.CanCreate = ApLayer.ApLayerCreation.E_CreatedByBIF
                                                             Else
                                                                 ' The workspace is opened again from sDtargetLoc
                                                                 ' even if it was already opened above.

@@ -718,7 +718,7 @@ Partial Class ExtractParams
                             ' below.
                             pFld = pNewFieldsDefinitions.GetApFieldByName(sFlowFieldName)
                             If pFld Is Nothing Then
-                                pFld = pNewFieldsDefinitions.Create(sFlowFieldName, ApField.ApFieldMustExist.CreateIfMissing, esriFieldType.esriFieldTypeDouble, sFlowFieldName)
+                                pFld = pNewFieldsDefinitions.Create(sFlowFieldName, ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, sFlowFieldName)
                                 pFld.FieldWidth = 14
                                 pFld.Decimals = 2
                                 pNewFieldsDefinitions.Add(pFld, pFld.TagName)
@@ -1067,7 +1067,7 @@ Partial Class ExtractParams
                                             sFlowFieldName = sFlowName & "_" & CStr(vRegionKey)
                                             pFld = pNewFieldsDefinitions.GetApFieldByName(sFlowFieldName)
                                             If pFld Is Nothing Then
-                                                pFld = pNewFieldsDefinitions.Create(sFlowFieldName, ApField.ApFieldMustExist.CreateIfMissing, esriFieldType.esriFieldTypeDouble, sFlowFieldName)
+                                                pFld = pNewFieldsDefinitions.Create(sFlowFieldName, ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, sFlowFieldName)
                                                 pFld.FieldWidth = 14
                                                 pFld.Decimals = 2
                                                 pNewFieldsDefinitions.Add(pFld, pFld.TagName)

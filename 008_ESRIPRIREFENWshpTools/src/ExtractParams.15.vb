@@ -660,7 +660,7 @@ Partial Public Class ExtractParams
                                     ' only when one of these yields a raster.
                                     pRD = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(Trim(sDatasetName), pRasWorkspace.PathName, Nothing)
                                     If pRD Is Nothing Then
-                                        pApLayer = pFieldLayers.Create(sDatasetName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.rcAll, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, True)
+                                        pApLayer = pFieldLayers.Create(sDatasetName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, True)
                                         If Not pMap Is Nothing Then
                                             pcLayer = ApConfigWork.apProgMgr.pUtils.GetpLayerByDatasetName(pMap, Trim(pApLayer.Name), "")
                                             pApLayer.pLayer = pcLayer

@@ -665,7 +665,7 @@ Partial Public Class ExtractParams
                     Dim sArea As String
                     Dim oApPC As ApField
                     sArea = dareas.GetValueString(CStr(sRegID), "")
-                    oApPC = CRegionFields.Create(CStr(sRegID), ApField.ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString)
+                    oApPC = CRegionFields.Create(CStr(sRegID), ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                     ' An area that is not numeric gets no entry in CRegionFields.
                     If IsNumeric(sArea) Then
                         ' The conversion factor is linear, so areas scale by its square. With a

@@ -435,7 +435,7 @@ Partial Public Class ExtractParams
                         pApFields = New ApFields
                         For Each key In pColRegions.ReturnKeys()
                             sVal = CStr(pColRegions.GetValueString(CStr(key), ""))
-                            pApFeild = pApFields.Create(CStr(key), ApField.ApFieldMustExist.type_Number_Required, esriFieldType.esriFieldTypeString)
+                            pApFeild = pApFields.Create(CStr(key), ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                             If IsNumeric(sVal) Then
                                 ' The unit factor is applied twice. With a weight of 0.5 and
                                 ' dUnitConv of 2.59, the stored value is 0.5 * 2.59 * 2.59 =

@@ -7,7 +7,6 @@ Imports ESRI.PRIREFEN.ApHydro
 Imports System.Runtime.InteropServices
 
 Partial Public Class ExtractParams
-    Private Const WSHAREAFLD As String = "AREA2MI"
 
 
     ''' <summary>

@@ -23,7 +23,6 @@ Imports System.Runtime.InteropServices.Marshal
 Imports ESRI.ArcGIS.NetworkAnalysis
 Imports ESRI.ArcGIS.SpatialAnalyst
 Imports Microsoft.Office.Interop
-Imports ESRI.ArcGIS.Framework.IApplication
 Imports System.Windows.Forms
 Imports System.Runtime.InteropServices.ComTypes
 Imports System.Environment

@@ -10,7 +10,6 @@ Imports System.Data.OleDb
 
 Partial Public Class ExtractParams
 
-    Private Const WSHAREAFLD As String = "AREA2MI"
 
     ''' <summary>
     ''' Appends one WATERSHED element for a feature to the shared document held in htparams under

@@ -16,7 +16,6 @@ Imports ESRI.ArcGIS.Geometry
 Imports System.Data.OleDb
 Imports ESRI.PRIREFEN.ApFramework
 Partial Public Class ExtractParams
-    Const WSHIGNORENODATA As String = "IGNORENODATA"
     ''' <summary>
     ''' Loop through NSS Regression method to calculate and store the peakflow values at 
     ''' referring Watershed features.

@@ -19,7 +19,6 @@ Partial Public Class ExtractParams
   ''' <summary>
   ''' Kept upper case because tag names are upper-cased before they are compared with it.
   ''' </summary>
-  Private Const WSHAREAFLD As String = "AREA2MI"
 
   ''' <summary>
   ''' Calculate Area and parameter data for a selected watershed. Both are stored in the collections passed by the caller.
@@ -135,7 +134,7 @@ Partial Public Class ExtractParams
               If sGisParam <> "" Then
                 pApField = cApFields.GetApFieldByTagName(sGisParam)
                 If Not pApField Is Nothing Then
-                  pApField2 = pApFields.Create(sGisParam, ApField.ApFieldMustExist.NotChecked)
+                  pApField2 = pApFields.Create(sGisParam, ApField.ApFieldMustExist.E_NOT)
                   ' The area parameter gets this region's clipped area in square miles, not the
                   ' whole watershed's value.
                   If UCase(pApField.TagName) = WSHAREAFLD Then

@@ -31,7 +31,6 @@ Partial Public Class ExtractParams
     ''' <summary>
     ''' This is the tag of the watershed layer whose selection drives the run.
     ''' </summary>
-    Private Const WSHPARAMLYR As String = "DrainageArea"
 
     ''' <summary>
     ''' The outcome is reported through exMessage: a success text, an error text, or an empty string

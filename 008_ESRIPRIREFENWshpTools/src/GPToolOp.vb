@@ -24,7 +24,6 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' </summary>
 <Guid("c4a9bb7d-9438-48de-bc2b-ee77dae418c2"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(GPToolOp.ClassId, GPToolOp.InterfaceId, GPToolOp.EventsId), _
 ProgId("ESRI.PRIREFEN.WSHPTools.GPToolOp")> _
 Public Class GPToolOp
     Implements IWSHParamOp
@@ -256,7 +255,7 @@ Public Class GPToolOp
                                         Exit For 'It will return an error because the parameter will not be found in
                                     End If
                                     sValue = papLayer.pWorkSpace.PathName
-                                    If papLayer.LayerType = ApLayer.ApLayerType.enuFeatureLayer Then
+                                    If papLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                                         Dim pFeatLayer As IFeatureLayer = papLayer.pLayer
                                         Dim sDSName As String = ""
                                         If Not pFeatLayer.FeatureClass.FeatureDataset Is Nothing Then
@@ -266,7 +265,7 @@ Public Class GPToolOp
                                             sValue = sValue & "\" & sDSName  'Add the feature dataset name to the shpfile path
                                         End If
                                         sParamDes = sValue & "\" & pFeatLayer.FeatureClass.AliasName
-                                    ElseIf papLayer.LayerType = ApLayer.ApLayerType.enuRasterLayer Then
+                                    ElseIf papLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                                         Dim pRasterLayer As IRasterLayer = papLayer.pLayer
                                         sParamDes = sValue & "\" & pRasterLayer.Name
                                     Else

@@ -12,7 +12,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <Guid(GetFeatureFieldLineOp.ClassId)> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(GetFeatureFieldLineOp.ClassId, GetFeatureFieldLineOp.InterfaceId, GetFeatureFieldLineOp.EventsId)> _
 <ProgId("ESRI.PRIREFEN.WSHPTools.GetFeatureFieldLineOp")> _
 Public Class GetFeatureFieldLineOp
     Implements IWSHParamOp
@@ -188,7 +187,7 @@ Optional ByRef dSupportingData As dCollection = Nothing) As Short Implements IWS
 
                 bIsOTable = False
 
-                If pOLayer.LayerType = ApLayer.ApLayerType.ApTableType Then
+                If pOLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                     pOTable = CType(pOLayer.pTable, ITable)
                     pOLayer.Fields.UpdateFieldsIndex(pOTable)
                     bIsOTable = True

@@ -8,7 +8,6 @@ Imports System.Windows.Forms
 
 <Guid("e7337d52-5d3a-404b-b2e7-dcb3bcd21a97")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(GetMultiFeatureFieldOp.ClassId, GetMultiFeatureFieldOp.InterfaceId, GetMultiFeatureFieldOp.EventsId)> _
 <ProgId("ESRI.PRIREFEN.WSHPTools.GetMultiFeatureFieldOp")> _
 Public Class GetMultiFeatureFieldOp
     Implements IWSHParamOp
@@ -157,7 +156,7 @@ Public Class GetMultiFeatureFieldOp
             Dim bHasOutputTable As Boolean = False
             ' For a table output, pOutputFeatCls stays Nothing. Then osp stays Nothing, no
             ' reprojection is flagged and no geometry is copied.
-            If pApLayerOutput.LayerType = ApLayer.ApLayerType.apLtTable Then
+            If pApLayerOutput.LayerType = ApLayer.ApLayerType.TableLayer Then
                 pOutputTable = pApLayerOutput.pTable
                 pApLayerOutput.Fields.UpdateFieldsIndex(pOutputTable)
                 bHasOutputTable = True

@@ -91,14 +91,14 @@ Public Class GetMultiPolyFieldPointOp
             For Each pApLayer As ApLayer In pApField.ApLayers.Values
                 pLayerTagName = pApLayer.TagName
                 If Not Trim(UCase(pLayerTagName)) = Trim(UCase("RelatedParams")) Then
-                    If pApLayer.LayerType = ApLayer.ApLayerType.ESRIFeatureType Then
+                    If pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         If pApLayer.ForInput Then
                             strInputLayerTagName = pLayerTagName
                         Else
                             strOutLayerTagName = pLayerTagName
                         End If
 
-                    ElseIf pApLayer.LayerType = ApLayer.ApLayerType.ESRITableView Then
+                    ElseIf pApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
                         strOutLayerTagName = pLayerTagName
                         isOutTable = True
                     End If

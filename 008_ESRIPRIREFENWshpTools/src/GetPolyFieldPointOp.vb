@@ -83,7 +83,7 @@ Public Class GetPolyFieldPointOp
                 sAppLTagName = pApLayer.TagName
                 ' The tag comparison ignores case and surrounding spaces.
                 If Trim(UCase(sAppLTagName)) <> Trim(UCase("RelatedParams")) Then
-                    If pApLayer.LayerType = ApLayer.ApLayerType.ApFileLayer Then
+                    If pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         sPolLayerName = sAppLTagName
                     End If
                 End If

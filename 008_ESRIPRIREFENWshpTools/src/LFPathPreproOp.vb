@@ -21,7 +21,6 @@ Imports ESRI.ArcGIS.Display
 ''' </summary>
 <Guid("f6b71b90-30ad-4ea2-9fe6-afa56150cffd"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass("f6b71b90-30ad-4ea2-9fe6-afa56150cffd", "54d1bbcd-a83c-4c04-8422-264d99ba6f0b", "6e79e28e-cb99-4d88-a0ae-0a1e5b32e2cd"), _
 ProgId("ESRI.PRIREFEN.WSHPTools.LFPathPreproOp")> _
 Public Class LFPathPreproOp
     Implements IWSHParamOp

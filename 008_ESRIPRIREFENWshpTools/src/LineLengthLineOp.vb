@@ -19,7 +19,6 @@ Imports ESRI.ArcGIS.DataSourcesGDB
 ''' </summary>
 <Guid("eef8ad9d-32cc-4c5f-b6d1-1229597eac29"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(LineLengthLineOp.ClassId, LineLengthLineOp.InterfaceId, LineLengthLineOp.EventsId), _
 ProgId("ESRI.PRIREFEN.WSHPTools.LineLengthLineOp")> _
 Public Class LineLengthLineOp
     Implements IWSHParamOp
@@ -198,7 +197,7 @@ Public Class LineLengthLineOp
     ''' Interface entry point. It forwards to the public method so COM and direct callers share one
     ''' implementation.
     ''' </summary>
-    Private Function IWSHParamOp_Evaluate(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon, ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection, ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.Evaluate
+    Private Function IWSHParamOp_Evaluate(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, Optional ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, Optional ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection = Nothing, Optional ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages = Nothing) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.Evaluate
         Return Evaluate(pApField, pRaster, pZonalRaster, pPolygon, dSupportingData, messages)
     End Function
 
@@ -211,7 +210,7 @@ Public Class LineLengthLineOp
 
     End Function
 
-    Private Function IWSHParamOp_GetGlobalParameter(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon, ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.GetGlobalParameter
+    Private Function IWSHParamOp_GetGlobalParameter(ByRef pApField As ApFramework.ApField, Optional ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, Optional ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection = Nothing) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.GetGlobalParameter
         Return GetGlobalParameter(pApField, pRaster, pZonalRaster, pPolygon, dSupportingData)
     End Function
 End Class

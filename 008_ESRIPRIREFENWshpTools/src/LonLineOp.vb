@@ -20,7 +20,6 @@ Imports ESRI.ArcGIS.DataSourcesGDB
 ''' </summary>
 <Guid("cde491eb-d6f4-4e7b-9f11-7a3e639b7996"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass(LonLineOp.ClassId, "e0058785-4ad0-4348-8c1d-4725c9f1c1cf", "7510fca2-e892-4bd2-ba82-e885d580306a"), _
  ProgId("ESRI.PRIREFEN.WSHPTools.LonLineOp")> _
 Public Class LonLineOp
     Implements IWSHParamOp
@@ -125,7 +124,7 @@ Public Class LonLineOp
 
     End Function
 
-    Private Function IWSHParamOp_Evaluate(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon, ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection, ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.Evaluate
+    Private Function IWSHParamOp_Evaluate(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, Optional ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, Optional ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection = Nothing, Optional ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages = Nothing) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.Evaluate
         Return Evaluate(pApField:=pApField _
                         , pRaster:=pRaster _
                         , pZonalRaster:=pZonalRaster _
@@ -144,7 +143,7 @@ Public Class LonLineOp
 
     End Function
 
-    Private Function IWSHParamOp_GetGlobalParameter(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster, ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon, ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.GetGlobalParameter
+    Private Function IWSHParamOp_GetGlobalParameter(ByRef pApField As ApFramework.ApField, Optional ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, Optional ByRef dSupportingData As ESRI.PRIREFEN.ApFramework.dCollection = Nothing) As Short Implements ESRI.PRIREFEN.WshpTools.IWSHParamOp.GetGlobalParameter
         Return GetGlobalParameter(pApField:=pApField _
                         , pRaster:=pRaster _
                         , pZonalRaster:=pZonalRaster _

@@ -13,7 +13,6 @@ Imports ESRI.ArcGIS.Geometry
 
 <ComClass(LonPointOp.ClassId, LonPointOp.InterfaceId, LonPointOp.EventsId), _
  ProgId("ESRI.PRIREFEN.WSHPTools.LonPointOp")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public Class LonPointOp
     Implements IWSHParamOp
 

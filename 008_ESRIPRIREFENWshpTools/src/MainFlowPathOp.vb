@@ -7,9 +7,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <Guid("9419ead0-9300-46db-a918-3d2a9ea985d2"), _
  ClassInterface(ClassInterfaceType.None), _
- ComClass("9419ead0-9300-46db-a918-3d2a9ea985d2", _
-            "d10ffc61-bf20-4769-aa8b-378fa17ebf70", _
-            "d7928722-8470-4c60-b742-711d4feb23cd"), _
  ProgId("ESRI.PRIREFEN.WSHPTools.MainFlowPathOp")> _
 Public Class MainFlowPathOp
     Implements IWSHParamOp

@@ -15,7 +15,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <Guid("39714971-7a75-4f61-a7d3-ef6d218f7657")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(Point2DLineOp.ClassId, Point2DLineOp.InterfaceId, Point2DLineOp.EventsId)> _
 <ProgId("ESRI.PRIREFEN.WSHPTools.Point2DLineOp")> _
 Public Class Point2DLineOp
     Implements IWSHParamOp

@@ -99,9 +99,9 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
       For Each pApLayer As ApLayer In pApField.ApLayers.Values()
         sLayerTag = pApLayer.TagName
         If Trim(UCase(sLayerTag)) <> Trim(UCase("RelatedParams")) Then
-          If pApLayer.LayerType = ApLayer.ApLayerType.FeatureType Then
+          If pApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
             sFeatureTag = sLayerTag
-          ElseIf pApLayer.LayerType = ApLayer.ApLayerType.RasterType Then
+          ElseIf pApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
             sRasterTag = sLayerTag
           End If
         End If
@@ -360,9 +360,9 @@ ExitSub:
       For Each pLayerItem As ApLayer In pApField.ApLayers.Values()
         sLayerTag = pLayerItem.TagName
         If Trim(UCase(sLayerTag)) <> Trim(UCase("RelatedParams")) Then
-          If pLayerItem.LayerType = ApLayer.ApLayerType.FeatureType Then
+          If pLayerItem.LayerType = ApLayer.ApLayerType.FeatureLayer Then
             sFeatureTag = sLayerTag
-          ElseIf pLayerItem.LayerType = ApLayer.ApLayerType.RasterType Then
+          ElseIf pLayerItem.LayerType = ApLayer.ApLayerType.RasterLayer Then
             sRasterTag = sLayerTag
           End If
         End If

@@ -15,7 +15,6 @@ Imports ESRI.PRIREFEN.ApHydro
 
 <Guid("4ad39047-cd40-455d-961d-8f8c1cfc5eda"), _
 ClassInterface(ClassInterfaceType.None), _
-ComClass(PointPolyExtractOp.ClassId, PointPolyExtractOp.InterfaceId, PointPolyExtractOp.EventsId), _
 ProgId("ESRI.PRIREFEN.WSHPTools.PointPolyExtractOp")> _
 Public Class PointPolyExtractOp
     Implements IWSHParamOp
@@ -124,7 +123,7 @@ Public Class PointPolyExtractOp
                 If Trim(UCase(sLayerTagname)) = Trim(UCase("RelatedParams")) Then
                     GoTo 500
                 End If
-                If pPolyApLayer.LayerType <> ApLayer.ApLayerType.Vector Then GoTo 500
+                If pPolyApLayer.LayerType <> ApLayer.ApLayerType.FeatureLayer Then GoTo 500
                 If pPolyApLayer.ShapeType = esriGeometryType.esriGeometryPolygon Then
                     sTagname_poly = sLayerTagname
 

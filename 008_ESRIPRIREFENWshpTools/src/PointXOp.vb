@@ -90,7 +90,7 @@ Public Class PointXOp
                 ' The tag comparison ignores case and surrounding blanks; the RelatedParams layer
                 ' is never taken as the point layer.
                 If Trim(UCase(sLayerTag)) <> Trim(UCase("RelatedParams")) Then
-                    If player.LayerType = ApLayer.ApLayerType.PointLayer Then
+                    If player.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         ' If several point layers qualify, the last one enumerated wins.
                         sLayerTagname = (sLayerTag)
                     End If
@@ -300,7 +300,7 @@ FINISH:
             For Each player As ApLayer In pApField.ApLayers.Values
                 Dim sLayerTag As String = player.TagName
                 If Trim(UCase(sLayerTag)) <> Trim(UCase("RelatedParams")) Then
-                    If player.LayerType = ApLayer.ApLayerType.PointLayer Then
+                    If player.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         sLayerTagname = (sLayerTag)
                     End If
                 End If

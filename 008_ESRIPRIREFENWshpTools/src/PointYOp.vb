@@ -17,7 +17,6 @@ Imports ESRI.PRIREFEN.ApWSHTool
 ''' </summary>
 <Guid("53f62e11-df11-41dc-9538-c96665a9fa59"),
  ClassInterface(ClassInterfaceType.None),
- ComClass("53f62e11-df11-41dc-9538-c96665a9fa59", "4540e2ca-f518-4867-96fb-403d692856ef", "2a7f5926-b905-45d4-b29e-b12415d056f6"),
  ProgId("ESRI.PRIREFEN.WSHPTools.PointYOp")>
  Public Class PointYOp
     Implements IWSHParamOp
@@ -77,7 +76,7 @@ Imports ESRI.PRIREFEN.ApWSHTool
 
                 sLayerName = pLyr.TagName
                 If (Trim(UCase(sLayerName)) <> Trim(UCase("RelatedParams"))) Then
-                    If (pLyr.LayerType = ApLayer.ApLayerType.APPOINT) Then
+                    If (pLyr.LayerType = ApLayer.ApLayerType.FeatureLayer) Then
                         sInputPointName = sLayerName
                     End If
                 End If
@@ -296,7 +295,7 @@ JUMP:
 
                 sLayerName = pLyr.TagName
                 If (Trim(UCase(sLayerName)) <> Trim(UCase("RelatedParams"))) Then
-                    If (pLyr.LayerType = ApLayer.ApLayerType.APPOINT) Then
+                    If (pLyr.LayerType = ApLayer.ApLayerType.FeatureLayer) Then
                         sInputPointName = sLayerName
                     End If
                 End If

@@ -198,13 +198,13 @@ Public Class RelLineLengthOp
                         sUnits = Trim(UCase(sDesUnits))
                         Select Case sUnits
                             Case "KM"
-                                MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(ConvertMet:=UnitConvertor.OtherUnit.KM)
+                                MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.KM)
                             Case "M"
                                 MultplyingFactor = MultplyingFactor * 1
                             Case "MI"
-                                MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(ConvertMet:=UnitConvertor.OtherUnit.Mile)
+                                MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.Mile)
                             Case "FT"
-                                MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(ConvertMet:=UnitConvertor.OtherUnit.Foot)
+                                MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.Foot)
                             ' An unsupported unit adds a message and jumps past the assignment
                             ' below. The field keeps its previous value and the status stays 0.
                             Case Else
@@ -394,13 +394,13 @@ GoExit:
                     sUnits = Trim(UCase(sDesUnits))
                     Select Case sUnits
                         Case "KM"
-                            MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(ConvertMet:=UnitConvertor.OtherUnit.KM)
+                            MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.KM)
                         Case "M"
                             MultplyingFactor = MultplyingFactor * 1
                         Case "MI"
-                            MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(ConvertMet:=UnitConvertor.OtherUnit.Mile)
+                            MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.Mile)
                         Case "FT"
-                            MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(ConvertMet:=UnitConvertor.OtherUnit.Foot)
+                            MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.Foot)
                         Case Else
                             MultplyingFactor = 1.0#
                             If sMsg = "" Then

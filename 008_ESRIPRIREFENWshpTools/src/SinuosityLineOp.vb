@@ -4,7 +4,6 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 
 <Guid("7c076901-ffec-432b-8130-eacab62bb6a9")> _
-<ComClass("7c076901-ffec-432b-8130-eacab62bb6a9", "d4566a7d-106e-46a5-98fd-b2e8a3484d3e", "ea6dac96-da56-4118-b292-f7a4a68bf127")> _
 <ProgId("ESRI.PRIREFEN.WSHPTools.SinuosityLineOp")> _
 Public Class SinuosityLineOp
     Implements IWSHParamOp

@@ -20,8 +20,7 @@ Imports ESRI.ArcGIS.Display
 ''' COM-visible operator that computes the slope of a line feature from raster values sampled at two
 ''' fractions of its length.
 ''' </summary>
-<ComClass(Slope2DLineLineOp.ClassId, Slope2DLineLineOp.InterfaceId, Slope2DLineLineOp.EventsId), _
- Guid("d60639ca-7292-417e-a3e4-247d52f291c6"), ClassInterface(ClassInterfaceType.None), _
+<Guid("d60639ca-7292-417e-a3e4-247d52f291c6"), ClassInterface(ClassInterfaceType.None), _
  ProgId("ESRI.PRIREFEN.WSHPTools.Slope2DLineLineOp")> _
 Public Class Slope2DLineLineOp
     Implements WshpTools.IWSHParamOp
@@ -176,7 +175,7 @@ Public Class Slope2DLineLineOp
                 ' layers are present, the last one found wins.
                 If Not Trim(UCase(tempApLayerName)) = Trim(UCase("RelatedParams")) Then
                     'to avoid control if pApfield is of type RelatedParams which will not be fed by a variable layer
-                    If pInputApLayer.LayerType = ApLayer.ApLayerType.VariableLayer Then
+                    If pInputApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                         VarApLayerName = tempApLayerName
                     End If
                 End If

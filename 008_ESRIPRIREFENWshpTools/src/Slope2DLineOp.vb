@@ -140,9 +140,9 @@ Public Class Slope2DLineOp
             For Each cLayer In pApField.ApLayers.Values
                 sKey = cLayer.TagName
                 If Trim(UCase(sKey)) <> Trim(UCase("RelatedParams")) Then
-                    If cLayer.LayerType = ApFramework.ApLayer.ApLayerType.EnumFeatureLayer Then
+                    If cLayer.LayerType = ApFramework.ApLayer.ApLayerType.FeatureLayer Then
                         sFName = sKey
-                    ElseIf cLayer.LayerType = ApFramework.ApLayer.ApLayerType.EnumRasterLayer Then
+                    ElseIf cLayer.LayerType = ApFramework.ApLayer.ApLayerType.RasterLayer Then
                         sRasterName = sKey
                     End If
                 End If

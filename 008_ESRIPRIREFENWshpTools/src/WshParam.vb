@@ -223,23 +223,23 @@ Public Class WshParam
 
             'fields of the zonal statistics table
             lApFields = New ApFields
-            pApField = lApFields.Create(ZCOUNT, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZCOUNT)
+            pApField = lApFields.Create(ZCOUNT, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZCOUNT)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZAREA, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZAREA)
+            pApField = lApFields.Create(ZAREA, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZAREA)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZMIN, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZMIN)
+            pApField = lApFields.Create(ZMIN, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZMIN)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZMAX, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZMAX)
+            pApField = lApFields.Create(ZMAX, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZMAX)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZRANGE, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZRANGE)
+            pApField = lApFields.Create(ZRANGE, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZRANGE)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZMEAN, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZMEAN)
+            pApField = lApFields.Create(ZMEAN, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZMEAN)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZSTD, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZSTD)
+            pApField = lApFields.Create(ZSTD, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZSTD)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZMEDIAN, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZMEDIAN)
+            pApField = lApFields.Create(ZMEDIAN, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZMEDIAN)
             lApFields.Add(pApField, pApField.TagName)
-            pApField = lApFields.Create(ZSUM, ApField.ApFieldMustExist.apFieldOptional, esriFieldType.esriFieldTypeInteger, ZSUM)
+            pApField = lApFields.Create(ZSUM, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeInteger, ZSUM)
             lApFields.Add(pApField, pApField.TagName)
 
             'Evaluate parameters

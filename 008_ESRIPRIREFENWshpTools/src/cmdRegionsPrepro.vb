@@ -11,7 +11,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' <summary>
 ''' ArcMap command that checks the region layers and tables, then runs PreprocessRegions on them.
 ''' </summary>
-<ComClass(CmdRegionsPrepro.ClassId, CmdRegionsPrepro.InterfaceId, CmdRegionsPrepro.EventsId), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.WshpTools.CmdRegionsPrepro")> _
+<ComClass(CmdRegionsPrepro.ClassId, CmdRegionsPrepro.InterfaceId, CmdRegionsPrepro.EventsId), ProgId("ESRI.PRIREFEN.WshpTools.CmdRegionsPrepro")> _
 Public Class CmdRegionsPrepro
     Inherits BaseCommand
 
@@ -157,13 +157,13 @@ Public Class CmdRegionsPrepro
             If cApLayers Is Nothing Then cApLayers = New ApLayers
             ' The region grid is declared as a grid layer, with no field checks.
             pApLayer = cApLayers.Create("RegionGrid", True)
-            pApLayer.LayerType = ApLayer.ApLayerType.aplygtGrid
+            pApLayer.LayerType = ApLayer.ApLayerType.RasterLayer
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             pApLayer = cApLayers.Create("CUPolygon", True)
             With pApLayer.Fields
                 ' NAME is mandatory; the catalog unit polygon is rejected without it.
-                pField = .Create("NAME", ApField.ApFieldMustExist.apfldMustExist)
+                pField = .Create("NAME", ApField.ApFieldMustExist.E_Yes)
                 .Add(pField, pField.TagName)
             End With
             cApLayers.Add(pApLayer, pApLayer.TagName)
@@ -171,15 +171,15 @@ Public Class CmdRegionsPrepro
             ' The HUC/region table must match its configured name. All of its fields are optional,
             ' so a missing field does not fail the check.
             pApLayer = cApLayers.Create("HUCRegionTable", False, _
-            ApLayer.ApLayerType.aplygtTable, ApLayer.ApLayerCreation.apEnforceName)
+            ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanNotCreate)
             With pApLayer.Fields
-                pField = .Create("HUCOID", ApField.ApFieldMustExist.apfldOptionalExist)
+                pField = .Create("HUCOID", ApField.ApFieldMustExist.E_Check)
                 .Add(pField, pField.TagName)
-                pField = .Create("HUCNAME", ApField.ApFieldMustExist.apfldOptionalExist)
+                pField = .Create("HUCNAME", ApField.ApFieldMustExist.E_Check)
                 .Add(pField, pField.TagName)
-                pField = .Create("REGIONID", ApField.ApFieldMustExist.apfldOptionalExist)
+                pField = .Create("REGIONID", ApField.ApFieldMustExist.E_Check)
                 .Add(pField, pField.TagName)
-                pField = .Create("AREAINREGION", ApField.ApFieldMustExist.apfldOptionalExist)
+                pField = .Create("AREAINREGION", ApField.ApFieldMustExist.E_Check)
                 .Add(pField, pField.TagName)
             End With
             cApLayers.Add(pApLayer, pApLayer.TagName)

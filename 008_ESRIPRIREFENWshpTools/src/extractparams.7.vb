@@ -24,7 +24,6 @@ Partial Public Class ExtractParams
     ''' <summary>
     ''' Tag of the DEM layer passed to the longest flow path step.
     ''' </summary>
-    Private Const WSHDEMLYR As String = "RawDEM"
 #End Region
 
     '----------------------STATIC FUNCTIONS --------------------------------------------

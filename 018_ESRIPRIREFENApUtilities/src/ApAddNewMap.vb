@@ -10,7 +10,6 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Carto
 
-<Guid("05317db7-13e1-43f9-87da-ed9396c6a742")>
 <ComClass(ApAddNewMap.ClassId, ApAddNewMap.InterfaceId, ApAddNewMap.EventsId)>
 <ProgId("ESRI.PRIREFEN.ApUtilities.ApAddNewMap")>
 Public NotInheritable Class ApAddNewMap

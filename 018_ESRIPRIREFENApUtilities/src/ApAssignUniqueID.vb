@@ -9,7 +9,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
 
-<Guid("fbb2a4c5-e5df-4330-9270-dc0f194731e8"), ClassInterface(ClassInterfaceType.None), ComClass("fbb2a4c5-e5df-4330-9270-dc0f194731e8", "745deb19-c75f-4165-9dd7-732d41215c49", "0022fb30-3f19-4163-b2a7-2978c8010c20"), ProgId("ESRI.PRIREFEN.ApUtilities.ApAssignUniqueID")> Public Class ApAssignUniqueID
+<ComClass("fbb2a4c5-e5df-4330-9270-dc0f194731e8", "745deb19-c75f-4165-9dd7-732d41215c49", "0022fb30-3f19-4163-b2a7-2978c8010c20"), ProgId("ESRI.PRIREFEN.ApUtilities.ApAssignUniqueID")> Public Class ApAssignUniqueID
     Inherits BaseCommand
     ''' <summary>
     ''' <para>UIDs for this class</para>
@@ -152,11 +152,11 @@ Imports ESRI.ArcGIS.esriSystem
                     pLayer = New ApLayer
                     pLayer.pLayer = CType(pFeatLayer, ILayer)
                     pLayer.Name = pFeatClass.AliasName
-                    pLayer.LayerType = ApLayer.ApLayerType.eFeatureLayer
+                    pLayer.LayerType = ApLayer.ApLayerType.FeatureLayer
                     With pLayer.Fields
                         ' The field is tagged "HYDROID" as an integer whatever the target name is.
                         ' The actual field name goes to AssignHydroID separately.
-                        pField = .Create("HYDROID", ApField.ApFieldMustExist.eApFieldAny, esriFieldType.esriFieldTypeInteger)
+                        pField = .Create("HYDROID", ApField.ApFieldMustExist.E_NOT, esriFieldType.esriFieldTypeInteger)
                         .Add(pField, pField.TagName)
                     End With
                     pLayers.Add(pLayer, pLayer.Name)
@@ -170,9 +170,9 @@ Imports ESRI.ArcGIS.esriSystem
                         pLayer.pTable = pTable
 
                         pLayer.Name = sLayerName
-                        pLayer.LayerType = ApLayer.ApLayerType.eTable
+                        pLayer.LayerType = ApLayer.ApLayerType.TableLayer
                         With pLayer.Fields
-                            pField = .Create("HYDROID", ApField.ApFieldMustExist.eApFieldAny, esriFieldType.esriFieldTypeInteger)
+                            pField = .Create("HYDROID", ApField.ApFieldMustExist.E_NOT, esriFieldType.esriFieldTypeInteger)
                             .Add(pField, pField.TagName)
                         End With
                         pLayers.Add(pLayer, pLayer.Name)

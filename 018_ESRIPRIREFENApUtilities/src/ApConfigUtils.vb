@@ -167,7 +167,7 @@ Public Class ApConfigUtils
     Public Shared Sub OpenHelpFile(ByVal pProgMgr As ApProgworkMgr, ByVal sConfigName As String, Optional ByVal sHelpTopic As String = "", Optional ByVal hwnd As Long = 0)
         If Not pProgMgr Is Nothing Then
             Dim sHelpFileName As String = pProgMgr.GetHelpFileName(sConfigName)
-            Dim sPath As String = pProgMgr.GetProgramParam(sConfigName, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_HelpDir), "")
+            Dim sPath As String = pProgMgr.GetProgramParam(sConfigName, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_DllPath), "")
             ' A trailing backslash is added so the path can be joined to a file name and
             ' searched for below.
             sPath = CStr(IIf(Right(sPath, 1) = "\", sPath, sPath & "\"))
@@ -207,11 +207,11 @@ Public Class ApConfigUtils
         Dim pSubNodeCol As XmlNodeList
         Dim pSubNode As XmlNode
         Dim strConfigNodes() As String = {}
-        strSubNode = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_Configs)
+        strSubNode = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_RootNodeName)
         Dim pDoc As XmlDocument = Nothing
         pNode = pProgMgr.XMLMgr.GetNodeByName(strSubNode, pDoc)
         If Not pNode Is Nothing Then
-            sExtensionName = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_App_ApplicationName)
+            sExtensionName = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_DefaultNodeName)
             pSubNodeCol = pNode.ChildNodes
             If Not pSubNodeCol Is Nothing Then
                 Dim pListDialog As IListDialog = New ListDialog
@@ -636,11 +636,11 @@ Public Class ApConfigUtils
             ' always leaves after the first layer. A first layer that is neither a feature
             ' layer nor a table layer skips table creation altogether.
             For Each apLayer In apLayers.Values
-                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.ALFeatureLayer Then
+                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.FeatureLayer Then
                     pFLayer = apLayer.pLayer
                     pDS = pFLayer.FeatureClass
                 End If
-                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.ALTableLayer Then
+                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.TableLayer Then
                     pTable = apLayer.pTable
                     pDS = pTable
                 End If
@@ -656,16 +656,16 @@ Public Class ApConfigUtils
                             apProgMgr = New ApProgworkMgr
                         End If
                         apProgMgr.CreateUniqueIdTables(pws, _
-                            apProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_UID_TableName_UID), _
-                            apProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_UID_TableName_LayerKey), _
-                            LayerKeyFieldName, FN_HYDROID, "LAYERNAME", "")
+                            ApConfigWork.C_HYDROIDTABLENAME, _
+                            ApConfigWork.C_LAYERKEYTABLENAME, _
+                            LayerKeyFieldName, ApConfigWork.FDV_IDNAME, "LAYERNAME", "")
                     End If
                     Exit For
                 End If
             Next
 
             For Each apLayer In apLayers.Values
-                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.ALFeatureLayer Then
+                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.FeatureLayer Then
                     pFLayer = apLayer.pLayer
                     Dim pFC As IFeatureClass = pFLayer.FeatureClass
                     pDS = pFC
@@ -675,7 +675,7 @@ Public Class ApConfigUtils
                     pTSel = pFLayer
                     lRows = pFC.FeatureCount(Nothing)
                 End If
-                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.ALTableLayer Then
+                If apLayer.LayerType = ApFramework.ApLayer.ApLayerType.TableLayer Then
                     pTable = apLayer.pTable
                     pDS = pTable
                     pFields = pTable.Fields
@@ -763,7 +763,7 @@ Public Class ApConfigUtils
                             ' the loop reads up to index nRows - 1.
                             Dim pIDs(1) As Double
                             If Not uid Is Nothing Then
-                                uid.GetUniqueIDs(TableName, pTable, CInt(nRows), pIDs, FN_HYDROID, "", "")
+                                uid.GetUniqueIDs(TableName, pTable, CInt(nRows), pIDs, ApConfigWork.FDV_IDNAME, "", "")
                             End If
                             ' firstId comes from the first layer that gets IDs and Id from the
                             ' last, so the final message spans all layers. For example, layer
@@ -925,7 +925,7 @@ Public Class ApConfigUtils
         Dim jObject As Integer
         Try
             pProgMgr = ApConfigWork.apProgMgr
-            strNode = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_Configs)
+            strNode = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_RootNodeName)
             strNode = AddSlash(strNode, "/")
             strNode = strNode & AppNodeS
             strNode = AddSlash(strNode, "/")
@@ -934,8 +934,8 @@ Public Class ApConfigUtils
             ' Predicates are built as Element[@attr='value'] from K_AttrStart and K_AttrEnd.
             ' FunctionName and FunctionConfigName must not contain a single quote, or the path
             ' no longer parses.
-            strNode = strNode & "/" & K_ApFunctionConfig & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_strName) & "='" & FunctionName & K_AttrEnd
-            strNode = strNode & "/" & K_ApFunctionDatasets & "/" & K_ApFunctionDataset & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_strName) & "='" & FunctionConfigName & K_AttrEnd
+            strNode = strNode & "/" & K_ApFunctionConfig & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_TagName) & "='" & FunctionName & K_AttrEnd
+            strNode = strNode & "/" & K_ApFunctionDatasets & "/" & K_ApFunctionDataset & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_TagName) & "='" & FunctionConfigName & K_AttrEnd
             apFunctionConfigNodeS = pProgMgr.XMLMgr.GetNodeByName(strNode, Nothing)
             ' If the dataset node is not found, reading ParentNode throws. The outer handler
             ' then returns -1 before anything is asked or changed.
@@ -952,11 +952,11 @@ Public Class ApConfigUtils
                     ' and 3 does both. With 0 no target is set, yet answering Yes still sets
                     ' ActiveNode and removes matching apLayers from the target map views.
                     If (ConfigLevel And 1) = 1 Then
-                        ApFunctionConfigsNodeTarget = pProgMgr.GetProgramParamNode(AppNodeT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_ApFunctionConfigs), "", False)
+                        ApFunctionConfigsNodeTarget = pProgMgr.GetProgramParamNode(AppNodeT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunctions), "", False)
                         strConfigs = pProgMgr.XMLMgr.GetFullPath(ApFunctionConfigsNodeTarget)
                     End If
                     If (ConfigLevel And 2) = 2 Then
-                        TNodeTargetProcessLayersTarget = pProgMgr.GetProgramParamNode(AppNodeT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_ApFunctionConfigs), pProgMgr.pUtils.GetMapElementName(pProgMgr.pMxDoc, pProgMgr.pMap.Name, Nothing), False)
+                        TNodeTargetProcessLayersTarget = pProgMgr.GetProgramParamNode(AppNodeT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunctions), pProgMgr.pUtils.GetMapElementName(pProgMgr.pMxDoc, pProgMgr.pMap.Name, Nothing), False)
                         If strConfigs = "" Then
                             strConfigs = pProgMgr.XMLMgr.GetFullPath(TNodeTargetProcessLayersTarget)
                         Else
@@ -965,7 +965,7 @@ Public Class ApConfigUtils
                     End If
                     ' strTag holds the name attribute key here. The copy loop below reuses it
                     ' for each node's name value.
-                    strTag = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_strName)
+                    strTag = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_TagName)
                     For i = 0 To pTNodeCol.Count - 1
                         ApLayerNodeS = pTNodeCol.Item(i)
                         If i = 0 Then
@@ -986,16 +986,16 @@ Public Class ApConfigUtils
                         sMsg = ApConfigWork.s & vbCrLf & "Under " & strConfigs
                         For i = 0 To pTNodeCol.Count - 1
                             ApLayerNodeS = pTNodeCol.Item(i)
-                            strTag = pProgMgr.XMLMgr.GetAttributeValue(ApLayerNodeS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_strName), Nothing)
-                            strAlias = pProgMgr.XMLMgr.GetAttributeValue(ApLayerNodeS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A_Description), Nothing)
+                            strTag = pProgMgr.XMLMgr.GetAttributeValue(ApLayerNodeS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_TagName), Nothing)
+                            strAlias = pProgMgr.XMLMgr.GetAttributeValue(ApLayerNodeS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Desc), Nothing)
                             If Not ApFunctionConfigsNodeTarget Is Nothing Then
                                 ' An existing target config is matched by description first
                                 ' and by name second. The match is removed and a deep clone of
                                 ' the source is appended, so a replaced config moves to the
                                 ' end of its parent.
-                                TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(ApFunctionConfigsNodeTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_ApFunctionConfig) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A_Description) & "='" & strAlias & K_AttrEnd, True)
+                                TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(ApFunctionConfigsNodeTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunction) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Desc) & "='" & strAlias & K_AttrEnd, True)
                                 If TNodeTarget Is Nothing Then
-                                    TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(ApFunctionConfigsNodeTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_ApFunctionConfig) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_strName) & "='" & strTag & K_AttrEnd, True)
+                                    TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(ApFunctionConfigsNodeTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunction) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_TagName) & "='" & strTag & K_AttrEnd, True)
                                 End If
                                 If Not TNodeTarget Is Nothing Then
                                     pProgMgr.SetMsg("Replacing Node: " & TNodeTarget.Name & " Name=" & strTag)
@@ -1004,9 +1004,9 @@ Public Class ApConfigUtils
                                 ApFunctionConfigsNodeTarget.AppendChild(ApLayerNodeS.CloneNode(True))
                             End If
                             If Not TNodeTargetProcessLayersTarget Is Nothing Then
-                                TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(TNodeTargetProcessLayersTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_ApFunctionConfig) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A_Description) & "='" & strAlias & K_AttrEnd, True)
+                                TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(TNodeTargetProcessLayersTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunction) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Desc) & "='" & strAlias & K_AttrEnd, True)
                                 If TNodeTarget Is Nothing Then
-                                    TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(TNodeTargetProcessLayersTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_ApFunctionConfig) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_strName) & "='" & strTag & K_AttrEnd, True)
+                                    TNodeTarget = pProgMgr.XMLMgr.GetChildNodeByName(TNodeTargetProcessLayersTarget, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunction) & K_AttrStart & pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_TagName) & "='" & strTag & K_AttrEnd, True)
                                 End If
                                 If Not TNodeTarget Is Nothing Then
                                     pProgMgr.SetMsg("Replacing Node: " & TNodeTarget.Name & " Name=" & strTag)
@@ -1019,15 +1019,15 @@ Public Class ApConfigUtils
                             ' config. Errors here are only logged, and the remaining configs
                             ' are still copied.
                             Try 'Remove apLayers of the target map views with the same alias
-                                ApLayersNodeS = pProgMgr.XMLMgr.GetChildNodesByName(ApLayerNodeS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_apLayer))
+                                ApLayersNodeS = pProgMgr.XMLMgr.GetChildNodesByName(ApLayerNodeS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_LayerNode))
                                 If Not ApLayersNodeS Is Nothing Then
                                     For Each ApLayerNode In ApLayersNodeS
                                         pViewDefinesNodeCol = ApLayerNode.ChildNodes
                                         For Each pViewDefineApLayerS In pViewDefinesNodeCol
-                                            ApConfigWork.s = pProgMgr.XMLMgr.GetAttributeValue(pViewDefineApLayerS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A_Description), Nothing) 'aliasname
+                                            ApConfigWork.s = pProgMgr.XMLMgr.GetAttributeValue(pViewDefineApLayerS, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Desc), Nothing) 'aliasname
                                             If Not ApConfigWork.s = "" AndAlso Not processedLayersNodeTargetCol Is Nothing Then
                                                 For Each pViewDefineNodeT In processedLayersNodeTargetCol 'MapView in target app
-                                                    pViewDefineApLayersT = pProgMgr.XMLMgr.GetChildNodeByName(pViewDefineNodeT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_apLayer), True)
+                                                    pViewDefineApLayersT = pProgMgr.XMLMgr.GetChildNodeByName(pViewDefineNodeT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_LayerNode), True)
                                                     If Not pViewDefineApLayersT Is Nothing Then
                                                         pViewDefineApLayerCol = pViewDefineApLayersT.ChildNodes
                                                         ' ChildNodes is a live list, so the loop removes
@@ -1037,7 +1037,7 @@ Public Class ApConfigUtils
                                                         For jObject = pViewDefineApLayerCol.Count - 1 To 0 Step -1
                                                             pViewDefineApLayerT = pViewDefineApLayerCol.Item(jObject)
                                                             If Not pViewDefineApLayerT Is Nothing Then
-                                                                If ApConfigWork.s = pProgMgr.XMLMgr.GetAttributeValue(pViewDefineApLayerT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A_Description), Nothing) Then
+                                                                If ApConfigWork.s = pProgMgr.XMLMgr.GetAttributeValue(pViewDefineApLayerT, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Desc), Nothing) Then
                                                                     pViewDefineApLayersT.RemoveChild(pViewDefineApLayerT)
                                                                 End If
                                                             End If
@@ -1289,7 +1289,7 @@ Public Class ApConfigUtils
                     pFld = pCursor.Fields.Field(i)
                     iFType = pFld.Type
                     If Not iFType = esriFieldType.esriFieldTypeBlob And Not pFld.Type = esriFieldType.esriFieldTypeGeometry Then
-                        pApField = pApFields.Create(pFld.Name, ApField.ApFieldMustExist.Unknown, iFType, pFld.Name, pFld.Name)
+                        pApField = pApFields.Create(pFld.Name, ApField.ApFieldMustExist.E_NOT, iFType, pFld.Name, pFld.Name)
                         pApField.index = i
                         pApField.AdditionalParams = K_FldIndex & "=" & CStr(pi)
                         pApFields.Add(pApField, pApField.TagName)
@@ -1641,7 +1641,7 @@ Public Class ApConfigUtils
         Dim pMapName As String
         Try
             If Not pApProgMgr Is Nothing Then
-                pMsg = pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.K_A4_SwitchAppLayerConfirmSB)
+                pMsg = pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_DefaultLocation)
                 ' "All Applications" loops over arAppNodes, so arAppNodes must be supplied;
                 ' otherwise the error is swallowed and nothing is reset. Each config is set
                 ' once without a map name and once per map.

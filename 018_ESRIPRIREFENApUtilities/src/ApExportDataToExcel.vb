@@ -154,7 +154,7 @@ Public NotInheritable Class ApExportDataToExcel
                     ' below find it. This needs xConfignode to exist; otherwise the exception ends
                     ' the click.
                     If xLayersNode Is Nothing Then
-                        xLayersNode = apProgMgr.GetProgramParamNode(m_ConfigNodeName, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apTAGFUNCTIONS), , False).AppendChild(xConfignode.CloneNode(True))
+                        xLayersNode = apProgMgr.GetProgramParamNode(m_ConfigNodeName, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ApFunctions), , False).AppendChild(xConfignode.CloneNode(True))
                     End If
                 Else
                     If xLayersNode Is Nothing Then
@@ -182,13 +182,13 @@ Public NotInheritable Class ApExportDataToExcel
                     fldValues.Add("CODE2RUN", s)
 
                     '
-                    s = apProgMgr.GetFunctionParam(m_ConfigNodeName, "ExportToExcel", apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apHELPTOPIC))
+                    s = apProgMgr.GetFunctionParam(m_ConfigNodeName, "ExportToExcel", apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
                     ' The help topic falls back to the caption when the function gives none.
                     If s = "" Then s = MyBase.m_caption
                     m_helpTopic = s
                     m_helpTopic = ApConfigBasic.ConstructHelpTopic(m_helpTopic)
-                    fldValues.Add(apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apHELPTOPIC), m_helpTopic)
-                    xNode1 = apProgMgr.GetFunctionParamNode(m_ConfigNodeName, "ExportToExcel", apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apTAGAPLAYERS))
+                    fldValues.Add(apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic), m_helpTopic)
+                    xNode1 = apProgMgr.GetFunctionParamNode(m_ConfigNodeName, "ExportToExcel", apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_LayersNode))
                     lAppLayers = apProgMgr.GetApLayers(xNode1, "TagName")
                 Else
                     ' The settings node was not found, so this falls back to the unconfigured
@@ -199,7 +199,7 @@ Public NotInheritable Class ApExportDataToExcel
                     fldValues = Nothing
                     lAppLayers = New ApLayers()
 
-                    lAppLayer = lAppLayers.Create("Export2Excel", True, ApLayer.ApLayerType.ParamInfoAll, ApLayer.ApLayerCreation.CreateNew, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False, "Export2Excel", "Layer to export")
+                    lAppLayer = lAppLayers.Create("Export2Excel", True, ApLayer.ApLayerType.AnyLayer, ApLayer.ApLayerCreation.E_CanNotCreate, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False, "Export2Excel", "Layer to export")
                     lAppLayer.AdditionalParams = "RECINDEX=1"
                     lAppLayers.Add(lAppLayer, lAppLayer.TagName)
                 End If
@@ -217,7 +217,7 @@ Public NotInheritable Class ApExportDataToExcel
                 fldValues = Nothing
                 lAppLayers = New ApLayers()
 
-                lAppLayer = lAppLayers.Create("Export2Excel", True, ApLayer.ApLayerType.ParamInfoAll, ApLayer.ApLayerCreation.CreateBlank, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False, "Layer to export")
+                lAppLayer = lAppLayers.Create("Export2Excel", True, ApLayer.ApLayerType.AnyLayer, ApLayer.ApLayerCreation.E_CanNotCreate, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False, "Layer to export")
                 lAppLayer.AdditionalParams = "RECINDEX=1"
                 lAppLayers.Add(lAppLayer, lAppLayer.TagName)
                 bConfigNotAvailible = True
@@ -246,24 +246,24 @@ Public NotInheritable Class ApExportDataToExcel
     Private Function FindLayers(ByRef cApLayers As ApLayers) As Integer
         'Load ApLayers collection with required ApLayers from ConfigNodelist
         Dim vRet As Integer
-        Dim dCollection As dCollection
+        Dim dCollection As ApFramework.dCollection
         Dim apProgmgr As ApProgworkMgr
-        Dim fCollection As dCollection
+        Dim fCollection As ApFramework.dCollection
 
         Try
             apProgmgr = apConfigWork.apProgMgr
 
             vRet = 0
-            dCollection = New dCollection
+            dCollection = New ApFramework.dCollection
             ' Values come first and keys second; the keys are resource strings that
             ' GetApLayersByCollection looks up.
-            dCollection.Add(Me.m_caption, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.apTITLE))
-            dCollection.Add(ApConfig.helpFileName, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.apHELPFILENAME))
-            dCollection.Add(m_helpTopic, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.apHELPTOPIC)) 'helpTopic
+            dCollection.Add(Me.m_caption, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            dCollection.Add(ApConfig.helpFileName, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            dCollection.Add(m_helpTopic, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic)) 'helpTopic
             ' At least one layer must be chosen.
-            dCollection.Add(1, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.apMINLAYERS)) 'MinLayers
-            dCollection.Add(apProgmgr.pMap.Name, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.apMAPNAME))
-            dCollection.Add(m_ConfigNodeName, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.apPROGCONFIGFILE))
+            dCollection.Add(1, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_nCols)) 'MinLayers
+            dCollection.Add(apProgmgr.pMap.Name, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            dCollection.Add(m_ConfigNodeName, apProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
             fCollection = apProgmgr.GetApLayersByCollection(cApLayers, dCollection)
 
             ' The result holds the layer collection under "0" and, when that is Nothing, an

@@ -115,8 +115,8 @@ Public NotInheritable Class ApListMaps
             ' Spaces become underscores after trimming. For example, a name of "List Maps" gives
             ' "::/ARCHYDRO_rtf/List_Maps".
             tName = "::/ARCHYDRO_rtf/" & Replace(Trim(tName), " ", "_")
-            oOutParams.Add(tName, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.Idx_OutputDir))
-            oOutParams.Add("List Maps", pProgMgr.GetResString(ApConfigWork.ApKeyConstants.Idx_ReportTitle))
+            oOutParams.Add(tName, pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            oOutParams.Add("List Maps", pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
             ' Only one map list window is kept per command instance. A previous window is closed
             ' before a new one is made.
             If Not m_frmMapViews Is Nothing Then

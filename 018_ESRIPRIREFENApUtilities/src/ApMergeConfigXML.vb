@@ -170,9 +170,9 @@ Public NotInheritable Class ApMergeConfigXML
                 MergeXML = 2
                 Exit Try
             End If
-            Dim oXmlMgr As ApXmlMgr = pProgMgr.XMLMgr
+            Dim oXmlMgr As ApXMLCtrl.ApXmlMgr = pProgMgr.XMLMgr
             Dim oBaseNode As Xml.XmlNode = oXmlMgr.GetNodeByName _
-                (pProgMgr.GetResString(ApConfigWork.ApKeyConstants.ConfigBaseNode))
+                (pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_RootNodeName))
             If oBaseNode Is Nothing Then
                 MergeXML = 3
                 Exit Try

@@ -108,7 +108,7 @@ Public Class ApNFrmConfig
         Try
 
             apProgMgr = ApConfigWork.apProgMgr
-            sFuncPath = apProgMgr.GetResString(ApKeyConstants.K_ConfigRegisterPath)
+            sFuncPath = apProgMgr.GetResString(ApKeyConstants.E_RootNodeName)
             sFuncPath = ApConfigUtils.AddSlash(sFuncPath, "/")
             sFuncPath = sFuncPath & cboApplications.Text
             sFuncPath = ApConfigUtils.AddSlash(sFuncPath, "/")
@@ -135,7 +135,7 @@ Public Class ApNFrmConfig
                     Dim retString As String
                     For i = 0 To xmlNodeCol.Count - 1
                         tempxmlNode = xmlNodeCol.Item(i)
-                        retString = apProgMgr.XMLMgr.GetAttributeValue(tempxmlNode, ApConfigWork.apProgMgr.GetResString(ApKeyConstants.K_ProgFunctionName), Nothing)
+                        retString = apProgMgr.XMLMgr.GetAttributeValue(tempxmlNode, ApConfigWork.apProgMgr.GetResString(ApKeyConstants.E_TagName), Nothing)
                         cboFunctions.Items.Add(retString)
                     Next i
 
@@ -194,13 +194,13 @@ Public Class ApNFrmConfig
 
 
             apProgMgr = ApConfigWork.apProgMgr
-            sConfigPath = apProgMgr.GetResString(ApKeyConstants.K_ConfigRegisterPath)
+            sConfigPath = apProgMgr.GetResString(ApKeyConstants.E_RootNodeName)
             sConfigPath = ApConfigUtils.AddSlash(sConfigPath, "/")
             sConfigPath = sConfigPath & cboApplications.Text
             sConfigPath = ApConfigUtils.AddSlash(sConfigPath, "/")
             ' The function name is placed inside single quotes in the path, so a name containing a
             ' quote breaks the lookup and the catch disables cboConfigs.
-            sConfigPath = sConfigPath & ApConfigWork.K_ProgParams & "/ApFunctionConfigs/ApFunctionConfig" & ApConfigUtils.K_AttrStart & apProgMgr.GetResString(ApKeyConstants.K_ProgFunctionName) & "='" & cboFunctions.Text & ApConfigUtils.K_AttrEnd & "/ApFunctionDatasets"
+            sConfigPath = sConfigPath & ApConfigWork.K_ProgParams & "/ApFunctionConfigs/ApFunctionConfig" & ApConfigUtils.K_AttrStart & apProgMgr.GetResString(ApKeyConstants.E_TagName) & "='" & cboFunctions.Text & ApConfigUtils.K_AttrEnd & "/ApFunctionDatasets"
 
             Dim xmlNode As System.Xml.XmlNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sConfigPath, Nothing)
             Dim sString As String
@@ -215,7 +215,7 @@ Public Class ApNFrmConfig
                     Dim retString As String
                     For i = 0 To xmlNodeCol.Count - 1
                         tempxmlNode = xmlNodeCol.Item(i)
-                        retString = ApConfigWork.apProgMgr.XMLMgr.GetAttributeValue(tempxmlNode, ApConfigWork.apProgMgr.GetResString(ApKeyConstants.K_ProgFunctionName), Nothing)
+                        retString = ApConfigWork.apProgMgr.XMLMgr.GetAttributeValue(tempxmlNode, ApConfigWork.apProgMgr.GetResString(ApKeyConstants.E_TagName), Nothing)
                         cboConfigs.Items.Add(retString)
                     Next i
 
@@ -269,12 +269,12 @@ Public Class ApNFrmConfig
             If cboFunctions.Enabled And cboConfigs.Enabled Then
                 Select Case cboLevels.SelectedIndex
                     Case 0
-                        iLevel = ApConfigWork.ApLevel.ApApp
+                        iLevel = 1
                     Case 1
-                        iLevel = ApConfigWork.ApLevel.ApMap
+                        iLevel = 2
                     Case 2
                         ' Both levels are passed as the sum of the two level values.
-                        iLevel = ApConfigWork.ApLevel.ApApp + ApConfigWork.ApLevel.ApMap
+                        iLevel = 1 + 2
                 End Select
                 ' The same application is source and target, so only the level changes where the
                 ' configuration lands.

@@ -104,7 +104,7 @@ Public NotInheritable Class ApSetTargetLocations
             pUID.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
             pProgMgr = m_pApp.FindExtensionByCLSID(pUID)
             If Not pProgMgr Is Nothing Then
-                Dim sConfigRoot As String = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.ConfigBaseNode)
+                Dim sConfigRoot As String = pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_RootNodeName)
                 Dim pNode As Xml.XmlNode = pProgMgr.XMLMgr.GetNodeByName(sConfigRoot)
                 ' A missing base node or child list ends the command without a message.
                 If pNode Is Nothing Then
@@ -144,7 +144,7 @@ Public NotInheritable Class ApSetTargetLocations
                     ' The name is stored before VerifyTargetLocation, so it is remembered even if
                     ' that call throws.
                     m_LastConfigName = sConfigNodes(oListDialog.Choice)
-                    pProgMgr.VerifyTargetLocation(ApConfigWork.ApLocationFilter.XmlLoc, sConfigNodes(oListDialog.Choice), tlabel)
+                    pProgMgr.VerifyTargetLocation(1, sConfigNodes(oListDialog.Choice), tlabel)
                 End If
             Else
                 MsgBox("ESRI.PRIREFEN.ApFramework.ApProgWorkMgr is not loaded.")

@@ -112,7 +112,7 @@ Public Class ApSyncLayerTags
 
             If sProgmgr IsNot Nothing Then
                 Dim pXMLDoc As Xml.XmlDocument
-                Dim sConfigRPath As String = sProgmgr.GetResString(ApConfigWork.ApKeyConstants.ConfigsRPath)
+                Dim sConfigRPath As String = sProgmgr.GetResString(ApConfigWork.ApKeyConstants.E_RootNodeName)
 
                 Dim pXmlNode As Xml.XmlNode = _
                     sProgmgr.XMLMgr.GetNodeByName(sConfigRPath, pXMLDoc)
@@ -170,7 +170,7 @@ Public Class ApSyncLayerTags
 
         Dim sXMLPath As String = ""
 
-        Dim sAttributeSuffix As String = "']/" & ApConfigWork.K_ApLayers
+        Dim sAttributeSuffix As String = "']/" & ApConfigWork.K_LayersNode
 
         Dim sMapPath As String
         Dim MapNode As Xml.XmlNode

@@ -25,9 +25,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
 Imports ESRI.PRIREFEN.ApUniqueIDMgrExt
 
-<Guid("7205119e-5605-4862-b770-f701fbbb90e2"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(ApUniqueIDTableMgr.ClassId, ApUniqueIDTableMgr.InterfaceId, ApUniqueIDTableMgr.EventsId), _
+<ComClass(ApUniqueIDTableMgr.ClassId, ApUniqueIDTableMgr.InterfaceId, ApUniqueIDTableMgr.EventsId), _
  ProgId("ESRI.PRIREFEN.ApUtilities.ApUniqueIDTableMgr")> _
 Public NotInheritable Class ApUniqueIDTableMgr
 
@@ -144,9 +142,9 @@ Public NotInheritable Class ApUniqueIDTableMgr
             ' Spaces become underscores, so a first part of "UniqueID Tables Manager" yields the
             ' help topic "::/ARCHYDRO_rtf/UniqueID_Tables_Manager".
             path = "::/ARCHYDRO_rtf/" & Replace(Trim(path), " ", "_")
-            pColl.Add(path, pProgWork.GetResString(ApKeyConstants.ApKeyHydroID))
+            pColl.Add(path, pProgWork.GetResString(ApKeyConstants.E_HelpTopic))
 
-            pColl.Add("List Maps", pProgWork.GetResString(ApKeyConstants.ApKeyMap))
+            pColl.Add("List Maps", pProgWork.GetResString(ApKeyConstants.E_Title))
 
             pForm.init(m_pApp, pProgWork, pColl)
             pForm.Show()

@@ -107,7 +107,7 @@ Public Class ApTransferFieldValues
                 MsgBox("TransferFieldValues function definition node is not found under " & sNodeName)
             End If
             'Validate target layer and fields
-            Dim pParamNode As Xml.XmlNode = pApProgWork.GetFunctionParamNode(sNodeName, "TransferFieldValues", pApProgWork.GetResString(ApConfigWork.ApKeyConstants.ApConstTargetLayer), "", "")
+            Dim pParamNode As Xml.XmlNode = pApProgWork.GetFunctionParamNode(sNodeName, "TransferFieldValues", pApProgWork.GetResString(ApConfigWork.ApKeyConstants.E_LayersNode), "", "")
             Dim cApLayersTarget As ApLayers = pApProgWork.GetApLayers(pParamNode, "TagName")
             ' After this loop, pApLayerTarget is the last target layer, and only that one is
             ' used. With no target layer, reading AdditionalParams at 111 throws, and the

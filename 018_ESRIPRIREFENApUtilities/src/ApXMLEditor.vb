@@ -9,11 +9,10 @@ Imports ESRI.PRIREFEN.ApFramework
 
 
 ''' <summary>
-''' COM command visible to ArcMap. The Guid and ComClass values must stay equal to ClassId,
-''' InterfaceId and EventsId below.
+''' COM command visible to ArcMap. The ComClass values must stay equal to ClassId, InterfaceId
+''' and EventsId below.
 ''' </summary>
-<Guid("75ec8af4-9e35-4c07-a352-23fecae80983"), _
-ClassInterface(ClassInterfaceType.None), ComClass("75ec8af4-9e35-4c07-a352-23fecae80983", "0d6d62a9-dfeb-4f00-b943-c50ef72600c7", "e6c38900-0f20-472d-b95c-294e53c2b28e"), _
+<ComClass("75ec8af4-9e35-4c07-a352-23fecae80983", "0d6d62a9-dfeb-4f00-b943-c50ef72600c7", "e6c38900-0f20-472d-b95c-294e53c2b28e"), _
 ProgId("ESRI.PRIREFEN.ApUtilities.ApXMLEditor")> _
 Public NotInheritable Class ApXMLEditor
     Inherits BaseCommand

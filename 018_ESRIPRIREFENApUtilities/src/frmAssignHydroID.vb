@@ -22,7 +22,7 @@ Public Class frmAssignHydroID
     ''' <summary>
     ''' Always accepts; the parameters are not read.
     ''' </summary>
-    Public Overrides Function BeforeDisplay(ByVal dFormParams As dCollection) As Boolean
+    Public Overrides Function BeforeDisplay(ByVal dFormParams As ApFramework.dCollection) As Boolean
         BeforeDisplay = True
         Return BeforeDisplay
     End Function
@@ -141,7 +141,7 @@ Public Class frmAssignHydroID
         Dim pEnumLayers As IEnumLayer
         Dim pWorkspace As IWorkspace
         Dim pDataset As IDataset
-        Dim pColl As dCollection
+        Dim pColl As ApFramework.dCollection
         Dim pLayer As ILayer
         Dim pOVersioned As IVersionedObject2
         Dim sWorkspace As String
@@ -184,7 +184,7 @@ Public Class frmAssignHydroID
 
             End If
 
-            pColl = New dCollection
+            pColl = New ApFramework.dCollection
 
             pEnumLayers = pMap.Layers(Nothing, True)
             pLayer = pEnumLayers.Next
@@ -342,7 +342,7 @@ Public Class frmAssignHydroID
             ' After this default the name is never empty, so the next test always passes.
             If sHelpFileName = "" Then sHelpFileName = "ARCHYDRO.CHM"
             If sHelpFileName <> "" Then
-                sHelpPath = ApConfigWork.pApProgMgr.GetProgramParam(sTopicNodeName, ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApHelpConfigName), "")
+                sHelpPath = ApConfigWork.pApProgMgr.GetProgramParam(sTopicNodeName, ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_DllPath), "")
                 sHelpPath = ApConfigBasic.GetPathNameWithBackSlash(sHelpPath)
                 ' The help folder is prefixed only when the name does not already start with it,
                 ' case-insensitively. E.g. "C:\Help\" and "ARCHYDRO.CHM" give

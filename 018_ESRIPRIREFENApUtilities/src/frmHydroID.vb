@@ -55,7 +55,7 @@ Friend Class frmHydroID
             dWorkspaces = New dCollection
 
             '//Get references to frrequently-used tags (for better performance).
-            sHelpTopic = CStr(dParams.GetValue(pProgMgr.GetResString(ApConfigWork.ApKeyConstants.WCAP_BTABLESMANAGERTOPICID)))
+            sHelpTopic = CStr(dParams.GetValue(pProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic)))
 
             cboWorkspaces.Items.Clear()
 

@@ -869,7 +869,7 @@ L0:
                         dbname = "ArcHydroSchema.mdb"
                     End If
                     Dim workspacename As String = ApConfig.AppPath + dbname
-                    Dim pWorkspace As IWorkspace = utilsgen.OpenAccessWorkSpace(workspacename)
+                    Dim pWorkspace As IWorkspace = utilsgen.OpenAccessWorkSpace(workspacename, 0)
 
                     ' When the helper returns no workspace, the Access workspace factory is
                     ' created by ProgID and tried directly.

@@ -24,7 +24,6 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <Guid("d31bfa4d-85c3-4f52-aea7-3803db0ed894")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass(BatchDeposition.ClassId, BatchDeposition.InterfaceId, BatchDeposition.EventsId)> _
 Public Class BatchDeposition
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
@@ -173,46 +172,46 @@ Public Class BatchDeposition
             'update the fields
             Dim pApFields As ApFields = pApLayer.Fields
             Dim pApField As ApField
-            pApField = pApFields.Create("CELL_ID", ApField.ApFieldMustExist.mefMustExist, esriFieldType.esriFieldTypeInteger)
+            pApField = pApFields.Create("CELL_ID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(pApField, pApField.TagName)
 
             pApLayer = pApLayers.Create("ExtentLayer", True, 0, 0, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, True)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pApLayers.Create("BatchGraphValues", False, ApLayer.ApLayerType.altGraph, ApLayer.ApLayerCreation.altInMemoryOnly)
+            pApLayer = pApLayers.Create("BatchGraphValues", False, ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             'update the fields
             pApFields = pApLayer.Fields
 
-            pApField = pApFields.Create("AREA_ID", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeInteger)
+            pApField = pApFields.Create("AREA_ID", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("SOURCE_NAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+            pApField = pApFields.Create("SOURCE_NAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("CELL_VALUE", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble)
+            pApField = pApFields.Create("CELL_VALUE", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble)
             pApFields.Add(pApField, pApField.TagName)
 
             'Get the input layers
             Dim dApLayers As New dCollection
-            dApLayers.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.TitleKey))
-            dApLayers.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.HelpFileKey))
-            dApLayers.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.HelpTopicKey))
-            dApLayers.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.SilentTypeKey))
-            dApLayers.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.MapNameKey))
-            dApLayers.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ConfigFileKey))
+            dApLayers.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            dApLayers.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            dApLayers.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            dApLayers.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            dApLayers.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            dApLayers.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
             dApLayers = ApConfigWork.apProgMgr.GetApLayersByCollection(pApLayers, dApLayers)
             If dApLayers Is Nothing Then
                 msgErr = "Problem with input themes.  Operation cancelled!"
                 Throw New ApplicationException(msgErr)
             Else
-                pApLayers = dApLayers.GetValue(ApError.ApErrorCodes.aecAssignment)
+                pApLayers = dApLayers.GetValue(ApConfigWork.FrameWorkReturns.ApLayers)
                 ' Resolution with no layers ends quietly when there is no error or the error is
                 ' the whole-world code. Any other error is raised with its text.
                 If pApLayers Is Nothing Then
-                    Dim pApError As ApError = dApLayers.GetValue(ApError.ApErrorCodes.aecCollection)
+                    Dim pApError As ApError = dApLayers.GetValue(ApConfigWork.FrameWorkReturns.ApErrorObj)
                     If Not pApError Is Nothing Then
                         msgErr = "Problem with input themes.  Operation cancelled!"
-                        If pApError.Message <> CStr(ApError.ApErrorCodes.aecWholeWorld) Then
+                        If pApError.Message <> CStr(ApConfigWork.ApErrors.E_OperationCancelled) Then
                             msgErr = pApError.ToString & " " & msgErr
                             Throw New ApplicationException(msgErr)
                         End If
@@ -290,7 +289,7 @@ Public Class BatchDeposition
                     End If
                 End If
 
-                ApConfig.getDatasetLinearUnitConv(pGDength, ApConfigBasic.OtherUnit.outLength, dLengthConv, 1, "", "")
+                ApConfig.getDatasetLinearUnitConv(pGDength, ApConfigBasic.OtherUnit.Kilometer, dLengthConv, 1, "", "")
 
                 ' A lookup result of -1 is treated as a factor of 1, so extent areas stay in the
                 ' dataset's own units.
@@ -1049,37 +1048,37 @@ Public Class BatchDeposition
                                 .AliasName = "BatchResultTable" & strSeq
                                 .Desc = "Batch Result Table"
                                 .ForInput = False
-                                .CanCreate = ApLayer.ApLayerCreation.altInMemoryOnly
-                                .LayerType = ApLayer.ApLayerType.altGraph
+                                .CanCreate = ApLayer.ApLayerCreation.E_CanCreateOrAppend
+                                .LayerType = ApLayer.ApLayerType.TableLayer
 
                                 .TargetLocation = apGLayer2.TargetLocation
                             End With
                             'update the table fields
                             Dim aptFields As New ApFields
                             Dim aptField As ApField
-                            aptField = aptFields.Create("REPORTID", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                            aptField = aptFields.Create("REPORTID", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                             aptField.FieldWidth = 255
                             aptFields.Add(aptField, aptField.TagName)
 
-                            aptField = aptFields.Create("STUDYAREAID", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                            aptField = aptFields.Create("STUDYAREAID", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                             aptField.FieldWidth = 255
                             aptFields.Add(aptField, aptField.TagName)
 
-                            aptField = aptFields.Create("STUDYAREASQKM", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble)
+                            aptField = aptFields.Create("STUDYAREASQKM", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble)
                             aptFields.Add(aptField, aptField.TagName)
 
                             If Not pExtentFc Is Nothing Then
-                                aptField = aptFields.Create("EXTENTAREAID", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("EXTENTAREAID", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
 
-                                aptField = aptFields.Create("EXTENTAREASQKM", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble)
+                                aptField = aptFields.Create("EXTENTAREASQKM", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
                             ' "(g)" is appended to the alias of each deposition column.
                             Dim strUnit As String = "(g)"
-                            aptField = aptFields.Create("TOTALDEPOSITION", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "TOTALDEPOSITION", "TOTALDEPOSITION", 14, 2, CStr("TOTALDEPOSITION" & strUnit), 1)
+                            aptField = aptFields.Create("TOTALDEPOSITION", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "TOTALDEPOSITION", "TOTALDEPOSITION", 14, 2, CStr("TOTALDEPOSITION" & strUnit), 1)
                             aptFields.Add(aptField, aptField.TagName)
 
                             Dim iSourceCount As Integer
@@ -1090,57 +1089,57 @@ Public Class BatchDeposition
                             iSourceCount = CInt(ApConfigIXDEZO.frmSelectSources.cboSlicesSources.Text) + 1
                             If ApConfigIXDEZO.frmSelectSources.cboBndSource.Text <> "None" Then iSourceCount = iSourceCount + 1
 
-                            aptField = aptFields.Create("FIRSTSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                            aptField = aptFields.Create("FIRSTSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                             aptField.FieldWidth = 255
                             aptFields.Add(aptField, aptField.TagName)
-                            aptField = aptFields.Create("FIRSTSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "FIRSTSOURCEDEP", "FIRSTSOURCEDEP", 14, 2, CStr("FIRSTSOURCEDEP" & strUnit), 1)
+                            aptField = aptFields.Create("FIRSTSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "FIRSTSOURCEDEP", "FIRSTSOURCEDEP", 14, 2, CStr("FIRSTSOURCEDEP" & strUnit), 1)
                             aptFields.Add(aptField, aptField.TagName)
 
                             If iSourceCount > 1 Then
-                                aptField = aptFields.Create("SECONDSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("SECONDSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("SECONDSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "SECONDSOURCEDEP", "SECONDSOURCEDEP", 14, 2, CStr("SECONDSOURCEDEP" & strUnit), 1)
+                                aptField = aptFields.Create("SECONDSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "SECONDSOURCEDEP", "SECONDSOURCEDEP", 14, 2, CStr("SECONDSOURCEDEP" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
                             If iSourceCount > 2 Then
-                                aptField = aptFields.Create("THIRDSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("THIRDSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("THIRDSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "THIRDSOURCEDEP", "THIRDSOURCEDEP", 14, 2, CStr("THIRDSOURCEDEP" & strUnit), 1)
+                                aptField = aptFields.Create("THIRDSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "THIRDSOURCEDEP", "THIRDSOURCEDEP", 14, 2, CStr("THIRDSOURCEDEP" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
                             If iSourceCount > 3 Then
-                                aptField = aptFields.Create("FOURTHSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("FOURTHSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("FOURTHSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "FOURTHSOURCEDEP", "FOURTHSOURCEDEP", 14, 2, CStr("FOURTHSOURCEDEP" & strUnit), 1)
+                                aptField = aptFields.Create("FOURTHSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "FOURTHSOURCEDEP", "FOURTHSOURCEDEP", 14, 2, CStr("FOURTHSOURCEDEP" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
                             If iSourceCount > 4 Then
-                                aptField = aptFields.Create("FIFTHSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("FIFTHSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("FIFTHSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "FIFTHSOURCEDEP", "FIFTHSOURCEDEP", 14, 2, CStr("FIFTHSOURCEDEP" & strUnit), 1)
+                                aptField = aptFields.Create("FIFTHSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "FIFTHSOURCEDEP", "FIFTHSOURCEDEP", 14, 2, CStr("FIFTHSOURCEDEP" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
                             If iSourceCount > 5 Then
-                                aptField = aptFields.Create("SIXTHSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("SIXTHSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("SIXTHSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "SIXTHSOURCEDEP", "SIXTHSOURCEDEP", 14, 2, CStr("SIXTHSOURCEDEP" & strUnit), 1)
+                                aptField = aptFields.Create("SIXTHSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "SIXTHSOURCEDEP", "SIXTHSOURCEDEP", 14, 2, CStr("SIXTHSOURCEDEP" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
                             If iSourceCount > 6 Then
-                                aptField = aptFields.Create("SEVENTHSOURCENAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("SEVENTHSOURCENAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("SEVENTHSOURCEDEP", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "SEVENTHSOURCEDEP", "SEVENTHSOURCEDEP", 14, 2, CStr("SEVENTHSOURCEDEP" & strUnit), 1)
+                                aptField = aptFields.Create("SEVENTHSOURCEDEP", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "SEVENTHSOURCEDEP", "SEVENTHSOURCEDEP", 14, 2, CStr("SEVENTHSOURCEDEP" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 
@@ -1148,16 +1147,16 @@ Public Class BatchDeposition
                             ' enabled and checked. The same two conditions apply when they are
                             ' filled.
                             If ApConfigIXDEZO.frmSelectSources.chkRange.Enabled = True And ApConfigIXDEZO.frmSelectSources.chkRange.Checked = True Then
-                                aptField = aptFields.Create("BACKGROUNDRANGEMAXNAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("BACKGROUNDRANGEMAXNAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("BACKGROUNDRANGEMAXVALUE", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "BACKGROUNDRANGEMAXVALUE", "BACKGROUNDRANGEMAXVALUE", 14, 2, CStr("BACKGROUNDRANGEMAXVALUE" & strUnit), 1)
+                                aptField = aptFields.Create("BACKGROUNDRANGEMAXVALUE", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "BACKGROUNDRANGEMAXVALUE", "BACKGROUNDRANGEMAXVALUE", 14, 2, CStr("BACKGROUNDRANGEMAXVALUE" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
 
-                                aptField = aptFields.Create("BACKGROUNDRANGEMINNAME", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeString)
+                                aptField = aptFields.Create("BACKGROUNDRANGEMINNAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
                                 aptField.FieldWidth = 255
                                 aptFields.Add(aptField, aptField.TagName)
-                                aptField = aptFields.Create("BACKGROUNDRANGEMINVALUE", ApField.ApFieldMustExist.mefCreateIfNotExist, esriFieldType.esriFieldTypeDouble, "BACKGROUNDRANGEMINVALUE", "BACKGROUNDRANGEMINVALUE", 14, 2, CStr("BACKGROUNDRANGEMINVALUE" & strUnit), 1)
+                                aptField = aptFields.Create("BACKGROUNDRANGEMINVALUE", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble, "BACKGROUNDRANGEMINVALUE", "BACKGROUNDRANGEMINVALUE", 14, 2, CStr("BACKGROUNDRANGEMINVALUE" & strUnit), 1)
                                 aptFields.Add(aptField, aptField.TagName)
                             End If
 

@@ -17,7 +17,6 @@ Imports System
 ''' </summary>
 <Guid("1F98BA87-F1B4-4A13-BE15-5EDAE93854DC")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass("1F98BA87-F1B4-4A13-BE15-5EDAE93854DC", "F69BDDEA-C8A6-41CF-B997-E4662232DD49", "A9B41E37-948E-4C02-87B7-1E28A5F70192")> _
 Public Class ClearDisplay
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
@@ -110,8 +109,8 @@ Public Class ClearDisplay
             ' One required simple polygon feature layer, tagged "ModelGrid". ClearJoinWk looks it
             ' up by this tag, so the two strings must stay the same.
             Dim layer As ApLayer = apLayers.Create("ModelGrid", True,
-                                                  ApLayer.ApLayerType.ApGeoDataset,
-                                                  ApLayer.ApLayerCreation.ApFeatureClass,
+                                                  ApLayer.ApLayerType.FeatureLayer,
+                                                  ApLayer.ApLayerCreation.E_CanNotCreate,
                                                   Nothing,
                                                   esriGeometryType.esriGeometryPolygon,
                                                   esriFeatureType.esriFTSimple, False)
@@ -119,12 +118,12 @@ Public Class ClearDisplay
 
             'get the data
             Dim vars As New dCollection
-            vars.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.cInputParameters))
-            vars.Add(ApConfig.AppPath + ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.cHelpFile))
-            vars.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.cHelpTopicID))
-            vars.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.cHelpTopicNumericID))
-            vars.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.cInputMap))
-            vars.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.cFunctionXMLPath))
+            vars.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            vars.Add(ApConfig.AppPath + ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            vars.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            vars.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            vars.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            vars.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
             ' Item 0 of the returned collection holds the resolved layers and item 1 holds an
             ' ApError. Nothing means no usable result at all.

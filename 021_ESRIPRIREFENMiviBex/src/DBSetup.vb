@@ -16,7 +16,6 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' </summary>
 <Guid("834cc339-accc-4558-b1ff-1693a4cb08d0")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass("834cc339-accc-4558-b1ff-1693a4cb08d0", "bf50855c-d37b-49d4-9827-51d86ab96030", "fefcd73c-c5fb-4a58-9afa-c844a2e3c905")> _
 Public Class DBSetup
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -15,7 +15,6 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' </summary>
 <Guid("16b121bd-5747-4f35-a402-83a88b385453")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass("16b121bd-5747-4f35-a402-83a88b385453", "4d1853b4-cf34-444b-a711-d96f13d48fe8", "f713b078-ea43-4f18-bda7-6e381468a074")> _
 Public Class DataManagement
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

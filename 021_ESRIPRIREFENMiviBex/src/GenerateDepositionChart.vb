@@ -152,6 +152,8 @@ Public Class GenerateDepositionChart
                         MsgBox("SQL Connection string to the database is not defined.", 0, m_caption)
                         Exit Sub
                     End If
+                    m_connection = New OleDbConnection(connectionString)
+                    m_connection.Open()
                 End If
             End Try
 
@@ -188,32 +190,32 @@ Public Class GenerateDepositionChart
             Dim apLayers As ApLayers
             apLayers = New ApLayers
             Dim apLayer As ApLayer
-            apLayer = apLayers.Create("StudyArea", True, ApLayer.ApLayerType.apUnspecifiedType, ApLayer.ApLayerCreation.apLayerExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("StudyArea", True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("ModelGrid", True, ApLayer.ApLayerType.apUnspecifiedType, ApLayer.ApLayerCreation.apLayerExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("ModelGrid", True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.TagName)
             Dim apFields As ApFields
             Dim apField As ApField
             ' apLayer still refers to ModelGrid here, so CELL_ID is registered on the grid layer.
             ' This must happen before apLayer is reassigned.
             apFields = apLayer.Fields
-            apField = apFields.Create("CELL_ID", ApField.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger)
+            apField = apFields.Create("CELL_ID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
             apFields.Add(apField, apField.TagName)
-            apLayer = apLayers.Create("GraphValues", False, ApLayer.ApLayerType.apNonSpatialTable, ApLayer.ApLayerCreation.apLayerFeatureClass)
+            apLayer = apLayers.Create("GraphValues", False, ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("SOURCE_NAME", ApField.ApFieldMustExist.apFieldCalculate, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("SOURCE_NAME", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("CELL_VALUE", ApField.ApFieldMustExist.apFieldCalculate, esriFieldType.esriFieldTypeDouble)
+            apField = apFields.Create("CELL_VALUE", ApField.ApFieldMustExist.E_CheckOrCreate, esriFieldType.esriFieldTypeDouble)
             apFields.Add(apField, apField.TagName)
             Dim varList As dCollection
             varList = New dCollection
-            varList.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyToolName))
-            varList.Add(ApConfig.AppPath & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyHelpFile))
-            varList.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyHelpTopic))
-            varList.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyDebugLevel))
-            varList.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyMapName))
-            varList.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyConfigNodeName))
+            varList.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            varList.Add(ApConfig.AppPath & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            varList.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            varList.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            varList.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            varList.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
             ' The result holds the resolved layers under key "0" and an ApError under key "1". An
             ' error whose message is 20000 ends the command with no message; any other error is

@@ -19,8 +19,7 @@ Imports ESRI.PRIREFEN.MiviBex.ApConstants
 ''' </summary>
 ''' 
 <Guid("eeff5ddb-bb99-4a1e-b1d5-d0cdbe24a22e"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(GroupUngroup.ClassId, GroupUngroup.InterfaceId, GroupUngroup.EventsId)> _
+ClassInterface(ClassInterfaceType.None)> _
 Public Class GroupUngroup
     Inherits BaseCommand
 

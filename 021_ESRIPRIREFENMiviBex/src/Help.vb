@@ -21,7 +21,6 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' 
 <Guid("5e96be68-f53e-4c04-acc0-cd62a1cc0c1a")> _
 <ClassInterface(ClassInterfaceType.None)> _
-<ComClass("5e96be68-f53e-4c04-acc0-cd62a1cc0c1a", "67dba60d-871d-4fd9-a357-bba710fe26b4", "a030b381-a98b-44d9-8bcb-418c5c7ae7fd")> _
 Public Class Help
     Inherits BaseCommand
 

@@ -9,8 +9,7 @@ Imports System.Runtime.InteropServices
 ''' registration under the MxCommandBars component category.
 ''' </summary>
 <Guid(IXDEZODepositionTools.ClassId), ClassInterface(ClassInterfaceType.None)> _
-<ComClass(IXDEZODepositionTools.ClassId, IXDEZODepositionTools.InterfaceId, IXDEZODepositionTools.EventsId), _
- ProgId("ESRI.PRIREFEN.ArcHydroTools.IXDEZODepositionTools")> _
+<ProgId("ESRI.PRIREFEN.ArcHydroTools.IXDEZODepositionTools")> _
 Public NotInheritable Class IXDEZODepositionTools
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseToolbar
 

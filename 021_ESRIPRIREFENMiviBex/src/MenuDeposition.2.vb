@@ -4,8 +4,6 @@ Imports ESRI.ArcGIS.ADF.BaseClasses
 Imports ESRI.ArcGIS.ADF.CATIDs
 
 <Guid("896FE07A-D232-4927-9124-C6DA8BE2CECF")> _
-<ComClass("896FE07A-D232-4927-9124-C6DA8BE2CECF", _
-    "86DDAB10-6674-433D-BEFF-D5CDA9609FAE", "50813B33-CE95-4EFC-BB49-0F9E077E95CF")> _
 <ClassInterface(ClassInterfaceType.None)> _
 Public Class MenuDeposition
     Implements ESRI.ArcGIS.SystemUI.IMenuDef

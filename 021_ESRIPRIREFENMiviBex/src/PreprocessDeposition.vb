@@ -15,7 +15,6 @@ Imports System.Data
 Imports System.Data.OleDb
 Imports System.Windows.Forms
 <Guid("7F3853B8-CF12-46FA-A07F-AB7848409AF2"), ClassInterface(ClassInterfaceType.None)> _
-<ComClass(PreprocessDeposition.ClassId, PreprocessDeposition.InterfaceId, PreprocessDeposition.EventsId)> _
 Public Class PreprocessDeposition
     Inherits BaseCommand
 

@@ -19,7 +19,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ''' <summary>
 ''' These GUIDs identify the command to COM registration and must stay equal to the constants below.
 ''' </summary>
-<Guid("beda1f37-d269-436f-87a6-8872eb83c913"), ClassInterface(ClassInterfaceType.None), ComClass(StudyAreaIntersect.ClassId, StudyAreaIntersect.InterfaceId, StudyAreaIntersect.EventsId)>
+<Guid("beda1f37-d269-436f-87a6-8872eb83c913"), ClassInterface(ClassInterfaceType.None)>
 Public Class StudyAreaIntersect
     Inherits BaseCommand
     Private m_connection As OleDbConnection
@@ -145,30 +145,30 @@ Public Class StudyAreaIntersect
             Dim apFieldStr As ApField
             'Layer StudyArea
             aplayerStr = apLayersNeed.Create("StudyArea", True, _
-                                             ApLayer.ApLayerType.eLocalLayer, ApLayer.ApLayerCreation.eSimpleLayer, Nothing, _
+                                             ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate, Nothing, _
                                              ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayersNeed.Add(aplayerStr, aplayerStr.TagName)
             'Layer ModelGrid
             aplayerStr = apLayersNeed.Create("ModelGrid", True, _
-                                             ApLayer.ApLayerType.eLocalLayer, ApLayer.ApLayerCreation.eSimpleLayer, Nothing, _
+                                             ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate, Nothing, _
                                              ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayersNeed.Add(aplayerStr, aplayerStr.TagName)
             Dim apFieldsStr As ApFields
             apFieldsStr = aplayerStr.Fields
             ' The grid layer must carry an integer CELL_ID. Its value, not the cell OID, is what
             ' gets written as the cell ID.
-            apFieldStr = apFieldsStr.Create("CELL_ID", ApField.ApFieldMustExist.eFieldMustExist, esriFieldType.esriFieldTypeInteger)
+            apFieldStr = apFieldsStr.Create("CELL_ID", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger)
             apFieldsStr.Add(apFieldStr, apFieldStr.TagName)
 
             '' Now get the collection of the actual layers
             Dim apLyrList As dCollection
             apLyrList = New dCollection
-            apLyrList.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eFunctionName))
-            apLyrList.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpFile))
-            apLyrList.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eHelpTopicString))
-            apLyrList.Add(1, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eProjectParent))
-            apLyrList.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eParentName))
-            apLyrList.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.eXMLConfigFile))
+            apLyrList.Add(m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Title))
+            apLyrList.Add(ApConfig.AppPath() & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpFileName))
+            apLyrList.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_HelpTopic))
+            apLyrList.Add(1, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_Verify))
+            apLyrList.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
+            apLyrList.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
             apLyrList = ApConfigWork.apProgMgr.GetApLayersByCollection(apLayersNeed, apLyrList)
             If apLyrList Is Nothing Then

@@ -21,6 +21,7 @@ Public Class ApConfigBasic
         StartWith = 1
         EndWith = 2
         Contains = 4
+        StartsWith = StartWith
     End Enum
     Public Enum DebugType
         LogDSTime = 1

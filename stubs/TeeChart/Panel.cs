@@ -1,4 +1,4 @@
-// Stands in for Steema.TeeChart.Panel: the chart's background panel and its margins.
+// Stands in for Steema.TeeChart.Panel: the chart's background panel, its colour and margins.
 namespace Steema.TeeChart
 {
     public class Panel : Drawing.Shape
@@ -7,5 +7,6 @@ namespace Steema.TeeChart
         public double MarginTop { get; set; }
         public double MarginRight { get; set; }
         public double MarginBottom { get; set; }
+        public System.Drawing.Color Color { get { return Brush.Color; } set { Brush.Color = value; } }
     }
 }

@@ -3,6 +3,5 @@ namespace Steema.TeeChart
 {
     public class Title : Drawing.TextShape
     {
-        public bool AdjustFrame { get; set; } = true;
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.ArcMapUI
 {
     public interface IMxApplication
     {
+        ESRI.ArcGIS.Display.IAppDisplay Display { get; }
     }
 }

@@ -6,6 +6,7 @@ namespace ESRI.ArcGIS.ArcMapUI
     public interface IMxDocument
     {
         IMap FocusMap { get; set; }
+        double SearchTolerance { get; set; }
         IActiveView ActiveView { get; set; }
         IPageLayout PageLayout { get; set; }
         void UpdateContents();

@@ -22,6 +22,8 @@ namespace ESRI.ArcGIS.ArcMapUI
 
         // IDocument
         public string Title { get; set; } = "Untitled";
+        /// <summary>How near, in map units, a click finds a feature.</summary>
+        public double SearchTolerance { get; set; } = 3;
         public IApplication Parent { get; set; }
         /// <summary>Set by the program that holds the commands.</summary>
         public ICommandBars CommandBars { get; set; }

@@ -9,7 +9,7 @@ using ESRI.ArcGIS.Carto;
 namespace ESRI.ArcGIS.Carto
 {
     [System.Runtime.InteropServices.ProgId("esriCarto.ClassBreaksRenderer")]
-    public class ClassBreaksRenderer : IClassBreaksRenderer, IFeatureRenderer, ILegendInfo
+    public class ClassBreaksRenderer : IClassBreaksRenderer, IFeatureRenderer, ILegendInfo, IClassBreaksUIProperties
     {
         // Keeps its field, breaks, symbols and labels; setting BreakCount resizes them, keeping what fits.
         private int count;
@@ -23,8 +23,9 @@ namespace ESRI.ArcGIS.Carto
             {
                 count = Math.Max(0, value);
                 ISymbol[] s = Symbol; double[] b = Break; string[] l = Label;
-                System.Array.Resize(ref s, count); System.Array.Resize(ref b, count); System.Array.Resize(ref l, count);
-                Symbol = s; Break = b; Label = l;
+                double[] lb = LowBreak;
+                System.Array.Resize(ref s, count); System.Array.Resize(ref b, count); System.Array.Resize(ref l, count); System.Array.Resize(ref lb, count);
+                Symbol = s; Break = b; Label = l; LowBreak = lb;
             }
         }
         public ISymbol[] Symbol { get; private set; } = new ISymbol[0];
@@ -32,5 +33,10 @@ namespace ESRI.ArcGIS.Carto
         public string[] Label { get; private set; } = new string[0];
         public ILegendGroup[] LegendGroup { get { return groups; } }
         public object LegendItem { get; set; }
+        // IClassBreaksUIProperties
+        public string ColorRamp { get; set; } = "";
+        public ESRI.ArcGIS.esriSystem.UID Method { get; set; }
+        public double[] LowBreak { get; private set; } = new double[0];
+        public bool ShowClassGaps { get; set; }
     }
 }

@@ -5,7 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.FeatureLayer")]
-    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection
+    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass
     {
         private string name;
 
@@ -37,6 +37,24 @@ namespace ESRI.ArcGIS.Carto
 
         // IGeoFeatureLayer, IFeatureLayerDefinition: kept, nothing is drawn.
         public virtual IFeatureRenderer Renderer { get; set; }
+        // IDisplayRelationshipClass: the join the layer shows (Nothing removes every join); kept, nothing is joined.
+        public virtual IRelationshipClass RelationshipClass { get; private set; }
+        public virtual esriJoinType JoinType { get; private set; }
+        public virtual void DisplayRelationshipClass(IRelationshipClass relClass, esriJoinType joinType) { RelationshipClass = relClass; JoinType = joinType; }
+        public virtual ESRI.ArcGIS.esriSystem.UID RendererPropertyPageClassID { get; set; }
+        /// <summary>The label classes: one "Default" class to begin with.</summary>
+        public virtual IAnnotateLayerPropertiesCollection AnnotationProperties { get; set; } = DefaultLabels();
+        private static IAnnotateLayerPropertiesCollection DefaultLabels() { var c = new AnnotateLayerPropertiesCollection(); c.Add(new LabelEngineLayerProperties()); return c; }
+        public virtual bool DisplayAnnotation { get; set; }
+        public virtual string DisplayField { get; set; } = "";
+        public virtual IFeatureClass DisplayFeatureClass { get { return FeatureClass; } }
+        public virtual Display.IColor SelectionColor { get; set; }
+        /// <summary>The features of the selection where there is one, else those of the feature class.</summary>
+        public virtual IFeatureCursor Search(IQueryFilter queryFilter, bool recycling)
+        {
+            if (SelectionSet != null && SelectionSet.Count > 0) { ICursor c; SelectionSet.Search(queryFilter, recycling, out c); return (IFeatureCursor)c; }
+            return FeatureClass.Search(queryFilter, recycling);
+        }
         public virtual string DefinitionExpression { get; set; } = "";
 
         // IFeatureSelection

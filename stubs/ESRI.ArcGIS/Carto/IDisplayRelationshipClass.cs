@@ -11,5 +11,7 @@ namespace ESRI.ArcGIS.Carto
     public interface IDisplayRelationshipClass
     {
         void DisplayRelationshipClass(IRelationshipClass relClass, esriJoinType JoinType);
+        IRelationshipClass RelationshipClass { get; }
+        esriJoinType JoinType { get; }
     }
 }

@@ -11,5 +11,6 @@ namespace ESRI.ArcGIS.Carto
     public interface IDisplayTable
     {
         ITable DisplayTable { get; }
+        ISelectionSet DisplaySelectionSet { get; }
     }
 }

@@ -8,5 +8,6 @@ namespace ESRI.ArcGIS.Carto
         IFeatureClass FeatureClass { get; set; }
         bool Selectable { get; set; }
         string DataSourceType { get; }
+        IFeatureCursor Search(IQueryFilter queryFilter, bool recycling);
     }
 }

@@ -10,5 +10,6 @@ namespace ESRI.ArcGIS.Carto
         ISelectionSet SelectionSet { get; set; }
         void Add(IFeature feature);
         void Clear();
+        Display.IColor SelectionColor { get; set; }
     }
 }

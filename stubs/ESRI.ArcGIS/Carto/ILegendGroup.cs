@@ -11,5 +11,6 @@ namespace ESRI.ArcGIS.Carto
     public interface ILegendGroup
     {
         string Heading { get; set; }
+        bool Visible { get; set; }
     }
 }

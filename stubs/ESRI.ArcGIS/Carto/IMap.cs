@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.Carto
     public interface IMap
     {
         string Name { get; set; }
+        ESRI.ArcGIS.esriSystem.esriUnits MapUnits { get; }
         int LayerCount { get; }
         bool UseSymbolLevels { get; set; }
         ILayer Layer(int index);

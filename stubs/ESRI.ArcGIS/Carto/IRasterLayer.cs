@@ -10,5 +10,6 @@ namespace ESRI.ArcGIS.Carto
         void CreateFromFilePath(string filePath);
         IRaster Raster { get; }
         string FilePath { get; }
+        object Renderer { get; set; }
     }
 }

@@ -7,5 +7,6 @@ namespace ESRI.ArcGIS.Carto
     {
         string Name { get; set; }
         bool Valid { get; }
+        ESRI.ArcGIS.Geodatabase.ITable Table { get; set; }
     }
 }

@@ -12,5 +12,6 @@ namespace ESRI.ArcGIS.Carto
     public class LegendGroup : ILegendGroup
     {
         public string Heading { get; set; } = "";
+        public bool Visible { get; set; } = true;
     }
 }

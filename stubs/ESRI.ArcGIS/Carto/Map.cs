@@ -7,14 +7,18 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.Map")]
-    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IActiveViewEvents_Event
+    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IActiveViewEvents_Event, ISelectionEvents
     {
         public event IActiveViewEvents_SelectionChangedEventHandler SelectionChanged;
         public event IActiveViewEvents_FocusMapChangedEventHandler FocusMapChanged;
+        /// <summary>Tells the listeners of SelectionChanged that the selection changed.</summary>
+        void ISelectionEvents.SelectionChanged() { SelectionChanged?.Invoke(); }
 
         private readonly List<ILayer> layers = new List<ILayer>();
 
         public string Name { get; set; } = "Layers";
+        /// <summary>The units of the map's coordinates (unknown until set).</summary>
+        public ESRI.ArcGIS.esriSystem.esriUnits MapUnits { get; set; }
         public int LayerCount { get { return layers.Count; } }
         public bool UseSymbolLevels { get; set; }
         public ILayer Layer(int index) { return layers[index]; }

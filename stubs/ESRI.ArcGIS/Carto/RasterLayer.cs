@@ -8,15 +8,29 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.RasterLayer")]
-    public class RasterLayer : IRasterLayer
+    public class RasterLayer : IRasterLayer, IIdentify
     {
         public virtual string Name { get; set; }
         public virtual bool Valid { get { return Raster != null || (FilePath != null && File.Exists(FilePath)); } }
         public virtual bool Visible { get; set; } = true;
         public virtual IRaster Raster { get; private set; }
         public virtual string FilePath { get; private set; }
+        public virtual object Renderer { get; set; }
 
         public virtual void CreateFromRaster(IRaster raster) { Raster = raster; }
+
+        /// <summary>The cell under a point: one identify object whose MapTip is the cell's value; Nothing off the raster or on no data.</summary>
+        public virtual ESRI.ArcGIS.esriSystem.IArray Identify(ESRI.ArcGIS.Geometry.IGeometry geom)
+        {
+            var p = geom as ESRI.ArcGIS.Geometry.IPoint;
+            var r = Raster as IRaster2;
+            if (p == null || r == null) return null;
+            object v = r.GetPixelValue(0, r.ToPixelColumn(p.X), r.ToPixelRow(p.Y));
+            if (v == null) return null;
+            var a = new ESRI.ArcGIS.esriSystem.Array();
+            a.Add(new RasterIdentifyObj(System.Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture), p));
+            return a;
+        }
 
         public virtual void CreateFromDataset(IRasterDataset rasterDataset)
         {

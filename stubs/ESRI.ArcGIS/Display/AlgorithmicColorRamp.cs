@@ -36,5 +36,6 @@ namespace ESRI.ArcGIS.Display
             }
         }
         public IColor this[int index] { get { return colors[index]; } }
+        public IEnumColors Colors { get { return new EnumColors(colors); } }
     }
 }

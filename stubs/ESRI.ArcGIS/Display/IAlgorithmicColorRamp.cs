@@ -8,7 +8,7 @@ using ESRI.ArcGIS.Carto;
 
 namespace ESRI.ArcGIS.Display
 {
-    public interface IAlgorithmicColorRamp
+    public interface IAlgorithmicColorRamp : IColorRamp
     {
         IColor FromColor { get; set; }
         IColor ToColor { get; set; }

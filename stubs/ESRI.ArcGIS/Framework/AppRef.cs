@@ -105,6 +105,8 @@ namespace ESRI.ArcGIS.Framework
         public string Name { get { return "Host"; } }
         public int hWnd { get { return MainWindowHandle; } }
         public IDocument Document { get { return Doc; } }
+        /// <summary>The application's display: its focus screen is the active view's screen display.</summary>
+        public ESRI.ArcGIS.Display.IAppDisplay Display { get { return new ESRI.ArcGIS.Display.AppDisplay(() => Doc.ActiveView == null ? null : Doc.ActiveView.ScreenDisplay); } }
         public IStatusBar StatusBar { get { return statusBar; } }
         public ICommandItem CurrentTool { get { return currentTool; } set { currentTool = value; } }
         public ITemplates Templates { get { return templates; } }

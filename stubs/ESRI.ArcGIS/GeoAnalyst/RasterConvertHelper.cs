@@ -14,6 +14,7 @@ namespace ESRI.ArcGIS.GeoAnalyst
     public class RasterConvertHelper : RasterAnalysis, IRasterConvertHelper
     {
         public IGeoDataset ToRaster1(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+        public IGeoDataset ToShapefile(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
         public IGeoDataset ToShapefile1(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
     }
 }

@@ -8,5 +8,6 @@ namespace ESRI.ArcGIS.Geodatabase
         int IndexCount { get; }
         IIndex Index(int index);
         bool FindIndex(string name, out int index);
+        IEnumIndex FindIndexesByFieldName(string fieldName);
     }
 }

@@ -15,5 +15,9 @@ namespace ESRI.ArcGIS.Geodatabase
             index = List.FindIndex(i => string.Equals(i.Name, name, StringComparison.OrdinalIgnoreCase));
             return index >= 0;
         }
+        public IEnumIndex FindIndexesByFieldName(string fieldName)
+        {
+            return new EnumIndex(List.FindAll(i => i.Fields != null && i.Fields.FindField(fieldName) >= 0));
+        }
     }
 }

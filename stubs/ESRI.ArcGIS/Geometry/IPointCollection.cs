@@ -17,5 +17,6 @@ namespace ESRI.ArcGIS.Geometry
         void ReplacePoints(int index, int comingIn, int goingAway, ref IPoint newPoints);
         void RemovePoints(int index, int count);
         void QueryPoint(int index, IPoint outPoint);
+        IEnumVertex EnumVertices { get; }
     }
 }

@@ -15,6 +15,7 @@ namespace ESRI.ArcGIS.Geometry
         public int PointCount { get { return Pts.Count; } }
         public IPoint Point(int index) { var p = Pts[index].Copy(); p.SpatialReference = SpatialReference; return p; }
         public IPoint get_Point(int index) { return Point(index); }
+        public IEnumVertex EnumVertices { get { return new EnumVertex(this); } }
         public void QueryPoint(int index, IPoint outPoint) { var p = Pts[index]; outPoint.PutCoords(p.X, p.Y); outPoint.Z = p.Z; outPoint.M = p.M; }
         internal static Point Take(IPoint p) { return new Point { X = p.X, Y = p.Y, Z = p.Z, M = p.M, ID = p.ID }; }
         internal static int Position(object before, object after, int count)

@@ -153,6 +153,7 @@ namespace ESRI.ArcGIS.Geometry
         }
         public IPoint Point(int index) { var l = Locate(index); var p = l.part.Pts[l.i].Copy(); p.SpatialReference = SpatialReference; return p; }
         public IPoint get_Point(int index) { return Point(index); }
+        public IEnumVertex EnumVertices { get { return new EnumVertex(this); } }
         public void QueryPoint(int index, IPoint outPoint) { var p = Point(index); outPoint.PutCoords(p.X, p.Y); outPoint.Z = p.Z; outPoint.M = p.M; }
         private CurveBase LastPart { get { if (Parts.Count == 0) Parts.Add(NewPart()); return Parts[Parts.Count - 1]; } }
         public void AddPoint(IPoint inPoint, [Optional] ref object before, [Optional] ref object after)

@@ -21,6 +21,13 @@ namespace ESRI.ArcGIS.Geoprocessing
             return ws.OpenFeatureClass(name);
         }
 
+        public ITable OpenTableFromString(string catalogPath)
+        {
+            string folder, name;
+            Split(catalogPath, out folder, out name);
+            var ws = (IFeatureWorkspace)WorkspaceFactoryBase.FromProgID(null, folder).OpenFromFile(folder, 0);
+            return ws.OpenTable(name);
+        }
         public IRasterDataset OpenRasterDatasetFromString(string catalogPath)
         {
             string folder, name;

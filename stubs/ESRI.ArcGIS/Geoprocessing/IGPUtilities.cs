@@ -7,5 +7,6 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         IFeatureClass OpenFeatureClassFromString(string catalogPath);
         IRasterDataset OpenRasterDatasetFromString(string catalogPath);
+        ITable OpenTableFromString(string catalogPath);
     }
 }

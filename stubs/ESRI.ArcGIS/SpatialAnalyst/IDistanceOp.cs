@@ -10,7 +10,7 @@ namespace ESRI.ArcGIS.SpatialAnalyst
 {
     public interface IDistanceOp
     {
-        IGeoDataset CostPathAsPolyline(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
+        IGeometryCollection CostPathAsPolyline(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
         IGeoDataset EucDistance(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
         IGeoDataset EucAllocation(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
         IGeoDataset CostPath(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);

@@ -13,7 +13,7 @@ namespace ESRI.ArcGIS.SpatialAnalyst
     [ProgId("esriSpatialAnalyst.RasterDistanceOp")]
     public class RasterDistanceOp : RasterAnalysis, IDistanceOp
     {
-        public IGeoDataset CostPathAsPolyline(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
+        public IGeometryCollection CostPathAsPolyline(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
         public IGeoDataset EucDistance(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
         public IGeoDataset EucAllocation(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }
         public IGeoDataset CostPath(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null) { throw NotAvailable(); }

@@ -1,4 +1,6 @@
-// Stands in for Steema.TeeChart.Drawing.TextShape: a shape with text (its Lines) and a font.
+// Stands in for Steema.TeeChart.Drawing.TextShape: a shape with text (its Lines), a font and an alignment.
+using System.Drawing;
+
 namespace Steema.TeeChart.Drawing
 {
     public class TextShape : Shape
@@ -8,7 +10,12 @@ namespace Steema.TeeChart.Drawing
         public string Text
         {
             get { return string.Join("\n", Lines); }
-            set { Lines = (value ?? "").Split('\n'); }
+            set { Lines = (value ?? "").Replace("\r\n", "\n").Split('\n'); }
         }
+        public Gradient Gradient { get { return Brush.Gradient; } }
+        public bool Transparent { get; set; }
+        public bool AdjustFrame { get; set; } = true;
+        public StringAlignment Alignment { get; set; } = StringAlignment.Center;
+        public Color Color { get { return Brush.Color; } set { Brush.Color = value; } }
     }
 }

@@ -10,5 +10,6 @@ namespace Steema.TeeChart.Styles
         public bool Draw3D { get; set; }
         public int Length { get; set; }
         public PointerStyles Style { get; set; }
+        public bool Visible { get; set; }
     }
 }

@@ -6,5 +6,6 @@ namespace Steema.TeeChart.Styles
         public SeriesXYPoint(double x, double y) { X = x; Y = y; }
         public double X { get; set; }
         public double Y { get; set; }
+        public string Label { get; set; } = "";
     }
 }

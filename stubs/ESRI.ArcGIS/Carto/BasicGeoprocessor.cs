@@ -1,0 +1,15 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.BasicGeoprocessor: dissolving is spatial analysis, which this
+// stand-in does not do; it fails with that message.
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Carto
+{
+    [System.Runtime.InteropServices.ProgId("esriCarto.BasicGeoprocessor")]
+    public class BasicGeoprocessor : IBasicGeoprocessor
+    {
+        public ITable Dissolve(ITable inputTable, bool useSelected, string dissolveField, string summaryFields, IDatasetName outputName)
+        {
+            throw new System.Runtime.InteropServices.COMException("Dissolve is not available in this stand-in.");
+        }
+    }
+}

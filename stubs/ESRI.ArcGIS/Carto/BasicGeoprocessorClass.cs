@@ -1,0 +1,5 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.BasicGeoprocessorClass.
+namespace ESRI.ArcGIS.Carto
+{
+    public class BasicGeoprocessorClass : BasicGeoprocessor { }
+}

@@ -1,0 +1,11 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.IBasicGeoprocessor.
+using System;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Carto
+{
+    public interface IBasicGeoprocessor
+    {
+        ITable Dissolve(ITable inputTable, bool useSelected, string dissolveField, string summaryFields, IDatasetName outputName);
+    }
+}

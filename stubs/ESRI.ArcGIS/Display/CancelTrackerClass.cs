@@ -1,0 +1,5 @@
+// Stand-in for the host's type ESRI.ArcGIS.Display.CancelTrackerClass.
+namespace ESRI.ArcGIS.Display
+{
+    public class CancelTrackerClass : CancelTracker { }
+}

@@ -1,0 +1,5 @@
+// Stands in for Steema.TeeChart.Tools.Tool: a tool attached to a chart.
+namespace Steema.TeeChart.Tools
+{
+    public class Tool { }
+}

@@ -1,0 +1,170 @@
+Imports System.Windows.Forms
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApFramework
+Imports ESRI.PRIREFEN.TimeSeriesMgr
+
+' The jobs of 015 run as the host runs them: the application from the start program, the command's OnCreate and
+' OnClick, the dialogs closed (or answered) by the start program's DialogWatcher.
+Public Class TimeSeriesMgrTests
+
+    Private Shared Function NewFolder() As String
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ts015_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    Private Shared Function Square(x0 As Double, y0 As Double, size As Double) As IPolygon
+        Dim pc As IPointCollection = New PolygonClass
+        For Each xy As Double() In {New Double() {x0, y0}, New Double() {x0, y0 + size}, New Double() {x0 + size, y0 + size}, New Double() {x0 + size, y0}, New Double() {x0, y0}}
+            pc.AddPoint(New PointClass With {.X = xy(0), .Y = xy(1)})
+        Next
+        Return CType(pc, IPolygon)
+    End Function
+
+    ' A polygon shapefile in dir with the given numeric fields and one square feature; added to the focus map.
+    Private Shared Function AddPolygonLayer(app As IApplication, dir As String, name As String, shape As IPolygon, ParamArray values As Object()) As IFeatureClass
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = esriGeometryType.esriGeometryPolygon
+        Dim shp As IFieldEdit = New FieldClass
+        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+        flds.AddField(shp)
+        For i As Integer = 0 To values.Length - 1 Step 2
+            Dim f As IFieldEdit = New FieldClass
+            f.Name_2 = CStr(values(i))
+            f.Type_2 = If(TypeOf values(i + 1) Is Integer, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble)
+            flds.AddField(f)
+        Next
+        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        Dim feat As IFeature = fc.CreateFeature()
+        feat.Shape = shape
+        For i As Integer = 0 To values.Length - 1 Step 2
+            feat.Value(fc.FindField(CStr(values(i)))) = values(i + 1)
+        Next
+        feat.Store()
+        Dim layer As IFeatureLayer = New FeatureLayerClass
+        layer.FeatureClass = fc
+        layer.Name = name
+        CType(app.Document, IMxDocument).FocusMap.AddLayer(layer)
+        Return fc
+    End Function
+
+    ' As the host: the application with its document in dir, the framework's extension started and found by its ProgID.
+    Private Shared Function StartApp(dir As String) As IApplication
+        AppRef.Reset()
+        Dim app As New AppRef
+        AppRef.SetDocumentPath(IO.Path.Combine(dir, "ts.mxd"))
+        Dim mgr As New ApProgworkMgr
+        Dim init As Object = app
+        mgr.Startup(init)
+        AppRef.AddExtension(mgr, "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr")
+        CType(mgr, ESRI.ArcGIS.esriSystem.IPersistVariant).Load(Nothing)
+        ApConfigWork.pApProgMgr = mgr
+        ApConfigWork.pApp = app
+        Return app
+    End Function
+
+    ' Clicks the command with the watcher on; onDialog may answer a dialog (the form) before the watcher closes it.
+    Private Shared Function Click(cmd As ESRI.ArcGIS.SystemUI.ICommand, app As IApplication, Optional onDialog As Action(Of Form) = Nothing) As List(Of Host.DialogWatcher.Dialog)
+        cmd.OnCreate(app)
+        ' Forms an earlier job left open (under Mono a closed message box can stay listed) are not this job's.
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            f.Dispose()
+        Next
+        Using w As New Host.DialogWatcher()
+            If onDialog IsNot Nothing Then
+                AddHandler w.DialogSeen, Sub(d) onDialog(Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Visible AndAlso f.Modal))
+            End If
+            cmd.OnClick()
+            Return w.Seen.ToList()
+        End Using
+    End Function
+
+    ' As a user: each input of the framework's layer form is set to the map layer named like the input, then OK.
+    Private Shared Sub ChooseSameNamedLayers(f As Form)
+        For Each cbo As ComboBox In FindControls(f).OfType(Of ComboBox)()
+            Dim lbl As Control = FindControls(f).First(Function(c) c.Name = cbo.Name.Replace(ApForm.K_CboApInput, ApForm.K_LBLAPINPUT))
+            cbo.SelectedIndex = cbo.Items.Cast(Of Object)().ToList().FindIndex(Function(o) o.ToString() = lbl.Text)
+        Next
+        PressButton(f, "&OK")
+    End Sub
+
+    Private Shared Sub PressButton(f As Form, text As String)
+        Dim b As Button = FindControls(f).OfType(Of Button)().First(Function(x) x.Text = text)
+        b.PerformClick()
+    End Sub
+
+    Private Shared Iterator Function FindControls(c As Control) As IEnumerable(Of Control)
+        For Each child As Control In c.Controls
+            Yield child
+            For Each cc As Control In FindControls(child)
+                Yield cc
+            Next
+        Next
+    End Function
+
+    <Fact>
+    Public Sub IDTransfer_WritesTheKeysAndShareOfEachIntersectionPiece()
+        Dim dir As String = NewFolder()
+        Dim app As IApplication = StartApp(dir)
+        AddPolygonLayer(app, dir, "TSFROM", Square(0, 0, 10), "HYDROID", 7)
+        AddPolygonLayer(app, dir, "TSTO", Square(0, 0, 20), "HYDROID", 9)
+        Dim inter As IFeatureClass = AddPolygonLayer(app, dir, "TSINT", Square(0, 0, 10), "KEYFROM", 0.0, "KEYTO", 0.0, "PCTFROM", 0.0, "PCTTO", 0.0)
+
+        ' The user picks the layers in the framework's layer form and HYDROID as both keys.
+        Dim seen = Click(New CmdIDTransfer, app,
+            Sub(f)
+                If f.Text = "Transfer ID" Then ChooseSameNamedLayers(f) : Return
+                For Each cbo As ComboBox In FindControls(f).OfType(Of ComboBox)()
+                    cbo.SelectedItem = "HYDROID"
+                Next
+                PressButton(f, "OK")
+            End Sub)
+
+        Assert.True(seen.Any(Function(d) d.Text = "Transfer ID operation successfully completed for 1 features."), String.Join("; ", seen))
+        Dim row As IFeature = inter.Search(Nothing, False).NextFeature()
+        Assert.Equal(7.0, CDbl(row.Value(inter.FindField("KEYFROM"))))
+        Assert.Equal(9.0, CDbl(row.Value(inter.FindField("KEYTO"))))
+        Assert.Equal(1.0, CDbl(row.Value(inter.FindField("PCTFROM"))), 6)
+        Assert.Equal(0.25, CDbl(row.Value(inter.FindField("PCTTO"))), 6)
+    End Sub
+
+    ' Each command asks the framework's layer form for its layers (in the order its job names them); cancelling the
+    ' form ends the job without a message.
+    <Theory>
+    <InlineData(GetType(CmdSCurve), "Scale Design SCurve: HydroResponseUnit | TSTABLE | VariableDefinition | TSTARGET")>
+    <InlineData(GetType(CmdSCurveExport), "Export SCurve to RAI: HydroResponseUnit | Source TS Table: | VariableDefinition")>
+    <InlineData(GetType(CmdTSDisplay), "Display Time Series: Target Layer | TSTABLE | VariableDefinition")>
+    <InlineData(GetType(CmdTSValueTrans), "Transfer Value: TSTO | TSINT | TSTABLE | TSTARGET")>
+    Public Sub Command_AsksForItsLayers_AndStopsQuietlyWhenCancelled(command As Type, layerForm As String)
+        Dim app As IApplication = StartApp(NewFolder())
+        Dim seen = Click(CType(Activator.CreateInstance(command), ESRI.ArcGIS.SystemUI.ICommand), app)
+        Assert.Equal(layerForm, seen.Select(Function(d) d.ToString()).Last(Function(t) Not t.StartsWith("ESRIPRIREFENApXMLCtrl")).Substring(0, layerForm.Length))
+        Assert.DoesNotContain(seen, Function(d) d.IsMessageBox AndAlso Not d.Title.StartsWith("ESRIPRIREFENApXMLCtrl"))
+    End Sub
+
+    <Fact>
+    Public Sub ApCommand_SaysItIsToBeImplemented_AndShowsTheSettingsOnYes()
+        Dim app As IApplication = StartApp(NewFolder())
+        Console.WriteLine("DBG loaded=" & ApConfig.ApFrameworkLoaded(app) & " forms=" & Application.OpenForms.Count)
+        Dim seen = Click(New ApCommand, app)
+        Console.WriteLine("DBG seen=" & seen.Count)
+        Assert.Equal("ApCommand.Click() is to be implemented." & vbCrLf & "More info?", seen(0).Text)
+        Assert.StartsWith("ApFramework.AppPath=", seen(1).Text)
+        Assert.Contains("ConfigFileName=ArcHydroTools.xml", seen(1).Text)
+    End Sub
+
+    ' The commands check that the framework's extension runs before anything else.
+    <Fact>
+    Public Sub IDTransfer_WithoutTheFramework_SaysSo()
+        AppRef.Reset()
+        Dim seen = Click(New CmdIDTransfer, New AppRef)
+        Assert.Equal("Transfer ID: ApFramework is not loaded.", seen.Single().ToString())
+    End Sub
+End Class
