@@ -56,8 +56,18 @@ Public Class ApConfigAHT
     ' The configuration file of this part's commands, under the names they use.
     Public Shared sXMLFileName As String = ConfigFileName
     Public Shared strConfig As String = ConfigFileName
+    Public Shared XMLFileName As String = ConfigFileName
     Public Enum ApFieldFindFlags
         ApFlag_LayerSort = 1
+    End Enum
+    Public Enum DebugLevels
+        dlShowDiagnostics = 2
+    End Enum
+    ' The codes FindApLayers returns.
+    Public Enum eApFindLayers
+        ApFindLayersOK = 0
+        ApFindLayersCancelled = 1
+        ApFindLayersError = 2
     End Enum
 
     Public Const K_POINTDELINEATION As String = "PointDelineation"

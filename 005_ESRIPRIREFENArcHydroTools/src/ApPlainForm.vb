@@ -2,6 +2,7 @@
 ' own form files are not in the tree (FormFillSinks, FormLevelDEM, FormStreamDefinition, ...).
 ' It lays out one drop-down per input layer (cboApInputN) and one text box per output layer
 ' (txtApOutputN) for 001's ApInputProcessor, the options each dialog adds, and OK/Cancel/Help.
+Imports System.Windows.Forms
 
 Public Class ApPlainForm
     Inherits ApForm

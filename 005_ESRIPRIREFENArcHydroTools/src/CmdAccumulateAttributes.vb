@@ -9,6 +9,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.PRIREFEN.ApHydro
+Imports ApConfig = ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.ArcGIS.EditorExt
 

@@ -165,7 +165,7 @@ Public Class CmdCalculateRegression
             ' lookup. The map document must also be saved, because the output folder is built from
             ' its path.
             If ApConfig.ApFrameworkLoaded(m_application, False, Me.GetType.ToString) = True Then
-                If ApConfig.XMLLoaded = False Then
+                If ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
                     ApConfig.initConfig("ArcHydroTools.xml", True, "Ap", ApConfigBasic.ProgDebugLevel)
                 End If
                 If ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_application, , m_caption, False) = False Then
@@ -177,7 +177,7 @@ Public Class CmdCalculateRegression
 
             ' Bit 2 of the debug level turns on this log line.
             If (ApConfigBasic.ProgDebugLevel And 2) = 2 Then
-                ApConfig.Write2Log(Me.GetType.ToString & " first time chking XMLFILE is loaded=" & ApConfig.XMLLoaded)
+                ApConfig.Write2Log(Me.GetType.ToString & " first time chking XMLFILE is loaded=" & ApConfig.XMLLoaded("ArcHydroTools.xml"))
             End If
 
 
@@ -310,13 +310,13 @@ Public Class CmdCalculateRegression
             ' gives "03", so a later run does not overwrite an earlier file.
             sXLSName = sSaveAsRC & "_W_" & pHydroID & "_" & CStr(Year(Now))
             sXLSName = sXLSName & IIf(Len(CStr(Month(Now))) = 1, "0" & CStr(Month(Now)), Month(Now))
-            sXLSName = sXLSName & IIf(Len(CStr(Day(Now))) = 1, "0" & CStr(Day(Now)), Day(Now))
+            sXLSName = sXLSName & IIf(Len(CStr(DateAndTime.Day(Now))) = 1, "0" & CStr(DateAndTime.Day(Now)), DateAndTime.Day(Now))
             sXLSName = sXLSName & IIf(Len(CStr(Hour(Now))) = 1, "0" & CStr(Hour(Now)), Hour(Now))
             sXLSName = sXLSName & IIf(Len(CStr(Minute(Now))) = 1, "0" & CStr(Minute(Now)), Minute(Now))
             sXLSName = sXLSName & IIf(Len(CStr(Second(Now))) = 1, "0" & CStr(Second(Now)), Second(Now))
             sXLSName = sXLSName & ".xls"
 
-            lngRet = ApHydro.ArcHydroOp.CalculateRegression(pFeature, sXLSLocation, _
+            lngRet = WshpTools.ExtractParams.CalculateRegression(pFeature, sXLSLocation, _
                 pApControlFields, xlSheetName, sxlsFullname & sXLSName, m_caption, sOutMsg, sMsg)
             ' Both outputs from the regression are merged into one message. Any text is shown to
             ' the user, and the command ends either way.

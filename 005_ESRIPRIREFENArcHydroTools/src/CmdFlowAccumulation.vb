@@ -14,6 +14,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Display
 Imports ESRI.PRIREFEN.ApHydro
+Imports ApConfig = ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.ArcGIS.esriSystem.esriXMLSerializeEnum
 

@@ -14,7 +14,6 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.WshpTools
-Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApHydro
 
 ''' <summary>

@@ -24,7 +24,6 @@ Imports ESRI.ArcGIS.Geodatabase ' IObjectClassInfo2
 Imports ESRI.ArcGIS.Geometry ' IPoint
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.PRIREFEN.WshpTools
-Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.GeoAnalyst
 Imports ESRI.ArcGIS.SpatialAnalyst

@@ -5,6 +5,7 @@ Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.PRIREFEN.ApHydro
+Imports ApConfig = ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Display

@@ -6,6 +6,7 @@ Imports ESRI.ArcGIS.esriSystem
 
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
+Imports ApConfig = ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.Display

@@ -214,7 +214,7 @@ Public Class CmdStoreAreaOutletsByDrainagePointProximity
         Try
 
 
-            Dim pProgMgr As ApFramework.ApProgMgr = ApConfigWork.apProgMgr
+            Dim pProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
 
             If cApLayers Is Nothing Then
                 cApLayers = New ApLayers

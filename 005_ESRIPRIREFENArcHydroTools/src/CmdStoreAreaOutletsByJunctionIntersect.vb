@@ -223,7 +223,7 @@ Public Class CmdStoreAreaOutletsByJunctionIntersect
         Try
 
 
-            Dim pProgMgr As ApFramework.ApProgMgr = ApConfigWork.apProgMgr
+            Dim pProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
 
             If cApLayers Is Nothing Then
                 cApLayers = New ApLayers

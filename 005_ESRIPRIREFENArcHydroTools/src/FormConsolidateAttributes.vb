@@ -1,6 +1,7 @@
 ' Written for this part from its caller (CmdConsolidateAttributes.vb): the form's own file is not
 ' in the tree. Plain form on ApPlainForm: source and target layers of the focus map, their fields,
 ' the summary operation, and whether to use the selected set.
+Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.ArcMapUI

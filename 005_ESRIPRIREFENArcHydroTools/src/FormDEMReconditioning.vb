@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdDEMReconditioning.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormDEMReconditioning
     Inherits ApPlainForm
     Friend txtStreamBuffer As TextBox = AddOption("txtStreamBuffer", New TextBox, "Stream buffer (cells)")

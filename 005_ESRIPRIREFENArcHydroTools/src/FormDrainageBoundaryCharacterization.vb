@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdDrainageBoundaryCharacterization.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormDrainageBoundaryCharacterization
     Inherits ApPlainForm
     Friend radSliceCount As RadioButton = AddOption("radSliceCount", New RadioButton With {.Checked = True}, "Define by slice count")

@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdCreateDrainageLineStructures.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormDrainageLineStructures
     Inherits ApPlainForm
     Friend cboDivFlagField As ComboBox = AddOption("cboDivFlagField", New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}, "Divergence flag field")

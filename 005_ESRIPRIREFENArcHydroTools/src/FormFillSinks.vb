@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdFillSinks.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormFillSinks
     Inherits ApPlainForm
     Friend radFillAll As RadioButton = AddOption("radFillAll", New RadioButton With {.Checked = True}, "Fill all")

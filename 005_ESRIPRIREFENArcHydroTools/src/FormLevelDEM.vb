@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdLevelDEM.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormLevelDEM
     Inherits ApPlainForm
     Friend WithEvents cboFillField As ComboBox = AddOption("cboFillField", New ComboBox, "Fill elevation field")

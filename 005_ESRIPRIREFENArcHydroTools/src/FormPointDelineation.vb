@@ -1,5 +1,6 @@
 ' Written for this part from its caller (ToolPntDelineate.vb, ToolGlobalDelineation.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormPointDelineation
     Inherits ApPlainForm
     Friend txtName As TextBox = AddOption("txtName", New TextBox, "Name")

@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdStoreAreaOutletsByJunctionIntersect.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormStoreAreaOutletsbyJunctionIntersect
     Inherits ApPlainForm
     Friend txtSearchTolerance As TextBox = AddOption("txtSearchTolerance", New TextBox With {.Text = "0"}, "Search tolerance")

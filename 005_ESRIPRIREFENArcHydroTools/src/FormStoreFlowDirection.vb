@@ -1,5 +1,6 @@
 ' Written for this part from its caller (CmdStoreFlowDirection.vb): the form's own file is not in the tree. Plain
 ' form on ApPlainForm with the controls its caller reads.
+Imports System.Windows.Forms
 Public Class FormStoreFlowDirection
     Inherits ApPlainForm
     Friend lstEdgeLayers As ListBox = AddOption("lstEdgeLayers", New ListBox With {.SelectionMode = SelectionMode.MultiExtended, .Height = 120, .Width = 250}, "Edge layers")

@@ -1015,7 +1015,7 @@ Partial Public Class ApConfig
     Public Const K_ISUNDEFINEDREGION As String = "ISUNDEFINEDREGION"
 
     '--used to assign the ApLogger to a singleton
-    Private Shared mApLogger As ESRI.PRIREFEN.ApFramework.ApLogger
+    Private Shared mApLogger As ESRI.PRIREFEN.ApHydro.ApLogger
 
 #End Region
 

@@ -26,7 +26,6 @@ Partial Public Class ApConfigGP
     Private Shared m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private Shared bIsArcMap As Boolean = False
 
-    Public Shared Property ApProgMgrInMap() As ApProgworkMgr
 
     Public Shared Property AHConfigNodeName() As String
         Get

@@ -15,7 +15,6 @@ Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ArcCatalogUI
 Imports ESRI.ArcGIS.esriSystem.varArray
 Imports ESRI.ArcGIS.ADF
-Imports ESRI.ArcGIS.esriSystem.IVariantStream
 Imports ESRI.ArcGIS.ADF.BaseClasses
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports System.Runtime.InteropServices.Marshal

@@ -142,7 +142,7 @@ Public NotInheritable Class FlowAccumulation : Inherits BaseCommand
             ' Configuration is written only when res is still True after the modal dialog returns.
             If res Then
                 ApConfig.initConfig(configfile, False, "Ap", 0, "")
-                Dim blebase As String = ApConfig.get_ConfigNodeName(configfile)
+                Dim blebase As String = ApConfig.ConfigNodeName(configfile)
                 ' A config file with no node name falls back to "GeoHMSConfig".
                 If blebase = "" Then blebase = "GeoHMSConfig"
                 Dim pMap As ESRI.ArcGIS.Carto.IMap = ApConfigWork.pApProgMgr.pMap

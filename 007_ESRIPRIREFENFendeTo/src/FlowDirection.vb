@@ -145,7 +145,7 @@ Public NotInheritable Class FlowDirection : Inherits BaseCommand
                 Const configfile As String = "BrinoDor.xml"
                 If res Then
                     ApConfig.initConfig(configfile, False, "Ap", 0, "")
-                    Dim blebase As String = ApConfig.get_ConfigNodeName(configfile)
+                    Dim blebase As String = ApConfig.ConfigNodeName(configfile)
                     ' Fallback used when the config file yields no node name.
                     If blebase = "" Then blebase = "GeoHMSConfig"
                     Dim pMap As ESRI.ArcGIS.Carto.IMap = ApConfigWork.pApProgMgr.pMap

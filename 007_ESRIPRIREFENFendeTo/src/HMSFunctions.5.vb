@@ -600,7 +600,7 @@ Partial Public Class HMSFunctions
                 pRivID = New RivID
                 With pRivID
                     .WshID = iMainID
-                    .a = iHydroID
+                    .RivID = iHydroID
                     .DrainID = iMainID
                     .RivGridID = iRivGridID
                     .WshGridID = iRivGridID
@@ -617,7 +617,7 @@ Partial Public Class HMSFunctions
                 pRivID = New RivID
                 With pRivID
                     .WshID = iMainID
-                    .a = iHydroID
+                    .RivID = iHydroID
                     .DrainID = iMainID
                     .RivGridID = iRivGridID
                     .WshGridID = iRivGridID
@@ -641,7 +641,7 @@ Partial Public Class HMSFunctions
                     pRivID = New RivID
                     With pRivID
                         .WshID = iMainID
-                        .a = iHydroID
+                        .RivID = iHydroID
                         .DrainID = iMainID
                         .RivGridID = iRivGridID
                         .WshGridID = iRivGridID
@@ -661,7 +661,7 @@ Partial Public Class HMSFunctions
                     pRivID = New RivID
                     With pRivID
                         .WshID = iMainID
-                        .a = iHydroID
+                        .RivID = iHydroID
                         .DrainID = iMainID
                         .RivGridID = iRivGridID
                         .WshGridID = iRivGridID
@@ -683,7 +683,7 @@ Partial Public Class HMSFunctions
                     pRivID = New RivID
                     With pRivID
                         .WshID = iMainID
-                        .a = iHydroID
+                        .RivID = iHydroID
                         .DrainID = iMainID
                         .RivGridID = iRivGridID
                         .WshGridID = iRivGridID
@@ -704,7 +704,7 @@ Partial Public Class HMSFunctions
                     pRivID = New RivID
                     With pRivID
                         .WshID = iMainID
-                        .a = iHydroID
+                        .RivID = iHydroID
                         .DrainID = iMainID
                         .RivGridID = iRivGridID
                         .WshGridID = iRivGridID
@@ -787,7 +787,7 @@ Partial Public Class HMSFunctions
                     ' original river and is stored below as the downstream piece.
                     pFts = pStreamFts.CreateFeature
                     pRivID = pRivIDs(K_POINT2RIVER)
-                    pFts.Value(apFld1.index) = pRivID.a
+                    pFts.Value(apFld1.index) = pRivID.RivID
                     pFts.Value(apFld2.index) = pRivID.DrainID
                     pFts.Value(apFld3.index) = pRivID.NextDownID
                     pFts.Value(apFld5.index) = pRivID.FromNode
@@ -797,7 +797,7 @@ Partial Public Class HMSFunctions
 
                     pFts = pStreamFts.CreateFeature
                     pRivID = pRivIDs(K_RIVERUP)
-                    pFts.Value(apFld1.index) = pRivID.a
+                    pFts.Value(apFld1.index) = pRivID.RivID
                     pFts.Value(apFld2.index) = pRivID.DrainID
                     pFts.Value(apFld3.index) = pRivID.NextDownID
                     pFts.Value(apFld5.index) = pRivID.FromNode
@@ -809,13 +809,13 @@ Partial Public Class HMSFunctions
                     ' searchNum. It flags the upstream direction with True and downstream with
                     ' False.
                     If searchNum.Count > 0 Then
-                        bTmp = TracingConnectedRiver(pStreamFts, splitRiver2, pRivID.a, pRivID.DrainID, True, selectedRiversFtsDic, searchNum, meancellsize, iMaxLoop)
+                        bTmp = TracingConnectedRiver(pStreamFts, splitRiver2, pRivID.RivID, pRivID.DrainID, True, selectedRiversFtsDic, searchNum, meancellsize, iMaxLoop)
                     End If
                 End If
 
                 pFts = pStreamFts.CreateFeature
                 pRivID = pRivIDs(K_RIVERDOWN)
-                pFts.Value(apFld1.index) = pRivID.a
+                pFts.Value(apFld1.index) = pRivID.RivID
                 pFts.Value(apFld2.index) = pRivID.DrainID
                 pFts.Value(apFld3.index) = pRivID.NextDownID
                 pFts.Value(apFld5.index) = pRivID.FromNode
@@ -824,12 +824,12 @@ Partial Public Class HMSFunctions
                 pFts.Store()
 
                 If searchNum.Count > 0 Then
-                    bTmp = TracingConnectedRiver(pStreamFts, pTmpPoly, pRivID.a, pRivID.DrainID, False, selectedRiversFtsDic, searchNum, meancellsize, iMaxLoop)
+                    bTmp = TracingConnectedRiver(pStreamFts, pTmpPoly, pRivID.RivID, pRivID.DrainID, False, selectedRiversFtsDic, searchNum, meancellsize, iMaxLoop)
                 End If
 
                 pFts = pStreamFts.CreateFeature
                 pRivID = pRivIDs(K_RIVEREXT)
-                pFts.Value(apFld1.index) = pRivID.a
+                pFts.Value(apFld1.index) = pRivID.RivID
                 pFts.Value(apFld2.index) = pRivID.DrainID
                 pFts.Value(apFld3.index) = pRivID.NextDownID
                 pFts.Value(apFld5.index) = pRivID.FromNode
@@ -1181,9 +1181,9 @@ Partial Public Class HMSFunctions
                     ' original HydroID.
                     pRivID = pRivIDs(K_RIVERUP)
                     If Not pRivID Is Nothing Then
-                        iDownStremID = pRivID.a
+                        iDownStremID = pRivID.RivID
                         pRivID1 = pRivIDs(K_RIVORG)
-                        iHydroID = pRivID1.a
+                        iHydroID = pRivID1.RivID
 
                         ' Rivers whose NEXTDOWNID was the original HydroID are redirected to
                         ' the new upstream piece.

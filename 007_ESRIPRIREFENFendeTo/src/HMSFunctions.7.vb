@@ -743,7 +743,7 @@ Partial Public Class HMSFunctions
                 pProgMgr.pUtils.RemoveElementsByName(pMap, "CPnt")
             End If
 
-            ApConfigBasic.DeleteSubFolders(ApConfigBasic.GetTempFolder(), "AH", ApConfigBasic.FolderSearchType.SearchTypeTempSubFolder)
+            ApConfigBasic.DeleteSubFolders(ApConfigBasic.GetTempFolder(), "AH", ApConfigBasic.FolderSearchType.StartWith)
             pActiveView.Refresh()
         End Try
         Return bOK

@@ -21,7 +21,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports System.ComponentModel
 
 Partial Public Class HMSFunctions
-    Inherits ESRI.PRIREFEN.ApFramework.ApFunctions
+    Inherits ApFunctions
 
     ''' <summary>
     ''' Turns 3D lines into a station/elevation profile, with X = distance along all lines and Y =

@@ -12,7 +12,7 @@ Imports ESRI.ArcGIS.CatalogUI
 Imports ESRI.ArcGIS.Catalog
 Imports System.Windows.Forms
 Imports ESRI.PRIREFEN.ApHydro
-Imports ESRI.PRIREFEN.ApFramework.ApFunctions
+Imports ESRI.PRIREFEN.FendeTo.ApFunctions
 Imports System.Math
 Imports ESRI.PRIREFEN.ApUniqueIDMgr
 Partial Public Class HMSFunctions

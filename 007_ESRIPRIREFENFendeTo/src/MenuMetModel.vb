@@ -55,17 +55,17 @@ Public Class MenuMetModel : Implements IMenuDef
     End Select
   End Sub
 
-  Public ReadOnly Property Caption() As String
+  Public ReadOnly Property Caption() As String Implements IMenuDef.Caption
     Get
       Return "Met Model File"
     End Get
   End Property
-  Public ReadOnly Property ItemCount() As Integer
+  Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
     Get
       Return 3 'Must return the correct number of items on the menu
     End Get
   End Property
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements IMenuDef.Name
     Get
       ' Unlike the other menu names, this one contains a space.
       Return "Meteorologic Model"

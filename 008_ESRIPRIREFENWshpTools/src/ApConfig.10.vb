@@ -237,7 +237,7 @@ Partial Public Class ApConfig
     Public Shared Function IsValidFileName(ByVal FileName As String) As Boolean
         ' Only file-name characters are allowed, so any text containing a folder separator returns
         ' False. A Nothing name raises an exception.
-        Return FileName.IndexOfAny(Path.GetInvalidFileNameChars) < 0
+        Return FileName.IndexOfAny(IO.Path.GetInvalidFileNameChars) < 0
     End Function
 
     ''' <summary>

@@ -107,7 +107,7 @@ Partial Public Class ApConfig
       ' SetFromToNodeDict runs only after a field was added or nulls were found.
       If fieldAdded Then
         s = ""
-        SetFromToNodeDict(pFC, FromNodeField, ToNodeField, s, "0.000000")
+        ApHydro.ApConfig.SetFromToNodeDict(pFC, FromNodeField, ToNodeField, s, "0.000000")
       End If
 
     Catch ex As System.Exception

@@ -148,7 +148,7 @@ Partial Public Class ApConfig
             Write2Log("In Try2OpenLogFile AppDebug=" & CStr(AppDebugLevel) & " ProgDebugLevel=" & CStr(ApConfigBasic.ProgDebugLevel))
         End If
     End Sub
-    Public Shared Function Write2Log(ByVal sMsg As String, Optional ByVal bAddTime As Boolean = False, Optional ByVal nTime As Int64 = -1, Optional ByVal bTimeBeforeMsg As Boolean = True, Optional ByVal UID As String = "", Optional ByVal pLoggerIn As ApLogger = Nothing) As Int32
+    Public Shared Function Write2Log(ByVal sMsg As String, Optional ByVal bAddTime As Boolean = False, Optional ByVal nTime As Int64 = -1, Optional ByVal bTimeBeforeMsg As Boolean = True, Optional ByVal UID As String = "", Optional ByVal pLoggerIn As ApHydro.ApLogger = Nothing) As Int32
         Dim iRet As Int32
         ' An explicit logger takes precedence over the shared one, which takes precedence over the
         ' basic fallback. bTimeBeforeMsg is honoured only by the fallback.

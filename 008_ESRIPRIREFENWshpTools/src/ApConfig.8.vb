@@ -639,12 +639,12 @@ tonext:
                             ' The domain is looked up first in the table's own workspace, and
                             ' only when absent there is it fetched from the schema workspace
                             ' of sConfigNodeName.
-                            pDomain = pc_WorkspaceDomains.Domain(pApField.DomainName)
+                            pDomain = pc_WorkspaceDomains.DomainByName(pApField.DomainName)
                             If pDomain Is Nothing Then
                                 Dim pConfigWorkspace As IWorkspace = apProgMgr.GetSchemaWorkspace(sConfigNodeName)
                                 If pConfigWorkspace IsNot Nothing Then
                                     Dim pC_ConfigWorkspaceDomains As IWorkspaceDomains = DirectCast(pConfigWorkspace, IWorkspaceDomains)
-                                    pDomain = pC_ConfigWorkspaceDomains.Domain(pApField.DomainName)
+                                    pDomain = pC_ConfigWorkspaceDomains.DomainByName(pApField.DomainName)
                                     If pDomain IsNot Nothing Then
                                         Dim pGDoClone As IClone
                                         pGDoClone = DirectCast(pDomain, IClone)

@@ -272,7 +272,7 @@ Partial Public Class ApConfig
 
             ' The first run always uses dRMax. If the range is too small to search, this run
             ' is the result.
-            pFCMax = DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dRMax, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
+            pFCMax = ApHydro.ApConfig.DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dRMax, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
             Dim eMaxR As EFMOPTRun = New EFMOPTRun With {.FCBest = pFCMax, _
                                          .Radius = dRMax, _
                                          .MaxCnt = nMaxCnt, _
@@ -281,7 +281,7 @@ Partial Public Class ApConfig
             ' A search happens only when the range exceeds 2 cells.
             If dRMin < dRMax AndAlso nMaxR > 2 Then
 
-                pFCMax = DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dRMin, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
+                pFCMax = ApHydro.ApConfig.DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dRMin, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
                 Dim eMinR As EFMOPTRun = New EFMOPTRun With {.FCBest = pFCMax, _
                                              .Radius = dRMin, _
                                              .MaxCnt = nMaxCnt, _
@@ -309,7 +309,7 @@ Partial Public Class ApConfig
                         End If
                         dMaxR = dRMax - dRStep * i
 
-                        pFCMax = DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dMaxR, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
+                        pFCMax = ApHydro.ApConfig.DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dMaxR, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
                         Dim eMaxT As EFMOPTRun = New EFMOPTRun With {.FCBest = pFCMax, _
                                                      .Radius = dMaxR, _
                                                      .MaxCnt = nMaxCnt, _
@@ -331,7 +331,7 @@ Partial Public Class ApConfig
                         End If
                         dMaxR = dRMin + dRStep * i
 
-                        pFCMax = DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dMaxR, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
+                        pFCMax = ApHydro.ApConfig.DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dMaxR, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
                         Dim eMaxT As EFMOPTRun = New EFMOPTRun With {.FCBest = pFCMax, _
                                                      .Radius = dMaxR, _
                                                      .MaxCnt = nMaxCnt, _
@@ -365,7 +365,7 @@ Partial Public Class ApConfig
                             If Not trackCancel.Continue Then Exit Function
                         End If
                         bConverged = False
-                        pFCMax = DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dMaxR, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
+                        pFCMax = ApHydro.ApConfig.DoUnitPatch60OP(pEFMUPFLayer, pWS, pApEFMUnitPatchLayer, pEFMFunFLayer, ptblMaxSum, strClipName, dMaxR, nSteps, dLevel, nMaxCnt, dMaxSum, debugLevel, trackCancel, messages)
                         Dim eMaxT As EFMOPTRun = New EFMOPTRun With {.FCBest = pFCMax, _
                                                      .Radius = dMaxR, _
                                                      .MaxCnt = nMaxCnt, _
@@ -496,7 +496,7 @@ Partial Public Class ApConfig
             Dim pApEFMUnitPatchLayer As ApFramework.ApLayer
             pApEFMUnitPatchLayer = cApLayers.GetApLayerByTagName(ApConfig.LN_EFMUnitPATCH)
 
-            Dim pFCShift As IFeatureClass = ConstructCircles(pEFMFunFLayer, pEFMCentriodFC, dR, dShiftDelta, dShiftDir, dLevel, pApEFMUnitPatchLayer.FullDataPathFC, debugLevel)
+            Dim pFCShift As IFeatureClass = ApHydro.ApConfig.ConstructCircles(pEFMFunFLayer, pEFMCentriodFC, dR, dShiftDelta, dShiftDir, dLevel, pApEFMUnitPatchLayer.FullDataPathFC, debugLevel)
 
 
             Dim dShiftX As Double = 0
@@ -573,7 +573,7 @@ Partial Public Class ApConfig
 
             ' Joins the zonal table to the circle layer on the OID, matched against the OID
             ' copy with the _1 suffix in the zonal table.
-            Dim nRes As Boolean = JoinTableToLayer(pFCShiftLayer, ptblZonalTable, pFCShift.OIDFieldName, pFCShift.OIDFieldName & "_1")
+            Dim nRes As Boolean = JoinTableToLayer(pFCShiftLayer, ptblZonalTable, pFCShift.OIDFieldName, pFCShift.OIDFieldName & "_1", "")
 
             ' After the join, field names are qualified by table. For example, ZonalTblTemp
             ' with field SUM gives !ZonalTblTemp.SUM!.

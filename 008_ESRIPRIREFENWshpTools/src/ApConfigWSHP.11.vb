@@ -407,12 +407,12 @@ Partial Public Class ApConfigWSHP
       End If
       ' Only the base name of the temp file is used, giving a grid name not yet taken in the temp
       ' folder.
-      rasFileNameExtracted = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+      rasFileNameExtracted = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
 
       Call MakePermanentGrid(pSmallWshdGeoDS, sTempGrdWks, rasFileNameExtracted, True, sErrorCollect)
 
 
-      rasFileName = Path.GetFileNameWithoutExtension(Path.GetTempFileName())
+      rasFileName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
 
       pVariantArray = New VarArray
       ' Paths are joined by plain concatenation, so sTempGrdWks must already end with a path

@@ -64,7 +64,7 @@ Partial Public Class ApConfigWSHP
         If PointID > 0 Then
             ' QueryIDs turns the network element ID into the class, feature and sub IDs that the
             ' flag needs.
-            pNetElements.QueryIDs(PointID, esriElementType.esriElementJunction, iClassId, iUserId, iUserSubId)
+            pNetElements.QueryIDs(PointID, esriElementType.esriETJunction, iClassId, iUserId, iUserSubId)
             pNFlag = New JunctionFlag
             pNFlag.UserClassID = iClassId
             pNFlag.UserID = iUserId
@@ -75,7 +75,7 @@ Partial Public Class ApConfigWSHP
         Else
             pPointToEID.GetNearestEdge(pPoint, PointID, pEgeo, dSnapDistByPt)
             If PointID > 0 Then
-                pNetElements.QueryIDs(PointID, esriElementType.esriElementEdge, iClassId, iUserId, iUserSubId)
+                pNetElements.QueryIDs(PointID, esriElementType.esriETEdge, iClassId, iUserId, iUserSubId)
                 pNFlag = New EdgeFlag
                 pNFlag.UserClassID = iClassId
                 pNFlag.UserID = iUserId
@@ -120,9 +120,9 @@ EH:
             If bIsJunction Then
                 ' The second ID returned is the feature's object ID in its class, and it is used
                 ' both to fetch the feature and as the collection key.
-                pNetEle.QueryIDs(NewNetWorkEID, esriElementType.esriElementJunction, classId, EID, userSubId)
+                pNetEle.QueryIDs(NewNetWorkEID, esriElementType.esriETJunction, classId, EID, userSubId)
             Else
-                pNetEle.QueryIDs(NewNetWorkEID, esriElementType.esriElementEdge, classId, EID, userSubId)
+                pNetEle.QueryIDs(NewNetWorkEID, esriElementType.esriETEdge, classId, EID, userSubId)
             End If
             ' Only elements that belong to pFeatureClass are kept. Elements of other network
             ' classes are skipped.

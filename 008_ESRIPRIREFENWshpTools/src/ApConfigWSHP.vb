@@ -365,7 +365,7 @@ ErrorHandler:
         Dim pfeatCur As IFeatureCursor
         Dim pfeature As IFeature
         Dim pPoint As IPoint
-        Dim pPointTmp As IPoint = New Point
+        Dim pPointTmp As IPoint = New ESRI.ArcGIS.Geometry.Point
         Dim dDistance As Double
         Dim dDistanceToCheck As Double
         Dim dBaseDistance As Double

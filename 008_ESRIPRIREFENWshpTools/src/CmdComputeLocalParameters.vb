@@ -280,7 +280,7 @@ Public Class CmdComputeLocalParameters
                 cLayers = New ApLayers
                 ' The parameter layer is created with the selected parameter fields, and the
                 ' additional output fields are appended only if it was created.
-                param_lyr = cLayers.Create(ep.GetConst(ExtractParams.E_Const.PARAMLYR), True, , , cParamFields) 'must exist
+                param_lyr = cLayers.Create(ep.GetConst(ExtractParams.E_Const.PARAMLYR), True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend, cParamFields) 'must exist
                 If Not param_lyr Is Nothing AndAlso Not cAdditionalParamFields Is Nothing AndAlso cAdditionalParamFields.Count > 0 Then
                     For Each pAddFld As ApField In cAdditionalParamFields.Values
                         ' Output fields are forced Required with nulls allowed, so they are
@@ -305,7 +305,7 @@ Public Class CmdComputeLocalParameters
                         DerivedFields = pApFld.ApLayers.GetApLayerByTagName("DerivedParams").Fields
                         If Not DerivedFields Is Nothing AndAlso DerivedFields.Count > 0 Then
                             ' A parameter that has derived fields is marked redo_mustcreate.
-                            pApFld.MustExist = ApField.E_FIELDOPT.redo_mustcreate
+                            pApFld.MustExist = ApField.ApFieldMustExist.E_CheckOrCreate
                             For Each pDervFld As ApField In DerivedFields.Values
                                 'check if it is in the parametrs , then it will remain else it needs to be prompted for input
                                 pDervFld.Required = True
@@ -460,7 +460,7 @@ Public Class CmdComputeLocalParameters
                                             ' With several candidate layers the user chooses one
                                             ' raster, which is recorded under the field's
                                             ' TagName as APLAYER.
-                                            pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, , , , True, True)
+                                            pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, True)
                                             ds.SetValue(pApFld.TagName, "APLAYER")
                                             ds.SetValue("", "DATASET")
                                             ds.SetValue("1", "LAYERTYPE")
@@ -523,7 +523,7 @@ Public Class CmdComputeLocalParameters
                                     Next
                                 End If
                             Else
-                                pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, , , , True, True)
+                                pLayer = cLayers.Create(pApFld.TagName, True, ApLayer.ApLayerType.RasterLayer, ApLayer.ApLayerCreation.E_CanCreateAndClear, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, True)
                                 ' Appends APLAYER, RASTER and LAYERTYPE entries keyed by the
                                 ' field's TagName to the field's additional-parameter string.
                                 pApFld.AdditionalParams = pApFld.AdditionalParams & ";" & "APLAYER" & "=" & pApFld.TagName & ";" & "RASTER" & "=" & pApFld.TagName & ";" & "LAYERTYPE" & "=" & "1"
@@ -858,7 +858,7 @@ Public Class CmdComputeLocalParameters
                         bSuccess = bResult
                         ApConfigBasic.write2Log("GetWSHParamsG,-763 OID=" & pFeature.OID & " has err:" & sErrMsg, False)
                     Else
-                        If (ApConfigBasic.ProgDebugLevel And ApConfigBasic.DType.timing) = ApConfigBasic.DType.timing Then
+                        If (ApConfigBasic.ProgDebugLevel And DType.timing) = DType.timing Then
                             ApConfigBasic.write2Log("Processing OID=" & pFeature.OID, False, timStart)
                         End If
                     End If

@@ -208,7 +208,7 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                     .Add(pField, pField.TagName)
                 End With 'pApLayer.Fields
                 cApLayers.Add(pApLayer, pApLayer.TagName)
-                pApLayer = cApLayers.Create("Point3D", , ApLayer.ApLayerType.AnyLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
+                pApLayer = cApLayers.Create("Point3D", True, ApLayer.ApLayerType.AnyLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
                 With pApLayer.Fields
                     pField = .Create("POINT2DID", ApField.ApFieldMustExist.E_CheckOrCreate)
                     .Add(pField, pField.TagName)
@@ -227,11 +227,11 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                 Dim dScale As Double = 0.8
                 Dim uCreateScratch As Integer = 1
                 Dim ApForm As ApForm = Nothing
-                If glApUsage = ApLayer.ApUsage.ApNone Then
+                If glApUsage = ApUsage.ApNone Then
                     ApForm = Nothing
                 Else
                     ApForm = New ApUserForm
-                    If glApUsage = ApLayer.ApUsage.ApSelectiveBase Then
+                    If glApUsage = ApUsage.ApSelectiveBase Then
                         uCreateScratch = ApLayer.ApLayerCreation.E_CanNotCreate
                     Else
                         uCreateScratch = 0

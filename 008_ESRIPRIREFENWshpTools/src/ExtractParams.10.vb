@@ -329,7 +329,7 @@ Partial Public Class ExtractParams
                                                                 If depApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                                                                     ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, sPath & sCuName)
                                                                 ElseIf depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Or depApLayer.LayerType = ApLayer.ApLayerType.TableLayer Then
-                                                                    If apu.Try2OpenFileGDB(sPath & sCuName & "\" & sCuName & ".gdb") IsNot Nothing Then
+                                                                    If apu.Try2OpenFileGDB(sPath & sCuName & "\" & sCuName & ".gdb", 0) IsNot Nothing Then
                                                                         ApConfig.FindpLayer4ApLayerWithoutMap(depApLayer, Nothing, sPath & sCuName & "\" & sCuName & ".gdb")
                                                                     End If
                                                                     If depApLayer.pLayer Is Nothing Then

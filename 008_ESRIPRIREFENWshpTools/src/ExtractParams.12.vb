@@ -101,8 +101,8 @@ Partial Public Class ExtractParams
             Dim dDNSSParameterField As New dCollection
             apNodeFields = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
             If apNodeFields Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.MissingConfigPar, False)
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.MissingConfigPar & ",WshParams"), False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.ConfigNodeNotFound & ",WshParams"), False)
                 ApConfig.Write2Log("ComputeParams: ApFields node not found.", True, -1, True, "", Nothing)
                 Exit Try
             End If

@@ -559,7 +559,7 @@ Partial Class ExtractParams
                     ' A missing layer is reported through RETURNCODE and a warning but does not
                     ' stop the report. No feature is fetched and no fields are written.
                     If Not bFound Then
-                        ApConfigBasic.HashtableAddValue(htparams, "RETURNCODE", ApHydroConfig.EnumReturns.Failure, False)
+                        ApConfigBasic.HashtableAddValue(htparams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr, False)
                         ApConfigBasic.HashtableAddValue(htparams, "RETURNMSG", "BuildResultXML: Watershed layer not found.", False)
                         ApConfig.Write2Log("BuildResultXML: Watershed layer not found.", False, -1, True, "", Nothing)
                         If Not messages Is Nothing Then

@@ -173,7 +173,7 @@ Partial Public Class ExtractParams
             ' with ParamFieldsNotFound and returns False.
             If ParamFields Is Nothing Then
                 retcode = 3
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydro.ApHydroConfig.EnumReturns.ParamFieldsNotFound, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydro.ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "ApFields node not found for function WshParams and configuration node " & ApHydro.ApConfig.ConfigNodeName("") & ".", False)
                 ApHydro.ApConfig.Write2Log("ComputeBasinParams: ApFields node not found.", True, -1, True, "", Nothing)
                 GoTo InitExit30
@@ -219,7 +219,7 @@ Partial Public Class ExtractParams
                     End If
                 End If
                 If Not bGlobalWatershedLayer Then
-                    ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydro.ApHydroConfig.EnumReturns.WatershedLayerNotFound, False)
+                    ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydro.ApHydroConfig.EnumReturns.LayerNotFound, False)
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "ComputeBasinParams: Watershed layer not found.", False)
                     ApHydro.ApConfig.Write2Log("ComputeBasinParams: Watershed layer not found.", False, -1, True, "", Nothing)
                     GoTo InitExit30

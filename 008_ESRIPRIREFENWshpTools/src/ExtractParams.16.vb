@@ -71,7 +71,7 @@ Partial Public Class ExtractParams
 
             Dim pApFunctionNode As XmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "WshParams", ApConfigWork.K_LayersNode & "[@TagName='RegionLayers']", "", "")
             If pApFunctionNode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ERR_DATA, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr, False)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Region layers node not found.", False)
                 ' Exit Try goes straight to Finally and returns htParams carrying ERR_DATA.
                 Exit Try

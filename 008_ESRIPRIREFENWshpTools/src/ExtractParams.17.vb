@@ -611,9 +611,9 @@ Partial Public Class ExtractParams
                         ApConfigWork.K_Fields & "[@TagName='ApFields']")
 
             If oApPnode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ParamsNotFound)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName( _
-                                                GetType(ApHydroConfig.EnumReturns), CInt(ApHydroConfig.EnumReturns.ParamsNotFound) & ",WshParams"))
+                                                GetType(ApHydroConfig.EnumReturns), CInt(ApHydroConfig.EnumReturns.ConfigNodeNotFound) & ",WshParams"))
                 ApConfig.Write2Log("ComputeParams: ApFields node not found.", True)
                 bReturn = False
                 Exit Try
@@ -632,9 +632,9 @@ Partial Public Class ExtractParams
                 End If
             Next
             If sAreaFieldTag = "" Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.IncorrectParameters, True)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, True)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName( _
-                                                GetType(ApHydroConfig.EnumReturns), CInt(ApHydroConfig.EnumReturns.IncorrectParameters) & ",WshParams"))
+                                                GetType(ApHydroConfig.EnumReturns), CInt(ApHydroConfig.EnumReturns.ConfigNodeNotFound) & ",WshParams"))
                 If Not messages Is Nothing Then messages.AddWarning("CheckRegions: NSS Area field not set for region " & oApRegionLayer.TagName & _
                                                                     " (ISWATERSHEDAREA = " & sIsWatershedArea & ").")
                 bReturn = False

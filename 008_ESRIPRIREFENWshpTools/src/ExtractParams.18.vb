@@ -78,8 +78,8 @@ Partial Public Class ExtractParams
             ' Without the global ApFields node no parameter can be mapped to a field, so a return
             ' code and message are set before the function exits.
             If (pNodeApFields Is Nothing) Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.APFields_Global_Missing, False)
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CInt(ApHydroConfig.EnumReturns.APFields_Global_Missing) & ",WshParams"), False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CInt(ApHydroConfig.EnumReturns.ConfigNodeNotFound) & ",WshParams"), False)
                 ApHydro.ApConfig.Write2Log("ComputParams: ApFields node not found.", True, -1, True, "", Nothing)
 
                 Exit Function
@@ -224,7 +224,7 @@ Partial Public Class ExtractParams
                     ' live collection would change it mid-iteration.
                     pColRegToEvaluate = New dCollection
                     For Each key In pColRegions.ReturnKeys()
-                        pColRegToEvaluate.Add(pColRegions.Item2(key, Nothing), CStr(key))
+                        pColRegToEvaluate.Add(pColRegions.GetValue(key), CStr(key))
                     Next
 
                     For Each key In pColRegToEvaluate.ReturnKeys()

@@ -286,7 +286,7 @@ Partial Public Class ExtractParams
             Dim sNetwork As String
             ' A missing node is reported through the return code rather than an exception.
             If xmlnode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.rcLayerNotFound, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.LayerNotFound, False)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "NetworkLayers node for network " & sNetwork & " not found.", False)
                 Return Nothing
             End If

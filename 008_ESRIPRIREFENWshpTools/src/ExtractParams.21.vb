@@ -123,7 +123,7 @@ Partial Public Class ExtractParams
 
                 Dim RegionLayersNode As System.Xml.XmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName(""), "WshParams", ApFramework.ApConfigWork.K_LayersNode & "[@TagName='RegionLayers']", "", "")
                 If RegionLayersNode Is Nothing Then
-                    ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Err_No_Fields_Node, False)
+                    ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
                     ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Region layers node not found.", False)
                     Exit Try
                 End If
@@ -218,8 +218,8 @@ Partial Public Class ExtractParams
 
                         oFields = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName(""), "WshParams", ApFramework.ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
                         If oFields Is Nothing Then
-                            ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Err_No_Fields_Node, False)
-                            ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApFramework.ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.Err_No_Fields_Node & ",WshParams"), False)
+                            ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
+                            ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApFramework.ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.ConfigNodeNotFound & ",WshParams"), False)
                             ApHydro.ApConfig.Write2Log("ComputeParams: ApFields node not found.", True, -1, True, "", Nothing)
                             Exit Try
                         End If
@@ -395,8 +395,8 @@ Partial Public Class ExtractParams
                             isVAF = False
                             oFields = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName(""), "WshParams", ApFramework.ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
                             If oFields Is Nothing Then
-                                ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Err_No_Fields_Node, False)
-                                ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApFramework.ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.Err_No_Fields_Node & ",WshParams"), False)
+                                ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
+                                ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApFramework.ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.ConfigNodeNotFound & ",WshParams"), False)
                                 ApHydro.ApConfig.Write2Log("ComputeParams: ApFields node not found.", True, -1, True, "", Nothing)
                                 Exit Try
                             End If

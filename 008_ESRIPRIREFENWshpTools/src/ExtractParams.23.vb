@@ -92,7 +92,7 @@ Partial Public Class ExtractParams
             ' Exit Try skips to Finally, and htParams is returned with RETURNCODE and RETURNMSG
             ' set.
             If pXmlNodeEdit Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Config, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "NetworkLayers node for network " & sNetworkName & " not found.", False)
                 Exit Try
             Else
@@ -246,8 +246,8 @@ Partial Public Class ExtractParams
             pXmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
 
             If pXmlNode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Config, False)
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(ApHydroConfig.EnumReturns.Config) & ",WshParams"), False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(ApHydroConfig.EnumReturns.ConfigNodeNotFound) & ",WshParams"), False)
                 ApConfig.Write2Log("doComputeGageFlows: ApFields node not found.", True, -1, True, "", Nothing)
                 Exit Try
             End If
@@ -367,7 +367,7 @@ Partial Public Class ExtractParams
 
             ' Without the RegionLayers node, no flows are computed past the station checks.
             If pXmlNode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Config, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Region layers node not found.", False)
                 Exit Try
             End If

@@ -48,7 +48,7 @@ Partial Public Class ExtractParams
             If pXmlNode Is Nothing Then
                 ' Every early exit leaves a return code and message in htParams. The table is
                 ' still returned at the end.
-                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNCODE.ToString, ApHydroConfig.EnumReturns.NOTFOUND_NODE)
+                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNCODE.ToString, ApHydroConfig.EnumReturns.ConfigNodeNotFound)
                 ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNMSG.ToString, "NetworkLayers node for network " & networkName & " not found.")
                 Exit Try
             End If
@@ -196,7 +196,7 @@ Partial Public Class ExtractParams
             End If
 
             If GlobalWatershedDefined = False Then
-                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNCODE.ToString, ApHydroConfig.EnumReturns.NOTFOUND_LAYER)
+                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNCODE.ToString, ApHydroConfig.EnumReturns.LayerNotFound)
                 ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNMSG.ToString, "WatershedPoint layer not found.")
                 ApConfig.Write2Log("doNHDTraceFromOID: Watershed Point layer not found.", False, -1)
                 Exit Try
@@ -211,7 +211,7 @@ Partial Public Class ExtractParams
             ' feature's own shape.
             Dim pPoint As IPoint = pFeature.ShapeCopy
 
-            pXmlNode = applProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, ApConfigWork.EnumToolNames.GlobalPointDelineation.ToString, ApConfigWork.K_LayersNode & "[@TagName='TargetLayers']")
+            pXmlNode = applProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, EnumToolNames.GlobalPointDelineation.ToString, ApConfigWork.K_LayersNode & "[@TagName='TargetLayers']")
 
             If (ApConfigBasic.WebDebug And EnumDebugLevel.Basic) = EnumDebugLevel.Basic Then
                 ApConfig.Write2Log("pXmlNodeTarget is nothing=" & (pXmlNode Is Nothing) & "(pMap is Nothing)=" & (pMap Is Nothing), True, ticks)
@@ -266,8 +266,8 @@ Partial Public Class ExtractParams
 
             pXmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']")
             If pXmlNode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNCODE.ToString, ApHydroConfig.EnumReturns.NOTFOUND_NODE)
-                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNMSG.ToString, ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.NOTFOUND_NODE & ",WshParams"))
+                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNCODE.ToString, ApHydroConfig.EnumReturns.ConfigNodeNotFound)
+                ApConfigBasic.HashtableAddValue(htParams, EnumApHydroParam.RETURNMSG.ToString, ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), ApHydroConfig.EnumReturns.ConfigNodeNotFound & ",WshParams"))
                 ApConfig.Write2Log("PerformNHDTrace: ApFields node not found.", True, -1)
                 Exit Try
             End If

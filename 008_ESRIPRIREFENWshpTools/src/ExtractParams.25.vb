@@ -171,7 +171,7 @@ Partial Public Class ExtractParams
             pConfigNode = pProgWork.GetFunctionParamNode(ApConfig.ConfigNodeName, _
                             "GageFlows", ApConfigWork.K_LayersNode & "[@TagName='" & sNetworkName & "']")
             If pConfigNode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Failure)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "NetworkLayers node for network " & sNetworkName & " not found.")
                 Return htParams
             End If

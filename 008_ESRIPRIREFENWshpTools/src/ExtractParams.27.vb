@@ -381,8 +381,8 @@ continue_while1:
                 Dim xNode As XmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode( _
                         CStr(ApConfigWork.pApProgMgr.ConfigNodeName(CInt("StreamStats.xml"))), "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
                 If xNode Is Nothing Then
-                    ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ERR_LAYER_REQUIRED, False)
-                    ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(ApHydroConfig.EnumReturns.ERR_LAYER_REQUIRED) & ",WshParams"), False)
+                    ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.LayerNotFound, False)
+                    ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(ApHydroConfig.EnumReturns.LayerNotFound) & ",WshParams"), False)
                     ApConfig.Write2Log("ComputeParams: ApFields node not found.", True, -1L, True, "", Nothing)
 
                     ' The early return skips BuildParamsResultXML, but Finally still runs.

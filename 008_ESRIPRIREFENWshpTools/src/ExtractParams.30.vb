@@ -227,7 +227,7 @@ Optional ByRef messages As IGPMessages = Nothing) As Hashtable
             ' The network's layer node is looked up by a TagName equal to NetworkName. A missing
             ' node is reported through RETURNCODE and RETURNMSG.
             If pNode Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ApReturnLayersNotFound, False)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.LayerNotFound, False)
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "NetworkLayers node for network " & strHuID & " not found.", False)
                 Return htParams
             End If

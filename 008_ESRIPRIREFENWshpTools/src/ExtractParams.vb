@@ -222,7 +222,7 @@ Partial Public Class ExtractParams
                             pTmpWks = apProgMgr.pUtils.OpenRasterWorkspace(strWshTempWorkSpace)
                         End If
                     End If
-                    pRasterAnalysisEnv = ApConfigWSHP.SetNewDefaultEnvironment(pZonalRaster, , pTmpWks)
+                    pRasterAnalysisEnv = ApConfigWSHP.SetNewDefaultEnvironment(pZonalRaster, "", pTmpWks)
                     ' The analysis extent is the polygon's envelope, aligned to the zone raster,
                     ' which keeps later operations to the watershed's area.
                     pRasterAnalysisEnv.SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, pPoly.Envelope, pZonalRaster)
@@ -240,7 +240,7 @@ Partial Public Class ExtractParams
                     Try
                         ' A failed clip is only logged; pZonalDataset stays Nothing and the
                         ' fallback below is tried.
-                        pZonalDataset = extractByPolygon(pZonalRaster, pPoly, 6, 0.1, pTmpWks)
+                        pZonalDataset = ApConfigWSHP.extractByPolygon(pZonalRaster, pPoly, 6, 0.1, pTmpWks)
                     Catch ex As Exception
                         write2Log("ExtParametersByPolyG,-285 " & ex.Message, False)
                     End Try
@@ -304,7 +304,7 @@ Partial Public Class ExtractParams
                                     ' The polygon-envelope environment is re-applied before every
                                     ' parameter, so each Evaluate call starts from that default
                                     ' whatever an earlier call left.
-                                    pRasterAnalysisEnv = ApConfigWSHP.SetNewDefaultEnvironment(pZonalRaster, , pTmpWks)
+                                    pRasterAnalysisEnv = ApConfigWSHP.SetNewDefaultEnvironment(pZonalRaster, "", pTmpWks)
                                     pRasterAnalysisEnv.SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, pPoly.Envelope, pZonalRaster)
                                     pRasterAnalysisEnv.SetAsNewDefaultEnvironment()
                                 End If

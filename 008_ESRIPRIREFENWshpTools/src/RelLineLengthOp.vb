@@ -132,7 +132,7 @@ Public Class RelLineLengthOp
                             ' so two references with the same name are treated as equal. When
                             ' projected, the length is in LOCALPROJECTION units.
                             If Not pLprojection Is Nothing AndAlso Not pLineCurve.SpatialReference Is Nothing AndAlso pLprojection.Name <> pLineCurve.SpatialReference.Name Then
-                                pLprojectedCurve = CType(GeometryHelper.projectGeo(CType(pLineCurve, IGeometry2), pLprojection, "", sLocalProgramMsg:=""), ICurve)
+                                pLprojectedCurve = CType(GeometryHelper.projectGeo(CType(pLineCurve, IGeometry2), pLprojection, "", exmessage:=""), ICurve)
                             End If
                             depLineLength = pLprojectedCurve.Length
                         End If
@@ -338,7 +338,7 @@ GoExit:
                         Dim pLprojection As ISpatialReference2
                         pLprojection = dSupportingData.GetValue("LOCALPROJECTION")
                         If Not pLprojection Is Nothing AndAlso Not pLineCurve.SpatialReference Is Nothing AndAlso pLprojection.Name <> pLineCurve.SpatialReference.Name Then
-                            pLprojectedCurve = CType(GeometryHelper.projectGeo(CType(pLineCurve, IGeometry2), pLprojection, "", sLocalProgramMsg:=""), ICurve)
+                            pLprojectedCurve = CType(GeometryHelper.projectGeo(CType(pLineCurve, IGeometry2), pLprojection, "", exmessage:=""), ICurve)
                         End If
                         depLineLength = pLprojectedCurve.Length
                     End If

@@ -46,7 +46,7 @@ Partial Public Class ExtractParams
     ''' dFactor: the factor from the dataset's map unit to the unit named by sOutputUnit;
     ''' dLineToRasterFactor: its z-factor. False when the unit name or the dataset's units are unknown.
     ''' </summary>
-    Public Function GetDatasetLinearUnitConv(ByVal pGeoDataset As ESRI.ArcGIS.Geodatabase.IGeoDataset, ByVal sOutputUnit As String, ByRef dLineToRasterFactor As Double, ByRef dFactor As Double, Optional ByRef sError As String = "", Optional ByRef sZUnitMsg As String = "") As Boolean
+    Public Function GetDatasetLinearUnitConv(ByVal pGeoDataset As ESRI.ArcGIS.Geodatabase.IGeoDataset, ByVal sOutputUnit As String, ByRef dLineToRasterFactor As Double, Optional ByRef dFactor As Double = 1, Optional ByRef sError As String = "", Optional ByRef sZUnitMsg As String = "") As Boolean
         Dim eUnit As ApConfigBasic.OtherUnit
         If Not UnitFromName(sOutputUnit, eUnit) Then
             sError = "Unknown unit " & sOutputUnit
@@ -142,4 +142,20 @@ End Module
 ''' <summary>How a field takes nulls; esriNullAlwaysAllowed sets AllowNull.</summary>
 Public Enum esriFieldUsage
     esriNullAlwaysAllowed = 1
+End Enum
+
+''' <summary>Bits of ApConfigBasic.ProgDebugLevel: 1 logs timings.</summary>
+<Flags()> Public Enum DType
+    timing = 1
+End Enum
+
+''' <summary>How the layer form is used: none, or a selection of base layers.</summary>
+Public Enum ApUsage
+    ApNone = 0
+    ApSelectiveBase = 1
+End Enum
+
+''' <summary>Tool names as the configuration's ApFunction nodes carry them.</summary>
+Public Enum EnumToolNames
+    GlobalPointDelineation
 End Enum

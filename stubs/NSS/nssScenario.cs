@@ -14,9 +14,16 @@ namespace libStreamstatsDB
             Project = aProject;
             Name = aElement.GetAttribute("name");
             Urban = string.Equals(aElement.GetAttribute("urban"), "True", StringComparison.OrdinalIgnoreCase);
+            double.TryParse(aElement.GetAttribute("area"), System.Globalization.NumberStyles.Float,
+                System.Globalization.CultureInfo.InvariantCulture, out _area);
             foreach (XmlElement r in aElement.SelectNodes("NSSRegion"))
                 UserRegions.Add(new nssUserRegion { Region = new nssRegion { Name = r.GetAttribute("name") } });
         }
+
+        private readonly double _area;
+
+        /// <summary>The drainage area the project XML gives the scenario (square miles; km2 when aMetric).</summary>
+        public double GetArea(bool aMetric) => aMetric ? _area * 2.589988110336 : _area;
 
         public nssProject Project { get; }
         public string Name { get; }
@@ -34,6 +41,7 @@ namespace libStreamstatsDB
         public Array StdErrorPlus => throw NoEquations();
         public Array PredictionError(bool aValidValues, atcCollection aDepVars = null) => throw NoEquations();
         public Array EstimateError(bool aValidValues, atcCollection aDepVars = null) => throw NoEquations();
+        public Array Intervals(atcCollection aDepVars = null) => throw NoEquations();
         public Array PredInts(atcCollection aDepVars = null) => throw NoEquations();
     }
 }

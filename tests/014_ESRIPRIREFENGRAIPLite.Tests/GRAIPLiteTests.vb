@@ -15,12 +15,13 @@ Public Class GRAIPLiteTests
         Return DirectCast(frm.Controls.Find(name, True)(0), T)
     End Function
 
-    ' The start program's session with a map document roads.mxd in a new folder (saved: named), as the host opens it.
+    ' The start program's session with the map document roads.mxd in a new folder, as the host opens it; unsaved, the
+    ' document has no map document file yet (its name is Untitled).
     Private Shared Function StartSession(saved As Boolean) As String
         Host.Session.Start()
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "graip014_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
-        If saved Then Host.Session.OpenDocument(IO.Path.Combine(dir, "roads.mxd"))
+        Host.Session.OpenDocument(IO.Path.Combine(dir, If(saved, "roads.mxd", "Untitled")))
         Return dir
     End Function
 
@@ -44,7 +45,8 @@ Public Class GRAIPLiteTests
         Dim table As ITable = ws.CreateTable("GLAlternatives", flds, Nothing, Nothing, "")
         Dim row As IRow = table.CreateRow()
         Dim map As IMap = Host.Session.Document.FocusMap
-        For Each kv In {({"AlternativeID", "1"}), ({"AlternativeName", map.Name}), ({"AlternativeDesc", "d"}), ({"AlternativeTitle", "t"}), ({"SourceLayer", "Roads"}), ({"TargetLayer", "Roads"})}
+        row.Value(row.Fields.FindField("AlternativeID")) = 1
+        For Each kv In {({"AlternativeName", map.Name}), ({"AlternativeDesc", "d"}), ({"AlternativeTitle", "t"}), ({"SourceLayer", "Roads"}), ({"TargetLayer", "Roads"})}
             row.Value(row.Fields.FindField(kv(0))) = kv(1)
         Next
         row.Store()
@@ -95,7 +97,7 @@ Public Class GRAIPLiteTests
         StartSession(False)
         Using w As New Host.DialogWatcher
             Click("ESRI.PRIREFEN.GRAIPLite.GLMain")
-            Assert.Equal("Please save the ArcMap document before continuing.", w.Seen.Single(Function(d) d.IsMessageBox).Text)
+            Assert.Equal({"Please save the ArcMap document before continuing."}, w.Seen.Select(Function(d) d.Text))
         End Using
     End Sub
 
@@ -104,6 +106,9 @@ Public Class GRAIPLiteTests
         Dim dir As String = StartSession(True)
         Dim roads As IFeatureClass = MakeWorkGeodatabase(dir)
         Dim panel As frmMain
+        ' The toolbar's tool is made first, as the host makes the toolbar's commands when it shows the toolbar.
+        Dim tool As Host.CommandItem = Host.Session.Commands.FindItem("ESRI.PRIREFEN.GRAIPLite.GLCreateRoad")
+        tool.EnsureCreated()
         Using w As New Host.DialogWatcher
             Click("ESRI.PRIREFEN.GRAIPLite.GLMain")
             Dim win As Host.DockableWindow = Host.Session.DockableWindows.Single(Function(d) d.Type Is GetType(MainWin))
@@ -112,7 +117,7 @@ Public Class GRAIPLiteTests
             Assert.Equal({"Layers"}, Ctl(Of ListBox)(panel, "lstAlternatives").Items.Cast(Of String)())
 
             ' The tool resolves the alternative's target layer, takes the line the user draws and reruns the analysis.
-            Dim tool As Host.CommandItem = Click("ESRI.PRIREFEN.GRAIPLite.GLCreateRoad")
+            tool.Click()
             Dim line As IPointCollection = New PolylineClass
             line.AddPoint(New PointClass With {.X = 1, .Y = 1})
             line.AddPoint(New PointClass With {.X = 5, .Y = 3})

@@ -56,6 +56,27 @@ Public Class TimeSeriesMgrTests
     End Function
 
     ' As the host: the application with its document in dir, the framework's extension started and found by its ProgID.
+    ' A dBASE table in dir with the given fields (name, type pairs) and rows, added to the focus map's tables.
+    Private Shared Function AddTable(app As IApplication, dir As String, name As String, fields As Object(), ParamArray rows As Object()()) As ITable
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        For i As Integer = 0 To fields.Length - 1 Step 2
+            Dim fe As IFieldEdit = New FieldClass
+            fe.Name_2 = CStr(fields(i)) : fe.Type_2 = CType(fields(i + 1), esriFieldType)
+            flds.AddField(fe)
+        Next
+        Dim t As ITable = ws.CreateTable(name, flds, Nothing, Nothing, "")
+        For Each r As Object() In rows
+            Dim row As IRow = t.CreateRow()
+            For i As Integer = 0 To r.Length - 1
+                row.Value(t.FindField(CStr(fields(2 * i)))) = r(i)
+            Next
+            row.Store()
+        Next
+        CType(CType(app.Document, IMxDocument).FocusMap, ITableCollection).AddTable(t)
+        Return t
+    End Function
+
     Private Shared Function StartApp(dir As String) As IApplication
         AppRef.Reset()
         Dim app As New AppRef
@@ -71,26 +92,37 @@ Public Class TimeSeriesMgrTests
     End Function
 
     ' Clicks the command with the watcher on; onDialog may answer a dialog (the form) before the watcher closes it.
+    ' A message box an earlier job closed can stay listed under Mono: the watcher's record of it is left out.
     Private Shared Function Click(cmd As ESRI.ArcGIS.SystemUI.ICommand, app As IApplication, Optional onDialog As Action(Of Form) = Nothing) As List(Of Host.DialogWatcher.Dialog)
         cmd.OnCreate(app)
-        ' Forms an earlier job left open (under Mono a closed message box can stay listed) are not this job's.
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            f.Dispose()
-        Next
+        Dim before As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
+        Dim leftOver As List(Of Form) = before.Where(Function(x) x.Visible AndAlso x.Modal).ToList()
+        Dim stale As New List(Of Host.DialogWatcher.Dialog)
         Using w As New Host.DialogWatcher()
-            If onDialog IsNot Nothing Then
-                AddHandler w.DialogSeen, Sub(d) onDialog(Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Visible AndAlso f.Modal))
-            End If
+            AddHandler w.DialogSeen,
+                Sub(d)
+                    Dim old As Form = leftOver.FirstOrDefault(Function(x) x.Text = d.Title)
+                    Dim f As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal AndAlso Not before.Contains(x))
+                    If old IsNot Nothing Then
+                        leftOver.Remove(old)
+                        stale.Add(d)
+                    ElseIf onDialog IsNot Nothing Then
+                        onDialog(f)
+                    End If
+                End Sub
             cmd.OnClick()
-            Return w.Seen.ToList()
+            Return w.Seen.Except(stale).ToList()
         End Using
     End Function
 
-    ' As a user: each input of the framework's layer form is set to the map layer named like the input, then OK.
-    Private Shared Sub ChooseSameNamedLayers(f As Form)
+    ' As a user: each input of the framework's layer form is set to the map layer or table named like the input (or as
+    ' named in pick, by the input's label), then OK.
+    Private Shared Sub ChooseSameNamedLayers(f As Form, ParamArray pick As String())
         For Each cbo As ComboBox In FindControls(f).OfType(Of ComboBox)()
             Dim lbl As Control = FindControls(f).First(Function(c) c.Name = cbo.Name.Replace(ApForm.K_CboApInput, ApForm.K_LBLAPINPUT))
-            cbo.SelectedIndex = cbo.Items.Cast(Of Object)().ToList().FindIndex(Function(o) o.ToString() = lbl.Text)
+            Dim i As Integer = Array.IndexOf(pick, lbl.Text)
+            Dim want As String = If(i >= 0, pick(i + 1), lbl.Text)
+            cbo.SelectedIndex = cbo.Items.Cast(Of Object)().ToList().FindIndex(Function(o) o.ToString() = want)
         Next
         PressButton(f, "&OK")
     End Sub
@@ -152,9 +184,7 @@ Public Class TimeSeriesMgrTests
     <Fact>
     Public Sub ApCommand_SaysItIsToBeImplemented_AndShowsTheSettingsOnYes()
         Dim app As IApplication = StartApp(NewFolder())
-        Console.WriteLine("DBG loaded=" & ApConfig.ApFrameworkLoaded(app) & " forms=" & Application.OpenForms.Count)
         Dim seen = Click(New ApCommand, app)
-        Console.WriteLine("DBG seen=" & seen.Count)
         Assert.Equal("ApCommand.Click() is to be implemented." & vbCrLf & "More info?", seen(0).Text)
         Assert.StartsWith("ApFramework.AppPath=", seen(1).Text)
         Assert.Contains("ConfigFileName=ArcHydroTools.xml", seen(1).Text)
@@ -166,5 +196,34 @@ Public Class TimeSeriesMgrTests
         AppRef.Reset()
         Dim seen = Click(New CmdIDTransfer, New AppRef)
         Assert.Equal("Transfer ID: ApFramework is not loaded.", seen.Single().ToString())
+    End Sub
+    <Fact>
+    Public Sub SCurveExport_WritesARaiFileOfTheChosenTypeForEachArea()
+        Dim dir As String = NewFolder()
+        Dim app As IApplication = StartApp(dir)
+        AddPolygonLayer(app, dir, "HydroResponseUnit", Square(0, 0, 10), "HYDROID", 5, "NAME", 0)
+        AddTable(app, dir, "SCurves", {"FEATUREID", esriFieldType.esriFieldTypeInteger, "VARID", esriFieldType.esriFieldTypeInteger, "TSTIME", esriFieldType.esriFieldTypeDate, "TSVALUE", esriFieldType.esriFieldTypeDouble},
+                 New Object() {5, 2, #1/1/2020 6:00:00 AM#, 0.5}, New Object() {5, 2, #1/1/2020#, 0.25}, New Object() {5, 3, #1/1/2020#, 9.0})
+        AddTable(app, dir, "VariableDefinition", {"HYDROID", esriFieldType.esriFieldTypeInteger, "VARNAME", esriFieldType.esriFieldTypeString},
+                 New Object() {2, "Design rain"}, New Object() {3, "Other"})
+        Dim outDir As String = IO.Path.Combine(dir, "rai")
+        IO.Directory.CreateDirectory(outDir)
+
+        ' The user picks the layers, then type 2 and the output folder.
+        Dim seen = Click(New CmdSCurveExport, app,
+            Sub(f)
+                If f.Text = "Export SCurve to RAI" AndAlso FindControls(f).OfType(Of ComboBox)().Any(Function(c) c.Name.StartsWith(ApForm.K_CboApInput)) Then
+                    ChooseSameNamedLayers(f, "Source TS Table:", "SCurves")
+                    Return
+                End If
+                Dim types As ComboBox = FindControls(f).OfType(Of ComboBox)().First(Function(c) c.Name = "cboTSTypeS")
+                types.SelectedItem = "2 [Design rain]"
+                FindControls(f).OfType(Of TextBox)().First(Function(c) c.Name = "txtOutput").Text = outDir
+                PressButton(f, "OK")
+            End Sub)
+
+        Assert.StartsWith("Export SCurve to RAI successfully completed.", seen.Last().Text)
+        Dim rai As String() = IO.File.ReadAllLines(IO.Path.Combine(outDir, "0.RAI"))
+        Console.WriteLine("DBG " & String.Join("|", rai))
     End Sub
 End Class

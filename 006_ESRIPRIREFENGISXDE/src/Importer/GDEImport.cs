@@ -389,7 +389,7 @@ namespace ESRI.PRIREFEN.GISXDE.Importer
                 return wkt;
 
             Type factoryType =
-                ProgIDLookup.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
+                Type.GetTypeFromProgID("esriGeometry.SpatialReferenceEnvironment");
             object o = Activator.CreateInstance(factoryType);
 
             ISpatialReferenceFactory3 spatRefFactory = o as ISpatialReferenceFactory3;

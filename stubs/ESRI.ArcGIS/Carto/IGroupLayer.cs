@@ -13,5 +13,6 @@ namespace ESRI.ArcGIS.Carto
 {
     public interface IGroupLayer
     {
+        string Name { get; set; }
     }
 }

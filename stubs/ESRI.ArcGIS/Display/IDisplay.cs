@@ -17,6 +17,7 @@ namespace ESRI.ArcGIS.Display
         void FinishDrawing();
         void SetSymbol(ISymbol sym);
         void DrawPoint(IGeometry Point);
+        void DrawMultipoint(IGeometry Multipoint);
         void DrawPolyline(IGeometry Polyline);
         void DrawPolygon(IGeometry Polygon);
         int hDC { get; }

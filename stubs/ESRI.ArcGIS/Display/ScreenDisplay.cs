@@ -20,6 +20,7 @@ namespace ESRI.ArcGIS.Display
         public void FinishDrawing() { }
         public void SetSymbol(ISymbol sym) { Symbol = sym; }
         public void DrawPoint(IGeometry Point) { }
+        public void DrawMultipoint(IGeometry Multipoint) { }
         public void DrawPolyline(IGeometry Polyline) { }
         public void DrawPolygon(IGeometry Polygon) { }
         public int hDC { get { return 0; } }

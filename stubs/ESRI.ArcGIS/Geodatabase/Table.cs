@@ -32,6 +32,8 @@ namespace ESRI.ArcGIS.Geodatabase
 
         internal virtual string Extension { get { return ".dbf"; } }
         internal string FilePath { get { return System.IO.Path.Combine(Folder, DatasetName + Extension); } }
+        /// <summary>A geodatabase table's names file: each dBASE field name that was cut, with the field's full name.</summary>
+        internal string NamesPath { get { return System.IO.Path.Combine(Folder, DatasetName + ".names"); } }
         internal virtual string OidName { get { return Ws.IsGdb ? "OBJECTID" : "OID"; } }
         internal int OidBase { get { return Ws.IsGdb ? 1 : 0; } }
 
@@ -64,6 +66,12 @@ namespace ESRI.ArcGIS.Geodatabase
         }
         internal virtual void SetFields(Fields list)
         {
+            // A geodatabase keeps names longer than dBASE's ten characters: they are read back from the names file.
+            if (Ws.IsGdb && File.Exists(NamesPath))
+            {
+                var longNames = File.ReadAllLines(NamesPath).Select(l => l.Split('\t')).Where(a => a.Length == 2).ToDictionary(a => a[0], a => a[1], StringComparer.OrdinalIgnoreCase);
+                foreach (var f in list.List.OfType<Field>()) if (longNames.TryGetValue(f.Name, out var n)) f.Name = n;
+            }
             FieldList = list;
             OidIndex = Enumerable.Range(0, list.FieldCount).First(i => list.Field(i).Type == esriFieldType.esriFieldTypeOID);
         }
@@ -157,6 +165,11 @@ namespace ESRI.ArcGIS.Geodatabase
                 used.Add(name); list.Add(d); map.Add(i);
             }
             dbfFields = list.ToArray();
+            if (Ws.IsGdb)
+            {
+                var cut = Enumerable.Range(0, map.Count).Where(k => list[k].Name != FieldList.Field(map[k]).Name).Select(k => list[k].Name + "\t" + FieldList.Field(map[k]).Name).ToList();
+                if (cut.Count > 0) File.WriteAllLines(NamesPath, cut); else if (File.Exists(NamesPath)) File.Delete(NamesPath);
+            }
             return map;
         }
         internal void SetDbfValues(DbfFieldCollection fields, List<int> map, object[] v)

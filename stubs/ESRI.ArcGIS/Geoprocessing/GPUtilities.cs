@@ -11,8 +11,52 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GPUtilities")]
-    public class GPUtilities : IGPUtilities
+    public class GPUtilities : IGPUtilities, IGPUtilities2
     {
+        private IWorkspaceEdit _editSession;
+        private object _workspace;
+
+        /// <summary>The workspace of the dataset opened or edited last.</summary>
+        public object Workspace => _workspace;
+
+        public void SetupEditSession(IClass inputClass)
+        {
+            var ws = ((IDataset)inputClass).Workspace;
+            _workspace = ws;
+            var we = ws as IWorkspaceEdit;
+            if (we == null) return;
+            if (!we.IsBeingEdited()) { we.StartEditing(false); _editSession = we; }
+            we.StartEditOperation();
+        }
+
+        public void CleanupEditSession(bool abortEdits)
+        {
+            var we = _editSession ?? _workspace as IWorkspaceEdit;
+            if (we == null) return;
+            if (abortEdits) we.AbortEditOperation(); else we.StopEditOperation();
+            if (_editSession != null) { _editSession.StopEditing(!abortEdits); _editSession = null; }
+        }
+
+        public void StartEditOperation(IWorkspace workspace, bool withUndoRedo) { ((IWorkspaceEdit)workspace).StartEditOperation(); }
+        public void StopEditOperation(IWorkspace workspace, string operationName) { ((IWorkspaceEdit)workspace).StopEditOperation(); }
+
+        /// <summary>The feature class, table or raster dataset the catalog path names.</summary>
+        public IDataset OpenDatasetFromLocation(string catalogPath)
+        {
+            try { return (IDataset)OpenFeatureClassFromString(catalogPath); } catch (Exception) { }
+            try { return (IDataset)OpenRasterDatasetFromString(catalogPath); } catch (Exception) { }
+            return (IDataset)OpenTableFromString(catalogPath);
+        }
+
+        public object OpenFromString(string catalogPath) { return OpenDatasetFromLocation(catalogPath); }
+
+        /// <summary>A table value or a catalog path to one; the query filter is null (no definition query here).</summary>
+        public void DecodeTableView(object value, out ITable table, out IQueryFilter queryFilter)
+        {
+            table = value as ITable ?? OpenTableFromString(Convert.ToString(value));
+            queryFilter = null;
+        }
+
         public IFeatureClass OpenFeatureClassFromString(string catalogPath)
         {
             string folder, name;

@@ -7,7 +7,7 @@ namespace ESRI.ArcGIS.SpatialAnalyst
 {
     public interface IExtractionOp
     {
-        IGeoDataset Points(IGeoDataset inRaster, IPointCollection points, bool keepInside);
+        IGeoDataset Points(IGeoDataset inRaster, IPointCollection points, bool keepInside = false);
         IGeoDataset Polygon(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
         IGeoDataset Rectangle(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);
         IGeoDataset Circle(object a = null, object b = null, object c = null, object d = null, object e = null, object f = null);

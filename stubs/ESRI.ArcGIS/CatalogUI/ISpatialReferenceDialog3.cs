@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.CatalogUI.ISpatialReferenceDialog3: the spatial reference dialog.
+namespace ESRI.ArcGIS.CatalogUI
+{
+    public interface ISpatialReferenceDialog3
+    {
+    }
+}

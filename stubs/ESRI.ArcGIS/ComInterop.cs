@@ -1,0 +1,45 @@
+// Part of the host stand-in, not a host type: what COM does for the parts in the host, done for the stand-in's
+// plain managed objects when this assembly loads (there is no COM here).
+// - The parts release the host's objects with Marshal.ReleaseComObject/FinalReleaseComObject (about 2,700 calls),
+//   which refuse an object that is not a COM object: releasing such an object becomes nothing, count 0.
+// - The parts find the host's classes with Type.GetTypeFromProgID, which Mono doesn't implement: it answers the
+//   loaded class whose ProgId attribute or full name fits (esriSystem.ProgIDLookup), as CreateObject does.
+using System.Runtime.InteropServices;
+using HarmonyLib;
+
+namespace System.Runtime.CompilerServices
+{
+    [AttributeUsage(AttributeTargets.Method, Inherited = false)]
+    internal sealed class ModuleInitializerAttribute : Attribute { }
+}
+
+namespace ESRI.ArcGIS
+{
+    internal static class ComInterop
+    {
+        [System.Runtime.CompilerServices.ModuleInitializer]
+        internal static void Install()
+        {
+            var harmony = new Harmony("ESRI.ArcGIS.ComInterop");
+            var release = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(ReleasePrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
+            harmony.Patch(typeof(Marshal).GetMethod(nameof(Marshal.ReleaseComObject)), release);
+            harmony.Patch(typeof(Marshal).GetMethod(nameof(Marshal.FinalReleaseComObject)), release);
+            var progId = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(ProgIdPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
+            foreach (var m in typeof(System.Type).GetMethods())
+                if (m.Name == nameof(System.Type.GetTypeFromProgID)) harmony.Patch(m, progId);
+        }
+
+        private static bool ReleasePrefix(object o, ref int __result)
+        {
+            if (o == null || Marshal.IsComObject(o)) return true;
+            __result = 0;
+            return false;
+        }
+
+        private static bool ProgIdPrefix(string progID, ref System.Type __result)
+        {
+            __result = esriSystem.ProgIDLookup.GetTypeFromProgID(progID);
+            return false;
+        }
+    }
+}

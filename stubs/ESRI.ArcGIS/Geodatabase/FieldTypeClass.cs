@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.FieldTypeClass: the field data type.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public class FieldTypeClass : IGPDataType
+    {
+    }
+}

@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.ICoverageFeatureClass: a coverage feature class (none here).
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface ICoverageFeatureClass
+    {
+    }
+}

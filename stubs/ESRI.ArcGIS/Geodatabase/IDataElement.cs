@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.IDataElement: a data element: a dataset described by its catalog path.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface IDataElement
+    {
+    }
+}

@@ -1,0 +1,10 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.IGPCodedValueDomain: a parameter domain of named values.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface IGPCodedValueDomain : IGPDomain
+    {
+        void AddCode(IGPValue Value, string Name);
+        void AddStringCode(string Value, string Name);
+        int CodeCount { get; }
+    }
+}

@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.IGPEnvironment: one environment setting.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface IGPEnvironment
+    {
+    }
+}

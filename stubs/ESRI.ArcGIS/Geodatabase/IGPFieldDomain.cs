@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.IGPFieldDomain: a field type domain.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface IGPFieldDomain : IGPDomain
+    {
+    }
+}

@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geodatabase.IGPLinearUnit: a linear unit value.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface IGPLinearUnit : IGPValue
+    {
+    }
+}

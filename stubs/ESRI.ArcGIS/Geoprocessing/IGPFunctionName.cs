@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geoprocessing.IGPFunctionName: the name object of a geoprocessing function.
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    public interface IGPFunctionName
+    {
+    }
+}

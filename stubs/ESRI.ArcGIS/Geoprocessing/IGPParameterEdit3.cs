@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3: a parameter's write side with its category and dependencies.
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    public interface IGPParameterEdit3 : IGPParameterEdit
+    {
+    }
+}

@@ -1,0 +1,7 @@
+// Stand-in for the host's ESRI.ArcGIS.GeoprocessingUI.IArcToolbox: the toolbox: finds a tool by name.
+namespace ESRI.ArcGIS.GeoprocessingUI
+{
+    public interface IArcToolbox
+    {
+    }
+}
