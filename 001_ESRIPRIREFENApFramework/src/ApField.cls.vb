@@ -472,6 +472,12 @@ Public Class ApField
         E_CheckOrCreate = 3
         Must = E_Yes
         ApOptional = E_Check
+        ' Names part 024 uses.
+        AFME_OPTIONAL = E_Check
+        AddIfNotExist = E_CheckOrCreate
+        FieldIsRequired = E_Yes
+        FieldMustExist = E_Yes
+        MustExist = E_Yes
     End Enum
     ''' <summary>
     ''' Holds an ApFieldMustExist value as a Short. Nothing here checks that it is in the range 0 to

@@ -635,6 +635,11 @@ SkipSetProperty:
             Return aListRep
         End Function
 
+        ''' <summary>A string field named TagName, looked for and added where missing (part 024's form).</summary>
+        Overloads Function Create(ByVal TagName As String) As ApField
+            Return Create(TagName, ApField.ApFieldMustExist.E_CheckOrCreate)
+        End Function
+
         Overloads Function Create(ByVal TagName As String, _
                                   ByVal MustExist As ApField.ApFieldMustExist) As ApField
             ' The shortest form makes a string field whose Name, Desc and AliasName all equal

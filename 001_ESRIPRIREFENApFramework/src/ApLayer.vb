@@ -46,6 +46,7 @@ Partial Public Class ApLayer
         MosaicLayer = 17
         AnyLayer = 100
         Unknown = -1
+        Undefined = Unknown
         ' Names part 002 uses, each the value its name stands for.
         Features = FeatureLayer
         VectorLayer = FeatureLayer
@@ -63,6 +64,34 @@ Partial Public Class ApLayer
         ApTable = TableLayer
         ApStandAloneTable = TableLayer
         TableView = TableLayer
+        ' Names part 024 uses, each the value its name stands for.
+        FeatureClass = FeatureLayer
+        FileGDBFeatureclass = FeatureLayer
+        eExistingFeatureLayer = FeatureLayer
+        eSWMMLinkXLine = FeatureLayer
+        Output = FeatureLayer
+        LT_Temporary = FeatureLayer
+        Raster = RasterLayer
+        RasterDataset = RasterLayer
+        GridLayer = RasterLayer
+        ImageLayer = RasterLayer
+        eExistingRasterLayer = RasterLayer
+        RasterCatalog = RasterCatalogLayer
+        Table = TableLayer
+        TabularData = TableLayer
+        ATTRIBUTETABLE = TableLayer
+        ApTableType = TableLayer
+        apTypeTable = TableLayer
+        LT_ALL = AnyLayer
+        None = Unknown
+        apltNone = Unknown
+        ApUnknown = Unknown
+        ApLayerTypeUnknown = Unknown
+        kApLayerTypeUnknown = Unknown
+        ' Names parts 003 and 014 use.
+        FCp = FeatureLayer
+        Rasterp = RasterLayer
+        RasterCoverage = RasterLayer
     End Enum
     Public Enum ApLayerCreation
         E_CanNotCreate = 0
@@ -85,6 +114,15 @@ Partial Public Class ApLayer
         AddPossible = E_CanCreateOrAppend
         FeatureLayer = E_CanNotCreate
         AsPolygon = E_CanNotCreate
+        ' Names part 024 uses.
+        CR_CreateAndUse = E_CanCreateOrAppend
+        DuringProcess = E_CanCreateOrAppend
+        No = E_CanNotCreate
+        [Nothing] = E_CanNotCreate
+        ' Names parts 003 and 014 use.
+        QNF = E_CanNotCreate
+        TryGeodatabase = E_CanNotCreate
+        None = E_CanNotCreate
     End Enum
     Public Enum ApLocationType
         VectorLocation = 0
@@ -102,6 +140,18 @@ Partial Public Class ApLayer
     Public Enum ApHas
         E_HasNot = 0
         E_Has = 1
+        UnDefined = -1
+        ' Names part 024 uses, each the value its name stands for.
+        Yes = E_Has
+        ApNo = E_HasNot
+        ApHasNo = E_HasNot
+        ApNone = E_HasNot
+        apHasNone = E_HasNot
+        kApHasNone = E_HasNot
+        AH_NONE = E_HasNot
+        Disabled = E_HasNot
+        [Nothing] = E_HasNot
+        ApUnknown = UnDefined
     End Enum
 
     ''' <summary>

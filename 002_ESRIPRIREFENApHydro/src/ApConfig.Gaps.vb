@@ -6,6 +6,11 @@ Partial Public Class ApConfig
     ''' <summary>The default configuration file, loaded when no other file is named.</summary>
     Public Const XML_CONFIG As String = "ArcHydroTools.xml"
 
+    ''' <summary>The debug level bit that part 003 tests before logging its profile points.</summary>
+    Public Enum LogSeverity
+        Debug = 4
+    End Enum
+
     ''' <summary>The node name of the configuration loaded last; read and set through ConfigNodeName.</summary>
     Protected Shared m_ConfigNodeName As String = ""
 

@@ -1246,7 +1246,7 @@ Public Class ApConfigProfilorAH
         iMinY = CInt(Fix(Math.Abs((pExt.YMax - dExtYMax) / pCellSize)))
         iMaxX = CInt(Fix(System.Math.Abs((pExt.XMax - dExtXMin) / pCellSize)))
         iMaxY = CInt(Fix(Math.Abs((pExt.YMin - dExtYMax) / pCellSize)))
-        ApConfigWork.pApProgMgr.pUtils.AddGraphicExtent(pExt)
+        ApConfigWork.pApProgMgr.pUtils.AddGraphicExtent(pExt, ApConfigWork.pApProgMgr.pMap)
         If lPoint3DOuts Is Nothing Then
             pLine = New Polyline
             CType(pLine, IZAware).ZAware = True

@@ -57,6 +57,15 @@ Public Class ApConfigAHT
     Public Shared sXMLFileName As String = ConfigFileName
     Public Shared strConfig As String = ConfigFileName
     Public Shared XMLFileName As String = ConfigFileName
+    Public Const XMLFILE As String = ConfigFileName
+
+    ' ApConfig.init, answering whether the configuration is loaded afterwards.
+    Public Shared Shadows Function init(ByVal pAppIn As ESRI.ArcGIS.Framework.IApplication, ByVal configFileName As String,
+                                        Optional ByVal bCreateLog As Boolean = True, Optional ByVal LogFileHd As String = "Ap",
+                                        Optional ByVal LogFilePath As String = "") As Boolean
+        ApHydro.ApConfig.init(pAppIn, configFileName, bCreateLog, LogFileHd, LogFilePath)
+        Return XMLLoaded(configFileName)
+    End Function
     Public Enum ApFieldFindFlags
         ApFlag_LayerSort = 1
     End Enum

@@ -1,11 +1,14 @@
 ' Written for this part: the shapes in which its commands call 001's ApLayers.Create and
 ' ApFields.Create (arguments left out in the middle), and members they call on 001's ApLayer and
 ' ApProgworkMgr that 001 does not have. Omitted arguments take the values of 001's shorter
-' Create overloads.
+' Create overloads. In a namespace of its own (imported by the project) so that its names rank
+' below those the files import.
 Imports System.Runtime.CompilerServices
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geodatabase
+
+Namespace Extensions
 
 Public Module ArcHydroToolsExtensions
 
@@ -44,16 +47,6 @@ Public Module ArcHydroToolsExtensions
         Return 1
     End Function
 
-    <Extension()>
-    Public Sub ApplySymbology(ByVal pMgr As ApProgworkMgr, ByVal oApLayer As ApLayer, Optional ByVal bComputeRasterStats As Boolean = False)
-        ApConfigAHT.ApplySymbology(pMgr, oApLayer, bComputeRasterStats)
-    End Sub
-
-    <Extension()>
-    Public Sub ShowMessage(ByVal pMgr As ApProgworkMgr, ByVal sMsg As String)
-        ApConfigG.ShowMessage(sMsg)
-    End Sub
-
     ''' <summary>The tag names of the layers the VELVATEC longest flow path asks for.</summary>
     Public Class ReqLayerNames
         Public RiverLayer As String = "RiverLayer"
@@ -79,3 +72,5 @@ Public Module ArcHydroToolsExtensions
         Return New RequiredFields
     End Function
 End Module
+
+End Namespace

@@ -179,7 +179,7 @@ Imports System.Windows.Forms
 
 
             ' Symbology is applied after the raster layer has been added.
-            ApConfigWork.apProgMgr.ApplySymbology(pApLayer, False)
+            ApConfigAHT.ApplySymbology(ApConfigWork.apProgMgr, pApLayer, False)
 
 
             MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)

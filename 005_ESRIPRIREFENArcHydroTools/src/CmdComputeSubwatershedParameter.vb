@@ -217,10 +217,10 @@ Public Class CmdComputeSubwatershedParameter
                     Exit Function
                 End If
                 pWshpParamOption = New ExtractParams
-                s = m_pProgmgr.GetFunctionParam(sConfigNodeName, "WshParams", pWshpParamOption.GetConst(ExtractParams.E_Const.bIgnoreNoData), "", "")
+                s = m_pProgmgr.GetFunctionParam(sConfigNodeName, "WshParams", pWshpParamOption.GetConst(ExtractParams.E_Const.IGNORENODATA), "", "")
                 ' Any value other than "0", including an empty string, turns bIgnoreNoData on.
                 pWshpParamOption.bIgnoreNoData = IIf(Trim(s) = "0", False, True)
-                s = m_pProgmgr.GetFunctionParam(sConfigNodeName, "WshParams", pWshpParamOption.GetConst(ExtractParams.E_Const.sWshParamDelimiter), "", "")
+                s = m_pProgmgr.GetFunctionParam(sConfigNodeName, "WshParams", pWshpParamOption.GetConst(ExtractParams.E_Const.PARAMDELIMITER), "", "")
                 pWshpParamOption.sWshParamDelimiter = s
 
                 pNode = m_pProgmgr.GetFunctionParamNode(sConfigNodeName, "WshParams", "ApFields[@TagName='ApFields']", "", "")

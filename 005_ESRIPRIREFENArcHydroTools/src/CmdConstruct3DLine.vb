@@ -173,7 +173,7 @@ Public Class CmdConstruct3DLine
         Dim iCheckBox As Integer = 0 ' ApConfigOp.eCheckBoxNone
 
         Try
-            Dim pStepPrg As IStepProgressor = ApConfigWork.apProgMgr
+            Dim pStepPrg As IStepProgressor = m_application.StatusBar.ProgressBar
             ' ByRef lets a Nothing argument be replaced, and the caller then sees the new
             ' collection.
             If cApLayers Is Nothing Then cApLayers = New ApLayers

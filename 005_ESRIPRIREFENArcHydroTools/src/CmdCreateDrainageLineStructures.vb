@@ -290,13 +290,13 @@ Public Class CmdCreateDrainageLineStructures
             pRsDs = pGpUtil.OpenRasterDatasetFromString(pFl.FullDataPathFC)
 
             ApConfig.AddRasterDatasetToMap(ApConfigWork.pApp, pRsDs, pFl.Name, False, False)
-            ApConfigWork.apProgMgr.ApplySymbology(pFl)
+            ApConfigAHT.ApplySymbology(ApConfigWork.apProgMgr, pFl)
 
             pFl = pApLayers.GetApLayerByTagName("StreamLink")
             pRsDs = pGpUtil.OpenRasterDatasetFromString(pFl.FullDataPathFC)
 
             ApConfig.AddRasterDatasetToMap(ApConfigWork.pApp, pRsDs, pFl.Name, False, False)
-            ApConfigWork.apProgMgr.ApplySymbology(pFl)
+            ApConfigAHT.ApplySymbology(ApConfigWork.apProgMgr, pFl)
 
             'add table to map
             Try

@@ -8,6 +8,7 @@ Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
+Imports ApConfig = ESRI.PRIREFEN.ArcHydroTools.ApConfigAHT
 Imports System.Xml
 
 ''' <summary>

@@ -182,7 +182,7 @@ Public Class CmdFlowPathParametersfrom3DLine
 
         Try
             Dim p As IProgressor
-            p = ApConfigWork.apProgMgr
+            p = m_application.StatusBar.ProgressBar
             'if cApLayers has zero items then check if the whole project is empty
             If cApLayers Is Nothing Then
                 cApLayers = New ApLayers

@@ -168,7 +168,7 @@ Public Class CmdGenerateFNTN
 
         Try
             Dim p As IProgressor
-            p = ApConfigWork.apProgMgr
+            p = m_application.StatusBar.ProgressBar
             'if cApLayers has zero items then check if the whole project is empty
             If cApLayers Is Nothing Then
                 cApLayers = New ApLayers

@@ -108,7 +108,7 @@ Public Class CmdLongestFlowPathforCatchments
             If Not (apProgMgr.pUtils.IsDocumentSaved(m_application, "", m_caption, False)) Then Exit Sub
 
             If (ProgDebugLevel And 2) = 2 Then
-                Write2Log(Me.GetType().ToString & " first time chking XMLFILE is loaded=" & XMLLoaded("ArcHydroTools.xml"), False, -1, True, "", Nothing)
+                ApConfig.Write2Log(Me.GetType().ToString & " first time chking XMLFILE is loaded=" & XMLLoaded("ArcHydroTools.xml"), False, -1, True, "", Nothing)
             End If
 
 

@@ -113,7 +113,7 @@ Public Class CmdMainFlowPath
                 If nError = 1 Then
                     Return
                 Else
-                    apProgMgr.ShowMessage(sDebugMsg)
+                    ApConfigG.ShowMessage(sDebugMsg)
                     Return
                 End If
             End If

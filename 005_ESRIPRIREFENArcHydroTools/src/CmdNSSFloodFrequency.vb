@@ -308,7 +308,7 @@ Public Class CmdNSSFloodFrequency
             ' Field indexes must be resolved against this feature class before ExportData reads
             ' values from the feature.
             cApFlowFields.UpdateFieldsIndex(pFeatureClass)
-            ExportData(pFeature, XLSTemplatePathName, cApFlowFields, WORKBOOK, XLSPathName & sNewXLSFileName, exMessage)
+            ApConfigWSHP.ExportData(pFeature, XLSTemplatePathName, cApFlowFields, WORKBOOK, XLSPathName & sNewXLSFileName, exMessage)
 
         Catch ex As Exception
             ' Exceptions are shown here rather than returned through exMessage, so the caller

@@ -185,7 +185,7 @@ Public Class CmdSlopeGE30
         Dim iAllowParamForm As Integer = 0
         '
         Try
-            Dim pApHydro As ApHydro = ApConfigWork.apProgMgr
+            Dim pApHydro As ApProgworkMgr = ApConfigWork.apProgMgr
             ' Because cApLayers is ByRef, a collection created here for a Nothing argument reaches
             ' the caller.
             If IsNothing(cApLayers) Then cApLayers = New ApLayers

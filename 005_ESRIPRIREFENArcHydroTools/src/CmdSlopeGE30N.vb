@@ -185,7 +185,7 @@ Public Class CmdSlopeGE30N
         Dim iAllowParamForm As Integer = 0
         '
         Try
-            Dim pApHydro As ApHydro = ApConfigWork.apProgMgr
+            Dim pApHydro As ApProgworkMgr = ApConfigWork.apProgMgr
             ' cApLayers is ByRef, so a collection created here reaches the caller.
             If IsNothing(cApLayers) Then cApLayers = New ApLayers
             'Project Point

@@ -95,7 +95,7 @@ Public Class FormAccumulateAttributes
     ''' </summary>
     Private Sub GetTopicHelp(ByVal sHelpFileName As String, ByVal sHelpTopic As String)
         'leaf page
-        If (ProgDebugLevel And 2) = 2 Then
+        If (ApConfigBasic.ProgDebugLevel And 2) = 2 Then
             pApProgMgr.SetMsg("HelpFile=" & sHelpFileName & ", HelpTopic=" & sHelpTopic)
         End If
         If sHelpTopic <> "" Then

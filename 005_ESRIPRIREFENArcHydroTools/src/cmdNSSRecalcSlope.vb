@@ -121,19 +121,19 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
             m_pMxDoc = m_application.Document 'ThisDocument
             m_pMap = m_pMxDoc.FocusMap
 
-            If Not ApFrameworkLoaded(m_application, False, Me.GetType.ToString) Then
+            If Not ApConfig.ApFrameworkLoaded(m_application, False, Me.GetType.ToString) Then
                 Return
             End If
 
 
             ' The configuration file is loaded once, on first use in the session.
-            If Not XMLLoaded("ArcHydroTools.xml") Then
-                initConfig("ArcHydroTools.xml", True, "Ap", ApConfigBasic.ProgDebugLevel, "")
+            If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then
+                ApConfig.initConfig("ArcHydroTools.xml", True, "Ap", ApConfigBasic.ProgDebugLevel, "")
             End If
 
             ' Bit 2 of the debug level turns on this log entry.
             If (ApConfigBasic.ProgDebugLevel And 2) = 2 Then
-                Write2Log(Me.GetType.ToString & " first time chking XMLFILE is loaded=" & CStr(XMLLoaded("ArcHydroTools.xml")), False, -1, True, "", Nothing)
+                ApConfig.Write2Log(Me.GetType.ToString & " first time chking XMLFILE is loaded=" & CStr(ApConfig.XMLLoaded("ArcHydroTools.xml")), False, -1, True, "", Nothing)
             End If
 
             Dim iMsg As Integer
@@ -189,11 +189,11 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
             pApProgMgr = ApConfigWork.apProgMgr
             'this will list the given node(s) and all under it
 
-            nodeLayerNames = ApConfigWork.pApProgMgr.GetFunctionParamNode(ConfigNodeName("ArcHydroTools.xml"), "NSSParams", "ApFields[@TagName='GAGEPARAMS']", "", "")
+            nodeLayerNames = ApConfigWork.pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "NSSParams", "ApFields[@TagName='GAGEPARAMS']", "", "")
 
             ' Falls back to the NSSFIELDS field set when no GAGEPARAMS node is configured.
             If nodeLayerNames Is Nothing Then
-                nodeLayerNames = pApProgMgr.GetFunctionParamNode(ConfigNodeName("ArcHydroTools.xml"), "NSSParams", "ApFields[@TagName='NSSFIELDS']", "", "")
+                nodeLayerNames = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "NSSParams", "ApFields[@TagName='NSSFIELDS']", "", "")
             End If
 
             cApfields = pApProgMgr.GetApFields(nodeLayerNames)
@@ -221,7 +221,7 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
                 pApLayer.ForInput = True
             Next
 
-            iMsg = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, getExePath & ApConfigAHT.helpFileName, m_caption,
+            iMsg = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption,
                                 0, nMsgType, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
         Catch ex As Exception
             ' 2 makes OnClick show the message instead of returning silently.

@@ -128,8 +128,8 @@ Partial Public Class ApConfigGP
     ''' targetLocation.
     ''' </summary>
     Shared Function GetGPParameterFromApLayer(ByVal targetLocation As String, ByVal apLayer As ApLayer, _
-     ByVal paramName As String, ByVal direction As esriGPParameterDirection, _
-     ByVal paramType As esriGPParameterType) As IGPParameterEdit3
+     ByVal paramName As String, Optional ByVal direction As esriGPParameterDirection = esriGPParameterDirection.esriGPParameterDirectionInput, _
+     Optional ByVal paramType As esriGPParameterType = esriGPParameterType.esriGPParameterTypeRequired) As IGPParameterEdit3
 
         Try
             GetGPParameterFromApLayer = New GPParameterClass
@@ -314,8 +314,8 @@ Partial Public Class ApConfigGP
     ''' A string parameter limited by gpDomain, for example a coded value list the user picks from.
     ''' </summary>
     Shared Function GetGPParameterStringDomain(ByVal gpDomain As IGPDomain, ByVal defaultValue As String, ByVal paramName As String, _
-      ByVal displayName As String, ByVal direction As esriGPParameterDirection, _
-      ByVal paramType As esriGPParameterType) As IGPParameterEdit3
+      ByVal displayName As String, Optional ByVal direction As esriGPParameterDirection = esriGPParameterDirection.esriGPParameterDirectionInput, _
+      Optional ByVal paramType As esriGPParameterType = esriGPParameterType.esriGPParameterTypeRequired) As IGPParameterEdit3
         Try
             Dim gpString As IGPString = New GPStringClass
             gpString.Value = defaultValue

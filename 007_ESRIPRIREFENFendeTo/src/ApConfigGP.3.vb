@@ -287,7 +287,7 @@ Public Partial Class ApConfigGP
     Public Shared Function GetApLayer(ByRef apProgMgr As ApProgworkMgr, _
                                 ByVal configNodeName As String, _
                                 ByVal mapElementName As String, _
-                                ByVal tagName As String, ByRef targetLocation As String, _
+                                ByVal tagName As String, Optional ByRef targetLocation As String = "", _
                                 Optional ByVal bUseDefaultTarget As Boolean = True, _
                                 Optional ByVal LayerType As ApLayer.ApLayerType = 100, _
                                 Optional ByVal ShapeType As ESRI.ArcGIS.Geometry.esriGeometryType = 1, _

@@ -1,5 +1,5 @@
 ' The river-ordering member of ApFunctions that RiverProfileTool calls; the rest of ApFunctions is
-' 010's ApFunctions.vb, compiled into this part (see the .vbproj).
+' 025's apFunctions.vb, compiled into this part (see the .vbproj).
 Imports ESRI.ArcGIS.Geodatabase
 
 Partial Public Class ApFunctions

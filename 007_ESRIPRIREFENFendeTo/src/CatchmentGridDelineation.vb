@@ -119,7 +119,7 @@ Public NotInheritable Class CatchmentGridDelineation
             End If
 
             'Check spatial analyst license 
-            Call CheckSpatialAnalystLicense(strMsg)
+            Call RasterHelper.CheckSpatialAnalystLicense(strMsg)
             ' An empty message means the license check passed; any text aborts the command.
             If (Not strMsg = "") Then
                 MsgBox(strMsg, MsgBoxStyle.Information, m_caption)

@@ -229,7 +229,7 @@ Public Class GPRiverAutoName
             ' resolution.
             apValues.Add(apLayer.TagName, riverGPValue)
             Dim exMessage As String = ""
-            Dim apGPLayers As ApFramework.ApLayers = ApFramework.ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_mapElementName, apLayers, apValues, exMessage)
+            Dim apGPLayers As ApFramework.ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_mapElementName, apLayers, apValues, exMessage)
 
 
             ' A non-empty message means the input layer could not be resolved to the configured

@@ -187,7 +187,7 @@ hell:
         Return Nothing
     End Function
 
-    Public Function ReturnMetersPerUnit(ByVal geoData As IGeoDataset, ByVal map As IMap, ByRef linearUnitConversion As Double, ByRef zUnitConversion As Double, Optional ByVal warning As Boolean = True) As String
+    Public Function ReturnMetersPerUnit(ByVal geoData As IGeoDataset, ByVal map As IMap, ByRef linearUnitConversion As Double, Optional ByRef zUnitConversion As Double = 1, Optional ByVal warning As Boolean = True) As String
         'Purpose: Return linear unit conversion and z unit conversion, gotten from the spatial reference of the input geodataset.
         'Input: a geodataset to test geographic coordinate, and a map to test geodataset for missing coordinate
         'Output: linear and z unit conversion in meters/unit and possible warning

@@ -97,7 +97,7 @@ Public Class frmSelectProject
         pFeatLyr = m_apLayerProjectArea.pLayer
         pFeatCls = pFeatLyr.FeatureClass
         bLoading = False
-        populateCombo(cboProjectName, pFeatCls, "NAME", Nothing, "", False, True, htName2OID)
+        ApFunctions.populateCombo(cboProjectName, pFeatCls, "NAME", Nothing, "", False, True, htName2OID)
         bLoading = False
         ' This raises cboProjectName_SelectedIndexChanged, which needs htName2OID to be filled
         ' first.
@@ -182,7 +182,7 @@ Public Class frmSelectProject
         Case 3 ' full extent
           Dim pUid As UID = New UID
           pUid.Value = "{0830FB35-7EE6-11D0-87EC-080009EC732A}" 'Zoom to Full Extent
-          Dim pCommandItem As CommandItem
+          Dim pCommandItem As ICommandItem
           ' If the command is not found, Execute fails and the error is only logged.
           pCommandItem = pDoc.CommandBars.Find(pUid, False, False)
           pCommandItem.Execute()

@@ -256,7 +256,7 @@ Public NotInheritable Class GLCreateRoad
             ' workspace. Any other path is split into folder and name and opened as a file
             ' geodatabase.
             If sQueryFileName.ToUpper.EndsWith(".MDB") Then
-                pWorkspace = ApConfigWork.pApProgMgr.pUtils.OpenAccessWorkSpace(sQueryFileName)
+                pWorkspace = ApConfigWork.pApProgMgr.pUtils.OpenAccessWorkSpace(sQueryFileName, 0)
             Else
                 pWorkspace = ApConfigWork.apProgMgr.pUtils.Try2OpenOrCreateFileGDB(System.IO.Path.GetDirectoryName(sQueryFileName), System.IO.Path.GetFileName(sQueryFileName), 0, bXMLLoaded)
             End If

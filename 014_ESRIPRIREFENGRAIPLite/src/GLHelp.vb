@@ -110,7 +110,7 @@ Public Class GLHelp
         Try
             'OpenHelp(toc As String, keyword As String, hwnd As Long, usage As String)
             'TOC and Keyword expects string value within ""
-            ApConfigG.OpenHelp(ApConfig.getExePath + "GRAIPLite.chm", "", apProgMgr.pApp.hWnd)
+            ApConfigG.OpenHelp(ApConfig.getExePath + "GRAIPLite.chm", "", apProgMgr.pApp.hWnd, "")
         Catch e As Exception
             MsgBox(Me.GetType.Name + ", " + e.Message)
         End Try

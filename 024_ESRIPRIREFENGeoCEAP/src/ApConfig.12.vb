@@ -140,7 +140,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
 
                 ' The Access database is named after the folder name, not after a HUC typed into
                 ' the prompt.
-                pAccessWS = apProgMgr.pUtils.OpenAccessWorkSpace(Path.Combine(sPath, sName & ".mdb"), pApp.hWnd)
+                pAccessWS = apProgMgr.pUtils.OpenAccessWorkSpace(System.IO.Path.Combine(sPath, sName & ".mdb"), pApp.hWnd)
 
                 pAICoverageWS = openAIWorkspace(sPath)
 

@@ -570,7 +570,7 @@ Partial Public Class ApConfig
     Public Shared Function IsValidFileName(FileName As String) As Boolean
         ' Only file-name characters are checked, so a full path containing a separator or drive
         ' colon returns False.
-        Return FileName.IndexOfAny(Path.GetInvalidFileNameChars()) < 0
+        Return FileName.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) < 0
     End Function
 
     Public Shared Function GetParentPath(path As String) As String

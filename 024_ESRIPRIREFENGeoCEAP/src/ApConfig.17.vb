@@ -335,7 +335,7 @@ Partial Public Class ApConfig
     ''' <param name="lExcludedFields"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function CopyAttributes(ByRef pRowTarget As IRow, pRowSource As IRow, lExcludedFields As List(Of String)) As Boolean
+    Public Shared Function CopyAttributes(ByRef pRowTarget As IRow, pRowSource As IRow, Optional lExcludedFields As List(Of String) = Nothing) As Boolean
         Dim idxFld As Integer
         Dim j As Integer
         Dim pField As IField

@@ -13,7 +13,6 @@ Partial Public Class ApConfig
 #End Region
 
     Protected Shared m_HelpFileName As String = "ARCHYDRO.chm"
-    Protected Shared lastPath As String = ""
     Public Shared bIniConst As Boolean = False
     Protected Shared mAppDebugLevel As Integer = 0
 

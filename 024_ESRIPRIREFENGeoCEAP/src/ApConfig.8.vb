@@ -114,7 +114,7 @@ Partial Public Class ApConfig
             ' FEATUREID is added as a nullable LONG when missing, so each centroid can carry its
             ' patch's HYDROID.
             If iFeatureID < 0 Then 'add field
-                vArray = New IVariantArray
+                vArray = New VarArray
                 vArray.Add(pEFMcentroidFC)
                 vArray.Add("FEATUREID")
                 vArray.Add("LONG")
@@ -132,7 +132,7 @@ Partial Public Class ApConfig
             pGPUtils.SetupEditSession(pEFMcentroidFC)
 
             'set Geoprocessor
-            vArray = New IVariantArray
+            vArray = New VarArray
             ' The prior GP settings are kept here and restored in Finally. Overwrite is turned on
             ' so in_memory\BoundingPoly, the buffer output and the zonal table replace those of
             ' earlier runs.
@@ -141,9 +141,9 @@ Partial Public Class ApConfig
             pGP.AddOutputsToMap = False
             pGP.OverwriteOutput = True
             '2. create a temp layer for storing Boundaing polys
-            vArray = New IVariantArray
+            vArray = New VarArray
             pBoundingPolyFcName = "in_memory\BoundingPoly"
-            vArray = New IVariantArray
+            vArray = New VarArray
             vArray.Add(pFtLayer.Name)
             vArray.Add(pBoundingPolyFcName)
             ' One axis-aligned envelope is made per input feature (group option NONE).
@@ -362,7 +362,7 @@ Partial Public Class ApConfig
             ' Each stored centroid becomes a full round circle of radius dR, and the whole
             ' centroid class is buffered.
             s = pApLayerPatch.FullDataPathFC
-            vArray = New IVariantArray
+            vArray = New VarArray
             vArray.Add(pEFMcentroidFC)
             vArray.Add(s)
             vArray.Add(dR)
@@ -371,7 +371,7 @@ Partial Public Class ApConfig
             pGP.Execute("Buffer_analysis", vArray, Nothing)
 
             'first add field to layer
-            vArray = New IVariantArray
+            vArray = New VarArray
             vArray.Add(pApLayerPatch.FullDataPathFC)
             vArray.Add("ValueSum")
             vArray.Add("DOUBLE")
@@ -379,7 +379,7 @@ Partial Public Class ApConfig
             vArray.Add("6")
             pGP.Execute("AddField_management", vArray, Nothing)
 
-            vArray = New IVariantArray
+            vArray = New VarArray
             vArray.Add(pApLayerPatch.FullDataPathFC)
             vArray.Add(FN_IsValid)
             vArray.Add("SHORT")
@@ -409,7 +409,7 @@ Partial Public Class ApConfig
             s = pApLayerFITGrid.FullDataPathFC
             ' A separator is added only when TargetLocation lacks a trailing backslash.
             Dim pTempTableZonal As String = IIf(pApLayerPatch.TargetLocation.EndsWith("\"), pApLayerPatch.TargetLocation & sTemZonalTbl, pApLayerPatch.TargetLocation & "\" & sTemZonalTbl)
-            vArray = New IVariantArray
+            vArray = New VarArray
             vArray.Add(pApLayerPatch.FullDataPathFC)
             vArray.Add(pupt_FC.OIDFieldName)
             vArray.Add(pApLayerFITGrid.FullDataPathFC)
@@ -456,7 +456,7 @@ Partial Public Class ApConfig
             ' use qualified names.
             Dim s1 As String = "!" & sTemZonalTbl & "." & pMSField & "!"
             Dim s2 As String = pupt_FC.AliasName & "." & "ValueSum"
-            vArray = New IVariantArray
+            vArray = New VarArray
             vArray.Add(pPatchFtLayer.Name)
             vArray.Add(s2)
             vArray.Add(s1)
@@ -480,7 +480,7 @@ Partial Public Class ApConfig
                 strc = strc & vbCrLf & Space(8) & "i = 0"
                 strc = strc & vbCrLf & Space(4) & "return i"
 
-                vArray = New IVariantArray
+                vArray = New VarArray
                 vArray.Add(pPatchFtLayer.Name)
                 vArray.Add(s2)
                 vArray.Add("IsOK(!" & s1 & "!," & dLevel & ")")

@@ -19,7 +19,7 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
 
 Partial Public Class ApConfig
     Inherits ApConfigWork
-    Public Shared Function JoinTableToLayer(pFeatureLayer As IGeoFeatureLayer, pTable As ITable, ByVal sLayerField As String, ByVal sTableField As String, ByRef exMessage As String) As Boolean
+    Public Shared Function JoinTableToLayer(pFeatureLayer As IGeoFeatureLayer, pTable As ITable, ByVal sLayerField As String, ByVal sTableField As String, Optional ByRef exMessage As String = "") As Boolean
         Try
             ' A one-to-one in-memory relationship joined as a left outer join keeps every
             ' layer feature. Features without a matching row show empty joined fields.

@@ -1186,6 +1186,6 @@ Imports ESRI.PRIREFEN.ApFramework
     ''' <summary>
     ''' Shared, so every instance writes to the same logger.
     ''' </summary>
-    Private Shared mApLogger As PRIREFEN.ApFramework.ApLogger
+    Private Shared mApLogger As ApLogger
 
 End Class

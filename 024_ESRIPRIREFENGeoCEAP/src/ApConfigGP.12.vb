@@ -12,7 +12,6 @@ Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.DataSourcesGDB
 
-<CLSCompliant(False)> _
 Partial Public Class ApConfigGP : Inherits ApConfig
 
 #Region "GP Exceution"

@@ -289,8 +289,8 @@ Partial Public Class ApConfigGP
                 End If
             End If
 
-            Dim values As Array
-            Dim names As Array
+            Dim values As System.Array
+            Dim names As System.Array
             ApConfigBasic.EnumsGet(GetType(XPointActionType), names, values)
 
             Dim pOIDField As New ApField

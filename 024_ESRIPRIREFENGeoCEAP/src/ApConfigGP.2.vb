@@ -214,10 +214,10 @@ Partial Public Class ApConfigGP
             Dim lGpParameter As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3
             lGpParameter = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
 
-            Dim DoubleValue As ESRI.ArcGIS.Geoprocessing.IGPDouble = New GPDouble
+            Dim DoubleValue As ESRI.ArcGIS.Geodatabase.IGPDouble = New GPDouble
             DoubleValue.Value = defaultValue
             'Set the Dobule domain with the lower and upper limits (ranges)
-            Dim lShiftDistDomain As ESRI.ArcGIS.Geoprocessing.IGPNumericDomain = New GPNumericDomain
+            Dim lShiftDistDomain As ESRI.ArcGIS.Geodatabase.IGPNumericDomain = New GPNumericDomain
             lShiftDistDomain.LowLimit = lowlimit
             ' -999 is the "no upper limit" value, so a high limit of exactly -999 cannot be
             ' set. Any other value adds an upper bound that is always inclusive. For example,
@@ -257,11 +257,11 @@ Partial Public Class ApConfigGP
             Dim lGpParameter As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3
             lGpParameter = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
 
-            Dim LongValue As ESRI.ArcGIS.Geoprocessing.IGPLong = New GPLong
+            Dim LongValue As ESRI.ArcGIS.Geodatabase.IGPLong = New GPLong
             ' The Long is narrowed to Int32 because GPLong holds a 32-bit value. A default
             ' outside the Int32 range throws here, and the method returns Nothing.
             LongValue.Value = CType(defaultValue, Int32)
-            Dim lLongDomain As ESRI.ArcGIS.Geoprocessing.IGPNumericDomain = New GPNumericDomain
+            Dim lLongDomain As ESRI.ArcGIS.Geodatabase.IGPNumericDomain = New GPNumericDomain
             ' The low limit is a Double even though the values are whole numbers.
             lLongDomain.LowLimit = lowlimit
             lLongDomain.LowLimitInclusive = lowlimitinclusive
@@ -292,8 +292,8 @@ Partial Public Class ApConfigGP
             Dim lGpParameter As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3
             lGpParameter = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
 
-            Dim gpBoolean As ESRI.ArcGIS.Geoprocessing.IGPBoolean
-            gpBoolean = New ESRI.ArcGIS.Geoprocessing.GPBoolean
+            Dim gpBoolean As ESRI.ArcGIS.Geodatabase.IGPBoolean
+            gpBoolean = New ESRI.ArcGIS.Geodatabase.GPBoolean
             gpBoolean.Value = defaultValue
 
             Dim outParam As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3 = New GPParameterClass

@@ -27,13 +27,13 @@ Partial Public Class ApConfigGP
         Try
             Dim gpParams As New ESRI.ArcGIS.Geoprocessing.GPParameter
             ' The parameter starts with an empty GPDate value.
-            Dim dateValue As ESRI.ArcGIS.Geoprocessing.IGPDate = New ESRI.ArcGIS.Geoprocessing.GPDate
+            Dim dateValue As ESRI.ArcGIS.Geodatabase.IGPDate = New ESRI.ArcGIS.Geodatabase.GPDate
 
 
             Dim date1 As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
             date1.Name = paramName
             date1.DisplayName = displayName
-            date1.DataType = New ESRI.ArcGIS.Geoprocessing.GPDateType
+            date1.DataType = New ESRI.ArcGIS.Geodatabase.GPDateType
             date1.Direction = direction
             date1.Value = dateValue
             date1.ParameterType = paramType
@@ -49,14 +49,14 @@ Partial Public Class ApConfigGP
                                             As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3
 
         Try
-            Dim extent As IGPExtent = New ESRI.ArcGIS.Geoprocessing.GPExtent
+            Dim extent As IGPExtent = New ESRI.ArcGIS.Geodatabase.GPExtent
             ' Only the enum selects the extent. No envelope or spatial reference is given.
             extent.SetExtent(defaultValue, Nothing, Nothing)
 
             Dim outputParam2 As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
             outputParam2.Name = paramName
             outputParam2.DisplayName = displayName
-            outputParam2.DataType = New ESRI.ArcGIS.Geoprocessing.GPExtentType
+            outputParam2.DataType = New ESRI.ArcGIS.Geodatabase.GPExtentType
             outputParam2.Value = extent
             outputParam2.Direction = direction
             outputParam2.ParameterType = paramType
@@ -96,7 +96,7 @@ Partial Public Class ApConfigGP
                     fcDomain = New GPFeatureClassDomain
                     ' esriGeometryAnyGeometry is widened to line, polygon, point and polyline,
                     ' so the domain accepts feature classes of any of these shapes.
-                    If apLayer.ShapeType = esriGeometryType.esriGeometryAnyGeometry Then
+                    If apLayer.ShapeType = esriGeometryType.esriGeometryAny Then
                         fcDomain.AddType(esriGeometryType.esriGeometryLine)
                         fcDomain.AddType(esriGeometryType.esriGeometryPolygon)
                         fcDomain.AddType(esriGeometryType.esriGeometryPoint)
@@ -227,13 +227,13 @@ Partial Public Class ApConfigGP
                                                           ByVal paramType As ESRI.ArcGIS.Geoprocessing.esriGPParameterType) As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3
 
         Try
-            Dim spatialrefValue As ESRI.ArcGIS.Geoprocessing.IGPSpatialReference = New ESRI.ArcGIS.Geoprocessing.GPSpatialReference
+            Dim spatialrefValue As ESRI.ArcGIS.Geodatabase.IGPSpatialReference = New ESRI.ArcGIS.Geodatabase.GPSpatialReference
             spatialrefValue.SpatialReference = defaultSR
 
             Dim spatialref As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
             spatialref.Name = paramName
             spatialref.DisplayName = displayName
-            spatialref.DataType = New ESRI.ArcGIS.Geoprocessing.GPSpatialReferenceType
+            spatialref.DataType = New ESRI.ArcGIS.Geodatabase.GPSpatialReferenceType
             spatialref.Value = spatialrefValue
             spatialref.Direction = direction
             spatialref.ParameterType = paramType

@@ -367,7 +367,7 @@ Partial Public Class ApConfigGP
                                           ByVal name As String, _
                                           ByVal aliasVal As String, _
                                           ByVal targetLocation As String, _
-                                          ByVal targetDataset As String) As ApLayer
+                                          Optional ByVal targetDataset As String = "") As ApLayer
         Try
 
             apLayer.Name = name
@@ -414,7 +414,7 @@ Partial Public Class ApConfigGP
                                          ByVal name As String, _
                                          ByVal aliasName As String, _
                                          ByVal targetLocation As String, _
-                                         ByVal targetDataset As String) As XmlNode
+                                         Optional ByVal targetDataset As String = "") As XmlNode
         Try
 
 

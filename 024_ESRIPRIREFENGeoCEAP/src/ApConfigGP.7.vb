@@ -367,7 +367,7 @@ Partial Public Class ApConfigGP
         End Try
     End Function
 
-    Public Shared Function AddFieldAO(ByRef inputTable As ITable, ByVal aplayer As ApLayer, ByVal fieldTag As String, ByRef exMessage As String) As Boolean
+    Public Overloads Shared Function AddFieldAO(ByRef inputTable As ITable, ByVal aplayer As ApLayer, ByVal fieldTag As String, ByRef exMessage As String) As Boolean
         Try
             Dim pApField As ApField = aplayer.Fields.GetApFieldByTagName(fieldTag)
             Dim pDomain As IDomain

@@ -100,7 +100,7 @@ Partial Public Class ApConfigGP
 
                 iWStoCreate = apProgMgr.pUtils.Try2OpenOrCreateFileGDB(vectorLocation, dbName, apProgMgr.pApp.hWnd, bnewFileGdb)
             Else
-                iWStoCreate = apProgMgr.pUtils.OpenVectorWorkSpace(vectorLocation & "\" & dbName)
+                iWStoCreate = apProgMgr.pUtils.OpenVectorWorkSpace(vectorLocation & "\" & dbName, 0)
             End If
 
             If Not iWStoCreate Is Nothing Then

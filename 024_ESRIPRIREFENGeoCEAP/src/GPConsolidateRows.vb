@@ -34,21 +34,21 @@ Public Class GPConsolidateRows
     Private m_hruIndex, m_hruModIndex, m_pctSubFieldIndex, m_hruReduFieldIndex As Integer
     '
     ' Name of the function
-    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    Public ReadOnly Property Name() As String
         Get
             Return "ConsolidateRows"
         End Get
     End Property
     '
     ' Display name of the function
-    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    Public ReadOnly Property DisplayName() As String
         Get
             Return "Consolidate Rows"
         End Get
     End Property
     '
     ' Full name of this function
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
             Dim gpFact As IGPFunctionFactory = New GPFunctionFactoryGeoCEAP
             Return gpFact.GetFunctionName("ConsolidateRows")
@@ -56,26 +56,26 @@ Public Class GPConsolidateRows
     End Property
     '
     ' Renderer object
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
     End Function
     '
     ' Help context ID
-    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    Public ReadOnly Property HelpContext() As Integer
         Get
             Return m_helpContextID
         End Get
     End Property
     '
     ' Help file
-    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    Public ReadOnly Property HelpFile() As String
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
     '
     ' Licence information
-    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Public Function IsLicensed() As Boolean
 
         Return True
 
@@ -83,20 +83,20 @@ Public Class GPConsolidateRows
     End Function
     '
     ' The relative path and filename for the tool metadata file.
-    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    Public ReadOnly Property MetadataFile() As String
         Get
             Return m_metaDataFile
         End Get
     End Property
     '
     ' Dialogue object
-    Public ReadOnly Property DialogCLSID As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    Public ReadOnly Property DialogCLSID As ESRI.ArcGIS.esriSystem.UID
         Get
             ' Return Nothing for default tool dialogue
             Return Nothing
         End Get
     End Property
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Try
 
@@ -169,7 +169,7 @@ Public Class GPConsolidateRows
     End Property
     '
     ' Validate method
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
         Try
 
@@ -191,7 +191,7 @@ Public Class GPConsolidateRows
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.UpdateParameters, ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
+    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         '
         ' Code placed here is executed once before validation on every execute of the tool.
         '
@@ -237,10 +237,10 @@ Public Class GPConsolidateRows
         End Try
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.UpdateMessages, ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
+    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
     End Sub
 
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         '
         ' Code placed here is executed with results stored in the Output parameter.
         '

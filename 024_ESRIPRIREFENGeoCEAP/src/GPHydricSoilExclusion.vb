@@ -187,11 +187,11 @@ Imports ESRI.ArcGIS.Editor
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements IGPFunction2.UpdateParameters
 
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements IGPFunction2.UpdateMessages
 
         Try
             Me.m_parameters = paramvalues
@@ -358,13 +358,13 @@ Imports ESRI.ArcGIS.Editor
         IsLicensed1 = IsLicensed()
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunctionBase.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             MetadataFile1 = MetadataFile
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunctionBase.Name
+    Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Name1 = Name
         End Get

@@ -314,68 +314,68 @@ Public Class GPPctAreaReduction
     ''' <summary>
     ''' The IGPFunction members below delegate to their IGPFunction2 counterparts.
     ''' </summary>
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         Return Nothing
     End Function
 
-    Public ReadOnly Property ParameterInfo1() As IArray Implements IGPFunction.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
             Return ParameterInfo
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID1() As UID Implements IGPFunction.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As UID
         Get
             Return DialogCLSID
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements IGPFunction.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
 
-    Public ReadOnly Property FullName1() As IName Implements IGPFunction.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
             Dim re As IName = FullName
             Return re
         End Get
     End Property
 
-    Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
             Return HelpContext
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements IGPFunction.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
             Return HelpFile
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Return IsLicensed()
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements IGPFunction.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
             Return MetadataFile
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements IGPFunction.Name
+    Public ReadOnly Property Name1() As String
         Get
             Return Name
         End Get
     End Property
 
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 

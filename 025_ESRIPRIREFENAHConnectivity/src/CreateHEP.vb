@@ -27,9 +27,7 @@ Imports System.Xml
 ''' ArcMap tool that places hydraulic element points, with ground elevation read from the RawDEM
 ''' grid, and links paired points by a HEP line and a sub element record.
 ''' </summary>
-<Guid("dfc92320-7769-4859-84cf-2d5803e23ecc"), _
- ClassInterface(ClassInterfaceType.None), _
- Microsoft.VisualBasic.ComClass("dfc92320-7769-4859-84cf-2d5803e23ecc", "acefea58-831a-40bf-94b3-82416d9d145a", "69134342-a8d0-4733-aff5-9c5162962f13")> _
+<Microsoft.VisualBasic.ComClass("dfc92320-7769-4859-84cf-2d5803e23ecc", "acefea58-831a-40bf-94b3-82416d9d145a", "69134342-a8d0-4733-aff5-9c5162962f13")> _
 Public Class CreateHEP
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool
 

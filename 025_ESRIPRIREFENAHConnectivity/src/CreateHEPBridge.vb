@@ -24,9 +24,7 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' them to a sub-element table row. The Guid here must stay equal to ClassId below, or registration
 ''' and the COM class identity disagree.
 ''' </summary>
-<Guid("088a92a0-7026-4c39-a7eb-31fc05e1d524"), _
-    ClassInterface(ClassInterfaceType.None), _
-    ComClass(CreateHEPBridge.ClassId, CreateHEPBridge.InterfaceId, CreateHEPBridge.EventsId)> _
+<ComClass(CreateHEPBridge.ClassId, CreateHEPBridge.InterfaceId, CreateHEPBridge.EventsId)> _
 Public Class CreateHEPBridge
     Inherits BaseTool
 

@@ -15,8 +15,7 @@ Imports ESRI.ArcGIS.Geometry
 ''' ArcMap command that builds the edge-to-junction connectivity table. The GUIDs in this attribute
 ''' must match the constants below.
 ''' </summary>
-<Guid("DCD59836-1EF1-4B81-B723-A5BBE837482C"), _
- ClassInterface(ClassInterfaceType.None), ComClass("DCD59836-1EF1-4B81-B723-A5BBE837482C", "45352108-1444-4CB8-862F-EEE553FB537D", "D057D10C-1CE4-42B1-95B6-E16BF945CDED")> _
+<ComClass("DCD59836-1EF1-4B81-B723-A5BBE837482C", "45352108-1444-4CB8-862F-EEE553FB537D", "D057D10C-1CE4-42B1-95B6-E16BF945CDED")> _
 Public Class EdgeJunctionConnectivity
     Inherits BaseCommand
 

@@ -31,7 +31,7 @@ namespace ESRI.ArcGIS
                 catch (Exception) { }
             };
             var conn = typeof(OleDbConnection);
-            patch(() => conn.GetConstructor(Type.EmptyTypes), nameof(Skip));
+            patch(() => conn.GetConstructor(Type.EmptyTypes), nameof(NewConnection));
             patch(() => conn.GetConstructor(new[] { typeof(string) }), nameof(ConnectionCtor));
             patch(() => conn.GetProperty("ConnectionString").GetGetMethod(), nameof(GetText));
             patch(() => conn.GetProperty("ConnectionString").GetSetMethod(), nameof(SetText));
@@ -40,6 +40,7 @@ namespace ESRI.ArcGIS
             patch(() => conn.GetMethod("Close", Type.EmptyTypes), nameof(Skip));
             patch(() => conn.GetMethod("Dispose", all, null, new[] { typeof(bool) }, null), nameof(Skip));
             var cmd = typeof(OleDbCommand);
+            patch(() => cmd.GetConstructor(Type.EmptyTypes), nameof(NewCommand));
             patch(() => cmd.GetConstructor(new[] { typeof(string) }), nameof(CommandCtor1));
             patch(() => cmd.GetConstructor(new[] { typeof(string), conn }), nameof(CommandCtor2));
             patch(() => cmd.GetProperty("CommandText").GetGetMethod(), nameof(GetText));
@@ -52,10 +53,16 @@ namespace ESRI.ArcGIS
             patch(() => cmd.GetMethod("ExecuteReader", Type.EmptyTypes), nameof(Execute));
             patch(() => cmd.GetMethod("ExecuteReader", new[] { typeof(CommandBehavior) }), nameof(Execute));
             patch(() => cmd.GetMethod("Dispose", all, null, new[] { typeof(bool) }, null), nameof(Skip));
+            patch(() => typeof(System.ComponentModel.Component).GetMethod("Finalize", all), nameof(Finalizing));
         }
 
         private static bool Skip() { return false; }
-        private static void Set(object o, string s) { texts.Remove(o); texts.Add(o, s ?? ""); }
+        /// <summary>A connection or command is never finalized (Mono's finalizer calls its throwing Dispose); other components are.</summary>
+        private static bool Finalizing(object __instance) { return !(__instance is OleDbConnection || __instance is OleDbCommand); }
+        // The objects made here are never finalized: Mono's finalizer would call its throwing Dispose.
+        private static bool NewConnection(object __instance) { GC.SuppressFinalize(__instance); return false; }
+        private static bool NewCommand(object __instance) { GC.SuppressFinalize(__instance); return true; }
+        private static void Set(object o, string s) { GC.SuppressFinalize(o); texts.Remove(o); texts.Add(o, s ?? ""); }
         private static bool ConnectionCtor(object __instance, string connectionString) { Set(__instance, connectionString); return false; }
         private static bool CommandCtor1(object __instance, string cmdText) { Set(__instance, cmdText); return false; }
         private static bool CommandCtor2(object __instance, string cmdText, OleDbConnection connection) { Set(__instance, cmdText); SetConnection(__instance, connection); return false; }

@@ -1,6 +1,7 @@
 // Replacement for Microsoft Excel's interop types (Application, ApplicationClass, Workbooks, Workbook, Sheets,
-// Worksheet, Range) with the members the parts call. A workbook file here is plain text: a line "[name]" starts a
-// sheet, each following line "row<TAB>column<TAB>value" is a cell. Open reads such a file, SaveAs writes one.
+// Worksheet, Range, Cell) with the members the parts call. A workbook file here is plain text: a line "[name]" starts a
+// sheet, each following line "row<TAB>column<TAB>value" is a cell. Open reads such a file, SaveAs writes one; after
+// a SaveAs each cell the caller sets is written through to that file, as the visible workbook would show it.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -31,6 +32,7 @@ namespace Microsoft.Office.Interop.Excel
         {
             if (!File.Exists(Filename)) throw new FileNotFoundException("Workbook not found: " + Filename, Filename);
             var wb = new Workbook();
+            wb.Sheets.Book = wb;
             Worksheet cur = null;
             foreach (string line in File.ReadAllLines(Filename))
             {
@@ -47,9 +49,21 @@ namespace Microsoft.Office.Interop.Excel
 
     public class Workbook
     {
+        private string _savedAs;
         public Sheets Sheets { get; } = new Sheets();
 
+        /// <summary>Closes the workbook (part 005); what SaveAs wrote stays written.</summary>
+        public void Close(object SaveChanges = null) { }
+
         public void SaveAs(string Filename)
+        {
+            _savedAs = Filename;
+            Write(Filename);
+        }
+
+        internal void CellChanged() { if (_savedAs != null) Write(_savedAs); }
+
+        private void Write(string Filename)
         {
             var sb = new StringBuilder();
             foreach (Worksheet s in Sheets.All)
@@ -66,9 +80,14 @@ namespace Microsoft.Office.Interop.Excel
     public class Sheets
     {
         internal readonly List<Worksheet> All = new List<Worksheet>();
+        internal Workbook Book;
         public int Count => All.Count;
 
-        internal Worksheet Add(string name) { var s = new Worksheet { Name = name }; All.Add(s); return s; }
+        internal Worksheet Add(string name) { var s = new Worksheet { Name = name }; s.Cells.Book = Book; All.Add(s); return s; }
+
+        /// <summary>Sheets(i) / Sheets("name") as callers write it (part 005).</summary>
+        [System.Runtime.CompilerServices.IndexerName("Default")]
+        public Worksheet this[object Index] => Item(Index);
 
         /// <summary>The sheet at a 1-based position, or by name (without case).</summary>
         public Worksheet Item(object Index)
@@ -87,17 +106,39 @@ namespace Microsoft.Office.Interop.Excel
         public string Name { get; set; }
         public Range Cells { get; } = new Range();
         public void Activate() { }
+
+        /// <summary>The cell at an A1-style address ("B3") (part 005 reads .Value).</summary>
+        public Cell Range(string Cell1)
+        {
+            var m = System.Text.RegularExpressions.Regex.Match(Cell1.Replace("$", "").Trim().ToUpperInvariant(), "^([A-Z]+)([0-9]+)$");
+            if (!m.Success) throw new COMException("Invalid range: " + Cell1);
+            int col = 0;
+            foreach (char ch in m.Groups[1].Value) col = col * 26 + (ch - 'A' + 1);
+            return new Cell(Cells, int.Parse(m.Groups[2].Value), col);
+        }
+    }
+
+    /// <summary>One cell of a sheet, whose Value reads and writes the sheet's cell (part 005 reads Cells(r, c).Value).</summary>
+    public class Cell
+    {
+        private readonly Range cells; private readonly int row, col;
+        internal Cell(Range cells, int row, int col) { this.cells = cells; this.row = row; this.col = col; }
+        public object Value { get { return cells.Get(row, col); } set { cells[row, col] = value; } }
+        public override string ToString() { return Convert.ToString(Value); }
     }
 
     public class Range
     {
         internal readonly SortedDictionary<Tuple<int, int>, object> Values = new SortedDictionary<Tuple<int, int>, object>();
+        internal Workbook Book;
 
         public object this[object RowIndex, object ColumnIndex]
         {
-            get { Values.TryGetValue(Key(RowIndex, ColumnIndex), out object v); return v; }
-            set { Values[Key(RowIndex, ColumnIndex)] = value; }
+            get { return new Cell(this, Convert.ToInt32(RowIndex), Convert.ToInt32(ColumnIndex)); }
+            set { Values[Key(RowIndex, ColumnIndex)] = value; Book?.CellChanged(); }
         }
+
+        internal object Get(int r, int c) { Values.TryGetValue(Key(r, c), out object v); return v; }
 
         private static Tuple<int, int> Key(object r, object c) => Tuple.Create(Convert.ToInt32(r), Convert.ToInt32(c));
     }

@@ -24,6 +24,18 @@ namespace Host
             return FindItem(identifier);
         }
 
+        /// <summary>A shortcut menu made by a part: keeps the items added to it (no menu pops up here).</summary>
+        public ICommandBar Create(string Name, ESRI.ArcGIS.SystemUI.esriCmdBarType barType) { return new ShortcutBar(this); }
+
+        private class ShortcutBar : ICommandBar
+        {
+            private readonly CommandBars bars;
+            public readonly List<ICommandItem> Items = new List<ICommandItem>();
+            public ShortcutBar(CommandBars bars) { this.bars = bars; }
+            public ICommandItem Add(UID Uid, object index = null) { var item = bars.FindItem(Uid); Items.Add(item); return item; }
+            public ICommandItem Popup(int X = 0, int Y = 0) { return null; }
+        }
+
         public CommandItem FindItem(object identifier)
         {
             var uid = identifier as UID;

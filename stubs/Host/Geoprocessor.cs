@@ -10,8 +10,17 @@ namespace Host
 {
     public static class Geoprocessor
     {
-        /// <summary>Environment settings handed to the functions (none kept here).</summary>
-        private sealed class EnvironmentManager : IGPEnvironmentManager { }
+        /// <summary>Environment settings handed to the functions: each found by name, empty until set.</summary>
+        private sealed class EnvironmentManager : IGPEnvironmentManager
+        {
+            private readonly Dictionary<string, IGPEnvironment> settings = new Dictionary<string, IGPEnvironment>(StringComparer.OrdinalIgnoreCase);
+            public IGPEnvironment FindEnvironment(string Name)
+            {
+                IGPEnvironment e;
+                if (!settings.TryGetValue(Name, out e)) settings[Name] = e = new GPEnvironment { Name = Name };
+                return e;
+            }
+        }
 
         /// <summary>The run is never cancelled.</summary>
         private sealed class CancelTracker : ITrackCancel

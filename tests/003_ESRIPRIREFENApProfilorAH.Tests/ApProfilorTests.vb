@@ -7,8 +7,9 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApProfilorAH
 Imports Steema.TeeChart
 
-' The jobs of 003 as the start program runs them: the toolbar, the profile window (its dockable window and form)
-' and the three profile tools, which ask for their layers and show the window; the hand-drawn profile over a DEM.
+' The jobs of 003 as the start program runs them: the toolbar, the profile window (its dockable window and form) and
+' the three profile tools, which ask for their layers, show the window and profile the clicked river (with the model's
+' water levels and flows), the clicked line or the hand-drawn line over a DEM; an unsaved map is refused.
 Public Class ApProfilorTests
     Private Const ProfileWinId As String = "{afd649eb-1c5d-46f9-acfa-6c6f11f27bf6}"
 
@@ -36,7 +37,8 @@ Public Class ApProfilorTests
         Return p
     End Function
 
-    ' Closes the modal layer form a tool opens by pressing its OK (the layers it found in the map stay chosen).
+    ' Closes the modal layer form a tool opens by pressing its OK, after picking for each layer asked for the map's layer
+    ' of the same name where the form offers it.
     Private NotInheritable Class LayerFormOk
         Implements IDisposable
         Public ReadOnly Titles As New List(Of String)
@@ -48,6 +50,10 @@ Public Class ApProfilorTests
             For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
                 If TypeOf f Is ApForm AndAlso f.Modal AndAlso f.Visible Then
                     Titles.Add(f.Text)
+                    For Each lbl As Control In f.Controls.Cast(Of Control).Where(Function(c) c.Name.StartsWith(ApForm.K_LBLAPINPUT)).ToArray()
+                        Dim cbo As ComboBox = Ctl(Of ComboBox)(f, ApForm.K_CboApInput & lbl.Name.Substring(ApForm.K_LBLAPINPUT.Length))
+                        If cbo.Items.Contains(lbl.Text) Then cbo.SelectedItem = lbl.Text
+                    Next
                     Ctl(Of Button)(f, "cmdOK").PerformClick()
                 End If
             Next

@@ -1,4 +1,6 @@
 Imports ESRI.ArcGIS.ADF.BaseClasses
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.PRIREFEN.ApFramework
@@ -103,15 +105,23 @@ Public Class WshpToolsTests
         Assert.Contains("XY coordinate unit for the polygon is not set.", data.GetValueString("MSG", ""))
     End Sub
 
+    <Fact>
+    Public Sub LineLength_WithoutItsLineLayer_SaysTheLayerIsNotDefined()
+        Dim data As New dCollection
+        data.Add("", "MSG")
+        Evaluate("LineLengthOp", New ApField With {.TagName = "STRLEN"}, Rectangle(), data)
+        Assert.Equal(vbNewLine & "Length cannot be computed. Inputs Line Layer not defined in the XML.", data.GetValueString("MSG", ""))
+    End Sub
+
     ' A derived parameter: its equation, with the related parameters put in, evaluated by the script control.
     Private Shared Function Derived(equation As String) As ApField
         Dim idx As New ApFields
-        Dim da As ApField = idx.Create("DA", ApField.ApFieldMustExist.E_Check, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
+        Dim da As ApField = idx.Create("DA", ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeDouble)
         da.Value = 12.5
         idx.Add(da, "DA")
         Dim layers As New ApLayers
         Dim rel As ApLayer = layers.Create("RelatedParams", True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate)
-        rel.Fields.Add(rel.Fields.Create("DA", ApField.ApFieldMustExist.E_Check, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble), "DA")
+        rel.Fields.Add(rel.Fields.Create("DA", ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeDouble), "DA")
         layers.Add(rel, "RelatedParams")
         Dim field As New ApField With {.TagName = "Q", .AdditionalParams = "EQUATION=" & equation, .ApLayers = layers}
         Dim data As New dCollection
@@ -124,5 +134,56 @@ Public Class WshpToolsTests
     Public Sub DerivedParameter_EvaluatesItsEquation_ABadOneGivesTheMarkerValue()
         Assert.Equal(78.125, CDbl(Derived("0.5*%DA%^2").Value), 6)
         Assert.Equal(-99999.0, CDbl(Derived("0.5*%DA%^").Value))
+    End Sub
+
+    ' The watershed's parameters go into the cells of the regression workbook (row and column from the field's
+    ' R and C, else the fixed cell of its tag: AREA2MI is row 7, column 2), in the copy saved under the new name.
+    ' A new folder with a polygon shapefile Wshed (field AREA2MI) holding the 3 x 2 rectangle, AREA2MI = 12.3456.
+    Private Shared Function WatershedFeature(ByRef dir As String) As IFeature
+        dir = IO.Path.Combine(IO.Path.GetTempPath(), "wshp008_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = esriGeometryType.esriGeometryPolygon
+        Dim shp As IFieldEdit = New FieldClass
+        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+        flds.AddField(shp)
+        Dim area As IFieldEdit = New FieldClass
+        area.Name_2 = "AREA2MI" : area.Type_2 = esriFieldType.esriFieldTypeDouble
+        flds.AddField(area)
+        Dim fc As IFeatureClass = ws.CreateFeatureClass("Wshed", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        Dim f As IFeature = fc.CreateFeature()
+        f.Shape = Rectangle()
+        f.Value(fc.FindField("AREA2MI")) = 12.3456
+        f.Store()
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub Centroid_OfTheLocalWatershedIsWrittenIntoTheField()
+        Dim dir As String = Nothing
+        Dim data As New dCollection
+        data.Add("", "MSG") : data.Add(WatershedFeature(dir), "LOCALFEATURE")
+        Dim x As New ApField With {.TagName = "CENTROIDX"}
+        Evaluate("CentroidXOp", x, Nothing, data)
+        Dim y As New ApField With {.TagName = "CENTROIDY"}
+        Evaluate("CentroidYOp", y, Nothing, data)
+        Assert.Equal({1.5, 1.0}, {CDbl(x.Value), CDbl(y.Value)})
+    End Sub
+
+    <Fact>
+    Public Sub ExportData_WritesTheParametersIntoTheCellsOfTheSavedWorkbook()
+        Dim dir As String = Nothing
+        Dim f As IFeature = WatershedFeature(dir)
+        Dim template As String = IO.Path.Combine(dir, "regression.xls")
+        IO.File.WriteAllText(template, "[Regression]" & vbLf)
+        Dim saved As String = IO.Path.Combine(dir, "wshed1.xls")
+        Dim fields As New ApFields
+        fields.Add(fields.Create("AREA2MI", ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeDouble), "AREA2MI")
+        Dim msg As String = ""
+        ApConfigWSHP.ExportData(f, template, fields, "Regression", saved, msg)
+        Assert.Equal("", msg)
+        Assert.Equal({"[Regression]", "7" & vbTab & "2" & vbTab & "12.3456"}, IO.File.ReadAllLines(saved))
     End Sub
 End Class

@@ -12,5 +12,6 @@ namespace ESRI.ArcGIS.ArcMapUI
         void UpdateContents();
         IMaps Maps { get; }
         IContentsView CurrentContentsView { get; set; }
+        IContentsView ContentsView(int index);
     }
 }

@@ -61,6 +61,7 @@ namespace ESRI.ArcGIS.ArcMapUI
         /// <summary>The document's maps; the focus map is always among them.</summary>
         public IMaps Maps { get { if (maps == null) maps = new MapList(); if (focusMap != null && !maps.Items.Contains(focusMap)) maps.Items.Insert(0, focusMap); return maps; } }
         public IContentsView CurrentContentsView { get; set; }
+        public IContentsView ContentsView(int index) { return CurrentContentsView; }
         private sealed class MapList : IMaps
         {
             public readonly System.Collections.Generic.List<IMap> Items = new System.Collections.Generic.List<IMap>();

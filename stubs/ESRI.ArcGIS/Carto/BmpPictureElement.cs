@@ -9,6 +9,7 @@ namespace ESRI.ArcGIS.Carto
     {
         public IGeometry Geometry { get; set; }
         public void QueryBounds(ESRI.ArcGIS.Display.IDisplay Display, IEnvelope Bounds) { if (Geometry != null && Bounds != null) Geometry.QueryEnvelope(Bounds); }
+        public void Draw(ESRI.ArcGIS.Display.IDisplay Display, ESRI.ArcGIS.esriSystem.ITrackCancel TrackCancel) { }
         public string Name { get; set; } = "";
         /// <summary>The picture given to ImportPicture.</summary>
         public object Picture { get; private set; }

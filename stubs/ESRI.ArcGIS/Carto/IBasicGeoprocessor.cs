@@ -6,6 +6,7 @@ namespace ESRI.ArcGIS.Carto
 {
     public interface IBasicGeoprocessor
     {
+        IFeatureClass Intersect(ITable inputTable, bool useSelectedInput, ITable overlayTable, bool useSelectedOverlay, double tol, IFeatureClassName outputName);
         ITable Dissolve(ITable inputTable, bool useSelected, string dissolveField, string summaryFields, IDatasetName outputName);
     }
 }

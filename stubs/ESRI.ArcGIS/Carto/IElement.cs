@@ -8,5 +8,7 @@ namespace ESRI.ArcGIS.Carto
         IGeometry Geometry { get; set; }
         /// <summary>Puts the bounds of the element's geometry into Bounds.</summary>
         void QueryBounds(ESRI.ArcGIS.Display.IDisplay Display, IEnvelope Bounds);
+        /// <summary>Draws the element (nothing is drawn here).</summary>
+        void Draw(ESRI.ArcGIS.Display.IDisplay Display, ESRI.ArcGIS.esriSystem.ITrackCancel TrackCancel);
     }
 }

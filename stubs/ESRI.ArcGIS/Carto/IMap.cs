@@ -7,6 +7,8 @@ namespace ESRI.ArcGIS.Carto
     public interface IMap
     {
         string Name { get; set; }
+        bool Expanded { get; set; }
+        ESRI.ArcGIS.Geodatabase.IEnumFeature FeatureSelection { get; }
         ESRI.ArcGIS.esriSystem.esriUnits MapUnits { get; }
         int LayerCount { get; }
         bool UseSymbolLevels { get; set; }

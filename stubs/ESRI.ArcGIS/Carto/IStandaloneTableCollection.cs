@@ -7,5 +7,7 @@ namespace ESRI.ArcGIS.Carto
     {
         int StandaloneTableCount { get; }
         IStandaloneTable StandaloneTable(int index);
+        void AddStandaloneTable(IStandaloneTable table);
+        void RemoveStandaloneTable(IStandaloneTable table);
     }
 }

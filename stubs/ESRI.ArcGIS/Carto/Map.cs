@@ -7,7 +7,7 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.Map")]
-    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IActiveViewEvents_Event, ISelectionEvents
+    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IStandaloneTableCollection, IActiveViewEvents_Event, ISelectionEvents
     {
         public event IActiveViewEvents_SelectionChangedEventHandler SelectionChanged;
         public event IActiveViewEvents_FocusMapChangedEventHandler FocusMapChanged;
@@ -54,6 +54,34 @@ namespace ESRI.ArcGIS.Carto
         public void ClearSelection() { }
         public int SelectionCount { get { return 0; } }
         public double MapScale { get; set; }
+
+        public bool Expanded { get; set; } = true;
+
+        /// <summary>The selected features of the map's feature layers, layer by layer.</summary>
+        public ESRI.ArcGIS.Geodatabase.IEnumFeature FeatureSelection
+        {
+            get
+            {
+                var list = new List<ESRI.ArcGIS.Geodatabase.IFeature>();
+                foreach (var l in layers)
+                {
+                    var sel = (l as IFeatureSelection)?.SelectionSet;
+                    if (sel == null) continue;
+                    ESRI.ArcGIS.Geodatabase.ICursor cur;
+                    sel.Search(null, false, out cur);
+                    for (var row = cur?.NextRow(); row != null; row = cur.NextRow())
+                        if (row is ESRI.ArcGIS.Geodatabase.IFeature f) list.Add(f);
+                }
+                return new EnumFeatureList(list);
+            }
+        }
+
+        // IStandaloneTableCollection: the map's standalone tables as table entries.
+        private readonly List<IStandaloneTable> standaloneTables = new List<IStandaloneTable>();
+        public int StandaloneTableCount { get { return standaloneTables.Count; } }
+        public IStandaloneTable StandaloneTable(int index) { return standaloneTables[index]; }
+        public void AddStandaloneTable(IStandaloneTable table) { if (table != null && !standaloneTables.Contains(table)) standaloneTables.Add(table); }
+        public void RemoveStandaloneTable(IStandaloneTable table) { standaloneTables.Remove(table); }
 
         // ITableCollection: the map's standalone tables.
         private readonly List<ESRI.ArcGIS.Geodatabase.ITable> tables = new List<ESRI.ArcGIS.Geodatabase.ITable>();

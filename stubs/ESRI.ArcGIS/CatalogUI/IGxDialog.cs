@@ -3,5 +3,9 @@ namespace ESRI.ArcGIS.CatalogUI
 {
     public interface IGxDialog
     {
+        ESRI.ArcGIS.Catalog.IGxObjectFilter ObjectFilter { get; set; }
+        string Title { get; set; }
+        bool AllowMultiSelect { get; set; }
+        bool DoModalOpen(int parentWindow, out ESRI.ArcGIS.Catalog.IEnumGxObject Selection);
     }
 }

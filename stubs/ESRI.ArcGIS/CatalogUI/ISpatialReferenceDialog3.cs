@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.CatalogUI
 {
     public interface ISpatialReferenceDialog3
     {
+        ESRI.ArcGIS.Geometry.ISpatialReference DoModalEdit3(ESRI.ArcGIS.Geometry.ISpatialReference spatialReference, bool isHorizontalOnly, int hWnd);
     }
 }

@@ -12,5 +12,6 @@ namespace ESRI.ArcGIS.Display
 {
     public interface IScreenDisplay : IDisplay
     {
+        short ActiveCache { get; set; }
     }
 }

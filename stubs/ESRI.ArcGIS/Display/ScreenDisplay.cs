@@ -15,6 +15,7 @@ namespace ESRI.ArcGIS.Display
     {
         // A view's display: keeps its transformation and the symbol set; drawing draws nothing.
         public IDisplayTransformation DisplayTransformation { get; set; } = new DisplayTransformation();
+        public short ActiveCache { get; set; }
         public ISymbol Symbol { get; private set; }
         public void StartDrawing(int hDC, short cacheID) { }
         public void FinishDrawing() { }

@@ -18,8 +18,11 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Editor
 {
     [ProgId("esriEditor.Editor")]
-    public class Editor : IEditor, IEditEvents_Event, IEditLayers, IExtension
+    public class Editor : IEditor, IEditEvents_Event, IEditLayers, IExtension, ISnapEnvironment
     {
+        /// <summary>No snap agents here: the point stays where it is.</summary>
+        public bool SnapPoint(ESRI.ArcGIS.Geometry.IPoint point) { return false; }
+
         public const string ExtensionName = "ESRI Object Editor";
 
         private readonly List<IExtension> extensions = new List<IExtension>();

@@ -8,6 +8,7 @@ namespace ESRI.ArcGIS.EditorExt
     public interface INetworkAnalysisExt
     {
         IGeometricNetwork CurrentNetwork { get; set; }
+        int NetworkCount { get; }
         void AddNetwork(IGeometricNetwork network);
         int FeatureLayerCount { get; }
         IFeatureLayer FeatureLayer(int index);

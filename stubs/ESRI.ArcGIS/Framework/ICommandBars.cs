@@ -4,5 +4,6 @@ namespace ESRI.ArcGIS.Framework
     public interface ICommandBars
     {
         ICommandItem Find(object identifier, bool noRecurse, bool noCreate);
+        ICommandBar Create(string Name, ESRI.ArcGIS.SystemUI.esriCmdBarType barType);
     }
 }

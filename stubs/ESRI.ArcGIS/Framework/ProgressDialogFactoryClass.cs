@@ -9,7 +9,7 @@ using ESRI.ArcGIS.Carto;
 namespace ESRI.ArcGIS.Framework
 {
     [System.Runtime.InteropServices.ProgId("esriFramework.ProgressDialogFactory")]
-    public class ProgressDialogFactoryClass
+    public class ProgressDialogFactoryClass : IProgressDialogFactory
     {
         /// <summary>A new progress dialog tied to the cancel tracker.</summary>
         public IStepProgressor Create(ITrackCancel trackCancel, int hWnd) { return new ProgressDialog { TrackCancel = trackCancel }; }

@@ -5,7 +5,7 @@ using ESRI.ArcGIS.esriSystem;
 
 namespace ESRI.ArcGIS.Framework
 {
-    public class StatusBar : IStatusBar, IStepProgressor
+    public class StatusBar : IStatusBar, IStepProgressor, IAnimationProgressor
     {
         private readonly Dictionary<int, string> panes = new Dictionary<int, string>();
 
@@ -28,6 +28,10 @@ namespace ESRI.ArcGIS.Framework
         }
         public void StepProgressBar() { Step(); }
         public void HideProgressBar() { Hide(); }
+        public IAnimationProgressor ProgressAnimation { get { return this; } }
+        public esriAnimations Animation { get; set; }
+        public void Play(int delay, int minimum, int maximum) { Show(); }
+        public void Stop() { Hide(); }
 
         // IStepProgressor
         public int MinRange { get; set; }

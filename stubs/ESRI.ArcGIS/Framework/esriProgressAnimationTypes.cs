@@ -8,5 +8,5 @@ using ESRI.ArcGIS.Carto;
 
 namespace ESRI.ArcGIS.Framework
 {
-    public enum esriProgressAnimationTypes { esriProgressSpiral = 0, esriDownloadFile = 1, esriProgressGlobe = 2 }
+    public enum esriProgressAnimationTypes { esriProgressSpiral = 0, esriDownloadFile = 1, esriProgressGlobe = 2, esriProgressSpinner = 3 }
 }

@@ -3,5 +3,9 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public class GPMultiValueTypeClass : IGPMultiValueType
     {
+        public IGPDataType MemberDataType { get; set; }
+        public string Name { get { return "GPMultiValueType"; } }
+        public string DisplayName { get { return "Multiple Value"; } }
+        public IGPValue CreateValue(string text) { var v = new GPMultiValueClass { MemberDataType = MemberDataType }; v.SetAsText(text); return v; }
     }
 }

@@ -1,7 +1,7 @@
 // Stand-in for the host's ESRI.ArcGIS.Geodatabase.IDEFeatureClass: a feature class data element.
 namespace ESRI.ArcGIS.Geodatabase
 {
-    public interface IDEFeatureClass : IDEGeoDataset
+    public interface IDEFeatureClass : IDEGeoDataset, IDETable
     {
     }
 }

@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IDEGeoDataset : IDataElement
     {
+        ESRI.ArcGIS.Geometry.IEnvelope Extent { get; set; }
+        ESRI.ArcGIS.Geometry.ISpatialReference SpatialReference { get; set; }
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IDETable : IDataElement
     {
+        IFields Fields { get; set; }
     }
 }

@@ -9,6 +9,7 @@ namespace ESRI.ArcGIS.Geodatabase
     {
         IFeatureClass OpenFeatureClass(string name);
         ITable OpenTable(string name);
+        IQueryDef CreateQueryDef();
         IFeatureDataset OpenFeatureDataset(string name);
         IRelationshipClass OpenRelationshipClass(string name);
         IFeatureClass CreateFeatureClass(string name, IFields fields, UID CLSID, UID EXTCLSID, esriFeatureType featureType, string shapeFieldName, string configKeyword);

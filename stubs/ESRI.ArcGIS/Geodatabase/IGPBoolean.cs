@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPBoolean : IGPValue
     {
+        bool Value { get; set; }
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPCoordinateSystem : IGPValue
     {
+        ESRI.ArcGIS.Geometry.ISpatialReference SpatialReference { get; set; }
     }
 }

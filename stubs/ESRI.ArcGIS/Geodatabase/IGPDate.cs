@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPDate : IGPValue
     {
+        System.DateTime Value { get; set; }
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPDouble : IGPValue
     {
+        double Value { get; set; }
     }
 }

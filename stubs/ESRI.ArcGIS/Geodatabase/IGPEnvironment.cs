@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPEnvironment
     {
+        string Name { get; set; }
+        IGPValue Value { get; set; }
     }
 }

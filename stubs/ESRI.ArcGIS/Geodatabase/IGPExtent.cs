@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPExtent : IGPValue
     {
+        ESRI.ArcGIS.Geometry.IEnvelope GetExtent(ref int pointCount);
+        void SetExtent(esriGPExtentEnum extentType, ESRI.ArcGIS.Geometry.IEnvelope extent, object snapRaster);
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPFeatureClassDomain : IGPDomain
     {
+        void AddType(ESRI.ArcGIS.Geometry.esriGeometryType type);
     }
 }

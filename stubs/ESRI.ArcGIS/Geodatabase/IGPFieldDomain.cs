@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPFieldDomain : IGPDomain
     {
+        void AddType(esriFieldType type);
+        void AddExcludeField(string fieldName);
     }
 }

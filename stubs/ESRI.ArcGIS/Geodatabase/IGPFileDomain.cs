@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPFileDomain : IGPDomain
     {
+        void AddType(string fileSuffix);
     }
 }

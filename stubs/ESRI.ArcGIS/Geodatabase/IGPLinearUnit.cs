@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPLinearUnit : IGPValue
     {
+        double Value { get; set; }
+        ESRI.ArcGIS.esriSystem.esriUnits Units { get; set; }
     }
 }

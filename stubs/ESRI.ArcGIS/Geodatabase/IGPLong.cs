@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPLong : IGPValue
     {
+        int Value { get; set; }
     }
 }

@@ -3,5 +3,10 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPMultiValue : IGPValue
     {
+        IGPDataType MemberDataType { get; set; }
+        int Count { get; }
+        IGPValue get_Value(int index);
+        void AddValue(IGPValue value);
+        void Clear();
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPMultiValueType : IGPDataType
     {
+        IGPDataType MemberDataType { get; set; }
     }
 }

@@ -3,5 +3,8 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPNumericDomain : IGPDomain
     {
+        double LowLimit { get; set; }
+        bool LowLimitInclusive { get; set; }
+        void SetHighLimit(bool inclusive, double highLimit);
     }
 }

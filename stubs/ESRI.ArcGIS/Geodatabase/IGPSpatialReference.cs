@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IGPSpatialReference : IGPValue
     {
+        ESRI.ArcGIS.Geometry.ISpatialReference SpatialReference { get; set; }
     }
 }

@@ -5,5 +5,9 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public interface IQueryDef
     {
+        string Tables { get; set; }
+        string SubFields { get; set; }
+        string WhereClause { get; set; }
+        ICursor Evaluate();
     }
 }

@@ -6,6 +6,7 @@ namespace ESRI.ArcGIS.Geodatabase
     public interface IVersion
     {
         string VersionName { get; }
+        string PathName { get; }
         string Description { get; }
         void RefreshVersion();
     }

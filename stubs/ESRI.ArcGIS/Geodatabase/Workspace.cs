@@ -117,6 +117,7 @@ namespace ESRI.ArcGIS.Geodatabase
             if (folder == null) throw new COMException("The feature class " + name + " was not found in " + Root + ".", unchecked((int)0x80040351));
             return (IFeatureClass)Open(folder, name, true);
         }
+        public IQueryDef CreateQueryDef() { return new QueryDef(this); }
         public ITable OpenTable(string name)
         {
             name = Clean(name);

@@ -8,7 +8,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>A curve of several parts (paths of a polyline, rings of a polygon); the point and segment
     /// collections run over all parts in order.</summary>
-    public abstract class PolycurveBase : GeometryBase, IPolycurve, IGeometryCollection, IPointCollection, ISegmentCollection, IZ
+    public abstract class PolycurveBase : GeometryBase, IPolycurve, IGeometryCollection, IPointCollection, IPointCollection2, ISegmentCollection, IZ
     {
         internal readonly List<CurveBase> Parts = new List<CurveBase>();
         internal abstract CurveBase NewPart();

@@ -7,7 +7,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>An area bounded by rings: outer rings clockwise, holes counter-clockwise.</summary>
     [ProgId("esriGeometry.Polygon")]
-    public class Polygon : PolycurveBase, IPolygon, IArea
+    public class Polygon : PolycurveBase, IPolygon, IPolygon4, IArea
     {
         internal override CurveBase NewPart() { return new Ring(); }
         public override esriGeometryType GeometryType { get { return esriGeometryType.esriGeometryPolygon; } }

@@ -5,6 +5,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     public enum esriSRGeoCS3Type
     {
-        esriSRGeoCS_NAD1983HARN = 4152
+        esriSRGeoCS_NAD1983HARN = 4152,
+        esriSRGeoCS_NAD1983 = 4269
     }
 }

@@ -17,5 +17,9 @@ namespace ESRI.ArcGIS.Geoprocessing
         public bool Enabled { get; set; } = true;
         public bool Altered { get; set; }
         public bool HasBeenValidated { get; set; }
+        public ESRI.ArcGIS.esriSystem.UID ControlCLSID { get; set; }
+        /// <summary>The names of the parameters this one depends on.</summary>
+        public System.Collections.Generic.List<string> Dependencies { get; } = new System.Collections.Generic.List<string>();
+        public void AddDependency(string dependency) { Dependencies.Add(dependency); }
     }
 }

@@ -29,7 +29,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             we.StartEditOperation();
         }
 
-        public void CleanupEditSession(bool abortEdits)
+        public void CleanupEditSession(bool abortEdits = false)
         {
             var we = _editSession ?? _workspace as IWorkspaceEdit;
             if (we == null) return;
@@ -78,6 +78,147 @@ namespace ESRI.ArcGIS.Geoprocessing
             Split(catalogPath, out folder, out name);
             var ws = (IRasterWorkspace)new RasterWorkspaceFactory().OpenFromFile(folder, 0);
             return ws.OpenRasterDataset(name);
+        }
+
+        /// <summary>The tools run in the application (the start makes one).</summary>
+        public bool InApplication { get { return true; } }
+        public bool CanAddToMap { get { return InApplication; } }
+
+        private static ESRI.ArcGIS.Carto.IMap FocusMap
+        {
+            get { return ((ESRI.ArcGIS.ArcMapUI.IMxDocument)new ESRI.ArcGIS.Framework.AppRef().Document).FocusMap; }
+        }
+
+        /// <summary>A parameter's value, or the value itself.</summary>
+        public IGPValue UnpackGPValue(object parameter)
+        {
+            var p = parameter as IGPParameter;
+            return p != null ? p.Value : parameter as IGPValue;
+        }
+
+        public void PackGPValue(IGPValue value, IGPParameter parameter) { ((IGPParameterEdit)parameter).Value = value; }
+
+        public IGPValue CreateParameterValue(string text, IGPDataType dataType, esriGPParameterDirection direction)
+        {
+            if (dataType != null) return dataType.CreateValue(text);
+            var s = new GPString(); s.SetAsText(text); return s;
+        }
+
+        /// <summary>One message a parameter: an error when a required input has no value or its value is outside the domain.</summary>
+        public IGPMessages InternalValidate(ESRI.ArcGIS.esriSystem.IArray paramInfo, ESRI.ArcGIS.esriSystem.IArray paramValues, bool updateValues, bool allowDerived, IGPEnvironmentManager envMgr)
+        {
+            var msgs = new GPMessages();
+            for (int i = 0; i < paramValues.Count; i++)
+            {
+                var p = paramValues.get_Element(i) as IGPParameter;
+                var v = UnpackGPValue(paramValues.get_Element(i));
+                var m = new GPMessage();
+                if (p != null && p.ParameterType == esriGPParameterType.esriGPParameterTypeRequired && p.Direction == esriGPParameterDirection.esriGPParameterDirectionInput && (v == null || v.IsEmpty()))
+                    m = new GPMessage(esriGPMessageType.esriGPMessageTypeError, 735, (p.DisplayName ?? p.Name) + ": Value is required");
+                else if (p != null && p.Domain != null && v != null && !v.IsEmpty())
+                {
+                    var d = p.Domain.ValidateValue(v);
+                    if (d != null && d.IsError()) m = (GPMessage)d;
+                }
+                msgs.Add(m);
+            }
+            return msgs;
+        }
+
+        public IDataElement CreateDataElement(string catalogPath, IGPDataType dataType, string workspace)
+        {
+            IDataElement de;
+            if (dataType is GPRasterLayerType) de = new DERasterDataset();
+            else if (dataType is GPFeatureLayerType) de = new DEFeatureClass();
+            else de = new DETable();
+            de.CatalogPath = catalogPath;
+            de.Name = Path.GetFileNameWithoutExtension((catalogPath ?? "").Replace('\\', '/'));
+            return de;
+        }
+
+        /// <summary>The table the value names, as a data element with its fields.</summary>
+        public IDETable DecodeDETable(IGPValue value)
+        {
+            var table = OpenTableFromString(value.GetAsText());
+            var fc = table as IFeatureClass;
+            IDETable de = fc != null ? (IDETable)new DEFeatureClass() : new DETable();
+            ((IDataElement)de).CatalogPath = value.GetAsText();
+            ((IDataElement)de).Name = ((IDataset)table).Name;
+            de.Fields = table.Fields;
+            return de;
+        }
+
+        public void DecodeFeatureLayer(IGPValue value, out IFeatureClass featureClass, out IQueryFilter queryFilter)
+        {
+            var layer = FindMapLayer(value.GetAsText()) as ESRI.ArcGIS.Carto.IFeatureLayer;
+            featureClass = layer != null ? layer.FeatureClass : OpenFeatureClassFromString(value.GetAsText());
+            queryFilter = null;
+        }
+
+        public ESRI.ArcGIS.Carto.ILayer DecodeLayer(IGPValue value) { return FindMapLayer(value.GetAsText()); }
+
+        public void DecodeRasterLayer(IGPValue value, out object rasterDataset)
+        {
+            var layer = FindMapLayer(value.GetAsText()) as ESRI.ArcGIS.Carto.IRasterLayer;
+            rasterDataset = layer != null ? (object)layer.Raster : OpenRasterDatasetFromString(value.GetAsText());
+        }
+
+        /// <summary>Puts the feature class or raster the value names into the focus map under the name.</summary>
+        public void AddToMap(IGPValue value, string name, bool isTemp = false, object mapLayer = null)
+        {
+            var ds = OpenDatasetFromLocation(value.GetAsText());
+            var fc = ds as IFeatureClass;
+            if (fc == null) return;
+            var layer = new ESRI.ArcGIS.Carto.FeatureLayer { FeatureClass = fc, Name = name };
+            FocusMap.AddLayer(layer);
+        }
+
+        public bool Exists(IGPValue value)
+        {
+            try { return value != null && OpenDatasetFromLocation(value.GetAsText()) != null; } catch (Exception) { return false; }
+        }
+
+        public IField FindField(IGPValue value, string fieldName)
+        {
+            var table = OpenTableFromString(value.GetAsText());
+            int i = table.Fields.FindField(fieldName);
+            return i < 0 ? null : table.Fields.get_Field(i);
+        }
+
+        /// <summary>The layer of the focus map with this name (or whose dataset the path names).</summary>
+        public ESRI.ArcGIS.Carto.ILayer FindMapLayer(string name)
+        {
+            var map = FocusMap;
+            for (int i = 0; i < map.LayerCount; i++)
+            {
+                var l = map.Layer(i);
+                if (string.Equals(l.Name, name, StringComparison.OrdinalIgnoreCase)) return l;
+            }
+            return null;
+        }
+
+        public ITable FindMapTable(string name)
+        {
+            var layer = FindMapLayer(name) as ESRI.ArcGIS.Carto.IFeatureLayer;
+            return layer != null ? (ITable)layer.FeatureClass : null;
+        }
+
+        public ESRI.ArcGIS.Carto.IEnumLayer GetMapLayers() { return FocusMap.Layers(null, true); }
+
+        public IDataset OpenDataset(IGPValue value) { return OpenDatasetFromLocation(value.GetAsText()); }
+        /// <summary>A layer of the feature class the path names (null where there is none).</summary>
+        public ESRI.ArcGIS.Carto.IGeoFeatureLayer OpenFeatureLayerFromString(string catalogPath)
+        {
+            var fc = OpenFeatureClassFromString(catalogPath);
+            return fc == null ? null : new ESRI.ArcGIS.Carto.FeatureLayer { FeatureClass = fc };
+        }
+        /// <summary>A layer of the raster the path names (null where there is none).</summary>
+        public ESRI.ArcGIS.Carto.IRasterLayer OpenRasterLayerFromString(string catalogPath)
+        {
+            try { if (OpenRasterDatasetFromString(catalogPath) == null) return null; } catch (System.Exception) { return null; }
+            var layer = new ESRI.ArcGIS.Carto.RasterLayer();
+            layer.CreateFromFilePath(catalogPath);
+            return layer;
         }
 
         /// <summary>The existing folder (found ignoring case) and the dataset name in it.</summary>

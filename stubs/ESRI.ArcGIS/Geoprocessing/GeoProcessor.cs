@@ -34,5 +34,12 @@ namespace ESRI.ArcGIS.Geoprocessing
         }
 
         public IGPMessages GetReturnMessages() { return null; }
+
+        /// <summary>The toolboxes added so far whose names fit the wild card (* and ?).</summary>
+        public IGpEnumList ListToolboxes(string wildCard)
+        {
+            var re = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(string.IsNullOrEmpty(wildCard) ? "*" : wildCard).Replace("\\*", ".*").Replace("\\?", ".") + "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            return new GpEnumList(toolboxes.FindAll(t => re.IsMatch(t)));
+        }
     }
 }

@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geoprocessing
 {
     public interface IGPEnvironmentManager
     {
+        ESRI.ArcGIS.Geodatabase.IGPEnvironment FindEnvironment(string Name);
     }
 }

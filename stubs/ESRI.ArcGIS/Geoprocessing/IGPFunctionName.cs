@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geoprocessing
 {
     public interface IGPFunctionName
     {
+        string MinimumProduct { get; set; }
     }
 }

@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geoprocessing
 {
     public interface IGPParameterEdit3 : IGPParameterEdit
     {
+        ESRI.ArcGIS.esriSystem.UID ControlCLSID { get; set; }
+        void AddDependency(string dependency);
     }
 }

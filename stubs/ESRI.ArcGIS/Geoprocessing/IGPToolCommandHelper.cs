@@ -3,5 +3,7 @@ namespace ESRI.ArcGIS.Geoprocessing
 {
     public interface IGPToolCommandHelper
     {
+        void SetTool(IGPTool tool);
+        void Invoke(object parameters);
     }
 }

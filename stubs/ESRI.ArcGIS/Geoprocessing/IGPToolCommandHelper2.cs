@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.Geoprocessing
 {
     public interface IGPToolCommandHelper2 : IGPToolCommandHelper
     {
+        void InvokeModal(int hWnd, ESRI.ArcGIS.esriSystem.IArray parameters, ref bool result, object messages);
     }
 }

@@ -8,5 +8,8 @@ namespace ESRI.ArcGIS.Geoprocessing
         IFeatureClass OpenFeatureClassFromString(string catalogPath);
         IRasterDataset OpenRasterDatasetFromString(string catalogPath);
         ITable OpenTableFromString(string catalogPath);
+        IDataset OpenDatasetFromLocation(string catalogPath);
+        void DecodeFeatureLayer(IGPValue value, out IFeatureClass featureClass, out IQueryFilter queryFilter);
+        IDataset OpenDataset(IGPValue value);
     }
 }

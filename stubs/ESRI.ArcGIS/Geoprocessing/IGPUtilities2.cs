@@ -9,7 +9,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// <summary>Starts an edit session (and operation) on the workspace of the class, as a tool does before it writes.</summary>
         void SetupEditSession(IClass inputClass);
         /// <summary>Ends the edit session opened by SetupEditSession, saving (abortEdits false) or discarding the edits.</summary>
-        void CleanupEditSession(bool abortEdits);
+        void CleanupEditSession(bool abortEdits = false);
         void StartEditOperation(IWorkspace workspace, bool withUndoRedo);
         void StopEditOperation(IWorkspace workspace, string operationName);
         ITable OpenTableFromString(string catalogPath);
@@ -17,5 +17,25 @@ namespace ESRI.ArcGIS.Geoprocessing
         object OpenFromString(string catalogPath);
         object Workspace { get; }
         void DecodeTableView(object value, out ITable table, out IQueryFilter queryFilter);
+        bool InApplication { get; }
+        bool CanAddToMap { get; }
+        IGPValue UnpackGPValue(object parameter);
+        void PackGPValue(IGPValue value, IGPParameter parameter);
+        IGPValue CreateParameterValue(string text, IGPDataType dataType, esriGPParameterDirection direction);
+        IGPMessages InternalValidate(ESRI.ArcGIS.esriSystem.IArray paramInfo, ESRI.ArcGIS.esriSystem.IArray paramValues, bool updateValues, bool allowDerived, IGPEnvironmentManager envMgr);
+        IDataElement CreateDataElement(string catalogPath, IGPDataType dataType, string workspace);
+        IDETable DecodeDETable(IGPValue value);
+        void DecodeFeatureLayer(IGPValue value, out IFeatureClass featureClass, out IQueryFilter queryFilter);
+        ESRI.ArcGIS.Carto.ILayer DecodeLayer(IGPValue value);
+        void DecodeRasterLayer(IGPValue value, out object rasterDataset);
+        void AddToMap(IGPValue value, string name, bool isTemp = false, object mapLayer = null);
+        bool Exists(IGPValue value);
+        IField FindField(IGPValue value, string fieldName);
+        ESRI.ArcGIS.Carto.ILayer FindMapLayer(string name);
+        ITable FindMapTable(string name);
+        ESRI.ArcGIS.Carto.IEnumLayer GetMapLayers();
+        IDataset OpenDataset(IGPValue value);
+        ESRI.ArcGIS.Carto.IGeoFeatureLayer OpenFeatureLayerFromString(string catalogPath);
+        ESRI.ArcGIS.Carto.IRasterLayer OpenRasterLayerFromString(string catalogPath);
     }
 }

@@ -14,5 +14,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         IGeoProcessorResult Execute(string name, IVariantArray values, ITrackCancel trackCancel);
         void AddToolbox(string toolbox);
         IGPMessages GetReturnMessages();
+        IGpEnumList ListToolboxes(string wildCard);
     }
 }

@@ -10,5 +10,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         object GetOutput(int index);
         string GetMessage(int index);
         object ReturnValue { get; }
+        ESRI.ArcGIS.Geodatabase.IGPMessages GetResultMessages();
     }
 }

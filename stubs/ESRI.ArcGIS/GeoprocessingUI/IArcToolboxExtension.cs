@@ -3,5 +3,6 @@ namespace ESRI.ArcGIS.GeoprocessingUI
 {
     public interface IArcToolboxExtension
     {
+        IArcToolbox ArcToolbox { get; }
     }
 }

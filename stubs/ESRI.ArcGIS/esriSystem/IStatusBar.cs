@@ -10,6 +10,7 @@ namespace ESRI.ArcGIS.esriSystem
         [IndexerName("Message")]
         string this[int pane] { get; set; }
         IStepProgressor ProgressBar { get; }
+        IAnimationProgressor ProgressAnimation { get; }
         bool Visible { get; set; }
         void ShowProgressBar(string message, int min, int max, int stepValue, bool onePanel);
         void StepProgressBar();

@@ -1,7 +1,7 @@
 // Stand-in for the host's ESRI.ArcGIS.esriSystem.IStepProgressor: a progress bar driven by steps.
 namespace ESRI.ArcGIS.esriSystem
 {
-    public interface IStepProgressor
+    public interface IStepProgressor : IProgressor
     {
         int MinRange { get; set; }
         int MaxRange { get; set; }

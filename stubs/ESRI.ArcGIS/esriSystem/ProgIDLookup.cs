@@ -9,7 +9,33 @@ namespace ESRI.ArcGIS.esriSystem
         /// <summary>The loaded class whose ProgId attribute or full name is progID; null when there is none.</summary>
         public static Type GetTypeFromProgID(string progID)
         {
+            // First the loaded classes; then, as COM's registry would, the assemblies that lie beside loaded ones.
+            return Find(progID, AppDomain.CurrentDomain.GetAssemblies()) ?? Find(progID, Beside());
+        }
+
+        private static System.Collections.Generic.IEnumerable<System.Reflection.Assembly> Beside()
+        {
+            var loaded = new System.Collections.Generic.HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            var folders = new System.Collections.Generic.HashSet<string>(StringComparer.OrdinalIgnoreCase);
             foreach (var a in AppDomain.CurrentDomain.GetAssemblies())
+            {
+                if (a.IsDynamic || string.IsNullOrEmpty(a.Location)) continue;
+                loaded.Add(System.IO.Path.GetFileName(a.Location));
+                folders.Add(System.IO.Path.GetDirectoryName(a.Location));
+            }
+            foreach (var folder in folders)
+                foreach (var file in System.IO.Directory.GetFiles(folder, "*.dll"))
+                {
+                    if (!loaded.Add(System.IO.Path.GetFileName(file))) continue;
+                    System.Reflection.Assembly a = null;
+                    try { a = System.Reflection.Assembly.LoadFrom(file); } catch (Exception) { }
+                    if (a != null) yield return a;
+                }
+        }
+
+        private static Type Find(string progID, System.Collections.Generic.IEnumerable<System.Reflection.Assembly> assemblies)
+        {
+            foreach (var a in assemblies)
             {
                 Type[] types;
                 try { types = a.GetTypes(); } catch (System.Reflection.ReflectionTypeLoadException e) { types = e.Types; }

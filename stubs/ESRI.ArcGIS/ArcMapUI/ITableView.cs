@@ -1,0 +1,8 @@
+// Stand-in for the host's ESRI.ArcGIS.ArcMapUI.ITableView: a view of a table's rows.
+namespace ESRI.ArcGIS.ArcMapUI
+{
+    public interface ITableView
+    {
+        ESRI.ArcGIS.Geodatabase.ITable Table { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+// Stand-in for the host's type ESRI.ArcGIS.Carto.IRasterStretchColorRampRenderer.
+namespace ESRI.ArcGIS.Carto
+{
+    public interface IRasterStretchColorRampRenderer
+    {
+        void ResetLabels();
+    }
+}

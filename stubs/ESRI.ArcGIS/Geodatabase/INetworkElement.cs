@@ -1,0 +1,7 @@
+// Stand-in for the host's type ESRI.ArcGIS.Geodatabase.INetworkElement.
+namespace ESRI.ArcGIS.Geodatabase
+{
+    public interface INetworkElement
+    {
+    }
+}

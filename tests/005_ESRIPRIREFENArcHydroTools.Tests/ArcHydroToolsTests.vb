@@ -1,0 +1,3 @@
+' Tests of part 005's jobs (to be written).
+Public Class ArcHydroToolsTests
+End Class
