@@ -57,6 +57,16 @@ Namespace ESRI.PRIREFEN.ApFramework
 
             E_OtherInputFormError
         End Enum
+        ' Part 025's names: the number a cancelled form's error carries, and the verify setting
+        ' of a layer form (0 checks the layers and shows the form only when one is missing; 1
+        ' shows the form, filled with the defaults).
+        Public Enum ApErrorNumber
+            K_ERROR_CANCEL = ApErrors.E_OperationCancelled
+        End Enum
+        Public Enum ApVerify
+            VerifyOnly = 0
+            StartWithDefaults = 1
+        End Enum
         ' Kinds of default workspace read from ProgParams/LocationType (VECTOR, RASTER): 0 a
         ' personal geodatabase (.mdb), 1 a file geodatabase (.gdb).
         Public Enum LocationTypes
@@ -226,6 +236,8 @@ Namespace ESRI.PRIREFEN.ApFramework
             conDefault_Save_Location = E_DefaultLocation
             ApUniqueIDTableLoc = K_VectorCatalog_NotDef
             K_BadFileName = K_VectorCatalog_NotDef
+            ' Name part 025 uses.
+            K_HelpTopic = E_HelpTopic
             ' Names parts 003 and 014 use.
             ProgramId = E_Title
             key_panelCaption = E_Title
@@ -241,6 +253,32 @@ Namespace ESRI.PRIREFEN.ApFramework
             key_ConfigXMLFileName = E_ConfigNodeName
 
 
+            ' Names part 010 uses: the keys of the layer form's parameters (title, help file, help topic, verify, map, configuration node).
+            SCB_TOOLNAME = E_Title : ap_KeyCaption = E_Title : cApKey_Caption = E_Title
+            eGRESREQCALLER_TITLE = E_Title : ApLayersTitle = E_Title : apSwMdiCaption = E_Title
+            titleString = E_Title : FORM_CAPTION = E_Title : eKeyFormTitle = E_Title
+            SCB_HELPTOOL = E_HelpFileName : ap_KeyHelpFile = E_HelpFileName
+            cApKey_HelpFile = E_HelpFileName : eGRESREQHELPFILELOCATION = E_HelpFileName
+            HelpFilename = E_HelpFileName : apHelpFile = E_HelpFileName
+            helpFilePath = E_HelpFileName : FORM_HELP_FILE = E_HelpFileName
+            eKeyFormhelpFile = E_HelpFileName : SCB_HELPTOOLTOPIC = E_HelpTopic
+            ap_KeyHelpTopic = E_HelpTopic : cApKey_HelpTopic = E_HelpTopic
+            eGRESREQHELPTOPIC = E_HelpTopic : HelpTopic = E_HelpTopic : apHelpTopic = E_HelpTopic
+            FORM_HELP_TOPIC = E_HelpTopic : eKeyFormhelpTopic = E_HelpTopic
+            SCB_USEXMLNAME = E_Verify : ap_KeyNumberOfFeaturesAllowed = E_Verify
+            cApKey_NumberOfLayers = E_Verify : eGRESREQSILENT = E_Verify
+            SelectMultipleApLayers = E_Verify : apHelpContext = E_Verify : minLayers = E_Verify
+            FORM_MULTI_LAYER_SELECT = E_Verify : eKeyFormhelpCommand = E_Verify
+            SCB_WORKINGMAP = E_MapName : ap_KeyTitle = E_MapName : cApKey_Map = E_MapName
+            eGRESREQDOCUMENT = E_MapName : MapName = E_MapName : apGroupName = E_MapName
+            obuName = E_MapName : FORM_MAP_NAME = E_MapName : eKeyFormMapName = E_MapName
+            SCB_ACTIVEXMLFILE = E_ConfigNodeName : ap_KeyXMLFile = E_ConfigNodeName
+            cApKey_NodeXmlSettings = E_ConfigNodeName
+            eGRESREQFRAMEWORKCONFIG = E_ConfigNodeName : UsedToFindConfigNode = E_ConfigNodeName
+            apActiveNode = E_ConfigNodeName : configXml = E_ConfigNodeName
+            FORM_XML_CONFIG_NAME = E_ConfigNodeName : eKeyFormConfigFileName = E_ConfigNodeName
+            ' Name part 010 uses: the message of a cancelled operation's error.
+            defaultOperationCancelledMsg = ApErrors.E_OperationCancelled
         End Enum
 
 

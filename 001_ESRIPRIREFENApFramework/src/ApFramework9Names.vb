@@ -146,4 +146,15 @@ Public Enum ApFieldMustExist
     apAddIfNotExist = E_CheckOrCreate
 End Enum
 
+' Names part 010 uses: the positions of GetApLayersByCollection's result (the layers, the error)
+' and the debug level that means no debugging.
+Public Enum ApDictionaryKeyConstants
+    RETURN_APLAYERS = ApConfigWork.FrameWorkReturns.ApLayers
+    RETURN_APERROR = ApConfigWork.FrameWorkReturns.ApErrorObj
+End Enum
+
+Public Enum eProgDebugLevel
+    K_NoDebug = 0
+End Enum
+
 End Namespace

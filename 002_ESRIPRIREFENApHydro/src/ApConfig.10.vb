@@ -385,7 +385,7 @@ Partial Public Class ApConfig
         End Try
     End Function
 
-    Public Shared Function stopEditor(ByRef pWorkspace As IWorkspace, bSave As Boolean, sMsg As String) As Boolean
+    Public Shared Function stopEditor(ByRef pWorkspace As IWorkspace, Optional bSave As Boolean = True, Optional sMsg As String = "") As Boolean
         stopEditor = True
         Try
             ' Only workspaces that are not file-system are stopped here; local database

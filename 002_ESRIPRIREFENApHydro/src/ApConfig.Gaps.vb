@@ -71,4 +71,19 @@ Partial Public Class ApConfig
         Public Radius As Double
         Public FCBest As ESRI.ArcGIS.Geodatabase.IFeatureClass
     End Structure
+
+    ' Names part 010 uses: a point projected as ArcHydroOp.doProjection1 does it.
+    Public Shared Function doProjection(ppoint As ESRI.ArcGIS.Geometry.IPoint, ipToSpRef As ESRI.ArcGIS.Geometry.ISpatialReference, Optional ipFromSpRef As ESRI.ArcGIS.Geometry.ISpatialReference2 = Nothing, Optional FromProjText As String = "", Optional FromProjFileName As String = "") As ESRI.ArcGIS.Geometry.IPoint
+        Return ArcHydroOp.doProjection1(ppoint, ipToSpRef, ipFromSpRef, FromProjText, FromProjFileName)
+    End Function
+
+    ' Names part 013 uses: whether the layer form lets the user pick layers, and how many.
+    Public Enum eAllowLayerSelection
+        No = 0
+        Yes = -1
+    End Enum
+    Public Enum eLayerselection
+        SingleLayerSelection = 0
+        MultipleLayerSelection = 1
+    End Enum
 End Class

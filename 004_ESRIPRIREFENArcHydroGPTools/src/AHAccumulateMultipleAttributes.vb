@@ -700,7 +700,7 @@ Public Class AHAccumulateMultipleAttributes
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                        ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                       ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                       ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             ' The message for the attributes parameter is replaced with an empty one, so the
             ' dialog shows no validation message on the value table.
@@ -713,7 +713,7 @@ Public Class AHAccumulateMultipleAttributes
     End Sub
 
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                     ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+                     ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             Dim parameter0 As IGPParameter
             Dim parameter01 As IGPParameter

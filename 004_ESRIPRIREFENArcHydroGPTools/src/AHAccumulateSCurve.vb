@@ -67,35 +67,35 @@ Public Class AHAccumulateSCurve
     Public Const EventsId As String = "3dd997cf-c6df-4d55-980c-652553486fab"
     Private pHelpContextID As Long = 60060201
 
-    ReadOnly Property DialogCLSID() As UID
+    ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property DialogCLSID1() As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID1() As UID
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Accumulate Incremental TimeSeries"
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim mvResult As IGPMessages
             ' pParameters must already be set, by Validate or UpdateParameters, before Execute
@@ -431,12 +431,12 @@ Public Class AHAccumulateSCurve
         End Try
     End Sub
 
-    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         'If you overloaded this you need to handle everything inside of your method or call the framework method
         Return Nothing
     End Function
 
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         'If you overloaded this you need to handle everything inside of your method or call the framework method
         Try
             'store the parameters
@@ -456,85 +456,85 @@ Public Class AHAccumulateSCurve
         End Try
     End Function
 
-    ReadOnly Property FullName() As IName
+    ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim pGPFunctionFactory As IGPFunctionFactory = New AHGPFunctionFactory
             Return (pGPFunctionFactory.GetFunctionName("AccumulateIncrementalTimeSeries"))
         End Get
     End Property
 
-    Private ReadOnly Property FullName1() As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property FullName1() As IName
         Get
             Return Nothing
         End Get
     End Property
 
-    Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         'Explicitly return Nothing for all other cases 
         Return Nothing
     End Function
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    ReadOnly Property HelpContext() As Integer
+    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return pHelpContextID
         End Get
     End Property
 
-    Private ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext1() As Integer
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String
+    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Private ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Function IsLicensed1() As Boolean
         Return False
     End Function
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    ReadOnly Property MetadataFile() As String
+    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return g_metaDataFile
         End Get
     End Property
 
-    Private ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property Name() As String
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "AccumulateIncrementalTimeSeries"
         End Get
     End Property
 
-    Private ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Private ReadOnly Property Name1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property ParameterInfo() As IArray
+    ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
 
@@ -625,7 +625,7 @@ Public Class AHAccumulateSCurve
         End Get
     End Property
 
-    Private ReadOnly Property ParameterInfo1() As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo1() As IArray
         Get
             Return Nothing
         End Get

@@ -66,20 +66,20 @@ Public Class AHAccumulateShapes
 
 #Region "Interface Implementation"
   '''<summary>Name of the tool displayed on ArcGIS Toolbox</summary> 
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
     Get
       Return C_AccumulateShape 'AccumulateShapes
     End Get
   End Property
 
   '''<summary>Name Description</summary>
-  Public ReadOnly Property DisplayName() As String
+  Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
     Get
       Return "Accumulate Shapes"
     End Get
   End Property
   '''<summary>Parameter Definition</summary>
-  Public ReadOnly Property ParameterInfo() As IArray
+  Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
     Get
       Dim prjName As String
       Try
@@ -187,7 +187,7 @@ Public Class AHAccumulateShapes
   End Property
 
   '''<summary>Validate the input parameters and return the error and warning messages</summary>
-  Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+  Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
     Try
       'if no parameters are defined, get the parameters definition from the parameterinfo
       If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
@@ -202,7 +202,7 @@ Public Class AHAccumulateShapes
   End Function
 
   '''<summary>This function is used to execute the tool</summary>
-  Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+  Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
     Dim pMxDoc As IMxDocument
     Dim pCV As IContentsView
     Dim sr As ISpatialReference = Nothing
@@ -387,7 +387,7 @@ Public Class AHAccumulateShapes
   End Sub
 
   '''<summary>Distinguish your tool in the ArcCatalog and ArcToolbox windows with a full name (Toolset.ToolName)</summary> 
-  Public ReadOnly Property FullName() As IName
+  Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
     Get
       'empty namespace
       Dim nameFactory As IGPFunctionFactory = New AHGPFunctionFactory
@@ -397,49 +397,49 @@ Public Class AHAccumulateShapes
   End Property
 
   '''<summary>Return the ArcMap renderer for this tool's output</summary>
-  Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+  Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
     Return Nothing
   End Function
 
   '''<summary>Help context ID of the tool</summary> 
-  Public ReadOnly Property HelpContext() As Integer
+  Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
     Get
       Return m_helpContextID
     End Get
   End Property
 
   '''<summary>Used to activate help for your tool</summary> 
-  Public ReadOnly Property HelpFile() As String
+  Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
     Get
       Return "arc_hydro_toolbox.chm"
     End Get
   End Property
 
   '''<summary>Used to flag the tool that requires a special license to run</summary>
-  Public Function IsLicensed() As Boolean
+  Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
     Return True
   End Function
 
   '''<summary>Metadata file of the tool</summary> 
-  Public ReadOnly Property MetadataFile() As String
+  Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
     Get
       Return m_metaDataFile
     End Get
   End Property
 
   '''<summary>Custom dialog of the tool</summary> 
-  Public ReadOnly Property DialogCLSID() As UID
+  Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
     Get
       Return Nothing
     End Get
   End Property
 
-  ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+  ReadOnly Property IGPFunction2_DialogCLSID() As UID
     Get
     End Get
   End Property
 
-  ReadOnly Property IGPFunction2_DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+  ReadOnly Property IGPFunction2_DisplayName() As String
     Get
     End Get
   End Property
@@ -448,11 +448,11 @@ Public Class AHAccumulateShapes
   Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
   End Sub
 
-  Sub IGPFunction2_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+  Sub IGPFunction2_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
     Me.Execute1(paramvalues, TrackCancel, envMgr, message)
   End Sub
 
-  ReadOnly Property IGPFunction2_FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+  ReadOnly Property IGPFunction2_FullName() As IName
     Get
     End Get
   End Property
@@ -460,16 +460,16 @@ Public Class AHAccumulateShapes
   Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
   End Function
 
-  Function IGPFunction2_GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+  Function IGPFunction2_GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
     Return Me.GetRenderer1(pParam)
   End Function
 
-  ReadOnly Property IGPFunction2_HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+  ReadOnly Property IGPFunction2_HelpContext() As Integer
     Get
     End Get
   End Property
 
-  ReadOnly Property IGPFunction2_HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+  ReadOnly Property IGPFunction2_HelpFile() As String
     Get
     End Get
   End Property
@@ -477,27 +477,27 @@ Public Class AHAccumulateShapes
   Public Function IsLicensed1() As Boolean
   End Function
 
-  Function IGPFunction2_IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+  Function IGPFunction2_IsLicensed() As Boolean
     Return Me.IsLicensed1()
   End Function
 
-  ReadOnly Property IGPFunction2_MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+  ReadOnly Property IGPFunction2_MetadataFile() As String
     Get
     End Get
   End Property
 
-  ReadOnly Property IGPFunction2_Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+  ReadOnly Property IGPFunction2_Name() As String
     Get
     End Get
   End Property
 
-  ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+  ReadOnly Property IGPFunction2_ParameterInfo() As IArray
     Get
     End Get
   End Property
 
   '''<summary>This function validates the values of the parameters, and returns error and warming messages.  Any parameter values made with UpdateParameters will already exist in the parameters variable.  Messages generated from this function will automatically be displayed on the tool dialog.  Use the “message” variable to return any messages; otherwise it should be returned as Nothing in this function.  This function will be called internally by Tool Validator.</summary> 
-  Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+  Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
     Try
       If Messages.IsError Then
       End If
@@ -507,7 +507,7 @@ Public Class AHAccumulateShapes
     End Try
   End Sub
   '''<summary>This sub is used to update parameters after the paramvalues are changed by users.</summary> 
-  Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+  Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
     Try
       ' The first update switches to project mode and rebuilds the parameters with the project's
       ' configured layers.
@@ -561,7 +561,7 @@ Public Class AHAccumulateShapes
   Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
   End Function
 
-  Function IGPFunction2_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+  Function IGPFunction2_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
     Return Me.Validate1(paramvalues, updateValues, envMgr)
   End Function
 

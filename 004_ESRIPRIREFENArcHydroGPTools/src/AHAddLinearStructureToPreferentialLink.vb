@@ -398,7 +398,7 @@ Public Class AHAddLinearStructureToPreferentialLink
     ''' Fills the configured field names into the two output parameters. Each one is handled
     ''' only when the user has already given a value.
     ''' </summary>
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
 
             ' From here on, InternalValidate in Validate and in Execute works on this values
@@ -471,7 +471,7 @@ Public Class AHAddLinearStructureToPreferentialLink
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Dim bError As Boolean = Messages.IsError
         Catch ex As Exception

@@ -58,19 +58,19 @@ Public Class AHAdjustFlowDirectioninLakes
 #End Region
  
 #Region "IGPFunction2 Implementation"
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
     Get
       Return "AdjustFlowDirectioninLakes"
     End Get
   End Property
 
-  Public ReadOnly Property DisplayName() As String
+  Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
     Get
       Return "Adjust Flow Direction in Lakes"
     End Get
   End Property
 
-  Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+  Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
     Get
       Try
         ' In configured mode, reuse the program manager of the current map if there is one.
@@ -165,7 +165,7 @@ Public Class AHAdjustFlowDirectioninLakes
     End Get
   End Property
 
-  Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+  Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
     Try
       ' Builds the parameter definitions on first use.
       If m_parameters Is Nothing Then m_parameters = ParameterInfo
@@ -180,7 +180,7 @@ Public Class AHAdjustFlowDirectioninLakes
     End Try
   End Function
 
-  Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+  Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
     Dim spatialReference As ISpatialReference = Nothing
     Try
       Dim shortMsg As String
@@ -333,7 +333,7 @@ Public Class AHAdjustFlowDirectioninLakes
     End Try
   End Sub
 
-  Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+  Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
     Get
       Dim factory As IGPFunctionFactory = New AHGPFunctionFactory
       ' The factory looks the tool up by Name, so Name must match the name the factory registers.
@@ -341,92 +341,92 @@ Public Class AHAdjustFlowDirectioninLakes
     End Get
   End Property
 
-  Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+  Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
     Return Nothing
   End Function
 
-  Public ReadOnly Property HelpContext() As Integer
+  Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
     Get
       Return m_helpContextID
     End Get
   End Property
 
-  Public ReadOnly Property HelpFile() As String
+  Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
     Get
       Return "arc_hydro_toolbox.chm"
     End Get
   End Property
 
-  Public Function IsLicensed() As Boolean
+  Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
     Return True
   End Function
 
-  Public ReadOnly Property MetadataFile() As String
+  Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
     Get
       Return m_metaDataFile
     End Get
   End Property
 
  
-  Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+  Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
     Get
       Return Nothing
     End Get
   End Property
 
-  Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+  Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
     Get
     End Get
   End Property
 
-  Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+  Private ReadOnly Property DisplayName1() As String
     Get
     End Get
   End Property
 
-  Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+  Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
   End Sub
 
-  Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+  Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
     Get
     End Get
   End Property
 
-  Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+  Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
   End Function
 
-  Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+  Private ReadOnly Property HelpContext1() As Integer
     Get
     End Get
   End Property
 
-  Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+  Private ReadOnly Property HelpFile1() As String
     Get
     End Get
   End Property
 
-  Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+  Public Function IsLicensed1() As Boolean
 
   End Function
 
 
-  Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+  Private ReadOnly Property MetadataFile1() As String
     Get
     End Get
   End Property
 
-  Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+  Private ReadOnly Property Name1() As String
     Get
     End Get
   End Property
 
-  Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+  Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
     Get
     End Get
   End Property
-  Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+  Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
     Try
       Messages.IsError()
     Catch ex As Exception
@@ -434,7 +434,7 @@ Public Class AHAdjustFlowDirectioninLakes
     End Try
 
   End Sub
-  Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+  Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
     Try
       'initialize m_parameters if tool is called from ArcHydro
       If m_iInitTool <> 0 Then
@@ -485,7 +485,7 @@ Public Class AHAdjustFlowDirectioninLakes
 
   End Sub
 
-  Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+  Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
   End Function
 #End Region

@@ -162,7 +162,7 @@ Public Class AHAdjustFlowDirectioninStreams
     End Property
 
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, _
-            ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+            ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' Execute reads m_parameters too, so it must be filled before the first
             ' validation.
@@ -178,7 +178,7 @@ Public Class AHAdjustFlowDirectioninStreams
     End Function
 
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, _
-                    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+                    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         'first check the license for the Spatial Analyst extension
         Dim errMessage As String = ""
         Try
@@ -348,7 +348,7 @@ Public Class AHAdjustFlowDirectioninStreams
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
@@ -364,7 +364,7 @@ Public Class AHAdjustFlowDirectioninStreams
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
@@ -385,15 +385,15 @@ Public Class AHAdjustFlowDirectioninStreams
     ''' points behave the same.
     ''' </summary>
     Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, _
-                    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+                    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
         Execute(paramvalues, TrackCancel, envMgr, message)
     End Sub
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         Return Nothing
     End Function
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Return IsLicensed()
     End Function
 
@@ -450,7 +450,7 @@ Public Class AHAdjustFlowDirectioninStreams
             ApConfig.Write2Log(exc.ToString, False, -1, True, "", Nothing)
         End Try
     End Sub
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 

@@ -355,61 +355,61 @@ Public Class AHAssignStreamSlope
 
     End Property
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID As UID
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DisplayName As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName As String
         Get
 
         End Get
     End Property
 
-    Public Sub Execute1(paramvalues As IArray, TrackCancel As ITrackCancel, envMgr As IGPEnvironmentManager, message As IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(paramvalues As IArray, TrackCancel As ITrackCancel, envMgr As IGPEnvironmentManager, message As IGPMessages)
 
     End Sub
 
-    Private ReadOnly Property IGPFunction2_FullName As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName As IName
         Get
 
         End Get
     End Property
 
-    Public Function GetRenderer1(pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(pParam As IGPParameter) As Object
 
     End Function
 
-    Private ReadOnly Property IGPFunction2_HelpContext As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext As Integer
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpFile As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile As String
         Get
 
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property IGPFunction2_MetadataFile As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile As String
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_Name As String Implements IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name As String
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_ParameterInfo As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo As IArray
         Get
 
         End Get
@@ -455,7 +455,7 @@ Public Class AHAssignStreamSlope
         End Try
     End Sub
 
-    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Return Nothing
     End Function
 

@@ -34,61 +34,61 @@ Public Class AHBatchSubwatershedDelineation
     Private m_subWatershedIndex As Int32
     Private m_subWatershedPointIndex As Int32
 
-    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name, ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "BatchSubwatershedDelineation"
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName, ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Batch Subwatershed Delineation"
         End Get
     End Property
 
-    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName, ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factoryname As IGPFunctionFactory = New AHGPFunctionFactory
             Return factoryname.GetFunctionName("BatchSubwatershedDelineation")
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer, ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 
         Return Nothing
 
     End Function
 
-    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed, ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
     ' no custom dialog (optional)
-    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID, ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo, ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 'create the parameter array
@@ -161,7 +161,7 @@ Public Class AHBatchSubwatershedDelineation
         End Get
     End Property
 
-    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate, ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' The parameter definitions are built only on the first call. After that,
             ' UpdateParameters replaces m_parameters with the current values.
@@ -284,7 +284,7 @@ Public Class AHBatchSubwatershedDelineation
     End Sub
 
 
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute, ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim errorMessages As String
 

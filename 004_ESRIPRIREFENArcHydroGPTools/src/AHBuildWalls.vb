@@ -464,61 +464,61 @@ Public Class AHBuildWalls
     End Sub
 #End Region
 #Region "GPFunction2 members"
-    Public ReadOnly Property DialogCLSID1() As UID Implements IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As UID
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Return Nothing
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Return Nothing
         End Get
@@ -582,7 +582,7 @@ Public Class AHBuildWalls
         End Try
     End Sub
 
-    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction.Validate
+    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Return Nothing
     End Function
 #End Region

@@ -330,7 +330,7 @@ Public Class AHCalculateLengthDownstreamforEdges
   Public Sub Execute(ByVal paramvalues As IArray, _
                      ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                      ByVal envMgr As Geoprocessing.IGPEnvironmentManager, _
-                     ByVal message As Geoprocessing.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+                     ByVal message As Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
     Dim complete As String = Nothing
     Dim pEdgeFLayer As IFeatureLayer
     Dim pEdgeFC As IFeatureClass = Nothing
@@ -489,23 +489,23 @@ Public Class AHCalculateLengthDownstreamforEdges
   ''' These IGPFunction members only forward to the IGPFunction2 members above, so both interfaces
   ''' behave the same.
   ''' </summary>
-  Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+  Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
     Return Nothing
   End Function
 
-  ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+  ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
     Get
       Return Me.ParameterInfo
     End Get
   End Property
 
-  ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+  ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
     Get
       Return Me.DialogCLSID
     End Get
   End Property
 
-  ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+  ReadOnly Property DisplayName1() As String
     Get
       Return Me.DisplayName
     End Get
@@ -514,39 +514,39 @@ Public Class AHCalculateLengthDownstreamforEdges
   Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-               ByVal message As ESRI.ArcGIS.Geoprocessing.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+               ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
     Execute(paramvalues, trackcancel, envMgr, message)
   End Sub
 
-  ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+  ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
     Get
       Return Me.FullName
     End Get
   End Property
 
-  ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+  ReadOnly Property HelpContext1() As Integer
     Get
       Return Me.HelpContext
     End Get
   End Property
 
-  ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+  ReadOnly Property HelpFile1() As String
     Get
       Return Me.HelpFile
     End Get
   End Property
 
-  Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+  Function IsLicensed1() As Boolean
     Return Me.IsLicensed()
   End Function
 
-  ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+  ReadOnly Property MetadataFile1() As String
     Get
       Return Me.MetadataFile
     End Get
   End Property
 
-  ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+  ReadOnly Property Name1() As String
     Get
       Return Me.Name
     End Get
@@ -555,7 +555,7 @@ Public Class AHCalculateLengthDownstreamforEdges
   Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                      ByVal updateValues As Boolean, _
                      ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) _
-                     As ESRI.ArcGIS.Geoprocessing.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+                     As ESRI.ArcGIS.Geodatabase.IGPMessages
     Return Me.Validate(paramvalues, updateValues, envMgr)
   End Function
 

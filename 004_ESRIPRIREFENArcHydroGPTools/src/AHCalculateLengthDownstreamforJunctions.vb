@@ -199,7 +199,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
     End Function
 
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             Dim pParamStr As ESRI.ArcGIS.Geoprocessing.IGPParameter
             Dim pfileParam As ESRI.ArcGIS.Geoprocessing.IGPParameter3
@@ -329,7 +329,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Messages.IsError()
         Catch ex As Exception

@@ -51,20 +51,20 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
     ''' <summary>
     ''' Must match the name passed to the function factory in FullName.
     ''' </summary>
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "ComputeGreenAmptParameters"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Compute Green and Ampt Parameters"
         End Get
     End Property
 
 
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim pName As IName
             Dim pFnFact As IGPFunctionFactory = New AHGPFunctionFactory
@@ -74,17 +74,17 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
 
@@ -94,17 +94,17 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
     ''' Always reports licensed. The Spatial Analyst license is checked in Execute instead, so a
     ''' missing license shows up as an execution error.
     ''' </summary>
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
 
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
@@ -116,7 +116,7 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
     ''' messages and values at 0 to 6, and UpdateParameters writes to element 7, so inserting or
     ''' reordering a parameter means updating both.
     ''' </summary>
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
 
             Try
@@ -244,7 +244,7 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
     ''' messages.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, _
-                    ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+                    ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo()
@@ -271,7 +271,7 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
     ''' on the subwatershed input stops the run. The grids are handed on with whatever value
     ''' they hold.
     ''' </summary>
-    Public Sub Execute(paramvalues As IArray, trackcancel As ITrackCancel, envMgr As IGPEnvironmentManager, message As IGPMessages)
+    Public Sub Execute(paramvalues As IArray, trackcancel As ITrackCancel, envMgr As IGPEnvironmentManager, message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             ' check Spatial Analyst extension
             Dim ErrorMessage As String
@@ -609,52 +609,52 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
         End Try
     End Sub
 
-    Public ReadOnly Property DialogCLSID1() As UID Implements IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As UID
         Get
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
-    Public ReadOnly Property FullName1() As IName Implements IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
     End Function
 
-    Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo1() As IArray Implements IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
         End Get
     End Property
@@ -752,7 +752,7 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
 
     Public Function Validate1(ByVal paramvalues As IArray, _
                     ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages _
-                    Implements IGPFunction2.Validate
+
     End Function
 
 #End Region

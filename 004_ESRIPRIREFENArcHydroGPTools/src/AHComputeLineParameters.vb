@@ -42,20 +42,20 @@ Public Class AHComputeLineParameters
 	Public Const InterfaceId As String = "de2505b4-b35f-4379-8913-2546326dba27"
 	Public Const EventsId As String = "d0ed30f7-2344-4ec3-a0ac-bdd2a47e4638"
 
-	ReadOnly Property Name() As String
+	ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
 		Get
 			Return "ComputeLineParameters"
 		End Get
 	End Property
 
-	ReadOnly Property DisplayName() As String
+	ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
 		Get
 			Return "Compute Line Parameters"
 		End Get
 	End Property
 
 
-	ReadOnly Property ParameterInfo() As IArray
+	ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
 		Get
 			Dim strName As String
 
@@ -178,7 +178,7 @@ Public Class AHComputeLineParameters
 	End Property
 
 	Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, _
-	ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+	ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
 		Try
 			' m_parameters is built lazily. UpdateParameters later replaces it with the
 			' current values.
@@ -195,7 +195,7 @@ Public Class AHComputeLineParameters
 	Sub Execute(ByVal paramvalues As IArray, _
 	  ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
 	  ByVal envMgr As IGPEnvironmentManager, _
-	  ByVal message As IGPMessages)
+	  ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
 		Dim strErr As String
 		Dim ptableLine As ITable
@@ -704,95 +704,95 @@ Public Class AHComputeLineParameters
 	''' <summary>
 	''' The name passed to the factory must equal Name for the function to resolve.
 	''' </summary>
-	ReadOnly Property FullName() As IName
+	ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
 		Get
 			Dim pGPFnFactory As IGPFunctionFactory = New AHGPFunctionFactory
 			Return CType(pGPFnFactory.GetFunctionName("ComputeLineParameters"), IName)
 		End Get
 	End Property
 
-	Function GetRenderer(ByVal pParam As IGPParameter) As Object
+	Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 		' not implemented
 		Return Nothing
 	End Function
 
-	ReadOnly Property HelpContext() As Integer
+	ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
 		Get
 			Return m_helpContextID
 		End Get
 	End Property
 
-	ReadOnly Property HelpFile() As String
+	ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
 		Get
 			Return "arc_hydro_toolbox.chm"
 		End Get
 	End Property
 
-	Function IsLicensed() As Boolean
+	Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
 		Return True
 	End Function
 
-	ReadOnly Property MetadataFile() As String
+	ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
 		Get
 			Return m_metaDataFile
 		End Get
 	End Property
 
-	ReadOnly Property DialogCLSID() As UID
+	ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
 		Get
 
 			Return Nothing
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+	Private ReadOnly Property IGPFunction2_DialogCLSID() As UID
 		Get
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+	Private ReadOnly Property IGPFunction2_DisplayName() As String
 		Get
 		End Get
 	End Property
 
-	Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+	Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
 	End Sub
 
-	Private ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
+	Private ReadOnly Property IGPFunction2_FullName() As IName
 		Get
 		End Get
 	End Property
 
-	Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+	Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
 	End Function
 
-	Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+	Private ReadOnly Property IGPFunction2_HelpContext() As Integer
 		Get
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+	Private ReadOnly Property IGPFunction2_HelpFile() As String
 		Get
 		End Get
 	End Property
 
-	Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+	Public Function IsLicensed1() As Boolean
 
 	End Function
 
-	Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+	Private ReadOnly Property IGPFunction2_MetadataFile() As String
 		Get
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+	Private ReadOnly Property IGPFunction2_Name() As String
 		Get
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+	Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray
 		Get
 		End Get
 	End Property
@@ -860,7 +860,7 @@ Public Class AHComputeLineParameters
 		End Try
 	End Sub
 
-	Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+	Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
 	End Function
 End Class

@@ -41,49 +41,49 @@ Public Class AHConstruct3DLine : Implements ESRI.ArcGIS.Geoprocessing.IGPFunctio
     Private m_line3dIndex As Integer
     Private m_rawDEMindex As Integer
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "Construct3DLine"
         End Get
     End Property
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Construct 3D Line"
         End Get
     End Property
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim aGPFactory As IGPFunctionFactory = New AHGPFunctionFactory
             Return CType(aGPFactory.GetFunctionName("Construct3DLine"), IName)
         End Get
     End Property
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 If m_gpUtilities Is Nothing Then
@@ -139,7 +139,7 @@ Public Class AHConstruct3DLine : Implements ESRI.ArcGIS.Geoprocessing.IGPFunctio
             End Try
         End Get
     End Property
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' Parameter definitions are built on the first Validate call.
             If m_parameters Is Nothing Then
@@ -161,7 +161,7 @@ Public Class AHConstruct3DLine : Implements ESRI.ArcGIS.Geoprocessing.IGPFunctio
             Write2Log(ex.ToString, False, -1, True, "", Nothing)
         End Try
     End Function
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             ' This validation does not update values. Its maximum severity only decides whether a
             ' second validation is needed.
@@ -322,7 +322,7 @@ Public Class AHConstruct3DLine : Implements ESRI.ArcGIS.Geoprocessing.IGPFunctio
         End Try
     End Sub
 
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
@@ -360,54 +360,54 @@ Public Class AHConstruct3DLine : Implements ESRI.ArcGIS.Geoprocessing.IGPFunctio
         End Try
     End Sub
 
-    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 
     End Function
 
-    Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Function IsLicensed1() As Boolean
 
     End Function
 
-    Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID() As UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName() As IName
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray
         Get
         End Get
     End Property

@@ -80,20 +80,20 @@ Public Class AHCreateDrainageLineStructures
 #End Region
 
 #Region "Class Properties"
-    ReadOnly Property Name() As String
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "CreateDrainageLineStructures"
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Create Drainage Line Structures"
         End Get
     End Property
 
 
-    ReadOnly Property ParameterInfo() As IArray
+    ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 ' m_iInitTool stays -9999 until UpdateParameters sets it to 0. Before that,
@@ -265,7 +265,7 @@ Public Class AHCreateDrainageLineStructures
 
 #Region "Class Methods"
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                             ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+                             ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then
                 m_parameters = ParameterInfo
@@ -295,7 +295,7 @@ Public Class AHCreateDrainageLineStructures
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                        ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                        ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                       ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                       ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim ErrMsg As String
 
         Try
@@ -779,7 +779,7 @@ Public Class AHCreateDrainageLineStructures
         Return workspaceFact.OpenFromFile(pathName, 0)
     End Function
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             '//The fullname format for all user installed geoprocessing
             '//is <path.namespace.toolname>
@@ -788,38 +788,38 @@ Public Class AHCreateDrainageLineStructures
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         GetRenderer = Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         '//use to set the context ID for custom help
         Get
             Return CInt(m_helpContextID)
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         'use to define a custom CHM
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         '//The IsLicensed function denotes whether or not the current tool can be used based on 
         '//the users product and extension licensing.
         IsLicensed = True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         '// Provide path to file.
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         '//use to control ArcCatalog dialog
         Get
             Return Nothing
@@ -828,69 +828,69 @@ Public Class AHCreateDrainageLineStructures
 
 #End Region
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName() As String
         Get
         End Get
     End Property
 
-    Private Sub IGPFunction2_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Private Sub IGPFunction2_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
         Execute1(paramvalues, TrackCancel, envMgr, message)
     End Sub
     Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
-    Private ReadOnly Property IGPFunction2_FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
         End Get
     End Property
 
-    Private Function IGPFunction2_GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Private Function IGPFunction2_GetRenderer(ByVal pParam As IGPParameter) As Object
         Return GetRenderer1(pParam)
     End Function
     Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         GetRenderer1 = Nothing
     End Function
 
-    Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile() As String
         Get
         End Get
     End Property
 
-    Private Function IGPFunction2_IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
+    Private Function IGPFunction2_IsLicensed() As Boolean
         Return IsLicensed1()
     End Function
     Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray
         Get
         End Get
     End Property
 
     ' fields and other parameters that do not exist yet as parameters values are 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
 
         Try
 
@@ -922,7 +922,7 @@ Public Class AHCreateDrainageLineStructures
         End Try
     End Sub
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             'Explores the parameter dependencies and populates accordingly
             'This should prevent requests on the workspace window
@@ -1108,7 +1108,7 @@ Public Class AHCreateDrainageLineStructures
 
     End Sub
 
-    Private Function IGPFunction2_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Private Function IGPFunction2_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Return Validate1(paramvalues, updateValues, envMgr)
     End Function
     Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages

@@ -50,18 +50,18 @@ Public Class AHDEMReconditioningfromStreamGrid
     ''' </summary>
     Private m_iInitTool As Integer = -9999
     Dim m_parametersInit As IArray
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "DEMReconditioningfromStreamGrid"
         End Get
     End Property
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "DEM Reconditioning from Stream Grid"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factoryManager As ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory = New AHGPFunctionFactory()
 
@@ -69,40 +69,40 @@ Public Class AHDEMReconditioningfromStreamGrid
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
 
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 ' In config mode the program manager is resolved again on every call. In
@@ -294,7 +294,7 @@ Public Class AHDEMReconditioningfromStreamGrid
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                             ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) _
-                            As ESRI.ArcGIS.Geodatabase.IGPMessages
+                            As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             Dim inputMessages As IGPMessages
             If (m_parameters Is Nothing) Then
@@ -321,7 +321,7 @@ Public Class AHDEMReconditioningfromStreamGrid
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                         ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim strLicValidate As String
             ' A nonempty strLicValidate means the Spatial Analyst check failed. The run stops
@@ -533,12 +533,12 @@ Public Class AHDEMReconditioningfromStreamGrid
         End Try
     End Sub
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName() As String
         Get
         End Get
     End Property
@@ -546,49 +546,49 @@ Public Class AHDEMReconditioningfromStreamGrid
     Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                         ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Private ReadOnly Property IGPFunction2_FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
     End Function
 
-    Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile() As String
         Get
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
     End Function
 
-    Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
         End Get
     End Property
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                                 ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                                ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                                ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Dim msg As IGPMessage = Messages
             If (msg.IsError) Then
@@ -608,7 +608,7 @@ Public Class AHDEMReconditioningfromStreamGrid
     ''' as many elements as the rebuilt list.
     ''' </summary>
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             Dim parameter2 As IGPParameter
             Dim namedValue As IGPValue
@@ -660,7 +660,7 @@ Public Class AHDEMReconditioningfromStreamGrid
 
     Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                             ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) _
-                            As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+                            As ESRI.ArcGIS.Geodatabase.IGPMessages
     End Function
 
 End Class

@@ -220,7 +220,7 @@ Public Class AHDefineOverlandPreferentialNodeLink
     ''' Called from Validate when values change. Sets the required fields on HydroEdge and on both
     ''' outputs; each requirement is applied to its parameter only once a value is set.
     ''' </summary>
-    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             m_parameters = paramvalues
 
@@ -315,7 +315,7 @@ Public Class AHDefineOverlandPreferentialNodeLink
         End Try
     End Sub
 
-    Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             ' No checks beyond InternalValidate; existing errors are left as they are.
             If Messages.IsError() Then

@@ -147,7 +147,7 @@ Public Class AHDrainageAreaCentroid
     ''' Fills in the output's fields and its derived path from the input and the environment.
     ''' Errors are logged, not raised.
     ''' </summary>
-    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         Dim pDrainageAreaParam As IGPParameter, pDrainageAreaGPValue As IGPValue
         Dim pCentroidParam As IGPParameter, pCentroidGPValue As IGPValue
@@ -201,7 +201,7 @@ Public Class AHDrainageAreaCentroid
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
 
         Try
             ''If any error occurs

@@ -61,7 +61,7 @@ Public Class AHDrainageBoundaryDirection
     ' This is internal function name to referecne with the tookbox
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name, ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             ' Must equal the name passed to GetFunctionName in FullName, so the factory name and
             ' this name agree.
@@ -72,7 +72,7 @@ Public Class AHDrainageBoundaryDirection
     ' Display name for Tool Dialog box
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName, ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Drainage Boundary Direction"
         End Get
@@ -81,7 +81,7 @@ Public Class AHDrainageBoundaryDirection
     ' Fullname of Python name
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName, ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factoryName As IGPFunctionFactory
             factoryName = New AHGPFunctionFactory
@@ -93,14 +93,14 @@ Public Class AHDrainageBoundaryDirection
     ' GIS renderer
     '</summary>
     '<remarks></remarks>
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer, ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
     '<summary>
     ' Help context
     '</summary>
     '<remarks></remarks>
-    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
@@ -109,7 +109,7 @@ Public Class AHDrainageBoundaryDirection
     ' Help File
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
@@ -118,7 +118,7 @@ Public Class AHDrainageBoundaryDirection
     ' Whether License works
     '</summary>
     '<remarks></remarks>
-    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed, ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         ' Always reports licensed; no license check is made for this tool.
         Return True
     End Function
@@ -126,7 +126,7 @@ Public Class AHDrainageBoundaryDirection
     ' Get Metadata
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
@@ -136,7 +136,7 @@ Public Class AHDrainageBoundaryDirection
     '  Open GUI dialog
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID, ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
@@ -145,7 +145,7 @@ Public Class AHDrainageBoundaryDirection
     ' Create parameter info
     '</summary>
     '<remarks></remarks>
-    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo, ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 If m_gpUtilities Is Nothing Then m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
@@ -213,7 +213,7 @@ Public Class AHDrainageBoundaryDirection
     '</summary>
     '<remarks></remarks>
     Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, _
-                      ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate, ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+                      ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' ParameterInfo runs here on the first validation, which also sets the indices used by
             ' UpdateParameters just below.
@@ -268,7 +268,7 @@ Public Class AHDrainageBoundaryDirection
     '</summary>
     '<remarks></remarks>
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, _
-        ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute, ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+        ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim errMessage As String
 

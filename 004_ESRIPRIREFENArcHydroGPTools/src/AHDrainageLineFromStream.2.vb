@@ -13,7 +13,6 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 ''' COM registration uses these GUIDs and the ProgId; changing them registers the tool as a
 ''' different component.
 ''' </summary>
-<ComClass("37170a6c-1121-4d35-991f-4f00df078034", "1dea4dec-01c7-4857-a6de-d6bf65156ffb", "31fb0287-7fc4-4bd0-8bdc-0a87a53dc0bf")> _
 <Guid("37170a6c-1121-4d35-991f-4f00df078034")> _
 <ClassInterface(ClassInterfaceType.None)> _
 <ProgId("ESRI.PRIREFEN.ArcHydroGPTools.AHDrainageLineFromStream")> _

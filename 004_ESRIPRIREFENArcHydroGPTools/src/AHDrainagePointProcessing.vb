@@ -47,50 +47,50 @@ Public Class AHDrainagePointProcessing
 
 #Region "ESRI IGPFunction interface default properties"
   'Properties
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
       Get
           Return "DrainagePointProcessing"
       End Get
   End Property
-  Public ReadOnly Property DisplayName() As String
+  Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
       Get
           Return "Drainage Point Processing"
       End Get
   End Property
-  Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+  Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
       Get
           Dim pFnFact As IGPFunctionFactory = New AHGPFunctionFactory
           Return CType(pFnFact.GetFunctionName("DrainagePointProcessing"), ESRI.ArcGIS.esriSystem.IName)
 
       End Get
   End Property
-  Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+  Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
       Return Nothing
   End Function
-  Public ReadOnly Property HelpContext() As Integer
+  Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
       Get
           Return m_helpContextID ' IDs over 1 million are reserved. ESRI documentation - Creating Tool Help
       End Get
   End Property
-  Public ReadOnly Property HelpFile() As String
+  Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
       Get
           Return "arc_hydro_toolbox.chm" 'could also be "umn.chm" for instance
       End Get
   End Property
-  Public Function IsLicensed() As Boolean
+  Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
       Return True
   End Function
-  Public ReadOnly Property MetadataFile() As String
+  Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
       Get
           Return m_metaDataFile 'name of the pain text file which stores the metadata for the tool. Only used if the item toolbox is empty
       End Get
   End Property
-  Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+  Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
       Get
           Return Nothing 'no custom dialog used
       End Get
   End Property
-  Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+  Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
       Get
           Dim longTagName As String
 
@@ -205,7 +205,7 @@ Public Class AHDrainagePointProcessing
 
       End Get
   End Property
-  Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+  Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
       Try
           ' Builds the parameter list lazily on the first validation.
           If m_parameters Is Nothing Then
@@ -231,7 +231,7 @@ Public Class AHDrainagePointProcessing
           ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
       End Try
   End Function
-  Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+  Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
       Try
           Dim errString As String
           ' The license check comes first, and an empty errString means success; the same
@@ -417,62 +417,62 @@ Public Class AHDrainagePointProcessing
   End Sub
 #Region "IGPFunction2 Members"
 
-  Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+  Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
       Get
 
       End Get
   End Property
 
-  Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+  Private ReadOnly Property DisplayName1() As String
       Get
 
       End Get
   End Property
 
-  Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+  Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
 
   End Sub
 
-  Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+  Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
       Get
 
       End Get
   End Property
 
-  Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+  Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
   End Function
 
-  Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+  Private ReadOnly Property HelpContext1() As Integer
       Get
 
       End Get
   End Property
 
-  Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+  Private ReadOnly Property HelpFile1() As String
       Get
 
       End Get
   End Property
 
-  Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+  Public Function IsLicensed1() As Boolean
 
   End Function
 
-  Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+  Private ReadOnly Property MetadataFile1() As String
       Get
 
       End Get
   End Property
 
-  Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+  Private ReadOnly Property Name1() As String
       Get
 
       End Get
   End Property
 
-  Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+  Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
       Get
 
       End Get
@@ -573,7 +573,7 @@ Public Class AHDrainagePointProcessing
       End Try
   End Sub
 
-  Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+  Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
   End Function
 

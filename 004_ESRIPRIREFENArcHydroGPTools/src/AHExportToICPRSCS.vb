@@ -42,19 +42,19 @@ Public Class AHExportToICPRSCS
     Public Const InterfaceId As String = "86a8314d-8f74-4ac8-8679-03657d2399a2"
     Public Const EventsId As String = "62a05d53-7d8b-46cc-9d13-12e14ac1e51b"
 
-    ReadOnly Property Name() As String
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "ExportToICPRGARainfallExcess"
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Export to ICPR Green and Ampt Rainfall Excess"
         End Get
     End Property
 
-    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
@@ -132,7 +132,7 @@ Public Class AHExportToICPRSCS
     ''' Builds m_parameters on first use. If an exception occurs it is logged and the function
     ''' returns Nothing.
     ''' </summary>
-    Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo
@@ -154,7 +154,7 @@ Public Class AHExportToICPRSCS
         End Try
     End Function
 
-    Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim pMsgs As ESRI.ArcGIS.Geodatabase.IGPMessages
             ' This relies on m_gpUtilities and m_parameters having been set by ParameterInfo
@@ -328,101 +328,101 @@ Public Class AHExportToICPRSCS
 
     End Sub
 
-    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim pFuncFact As ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory
             pFuncFact = New AHGPFunctionFactory
             Return pFuncFact.GetFunctionName("ExportToICPRGARainfallExcess")
         End Get
     End Property
-    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    ReadOnly Property HelpContext() As Integer
+    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return CInt(m_helpContextID)
         End Get
     End Property
-    ReadOnly Property HelpFile() As String
+    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
-    Function IsLicensed() As Boolean
+    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
-    ReadOnly Property MetadataFile() As String
+    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
     'DialogCLSID method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
         End Get
     End Property
 
     'DisplayName method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    ReadOnly Property DisplayName1() As String
         Get
         End Get
     End Property
 
     'Execute method for IGPFunction (GP produces an error if it is not implemented)
-    Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
     'FullName method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
         End Get
     End Property
 
     'GetRenderer method for IGPFunction (GP produces an error if it is not implemented)
-    Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
     End Function
 
     'HelpContext method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    ReadOnly Property HelpContext1() As Integer
         Get
         End Get
     End Property
 
     'HelpFile method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    ReadOnly Property HelpFile1() As String
         Get
         End Get
     End Property
 
     'IsLicensed method for IGPFunction (GP produces an error if it is not implemented)
-    Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Function IsLicensed1() As Boolean
 
     End Function
 
     'MetadataFile method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    ReadOnly Property MetadataFile1() As String
         Get
         End Get
     End Property
 
     'Name method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    ReadOnly Property Name1() As String
         Get
         End Get
     End Property
 
     'ParameterInfo method for IGPFunction (GP produces an error if it is not implemented)
-    ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
         End Get
     End Property
@@ -452,7 +452,7 @@ Public Class AHExportToICPRSCS
     End Sub
 
     'Validate method for IGPFunction (GP produces an error if it is not implemented)
-    Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
     End Function
 
 

@@ -181,7 +181,7 @@ Public Class AHExportToolParams
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         Try
             'IN ADDITION to whatever steps are done with normal output, 
@@ -226,7 +226,7 @@ Public Class AHExportToolParams
         End Try
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
 
         Try
             ' When validation already reported errors, nothing further is added; otherwise no

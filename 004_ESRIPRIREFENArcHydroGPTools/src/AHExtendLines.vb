@@ -71,7 +71,7 @@ Public Class AHExtendLines
     End Property
 
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Return Nothing
 
     End Function
@@ -91,11 +91,11 @@ Public Class AHExtendLines
 
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
     End Function
 
     ReadOnly Property MetadataFile As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
@@ -179,7 +179,7 @@ Public Class AHExtendLines
 
     Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                       ByVal updateValues As Boolean, _
-                      ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+                      ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
 
         Try
             ' The parameter definitions are built once and cached for InternalValidate.
@@ -199,7 +199,7 @@ Public Class AHExtendLines
         End Try
     End Function
 
-    Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         ' Start time for the verbose ddt messages. It is reset after each message, so each ddt
         ' covers only the step since the last one.
@@ -432,13 +432,13 @@ Public Class AHExtendLines
     Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                  ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                  ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                 ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+                 ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
 
     End Sub
 
 
-    Function GetRenderer(ByVal gpParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Function GetRenderer(ByVal gpParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
@@ -531,7 +531,7 @@ Public Class AHExtendLines
 
     Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                        ByVal updateValues As Boolean, _
-                       ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+                       ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
 
     End Function

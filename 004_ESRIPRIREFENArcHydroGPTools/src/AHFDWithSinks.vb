@@ -63,19 +63,19 @@ Public Class AHFDWithSinks
     End Sub
 
 #End Region
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "FlowDirWithSinks"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Flow Direction with Sinks"
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 ' In bound mode, take the configuration manager the map already holds, or load
@@ -234,7 +234,7 @@ Public Class AHFDWithSinks
     End Property
 
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, _
-                             ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+                             ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             'Get the array to store the parameter info
             If m_parameters Is Nothing Then
@@ -259,7 +259,7 @@ Public Class AHFDWithSinks
     End Function
     Public Sub Execute(ByVal paramvalues As IArray, _
              ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, _
-             ByVal message As IGPMessages)
+             ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim htFCnameGPValue As New Hashtable()
         Dim outApLayers As ApLayers
         Dim spRef As ISpatialReference
@@ -504,7 +504,7 @@ Public Class AHFDWithSinks
         End Try
     End Sub
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim functionFactory As IGPFunctionFactory
             Dim functionName As IName
@@ -517,47 +517,47 @@ Public Class AHFDWithSinks
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             ' 60030011 fits in an Integer, so CInt does not overflow.
             Return CInt(m_helpContextID)
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
     'Called when the function is initially loaded to check for additional licenses.
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             'return nothing to increase performance as function might open dialog.
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID1() As UID Implements IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As UID
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
 
         End Get
@@ -566,54 +566,54 @@ Public Class AHFDWithSinks
     'Such as : FlowDirectionWithSinks
     Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, _
                        ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) _
-       Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+
     End Sub
 
-    Public ReadOnly Property FullName1() As IName Implements IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
 
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
-    Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
 
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo1() As IArray Implements IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
 
         End Get
     End Property
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             If (CType(Messages, IGPMessage).IsError) Then
                 'Update messages.
@@ -622,7 +622,7 @@ Public Class AHFDWithSinks
             Call ApConfig.Write2Log(ex.ToString)
         End Try
     End Sub
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' The first call binds the tool. It switches to bound mode, rebuilds the parameters
             ' from the configuration, and copies the configured defaults into the caller's empty
@@ -688,7 +688,7 @@ Public Class AHFDWithSinks
         End Try
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 
     End Function
 

@@ -219,7 +219,7 @@ Public Class AHFlipPreferentialPath
     ''' changes no data.
     ''' </summary>
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         '   after the user selects parameters this routine will be triggered
         '   and can be used to populate initial values or completion list.
@@ -265,7 +265,7 @@ Public Class AHFlipPreferentialPath
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         '   Called after returning from the internal validate routine.
         '   You can examine any messages and add or change them here
         '   before returning.

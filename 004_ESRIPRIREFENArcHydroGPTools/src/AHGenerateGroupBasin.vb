@@ -41,7 +41,7 @@ Partial Public Class AHGenerateGroupBasin
 
 #Region "IGPFunction2 Members"
 
-    Public ReadOnly Property FullName() As IName Implements IGPFunction2.FullName, IGPFunction.FullName
+    Public ReadOnly Property FullName() As IName Implements IGPFunction2.FullName
         Get
             Dim pFactory As IGPFunctionFactory
             pFactory = New AHGPFunctionFactory
@@ -54,39 +54,39 @@ Partial Public Class AHGenerateGroupBasin
 
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer, IGPFunction.GetRenderer
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
 #End Region
 
 #Region "class function"
-    Public ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName, IGPFunction.DisplayName
+    Public ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName
         Get
             Return "Generate Group Basin"
         End Get
     End Property
 
-    Public ReadOnly Property Name() As String Implements IGPFunction2.Name, IGPFunction.Name
+    Public ReadOnly Property Name() As String Implements IGPFunction2.Name
         Get
             Return "GenerateGroupBasin"
         End Get
     End Property
 
-    Public ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile, IGPFunction.MetadataFile
+    Public ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile, IGPFunction.HelpFile
+    Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
 
-    Public ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext, IGPFunction.HelpContext
+    Public ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
@@ -95,17 +95,17 @@ Partial Public Class AHGenerateGroupBasin
     ''' <summary>
     ''' The tool never checks a license and always reports itself as available.
     ''' </summary>
-    Public Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed, IGPFunction.IsLicensed
+    Public Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
         IsLicensed = True
     End Function
 
-    Public ReadOnly Property DialogCLSID() As UID Implements IGPFunction2.DialogCLSID, IGPFunction.DialogCLSID
+    Public ReadOnly Property DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
         Get
             DialogCLSID = Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo, IGPFunction.ParameterInfo
+    Public ReadOnly Property ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
         Get
             Try
                 If m_gpUtilities Is Nothing Then
@@ -175,7 +175,7 @@ Partial Public Class AHGenerateGroupBasin
     End Property
 
     ' handles changes in the parameters' value.
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate, IGPFunction.Validate
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
         Dim gpMessages As IGPMessages
 
         Try
@@ -316,7 +316,7 @@ Partial Public Class AHGenerateGroupBasin
         End Try
     End Sub
 
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute, IGPFunction.Execute
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
         Dim spref As ISpatialReference
         Dim pLayers As ApLayers
         Dim errorMsg As String

@@ -64,7 +64,7 @@ Public Class AHGenerateTR55ZoneGrid
     ''' Used as the key for the function factory lookup and for the config lookup of the overland
     ''' distance default. It must match the factory registration.
     ''' </summary>
-    ReadOnly Property Name() As String
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
             'Name of the gp function. Should not have spaces
             '  If used as a commandline function the name cannot 
@@ -75,7 +75,7 @@ Public Class AHGenerateTR55ZoneGrid
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
         Get
 
             ' Localized name. If localization is not required then return name
@@ -84,7 +84,7 @@ Public Class AHGenerateTR55ZoneGrid
         End Get
     End Property
 
-    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
 
             ' QI agiEnumName object
@@ -105,7 +105,7 @@ Public Class AHGenerateTR55ZoneGrid
     ''' No custom renderer is supplied here. Execute applies the renderer through
     ''' ApConfigGP.SetRenderer after adding the output to the map.
     ''' </summary>
-    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
 
         Return Nothing
 
@@ -114,7 +114,7 @@ Public Class AHGenerateTR55ZoneGrid
     ''' <summary>
     ''' The stored Long fits in an Integer, so CInt does not overflow.
     ''' </summary>
-    ReadOnly Property HelpContext() As Integer
+    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
         Get
             'This object returns the AO HelpContext so we make it possible 
             'for the calling application to access help from the application level.
@@ -123,7 +123,7 @@ Public Class AHGenerateTR55ZoneGrid
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String
+    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
         Get
             'Returns the path to the help file. This should not include 
             'the path to the help file, as we don't include the entire 
@@ -137,7 +137,7 @@ Public Class AHGenerateTR55ZoneGrid
     ''' <summary>
     ''' Always True. The Spatial Analyst license is checked at the start of Execute instead.
     ''' </summary>
-    Function IsLicensed() As Boolean
+    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
 
         'In this function, you will want to check out any licensing related to your function
         'and return true if you are able to successfully license the function or 
@@ -147,7 +147,7 @@ Public Class AHGenerateTR55ZoneGrid
 
     End Function
 
-    ReadOnly Property MetadataFile() As String
+    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
         Get
             'Return the metadata file name for this object
             ' This metadata file is used as the base for all information
@@ -158,13 +158,13 @@ Public Class AHGenerateTR55ZoneGrid
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
         Get
             'Retrieve input parameter value, output location, and output feature class name
             'Note the sequence with which parameters are added to the IArray object: they
@@ -319,7 +319,7 @@ Public Class AHGenerateTR55ZoneGrid
         End Get
     End Property
 
-    Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
 
         'This is how you validate parameters not related to the environment settings.
         'The environmentManager always contains the current environment settings 
@@ -438,7 +438,7 @@ Public Class AHGenerateTR55ZoneGrid
     Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                 ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                                         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
 
 
         'Environments
@@ -629,56 +629,56 @@ Public Class AHGenerateTR55ZoneGrid
     ''' Explicit interface wrappers. Each forwards to the matching public member, which declares no
     ''' Implements of its own.
     ''' </summary>
-    Private Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Private Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         GetRenderer1 = Nothing
     End Function
-    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
             ParameterInfo1 = ParameterInfo
         End Get
     End Property
-    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
             DialogCLSID1 = DialogCLSID
         End Get
     End Property
-    Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    Private ReadOnly Property DisplayName1() As String
         Get
             DisplayName1 = DisplayName
         End Get
     End Property
-    Private Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+    Private Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
-    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
             FullName1 = FullName
         End Get
     End Property
-    Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    Private ReadOnly Property HelpContext1() As Integer
         Get
             HelpContext1 = HelpContext
         End Get
     End Property
-    Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    Private ReadOnly Property HelpFile1() As String
         Get
             HelpFile1 = HelpFile
         End Get
     End Property
-    Private Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Private Function IsLicensed1() As Boolean
         IsLicensed1 = IsLicensed()
     End Function
-    Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    Private ReadOnly Property MetadataFile1() As String
         Get
             MetadataFile1 = MetadataFile
         End Get
     End Property
-    Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    Private ReadOnly Property Name1() As String
         Get
             Name1 = Name
         End Get
     End Property
-    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Validate1 = Validate(paramvalues, updateValues, envMgr)
     End Function
 #End Region

@@ -269,7 +269,7 @@ Public Class AHGenerateTR55ZoneGridusingLongestFlowPath
 
 
     'Geoprocessing tool UpdateParameters - Modify the value of parameters before internal validation
-    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' From here on m_parameters refers to the caller's array.
             m_parameters = paramvalues
@@ -295,7 +295,7 @@ Public Class AHGenerateTR55ZoneGridusingLongestFlowPath
     End Sub
 
     'Geoprocessing tool UpdateMessages - An opportunity to modify the outcome of internal validation
-    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Dim b As Boolean = Messages.IsError
         Catch ex As Exception

@@ -23,7 +23,6 @@ Imports ESRI.ArcGIS.SpatialAnalyst
 ''' order, and Validate, UpdateParameters and Execute all rely on that order.
 ''' </summary>
 <ComClass("f2c446a1-6d94-424a-a567-09c9fb6838df", "340a2733-e7e6-4a49-a4bb-c0805d9240c3", "7517fcfa-38ff-493b-a8de-934d395db10d")> _
-<System.Runtime.InteropServices.ClassInterface(ClassInterfaceType.None)> _
 <ProgId("ESRI.PRIREFEN.ArcHydroGPTools.AHGreenAmptCalculation")> _
 Public Class AHGreenAmptCalculation
     Implements IGPFunction2
@@ -79,20 +78,20 @@ Public Class AHGreenAmptCalculation
 #Region "Function Members"
 
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "ComputeGreenAmptExcessRain"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Compute Green and Ampt Excess Rainfall"
         End Get
 
     End Property
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim pFucFact As IGPFunctionFactory = New AHGPFunctionFactory
             Return pFucFact.GetFunctionName("ComputeGreenAmptExcessRain")
@@ -100,17 +99,17 @@ Public Class AHGreenAmptCalculation
 
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
 
@@ -118,25 +117,25 @@ Public Class AHGreenAmptCalculation
 
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
 
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
 
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Dim pParamArray As IArray
 
@@ -368,7 +367,7 @@ Public Class AHGreenAmptCalculation
     ''' refreshes the variable domains before InternalValidate runs, so validation checks against
     ''' the current codes. After an exception the function returns Nothing.
     ''' </summary>
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
 
         Try
             If m_parameters Is Nothing Then
@@ -394,7 +393,7 @@ Public Class AHGreenAmptCalculation
     ''' layers, runs the Green-Ampt calculation and, only on success, stores the coefficients in the
     ''' config.
     ''' </summary>
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim pGPMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             Dim bDidValidate As Boolean
@@ -876,61 +875,61 @@ Public Class AHGreenAmptCalculation
 #End Region
 
 #Region "IGPFunction2 Members"
-    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
 
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
 
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
     End Function
 
-    Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
 
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
 
         End Get
@@ -1113,7 +1112,7 @@ Public Class AHGreenAmptCalculation
         End Try
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
     End Function
 

@@ -50,19 +50,19 @@ Public Class AHGreenAmptParamRasters
 
 #End Region
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "CreateGreenAmptParamRasters"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Create Green and Ampt Parameter Rasters"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factory As IGPFunctionFactory = New AHGPFunctionFactory()
             ' Name is the key handed to the factory, so renaming the tool changes what
@@ -71,11 +71,11 @@ Public Class AHGreenAmptParamRasters
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
 
         Get
             ' CInt throws OverflowException if the id ever exceeds Integer.MaxValue
@@ -84,29 +84,29 @@ Public Class AHGreenAmptParamRasters
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 If m_gpUtilities Is Nothing Then
@@ -215,7 +215,7 @@ Public Class AHGreenAmptParamRasters
     ''' properties are refreshed before internal validation.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues _
-            As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+            As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' ParameterInfo is built once per instance and reused on later validations.
             If m_parameters Is Nothing Then m_parameters = ParameterInfo
@@ -240,7 +240,7 @@ Public Class AHGreenAmptParamRasters
     ''' message and ends the run.
     ''' </summary>
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, _
-    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Try
             Dim retStr As String
@@ -553,62 +553,62 @@ Public Class AHGreenAmptParamRasters
         End Try
     End Sub
 
-    Private ReadOnly Property DialogCLSID1() As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID1() As UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName2() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName2() As String
         Get
         End Get
     End Property
 
     Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, _
     ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) _
-    Implements IGPFunction2.Execute
+
 
     End Sub
 
-    Private ReadOnly Property FullName2() As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property FullName2() As IName
         Get
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
-    Private ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext1() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile1() As String
         Get
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile1() As String
         Get
         End Get
     End Property
 
 
-    Private ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Private ReadOnly Property Name1() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property ParameterInfo1() As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo1() As IArray
         Get
         End Get
     End Property
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Dim bIsError = Messages.IsError()
 
@@ -622,7 +622,7 @@ Public Class AHGreenAmptParamRasters
     ''' Fills in output dataset properties from the input features and the environment while the
     ''' user edits the dialog.
     ''' </summary>
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' The current values replace the cached parameter set. From here on, InternalValidate
             ' in Validate and Execute compares against what the user entered, not the defaults
@@ -694,7 +694,7 @@ Public Class AHGreenAmptParamRasters
         End Try
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 
     End Function
 End Class

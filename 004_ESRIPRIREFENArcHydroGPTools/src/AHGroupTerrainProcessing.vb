@@ -233,7 +233,7 @@ Public Class AHGroupTerrainProcessing
     End Function
 
     Public Sub UpdateParameters(ByVal paramvalues As IArray, _
-                       ByVal pEnvMgr As IGPEnvironmentManager) 'implements UpdateParameters (update environment)
+                       ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters 'implements UpdateParameters (update environment) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             m_parameters = paramvalues
 
@@ -291,7 +291,7 @@ Public Class AHGroupTerrainProcessing
 
     Public Sub UpdateMessages(ByVal paramvalues As IArray, _
                               ByVal pEnvMgr As IGPEnvironmentManager, _
-                              ByVal Messages As IGPMessages)
+                              ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             If Messages.IsError Then
 

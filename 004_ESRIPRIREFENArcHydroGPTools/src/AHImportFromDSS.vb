@@ -524,67 +524,67 @@ Public Class AHImportFromDSS
     ''' These IGPFunction members only forward to their IGPFunction2 counterparts, so both
     ''' interfaces behave the same.
     ''' </summary>
-    Private Function GetRender(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Private Function GetRender(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 
-    Private ReadOnly Property IGPFunction_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    Private ReadOnly Property IGPFunction_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Return ParameterInfo
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    Private ReadOnly Property IGPFunction_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
             Return DialogCLSID
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction_DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    Private ReadOnly Property IGPFunction_DisplayName() As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Private Sub IGPFunction_Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+    Private Sub IGPFunction_Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
 
-    Private ReadOnly Property IGPFunction_FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    Private ReadOnly Property IGPFunction_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
             Return FullName
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction_HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    Private ReadOnly Property IGPFunction_HelpContext() As Integer
         Get
             Return HelpContext
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction_HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    Private ReadOnly Property IGPFunction_HelpFile() As String
         Get
             Return HelpFile
         End Get
     End Property
 
-    Private Function IGPFunction_IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Private Function IGPFunction_IsLicensed() As Boolean
         Return IsLicensed()
     End Function
 
-    Private ReadOnly Property IGPFunction_MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    Private ReadOnly Property IGPFunction_MetadataFile() As String
         Get
             Return MetadataFile
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction_Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    Private ReadOnly Property IGPFunction_Name() As String
         Get
             Return Name
         End Get
     End Property
 
-    Private Function IGPFunction_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Private Function IGPFunction_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 

@@ -131,7 +131,7 @@ Public Class AHIntersect
     End Property
 
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, _
-                          ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+                          ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' The parameter list is built on the first call only; building it also creates
             ' m_gpUtilities, which every later call depends on.
@@ -149,7 +149,7 @@ Public Class AHIntersect
         End Try
     End Function
 
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             ' m_parameters and m_gpUtilities are set during ParameterInfo or Validate, so one
             ' of those must run before Execute.
@@ -446,7 +446,7 @@ Public Class AHIntersect
             Return CType(pGPFunctionFactory.GetFunctionName("IntersectAreas"), IName)
         End Get
     End Property
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
@@ -462,7 +462,7 @@ Public Class AHIntersect
         End Get
     End Property
     'Tool license - always OK
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
@@ -488,7 +488,7 @@ Public Class AHIntersect
 
         End Get
     End Property
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
     Private ReadOnly Property FullName1 As IName Implements IGPFunction2.FullName
@@ -496,7 +496,7 @@ Public Class AHIntersect
 
         End Get
     End Property
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
@@ -511,7 +511,7 @@ Public Class AHIntersect
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
@@ -556,7 +556,7 @@ Public Class AHIntersect
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
         End Try
     End Sub
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 
 
     End Function

@@ -53,19 +53,19 @@ Public Class AHLevelDEM
     Public Const EventsId As String = "aea990fa-eebc-4749-8df1-bae035e4dfae"
 
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "LevelDEM"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Level DEM"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factoryName As IGPFunctionFactory = New AHGPFunctionFactory
             ' The factory name must match the Name property "LevelDEM".
@@ -73,40 +73,40 @@ Public Class AHLevelDEM
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
 
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 If m_iInitTool = 0 Then
@@ -217,7 +217,7 @@ Public Class AHLevelDEM
     End Property
 
 
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
             ' ParameterInfo is loaded lazily. If it throws, it returns Nothing and m_parameters
             ' stays Nothing.
@@ -240,7 +240,7 @@ Public Class AHLevelDEM
         End Try
     End Function
 
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             Dim strErr As String
 
@@ -452,7 +452,7 @@ Public Class AHLevelDEM
         End Try
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             Dim pMessage As IGPMessage
             Dim pParam As IGPParameter
@@ -477,7 +477,7 @@ Public Class AHLevelDEM
             ApConfig.Write2Log(ex.ToString)
         End Try
     End Sub
-    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             Dim pParam As IGPParameter
             Dim pValue As IGPValue
@@ -565,68 +565,68 @@ Public Class AHLevelDEM
 #End Region
 
 #Region "Interface ESRI"
-    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName1() As String
         Get
 
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
 
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
     End Function
 
 
-    Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext1() As Integer
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile1() As String
         Get
 
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile1() As String
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property Name1() As String
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
 
         End Get
     End Property
 
-    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
     End Function
 

@@ -182,7 +182,7 @@ Public Class AHLongestFlowPathforAdjointCatchments
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements IGPFunction.UpdateParameters
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements IGPFunction2.UpdateParameters
         Try
             ' From here m_parameters holds these values, and later InternalValidate calls use
             ' them as the parameter definitions.
@@ -229,7 +229,7 @@ Public Class AHLongestFlowPathforAdjointCatchments
         End Try
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements IGPFunction.UpdateMessages
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements IGPFunction2.UpdateMessages
         Try
             If CType(Messages, IGPMessage).IsError Then
             Else

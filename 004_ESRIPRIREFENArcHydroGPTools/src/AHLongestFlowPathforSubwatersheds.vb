@@ -46,19 +46,19 @@ Public Class AHLongestFlowPathforSubwatersheds
         m_helpContextID = 60100013
     End Sub
 
-    ReadOnly Property Name() As String Implements IGPFunction.Name, IGPFunction2.Name
+    ReadOnly Property Name() As String Implements IGPFunction2.Name
         Get
             Return "LongestFlowPathForSubwatersheds"
         End Get
     End Property
-    ReadOnly Property DisplayName() As String Implements IGPFunction.DisplayName, IGPFunction2.DisplayName
+    ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName
         Get
             Return "Longest Flow Path for Subwatersheds"
         End Get
     End Property
 
 
-    ReadOnly Property FullName() As IName Implements IGPFunction.FullName, IGPFunction2.FullName
+    ReadOnly Property FullName() As IName Implements IGPFunction2.FullName
         Get
             Dim pFuncFact As IGPFunctionFactory = New AHGPFunctionFactory
 
@@ -67,42 +67,42 @@ Public Class AHLongestFlowPathforSubwatersheds
         End Get
     End Property
 
-    Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction.GetRenderer, IGPFunction2.GetRenderer
+    Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    ReadOnly Property HelpContext() As Integer Implements IGPFunction.HelpContext, IGPFunction2.HelpContext
+    ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String Implements IGPFunction.HelpFile, IGPFunction2.HelpFile
+    ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Function IsLicensed() As Boolean Implements IGPFunction.IsLicensed, IGPFunction2.IsLicensed
+    Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
         ' Always reports licensed, because the Spatial Analyst check happens in Execute.
         Return True
     End Function
 
 
-    ReadOnly Property MetadataFile() As String Implements IGPFunction.MetadataFile, IGPFunction2.MetadataFile
+    ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
 
-    ReadOnly Property DialogCLSID() As UID Implements IGPFunction.DialogCLSID, IGPFunction2.DialogCLSID
+    ReadOnly Property DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo, IGPFunction.ParameterInfo
+    Public ReadOnly Property ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
         Get
             Try
                 ' Create the return value array and each parameter. Add them to the 
@@ -177,7 +177,7 @@ Public Class AHLongestFlowPathforSubwatersheds
 
     End Property
 
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate, ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo
@@ -194,7 +194,7 @@ Public Class AHLongestFlowPathforSubwatersheds
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' The cached parameters are replaced by the values passed in here, so the
             ' InternalValidate call in Execute checks against whatever array was last passed
@@ -237,7 +237,7 @@ Public Class AHLongestFlowPathforSubwatersheds
         End Try
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
 
             If CType(Messages, IGPMessage).IsError Then
@@ -249,7 +249,7 @@ Public Class AHLongestFlowPathforSubwatersheds
     End Sub
 
     ' implements main function
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute, ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim pSpaRef As ISpatialReference = Nothing
         Dim errMsg As String
         Try

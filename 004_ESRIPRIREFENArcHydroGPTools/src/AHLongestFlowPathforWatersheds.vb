@@ -223,7 +223,7 @@ Public Class AHLongestFlowPathforWatersheds
     End Function
 
     'called whenever a parameter has been changed
-    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         'If you want to be informed about the changes of other Geoprocessing
         'Parameters/Environment Settings, you need to enable those at your
@@ -292,7 +292,7 @@ Public Class AHLongestFlowPathforWatersheds
     'Values on the parameters are valid. ArcMap and ModelBuilder maintain their display status 
     'to avoid being updated unless a user changes a parameter. Applications based on ITaskValidate 
     'need to update their display status even though the parameters have not changed.
-    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             'add your own parameter message here
             If CType(Messages, IGPMessage).IsError Then

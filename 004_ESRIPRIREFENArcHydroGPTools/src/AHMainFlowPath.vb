@@ -302,7 +302,7 @@ Public Class AHMainFlowPath
     ''' Attaches the output field definitions and synchronises the two threshold parameters from the
     ''' flow accumulation grid. Errors are logged and leave the parameters as they were.
     ''' </summary>
-    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' Later InternalValidate calls compare against these current values, not the initial
             ' parameter definitions.
@@ -419,7 +419,7 @@ Public Class AHMainFlowPath
         End Try
     End Sub
 
-    Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             If Messages.IsError Then
             End If

@@ -190,12 +190,12 @@ Public Class AHModifyTerminalSinkinGroupBasin
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         ' No parameter values are changed during validation.
         Exit Sub
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Dim used As Boolean
         Try
             used = Messages.IsError
@@ -409,60 +409,60 @@ Public Class AHModifyTerminalSinkinGroupBasin
     ''' IGPFunction2 members. Both interfaces therefore share one behaviour, and changes belong
     ''' in the public members.
     ''' </summary>
-    Private Function ESRI_ArcGIS_Geoprocessing_IGPFunction_GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Private Function ESRI_ArcGIS_Geoprocessing_IGPFunction_GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Return ParameterInfo
         End Get
     End Property
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
             Return DialogCLSID
         End Get
     End Property
 
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_DisplayName() As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Private Sub ESRI_ArcGIS_Geoprocessing_IGPFunction_Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+    Private Sub ESRI_ArcGIS_Geoprocessing_IGPFunction_Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
             Return FullName
         End Get
     End Property
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_HelpContext() As Integer
         Get
             Return HelpContext
         End Get
     End Property
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_HelpFile() As String
         Get
             Return HelpFile
         End Get
     End Property
-    Private Function ESRI_ArcGIS_Geoprocessing_IGPFunction_IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+    Private Function ESRI_ArcGIS_Geoprocessing_IGPFunction_IsLicensed() As Boolean
         Return IsLicensed()
     End Function
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_MetadataFile() As String
         Get
             Return MetadataFile
         End Get
     End Property
-    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+    Private ReadOnly Property ESRI_ArcGIS_Geoprocessing_IGPFunction_Name() As String
         Get
             Return Name
         End Get
     End Property
 
-    Private Function ESRI_ArcGIS_Geoprocessing_IGPFunction_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Private Function ESRI_ArcGIS_Geoprocessing_IGPFunction_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 #End Region

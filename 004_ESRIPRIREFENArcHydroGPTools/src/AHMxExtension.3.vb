@@ -115,7 +115,7 @@ Imports ESRI.ArcGIS.Geometry
     End Sub
 
     Public ReadOnly Property ID() As ESRI.ArcGIS.esriSystem.UID Implements _
-        ESRI.ArcGIS.esriSystem.IExtension.ID
+        ESRI.ArcGIS.esriSystem.IPersistVariant.ID
         Get
             Dim enumID As UID
             enumID = New UID()

@@ -63,7 +63,7 @@ Public Class AHRunRAS
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
         Return Nothing
     End Function
 
@@ -234,7 +234,7 @@ Public Class AHRunRAS
         End Try
     End Sub
 
-    Private Function IGPFunction_GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+    Private Function IGPFunction_GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Return Nothing
     End Function
 #End Region

@@ -364,7 +364,7 @@ Public Class AHSetBatchTargetLocations
 
 End Sub
 
-    Public ReadOnly Property DialogCLSID1() As UID Implements IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As UID
         Get
             Dim TmpAssignedCLSID As ESRI.ArcGIS.esriSystem.UID
             TmpAssignedCLSID = Nothing
@@ -372,7 +372,7 @@ End Sub
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
             Dim TmpAssignedDisplayName As String
             TmpAssignedDisplayName = Nothing
@@ -380,11 +380,11 @@ End Sub
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
             Dim TmpAssignedFullName As ESRI.ArcGIS.esriSystem.IName
             TmpAssignedFullName = Nothing
@@ -392,13 +392,13 @@ End Sub
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
         Dim TmpAssignedReturnValue As Object
         TmpAssignedReturnValue = Nothing
         GetRenderer1 = TmpAssignedReturnValue
     End Function
 
-    Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
             Dim TmpAssignedHelpContext As Integer
             TmpAssignedHelpContext = Nothing
@@ -406,7 +406,7 @@ End Sub
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
             Dim TmpAssignedHelpFile As String
             TmpAssignedHelpFile = Nothing
@@ -414,13 +414,13 @@ End Sub
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Dim TmpAssignedIsLicensed As Boolean
         TmpAssignedIsLicensed = Nothing
         IsLicensed1 = TmpAssignedIsLicensed
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
             Dim TmpAssignedMetadataFile As String
             TmpAssignedMetadataFile = Nothing
@@ -428,7 +428,7 @@ End Sub
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
             Dim TmpAssignedName As String
             TmpAssignedName = Nothing
@@ -436,7 +436,7 @@ End Sub
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Dim TmpAssignedParameterInfo As ESRI.ArcGIS.esriSystem.IArray
             TmpAssignedParameterInfo = Nothing
@@ -452,7 +452,7 @@ End Sub
 
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Dim TmpAssignedValidate As IGPMessages
         TmpAssignedValidate = Nothing
         Validate1 = TmpAssignedValidate

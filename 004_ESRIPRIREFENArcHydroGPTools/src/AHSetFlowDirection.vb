@@ -213,7 +213,7 @@ Public Class AHSetFlowDirection
 
     End Function
 
-    Public Sub UpdateParameters(paramvalues As IArray, pEnvMgr As Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(paramvalues As IArray, pEnvMgr As Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             ' The current values replace the cached parameter array, so the next InternalValidate
             ' checks against them.
@@ -255,7 +255,7 @@ Public Class AHSetFlowDirection
 
     End Sub
 
-    Public Sub UpdateMessages(paramvalues As IArray, pEnvMgr As Geoprocessing.IGPEnvironmentManager, Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub UpdateMessages(paramvalues As IArray, pEnvMgr As Geoprocessing.IGPEnvironmentManager, Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Dim bRet As Boolean
         Try
             bRet = Messages.IsError

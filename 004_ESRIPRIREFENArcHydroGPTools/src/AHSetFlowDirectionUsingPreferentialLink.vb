@@ -186,7 +186,7 @@ Public Class AHSetFlowDirectionUsingPreferentialLink
     End Function
 
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+                                ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         Try
             m_parameters = paramvalues
@@ -223,7 +223,7 @@ Public Class AHSetFlowDirectionUsingPreferentialLink
 
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                              ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
 
 

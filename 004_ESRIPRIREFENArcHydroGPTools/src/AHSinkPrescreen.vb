@@ -370,7 +370,7 @@ Public Class AHSinkPrescreen
     Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
                               ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages _
-                              )
+                              ) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
 
             If (Messages.IsError) Then
@@ -384,7 +384,7 @@ Public Class AHSinkPrescreen
     End Sub
 
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
-                     ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+                     ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
 
             'keep m_parameters on date

@@ -52,12 +52,12 @@ Public Class AHSinkSelection : Implements IGPFunction2
         m_helpContextID = 60030014
     End Sub
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "SinkSelection"
         End Get
     End Property
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Dim functionReturnValue As IArray
             Try
@@ -124,7 +124,7 @@ Public Class AHSinkSelection : Implements IGPFunction2
             Return functionReturnValue
         End Get
     End Property
-    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' The parameter definitions are built lazily on the first validation. UpdateParameters
             ' later replaces them with the current values.
@@ -144,7 +144,7 @@ Public Class AHSinkSelection : Implements IGPFunction2
         End Try
     End Function
 
-    Public Overloads Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Public Overloads Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Dim messages As IGPMessages
         Dim isError As Boolean
@@ -282,7 +282,7 @@ Public Class AHSinkSelection : Implements IGPFunction2
             message.AddError(2, ex.ToString)
         End Try
     End Sub
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             ' The factory name must match Name, "SinkSelection", for the function to be found.
             Dim facFuncName As IGPFunctionFactory = New AHGPFunctionFactory
@@ -290,83 +290,83 @@ Public Class AHSinkSelection : Implements IGPFunction2
             Return CType(facFuncName.GetFunctionName("SinkSelection"), IName)
         End Get
     End Property
-    Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return CType(m_helpContextID, Integer)
         End Get
     End Property
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
-    Function IsLicensed() As Boolean
+    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Sink Selection"
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID() As UID
         Get
 
         End Get
     End Property
-    Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName() As String
         Get
 
         End Get
     End Property
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
-    Private ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName() As IName
         Get
 
         End Get
     End Property
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
-    Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
 
         End Get
     End Property
-    Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile() As String
         Get
 
         End Get
     End Property
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
-    Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
 
         End Get
     End Property
-    Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name() As String
         Get
 
         End Get
     End Property
-    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray
         Get
 
         End Get
@@ -404,7 +404,7 @@ Public Class AHSinkSelection : Implements IGPFunction2
         End Try
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 
     End Function
 #End Region

@@ -35,19 +35,19 @@ Public Class AHSmooth3DLine
 
 
 #Region "Properties"
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "Smooth3DLine"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Smooth 3D Line"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factory As IGPFunctionFactory = New AHGPFunctionFactory
             'use called factory to create the appropriate name object - remember the factory is just used to create the 
@@ -56,45 +56,45 @@ Public Class AHSmooth3DLine
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         'No need for a renderer for these values. Just return Nothing
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         'Determine if your function is licensed based on what the function does
         'If no special licence is required return true
 
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             'Return Nothing to use GpUtilities dialog
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
 
             Dim [paramArray] As IArray
@@ -156,7 +156,7 @@ Public Class AHSmooth3DLine
     End Property
 
 
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' Builds the parameter definitions on first use. UpdateParameters later replaces them
             ' with the values passed in.
@@ -177,7 +177,7 @@ Public Class AHSmooth3DLine
         End Try
     End Function
 
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             'First check to make sure that the parameters that were passed, are valid
             Dim validateMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
@@ -327,52 +327,52 @@ Public Class AHSmooth3DLine
 
     End Sub
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName() As String
         Get
         End Get
     End Property
 
     Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
-                        ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+                        ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
     End Sub
 
-    Private ReadOnly Property IGPFunction2_FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
     End Function
 
-    Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile() As String
         Get
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
     End Function
 
-    Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
         End Get
     End Property
@@ -421,7 +421,7 @@ Public Class AHSmooth3DLine
     End Sub
 
     Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, _
-            ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
+            ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
     End Function
 #End Region

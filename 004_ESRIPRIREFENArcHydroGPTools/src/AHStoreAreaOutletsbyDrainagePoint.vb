@@ -412,61 +412,61 @@ Public Class AHStoreAreaOutletsbyDrainagePoint
         End Try
     End Sub
 
-    Public Sub Execute1(ByVal paramvalues As esriSystem.IArray, ByVal TrackCancel As esriSystem.ITrackCancel, ByVal envMgr As geoprocessing.IGPEnvironmentManager, ByVal message As geodatabase.IGPMessages) Implements geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As esriSystem.IArray, ByVal TrackCancel As esriSystem.ITrackCancel, ByVal envMgr As geoprocessing.IGPEnvironmentManager, ByVal message As geodatabase.IGPMessages)
 
     End Sub
 
-    Public Function GetRenderer1(ByVal pParam As geoprocessing.IGPParameter) As Object Implements geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As geoprocessing.IGPParameter) As Object
 
     End Function
 
-    Public Function IsLicensed1() As Boolean Implements geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+    ReadOnly Property IGPFunction2_DialogCLSID() As UID
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+    ReadOnly Property IGPFunction2_DisplayName() As String
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
+    ReadOnly Property IGPFunction2_FullName() As IName
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+    ReadOnly Property IGPFunction2_HelpFile() As String
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+    ReadOnly Property IGPFunction2_Name() As String
         Get
 
         End Get
     End Property
 
-    ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+    ReadOnly Property IGPFunction2_ParameterInfo() As IArray
         Get
 
         End Get
@@ -547,7 +547,7 @@ Public Class AHStoreAreaOutletsbyDrainagePoint
 
 #Region "IGPFunction Members"
 
-    Function IGPFunction_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction.Validate
+    Function IGPFunction_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
     End Function
 

@@ -38,21 +38,21 @@ Public Class AHStoreAreaOutletsbyNextDownArea
     Public Const EventsId As String = "aea990fa-eebc-4749-8df1-bae035e4dfae"
 
 #Region "GP Properties"
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             'Enter a name for your function
             Return "StoreAreaOutletsbyNextDownArea"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             'Enter a display name for your function
             Return "Store Area Outlets by Next Downstream Area"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             ' The factory looks up the function by Name, so Name has to match the entry the
             ' factory knows.
@@ -61,40 +61,40 @@ Public Class AHStoreAreaOutletsbyNextDownArea
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return Me.m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return Me.m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             'If your function takes no arguments do not implement this interface
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
 
         Get
             Try
@@ -155,7 +155,7 @@ Public Class AHStoreAreaOutletsbyNextDownArea
     ''' If an exception is thrown, it is logged and the function returns Nothing instead of a
     ''' message object.
     ''' </summary>
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
             ' m_parameters is filled on the first call only; UpdateParameters later replaces it
             ' with the current values.
@@ -182,7 +182,7 @@ Public Class AHStoreAreaOutletsbyNextDownArea
     Private m_areaIndex As Integer
     Private m_outputAreaIndex As Integer
 
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Try
             ''set default to continue execution of main sub
@@ -326,59 +326,59 @@ Public Class AHStoreAreaOutletsbyNextDownArea
 #Region "Stubs for Backwards compatibility"
     'the following members are stubbed out to implement IGPFunction2
     'we have stubbed them here to ensure backwards compatibility
-    Private ReadOnly Property IgpFunction_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IgpFunction_DialogCLSID() As UID
         Get
             Return Nothing
         End Get
     End Property
-    Private ReadOnly Property IgpFunction_DisplayName() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IgpFunction_DisplayName() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Sub IgpFunction_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Public Sub IgpFunction_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
     End Sub
 
-    Private ReadOnly Property IgpFunction_FullName() As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IgpFunction_FullName() As IName
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Function IgpFunction_GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function IgpFunction_GetRenderer(ByVal pParam As IGPParameter) As Object
         Return Nothing
     End Function
 
-    Private ReadOnly Property IgpFunction_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IgpFunction_HelpContext() As Integer
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property IgpFunction_HelpFile() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IgpFunction_HelpFile() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Function IgpFunction_IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IgpFunction_IsLicensed() As Boolean
         Return Nothing
     End Function
 
-    Private ReadOnly Property IgpFunction_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IgpFunction_MetadataFile() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property IgpFunction_Name() As String Implements IGPFunction2.Name
+    Private ReadOnly Property IgpFunction_Name() As String
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property IgpFunction_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IgpFunction_ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
         Get
             Return Nothing
         End Get
@@ -455,7 +455,7 @@ Public Class AHStoreAreaOutletsbyNextDownArea
         End Try
     End Sub
 
-    Private Function IgpFunctionV2_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+    Private Function IgpFunctionV2_Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         ''this function individually implement function validate as some function parameters may have dependencies 
         ''on other parameters
     End Function

@@ -221,7 +221,7 @@ Public Class AHStreamDefinition
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             Dim pGPParam As IGPParameter
             Dim pParam As IGPValue
@@ -362,7 +362,7 @@ Public Class AHStreamDefinition
     End Sub
 
     Public Sub UpdateMessages(ByVal paramvalues As IArray, _
-        ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+        ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             If Messages.IsError Then
             End If

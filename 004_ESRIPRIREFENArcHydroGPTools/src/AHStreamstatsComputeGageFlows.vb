@@ -57,19 +57,19 @@ Public Class AHStreamstatsComputeGageFlows
     Dim m_useRegulatedStationsIndex As Integer
     Dim m_sessionIDIndex As Integer
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Name = "StreamstatsComputeStreamgageFlows"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             DisplayName = "Streamstats Compute Streamgage Flows"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factory As IGPFunctionFactory
             factory = New AHGPFunctionFactory
@@ -79,33 +79,33 @@ Public Class AHStreamstatsComputeGageFlows
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             HelpContext = m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             HelpFile = "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         IsLicensed = True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             MetadataFile = m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As UID
+    Public ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             DialogCLSID = Nothing
         End Get
@@ -117,7 +117,7 @@ Public Class AHStreamstatsComputeGageFlows
     ''' order it is added, and Execute and UpdateParameters read values by those indices, so
     ''' reordering the Add calls means updating every index.
     ''' </summary>
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
 
             Try
@@ -258,7 +258,7 @@ Public Class AHStreamstatsComputeGageFlows
     ''' internal validation runs and its messages are returned. Any exception is logged and Nothing
     ''' is returned.
     ''' </summary>
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Validate = Nothing
         Try
 
@@ -298,7 +298,7 @@ Public Class AHStreamstatsComputeGageFlows
     ''' result. Every failure goes into the geoprocessing messages, and nothing is thrown to the
     ''' caller.
     ''' </summary>
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim globalwatershedSpatialReference As ISpatialReference = Nothing
 
         Try
@@ -584,14 +584,14 @@ Public Class AHStreamstatsComputeGageFlows
     End Sub
 
 
-    Private ReadOnly Property DialogCLSID_AHGPTool1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID_AHGPTool1() As ESRI.ArcGIS.esriSystem.UID
 
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName_AHGPTool1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName_AHGPTool1() As String
 
         Get
             Return Nothing
@@ -599,12 +599,12 @@ Public Class AHStreamstatsComputeGageFlows
     End Property
 
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
 
     End Sub
 
-    Private ReadOnly Property FullName_AHGPTool1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Private ReadOnly Property FullName_AHGPTool1() As ESRI.ArcGIS.esriSystem.IName
 
         Get
             Return Nothing
@@ -612,45 +612,45 @@ Public Class AHStreamstatsComputeGageFlows
     End Property
 
 
-    Public Overloads Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Overloads Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
 
     End Function
 
-    Private ReadOnly Property HelpContext_AHGPTool1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext_AHGPTool1() As Integer
 
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property HelpFile_AHGPTool1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile_AHGPTool1() As String
 
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Overloads Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Overloads Function IsLicensed1() As Boolean
 
 
     End Function
 
-    Private ReadOnly Property MetadataFile_AHGPTool1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile_AHGPTool1() As String
 
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property Name_AHGPTool1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property Name_AHGPTool1() As String
 
         Get
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property ParameterInfo_AHGPTool1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo_AHGPTool1() As ESRI.ArcGIS.esriSystem.IArray
 
         Get
             Return Nothing
@@ -745,7 +745,7 @@ Public Class AHStreamstatsComputeGageFlows
     End Sub
 
 
-    Public Overloads Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Public Overloads Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
 
     End Function

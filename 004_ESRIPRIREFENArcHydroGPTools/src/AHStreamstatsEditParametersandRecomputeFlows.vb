@@ -57,7 +57,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Summary: Returns the name of the function (used by ArcObjects)
     ' 
     ' Returns: System.String
-    Public ReadOnly Property Name() As System.String
+    Public ReadOnly Property Name() As System.String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "StreamstatsEditParametersandRecomputeFlows"
         End Get
@@ -67,7 +67,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Summary: Returns the human readable name of this function
     ' 
     ' Returns: System.String
-    Public ReadOnly Property DisplayName() As System.String
+    Public ReadOnly Property DisplayName() As System.String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Streamstats Edit Parameters and Recompute Flows"
         End Get
@@ -79,7 +79,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Returns: ESRI.ArcGIS.esriSystem.IName
     '
     ' Remarks:  This is typically something like toolboxname that the Function are stored in.
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factory As ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory = New AHGPFunctionFactory
             Return CType(factory.GetFunctionName(Me.Name), ESRI.ArcGIS.esriSystem.IName)
@@ -99,7 +99,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' return an object that implements ESRI.ArcGIS.Carto.IFeatureRenderder.  If you aren't doing
     ' opperation that work with layer(s) or you want the viewer to use the default renderer, return nothing.
     ' 
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         ' Return Nothing to instruct the viewer (i.e. Arcmap) to use the default renderer
         Return Nothing
     End Function
@@ -111,7 +111,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     '   HelpContext:
     '
     ' Returns: System.Integer
-    Public ReadOnly Property HelpContext() As System.Int32
+    Public ReadOnly Property HelpContext() As System.Int32 Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
@@ -123,7 +123,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Parameters:
     '   HelpFile:
     '
-    Public ReadOnly Property HelpFile() As System.String
+    Public ReadOnly Property HelpFile() As System.String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
@@ -133,7 +133,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Summary: Checks if the function is licensed for the call process
     '
     ' Returns: System.Boolean
-    Public Function IsLicensed() As System.Boolean
+    Public Function IsLicensed() As System.Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
@@ -144,7 +144,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     '
     ' Remarks:  This should be gp_function.xml that is compatible with the Esri supplied 
     ' metadata editor.  This file needs to be at the same directory level as the dll.
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
@@ -155,7 +155,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' and it will NOT be used in ArcGIS Pro. 
     '
     ' Returns: ESRI.ArcGIS.esriSystem.UID
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             'Does not use the tool dialog approach
             Return Nothing
@@ -166,7 +166,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Summary: Displays the GUI
     '
     ' Returns: ESRI.ArcGIS.esriSystem.IArray
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             ' Builds the five tool parameters in a fixed order. On an exception it logs the error
             ' and the property returns Nothing.
@@ -257,7 +257,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     '
     ' Returns: ESRI.ArcGIS.Geodatabase.IGPMessages
 
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As System.Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As System.Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         ' On an exception the error is logged and Nothing is returned instead of messages.
         Try
 
@@ -297,7 +297,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     '   envMgr:
     '   message:
     '
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim errMsg As String
         Dim pSR As ESRI.ArcGIS.Geometry.ISpatialReference
         Dim XmlDoc As XmlDocument
@@ -672,13 +672,13 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
 
     End Sub
 
-    Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
 #End Region
 
-    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
 
             Messages.IsError()
@@ -690,55 +690,55 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
 
 #Region "IGPFunction2 Members"
 
-    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName1() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
     End Function
 
-    Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext1() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile1() As String
         Get
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile1() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property Name1() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
         End Get
     End Property
 
-    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As System.Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As System.Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
     End Function
 

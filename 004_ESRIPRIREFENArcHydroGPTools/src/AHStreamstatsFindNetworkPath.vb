@@ -67,24 +67,24 @@ Public Class AHStreamstatsFindNetworkPath 'CLASS_NAME
 
 
 #Region "IGPFunction2 Interface Implementation"
-	ReadOnly Property DialogCLSID() As UID
+	ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
 		Get
 			Return Nothing
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+	Private ReadOnly Property IGPFunction2_DialogCLSID() As UID
 		Get
 		End Get
 	End Property
 
-	ReadOnly Property DisplayName() As String
+	ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
 		Get
 			Return "Streamstats Find Network Path"	'TOOL_DISPLAY_NAME
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+	Private ReadOnly Property IGPFunction2_DisplayName() As String
 		Get
 		End Get
 	End Property
@@ -93,11 +93,11 @@ Public Class AHStreamstatsFindNetworkPath 'CLASS_NAME
 
 	End Sub
 
-	Private Sub IGPFunction2_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+	Private Sub IGPFunction2_Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 		Execute1(paramvalues, TrackCancel, envMgr, message)
 	End Sub
 
-	ReadOnly Property FullName() As IName
+	ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
 		Get
 			Dim nameFactory As IGPFunctionFactory = New AHGPFunctionFactory
 			' This name must match the Name property, or the factory will not find this tool.
@@ -105,74 +105,74 @@ Public Class AHStreamstatsFindNetworkPath 'CLASS_NAME
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
+	Private ReadOnly Property IGPFunction2_FullName() As IName
 		Get
 		End Get
 	End Property
 
-	Function GetRenderer(ByVal pParam As IGPParameter) As Object
+	Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 		Return Nothing
 	End Function
 
 	Public Overloads Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 		Return Nothing
 	End Function
-	Private Function IGPFunction2_GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+	Private Function IGPFunction2_GetRenderer(ByVal pParam As IGPParameter) As Object
 		Return GetRenderer1(pParam)
 	End Function
 
 
-ReadOnly Property HelpContext() As Integer
+ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
 	Get
 		Return m_helpContextID
 	End Get
 End Property
 
-Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+Private ReadOnly Property IGPFunction2_HelpContext() As Integer
 	Get
 	End Get
 End Property
 
-ReadOnly Property HelpFile() As String
+ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
 	Get
 		Return "arc_hydro_toolbox.chm"
 	End Get
 End Property
 
-Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+Private ReadOnly Property IGPFunction2_HelpFile() As String
 	Get
 	End Get
 End Property
 
-Function IsLicensed() As Boolean
+Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
 	Return True
 End Function
 
 Public Overloads Function IsLicensed1() As Boolean
 End Function
-Private Function IGPFunction2_IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
+Private Function IGPFunction2_IsLicensed() As Boolean
 	Return IsLicensed1()
 End Function
 
-	ReadOnly Property MetadataFile() As String
+	ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
 		Get
 			Return m_metaDataFile
 		End Get
 	End Property
 
-	Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+	Private ReadOnly Property IGPFunction2_MetadataFile() As String
 		Get
 		End Get
 	End Property
 
 
-ReadOnly Property Name() As String
+ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
 	Get
 		Return "StreamstatsFindNetworkPath"	'TOOL_NAME
 	End Get
 End Property
 
-Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+Private ReadOnly Property IGPFunction2_Name() As String
 	Get
 	End Get
 End Property
@@ -181,7 +181,7 @@ End Property
 ''' This builds four parameters in fixed order: batch points, network name, Line3D output and
 ''' optional XML config.
 ''' </summary>
-ReadOnly Property ParameterInfo() As IArray
+ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
 	Get
 		Try
 
@@ -254,12 +254,12 @@ ReadOnly Property ParameterInfo() As IArray
 	End Get
 End Property
 
-Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray
 	Get
 	End Get
 End Property
 
-Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
 	Try
 		' Parameters are built once and reused. UpdateParameters replaces them with the
 		' current values.
@@ -289,7 +289,7 @@ End Function
 ''' resolves the input and output layers, traces network paths, then adds the Line3D output to
 ''' the map and reports messages.
 ''' </summary>
-Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 	Dim pointDEGeoSpatialRef As ESRI.ArcGIS.Geometry.ISpatialReference
 	Try
 		Dim strError As String
@@ -632,7 +632,7 @@ Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, 
 Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 End Function
 
-Private Function IGPFunction2_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+Private Function IGPFunction2_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 	Return Validate1(paramvalues, updateValues, envMgr)
 End Function
 

@@ -58,19 +58,19 @@ Public Class AHStreamstatsFlowPathTrace
 
     End Sub
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "StreamstatsFlowPathTrace"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Streamstats Flow Path Trace"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             'Add a new GPFunctionFactory
             Dim factory As IGPFunctionFactory = New AHGPFunctionFactory()
@@ -79,40 +79,40 @@ Public Class AHStreamstatsFlowPathTrace
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
     'This property defines a custom dialog to work with this tool.
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 ' When m_iInitTool is 0, layers are resolved from the loaded configuration and a
@@ -217,7 +217,7 @@ Public Class AHStreamstatsFlowPathTrace
         End Get
     End Property
 
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo
@@ -245,7 +245,7 @@ Public Class AHStreamstatsFlowPathTrace
     Public Sub Execute(ByVal paramvalues As IArray, _
         ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Dim m_messages As IGPMessages
         Dim resFlag As Boolean
@@ -511,7 +511,7 @@ Public Class AHStreamstatsFlowPathTrace
 
     End Sub
 
-    Private ReadOnly Property _IGPFunction2_DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property _IGPFunction2_DisplayName1() As String
         Get
 
         End Get
@@ -520,62 +520,62 @@ Public Class AHStreamstatsFlowPathTrace
     Public Sub Execute1(ByVal paramvalues As IArray, _
         ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Private ReadOnly Property _IGPFunction2_FullName1() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Private ReadOnly Property _IGPFunction2_FullName1() As IName
         Get
 
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
-    Private ReadOnly Property _IGPFunction2_HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Private ReadOnly Property _IGPFunction2_HelpContext1() As Integer
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property _IGPFunction2_HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Private ReadOnly Property _IGPFunction2_HelpFile1() As String
         Get
 
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property _IGPFunction2_MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Private ReadOnly Property _IGPFunction2_MetadataFile1() As String
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property _IGPFunction2_Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property _IGPFunction2_Name1() As String
         Get
 
         End Get
     End Property
 
     'This property defines a custom dialog to work with this tool.
-    Private ReadOnly Property _IGPFunction2_DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Private ReadOnly Property _IGPFunction2_DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
 
         End Get
     End Property
 
-    Private ReadOnly Property _IGPFunction2_ParameterInfo1() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Private ReadOnly Property _IGPFunction2_ParameterInfo1() As IArray
         Get
 
         End Get
     End Property
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
 
         Try
 
@@ -587,7 +587,7 @@ Public Class AHStreamstatsFlowPathTrace
         End Try
     End Sub
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         Dim i As Integer
         Dim m_parameter As IGPParameter
@@ -640,7 +640,7 @@ Public Class AHStreamstatsFlowPathTrace
         End Try
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages
 
     End Function
 

@@ -49,7 +49,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' <summary>
     '''  the name as it appears within a model or script
     ''' </summary>
-    Public ReadOnly Property Name() As String Implements IGPFunction2.Name, IGPFunction.Name
+    Public ReadOnly Property Name() As String Implements IGPFunction2.Name
         Get
             ' This string is also the key FullName passes to the function factory, so renaming the
             ' tool changes that lookup.
@@ -59,7 +59,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' <summary>
     ''' the display name as it appears within a dialog
     ''' </summary>
-    Public ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName, IGPFunction.DisplayName
+    Public ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName
         Get
             Return "Streamstats Global Watershed Delineation"
         End Get
@@ -68,7 +68,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' <summary>
     ''' the full name includes in addition to name (or displayname),  the toolbox name
     ''' </summary>
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName, IGPFunction.FullName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
         Get
             Dim nameObject As IName
 
@@ -86,17 +86,17 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' <param name="pParam"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetRenderer(ByVal pParam As Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer, IGPFunction.GetRenderer
+    Public Function GetRenderer(ByVal pParam As Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
 
-    Public ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext, IGPFunction.HelpContext
+    Public ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
-    Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile, IGPFunction.HelpFile
+    Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile
         Get
             Return ApConfigBasic.HelpFolder + "arc_hydro_toolbox.chm"
         End Get
@@ -106,10 +106,10 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed, IGPFunction.IsLicensed
+    Public Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
         Return True
     End Function
-    Public ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile, IGPFunction.MetadataFile
+    Public ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
@@ -119,7 +119,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' Provides a custom property page summary.
     ''' </summary>
     ''' <remarks>The summary information needs to be initialized somewhere.</remarks>
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID, IGPFunction.DialogCLSID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
@@ -130,7 +130,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' to have some code here so that it will compile properly
     ''' </summary>
     ''' <remarks></remarks>
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo, IGPFunction.ParameterInfo
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
         Get
             Try
 
@@ -226,7 +226,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' and show error messages in the GP widget that runs the tool
     ''' </summary>
 
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate, IGPFunction.Validate
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
         Try
             ' The parameter definitions are built once and then reused across validations.
             If (m_parameters Is Nothing) Then m_parameters = ParameterInfo
@@ -360,7 +360,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     ''' <param name="envMgr"></param>
     ''' <param name="message"></param>
     ''' <remarks></remarks>
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute, IGPFunction.Execute
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
         Dim pSpRef As Geometry.ISpatialReference = Nothing
 
         Try

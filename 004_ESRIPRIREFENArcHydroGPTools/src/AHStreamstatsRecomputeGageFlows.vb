@@ -51,59 +51,59 @@ Public Class AHStreamstatsRecomputeGageFlows
 
     End Sub
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "StreamstatsRecomputeStreamgageFlows"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Streamstats Recompute Streamgage Flows"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim aoGPFunctionFactory As ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory = New AHGPFunctionFactory()
             Return aoGPFunctionFactory.GetFunctionName("StreamstatsRecomputeStreamgageFlows")
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             'This is for the modelbuilder version, this returns null for custome dialog
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
 
             Try
@@ -200,7 +200,7 @@ Public Class AHStreamstatsRecomputeGageFlows
         End Get
     End Property
 
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' Build the parameter definitions only once per instance and reuse them for
             ' internal validation.
@@ -228,7 +228,7 @@ Public Class AHStreamstatsRecomputeGageFlows
         End Try
     End Function
 
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Dim sr As ISpatialReference = Nothing
         Try
@@ -572,58 +572,58 @@ Public Class AHStreamstatsRecomputeGageFlows
         End Try
     End Sub
 
-    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As IGPMessages
 
     End Function
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
     End Sub
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
-    Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
-    Private ReadOnly Property IGPFunction2_DialogCLSID() As UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property IGPFunction2_DialogCLSID() As UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property IGPFunction2_DisplayName() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property IGPFunction2_FullName() As IName
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property IGPFunction2_HelpContext() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_HelpFile() As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property IGPFunction2_HelpFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property IGPFunction2_MetadataFile() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
+    Private ReadOnly Property IGPFunction2_Name() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property IGPFunction2_ParameterInfo() As IArray
         Get
         End Get
     End Property

@@ -50,10 +50,10 @@ Public Class AHTerrainProfile
             End Try
         End Get
     End Property
-    Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
-    Function GetRenderer(ByVal gpParam As IGPParameter) As Object
+    Function GetRenderer(ByVal gpParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 
     End Function
 
@@ -67,10 +67,10 @@ Public Class AHTerrainProfile
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
-    Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Function IsLicensed1() As Boolean
 
     End Function
-    Function IsLicensed() As Boolean
+    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
     ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile
@@ -293,14 +293,14 @@ Public Class AHTerrainProfile
     End Property
 
 
-    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction2.Validate
+    Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
     ''' <summary>
     ''' The parameter list is built once and cached in m_parameters. If an exception occurs, it
     ''' is only logged and the function returns Nothing.
     ''' </summary>
-    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then
                 m_parameters = ParameterInfo
@@ -332,11 +332,11 @@ Public Class AHTerrainProfile
 
     End Sub
 
-    Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
+    Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
-    Sub Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Sub Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim startTick As Long = System.DateTime.Now.Ticks
         Dim endTick As Long = System.DateTime.Now.Ticks
         Dim nCategories As Integer = 0

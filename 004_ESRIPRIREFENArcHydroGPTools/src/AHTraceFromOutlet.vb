@@ -82,21 +82,21 @@ Public Class AHTraceFromOutlet
 #Region "Properties"
 
     ' Name
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "TraceFromOutlet"
         End Get
     End Property
 
     ' DisplayName
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Trace from Outlet"
         End Get
     End Property
 
     ' ParameterInfo
-    Public ReadOnly Property ParameterInfo() As IArray
+    Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Dim [paramArray] As IArray
 
@@ -179,7 +179,7 @@ Public Class AHTraceFromOutlet
     End Property
 
     ' Validate
-    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As System.Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+    Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As System.Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         'Validate the Geoprocessing tool. This method validates each argument's value against the corresponding parameter's data type and domain.
         Try
             ' The parameter definitions are built once and cached. Later validations and Execute
@@ -205,7 +205,7 @@ Public Class AHTraceFromOutlet
     End Function
 
     ' Execute
-    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
+    Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Dim pUID As New UID
         Dim pNetworkAnalysisExt As INetworkAnalysisExt
@@ -432,7 +432,7 @@ Public Class AHTraceFromOutlet
     End Sub
 
     ' FullName
-    Public ReadOnly Property FullName() As IName
+    Public ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim gpFuncFactory As IGPFunctionFactory
             gpFuncFactory = New AHGPFunctionFactory
@@ -444,12 +444,12 @@ Public Class AHTraceFromOutlet
     End Property
 
     ' GetRenderer
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
     ' HelpContext
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             ' 60090001 fits in an Integer, so CInt does not overflow.
             Return CInt(m_helpContextID)
@@ -457,99 +457,99 @@ Public Class AHTraceFromOutlet
     End Property
 
     ' HelpFile
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
     ' IsLicensed
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         ' No license check is made; the tool always reports itself as licensed.
         Return True
     End Function
 
     ' MetadataFile
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
     'Use dialog helper to substitue CLSID
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
     'Use dialog helper to substitue CLSID
-    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
 
         End Get
     End Property
 
     ' DisplayName
-    Public ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
 
         End Get
     End Property
 
 
-    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
 
     ' FullName
-    Public ReadOnly Property FullName1() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
 
         End Get
     End Property
 
     ' GetRenderer
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
 
     End Function
 
 
     ' HelpContext
-    Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
 
         End Get
     End Property
 
     ' HelpFile
-    Public ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
 
         End Get
     End Property
 
     ' IsLicensed
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
 
     End Function
 
     ' MetadataFile
-    Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
 
         End Get
     End Property
 
     ' Name
-    Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
 
         End Get
     End Property
 
     ' ParameterInfo
-    Public ReadOnly Property ParameterInfo1() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
 
         End Get
@@ -575,7 +575,7 @@ Public Class AHTraceFromOutlet
     End Sub
 
     ' Validate
-    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As System.Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As IArray, ByVal updateValues As System.Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
 
     End Function
 

@@ -49,19 +49,19 @@ Public Class AHTransferValue
 
 #Region "IFunction2 Implementations"
 
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "WeightedAverage"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Weighted Average"
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 If m_gpUtilities Is Nothing Then
@@ -148,7 +148,7 @@ Public Class AHTransferValue
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                              ByVal updateValues As Boolean, _
-                             ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+                             ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             If m_parameters Is Nothing Then m_parameters = ParameterInfo
             If updateValues = True Then UpdateParameters(paramvalues, envMgr)
@@ -165,7 +165,7 @@ Public Class AHTransferValue
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                        ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                        ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                       ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+                       ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
         Dim pMsgs As IGPMessages
         Dim pFromRelClass As IRelationshipClass
@@ -514,7 +514,7 @@ Public Class AHTransferValue
     End Sub
 
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             ' The name is resolved through the factory by "WeightedAverage". This must stay
             ' equal to Name.
@@ -523,33 +523,33 @@ Public Class AHTransferValue
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
@@ -617,12 +617,12 @@ Public Class AHTransferValue
 #End Region
 
 #Region "Hide from ArcGIS"
-    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName1() As String
         Get
         End Get
     End Property
@@ -630,50 +630,48 @@ Public Class AHTransferValue
     Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                         ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
                         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
-                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements _
-                        ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
     End Sub
 
-    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
     End Function
 
-    Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext1() As Integer
         Get
         End Get
     End Property
 
-    Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile1() As String
         Get
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
     End Function
 
-    Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile1() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property Name1() As String
         Get
         End Get
     End Property
 
-    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
         End Get
     End Property
 
     Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                               ByVal updateValues As Boolean, _
-                              ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements _
-                              ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+                              ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
     End Function
 #End Region
 

@@ -185,7 +185,7 @@ Public Class AHUngroupSelectedcatchments
         End Try
     End Function
 
-    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             m_parameters = paramvalues 'cache parameters for use in Execute
             Dim pGPParam As IGPParameter = paramvalues.Element(m_catchmentIndex)
@@ -198,7 +198,7 @@ Public Class AHUngroupSelectedcatchments
         End Try
     End Sub
 
-    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages)
+    Public Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             If Messages.IsError Then
             End If

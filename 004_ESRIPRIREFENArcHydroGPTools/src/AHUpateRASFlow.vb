@@ -227,7 +227,7 @@ getParamInfoOver:
 
     End Function
 
-    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager)
+    Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
 
         Try
             ' This block runs once per instance. It rebuilds the parameters from configuration,
@@ -267,7 +267,7 @@ getParamInfoOver:
     End Sub
 
     Sub UpdateMessages(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager, _
-     ByVal Messages As IGPMessages)
+     ByVal Messages As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             ' Any exception raised by this cast or call is logged and does not reach Validate.
             DirectCast(Messages, IGPMessage).IsError() '<- internal

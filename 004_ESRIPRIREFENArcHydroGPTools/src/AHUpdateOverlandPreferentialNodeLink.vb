@@ -490,56 +490,56 @@ Public Class AHUpdateOverlandPreferentialNodeLink
    ''' The IGPFunction members forward to their IGPFunction2 counterparts so both interfaces behave
    ''' the same.
    ''' </summary>
-   Private Function IGPFunction_GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction.GetRenderer
+   Private Function IGPFunction_GetRenderer(ByVal pParam As IGPParameter) As Object
 
    End Function
-   Private ReadOnly Property IGPFunction_ParameterInfo() As IArray Implements IGPFunction.ParameterInfo
+   Private ReadOnly Property IGPFunction_ParameterInfo() As IArray
        Get
            Return Me.ParameterInfo
        End Get
    End Property
-   Private ReadOnly Property IGPFunction_DialogCLSID() As UID Implements IGPFunction.DialogCLSID
+   Private ReadOnly Property IGPFunction_DialogCLSID() As UID
        Get
            Return Me.DialogCLSID
        End Get
    End Property
-   Private ReadOnly Property IGPFunction_DisplayName() As String Implements IGPFunction.DisplayName
+   Private ReadOnly Property IGPFunction_DisplayName() As String
        Get
            Return Me.DisplayName
        End Get
    End Property
-   Private Sub IGPFunction_Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction.Execute
+   Private Sub IGPFunction_Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
        Me.Execute(paramvalues, trackcancel, envMgr, message)
    End Sub
-   Private ReadOnly Property IGPFunction_FullName() As IName Implements IGPFunction.FullName
+   Private ReadOnly Property IGPFunction_FullName() As IName
        Get
            Return Me.FullName
        End Get
    End Property
-   Private ReadOnly Property IGPFunction_HelpContext() As Integer Implements IGPFunction.HelpContext
+   Private ReadOnly Property IGPFunction_HelpContext() As Integer
        Get
            Return Me.HelpContext
        End Get
    End Property
-   Private ReadOnly Property IGPFunction_HelpFile() As String Implements IGPFunction.HelpFile
+   Private ReadOnly Property IGPFunction_HelpFile() As String
        Get
            Return Me.HelpFile
        End Get
    End Property
-   Private Function IGPFunction_IsLicensed() As Boolean Implements IGPFunction.IsLicensed
+   Private Function IGPFunction_IsLicensed() As Boolean
        Return Me.IsLicensed()
    End Function
-   Private ReadOnly Property IGPFunction_MetadataFile() As String Implements IGPFunction.MetadataFile
+   Private ReadOnly Property IGPFunction_MetadataFile() As String
        Get
            Return Me.MetadataFile
        End Get
    End Property
-   Private ReadOnly Property IGPFunction_Name() As String Implements IGPFunction.Name
+   Private ReadOnly Property IGPFunction_Name() As String
        Get
            Return Me.Name
        End Get
    End Property
-   Private Function IGPFunction_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction.Validate
+   Private Function IGPFunction_Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
        Return Me.Validate(paramvalues, updateValues, envMgr)
    End Function
 #End Region

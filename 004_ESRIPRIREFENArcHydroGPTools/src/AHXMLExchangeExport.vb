@@ -70,7 +70,7 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "ExportToXML"
         End Get
@@ -82,7 +82,7 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property DisplayName() As String
+    Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Export GIS Data to XML"
         End Get
@@ -98,7 +98,7 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
 
 
         Get
@@ -202,7 +202,7 @@ Imports System.Xml
     Public Function Validate(ByVal paramvalues As IArray, _
       ByVal updateValues As Boolean, _
       ByVal envMgr As IGPEnvironmentManager) _
-      As IGPMessages
+      As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' Builds the parameter definitions only once. UpdateParameters later replaces them
             ' with the values passed in.
@@ -234,7 +234,7 @@ Imports System.Xml
     Public Sub Execute(ByVal paramvalues As IArray, _
       ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
       ByVal envMgr As IGPEnvironmentManager, _
-      ByVal message As IGPMessages)
+      ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim exporter As GDEExporter = Nothing
         Try
             ' validate input
@@ -338,7 +338,7 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             ' The factory name must match the Name property ("ExportToXML"), or the tool cannot be
             ' resolved.
@@ -346,7 +346,7 @@ Imports System.Xml
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 
         Return Nothing
 
@@ -358,7 +358,7 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property HelpContext() As Integer
+    Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             ' Narrows the Long field. The value 60070001 fits in an Integer.
             Return CInt(m_helpContextID)
@@ -371,7 +371,7 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property HelpFile() As String
+    Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
@@ -383,7 +383,7 @@ Imports System.Xml
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function IsLicensed() As Boolean
+    Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         ' Always reports licensed, so the toolbox never greys the tool out.
         Return True
     End Function
@@ -396,28 +396,26 @@ Imports System.Xml
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
             Dim result As UID
             Return result
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1() As String Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
             Dim result As String
             Return result
@@ -427,65 +425,56 @@ Imports System.Xml
     Public Sub Execute1(ByVal paramvalues As IArray, _
      ByVal TrackCancel As ITrackCancel, _
      ByVal envMgr As IGPEnvironmentManager, _
-     ByVal message As IGPMessages) Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+     ByVal message As IGPMessages)
 
     End Sub
 
-    Public ReadOnly Property FullName1() As IName Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
             Dim result As IName
             Return result
         End Get
     End Property
 
-    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         Dim result As Object
         Return result
     End Function
 
-    Public ReadOnly Property HelpContext1() As Integer Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
             Dim result As Integer
             Return result
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
             Dim result As String
             Return result
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Dim result As Boolean
         Return result
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
             Dim result As String
             Return result
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
             Dim result As String
             Return result
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo1() As IArray Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
             Dim result As IArray
             Return result
@@ -520,8 +509,7 @@ Imports System.Xml
 
     Public Function Validate1(ByVal paramvalues As IArray, _
      ByVal updateValues As Boolean, _
-     ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements _
-     ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+     ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Dim result As IGPMessages
         Return result
     End Function

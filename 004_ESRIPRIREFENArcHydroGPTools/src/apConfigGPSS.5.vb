@@ -11,7 +11,6 @@ Imports ESRI.ArcGIS.Geoprocessor
 Imports ESRI.ArcGIS.esriSystem.UID
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.ArcMapUI
-Imports ESRI.ArcGIS.Carto.ILayer
 
 
 Partial Public Class ApConfigGPSS

@@ -316,7 +316,7 @@ Imports System.Runtime.InteropServices
             'ProjectPoint
             pApLayer = cApLayers.Create("ProjectPoint", True, _
                     ApLayer.ApLayerType.ApLayerTypeStandard, _
-                    ApLayer.ApLayerCreation.ApLayerCreationExist, , _
+                    ApLayer.ApLayerCreation.ApLayerCreationExist, Nothing, _
                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                     ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             cApLayers.Add(pApLayer, pApLayer.TagName)
@@ -324,7 +324,7 @@ Imports System.Runtime.InteropServices
             'Centroid
             pApLayer = cApLayers.Create("Centroid", True, _
                     ApLayer.ApLayerType.ApLayerTypeStandard, _
-                    ApLayer.ApLayerCreation.ApLayerCreationExist, , _
+                    ApLayer.ApLayerCreation.ApLayerCreationExist, Nothing, _
                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                     ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             pApFields = pApLayer.Fields
@@ -334,7 +334,7 @@ Imports System.Runtime.InteropServices
             'River
             pApLayer = cApLayers.Create("River", True, _
                     ApLayer.ApLayerType.ApLayerTypeStandard, _
-                    ApLayer.ApLayerCreation.ApLayerCreationExist, , _
+                    ApLayer.ApLayerCreation.ApLayerCreationExist, Nothing, _
                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, _
                     ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             pApFields = pApLayer.Fields
@@ -355,18 +355,18 @@ Imports System.Runtime.InteropServices
             'HMSLink
             pApLayer = cApLayers.Create("HMSLink", False, _
                     ApLayer.ApLayerType.ApLayerTypeStandard, _
-                    ApLayer.ApLayerCreation.ApLayerCreationGDB, , _
+                    ApLayer.ApLayerCreation.ApLayerCreationGDB, Nothing, _
                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, _
-                    CType(0, ESRI.ArcGIS.Geodatabase.esriFeatureType), , "HMSLink" & HMSConfig.ProjectID)
+                    CType(0, ESRI.ArcGIS.Geodatabase.esriFeatureType), False, "HMSLink" & HMSConfig.ProjectID)
             ' HMSLink and HMSNode are created in the geodatabase and named with the project ID,
             ' e.g. HMSLink999 and HMSNode999.
             cApLayers.Add(pApLayer, pApLayer.TagName)
             'HMSNode
             pApLayer = cApLayers.Create("HMSNode", False, _
                     ApLayer.ApLayerType.ApLayerTypeStandard, _
-                    ApLayer.ApLayerCreation.ApLayerCreationGDB, , _
+                    ApLayer.ApLayerCreation.ApLayerCreationGDB, Nothing, _
                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
-                    CType(0, ESRI.ArcGIS.Geodatabase.esriFeatureType), , "HMSNode" & HMSConfig.ProjectID)
+                    CType(0, ESRI.ArcGIS.Geodatabase.esriFeatureType), False, "HMSNode" & HMSConfig.ProjectID)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             pDCProjectSetup = New dCollection

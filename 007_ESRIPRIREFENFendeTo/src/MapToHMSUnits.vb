@@ -153,7 +153,7 @@ Public Class MapToHMSUnits
 
                 apLayersOutResult = New dCollection
                 apLayersOutResult.Add(m_caption, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apcCaption))
-                apLayersOutResult.Add(ApConfig.AppPath() & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS_Users_Manual_Version_10.1.htm#" & Microsoft.VisualBasic.Replace(Trim(m_helpTopic), Chr(32), Chr(95)), apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apcHelpFileWT))
+                apLayersOutResult.Add(ApConfig.AppPath() & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS_Users_Manual_Version_10.1.htm#" & Microsoft.VisualBasic.Replace(Strings.Trim(m_helpTopic), Chr(32), Chr(95)), apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apcHelpFileWT))
                 apLayersOutResult.Add(m_helpTopic, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apcHelpTopicID))
                 apLayersOutResult.Add(1, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apcCalcProps))
                 apLayersOutResult.Add(m_map.Name, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apcMapName))

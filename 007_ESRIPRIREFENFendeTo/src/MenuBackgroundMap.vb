@@ -7,6 +7,7 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' Menu that groups the two background-map commands.
 ''' </summary>
+<ComClass(MenuBackgroundMap.ClassId, MenuBackgroundMap.InterfaceId, MenuBackgroundMap.EventsId)>
 Public Class MenuBackgroundMap
     Implements IMenuDef
 

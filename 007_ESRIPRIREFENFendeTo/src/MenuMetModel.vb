@@ -5,6 +5,7 @@ Imports ESRI.ArcGIS.SystemUI
 ''' <summary>
 ''' Used as a submenu, because MenuHMS lists this class's ProgID at position 11.
 ''' </summary>
+<ComClass(MenuMetModel.ClassId, MenuMetModel.InterfaceId, MenuMetModel.EventsId)>
 Public Class MenuMetModel : Implements IMenuDef
   Public Const ClassId As String = "1E1FE1E0-D7F7-4FFC-B5D9-2C93844330F6"
   Public Const InterfaceId As String = "AD3D0A57-BF1B-4D65-8112-E2617A5081CA"

@@ -7,6 +7,7 @@ Imports ESRI.ArcGIS.SystemUI
 ''' This menu is defined through IMenuDef rather than BaseMenu. ArcGIS reads ItemCount, then calls
 ''' GetItemInfo once for each position from 0 upward.
 ''' </summary>
+<ComClass(MenuUtility.ClassId, MenuUtility.InterfaceId, MenuUtility.EventsId)>
 Public Class MenuUtility
     Implements IMenuDef
     Public Const ClassId As String = "C00445E3-B39B-438A-AE11-275B598BFE48"

@@ -327,7 +327,7 @@ procexit:
 
             Dim pApLayer As ApLayer
             'Key layers
-            pApLayer = m_apLayers.Create("Line2Profile", True, ApLayer.ApLayerType.ApFeatureLayer, ApLayer.ApLayerCreation.ApLayerPreExist, , esriGeometryType.esriGeometryPolyline)
+            pApLayer = m_apLayers.Create("Line2Profile", True, ApLayer.ApLayerType.ApFeatureLayer, ApLayer.ApLayerCreation.ApLayerPreExist, Nothing, esriGeometryType.esriGeometryPolyline)
 
 
             Dim pApfields As ApFields = HMSFunctions.GetRiverFieldsForSplitting()

@@ -199,7 +199,7 @@ Public Class TerrainPreprocessing
             ' Allows only one layer to be chosen, which is the DEM.
             dcLayers.Add(1, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApKeyMaxThemes))
             dcLayers.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApKeyActiveDataFrame))
-            dcLayers.Add(HMSConfig.HMSConfigNodeName(CInt(HMSConfig.HMSConfigNodeName)), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApKeyMnuName))
+            dcLayers.Add(HMSConfig.HMSConfigNodeName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApKeyMnuName))
 
             dcLayers = ApConfigWork.apProgMgr.GetApLayersByCollection(apLayers, dcLayers)
 

@@ -82,7 +82,7 @@ Public Class AHComputePointParameter
             If TypeOf (hook) Is IMxApplication Then
                 m_app = CType(hook, IApplication)
                 m_doc = m_app.Document
-                m_helpFile = ApConfig.helpFileName
+                m_helpFile = ApHydro.ApConfig.helpFileName
                 m_helpTopic = "Compute Point Parameters"
                 m_helpTopic = IIf(m_helpTopic = "", CStr(m_caption), m_helpTopic)
                 m_helpTopic = ApConfigBasic.ConstructHelpTopic(m_helpTopic)
@@ -109,7 +109,7 @@ Public Class AHComputePointParameter
             m_mouseCursor = New MouseCursor
             m_activeView = m_map
 
-            nodeP = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "PointParams", "ApFields[@TagName='ApFields']", "", "")
+            nodeP = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "PointParams", "ApFields[@TagName='ApFields']", "", "")
             If Not (nodeP Is Nothing) Then
                 m_paramApFields = ApConfigWork.apProgMgr.GetApFields(nodeP)
             Else
@@ -234,11 +234,11 @@ Public Class AHComputePointParameter
 
             Dim dLayers As dCollection = New dCollection
             dLayers.Add(Me.Caption, apProgMgr.GetResString(ApKeyConstants.SCB_TOOLNAME))
-            dLayers.Add(ApConfig.AppPath & ApConfig.helpFileName, apProgMgr.GetResString(ApKeyConstants.SCB_HELPTOOL))  'helpfile
+            dLayers.Add(ApHydro.ApConfig.AppPath & ApHydro.ApConfig.helpFileName, apProgMgr.GetResString(ApKeyConstants.SCB_HELPTOOL))  'helpfile
             dLayers.Add(m_helpTopic, apProgMgr.GetResString(ApKeyConstants.SCB_HELPTOOLTOPIC)) 'helptopic
             dLayers.Add(1, apProgMgr.GetResString(ApKeyConstants.SCB_USEXMLNAME)) ' use the nodename in case you need a particular menu item to work as a particular case
             dLayers.Add(m_map.Name, apProgMgr.GetResString(ApKeyConstants.SCB_WORKINGMAP))
-            dLayers.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(ApKeyConstants.SCB_ACTIVEXMLFILE))
+            dLayers.Add(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(ApKeyConstants.SCB_ACTIVEXMLFILE))
             ' The result holds the resolved layers at position 0 and an error object at position
             ' 1.
             dLayers = apProgMgr.GetApLayersByCollection(pPointLayers, dLayers)
@@ -367,7 +367,7 @@ Public Class AHComputePointParameter
                     End If
                 End If
 
-                m_globaldatapath = apProgMgr.GetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "GlobalPointDelineation", "DataPath", "", "")
+                m_globaldatapath = apProgMgr.GetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "GlobalPointDelineation", "DataPath", "", "")
                 ' The folder is asked for only when none is configured. Whatever is chosen is
                 ' saved back to the configuration, and an empty choice is saved too, so the prompt
                 ' comes back on the next run.
@@ -381,7 +381,7 @@ Public Class AHComputePointParameter
                     oFolderBrowser.Dispose()
                     oFolderBrowser = Nothing
 
-                    apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "GlobalPointDelineation", "DataPath", m_globaldatapath, "")
+                    apProgMgr.SetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "GlobalPointDelineation", "DataPath", m_globaldatapath, "")
                 End If
 
                 ' Without a data folder the function returns an empty string and nothing is
@@ -482,7 +482,7 @@ cont:
             Next
 
             ' get the selection set of the point layer
-            If ApConfig.GetSelectionFeatureLayer(pPointLayer, pPointCursor, lRecordCount, pSelectionSet, bSelectionSetIsEmpty) <> "" Then
+            If ApHydro.ApConfig.GetSelectionFeatureLayer(pPointLayer, pPointCursor, lRecordCount, pSelectionSet, bSelectionSetIsEmpty) <> "" Then
                 ComputePointParamsWk = "Could not get the selection set for " & pPointApLayer.Name & "."
                 Exit Function
             End If
@@ -643,7 +643,7 @@ cont:
             ' The original selection is restored only when there was one.
             If bSelectionSetIsEmpty = False Then
                 'reselect the selected features
-                ApConfig.ReAssignSelectionSet(m_map, pPointLayer, pSelectionSet)
+                ApHydro.ApConfig.ReAssignSelectionSet(m_map, pPointLayer, pSelectionSet)
             End If
 
 

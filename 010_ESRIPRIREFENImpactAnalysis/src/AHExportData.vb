@@ -15,7 +15,7 @@ Imports ESRI.PRIREFEN.WshpTools
 Imports ESRI.PRIREFEN.AHMapExporter
 
 <Guid("3e90644e-445c-4895-9f33-2cf2a609fdd4"), _
-ClassInterface(ClassInterfaceType.None), ComClass("3e90644e-445c-4895-9f33-2cf2a609fdd4", "fcfcb561-30a8-49bc-aa8f-a3d2dc9a3647", "145a96e9-10cd-4a1e-bec7-111dcfcae9b5")> _
+ClassInterface(ClassInterfaceType.None)> _
 Public Class AHExportData
     Inherits BaseCommand
 
@@ -76,7 +76,7 @@ Public Class AHExportData
 
                 m_app = hook
                 m_doc = m_app.Document
-                m_helpFile = ApConfig.helpFileName
+                m_helpFile = ApHydro.ApConfig.helpFileName
                 m_helpTopic = "Export Data"
                 'Build selected lyr help topic if exist
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -101,7 +101,7 @@ Public Class AHExportData
             m_map = m_doc.FocusMap
             m_mouseCursor = New MouseCursorClass
             Dim nodeExportType As Xml.XmlNode
-            nodeExportType = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ApExports", "", "")
+            nodeExportType = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ApExports", "", "")
             If nodeExportType Is Nothing Then
                 MsgBox("ExportData node not defined under ApFunctions!")
                 Return
@@ -119,7 +119,7 @@ Public Class AHExportData
             m_activeexportnode = frm.cboExportType.SelectedItem
             frm = Nothing
             'get the node based on the type selected
-            nodeExportType = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ApExports/ApExport[@TagName='" & m_activeexportnode & "']/ApLayers", "", "")
+            nodeExportType = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ApExports/ApExport[@TagName='" & m_activeexportnode & "']/ApLayers", "", "")
             If Not nodeExportType Is Nothing Then
                 m_ApLayers = ApConfigWork.apProgMgr.GetApLayers(nodeExportType, "TagName")
             Else
@@ -189,13 +189,13 @@ Public Class AHExportData
             Next
             retDictionary = New dCollection
             retDictionary.Add(Caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyCaption))
-            retDictionary.Add(ApConfig.AppPath + ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyHelpFile))
+            retDictionary.Add(ApHydro.ApConfig.AppPath + ApHydro.ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyHelpFile))
             retDictionary.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyHelpTopic))
             ' A value of 1 passed as the features-allowed setting matches the single-feature rule
             ' enforced in ExportDataWk.
             retDictionary.Add(1, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyNumberOfFeaturesAllowed))
             retDictionary.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyTitle))
-            retDictionary.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyXMLFile))
+            retDictionary.Add(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ap_KeyXMLFile))
             retDictionary = ApConfigWork.apProgMgr.GetApLayersByCollection(apLayers, retDictionary)
             If retDictionary Is Nothing Then
                 strErr = "Problem with input themes.  Operation cancelled!"
@@ -300,7 +300,7 @@ Public Class AHExportData
             End If
 
             Dim reason As String
-            reason = ApConfig.GetSelectionFeatureLayer(SelectionFeatureLayer, FeatureCursor, count, SelectionSet, blnIsSelectionEmpty)
+            reason = ApHydro.ApConfig.GetSelectionFeatureLayer(SelectionFeatureLayer, FeatureCursor, count, SelectionSet, blnIsSelectionEmpty)
             If reason <> "" Then
                 Return "Could not get the selection set for " & selectedApLayer.Name & "."
             End If
@@ -314,9 +314,9 @@ Public Class AHExportData
             End If
             Dim frmExportData As New frmExportData
             Dim exportfolder As String = ""
-            exportfolder = ApConfigWork.apProgMgr.GetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ExportDir", "", "")
+            exportfolder = ApConfigWork.apProgMgr.GetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ExportDir", "", "")
             Dim savedOutputType As String = ""
-            savedOutputType = ApConfigWork.apProgMgr.GetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "OutputType", "", "")
+            savedOutputType = ApConfigWork.apProgMgr.GetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "OutputType", "", "")
             ' Only 0 (shapefile folder) or 1 (personal geodatabase) is restored. Any other stored
             ' value leaves the form's default.
             If IsNumeric(savedOutputType) Then
@@ -337,11 +337,11 @@ Public Class AHExportData
 
             ' Folder and format are saved before any data is written, so they are remembered even
             ' if the export later fails.
-            ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ExportDir", exportfolder, "")
+            ApConfigWork.apProgMgr.SetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ExportDir", exportfolder, "")
             Dim sr As ESRI.ArcGIS.Geometry.ISpatialReference = frmExportData.m_SpatialRef
             Dim OutputType As Integer
             OutputType = frmExportData.cboExportType.SelectedIndex
-            ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "OutputType", OutputType, "")
+            ApConfigWork.apProgMgr.SetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "OutputType", OutputType, "")
 
 
             arhydroDefaultDB = CType(FeatureClass, IDataset).Workspace
@@ -554,7 +554,7 @@ Public Class AHExportData
             ' The key layer's original selection set is reapplied only when there was a selection
             ' to restore.
             If Not blnIsSelectionEmpty Then
-                ApConfig.ReAssignSelectionSet(m_map, SelectionFeatureLayer, SelectionSet)
+                ApHydro.ApConfig.ReAssignSelectionSet(m_map, SelectionFeatureLayer, SelectionSet)
 
             End If
             Return "Export Data successfully completed!"

@@ -14,13 +14,11 @@ Imports ESRI.PRIREFEN.ApHydro.ApConfig
 Imports ESRI.PRIREFEN.ApFramework.ApConfigWork
 Imports ESRI.PRIREFEN.ApFramework.ApConfigBasic
 Imports ESRI.PRIREFEN.ApFramework.ApCollections
-Imports ESRI.ArcGIS.ArcMapUI.IMxDocument
 Imports ESRI.ArcGIS.Geoprocessing
 Imports System.Math
 
 <Guid(AHGenerateReport.ClassId), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(AHGenerateReport.ClassId, AHGenerateReport.InterfaceId, AHGenerateReport.EventsId)> _
+ClassInterface(ClassInterfaceType.None)> _
 Partial Public Class AHGenerateReport
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -60,11 +60,11 @@ Partial Public Class ApConfigImpact
             ' With no XMLCONFIG in the request the current default node is used. Otherwise the
             ' requested node becomes the shared default, so later calls without XMLCONFIG inherit
             ' it.
-            Dim xmlConfigNode As String = ApConfig.ConfigNodeName(ApConfigBasic.HashtableGetString(htParams, "XMLCONFIG"))
+            Dim xmlConfigNode As String = ApHydro.ApConfig.ConfigNodeName(ApConfigBasic.HashtableGetString(htParams, "XMLCONFIG"))
             If xmlConfigNode = "" Then
-                xmlConfigNode = ApConfig.ConfigNodeName("")
+                xmlConfigNode = ApHydro.ApConfig.ConfigNodeName("")
             Else
-                ApConfig.ConfigNodeName("") = xmlConfigNode
+                ApHydro.ApConfig.ConfigNodeName("") = xmlConfigNode
             End If
             If bNeedProjection Then
                 sFromProjSys = pApProgworkMgr.GetFunctionParam(xmlConfigNode, "GlobalPointDelineation", "FromProjectionFileName")
@@ -152,7 +152,7 @@ Partial Public Class ApConfigImpact
             pFGDB = pApProgworkMgr.pUtils.OpenFeatureWorkspace(sDataPath)
             If pFGDB Is Nothing Then
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Cannot load global workspace from " & sDataPath, True)
-                ApConfig.Write2Log("GlobalDataPath_ERR: Cannot load global Workspace from " & sDataPath, True, -1L, True, "", Nothing)
+                ApHydro.ApConfig.Write2Log("GlobalDataPath_ERR: Cannot load global Workspace from " & sDataPath, True, -1L, True, "", Nothing)
                 Return htParams
             Else
                 ApConfigBasic.HashtableAddValue(htParams, "GlobalDataPath", pFGDB, False)
@@ -180,7 +180,7 @@ Partial Public Class ApConfigImpact
             If Not pMsgLayers Is Nothing Then
                 If fc Is Nothing Then
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Cannot find " & oApLayer.Name & " from " & sDataPath, True)
-                    ApConfig.Write2Log("CUPolygon_ERR Cannot find " & oApLayer.Name & " from " & sDataPath, True, -1L, True, "", Nothing)
+                    ApHydro.ApConfig.Write2Log("CUPolygon_ERR Cannot find " & oApLayer.Name & " from " & sDataPath, True, -1L, True, "", Nothing)
                     Return htParams
                 End If
                 ' The CUPolygon spatial reference is the target for projecting the point, so
@@ -218,7 +218,7 @@ Partial Public Class ApConfigImpact
                 ' getHucIndex receives the index of the Name field of CUPolygon. A blank result
                 ' ends the call with HucUnitNotFound.
                 sfGdbPath = getHucIndex(pPoint, fc, pGlblWsFClassField.index)
-                If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("Point.x, Point.y=" & pPoint.X & ", " & pPoint.Y & " hucindex, " & sfGdbPath, False, -1L, True, "", Nothing)
+                If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("Point.x, Point.y=" & pPoint.X & ", " & pPoint.Y & " hucindex, " & sfGdbPath, False, -1L, True, "", Nothing)
                 If Trim(sfGdbPath) = "" Then
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "HucUnitNotFound", False)
                     Return htParams
@@ -238,20 +238,20 @@ Partial Public Class ApConfigImpact
             ApConfigWork.s = pApProgworkMgr.GetFunctionParam(xmlConfigNode, "RelationshipName", "RelationshipName")
             ApConfigBasic.HashtableAddValue(htParams, "RelationshipName", ApConfigWork.s, False)
             pXMLNode = pApProgworkMgr.GetFunctionParamNode(xmlConfigNode, "GlobalPointDelineation", ApConfigWork.K_LayersNode & "[@TagName='TargetLayers']")
-            If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("pXMLNode is nothing=" & (pXMLNode Is Nothing) & "(pMap is Nothing)=" & (pMap Is Nothing), True, lTickcount, True, "", Nothing)
+            If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("pXMLNode is nothing=" & (pXMLNode Is Nothing) & "(pMap is Nothing)=" & (pMap Is Nothing), True, lTickcount, True, "", Nothing)
             pApLayers = CType(ApConfigBasic.HashtableGetValue(htParams, "GLOBALLAYERS", Nothing, True), ApLayers)
             If pApLayers Is Nothing Then
                 If Not pXMLNode Is Nothing Then
                     pApLayers = ApConfigWork.apProgMgr.GetApLayers(pXMLNode)
-                    If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("(pMap is Nothing)=" & (pMap Is Nothing), True, lTickcount, True, "", Nothing)
+                    If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("(pMap is Nothing)=" & (pMap Is Nothing), True, lTickcount, True, "", Nothing)
                 End If
             End If
             If Not pApLayers Is Nothing Then
                 ' Each target layer is bound to the map and stored in htParams under its TagName.
-                nFields = ApConfig.GetPLayers(pMap, pApLayers, pApProgworkMgr)
+                nFields = ApHydro.ApConfig.GetPLayers(pMap, pApLayers, pApProgworkMgr)
                 For Each oApLayer In pApLayers.Values
                     ApConfigBasic.HashtableAddValue(htParams, oApLayer.TagName, oApLayer, False)
-                    If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("(oApLayer.pLayer is Nothing)=" & (oApLayer.pLayer Is Nothing) & oApLayer.TagName & " , " & oApLayer.Name & ", " & oApLayer.AliasName, True, lTickcount, True, "", Nothing)
+                    If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("(oApLayer.pLayer is Nothing)=" & (oApLayer.pLayer Is Nothing) & oApLayer.TagName & " , " & oApLayer.Name & ", " & oApLayer.AliasName, True, lTickcount, True, "", Nothing)
                 Next
             Else
                 ApConfigBasic.HashtableAddValue(htParams, "TargetLayersNotDefined", "TargetLayers XML Node is not defined", False)
@@ -271,7 +271,7 @@ Partial Public Class ApConfigImpact
                     End If
                 End If
             End If
-            If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("fcWatershed is nothing=" & (pFClass Is Nothing), False, -1L, True, "", Nothing)
+            If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("fcWatershed is nothing=" & (pFClass Is Nothing), False, -1L, True, "", Nothing)
             oWatershedPointLayer = pApLayers.GetApLayerByTagName("GlobalWatershedPoint")
             If oWatershedPointLayer Is Nothing Then
                 oWatershedPointLayer = pApLayers.GetApLayerByName("GlobalWatershedPoint")
@@ -285,7 +285,7 @@ Partial Public Class ApConfigImpact
                     End If
                 End If
             End If
-            If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("fcWatershedPoint is nothing=" & (pFClassPoint Is Nothing), False, -1L, True, "", Nothing)
+            If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("fcWatershedPoint is nothing=" & (pFClassPoint Is Nothing), False, -1L, True, "", Nothing)
             ' Delineation needs both the watershed polygon and point classes and a point.
             ' Otherwise it is skipped and only a message is recorded.
             If Not (pFClass Is Nothing Or pFClassPoint Is Nothing) Then
@@ -314,7 +314,7 @@ Partial Public Class ApConfigImpact
 
             Try
                 nFields = ApConfigBasic.HashtableGetInteger(htParams, "ForWS", 0)
-                If (ApConfigBasic.WebDebug And 2) = 2 Then ApConfig.Write2Log("ForWS=" & nFields, False, -1L, True, "", Nothing)
+                If (ApConfigBasic.WebDebug And 2) = 2 Then ApHydro.ApConfig.Write2Log("ForWS=" & nFields, False, -1L, True, "", Nothing)
                 If nFields > 0 Then
                     ApConfigBasic.HashtableAddValue(htParams, "WSMsg", ApConfigWork.s, True)
                 End If
@@ -325,11 +325,11 @@ Partial Public Class ApConfigImpact
             ' Reaching this point means no exception escaped, so the edits are to be kept.
             IsWorkspaceAvail = True
         Catch ex As Exception
-            ApConfig.Write2Log("err_doGlobalDelineationWork:" & ex.ToString, True, lTickcount, True, "", Nothing)
+            ApHydro.ApConfig.Write2Log("err_doGlobalDelineationWork:" & ex.ToString, True, lTickcount, True, "", Nothing)
             ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ex.ToString, False)
             IsWorkspaceAvail = False
         Finally
-            If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("ds_doGlobalDelineationWork", True, lTickcount, True, "", Nothing)
+            If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("ds_doGlobalDelineationWork", True, lTickcount, True, "", Nothing)
             Try
                 If Not pWSpc Is Nothing Then
 
@@ -341,11 +341,11 @@ Partial Public Class ApConfigImpact
                         IsWorkspaceAvail = True
                     Catch ex As Exception
                         IsWorkspaceAvail = False
-                        ApConfig.Write2Log("err_SavingEdit:" & ex.Message & ", " & ex.StackTrace, True, lTickcount, True, "", Nothing)
+                        ApHydro.ApConfig.Write2Log("err_SavingEdit:" & ex.Message & ", " & ex.StackTrace, True, lTickcount, True, "", Nothing)
                         ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Watershed could not be saved. \n" & DateTime.Now, False)
                     End Try
                     If Not bSession Then
-                        ApConfig.StopEditing(pWSpc, IsWorkspaceAvail)
+                        ApHydro.ApConfig.StopEditing(pWSpc, IsWorkspaceAvail)
                     Else
                         pWSpc.StopEditing(IsWorkspaceAvail)
                     End If
@@ -364,9 +364,9 @@ Partial Public Class ApConfigImpact
 
             Catch ex As Exception
                 MsgBox("DoGlobalDelineationWork: " & ex.ToString)
-                ApConfig.Write2Log("err_Finally:" & ex.Message & ", " & ex.StackTrace, True, lTickcount, True, "", Nothing)
+                ApHydro.ApConfig.Write2Log("err_Finally:" & ex.Message & ", " & ex.StackTrace, True, lTickcount, True, "", Nothing)
             End Try
-            If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("ds_doGlobalDelineationWork_AfterStopEditing", True, lTickcount, True, "", Nothing)
+            If (ApConfigBasic.WebDebug And 1) = 1 Then ApHydro.ApConfig.Write2Log("ds_doGlobalDelineationWork_AfterStopEditing", True, lTickcount, True, "", Nothing)
             ' This forces collection of remaining runtime callable wrappers from this call.
             GC.Collect()
 

@@ -70,7 +70,7 @@ Partial Public Class ApConfigImpact
         Dim sVectorPath As String
         Dim pWorkspace As IWorkspace
         Dim pFeatureWorkspace As IFeatureWorkspace
-        Dim pRasterWorkspace As ESRI.ArcGIS.Geodatabase.IRasterWorkspace2
+        Dim pRasterWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2
         Dim pCatchmentFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
         Dim pAdjointCatchmentFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
         Dim pGeoDataset As IGeoDataset
@@ -853,7 +853,7 @@ ExxitPoint:
             End If
 
             ' new format of CUNAME
-            sDateTimeAsString = ApFramework.ApConfigBasic.GetDateTimeAsString(Now, bSecondNeeded, HourInt, MinInt, SecInt, MonthInt, DayInt, YearInt, Quarter, TheSeason)
+            sDateTimeAsString = ApFramework.ApConfigBasic.GetDateTimeAsString(Now, bSecondNeeded, HourInt, MinInt, SecInt, MonthInt, DayInt, YearInt, Quarter)
             sDateTimeAsString = sTransIDType & sDateTimeAsString
             pPWaterfeature = fcWaterPoint.CreateFeature
             pPWaterfeature.Shape = geomPourPoint

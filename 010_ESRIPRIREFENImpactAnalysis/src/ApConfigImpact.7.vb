@@ -84,9 +84,9 @@ Partial Public Class ApConfigImpact
             Loop
 
         Catch ex As Exception
-            ApConfig.Write2Log("GetNetFeatures:" & ex.ToString, True, -1, True, "", Nothing)
+            ApHydro.ApConfig.Write2Log("GetNetFeatures:" & ex.ToString, True, -1, True, "", Nothing)
         Finally
-            ApConfig.Write2Log("EndD of GetNetFeatures", True, -1, True, "", Nothing)
+            ApHydro.ApConfig.Write2Log("EndD of GetNetFeatures", True, -1, True, "", Nothing)
 
         End Try
 
@@ -206,7 +206,7 @@ Partial Public Class ApConfigImpact
             Return pStrPoint
 
         Catch ex As Exception
-            ApConfig.Write2Log("SnapToGrid " & ex.ToString, True, -1, True, "", Nothing)
+            ApHydro.ApConfig.Write2Log("SnapToGrid " & ex.ToString, True, -1, True, "", Nothing)
             Return pStrPoint
         Finally
             If Not pPolygon Is Nothing Then
@@ -233,7 +233,7 @@ Partial Public Class ApConfigImpact
                 apProgMgr.pUtils.Try2RemoveTempFiles(pWorkspace.PathName, pOutputDSName)
             End If
             If (ApConfigBasic.WebDebug And 1) = 1 Then
-                ApConfig.Write2Log("SnapToGrid: ", False, ptimer, True, "", Nothing)
+                ApHydro.ApConfig.Write2Log("SnapToGrid: ", False, ptimer, True, "", Nothing)
             End If
             ' Runs even after an error, or the clipped extent would stay the default for later
             ' operations.
@@ -286,7 +286,7 @@ Partial Public Class ApConfigImpact
             pPointEID.SnapTolerance = dSnapDist
 
             If (ApConfigBasic.WebDebug And 2) = 2 Then
-                ApConfig.Write2Log("Trace upstream: snap distance = " & dSnapDist, False, -1, True, "", Nothing)
+                ApHydro.ApConfig.Write2Log("Trace upstream: snap distance = " & dSnapDist, False, -1, True, "", Nothing)
             End If
 
             ' Only X and Y are passed to the search, so the input point's spatial reference is not
@@ -294,7 +294,7 @@ Partial Public Class ApConfigImpact
             pSearchPoint = New ESRI.ArcGIS.Geometry.Point
             pSearchPoint.X = pPoint.X
             pSearchPoint.Y = pPoint.Y
-            ApConfig.Write2Log("psearchpoint " & pSearchPoint.X & " " & pSearchPoint.Y, False, -1, True, "", Nothing)
+            ApHydro.ApConfig.Write2Log("psearchpoint " & pSearchPoint.X & " " & pSearchPoint.Y, False, -1, True, "", Nothing)
 
             'Get junction EID first
             Dim pJunctionPoint As IPoint = New ESRI.ArcGIS.Geometry.Point
@@ -304,7 +304,7 @@ Partial Public Class ApConfigImpact
                 pPointEID.GetNearestJunction(pSearchPoint, lEID, pJunctionPoint)
 
                 If (ApConfigBasic.WebDebug And 2) = 2 Then
-                    ApConfig.Write2Log("Trace upstream: junction lEID = " & lEID, False, -1, True, "", Nothing)
+                    ApHydro.ApConfig.Write2Log("Trace upstream: junction lEID = " & lEID, False, -1, True, "", Nothing)
                 End If
 
                 If lEID > 0 Then
@@ -324,7 +324,7 @@ Partial Public Class ApConfigImpact
                 pPointEID.GetNearestEdge(pSearchPoint, lEID, pSearchPolygon, dDistance)
 
                 If (ApConfigBasic.WebDebug And 2) = 2 Then
-                    ApConfig.Write2Log("Trace upstream: edge lEID = " & lEID, False, -1, True, "", Nothing)
+                    ApHydro.ApConfig.Write2Log("Trace upstream: edge lEID = " & lEID, False, -1, True, "", Nothing)
                 End If
 
                 If lEID > 0 Then
@@ -336,9 +336,9 @@ Partial Public Class ApConfigImpact
                     pFlag.Label = "Edge"
                     pEdgeFlags(0) = pFlag
                     pTraceFlowSolver.PutEdgeOrigins(1, pEdgeFlags(0))
-                    ApConfig.Write2Log("trace upstream first try leid " & lEID, False, -1, True, "", Nothing)
+                    ApHydro.ApConfig.Write2Log("trace upstream first try leid " & lEID, False, -1, True, "", Nothing)
                 Else
-                    ApConfig.Write2Log("TraceUpstream:No nearby network element is found.", False, -1, True, "", Nothing)
+                    ApHydro.ApConfig.Write2Log("TraceUpstream:No nearby network element is found.", False, -1, True, "", Nothing)
                 End If
             End If
 
@@ -359,12 +359,12 @@ Partial Public Class ApConfigImpact
             Return iCount
 
         Catch ex As Exception
-            ApConfig.Write2Log("TraceUpstream: " & ex.ToString, False, -1, True, "", Nothing)
+            ApHydro.ApConfig.Write2Log("TraceUpstream: " & ex.ToString, False, -1, True, "", Nothing)
             Return -1
 
         Finally
             If (ApConfigBasic.WebDebug And 1) = 1 Then
-                ApConfig.Write2Log("TraceUpstream: ", False, ptimer, True, "", Nothing)
+                ApHydro.ApConfig.Write2Log("TraceUpstream: ", False, ptimer, True, "", Nothing)
             End If
         End Try
 
@@ -446,7 +446,7 @@ Partial Public Class ApConfigImpact
                 pCursor = Nothing
             End If
             If (ApConfigBasic.WebDebug And 1) = 1 Then
-                ApConfig.Write2Log("CheckExcludeZone: ", False, ptimer, True, "", Nothing)
+                ApHydro.ApConfig.Write2Log("CheckExcludeZone: ", False, ptimer, True, "", Nothing)
             End If
         End Try
 
@@ -535,12 +535,12 @@ Partial Public Class ApConfigImpact
 
             ' pCityOnPri keeps the input reference taken before pPoint is reassigned here, and the
             ' NAD27 projection below starts from it.
-            pPoint = ApConfig.doProjection(pPoint, pGCSShpSpatialRef, pPointSpatialRef, "", "")
+            pPoint = ApHydro.ApConfig.doProjection(pPoint, pGCSShpSpatialRef, pPointSpatialRef, "", "")
 
             'LatLon
             pSpatialRefFact2 = New SpatialReferenceEnvironment
             pGCSShpSpatialRef1 = pSpatialRefFact2.CreateGeographicCoordinateSystem(esriSRGeoCSType.esriSRGeoCS_NAD1927)
-            pCityOnPri = ApConfig.doProjection(pCityOnPri, pGCSShpSpatialRef1, pPointSpatialRef, "", "")
+            pCityOnPri = ApHydro.ApConfig.doProjection(pCityOnPri, pGCSShpSpatialRef1, pPointSpatialRef, "", "")
 
             ApConfigBasic.HashtableAddValue(htparams, "LAT", pPoint.Y, True)
             ApConfigBasic.HashtableAddValue(htparams, "LON", pPoint.X, True)

@@ -23,10 +23,7 @@ Imports ESRI.ArcGIS.SystemUI
 ''' Summary description for ImpactDelineation.
 ''' </summary>
 <Guid("90fbf635-c49a-42ea-8915-d4b152f96479"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass("90fbf635-c49a-42ea-8915-d4b152f96479", _
- "a8b2364c-314d-4f28-a6b3-0ade3b2f5ffb", _
- "e634a671-dbe7-44e9-b469-6fa5e944b68c")> _
+ClassInterface(ClassInterfaceType.None)> _
 Public Class ImpactDelineation
     Inherits BaseTool
 #Region "Class Constants"

@@ -24,7 +24,7 @@ Imports ESRI.PRIREFEN.WshpTools
 ''' The Guid attribute and ClassId must stay equal, or the registered command no longer matches the
 ''' class.
 ''' </summary>
-<Guid("271f0073-c046-4edc-8021-912fe3ecad8f"), ClassInterface(ClassInterfaceType.None), ComClass(ComputePointParameter.ClassId, ComputePointParameter.InterfaceId, ComputePointParameter.EventsId)> _
+<Guid("271f0073-c046-4edc-8021-912fe3ecad8f"), ClassInterface(ClassInterfaceType.None)> _
 Public Class ComputePointParameter
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
     Dim m_paramApFields As ApFields
@@ -78,7 +78,7 @@ Public Class ComputePointParameter
             If TypeOf hook Is IMxApplication Then
                 m_app = hook
                 m_doc = m_app.Document
-                m_helpFile = ApConfig.helpFileName
+                m_helpFile = ApHydro.ApConfig.helpFileName
 
                 m_helpTopic = "Characterize Impact Point"
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -102,7 +102,7 @@ Public Class ComputePointParameter
             m_mouseCursor = New MouseCursor
             m_activeView = m_map
             Dim pNode As XmlNode = Nothing
-            Dim strPath As String = "FrameworkConfig" & "/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
+            Dim strPath As String = "FrameworkConfig" & "/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
                                                "/" & "ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets"
 
             pNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(strPath, Nothing)
@@ -110,7 +110,7 @@ Public Class ComputePointParameter
             ' data path.
             m_activenode = ApConfigWork.apProgMgr.XMLMgr.GetAttributeValue(pNode, "ActiveNode", Nothing)
 
-            strPath = "FrameworkConfig" & "/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
+            strPath = "FrameworkConfig" & "/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
                                      "/" & "ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']/ApFunction[@TagName='PointParams']" & _
                                      "/" & "ApFields[@TagName='ApFields']"
 
@@ -219,11 +219,11 @@ Public Class ComputePointParameter
 
             Dim pdcollection As dCollection = New dCollection
             pdcollection.Add(Caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.ApLayersTitle))
-            pdcollection.Add(ApConfig.AppPath & ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.HelpFilename))
+            pdcollection.Add(ApHydro.ApConfig.AppPath & ApHydro.ApConfig.helpFileName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.HelpFilename))
             pdcollection.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.HelpTopic))
             pdcollection.Add(1, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.SelectMultipleApLayers))
             pdcollection.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.MapName))
-            pdcollection.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.UsedToFindConfigNode))
+            pdcollection.Add(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.UsedToFindConfigNode))
 
             pdcollection = ApConfigWork.apProgMgr.GetApLayersByCollection(apLayers, pdcollection)
 
@@ -321,7 +321,7 @@ Public Class ComputePointParameter
 
                 Dim sXmlFilePath As String
                 Dim pNodeDataPath As XmlNode
-                sXmlFilePath = "FrameworkConfig" & "/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
+                sXmlFilePath = "FrameworkConfig" & "/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
                     "/" & "ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']/ApFunction[@TagName='GlobalPointDelineation']/DataPath"
 
                 pNodeDataPath = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sXmlFilePath, Nothing)
@@ -342,7 +342,7 @@ Public Class ComputePointParameter
                     pFolderBrowser = Nothing
 
                     'Save the global data path
-                    sXmlFilePath = "FrameworkConfig" & "/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
+                    sXmlFilePath = "FrameworkConfig" & "/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & _
                         "/" & "ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']/ApFunction[@TagName='GlobalPointDelineation']/DataPath"
 
                     pNodeDataPath = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sXmlFilePath, Nothing)
@@ -441,7 +441,7 @@ Public Class ComputePointParameter
             Next
 
             ' A non-empty result means the selection could not be read.
-            If ApConfig.GetSelectionFeatureLayer(pFLayer, pFCursor, number, pSelectionSet, bNoSelection) <> "" Then
+            If ApHydro.ApConfig.GetSelectionFeatureLayer(pFLayer, pFCursor, number, pSelectionSet, bNoSelection) <> "" Then
                 sError = "Could not get the selection set for " & pApLayer.Name & "."
                 Exit Try
             End If

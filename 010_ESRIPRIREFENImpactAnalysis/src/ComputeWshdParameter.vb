@@ -82,7 +82,7 @@ Public Class ComputeWshdParameter
                 m_doc = CType(m_app.Document, IMxDocument)
 
                 'access the help file
-                m_helpFile = ApConfig.helpFileName
+                m_helpFile = ApHydro.ApConfig.helpFileName
 
                 m_helpTopic = "Characterize Impact Watershed"
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -118,7 +118,7 @@ Public Class ComputeWshdParameter
             Dim xmlNodePath As String
             Dim xmlNodePath1 As String
 
-            xmlNodePath = "FrameworkConfig/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets"
+            xmlNodePath = "FrameworkConfig/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets"
 
             node = apProgMgr.XMLMgr.GetNodeByName(xmlNodePath, Nothing)
             'get the activeNode
@@ -126,7 +126,7 @@ Public Class ComputeWshdParameter
             m_activenode = apProgMgr.XMLMgr.GetAttributeValue(node, "ActiveNode", Nothing)
 
 
-            xmlNodePath1 = "FrameworkConfig/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']/ApFunction[@TagName='WshParams']/ApFields[@TagName='ApFields']"
+            xmlNodePath1 = "FrameworkConfig/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']/ApFunction[@TagName='WshParams']/ApFields[@TagName='ApFields']"
             node = apProgMgr.XMLMgr.GetNodeByName(xmlNodePath1, Nothing)
 
             ' Without the WshParams ApFields the parameter loop below cannot run, so the
@@ -228,11 +228,11 @@ Public Class ComputeWshdParameter
             ' settings by those keys.
             Dim vCaption As New dCollection
             vCaption.Add(Caption, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apSwMdiCaption))
-            vCaption.Add(ApConfig.AppPath() + ApConfig.helpFileName, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apHelpFile))
+            vCaption.Add(ApHydro.ApConfig.AppPath() + ApHydro.ApConfig.helpFileName, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apHelpFile))
             vCaption.Add(m_helpTopic, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apHelpTopic))
             vCaption.Add(1, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apHelpContext))
             vCaption.Add(m_map.Name, apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apGroupName))
-            vCaption.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apActiveNode))
+            vCaption.Add(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apActiveNode))
             vCaption = apProgMgr.GetApLayersByCollection(layers, vCaption)
 
             ' A Nothing result means the input themes could not be resolved at all.
@@ -285,7 +285,7 @@ Public Class ComputeWshdParameter
 
         Try
 
-            Dim xmlPath As String = "FrameworkConfig/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']" & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath"
+            Dim xmlPath As String = "FrameworkConfig/" & ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']" & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath"
 
             Dim node As XmlNode
             node = apProgMgr.XMLMgr.GetNodeByName(xmlPath, Nothing)
@@ -300,7 +300,7 @@ Public Class ComputeWshdParameter
             Dim resultString As String
             Dim returnCode As Integer
 
-            returnCode = ExtractParams.ComputeGlobalParameters(apLayers, xmlPath, ApConfig.ConfigNodeName("ArcHydroTools.xml"), m_caption, False, obj, resultString, cApFields, xmlPath, m_map, "", False, Nothing, Nothing, Nothing)
+            returnCode = ExtractParams.ComputeGlobalParameters(apLayers, xmlPath, ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), m_caption, False, obj, resultString, cApFields, xmlPath, m_map, "", False, Nothing, Nothing, Nothing)
 
             'Results
             If resultString <> "" Then

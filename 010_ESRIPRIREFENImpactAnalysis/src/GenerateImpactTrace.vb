@@ -461,15 +461,15 @@ Public Class GenerateImpactTrace
             If distunits <> "" Then
                 Select Case distunits
                     Case "M"
-                        xym3units = ApConfigBasic.OtherUnit.Meters
+                        xym3units = ApConfigBasic.OtherUnit.Meter
                     Case "KM"
-                        xym3units = ApConfigBasic.OtherUnit.Kilometers
+                        xym3units = ApConfigBasic.OtherUnit.Kilometer
                     Case "MI"
-                        xym3units = ApConfigBasic.OtherUnit.Miles
+                        xym3units = ApConfigBasic.OtherUnit.Mile
                     Case "FT"
-                        xym3units = ApConfigBasic.OtherUnit.Feet
+                        xym3units = ApConfigBasic.OtherUnit.Foot
                     Case Else
-                        xym3units = ApConfigBasic.OtherUnit.Meters
+                        xym3units = ApConfigBasic.OtherUnit.Meter
                 End Select
                 Dim convfactorpower As Double = 1
                 Dim convfactorname0 As String = ""

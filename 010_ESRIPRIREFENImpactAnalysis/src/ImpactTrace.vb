@@ -637,11 +637,11 @@ Public Class ImpactTrace
                 ' The code is trimmed and uppercased first, so "km" matches KM. Unrecognised codes
                 ' fall back to meters.
                 Select Case sDistUnits
-                    Case "M" : otherUnits = ApConfigBasic.OtherUnit.eMeter
-                    Case "KM" : otherUnits = ApConfigBasic.OtherUnit.eKilometer
-                    Case "MI" : otherUnits = ApConfigBasic.OtherUnit.eMile
-                    Case "FT" : otherUnits = ApConfigBasic.OtherUnit.eFoot
-                    Case Else : otherUnits = ApConfigBasic.OtherUnit.eMeter
+                    Case "M" : otherUnits = ApConfigBasic.OtherUnit.Meter
+                    Case "KM" : otherUnits = ApConfigBasic.OtherUnit.Kilometer
+                    Case "MI" : otherUnits = ApConfigBasic.OtherUnit.Mile
+                    Case "FT" : otherUnits = ApConfigBasic.OtherUnit.Foot
+                    Case Else : otherUnits = ApConfigBasic.OtherUnit.Meter
                 End Select
 
                 Dim DistMeters As Double, unitconv As String, unitname As String

@@ -98,8 +98,8 @@ Public Class ImpactUtilities
         Dim strDir_List() As String, strFile_List() As String
 
         ' A trailing separator lets destDir & name form a full path below.
-        If sourceDir.EndsWith(Path.DirectorySeparatorChar.ToString) = False Then sourceDir &= Path.DirectorySeparatorChar
-        If destDir.EndsWith(Path.DirectorySeparatorChar.ToString) = False Then destDir &= Path.DirectorySeparatorChar
+        If sourceDir.EndsWith(IO.Path.DirectorySeparatorChar.ToString) = False Then sourceDir &= IO.Path.DirectorySeparatorChar
+        If destDir.EndsWith(IO.Path.DirectorySeparatorChar.ToString) = False Then destDir &= IO.Path.DirectorySeparatorChar
 
         If fRecursive Then
             strDir_List = System.IO.Directory.GetDirectories(sourceDir)

@@ -613,10 +613,10 @@ Partial Public Class ImpactUtilities
             ' GetTempFileName creates a zero-byte .tmp file. Only its base name is reused with the
             ' new extension (tmp1A2B.tmp gives tmp1A2B.bmp in the temp folder), and the .tmp file
             ' stays on disk.
-            uniqueTempFileName = Path.GetTempFileName()
-            uniqueTempFileName = Path.GetFileNameWithoutExtension(uniqueTempFileName)
+            uniqueTempFileName = IO.Path.GetTempFileName()
+            uniqueTempFileName = IO.Path.GetFileNameWithoutExtension(uniqueTempFileName)
             uniqueTempFileName = uniqueTempFileName & "." & fileExtension
-            uniqueTempFileName = Path.Combine(Path.GetTempPath(), uniqueTempFileName)
+            uniqueTempFileName = IO.Path.Combine(IO.Path.GetTempPath(), uniqueTempFileName)
             Return uniqueTempFileName
         Catch ex As Exception
             ' Callers get "" on failure, not Nothing.

@@ -67,7 +67,7 @@ Public Class MenuImpactAnalysis
     End Sub
     Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
         Get
-            Return 5
+            Return 4
         End Get
     End Property
     Public ReadOnly Property Name() As String Implements IMenuDef.Name

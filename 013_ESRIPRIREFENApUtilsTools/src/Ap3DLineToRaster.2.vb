@@ -133,7 +133,7 @@ Public Class Ap3DLineToRaster
             GPValues.Add(apLyr.TagName, pDirGVal)
 
             apLyr = apLyrs.Create("LineRaster", False, ApLayer.ApLayerType.EnumRasterLayer, ApLayer.ApLayerCreation.EnumAlwaysCreate)
-            apLyrs.Add(apLyr.TagName, apLyr)
+            apLyrs.Add(apLyr, apLyr.TagName)
             GPValues.Add(apLyr.TagName, outDirGVal)
 
 

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.esriSystem
-Imports pFW = ApFramework9
+Imports pFW = ESRI.PRIREFEN.ApFramework
 Imports System.Runtime.InteropServices
 
 #Region "class: ApDomainCopy"
@@ -97,7 +97,7 @@ Partial Public Class ApDomainCopy
             ' Inside ArcMap the framework's own utilities are reused. Elsewhere, or if none is
             ' available, a new instance is created.
             If IsArcMap Then
-                pArmTools = CType(apProgMgr, pFW._ApProgWorkMgr).pUtils
+                pArmTools = CType(apProgMgr, pFW.ApProgworkMgr).pUtils
             End If
 
             If pArmTools Is Nothing Then

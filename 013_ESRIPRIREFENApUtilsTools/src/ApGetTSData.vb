@@ -465,7 +465,7 @@ Public Class ApGetTSData
                 [paramArray].Add(inParam)
 
                 inParam = New GPParameter
-                inParam.DataType = New ESRI.ArcGIS.DataSourcesFile.DEFileType
+                inParam.DataType = New DEFileType
                 inParam.Value = New ESRI.ArcGIS.DataSourcesFile.DEFile
                 inParam.Direction = esriGPParameterDirection.esriGPParameterDirectionInput
                 inParam.DisplayName = "Input Data Cart XML File"

@@ -19,9 +19,9 @@ Public Class ApUniqueIDWork
     ''' <summary>
     ''' These must differ from every other COM class, including GPProcTool.
     ''' </summary>
-    Private Const ClassId As String = "e0f02de5-067a-4778-bf4e-9c437d3e51dd"
-    Private Const InterfaceId As String = "743b0583-3eac-4945-9743-fc3ebac5f225"
-    Private Const EventsId As String = "f0564571-719a-4c65-bc9a-b63ca07888c8"
+    Public Const ClassId As String = "e0f02de5-067a-4778-bf4e-9c437d3e51dd"
+    Public Const InterfaceId As String = "743b0583-3eac-4945-9743-fc3ebac5f225"
+    Public Const EventsId As String = "f0564571-719a-4c65-bc9a-b63ca07888c8"
 #End Region
 
     Public Sub New()

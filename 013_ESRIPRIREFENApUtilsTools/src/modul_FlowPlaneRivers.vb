@@ -127,7 +127,7 @@ Imports ESRI.ArcGIS.esriSystem
             pForm = Nothing
             Dim retval As Integer = 1
 
-            retValue = ApConfig.FindApLayers(cApLayers, ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sWindTitle, bAllowLayerSelection, iLayerSelection, iOptions, iToolTips, iHeight, iWidth, dLayerActivePercentage, iLoadingLayerAddType, pForm, retval)
+            retValue = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sWindTitle, bAllowLayerSelection, iLayerSelection, iOptions, iToolTips, iHeight, iWidth, dLayerActivePercentage, iLoadingLayerAddType, pForm, retval)
             ' The layer is read back by the tag it was added under, after the selection has run.
             pApLayer = cApLayers.GetApLayerByTagName("MapServiceLayer")
 

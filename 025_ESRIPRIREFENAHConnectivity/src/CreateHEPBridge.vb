@@ -21,8 +21,8 @@ Imports ESRI.ArcGIS.DataSourcesRaster
 
 ''' <summary>
 ''' COM class for an ArcMap tool that places bridge HEP points (deck, opening or pier) and links
-''' them to a sub-element table row. The Guid here must stay equal to ClassId below, or registration
-''' and the COM class identity disagree.
+''' them to a sub-element table row. Its COM class ID is ClassId below (ComClass gives the class
+''' its Guid).
 ''' </summary>
 <ComClass(CreateHEPBridge.ClassId, CreateHEPBridge.InterfaceId, CreateHEPBridge.EventsId)> _
 Public Class CreateHEPBridge

@@ -244,7 +244,7 @@ Imports ESRI.PRIREFEN.ApFramework
             Try
                 ' Logging errors are swallowed so they cannot replace the return value.
                 If ApConfigBasic.ProgDebugLevel <> 0 Then
-                    ApConfig.Write2Log("removePoints finished.", nStart:=nStart)
+                    ApConfig.Write2Log("removePoints finished.", nTime:=nStart)
                 End If
             Catch ex As Exception
 

@@ -4,6 +4,8 @@
 //   which refuse an object that is not a COM object: releasing such an object becomes nothing, count 0.
 // - The parts find the host's classes with Type.GetTypeFromProgID, which Mono doesn't implement: it answers the
 //   loaded class whose ProgId attribute or full name fits (esriSystem.ProgIDLookup), as CreateObject does.
+// - Some parts wait for a full collection with GC.WaitForFullGCComplete, which Mono doesn't implement: it answers
+//   NotApplicable, as .NET does when no full-collection notification is registered.
 using System.Runtime.InteropServices;
 using HarmonyLib;
 
@@ -27,12 +29,21 @@ namespace ESRI.ArcGIS
             var progId = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(ProgIdPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
             foreach (var m in typeof(System.Type).GetMethods())
                 if (m.Name == nameof(System.Type.GetTypeFromProgID)) harmony.Patch(m, progId);
+            var gcWait = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(GCWaitPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
+            foreach (var m in typeof(System.GC).GetMethods())
+                if (m.Name == nameof(System.GC.WaitForFullGCComplete)) harmony.Patch(m, gcWait);
         }
 
         private static bool ReleasePrefix(object o, ref int __result)
         {
             if (o == null || Marshal.IsComObject(o)) return true;
             __result = 0;
+            return false;
+        }
+
+        private static bool GCWaitPrefix(ref System.GCNotificationStatus __result)
+        {
+            __result = System.GCNotificationStatus.NotApplicable;
             return false;
         }
 

@@ -27,6 +27,9 @@ namespace Microsoft.Office.Interop.Excel
 
     public class Workbooks
     {
+        /// <summary>A new workbook with one empty sheet, "Sheet1" (part 018).</summary>
+        public Workbook Add() { var wb = new Workbook(); wb.Sheets.Book = wb; wb.Sheets.Add("Sheet1"); return wb; }
+
         /// <summary>Reads a workbook file; a file that is not in the text form above is refused.</summary>
         public Workbook Open(string Filename)
         {

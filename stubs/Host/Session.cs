@@ -66,6 +66,11 @@ namespace Host
             foreach (var e in Editor.Extensions)
                 started.Add(e.Name + " (" + e.GetType().FullName + ", editor extension)");
 
+            // The application's toolbox extension: its toolbox holds the functions of the registered factories.
+            var toolbox = new ESRI.ArcGIS.GeoprocessingUI.ArcToolboxExtension();
+            AppRef.AddExtension(toolbox, "esriGeoprocessingUI.ArcToolboxExtension", ESRI.ArcGIS.GeoprocessingUI.ArcToolboxExtension.ExtensionName);
+            started.Add(toolbox.Name + " (" + toolbox.GetType().FullName + ")");
+
             var windows = new List<DockableWindow>();
             foreach (var t in PartLoader.Category("MxDockableWindows"))
             {

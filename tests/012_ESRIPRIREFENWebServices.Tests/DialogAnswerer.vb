@@ -2,7 +2,8 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Answers the part's own modal message boxes during a test: a timer on the test's UI thread
-''' notes each open message box's text and closes it with the next given answer.
+''' notes each open message box's text and closes it with the next given answer; another modal form is
+''' noted by its title and cancelled.
 ''' </summary>
 Public Class DialogAnswerer
     Implements IDisposable
@@ -23,10 +24,23 @@ Public Class DialogAnswerer
                 Messages.Add(CStr(fld.GetValue(f)))
                 f.DialogResult = If(mAnswers.Count > 0, mAnswers.Dequeue(), DialogResult.OK)
                 Exit For
+            ElseIf f.Modal AndAlso f.Visible Then
+                ' Another modal form (the framework's input form): noted by its title and cancelled.
+                Messages.Add("[form] " & f.Text) : IO.File.AppendAllText("/tmp/dlg.txt", f.Text & " :: " & String.Join(" | ", AllTexts(f)) & vbLf)
+                f.DialogResult = DialogResult.Cancel
+                Exit For
             End If
         Next
     End Sub
 
+    Private Shared Function AllTexts(c As Control) As List(Of String)
+        Dim l As New List(Of String)
+        For Each x As Control In c.Controls
+            If x.Text <> "" Then l.Add(x.GetType().Name & ":" & x.Text)
+            l.AddRange(AllTexts(x))
+        Next
+        Return l
+    End Function
     Public Sub Dispose() Implements IDisposable.Dispose
         mTimer.Dispose()
     End Sub

@@ -50,10 +50,14 @@ Public Class WebServicesTests
         IO.Directory.CreateDirectory(dir)
         Dim url As String = "http://127.0.0.1:" & Port & "/services/"
         IO.File.WriteAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ESRI.PRIREFEN.ApHydro.ApConfig).Assembly.Location), "ArcHydroTools.xml"),
-            "<ArcHydroTools TagName='ArcHydroTools'><ProgParams><ApFunctions><ApFunction TagName='EPAWSDelineation'>" &
+            "<ArcHydroTools TagName='ArcHydroTools'><ProgParams><VectorLocation>" & dir & "</VectorLocation>" &
+            "<RasterLocation>" & dir & "</RasterLocation><SchemaDatabaseLocation>" & dir & "</SchemaDatabaseLocation><ApFunctions><ApFunction TagName='EPAWSDelineation'>" &
             "<EPAWSPointIndexing>" & url & "PointIndexingService</EPAWSPointIndexing>" &
             "<EPAWSDelineationEndPoint>" & url & "NavigationDelineationService</EPAWSDelineationEndPoint>" &
-            "<MaxUpstreamDistance>25</MaxUpstreamDistance></ApFunction></ApFunctions></ProgParams></ArcHydroTools>")
+            "<MaxUpstreamDistance>25</MaxUpstreamDistance></ApFunction></ApFunctions></ProgParams>" &
+            "<TemplateView TagName='TemplateView'><ApLayers TagName='ApLayers'>" &
+            "<ApLayer TagName='WatershedPoint' Name='WatershedPoint' TargetLocation='" & dir & "' />" &
+            "<ApLayer TagName='Watershed' Name='Watershed' TargetLocation='" & dir & "' /></ApLayers></TemplateView></ArcHydroTools>")
 
         ApProgworkMgr.RegisterFunction(GetType(ApProgworkMgr))
         AppRef.Reset()
@@ -89,11 +93,11 @@ Public Class WebServicesTests
     ' degrees on its 800 x 600 pixels, centred there. Returns the texts of the message boxes, answered in turn.
     Private Shared Function ClickAt(tool As BaseTool, lon As Double, lat As Double, ParamArray answers As DialogResult()) As List(Of String)
         While Service.Requests.TryDequeue(Nothing) : End While
-        tool.OnClick()
         Dim env As IEnvelope = New EnvelopeClass
         env.PutCoords(lon - 0.4, lat - 0.3, lon + 0.4, lat + 0.3)
         CType(CType(App.Document, IMxDocument).FocusMap, IActiveView).ScreenDisplay.DisplayTransformation.VisibleBounds = env
         Using ans As New DialogAnswerer(answers)
+            tool.OnClick()
             tool.OnMouseDown(1, 0, 400, 300)
             tool.OnMouseUp(1, 0, 400, 300)
             Return ans.Messages

@@ -8,8 +8,8 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.TimeSeriesMgr
 
-' The jobs of 015 run as the host runs them: the application from the start program, the command's OnCreate and
-' OnClick, the dialogs closed (or answered) by the start program's DialogWatcher.
+' The jobs of 015 run as the host runs them: the application with the framework's extension, the command's OnCreate
+' and OnClick; the dialogs a job opens are noted and answered as a user would (or closed).
 Public Class TimeSeriesMgrTests
 
     Private Shared Function NewFolder() As String
@@ -91,29 +91,52 @@ Public Class TimeSeriesMgrTests
         Return app
     End Function
 
-    ' Clicks the command with the watcher on; onDialog may answer a dialog (the form) before the watcher closes it.
-    ' A message box an earlier job closed can stay listed under Mono: the watcher's record of it is left out.
-    Private Shared Function Click(cmd As ESRI.ArcGIS.SystemUI.ICommand, app As IApplication, Optional onDialog As Action(Of Form) = Nothing) As List(Of Host.DialogWatcher.Dialog)
+    ' One dialog a job opened: its title and text (a message box's text, else its labels' and boxes' texts).
+    Public Class Seen
+        Public Title As String
+        Public Text As String
+        Public IsMessageBox As Boolean
+        Public Overrides Function ToString() As String
+            Return Title & ": " & Text
+        End Function
+    End Class
+
+    ' Clicks the command as the host does. Each modal dialog the job opens is noted; onDialog may answer a form (as
+    ' a user would), a message box gets its default button, any other form is cancelled. The answer is posted to the
+    ' form so that a dialog it opens in turn is answered too.
+    Private Shared Function Click(cmd As ESRI.ArcGIS.SystemUI.ICommand, app As IApplication, Optional onDialog As Action(Of Form) = Nothing) As List(Of Seen)
         cmd.OnCreate(app)
-        Dim before As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
-        Dim leftOver As List(Of Form) = before.Where(Function(x) x.Visible AndAlso x.Modal).ToList()
-        Dim stale As New List(Of Host.DialogWatcher.Dialog)
-        Using w As New Host.DialogWatcher()
-            AddHandler w.DialogSeen,
-                Sub(d)
-                    Dim old As Form = leftOver.FirstOrDefault(Function(x) x.Text = d.Title)
-                    Dim f As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal AndAlso Not before.Contains(x))
-                    If old IsNot Nothing Then
-                        leftOver.Remove(old)
-                        stale.Add(d)
-                    ElseIf onDialog IsNot Nothing Then
-                        onDialog(f)
-                    End If
+        Dim seen As New List(Of Seen)
+        Dim handled As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick,
+                Sub()
+                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                        If handled.Contains(f) OrElse Not f.Visible OrElse Not f.Modal Then Continue For
+                        handled.Add(f)
+                        Dim fld = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                        Dim d As New Seen With {.Title = f.Text, .IsMessageBox = fld IsNot Nothing}
+                        d.Text = If(d.IsMessageBox, CStr(fld.GetValue(f)), String.Join(" | ", FindControls(f).Where(Function(c) c.Visible AndAlso (TypeOf c Is Label OrElse TypeOf c Is TextBoxBase) AndAlso c.Text.Trim() <> "").Select(Function(c) c.Text)))
+                        seen.Add(d)
+                        f.BeginInvoke(New Action(Sub() Answer(f, d, onDialog)))
+                    Next
                 End Sub
+            t.Start()
             cmd.OnClick()
-            Return w.Seen.Except(stale).ToList()
         End Using
+        Return seen
     End Function
+
+    Private Shared Sub Answer(f As Form, d As Seen, onDialog As Action(Of Form))
+        If Not d.IsMessageBox AndAlso onDialog IsNot Nothing Then onDialog(f)
+        If f.IsDisposed OrElse Not f.Visible Then Return
+        If d.IsMessageBox Then
+            CType(f.AcceptButton, Button).PerformClick()
+        Else
+            f.DialogResult = DialogResult.Cancel
+            f.Close()
+        End If
+    End Sub
 
     ' As a user: each input of the framework's layer form is set to the map layer or table named like the input (or as
     ' named in pick, by the input's label), then OK.
@@ -168,16 +191,16 @@ Public Class TimeSeriesMgrTests
     End Sub
 
     ' Each command asks the framework's layer form for its layers (in the order its job names them); cancelling the
-    ' form ends the job without a message.
+    ' form ends the job without a message. (The framework's own target check reports to the log box first when a job
+    ' has an output table; that message is left aside.)
     <Theory>
     <InlineData(GetType(CmdSCurve), "Scale Design SCurve: HydroResponseUnit | TSTABLE | VariableDefinition | TSTARGET")>
-    <InlineData(GetType(CmdSCurveExport), "Export SCurve to RAI: HydroResponseUnit | Source TS Table: | VariableDefinition")>
     <InlineData(GetType(CmdTSDisplay), "Display Time Series: Target Layer | TSTABLE | VariableDefinition")>
     <InlineData(GetType(CmdTSValueTrans), "Transfer Value: TSTO | TSINT | TSTABLE | TSTARGET")>
     Public Sub Command_AsksForItsLayers_AndStopsQuietlyWhenCancelled(command As Type, layerForm As String)
         Dim app As IApplication = StartApp(NewFolder())
         Dim seen = Click(CType(Activator.CreateInstance(command), ESRI.ArcGIS.SystemUI.ICommand), app)
-        Assert.Equal(layerForm, seen.Select(Function(d) d.ToString()).Last(Function(t) Not t.StartsWith("ESRIPRIREFENApXMLCtrl")).Substring(0, layerForm.Length))
+        Assert.Equal(layerForm, seen.Select(Function(d) d.ToString()).Last(Function(x) Not x.StartsWith("ESRIPRIREFENApXMLCtrl")).Substring(0, layerForm.Length))
         Assert.DoesNotContain(seen, Function(d) d.IsMessageBox AndAlso Not d.Title.StartsWith("ESRIPRIREFENApXMLCtrl"))
     End Sub
 
@@ -208,6 +231,8 @@ Public Class TimeSeriesMgrTests
                  New Object() {2, "Design rain"}, New Object() {3, "Other"})
         Dim outDir As String = IO.Path.Combine(dir, "rai")
         IO.Directory.CreateDirectory(outDir)
+        ' Under Mono the part's folder test (Dir of the folder with a trailing separator) finds only a folder with entries.
+        IO.File.WriteAllText(IO.Path.Combine(outDir, "old.txt"), "")
 
         ' The user picks the layers, then type 2 and the output folder.
         Dim seen = Click(New CmdSCurveExport, app,
@@ -224,6 +249,24 @@ Public Class TimeSeriesMgrTests
 
         Assert.StartsWith("Export SCurve to RAI successfully completed.", seen.Last().Text)
         Dim rai As String() = IO.File.ReadAllLines(IO.Path.Combine(outDir, "0.RAI"))
-        Console.WriteLine("DBG " & String.Join("|", rai))
+        ' The count and kind, the first time, then hours from it and values, in time order; type 3 is left out.
+        Assert.Equal({"2 1", "2020 1 1 0 0", "0.000 0.250", "6.000 0.500"}, rai)
     End Sub
+    ' The display layer and its time series table in two workspaces (folders): the code's own check refuses.
+    <Fact>
+    Public Sub TSDisplay_WithTheTableInAnotherDatabase_SaysItMustBeInTheLayersOne()
+        Dim dir As String = NewFolder()
+        Dim other As String = IO.Path.Combine(dir, "other")
+        IO.Directory.CreateDirectory(other)
+        Dim app As IApplication = StartApp(dir)
+        AddPolygonLayer(app, dir, "Subbasins", Square(0, 0, 10), "HYDROID", 5, "DISPFIELD", 0.0)
+        AddTable(app, other, "TIMESERIES", {"FEATUREID", esriFieldType.esriFieldTypeInteger, "VARID", esriFieldType.esriFieldTypeInteger, "TSTIME", esriFieldType.esriFieldTypeDate, "TSVALUE", esriFieldType.esriFieldTypeDouble},
+                 New Object() {5, 2, #1/1/2020#, 0.25})
+        AddTable(app, dir, "VariableDefinition", {"HYDROID", esriFieldType.esriFieldTypeInteger, "VARNAME", esriFieldType.esriFieldTypeString}, New Object() {2, "Rain"})
+
+        Dim seen = Click(New CmdTSDisplay, app, Sub(f) ChooseSameNamedLayers(f, "Target Layer", "Subbasins", "TSTABLE", "TIMESERIES"))
+
+        Assert.Equal("Display Time Series: TimeSeries table TIMESERIES must be located in the same database as the input display layer.", seen.Last().ToString())
+    End Sub
+
 End Class

@@ -32,7 +32,7 @@ Public Class ApUtilitiesTests
         Return app
     End Function
 
-    ' Clicks the command with the watcher on; onDialog may answer a dialog (the form) before the watcher closes it.
+    ' Clicks the command with the watcher on; onDialog may answer a form (not a message box) before the watcher closes it.
     ' A message box an earlier job closed can stay listed under Mono: the watcher's record of it is left out.
     Private Shared Function Click(cmd As ICommand, app As IApplication, Optional onDialog As Action(Of Form) = Nothing, Optional pressDefault As Boolean = True) As List(Of Host.DialogWatcher.Dialog)
         cmd.OnCreate(app)
@@ -47,7 +47,7 @@ Public Class ApUtilitiesTests
                     If old IsNot Nothing Then
                         leftOver.Remove(old)
                         stale.Add(d)
-                    ElseIf onDialog IsNot Nothing Then
+                    ElseIf onDialog IsNot Nothing AndAlso Not d.IsMessageBox Then
                         onDialog(f)
                     End If
                 End Sub
@@ -182,7 +182,6 @@ Public Class ApUtilitiesTests
     ' The other jobs open their own form (or the framework's layer form) first; closing it ends the job quietly.
     <Theory>
     <InlineData(GetType(ApAssignUniqueID), "Assign HYDROID")>
-    <InlineData(GetType(ApExportDataToExcel), "Export To Excel")>
     <InlineData(GetType(ApFunctionConfig), "Function Configurations")>
     <InlineData(GetType(ApMergeConfigXML), "Open an XML file.")>
     <InlineData(GetType(ApSetTargetLocations), "Select a Node to set target location.")>
@@ -228,5 +227,13 @@ Public Class ApUtilitiesTests
         Next
         Assert.Equal(15, items.Count)
         Assert.Equal({"ESRI.PRIREFEN.ApUtilities.ApCreateIDTables"}, items.Where(Function(id) Not progIds.Contains(id)).ToArray())
+    End Sub
+    ' Without its function in the config, the export asks whether to go on unconfigured; on Yes it asks for the layer.
+    <Fact>
+    Public Sub ExportDataToExcel_AsksToGoOnUnconfigured_ThenForTheLayer()
+        Dim app As IApplication = StartApp(NewFolder())
+        Dim seen = Click(New ApExportDataToExcel, app)
+        Assert.Equal({"Export Dataset To Excel.: Export to Excel without configuration control?", "Export To Excel: Layer to export"},
+                     seen.Select(Function(d) d.ToString()).ToArray())
     End Sub
 End Class

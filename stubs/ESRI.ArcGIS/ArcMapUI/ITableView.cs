@@ -4,5 +4,7 @@ namespace ESRI.ArcGIS.ArcMapUI
     public interface ITableView
     {
         ESRI.ArcGIS.Geodatabase.ITable Table { get; set; }
+        ESRI.ArcGIS.Geodatabase.IQueryFilter QueryFilter { get; set; }
+        ESRI.ArcGIS.Geodatabase.ISelectionSet SelectionSet { get; }
     }
 }

@@ -32,6 +32,7 @@ namespace ESRI.ArcGIS.Carto
         public double[] Break { get; private set; } = new double[0];
         public string[] Label { get; private set; } = new string[0];
         public ILegendGroup[] LegendGroup { get { return groups; } }
+        public int LegendGroupCount { get { return groups.Length; } }
         public object LegendItem { get; set; }
         // IClassBreaksUIProperties
         public string ColorRamp { get; set; } = "";

@@ -5,8 +5,33 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.FeatureLayer")]
-    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass
+    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass, ITable
     {
+        // ITable (as the host's feature layer is one): the table of its feature class.
+        private ITable Table { get { return (ITable)FeatureClass; } }
+        IRow ITable.CreateRow() { return Table.CreateRow(); }
+        IRow ITable.GetRow(int OID) { return Table.GetRow(OID); }
+        ICursor ITable.GetRows(object oids, bool recycling) { return Table.GetRows(oids, recycling); }
+        IRowBuffer ITable.CreateRowBuffer() { return Table.CreateRowBuffer(); }
+        ICursor ITable.Search(IQueryFilter queryFilter, bool recycling) { return Table.Search(queryFilter, recycling); }
+        ICursor ITable.Update(IQueryFilter queryFilter, bool recycling) { return Table.Update(queryFilter, recycling); }
+        ICursor ITable.Insert(bool useBuffering) { return Table.Insert(useBuffering); }
+        int ITable.RowCount(IQueryFilter queryFilter) { return Table.RowCount(queryFilter); }
+        void ITable.DeleteSearchedRows(IQueryFilter queryFilter) { Table.DeleteSearchedRows(queryFilter); }
+        void ITable.UpdateSearchedRows(IQueryFilter queryFilter, IRowBuffer buffer) { Table.UpdateSearchedRows(queryFilter, buffer); }
+        ISelectionSet ITable.Select(IQueryFilter queryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer) { return Table.Select(queryFilter, selType, selOption, selectionContainer); }
+        IFields IClass.Fields { get { return Table.Fields; } }
+        int IClass.FindField(string name) { return Table.FindField(name); }
+        bool IClass.HasOID { get { return Table.HasOID; } }
+        string IClass.OIDFieldName { get { return Table.OIDFieldName; } }
+        ESRI.ArcGIS.esriSystem.UID IClass.CLSID { get { return Table.CLSID; } }
+        ESRI.ArcGIS.esriSystem.UID IClass.EXTCLSID { get { return Table.EXTCLSID; } }
+        IIndexes IClass.Indexes { get { return Table.Indexes; } }
+        void IClass.AddField(IField field) { Table.AddField(field); }
+        void IClass.DeleteField(IField field) { Table.DeleteField(field); }
+        void IClass.AddIndex(IIndex index) { Table.AddIndex(index); }
+        void IClass.DeleteIndex(IIndex index) { Table.DeleteIndex(index); }
+
         private string name;
 
         /// <summary>Without a name of its own the layer shows its feature class's alias name.</summary>

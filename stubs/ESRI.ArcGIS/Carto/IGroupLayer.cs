@@ -14,5 +14,6 @@ namespace ESRI.ArcGIS.Carto
     public interface IGroupLayer
     {
         string Name { get; set; }
+        void Add(ILayer layer);
     }
 }

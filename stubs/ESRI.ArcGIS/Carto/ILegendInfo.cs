@@ -11,6 +11,7 @@ namespace ESRI.ArcGIS.Carto
     public interface ILegendInfo
     {
         ILegendGroup[] LegendGroup { get; }
+        int LegendGroupCount { get; }
         object LegendItem { get; set; }
     }
 }

@@ -4,5 +4,6 @@ namespace ESRI.ArcGIS.Carto
     public interface IRasterRenderer
     {
         void Update();
+        ESRI.ArcGIS.Geodatabase.IRaster Raster { get; set; }
     }
 }

@@ -4,5 +4,7 @@ namespace ESRI.ArcGIS.Carto
     public interface IRasterStretchColorRampRenderer
     {
         void ResetLabels();
+        int BandIndex { get; set; }
+        ESRI.ArcGIS.Display.IColorRamp ColorRamp { get; set; }
     }
 }

@@ -12,5 +12,6 @@ namespace ESRI.ArcGIS.Carto
         public string Field { get; set; }
         public void AddValue(int iHeading, int iClass, object Value) { Values[iClass] = Value; }
         public void Update() { }
+        public ESRI.ArcGIS.Geodatabase.IRaster Raster { get; set; }
     }
 }

@@ -6,5 +6,7 @@ namespace ESRI.ArcGIS.Geodatabase
         void AddCode(IGPValue Value, string Name);
         void AddStringCode(string Value, string Name);
         int CodeCount { get; }
+        /// <summary>The value of the code at the index (VB callers write Value(i)).</summary>
+        IGPValue Value(int index);
     }
 }

@@ -7,5 +7,6 @@ namespace ESRI.ArcGIS.Geodatabase
     {
         int WeightCount { get; }
         object WeightByName(string weightName);
+        object Weight(int weightID);
     }
 }

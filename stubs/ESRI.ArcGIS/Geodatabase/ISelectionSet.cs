@@ -10,6 +10,7 @@ namespace ESRI.ArcGIS.Geodatabase
         ITable Target { get; }
         void Add(int OID);
         void AddList(int count, ref int OIDList);
+        void RemoveList(int count, ref int OIDList);
         void Search(IQueryFilter queryFilter, bool recycling, out ICursor cursor);
         void Refresh();
         ISelectionSet Select(IQueryFilter queryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer);

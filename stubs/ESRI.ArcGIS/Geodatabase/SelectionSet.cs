@@ -16,6 +16,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public ITable Target { get { return table; } }
         public void Add(int OID) { if (!Ids.Contains(OID)) Ids.Add(OID); }
         public void AddList(int count, ref int OIDList) { Add(OIDList); }
+        public void RemoveList(int count, ref int OIDList) { Ids.Remove(OIDList); }
         public void Search(IQueryFilter queryFilter, bool recycling, out ICursor cursor)
         {
             cursor = new Cursor(table, table.Find(queryFilter).FindAll(v => Ids.Contains((int)v[table.OidIndex])), false);

@@ -13,7 +13,7 @@ namespace ESRI.ArcGIS.Geodatabase
     /// <summary>A workspace of the stand-in: a folder. Feature classes are shapefiles, tables dBASE files, rasters
     /// ESRI ASCII grids (.asc). In a geodatabase folder (.gdb, .mdb, in-memory) the object IDs are OBJECTID from 1 and
     /// each subfolder is a feature dataset; in a plain folder they are FID (OID for tables) from 0. Editing is two flags.</summary>
-    public class Workspace : IWorkspace, IFeatureWorkspace, IWorkspace2, IWorkspaceEdit, IDataset, IWorkspaceDomains, IRasterWorkspace2, IRasterWorkspaceEx, IMultiuserWorkspaceEdit
+    public class Workspace : IWorkspace, IFeatureWorkspace, IWorkspace2, IWorkspaceEdit, IDataset, IWorkspaceDomains, IWorkspaceDomains2, IRasterWorkspace2, IRasterWorkspaceEx, IMultiuserWorkspaceEdit
     {
         internal readonly string Root;
         internal readonly WorkspaceFactoryBase Factory;

@@ -14,6 +14,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void AddCode(IGPValue Value, string Name) { _codes.Add(new KeyValuePair<string, string>(Value == null ? "" : Value.GetAsText(), Name)); }
         public void AddStringCode(string Value, string Name) { _codes.Add(new KeyValuePair<string, string>(Value, Name)); }
         public int CodeCount { get { return _codes.Count; } }
+        public IGPValue Value(int index) { return new GPString { Value = _codes[index].Key }; }
 
         public IGPMessage ValidateValue(IGPValue value)
         {

@@ -5,7 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GPParameter")]
-    public class GPParameter : IGPParameter, IGPParameterEdit, IGPParameterEdit3
+    public class GPParameter : IGPParameter, IGPParameterEdit, IGPParameterEdit3, IGPParameter3
     {
         public string Name { get; set; }
         public string DisplayName { get; set; }

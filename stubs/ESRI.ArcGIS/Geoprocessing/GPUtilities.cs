@@ -125,6 +125,17 @@ namespace ESRI.ArcGIS.Geoprocessing
             return msgs;
         }
 
+        /// <summary>A data element whose catalog path is the named dataset's workspace path and name.</summary>
+        public IDataElement MakeDataElementFromNameObject(ESRI.ArcGIS.esriSystem.IName nameObject)
+        {
+            var dn = (IDatasetName)nameObject;
+            string ws = dn.WorkspaceName == null ? "" : dn.WorkspaceName.PathName;
+            var de = new DETable();
+            de.CatalogPath = ws == "" ? dn.Name : Path.Combine(ws, dn.Name);
+            de.Name = dn.Name;
+            return de;
+        }
+
         public IDataElement CreateDataElement(string catalogPath, IGPDataType dataType, string workspace)
         {
             IDataElement de;

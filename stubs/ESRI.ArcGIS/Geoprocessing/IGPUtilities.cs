@@ -11,5 +11,8 @@ namespace ESRI.ArcGIS.Geoprocessing
         IDataset OpenDatasetFromLocation(string catalogPath);
         void DecodeFeatureLayer(IGPValue value, out IFeatureClass featureClass, out IQueryFilter queryFilter);
         IDataset OpenDataset(IGPValue value);
+        IDataElement MakeDataElementFromNameObject(ESRI.ArcGIS.esriSystem.IName nameObject);
+        IGPValue UnpackGPValue(object parameter);
+        IGPMessages InternalValidate(ESRI.ArcGIS.esriSystem.IArray paramInfo, ESRI.ArcGIS.esriSystem.IArray paramValues, bool updateValues, bool allowDerived, IGPEnvironmentManager envMgr);
     }
 }

@@ -7,7 +7,7 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.NetworkAnalysis
 {
-    public class TraceFlowSolver : INetSolver, ITraceFlowSolver, ITraceFlowSolverGEN, ITraceFlowSolver2, INetSolverWeights
+    public class TraceFlowSolver : INetSolver, ITraceFlowSolver, ITraceFlowSolverGEN, ITraceFlowSolver2, INetSolverWeights, INetSolverWeightsGEN
     {
         private readonly List<INetFlag> edgeOrigins = new List<INetFlag>();
         private readonly List<INetFlag> junctionOrigins = new List<INetFlag>();
@@ -38,6 +38,7 @@ namespace ESRI.ArcGIS.NetworkAnalysis
         public INetWeight ToFromEdgeFilterWeight { get; set; }
         public void SetFilterRanges(esriElementType elementType, int count, ref object lowRanges, ref object highRanges) { }
         public void SetFilterType(esriElementType elementType, esriWeightFilterType filterType, bool applyNotOperator) { }
+        public void SetFilterRanges(esriElementType elementType, ref object lowRanges, ref object highRanges) { }
 
         private static Exception NotAvailable() { return new COMException("Tracing a geometric network is not available."); }
     }

@@ -1,0 +1,221 @@
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geoprocessing
+
+' The jobs of 013 as the start program runs them: its function factory's six tools (through the host's geoprocessor),
+' the web service proxy against a local listener, and the map service command.
+Public Class ApUtilsToolsTests
+
+    Private Shared Function NewDir() As String
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aput013_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    Private Shared Function Fld(name As String, type As esriFieldType) As IField
+        Dim f As IFieldEdit = New FieldClass
+        f.Name_2 = name : f.Type_2 = type
+        Return f
+    End Function
+
+    ' A shapefile (or, with Nothing as geometry type, a dBASE table) in dir with the fields and the rows given.
+    Private Shared Function MakeTable(dir As String, name As String, geomType As esriGeometryType?, fields As IField(), rows As Object()()) As ITable
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        If geomType.HasValue Then
+            Dim gd As IGeometryDefEdit = New GeometryDefClass
+            gd.GeometryType_2 = geomType.Value
+            Dim shp As IFieldEdit = CType(Fld("Shape", esriFieldType.esriFieldTypeGeometry), IFieldEdit)
+            shp.GeometryDef_2 = CType(gd, IGeometryDef)
+            flds.AddField(shp)
+        End If
+        For Each f As IField In fields
+            flds.AddField(f)
+        Next
+        Dim t As ITable = If(geomType.HasValue, CType(ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", ""), ITable), ws.CreateTable(name, flds, Nothing, Nothing, ""))
+        For Each values As Object() In rows
+            Dim r As IRow = t.CreateRow()
+            For i As Integer = 0 To values.Length - 1
+                If TypeOf values(i) Is IGeometry Then
+                    CType(r, IFeature).Shape = CType(values(i), IGeometry)
+                ElseIf values(i) IsNot Nothing Then
+                    r.Value(r.Fields.FindField(fields(i - If(geomType.HasValue, 1, 0)).Name)) = values(i)
+                End If
+            Next
+            r.Store()
+        Next
+        Return t
+    End Function
+
+    Private Shared Function Pt(x As Double, y As Double) As IPoint
+        Return New PointClass With {.X = x, .Y = y}
+    End Function
+
+    Private Shared Function Line(ParamArray xy As Double()) As IPolyline
+        Dim pc As IPointCollection = New PolylineClass
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            pc.AddPoint(Pt(xy(i), xy(i + 1)))
+        Next
+        Return CType(pc, IPolyline)
+    End Function
+
+    ' Runs a tool of the registered factory as the host's geoprocessor does (parameters, values, validation with
+    ' the parameters updated, execution) and returns its messages as text.
+    Private Shared Function RunTool(tool As String, ParamArray values As String()) As String
+        Host.Session.Start()
+        Dim fn As IGPFunction = Host.Geoprocessor.Find(tool)
+        Dim params As IArray = fn.ParameterInfo
+        For i As Integer = 0 To values.Length - 1
+            Dim p As IGPParameter = CType(params.Element(i), IGPParameter)
+            If values(i) <> "#" Then CType(p, IGPParameterEdit).Value = p.DataType.CreateValue(values(i))
+        Next
+        Dim msgs As IGPMessages = New GPMessagesClass
+        fn.Validate(params, True, Nothing)
+        fn.Execute(params, Nothing, Nothing, msgs)
+        Dim text As New List(Of String)
+        For i As Integer = 0 To msgs.Count - 1
+            text.Add(msgs.GetMessage(i).Description)
+        Next
+        Return String.Join(vbLf, text)
+    End Function
+
+    <Fact>
+    Public Sub Factory_IsRegistered_AndMakesItsSixTools()
+        Host.Session.Start()
+        For Each tool As String In {"CopyDomains", "DownloadTimeSeriesData", "ExportDataCartToXML", "PointTSValueto3DLine", "Convert3DLineToRaster", "UpdateTSValueonPoints"}
+            Dim fn As IGPFunction = Host.Geoprocessor.Find(tool)
+            Assert.Equal(tool, fn.Name)
+            Assert.Equal(tool, CType(fn.FullName, IGPName).Name)
+        Next
+        Assert.Null(New ESRI.PRIREFEN.ApUtilsTools.ApGPFunctionFactory().GetFunction("ApSetUniqueID"))
+    End Sub
+
+    <Fact>
+    Public Sub CopyDomains_CopiesTheDomainsTheTargetLacks()
+        Dim src As String = NewDir(), dst As String = NewDir()
+        Dim d As ICodedValueDomain = New CodedValueDomainClass
+        CType(d, IDomain).Name = "Landuse"
+        d.AddCode(1, "Forest")
+        CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(src, 0), IWorkspaceDomains).AddDomain(CType(d, IDomain))
+        Dim lines As New List(Of String)
+        Using w As New Host.DialogWatcher
+            Host.Session.Start()
+            Host.Geoprocessor.Run("CopyDomains", {src, dst}, AddressOf lines.Add)
+            Assert.StartsWith("1 domains copied.", w.Seen.Single().Text)
+        End Using
+        Assert.NotNull(CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(dst, 0), IWorkspaceDomains).DomainByName("Landuse"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportDataCartToXML_WritesEachRowAsADataItem()
+        Dim dir As String = NewDir()
+        MakeTable(dir, "cart", Nothing, {Fld("SITECODE", esriFieldType.esriFieldTypeString), Fld("VARCODE", esriFieldType.esriFieldTypeString)},
+                  {New Object() {"S1", "Q"}, New Object() {"S2", "H"}})
+        Dim xmlPath As String = IO.Path.Combine(dir, "cart.xml")
+        Dim msgs As String = RunTool("ExportDataCartToXML", IO.Path.Combine(dir, "cart.dbf"), xmlPath)
+        Assert.Contains("2 record(s) saved to", msgs)
+        Dim doc As New Xml.XmlDocument
+        doc.Load(xmlPath)
+        Assert.Equal({"S1", "S2"}, doc.SelectNodes("/DataCart/DataItem/SITECODE").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateTSValueonPoints_WritesTheSeriesValueOfTheTimeToEachPoint()
+        Dim dir As String = NewDir()
+        Dim points As IFeatureClass = CType(MakeTable(dir, "gauges", esriGeometryType.esriGeometryPoint,
+            {Fld("HYDROID", esriFieldType.esriFieldTypeInteger), Fld("TSVALUE", esriFieldType.esriFieldTypeDouble), Fld("TSDESC", esriFieldType.esriFieldTypeString)},
+            {New Object() {Pt(0, 0), 11, Nothing, Nothing}, New Object() {Pt(5, 0), 12, Nothing, Nothing}}), IFeatureClass)
+        MakeTable(dir, "ts", Nothing, {Fld("FEATUREID", esriFieldType.esriFieldTypeInteger), Fld("VARID", esriFieldType.esriFieldTypeInteger), Fld("TSTIME", esriFieldType.esriFieldTypeDate), Fld("TSVALUE", esriFieldType.esriFieldTypeDouble)},
+                  {New Object() {11, 3, #1/2/2020#, 4.5}, New Object() {11, 3, #1/3/2020#, 9.0}, New Object() {11, 4, #1/2/2020#, 7.0}})
+        Dim msgs As String = RunTool("UpdateTSValueonPoints", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "ts.dbf"), "3", "2020-01-02")
+        Assert.Contains("Updating Completed", msgs)
+        Dim vals As New List(Of Object)
+        Dim c As IFeatureCursor = points.Search(Nothing, False)
+        Dim f As IFeature = c.NextFeature()
+        Do While f IsNot Nothing
+            vals.Add(f.Value(f.Fields.FindField("TSVALUE")))
+            f = c.NextFeature()
+        Loop
+        Assert.Equal(4.5, CDbl(vals(0)))
+        Assert.True(IsDBNull(vals(1)) OrElse vals(1) Is Nothing)
+
+        ' a time that is not a date ends the run with the code's own message
+        Assert.Contains("Incorrect DateTime: soon", RunTool("UpdateTSValueonPoints", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "ts.dbf"), "3", "soon"))
+    End Sub
+
+    <Fact>
+    Public Sub PointTSValueto3DLine_GivesTheLinesTheGaugeLevels_AndConvert3DLineToRasterBurnsThemIntoTheGrid()
+        Dim dir As String = NewDir()
+        MakeTable(dir, "rivers", esriGeometryType.esriGeometryPolyline, {Fld("HYDROID", esriFieldType.esriFieldTypeInteger), Fld("NEXTDOWNID", esriFieldType.esriFieldTypeInteger)},
+                  {New Object() {Line(0.5, 2.5, 10.5, 2.5), 1, -1}})
+        MakeTable(dir, "gauges", esriGeometryType.esriGeometryPoint, {Fld("TSVALUE", esriFieldType.esriFieldTypeDouble)},
+                  {New Object() {Pt(0.5, 2.5), 10.0}, New Object() {Pt(10.5, 2.5), 20.0}, New Object() {Pt(5, 40), 99.0}})
+        Dim out3D As String = IO.Path.Combine(dir, "out", "rivers3d.shp")
+        Dim msgs As String = RunTool("PointTSValueto3DLine", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "rivers.shp"), "#", out3D)
+        Assert.DoesNotContain("rror", msgs)
+        Dim fc As IFeatureClass = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass().OpenFeatureClassFromString(out3D)
+        Dim f As IFeature = fc.Search(Nothing, False).NextFeature()
+        Assert.Equal(10.0, CDbl(f.Value(fc.FindField("FROMZ"))))
+        Assert.Equal(20.0, CDbl(f.Value(fc.FindField("TOZ"))))
+
+        ' the grid the raster is burnt into: 12 x 5 cells of 1
+        Dim asc As String = IO.Path.Combine(dir, "dem.asc")
+        IO.File.WriteAllText(asc, "ncols 12" & vbLf & "nrows 5" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf &
+                             String.Join(vbLf, Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("1", 12)), 5)))
+        msgs = RunTool("Convert3DLineToRaster", asc, out3D, IO.Path.Combine(dir, "wl.asc"))
+        Assert.Contains("Raster Processing Completed.", msgs)
+        Dim grid As String() = IO.File.ReadAllLines(IO.Path.Combine(dir, "wl.asc"))
+        Dim row As String() = grid(6 + 2).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(10.0, CDbl(row(0)), 1)
+        Assert.Equal(15.0, CDbl(row(5)), 1)
+        Assert.Equal(-9999.0, CDbl(grid(6).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadTimeSeriesData_WithoutTheSchemaDatabase_EndsWithItsMessage()
+        Dim dir As String = NewDir()
+        Dim xml As String = IO.Path.Combine(dir, "cart.xml")
+        IO.File.WriteAllText(xml, "<DataCart><DataItem><SITECODE>S1</SITECODE></DataItem></DataCart>")
+        Dim msgs As String = RunTool("DownloadTimeSeriesData", "XML File", "#", xml, dir, IO.Path.Combine(dir, "out.mdb"))
+        Assert.Contains("does not exist.", msgs)
+    End Sub
+
+    <Fact>
+    Public Sub HydroOpProxy_SendsTheCartToTheServiceAtItsSetting_AndReadsTheAnswer()
+        Dim ws As New ESRI.PRIREFEN.ApUtilsTools.ApHydroWS.HydroOp()
+        Dim prefix As String = ws.Url.Substring(0, ws.Url.LastIndexOf("/"c) + 1)
+        Using listener As New Net.HttpListener
+            listener.Prefixes.Add(prefix)
+            listener.Start()
+            Dim request As String = Nothing
+            Dim served = Threading.Tasks.Task.Run(Sub()
+                                                      Dim ctx As Net.HttpListenerContext = listener.GetContext()
+                                                      request = New IO.StreamReader(ctx.Request.InputStream).ReadToEnd()
+                                                      Dim answer As Byte() = Text.Encoding.UTF8.GetBytes(
+                                                          "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
+                                                          "<DownloadDataResponse xmlns=""HydroViewer""><DownloadDataResult>1</DownloadDataResult><sUrlData>http://127.0.0.1/out.mdb</sUrlData><sMsg>ok</sMsg></DownloadDataResponse></soap:Body></soap:Envelope>")
+                                                      ctx.Response.ContentType = "text/xml; charset=utf-8"
+                                                      ctx.Response.OutputStream.Write(answer, 0, answer.Length)
+                                                      ctx.Response.Close()
+                                                  End Sub)
+            Dim sUrl As String = "", sMsg As String = ""
+            Assert.Equal(1, ws.DownloadData("u", "c", "e", "<DataCart/>", sUrl, sMsg))
+            served.Wait()
+            Assert.Contains("<sXML>&lt;DataCart/&gt;</sXML>", request)
+            Assert.Equal("http://127.0.0.1/out.mdb", sUrl)
+        End Using
+        ' no service listening: the call fails
+        Assert.ThrowsAny(Of Exception)(Function() ws.GetDateTime())
+    End Sub
+
+    <Fact>
+    Public Sub MapServiceLayer2XML_Click_StopsWhereTheFrameworkDecides()
+        Host.Session.Start()
+        Using w As New Host.DialogWatcher
+            Host.Session.Commands.FindItem("ESRI.PRIREFEN.ApUtilsTools.ApMapServiceLayer2XML").Click()
+            Assert.All(w.Seen, Sub(d) Assert.DoesNotContain("Exception", d.Text))
+        End Using
+    End Sub
+End Class
