@@ -126,13 +126,13 @@ Public Class AHCalculateLengthDownstreamforEdges
 
         Dim pEdgesType As Geodatabase.IGPDataType = New Geoprocessing.GPFeatureLayerType
 
-        Dim pMultiEdges As Geoprocessing.IGPMultiValueType = New Geoprocessing.GPMultiValueType
+        Dim pMultiEdges As Geodatabase.IGPMultiValueType = New Geodatabase.GPMultiValueType
         pMultiEdges.MemberDataType = pEdgesType
-        Dim pEdgesValue As Geoprocessing.IGPMultiValue = New Geoprocessing.GPMultiValue
+        Dim pEdgesValue As Geodatabase.IGPMultiValue = New Geodatabase.GPMultiValue
         pEdgesValue.MemberDataType = pEdgesType
 
         ' domain of the input feature
-        Dim pFeatClassDomainingress As Geoprocessing.IGPFeatureClassDomain = New Geoprocessing.GPFeatureClassDomain
+        Dim pFeatClassDomainingress As Geodatabase.IGPFeatureClassDomain = New Geodatabase.GPFeatureClassDomain
         ' Only polyline classes that are simple or complex network edges can be chosen.
         pFeatClassDomainingress.AddType(esriGeometryType.esriGeometryPolyline)
         pFeatClassDomainingress.AddFeatureType(ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTComplexEdge)
@@ -229,8 +229,8 @@ Public Class AHCalculateLengthDownstreamforEdges
       'connect to feature class
       If Not pInEdgeVal.IsEmpty Then
 
-        If TypeOf pInEdgeVal Is Geoprocessing.IGPMultiValue Then
-          Dim pInVals As Geoprocessing.IGPMultiValue = pInEdgeVal
+        If TypeOf pInEdgeVal Is Geodatabase.IGPMultiValue Then
+          Dim pInVals As Geodatabase.IGPMultiValue = pInEdgeVal
           Dim idx As Integer
 
           For idx = 0 To pInVals.Count - 1
@@ -362,7 +362,7 @@ Public Class AHCalculateLengthDownstreamforEdges
       pInFieldParam = paramvalues.Element(m_lengthfieldIndex)
       pInFieldVal = m_gpUtilities.UnpackGPValue(pInFieldParam)
 
-      If TypeOf pInEdgeVal Is Geoprocessing.IGPMultiValue Then
+      If TypeOf pInEdgeVal Is Geodatabase.IGPMultiValue Then
         Dim msg As String
 
         msg = pInEdgeVal.GetAsText()

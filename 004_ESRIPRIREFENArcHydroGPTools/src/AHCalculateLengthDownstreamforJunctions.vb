@@ -117,12 +117,12 @@ Public Class AHCalculateLengthDownstreamforJunctions
                 Dim pFeatureClassType As ESRI.ArcGIS.Geodatabase.IGPDataType = New ESRI.ArcGIS.Geoprocessing.GPFeatureLayerTypeClass
                 ' Both the type and the value carry the feature-layer member type, so the
                 ' parameter accepts several layers.
-                Dim pFeatureClassArrayType As ESRI.ArcGIS.Geoprocessing.IGPMultiValueType = New ESRI.ArcGIS.Geoprocessing.GPMultiValueTypeClass
+                Dim pFeatureClassArrayType As ESRI.ArcGIS.Geodatabase.IGPMultiValueType = New ESRI.ArcGIS.Geodatabase.GPMultiValueTypeClass
                 pFeatureClassArrayType.MemberDataType = pFeatureClassType
-                Dim pFeatureClassArray As ESRI.ArcGIS.Geoprocessing.IGPMultiValue = New ESRI.ArcGIS.Geoprocessing.GPMultiValueClass
+                Dim pFeatureClassArray As ESRI.ArcGIS.Geodatabase.IGPMultiValue = New ESRI.ArcGIS.Geodatabase.GPMultiValueClass
                 pFeatureClassArray.MemberDataType = pFeatureClassType
 
-                Dim pFCDomain As ESRI.ArcGIS.Geoprocessing.IGPFeatureClassDomain = New ESRI.ArcGIS.Geoprocessing.GPFeatureClassDomainClass()
+                Dim pFCDomain As ESRI.ArcGIS.Geodatabase.IGPFeatureClassDomain = New ESRI.ArcGIS.Geodatabase.GPFeatureClassDomainClass()
                 ' The domain limits input to point classes of the simple or complex junction type.
                 pFCDomain.AddType(esriGeometryType.esriGeometryPoint)
 
@@ -206,7 +206,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
             Dim pFileParamEdit As ESRI.ArcGIS.Geoprocessing.IGPParameterEdit3
             Dim pOutputGPValue As ESRI.ArcGIS.Geodatabase.IGPValue
             Dim pGPValue As ESRI.ArcGIS.Geodatabase.IGPValue
-            Dim pInputMV As ESRI.ArcGIS.Geoprocessing.IGPMultiValue
+            Dim pInputMV As ESRI.ArcGIS.Geodatabase.IGPMultiValue
             Dim i As Integer
 
             m_parameters = paramvalues
@@ -374,7 +374,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
             pfileParam = paramvalues.Element(m_lengthfieldIndex)
             pOutputGPValue = m_gpUtilities.UnpackGPValue(pfileParam)
 
-            If TypeOf (pGPValue) Is ESRI.ArcGIS.Geoprocessing.IGPMultiValue Then
+            If TypeOf (pGPValue) Is ESRI.ArcGIS.Geodatabase.IGPMultiValue Then
 
                 Dim sGPValue As String = pGPValue.GetAsText
                 If Not sGPValue = "" Then

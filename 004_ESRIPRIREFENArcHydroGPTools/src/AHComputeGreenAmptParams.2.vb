@@ -67,19 +67,19 @@ Public Class AHComputeGreenAmptParams
 #End Region
 
 #Region "IGPFunction2 implementations"
-    ReadOnly Property Name() As String
+    ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "ComputeGreenAmptParameters"
         End Get
     End Property
 
-    ReadOnly Property DisplayName() As String
+    ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Compute Green and Ampt Parameters"
         End Get
     End Property
 
-    ReadOnly Property FullName() As IName
+    ReadOnly Property FullName() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             Dim factoryIn As IGPFunctionFactory = New AHGPFunctionFactory
             ' The name passed to the factory must match the Name property, or the factory
@@ -88,35 +88,35 @@ Public Class AHComputeGreenAmptParams
         End Get
     End Property
 
-    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+    Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
         Return Nothing
     End Function
 
-    ReadOnly Property HelpContext() As Integer
+    ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             ' 60060203 is within the Integer range, so CInt does not overflow.
             Return CInt(Me.m_helpContextID)
         End Get
     End Property
 
-    ReadOnly Property HelpFile() As String
+    ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Dim aPHSHelpFileName As String = "arc_hydro_toolbox.chm"
             Return aPHSHelpFileName
         End Get
     End Property
 
-    Function IsLicensed() As Boolean
+    Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
         Return True
     End Function
 
-    ReadOnly Property MetadataFile() As String
+    ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    ReadOnly Property DialogCLSID() As UID
+    ReadOnly Property DialogCLSID() As UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             Return Nothing
         End Get
@@ -127,7 +127,7 @@ Public Class AHComputeGreenAmptParams
     ''' rasters (DCIA, PctImp, KSat, SSt, SSu, Porosity) and 7 is the derived output. Execute
     ''' and UpdateParameters index by these positions, so the order must stay in step with them.
     ''' </summary>
-    ReadOnly Property ParameterInfo() As IArray
+    ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
 
             Try
@@ -213,7 +213,7 @@ Public Class AHComputeGreenAmptParams
         End Get
     End Property
 
-    Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+    Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' The parameter definitions are built only once and then reused for later
             ' validations.
@@ -237,7 +237,7 @@ Public Class AHComputeGreenAmptParams
     ''' layers and validated once more. Finally the layer set is resolved and the computation
     ''' runs.
     ''' </summary>
-    Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+    Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
             '------check Spatial Analyst License---------------------------------------------------------------
             Dim errMsg As String
@@ -455,69 +455,69 @@ Public Class AHComputeGreenAmptParams
 
 #Region "GP tool dialog invocation, name, context ID"
 
-    ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+    ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
 
         End Get
     End Property
 
-    ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+    ReadOnly Property DisplayName1() As String
         Get
 
         End Get
     End Property
 
-    Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+    Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
 
     End Sub
 
-    ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
 
         End Get
     End Property
 
-    Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
 
     End Function
 
-    ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+    ReadOnly Property HelpContext1() As Integer
         Get
 
         End Get
     End Property
 
 
-    ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+    ReadOnly Property HelpFile1() As String
         Get
 
         End Get
     End Property
 
 
-    Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+    Function IsLicensed1() As Boolean
 
 
     End Function
 
 
-    ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+    ReadOnly Property MetadataFile1() As String
         Get
 
         End Get
     End Property
 
 
-    ReadOnly Property Name1() As String Implements IGPFunction2.Name
+    ReadOnly Property Name1() As String
         Get
 
         End Get
     End Property
 
 
-    ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
         Get
 
         End Get
@@ -589,7 +589,7 @@ Public Class AHComputeGreenAmptParams
         End Try
     End Sub
 
-    Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
+    Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
     End Function
 

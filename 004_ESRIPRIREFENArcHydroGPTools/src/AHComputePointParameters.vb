@@ -143,7 +143,7 @@ Public Class AHComputePointParameters
                     End If
                 Next
 
-                Dim pOutputMultiValueType As ESRI.ArcGIS.Geoprocessing.IGPMultiValueType = New ESRI.ArcGIS.Geoprocessing.GPMultiValueType
+                Dim pOutputMultiValueType As ESRI.ArcGIS.Geodatabase.IGPMultiValueType = New ESRI.ArcGIS.Geodatabase.GPMultiValueType
                 pOutputMultiValueType.MemberDataType = pPointStringType
                 pPtChoiceParam.Name = "input_parameters"
                 pPtChoiceParam.DisplayName = "Input Parameters"

@@ -102,7 +102,7 @@ Public Class AHExportToICPRSCS
                 ' R\P_ExportICPRGAExcess.xml.
                 defaultStr = m_apProgMgr.GetRasterLocation(m_configNodeName, "") & "\" & m_ahProjName & "_ExportICPRGAExcess.xml"
 
-                Dim fileFilter As ESRI.ArcGIS.Geoprocessing.IGPFileDomain
+                Dim fileFilter As ESRI.ArcGIS.Geodatabase.IGPFileDomain
                 fileFilter = New GPFileDomainClass
                 fileFilter.AddType("xml")
 

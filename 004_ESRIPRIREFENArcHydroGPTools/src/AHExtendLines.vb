@@ -277,7 +277,7 @@ Public Class AHExtendLines
                         If Not inGpValue.IsEmpty Then
                             Dim extendDistance As String
                             extendDistance = inGpValue.GetAsText
-                            Dim pLinearUnit As ESRI.ArcGIS.Geoprocessing.IGPLinearUnit
+                            Dim pLinearUnit As ESRI.ArcGIS.Geodatabase.IGPLinearUnit
                             ' The distance parameter was created as a linear unit, so its value
                             ' carries both the number and its units.
                             pLinearUnit = inGpValue

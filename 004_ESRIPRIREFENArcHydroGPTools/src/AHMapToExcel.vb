@@ -128,7 +128,7 @@ Public Class AHMapToExcel
                 'input Excel file
                 paramIn = New ESRI.ArcGIS.Geoprocessing.GPParameter
                 Dim InExcelDomain As IGPFileDomain
-                InExcelDomain = New ESRI.ArcGIS.Geoprocessing.GPFileDomain
+                InExcelDomain = New ESRI.ArcGIS.Geodatabase.GPFileDomain
                 ' Only .xlsm and .xls files are accepted as input.
                 InExcelDomain.AddType("xlsm")
                 InExcelDomain.AddType("xls")

@@ -112,7 +112,7 @@ Imports ESRI.PRIREFEN
 
    End Property
 
-   Sub Shutdown() Implements IExtension.Shutdown, _AHMxExtension.Shutdown
+   Sub Shutdown() Implements IExtension.Shutdown
 
       ' m_doc and m_map are left set. Only the event holder and the application reference are
       ' dropped.
@@ -156,7 +156,7 @@ Imports ESRI.PRIREFEN
 
    End Sub
 
-   ReadOnly Property ID() As UID Implements IExtension.ID
+   ReadOnly Property ID() As UID Implements IPersistVariant.ID
 
       Get
          ' The "B" format wraps the GUID in braces, e.g.
@@ -169,7 +169,7 @@ Imports ESRI.PRIREFEN
 
    End Property
 
-   Sub Load(ByVal Stream As IVariantStream) Implements IPersistVariant.Load, _AHMxExtension.Load
+   Sub Load(ByVal Stream As IVariantStream) Implements IPersistVariant.Load
 
       ' Nothing is read back, matching Save, which writes nothing. Only the stream's runtime
       ' wrapper is released.
@@ -177,7 +177,7 @@ Imports ESRI.PRIREFEN
 
    End Sub
 
-   Sub Save(ByVal Stream As IVariantStream) Implements IPersistVariant.Save, _AHMxExtension.Save
+   Sub Save(ByVal Stream As IVariantStream) Implements IPersistVariant.Save
 
    End Sub
 

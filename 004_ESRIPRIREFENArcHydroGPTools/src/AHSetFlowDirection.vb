@@ -120,11 +120,11 @@ Public Class AHSetFlowDirection
                 Dim par_edge As IGPParameterEdit3 = New Geoprocessing.GPParameterClass
                 Dim par_out As IGPParameterEdit3 = New Geoprocessing.GPParameterClass
                 Dim edgeFCDT As IGPDataType = New GPFeatureLayerType
-                Dim edgeMVT As IGPMultiValueType = New Geoprocessing.GPMultiValueTypeClass()
+                Dim edgeMVT As IGPMultiValueType = New Geodatabase.GPMultiValueTypeClass()
                 edgeMVT.MemberDataType = edgeFCDT
-                Dim edgeMV As IGPMultiValue = New Geoprocessing.GPMultiValueClass()
+                Dim edgeMV As IGPMultiValue = New Geodatabase.GPMultiValueClass()
                 edgeMV.MemberDataType = edgeFCDT
-                Dim edgeFCDomain As IGPFeatureClassDomain = New Geoprocessing.GPFeatureClassDomainClass()
+                Dim edgeFCDomain As IGPFeatureClassDomain = New Geodatabase.GPFeatureClassDomainClass()
                 ' Only polyline feature classes are accepted for the edge input.
                 edgeFCDomain.AddType(esriGeometryType.esriGeometryPolyline)
 

@@ -362,7 +362,7 @@ Public Class AHStoreAreaOutletsbyJunctionIntersect
 
             Dim pSearchToleranceParameter As IGPParameter
             Dim pSearchToleranceValue As IGPValue
-            Dim pGPlinearUnit As ESRI.ArcGIS.Geoprocessing.IGPLinearUnit
+            Dim pGPlinearUnit As ESRI.ArcGIS.Geodatabase.IGPLinearUnit
             Dim strUnits As String
             Dim dblLinearUnit As Double
 

@@ -103,7 +103,7 @@ Public Class AHStreamstatsComputeGlobalParams
                 Dim mvector_param As IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
                 Dim meterTypeExist As IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
                 Dim stringType As IGPDataType = New ESRI.ArcGIS.Geoprocessing.GPStringTypeClass
-                Dim multiValueTypeExist As IGPMultiValue = New ESRI.ArcGIS.Geoprocessing.GPMultiValueClass
+                Dim multiValueTypeExist As IGPMultiValue = New ESRI.ArcGIS.Geodatabase.GPMultiValueClass
                 multiValueTypeExist.MemberDataType = stringType
                 Dim codedValueDomainExist As IGPCodedValueDomain = New ESRI.ArcGIS.Geoprocessing.GPCodedValueDomainClass
                 Dim codedValueDerivedDomainExist As IGPCodedValueDomain = New ESRI.ArcGIS.Geoprocessing.GPCodedValueDomainClass
@@ -136,7 +136,7 @@ Public Class AHStreamstatsComputeGlobalParams
                 End If
 
                 ' Add and populate the given field parameter
-                Dim multiValueType As IGPMultiValueType = New ESRI.ArcGIS.Geoprocessing.GPMultiValueTypeClass
+                Dim multiValueType As IGPMultiValueType = New ESRI.ArcGIS.Geodatabase.GPMultiValueTypeClass
                 multiValueType.MemberDataType = stringType
                 mvector_param.Name = "input_parameters"
                 mvector_param.DisplayName = "Input Parameters"
@@ -154,13 +154,13 @@ Public Class AHStreamstatsComputeGlobalParams
                 m_paramsIndex = 2
 
                 ' Output Params XML File
-                Dim paramsxml_pFileDom As ESRI.ArcGIS.Geoprocessing.IGPFileDomain = New ESRI.ArcGIS.Geoprocessing.GPFileDomainClass
+                Dim paramsxml_pFileDom As ESRI.ArcGIS.Geodatabase.IGPFileDomain = New ESRI.ArcGIS.Geodatabase.GPFileDomainClass
                 paramsxml_pFileDom.AddType("xml")
                 meterTypeExist = ApConfigGP.GetGPParameterFile(paramsxml_pFileDom, "", "out_paramsxml", "Output Parameters XML File", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionOutput, ESRI.ArcGIS.Geoprocessing.esriGPParameterType.esriGPParameterTypeRequired)
                 parameters.Add(meterTypeExist)
                 m_outParamsXMLfileIndex = 3
 
-                Dim paramshtm_pFileDom As ESRI.ArcGIS.Geoprocessing.IGPFileDomain = New ESRI.ArcGIS.Geoprocessing.GPFileDomainClass
+                Dim paramshtm_pFileDom As ESRI.ArcGIS.Geodatabase.IGPFileDomain = New ESRI.ArcGIS.Geodatabase.GPFileDomainClass
                 paramshtm_pFileDom.AddType("htm")
                 meterTypeExist = ApConfigGP.GetGPParameterFile(paramshtm_pFileDom, "", "out_paramshtm", "Output Parameters Report File", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionOutput, ESRI.ArcGIS.Geoprocessing.esriGPParameterType.esriGPParameterTypeRequired)
                 parameters.Add(meterTypeExist)

@@ -127,7 +127,7 @@ Public Class AHUpateRASFlow
 
                 '1 rasfile
                 Dim param As IGPParameterEdit3 = New GPParameterClass
-                Dim paramF As ESRI.ArcGIS.Geoprocessing.IGPFileDomain = New GPFileDomainClass
+                Dim paramF As ESRI.ArcGIS.Geodatabase.IGPFileDomain = New GPFileDomainClass
                 paramF.AddType("prj")
                 param = ApConfigGP.GetGPParameterFile(paramF, "", "input_rasfile", _
                 "Input RAS File", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
@@ -158,7 +158,7 @@ Public Class AHUpateRASFlow
                 paramArr.Add(param)
                 m_xsCutlinesIndex = 1
                 '3 hmsfile
-                Dim paramHms As ESRI.ArcGIS.Geoprocessing.IGPFileDomain = New GPFileDomainClass
+                Dim paramHms As ESRI.ArcGIS.Geodatabase.IGPFileDomain = New GPFileDomainClass
                 paramHms.AddType("hms")
                 param = ApConfigGP.GetGPParameterFile(paramHms, "", "input_hmsFile", _
                 "Input HMS File", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)

@@ -123,7 +123,7 @@ Imports System.Xml
                 Dim parameters As IArray = New ESRI.ArcGIS.esriSystem.Array
                 Dim ipParam As IGPParameterEdit3 = New GPParameter
                 Dim opParam As IGPParameterEdit3 = New GPParameter
-                Dim pFileDomain As ESRI.ArcGIS.Geoprocessing.IGPFileDomain = New ESRI.ArcGIS.Geoprocessing.GPFileDomain
+                Dim pFileDomain As ESRI.ArcGIS.Geodatabase.IGPFileDomain = New ESRI.ArcGIS.Geodatabase.GPFileDomain
                 pFileDomain.AddType("xml")
                 'Parameter 0  application configuration 
                 Dim pTextDefault As ESRI.ArcGIS.Geoprocessing.IGPString = New ESRI.ArcGIS.Geoprocessing.GPString

@@ -53,3 +53,24 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
     End Sub
 End Class
+
+''' <summary>The function name the tools' FullName makes (the host's geoprocessing function name).</summary>
+Public Class AHGPFunctionName
+    Inherits ESRI.ArcGIS.Geoprocessing.GPFunctionNameClass
+End Class
+
+Partial Public Class AHMxExtension
+    ''' <summary>Routes the document's open, new and close events to OnOpenDocument, OnNewDocument and OnCloseDocument.</summary>
+    Private Sub SetUpDocumentEvent(ByVal doc As ESRI.ArcGIS.ArcMapUI.IMxDocument)
+        m_docEvents = CType(doc, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event)
+        AddHandler m_docEvents.OpenDocument, AddressOf OnOpenDocument
+        AddHandler m_docEvents.NewDocument, AddressOf OnNewDocument
+        AddHandler m_docEvents.CloseDocument, AddressOf OnCloseDocument
+    End Sub
+
+    ''' <summary>Routes the focus map's change to OnFocusMapChanged.</summary>
+    Private Sub SetUpActiveViewEvent(ByVal map As ESRI.ArcGIS.Carto.IMap)
+        Dim viewEvents As ESRI.ArcGIS.Carto.IActiveViewEvents_Event = CType(map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event)
+        AddHandler viewEvents.FocusMapChanged, AddressOf OnFocusMapChanged
+    End Sub
+End Class

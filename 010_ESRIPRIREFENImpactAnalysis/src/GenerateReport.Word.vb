@@ -15,7 +15,7 @@ Partial Public Class GenerateReport
         pNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sReportNodePath & "/ReportLocation")
         Dim sFolder As String = IIf(pNode Is Nothing, "", pNode.InnerText)
         If sFolder = "" Then sFolder = ApConfigBasic.GetPathNameWithBackSlash(ApConfigWork.apProgMgr.pUtils.GetMxdPath(m_app)) & "Reports"
-        ApConfigWork.apProgMgr.pUtils.MakeSureDirectoryExist(sFolder, False)
+        IO.Directory.CreateDirectory(sFolder)
         Dim sFileName As String = ApConfigBasic.GetPathNameWithBackSlash(sFolder) & sTitle.Replace(" ", "") & "_" & pfeature.OID & "_" & _
             ApConfigBasic.GetDateTimeAsString(Date.Now, True).Substring(0, 14) & ".doc"
         Dim sMissing As String = AHGenerateReport.WriteWordReport(pfeature, apLayers, m_paramApFields, sTitle, sTemplate, sFileName, m_doc, ccImageFormat, ccResolution)

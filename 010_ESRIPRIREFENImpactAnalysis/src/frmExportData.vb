@@ -27,6 +27,7 @@ Public Class frmExportData
         txtSpatialRef.ReadOnly = True
         cmdOK.Text = "OK" : cmdOK.SetBounds(236, 106, 75, 26)
         cmdCancel.Text = "Cancel" : cmdCancel.SetBounds(317, 106, 75, 26)
+        cboExportType.Name = "cboExportType" : txtOutputPath.Name = "txtOutputPath" : txtSpatialRef.Name = "txtSpatialRef" : cmdBrowse.Name = "cmdBrowse" : cmdOK.Name = "cmdOK" : cmdCancel.Name = "cmdCancel"
         Controls.AddRange(New Control() {cboExportType, txtOutputPath, cmdBrowse, txtSpatialRef, cmdOK, cmdCancel})
         AcceptButton = cmdOK : CancelButton = cmdCancel
     End Sub

@@ -18,6 +18,7 @@ Public Class frmParameters
         clbParams.CheckOnClick = True
         cmdOK.Text = "OK" : cmdOK.SetBounds(156, 244, 75, 26)
         cmdCancel.Text = "Cancel" : cmdCancel.SetBounds(237, 244, 75, 26)
+        clbParams.Name = "clbParams" : cmdOK.Name = "cmdOK" : cmdCancel.Name = "cmdCancel"
         Controls.AddRange(New Control() {clbParams, cmdOK, cmdCancel})
         AcceptButton = cmdOK : CancelButton = cmdCancel
         For Each pApField As ApField In cApFields.Values

@@ -16,6 +16,7 @@ Public Class frmSelectDataExport
         cboExportType.SetBounds(8, 10, 284, 24)
         cmdOK.Text = "OK" : cmdOK.SetBounds(136, 46, 75, 26)
         cmdCancel.Text = "Cancel" : cmdCancel.SetBounds(217, 46, 75, 26)
+        cboExportType.Name = "cboExportType" : cmdOK.Name = "cmdOK" : cmdCancel.Name = "cmdCancel"
         Controls.AddRange(New Control() {cboExportType, cmdOK, cmdCancel})
         AcceptButton = cmdOK : CancelButton = cmdCancel
         For Each n As Xml.XmlNode In nodeExports.SelectNodes("ApExport[@TagName]")

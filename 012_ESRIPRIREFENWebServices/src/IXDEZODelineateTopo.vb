@@ -658,7 +658,7 @@ Public NotInheritable Class IXDEZODelineateTopo
             Dim pApL As ApLayer
             pApL = AplayerCollection.Create("WatershedPoint", _
                                              False, _
-                                             ApLayer.ApLayerType.FeatureLayerOrTable, _
+                                             ApLayer.ApLayerType.FeatureLayer, _
                                              ApLayer.ApLayerCreation.E_CanCreateOrAppend, _
                                              Nothing, esriGeometryType.esriGeometryPoint, _
                                              esriFeatureType.esriFTSimple, _
@@ -679,7 +679,7 @@ Public NotInheritable Class IXDEZODelineateTopo
 
             pApL = AplayerCollection.Create("Watershed", _
                                              False, _
-                                             ApLayer.ApLayerType.FeatureLayerOrTable, _
+                                             ApLayer.ApLayerType.FeatureLayer, _
                                              ApLayer.ApLayerCreation.E_CanCreateOrAppend, _
                                              Nothing, esriGeometryType.esriGeometryPolygon, _
                                              esriFeatureType.esriFTSimple, _

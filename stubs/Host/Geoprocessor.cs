@@ -22,13 +22,22 @@ namespace Host
             }
         }
 
-        /// <summary>The run is never cancelled.</summary>
-        private sealed class CancelTracker : ITrackCancel
+        /// <summary>The run is never cancelled. As the host's progress dialog, it is also the step progressor the
+        /// functions drive (it keeps the range, position and message; nothing is shown).</summary>
+        private sealed class CancelTracker : ITrackCancel, IStepProgressor
         {
             private bool cancelled;
             public bool Continue() { return !cancelled; }
             public void Cancel() { cancelled = true; }
             public void Reset() { cancelled = false; }
+            public int MinRange { get; set; }
+            public int MaxRange { get; set; }
+            public int StepValue { get; set; } = 1;
+            public int Position { get; set; }
+            public string Message { get; set; }
+            public int Step() { return Position += StepValue; }
+            public void Show() { }
+            public void Hide() { }
         }
 
         /// <summary>"factory name: function name" of every function the registered factories offer.</summary>

@@ -167,7 +167,7 @@ Public Class ArcHydroToolsTests
         AssertSeen(Run(className), expected)
     End Sub
     ' A polygon shapefile "DerangedPoly" with the sink fields: one square a feature, with the fill depths given and
-    ' ISSINK 0; it is added to the focus map.
+    ' ISSINK 0; it is the only layer of the focus map.
     Private Shared Function DerangedPolygons(ByVal depths As Double()) As IFeatureClass
         Dim d As String = NewFolder()
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
@@ -196,28 +196,38 @@ Public Class ArcHydroToolsTests
             feat.Value(fc.FindField("FILLDEPTH")) = depths(i)
             feat.Store()
         Next
+        Host.Session.Document.FocusMap.ClearLayers()
         Host.LayerLoader.Add(App, IO.Path.Combine(d, "DerangedPoly.shp"))
         Return fc
     End Function
 
-    ' Fills in a form's text box and accepts the form with its OK button.
-    Private Shared Sub Accept(ByVal f As Form, ByVal textBox As String, ByVal value As String)
-        f.Controls.Find(textBox, True)(0).Text = value
+    ' Sets controls of a form by name (a text, or True/False for a check box) and accepts it with its OK button.
+    Private Shared Sub Accept(ByVal f As Form, ParamArray ByVal nameValues() As String)
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            Dim c As Control = f.Controls.Find(nameValues(i), True)(0)
+            If TypeOf c Is CheckBox Then CType(c, CheckBox).Checked = CBool(nameValues(i + 1)) Else c.Text = nameValues(i + 1)
+        Next
         CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
     End Sub
 
+    ' Behind its form: the limits typed in go to the sink selection, which marks the polygons through the host's
+    ' geoprocessing tools (not part of the stand-in): the run ends at the code's own message naming the tool.
     <Fact>
-    Public Sub SinkSelection_MarksThePolygonsDeeperThanTheLimitAsSinks()
-        Dim fc As IFeatureClass = DerangedPolygons({1, 3, 5})
-        Dim seen = Run("CmdSinkSelection", Sub(f) If f.Text = "Sink Selection" Then Accept(f, "txtMinDepth", "2"))
-        AssertSeen(seen, "Sink Selection successfully completed.")
-        Dim cur As IFeatureCursor = fc.Search(Nothing, False)
-        Dim sinks As New List(Of Integer)
-        Dim feat As IFeature = cur.NextFeature()
-        Do Until feat Is Nothing
-            sinks.Add(CInt(feat.Value(fc.FindField("ISSINK"))))
-            feat = cur.NextFeature()
-        Loop
-        Assert.Equal({0, 1, 1}, sinks.ToArray())
+    Public Sub SinkSelection_TakesTheFormsLimits_AndStopsAtTheHostsGeoprocessingTool()
+        DerangedPolygons({1, 3, 5})
+        Dim seen = Run("CmdSinkSelection", Sub(f) If f.GetType().Name = "FormSinkSelection" Then Accept(f, "txtMinDepth", "2", "chkOverwrite", "False"))
+        Assert.Equal(2, seen.Count)
+        AssertSeen(seen, "The geoprocessing tool MakeFeatureLayer_management is not available")
     End Sub
+
+    ' Error path: OK on the layer form when no line layer is in the map is refused; the command ends with the form
+    ' and runs no operation.
+    <Fact>
+    Public Sub FindNextDownStreamLine_WithNoLineLayerInTheMap_GoesNoFurther()
+        Host.Session.Document.FocusMap.ClearLayers()
+        Dim seen = Run("CmdFindNextDownStreamLine", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        Assert.Single(seen)
+        Assert.Equal("Find Next Downstream Line", seen(0).Title)
+    End Sub
+
 End Class

@@ -26,21 +26,13 @@ Public Class DialogAnswerer
                 Exit For
             ElseIf f.Modal AndAlso f.Visible Then
                 ' Another modal form (the framework's input form): noted by its title and cancelled.
-                Messages.Add("[form] " & f.Text) : IO.File.AppendAllText("/tmp/dlg.txt", f.Text & " :: " & String.Join(" | ", AllTexts(f)) & vbLf)
+                Messages.Add("[form] " & f.Text)
                 f.DialogResult = DialogResult.Cancel
                 Exit For
             End If
         Next
     End Sub
 
-    Private Shared Function AllTexts(c As Control) As List(Of String)
-        Dim l As New List(Of String)
-        For Each x As Control In c.Controls
-            If x.Text <> "" Then l.Add(x.GetType().Name & ":" & x.Text)
-            l.AddRange(AllTexts(x))
-        Next
-        Return l
-    End Function
     Public Sub Dispose() Implements IDisposable.Dispose
         mTimer.Dispose()
     End Sub

@@ -43,21 +43,19 @@ Public Class WebServicesTests
         Return ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
     End Function
 
-    ' As the host: the config beside the framework, the framework's manager and the editor started with the
-    ' application, the map (NAD83 degrees) holding the two layers the tools ask for, the tools registered.
+    ' As the host: the config beside the framework (its vector location the test's folder), the framework's manager
+    ' and the editor started with the application, the map (NAD83 degrees) holding the two layers the tools ask for
+    ' (kept in the folder's dataset named after the map), the tools registered.
     Private Shared Function StartHost() As AppRef
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ws012_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Dim url As String = "http://127.0.0.1:" & Port & "/services/"
         IO.File.WriteAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ESRI.PRIREFEN.ApHydro.ApConfig).Assembly.Location), "ArcHydroTools.xml"),
             "<ArcHydroTools TagName='ArcHydroTools'><ProgParams><VectorLocation>" & dir & "</VectorLocation>" &
-            "<RasterLocation>" & dir & "</RasterLocation><SchemaDatabaseLocation>" & dir & "</SchemaDatabaseLocation><ApFunctions><ApFunction TagName='EPAWSDelineation'>" &
+            "<RasterLocation>" & dir & "</RasterLocation><ApFunctions><ApFunction TagName='EPAWSDelineation'>" &
             "<EPAWSPointIndexing>" & url & "PointIndexingService</EPAWSPointIndexing>" &
             "<EPAWSDelineationEndPoint>" & url & "NavigationDelineationService</EPAWSDelineationEndPoint>" &
-            "<MaxUpstreamDistance>25</MaxUpstreamDistance></ApFunction></ApFunctions></ProgParams>" &
-            "<TemplateView TagName='TemplateView'><ApLayers TagName='ApLayers'>" &
-            "<ApLayer TagName='WatershedPoint' Name='WatershedPoint' TargetLocation='" & dir & "' />" &
-            "<ApLayer TagName='Watershed' Name='Watershed' TargetLocation='" & dir & "' /></ApLayers></TemplateView></ArcHydroTools>")
+            "<MaxUpstreamDistance>25</MaxUpstreamDistance></ApFunction></ApFunctions></ProgParams></ArcHydroTools>")
 
         ApProgworkMgr.RegisterFunction(GetType(ApProgworkMgr))
         AppRef.Reset()
@@ -74,7 +72,9 @@ Public Class WebServicesTests
 
         Dim map As IMap = CType(host.Document, IMxDocument).FocusMap
         map.SpatialReference = New SpatialReferenceEnvironment().CreateGeographicCoordinateSystem(esriSRGeoCSType.esriSRGeoCS_NAD1983)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        ' The framework looks for a map's output layers in the dataset named after the map (a folder here).
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, map.Name))
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.Combine(dir, map.Name), 0), IFeatureWorkspace)
         PointClass = NewClass(ws, "WatershedPoint", esriGeometryType.esriGeometryPoint, "HYDROID", "DRAINID", "NAME", "DESCRIPTION")
         ShedClass = NewClass(ws, "Watershed", esriGeometryType.esriGeometryPolygon, "HYDROID", "NAME", "DESCRIPTION")
         For Each fc As IFeatureClass In {PointClass, ShedClass}

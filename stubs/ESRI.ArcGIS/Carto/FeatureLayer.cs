@@ -83,7 +83,9 @@ namespace ESRI.ArcGIS.Carto
         public virtual string DefinitionExpression { get; set; } = "";
 
         // IFeatureSelection
-        public virtual ISelectionSet SelectionSet { get; set; }
+        private ISelectionSet selectionSet;
+        /// <summary>The selection: an empty one of the feature class until features are selected.</summary>
+        public virtual ISelectionSet SelectionSet { get { if (selectionSet == null && FeatureClass != null) Clear(); return selectionSet; } set { selectionSet = value; } }
         /// <summary>Selects the layer's features that meet the filter (a new selection replaces the old one).</summary>
         public virtual void SelectFeatures(IQueryFilter filter, esriSelectionResultEnum method, bool justOne)
         {

@@ -6,7 +6,8 @@ namespace ESRI.ArcGIS.Geodatabase
     {
         public string Name { get; set; }
         public string CatalogPath { get; set; }
-        public string GetPath() { return CatalogPath; }
+        /// <summary>The element's container: its catalog path without the last part.</summary>
+        public string GetPath() { var p = CatalogPath ?? ""; int i = System.Math.Max(p.LastIndexOf('\\'), p.LastIndexOf('/')); return i < 0 ? "" : p.Substring(0, i); }
         public IFields Fields { get; set; }
         public ESRI.ArcGIS.Geometry.IEnvelope Extent { get; set; }
         public ESRI.ArcGIS.Geometry.ISpatialReference SpatialReference { get; set; }

@@ -6,7 +6,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>A spatial reference kept as its name, factory code and text (.prj form), with the domain,
     /// false origin and resolution values a caller sets. It projects nothing.</summary>
-    public abstract class SpatialReferenceBase : ISpatialReference, ISpatialReferenceResolution, ISpatialReferenceTolerance, IESRISpatialReferenceGEN, ESRI.ArcGIS.esriSystem.IClone, ISpatialReferenceInfo
+    public abstract class SpatialReferenceBase : ISpatialReference, ISpatialReference2, ISpatialReferenceResolution, ISpatialReferenceTolerance, IESRISpatialReferenceGEN, ESRI.ArcGIS.esriSystem.IClone, ISpatialReferenceInfo
     {
         public string Name { get; set; } = "Unknown";
         public string Alias { get; set; } = "";

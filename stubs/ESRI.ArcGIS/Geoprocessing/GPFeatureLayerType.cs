@@ -3,7 +3,7 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.Geoprocessing
 {
-    public class GPFeatureLayerType : ESRI.ArcGIS.Geodatabase.IGPDataType
+    public class GPFeatureLayerType : ESRI.ArcGIS.Geodatabase.IGPDataType, IGPFeatureLayerType
     {
         public virtual string Name { get { return "GPFeatureLayerType"; } }
         public virtual string DisplayName { get { return "Feature Layer"; } }

@@ -5,7 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GPParameter")]
-    public class GPParameter : IGPParameter, IGPParameterEdit, IGPParameterEdit3, IGPParameter3
+    public class GPParameter : IGPParameter, IGPParameterEdit, IGPParameterEdit3, IGPParameter3, IGPParameter2
     {
         public string Name { get; set; }
         public string DisplayName { get; set; }
@@ -21,5 +21,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// <summary>The names of the parameters this one depends on.</summary>
         public System.Collections.Generic.List<string> Dependencies { get; } = new System.Collections.Generic.List<string>();
         public void AddDependency(string dependency) { Dependencies.Add(dependency); }
+        public string Category { get; set; }
+        public int DisplayOrder { get; set; }
     }
 }

@@ -8,6 +8,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         public virtual string Name { get { return "GPRasterLayerType"; } }
         public virtual string DisplayName { get { return "Raster Layer"; } }
         /// <summary>A value of this type holding the text.</summary>
-        public virtual IGPValue CreateValue(string text) { IGPValue v = new ESRI.ArcGIS.Geoprocessing.GPString(); v.SetAsText(text); return v; }
+        public virtual IGPValue CreateValue(string text) { IGPValue v = new GPRasterLayer(); v.SetAsText(text); return v; }
     }
 }

@@ -8,6 +8,6 @@ namespace ESRI.ArcGIS.Geoprocessing
         public virtual string Name { get { return "GPTableViewType"; } }
         public virtual string DisplayName { get { return "Table View"; } }
         /// <summary>A value of this type holding the text.</summary>
-        public virtual IGPValue CreateValue(string text) { IGPValue v = new ESRI.ArcGIS.Geoprocessing.GPString(); v.SetAsText(text); return v; }
+        public virtual IGPValue CreateValue(string text) { IGPValue v = new GPTableView(); v.SetAsText(text); return v; }
     }
 }

@@ -40,9 +40,11 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void StartEditOperation(IWorkspace workspace, bool withUndoRedo) { ((IWorkspaceEdit)workspace).StartEditOperation(); }
         public void StopEditOperation(IWorkspace workspace, string operationName) { ((IWorkspaceEdit)workspace).StopEditOperation(); }
 
-        /// <summary>The feature class, table or raster dataset the catalog path names.</summary>
+        /// <summary>The feature class, table or raster dataset the catalog path names; a folder gives its workspace.</summary>
         public IDataset OpenDatasetFromLocation(string catalogPath)
         {
+            string dir = (catalogPath ?? "").Replace('\\', '/');
+            if (dir.Length > 0 && Directory.Exists(dir)) return (IDataset)WorkspaceFactoryBase.FromProgID(null, dir).OpenFromFile(dir, 0);
             try { return (IDataset)OpenFeatureClassFromString(catalogPath); } catch (Exception) { }
             try { return (IDataset)OpenRasterDatasetFromString(catalogPath); } catch (Exception) { }
             return (IDataset)OpenTableFromString(catalogPath);
@@ -53,7 +55,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// <summary>A table value or a catalog path to one; the query filter is null (no definition query here).</summary>
         public void DecodeTableView(object value, out ITable table, out IQueryFilter queryFilter)
         {
-            table = value as ITable ?? OpenTableFromString(Convert.ToString(value));
+            table = value as ITable ?? OpenTableFromString(value is IGPValue ? ((IGPValue)value).GetAsText() : Convert.ToString(value));
             queryFilter = null;
         }
 
@@ -217,6 +219,19 @@ namespace ESRI.ArcGIS.Geoprocessing
         public ESRI.ArcGIS.Carto.IEnumLayer GetMapLayers() { return FocusMap.Layers(null, true); }
 
         public IDataset OpenDataset(IGPValue value) { return OpenDatasetFromLocation(value.GetAsText()); }
+
+        public void Delete(object value)
+        {
+            var v = value as IGPValue;
+            var ds = OpenDatasetFromLocation(v != null ? v.GetAsText() : Convert.ToString(value));
+            if (ds != null && ds.CanDelete()) ds.Delete();
+        }
+
+        public IRaster DecodeRaster(IGPValue value)
+        {
+            var layer = FindMapLayer(value.GetAsText()) as ESRI.ArcGIS.Carto.IRasterLayer;
+            return layer != null ? layer.Raster : ((IRasterDataset)OpenRasterDatasetFromString(value.GetAsText())).CreateDefaultRaster();
+        }
         /// <summary>A layer of the feature class the path names (null where there is none).</summary>
         public ESRI.ArcGIS.Carto.IGeoFeatureLayer OpenFeatureLayerFromString(string catalogPath)
         {
@@ -251,8 +266,10 @@ namespace ESRI.ArcGIS.Geoprocessing
             name = last;
             if (Directory.Exists(dir))
             {
-                var file = Directory.GetFileSystemEntries(dir).FirstOrDefault(f => string.Equals(Path.GetFileNameWithoutExtension(f), Path.GetFileNameWithoutExtension(last), StringComparison.OrdinalIgnoreCase)
-                    || string.Equals(Path.GetFileName(f), last, StringComparison.OrdinalIgnoreCase));
+                var entries = Directory.GetFileSystemEntries(dir);
+                var file = entries.FirstOrDefault(f => string.Equals(Path.GetFileName(f), last, StringComparison.OrdinalIgnoreCase))
+                    ?? entries.FirstOrDefault(f => string.Equals(Path.GetFileNameWithoutExtension(f), Path.GetFileNameWithoutExtension(last), StringComparison.OrdinalIgnoreCase)
+                        && (Directory.Exists(f) || new[] { ".shp", ".dbf", ".asc" }.Contains(Path.GetExtension(f).ToLowerInvariant())));
                 if (file != null) name = Path.GetFileName(file);
             }
         }

@@ -5,5 +5,7 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         ESRI.ArcGIS.esriSystem.UID ControlCLSID { get; set; }
         void AddDependency(string dependency);
+        string Category { get; set; }
+        int DisplayOrder { get; set; }
     }
 }

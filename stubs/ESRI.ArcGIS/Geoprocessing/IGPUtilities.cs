@@ -13,6 +13,10 @@ namespace ESRI.ArcGIS.Geoprocessing
         IDataset OpenDataset(IGPValue value);
         IDataElement MakeDataElementFromNameObject(ESRI.ArcGIS.esriSystem.IName nameObject);
         IGPValue UnpackGPValue(object parameter);
+        void PackGPValue(IGPValue value, IGPParameter parameter);
+        IGPValue CreateParameterValue(string text, IGPDataType dataType, esriGPParameterDirection direction);
+        void AddToMap(IGPValue value, string name, bool isTemp = false, object mapLayer = null);
+        bool CanAddToMap { get; }
         IGPMessages InternalValidate(ESRI.ArcGIS.esriSystem.IArray paramInfo, ESRI.ArcGIS.esriSystem.IArray paramValues, bool updateValues, bool allowDerived, IGPEnvironmentManager envMgr);
     }
 }

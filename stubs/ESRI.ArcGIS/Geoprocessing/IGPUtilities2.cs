@@ -35,6 +35,10 @@ namespace ESRI.ArcGIS.Geoprocessing
         ITable FindMapTable(string name);
         ESRI.ArcGIS.Carto.IEnumLayer GetMapLayers();
         IDataset OpenDataset(IGPValue value);
+        /// <summary>Deletes the dataset the value (or a catalog path) names.</summary>
+        void Delete(object value);
+        /// <summary>The raster the value names (a map layer's raster or the dataset of the path).</summary>
+        IRaster DecodeRaster(IGPValue value);
         ESRI.ArcGIS.Carto.IGeoFeatureLayer OpenFeatureLayerFromString(string catalogPath);
         ESRI.ArcGIS.Carto.IRasterLayer OpenRasterLayerFromString(string catalogPath);
     }
