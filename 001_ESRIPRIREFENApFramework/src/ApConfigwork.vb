@@ -57,21 +57,16 @@ Namespace ESRI.PRIREFEN.ApFramework
 
             E_OtherInputFormError
         End Enum
-        ' Part 025's names: the number a cancelled form's error carries, and the verify setting
-        ' of a layer form (0 checks the layers and shows the form only when one is missing; 1
-        ' shows the form, filled with the defaults).
-        Public Enum ApErrorNumber
-            K_ERROR_CANCEL = ApErrors.E_OperationCancelled
-        End Enum
-        Public Enum ApVerify
-            VerifyOnly = 0
-            StartWithDefaults = 1
-        End Enum
         ' Kinds of default workspace read from ProgParams/LocationType (VECTOR, RASTER): 0 a
         ' personal geodatabase (.mdb), 1 a file geodatabase (.gdb).
         Public Enum LocationTypes
             E_PGDB = 0
             E_FGDB = 1
+        End Enum
+        ' The Boolean values part 005 writes as numbers (ApField.AllowNull).
+        Public Enum ApInt2bool
+            no = 0
+            yes = 1
         End Enum
         Enum ApKeyConstants
             E_Version = 0
@@ -170,115 +165,40 @@ Namespace ESRI.PRIREFEN.ApFramework
             UniqueidKeyword = E_LayerKeyTable
             cnstAppUniqueIdTableHydroidTrackerName = E_LayerKeyTable
             K_StrLayersValue = E_LayerKeyTable
-            ' Names part 024 uses: the configuration keys (K_Pop*), the generic form keys (k*),
-            ' the unique ID table names and the "not defined" text.
-            K_PopTitle = E_Title
-            K_PopHelpTopic = E_HelpTopic
-            K_PopMapName = E_MapName
-            K_PopDefaultLocation = E_DefaultLocation
-            K_PopVerify = E_Verify
-            K_PopWorkspaceVector = E_VectorLocation
-            K_PopWorkspaceRaster = E_RasterLocation
-            K_PopSchemaDatabase = E_SchemaDatabaseLocation
-            K_PopDllPath = E_DllPath
-            K_PopRootNodeName = E_RootNodeName
-            K_PopTemplateView = E_TemplateView
-            K_PopProgParams = E_ProgParams
-            K_PopMapViews = E_MapViews
-            K_PopLayersNode = E_LayersNode
-            K_PopLayerNode = E_LayerNode
-            K_PopFields = E_Fields
-            K_PopField = E_Field
-            K_PopTargetLocation = E_TargetLocation
-            K_PopTargetDataset = E_TargetDataset
-            K_PopTagName = E_TagName
-            K_PopName = E_Name
-            K_PopAlias = E_Alias
-            K_PopDesc = E_Desc
-            K_PopLayerType = E_LayerType
-            K_PopFeatureType = E_FeatureType
-            K_PopShapeType = E_ShapeType
-            K_PopCanCreate = E_CanCreate
-            K_PopType = E_Type
-            K_PopFieldWidth = E_FieldWidth
-            K_PopDecimals = E_Decimals
-            K_PopAllownull = E_AllowNull
-            K_PopNull = E_Null
-            K_PopDomainName = E_DomainName
-            K_PopSubtypeName = E_SubtypeName
-            K_PopConfigNodeName = E_ConfigNodeName
-            K_PopDefaultNodeName = E_DefaultNodeName
-            K_PopApFunctions = E_ApFunctions
-            K_PopApFunction = E_ApFunction
-            K_PopHelpFileName = E_HelpFileName
-            K_PopHasZ = E_HasZ
-            K_PopHasM = E_HasM
-            K_PopValue = E_Value
-            K_PopUserForm = E_UserForm
-            K_UserFormdParams = E_UserFormdParams
-            K_AdditionalParams = E_ADDITONALPARAMS
-            K_Required = E_Required
-            K_ForInput = E_ForInput
-            kTitle = E_Title
-            kHelpFileName = E_HelpFileName
-            kHelpTopic = E_HelpTopic
-            kVerify = E_Verify
-            KMapName = E_MapName
-            kCfgNodeName = E_ConfigNodeName
-            kUseDescName = E_UseDesc
-            kFormCols = E_nCols
-            kFormgap = E_Gap
-            kFormMinLblWidth = E_MinLabelWidth
-            kFormMinInputwidth = E_MinInputWidth
-            kFormChar2Width = E_Char2Pixel
-            conLayerDesc = E_UniqueIdTable
-            conFeatureName = E_LayerKeyTable
-            conDefault_Save_Location = E_DefaultLocation
-            ApUniqueIDTableLoc = K_VectorCatalog_NotDef
-            K_BadFileName = K_VectorCatalog_NotDef
-            ' Name part 025 uses.
-            K_HelpTopic = E_HelpTopic
-            ' Names parts 003 and 014 use.
-            ProgramId = E_Title
-            key_panelCaption = E_Title
-            Help = E_HelpTopic
-            key_HelpTopic = E_HelpTopic
-            sXMLHelpTopic = E_HelpTopic
-            conTopic = E_HelpTopic
-            Verbose = E_Verify
-            key_EL_VERBOSE = E_Verify
-            Map = E_MapName
-            key_mapName = E_MapName
-            ConfigName = E_ConfigNodeName
-            key_ConfigXMLFileName = E_ConfigNodeName
 
 
-            ' Names part 010 uses: the keys of the layer form's parameters (title, help file, help topic, verify, map, configuration node).
-            SCB_TOOLNAME = E_Title : ap_KeyCaption = E_Title : cApKey_Caption = E_Title
-            eGRESREQCALLER_TITLE = E_Title : ApLayersTitle = E_Title : apSwMdiCaption = E_Title
-            titleString = E_Title : FORM_CAPTION = E_Title : eKeyFormTitle = E_Title
-            SCB_HELPTOOL = E_HelpFileName : ap_KeyHelpFile = E_HelpFileName
-            cApKey_HelpFile = E_HelpFileName : eGRESREQHELPFILELOCATION = E_HelpFileName
-            HelpFilename = E_HelpFileName : apHelpFile = E_HelpFileName
-            helpFilePath = E_HelpFileName : FORM_HELP_FILE = E_HelpFileName
-            eKeyFormhelpFile = E_HelpFileName : SCB_HELPTOOLTOPIC = E_HelpTopic
-            ap_KeyHelpTopic = E_HelpTopic : cApKey_HelpTopic = E_HelpTopic
-            eGRESREQHELPTOPIC = E_HelpTopic : HelpTopic = E_HelpTopic : apHelpTopic = E_HelpTopic
-            FORM_HELP_TOPIC = E_HelpTopic : eKeyFormhelpTopic = E_HelpTopic
-            SCB_USEXMLNAME = E_Verify : ap_KeyNumberOfFeaturesAllowed = E_Verify
-            cApKey_NumberOfLayers = E_Verify : eGRESREQSILENT = E_Verify
-            SelectMultipleApLayers = E_Verify : apHelpContext = E_Verify : minLayers = E_Verify
-            FORM_MULTI_LAYER_SELECT = E_Verify : eKeyFormhelpCommand = E_Verify
-            SCB_WORKINGMAP = E_MapName : ap_KeyTitle = E_MapName : cApKey_Map = E_MapName
-            eGRESREQDOCUMENT = E_MapName : MapName = E_MapName : apGroupName = E_MapName
-            obuName = E_MapName : FORM_MAP_NAME = E_MapName : eKeyFormMapName = E_MapName
-            SCB_ACTIVEXMLFILE = E_ConfigNodeName : ap_KeyXMLFile = E_ConfigNodeName
-            cApKey_NodeXmlSettings = E_ConfigNodeName
-            eGRESREQFRAMEWORKCONFIG = E_ConfigNodeName : UsedToFindConfigNode = E_ConfigNodeName
-            apActiveNode = E_ConfigNodeName : configXml = E_ConfigNodeName
-            FORM_XML_CONFIG_NAME = E_ConfigNodeName : eKeyFormConfigFileName = E_ConfigNodeName
-            ' Name part 010 uses: the message of a cancelled operation's error.
-            defaultOperationCancelledMsg = ApErrors.E_OperationCancelled
+            ' Names part 005 uses, each the key its name stands for.
+            AP_KEY_HELPDIR = E_DllPath
+            C_APK_HELPFILEINIDIR = E_DllPath
+            K_HelpPath = E_DllPath
+            ParamsRootFolder = E_DllPath
+            ap_ProgParam_HelpPath = E_DllPath
+            kAhKeyFolderHelp = E_DllPath
+            ApProgramConfig_ProgramPath = E_DllPath
+            ApToolboxDocPath = E_DllPath
+            EN_CONFIGNODE = E_ConfigNodeName
+            apKeyConstantsXMLFile = E_ConfigNodeName
+            eXMLSubname = E_ConfigNodeName
+            resKeyXMLPath = E_ConfigNodeName
+            EN_HELPFILE = E_HelpFileName
+            EN_HELPFILE_GLOBAL = E_HelpFileName
+            apKeyConstantsHelpFile = E_HelpFileName
+            eHelpFileName = E_HelpFileName
+            resKeyHelpFile = E_HelpFileName
+            EN_INPUTLAYER = E_TagName
+            resKeySbElement = E_TagName
+            EN_MODE = E_Verify
+            resKeyHelpContext = E_Verify
+            apKeyConstantsWPPort = E_Verify
+            eInputCollection = E_Verify
+            EN_TITLE = E_Title
+            apKeyConstantsFunctionDesc = E_Title
+            eBannerTitle = E_Title
+            resFormCaptionParamNote = E_Title
+            apKeyConstantsWPSMap = E_MapName
+            eMapName = E_MapName
+            eHelpTopic = E_HelpTopic
+            resKeySbProgram = E_HelpTopic
         End Enum
 
 

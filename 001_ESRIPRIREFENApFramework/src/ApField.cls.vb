@@ -472,64 +472,87 @@ Public Class ApField
         E_CheckOrCreate = 3
         Must = E_Yes
         ApOptional = E_Check
-        ' Names part 024 uses.
-        AFME_OPTIONAL = E_Check
-        AddIfNotExist = E_CheckOrCreate
-        FieldIsRequired = E_Yes
-        FieldMustExist = E_Yes
-        MustExist = E_Yes
-        ' Names part 025 uses.
-        [True] = E_Yes
-        ALWAYS = E_Yes
-        MUST_EXIST = E_Yes
-        apFRequired = E_Yes
-        iFldMustExistYes = E_Yes
+        ' Names part 005 uses, each the value its name stands for.
+        AFM_EXIST = E_Yes
+        AFM_REQUIRED = E_Yes
+        ApFieldMustExistAddIfMissing = E_CheckOrCreate
+        ApFieldMustExistAfterStandard = E_Yes
+        ApFieldMustExistCreateWithTagName = E_CheckOrCreate
+        ApFieldMustExistPossible = E_Check
         ApFieldMustExistTrue = E_Yes
-        ApFieldMustExistFalse = E_NOT
-        iFldMustExistNo = E_NOT
-        NotSure = E_Check
-        Should_Exist = E_Check
-        apFOptional = E_Check
-        ' Names part 013 uses.
-        Mandatory = E_Yes : EnumNeedTrue = E_Yes : NotMandatory = E_Check : apFieldNullable = E_Check
+        ApFieldMustExistYes = E_Yes
+        ApFieldMustExist_3 = E_CheckOrCreate
+        ApFieldNotNull = E_Yes
+        ApMustBeCreated = E_CheckOrCreate
+        ApMustBeThere = E_Yes
+        ApNo = E_NOT
+        ApYes = E_Yes
+        CanNot = E_NOT
         CreateIfNotExist = E_CheckOrCreate
-        ' Names part 010 uses.
-        ApMustExist = E_Yes : ApRequired = E_Yes : Required = E_Yes : eMustExist = E_Yes
-        esriApMustExist = E_Yes : ApPresent = E_Check : ApCreateIfNotExist = E_CheckOrCreate
-        ArcHydro = E_CheckOrCreate : eAdd = E_CheckOrCreate : eInternalTool = E_CheckOrCreate
-        ' Names part 004 uses, each the value its name stands for.
-        ApFieldIsNotNeeded = E_NOT : ApFieldMustExistNo = E_NOT : ApFieldMustNotExist = E_NOT : ApFldMustExistNo = E_NOT
-        ApIgnoreMe = E_NOT : DO_NOT_CARE = E_NOT : DatasetFieldFalse = E_NOT : DontCheck = E_NOT
-        [False] = E_NOT : Missing = E_NOT : MustNot = E_NOT : MustNotExist = E_NOT
-        No = E_NOT : NotNecessary = E_NOT : NotNeeded = E_NOT : ahNo = E_NOT
-        fieldMustNotExist = E_NOT : muFalse = E_NOT : stField_Must_Not_Exist = E_NOT
-        AFMERequired = E_Yes : AlwaysExist = E_Yes : ApEnumFieldMustExist = E_Yes : ApFEqual = E_Yes
-        ApFYes = E_Yes : ApFieldExist = E_Yes : ApFieldMustExist = E_Yes : ApFieldMustExistAll = E_Yes
-        ApFieldMustExistInput = E_Yes : ApFieldMustExistOutput = E_Yes : ApFieldMustExistStandard = E_Yes : ApFieldMustExistYes = E_Yes
-        ApFldMustExistYes = E_Yes : ApMustExistNumeric = E_Yes : ApTrue = E_Yes : ApValueRequired = E_Yes
-        ApWholeFieldMe = E_Yes : BothLayerAndFieldMustExist = E_Yes : DatasetFieldTrue = E_Yes : EnumMustExist = E_Yes
-        Existed = E_Yes : Exists = E_Yes : HasToExist = E_Yes : Input = E_Yes
-        IsMustExist = E_Yes : IsRequired = E_Yes : Key = E_Yes : LayerMustExist = E_Yes
-        MFE_Must = E_Yes : MustExistByName = E_Yes : Need = E_Yes : [ReadOnly] = E_Yes
-        ReadWrite = E_Yes : Require = E_Yes : Returned = E_Yes : True_ = E_Yes
-        Yes = E_Yes : ahYes = E_Yes : apFieldRequired = E_Yes : apFldReq = E_Yes
-        apFldRequire = E_Yes : apFldTrue = E_Yes : eFieldMustExistTrue = E_Yes : ePRIREFEN_MustBeExist = E_Yes
-        esriApRequired = E_Yes : exist = E_Yes : has = E_Yes : hasMustExist = E_Yes
-        hasMustExistID = E_Yes : iTRUE = E_Yes : jointAll = E_Yes : jointInt = E_Yes
-        msg_True = E_Yes : muTrue = E_Yes
-        AFMEOptional = E_Check : ApAllowEmpty = E_Check : ApEnumFieldOption = E_Check : ApFieldLikelyExist = E_Check
-        ApFieldMayExist = E_Check : ApFieldOptional = E_Check : AsNeeded = E_Check : CanMustExist = E_Check
-        Either = E_Check : EitherLayerOrFieldDoesNotExist = E_Check : ForceOptional = E_Check : IsOptional = E_Check
-        MFE_Could = E_Check : MFE_Should = E_Check : MayExist = E_Check : MayNotExist = E_Check
-        OPTIONAL_FIELD = E_Check : [Optional] = E_Check : ReturnIfNotExist = E_Check : Should = E_Check
-        ShouldExist = E_Check : UnKnown = E_Check : apFldReqUndefined = E_Check : apMayExist = E_Check
-        eMayExist = E_Check : esriApFieldContinueIfNotExist = E_Check : esriApFieldIfExist = E_Check : esriApOptional = E_Check
-        jointIfExists = E_Check : sdeFldOptional = E_Check
-        Add = E_CheckOrCreate : AddFieldIfNotExist = E_CheckOrCreate : AddIfMissing = E_CheckOrCreate : ApAddIfMissing = E_CheckOrCreate
-        ApCreate = E_CheckOrCreate : ApCreateIfMissing = E_CheckOrCreate : ApEnumFieldCreate = E_CheckOrCreate : ApFieldCanCreate = E_CheckOrCreate
-        ApFieldCreateIfMissing = E_CheckOrCreate : ApMustCreate = E_CheckOrCreate : Create = E_CheckOrCreate : DatasetFieldCreate = E_CheckOrCreate
-        EnumCreateIfNotExist = E_CheckOrCreate : OptionalCreate = E_CheckOrCreate : RequireMustCreate = E_CheckOrCreate : [WriteOnly] = E_CheckOrCreate
-        apFMExNew = E_CheckOrCreate : apFieldCreate = E_CheckOrCreate : ePRIREFEN_NewCreate = E_CheckOrCreate
+        FIELD_MUSTBE_EXISTING = E_Yes
+        FIELD_MUSTBE_EXISTING_IF_CREATED = E_CheckOrCreate
+        ForCreateOptional = E_Check
+        ForInput = E_Yes
+        ForUse = E_Yes
+        LoadedMust = E_Yes
+        LoadedOnly = E_Check
+        MustAlreadyExist = E_Yes
+        MustExist = E_Yes
+        MustExistInput = E_Yes
+        MustNotExist = E_NOT
+        NOMUST = E_NOT
+        NotRequired = E_NOT
+        [Optional] = E_Check
+        Optional_MustExist = E_Check
+        Required = E_Yes
+        RequiredUnique = E_Yes
+        Required_MustExist = E_Yes
+        SystemGenerated = E_NOT
+        afFieldIsOptional = E_Check
+        afFieldMustExist = E_Yes
+        afeHasDefault = E_Check
+        afeMustExist = E_Yes
+        apCreate = E_CheckOrCreate
+        apFieldMustFCMustExist = E_Yes
+        apFldExistCreate = E_CheckOrCreate
+        apFldExistRequired = E_Yes
+        apFldExistsAndDef = E_Yes
+        apFldMustExist = E_Yes
+        apFldNotDefined = E_NOT
+        apMayExist = E_Check
+        apMustExist = E_Yes
+        apMustExistCanAdd = E_CheckOrCreate
+        apMustExistDefault = E_Yes
+        apShpMustExist = E_Yes
+        apShpOrFgdbNoMustExist = E_NOT
+        eAPAdd = E_CheckOrCreate
+        eAPTrue = E_Yes
+        eFldCanExist = E_Check
+        eInclusive = E_Yes
+        eMustExist = E_Yes
+        eYes = E_Yes
+        ehtFieldAdd = E_CheckOrCreate
+        ehtFieldAlways = E_CheckOrCreate
+        ehtFieldMustExist = E_Yes
+        exNo = E_NOT
+        exYes = E_Yes
+        fMustExist = E_Yes
+        fMustExistOrCreate = E_CheckOrCreate
+        fldIfNameExist = E_Check
+        ftAdd = E_CheckOrCreate
+        ftOptional = E_Check
+        hydNo = E_NOT
+        hydYes = E_Yes
+        iMustExist = E_Yes
+        lHaveOptional = E_Check
+        lMustHave = E_Yes
+        mRequired = E_Yes
+        mSelect = E_Yes
+        moptional = E_Check
+        mustexist_none = E_NOT
+        mustexist_true = E_Yes
+        need = E_Yes
+        yes = E_Yes
     End Enum
     ''' <summary>
     ''' Holds an ApFieldMustExist value as a Short. Nothing here checks that it is in the range 0 to

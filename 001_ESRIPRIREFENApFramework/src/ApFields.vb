@@ -385,15 +385,17 @@ SkipSetProperty:
 
 #End Region
 
-        Public Overloads Sub Add(ByRef pApField As ApField, ByVal sKey As String)
+        Public Overloads Function Add(ByRef pApField As ApField, ByVal sKey As String) As Integer
             Try
                 ' A duplicate key is logged and the existing entry is kept, with no exception
                 ' reaching the caller.
                 MyBase.Add(sKey, pApField)
             Catch ex As Exception
                 ApConfigBasic.write2Log("ApFields.Add,-324 " & ex.Message, False)
+                Return 1
             End Try
-        End Sub
+            Return 0
+        End Function
 
         Overloads Sub Add(ByVal oApField As ApField, ByVal Key As String, ByVal bOverwrite As Boolean)
             ' Nothing never replaces an existing entry. An existing key without bOverwrite leaves
@@ -633,11 +635,6 @@ SkipSetProperty:
             Catch ex As Exception
             End Try
             Return aListRep
-        End Function
-
-        ''' <summary>A string field named TagName, looked for and added where missing (part 024's form).</summary>
-        Overloads Function Create(ByVal TagName As String) As ApField
-            Return Create(TagName, ApField.ApFieldMustExist.E_CheckOrCreate)
         End Function
 
         Overloads Function Create(ByVal TagName As String, _

@@ -97,6 +97,13 @@ Public Enum ApLayerCreation
     ApLayerTemp = E_CanCreateOrAppend
 End Enum
 
+' The debug-level bits part 005 reads as ApFramework.ProgDebugLevels (ApConfigBasic.ProgDebugLevel).
+Public Enum ProgDebugLevels
+    Debug_1_Flow = 1
+    Debug_2_Verbose = 2
+    Debug_4_Forms = 4
+End Enum
+
 Public Enum ApHas
     E_HasNot = ApLayer.ApHas.E_HasNot
     E_Has = ApLayer.ApHas.E_Has
@@ -144,17 +151,6 @@ Public Enum ApFieldMustExist
     apFmMustCreate = E_CheckOrCreate
     apFMECreate = E_CheckOrCreate
     apAddIfNotExist = E_CheckOrCreate
-End Enum
-
-' Names part 010 uses: the positions of GetApLayersByCollection's result (the layers, the error)
-' and the debug level that means no debugging.
-Public Enum ApDictionaryKeyConstants
-    RETURN_APLAYERS = ApConfigWork.FrameWorkReturns.ApLayers
-    RETURN_APERROR = ApConfigWork.FrameWorkReturns.ApErrorObj
-End Enum
-
-Public Enum eProgDebugLevel
-    K_NoDebug = 0
 End Enum
 
 End Namespace

@@ -46,7 +46,6 @@ Partial Public Class ApLayer
         MosaicLayer = 17
         AnyLayer = 100
         Unknown = -1
-        Undefined = Unknown
         ' Names part 002 uses, each the value its name stands for.
         Features = FeatureLayer
         VectorLayer = FeatureLayer
@@ -64,89 +63,65 @@ Partial Public Class ApLayer
         ApTable = TableLayer
         ApStandAloneTable = TableLayer
         TableView = TableLayer
-        ' Names part 024 uses, each the value its name stands for.
+        ' Names part 005 uses, each the value its name stands for.
+        AGT_FEATURECLASS = FeatureLayer
+        AnyType = AnyLayer
+        ApInputRasterLayer = RasterLayer
+        ApInputVectorLayer = FeatureLayer
+        ApLayerTypePoint = FeatureLayer
+        ApLayerTypeRaster = RasterLayer
+        ApLayerType_FEATURELAY = FeatureLayer
+        ApShapefileLayer = FeatureLayer
+        ApVectorLayer = FeatureLayer
+        Centroid = FeatureLayer
+        CentroidPt = FeatureLayer
+        Fc = FeatureLayer
+        Feature = FeatureLayer
         FeatureClass = FeatureLayer
-        FileGDBFeatureclass = FeatureLayer
-        eExistingFeatureLayer = FeatureLayer
-        eSWMMLinkXLine = FeatureLayer
-        Output = FeatureLayer
-        LT_Temporary = FeatureLayer
-        Raster = RasterLayer
-        RasterDataset = RasterLayer
+        FeatureClassLayer = FeatureLayer
+        GeoDataset = AnyLayer
+        Geodatabase = AnyLayer
         GridLayer = RasterLayer
-        ImageLayer = RasterLayer
-        eExistingRasterLayer = RasterLayer
-        RasterCatalog = RasterCatalogLayer
-        Table = TableLayer
-        TabularData = TableLayer
-        ATTRIBUTETABLE = TableLayer
-        ApTableType = TableLayer
-        apTypeTable = TableLayer
-        LT_ALL = AnyLayer
-        None = Unknown
-        apltNone = Unknown
-        ApUnknown = Unknown
-        ApLayerTypeUnknown = Unknown
-        kApLayerTypeUnknown = Unknown
-        ' Names part 025 uses.
-        Feature_Class = FeatureLayer
-        apLtFeature = FeatureLayer
-        iTpFeature = FeatureLayer
-        VECTOR = FeatureLayer
-        Raster_Layer = RasterLayer
-        apLtGridFile = RasterLayer
-        TableType = TableLayer
-        ApGeoTable = TableLayer
-        apLtNonSpatialTable = TableLayer
-        iTpTable = TableLayer
-        ApLayerTypeAny = AnyLayer
-        ' Names parts 003 and 014 use.
-        FCp = FeatureLayer
-        Rasterp = RasterLayer
-        RasterCoverage = RasterLayer
-        ' Names part 013 uses.
-        ENUM_FEATURE_LAYER = FeatureLayer : EnumFeatureLayer = FeatureLayer : apPoint = FeatureLayer
-        ENUM_RASTER_LAYER = RasterLayer : EnumRasterLayer = RasterLayer
-        ENUM_ANY_LAYER = AnyLayer : apTSTable = TableLayer : AGSMapServiceLayer = MapServerLayer
-        ' Names part 010 uses.
-        ApLyrFeatCls = FeatureLayer : ArcHydro = FeatureLayer : eFeatureLayer = FeatureLayer
-        eVectorLayer = FeatureLayer : esriApEditLayer = FeatureLayer
-        esriApFeatureLayer = FeatureLayer : eRasterLayer = RasterLayer : eTableView = TableLayer
-        ' Names part 004 uses, each the value its name stands for.
-        AH_StreamLine = FeatureLayer : ALTFeatureClass = FeatureLayer : APLYR_TYPE_FEATURE = FeatureLayer : APPolygonLayer = FeatureLayer
-        AhFc = FeatureLayer : ApAllFeatureClassType = FeatureLayer : ApEnumFeaLayer = FeatureLayer : ApFeatureClass = FeatureLayer
-        ApFeatureDatasetLayer = FeatureLayer : ApGeoDataset = FeatureLayer : ApGeoDatasetLayer = FeatureLayer : ApLayerFeatureClass = FeatureLayer
-        ApLayerTypeEdit = FeatureLayer : ApLayerTypeFeature = FeatureLayer : ApLayerTypeGDBFeatureClass = FeatureLayer : ApLayerTypeVector = FeatureLayer
-        ApShapefile = FeatureLayer : ApTemplateLayer = FeatureLayer : ApVector = FeatureLayer : ApVectorAll = FeatureLayer
-        ArcHydroSchemaLayer = FeatureLayer : Drainage = FeatureLayer : DrainageLine = FeatureLayer : EditLayer = FeatureLayer
-        EnumVector = FeatureLayer : ExistingMandatory = FeatureLayer : Feature = FeatureLayer : GNAT = FeatureLayer
-        GPFeatureLayerString = FeatureLayer : Geodatabase_FeatureClass = FeatureLayer : INPUTLayer = FeatureLayer : ITEMLayer = FeatureLayer
-        Junction = FeatureLayer : Line = FeatureLayer : LineLayer = FeatureLayer : NetworkAndMandatoryLayerType = FeatureLayer
-        Out = FeatureLayer : PolygonFeatureLayer = FeatureLayer : Polygon_Layer = FeatureLayer : Stream = FeatureLayer
-        TopologicalLayer = FeatureLayer : TypeJunction = FeatureLayer : ZLine3D = FeatureLayer : apFeatLayer = FeatureLayer
-        apFeature = FeatureLayer : apGDBFeatureClass = FeatureLayer : apPolyFC = FeatureLayer : apSinksPolygon = FeatureLayer
-        apltCrossSection = FeatureLayer : apltFeatureClassInDatabase = FeatureLayer : apltFeatureLayer = FeatureLayer : atFeatureclass = FeatureLayer
-        eLayerFeature = FeatureLayer : eLayerPolyline = FeatureLayer : eLayerTypePolygon = FeatureLayer : eModelBasinLayer = FeatureLayer
-        ePRIREFEN_LayerType_Feature = FeatureLayer : eTmSeriesFeatureClass = FeatureLayer : esriApLayerGdb = FeatureLayer : esriGeodatabasefc = FeatureLayer
-        shp_Polyline = FeatureLayer : stPolygonLayer = FeatureLayer
-        ALTRasterFileWorkspace = RasterLayer : APLYR_TYPE_RASTER = RasterLayer : AhRasterFile = RasterLayer : ApGridLayerType = RasterLayer
-        ApLayerRasterDataset = RasterLayer : ApLayerTypeRaster = RasterLayer : ApRasterType = RasterLayer : GRID_DT = RasterLayer
-        LyrTypeRasterD8FDR = RasterLayer : apGDBRaster = RasterLayer : apGrid = RasterLayer : apSinkRaster = RasterLayer
-        eLayerTypeGrid = RasterLayer : ePRIREFEN_LayerType_Raster = RasterLayer : esriApGridLayer = RasterLayer
-        ApGDBTableType = TableLayer : ApLayerTypeTable = TableLayer : DomainLayer = TableLayer : apltXSectionTable = TableLayer
-        esriArbitraryTable = TableLayer
-        ApDataset = FeatureLayerOrTable
-        AH_GenLayer = AnyLayer : APPLAYER = AnyLayer : ApAHTypeAny = AnyLayer : ApAnyLayer = AnyLayer
-        ApDataContainerIn = AnyLayer : ApEnumLayer = AnyLayer : ApLayer = AnyLayer : ApLayerContent = AnyLayer
-        ApLayerTypeAll = AnyLayer : BaseApLayer = AnyLayer : DatLayer = AnyLayer : EOT_ANY_LAYER = AnyLayer
-        EOT_DATA_LAYER = AnyLayer : JustLayer = AnyLayer : ParentLayer = AnyLayer : apAnyType = AnyLayer
-        eDefaultDataLayer = AnyLayer
-        ALTUnknown = Unknown : AS_PASSED_IN = Unknown : AhUnknown = Unknown : ApAHTypeUnspecified = Unknown
-        ApLayerTypeNotDefined = Unknown : ApLayerUndefined = Unknown : ApLayerUnknown = Unknown : ApOther = Unknown
-        ApUnSpecLayerType = Unknown : ApUndefined = Unknown : ApUnknownLayer = Unknown : ApWorkSpace = Unknown
-        ApplyType = Unknown : LyrTypeUndefined = Unknown : N_A_Type = Unknown : SpecialFile = Unknown
-        TABLE_VIEW_NONE = Unknown : UndefinedLayer = Unknown : apltNotDefined = Unknown : apltUnknown = Unknown
-        atUndefined = Unknown : defINCREMENTAL = Unknown : eLayerTypeUnknown = Unknown : ePRIREFEN_LayerType_Unknown = Unknown
+        IsFeatureLayer = FeatureLayer
+        IsTable = TableLayer
+        LAYERTYPE_FEATURECLASS = FeatureLayer
+        Lyr = AnyLayer
+        PointFeatures = FeatureLayer
+        PolygonType = FeatureLayer
+        Predefined = AnyLayer
+        Raster = RasterLayer
+        RasterType = RasterLayer
+        SetAtRuntime = AnyLayer
+        Terrain = TerrainLayer
+        TerrainRst = RasterLayer
+        alTypeGrid = RasterLayer
+        apFCLayerTargrt = FeatureLayer
+        apGeoNetEdge = FeatureLayer
+        apLayerFeature = FeatureLayer
+        apLayerGrid = RasterLayer
+        apLayerRaster = RasterLayer
+        apLtFeatureLayer = FeatureLayer
+        apLtRasterLayer = RasterLayer
+        apLyrTypeFeatureClass = FeatureLayer
+        cGeneric = AnyLayer
+        eATNone = AnyLayer
+        eFCBaseAreaLayer = FeatureLayer
+        eFCBaseLineLayer = FeatureLayer
+        eFCBasePointFeatureLayer = FeatureLayer
+        eFCCentroidLayer = FeatureLayer
+        eFeatureLayer = FeatureLayer
+        eLayerRaster = RasterLayer
+        eRasterDEMLayer = RasterLayer
+        eRasterLayer = RasterLayer
+        eTable = TableLayer
+        ehtCentroid = FeatureLayer
+        ehtNone = AnyLayer
+        ehtTerrain = TerrainLayer
+        exRaster = RasterLayer
+        hydUnSpecified = AnyLayer
+        keyWord_None = AnyLayer
+        keyWord_Polygon = FeatureLayer
+        tLayerFeature = FeatureLayer
     End Enum
     Public Enum ApLayerCreation
         E_CanNotCreate = 0
@@ -169,54 +144,83 @@ Partial Public Class ApLayer
         AddPossible = E_CanCreateOrAppend
         FeatureLayer = E_CanNotCreate
         AsPolygon = E_CanNotCreate
-        ' Names part 024 uses.
-        CR_CreateAndUse = E_CanCreateOrAppend
-        DuringProcess = E_CanCreateOrAppend
-        No = E_CanNotCreate
-        [Nothing] = E_CanNotCreate
-        ' Names part 025 uses.
-        Open_Layer = E_CanNotCreate
-        PROMPT_ERROR_IF_NOTALREADY_EXISTS = E_CanNotCreate
-        iCreateRequired = E_CanNotCreate
-        apLcDefault = E_CanCreateOrAppend
-        ApLayerCreationAny = E_CanCreateOrAppend
-        CREATE_IF_NOTALREADY_EXISTS = E_CanCreateOrAppend
-        Create_FeatureClass = E_CanCreateOrAppend
-        iCreateVirtual = E_CanCreateOrAppend
-        ' Names parts 003 and 014 use.
-        QNF = E_CanNotCreate
-        TryGeodatabase = E_CanNotCreate
+        ' Names part 005 uses, each the value its name stands for.
+        ACCESSLayer = E_CanNotCreate
+        AVT_DYNSOURCE = E_CanNotCreate
+        AllowROverride = E_CanNotCreate
+        ApCanCreate = E_CanCreateOrAppend
+        ApCanCreateIfNotExist = E_CanCreateOrAppend
+        ApIsFromMulti = E_CanNotCreate
+        ApIsVectorCOPY = E_CanNotCreate
+        ApIsVectorFC = E_CanNotCreate
+        ApLayerCreateMustExist = E_CanNotCreate
+        ApLayerCreationAlways = E_CanCreateOrAppend
+        ApLayerCreation_0 = E_CanNotCreate
+        ApLayerCreation_1 = E_CreatedByBIF
+        ApLayerCreation_ApplyDefinedSchema = E_CanCreateOrAppend
+        ApLayerFromBoth = E_CanNotCreate
+        ApLayerFromOutAlg = E_CanNotCreate
+        CanCreate = E_CanCreateOrAppend
+        CanCreateD = E_CanCreateOrAppend
+        CanCreateW = E_CanCreateOrAppend
+        CanNotCreate = E_CanNotCreate
+        CopyType = E_CanCreateOrAppend
+        Create = E_CanCreateOrAppend
+        CreateFeatureClass = E_CanCreateOrAppend
+        CreateInFeatureDataSet = E_CanCreateOrAppend
+        CreateOnDemand = E_CanCreateOrAppend
+        Existing = E_CanNotCreate
+        FeatureWith1DVinZ = E_CanNotCreate
+        ForInputOptional = E_CanNotCreate
+        LAYER_CAN_CREATE = E_CanCreateOrAppend
+        LAYER_VIEW_NEEDED_TO_CREATE = E_CanNotCreate
+        NoCreation = E_CanNotCreate
+        NoDuplicates = E_CanNotCreate
         None = E_CanNotCreate
-        ' Names part 013 uses.
-        mustexist = E_CanNotCreate : EnumNeverCreate = E_CanNotCreate : ApSelectExisting = E_CanNotCreate
-        createGeodatabase = E_CanCreateOrAppend : EnumAlwaysCreate = E_CanCreateAndClear
-        ' Names part 010 uses.
-        ApLyrNone = E_CanNotCreate : ApMustExist = E_CanNotCreate
-        CreateNotAllowedInteractive = E_CanNotCreate : eOpenAlways = E_CanNotCreate
-        eUseExistingLayer = E_CanNotCreate : esriApUseExistingLayer = E_CanNotCreate
-        eAppendIfExisting = E_CanCreateOrAppend : eCreateTable = E_CanCreateOrAppend
-        CreateTemporary = E_CanCreateAndClear
-        ' Names part 004 uses, each the value its name stands for.
-        ApDontCreate = E_CanNotCreate : ApEnum_Required = E_CanNotCreate : ApEsriDataset = E_CanNotCreate : ApFromParent = E_CanNotCreate
-        ApFromView = E_CanNotCreate : ApLayerNoCreate = E_CanNotCreate : ApNotCreateDataset = E_CanNotCreate : ApShapefileorraster = E_CanNotCreate
-        DoNotCreate = E_CanNotCreate : EnumUseExisting = E_CanNotCreate : GeoDBFc = E_CanNotCreate : LOAD_FROM_GEODATABASE = E_CanNotCreate
-        NeverCreate = E_CanNotCreate : RequiredDrawExisting = E_CanNotCreate : ReturnIfExist = E_CanNotCreate : SELECT_FROM_GEODATABASE = E_CanNotCreate
-        ahUserRequired = E_CanNotCreate : apRasterRequired = E_CanNotCreate : eLayerZeroModel = E_CanNotCreate : gridLayer = E_CanNotCreate
-        ALCCreate = E_CanCreateOrAppend : APCRTN_TYPE_OUTPUT = E_CanCreateOrAppend : APL_CRE_COPY_OF_RASTER = E_CanCreateOrAppend : AccLyr_GP = E_CanCreateOrAppend
-        AddToMapAndGDB = E_CanCreateOrAppend : All = E_CanCreateOrAppend : ApCanCreateAndUpdate = E_CanCreateOrAppend : ApCreateByTemplate = E_CanCreateOrAppend
-        ApCreateIfMissing = E_CanCreateOrAppend : ApCreateIfNotExist = E_CanCreateOrAppend : ApCreateLayerFromNone = E_CanCreateOrAppend : ApCreateNew = E_CanCreateOrAppend
-        ApCreateQueryLater = E_CanCreateOrAppend : ApCreateTable = E_CanCreateOrAppend : ApCreatedLayer = E_CanCreateOrAppend : ApCreatedOrExistingLayer = E_CanCreateOrAppend
-        ApInMemory = E_CanCreateOrAppend : ApLayerCanCreateNotEmpty = E_CanCreateOrAppend : ApLayerCreate = E_CanCreateOrAppend : ApLayerCreationDelayed = E_CanCreateOrAppend
-        Create = E_CanCreateOrAppend : CreateIfNotExist = E_CanCreateOrAppend : CreateNew = E_CanCreateOrAppend : CreateNewWorkspaceElseException = E_CanCreateOrAppend
-        CreationNew = E_CanCreateOrAppend : Delayed = E_CanCreateOrAppend : Derived = E_CanCreateOrAppend : Dup = E_CanCreateOrAppend
-        EOC_CREATE_NEW = E_CanCreateOrAppend : GeodatabaseCopy = E_CanCreateOrAppend : MustCreate = E_CanCreateOrAppend : NewLayer = E_CanCreateOrAppend
-        NotExist = E_CanCreateOrAppend : OnDemand = E_CanCreateOrAppend : OutPut = E_CanCreateOrAppend : Path_NewNameOnly = E_CanCreateOrAppend
-        SearchThenCreate = E_CanCreateOrAppend : apGPOutput = E_CanCreateOrAppend : apLayAsNeeded = E_CanCreateOrAppend : canCreateLayer = E_CanCreateOrAppend
-        eCreateAppendToOutput = E_CanCreateOrAppend : eCreateNotExist = E_CanCreateOrAppend : eCreateNotMustExist = E_CanCreateOrAppend : ePRIREFEN_LayerCreation_NewDef = E_CanCreateOrAppend
-        ePRIREFEN_LayerCreation_NewFC = E_CanCreateOrAppend : esriApLayerCreationCreate = E_CanCreateOrAppend : esriApYesDependOnFlag = E_CanCreateOrAppend : esriApfFromCopy = E_CanCreateOrAppend
-        NEW_LAYER = E_CanCreateOrAppend
-        ApCreateFromScratch = E_CanCreateAndClear : ApCreateOverwrite = E_CanCreateAndClear : ApLayerCreationAlways = E_CanCreateAndClear : ApLayerCreationOverwrite = E_CanCreateAndClear
-        ForceCopy = E_CanCreateAndClear : Overwrite = E_CanCreateAndClear : Recreate = E_CanCreateAndClear : Temporary = E_CanCreateAndClear
+        alAutoCreate = E_CanCreateOrAppend
+        alCanCreate = E_CanCreateOrAppend
+        apCanCreateLoadTo = E_CanCreateOrAppend
+        apCreate = E_CanCreateOrAppend
+        apCreateFeatureClass = E_CanCreateOrAppend
+        apCreateIgnoreExisting = E_CanCreateAndClear
+        apLayerCanCreate = E_CanCreateOrAppend
+        apLayerCanCreateExist = E_CanCreateOrAppend
+        apLayerCanCreateFromGX = E_CanCreateOrAppend
+        apLayerCreationExist = E_CanNotCreate
+        apLayerFromGDBFD = E_CanNotCreate
+        apLayerMustCreate = E_CannotExist
+        apLayerNotVisible = E_CanNotCreate
+        apLyrCreateInDefaultLocation = E_CanCreateOrAppend
+        cLayerCreateFeatureClass = E_CanCreateOrAppend
+        eCLDefault = E_CanCreateOrAppend
+        eCreateAppend = E_CanCreateOrAppend
+        eCreateByDefault = E_CanCreateOrAppend
+        eCreateCopy = E_CanCreateAndClear
+        eCreateNew = E_CanCreateAndClear
+        eCreateUnknown = E_CanNotCreate
+        eDefaultLayer = E_CanCreateOrAppend
+        eEnterLayerName = E_CanCreateOrAppend
+        eFindThenCreate = E_CanCreateOrAppend
+        eLCTGenerated = E_CanCreateOrAppend
+        eUserCreateLayer = E_CanCreateOrAppend
+        eUserCreateVariableLayers = E_CanCreateOrAppend
+        ehtLayerBrowseFromMap = E_CanNotCreate
+        ehtLayerMakeFromTemplate = E_CanCreateOrAppend
+        ehtLayerMakeModelClass = E_CanCreateOrAppend
+        exAlways = E_CanCreateAndClear
+        exIfNotExists = E_CanCreateOrAppend
+        hydCreate = E_CanCreateOrAppend
+        lyrIfNameExist = E_CanCreateOrAppend
+        lyrMustExist = E_CanNotCreate
+        other = E_CanNotCreate
+        yes = E_CanCreateOrAppend
+        yesAddtoMap = E_CanCreateOrAppend
+    End Enum
+    ' The state FindLayer (part 005) reports for a layer looked up in the map.
+    Public Enum ApFindStatus
+        NotSet = 0
+        Found = 1
+        NotFound = 2
     End Enum
     Public Enum ApLocationType
         VectorLocation = 0
@@ -234,31 +238,6 @@ Partial Public Class ApLayer
     Public Enum ApHas
         E_HasNot = 0
         E_Has = 1
-        UnDefined = -1
-        ' Names part 013 uses.
-        mustexist = E_Has : EnumHasTrue = E_Has : notrequired = E_HasNot : EnumHasDontCare = E_HasNot
-        ' Names part 024 uses, each the value its name stands for.
-        Yes = E_Has
-        ApNo = E_HasNot
-        ApHasNo = E_HasNot
-        ApNone = E_HasNot
-        apHasNone = E_HasNot
-        kApHasNone = E_HasNot
-        AH_NONE = E_HasNot
-        Disabled = E_HasNot
-        [Nothing] = E_HasNot
-        ApUnknown = UnDefined
-        ' Names part 004 uses, each the value its name stands for.
-        ApHas_Off = E_HasNot : ApHas_nothing = E_HasNot : False_ = E_HasNot : HAS_NONE = E_HasNot
-        HasNone = E_HasNot : NONE = E_HasNot : No = E_HasNot : eHasNo = E_HasNot
-        eNone = E_HasNot : non = E_HasNot
-        ApHasTrue = E_Has : ApHasYes = E_Has : ApHas_On = E_Has : ApHas_Yes = E_Has
-        Defined = E_Has : eHasYes = E_Has
-        AHUnknown = UnDefined : ApDontCare = UnDefined : ApHasAny = UnDefined : ApHasDontCare = UnDefined
-        ApHasTypeDoNotCare = UnDefined : ApHasUndefined = UnDefined : ApNotCare = UnDefined : DontCare = UnDefined
-        HasNotDefined = UnDefined : NotConstrainedByHas = UnDefined : Unknown = UnDefined : ahDontCare = UnDefined
-        apNotSet = UnDefined : eDontCare = UnDefined : eHasNotSpecified = UnDefined : ePRIREFEN_Has_Unknown = UnDefined
-        hasUnknown = UnDefined
     End Enum
 
     ''' <summary>

@@ -377,13 +377,15 @@ Public Class ApLayers
     ''' Key and layer are in the reverse order of Dictionary.Add. A duplicate or Nothing key is
     ''' logged instead of thrown, so the caller cannot tell the entry was not added.
     ''' </summary>
-    Public Overloads Sub Add(ByRef oApLayer As ApLayer, ByVal sKey As String)
+    Public Overloads Function Add(ByRef oApLayer As ApLayer, ByVal sKey As String) As Integer
         Try
             Call Me.Add(sKey, oApLayer)
         Catch ex As Exception
             Call ApConfigBasic.write2Log("ApLayers.Add,-320 " + ex.Message, False)
+            Return 1
         End Try
-    End Sub
+        Return 0
+    End Function
 
     ''' <summary>
     ''' An existing key is replaced only when bOverwrite is True and the new layer is not Nothing;

@@ -21,6 +21,12 @@ Namespace ESRI.PRIREFEN.ApFramework
 Partial Public Class ApProgworkMgr
     Implements ESRI.ArcGIS.esriSystem.IExtension
     Implements ESRI.ArcGIS.esriSystem.IPersistVariant
+    ' The kinds of input window part 005 passes to FindApLayers (as its last argument, 1).
+    Public Class FindApLayersForm
+        Public Enum ModelDockableWindowType
+            ApModelDockableForm_1 = 1
+        End Enum
+    End Class
 
 
 #Region "COM Registration Function(s)"

@@ -136,7 +136,7 @@ Public Class AHAccumulateLocalParameters
 
                 'TraceNextDownField
                 pGPParam = New GPParameterClass
-                pGPParam = ApConfigGP.GetGPParameterField(ApConfigGP.ReturnNumericFieldDomain(), , "nextDownID_field", "NextDownID Field")
+                pGPParam = ApConfigGP.GetGPParameterField(ApConfigGP.ReturnNumericFieldDomain(), "", "nextDownID_field", "NextDownID Field")
                 ' this is the only way the param name and dependancies were not getting set right
                 pGPParam.AddDependency("in_tracinglayer_features")
                 [paramArray].Add(pGPParam)

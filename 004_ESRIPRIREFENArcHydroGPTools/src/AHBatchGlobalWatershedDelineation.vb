@@ -149,13 +149,13 @@ Public Class AHBatchGlobalWatershedDelineation
 
                 'CUJunction
                 tmpApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "CUJunction", locStr, True, ApLayer.ApLayerType.ExistingLayer, esriGeometryType.esriGeometryPoint)
-                newParameter = ApConfigGP.GetGPParameterFromApLayer("", tmpApLayer, "in_cujunction_features", , esriGPParameterType.esriGPParameterTypeOptional)
+                newParameter = ApConfigGP.GetGPParameterFromApLayer("", tmpApLayer, "in_cujunction_features", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 [paramArray].Add(newParameter)
                 m_CUJunctionIndex = 1
 
                 'CUEdge
                 tmpApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "CUEdge", locStr, True, ApLayer.ApLayerType.ExistingLayer, esriGeometryType.esriGeometryPoint)
-                newParameter = ApConfigGP.GetGPParameterFromApLayer("", tmpApLayer, "in_cuedge_features", , esriGPParameterType.esriGPParameterTypeOptional)
+                newParameter = ApConfigGP.GetGPParameterFromApLayer("", tmpApLayer, "in_cuedge_features", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 [paramArray].Add(newParameter)
                 m_CUEdgeIndex = 2
 

@@ -461,7 +461,7 @@ Public Class AHComputeGlobalParams
                                                     End If
                                                     If sFieldS <> "" Then
                                                         apFieldParam = New ApField
-                                                        apFieldParam = apFieldUsed.Create(sFieldS, , paramField.FieldType, sFieldS, "VALUE_" & sFieldN, paramField.FieldWidth, paramField.Decimals, sFieldS, paramField.AllowNull)
+                                                        apFieldParam = apFieldUsed.Create(sFieldS, ApField.ApFieldMustExist.E_CheckOrCreate, paramField.FieldType, sFieldS, "VALUE_" & sFieldN, paramField.FieldWidth, paramField.Decimals, sFieldS, paramField.AllowNull)
                                                         apFieldUsed.Add(apFieldParam, apFieldParam.TagName)
                                                         strParamsField.Add(apFieldParam, apFieldParam.TagName)
                                                     End If

@@ -130,7 +130,7 @@ Public Class AHComputeTcForGroupBasins
 
                 Dim pApGroubasinLayer As ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, _
                                         "GroupBasin", tmpLongName)
-                in_groupBasinfeatures = ApConfigGP.GetGPParameterFromApLayer(, pApGroubasinLayer, "in_groupbasin_features")
+                in_groupBasinfeatures = ApConfigGP.GetGPParameterFromApLayer("", pApGroubasinLayer, "in_groupbasin_features")
                 parameters.Add(in_groupBasinfeatures)
                 ' Execute and UpdateParameters read values by these indices, so each one must
                 ' match the order of the parameters.Add calls. The indices are set only when this
@@ -140,21 +140,21 @@ Public Class AHComputeTcForGroupBasins
                 ' in_catchmentfeatures
                 Dim pApCatchLayer As ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, _
                                         "Catchment", tmpLongName)
-                Dim in_catchmentfeatures As IGPParameterEdit3 = ApConfigGP.GetGPParameterFromApLayer(, pApCatchLayer, "in_catchment_features")
+                Dim in_catchmentfeatures As IGPParameterEdit3 = ApConfigGP.GetGPParameterFromApLayer("", pApCatchLayer, "in_catchment_features")
                 parameters.Add(in_catchmentfeatures)
                 m_catchmentIndex = 1
 
                 ' in_preferentiallink_features
                 Dim pApPrefLinkLayer As ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, _
                                         "PreferentialLink", tmpLongName)
-                Dim in_preferentiallink_features As IGPParameterEdit3 = ApConfigGP.GetGPParameterFromApLayer(, pApPrefLinkLayer, "in_preferentiallink_features")
+                Dim in_preferentiallink_features As IGPParameterEdit3 = ApConfigGP.GetGPParameterFromApLayer("", pApPrefLinkLayer, "in_preferentiallink_features")
                 parameters.Add(in_preferentiallink_features)
                 m_preflinkIndex = 2
 
                 ' in_longestflowpath_features
                 Dim pApLongestFpLayer As ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, _
                                         "LongestFlowPath", tmpLongName)
-                Dim in_longestflowpath_features As IGPParameterEdit3 = ApConfigGP.GetGPParameterFromApLayer(, pApLongestFpLayer, "in_longestflowpath_features")
+                Dim in_longestflowpath_features As IGPParameterEdit3 = ApConfigGP.GetGPParameterFromApLayer("", pApLongestFpLayer, "in_longestflowpath_features")
                 parameters.Add(in_longestflowpath_features)
                 m_longestFpIndex = 3
 

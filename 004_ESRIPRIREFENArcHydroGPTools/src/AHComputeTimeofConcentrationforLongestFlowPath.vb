@@ -258,7 +258,7 @@ Public Class AHComputeTimeofConcentrationforLongestFlowPath
             Dim parameter As IGPParameter = CType(paramvalues.Element(m_drainageAreaIndex), IGPParameter)
             If (Not m_gpUtilities.UnpackGPValue(parameter).IsEmpty) Then
                 Dim layer As ApLayer
-                layer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pLayer.TagName, , True)
+                layer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pLayer.TagName, "", True)
                 UpdateGPParameterWithFields(parameter, pLayer, layer)
             End If
 
@@ -279,7 +279,7 @@ Public Class AHComputeTimeofConcentrationforLongestFlowPath
             parameter = CType(paramvalues.Element(m_longestFpIndex), IGPParameter)
             If (Not m_gpUtilities.UnpackGPValue(parameter).IsEmpty) Then
                 Dim layer As ApLayer
-                layer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pLayer.TagName, , True)
+                layer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pLayer.TagName, "", True)
                 UpdateGPParameterWithFields(parameter, pLayer, layer)
             End If
 
@@ -313,7 +313,7 @@ Public Class AHComputeTimeofConcentrationforLongestFlowPath
             parameter = CType(paramvalues.Element(m_longestFpTcIndex), IGPParameter)
             If (Not m_gpUtilities.UnpackGPValue(parameter).IsEmpty) Then
                 Dim layer As ApLayer
-                layer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pLayer.TagName, , True)
+                layer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pLayer.TagName, "", True)
                 UpdateGPParameterWithFields(parameter, pLayer, layer)
             End If
 

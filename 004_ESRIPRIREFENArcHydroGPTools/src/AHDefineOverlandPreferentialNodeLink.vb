@@ -478,7 +478,7 @@ Public Class AHDefineOverlandPreferentialNodeLink
                 ' We need to setup the output layer here 
                 ' Setup the Input/output related cursor and 
                 ' PreferentialNode
-                zApLayer = .Create("PreferentialNode", False, , ApLayer.ApLayerCreation.ForceCopy)
+                zApLayer = .Create("PreferentialNode", False, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.ForceCopy)
                 zApFields = zApLayer.Fields
                 ' This field list must stay identical to the PreferentialNode list in
                 ' UpdateParameters, so validation and execution demand the same fields.
@@ -496,7 +496,7 @@ Public Class AHDefineOverlandPreferentialNodeLink
 
 
                 ' PreferentialLink
-                zApLayer = .Create("PreferentialLink", False, , ApLayer.ApLayerCreation.ForceCopy)
+                zApLayer = .Create("PreferentialLink", False, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.ForceCopy)
                 zApFields = zApLayer.Fields
                 ' This field list must stay identical to the PreferentialLink list in
                 ' UpdateParameters.

@@ -142,7 +142,7 @@ Public Class AHDrainageAreaCharacterization
                 m_terrainIndex = 1
 
                 pinLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ExclusionArea", out_parameterName)
-                inputParameterExclusionArea = ApConfigGP.GetGPParameterFromApLayer("", pinLayer, "in_exclusion_area_features", , esriGPParameterType.esriGPParameterTypeOptional)
+                inputParameterExclusionArea = ApConfigGP.GetGPParameterFromApLayer("", pinLayer, "in_exclusion_area_features", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 pParameters.Add(inputParameterExclusionArea)
                 m_exclusionAreaIndex = 2
 
@@ -152,17 +152,17 @@ Public Class AHDrainageAreaCharacterization
                 m_eavIndex = 3
 
                 'Extrusion
-                outputParameterEAV = ApConfigGP.GetGPParameterDouble(0.0#, 0.0#, "extrusion_value", "Extrusion (linear units)", , esriGPParameterType.esriGPParameterTypeOptional)
+                outputParameterEAV = ApConfigGP.GetGPParameterDouble(0.0#, 0.0#, "extrusion_value", "Extrusion (linear units)", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 pParameters.Add(outputParameterEAV)
                 m_extrusionIndex = 4
 
                 'Slice Count
-                outputParameterEAV = ApConfigGP.GetGPParameterDouble(10.0#, 1.0#, "slice_count", "Slice Count", , ESRI.ArcGIS.Geoprocessing.esriGPParameterType.esriGPParameterTypeOptional)
+                outputParameterEAV = ApConfigGP.GetGPParameterDouble(10.0#, 1.0#, "slice_count", "Slice Count", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, ESRI.ArcGIS.Geoprocessing.esriGPParameterType.esriGPParameterTypeOptional)
                 pParameters.Add(outputParameterEAV)
                 m_sliceCountIndex = 5
 
                 'Slice Increment
-                outputParameterEAV = ApConfigGP.GetGPParameterDouble(10.0#, 0.0#, "slice_increment", "Slice Increment (linear units)", , esriGPParameterType.esriGPParameterTypeOptional, -999.0#, False)
+                outputParameterEAV = ApConfigGP.GetGPParameterDouble(10.0#, 0.0#, "slice_increment", "Slice Increment (linear units)", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional, -999.0#, False)
                 ' The increment starts disabled, so a new run defaults to slice count mode with a
                 ' count of 10.
                 outputParameterEAV.Enabled = False
@@ -170,7 +170,7 @@ Public Class AHDrainageAreaCharacterization
                 m_sliceIncrementIndex = 6
 
                 'Overwrite Switch
-                outputParameterEAV = ApConfigGP.GetGPParameterBoolean(ApConfigGP.ReturnBooleanDomain("OVERWRITE_YES", "OVERWRITE_NO"), False, "overwrite_eav", "Overwrite Existing DrainEAV Values", , esriGPParameterType.esriGPParameterTypeOptional)
+                outputParameterEAV = ApConfigGP.GetGPParameterBoolean(ApConfigGP.ReturnBooleanDomain("OVERWRITE_YES", "OVERWRITE_NO"), False, "overwrite_eav", "Overwrite Existing DrainEAV Values", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 pParameters.Add(outputParameterEAV)
                 m_overwriteIndex = 7
 

@@ -288,7 +288,7 @@ Public Class AHLongestFlowPath
                paramTable.Add(apLayer.TagName, gpFlowDirValue)
 
                'longestflowpath
-               apLayer = apLayers.Create("LongestFlowPath", False, , ApLayer.ApLayerCreation.DoNotCreate)
+               apLayer = apLayers.Create("LongestFlowPath", False, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.DoNotCreate)
                With apLayer.Fields
                    apField = .Create("HYDROID", ApField.ApFieldMustExist.AlwaysExist)
                    .Add(apField, apField.TagName)

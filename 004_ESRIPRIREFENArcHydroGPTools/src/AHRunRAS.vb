@@ -123,18 +123,18 @@ Public Class AHRunRAS
                 Dim dmFileBound As IGPFileDomain = New GPFileDomainClass
                 ' Only .prj project files are accepted as input.
                 dmFileBound.AddType("prj")
-                gpParam = ApConfigGP.GetGPParameterFile(dmFileBound, , "input_rasfile", "Input RAS File (Current plan will be run!)", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
+                gpParam = ApConfigGP.GetGPParameterFile(dmFileBound, "", "input_rasfile", "Input RAS File (Current plan will be run!)", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 paraList.Add(gpParam)
                 Me.m_rasFileIndex = 0
 
                 ' Both outputs are derived, so the user never enters them; Execute fills them
                 ' after the run.
-                gpParam1 = ApConfigGP.GetGPParameterBoolean(Nothing, , "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
+                gpParam1 = ApConfigGP.GetGPParameterBoolean(Nothing, False, "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
                 paraList.Add(gpParam1)
                 Me.m_outputCompleteIndex = 1
                 Dim dm2DBound As IGPFileDomain = New GPFileDomainClass
                 dm2DBound.AddType("sdf")
-                gpParam1 = ApConfigGP.GetGPParameterFile(dm2DBound, , "output_sdffile", "Output SDF File", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
+                gpParam1 = ApConfigGP.GetGPParameterFile(dm2DBound, "", "output_sdffile", "Output SDF File", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
                 paraList.Add(gpParam1)
                 Me.m_outputSDFIndex = 2
 

@@ -122,7 +122,7 @@ Public Class AHSDFToXML
                 Dim dmFileBound As IGPFileDomain = New GPFileDomainClass
                 ' Only .sdf files are accepted as input.
                 dmFileBound.AddType("sdf")
-                gpParam = ApConfigGP.GetGPParameterFile(dmFileBound, , "input_sdffile", "Input SDF File", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
+                gpParam = ApConfigGP.GetGPParameterFile(dmFileBound, "", "input_sdffile", "Input SDF File", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 paraList.Add(gpParam)
                 Me.m_sdfFileIndex = 0
 
@@ -131,11 +131,11 @@ Public Class AHSDFToXML
                 dmFileBound1.AddType("xml")
                 ' The XML output is required, not derived, so the user must supply its path before
                 ' the tool can run.
-                gpParam1 = ApConfigGP.GetGPParameterFile(dmFileBound1, , "out_xml_file", "Output XML File", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeRequired)
+                gpParam1 = ApConfigGP.GetGPParameterFile(dmFileBound1, "", "out_xml_file", "Output XML File", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeRequired)
                 paraList.Add(gpParam1)
                 Me.m_outputxmlIndex = 1
                 ' Only this completion flag is derived; Execute writes it.
-                gpParam1 = ApConfigGP.GetGPParameterBoolean(Nothing, , "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
+                gpParam1 = ApConfigGP.GetGPParameterBoolean(Nothing, False, "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
                 paraList.Add(gpParam1)
                 Me.m_outputCompleteIndex = 2
                 Return paraList

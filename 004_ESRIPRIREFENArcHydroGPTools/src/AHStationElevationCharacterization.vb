@@ -229,7 +229,7 @@ Public Class AHStationElevationCharacterization
             ' value there is nothing to map.
             If (Not (m_gpUtilities.UnpackGPValue(pParameterfield).IsEmpty) = True) Then
                 jLayer = jLayers.GetApLayerByTagName("SETable")
-                ApConfigGP.UpdateGPParameterWithFields(pParameterfield, ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, jLayer.TagName, , True))
+                ApConfigGP.UpdateGPParameterWithFields(pParameterfield, ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, jLayer.TagName, "", True))
             End If
 
 

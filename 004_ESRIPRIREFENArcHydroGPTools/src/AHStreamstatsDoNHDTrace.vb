@@ -557,7 +557,7 @@ Public Class AHStreamstatsDoNHDTrace
                 Dim outputGPParam As IGPParameter = paramvalues.Element(m_outputIndex)
                 gwshedLayer = apLayers.GetApLayerByTagName("GlobalWatershed")
                 Dim mapLayer As ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, _
-                                    gwshedLayer.TagName, , True)
+                                    gwshedLayer.TagName, "", True)
                 ApConfigGP.UpdateGPParameterWithFields(outputGPParam, gwshedLayer, mapLayer)
                 ApConfigGP.UpdateOutputDETableWithInput(globalwatershedparam, outputGPParam) 'update outputlist
                 globalwatershedvalue = m_gpUtilities.UnpackGPValue(globalwatershedparam)

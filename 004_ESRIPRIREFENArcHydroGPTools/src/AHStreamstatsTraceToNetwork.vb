@@ -178,7 +178,7 @@ Public Class AHStreamstatsTraceToNetwork
                 'input xml config file
                 Dim pFileDom As IGPFileDomain = New GPFileDomain
                 pFileDom.AddType("xml")
-                pParam = ApConfigGP.GetGPParameterFile(pFileDom, , "in_xmlconfig", "Input XML Configuration File", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
+                pParam = ApConfigGP.GetGPParameterFile(pFileDom, "", "in_xmlconfig", "Input XML Configuration File", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 pArray.Add(pParam)
                 m_xmlconfigfileIndex = 5
 

@@ -228,6 +228,11 @@ Public Class ApConfigBasic
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    ' The debug-level bits part 005 reads under these names (ProgDebugLevel And ...).
+    Public Const debugLowLevel As Integer = 1
+    Public Enum ApDebugLevel
+        DBG_MSG = 1
+    End Enum
     Public Shared Property ProgDebugLevel() As Integer
         Get
             Return mProgDebugLevel

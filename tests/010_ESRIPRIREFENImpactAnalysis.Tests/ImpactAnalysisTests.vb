@@ -99,6 +99,34 @@ Public Class ImpactAnalysisTests
         Return layer
     End Function
 
+    Private Shared Function Ctl(Of T As Control)(frm As Form, name As String) As T
+        Return DirectCast(frm.Controls.Find(name, True)(0), T)
+    End Function
+
+    ' A point shapefile layer with a NAME field holding the given names, one point each, added to the focus map.
+    Private Shared Function AddSites(name As String, ParamArray names As String()) As IFeatureLayer
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(Folder, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = esriGeometryType.esriGeometryPoint
+        Dim shp As IFieldEdit = New FieldClass
+        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+        flds.AddField(shp)
+        Dim nm As IFieldEdit = New FieldClass
+        nm.Name_2 = "NAME" : nm.Type_2 = esriFieldType.esriFieldTypeString : nm.Length_2 = 50
+        flds.AddField(nm)
+        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        For i As Integer = 0 To names.Length - 1
+            Dim feat As IFeature = fc.CreateFeature()
+            feat.Shape = New PointClass With {.X = i, .Y = i}
+            feat.Value(fc.FindField("NAME")) = names(i)
+            feat.Store()
+        Next
+        Dim layer As IFeatureLayer = New FeatureLayerClass With {.FeatureClass = fc, .Name = name}
+        CType(App.Document, IMxDocument).FocusMap.AddLayer(layer)
+        Return layer
+    End Function
+
     Private Shared Sub Dump(c As Control, ind As String)
         For Each x As Control In c.Controls
             Console.WriteLine(ind & x.GetType().Name & " " & x.Name & " [" & x.Text & "] vis=" & x.Visible)
@@ -111,19 +139,143 @@ Public Class ImpactAnalysisTests
         If b.Length > 0 Then CType(b(0), Button).PerformClick()
     End Sub
 
+    Private Shared Sites As IFeatureLayer = AddSites("Sites", "Alpha", "Beta")
+
+    Private Shared Sub SelectSites(where As String)
+        CType(Sites, IFeatureSelection).SelectFeatures(New QueryFilterClass With {.WhereClause = where}, esriSelectionResultEnum.esriSelectionResultNew, False)
+    End Sub
+
+    Private Shared Function Texts(seen As List(Of Host.DialogWatcher.Dialog)) As String()
+        Return seen.Select(Function(d) d.ToString()).ToArray()
+    End Function
+
+    ' ---- the toolbar and the menu ----
+
     <Fact>
-    Public Sub Explore()
-        Dim sites = AddSites("Sites", "Alpha", "Beta")
-        CType(sites, IFeatureSelection).SelectFeatures(New QueryFilterClass With {.WhereClause = "NAME = 'Beta'"}, esriSelectionResultEnum.esriSelectionResultNew, False)
-        For Each d In Click(New AHExportData, Sub(f)
-                                                  Console.WriteLine("form " & f.GetType().Name)
-                                                  If TypeOf f Is frmExportData Then Dump(f, "")
-                                                  PressOK(f)
-                                              End Sub)
-            Console.WriteLine("   " & d.ToString())
+    Public Sub ToolbarAndMenu_RegisterAndHoldThePartsCommandsAndTools()
+        ImpactTools.Reg("HKEY_CLASSES_ROOT\CLSID\{a8acbf63-df19-45de-96e5-89688e35ce01}")
+        Assert.Contains(GetType(ImpactTools).GUID, Registrations.Get("MxCommandBars"))
+        Dim ids As New List(Of String)
+        For Each bar As Object In {New ImpactTools, New MenuImpactAnalysis}
+            For i As Integer = 0 To CInt(bar.ItemCount) - 1
+                Dim item As New Host.ItemDef
+                bar.GetItemInfo(i, item)
+                ids.Add(item.ID)
+            Next
         Next
-        For Each fn In IO.Directory.GetFiles(Folder, "*", IO.SearchOption.AllDirectories)
-            Console.WriteLine(fn)
-        Next
+        Assert.Equal({"MenuImpactAnalysis", "ImpactDelineation", "ImpactTrace", "GenerateReport", "ExportData", "Help",
+                      "DataManagement", "ComputePointParameter", "ComputeWshdParameter", "GenerateImpactTrace"},
+                     ids.Select(Function(id) id.Replace("ESRI.PRIREFEN.ImpactAnalysis.", "")).ToArray())
+        Assert.All(ids, Sub(id) Assert.NotNull(GetType(ImpactTools).Assembly.GetType(id)))
+    End Sub
+
+    ' ---- commands stopping at their own checks ----
+
+    <Theory>
+    <InlineData(GetType(ComputePointParameter), "PointParams node not defined under ApFunctions!")>
+    <InlineData(GetType(ComputeWshdParameter), "WshParams node not defined under ApFunctions!")>
+    <InlineData(GetType(ExportData), "ExportData node not defined under ApFunctions!")>
+    Public Sub Commands_WhoseConfigNodeIsMissing_SaySo(cmd As Type, message As String)
+        Assert.Equal({"ESRI.PRIREFEN.ImpactAnalysis: " & message}, Texts(Click(CType(Activator.CreateInstance(cmd), ICommand))))
+    End Sub
+
+    ' The help viewer is a Windows library, not here: the command shows the failure under its caption.
+    <Fact>
+    Public Sub Help_ShowsWhyTheHelpFileDidNotOpen()
+        Dim seen = Click(New Help)
+        Assert.Equal("Help", Assert.Single(seen).Title)
+    End Sub
+
+    ' ---- commands asking for their layers ----
+
+    <Theory>
+    <InlineData(GetType(DataManagement), "Data Management: CUPolygon")>
+    <InlineData(GetType(ImpactTrace), "Impact Trace: NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace | ImpactTrace | TracePath | TracePath | TracePathDetails | TracePathDetails")>
+    <InlineData(GetType(GenerateImpactTrace), "Generate Impact Trace: Impact Point | NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace | ImpactTrace | TracePath | TracePath | TracePathDetails | TracePathDetails")>
+    Public Sub Commands_AskForTheirLayersOnTheLayerForm(cmd As Type, layerForm As String)
+        Assert.Contains(layerForm, Texts(Click(CType(Activator.CreateInstance(cmd), ICommand))))
+    End Sub
+
+    ' The tool asks for its layers when picked; a click in the map asks for the impact point's name on
+    ' frmImpactDelineation, with the project manager from the configuration. Cancelled, nothing else happens.
+    <Fact>
+    Public Sub ImpactDelineation_AsksForItsLayers_ThenAClickAsksForTheImpactPoint()
+        Dim tool As New ImpactDelineation
+        Assert.Contains("Impact Delineation: CUPolygon | Impact Point | ImpactPoint | Impact Watershed | ImpactWatershed", Texts(Click(tool)))
+        Dim pm As String = ""
+        Using w As New Host.DialogWatcher()
+            AddHandler w.DialogSeen, Sub(d) pm = Ctl(Of TextBox)(Application.OpenForms.OfType(Of frmImpactDelineation)().Single(), "txtPM").Text
+            tool.OnMouseDown(1, 0, 10, 10)
+            tool.OnMouseUp(1, 0, 10, 10)
+            Assert.Single(w.Seen)
+        End Using
+        Assert.Equal("PM", pm)
+    End Sub
+
+    ' The parameters of the configuration are offered checked as they are required; the ones checked are then
+    ' computed, and the layers they need asked for (the form is cancelled here).
+    <Fact>
+    Public Sub AHComputePointParameter_OffersTheParameters_ThenAsksForTheLayers()
+        Dim offered As New List(Of String)
+        Dim seen = Click(New AHComputePointParameter,
+            Sub(f)
+                If TypeOf f Is frmParameters Then
+                    Dim clb = Ctl(Of CheckedListBox)(f, "clbParams")
+                    For i As Integer = 0 To clb.Items.Count - 1
+                        offered.Add(clb.Items(i).ToString() & "=" & clb.GetItemChecked(i))
+                    Next
+                    clb.SetItemChecked(1, True)
+                    PressOK(f)
+                End If
+            End Sub)
+        Assert.Equal({"ELEV=True", "SLOPE=False"}, offered)
+        Assert.Equal("Compute Point Parameters", seen(0).Title)
+        Assert.Contains("Compute Point Parameters: Point", Texts(seen)(1))
+    End Sub
+
+    ' ---- export and reports ----
+
+    ' The export wants one selected feature; the chosen profile's layers are then written as shapefiles named
+    ' after the feature into the folder of the configuration.
+    <Fact>
+    Public Sub AHExportData_WritesTheSelectedFeatureAsShapefiles_OnlyOneFeatureAtATime()
+        Dim export As String = IO.Path.Combine(Folder, "export")
+        IO.Directory.CreateDirectory(export)
+        SelectSites("NAME <> ''")
+        Assert.Contains("ESRI.PRIREFEN.ImpactAnalysis: You must select one and only one feature to process from Sites." & vbCrLf & "Please select one feature and rerun the function.",
+                        Texts(Click(New AHExportData, AddressOf PressOK)))
+        SelectSites("NAME = 'Beta'")
+        Dim seen = Click(New AHExportData, AddressOf PressOK)
+        Assert.Equal({"Select Data Export: ", "Export Data: Sites", "Export Data: " & export & " | Unknown", "Export Data: Export Data successfully completed!"}, Texts(seen))
+        Dim shp As String = Assert.Single(IO.Directory.GetFiles(export, "Beta_*_Sites.shp"))
+        Dim fc As IFeatureClass = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(export, 0), IFeatureWorkspace).OpenFeatureClass(IO.Path.GetFileNameWithoutExtension(shp))
+        Assert.Equal(1, fc.FeatureCount(Nothing))
+        Assert.Equal("Beta", fc.GetFeature(fc.Search(Nothing, False).NextFeature().OID).Value(fc.FindField("NAME")))
+    End Sub
+
+    ' The report of the selected feature: Word fills the template's bookmarks (TITLE, SITE from the report
+    ' layer) and adds the bookmark the template lacks, OWNER, which has no value: the command names it.
+    <Fact>
+    Public Sub GenerateReport_WritesTheReportFromTheTemplate_AndNamesTheEmptyBookmark()
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "impact.txt"), "[[TITLE]]" & vbLf & "Site: [[SITE]]" & vbLf)
+        SelectSites("NAME = 'Beta'")
+        Dim seen = Click(New GenerateReport, AddressOf PressOK)
+        Dim report As String = Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(Folder, "out"), "ImpactAnalysisReport_2_*.doc"))
+        Assert.Equal("Impact Analysis Report" & vbLf & "Site: Beta" & vbLf & "OWNER: " & vbCrLf, IO.File.ReadAllText(report))
+        Assert.Equal("Generate Impact Report: Sites", seen(0).ToString())
+        Assert.Contains("has no value for bookmark(s) OWNER.", seen(1).Text)
+        Assert.Equal("Generate Impact Report: Generate Report successfully completed!", seen(2).ToString())
+    End Sub
+
+    ' The report type is picked first (cancelled: nothing more); then the layers, and the reports are made in the
+    ' configured folder. That folder is checked through Windows libraries not here, so the summary says why no
+    ' report was written.
+    <Fact>
+    Public Sub AHGenerateReport_PicksTheReport_ThenItsLayers_AndSumsUp()
+        Assert.Equal({"Select Report: "}, Texts(Click(New AHGenerateReport)))
+        SelectSites("NAME = 'Beta'")
+        Dim seen = Click(New AHGenerateReport, AddressOf PressOK)
+        Assert.Equal({"Select Report", "Generate Report", "Impact Report"}, seen.Select(Function(d) d.Title).ToArray())
+        Assert.Contains("Sites", seen(1).Text)
     End Sub
 End Class
