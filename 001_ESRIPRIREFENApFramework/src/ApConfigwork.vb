@@ -35,6 +35,12 @@ Namespace ESRI.PRIREFEN.ApFramework
             ApErrorObj = 1
         End Enum
 
+        ' Names part 007 uses: the keys of GetApLayersByCollection's result (the layers, the error).
+        Public Enum ApFunctionsResults
+            apFunctionsResultsApLayers = FrameWorkReturns.ApLayers
+            apFunctionsResultsApError = FrameWorkReturns.ApErrorObj
+        End Enum
+
         Public Enum ApProgConstants
             E_HYDROIDTABLENAME = 0
             E_LAYERKEYTABLENAME = 1
@@ -42,6 +48,8 @@ Namespace ESRI.PRIREFEN.ApFramework
             E_QT = 2
             E_OTHERS = 3
             E_DATAPATH = 4
+            ' Names part 004 uses.
+            LookupKey = E_LAYERKEYTABLENAME : IdfMapUniqueID = E_HYDROIDTABLENAME
         End Enum
 
         Public Enum ApErrors
@@ -56,6 +64,16 @@ Namespace ESRI.PRIREFEN.ApFramework
             E_GeneralFailure
 
             E_OtherInputFormError
+        End Enum
+        ' Part 025's names: the number a cancelled form's error carries, and the verify setting
+        ' of a layer form (0 checks the layers and shows the form only when one is missing; 1
+        ' shows the form, filled with the defaults).
+        Public Enum ApErrorNumber
+            K_ERROR_CANCEL = ApErrors.E_OperationCancelled
+        End Enum
+        Public Enum ApVerify
+            VerifyOnly = 0
+            StartWithDefaults = 1
         End Enum
         ' Kinds of default workspace read from ProgParams/LocationType (VECTOR, RASTER): 0 a
         ' personal geodatabase (.mdb), 1 a file geodatabase (.gdb).
@@ -199,6 +217,131 @@ Namespace ESRI.PRIREFEN.ApFramework
             eMapName = E_MapName
             eHelpTopic = E_HelpTopic
             resKeySbProgram = E_HelpTopic
+            ' Names part 010 uses: the keys of the layer form's parameters (title, help file, help topic, verify, map, configuration node) and the message of a cancelled operation's error.
+            SCB_TOOLNAME = E_Title : ap_KeyCaption = E_Title : cApKey_Caption = E_Title
+            eGRESREQCALLER_TITLE = E_Title : ApLayersTitle = E_Title : apSwMdiCaption = E_Title
+            titleString = E_Title : FORM_CAPTION = E_Title : eKeyFormTitle = E_Title
+            SCB_HELPTOOL = E_HelpFileName : ap_KeyHelpFile = E_HelpFileName
+            cApKey_HelpFile = E_HelpFileName : eGRESREQHELPFILELOCATION = E_HelpFileName
+            HelpFilename = E_HelpFileName : apHelpFile = E_HelpFileName
+            helpFilePath = E_HelpFileName : FORM_HELP_FILE = E_HelpFileName
+            eKeyFormhelpFile = E_HelpFileName : SCB_HELPTOOLTOPIC = E_HelpTopic
+            ap_KeyHelpTopic = E_HelpTopic : cApKey_HelpTopic = E_HelpTopic
+            eGRESREQHELPTOPIC = E_HelpTopic : HelpTopic = E_HelpTopic : apHelpTopic = E_HelpTopic
+            FORM_HELP_TOPIC = E_HelpTopic : eKeyFormhelpTopic = E_HelpTopic
+            SCB_USEXMLNAME = E_Verify : ap_KeyNumberOfFeaturesAllowed = E_Verify
+            cApKey_NumberOfLayers = E_Verify : eGRESREQSILENT = E_Verify
+            SelectMultipleApLayers = E_Verify : apHelpContext = E_Verify : minLayers = E_Verify
+            FORM_MULTI_LAYER_SELECT = E_Verify : eKeyFormhelpCommand = E_Verify
+            SCB_WORKINGMAP = E_MapName : ap_KeyTitle = E_MapName : cApKey_Map = E_MapName
+            eGRESREQDOCUMENT = E_MapName : MapName = E_MapName : apGroupName = E_MapName
+            obuName = E_MapName : FORM_MAP_NAME = E_MapName : eKeyFormMapName = E_MapName
+            SCB_ACTIVEXMLFILE = E_ConfigNodeName : ap_KeyXMLFile = E_ConfigNodeName
+            cApKey_NodeXmlSettings = E_ConfigNodeName
+            eGRESREQFRAMEWORKCONFIG = E_ConfigNodeName : UsedToFindConfigNode = E_ConfigNodeName
+            apActiveNode = E_ConfigNodeName : configXml = E_ConfigNodeName
+            FORM_XML_CONFIG_NAME = E_ConfigNodeName : eKeyFormConfigFileName = E_ConfigNodeName
+            defaultOperationCancelledMsg = ApErrors.E_OperationCancelled
+            ' Names part 004 uses (the keys the shared ApConfig/ApConfigGP pieces it compiles read).
+            UNIQUEIDTABLE = E_UniqueIdTable : UNIQUEIDKEYSTABLE = E_LayerKeyTable : LAYERKEYTABLE = E_LayerKeyTable
+            ApUniqueIDTableLoc = K_VectorCatalog_NotDef : conDefault_Save_Location = E_DefaultLocation : conFeatureName = E_LayerKeyTable : conLayerDesc = E_UniqueIdTable
+            K_AdditionalParams = E_ADDITONALPARAMS : K_BadFileName = K_VectorCatalog_NotDef : K_ForInput = E_ForInput : K_PopAlias = E_Alias
+            K_PopAllownull = E_AllowNull : K_PopApFunction = E_ApFunction : K_PopApFunctions = E_ApFunctions : K_PopCanCreate = E_CanCreate
+            K_PopConfigNodeName = E_ConfigNodeName : K_PopDecimals = E_Decimals : K_PopDefaultLocation = E_DefaultLocation : K_PopDefaultNodeName = E_DefaultNodeName
+            K_PopDesc = E_Desc : K_PopDllPath = E_DllPath : K_PopDomainName = E_DomainName : K_PopFeatureType = E_FeatureType
+            K_PopField = E_Field : K_PopFields = E_Fields : K_PopFieldWidth = E_FieldWidth : K_PopHasM = E_HasM
+            K_PopHasZ = E_HasZ : K_PopHelpFileName = E_HelpFileName : K_PopHelpTopic = E_HelpTopic : K_PopLayerNode = E_LayerNode
+            K_PopLayersNode = E_LayersNode : K_PopLayerType = E_LayerType : K_PopMapName = E_MapName : K_PopMapViews = E_MapViews
+            K_PopName = E_Name : K_PopNull = E_Null : K_PopProgParams = E_ProgParams : K_PopRootNodeName = E_RootNodeName
+            K_PopSchemaDatabase = E_SchemaDatabaseLocation : K_PopShapeType = E_ShapeType : K_PopSubtypeName = E_SubtypeName : K_PopTagName = E_TagName
+            K_PopTargetDataset = E_TargetDataset : K_PopTargetLocation = E_TargetLocation : K_PopTemplateView = E_TemplateView : K_PopTitle = E_Title
+            K_PopType = E_Type : K_PopUserForm = E_UserForm : K_PopValue = E_Value : K_PopVerify = E_Verify
+            K_PopWorkspaceRaster = E_RasterLocation : K_PopWorkspaceVector = E_VectorLocation : K_Required = E_Required : K_UserFormdParams = E_UserFormdParams
+            kCfgNodeName = E_ConfigNodeName : kFormChar2Width = E_Char2Pixel : kFormCols = E_nCols : kFormgap = E_Gap
+            kFormMinInputwidth = E_MinInputWidth : kFormMinLblWidth = E_MinLabelWidth : kHelpFileName = E_HelpFileName : kHelpTopic = E_HelpTopic
+            KMapName = E_MapName : kTitle = E_Title : kUseDescName = E_UseDesc : kVerify = E_Verify
+            ' Names parts 003, 013, 014, 024 and 025 use (as the build before part 005 had them).
+            K_HelpTopic = E_HelpTopic
+            ProgramId = E_Title
+            key_panelCaption = E_Title
+            Help = E_HelpTopic
+            key_HelpTopic = E_HelpTopic
+            sXMLHelpTopic = E_HelpTopic
+            conTopic = E_HelpTopic
+            Verbose = E_Verify
+            key_EL_VERBOSE = E_Verify
+            Map = E_MapName
+            key_mapName = E_MapName
+            ConfigName = E_ConfigNodeName
+            key_ConfigXMLFileName = E_ConfigNodeName
+            ' Names part 007 uses: each key is that of the value 007 adds or reads under it (title, help file,
+            ' help topic, map, configuration node, verify, layers, form layout). E_DebugLevel is the key of the
+            ' debug level 007 passes along: GetResString has no case for it, so that item goes in without a key.
+            E_DebugLevel = 161
+            aApConfigHelpFile = E_HelpFileName : aApConfigName = E_HelpTopic : aApMapDocMapNameID = E_MapName : aCommandName = E_Title
+            aDebugLevelID = E_DebugLevel : AP_KEY_FUNCTION_NAME = E_Title : AP_KEY_HELP_FILEPATH = E_HelpFileName : AP_KEY_HELP_TOPIC = E_HelpTopic
+            AP_KEY_MAINNODE = E_ConfigNodeName : AP_KEY_MAP_NAME = E_MapName : AP_KEY_OUTPUTS_OVERWRITE = E_Verify : apCaption = E_Title
+            ApCatalogNameKey = E_ConfigNodeName : apcCalcProps = E_Verify : apcCaption = E_Title : apcConfigFileNode = E_ConfigNodeName
+            apcHelpFileWT = E_HelpFileName : apcHelpTopicID = E_HelpTopic : apcMapName = E_MapName : apConfigNodeName = E_ConfigNodeName
+            ApCppModuleExtensionName = E_LayerKeyTable : ApCPPModuleName = E_UniqueIdTable : apCurrentMap = E_MapName : apDebugLevel = E_DebugLevel
+            apDefaultsXMLTag = E_ConfigNodeName : apDialogType = E_Verify : apExtensionName = E_ConfigNodeName : apFullHelpTopic = E_HelpFileName
+            ApFuncDebugKey = E_DebugLevel : apFuncDesc = E_Title : ApFuncHelpFileKey = E_HelpFileName : apFuncHelpFileName = E_HelpFileName
+            ApFuncHelpKey = E_HelpTopic : apFuncInputMap = E_MapName : ApFuncMapKey = E_MapName : ApFuncNameKey = E_Title
+            ApFuncParamHydroConfigNode = E_ConfigNodeName : ApFuncParamTargetView = E_MapName : ApFuncTableKey = E_LayersNode : apFunctionConfigNode = E_ConfigNodeName
+            apFunctionInfoSearchkeyFunctionName = E_HelpTopic : ApFunctionsCaption = E_Title : ApFunctionsHelpFile = E_HelpFileName : ApFunctionsHelpTopic = E_HelpTopic
+            apFuncTitle = E_Title : ApGeoAnalysisTitleKey = E_Title : ApHelpTopicKey = E_HelpTopic : ApHelpTopicURLKey = E_HelpFileName
+            apHydroConfigNode = E_ConfigNodeName : ApKey_ConfigInSection = E_ConfigNodeName : ApKey_DebugFlag = E_DebugLevel : apKey_Function = E_HelpTopic
+            ApKey_HelpFileTitle = E_Title : ApKey_HelpFileTopic = E_HelpFileName : ApKey_ToolTipDef = E_HelpTopic : ApKey_WorkspacePath = E_MapName
+            ApKeyActiveDataFrame = E_MapName : ApKeyDefaultMap = E_MapName : ApKeyFunctionLibrary = E_ConfigNodeName : ApKeyFunctionName = E_HelpTopic
+            ApKeyHelpFile = E_HelpFileName : ApKeyHelpTopic = E_HelpTopic : ApKeyMaxThemes = E_Verify : ApKeyMinNumberInput = E_Verify
+            ApKeyMnuName = E_ConfigNodeName : ApKeyProgHelpTopic = E_HelpFileName : ApKeyProgName = E_Title : ApKeyTitle = E_Title
+            ApMapKey = E_MapName : apMapName = E_MapName : ApModuleNameXpath = E_TagName : apMsgCodeActiveMapName = E_MapName
+            apMsgCodeAppFunctionHelpFile = E_HelpFileName : apMSgCodeAppFunctionHelpPage = E_HelpTopic : apMsgCodeAppFunctionName = E_Title : apMsgCodeProgDebugLevel = E_DebugLevel
+            apMsgCodeTaskName = E_ConfigNodeName : ApOperationsKey = E_ConfigNodeName : appAPMapDocument = E_MapName : appConfigNodeName = E_ConfigNodeName
+            appDebugLevel = E_DebugLevel : appDebugLevelKey = E_DebugLevel : apProgDebugLevel = E_DebugLevel : ApProgParamDebugLevel = E_DebugLevel
+            appUIHelpFile = E_HelpFileName : appUIHelpTopic = E_HelpTopic : appUITitle = E_Title : ApToolCaptionKey = E_Title
+            apToolTitle = E_Title : apVerbose = E_Verify : aXMLTag = E_ConfigNodeName : C_APLAYERS = E_LayersNode
+            C_Key_HelpTopic = E_HelpTopic : C_Key_LAYERS = E_LayersNode : Caption = E_Title : char2widthScale = E_Char2Pixel
+            ciMsg_Caption = E_Title : ciMsg_CommandName = E_ConfigNodeName : ciMsg_DebugLevel = E_DebugLevel : ciMsg_HelpTopic = E_HelpFileName
+            ciMsg_ProgressParentName = E_MapName : ciMsg_TagName = E_HelpTopic : Config_AppName = E_ConfigNodeName : Config_FormCaption = E_Title
+            Config_HelpTopicID = E_HelpTopic : Config_InputLayerCaption = E_MapName : Config_InputLayerForm = E_Verify : Config_Node_Name_Label = E_ConfigNodeName
+            Config_ToolHelpFile = E_HelpFileName : ConfigNameST = E_ConfigNodeName : ConfigNodeName = E_ConfigNodeName : DebugLevelST = E_DebugLevel
+            DIR_VECTOR = E_VectorLocation : eLayers = E_LayersNode : Error_Level = E_DebugLevel : fmtTitle = E_HelpTopic
+            FuncNameST = E_Title : Gap = E_Gap : Help_File_Label = E_Title : Help_Topic = E_HelpTopic
+            Help_URL = E_HelpFileName : helpFileContents = E_HelpTopic : HelpTopicIdST = E_HelpTopic : HelpUrlST = E_HelpFileName
+            hlpDebugLevel = E_DebugLevel : hlpDescription = E_ConfigNodeName : hlpFoundInFile = E_Title : hlpFunctionParam = E_HelpTopic
+            hlpFunctionTitle = E_Title : hlpHandleHTML = E_HelpFileName : hlpHelpFileUrl = E_HelpFileName : hlpHelpTopic = E_HelpTopic
+            hlpLayername = E_ConfigNodeName : hlpMapName = E_MapName : hlpProgressBarParameters = E_Verify : HTML_Help_File = E_HelpFileName
+            InputMapKey = E_MapName : K_Alias = E_Alias : K_AllowNull = E_AllowNull : K_ApFunction = E_ApFunction
+            K_ApFunctions = E_ApFunctions : K_CanCreate = E_CanCreate : K_ConfigNodeName = E_ConfigNodeName : K_Decimals = E_Decimals
+            K_DefaultLocation = E_DefaultLocation : K_DefaultNodeName = E_DefaultNodeName : K_Desc = E_Desc : K_DllPath = E_DllPath
+            K_DomainName = E_DomainName : K_FeatureType = E_FeatureType : K_Field = E_Field : K_Fields = E_Fields
+            K_FieldWidth = E_FieldWidth : K_GRIDKEYS = E_UniqueIdTable : K_HasM = E_HasM : K_HasZ = E_HasZ
+            K_HelpFileName = E_HelpFileName : K_LayerNode = E_LayerNode : K_LayersNode = E_LayersNode : K_LayerType = E_LayerType
+            K_MapName = E_MapName : K_MapViews = E_MapViews : K_Name = E_Name : K_Null = E_Null
+            K_ProgParams = E_ProgParams : K_RasterLocation = E_RasterLocation : K_RootNodeName = E_RootNodeName : K_SchemaDatabaseLocation = E_SchemaDatabaseLocation
+            K_ShapeType = E_ShapeType : K_SubtypeName = E_SubtypeName : K_TagName = E_TagName : K_TargetDataset = E_TargetDataset
+            K_TargetLocation = E_TargetLocation : K_TemplateView = E_TemplateView : K_Title = E_Title : K_Type = E_Type
+            K_UserForm = E_UserForm : K_Value = E_Value : K_VECTORKEYS = E_LayerKeyTable : K_VectorLocation = E_VectorLocation
+            K_Verify = E_Verify : Key_Config_FunctionGroup = E_ConfigNodeName : Key_Function_DebugLevel = E_DebugLevel : Key_Function_HelpLink = E_HelpTopic
+            Key_Generic_Caption = E_Title : Key_Generic_Driver = E_MapName : Key_Generic_Help = E_HelpFileName : KEY_GetLayersFormApLayers = E_LayersNode
+            KEY_GetLayersFormConfigNode = E_ConfigNodeName : KEY_GetLayersFormDefaultDataFrame = E_MapName : KEY_GetLayersFormNumControlLayers = E_Verify : KEY_HelpCaption = E_Title
+            KEY_HelpFile = E_HelpFileName : KEY_HelpSubTopic = E_HelpTopic : keyDlgCaption = E_Title : keyFuncParamHelpFile = E_HelpFileName
+            keyFuncParamHelpTopic = E_HelpTopic : keyFuncParamXmlNode = E_ConfigNodeName : keyFunctionConfigNode = E_ConfigNodeName : keyFunctionScratchWS = E_MapName
+            keyhelpFile = E_HelpFileName : keyHelpFileAndTopic = E_HelpFileName : keyHelpFunctionName = E_Title : keyHelpTargetPage = E_HelpTopic
+            keyHelpTopic = E_HelpTopic : keyHelpUsage = E_Title : keyInputMapName = E_MapName : keyLayerNumRequired = E_Verify
+            keyMapName = E_MapName : keyprogDebugLevel = E_DebugLevel : keyRegistryKey = E_ConfigNodeName : lblCurrentDataset = E_MapName
+            lblDialogCaption = E_Title : lblHelpTopic = E_HelpTopic : lblHtmlHelpPage = E_HelpFileName : lblMinInputLayers = E_Verify
+            lblSuggestedDatasetName = E_ConfigNodeName : lFuncParamConfigNodeName = E_ConfigNodeName : lFuncParamDebugLevel = E_DebugLevel : lFuncParamHelpFile = E_HelpFileName
+            lFuncParamHelpTopic = E_HelpTopic : lFuncParamMapName = E_MapName : lFuncParamToolname = E_Title : Map_Name_Label = E_MapName
+            Map_View = E_MapName : MapNameST = E_MapName : MinInputWidth = E_MinInputWidth : MinlabelWidth = E_MinLabelWidth
+            NumberOfFormCols = E_nCols : OBJECT_Geo_Conf = E_RootNodeName : OBJECT_MAPVIEW_Conf = E_MapViews : OptionDebugKey = E_DebugLevel
+            PROG_LAYERS = E_LayersNode : ResString_GPParam_ActiveMapName = E_MapName : ResString_GPParam_ShowDialog = E_Verify : ResString_GPParam_XMLFileName = E_ConfigNodeName
+            ResString_MetadataCaption = E_HelpTopic : ResString_MetadataHelpLink_URL = E_HelpFileName : ResString_MetadataTitle = E_Title : RKEY_ECC_HelpTopic = E_HelpTopic
+            Select_Label_Base = E_Verify : strDefaultHelpTopic = E_HelpTopic : TagName_ApLayers = E_LayersNode : Tags_ApLayer = E_LayerNode
+            tlHelpFileKey = E_HelpFileName : tlHelpTopicKey = E_HelpTopic : tlToolConfigNodeKey = E_ConfigNodeName : tlToolNameKey = E_Title
+            UseNames = E_UseDesc : User2VerifyData = E_Verify : UserFormCaption = E_Title : UserFormHelpCaption = E_HelpFileName
+            UserFormHelpTopicCaption = E_HelpTopic : XML_Config_Node = E_ConfigNodeName
         End Enum
 
 

@@ -465,6 +465,13 @@ Public Class ApField
     ''' <remarks>It could be set as Not_Ent=0, Must_Exist=1,
     ''' Check=2 which means check then skip if it does not exist, and 
     ''' CheckOrCreate=3 which means, check if it does not exist, add it if it does not exist and if it is Required field</remarks>
+    ' Names part 004 uses: the requirement levels it sets as MustExist.
+    Enum Level
+        Required = ApFieldMustExist.E_Yes
+        [Optional] = ApFieldMustExist.E_Check
+        Computed = ApFieldMustExist.E_CheckOrCreate
+    End Enum
+
     Enum ApFieldMustExist
         E_NOT = 0
         E_Yes = 1
@@ -553,6 +560,69 @@ Public Class ApField
         mustexist_true = E_Yes
         need = E_Yes
         yes = E_Yes
+        ' Names part 004 uses, each the value its name stands for.
+        FieldMustExist = E_Yes : [True] = E_Yes
+        ApFieldIsNotNeeded = E_NOT : ApFieldMustExistNo = E_NOT : ApFieldMustNotExist = E_NOT : ApFldMustExistNo = E_NOT
+        ApIgnoreMe = E_NOT : DO_NOT_CARE = E_NOT : DatasetFieldFalse = E_NOT : DontCheck = E_NOT
+        [False] = E_NOT : Missing = E_NOT : MustNot = E_NOT : No = E_NOT
+        NotNecessary = E_NOT : NotNeeded = E_NOT : ahNo = E_NOT : fieldMustNotExist = E_NOT
+        muFalse = E_NOT : stField_Must_Not_Exist = E_NOT
+        AFMERequired = E_Yes : AlwaysExist = E_Yes : ApEnumFieldMustExist = E_Yes : ApFEqual = E_Yes
+        ApFYes = E_Yes : ApFieldExist = E_Yes : ApFieldMustExist = E_Yes : ApFieldMustExistAll = E_Yes
+        ApFieldMustExistInput = E_Yes : ApFieldMustExistOutput = E_Yes : ApFieldMustExistStandard = E_Yes : ApFldMustExistYes = E_Yes
+        ApMustExistNumeric = E_Yes : ApTrue = E_Yes : ApValueRequired = E_Yes : ApWholeFieldMe = E_Yes
+        BothLayerAndFieldMustExist = E_Yes : DatasetFieldTrue = E_Yes : EnumMustExist = E_Yes : Existed = E_Yes
+        Exists = E_Yes : HasToExist = E_Yes : Input = E_Yes : IsMustExist = E_Yes
+        IsRequired = E_Yes : Key = E_Yes : LayerMustExist = E_Yes : MFE_Must = E_Yes
+        MustExistByName = E_Yes : [ReadOnly] = E_Yes : ReadWrite = E_Yes : Require = E_Yes
+        Returned = E_Yes : True_ = E_Yes : ahYes = E_Yes : apFieldRequired = E_Yes
+        apFldReq = E_Yes : apFldRequire = E_Yes : apFldTrue = E_Yes : eFieldMustExistTrue = E_Yes
+        ePRIREFEN_MustBeExist = E_Yes : esriApRequired = E_Yes : exist = E_Yes : has = E_Yes
+        hasMustExist = E_Yes : hasMustExistID = E_Yes : iTRUE = E_Yes : jointAll = E_Yes
+        jointInt = E_Yes : msg_True = E_Yes : muTrue = E_Yes
+        AFMEOptional = E_Check : ApAllowEmpty = E_Check : ApEnumFieldOption = E_Check : ApFieldLikelyExist = E_Check
+        ApFieldMayExist = E_Check : ApFieldOptional = E_Check : AsNeeded = E_Check : CanMustExist = E_Check
+        Either = E_Check : EitherLayerOrFieldDoesNotExist = E_Check : ForceOptional = E_Check : IsOptional = E_Check
+        MFE_Could = E_Check : MFE_Should = E_Check : MayExist = E_Check : MayNotExist = E_Check
+        OPTIONAL_FIELD = E_Check : ReturnIfNotExist = E_Check : Should = E_Check : ShouldExist = E_Check
+        UnKnown = E_Check : apFldReqUndefined = E_Check : eMayExist = E_Check : esriApFieldContinueIfNotExist = E_Check
+        esriApFieldIfExist = E_Check : esriApOptional = E_Check : jointIfExists = E_Check : sdeFldOptional = E_Check
+        Add = E_CheckOrCreate : AddFieldIfNotExist = E_CheckOrCreate : AddIfMissing = E_CheckOrCreate : ApAddIfMissing = E_CheckOrCreate
+        ApCreateIfMissing = E_CheckOrCreate : ApEnumFieldCreate = E_CheckOrCreate : ApFieldCanCreate = E_CheckOrCreate : ApFieldCreateIfMissing = E_CheckOrCreate
+        ApMustCreate = E_CheckOrCreate : Create = E_CheckOrCreate : DatasetFieldCreate = E_CheckOrCreate : EnumCreateIfNotExist = E_CheckOrCreate
+        OptionalCreate = E_CheckOrCreate : RequireMustCreate = E_CheckOrCreate : [WriteOnly] = E_CheckOrCreate : apFMExNew = E_CheckOrCreate
+        apFieldCreate = E_CheckOrCreate : ePRIREFEN_NewCreate = E_CheckOrCreate
+        ' Names part 010 uses.
+        ApRequired = E_Yes : esriApMustExist = E_Yes : ApPresent = E_Check
+        ApCreateIfNotExist = E_CheckOrCreate : ArcHydro = E_CheckOrCreate
+        eAdd = E_CheckOrCreate : eInternalTool = E_CheckOrCreate
+        ' Names part 013 uses.
+        Mandatory = E_Yes
+        EnumNeedTrue = E_Yes
+        NotMandatory = E_Check
+        apFieldNullable = E_Check
+        ' Names parts 003, 013, 014, 024 and 025 use (as the build before part 005 had them).
+        AFME_OPTIONAL = E_Check
+        AddIfNotExist = E_CheckOrCreate
+        FieldIsRequired = E_Yes
+        ALWAYS = E_Yes
+        MUST_EXIST = E_Yes
+        apFRequired = E_Yes
+        iFldMustExistYes = E_Yes
+        ApFieldMustExistFalse = E_NOT
+        iFldMustExistNo = E_NOT
+        NotSure = E_Check
+        Should_Exist = E_Check
+        apFOptional = E_Check
+        ' Names part 007 uses, each the value its name stands for.
+        AP_ALWAYS_ADD = E_CheckOrCreate : AP_MUST_EXIST = E_Yes : AP_OPT = E_Check : AP_YES = E_Yes
+        apAlways = E_CheckOrCreate : apCheckNClicExist = E_Yes : APFIELD_EXIST = E_Yes : ApFieldDontCare = E_Check
+        apFieldMustCreate = E_CheckOrCreate : ApFieldMustExist_ifApLayerExists = E_Check : apFldExisting = E_Yes : apFldExistOrAppendOrCreate = E_CheckOrCreate
+        apFldOptional = E_Check : apFldRequired = E_Yes : ApMustExistAddDataOK = E_CheckOrCreate : apMustExistFalse = E_NOT
+        apMustExistTrue = E_Yes : apNonNull = E_Yes : apNullValid = E_Check : apNumeric = E_Yes
+        apReadOnly = E_Yes : apWillBeCreated = E_CheckOrCreate : eFieldForceAppend = E_CheckOrCreate : EmptyFieldIsValid = E_Check
+        FieldIsNullble = E_Check : NewField = E_CheckOrCreate : NotApplicable = E_Check : NotDefined = E_Check
+        Only_Once = E_Yes : tNo = E_NOT : WhileGP = E_Check
     End Enum
     ''' <summary>
     ''' Holds an ApFieldMustExist value as a Short. Nothing here checks that it is in the range 0 to

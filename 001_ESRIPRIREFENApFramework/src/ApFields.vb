@@ -637,6 +637,16 @@ SkipSetProperty:
             Return aListRep
         End Function
 
+        ' Names part 004 uses.
+        ''' <summary>Adds the field keyed by its TagName.</summary>
+        Public Overloads Function Add(ByRef pApField As ApField) As Integer
+            Return Me.Add(pApField, pApField.TagName)
+        End Function
+        ''' <summary>A string field named TagName, looked for and added where missing.</summary>
+        Overloads Function Create(ByVal TagName As String) As ApField
+            Return Create(TagName, ApField.ApFieldMustExist.E_CheckOrCreate)
+        End Function
+
         Overloads Function Create(ByVal TagName As String, _
                                   ByVal MustExist As ApField.ApFieldMustExist) As ApField
             ' The shortest form makes a string field whose Name, Desc and AliasName all equal

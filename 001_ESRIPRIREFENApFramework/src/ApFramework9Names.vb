@@ -153,4 +153,21 @@ Public Enum ApFieldMustExist
     apAddIfNotExist = E_CheckOrCreate
 End Enum
 
+' Names part 010 uses: the positions of GetApLayersByCollection's result (the layers, the error)
+' and the debug level that means no debugging.
+Public Enum ApDictionaryKeyConstants
+    RETURN_APLAYERS = ApConfigWork.FrameWorkReturns.ApLayers
+    RETURN_APERROR = ApConfigWork.FrameWorkReturns.ApErrorObj
+End Enum
+
+Public Enum eProgDebugLevel
+    K_NoDebug = 0
+End Enum
+
+' Name part 007 uses as the first argument of ApUtilsGen.GetDatasetByName, the parent window's
+' handle: 0, no window.
+Public Enum enumDataSetOpenType
+    FeatureDataset = 0
+End Enum
+
 End Namespace

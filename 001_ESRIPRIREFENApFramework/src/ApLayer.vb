@@ -122,6 +122,87 @@ Partial Public Class ApLayer
         keyWord_None = AnyLayer
         keyWord_Polygon = FeatureLayer
         tLayerFeature = FeatureLayer
+        ' Names part 004 uses, each the value its name stands for.
+        ExistingOptional = FeatureLayer
+        ApLayerTypeAny = AnyLayer : ApTableType = TableLayer : ApUnknown = Unknown : eExistingFeatureLayer = FeatureLayer
+        eExistingRasterLayer = RasterLayer : eSWMMLinkXLine = FeatureLayer : FileGDBFeatureclass = FeatureLayer : ImageLayer = RasterLayer
+        LT_Temporary = FeatureLayer : None = Unknown : Output = FeatureLayer : RasterCatalog = RasterCatalogLayer
+        RasterDataset = RasterLayer : TabularData = TableLayer : Vector = FeatureLayer
+        Undefined = Unknown : ALTUnknown = Unknown : AS_PASSED_IN = Unknown : AhUnknown = Unknown : ApAHTypeUnspecified = Unknown
+        ApLayerTypeNotDefined = Unknown : ApLayerUndefined = Unknown : ApLayerUnknown = Unknown : ApOther = Unknown
+        ApUnSpecLayerType = Unknown : ApUndefined = Unknown : ApUnknownLayer = Unknown : ApWorkSpace = Unknown
+        ApplyType = Unknown : LyrTypeUndefined = Unknown : N_A_Type = Unknown : SpecialFile = Unknown
+        TABLE_VIEW_NONE = Unknown : UndefinedLayer = Unknown : apltNotDefined = Unknown : apltUnknown = Unknown
+        atUndefined = Unknown : defINCREMENTAL = Unknown : eLayerTypeUnknown = Unknown : ePRIREFEN_LayerType_Unknown = Unknown
+        AH_StreamLine = FeatureLayer : ALTFeatureClass = FeatureLayer : APLYR_TYPE_FEATURE = FeatureLayer : APPolygonLayer = FeatureLayer
+        AhFc = FeatureLayer : ApAllFeatureClassType = FeatureLayer : ApEnumFeaLayer = FeatureLayer : ApFeatureClass = FeatureLayer
+        ApFeatureDatasetLayer = FeatureLayer : ApGeoDataset = FeatureLayer : ApGeoDatasetLayer = FeatureLayer : ApLayerFeatureClass = FeatureLayer
+        ApLayerTypeEdit = FeatureLayer : ApLayerTypeFeature = FeatureLayer : ApLayerTypeGDBFeatureClass = FeatureLayer : ApLayerTypeVector = FeatureLayer
+        ApShapefile = FeatureLayer : ApTemplateLayer = FeatureLayer : ApVector = FeatureLayer : ApVectorAll = FeatureLayer
+        ArcHydroSchemaLayer = FeatureLayer : Drainage = FeatureLayer : DrainageLine = FeatureLayer : EditLayer = FeatureLayer
+        EnumVector = FeatureLayer : ExistingMandatory = FeatureLayer : GNAT = FeatureLayer : GPFeatureLayerString = FeatureLayer
+        Geodatabase_FeatureClass = FeatureLayer : INPUTLayer = FeatureLayer : ITEMLayer = FeatureLayer : Junction = FeatureLayer
+        Line = FeatureLayer : LineLayer = FeatureLayer : NetworkAndMandatoryLayerType = FeatureLayer : Out = FeatureLayer
+        PolygonFeatureLayer = FeatureLayer : Polygon_Layer = FeatureLayer : Stream = FeatureLayer : TopologicalLayer = FeatureLayer
+        TypeJunction = FeatureLayer : ZLine3D = FeatureLayer : apFeatLayer = FeatureLayer : apFeature = FeatureLayer
+        apGDBFeatureClass = FeatureLayer : apPolyFC = FeatureLayer : apSinksPolygon = FeatureLayer : apltCrossSection = FeatureLayer
+        apltFeatureClassInDatabase = FeatureLayer : atFeatureclass = FeatureLayer : eLayerFeature = FeatureLayer : eLayerPolyline = FeatureLayer
+        eLayerTypePolygon = FeatureLayer : eModelBasinLayer = FeatureLayer : ePRIREFEN_LayerType_Feature = FeatureLayer : eTmSeriesFeatureClass = FeatureLayer
+        esriApLayerGdb = FeatureLayer : esriGeodatabasefc = FeatureLayer : shp_Polyline = FeatureLayer : stPolygonLayer = FeatureLayer
+        ALTRasterFileWorkspace = RasterLayer : APLYR_TYPE_RASTER = RasterLayer : AhRasterFile = RasterLayer : ApGridLayerType = RasterLayer
+        ApLayerRasterDataset = RasterLayer : ApRasterType = RasterLayer : GRID_DT = RasterLayer : LyrTypeRasterD8FDR = RasterLayer
+        apGDBRaster = RasterLayer : apGrid = RasterLayer : apSinkRaster = RasterLayer : eLayerTypeGrid = RasterLayer
+        ePRIREFEN_LayerType_Raster = RasterLayer : esriApGridLayer = RasterLayer
+        ApGDBTableType = TableLayer : ApLayerTypeTable = TableLayer : DomainLayer = TableLayer : apltXSectionTable = TableLayer
+        esriArbitraryTable = TableLayer
+        ApDataset = FeatureLayerOrTable
+        AH_GenLayer = AnyLayer : APPLAYER = AnyLayer : ApAHTypeAny = AnyLayer : ApAnyLayer = AnyLayer
+        ApDataContainerIn = AnyLayer : ApEnumLayer = AnyLayer : ApLayer = AnyLayer : ApLayerContent = AnyLayer
+        ApLayerTypeAll = AnyLayer : BaseApLayer = AnyLayer : DatLayer = AnyLayer : EOT_ANY_LAYER = AnyLayer
+        EOT_DATA_LAYER = AnyLayer : JustLayer = AnyLayer : ParentLayer = AnyLayer : apAnyType = AnyLayer
+        eDefaultDataLayer = AnyLayer
+        ' Names part 010 uses.
+        ApLyrFeatCls = FeatureLayer : ArcHydro = FeatureLayer : eVectorLayer = FeatureLayer
+        esriApEditLayer = FeatureLayer : esriApFeatureLayer = FeatureLayer
+        eTableView = TableLayer : Table = TableLayer
+        ' Names part 013 uses.
+        ENUM_FEATURE_LAYER = FeatureLayer
+        EnumFeatureLayer = FeatureLayer
+        apPoint = FeatureLayer
+        ENUM_RASTER_LAYER = RasterLayer
+        EnumRasterLayer = RasterLayer
+        ENUM_ANY_LAYER = AnyLayer
+        apTSTable = TableLayer
+        AGSMapServiceLayer = MapServerLayer
+        ' Names parts 003, 013, 014, 024 and 025 use (as the build before part 005 had them).
+        ATTRIBUTETABLE = TableLayer
+        apTypeTable = TableLayer
+        LT_ALL = AnyLayer
+        apltNone = Unknown
+        ApLayerTypeUnknown = Unknown
+        kApLayerTypeUnknown = Unknown
+        Feature_Class = FeatureLayer
+        apLtFeature = FeatureLayer
+        iTpFeature = FeatureLayer
+        Raster_Layer = RasterLayer
+        apLtGridFile = RasterLayer
+        TableType = TableLayer
+        ApGeoTable = TableLayer
+        apLtNonSpatialTable = TableLayer
+        iTpTable = TableLayer
+        FCp = FeatureLayer
+        Rasterp = RasterLayer
+        RasterCoverage = RasterLayer
+        ' Names part 007 uses, each the value its name stands for.
+        AP_FEATURE_LAYER = FeatureLayer : AP_RASTER_LAYER = RasterLayer : APANY_LAYER = AnyLayer : ApFolderType = Unknown
+        ApGeometricNetworkType = Unknown : ApGridLayer = RasterLayer : ApLayerType_FeatureLayer = FeatureLayer : ApLayerTypeFeatureDataset = FeatureLayer
+        ApLayerTypeStandard = AnyLayer : apLayGeoDBFC = FeatureLayer : apLtHydrographyLine = FeatureLayer : apLtRaster = RasterLayer
+        apLtVector = FeatureLayer : ApNetDatasetExtensionType = Unknown : apOtherLayer = AnyLayer : ApPGNetType = Unknown
+        ApRaster = RasterLayer : ApRasterCatalogType = RasterCatalogLayer : ApTableLayer = TableLayer : ApTabularDatasetType = TableLayer
+        apTemplate = AnyLayer : ApTINLayerType = TinLayer : apTpRasLayer = RasterLayer : apTpVectLayer = FeatureLayer
+        ApTypePolygon = FeatureLayer : ApTypeRaster = RasterLayer : ApTypeRasterLayer = RasterLayer : ApVectorType = FeatureLayer
+        CanBeFeatureLayer = FeatureLayer : eFcLayer = FeatureLayer : eGridLayer = RasterLayer : ESRI_FEATURE = FeatureLayer
+        FeatureClassType = FeatureLayer : GridCellIntersect = FeatureLayer : LAYER_ANY = AnyLayer : SURFACE_GRID = RasterLayer
     End Enum
     Public Enum ApLayerCreation
         E_CanNotCreate = 0
@@ -215,6 +296,56 @@ Partial Public Class ApLayer
         other = E_CanNotCreate
         yes = E_CanCreateOrAppend
         yesAddtoMap = E_CanCreateOrAppend
+        ' Names part 004 uses, each the value its name stands for.
+        CR_CreateAndUse = E_CanCreateOrAppend : DuringProcess = E_CanCreateOrAppend : No = E_CanNotCreate : [Nothing] = E_CanNotCreate
+        ApDontCreate = E_CanNotCreate : ApEnum_Required = E_CanNotCreate : ApEsriDataset = E_CanNotCreate : ApFromParent = E_CanNotCreate
+        ApFromView = E_CanNotCreate : ApLayerNoCreate = E_CanNotCreate : ApNotCreateDataset = E_CanNotCreate : ApShapefileorraster = E_CanNotCreate
+        DoNotCreate = E_CanNotCreate : EnumUseExisting = E_CanNotCreate : GeoDBFc = E_CanNotCreate : LOAD_FROM_GEODATABASE = E_CanNotCreate
+        NeverCreate = E_CanNotCreate : RequiredDrawExisting = E_CanNotCreate : ReturnIfExist = E_CanNotCreate : SELECT_FROM_GEODATABASE = E_CanNotCreate
+        ahUserRequired = E_CanNotCreate : apRasterRequired = E_CanNotCreate : eLayerZeroModel = E_CanNotCreate : gridLayer = E_CanNotCreate
+        ALCCreate = E_CanCreateOrAppend : APCRTN_TYPE_OUTPUT = E_CanCreateOrAppend : APL_CRE_COPY_OF_RASTER = E_CanCreateOrAppend : AccLyr_GP = E_CanCreateOrAppend
+        AddToMapAndGDB = E_CanCreateOrAppend : All = E_CanCreateOrAppend : ApCanCreateAndUpdate = E_CanCreateOrAppend : ApCreateByTemplate = E_CanCreateOrAppend
+        ApCreateIfMissing = E_CanCreateOrAppend : ApCreateIfNotExist = E_CanCreateOrAppend : ApCreateLayerFromNone = E_CanCreateOrAppend : ApCreateNew = E_CanCreateOrAppend
+        ApCreateQueryLater = E_CanCreateOrAppend : ApCreateTable = E_CanCreateOrAppend : ApCreatedLayer = E_CanCreateOrAppend : ApCreatedOrExistingLayer = E_CanCreateOrAppend
+        ApInMemory = E_CanCreateOrAppend : ApLayerCanCreateNotEmpty = E_CanCreateOrAppend : ApLayerCreate = E_CanCreateOrAppend : ApLayerCreationDelayed = E_CanCreateOrAppend
+        CreateIfNotExist = E_CanCreateOrAppend : CreateNew = E_CanCreateOrAppend : CreateNewWorkspaceElseException = E_CanCreateOrAppend : CreationNew = E_CanCreateOrAppend
+        Delayed = E_CanCreateOrAppend : Derived = E_CanCreateOrAppend : Dup = E_CanCreateOrAppend : EOC_CREATE_NEW = E_CanCreateOrAppend
+        GeodatabaseCopy = E_CanCreateOrAppend : MustCreate = E_CanCreateOrAppend : NewLayer = E_CanCreateOrAppend : NotExist = E_CanCreateOrAppend
+        OnDemand = E_CanCreateOrAppend : OutPut = E_CanCreateOrAppend : Path_NewNameOnly = E_CanCreateOrAppend : SearchThenCreate = E_CanCreateOrAppend
+        apGPOutput = E_CanCreateOrAppend : apLayAsNeeded = E_CanCreateOrAppend : canCreateLayer = E_CanCreateOrAppend : eCreateAppendToOutput = E_CanCreateOrAppend
+        eCreateNotExist = E_CanCreateOrAppend : eCreateNotMustExist = E_CanCreateOrAppend : ePRIREFEN_LayerCreation_NewDef = E_CanCreateOrAppend : ePRIREFEN_LayerCreation_NewFC = E_CanCreateOrAppend
+        esriApLayerCreationCreate = E_CanCreateOrAppend : esriApYesDependOnFlag = E_CanCreateOrAppend : esriApfFromCopy = E_CanCreateOrAppend : NEW_LAYER = E_CanCreateOrAppend
+        ApCreateFromScratch = E_CanCreateAndClear : ApCreateOverwrite = E_CanCreateAndClear : ApLayerCreationOverwrite = E_CanCreateAndClear : ForceCopy = E_CanCreateAndClear
+        Overwrite = E_CanCreateAndClear : Recreate = E_CanCreateAndClear : Temporary = E_CanCreateAndClear
+        ' Names part 010 uses.
+        ApLyrNone = E_CanNotCreate : ApMustExist = E_CanNotCreate
+        CreateNotAllowedInteractive = E_CanNotCreate : eOpenAlways = E_CanNotCreate
+        eUseExistingLayer = E_CanNotCreate : esriApUseExistingLayer = E_CanNotCreate
+        eAppendIfExisting = E_CanCreateOrAppend : eCreateTable = E_CanCreateOrAppend
+        CreateTemporary = E_CanCreateAndClear
+        ' Names part 013 uses.
+        mustexist = E_CanNotCreate
+        EnumNeverCreate = E_CanNotCreate
+        ApSelectExisting = E_CanNotCreate
+        createGeodatabase = E_CanCreateOrAppend
+        EnumAlwaysCreate = E_CanCreateAndClear
+        ' Names parts 003, 013, 014, 024 and 025 use (as the build before part 005 had them).
+        Open_Layer = E_CanNotCreate
+        PROMPT_ERROR_IF_NOTALREADY_EXISTS = E_CanNotCreate
+        iCreateRequired = E_CanNotCreate
+        apLcDefault = E_CanCreateOrAppend
+        ApLayerCreationAny = E_CanCreateOrAppend
+        CREATE_IF_NOTALREADY_EXISTS = E_CanCreateOrAppend
+        Create_FeatureClass = E_CanCreateOrAppend
+        iCreateVirtual = E_CanCreateOrAppend
+        QNF = E_CanNotCreate
+        TryGeodatabase = E_CanNotCreate
+        ' Names part 007 uses, each the value its name stands for.
+        AP_CREATE_NEW = E_CanCreateOrAppend : AP_CREATE_OR_OPEN = E_CanCreateOrAppend : AP_CREATE_OR_REPLACE = E_CanCreateAndClear : ApCreateByCopy = E_CanCreateOrAppend
+        ApCreateByUserSchema = E_CanCreateOrAppend : ApExisting = E_CanNotCreate : apLayCreateDynamic = E_CanCreateOrAppend : ApLayerCreation_Optional = E_CanCreateOrAppend
+        ApLayerCreationGDB = E_CanCreateOrAppend : ApLayerPreExist = E_CanNotCreate : apLayerPromptWhenCreate = E_CanCreateOrAppend : ApNew = E_CanCreateOrAppend
+        ApPreferedCreate = E_CanCreateOrAppend : apTempLayer = E_CanCreateOrAppend : CopyCloneFromTemplate = E_CanCreateOrAppend : CREATE_NEW = E_CanCreateOrAppend
+        layerCacheOnly = E_CanNotCreate : NewTempLayer = E_CanCreateOrAppend
     End Enum
     ' The state FindLayer (part 005) reports for a layer looked up in the map.
     Public Enum ApFindStatus
@@ -235,9 +366,39 @@ Partial Public Class ApLayer
         Kilometer = 5
         Meter = 6
     End Enum
+    ' Name part 007 uses: the kind of default workspace GetLocationType reports for a geodatabase
+    ' (ApConfigWork.LocationTypes: 1, a file geodatabase).
+    Public Enum ApWorkspaceType
+        ApGeodatabaseType = ApConfigWork.LocationTypes.E_FGDB
+    End Enum
     Public Enum ApHas
         E_HasNot = 0
         E_Has = 1
+        ' Names part 004 uses, each the value its name stands for.
+        ApHasNo = E_HasNot : apHasNone = E_HasNot : ApNo = E_HasNot : ApNone = E_HasNot
+        apUnknown = UnDefined : Disabled = E_HasNot : [Nothing] = E_HasNot : Yes = E_Has
+        UnDefined = -1
+        ApHas_Off = E_HasNot : ApHas_nothing = E_HasNot : False_ = E_HasNot : HAS_NONE = E_HasNot
+        HasNone = E_HasNot : NONE = E_HasNot : No = E_HasNot : eHasNo = E_HasNot
+        eNone = E_HasNot : non = E_HasNot
+        ApHasTrue = E_Has : ApHasYes = E_Has : ApHas_On = E_Has : ApHas_Yes = E_Has
+        Defined = E_Has : eHasYes = E_Has
+        AHUnknown = UnDefined : ApDontCare = UnDefined : ApHasAny = UnDefined : ApHasDontCare = UnDefined
+        ApHasTypeDoNotCare = UnDefined : ApHasUndefined = UnDefined : ApNotCare = UnDefined : DontCare = UnDefined
+        HasNotDefined = UnDefined : NotConstrainedByHas = UnDefined : Unknown = UnDefined : ahDontCare = UnDefined
+        apNotSet = UnDefined : eDontCare = UnDefined : eHasNotSpecified = UnDefined : ePRIREFEN_Has_Unknown = UnDefined
+        hasUnknown = UnDefined
+        ' Names part 013 uses.
+        mustexist = E_Has
+        EnumHasTrue = E_Has
+        notrequired = E_HasNot
+        EnumHasDontCare = E_HasNot
+        ' Names parts 003, 013, 014, 024 and 025 use (as the build before part 005 had them).
+        kApHasNone = E_HasNot
+        AH_NONE = E_HasNot
+        ' Names part 007 uses, each the value its name stands for.
+        AP_FEAT_NO = E_HasNot : APHAS_NONE = E_HasNot : ApHasNothing = E_HasNot : apHasOptional = E_HasNot
+        Geometry = E_Has
     End Enum
 
     ''' <summary>

@@ -736,5 +736,15 @@ Public Class ApLayers
         Return oNewApLayers
     End Function
 #End Region
+    ' Names part 004 uses.
+    ''' <summary>Adds the layer keyed by its TagName.</summary>
+    Public Overloads Sub Add(ByRef oApLayer As ApLayer)
+        Me.Add(oApLayer, oApLayer.TagName)
+    End Sub
+    ' Names part 007 uses: the keys of GetApLayersByCollection's result (the layers, the error).
+    Public Enum ApLayerNotThere
+        apApRGBLayersError = ApConfigWork.FrameWorkReturns.ApLayers
+        apApErrorObject = ApConfigWork.FrameWorkReturns.ApErrorObj
+    End Enum
 End Class
 End Namespace

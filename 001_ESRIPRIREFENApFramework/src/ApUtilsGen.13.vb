@@ -433,7 +433,7 @@ ReturnPoint:
                 End If
 
                 'create the path first
-                MakeSureDirectoryPathExists(sPath)
+                ApConfigWork.MakeSureDirectoryPathExists(sPath)
                 ' If the factory class cannot be constructed, it is created from its ProgID
                 ' instead. If both fail, Create throws and the outer handler logs it.
                 Try

@@ -4108,6 +4108,35 @@ UpdateUniqueIDTableSeed_End:
 
 #End Region
 
+    ' Names part 004 uses.
+    ''' <summary>The unique ID tables with the ID name field named too (the layer key table's IDNAME field).</summary>
+    Public Sub CreateUniqueIdTables(ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal UniqueIdTableName As String, ByVal LayerKeyTableName As String,
+                                    ByVal LayerKeyFld As String, ByVal UniqueIdFld As String, ByVal LayerNameFld As String, ByVal sConfigName As String, ByVal IDNameFld As String)
+        CreateUniqueIdTables(pWorkspace, UniqueIdTableName, LayerKeyTableName, LayerKeyFld, UniqueIdFld, LayerNameFld, sConfigName)
+    End Sub
+    ''' <summary>The configuration's XML manager (XMLMgr).</summary>
+    Public ReadOnly Property pXMLMgr() As ApXmlMgr
+        Get
+            Return Me.XMLMgr
+        End Get
+    End Property
+    ''' <summary>The debug level of the configuration (GetProgDebug).</summary>
+    Public ReadOnly Property iProgDebug() As Integer
+        Get
+            Return GetProgDebug()
+        End Get
+    End Property
+    ''' <summary>The name of the unique ID table (E_HYDROIDTABLENAME) or of the layer key table (E_LAYERKEYTABLENAME).</summary>
+    Public Function GetAppConst(ByVal lngIndex As ApConfigWork.ApProgConstants) As String
+        Select Case lngIndex
+            Case ApConfigWork.ApProgConstants.E_HYDROIDTABLENAME
+                Return GetResString(ApConfigWork.ApKeyConstants.E_UniqueIdTable)
+            Case ApConfigWork.ApProgConstants.E_LAYERKEYTABLENAME
+                Return GetResString(ApConfigWork.ApKeyConstants.E_LayerKeyTable)
+        End Select
+        Return ""
+    End Function
+
 End Class
 
 End Namespace

@@ -31,4 +31,31 @@ Public Class ApFlowSplitMgr
             Return m_Splitters.Splitters.Select(Function(o) o.NextDownID).Distinct().ToList()
         End Get
     End Property
+    ' Names part 004 uses.
+    ''' <summary>The lines that split, each with the lines downstream of its split.</summary>
+    Public ReadOnly Property FlowSplits As Dictionary(Of Integer, List(Of Integer))
+        Get
+            Dim d As New Dictionary(Of Integer, List(Of Integer))
+            For Each o As ApSplitter In m_Splitters.Splitters
+                If Not d.ContainsKey(o.FeatureID) Then d.Add(o.FeatureID, New List(Of Integer))
+                d(o.FeatureID).Add(o.NextDownID)
+            Next
+            Return d
+        End Get
+    End Property
+
+    ''' <summary>The lines downstream of the split of the line (none when it does not split).</summary>
+    Public Function GetDownstreamSplits(ByVal nHydroID As Integer) As List(Of Integer)
+        Return m_Splitters.Splitters.Where(Function(o) o.FeatureID = nHydroID).Select(Function(o) o.NextDownID).ToList()
+    End Function
+
+    ''' <summary>The lines that split into the line.</summary>
+    Public Function GetUpstreamIDs(ByVal nHydroID As Integer) As List(Of Integer)
+        Return m_Splitters.Splitters.Where(Function(o) o.NextDownID = nHydroID).Select(Function(o) o.FeatureID).ToList()
+    End Function
+
+    ''' <summary>Whether a split line flows into the line.</summary>
+    Public Function HasUpStreamLine(ByVal nHydroID As Integer) As Boolean
+        Return m_Splitters.Splitters.Exists(Function(o) o.NextDownID = nHydroID)
+    End Function
 End Class

@@ -99,4 +99,24 @@ Partial Public Class ArcHydroOp
         Return 0
     End Function
 
+    ' Names part 004 uses.
+    ''' <summary>
+    ''' Writes the flows of HEC-HMS run runName (hmsFile) into the HEC-RAS flow file rasFlowFile
+    ''' (steady or unsteady) at the cross sections of apLayers. sError is empty on success, else
+    ''' the reason it failed. The HMS results are kept in a HEC-DSS file, which cannot be read
+    ''' here, so the flow file is never updated.
+    ''' </summary>
+    Public Shared Function UpdateRASFlow(ByVal apLayers As ApLayers, ByVal rasFlowFile As String, ByVal hmsFile As String, ByVal runName As String,
+                                         ByVal debuglevel As Integer, ByVal trackcancel As ITrackCancel, ByVal messages As IGPMessages,
+                                         ByRef sError As String, ByVal isSteady As Boolean) As String
+        If rasFlowFile = "" OrElse Not IO.File.Exists(rasFlowFile) Then
+            sError = "HEC-RAS flow file " & rasFlowFile & " does not exist."
+        ElseIf hmsFile = "" OrElse Not IO.File.Exists(hmsFile) Then
+            sError = "HEC-HMS project file " & hmsFile & " does not exist."
+        Else
+            sError = "The HEC-HMS results of run " & runName & " (HEC-DSS) cannot be read on this machine; " & rasFlowFile & " was not updated."
+        End If
+        If (debuglevel And 1) = 1 Then ApConfig.Write2Log("UpdateRASFlow: " & sError)
+        Return ""
+    End Function
 End Class

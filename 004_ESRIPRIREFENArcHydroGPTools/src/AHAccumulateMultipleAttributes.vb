@@ -541,7 +541,7 @@ Public Class AHAccumulateMultipleAttributes
                 With m_apProgMgr.pMxDoc
                     'Set the contents view panel to geography. 
                     'change the below method to .set_ContentsView(1,...) if you want to change the tablepanel:
-                    Dim contentsViewMap1 As ESRI.ArcGIS.ArcMapUI.IContentsView = .get_ContentsView(0)
+                    Dim contentsViewMap1 As ESRI.ArcGIS.ArcMapUI.IContentsView = .ContentsView(0)
                     .CurrentContentsView = contentsViewMap1
                     'Refresh the contents view panel
                     .UpdateContents()

@@ -267,7 +267,7 @@ Public Class AHAccumulateSCurve
             ' The status bar is only available when a program manager exists in the map; otherwise
             ' Nothing is passed.
             If Not ApConfigGP.ApProgMgrInMap Is Nothing Then
-                pStatusBar = ApConfigGP.ApProgMgrInMap.pStatusBar
+                pStatusBar = ApConfigGP.ApProgMgrInMap.pUtils.pStatusBar
             End If
             Dim strErrMsg As String = ""
             ' The source and target IDs go through CType to Integer, so non-numeric text throws
@@ -580,7 +580,7 @@ Public Class AHAccumulateSCurve
                 m_TSTypeTableIndex = 2
 
                 '(ts_type + variable_source + time_step)
-                Dim gpDomain As IGPDomain = ApConfigGP.ReturnStringDomain("")
+                Dim gpDomain As IGPDomain = ApConfigGP.ReturnStringDomain(New String() {""})
                 APParam = ApConfigGP.GetGPParameterStringDomain(gpDomain, "", "tsvarid_source", "Source Time Series Variable ID", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 APParameters.Add(APParam)
                 m_TSTypeSourceIndex = 3

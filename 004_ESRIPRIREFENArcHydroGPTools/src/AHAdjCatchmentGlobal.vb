@@ -572,7 +572,7 @@ Public Class AHAdjCatchmentGlobal
                                     ' a band of that width along its boundary is left out of the
                                     ' test. The catchment is skipped when CheckDisadjoint returns
                                     ' True.
-                                    If CheckDisadjoint(CType(pGCatPoly, ITopologicalOperator2).Buffer(-pRiverShrinkDist), pCURLineShrinked) Then GoTo NextLCatch
+                                    If ApConfigGPSS.CheckDisadjoint(CType(pGCatPoly, ITopologicalOperator2).Buffer(-pRiverShrinkDist), pCURLineShrinked) Then GoTo NextLCatch
                                     Dim gridID As Integer = pSCGCatFeat.Value(pLocalGridIDField)
                                     pQF = New QueryFilter
                                     ' GRIDID is read as an Integer, so the value goes into the

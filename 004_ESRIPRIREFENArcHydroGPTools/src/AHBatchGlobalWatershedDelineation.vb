@@ -171,7 +171,7 @@ Public Class AHBatchGlobalWatershedDelineation
                 m_DataPathIndex = 4
 
                 'clear_features becaues box was not checked, this option was one step after ModelBuilder call due to defect
-                Dim clearFeaturesDomain As ICodedValueDomain = ApConfigGP.ReturnBooleanDomain("CLEARFEATURES_YES", "CLEARFEATURES_NO")
+                Dim clearFeaturesDomain As IGPCodedValueDomain = ApConfigGP.ReturnBooleanDomain("CLEARFEATURES_YES", "CLEARFEATURES_NO")
                 newParameter = ApConfigGP.GetGPParameterBoolean(clearFeaturesDomain, False, "clear_features", "Clear Existing Features", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 [paramArray].Add(newParameter)
                 m_clearfeaturesIndex = 5

@@ -273,7 +273,7 @@ Public Class AHBatchWatershedDelineationforPolygons
             Dim errMsg As String
             ' The licence is checked before anything else. A non-empty errMsg means the check
             ' failed, and the tool stops without touching any data.
-            CheckSpatialAnalystLicense(errMsg)
+            RasterHelper.CheckSpatialAnalystLicense(errMsg)
             If errMsg <> "" Then
                 message.AddError(2, errMsg)
                 Return

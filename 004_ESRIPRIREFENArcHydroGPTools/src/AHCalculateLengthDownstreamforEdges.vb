@@ -234,7 +234,7 @@ Public Class AHCalculateLengthDownstreamforEdges
           Dim idx As Integer
 
           For idx = 0 To pInVals.Count - 1
-            Dim pIGpValue As IGPValue = pInVals.Value(idx)
+            Dim pIGpValue As IGPValue = pInVals.get_Value(idx)
             Dim pInFeatureClass As IFeatureClass = Nothing
             Dim pQueryFilter As IQueryFilter = Nothing
             m_gpUtilities.DecodeFeatureLayer(pIGpValue, pInFeatureClass, pQueryFilter)

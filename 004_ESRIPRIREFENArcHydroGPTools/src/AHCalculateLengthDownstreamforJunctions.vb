@@ -235,7 +235,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
                     pInputMV = pGPValue
 
                     For i = 0 To pInputMV.Count - 1
-                        pGPValue = pInputMV.Value(i)
+                        pGPValue = pInputMV.get_Value(i)
                         m_gpUtilities.DecodeFeatureLayer(pGPValue, pFeatureClass, Nothing)
                         If Not pFeatureClass Is Nothing Then
 

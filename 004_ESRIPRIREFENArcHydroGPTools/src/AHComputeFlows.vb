@@ -403,7 +403,7 @@ Public Class AHComputeFlows
             If TargetVectorLocation <> "" Then
                 Dim names() As String = TargetVectorLocation.Split("\")
                 Dim TargetPath As String = TargetVectorLocation
-                If Not m_apProgMgr.pUtils.OpenVectorWorkSpace(TargetVectorLocation) Is Nothing Then
+                If Not m_apProgMgr.pUtils.OpenVectorWorkSpace(TargetVectorLocation, 0) Is Nothing Then
 
                 ElseIf (TargetVectorLocation.ToLower.EndsWith(".mdb") Or TargetVectorLocation.ToLower.EndsWith(".gdb")) Then
                     Dim FileGDBName As String = names(names.Length - 1)

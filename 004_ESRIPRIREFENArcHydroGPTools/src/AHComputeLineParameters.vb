@@ -85,7 +85,7 @@ Public Class AHComputeLineParameters
 				pOutFeatures = New GPParameter
 
 				Dim pApLayer As ApLayer
-				pApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Line", strName, True, ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApHas.Nothing, ApHas.Nothing, Nothing)
+				pApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Line", strName, True, ApLayer.ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.Nothing, ApLayer.ApHas.Nothing, Nothing)
 				pInFeatures = GetGPParameterFromApLayer("", pApLayer, "in_line_features", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired, 0)
 				pParaArray.Add(pInFeatures)
 
@@ -93,7 +93,7 @@ Public Class AHComputeLineParameters
 				' Execute and UpdateParameters read values by these indexes.
 				m_lineIndex = 0
 
-				pApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "LineRaster", strName, True, ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApHas.Nothing, ApHas.Nothing, Nothing)
+				pApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "LineRaster", strName, True, ApLayer.ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.Nothing, ApLayer.ApHas.Nothing, Nothing)
 				pInFeatures = GetGPParameterFromApLayer("", pApLayer, "in_line_raster", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional, 0)
 				pParaArray.Add(pInFeatures)
 				m_linerasterindex = 1
@@ -268,7 +268,7 @@ Public Class AHComputeLineParameters
 
 			' Nothing runs without a Spatial Analyst license. Any returned text counts as
 			' failure.
-			CheckSpatialAnalystLicense(strErr)
+			ESRI.PRIREFEN.ApHydro.RasterHelper.CheckSpatialAnalystLicense(strErr)
 			If strErr <> "" Then
 				message.AddError(2, strErr)
 				Return
@@ -301,7 +301,7 @@ Public Class AHComputeLineParameters
 				paraGPStream = paramvalues.Element(m_lineIndex)
 				m_gpUtilities.UnpackGPValue(paraGPStream)
 
-				RivApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Line", strTag, True, ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApHas.Nothing, ApHas.Nothing, Nothing)
+				RivApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Line", strTag, True, ApLayer.ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.Nothing, ApLayer.ApHas.Nothing, Nothing)
 				pGPOutputStream = GPValueFromApLayer(strTag, RivApLayer, esriGPParameterDirection.esriGPParameterDirectionInput)
 
 				m_gpUtilities.PackGPValue(pGPOutputStream, paraGPStream)
@@ -547,7 +547,7 @@ Public Class AHComputeLineParameters
 			pApfld = pApFields.Create("HYDROID", ApField.ApFieldMustExist.Should)
 			pApFields.Add(pApfld, pApfld.TagName)
 			' GRIDID and gridcode are expected only when a line raster was supplied.
-			If pGPLineRaster.GetAsText <> "" Then
+			If pVarGPLineRaster.GetAsText <> "" Then
 				pApfld = pApFields.Create("GRIDID", ApField.ApFieldMustExist.MayExist)
 				pApFields.Add(pApfld, pApfld.TagName)
 				pApfld = pApFields.Create("gridcode", ApField.ApFieldMustExist.MayExist)
@@ -563,7 +563,7 @@ Public Class AHComputeLineParameters
 			dictNetworkLayer.Add(pApLayer.TagName, pVarGPLine)
 			'Generate the same for LineRaster Layers if it is potentially populated with parameters
 
-			If pGPLineRaster.GetAsText <> "" Then
+			If pVarGPLineRaster.GetAsText <> "" Then
 				' A supplied line raster must exist. It is matched by its tag through
 				' dictNetworkLayer.
 				pApLayer = pApLayers.Create("LineRaster", True, ApLayer.ApLayerType.ExistingMandatory)
@@ -838,7 +838,7 @@ Public Class AHComputeLineParameters
 				paraGPWShd = paramvalues.Element(m_outputFCIndex)
 				pApLayer = pApLayer1.GetApLayerByTagName("Line")
 				UpdateGPParameterWithFields(paraGPWShd, pApLayer, _
-				GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayer.TagName, "", True, ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApHas.Nothing, ApHas.Nothing, Nothing))
+				GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayer.TagName, "", True, ApLayer.ApLayerType.ExistingOptional, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.Nothing, ApLayer.ApHas.Nothing, Nothing))
 
 				' The input is copied to the output before the output properties are taken
 				' from the environment. The result is then packed back into the output

@@ -492,7 +492,7 @@ Public Class AHComputeTimeofConcentrationforLongestFlowPath
 
             ' The longest flow path input's text is passed with the resolved layers. Any text left
             ' in sErr is reported as an error once the computation returns.
-            ComputeTimeofConcentrationforLongestFlowPath(aplayers, lfpFtGPValue.GetAsText, ApConfigBasic.ProgDebugLevel, trackcancel, message, sErr)
+            ArcHydroOp.ComputeTimeofConcentrationforLongestFlowPath(aplayers, lfpFtGPValue.GetAsText, ApConfigBasic.ProgDebugLevel, trackcancel, message, sErr)
 
             If sErr <> "" Then message.AddError(2, sErr)
             Return

@@ -339,7 +339,7 @@ Public Class AHDEMReconditioning
             Dim strExtStatus As String
             ' The Spatial Analyst check comes first, so the tool stops before any validation or
             ' layer lookup when the extension is unavailable.
-            CheckSpatialAnalystLicense(strExtStatus)
+            RasterHelper.CheckSpatialAnalystLicense(strExtStatus)
             If strExtStatus <> "" Then
                 message.AddError(2, strExtStatus)
                 Exit Sub

@@ -50,7 +50,7 @@ Public Class AHDrainageLineProcessing
     ''' <summary>
     ''' Specifies the unique name of this function
     ''' </summary>
-    Public ReadOnly Property Name As String
+    Public ReadOnly Property Name As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "DrainageLineProcessing"
         End Get
@@ -59,7 +59,7 @@ Public Class AHDrainageLineProcessing
     ''' <summary>
     ''' Specifies the geoprocessing display name
     ''' </summary>
-    Public ReadOnly Property DisplayName As String
+    Public ReadOnly Property DisplayName As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Drainage Line Processing"
         End Get
@@ -469,7 +469,7 @@ Public Class AHDrainageLineProcessing
         End Get
     End Property
 
-    Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName1() As String
         Get
 
         End Get
@@ -513,7 +513,7 @@ Public Class AHDrainageLineProcessing
         End Get
     End Property
 
-    Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Private ReadOnly Property Name1() As String
         Get
 
         End Get

@@ -236,7 +236,7 @@ Public Class AHDrainagePointProcessing
           Dim errString As String
           ' The license check comes first, and an empty errString means success; the same
           ' convention is used after each later step.
-          Call CheckSpatialAnalystLicense(errString)
+          Call RasterHelper.CheckSpatialAnalystLicense(errString)
           If errString <> "" Then
               message.AddError(2, errString)
               Exit Sub

@@ -296,7 +296,7 @@ Public Class AHExtendLines
                             Dim pMsg As String
                             ' Bit test: verbose timing output only when the dbgVerbose flag is set
                             ' in ProgDebugLevel.
-                            If (ApConfigBasic.ProgDebugLevel And ApConfigBasic.DebugLevel.dbgVerbose) = ApConfigBasic.DebugLevel.dbgVerbose Then
+                            If (ApConfigBasic.ProgDebugLevel And ApConfigBasic.ApDebugLevel.DBG_MSG) = ApConfigBasic.ApDebugLevel.DBG_MSG Then
                                 pMsg = "Done collecting inputs. ddt=" & ApConfigBasic.GetDSMsg(dDebugCurT)
                                 ' Without a message object, status goes to the program manager
                                 ' instead.
@@ -318,7 +318,7 @@ Public Class AHExtendLines
                             End If
 
                             If Not message Is Nothing AndAlso _
-                                (ApConfigBasic.ProgDebugLevel And ApConfigBasic.DebugLevel.dbgVerbose) = ApConfigBasic.DebugLevel.dbgVerbose Then
+                                (ApConfigBasic.ProgDebugLevel And ApConfigBasic.ApDebugLevel.DBG_MSG) = ApConfigBasic.ApDebugLevel.DBG_MSG Then
                                 pMsg = "Done copy fc to " & outFcString & ". ddt=" & ApConfigBasic.GetDSMsg(dDebugCurT)
                                 message.AddMessage(pMsg)
                                 dDebugCurT = System.DateTime.Now.Ticks
@@ -396,17 +396,17 @@ Public Class AHExtendLines
                 Case ArcGIS.esriSystem.esriUnits.esriCentimeters
                     dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.centimeter)
                 Case ArcGIS.esriSystem.esriUnits.esriMiles
-                    dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.miles)
+                    dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.Mile)
                 Case ArcGIS.esriSystem.esriUnits.esriMeters
                     dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.meter)
                 Case ArcGIS.esriSystem.esriUnits.esriInches
                     dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.inch)
                 Case ArcGIS.esriSystem.esriUnits.esriFeet
-                    dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.feet)
+                    dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.Foot)
                 Case ArcGIS.esriSystem.esriUnits.esriYards
                     ' VB evaluates / and * left to right, so this is (1 / feet factor) * 3, the
                     ' length of three feet in meters.
-                    dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.feet) * 3
+                    dUnitConv = 1 / ApConfigBasic.Meter2OtherUnit(ApConfigBasic.OtherUnit.Foot) * 3
                 ' Unknown units, including the esriUnknownUnits default of the distance parameter,
                 ' and any unit not listed keep a factor of 1, so the value is taken as meters.
                 Case Else

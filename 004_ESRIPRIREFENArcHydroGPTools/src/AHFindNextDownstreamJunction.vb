@@ -72,7 +72,7 @@ Public Class AHFindNextDownstreamJunction
                 Dim pOutJunctionParam As IGPParameterEdit3 = New GPParameterClass
                 ap_jctLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Junction", nodeKey, _
                                 True, ApLayer.ApLayerType.TABLE_VIEW_NONE, _
-                                geometryType:=esriGeometryType.esriGeometryPoint)
+                                ShapeType:=esriGeometryType.esriGeometryPoint)
                 pJunctionLayerPrm = GetGPParameterFromApLayer("", ap_jctLayer, "in_junction_features", _
                                 esriGPParameterDirection.esriGPParameterDirectionInput, _
                                 esriGPParameterType.esriGPParameterTypeRequired)
@@ -161,7 +161,7 @@ Public Class AHFindNextDownstreamJunction
                 m_gpUtilities.UnpackGPValue(pGpParam)
                 jctApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Junction", jctTableName, _
                                    True, ApLayer.ApLayerType.TABLE_VIEW_NONE, _
-                                   geometryType:=esriGeometryType.esriGeometryPoint)
+                                   ShapeType:=esriGeometryType.esriGeometryPoint)
                 gpVal = GPValueFromApLayer(jctTableName, jctApLayer, esriGPParameterDirection.esriGPParameterDirectionInput)
                 m_gpUtilities.PackGPValue(gpVal, pGpParam)
                 ' Forces revalidation so the substituted value is checked.
@@ -353,7 +353,7 @@ Public Class AHFindNextDownstreamJunction
                 Dim configApLayer As ApLayer
                 configApLayer = GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, dischargeLyr.TagName, "", _
                                 True, ApLayer.ApLayerType.TABLE_VIEW_NONE, _
-                                geometryType:=esriGeometryType.esriGeometryPoint)
+                                ShapeType:=esriGeometryType.esriGeometryPoint)
                 ' NEXTDOWNID is listed as optional, matching Execute, which adds it when missing.
                 UpdateGPParameterWithFields(junctionLyrPrm, dischargeLyr, configApLayer)
             End If

@@ -203,7 +203,12 @@ Public Class AHGPFunctionFactory
                     Return New AHGlobalBatchProcessing
 
                 Case "BatchProcessing"
-                    Return New AHBatchProcessing
+                    Return Nothing ' no class of this tool stands in the part
+
+                Case "DrainageLineFromStream"
+                    Return New AHDrainageLineFromStream
+                Case "StreamSegmentationFromDrainageLine"
+                    Return New AHStreamSegFromDrainageLine
 
                 Case "AdjustFlowDirectionInStreams"
                     Return New AHAdjustFlowDirectioninStreams

@@ -290,7 +290,7 @@ Public Class AHGenerateFlowPath
         Try
             ' The licence is checked first, so nothing is read or created without it. An error of
             ' code 2 ends the tool.
-            CheckSpatialAnalystLicense(sMessage)
+            RasterHelper.CheckSpatialAnalystLicense(sMessage)
             If sMessage <> "" Then
                 message.AddError(2, sMessage)
                 Return
@@ -394,7 +394,7 @@ Public Class AHGenerateFlowPath
 
             ' GenerateFlowPath reports failure through sMessage; a non-empty message is turned
             ' into a tool error and ends execution.
-            GenerateFlowPath(aGPLayers, iDebug, trackcancel, message, sMessage)
+            ArcHydroOp.GenerateFlowPath(aGPLayers, iDebug, trackcancel, message, sMessage)
             If sMessage <> "" Then
                 message.AddError(2, sMessage)
                 Return

@@ -275,14 +275,14 @@ Public Class AHGenerateTR55ZoneGridusingLongestFlowPath
             m_parameters = paramvalues
 
             ' 1. longest_flow_path layer :in_longestflowpath_features
-            Dim pInLFPParam As IGPParameter = paramvalues(m_lfpIndex)
+            Dim pInLFPParam As IGPParameter = paramvalues.Element(m_lfpIndex)
             Dim pInLFPValue As IGPValue = m_gpUtilities.UnpackGPValue(pInLFPParam)
             ' The output takes its properties from the input only once an input is chosen. While
             ' the input is empty, the output value is left as it is.
             If Not pInLFPValue.IsEmpty() Then
                 ' found longest flow path parameter, get its file path, get the folder and set output value
                 pInLFPValue = m_gpUtilities.UnpackGPValue(pInLFPParam)
-                Dim pOutLFPTR55Param As IGPParameter = paramvalues(m_outlfptcIndex)
+                Dim pOutLFPTR55Param As IGPParameter = paramvalues.Element(m_outlfptcIndex)
                 Dim pOutLFPTR55Value As IGPValue = m_gpUtilities.UnpackGPValue(pOutLFPTR55Param)
                 ApConfigGP.UpdateOutputProperties(pEnvMgr, pInLFPValue, pOutLFPTR55Value)
                 m_gpUtilities.PackGPValue(pOutLFPTR55Value, pOutLFPTR55Param)
@@ -329,17 +329,17 @@ Public Class AHGenerateTR55ZoneGridusingLongestFlowPath
             Dim iDebugLevel As Integer = ApFramework.ApConfigBasic.ProgDebugLevel
 
             'get parameters
-            Dim pStrmLnParam As IGPParameter = paramvalues(m_lfpIndex)
+            Dim pStrmLnParam As IGPParameter = paramvalues.Element(m_lfpIndex)
             Dim pStrmLnVal As IGPValue = m_gpUtilities.UnpackGPValue(pStrmLnParam)
 
-            Dim pOverlandFlowDistParam As IGPParameter = paramvalues(m_overlandDistIndex)
+            Dim pOverlandFlowDistParam As IGPParameter = paramvalues.Element(m_overlandDistIndex)
             Dim pOverlandFlowDistVal As IGPValue = m_gpUtilities.UnpackGPValue(pOverlandFlowDistParam)
 
-            Dim pHydroEdgeParam As IGPParameter = paramvalues(m_hydroEdgeIndex)
+            Dim pHydroEdgeParam As IGPParameter = paramvalues.Element(m_hydroEdgeIndex)
             Dim pHydroEdgeVal As IGPValue = m_gpUtilities.UnpackGPValue(pHydroEdgeParam)
 
 
-            Dim pOutLFPTR55TCParam As IGPParameter = paramvalues(m_outlfptcIndex)
+            Dim pOutLFPTR55TCParam As IGPParameter = paramvalues.Element(m_outlfptcIndex)
             Dim pOutLFPTR55TCVal As IGPValue = m_gpUtilities.UnpackGPValue(pOutLFPTR55TCParam)
 
             'set data layers

@@ -806,7 +806,7 @@ Public Class AHGreenAmptCalculation
             ' A status bar is available only when a progress manager exists in the map; otherwise
             ' pProg stays Nothing.
             If Not ApConfigGP.ApProgMgrInMap Is Nothing Then
-                pProg = ApConfigGP.ApProgMgrInMap.pStatusBar
+                pProg = ApConfigGP.ApProgMgrInMap.pUtils.pStatusBar
             End If
 
             Dim sEffPorosityCoeff As String

@@ -33,12 +33,12 @@ Public Class AHIntersect
     Public Sub New()
         m_geoProcessor = New GeoProcessor
     End Sub
-    Public ReadOnly Property Name As String
+    Public ReadOnly Property Name As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
         Get
             Return "IntersectAreas"
         End Get
     End Property
-    Public ReadOnly Property DisplayName As String
+    Public ReadOnly Property DisplayName As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
             Return "Intersect Areas"
         End Get
@@ -57,7 +57,7 @@ Public Class AHIntersect
     Private m_fromFeatureIndex As Integer
     Private m_toFeatureIndex As Integer
     Private m_intersectFeatureIndex As Integer
-    Public ReadOnly Property ParameterInfo As IArray
+    Public ReadOnly Property ParameterInfo As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
             Try
                 ' The ArcHydro manager of the current map is used when there is one. Otherwise
@@ -438,7 +438,7 @@ Public Class AHIntersect
         End Try
     End Sub
 
-    Public ReadOnly Property FullName As ESRI.ArcGIS.esriSystem.IName
+    Public ReadOnly Property FullName As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
             ' The name comes from the function factory under "IntersectAreas", which must
             ' match the Name property.
@@ -450,13 +450,13 @@ Public Class AHIntersect
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext As Integer
+    Public ReadOnly Property HelpContext As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile As String
+    Public ReadOnly Property HelpFile As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
             Return "arc_hydro_toolbox.chm"
         End Get
@@ -466,24 +466,24 @@ Public Class AHIntersect
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String
+    Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID As ESRI.ArcGIS.esriSystem.UID
+    Public ReadOnly Property DialogCLSID As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
             'dialog is allowed.
             Return Nothing
         End Get
     End Property
-    Private ReadOnly Property DialogCLSID1 As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+    Private ReadOnly Property DialogCLSID1 As ESRI.ArcGIS.esriSystem.UID
         Get
 
         End Get
     End Property
-    Private ReadOnly Property DisplayName1 As String Implements IGPFunction2.DisplayName
+    Private ReadOnly Property DisplayName1 As String
         Get
 
         End Get
@@ -491,7 +491,7 @@ Public Class AHIntersect
     Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
 
     End Sub
-    Private ReadOnly Property FullName1 As IName Implements IGPFunction2.FullName
+    Private ReadOnly Property FullName1 As IName
         Get
 
         End Get
@@ -500,12 +500,12 @@ Public Class AHIntersect
 
     End Function
 
-    Private ReadOnly Property HelpContext1 As Integer Implements IGPFunction2.HelpContext
+    Private ReadOnly Property HelpContext1 As Integer
         Get
 
         End Get
     End Property
-    Private ReadOnly Property HelpFile1 As String Implements IGPFunction2.HelpFile
+    Private ReadOnly Property HelpFile1 As String
         Get
 
         End Get
@@ -515,17 +515,17 @@ Public Class AHIntersect
 
     End Function
 
-    Private ReadOnly Property MetadataFile1 As String Implements IGPFunction2.MetadataFile
+    Private ReadOnly Property MetadataFile1 As String
         Get
 
         End Get
     End Property
-    Private ReadOnly Property Name1 As String Implements IGPFunction2.Name
+    Private ReadOnly Property Name1 As String
         Get
 
         End Get
     End Property
-    Private ReadOnly Property ParameterInfo1 As IArray Implements IGPFunction2.ParameterInfo
+    Private ReadOnly Property ParameterInfo1 As IArray
         Get
 
         End Get

@@ -501,7 +501,7 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
 
             ' The output layers use createNew False with NeverCreate, so they are resolved
             ' from the given value rather than created by this layer definition.
-            pApLayer = pApLayers.Create("PreferentialNode", createNew:=False, type:=ApLayer.ApLayerType.ApRasterType, creationOption:=ApLayer.ApLayerCreation.NeverCreate)
+            pApLayer = pApLayers.Create("PreferentialNode", False, ApLayer.ApLayerType.ApRasterType, ApLayer.ApLayerCreation.NeverCreate)
             pApFields = pApLayer.Fields
 
             pApField = pApFields.Create("HYDROID", 3)
@@ -522,7 +522,7 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
             directlyInputFCNames.Add(pApLayer.TagName, pPreferentialNodeGPValue)
 
             '===== create PreferentialLink
-            pApLayer = pApLayers.Create("PreferentialLink", createNew:=False, type:=ApLayer.ApLayerType.ApRasterType, creationOption:=ApLayer.ApLayerCreation.NeverCreate)
+            pApLayer = pApLayers.Create("PreferentialLink", False, ApLayer.ApLayerType.ApRasterType, ApLayer.ApLayerCreation.NeverCreate)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("HYDROID", 3)
             pApFields.Add(pApField, pApField.TagName)

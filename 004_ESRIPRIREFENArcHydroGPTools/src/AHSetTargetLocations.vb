@@ -64,19 +64,19 @@ Public Class AHSetTargetLocations
 	''' <summary>
 	''' Name of the tool, as it shows in the ArcToolbox.
 	''' </summary>
-	Public ReadOnly Property Name() As String
+	Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
 		Get
 			Return "SetTargetLocations"
 		End Get
 	End Property
 	'The display name of the tool within ArcToolbox (need localization)
-	Public ReadOnly Property DisplayName() As String
+	Public ReadOnly Property DisplayName() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
 		Get
 			Return "Set Target Locations"
 		End Get
 	End Property
 
-	Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
+	Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
 	Get
 		Dim dtime As Long = DateTime.Now.Ticks
 		Try
@@ -171,7 +171,7 @@ Public Class AHSetTargetLocations
 					' Every map in the document is offered, with the focus map as the default.
 					' Without a program manager, only "Layers" is offered.
 					For i = 0 To mxd.Maps.Count - 1
-						mapname = mxd.Maps(i).Name
+						mapname = mxd.Maps.Item(i).Name
 						domainname1.AddStringCode(mapname, mapname)
 					Next
 					nameDomain = CType(domainname1, IGPDomain)
@@ -261,7 +261,7 @@ Public Class AHSetTargetLocations
 	End Property
 
 	'Inspect parameters so that the expensive computations are not done in UpdateParameters.
-	Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
+	Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
 		Try
 			' Builds the parameter definitions on first use. InternalValidate checks the
 			' incoming values against them.
@@ -285,7 +285,7 @@ Public Class AHSetTargetLocations
 	End Function
 
 	'The core function of a geoprocessing tool. Receives input parameters and returns outputs
-	Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
+	Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 		Dim dtime As Long = DateTime.Now.Ticks
 		Dim hydroConfigName As String
 		Dim vectorlocation As String
@@ -397,7 +397,7 @@ Public Class AHSetTargetLocations
 	End Sub
 
 
-	Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName
+	Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
 		Get
 			Dim m_name As IName
 			Dim nameFactory As IGPFunctionFactory = New AHGPFunctionFactory
@@ -409,77 +409,77 @@ Public Class AHSetTargetLocations
 		End Get
 	End Property
 	'the custom renderer if the tool will be symbolized 
-	Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
+	Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
 		Return Nothing
 	End Function
-	Public ReadOnly Property HelpContext() As Integer
+	Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
 		Get
 			Return m_helpContextID
 		End Get
 	End Property
-	Public ReadOnly Property HelpFile() As String
+	Public ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
 		Get
 			Return "arc_hydro_toolbox.chm"
 		End Get
 	End Property
-	Public Function IsLicensed() As Boolean
+	Public Function IsLicensed() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
 		Return True
 	End Function
-	Public ReadOnly Property MetadataFile() As String
+	Public ReadOnly Property MetadataFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
 		Get
 			Return m_metaDataFile
 		End Get
 	End Property
-	Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID
+	Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
 		Get
 			Return Nothing
 		End Get
 	End Property
-	Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+	Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
 		Get
 
 		End Get
 	End Property
-	Public ReadOnly Property DisplayName1() As String Implements IGPFunction2.DisplayName
+	Public ReadOnly Property DisplayName1() As String
 		Get
 
 		End Get
 	End Property
-	Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+	Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 
 	End Sub
-	Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+	Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
 		Get
 
 		End Get
 	End Property
-	Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements IGPFunction2.GetRenderer
+	Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
 	End Function
-	Public ReadOnly Property HelpContext1() As Integer Implements IGPFunction2.HelpContext
+	Public ReadOnly Property HelpContext1() As Integer
 		Get
 
 		End Get
 	End Property
-	Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
+	Public ReadOnly Property HelpFile1() As String
 		Get
 
 		End Get
 	End Property
-	Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
+	Public Function IsLicensed1() As Boolean
 
 	End Function
-	Public ReadOnly Property MetadataFile1() As String Implements IGPFunction2.MetadataFile
+	Public ReadOnly Property MetadataFile1() As String
 		Get
 
 		End Get
 	End Property
-	Public ReadOnly Property Name1() As String Implements IGPFunction2.Name
+	Public ReadOnly Property Name1() As String
 		Get
 
 		End Get
 	End Property
-	Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+	Public ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray
 		Get
 
 		End Get
@@ -545,7 +545,7 @@ Public Class AHSetTargetLocations
 		End Try
 	End Sub
 
-	Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
+	Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
 	End Function
 End Class

@@ -226,7 +226,7 @@ Public Class AHSinkEval
 
 			' The Spatial Analyst license is checked here at run time, because IsLicensed
 			' always reports True.
-			CheckSpatialAnalystLicense(sMsg)
+			RasterHelper.CheckSpatialAnalystLicense(sMsg)
 			If sMsg <> "" Then
 				message.AddError(2, sMsg)
 				Exit Sub

@@ -101,7 +101,7 @@ Public Class AHStationElevationCharacterization
                 ' application path and supplies the node name. Otherwise the project name comes
                 ' from the map element. Execute repeats this because it may run without this
                 ' property having been read in the same state.
-                m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, apXmlToolName:="ArcHydroTools.xml")
+                m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, configurationFileName:="ArcHydroTools.xml")
                 If m_apProgMgr Is Nothing Then
                     m_apProgMgr = New ApProgworkMgr
                     m_ahdName = ApConfig.AppPath + "ArcHydroTools.xml"
@@ -260,7 +260,7 @@ Public Class AHStationElevationCharacterization
 
             ' get parameter m_geoprocessor and other unpack values
 
-            m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, apXmlToolName:="ArcHydroTools.xml")
+            m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, configurationFileName:="ArcHydroTools.xml")
             If m_apProgMgr Is Nothing Then
                 m_apProgMgr = New ApProgworkMgr
                 m_ahdName = ApConfig.AppPath + "ArcHydroTools.xml"

@@ -102,7 +102,7 @@ Public Class AHStreamstatsComputeGlobalParams
                 ' select the given parameter and output fields
                 Dim mvector_param As IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
                 Dim meterTypeExist As IGPParameterEdit3 = New ESRI.ArcGIS.Geoprocessing.GPParameterClass
-                Dim stringType As IGPDataType = New ESRI.ArcGIS.Geoprocessing.GPStringTypeClass
+                Dim stringType As IGPDataType = New ESRI.ArcGIS.Geodatabase.GPStringTypeClass
                 Dim multiValueTypeExist As IGPMultiValue = New ESRI.ArcGIS.Geodatabase.GPMultiValueClass
                 multiValueTypeExist.MemberDataType = stringType
                 Dim codedValueDomainExist As IGPCodedValueDomain = New ESRI.ArcGIS.Geoprocessing.GPCodedValueDomainClass

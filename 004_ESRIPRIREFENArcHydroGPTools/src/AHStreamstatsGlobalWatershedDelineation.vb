@@ -98,7 +98,7 @@ Public Class AHStreamstatsGlobalWatershedDelineation
     End Property
     Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile
         Get
-            Return ApConfigBasic.HelpFolder + "arc_hydro_toolbox.chm"
+            Return ApConfig.AppPath + "arc_hydro_toolbox.chm"
         End Get
     End Property
     ''' <summary>

@@ -217,8 +217,8 @@ Public Class AHXLineThinning
                 pFDuration = ApConfigGP.GetGPParameterFromApLayer("", plyrXLineCrossSection, "in_xline_fc", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired, 0)
                 pGPParameters.Add(pFDuration)
 
-                Dim aryAHLineThinningType As Array = Nothing
-                Dim aryAHLineThinningValues As Array = Nothing
+                Dim aryAHLineThinningType As System.Array = Nothing
+                Dim aryAHLineThinningValues As System.Array = Nothing
                 ApConfig.EnumsGet(GetType(ApConfig.LineThinningType), aryAHLineThinningType, aryAHLineThinningValues)
 
                 Dim domainLineThinningMethod As String() = New String(aryAHLineThinningType.Length) {}
@@ -471,7 +471,7 @@ Public Class AHXLineThinning
             gpParam = paramvalues.Element(pApPol.Index)
             ' The simplified lines are packed as a feature layer, and the table below as a
             ' table view.
-            Dim pXsectionTblVal As IGPValue = m_gpUtilities.CreateParameterValue(pApPol.FullDataPathFC, New GPFeatureLayerTypeClass, ESRI.ArcGIS.Geodatabase.esriGPParameterDirection.esriGPParameterDirectionOutput)
+            Dim pXsectionTblVal As IGPValue = m_gpUtilities.CreateParameterValue(pApPol.FullDataPathFC, New GPFeatureLayerTypeClass, ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionOutput)
             m_gpUtilities.PackGPValue(pXsectionTblVal, gpParam)
             ' Outputs go to the map only when the host allows it and the geoprocessor setting
             ' asks for it.
@@ -481,7 +481,7 @@ Public Class AHXLineThinning
             'output table parameter
             pApPol = pApLayers.GetApLayerByTagName(ApGLOBALS.ApLayerNames.XLineTBL)
             gpParam = paramvalues.Element(pApPol.Index)
-            Dim pXsectionlayerVal As IGPValue = m_gpUtilities.CreateParameterValue(pApPol.FullDataPathFC, New GPTableViewTypeClass, ESRI.ArcGIS.Geodatabase.esriGPParameterDirection.esriGPParameterDirectionOutput)
+            Dim pXsectionlayerVal As IGPValue = m_gpUtilities.CreateParameterValue(pApPol.FullDataPathFC, New GPTableViewTypeClass, ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionOutput)
             m_gpUtilities.PackGPValue(pXsectionlayerVal, gpParam)
             If m_gpUtilities.CanAddToMap AndAlso m_geoProcessor.AddOutputsToMap Then
                 m_gpUtilities.AddToMap(pXsectionlayerVal, pApPol.Name, False, Nothing)

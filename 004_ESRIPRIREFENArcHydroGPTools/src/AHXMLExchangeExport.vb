@@ -306,11 +306,11 @@ Imports System.Xml
             ' leaves out_complete unset.
             If Not exporter.Export(exportControlFile) Then
                 For Each pMsg As ESRI.PRIREFEN.GISXDE.Message.GDEMsg In exporter.Messages
-                    If pMsg.Type = Config.GDEMessageType.kError Then
+                    If pMsg.Type = Config.GDEMessageType.Error Then
                         message.AddError(2, pMsg.Message)
-                    ElseIf pMsg.Type = Config.GDEMessageType.kWarning Then
+                    ElseIf pMsg.Type = Config.GDEMessageType.Warning Then
                         message.AddWarning(pMsg.Message)
-                    ElseIf pMsg.Type = Config.GDEMessageType.kLog Then
+                    ElseIf pMsg.Type = Config.GDEMessageType.Informative Then
                         message.AddMessage(pMsg.Message)
                     End If
                 Next

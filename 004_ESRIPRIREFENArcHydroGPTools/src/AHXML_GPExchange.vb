@@ -173,7 +173,7 @@ Public Class AHXMLExchangeImport
                         message.AddError(2, msg.Message)
                     ElseIf msg.Type = GDEMessageType.WARNING Then
                         message.AddWarning(msg.Message)
-                    ElseIf msg.Type = GDEMessageType.INFORMATION Then
+                    ElseIf msg.Type = GDEMessageType.Informative Then
                         message.AddMessage(msg.Message)
                     End If
                 Next

@@ -61,7 +61,7 @@ Partial Public Class ApConfigGPSS
                 Case "METER"
                     dsUnit = ApConfigBasic.OtherUnit.Meter
                 Case "FOOT"
-                    dsUnit = ApConfigBasic.OtherUnit.Foot_US
+                    dsUnit = ApConfigBasic.OtherUnit.Foot
                 Case Else
                     dsUnit = ApConfigBasic.OtherUnit.Meter 'must be in meter
             End Select

@@ -397,7 +397,7 @@ Partial Public Class ApConfigGPSS
                 ' For MaxPointsLimit, dValue is the number of vertices to keep per line. For
                 ' FractionOfVertices, it is the share of each line's vertices to keep, and the
                 ' count is recomputed per line.
-                If thinningType = ApConfig.LineThinningType.MaxPointsLimit Then
+                If thinningType = ApConfig.LineThinningType.MaxNumberOfVertices Then
                     nLastPntCount = CInt(dValue)
                     If nLastPntCount <= 0 Then
                         messages?.AddMessage("invalid MaxPoints (" & nLastPntCount & ") entered, using nMaxPoints=500")
@@ -574,7 +574,7 @@ Partial Public Class ApConfigGPSS
                                 nLastIdx = pPointColl.PointCount - 1
                                 ' Under MaxPointsLimit, a line already at or below the limit is
                                 ' also copied unchanged.
-                                If thinningType = ApConfig.LineThinningType.FractionOfVertices OrElse (thinningType = ApConfig.LineThinningType.MaxPointsLimit AndAlso nPntCount > nLastPntCount) Then
+                                If thinningType = ApConfig.LineThinningType.FractionOfVertices OrElse (thinningType = ApConfig.LineThinningType.MaxNumberOfVertices AndAlso nPntCount > nLastPntCount) Then
                                     bSkipLine = False
                                     ' The plan-view line is rotated so that the axis from its
                                     ' first to its last vertex becomes the X axis. Each vertex's

@@ -243,7 +243,7 @@ Public Class CreateArcHydroConfiguration
             ' value leaves appXML unset, and creating the FileInfo then throws into the Catch.
             Select Case hydroApp
                 Case "ArcHydro"
-                    appXML = ApConfigBasic.getAppPath & "ArcHydroTools.xml"
+                    appXML = ApConfig.AppPath & "ArcHydroTools.xml"
                 Case "Groundwater"
                     'Get the Groundwater tools appFolder
                     Dim GWKey As Microsoft.Win32.RegistryKey
@@ -278,21 +278,21 @@ Public Class CreateArcHydroConfiguration
 
 
             'The the top level XmlNode.
-            Dim tview As MSXML2.IXMLDOMNode
-            Dim xview As MSXML2.IXMLDOMNode
-            Dim cloned_node As MSXML2.IXMLDOMNode
-            Dim inserNode As MSXML2.IXMLDOMNode
-            Dim displayed_data_node As MSXML2.IXMLDOMNode
-            Dim parent_node As MSXML2.IXMLDOMNode
+            Dim tview As System.Xml.XmlNode
+            Dim xview As System.Xml.XmlNode
+            Dim cloned_node As System.Xml.XmlNode
+            Dim inserNode As System.Xml.XmlNode
+            Dim displayed_data_node As System.Xml.XmlNode
+            Dim parent_node As System.Xml.XmlNode
 
-            tview = m_apProgMgr.pXMLMgr.DOMDoc.selectSingleNode(String.Concat("//", m_configNodeName, "/TemplateView/ApLayers"))
+            tview = m_apProgMgr.pXMLMgr.XMLDoc.SelectSingleNode(String.Concat("//", m_configNodeName, "/TemplateView/ApLayers"))
             ' A deep clone is taken so the template's ApLayers stay in TemplateView while the copy
             ' goes under the project view.
             cloned_node = tview.cloneNode(True)
 
             'Check if there is already a MapViews node
-            displayed_data_node = m_apProgMgr.pXMLMgr.DOMDoc.selectSingleNode(String.Concat("//", m_configNodeName, "/MapViews"))
-            parent_node = m_apProgMgr.pXMLMgr.DOMDoc.selectSingleNode(String.Concat("//", m_configNodeName))
+            displayed_data_node = m_apProgMgr.pXMLMgr.XMLDoc.SelectSingleNode(String.Concat("//", m_configNodeName, "/MapViews"))
+            parent_node = m_apProgMgr.pXMLMgr.XMLDoc.SelectSingleNode(String.Concat("//", m_configNodeName))
             If displayed_data_node Is Nothing Then
 
                 displayed_data_node = ApConfigGP.CreateAndInsertNode(parent_node, "MapViews")
@@ -306,7 +306,7 @@ Public Class CreateArcHydroConfiguration
                 inserNode = xview.insertBefore(cloned_node, xview.firstChild) 'the copy of the template with apLayers all removed
             Else
                 'displayed_data_node isn't empty.. so we just add xview to it
-                xview = m_apProgMgr.pXMLMgr.DOMDoc.selectSingleNode(String.Concat("//", m_configNodeName, "/MapViews/", m_ahProjName))
+                xview = m_apProgMgr.pXMLMgr.XMLDoc.SelectSingleNode(String.Concat("//", m_configNodeName, "/MapViews/", m_ahProjName))
                 ' An existing view for this project name is reused as it is, so rerunning with the
                 ' same name does not add the template layers a second time.
                 If xview Is Nothing Then 'need to create the xview

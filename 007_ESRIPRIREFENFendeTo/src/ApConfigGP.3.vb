@@ -172,7 +172,7 @@ Public Partial Class ApConfigGP
             ' The AppRef object gives the running application. Each read inside ArcMap recomputes
             ' the name from the focus map and refreshes m_doc and m_map, so a set value lasts only
             ' outside ArcMap.
-            Dim appType As System.Type = ESRI.ArcGIS.esriSystem.ProgIDLookup.GetTypeFromProgID("esriFramework.AppRef")
+            Dim appType As System.Type = System.Type.GetTypeFromProgID("esriFramework.AppRef")
             Dim ao = System.Activator.CreateInstance(appType)
             Dim app As IApplication = CType(ao, IApplication)
 
@@ -222,7 +222,7 @@ Public Partial Class ApConfigGP
                     ' is made and Nothing is returned.
                     If m_gpUtilities.InApplication Then
                         Try
-                            Dim appType As System.Type = ESRI.ArcGIS.esriSystem.ProgIDLookup.GetTypeFromProgID("esriFramework.AppRef")
+                            Dim appType As System.Type = System.Type.GetTypeFromProgID("esriFramework.AppRef")
                             Dim ao = System.Activator.CreateInstance(appType)
                             app = CType(ao, IApplication)
 

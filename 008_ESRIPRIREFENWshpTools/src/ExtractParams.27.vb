@@ -427,4 +427,17 @@ continue_while1:
 
         Return htParams
     End Function
+    ' Names part 004 uses.
+    ''' <summary>
+    ''' Builds the 3D lines of the StreamStats session (the Line3D layer of apLayers) from the lines
+    ''' and the elevation layer, smoothing them when bSmooth. exMessage is empty on success, else
+    ''' the reason it failed.
+    ''' </summary>
+    Public Shared Function doStreamstatsCreate3DLine(ByRef apLayers As ApLayers, ByVal m_ConfigNodeName As String, ByRef htParams As Hashtable, ByVal iSessionID As Integer, ByRef trackcancel As ITrackCancel, ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages, ByRef exMessage As String, ByVal bSmooth As Boolean) As String
+        Dim sBack As String = ESRI.PRIREFEN.ApHydro.ArcHydroOp.Construct3DLine(apLayers, ApConfigBasic.ProgDebugLevel, trackcancel, messages, exMessage)
+        If exMessage = "" AndAlso bSmooth Then
+            sBack = ESRI.PRIREFEN.ApHydro.ArcHydroOp.Smooth3DLine(apLayers, ApConfigBasic.ProgDebugLevel, trackcancel, messages, exMessage)
+        End If
+        Return sBack
+    End Function
 End Class

@@ -175,7 +175,7 @@ Public Class Slope2DLineLineOp
                 ' layers are present, the last one found wins.
                 If Not Trim(UCase(tempApLayerName)) = Trim(UCase("RelatedParams")) Then
                     'to avoid control if pApfield is of type RelatedParams which will not be fed by a variable layer
-                    If pInputApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
+                    If pInputApLayer.LayerType = ApLayer.ApLayerType.RasterLayer Then
                         VarApLayerName = tempApLayerName
                     End If
                 End If

@@ -175,7 +175,7 @@ Public Class Slope3DLineOp
             For Each pLoopLayer In pApField.ApLayers.Values
                 plname = pLoopLayer.TagName
                 If Trim(UCase(plname)) <> Trim(UCase("RelatedParams")) Then
-                    If pLoopLayer.LayerType = ApFramework.ApLayer.ApLayerType.RasterLayer Then
+                    If pLoopLayer.LayerType = ApFramework.ApLayer.ApLayerType.FeatureLayer Then
                         ExtractLayer = plname
                     End If
                 End If

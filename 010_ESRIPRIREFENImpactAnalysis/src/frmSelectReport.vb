@@ -1,5 +1,6 @@
-' Written for part 010 (the form is called but not in the tree): picks one of the reports
-' (ApReport nodes, by TagName) under the configuration's ApReports node.
+' Written for part 010 (the forms are called but not in the tree): picks one of the child nodes,
+' by TagName, of a configuration node: a report (ApReport under ApReports) or, as
+' frmSelectDataExport, an export profile (ApExport under ApExports).
 Public Class frmSelectReport
     Inherits System.Windows.Forms.Form
 
@@ -10,7 +11,11 @@ Public Class frmSelectReport
     Friend WithEvents cmdCancel As New Button
 
     Public Sub New(ByVal nodeReports As Xml.XmlNode, ByVal sActiveNode As String)
-        Text = "Select Report"
+        Me.New(nodeReports, sActiveNode, "ApReport", "Select Report")
+    End Sub
+
+    Protected Sub New(ByVal nodeParent As Xml.XmlNode, ByVal sActiveNode As String, ByVal sChildName As String, ByVal sTitle As String)
+        Text = sTitle
         ClientSize = New Size(300, 80)
         cboReportType.DropDownStyle = ComboBoxStyle.DropDownList
         cboReportType.SetBounds(8, 10, 284, 24)
@@ -19,7 +24,7 @@ Public Class frmSelectReport
         cboReportType.Name = "cboReportType" : cmdOK.Name = "cmdOK" : cmdCancel.Name = "cmdCancel"
         Controls.AddRange(New Control() {cboReportType, cmdOK, cmdCancel})
         AcceptButton = cmdOK : CancelButton = cmdCancel
-        For Each n As Xml.XmlNode In nodeReports.SelectNodes("ApReport[@TagName]")
+        For Each n As Xml.XmlNode In nodeParent.SelectNodes(sChildName & "[@TagName]")
             cboReportType.Items.Add(n.Attributes("TagName").Value)
         Next
         If cboReportType.Items.Contains(sActiveNode) Then
@@ -37,4 +42,18 @@ Public Class frmSelectReport
     Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdCancel.Click
         Hide()
     End Sub
+End Class
+
+Public Class frmSelectDataExport
+    Inherits frmSelectReport
+
+    Public Sub New(ByVal nodeExports As Xml.XmlNode, ByVal sActiveNode As String)
+        MyBase.New(nodeExports, sActiveNode, "ApExport", "Select Data Export")
+    End Sub
+
+    Friend ReadOnly Property cboExportType As ComboBox
+        Get
+            Return cboReportType
+        End Get
+    End Property
 End Class

@@ -178,8 +178,14 @@ Namespace Global.ESRI.PRIREFEN.ApFramework
                                 pLayer = rl
                             End If
                         Else
-                            pTable = TryCast(gpUtil.OpenFeatureClassFromString(sText), ITable)
-                            If pTable Is Nothing Then pTable = gpUtil.OpenTableFromString(sText)
+                            Try
+                                pTable = TryCast(gpUtil.OpenFeatureClassFromString(sText), ITable)
+                            Catch
+                            End Try
+                            Try
+                                If pTable Is Nothing Then pTable = gpUtil.OpenTableFromString(sText)
+                            Catch
+                            End Try
                             If TypeOf pTable Is IFeatureClass Then
                                 Dim fl As IFeatureLayer = New FeatureLayer
                                 fl.FeatureClass = CType(pTable, IFeatureClass)

@@ -627,7 +627,7 @@ Imports ESRI.PRIREFEN.ApFramework
     End Sub
 
     Public Function Validate1(paramvalues As ESRI.ArcGIS.esriSystem.IArray, updateValues As Boolean, envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
-
+        Return Validate(paramvalues, updateValues, envMgr)
     End Function
 
 #End Region

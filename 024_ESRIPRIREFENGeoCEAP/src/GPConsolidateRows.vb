@@ -141,7 +141,7 @@ Public Class GPConsolidateRows
                 m_pctSubFieldIndex = 1
                 Dim fcategory As String() = {""}
                 ' The name is kept as spelled because it is the parameter's identifier.
-                RunParams = ApConfigGP.GetGPParameterMultivalueString(Nothing, Nothing, "redcution_fields", "Reduction Fields", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
+                RunParams = ApConfigGP.GetGPParameterMultivalueString(Nothing, fcategory, "redcution_fields", "Reduction Fields", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 Parameters.Add(RunParams)
 
                 m_hruReduFieldIndex = 2

@@ -3,7 +3,8 @@
 // - The parts release the host's objects with Marshal.ReleaseComObject/FinalReleaseComObject (about 2,700 calls),
 //   which refuse an object that is not a COM object: releasing such an object becomes nothing, count 0.
 // - The parts find the host's classes with Type.GetTypeFromProgID, which Mono doesn't implement: it answers the
-//   loaded class whose ProgId attribute or full name fits (esriSystem.ProgIDLookup), as CreateObject does.
+//   loaded class whose ProgId attribute or full name fits (esriSystem.ProgIDLookup), as CreateObject does; so are
+//   Type/Marshal.GetTypeFromCLSID (Mono answers __ComObject or refuses): the loaded class whose Guid attribute fits.
 // - Some parts wait for a full collection with GC.WaitForFullGCComplete, which Mono doesn't implement: it answers
 //   NotApplicable, as .NET does when no full-collection notification is registered.
 using System.Runtime.InteropServices;
@@ -29,6 +30,10 @@ namespace ESRI.ArcGIS
             var progId = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(ProgIdPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
             foreach (var m in typeof(System.Type).GetMethods())
                 if (m.Name == nameof(System.Type.GetTypeFromProgID)) harmony.Patch(m, progId);
+            var clsid = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(ClsidPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
+            foreach (var m in typeof(System.Type).GetMethods())
+                if (m.Name == nameof(System.Type.GetTypeFromCLSID)) harmony.Patch(m, clsid);
+            harmony.Patch(typeof(Marshal).GetMethod(nameof(Marshal.GetTypeFromCLSID)), clsid);
             var gcWait = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(GCWaitPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
             foreach (var m in typeof(System.GC).GetMethods())
                 if (m.Name == nameof(System.GC.WaitForFullGCComplete)) harmony.Patch(m, gcWait);
@@ -39,6 +44,13 @@ namespace ESRI.ArcGIS
             if (o == null || Marshal.IsComObject(o)) return true;
             __result = 0;
             return false;
+        }
+
+        // A class the stand-in or a part declares with that CLSID (Guid attribute); else what Mono answers.
+        private static bool ClsidPrefix(System.Guid __0, ref System.Type __result)
+        {
+            __result = esriSystem.ProgIDLookup.GetTypeFromCLSID(__0);
+            return __result == null;
         }
 
         private static bool GCWaitPrefix(ref System.GCNotificationStatus __result)

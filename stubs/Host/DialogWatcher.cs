@@ -57,6 +57,7 @@ namespace Host
                 var d = Record(f);
                 seen.Add(d);
                 var h = DialogSeen; if (h != null) h(d);
+                if (f.IsDisposed || !f.Visible) continue; // the handler closed or hid it: left as it left it
                 Close(f, d);
             }
             handled.RemoveWhere(f => f.IsDisposed || !f.Visible);

@@ -100,7 +100,7 @@ namespace Host
 
         /// <summary>Runs a function with its values given as text ("#" keeps a parameter's default); writes its messages.
         /// Returns the messages of the run (or of the validation that stopped it), null when the function is not found.</summary>
-        public static IGPMessages Run(string toolName, IList<string> values, Action<string> write)
+        public static IGPMessages Run(string toolName, IList<string> values, Action<string> write, bool updateValues = false)
         {
             var fn = Find(toolName);
             if (fn == null) { write("No geoprocessing function named " + toolName + "."); return null; }
@@ -129,7 +129,7 @@ namespace Host
                 edit.Altered = true;
             }
             write("Executing: " + fn.Name + " " + string.Join(" ", values));
-            var validation = fn.Validate(parameters, false, env);
+            var validation = fn.Validate(parameters, updateValues, env);
             if (validation != null && validation.MaxSeverity == esriGPMessageSeverity.esriGPMessageSeverityError)
             {
                 Write(validation, write);
@@ -140,6 +140,21 @@ namespace Host
             Write(messages, write);
             write(messages.MaxSeverity == esriGPMessageSeverity.esriGPMessageSeverityError ? "Failed to execute (" + fn.Name + ")." : "Succeeded (" + fn.Name + ").");
             return messages;
+        }
+
+        /// <summary>As the host's geoprocessor runs a tool for a part (IGeoProcessor.Execute): the values as text (a
+        /// geoprocessing value by its text), validated with their update (the tool's UpdateParameters) before the run;
+        /// null when no registered function has that name.</summary>
+        public static IGPMessages Execute(string toolName, IVariantArray values, ITrackCancel trackCancel)
+        {
+            if (Find(toolName) == null) return null;
+            var text = new List<string>();
+            for (int i = 0; values != null && i < values.Count; i++)
+            {
+                var v = values.Element(i);
+                text.Add(v is IGPValue g ? g.GetAsText() : Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture));
+            }
+            return Run(toolName, text, s => { }, true);
         }
 
         private static void Write(IGPMessages messages, Action<string> write)

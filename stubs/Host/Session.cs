@@ -71,6 +71,14 @@ namespace Host
             AppRef.AddExtension(toolbox, "esriGeoprocessingUI.ArcToolboxExtension", ESRI.ArcGIS.GeoprocessingUI.ArcToolboxExtension.ExtensionName);
             started.Add(toolbox.Name + " (" + toolbox.GetType().FullName + ")");
 
+            // The geoprocessor the parts create runs the functions of the registered factories.
+            ESRI.ArcGIS.Geoprocessing.GeoProcessor.FunctionTools = Geoprocessor.Execute;
+
+            // The application's utility network analysis extension (no licence; it holds no network until one is added).
+            var network = new ESRI.ArcGIS.EditorExt.UtilityNetworkAnalysisExt();
+            AppRef.AddExtension(network, "esriEditorExt.UtilityNetworkAnalysisExt", ESRI.ArcGIS.EditorExt.UtilityNetworkAnalysisExt.ExtensionName);
+            started.Add(network.Name + " (" + network.GetType().FullName + ")");
+
             var windows = new List<DockableWindow>();
             foreach (var t in PartLoader.Category("MxDockableWindows"))
             {

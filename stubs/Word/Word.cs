@@ -62,13 +62,7 @@ namespace Microsoft.Office.Interop.Word
             return new Range(this, s, End == null ? Body.Length : Convert.ToInt32(End));
         }
 
-        public string FullName { get; private set; } = "";
-
-        public void SaveAs(object FileName)
-        {
-            FullName = Convert.ToString(FileName);
-            File.WriteAllText(FullName, Body.ToString());
-        }
+        public void SaveAs(object FileName) { File.WriteAllText(Convert.ToString(FileName), Body.ToString()); }
 
         public void Close(object SaveChanges = null) { }
 
@@ -101,7 +95,6 @@ namespace Microsoft.Office.Interop.Word
     {
         private readonly Document doc;
         internal Bookmarks(Document doc) { this.doc = doc; }
-        public int Count { get { return doc.Marks.Count; } }
         public bool Exists(string Name) { return doc.Marks.ContainsKey(Name); }
         public Bookmark Item(object Index)
         {
@@ -141,8 +134,6 @@ namespace Microsoft.Office.Interop.Word
         }
 
         public void InsertAfter(string Text) { doc.Replace(End, End, Text ?? ""); End += (Text ?? "").Length; }
-
-        public void InsertBefore(string Text) { doc.Replace(Start, Start, Text ?? ""); End += (Text ?? "").Length; }
 
         public InlineShapes InlineShapes { get { return new InlineShapes(this); } }
     }

@@ -24,6 +24,9 @@ Public Class ArcHydroToolsTests
     Private Shared Function StartApp() As IApplication
         Dim a As IApplication = Host.Session.Start()
         Host.Session.OpenDocument(IO.Path.Combine(Dir, "ah.mxd"))
+        ' The document's geodatabase, the default target of the layers the commands create, is there (001 makes it
+        ' through a Windows DLL call that fails here).
+        IO.Directory.CreateDirectory(IO.Path.Combine(Dir, "ah.gdb"))
         Return a
     End Function
 
@@ -107,17 +110,18 @@ Public Class ArcHydroToolsTests
         Assert.Equal(NoLicence, seen(0).Text)
     End Sub
 
-    ' The others open their form (title: the layers and options it asks for) or stop at the code's own message.
+    ' The others open their form (title: the layers and options it asks for) or stop at the code's own message (the
+    ' network commands: the map holds no geometric network).
     <Theory>
     <InlineData("ApEFMUnitPatch", "Unit Patch Input Layers.")>
-    <InlineData("CmdAccumulateAttributes", "NetworkAnalysisExt is not loaded!")>
+    <InlineData("CmdAccumulateAttributes", "Accumulate Attributes")>
     <InlineData("CmdAccumulateShapes", "Accumulate Shapes")>
     <InlineData("CmdAdjointCatchmentProcessing", "Adjoint Catchment Processing")>
     <InlineData("CmdAssignHydroID", "Assign Hydro ID")>
     <InlineData("CmdAssignRelatedIdentifier", "No target feature found at given Location")>
     <InlineData("CmdAssignStreamSlope", "Assign Stream Slope")>
-    <InlineData("CmdCalcDSLEdges", "NetworkAnalysisExt is not loaded!")>
-    <InlineData("CmdCalcDSLJunctions", "NetworkAnalysisExt is not loaded!")>
+    <InlineData("CmdCalcDSLEdges", "No current network found, please add a network and try again!!")>
+    <InlineData("CmdCalcDSLJunctions", "No current network found, please add a network and try again!!")>
     <InlineData("CmdComputeLineParameter", "LineParams node not defined under ApFunctions.")>
     <InlineData("CmdComputeSubwatershedParameter", "Spatial Analyst is required for this operation.")>
     <InlineData("CmdConsolidateAttributes", "Consolidate Attributes")>
@@ -132,7 +136,7 @@ Public Class ArcHydroToolsTests
     <InlineData("CmdDrainageAreaCentroid", "Drainage Area Centroid")>
     <InlineData("CmdDrainageBoundaryCharacterization", "Drainage Boundary Characterization")>
     <InlineData("CmdDrainageBoundaryDefinition", "Drainage Boundary Definition")>
-    <InlineData("CmdFindNextDownstreamJunction", "NetworkAnalysisExt is not loaded!")>
+    <InlineData("CmdFindNextDownstreamJunction", "No current network found, please add a network and try again!!")>
     <InlineData("CmdFindNextDownStreamLine", "Find Next Downstream Line")>
     <InlineData("CmdFlowPathParametersfrom2DLine", "Flow Path Parameters from 2D Line")>
     <InlineData("CmdFlowPathParametersfrom3DLine", "Flow Path Parameters from 3D Line")>
@@ -149,13 +153,13 @@ Public Class ArcHydroToolsTests
     <InlineData("CmdNSSRecalcSlope", "Recalculate 1085 Slope")>
     <InlineData("CmdNSSRemoveWatershed", "ApLayer[@TagName='FORUSERREMOVE'] is not found")>
     <InlineData("CmdPopulateDrainAreaforDL", "Populate DrainArea for Drainage Line")>
-    <InlineData("CmdSetFlowDirection", "NetworkAnalysisExt is not loaded!")>
+    <InlineData("CmdSetFlowDirection", "No current network found, please add a network and try again!!")>
     <InlineData("CmdSinkSelection", "Sink Selection")>
     <InlineData("CmdSmooth3DLine", "Smooth 3D Line")>
     <InlineData("CmdStoreAreaOutletsByDrainagePointProximity", "Drainage Point Proximity Method")>
     <InlineData("CmdStoreAreaOutletsByJunctionIntersect", "Junction Intersect Method")>
     <InlineData("CmdStoreAreaOutletsByNextDownstreamArea", "Next Downstream Area Method")>
-    <InlineData("CmdStoreFlowDirection", "NetworkAnalysisExt is not loaded!")>
+    <InlineData("CmdStoreFlowDirection", "No current network found, please add a network and try again!!")>
     <InlineData("CmdStreamSegmentLinePro", "CmdStreamSegmentLinePro.Click() is to be implemented.")>
     <InlineData("CmdWeightFac", "CmdWeightFac.Click() is to be implemented.")>
     <InlineData("CmdWshCentroid", "CmdWshCentroid.Click() is to be implemented.")>
@@ -166,46 +170,90 @@ Public Class ArcHydroToolsTests
     Public Sub Command_RunsToItsFormOrMessage(ByVal className As String, ByVal expected As String)
         AssertSeen(Run(className), expected)
     End Sub
-    ' A polygon shapefile "DerangedPoly" with the sink fields: one square a feature, with the fill depths given and
-    ' ISSINK 0; it is the only layer of the focus map.
-    Private Shared Function DerangedPolygons(ByVal depths As Double()) As IFeatureClass
-        Dim d As String = NewFolder()
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+    ' A shapefile made in a new folder and put into the focus map (the map's only layer unless keep): fields as
+    ' "NAME:I NAME:D NAME:S" (integer, double, text); each row holds the coordinates (x, y, x, y, ...) and the values.
+    Private Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()(), Optional ByVal keep As Boolean = False, Optional ByVal dir As String = Nothing) As IFeatureClass
+        If dir Is Nothing Then dir = NewFolder()
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         Dim flds As IFieldsEdit = New FieldsClass
         Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = esriGeometryType.esriGeometryPolygon
+        gd.GeometryType_2 = kind
         Dim shp As IFieldEdit = New FieldClass
         shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
         flds.AddField(shp)
-        For Each n As String In {"ISSINK", "FILLDEPTH", "FILLAREA", "FILLVOLUME", "DRAINAREA"}
+        Dim names As String() = fieldSpec.Split(" "c)
+        For Each n As String In names
             Dim f As IFieldEdit = New FieldClass
-            f.Name_2 = n : f.Type_2 = If(n = "ISSINK", esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble)
+            f.Name_2 = n.Split(":"c)(0)
+            f.Type_2 = If(n.EndsWith(":I"), esriFieldType.esriFieldTypeInteger, If(n.EndsWith(":D"), esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString))
             flds.AddField(f)
         Next
-        Dim fc As IFeatureClass = ws.CreateFeatureClass("DerangedPoly", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
-        For i As Integer = 0 To depths.Length - 1
-            Dim pc As IPointCollection = New PolygonClass
-            For Each xy In {New Double() {0, 0}, New Double() {0, 10}, New Double() {10, 10}, New Double() {10, 0}, New Double() {0, 0}}
+        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        For Each row In rows
+            Dim xy As Double() = CType(row(0), Double())
+            Dim pc As IPointCollection = If(kind = esriGeometryType.esriGeometryPolygon, CType(New PolygonClass, IPointCollection), New PolylineClass)
+            For k As Integer = 0 To xy.Length - 1 Step 2
                 Dim p As IPoint = New PointClass
-                p.PutCoords(xy(0) + 20 * i, xy(1))
+                p.PutCoords(xy(k), xy(k + 1))
                 pc.AddPoint(p)
             Next
             Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = CType(pc, IGeometry)
-            feat.Value(fc.FindField("ISSINK")) = 0
-            feat.Value(fc.FindField("FILLDEPTH")) = depths(i)
+            feat.Shape = If(kind = esriGeometryType.esriGeometryPoint, CType(pc.Point(0), IGeometry), CType(pc, IGeometry))
+            For k As Integer = 1 To row.Length - 1
+                If row(k) IsNot Nothing Then feat.Value(fc.FindField(names(k - 1).Split(":"c)(0))) = row(k)
+            Next
             feat.Store()
         Next
-        Host.Session.Document.FocusMap.ClearLayers()
-        Host.LayerLoader.Add(App, IO.Path.Combine(d, "DerangedPoly.shp"))
+        If Not keep Then Host.Session.Document.FocusMap.ClearLayers()
+        Host.LayerLoader.Add(App, IO.Path.Combine(dir, name & ".shp"))
         Return fc
+    End Function
+
+    Private Shared Function Square(ByVal x As Double, ByVal y As Double) As Double()
+        Return {x, y, x, y + 10, x + 10, y + 10, x + 10, y, x, y}
+    End Function
+
+    ' A polygon shapefile "DerangedPoly" with the sink fields: one square a feature, with the fill depths given and
+    ' ISSINK 0; it is the only layer of the focus map.
+    Private Shared Function DerangedPolygons(ByVal depths As Double()) As IFeatureClass
+        Return Shapes("DerangedPoly", esriGeometryType.esriGeometryPolygon, "ISSINK:I FILLDEPTH:D FILLAREA:D FILLVOLUME:D DRAINAREA:D",
+                      depths.Select(Function(d, i) New Object() {Square(20 * i, 0), 0, d}).ToArray())
+    End Function
+
+    ' The feature layer of the focus map with that name.
+    Private Shared Function MapLayer(ByVal name As String) As IFeatureLayer
+        Dim m As IMap = Host.Session.Document.FocusMap
+        For i As Integer = 0 To m.LayerCount - 1
+            If m.Layer(i).Name = name Then Return CType(m.Layer(i), IFeatureLayer)
+        Next
+        Throw New Xunit.Sdk.XunitException("no layer " & name)
+    End Function
+
+    ' The values of a field, in the order of the rows.
+    Private Shared Function Values(ByVal fc As IFeatureClass, ByVal field As String) As List(Of Object)
+        Dim l As New List(Of Object)
+        Dim c As IFeatureCursor = fc.Search(Nothing, False)
+        Dim f As IFeature = c.NextFeature()
+        While f IsNot Nothing
+            l.Add(f.Value(fc.FindField(field)))
+            f = c.NextFeature()
+        End While
+        Return l
     End Function
 
     ' Sets controls of a form by name (a text, or True/False for a check box) and accepts it with its OK button.
     Private Shared Sub Accept(ByVal f As Form, ParamArray ByVal nameValues() As String)
         For i As Integer = 0 To nameValues.Length - 1 Step 2
             Dim c As Control = f.Controls.Find(nameValues(i), True)(0)
-            If TypeOf c Is CheckBox Then CType(c, CheckBox).Checked = CBool(nameValues(i + 1)) Else c.Text = nameValues(i + 1)
+            If TypeOf c Is CheckBox Then
+                CType(c, CheckBox).Checked = CBool(nameValues(i + 1))
+            ElseIf TypeOf c Is RadioButton Then
+                CType(c, RadioButton).Checked = CBool(nameValues(i + 1))
+            ElseIf TypeOf c Is ComboBox AndAlso CType(c, ComboBox).Items.Contains(nameValues(i + 1)) Then
+                CType(c, ComboBox).SelectedItem = nameValues(i + 1)
+            Else
+                c.Text = nameValues(i + 1)
+            End If
         Next
         CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
     End Sub
@@ -228,6 +276,110 @@ Public Class ArcHydroToolsTests
         Dim seen = Run("CmdFindNextDownStreamLine", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
         Assert.Single(seen)
         Assert.Equal("Find Next Downstream Line", seen(0).Title)
+    End Sub
+
+    ' Assign HydroID: the layers chosen on the form get HydroIDs from the unique-ID tables of their workspace.
+    <Fact>
+    Public Sub AssignHydroID_GivesEachFeatureAHydroID()
+        Dim fc = Shapes("Pts", esriGeometryType.esriGeometryPoint, "HydroID:I", {New Object() {New Double() {1, 1}}, New Object() {New Double() {2, 2}}})
+        Dim seen = Run("CmdAssignHydroID", Sub(f)
+                                                If f.GetType().Name <> "FormAssignHydroID" Then Return
+                                                CType(f.Controls.Find("lstLayers", True)(0), ListBox).SelectedItems.Add("Pts")
+                                                CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                            End Sub)
+        AssertSeen(seen, "HydroIDs were successfully assigned")
+        Dim ids = Values(fc, "HydroID")
+        Assert.True(ids.All(Function(v) CInt(v) > 0) AndAlso ids.Distinct().Count() = 2, String.Join(",", ids))
+    End Sub
+
+    ' Error path: OK with no layer chosen keeps the form open with the code's message (then it is cancelled).
+    <Fact>
+    Public Sub AssignHydroID_WithNoLayerChosen_AsksForOne()
+        Shapes("Pts", esriGeometryType.esriGeometryPoint, "HydroID:I", {New Object() {New Double() {1, 1}}})
+        Dim clicked As Boolean = False
+        Dim seen = Run("CmdAssignHydroID", Sub(f)
+                                                If clicked OrElse f.GetType().Name <> "FormAssignHydroID" Then Return
+                                                clicked = True
+                                                CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                            End Sub)
+        AssertSeen(seen, "You need to select at least one layer.")
+        Assert.DoesNotContain(seen, Function(d) d.Text.Contains("HydroIDs were"))
+    End Sub
+
+    ' Drainage Area Centroid: a point a drainage area, inside it, its DRAINID the area's HydroID, in the Centroid
+    ' feature class it creates beside the areas.
+    <Fact>
+    Public Sub DrainageAreaCentroid_PutsAPointInEachArea()
+        Shapes("DrainageArea", esriGeometryType.esriGeometryPolygon, "HydroID:I", {New Object() {Square(0, 0), 7}, New Object() {Square(20, 0), 8}})
+        Dim seen = Run("CmdDrainageAreaCentroid", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        AssertSeen(seen, "Drainage Area Centroid successfully completed.")
+        Dim centroids As IFeatureClass = MapLayer("Centroid").FeatureClass
+        Assert.Equal({"7", "8"}, Values(centroids, "DRAINID").Select(Function(v) CStr(v)))
+        Assert.Equal({5.0, 25.0}, Values(centroids, "Shape").Select(Function(g) CType(g, IPoint).X))
+    End Sub
+
+    ' Accumulate Attributes, traced by NextDownID: each line gets the sum of its own and its upstream lines' values.
+    <Fact>
+    Public Sub AccumulateAttributes_ByNextDownID_SumsTheUpstreamValues()
+        Dim fc = Shapes("Lines", esriGeometryType.esriGeometryPolyline, "HydroID:I NextDownID:I Area:D AccArea:D",
+                        {New Object() {New Double() {0, 0, 1, 1}, 1, 3, 1.5}, New Object() {New Double() {2, 0, 1, 1}, 2, 3, 2.0},
+                         New Object() {New Double() {1, 1, 1, 2}, 3, -1, 4.0}})
+        Dim seen = Run("CmdAccumulateAttributes", Sub(f) If f.GetType().Name = "FormAccumulateAttributes" Then _
+            Accept(f, "radNextDownID", "True", "cboNextDownFC", "Lines", "cboNextDownField", "NextDownID", "cboSourceFC", "Lines",
+                   "cboSourceField", "Area", "cboTargetFC", "Lines", "cboTargetField", "AccArea", "optSum", "True"))
+        AssertSeen(seen, "Accumulate Attributes successfully completed.")
+        Assert.Equal({1.5, 2.0, 7.5}, Values(fc, "AccArea").Select(Function(v) CDbl(v)))
+    End Sub
+
+    ' Error path: tracing by NextDownID needs the HydroID field on the traced layer.
+    <Fact>
+    Public Sub AccumulateAttributes_ByNextDownID_WithoutHydroID_SaysSo()
+        Shapes("Lines", esriGeometryType.esriGeometryPolyline, "NextDownID:I Area:D AccArea:D", {New Object() {New Double() {0, 0, 1, 1}, -1, 1.5}})
+        Dim seen = Run("CmdAccumulateAttributes", Sub(f) If f.GetType().Name = "FormAccumulateAttributes" Then _
+            Accept(f, "radNextDownID", "True", "cboNextDownFC", "Lines", "cboNextDownField", "NextDownID", "cboSourceFC", "Lines",
+                   "cboSourceField", "Area", "cboTargetFC", "Lines", "cboTargetField", "AccArea", "optSum", "True"))
+        AssertSeen(seen, "HydroID field not found!")
+    End Sub
+
+    ' Consolidate Attributes: each area gets the sum of the values of the points related to it (by the relationship
+    ' class of the workspace: area HydroID, point AreaID).
+    <Fact>
+    Public Sub ConsolidateAttributes_SumsTheRelatedValues()
+        Dim d As String = NewFolder()
+        Dim areas = Shapes("Areas", esriGeometryType.esriGeometryPolygon, "HydroID:I Total:D", {New Object() {Square(0, 0), 1}, New Object() {Square(20, 0), 2}}, dir:=d)
+        Dim pts = Shapes("Pts", esriGeometryType.esriGeometryPoint, "AreaID:I Val:D",
+                         {New Object() {New Double() {1, 1}, 1, 2.5}, New Object() {New Double() {2, 2}, 1, 1.0}, New Object() {New Double() {21, 1}, 2, 4.0}}, True, d)
+        Dim ws As IRelationshipClassContainer = CType(CType(areas, IDataset).Workspace, IRelationshipClassContainer)
+        ws.CreateRelationshipClass("AreasHasPts", CType(areas, IObjectClass), CType(pts, IObjectClass), "Pts", "Areas", esriRelCardinality.esriRelCardinalityOneToMany,
+                                   esriRelNotification.esriRelNotificationNone, False, False, Nothing, "HydroID", "", "AreaID", "")
+        Dim seen = Run("CmdConsolidateAttributes", Sub(f) If f.GetType().Name = "FormConsolidateAttributes" Then _
+            Accept(f, "cboSourceFC", "Pts", "cboSourceField", "Val", "cboTargetLayer", "Areas", "cboTargetField", "Total", "optSum", "True"))
+        AssertSeen(seen, "Consolidate Attributes successfully completed.")
+        Assert.Equal({3.5, 4.0}, Values(areas, "Total").Select(Function(v) CDbl(v)))
+    End Sub
+
+    ' Find Next Downstream Line runs the tool of the part's geoprocessing functions (004) through the host's
+    ' geoprocessor: each line's NextDownID is the HydroID of the line starting at its end node.
+    <Fact>
+    Public Sub FindNextDownStreamLine_LinksEachLineToTheNextOne()
+        Dim fc = Shapes("DrainageLine", esriGeometryType.esriGeometryPolyline, "HydroID:I FROMNODE:I TONODE:I NextDownID:I",
+                        {New Object() {New Double() {0, 0, 1, 1}, 1, 1, 3}, New Object() {New Double() {2, 0, 1, 1}, 2, 2, 3},
+                         New Object() {New Double() {1, 1, 1, 2}, 3, 3, 4}})
+        Dim seen = Run("CmdFindNextDownStreamLine", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        AssertSeen(seen, "Find Next Downstream Line successfully completed.")
+        Assert.Equal({"3", "3", "-1"}, Values(fc, "NextDownID").Select(Function(v) CStr(v)))
+    End Sub
+
+    ' Generate From/To Node for Lines: each line's end points get node numbers, the same where lines meet (the
+    ' attribute indexes of the two fields are the host's index tools).
+    <Fact>
+    Public Sub GenerateFNTN_NumbersTheNodes_LinesThatMeetShareOne()
+        Dim fc = Shapes("DrainageLine", esriGeometryType.esriGeometryPolyline, "HydroID:I FROMNODE:I TONODE:I",
+                        {New Object() {New Double() {0, 0, 1, 1}, 1}, New Object() {New Double() {2, 0, 1, 1}, 2}, New Object() {New Double() {1, 1, 1, 2}, 3}})
+        Dim seen = Run("CmdGenerateFNTN", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        AssertSeen(seen, "Generate From/To Node for Lines successfully completed.")
+        Assert.Equal({"1", "3", "2"}, Values(fc, "FROMNODE").Select(Function(v) CStr(v)))
+        Assert.Equal({"2", "2", "4"}, Values(fc, "TONODE").Select(Function(v) CStr(v)))
     End Sub
 
 End Class

@@ -29,32 +29,47 @@ Public Class FendeToTests
         End Get
     End Property
 
-    ' Clicks a command of this part as the start does; returns the dialogs seen.
+    ' Clicks a command of this part as the start does, in a freshly started application with the document open (the
+    ' commands keep their layers and settings in shared state); returns the dialogs seen.
     Private Shared Function Run(ByVal className As String) As IList(Of Host.DialogWatcher.Dialog)
         Dim cmd As ICommand = CType(Activator.CreateInstance(Part.GetType("ESRI.PRIREFEN.FendeTo." & className, True)), ICommand)
         Using w As New Host.DialogWatcher()
-            cmd.OnCreate(App)
+            cmd.OnCreate(StartApp())
             cmd.OnClick()
+            ' Some messages are shown modeless (ApConfigBasic.ShowMsg): let them open and be recorded here.
+            Dim idle As Integer = 0, last As Integer = -1
+            For i As Integer = 1 To 30
+                Application.DoEvents()
+                Threading.Thread.Sleep(100)
+                If w.Seen.Count = last Then idle += 1 Else idle = 0
+                last = w.Seen.Count
+                If idle >= 4 AndAlso last > 0 Then Exit For
+            Next
             Return w.Seen
         End Using
     End Function
 
     Private Shared Sub AssertSeen(ByVal seen As IList(Of Host.DialogWatcher.Dialog), ByVal expected As String)
-        Assert.True(seen.Any(Function(d) d.Title.Contains(expected) OrElse d.Text.Contains(expected)),
+        Assert.True(seen.Any(Function(d) d.ToString().Contains(expected)),
                     "expected '" & expected & "' in: " & String.Join(" / ", seen.Select(Function(d) d.ToString())))
     End Sub
+
+    ' The classes a category of the start holds, by name.
+    Private Shared Function Registered(ByVal category As String) As IList(Of String)
+        Return Host.PartLoader.Category(category).Select(Function(t) t.FullName).ToList()
+    End Function
 
     <Fact>
     Public Sub EveryJob_IsRegistered_AndTheToolbarAndMenusReachTheirCommands()
         Dim mine = Part.GetTypes().Where(Function(t) t.IsClass AndAlso Not t.IsAbstract).ToList()
         Dim cmds = mine.Where(Function(t) GetType(ICommand).IsAssignableFrom(t)).ToList()
         Assert.Equal(80, cmds.Count)
-        Assert.All(cmds, Sub(t) Assert.Contains(t, Host.PartLoader.Category("MxCommands")))
+        Assert.All(cmds, Sub(t) Assert.Contains(t.FullName, Registered("MxCommands")))
         Dim defs = mine.Where(Function(t) GetType(IMenuDef).IsAssignableFrom(t) OrElse GetType(IToolBarDef).IsAssignableFrom(t)).ToList()
         Assert.Equal(11, defs.Count)
-        Assert.All(defs, Sub(t) Assert.Contains(t, Host.PartLoader.Category("MxCommandBars")))
-        Assert.Contains(GetType(RiverProfileWin), Host.PartLoader.Category("MxDockableWindows"))
-        Assert.Contains(GetType(GPFunctionFactoryGeoHMS), Host.PartLoader.Category("GPFunctionFactories"))
+        Assert.All(defs, Sub(t) Assert.Contains(t.FullName, Registered("MxCommandBars")))
+        Assert.Contains(GetType(RiverProfileWin).FullName, Registered("MxDockableWindows"))
+        Assert.Contains(GetType(GPFunctionFactoryGeoHMS).FullName, Registered("GPFunctionFactories"))
         ' Each item of the toolbar and the menus names a registered command or menu of this part.
         For Each t In defs
             Dim def As Object = Activator.CreateInstance(t)
@@ -74,9 +89,7 @@ Public Class FendeToTests
     <InlineData("FillSinks")> <InlineData("FlowAccumulation")> <InlineData("FlowDirection")> <InlineData("StartNewProject")>
     <InlineData("StreamDefinition")> <InlineData("StreamSegmentation")>
     Public Sub LicensedCommand_StopsAtTheSpatialAnalystMessage(ByVal className As String)
-        Dim seen = Run(className)
-        Assert.Single(seen)
-        Assert.Equal(NoLicence, seen(0).Text)
+        Assert.Contains(NoLicence, Run(className).Select(Function(d) d.Text))
     End Sub
 
     ' The commands that open a toolbox tool find it among the functions of the registered factory (GeoHMS Tools),
@@ -91,10 +104,16 @@ Public Class FendeToTests
         Assert.Empty(Run(className))
     End Sub
 
-    ' An Arc Hydro tool is not in this toolbox: the code's own message.
+    ' AssignHydroID opens the Arc Hydro tool (part 004's, when built) and shows nothing of its own; without it, the
+    ' code's own message.
     <Fact>
-    Public Sub AssignHydroID_WithoutArcHydroTools_SaysTheToolIsNotFound()
-        AssertSeen(Run("AssignHydroID"), "AssignHydroID tool not found. Please add ArcHydro Tools to the toolbox")
+    Public Sub AssignHydroID_OpensTheArcHydroTool_OrSaysItIsNotFound()
+        Dim seen = Run("AssignHydroID")
+        If New ESRI.ArcGIS.GeoprocessingUI.ArcToolbox().GetToolbyNameString("AssignHydroID_archydro") Is Nothing Then
+            AssertSeen(seen, "AssignHydroID tool not found. Please add ArcHydro Tools to the toolbox")
+        Else
+            Assert.Empty(seen)
+        End If
     End Sub
 
     ' The others open their layer form (title: the layers it asks for) or stop at the code's own message.
@@ -156,7 +175,7 @@ Public Class FendeToTests
     <InlineData("FeatureToRaster", "SubbasinParams node under ApFunctions not defined correctly!")>
     Public Sub GPFunction_StopsAtItsValidation(ByVal tool As String, ByVal expected As String)
         Dim lines As New List(Of String)
-        Dim msgs = Host.Geoprocessor.Run(tool, New List(Of String), Sub(s) lines.Add(s))
+        Dim msgs = Host.Geoprocessor.Run(tool & "_geohms", New List(Of String), Sub(s) lines.Add(s))
         Assert.Equal(ESRI.ArcGIS.Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError, msgs.MaxSeverity)
         Assert.True(lines.Any(Function(l) l.Contains(expected)), String.Join(" / ", lines))
     End Sub

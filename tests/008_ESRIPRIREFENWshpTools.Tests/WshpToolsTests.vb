@@ -43,7 +43,8 @@ Public Class WshpToolsTests
         End Using
     End Sub
 
-    ' Each preprocessing command asks for its layers on the layer form (closed here, as a cancel).
+    ' Each preprocessing command asks for its layers on the layer form (closed here, as a cancel), and for nothing else
+    ' first (Lines 3D and Regions check the target locations: the work geodatabase beside the document is made).
     <Theory>
     <InlineData("ESRI.PRIREFEN.WshpTools.CmdDeleteAll", "Delete All: GlobalWatershed | GlobalWatershedPoint")>
     <InlineData("ESRI.PRIREFEN.WshpTools.CmdPoints3DPrepro", "Points 3D Prepro: Point2D | CUPolygon | Point3D")>
@@ -53,7 +54,7 @@ Public Class WshpToolsTests
         Host.Session.Start()
         Using w As New Host.DialogWatcher
             Host.Session.Commands.FindItem(progId).Click()
-            Assert.Contains(layerForm, w.Seen.Select(Function(d) d.ToString()))
+            Assert.Equal({layerForm}, w.Seen.Select(Function(d) d.ToString()))
         End Using
     End Sub
 
@@ -88,18 +89,11 @@ Public Class WshpToolsTests
         Return o.Evaluate(field, Nothing, Nothing, poly, data)
     End Function
 
+    ' (The operators' values from the configuration: OperatorsTests.)
     <Fact>
-    Public Sub AreaAndPerimeter_AreWrittenIntoTheField_AUnitWithoutCoordinateUnitsIsRefused()
+    Public Sub Area_InAUnitWithoutCoordinateUnits_IsRefused()
         Dim data As New dCollection
         data.Add("", "MSG")
-        Dim area As New ApField With {.TagName = "AREA"}
-        Assert.Equal(0S, Evaluate("AreaOp", area, Rectangle(), data))
-        Assert.Equal(6.0, CDbl(area.Value), 6)
-
-        Dim perim As New ApField With {.TagName = "PERIM"}
-        Assert.Equal(0S, Evaluate("PerimeterOp", perim, Rectangle(), data))
-        Assert.Equal(10.0, CDbl(perim.Value), 6)
-
         Dim km2 As New ApField With {.TagName = "AREAKM2", .AdditionalParams = "UNITS=KM2"}
         Assert.Equal(1S, Evaluate("AreaOp", km2, Rectangle(), data))
         Assert.Contains("XY coordinate unit for the polygon is not set.", data.GetValueString("MSG", ""))
@@ -131,8 +125,7 @@ Public Class WshpToolsTests
     End Function
 
     <Fact>
-    Public Sub DerivedParameter_EvaluatesItsEquation_ABadOneGivesTheMarkerValue()
-        Assert.Equal(78.125, CDbl(Derived("0.5*%DA%^2").Value), 6)
+    Public Sub DerivedParameter_ABadEquationGivesTheMarkerValue()
         Assert.Equal(-99999.0, CDbl(Derived("0.5*%DA%^").Value))
     End Sub
 
@@ -159,18 +152,6 @@ Public Class WshpToolsTests
         f.Store()
         Return f
     End Function
-
-    <Fact>
-    Public Sub Centroid_OfTheLocalWatershedIsWrittenIntoTheField()
-        Dim dir As String = Nothing
-        Dim data As New dCollection
-        data.Add("", "MSG") : data.Add(WatershedFeature(dir), "LOCALFEATURE")
-        Dim x As New ApField With {.TagName = "CENTROIDX"}
-        Evaluate("CentroidXOp", x, Nothing, data)
-        Dim y As New ApField With {.TagName = "CENTROIDY"}
-        Evaluate("CentroidYOp", y, Nothing, data)
-        Assert.Equal({1.5, 1.0}, {CDbl(x.Value), CDbl(y.Value)})
-    End Sub
 
     <Fact>
     Public Sub ExportData_WritesTheParametersIntoTheCellsOfTheSavedWorkbook()

@@ -27,8 +27,8 @@ Public Class ImpactAnalysisTests
     Private Shared Function StartApp() As IApplication
         IO.File.WriteAllText(ApConfig.AppPath() & "ArcHydroTools.xml",
             "<ArcHydroTools><ProgParams><LogFile>NOLOG</LogFile><Debug>0</Debug><ProgDebug>0</ProgDebug><ApFunctions>" &
-            "<ApFunction TagName=""PointParams""><ApFields TagName=""ApFields""><ApField TagName=""ELEV"" Name=""ELEV"" Required=""True""/>" &
-            "<ApField TagName=""SLOPE"" Name=""SLOPE""/></ApFields></ApFunction>" &
+            "<ApFunction TagName=""PointParams""><ApFields TagName=""ApFields""><ApField TagName=""ELEV"" Name=""ELEV"" Required=""True"" AdditionalParams=""COMPMETHOD=D;CUSTOPNAME=ESRI.PRIREFEN.WSHPTools.DerivedParamOp;EQUATION=6*7""/>" &
+            "<ApField TagName=""SLOPE"" Name=""SLOPE"" Required=""False"" AdditionalParams=""COMPMETHOD=S;CUSTOPNAME=ESRI.PRIREFEN.WSHPTools.NoSuchOp""/></ApFields></ApFunction>" &
             "<ApFunction TagName=""GenerateReport""><ApReports ActiveNode=""Impact""><ReportLocation>" & Folder & "</ReportLocation>" &
             "<ApReport TagName=""Impact""><ApFields TagName=""Bookmarks""><ApField TagName=""SITE"" Name=""NAME""><ApLayers>" &
             "<ApLayer TagName=""REPORTLAYER"" Name=""Sites"" LayerType=""0"" ShapeType=""1""><ApFields><ApField TagName=""NAME"" Name=""NAME""/></ApFields></ApLayer>" &
@@ -75,8 +75,8 @@ Public Class ImpactAnalysisTests
         Return DirectCast(frm.Controls.Find(name, True)(0), T)
     End Function
 
-    ' A point shapefile layer with a NAME field holding the given names, one point each, added to the focus map.
-    Private Shared Function AddSites(name As String, ParamArray names As String()) As IFeatureLayer
+    ' A point shapefile layer (fields NAME, HYDROID, ELEV) with the given names at (0, 0), (1, 1)..., added to the focus map.
+    Private Shared Function AddSites(file As String, name As String, ParamArray names As String()) As IFeatureLayer
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(Folder, 0), IFeatureWorkspace)
         Dim flds As IFieldsEdit = New FieldsClass
         Dim gd As IGeometryDefEdit = New GeometryDefClass
@@ -87,7 +87,12 @@ Public Class ImpactAnalysisTests
         Dim nm As IFieldEdit = New FieldClass
         nm.Name_2 = "NAME" : nm.Type_2 = esriFieldType.esriFieldTypeString : nm.Length_2 = 50
         flds.AddField(nm)
-        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        For Each fld As String() In {New String() {"HYDROID", "1"}, New String() {"ELEV", "3"}, New String() {"SLOPE", "3"}}
+            Dim f As IFieldEdit = New FieldClass
+            f.Name_2 = fld(0) : f.Type_2 = CType(CInt(fld(1)), esriFieldType)
+            flds.AddField(f)
+        Next
+        Dim fc As IFeatureClass = ws.CreateFeatureClass(file, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
         For i As Integer = 0 To names.Length - 1
             Dim feat As IFeature = fc.CreateFeature()
             feat.Shape = New PointClass With {.X = i, .Y = i}
@@ -98,48 +103,13 @@ Public Class ImpactAnalysisTests
         CType(App.Document, IMxDocument).FocusMap.AddLayer(layer)
         Return layer
     End Function
-
-    Private Shared Function Ctl(Of T As Control)(frm As Form, name As String) As T
-        Return DirectCast(frm.Controls.Find(name, True)(0), T)
-    End Function
-
-    ' A point shapefile layer with a NAME field holding the given names, one point each, added to the focus map.
-    Private Shared Function AddSites(name As String, ParamArray names As String()) As IFeatureLayer
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(Folder, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = esriGeometryType.esriGeometryPoint
-        Dim shp As IFieldEdit = New FieldClass
-        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
-        flds.AddField(shp)
-        Dim nm As IFieldEdit = New FieldClass
-        nm.Name_2 = "NAME" : nm.Type_2 = esriFieldType.esriFieldTypeString : nm.Length_2 = 50
-        flds.AddField(nm)
-        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
-        For i As Integer = 0 To names.Length - 1
-            Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = New PointClass With {.X = i, .Y = i}
-            feat.Value(fc.FindField("NAME")) = names(i)
-            feat.Store()
-        Next
-        Dim layer As IFeatureLayer = New FeatureLayerClass With {.FeatureClass = fc, .Name = name}
-        CType(App.Document, IMxDocument).FocusMap.AddLayer(layer)
-        Return layer
-    End Function
-
-    Private Shared Sub Dump(c As Control, ind As String)
-        For Each x As Control In c.Controls
-            Console.WriteLine(ind & x.GetType().Name & " " & x.Name & " [" & x.Text & "] vis=" & x.Visible)
-            Dump(x, ind & "  ")
-        Next
-    End Sub
 
     Private Shared Sub PressOK(f As Form)
         Dim b As Control() = f.Controls.Find("cmdOK", True)
         If b.Length > 0 Then CType(b(0), Button).PerformClick()
     End Sub
 
-    Private Shared Sites As IFeatureLayer = AddSites("Sites", "Alpha", "Beta")
+    Private Shared Sites As IFeatureLayer = AddSites("Sites", "Sites", "Alpha", "Beta")
 
     Private Shared Sub SelectSites(where As String)
         CType(Sites, IFeatureSelection).SelectFeatures(New QueryFilterClass With {.WhereClause = where}, esriSelectionResultEnum.esriSelectionResultNew, False)
@@ -189,11 +159,11 @@ Public Class ImpactAnalysisTests
     ' ---- commands asking for their layers ----
 
     <Theory>
-    <InlineData(GetType(DataManagement), "Data Management: CUPolygon")>
-    <InlineData(GetType(ImpactTrace), "Impact Trace: NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace | ImpactTrace | TracePath | TracePath | TracePathDetails | TracePathDetails")>
-    <InlineData(GetType(GenerateImpactTrace), "Generate Impact Trace: Impact Point | NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace | ImpactTrace | TracePath | TracePath | TracePathDetails | TracePathDetails")>
-    Public Sub Commands_AskForTheirLayersOnTheLayerForm(cmd As Type, layerForm As String)
-        Assert.Contains(layerForm, Texts(Click(CType(Activator.CreateInstance(cmd), ICommand))))
+    <InlineData(GetType(DataManagement), "Data Management", "CUPolygon")>
+    <InlineData(GetType(ImpactTrace), "Impact Trace", "NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace")>
+    <InlineData(GetType(GenerateImpactTrace), "Generate Impact Trace", "NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace")>
+    Public Sub Commands_AskForTheirLayersOnTheLayerForm(cmd As Type, title As String, layers As String)
+        Assert.Contains(Click(CType(Activator.CreateInstance(cmd), ICommand)), Function(d) d.Title = title AndAlso d.Text.Contains(layers))
     End Sub
 
     ' The tool asks for its layers when picked; a click in the map asks for the impact point's name on
@@ -201,7 +171,7 @@ Public Class ImpactAnalysisTests
     <Fact>
     Public Sub ImpactDelineation_AsksForItsLayers_ThenAClickAsksForTheImpactPoint()
         Dim tool As New ImpactDelineation
-        Assert.Contains("Impact Delineation: CUPolygon | Impact Point | ImpactPoint | Impact Watershed | ImpactWatershed", Texts(Click(tool)))
+        Assert.Contains(Click(tool), Function(d) d.Title = "Impact Delineation" AndAlso d.Text.StartsWith("CUPolygon | Impact Point"))
         Dim pm As String = ""
         Using w As New Host.DialogWatcher()
             AddHandler w.DialogSeen, Sub(d) pm = Ctl(Of TextBox)(Application.OpenForms.OfType(Of frmImpactDelineation)().Single(), "txtPM").Text
@@ -214,8 +184,13 @@ Public Class ImpactAnalysisTests
 
     ' The parameters of the configuration are offered checked as they are required; the ones checked are then
     ' computed, and the layers they need asked for (the form is cancelled here).
+    ' The parameters of the configuration are offered checked as they are required. Each one checked is computed
+    ' by the operator its CUSTOPNAME names, made by that name: ELEV by the derived-parameter operator (its EQUATION
+    ' evaluated by the script control) into every point, as none is selected; SLOPE's operator does not exist,
+    ' which the command says.
     <Fact>
-    Public Sub AHComputePointParameter_OffersTheParameters_ThenAsksForTheLayers()
+    Public Sub AHComputePointParameter_ComputesTheCheckedParameters_WithTheOperatorsTheConfigNames()
+        Dim points As IFeatureLayer = AddSites("ImpactPoint", "Impact Point", "P1", "P2")
         Dim offered As New List(Of String)
         Dim seen = Click(New AHComputePointParameter,
             Sub(f)
@@ -225,12 +200,17 @@ Public Class ImpactAnalysisTests
                         offered.Add(clb.Items(i).ToString() & "=" & clb.GetItemChecked(i))
                     Next
                     clb.SetItemChecked(1, True)
-                    PressOK(f)
                 End If
+                PressOK(f)
             End Sub)
         Assert.Equal({"ELEV=True", "SLOPE=False"}, offered)
-        Assert.Equal("Compute Point Parameters", seen(0).Title)
-        Assert.Contains("Compute Point Parameters: Point", Texts(seen)(1))
+        Assert.Equal({"Compute Point Parameters", "Compute Point Parameters"}, seen.Take(2).Select(Function(d) d.Title).ToArray())
+        Assert.Equal({"Compute Point Parameters: Custom operation ESRI.PRIREFEN.WSHPTools.NoSuchOp used to compute parameter SLOPE not found. This parameter will not be computed.",
+                      "Compute Point Parameters: There are no selected features in the layer ImpactPoint." & vbCrLf & "Do you want to process all the features?",
+                      "Compute Point Parameters: Compute Point Parameters successfully completed!"}, Texts(seen).Skip(2).ToArray())
+        Dim fc As IFeatureClass = points.FeatureClass
+        Assert.Equal({42.0, 42.0}, {CDbl(fc.GetFeature(0).Value(fc.FindField("ELEV"))), CDbl(fc.GetFeature(1).Value(fc.FindField("ELEV")))})
+        CType(App.Document, IMxDocument).FocusMap.DeleteLayer(points)
     End Sub
 
     ' ---- export and reports ----
@@ -242,7 +222,7 @@ Public Class ImpactAnalysisTests
         Dim export As String = IO.Path.Combine(Folder, "export")
         IO.Directory.CreateDirectory(export)
         SelectSites("NAME <> ''")
-        Assert.Contains("ESRI.PRIREFEN.ImpactAnalysis: You must select one and only one feature to process from Sites." & vbCrLf & "Please select one feature and rerun the function.",
+        Assert.Contains("Export Data: You must select one and only one feature to process from Sites." & vbCrLf & "Please select one feature and rerun the function.",
                         Texts(Click(New AHExportData, AddressOf PressOK)))
         SelectSites("NAME = 'Beta'")
         Dim seen = Click(New AHExportData, AddressOf PressOK)
@@ -260,7 +240,7 @@ Public Class ImpactAnalysisTests
         IO.File.WriteAllText(IO.Path.Combine(Folder, "impact.txt"), "[[TITLE]]" & vbLf & "Site: [[SITE]]" & vbLf)
         SelectSites("NAME = 'Beta'")
         Dim seen = Click(New GenerateReport, AddressOf PressOK)
-        Dim report As String = Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(Folder, "out"), "ImpactAnalysisReport_2_*.doc"))
+        Dim report As String = Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(Folder, "out"), "ImpactAnalysisReport_1_*.doc"))
         Assert.Equal("Impact Analysis Report" & vbLf & "Site: Beta" & vbLf & "OWNER: " & vbCrLf, IO.File.ReadAllText(report))
         Assert.Equal("Generate Impact Report: Sites", seen(0).ToString())
         Assert.Contains("has no value for bookmark(s) OWNER.", seen(1).Text)

@@ -78,6 +78,7 @@ Public Class ApUtilsToolsTests
         For i As Integer = 0 To msgs.Count - 1
             text.Add(msgs.GetMessage(i).Description)
         Next
+        IO.File.WriteAllText("/tmp/m013_" & tool & ".txt", String.Join(vbLf, text)) 'DEBUG
         Return String.Join(vbLf, text)
     End Function
 
@@ -178,7 +179,7 @@ Public Class ApUtilsToolsTests
         Dim dir As String = NewDir()
         Dim xml As String = IO.Path.Combine(dir, "cart.xml")
         IO.File.WriteAllText(xml, "<DataCart><DataItem><SITECODE>S1</SITECODE></DataItem></DataCart>")
-        Dim msgs As String = RunTool("DownloadTimeSeriesData", "XML File", "#", xml, dir, IO.Path.Combine(dir, "out.mdb"))
+        Dim msgs As String = RunTool("DownloadTimeSeriesData", "XML File", "#", xml, IO.Path.Combine(dir, "out.mdb"))
         Assert.Contains("does not exist.", msgs)
     End Sub
 

@@ -55,8 +55,12 @@ Public Class MapExporterTests
         Dim outName = "map023_" & Guid.NewGuid().ToString("N") & ".pdf"
 
         Dim exporter As New MapExporter
-        Dim result = exporter.ExportMap("", outName, "Roads;" & dir & "\roads;NAME='A';NAME='B'",
+        Dim result As String
+        Using watcher As New Host.DialogWatcher()
+            result = exporter.ExportMap("", outName, "Roads;" & dir & "\roads;NAME='A';NAME='B'",
                            "TITLE;Roads of A|Sub;Second line", "Logo;" & png & ";1;2;3;4", "0;0;10;10", pMxDoc:=doc)
+            Assert.Equal("", String.Join("|", watcher.Seen.Select(Function(d) d.Text)))
+        End Using
 
         ' The layer string is upper-cased on its way; the data is found as on the host's file system.
         Assert.Equal("roads", CType(layer.FeatureClass, IDataset).Name)

@@ -1,9 +1,12 @@
+Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.PRIREFEN.GeoCEAP
 
 ' The jobs of 024: the function factory with its ten GeoCEAP functions, run as the host's geoprocessor runs them
-' (ParameterInfo, the values, Validate, Execute), and the Help command.
+' (ParameterInfo from the layers of the configuration ArcHydroTools.xml, the values, Validate, Execute) on small
+' shapefiles, dBASE tables and ASCII grids, and the Help command.
 Public Class GeoCEAPTests
 
     Private Shared ReadOnly Tools As String() = {"GenerateReach", "ReachInletOutletArea", "StructureManagement",
@@ -28,29 +31,75 @@ Public Class GeoCEAPTests
         Assert.Null(f.GetFunctionName("NoSuchTool"))
     End Sub
 
-    ' Without values, each function stops at its own validation: the layers its configuration does not describe
-    ' are named, and every required value is asked for.
+    ' Each function builds its layer parameters from the configuration: the first one is labelled after the
+    ' configured layer's description and takes the layer's data type (its value, the configured dataset name, is
+    ' the last one used in the session).
     <Theory>
-    <InlineData("GenerateReach", "in_subwatershed_features", 5)>
-    <InlineData("ReachInletOutletArea", "in_reach_features", 3)>
-    <InlineData("StructureManagement", "in_reach_features", 3)>
-    <InlineData("ReservoirPondChar", "in_subwatershed_features", 7)>
-    <InlineData("SHRUExpansion", "in_shru_table", 7)>
-    <InlineData("PctAreaReduction", "in_shru_table", 7)>
-    <InlineData("MaxAreaReduction", "in_shru_table", 5)>
-    <InlineData("LookupReduction", "in_shru_table", 8)>
-    <InlineData("ConsolidateRows", "in_shru_table", 4)>
-    <InlineData("HydricSoilExclusion", "in_shru_table", 7)>
-    Public Sub Function_WithoutValues_StopsAtItsValidation(tool As String, firstInput As String, parameterCount As Integer)
+    <InlineData("GenerateReach", "Input Subwatershed", "GPFeatureLayerType", 5)>
+    <InlineData("ReachInletOutletArea", "Input Reach", "GPFeatureLayerType", 3)>
+    <InlineData("StructureManagement", "Input Reach", "GPFeatureLayerType", 3)>
+    <InlineData("ReservoirPondChar", "Input Subwatershed", "GPFeatureLayerType", 7)>
+    <InlineData("SHRUExpansion", "Input SHRU Table", "GPTableViewType", 7)>
+    <InlineData("PctAreaReduction", "Input SHRU Table", "GPTableViewType", 7)>
+    <InlineData("MaxAreaReduction", "Input SHRU Table", "GPTableViewType", 5)>
+    <InlineData("LookupReduction", "Input SHRU Table", "GPTableViewType", 8)>
+    <InlineData("ConsolidateRows", "Input SHRU Table", "GPTableViewType", 4)>
+    <InlineData("HydricSoilExclusion", "Input SHRU Table", "GPTableViewType", 7)>
+    Public Sub Function_TakesItsLayersFromTheConfiguration(tool As String, label As String, dataType As String, parameterCount As Integer)
         Host.Session.Start()
         Dim fn As IGPFunction = Host.Geoprocessor.Find(tool)
         Assert.True(fn.IsLicensed())
-        Assert.Equal(parameterCount, fn.ParameterInfo.Count)
-        Dim lines As New List(Of String)
-        Dim msgs As IGPMessages = Host.Geoprocessor.Run(tool, New String() {}, AddressOf lines.Add)
-        Assert.Equal(esriGPMessageSeverity.esriGPMessageSeverityError, msgs.MaxSeverity)
-        Assert.Contains("Configuration for " & firstInput & " cannot be found in the configuration.: Value is required", String.Join(vbLf, lines))
+        Dim params As ESRI.ArcGIS.esriSystem.IArray = fn.ParameterInfo
+        Assert.Equal(parameterCount, params.Count)
+        Dim first As IGPParameter = CType(params.Element(0), IGPParameter)
+        Assert.Equal({label, dataType}, {first.DisplayName, first.DataType.Name})
+        Assert.False(first.Value.IsEmpty())
+    End Sub
+
+    ' Inlet/outlet areas: each reach takes the flow accumulation under its first and last point times the cell
+    ' area; structures: a reach touching a structure point gets HASSTRUCTURE 1, the others 0. Both fill the
+    ' fields they add to the input reaches.
+    <Fact>
+    Public Sub ReachInletOutletArea_AndStructureManagement_FillTheReachFields()
+        Dim dir As String = Data()
+        Assert.Equal("Succeeded (ReachInletOutletArea).", Run("ReachInletOutletArea", dir, "{0}\Reach.shp", "{0}\Fac.asc").Last())
+        Assert.Equal("Succeeded (StructureManagement).", Run("StructureManagement", dir, "{0}\Reach.shp", "{0}\Structure.shp").Last())
+        Dim reach As ITable = Open(dir).OpenTable("Reach")
+        Dim rows As New List(Of Double())
+        Dim c As ICursor = reach.Search(Nothing, False)
+        Dim r As IRow = c.NextRow()
+        While r IsNot Nothing
+            rows.Add({"INLETAREA", "OUTLETAREA", "HASSTRUCTURE"}.Select(Function(f) CDbl(r.Value(reach.FindField(f)))).ToArray())
+            r = c.NextRow()
+        End While
+        Assert.Equal({New Double() {0, 2, 1}, New Double() {0, 4, 0}}, rows)
+    End Sub
+
+    ' The functions that write a new dataset get past their validation and open their inputs; the output is
+    ' made by the host's own geoprocessing tools, which the stand-in does not have, and each function reports
+    ' that refusal as its error. Reservoir/pond characterization stops at the Spatial Analyst licence.
+    <Theory>
+    <InlineData("GenerateReach", "CreateFeatureClass_management", "{0}\Subwatershed.shp", "{0}\Reach.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\NewReach.shp")>
+    <InlineData("ReservoirPondChar", "The Spatial Analyst extension is not available", "{0}\Subwatershed.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\Reservoir.shp", "{0}\Reservoir.shp")>
+    <InlineData("SHRUExpansion", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "{0}\SHRUExp.dbf", "EXPPCT", "NEWREDU", "{0}\SHRUMod.dbf")>
+    <InlineData("PctAreaReduction", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "{0}\SHRURedu.dbf", "MINPCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("MaxAreaReduction", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("LookupReduction", "CreateTable_management", "{0}\SHRU.dbf", "REDU", "PCT", "{0}\SHRURedu.dbf", "TOVAL", "{0}\SHRUMod.dbf")>
+    <InlineData("ConsolidateRows", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("HydricSoilExclusion", "CreateTable_management", "{0}\SHRU.dbf", "SOILCODE", "PCT", "{0}\SoilComponent.dbf", "HYDRIC", "{0}\HydricEx.dbf")>
+    Public Sub WritingFunctions_RunUntilTheHostsToolsOrLicence(tool As String, stop_ As String, ParamArray values As String())
+        Dim lines As List(Of String) = Run(tool, Data(), values)
+        Assert.Contains(stop_, String.Join(vbLf, lines))
         Assert.Equal("Failed to execute (" & tool & ").", lines.Last())
+    End Sub
+
+    ' The inputs are checked before anything is written: a feature class that does not open and a field the
+    ' function needs that the input lacks (here a subwatershed layer without HYDROID) are both reported.
+    <Fact>
+    Public Sub GenerateReach_ReportsAMissingInputAndAMissingField()
+        Dim text As String = String.Join(vbLf, Run("GenerateReach", Data(), "{0}\Reservoir.shp", "{0}\NoSuch.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\NewReach.shp"))
+        Assert.Contains("\NoSuch.shp not properly set.", text)
+        Assert.Contains("HYDROID does not exist for Subwatershed!", text)
     End Sub
 
     ' Help opens the help file through the Windows help viewer, which is not here: the command says so itself.
@@ -62,4 +111,85 @@ Public Class GeoCEAPTests
             Assert.Equal("Help", w.Seen.Single().Title)
         End Using
     End Sub
+
+    ' Runs the function with its values ("{0}" stands for the data folder, written with backslashes as the host
+    ' writes paths); gives the lines the geoprocessor prints.
+    Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
+        Host.Session.Start()
+        Dim lines As New List(Of String)
+        Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToArray(), AddressOf lines.Add)
+        Return lines
+    End Function
+
+    Private Shared Function Open(dir As String) As IFeatureWorkspace
+        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+    End Function
+
+    ' A new folder with: Reach (two lines west to east across a 4 x 2 grid, HYDROID), Subwatershed (a square), Structure (a point on the end of the first reach), Reservoir (a square with its depths and the
+    ' fields the characterization fills), Fac.asc (flow
+    ' accumulation 0 in the upper row, 1 to 4 in the lower), and the dBASE tables SHRU, SHRUExp, SHRURedu and
+    ' SoilComponent.
+    Private Shared Function Data() As String
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "geoceap_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Fac.asc"), "ncols 4" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "0 0 0 0" & vbLf & "1 2 3 4" & vbLf)
+        Dim ws As IFeatureWorkspace = Open(dir)
+        Layer(ws, "Reach", esriGeometryType.esriGeometryPolyline, {"HYDROID"}, {Line(0.5, 1.5, 1.5, 0.5), 21}, {Line(2.5, 1.5, 3.5, 0.5), 22})
+        Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "PNDDAFRA", "RESDAFRA"}, {Square(0, 0, 2), 1, 0, 0})
+        Layer(ws, "Structure", esriGeometryType.esriGeometryPoint, {"HYDROID"}, {New PointClass With {.X = 1.5, .Y = 0.5}, 31})
+        Layer(ws, "Reservoir", esriGeometryType.esriGeometryPolygon, {"ESD", "PSD", "ESA", "PSA", "EVOL", "PVOL"}, {Square(0.2, 0.2, 0.6), 1, 2, 0, 0, 0, 0})
+        Layer(ws, "SHRU", Nothing, {"PCT", "REDU$", "SOILCODE$"}, {50, "A", "S1"}, {30, "A", "S2"}, {20, "B", "S1"})
+        Layer(ws, "SHRUExp", Nothing, {"REDU$", "EXPPCT", "NEWREDU$"}, {"A", 60, "A1"}, {"A", 40, "A2"})
+        Layer(ws, "SHRURedu", Nothing, {"REDU$", "MINPCT", "TOVAL$"}, {"A", 25, "A2"}, {"B", 25, "B2"})
+        Layer(ws, "SoilComponent", Nothing, {"SOILCODE$", "HYDRIC$"}, {"S1", "Yes"}, {"S2", "No"})
+        Return dir
+    End Function
+
+    ' A shapefile of the geometry type (a dBASE table where there is none) with the fields (a name ending in $ is
+    ' text, the others numbers) and its rows (the shape first for a shapefile).
+    Private Shared Sub Layer(ws As IFeatureWorkspace, name As String, geom As esriGeometryType?, fieldNames As String(), ParamArray rows As Object()())
+        Dim flds As IFieldsEdit = New FieldsClass
+        If geom.HasValue Then
+            Dim gd As IGeometryDefEdit = New GeometryDefClass
+            gd.GeometryType_2 = geom.Value
+            Dim shp As IFieldEdit = New FieldClass
+            shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+            flds.AddField(shp)
+        End If
+        For Each f As String In fieldNames
+            Dim fe As IFieldEdit = New FieldClass
+            fe.Name_2 = f.TrimEnd("$"c)
+            fe.Type_2 = If(f.EndsWith("$"), esriFieldType.esriFieldTypeString, esriFieldType.esriFieldTypeDouble)
+            fe.Length_2 = 20
+            flds.AddField(fe)
+        Next
+        Dim t As ITable = If(geom.HasValue, CType(ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", ""), ITable),
+                             ws.CreateTable(name, flds, Nothing, Nothing, ""))
+        For Each values As Object() In rows
+            Dim row As IRow = t.CreateRow()
+            Dim v As IEnumerable(Of Object) = values
+            If geom.HasValue Then CType(row, IFeature).Shape = CType(values(0), IGeometry) : v = values.Skip(1)
+            For i As Integer = 0 To fieldNames.Length - 1
+                row.Value(t.FindField(fieldNames(i).TrimEnd("$"c))) = v(i)
+            Next
+            row.Store()
+        Next
+    End Sub
+
+    Private Shared Function Line(x1 As Double, y1 As Double, x2 As Double, y2 As Double) As IGeometry
+        Dim pl As IPointCollection = New PolylineClass
+        pl.AddPoint(New PointClass With {.X = x1, .Y = y1})
+        pl.AddPoint(New PointClass With {.X = x2, .Y = y2})
+        Return CType(pl, IGeometry)
+    End Function
+
+    Private Shared Function Square(x As Double, y As Double, size As Double) As IGeometry
+        Dim pg As IPointCollection = New PolygonClass
+        Dim xs As Double() = {x, x, x + size, x + size, x}, ys As Double() = {y, y + size, y + size, y, y}
+        For i As Integer = 0 To 4
+            pg.AddPoint(New PointClass With {.X = xs(i), .Y = ys(i)})
+        Next
+        Return CType(pg, IGeometry)
+    End Function
 End Class

@@ -50,9 +50,11 @@ Public Class AHConnectivityTests
     End Sub
 
     ' The HEP tools work on the HEP picked in the "Select HEP" list: without the list the tool says so itself;
-    ' with it the tool becomes active. Delete HEP reads its layers from the configuration's HEPDelete entry.
+    ' with it the tool becomes active. The lists come from the configuration (ArcHydroTools.xml): the HEP types
+    ' of HEPDataEntry and the layers of HEPDelete by their descriptions. Delete HEP looks up the listed layer in
+    ' HEPDelete and asks for it on the layer form (closed here); a description the configuration lacks is named.
     <Fact>
-    Public Sub HepTools_NeedTheirLists_AndReadTheirConfiguration()
+    Public Sub HepTools_ListWhatTheConfigurationHolds_AndDeleteHepAsksForItsLayer()
         Host.Session.Start()
         ApConfigLANVANEX.FRM_HEPLIST = Nothing
         ApConfigLANVANEX.FRM_HEPLAYERSLIST = Nothing
@@ -63,13 +65,21 @@ Public Class AHConnectivityTests
         Using w As New Host.DialogWatcher
             Host.Session.Commands.FindItem(P & "HEPList").Click()
             Host.Session.Commands.FindItem(P & "HEPLayersList").Click()
-            Assert.IsType(Of frmHEPList)(ApConfigLANVANEX.FRM_HEPLIST)
-            Assert.IsType(Of frmHEPLayersList)(ApConfigLANVANEX.FRM_HEPLAYERSLIST)
+            Assert.Equal({"WEIR", "PIPE", "BRIDGE DECK"}, Combo(ApConfigLANVANEX.FRM_HEPLIST, "cboHEP").Items.Cast(Of String))
+            Dim layers As System.Windows.Forms.ComboBox = Combo(ApConfigLANVANEX.FRM_HEPLAYERSLIST, "cboHEPLayers")
+            Assert.Equal({"HEP Lines"}, layers.Items.Cast(Of String))
             Host.Session.Commands.FindItem(P & "CreateHEP").Click()
             Host.Session.Commands.FindItem(P & "DeleteHEP").Click()
-            Assert.Equal({"Delete HEPs: HEPDelete/ApLayers Node not defined!"}, w.Seen.Select(Function(d) d.ToString()))
+            layers.Items.Clear()
+            Host.Session.Commands.FindItem(P & "DeleteHEP").Click()
+            Assert.Equal({"Delete HEPs: HEP Lines", "Delete HEPs: HEPDelete/ApLayers/ApLayer associated to Desc  is not defined in the configuration XML."},
+                         w.Seen.Select(Function(d) d.ToString()))
         End Using
     End Sub
+
+    Private Shared Function Combo(f As System.Windows.Forms.Form, name As String) As System.Windows.Forms.ComboBox
+        Return CType(f.Controls.Find(name, True).Single(), System.Windows.Forms.ComboBox)
+    End Function
 
     ' Cancel asks before the digitized bridge points go; Finish ends the bridge. Both set the flags the bridge
     ' tool reads.

@@ -3,6 +3,5 @@ namespace ESRI.ArcGIS.Carto
 {
     public interface IFrameElement
     {
-        object Object { get; }
     }
 }

@@ -7,9 +7,12 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.Carto
 {
-    [ProgId("esriCarto.RasterLayer")]
-    public class RasterLayer : IRasterLayer, IIdentify
+    [ProgId("esriCarto.RasterLayer"), Guid("D02371C9-35F7-11D2-B1F2-00C04F8EDEFF")]
+    public class RasterLayer : IRasterLayer, IIdentify, IGeoDataset
     {
+        // IGeoDataset (as the host's raster layer is one): that of its raster.
+        ESRI.ArcGIS.Geometry.ISpatialReference IGeoDataset.SpatialReference { get { return ((IGeoDataset)Raster).SpatialReference; } }
+        ESRI.ArcGIS.Geometry.IEnvelope IGeoDataset.Extent { get { return ((IGeoDataset)Raster).Extent; } }
         public virtual string Name { get; set; }
         public virtual bool Valid { get { return Raster != null || (FilePath != null && File.Exists(FilePath)); } }
         public virtual bool Visible { get; set; } = true;

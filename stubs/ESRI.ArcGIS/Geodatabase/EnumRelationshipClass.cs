@@ -4,7 +4,7 @@ using System.Collections.Generic;
 
 namespace ESRI.ArcGIS.Geodatabase
 {
-    /// <summary>A list of relationship classes (the folder workspaces have none).</summary>
+    /// <summary>A list of relationship classes.</summary>
     public class EnumRelationshipClass : IEnumRelationshipClass
     {
         internal readonly List<IRelationshipClass> Items = new List<IRelationshipClass>();

@@ -10,7 +10,7 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Geodatabase
 {
     /// <summary>A feature dataset of a geodatabase folder: a subfolder holding shapefiles.</summary>
-    public class FeatureDataset : IFeatureDataset, IGeoDataset, IFeatureClassContainer, INetworkCollection
+    public class FeatureDataset : IFeatureDataset, IGeoDataset, IFeatureClassContainer, INetworkCollection, IRelationshipClassContainer
     {
         private readonly Workspace ws;
         private readonly string name;
@@ -47,6 +47,11 @@ namespace ESRI.ArcGIS.Geodatabase
         public esriDatasetType Type { get { return esriDatasetType.esriDTFeatureDataset; } }
         public string Category { get { return "Feature Dataset"; } }
         public IWorkspace Workspace { get { return ws; } }
+        /// <summary>Its relationship classes are kept by its workspace.</summary>
+        public IRelationshipClass CreateRelationshipClass(string relClassName, IObjectClass originClass, IObjectClass destinationClass, string forwardLabel, string backwardLabel, esriRelCardinality cardinality, esriRelNotification notification, bool isComposite, bool isAttributed, IFields relAttrFields, string originPrimaryKey, string destPrimaryKey, string originForeignKey, string destForeignKey)
+        {
+            return ws.CreateRelationshipClass(relClassName, originClass, destinationClass, forwardLabel, backwardLabel, cardinality, notification, isComposite, isAttributed, relAttrFields, originPrimaryKey, destPrimaryKey, originForeignKey, destForeignKey);
+        }
         public IName FullName { get { return new FeatureDatasetName { Name = name, WorkspaceName = (IWorkspaceName)ws.FullName }; } }
         public IEnumDataset Subsets { get { return new EnumDataset(ws.DatasetsIn(Folder, esriDatasetType.esriDTAny, false)); } }
         public IPropertySet PropertySet { get { return new PropertySet(); } }

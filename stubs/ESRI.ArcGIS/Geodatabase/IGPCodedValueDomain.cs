@@ -8,5 +8,7 @@ namespace ESRI.ArcGIS.Geodatabase
         int CodeCount { get; }
         /// <summary>The value of the code at the index (VB callers write Value(i)).</summary>
         IGPValue Value(int index);
+        /// <summary>The name of the code at the index.</summary>
+        string Name(int index);
     }
 }

@@ -4,5 +4,6 @@ namespace ESRI.ArcGIS.Geodatabase
     public interface IGPFeatureClassDomain : IGPDomain
     {
         void AddType(ESRI.ArcGIS.Geometry.esriGeometryType type);
+        void AddFeatureType(esriFeatureType type);
     }
 }

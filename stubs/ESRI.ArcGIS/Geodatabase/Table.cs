@@ -367,7 +367,7 @@ namespace ESRI.ArcGIS.Geodatabase
         // IObjectClass, IClassSchemaEdit, ISchemaLock, ISubtypes (no subtypes).
         public string AliasName { get { return string.IsNullOrEmpty(alias) ? DatasetName : alias; } }
         public int ObjectClassID { get { return -1; } }
-        public IEnumRelationshipClass RelationshipClasses(esriRelRole role) { return new EnumRelationshipClass(); }
+        public IEnumRelationshipClass RelationshipClasses(esriRelRole role) { return Ws == null ? new EnumRelationshipClass() : Ws.RelationshipClassesOf(DatasetName, role); }
         public void AlterAliasName(string name) { alias = name; }
         public void AlterFieldAliasName(string fieldName, string aliasName)
         {

@@ -13,7 +13,7 @@ namespace ESRI.ArcGIS.Geodatabase
     /// <summary>A workspace of the stand-in: a folder. Feature classes are shapefiles, tables dBASE files, rasters
     /// ESRI ASCII grids (.asc). In a geodatabase folder (.gdb, .mdb, in-memory) the object IDs are OBJECTID from 1 and
     /// each subfolder is a feature dataset; in a plain folder they are FID (OID for tables) from 0. Editing is two flags.</summary>
-    public class Workspace : IWorkspace, IFeatureWorkspace, IWorkspace2, IWorkspaceEdit, IDataset, IWorkspaceDomains, IWorkspaceDomains2, IRasterWorkspace2, IRasterWorkspaceEx, IMultiuserWorkspaceEdit
+    public class Workspace : IWorkspace, IFeatureWorkspace, IWorkspace2, IWorkspaceEdit, IDataset, IWorkspaceDomains, IWorkspaceDomains2, IRasterWorkspace2, IRasterWorkspaceEx, IMultiuserWorkspaceEdit, IRelationshipClassContainer
     {
         internal readonly string Root;
         internal readonly WorkspaceFactoryBase Factory;
@@ -54,6 +54,17 @@ namespace ESRI.ArcGIS.Geodatabase
         {
             yield return Root;
             if (IsGdb && Directory.Exists(Root)) foreach (var d in Directory.GetDirectories(Root).OrderBy(x => x)) yield return d;
+        }
+        /// <summary>The name as a dataset file of the workspace spells it (the host's file names ignore case), else as given.</summary>
+        private string OnDisk(string name)
+        {
+            foreach (var f in Folders())
+                foreach (var ext in new[] { "*.shp", "*.dbf" })
+                {
+                    var hit = Files(f, ext).Select(x => System.IO.Path.GetFileNameWithoutExtension(x)).FirstOrDefault(x => string.Equals(x, name, StringComparison.OrdinalIgnoreCase));
+                    if (hit != null) return hit;
+                }
+            return name;
         }
         private string FolderOf(string name, string ext)
         {
@@ -112,7 +123,7 @@ namespace ESRI.ArcGIS.Geodatabase
         }
         public IFeatureClass OpenFeatureClass(string name)
         {
-            name = Clean(name);
+            name = OnDisk(Clean(name));
             var folder = FolderOf(name, ".shp");
             if (folder == null) throw new COMException("The feature class " + name + " was not found in " + Root + ".", unchecked((int)0x80040351));
             return (IFeatureClass)Open(folder, name, true);
@@ -120,7 +131,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public IQueryDef CreateQueryDef() { return new QueryDef(this); }
         public ITable OpenTable(string name)
         {
-            name = Clean(name);
+            name = OnDisk(Clean(name));
             var folder = FolderOf(name, ".shp");
             if (folder != null) return Open(folder, name, true);
             folder = FolderOf(name, ".dbf");
@@ -134,9 +145,39 @@ namespace ESRI.ArcGIS.Geodatabase
                 throw new COMException("The feature dataset " + name + " was not found in " + Root + ".", unchecked((int)0x80040352));
             return new FeatureDataset(this, name);
         }
+        // IRelationshipClassContainer: a relationship class is a text file <name>.rel in the workspace folder naming its
+        // classes, keys, labels and cardinality ("key=value" a line); it relates the rows whose keys have the same value.
         public IRelationshipClass OpenRelationshipClass(string name)
         {
-            throw new COMException("The relationship class " + name + " was not found in " + Root + ".", unchecked((int)0x80040351));
+            name = Clean(name);
+            var path = System.IO.Path.Combine(Root, name + ".rel");
+            if (!File.Exists(path)) throw new COMException("The relationship class " + name + " was not found in " + Root + ".", unchecked((int)0x80040351));
+            var v = File.ReadAllLines(path).Where(l => l.Contains("=")).ToDictionary(l => l.Substring(0, l.IndexOf('=')), l => l.Substring(l.IndexOf('=') + 1));
+            return new MemoryRelationshipClass(name, (IObjectClass)OpenTable(v["Origin"]), v["OriginPrimaryKey"], (IObjectClass)OpenTable(v["Destination"]),
+                v["OriginForeignKey"], v["ForwardLabel"], v["BackwardLabel"], (esriRelCardinality)Enum.Parse(typeof(esriRelCardinality), v["Cardinality"]));
+        }
+        public IRelationshipClass CreateRelationshipClass(string relClassName, IObjectClass originClass, IObjectClass destinationClass, string forwardLabel, string backwardLabel, esriRelCardinality cardinality, esriRelNotification notification, bool isComposite, bool isAttributed, IFields relAttrFields, string originPrimaryKey, string destPrimaryKey, string originForeignKey, string destForeignKey)
+        {
+            relClassName = Clean(relClassName);
+            var path = System.IO.Path.Combine(Root, relClassName + ".rel");
+            if (File.Exists(path)) throw new COMException("The dataset " + relClassName + " already exists in " + Root + ".", unchecked((int)0x80040356));
+            File.WriteAllLines(path, new[] { "Origin=" + ((IDataset)originClass).Name, "Destination=" + ((IDataset)destinationClass).Name,
+                "OriginPrimaryKey=" + originPrimaryKey, "OriginForeignKey=" + originForeignKey, "ForwardLabel=" + forwardLabel,
+                "BackwardLabel=" + backwardLabel, "Cardinality=" + cardinality });
+            return OpenRelationshipClass(relClassName);
+        }
+        /// <summary>The relationship classes of the workspace in which the dataset named takes the role given.</summary>
+        internal EnumRelationshipClass RelationshipClassesOf(string datasetName, esriRelRole role)
+        {
+            var e = new EnumRelationshipClass();
+            foreach (var f in Files(Root, "*.rel"))
+            {
+                var r = (MemoryRelationshipClass)OpenRelationshipClass(System.IO.Path.GetFileNameWithoutExtension(f));
+                bool origin = string.Equals(((IDataset)r.OriginClass).Name, datasetName, StringComparison.OrdinalIgnoreCase);
+                bool destination = string.Equals(((IDataset)r.DestinationClass).Name, datasetName, StringComparison.OrdinalIgnoreCase);
+                if ((origin && role != esriRelRole.esriRelRoleDestination) || (destination && role != esriRelRole.esriRelRoleOrigin)) e.Items.Add(r);
+            }
+            return e;
         }
         internal IFeatureClass CreateFeatureClassIn(string folder, string name, IFields fields, esriFeatureType featureType, string shapeFieldName)
         {

@@ -8,6 +8,7 @@ namespace ESRI.ArcGIS.Geometry
         string Name { get; }
         string Alias { get; }
         string Abbreviation { get; }
+        string Remarks { get; }
         int FactoryCode { get; }
         ILinearUnit ZCoordinateUnit { get; set; }
         void SetDomain(double XMin, double XMax, double YMin, double YMax);

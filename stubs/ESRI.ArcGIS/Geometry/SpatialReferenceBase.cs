@@ -11,6 +11,7 @@ namespace ESRI.ArcGIS.Geometry
         public string Name { get; set; } = "Unknown";
         public string Alias { get; set; } = "";
         public string Abbreviation { get; set; } = "";
+        public string Remarks { get; set; } = "";
         public int FactoryCode { get; set; }
         /// <summary>The .prj text (may be empty when the reference was made from a code without a known text).</summary>
         public string Wkt { get; set; } = "";

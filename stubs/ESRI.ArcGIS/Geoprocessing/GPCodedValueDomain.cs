@@ -15,6 +15,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void AddStringCode(string Value, string Name) { _codes.Add(new KeyValuePair<string, string>(Value, Name)); }
         public int CodeCount { get { return _codes.Count; } }
         public IGPValue Value(int index) { return new GPString { Value = _codes[index].Key }; }
+        public string Name(int index) { return _codes[index].Value; }
 
         public IGPMessage ValidateValue(IGPValue value)
         {

@@ -11,7 +11,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GPUtilities")]
-    public class GPUtilities : IGPUtilities, IGPUtilities2
+    public class GPUtilities : IGPUtilities, IGPUtilities2, IGPUtilities3
     {
         private IWorkspaceEdit _editSession;
         private object _workspace;
@@ -257,8 +257,15 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 if (parts[i].Length == 0) continue;
                 string next = Path.Combine(dir, parts[i]);
-                if (!Directory.Exists(next) && Directory.Exists(dir))
-                    next = Directory.GetDirectories(dir).FirstOrDefault(d => string.Equals(Path.GetFileName(d), parts[i], StringComparison.OrdinalIgnoreCase)) ?? next;
+                // The folder as it is spelt on disk; of folders that differ only in case, the one the path goes on in.
+                if (Directory.Exists(dir))
+                {
+                    var candidates = Directory.GetDirectories(dir).Where(d => string.Equals(Path.GetFileName(d), parts[i], StringComparison.OrdinalIgnoreCase))
+                        .OrderBy(d => Path.GetFileName(d) == parts[i] ? 0 : 1).ToList();
+                    string following = parts[i + 1];
+                    next = candidates.FirstOrDefault(d => Directory.GetFileSystemEntries(d).Any(e => Path.GetFileName(e).StartsWith(Path.GetFileNameWithoutExtension(following), StringComparison.OrdinalIgnoreCase)))
+                        ?? candidates.FirstOrDefault() ?? next;
+                }
                 dir = next;
             }
             folder = dir;
@@ -270,7 +277,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var file = entries.FirstOrDefault(f => string.Equals(Path.GetFileName(f), last, StringComparison.OrdinalIgnoreCase))
                     ?? entries.FirstOrDefault(f => string.Equals(Path.GetFileNameWithoutExtension(f), Path.GetFileNameWithoutExtension(last), StringComparison.OrdinalIgnoreCase)
                         && (Directory.Exists(f) || new[] { ".shp", ".dbf", ".asc" }.Contains(Path.GetExtension(f).ToLowerInvariant())));
-                if (file != null) name = Path.GetFileName(file);
+                if (file != null) name = Directory.Exists(file) || Path.HasExtension(last) ? Path.GetFileName(file) : Path.GetFileNameWithoutExtension(file);
             }
         }
     }

@@ -1,5 +1,6 @@
 // Stand-in for the host's type ESRI.ArcGIS.Geoprocessing.GeoProcessor: keeps its settings, environment values
-// and toolboxes; the host's tools themselves are not here, so Execute refuses with the tool's name.
+// and toolboxes; runs the functions of the registered function factories through the start program, and of the
+// host's own tools the attribute index ones (AddIndex, RemoveIndex); it refuses the others with the tool's name.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -9,7 +10,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GeoProcessor")]
-    public class GeoProcessor : IGeoProcessor
+    public class GeoProcessor : IGeoProcessor, IGeoProcessor2
     {
         private readonly Dictionary<string, object> env = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         private readonly List<string> toolboxes = new List<string>();
@@ -27,13 +28,86 @@ namespace ESRI.ArcGIS.Geoprocessing
 
         public void AddToolbox(string toolbox) { if (!toolboxes.Contains(toolbox)) toolboxes.Add(toolbox); }
 
-        /// <summary>The geoprocessing tools of the host are not available here.</summary>
+        /// <summary>The start program's runner of the functions of the registered function factories (tool name,
+        /// values, tracker): their messages, or null when no such function is registered.</summary>
+        public static Func<string, IVariantArray, ITrackCancel, IGPMessages> FunctionTools;
+        private IGPMessages returnMessages;
+
+        /// <summary>Runs a function of a registered function factory (name, name_alias or alias.name); the host's own
+        /// geoprocessing tools are not available here. A run ending in an error throws, as the host's does.</summary>
         public IGeoProcessorResult Execute(string name, IVariantArray values, ITrackCancel trackCancel)
         {
-            throw new COMException("The geoprocessing tool " + name + " is not available.");
+            string tool = System.Text.RegularExpressions.Regex.Replace(name ?? "", "(_management|^management\\.)", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            if (string.Equals(tool, "AddIndex", StringComparison.OrdinalIgnoreCase) || string.Equals(tool, "RemoveIndex", StringComparison.OrdinalIgnoreCase))
+                return IndexTool(name, string.Equals(tool, "AddIndex", StringComparison.OrdinalIgnoreCase), values);
+            var messages = FunctionTools == null ? null : FunctionTools(name, values, trackCancel);
+            if (messages == null) throw new COMException("The geoprocessing tool " + name + " is not available.");
+            returnMessages = messages;
+            if (messages.MaxSeverity == esriGPMessageSeverity.esriGPMessageSeverityError)
+            {
+                var errors = new List<string>();
+                for (int i = 0; i < messages.Count; i++) if (messages.GetMessage(i).IsError()) errors.Add(messages.GetMessage(i).Description);
+                throw new COMException("Failed to execute (" + name + "). " + string.Join(" ", errors));
+            }
+            return new GeoProcessorResult(messages);
         }
 
-        public IGPMessages GetReturnMessages() { return null; }
+        public IGPMessages GetReturnMessages() { return returnMessages; }
+
+        /// <summary>The host's attribute index tools: AddIndex (input, fields ";"-separated, index name, UNIQUE,
+        /// ASCENDING) and RemoveIndex (input, index names) on the index list of the table of a layer or a path.</summary>
+        private IGeoProcessorResult IndexTool(string name, bool add, IVariantArray values)
+        {
+            var table = values == null || values.Count < 2 ? null : TableOf(values.Element(0));
+            if (table == null) throw new COMException("Failed to execute (" + name + "). The input does not exist.");
+            var cls = (IClass)table;
+            if (add)
+            {
+                IFieldsEdit fields = new Fields();
+                foreach (var f in Convert.ToString(values.Element(1)).Split(';'))
+                {
+                    int i = table.FindField(f.Trim());
+                    if (i < 0) throw new COMException("Failed to execute (" + name + "). The field " + f + " does not exist.");
+                    fields.AddField(table.Fields.Field(i));
+                }
+                string index = values.Count > 2 ? Convert.ToString(values.Element(2)) : Convert.ToString(values.Element(1));
+                cls.AddIndex(new Index { Name = index, Fields = (IFields)fields, IsUnique = values.Count > 3 && string.Equals(Convert.ToString(values.Element(3)), "UNIQUE", StringComparison.OrdinalIgnoreCase), IsAscending = values.Count <= 4 || string.Equals(Convert.ToString(values.Element(4)), "ASCENDING", StringComparison.OrdinalIgnoreCase) });
+            }
+            else
+            {
+                foreach (var n in Convert.ToString(values.Element(1)).Split(';'))
+                {
+                    int k;
+                    if (cls.Indexes.FindIndex(n.Trim(), out k)) cls.DeleteIndex(cls.Indexes.Index(k));
+                }
+            }
+            var messages = new GPMessages();
+            messages.AddMessage("Succeeded (" + name + ").");
+            returnMessages = messages;
+            return new GeoProcessorResult(messages);
+        }
+
+        private static ITable TableOf(object input)
+        {
+            if (input is ESRI.ArcGIS.Carto.IFeatureLayer layer) return (ITable)layer.FeatureClass;
+            if (input is ITable table) return table;
+            var path = Convert.ToString(input).Replace('\\', '/');
+            var dir = System.IO.Path.GetDirectoryName(path);
+            if (string.IsNullOrEmpty(dir)) return null;
+            try { return ((IFeatureWorkspace)WorkspaceFactoryBase.FromProgID(null, dir).OpenFromFile(dir, 0)).OpenTable(System.IO.Path.GetFileName(path)); }
+            catch (COMException) { return null; }
+        }
+
+        /// <summary>The host's tools are not here: one error message saying so.</summary>
+        public IGPMessages Validate(object tool, IVariantArray values, bool updateValues)
+        {
+            var m = new GPMessages();
+            m.AddError(1, "The geoprocessing tool " + tool + " is not available.");
+            return m;
+        }
+
+        /// <summary>The host's tools are not here, so none opens.</summary>
+        public object Open(object tool) { throw new COMException("The geoprocessing tool " + tool + " is not available."); }
 
         /// <summary>The toolboxes added so far whose names fit the wild card (* and ?).</summary>
         public IGpEnumList ListToolboxes(string wildCard)

@@ -14,6 +14,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         IGeoProcessorResult Execute(string name, IVariantArray values, ITrackCancel trackCancel);
         void AddToolbox(string toolbox);
         IGPMessages GetReturnMessages();
+        IGPMessages Validate(object tool, IVariantArray values, bool updateValues);
         IGpEnumList ListToolboxes(string wildCard);
     }
 }

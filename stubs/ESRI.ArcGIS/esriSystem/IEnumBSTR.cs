@@ -4,6 +4,5 @@ namespace ESRI.ArcGIS.esriSystem
     public interface IEnumBSTR
     {
         string Next();
-        void Reset();
     }
 }

@@ -4,6 +4,5 @@ namespace ESRI.ArcGIS.esriSystem
     public interface INumberFormat
     {
         string ValueToString(double value);
-        double StringToValue(string str);
     }
 }

@@ -4,7 +4,6 @@ namespace ESRI.ArcGIS.esriSystem
     public interface INumericFormat
     {
         esriNumericAlignmentEnum AlignmentOption { get; set; }
-        int AlignmentWidth { get; set; }
         esriRoundingOptionEnum RoundingOption { get; set; }
         int RoundingValue { get; set; }
         bool ShowPlusSign { get; set; }

@@ -9,7 +9,6 @@ namespace ESRI.ArcGIS.esriSystem
     public class NumericFormat : INumericFormat, INumberFormat
     {
         public esriNumericAlignmentEnum AlignmentOption { get; set; } = esriNumericAlignmentEnum.esriAlignRight;
-        public int AlignmentWidth { get; set; } = 12;
         public esriRoundingOptionEnum RoundingOption { get; set; } = esriRoundingOptionEnum.esriRoundNumberOfDecimals;
         public int RoundingValue { get; set; } = 6;
         public bool ShowPlusSign { get; set; }
@@ -25,10 +24,8 @@ namespace ESRI.ArcGIS.esriSystem
             string fmt = (UseSeparator ? "#,0" : "0") + (digits > 0 ? "." + new string(ZeroPad ? '0' : '#', digits) : "");
             string s = v.ToString(fmt, CultureInfo.InvariantCulture);
             if (ShowPlusSign && v > 0) s = "+" + s;
-            if (AlignmentOption == esriNumericAlignmentEnum.esriAlignRight) s = s.PadLeft(AlignmentWidth);
+            if (AlignmentOption == esriNumericAlignmentEnum.esriAlignRight) s = s.PadLeft(12);
             return s;
         }
-
-        public double StringToValue(string str) { return double.Parse(str.Trim(), NumberStyles.Any, CultureInfo.InvariantCulture); }
     }
 }

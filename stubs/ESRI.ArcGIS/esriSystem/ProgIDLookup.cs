@@ -13,6 +13,19 @@ namespace ESRI.ArcGIS.esriSystem
             return Find(progID, AppDomain.CurrentDomain.GetAssemblies()) ?? Find(progID, Beside());
         }
 
+        /// <summary>The loaded class whose Guid attribute is clsid; null when there is none.</summary>
+        public static Type GetTypeFromCLSID(Guid clsid)
+        {
+            foreach (var a in AppDomain.CurrentDomain.GetAssemblies())
+            {
+                Type[] types;
+                try { types = a.GetTypes(); } catch (System.Reflection.ReflectionTypeLoadException e) { types = e.Types; }
+                foreach (Type t in types)
+                    if (t != null && t.IsClass && !t.IsAbstract && !t.IsImport && Attribute.IsDefined(t, typeof(GuidAttribute), false) && t.GUID == clsid) return t;
+            }
+            return null;
+        }
+
         private static System.Collections.Generic.IEnumerable<System.Reflection.Assembly> Beside()
         {
             var loaded = new System.Collections.Generic.HashSet<string>(StringComparer.OrdinalIgnoreCase);

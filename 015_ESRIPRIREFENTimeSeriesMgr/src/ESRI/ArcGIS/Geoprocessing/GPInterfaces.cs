@@ -33,6 +33,15 @@ namespace ESRI.ArcGIS.Geoprocessing
             [return: MarshalAs(UnmanagedType.BStr)]
             get;
         }
+        // The members part 007 calls, after the ones above (appending moves no slot).
+        ESRI.ArcGIS.esriSystem.IArray ParameterInfo
+        {
+            [return: MarshalAs(UnmanagedType.Interface)]
+            get;
+        }
+        [return: MarshalAs(UnmanagedType.Interface)]
+        ESRI.ArcGIS.Geodatabase.IGPMessages Validate(ESRI.ArcGIS.esriSystem.IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr);
+        void Execute(ESRI.ArcGIS.esriSystem.IArray paramvalues, ESRI.ArcGIS.esriSystem.ITrackCancel trackCancel, IGPEnvironmentManager envMgr, ESRI.ArcGIS.Geodatabase.IGPMessages message);
     }
 
     [GuidAttribute("8DF04717-E331-49D9-980B-1079D4E61E37")]
