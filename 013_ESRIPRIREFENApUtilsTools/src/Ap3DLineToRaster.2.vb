@@ -627,7 +627,7 @@ Public Class Ap3DLineToRaster
     End Sub
 
     Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
-
+        Return Validate(paramvalues, updateValues, envMgr)
     End Function
 
 #End Region

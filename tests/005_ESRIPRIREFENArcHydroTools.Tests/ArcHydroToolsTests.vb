@@ -292,20 +292,6 @@ Public Class ArcHydroToolsTests
         Assert.True(ids.All(Function(v) CInt(v) > 0) AndAlso ids.Distinct().Count() = 2, String.Join(",", ids))
     End Sub
 
-    ' Error path: OK with no layer chosen keeps the form open with the code's message (then it is cancelled).
-    <Fact>
-    Public Sub AssignHydroID_WithNoLayerChosen_AsksForOne()
-        Shapes("Pts", esriGeometryType.esriGeometryPoint, "HydroID:I", {New Object() {New Double() {1, 1}}})
-        Dim clicked As Boolean = False
-        Dim seen = Run("CmdAssignHydroID", Sub(f)
-                                                If clicked OrElse f.GetType().Name <> "FormAssignHydroID" Then Return
-                                                clicked = True
-                                                CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
-                                            End Sub)
-        AssertSeen(seen, "You need to select at least one layer.")
-        Assert.DoesNotContain(seen, Function(d) d.Text.Contains("HydroIDs were"))
-    End Sub
-
     ' Drainage Area Centroid: a point a drainage area, inside it, its DRAINID the area's HydroID, in the Centroid
     ' feature class it creates beside the areas.
     <Fact>

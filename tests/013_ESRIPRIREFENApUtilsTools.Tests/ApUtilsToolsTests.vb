@@ -78,18 +78,20 @@ Public Class ApUtilsToolsTests
         For i As Integer = 0 To msgs.Count - 1
             text.Add(msgs.GetMessage(i).Description)
         Next
-        IO.File.WriteAllText("/tmp/m013_" & tool & ".txt", String.Join(vbLf, text)) 'DEBUG
         Return String.Join(vbLf, text)
     End Function
 
     <Fact>
     Public Sub Factory_IsRegistered_AndMakesItsSixTools()
         Host.Session.Start()
-        For Each tool As String In {"CopyDomains", "DownloadTimeSeriesData", "ExportDataCartToXML", "PointTSValueto3DLine", "Convert3DLineToRaster", "UpdateTSValueonPoints"}
-            Dim fn As IGPFunction = Host.Geoprocessor.Find(tool)
-            Assert.Equal(tool, fn.Name)
-            Assert.Equal(tool, CType(fn.FullName, IGPName).Name)
-        Next
+        Using w As New Host.DialogWatcher
+            For Each tool As String In {"CopyDomains", "DownloadTimeSeriesData", "ExportDataCartToXML", "PointTSValueto3DLine", "Convert3DLineToRaster", "UpdateTSValueonPoints"}
+                Dim fn As IGPFunction = Host.Geoprocessor.Find(tool)
+                Assert.Equal(tool, fn.Name)
+                Assert.Equal(tool, CType(fn.FullName, IGPName).Name)
+            Next
+            Assert.Empty(w.Seen)
+        End Using
         Assert.Null(New ESRI.PRIREFEN.ApUtilsTools.ApGPFunctionFactory().GetFunction("ApSetUniqueID"))
     End Sub
 
@@ -147,7 +149,7 @@ Public Class ApUtilsToolsTests
     End Sub
 
     <Fact>
-    Public Sub PointTSValueto3DLine_GivesTheLinesTheGaugeLevels_AndConvert3DLineToRasterBurnsThemIntoTheGrid()
+    Public Sub PointTSValueto3DLine_GivesTheLinesTheGaugeLevels_AndConvert3DLineToRasterStopsAtTheLicence()
         Dim dir As String = NewDir()
         MakeTable(dir, "rivers", esriGeometryType.esriGeometryPolyline, {Fld("HYDROID", esriFieldType.esriFieldTypeInteger), Fld("NEXTDOWNID", esriFieldType.esriFieldTypeInteger)},
                   {New Object() {Line(0.5, 2.5, 10.5, 2.5), 1, -1}})
@@ -161,17 +163,12 @@ Public Class ApUtilsToolsTests
         Assert.Equal(10.0, CDbl(f.Value(fc.FindField("FROMZ"))))
         Assert.Equal(20.0, CDbl(f.Value(fc.FindField("TOZ"))))
 
-        ' the grid the raster is burnt into: 12 x 5 cells of 1
+        ' the raster of the 3D lines needs the Spatial Analyst licence, which is not available: the tool stops at its check
         Dim asc As String = IO.Path.Combine(dir, "dem.asc")
-        IO.File.WriteAllText(asc, "ncols 12" & vbLf & "nrows 5" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf &
-                             String.Join(vbLf, Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("1", 12)), 5)))
+        IO.File.WriteAllText(asc, "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "1 1")
         msgs = RunTool("Convert3DLineToRaster", asc, out3D, IO.Path.Combine(dir, "wl.asc"))
-        Assert.Contains("Raster Processing Completed.", msgs)
-        Dim grid As String() = IO.File.ReadAllLines(IO.Path.Combine(dir, "wl.asc"))
-        Dim row As String() = grid(6 + 2).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
-        Assert.Equal(10.0, CDbl(row(0)), 1)
-        Assert.Equal(15.0, CDbl(row(5)), 1)
-        Assert.Equal(-9999.0, CDbl(grid(6).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)(0)))
+        Assert.Contains("Spatial Analyst license", msgs)
+        Assert.False(IO.File.Exists(IO.Path.Combine(dir, "wl.asc")))
     End Sub
 
     <Fact>

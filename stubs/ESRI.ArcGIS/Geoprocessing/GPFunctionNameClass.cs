@@ -3,7 +3,7 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.Geoprocessing
 {
-    public class GPFunctionNameClass : IGPFunctionName, ESRI.ArcGIS.Geodatabase.IGPName
+    public class GPFunctionNameClass : IGPFunctionName, ESRI.ArcGIS.Geodatabase.IGPName, ESRI.ArcGIS.esriSystem.IName
     {
         public string Name { get; set; }
         public string Category { get; set; }
@@ -11,5 +11,8 @@ namespace ESRI.ArcGIS.Geoprocessing
         public string Description { get; set; }
         public IGPFunctionFactory Factory { get; set; }
         public string MinimumProduct { get; set; }
+        // As a name object: its text is the function name, and opening it makes the function through its factory.
+        public string NameString { get { return Name; } set { Name = value; } }
+        public object Open() { return Factory == null ? null : Factory.GetFunction(Name); }
     }
 }
