@@ -100,7 +100,7 @@ namespace Host
 
         /// <summary>Runs a function with its values given as text ("#" keeps a parameter's default); writes its messages.
         /// Returns the messages of the run (or of the validation that stopped it), null when the function is not found.</summary>
-        public static IGPMessages Run(string toolName, IList<string> values, Action<string> write, bool updateValues = false)
+        public static IGPMessages Run(string toolName, IList<string> values, Action<string> write)
         {
             var fn = Find(toolName);
             if (fn == null) { write("No geoprocessing function named " + toolName + "."); return null; }
@@ -129,7 +129,10 @@ namespace Host
                 edit.Altered = true;
             }
             write("Executing: " + fn.Name + " " + string.Join(" ", values));
-            var validation = fn.Validate(parameters, updateValues, env);
+            // As the host's tool dialog: the values updated as they are entered (the tool's UpdateParameters), then
+            // validated once more without update before the run.
+            fn.Validate(parameters, true, env);
+            var validation = fn.Validate(parameters, false, env);
             if (validation != null && validation.MaxSeverity == esriGPMessageSeverity.esriGPMessageSeverityError)
             {
                 Write(validation, write);
@@ -143,7 +146,7 @@ namespace Host
         }
 
         /// <summary>As the host's geoprocessor runs a tool for a part (IGeoProcessor.Execute): the values as text (a
-        /// geoprocessing value by its text), validated with their update (the tool's UpdateParameters) before the run;
+        /// geoprocessing value by its text), validated as in Run;
         /// null when no registered function has that name.</summary>
         public static IGPMessages Execute(string toolName, IVariantArray values, ITrackCancel trackCancel)
         {
@@ -154,7 +157,7 @@ namespace Host
                 var v = values.Element(i);
                 text.Add(v is IGPValue g ? g.GetAsText() : Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture));
             }
-            return Run(toolName, text, s => { }, true);
+            return Run(toolName, text, s => { });
         }
 
         private static void Write(IGPMessages messages, Action<string> write)

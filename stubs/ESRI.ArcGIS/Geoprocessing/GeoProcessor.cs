@@ -1,6 +1,7 @@
 // Stand-in for the host's type ESRI.ArcGIS.Geoprocessing.GeoProcessor: keeps its settings, environment values
 // and toolboxes; runs the functions of the registered function factories through the start program, and of the
-// host's own tools the attribute index ones (AddIndex, RemoveIndex); it refuses the others with the tool's name.
+// host's own tools the attribute index ones (AddIndex, RemoveIndex) and those in GeoProcessor.<tool>.cs files; it
+// refuses the others with the tool's name.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -10,7 +11,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GeoProcessor")]
-    public class GeoProcessor : IGeoProcessor, IGeoProcessor2
+    public partial class GeoProcessor : IGeoProcessor, IGeoProcessor2
     {
         private readonly Dictionary<string, object> env = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         private readonly List<string> toolboxes = new List<string>();
@@ -37,9 +38,16 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// geoprocessing tools are not available here. A run ending in an error throws, as the host's does.</summary>
         public IGeoProcessorResult Execute(string name, IVariantArray values, ITrackCancel trackCancel)
         {
-            string tool = System.Text.RegularExpressions.Regex.Replace(name ?? "", "(_management|^management\\.)", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            string tool = System.Text.RegularExpressions.Regex.Replace(name ?? "", "(_(management|analysis|conversion)$|^(management|analysis|conversion)\\.)", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
             if (string.Equals(tool, "AddIndex", StringComparison.OrdinalIgnoreCase) || string.Equals(tool, "RemoveIndex", StringComparison.OrdinalIgnoreCase))
                 return IndexTool(name, string.Equals(tool, "AddIndex", StringComparison.OrdinalIgnoreCase), values);
+            // The host's other tools here: a method "Tool<name>(name, values)" each, in a file GeoProcessor.<name>.cs.
+            var hostTool = GetType().GetMethod("Tool" + tool, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.IgnoreCase);
+            if (hostTool != null)
+            {
+                try { return (IGeoProcessorResult)hostTool.Invoke(this, new object[] { name, values }); }
+                catch (System.Reflection.TargetInvocationException e) { throw e.InnerException; }
+            }
             var messages = FunctionTools == null ? null : FunctionTools(name, values, trackCancel);
             if (messages == null) throw new COMException("The geoprocessing tool " + name + " is not available.");
             returnMessages = messages;
