@@ -1,11 +1,10 @@
-' Written for the build: this part's copy of the project's shared ApConfig class (each part compiles one), with
-' only the members this part calls, after the copies the other parts carry.
+' Written for the build: the project's shared ApConfig class as the parts 015, 018 and 021 compile it (each its own
+' copy, in its root namespace: the vbproj of 018 and 021 name this file), with the members all three call;
+' ApConfig.Load.vb beside it has the members 015 and 018 call, each part's ApConfig.vb its own.
 Imports System.Reflection
-Imports ESRI.ArcGIS.esriSystem
-Imports ESRI.ArcGIS.Framework
+Imports ESRI.PRIREFEN.ApFramework
 
-Namespace ESRI.PRIREFEN.ApFramework
-Public Class ApConfig
+Partial Public Class ApConfig
     Inherits ApConfigWork
 
     Private Shared m_ConfigNodeName As String = ""
@@ -35,6 +34,7 @@ Public Class ApConfig
     Public Shared Function ConfigNodeName(Optional ByVal configurationFileName As String = "") As String
         If Trim(configurationFileName) <> "" Then
             Dim s As String = GetConfigNodeName(configurationFileName)
+            If s = "" Then LoadConfig(configurationFileName, s)
             If s <> "" Then m_ConfigNodeName = s
         End If
         Return m_ConfigNodeName
@@ -50,118 +50,39 @@ Public Class ApConfig
         End Get
     End Property
 
-    Public Shared Function ApFrameworkLoaded(ByVal pApp As IApplication, Optional ByVal bSilence As Boolean = True, Optional ByVal sTitle As String = "") As Boolean
-        Dim bRlt As Boolean
-        Try
-            If pApProgMgr Is Nothing AndAlso Not pApp Is Nothing Then
-                Dim pUID As New UID
-                pUID.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
-                pApProgMgr = pApp.FindExtensionByCLSID(pUID)
-            End If
-            bRlt = Not pApProgMgr Is Nothing
-        Catch ex As Exception
-            bRlt = False
-        End Try
-        If bRlt = False AndAlso bSilence = False Then
-            MsgBox("ApFramework is not loaded.", MsgBoxStyle.OkOnly, sTitle)
-        End If
-        Return bRlt
-    End Function
-
-    ''' <summary>True when the config file's node stands under the framework's root node.</summary>
-    Public Shared Function XMLLoaded(ByVal configFileName As String) As Boolean
-        Dim sConfigNodeName As String = GetConfigNodeName(configFileName)
-        If sConfigNodeName = "" Then Return False
-        Try
-            Return Not apProgMgr.XMLMgr.GetNodeByName(K_RootNodeName & "/" & sConfigNodeName, Nothing) Is Nothing
-        Catch ex As Exception
-            Return False
-        End Try
-    End Function
-
-    Public Shared Sub init(ByVal pAppIn As IApplication, ByVal configFileName As String, Optional ByVal bCreateLog As Boolean = True, Optional ByVal LogFileHd As String = "Ap", Optional ByVal LogFilePath As String = "")
-        If pApp Is Nothing Then pApp = pAppIn
-        If XMLLoaded(configFileName) Then Return
-        If pApProgMgr Is Nothing AndAlso Not pApp Is Nothing Then
-            Dim pUID As New UID
-            pUID.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
-            pApProgMgr = pApp.FindExtensionByCLSID(pUID)
-        End If
-        initConfig(configFileName, bCreateLog, LogFileHd, 0, LogFilePath)
+    ''' <summary>Loads a config file the framework has not loaded yet, where a part's own piece of the class says how
+    ''' (sNode gets its node name); elsewhere the call falls away.</summary>
+    Partial Private Shared Sub LoadConfig(ByVal configFileName As String, ByRef sNode As String)
     End Sub
 
-    ''' <summary>Loads the config file (as given, else beside this dll) into the framework and records its node name.</summary>
-    Public Shared Function initConfig(ByVal configFileName As String, Optional ByVal bCreateLog As Boolean = False, Optional ByVal LogFileHd As String = "Ap", Optional ByVal iDebug As Integer = 0, Optional ByVal LogFilePath As String = "") As Boolean
-        Dim bRlt As Boolean = XMLLoaded(configFileName)
-        If bRlt Then Return True
-        Try
-            ApConfigBasic.ProgDebugLevel = iDebug
-            bCreateLogFile = bCreateLog
-            If pApp IsNot Nothing AndAlso pApProgMgr Is Nothing Then
-                Dim pUID As New UID
-                pUID.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
-                pApProgMgr = pApp.FindExtensionByCLSID(pUID)
-            ElseIf pApProgMgr Is Nothing Then
-                pApProgMgr = New ApProgworkMgr
-            End If
-            If pApProgMgr Is Nothing Then Return False
-            Dim sNode As String
-            If New System.IO.FileInfo(configFileName).Exists Then
-                sNode = pApProgMgr.LoadXml(configFileName)
-            Else
-                sNode = pApProgMgr.LoadXml(getExePath & configFileName)
-            End If
-            If sNode <> "" Then
-                m_ConfigNodeName = sNode
-                If configFileName <> "" Then ApConfigBasic.HashtableAddValue(htConfigs, configFileName, sNode, True)
-                m_HelpFileName = pApProgMgr.GetHelpFileName(sNode)
-            End If
-            bRlt = (sNode <> "")
-        Catch ex As Exception
-            bRlt = False
-        End Try
-        Return bRlt
+    ''' <summary>The layer form's parameters every FindApLayers passes: the custom form (when asked for), the title,
+    ''' help, verify mode, map and config node.</summary>
+    Private Shared Function LayerFormParams(ByVal apForm As ApForm, ByVal iUseCustForm As Integer, ByVal sTitle As String, ByVal sHelpFileName As String, ByVal sHelpTopic As String, ByVal iVerify As Integer, ByVal ConfigNodeName As String) As dCollection
+        Dim dCol As New dCollection
+        If iUseCustForm > 0 AndAlso Not apForm Is Nothing Then dCol.Add(apForm, K_UserForm)
+        dCol.Add(sTitle, K_Title)
+        dCol.Add(sHelpFileName, K_HelpFileName)
+        dCol.Add(ApConfigBasic.ConstructHelpTopic(sHelpTopic), K_HelpTopic)
+        dCol.Add(iVerify, K_Verify)
+        dCol.Add(pApProgMgr.pMap.Name, K_MapName)
+        dCol.Add(ConfigNodeName, K_ConfigNodeName)
+        Return dCol
+    End Function
+
+    ''' <summary>Shows the framework's layer form for dCol: 0 found, 1 cancelled, 2 nothing returned (sMsg gets
+    ''' the error's message).</summary>
+    Private Shared Function ShowLayerForm(ByRef cApLayers As ApLayers, ByVal dCol As dCollection, ByRef sMsg As String) As Integer
+        Dim col As dCollection = pApProgMgr.GetApLayersByCollection(cApLayers, dCol)
+        cApLayers = CType(col.GetValue(0), ApLayers)
+        If Not cApLayers Is Nothing Then Return 0
+        Dim errCur As ApError = CType(col.GetValue(1), ApError)
+        If errCur Is Nothing Then Return 2
+        If errCur.Message = CStr(20000) Then Return 1
+        sMsg = errCur.Message
+        Return 2
     End Function
 
     Public Shared Overloads Function Write2Log(ByVal sMsg As String, ByVal bAddTime As Boolean, ByVal nTime As Long, ByVal bTimeBeforeMsg As Boolean, ByVal UID As String, Optional ByVal pLoggerIn As Object = Nothing) As Integer
         Return ApConfigBasic.write2Log(sMsg, bAddTime, nTime, bTimeBeforeMsg)
     End Function
-
-    ''' <summary>Finds the layers through the framework's layer form: 0 found, 1 none found, 2 nothing returned, 5 bad parameters.</summary>
-    Public Shared Function FindApLayers(ByRef cApLayers As ApLayers, ByVal ConfigNodeName As String, ByRef sMsg As String, ByVal sTitle As String, ByVal sHelpFileName As String, ByVal sHelpTopic As String, Optional ByVal iVerify As Integer = 1, Optional ByVal iUseCustForm As Integer = 0, Optional ByVal nCols As Integer = 1, Optional ByVal iGap As Integer = 5, Optional ByVal iMinInputWidth As Integer = 100, Optional ByVal iMinLabelWidth As Integer = 110, Optional ByVal dChar2Width As Double = 0.8, Optional ByVal iUseDescName As Integer = 1, Optional ByVal apForm As ApForm = Nothing, Optional ByVal iVerifyWhenNull As Integer = 1) As Integer
-        Try
-            Dim dCol As New dCollection
-            If iUseCustForm > 0 AndAlso Not apForm Is Nothing Then dCol.Add(apForm, K_UserForm)
-            If nCols < 0 Or nCols > 4 Then nCols = 1
-            If iGap < 0 Or iGap > 20 Then iGap = 5
-            If iMinLabelWidth <= 0 Or iMinLabelWidth > 200 Then iMinLabelWidth = 110
-            If iMinInputWidth <= 0 Or iMinInputWidth > 200 Then iMinInputWidth = 120
-            If dChar2Width < 0.0 Or dChar2Width > 2.0 Then dChar2Width = 0.8
-            If iVerify < 0 Then iVerify = 0
-            dCol.Add(sTitle, K_Title)
-            dCol.Add(sHelpFileName, K_HelpFileName)
-            dCol.Add(ApConfigBasic.ConstructHelpTopic(sHelpTopic), K_HelpTopic)
-            dCol.Add(iVerify, K_Verify)
-            dCol.Add(pApProgMgr.pMap.Name, K_MapName)
-            dCol.Add(ConfigNodeName, K_ConfigNodeName)
-            dCol.Add(nCols, K_nCOLS)
-            dCol.Add(iGap, K_GAP)
-            dCol.Add(iMinLabelWidth, K_MinLabelWidth)
-            dCol.Add(iMinInputWidth, K_MinInputWidth)
-            dCol.Add(dChar2Width, K_Char2Pixel)
-            dCol.Add(iVerifyWhenNull, K_VerifyWhenNull)
-            Dim col As dCollection = pApProgMgr.GetApLayersByCollection(cApLayers, dCol)
-            cApLayers = CType(col.GetValue(0), ApLayers)
-            If Not cApLayers Is Nothing Then Return 0
-            Dim errCur As ApError = CType(col.GetValue(1), ApError)
-            If errCur Is Nothing Then Return 2
-            If errCur.Message = CStr(20000) Then Return 1
-            sMsg = errCur.Message
-            Return 2
-        Catch ex As Exception
-            sMsg = "FindApLayers,-2898" & ex.Message
-            Return 5
-        End Try
-    End Function
 End Class
-End Namespace

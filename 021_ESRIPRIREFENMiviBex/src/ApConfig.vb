@@ -1,93 +1,33 @@
-' Written for the build: this part's copy of the project's shared ApConfig class (each part compiles one; this
-' part imports only the ApFramework namespace, which has none), with only the members this part calls, after the
-' copies the other parts carry.
-Imports System.Reflection
+' Written for the build: this part's own members of the shared ApConfig class, whose other members stand in 015's
+' ApConfig.vb (this part's vbproj compiles it too; this part imports only the ApFramework namespace, which has none).
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 
-Public Class ApConfig
-    Inherits ApConfigWork
+Partial Public Class ApConfig
 
-    Private Shared mExePath As String = ""
-    Private Shared m_ConfigNodeName As String = ""
-    Protected Shared m_HelpFileName As String = ""
-
-    ''' <summary>The folder of this dll, ending in a backslash.</summary>
-    Public Shared Function AppPath() As String
+    ''' <summary>A config file the framework has not loaded yet is loaded from this dll's folder first, as init does
+    ''' in the other parts (ConfigNodeName calls this).</summary>
+    Private Shared Sub LoadConfig(ByVal configFileName As String, ByRef sNode As String)
         Try
-            If mExePath = "" Then
-                mExePath = New System.IO.FileInfo(Assembly.GetExecutingAssembly().Location).DirectoryName
-                mExePath = IIf(mExePath.EndsWith("\"), mExePath, mExePath & "\")
-            End If
-            Return mExePath
-        Catch ex As Exception
-            Return ""
-        End Try
-    End Function
-
-    ''' <summary>
-    ''' The framework's node name of a config file (or the last one named); it becomes the current one. A file the
-    ''' framework has not loaded yet is loaded from this dll's folder first, as init does in the other parts.
-    ''' </summary>
-    Public Shared Function ConfigNodeName(Optional ByVal configurationFileName As String = "") As String
-        If Trim(configurationFileName) <> "" Then
-            Dim s As String = GetConfigNodeName(configurationFileName)
-            If s = "" Then s = LoadConfig(configurationFileName)
-            If s <> "" Then m_ConfigNodeName = s
-        End If
-        Return m_ConfigNodeName
-    End Function
-
-    Public Shared Function get_ConfigNodeName(ByVal configurationFileName As String) As String
-        Return ConfigNodeName(configurationFileName)
-    End Function
-
-    Private Shared Function LoadConfig(ByVal configFileName As String) As String
-        Try
-            If apProgMgr Is Nothing OrElse Not System.IO.File.Exists(AppPath() & configFileName) Then Return ""
-            Dim sNode As String = apProgMgr.LoadXml(AppPath() & configFileName)
+            If apProgMgr Is Nothing OrElse Not System.IO.File.Exists(AppPath() & configFileName) Then Return
+            sNode = apProgMgr.LoadXml(AppPath() & configFileName)
             If sNode <> "" Then
                 HashtableAddValue(htConfigs, configFileName, sNode, True)
                 m_HelpFileName = apProgMgr.GetHelpFileName(sNode)
             End If
-            Return sNode
         Catch ex As Exception
-            Return ""
+            sNode = ""
         End Try
-    End Function
-
-    Public Shared ReadOnly Property helpFileName() As String
-        Get
-            Return m_HelpFileName
-        End Get
-    End Property
-
-    Public Shared Overloads Function Write2Log(ByVal sMsg As String, ByVal bAddTime As Boolean, ByVal nTime As Long, ByVal bTimeBeforeMsg As Boolean, ByVal UID As String, Optional ByVal pLoggerIn As Object = Nothing) As Integer
-        Return ApConfigBasic.write2Log(sMsg, bAddTime, nTime, bTimeBeforeMsg)
-    End Function
+    End Sub
 
     ''' <summary>Finds the layers through the framework's layer form: 0 found, 1 cancelled, 2 nothing returned, 5 bad parameters.</summary>
     Public Shared Function FindApLayers(ByRef cApLayers As ApLayers, ByVal ConfigNodeName As String, ByRef sMsg As String, ByVal sTitle As String, ByVal sHelpFileName As String, ByVal sHelpTopic As String, Optional ByVal iVerify As Integer = 1, Optional ByVal iUseCustForm As Integer = 0, Optional ByVal nCols As Integer = 1, Optional ByVal iGap As Integer = 5, Optional ByVal iMinInputWidth As Integer = 100, Optional ByVal iMinLabelWidth As Integer = 110, Optional ByVal dChar2Width As Double = 0.8, Optional ByVal iUseDescName As Integer = 1, Optional ByVal apForm As ApForm = Nothing, Optional ByVal iVerifyWhenNull As Integer = 1) As Integer
         Try
-            Dim dCol As New dCollection
-            If iUseCustForm > 0 AndAlso Not apForm Is Nothing Then dCol.Add(apForm, K_UserForm)
-            dCol.Add(sTitle, K_Title)
-            dCol.Add(sHelpFileName, K_HelpFileName)
-            dCol.Add(ApConfigBasic.ConstructHelpTopic(sHelpTopic), K_HelpTopic)
-            dCol.Add(iVerify, K_Verify)
-            dCol.Add(apProgMgr.pMap.Name, K_MapName)
-            dCol.Add(ConfigNodeName, K_ConfigNodeName)
+            Dim dCol As dCollection = LayerFormParams(apForm, iUseCustForm, sTitle, sHelpFileName, sHelpTopic, iVerify, ConfigNodeName)
             dCol.Add(iVerifyWhenNull, K_VerifyWhenNull)
-            Dim col As dCollection = apProgMgr.GetApLayersByCollection(cApLayers, dCol)
-            cApLayers = CType(col.GetValue(0), ApLayers)
-            If Not cApLayers Is Nothing Then Return 0
-            Dim errCur As ApError = CType(col.GetValue(1), ApError)
-            If errCur Is Nothing Then Return 2
-            If errCur.Message = CStr(20000) Then Return 1
-            sMsg = errCur.Message
-            Return 2
+            Return ShowLayerForm(cApLayers, dCol, sMsg)
         Catch ex As Exception
             sMsg = "FindApLayers " & ex.Message
             Return 5

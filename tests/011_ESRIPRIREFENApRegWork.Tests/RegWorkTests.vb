@@ -31,9 +31,9 @@ Public Class RegWorkTests
         Dim term = MakeKeys()
         Dim frm = OpenForm(term)
         Try
-            Using ans As New DialogAnswerer()
+            Using w As New Host.DialogWatcher()
                 Ctl(Of Button)(frm, "cmdList").PerformClick()
-                Assert.StartsWith("2 item(s) found containing " & term, ans.Messages.Single())
+                Assert.StartsWith("2 item(s) found containing " & term, w.Seen.Single().Text)
             End Using
             Dim lst = Ctl(Of ListBox)(frm, "lstRegItems")
             Dim items = lst.Items.Cast(Of RegItem)().OrderBy(Function(i) i.NameAlias).ToList()
@@ -44,12 +44,19 @@ Public Class RegWorkTests
 
             ' One key vanishes before the delete: it stays listed, not deleted; the other goes.
             Registry.CurrentUser.DeleteSubKey(items(1).Name)
-            Using ans As New DialogAnswerer(DialogResult.Yes, DialogResult.No)
+            Using w As New Host.DialogWatcher()
+                ' The message boxes answered Yes, then No: the button of that name becomes the one the watcher presses.
+                Dim answers As New Queue(Of String)({"Yes", "No"})
+                AddHandler w.DialogSeen, Sub(d)
+                                             Dim f As Form = Application.OpenForms.Cast(Of Form)().Last(Function(x) x.Visible AndAlso x.Modal)
+                                             Dim answer As String = answers.Dequeue()
+                                             f.AcceptButton = f.Controls.OfType(Of Button)().First(Function(b) b.Text = answer)
+                                         End Sub
                 Dim menu = Ctl(Of ListBox)(frm, "lstRegItems").ContextMenuStrip
                 menu.Show(frm, 0, 0)
                 menu.Items(1).Select()
                 frm.HandleCtxMenu(menu, EventArgs.Empty)
-                Assert.Equal("Please confirm to delete 2 item(s).", ans.Messages(0))
+                Assert.Equal("Please confirm to delete 2 item(s).", w.Seen(0).Text)
             End Using
             Assert.Null(Registry.CurrentUser.OpenSubKey(items(0).Name))
             Assert.Equal(1, lst.Items.Count)
@@ -64,9 +71,9 @@ Public Class RegWorkTests
     Public Sub Search_WithEmptyTerm_AsksForAKey()
         Dim frm = OpenForm("  ")
         Try
-            Using ans As New DialogAnswerer()
+            Using w As New Host.DialogWatcher()
                 Ctl(Of Button)(frm, "cmdList").PerformClick()
-                Assert.Equal({"Please enter a key value"}, ans.Messages)
+                Assert.Equal({"Please enter a key value"}, w.Seen.Select(Function(d) d.Text))
             End Using
             ' The terms offered come from the setting Strings2Search.
             Assert.Equal({"BRINODOR", "HECGEORAS", "ArcHydroTools", "ALL", "CUSTOMIZE"}, Ctl(Of ComboBox)(frm, "cboSearch").Items.Cast(Of String)())

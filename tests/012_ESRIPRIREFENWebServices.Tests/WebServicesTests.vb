@@ -96,11 +96,19 @@ Public Class WebServicesTests
         Dim env As IEnvelope = New EnvelopeClass
         env.PutCoords(lon - 0.4, lat - 0.3, lon + 0.4, lat + 0.3)
         CType(CType(App.Document, IMxDocument).FocusMap, IActiveView).ScreenDisplay.DisplayTransformation.VisibleBounds = env
-        Using ans As New DialogAnswerer(answers)
+        Dim queue As New Queue(Of DialogResult)(answers)
+        Using w As New Host.DialogWatcher()
+            ' A message box to answer gets the button of the answer's name as the one the watcher presses.
+            AddHandler w.DialogSeen, Sub(d)
+                                         If Not d.IsMessageBox OrElse queue.Count = 0 Then Return
+                                         Dim f As Form = Application.OpenForms.Cast(Of Form)().Last(Function(x) x.Visible AndAlso x.Modal)
+                                         Dim answer As String = queue.Dequeue().ToString()
+                                         f.AcceptButton = f.Controls.OfType(Of Button)().First(Function(b) b.Text = answer)
+                                     End Sub
             tool.OnClick()
             tool.OnMouseDown(1, 0, 400, 300)
             tool.OnMouseUp(1, 0, 400, 300)
-            Return ans.Messages
+            Return w.Seen.Select(Function(d) d.Text).ToList()
         End Using
     End Function
 
