@@ -631,8 +631,7 @@ Public Class ApGetTSData
     End Sub
     'Overrode Validate
     Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
-        'Nothing for now
-        Return Nothing
+        Return Validate(paramvalues, updateValues, envMgr)
     End Function
 
 #End Region

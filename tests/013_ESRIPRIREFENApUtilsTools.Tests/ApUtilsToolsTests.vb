@@ -61,24 +61,13 @@ Public Class ApUtilsToolsTests
         Return CType(pc, IPolyline)
     End Function
 
-    ' Runs a tool of the registered factory as the host's geoprocessor does (parameters, values, validation with
-    ' the parameters updated, execution) and returns its messages as text.
+    ' Runs a tool of the registered factory as the start's geoprocessor does (parameters, values, validation with
+    ' and without the update, execution) and returns what it wrote.
     Private Shared Function RunTool(tool As String, ParamArray values As String()) As String
         Host.Session.Start()
-        Dim fn As IGPFunction = Host.Geoprocessor.Find(tool)
-        Dim params As IArray = fn.ParameterInfo
-        For i As Integer = 0 To values.Length - 1
-            Dim p As IGPParameter = CType(params.Element(i), IGPParameter)
-            If values(i) <> "#" Then CType(p, IGPParameterEdit).Value = p.DataType.CreateValue(values(i))
-        Next
-        Dim msgs As IGPMessages = New GPMessagesClass
-        fn.Validate(params, True, Nothing)
-        fn.Execute(params, Nothing, Nothing, msgs)
-        Dim text As New List(Of String)
-        For i As Integer = 0 To msgs.Count - 1
-            text.Add(msgs.GetMessage(i).Description)
-        Next
-        Return String.Join(vbLf, text)
+        Dim lines As New List(Of String)
+        Host.Geoprocessor.Run(tool, values, AddressOf lines.Add)
+        Return String.Join(vbLf, lines)
     End Function
 
     <Fact>
@@ -132,7 +121,8 @@ Public Class ApUtilsToolsTests
             {New Object() {Pt(0, 0), 11, Nothing, Nothing}, New Object() {Pt(5, 0), 12, Nothing, Nothing}}), IFeatureClass)
         MakeTable(dir, "ts", Nothing, {Fld("FEATUREID", esriFieldType.esriFieldTypeInteger), Fld("VARID", esriFieldType.esriFieldTypeInteger), Fld("TSTIME", esriFieldType.esriFieldTypeDate), Fld("TSVALUE", esriFieldType.esriFieldTypeDouble)},
                   {New Object() {11, 3, #1/2/2020#, 4.5}, New Object() {11, 3, #1/3/2020#, 9.0}, New Object() {11, 4, #1/2/2020#, 7.0}})
-        Dim msgs As String = RunTool("UpdateTSValueonPoints", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "ts.dbf"), "3", "2020-01-02")
+        ' the time as the tool lists it (its text of the series' dates)
+        Dim msgs As String = RunTool("UpdateTSValueonPoints", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "ts.dbf"), "3", CStr(#1/2/2020#))
         Assert.Contains("Updating Completed", msgs)
         Dim vals As New List(Of Object)
         Dim c As IFeatureCursor = points.Search(Nothing, False)
@@ -144,40 +134,53 @@ Public Class ApUtilsToolsTests
         Assert.Equal(4.5, CDbl(vals(0)))
         Assert.True(IsDBNull(vals(1)) OrElse vals(1) Is Nothing)
 
-        ' a time that is not a date ends the run with the code's own message
-        Assert.Contains("Incorrect DateTime: soon", RunTool("UpdateTSValueonPoints", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "ts.dbf"), "3", "soon"))
+        ' a time the series of the variable does not hold is not in the tool's list: the run is refused
+        Assert.Contains("Failed to execute", RunTool("UpdateTSValueonPoints", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "ts.dbf"), "3", CStr(#1/9/2020#)))
     End Sub
 
     <Fact>
-    Public Sub PointTSValueto3DLine_GivesTheLinesTheGaugeLevels_AndConvert3DLineToRasterStopsAtTheLicence()
+    Public Sub PointTSValueto3DLine_GivesTheLinesTheGaugeOrRasterLevels_AndConvert3DLineToRasterStopsAtTheLicence()
         Dim dir As String = NewDir()
+        ' line 1 between two gauges, line 2 on the raster without a gauge, line 3 off both; a gauge far from every line
         MakeTable(dir, "rivers", esriGeometryType.esriGeometryPolyline, {Fld("HYDROID", esriFieldType.esriFieldTypeInteger), Fld("NEXTDOWNID", esriFieldType.esriFieldTypeInteger)},
-                  {New Object() {Line(0.5, 2.5, 10.5, 2.5), 1, -1}})
+                  {New Object() {Line(0.5, 2.5, 10.5, 2.5), 1, -1}, New Object() {Line(0.5, 0.5, 1.5, 0.5), 2, -1}, New Object() {Line(50, 50, 60, 50), 3, -1}})
         MakeTable(dir, "gauges", esriGeometryType.esriGeometryPoint, {Fld("TSVALUE", esriFieldType.esriFieldTypeDouble)},
                   {New Object() {Pt(0.5, 2.5), 10.0}, New Object() {Pt(10.5, 2.5), 20.0}, New Object() {Pt(5, 40), 99.0}})
+        Dim asc As String = IO.Path.Combine(dir, "dem.asc")
+        IO.File.WriteAllText(asc, "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "3 4")
         Dim out3D As String = IO.Path.Combine(dir, "out", "rivers3d.shp")
-        Dim msgs As String = RunTool("PointTSValueto3DLine", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "rivers.shp"), "#", out3D)
-        Assert.DoesNotContain("rror", msgs)
+        Dim msgs As String = RunTool("PointTSValueto3DLine", IO.Path.Combine(dir, "gauges.shp"), IO.Path.Combine(dir, "rivers.shp"), asc, out3D)
+        Assert.Contains("WARNING: No water level for line ", msgs)
+        Assert.Contains("Succeeded", msgs)
         Dim fc As IFeatureClass = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass().OpenFeatureClassFromString(out3D)
-        Dim f As IFeature = fc.Search(Nothing, False).NextFeature()
-        Assert.Equal(10.0, CDbl(f.Value(fc.FindField("FROMZ"))))
-        Assert.Equal(20.0, CDbl(f.Value(fc.FindField("TOZ"))))
+        Dim levels As New List(Of Double)
+        Dim c As IFeatureCursor = fc.Search(Nothing, False)
+        Dim f As IFeature = c.NextFeature()
+        Do While f IsNot Nothing
+            levels.Add(CDbl(f.Value(fc.FindField("FROMZ")))) : levels.Add(CDbl(f.Value(fc.FindField("TOZ"))))
+            f = c.NextFeature()
+        Loop
+        Assert.Equal({10.0, 20.0, 3.0, 4.0}, levels)
 
         ' the raster of the 3D lines needs the Spatial Analyst licence, which is not available: the tool stops at its check
-        Dim asc As String = IO.Path.Combine(dir, "dem.asc")
-        IO.File.WriteAllText(asc, "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "1 1")
         msgs = RunTool("Convert3DLineToRaster", asc, out3D, IO.Path.Combine(dir, "wl.asc"))
         Assert.Contains("Spatial Analyst license", msgs)
         Assert.False(IO.File.Exists(IO.Path.Combine(dir, "wl.asc")))
     End Sub
 
     <Fact>
-    Public Sub DownloadTimeSeriesData_WithoutTheSchemaDatabase_EndsWithItsMessage()
+    Public Sub DownloadTimeSeriesData_AnEmptyCartDownloadsNothing_AndATablesCartStopsWithoutTheSchemaDatabase()
         Dim dir As String = NewDir()
-        Dim xml As String = IO.Path.Combine(dir, "cart.xml")
-        IO.File.WriteAllText(xml, "<DataCart><DataItem><SITECODE>S1</SITECODE></DataItem></DataCart>")
-        Dim msgs As String = RunTool("DownloadTimeSeriesData", "XML File", "#", xml, IO.Path.Combine(dir, "out.mdb"))
-        Assert.Contains("does not exist.", msgs)
+        ' no cart file: nothing to download, nothing made
+        Dim msgs As String = RunTool("DownloadTimeSeriesData", "XML File", "#", IO.Path.Combine(dir, "cart.xml"), IO.Path.Combine(dir, "out.mdb"))
+        Assert.Contains("Succeeded", msgs)
+        Assert.DoesNotContain("SchemaDB", msgs)
+        Assert.Empty(IO.Directory.GetFiles(dir))
+        ' the cart made from a table's rows; the local download then needs its schema database beside the tool
+        MakeTable(dir, "cart", Nothing, {Fld("SITECODE", esriFieldType.esriFieldTypeString)}, {New Object() {"S1"}})
+        msgs = RunTool("DownloadTimeSeriesData", "Layer/Table", IO.Path.Combine(dir, "cart.dbf"), "#", IO.Path.Combine(dir, "out.mdb"))
+        Assert.Contains("Processing 1 record(s) from", msgs)
+        Assert.Contains("DownloadSchema.mdb does not exist.", msgs)
     End Sub
 
     <Fact>

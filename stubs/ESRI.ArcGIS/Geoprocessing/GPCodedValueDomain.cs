@@ -1,5 +1,5 @@
 // Stand-in for the host's ESRI.ArcGIS.Geoprocessing.GPCodedValueDomain: keeps its codes (value text and name) in order;
-// a value is valid when its text is one of the codes.
+// a value is valid when its text is one of the codes (as the host's keywords, in any case).
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using ESRI.ArcGIS.Geodatabase;
@@ -21,7 +21,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         {
             string text = value == null ? "" : value.GetAsText();
             foreach (var c in _codes)
-                if (c.Key == text || c.Value == text) return new GPMessage();
+                if (string.Equals(c.Key, text, System.StringComparison.OrdinalIgnoreCase) || string.Equals(c.Value, text, System.StringComparison.OrdinalIgnoreCase)) return new GPMessage();
             return new GPMessage(esriGPMessageType.esriGPMessageTypeError, 1, "Value is not a member of the domain: " + text);
         }
     }
