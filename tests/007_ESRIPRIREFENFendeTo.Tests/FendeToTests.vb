@@ -1,5 +1,7 @@
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.PRIREFEN.FendeTo
 
@@ -31,10 +33,16 @@ Public Class FendeToTests
 
     ' Clicks a command of this part as the start does, in a freshly started application with the document open (the
     ' commands keep their layers and settings in shared state); returns the dialogs seen.
-    Private Shared Function Run(ByVal className As String) As IList(Of Host.DialogWatcher.Dialog)
+    ' onDialog may fill in and accept a form before the watcher closes it; layers (paths) go into the focus map first.
+    Private Shared Function Run(ByVal className As String, Optional ByVal onDialog As Action(Of Form) = Nothing, Optional ByVal layers As String() = Nothing) As IList(Of Host.DialogWatcher.Dialog)
         Dim cmd As ICommand = CType(Activator.CreateInstance(Part.GetType("ESRI.PRIREFEN.FendeTo." & className, True)), ICommand)
         Using w As New Host.DialogWatcher()
-            cmd.OnCreate(StartApp())
+            If onDialog IsNot Nothing Then AddHandler w.DialogSeen, Sub(d) onDialog(Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Visible AndAlso f.Modal))
+            Dim a As IApplication = StartApp()
+            For Each path As String In If(layers, New String() {})
+                Host.LayerLoader.Add(a, path)
+            Next
+            cmd.OnCreate(a)
             cmd.OnClick()
             ' Some messages are shown modeless (ApConfigBasic.ShowMsg): let them open and be recorded here.
             Dim idle As Integer = 0, last As Integer = -1
@@ -123,7 +131,7 @@ Public Class FendeToTests
     <InlineData("BasinSplit", "Split Basin at Confluences: FlowDirGrid | ProjectPoint | River | Subbasin")>
     <InlineData("BatchPointsDelineate", "Delineate Batch Points: FlowDirGrid | FlowAccGrid | StreamLink")>
     <InlineData("BackgroundMap", "Map file location=")>
-    <InlineData("CNLagMethod", "CN Lag: Subbasin | LongestFlowpath")>
+    <InlineData("CNLagMethod", "CN Lag: Subbasin | LongestFlowPath")>
     <InlineData("CreateHMSProject", "Create HMS Project: Select Gage File")>
     <InlineData("DistributedBasinModel", "Basin file location=")>
     <InlineData("ExportShapeFiles", "Background Shape File: Subbasin | River")>
@@ -156,27 +164,202 @@ Public Class FendeToTests
         AssertSeen(Run(className), expected)
     End Sub
 
-    ' The geoprocessing functions of the factory run as the geoprocessor runs them: without input values they stop at
-    ' their validation (a required input, or a layer the configuration does not define).
+    ' The geoprocessing functions of the factory run as the geoprocessor runs them: without input values (each input
+    ' then names its configured default, no dataset here) they stop at the code's own check of their inputs or at a
+    ' node the configuration does not define; the DSS one runs on to the converter asc2dssGrid.exe beside the dll,
+    ' which is not here.
     <Theory>
-    <InlineData("RiverLength", "Input River: Value is required")>
-    <InlineData("RiverSlope", "Input RawDEM not properly set.")>
-    <InlineData("BasinSlope", "Configuration for in_slope_raster cannot be found in the configuration.")>
-    <InlineData("LongestFlowpath", "Configuration for in_dem_raster cannot be found in the configuration.")>
-    <InlineData("BasinCentroid", "Configuration for in_subbasin_features cannot be found in the configuration.")>
-    <InlineData("CentroidElevation", "Input RawDEM: Value is required")>
-    <InlineData("CentroidalLongestFlowpath", "Input LongestFlowPath: Value is required")>
-    <InlineData("BasinAutoName", "Configuration for in_subbasin_features cannot be found in the configuration.")>
+    <InlineData("RiverLength", "Input River not properly set.")>
+    <InlineData("RiverSlope", "Input River not properly set.")>
+    <InlineData("BasinSlope", "Input Subbasin not properly set.")>
+    <InlineData("LongestFlowpath", "Input Subbasin not properly set.")>
+    <InlineData("BasinCentroid", "Input Subbasin not properly set.")>
+    <InlineData("CentroidElevation", "Input Centroid not properly set.")>
+    <InlineData("CentroidalLongestFlowpath", "Input LongestFlowPath not properly set.")>
+    <InlineData("BasinAutoName", "Input Subbasin not properly set.")>
     <InlineData("SubbasinParametersFromRaster", "SubbasinParams node under ApFunctions not defined correctly!")>
     <InlineData("SubbasinParametersFromFeatures", "SubbasinParams node under ApFunctions not defined correctly!")>
-    <InlineData("GenerateCNGrid", "Configuration for in_hydrodem_rasters cannot be found in the configuration.")>
-    <InlineData("GageThiessenPolygon", "Configuration for in_gagepoint_features cannot be found in the configuration.")>
-    <InlineData("AddLatitudeLongitude", "Configuration for in_point_features cannot be found in the configuration.")>
+    <InlineData("GenerateCNGrid", "Input SoilLUPoly not properly set.")>
+    <InlineData("GageThiessenPolygon", "Input GagePoint not properly set.")>
+    <InlineData("AddLatitudeLongitude", "Input Point not properly set.")>
     <InlineData("FeatureToRaster", "SubbasinParams node under ApFunctions not defined correctly!")>
+    <InlineData("SelectHMSProcesses", "Input Subbasin not properly set.")>
+    <InlineData("RiverAutoName", "Input River not properly set.")>
+    <InlineData("GenerateASCIIGrid", "Input GridCellIntersect not properly set.")>
+    <InlineData("GenerateDSSfromASCIIGrid", "Win32Exception")>
     Public Sub GPFunction_StopsAtItsValidation(ByVal tool As String, ByVal expected As String)
         Dim lines As New List(Of String)
         Dim msgs = Host.Geoprocessor.Run(tool & "_geohms", New List(Of String), Sub(s) lines.Add(s))
         Assert.Equal(ESRI.ArcGIS.Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError, msgs.MaxSeverity)
         Assert.True(lines.Any(Function(l) l.Contains(expected)), String.Join(" / ", lines))
+    End Sub
+
+    ' A shapefile made in a new folder (returned): fields as "NAME:I NAME:D NAME:S" (integer, double, text); each row
+    ' holds the coordinates (x, y, x, y, ...) and then the values.
+    Private Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()()) As String
+        Dim folder As String = NewFolder()
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(folder, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = kind
+        Dim shp As IFieldEdit = New FieldClass
+        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+        flds.AddField(shp)
+        Dim names As String() = fieldSpec.Split(" "c).Select(Function(n) n.Split(":"c)(0)).ToArray()
+        For Each n As String In fieldSpec.Split(" "c)
+            Dim f As IFieldEdit = New FieldClass
+            f.Name_2 = n.Split(":"c)(0)
+            f.Type_2 = If(n.EndsWith(":I"), esriFieldType.esriFieldTypeInteger, If(n.EndsWith(":D"), esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString))
+            flds.AddField(f)
+        Next
+        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        For Each row In rows
+            Dim xy As Double() = CType(row(0), Double())
+            Dim pc As IPointCollection = If(kind = esriGeometryType.esriGeometryPolygon, CType(New PolygonClass, IPointCollection), New PolylineClass)
+            For k As Integer = 0 To xy.Length - 1 Step 2
+                Dim p As IPoint = New PointClass
+                p.PutCoords(xy(k), xy(k + 1))
+                pc.AddPoint(p)
+            Next
+            Dim feat As IFeature = fc.CreateFeature()
+            feat.Shape = If(kind = esriGeometryType.esriGeometryPoint, CType(pc.Point(0), IGeometry), CType(pc, IGeometry))
+            For k As Integer = 1 To row.Length - 1
+                If row(k) IsNot Nothing Then feat.Value(fc.FindField(names(k - 1))) = row(k)
+            Next
+            feat.Store()
+        Next
+        Return IO.Path.Combine(folder, name & ".shp")
+    End Function
+
+    Private Shared Function Square(ByVal x As Double, ByVal y As Double) As Double()
+        Return {x, y, x, y + 10, x + 10, y + 10, x + 10, y, x, y}
+    End Function
+
+    ' Sets text boxes of a form by name and clicks its button of that name.
+    Private Shared Sub Fill(ByVal f As Form, ByVal button As String, ParamArray ByVal nameValues() As String)
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            f.Controls.Find(nameValues(i), True)(0).Text = nameValues(i + 1)
+        Next
+        CType(f.Controls.Find(button, True)(0), Button).PerformClick()
+    End Sub
+
+    ' Specified Hyetograph: the layer form's OK, then the met file form's OK (it hides itself, and the run goes on):
+    ' the met file holds each named subbasin with its gage, the gage file each gage once.
+    <Fact>
+    Public Sub SpecifiedHyetograph_WritesTheMetAndGageFiles()
+        Dim subbasins = Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S PRECIPGAGE:S TOTSTORMPRECIP:D",
+                               {New Object() {Square(0, 0), "W1", "G1", 2.5}, New Object() {Square(10, 0), "W2", "G1"}})
+        Dim met As String = IO.Path.Combine(NewFolder(), "storm.met")
+        Run("SpecifiedHyetograph", Sub(f)
+                                       If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                       If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
+                                   End Sub, {subbasins})
+        Dim metLines As String() = IO.File.ReadAllLines(met)
+        Assert.Contains("Precip Method Parameters: Specified Average", metLines)
+        Dim at As Integer = Array.IndexOf(metLines, "Subbasin: W1")
+        Assert.Equal({"   Gage: G1", "   Total Storm Precipitation: 2.5"}, metLines.Skip(at + 1).Take(2))
+        Assert.Contains("Subbasin: W2", metLines)
+        Dim gage As String = IO.File.ReadAllText(IO.Path.ChangeExtension(met, ".gage"))
+        Assert.Equal(1, gage.Split({"Gage: G1"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    ' Create HMS Project: with the met, basin and gage files and a run name on its form, the run file names the run's
+    ' basin, precipitation and control.
+    <Fact>
+    Public Sub CreateHMSProject_WritesTheRunFile()
+        Dim src As String = NewFolder(), hms As String = NewFolder()
+        For Each f As String In {"storm.met", "hms.basin", "storm.gage"}
+            IO.File.WriteAllText(IO.Path.Combine(src, f), "End:" & vbCrLf)
+        Next
+        Dim seen = Run("CreateHMSProject", Sub(f) If TypeOf f Is frmCreateHMSProject Then Fill(f, "btnOK", "txtHMSLocation", hms,
+                           "txtMetFile", IO.Path.Combine(src, "storm.met"), "txtBasinFile", IO.Path.Combine(src, "hms.basin"),
+                           "txtGageFile", IO.Path.Combine(src, "storm.gage"), "txtRunName", "Run1", "cboInterval", "60"))
+        AssertSeen(seen, "Layers.run successfully copied")
+        Dim runFile As String() = IO.File.ReadAllLines(IO.Path.Combine(hms, "Layers.run"))
+        Assert.Equal({"Run: Run1", "      Default Description: Yes", "      Basin: Layers", "      Precip: storm", "      Control: Run1_control", "End:"}, runFile)
+    End Sub
+
+    ' Generate ASCII Grid (the configured CN grid): the grid cell intersect's CN, area-weighted a cell, written as an
+    ' ESRI ASCII grid into the project's raster location.
+    <Fact>
+    Public Sub GenerateASCIIGrid_WritesTheGridOfTheCells()
+        Dim cells = Shapes("GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_Area:D CELL_X:I CELL_Y:I CN:D",
+                           {New Object() {Square(0, 0), 100.0, 0, 0, 70.0}, New Object() {Square(10, 0), 100.0, 1, 0, 80.0},
+                            New Object() {Square(0, 10), 100.0, 0, 1, 60.0}})
+        ' The project's raster location (set as the target locations tool sets it): the grid goes there.
+        Dim rasters As String = NewFolder(), node As String = ""
+        ApConfigGP.GetProgMgrInMap(node, "BrinoDor.xml").SetRasterLocation(node, rasters)
+        Dim lines As New List(Of String)
+        Dim msgs = Host.Geoprocessor.Run("GenerateASCIIGrid_geohms", New List(Of String) From {"CN", cells}, Sub(l) lines.Add(l))
+        Assert.True(msgs.MaxSeverity <> ESRI.ArcGIS.Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError, String.Join(" / ", lines))
+        ' Rows from the north; the cell missing at (1, 1) is no data; the cell size is the configured GridCellProcess one.
+        Assert.Equal({"ncols         2", "nrows         2", "xllcorner     0", "yllcorner     0", "cellsize      2000",
+                      "NODATA_value  -9999", " 60 -9999", " 70 80"}, IO.File.ReadAllLines(IO.Path.Combine(rasters, "cn.asc")))
+    End Sub
+
+    ' Inverse Distance: behind the layer form and the met file form, the gage file holds each gage with its place in
+    ' degrees from its "deg_min_sec" latitude and longitude.
+    <Fact>
+    Public Sub InverseDistance_WritesTheGageFileWithEachGagesPlace()
+        Dim layers = {Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "W1", 1}}),
+                      Shapes("Centroid", esriGeometryType.esriGeometryPoint, "DRAINID:I LATDMS:S LONGDMS:S", {New Object() {New Double() {5, 5}, 1, "30_0_0", "-97_0_0"}}),
+                      Shapes("GagePoint", esriGeometryType.esriGeometryPoint, "NAME:S LATDMS:S LONGDMS:S", {New Object() {New Double() {2, 2}, "G1", "30_30_0", "-97_30_36"}})}
+        Dim met As String = IO.Path.Combine(NewFolder(), "idw.met")
+        Run("InverseDistance", Sub(f)
+                                   If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                   If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
+                               End Sub, layers)
+        Dim gage As String() = IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))
+        Dim at As Integer = Array.IndexOf(gage, "Gage: G1")
+        Assert.True(at > 0, String.Join(" / ", gage))
+        Assert.Equal({"     Latitude Degrees: 30.5", "     Longitude Degrees: -97.51", "End:"}, gage.Skip(at + 6).Take(3).ToArray())
+        Assert.Contains("   Precipitation Method: Inverse Distance Squared", IO.File.ReadAllLines(met))
+    End Sub
+
+    ' River Auto Name: each river's NAME becomes "R" and ten times its HydroID.
+    <Fact>
+    Public Sub RiverAutoName_NamesEachRiverFromItsHydroID()
+        Dim rivers = Shapes("River", esriGeometryType.esriGeometryPolyline, "HydroID:I NAME:S", {New Object() {New Double() {0, 5, 10, 5}, 25}, New Object() {New Double() {10, 5, 20, 5}, 7}})
+        Host.Geoprocessor.Run("RiverAutoName_geohms", New List(Of String) From {rivers}, Sub(l) Return)
+        Assert.Equal({"R250", "R70"}, Values(rivers, "NAME").Cast(Of String)())
+    End Sub
+
+    ' The values of a field of a shapefile, in the order of its features.
+    Private Shared Function Values(ByVal shp As String, ByVal field As String) As List(Of Object)
+        Dim fc As IFeatureClass = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.GetDirectoryName(shp), 0), IFeatureWorkspace).OpenFeatureClass(IO.Path.GetFileNameWithoutExtension(shp))
+        Dim l As New List(Of Object)
+        Dim c As IFeatureCursor = fc.Search(Nothing, False)
+        Dim f As IFeature = c.NextFeature()
+        While f IsNot Nothing
+            l.Add(f.Value(fc.FindField(field)))
+            f = c.NextFeature()
+        End While
+        Return l
+    End Function
+
+    ' Select HMS Processes: the methods chosen (from the configured method tables) go into the subbasins' LOSSMET,
+    ' TRANSMET and BASEMET and the rivers' ROUTEMET; "None" clears a method.
+    <Fact>
+    Public Sub SelectHMSProcesses_WritesTheChosenMethods()
+        Dim subbasins = Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "LOSSMET:S TRANSMET:S BASEMET:S", {New Object() {Square(0, 0), "x", "x", "x"}})
+        Dim rivers = Shapes("River", esriGeometryType.esriGeometryPolyline, "ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, "x"}})
+        Host.Geoprocessor.Run("SelectHMSProcesses_geohms", New List(Of String) From {subbasins, rivers, "SCS", "Clark", "None", "Muskingum"}, Sub(l) Return)
+        Assert.Equal({"SCS", "Clark", "", "Muskingum"}, {Values(subbasins, "LOSSMET")(0), Values(subbasins, "TRANSMET")(0), Values(subbasins, "BASEMET")(0), Values(rivers, "ROUTEMET")(0)}.Select(Function(v) If(IsDBNull(v), "", CStr(v))))
+    End Sub
+
+    ' Gage Weights: behind the layer form and the met file form (which it no longer cancels), the gage polygons are
+    ' intersected with the subbasins by the host's Intersect tool, which the stand-in does not have: the run ends at
+    ' the code's message naming it, with the gage file's header written.
+    <Fact>
+    Public Sub GageWeights_StopsAtTheHostsIntersectTool()
+        Dim layers = {Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "W1", 1}}),
+                      Shapes("GagePoly", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "G1", 11}})}
+        Dim met As String = IO.Path.Combine(NewFolder(), "weights.met")
+        Dim seen = Run("GageWeights", Sub(f)
+                                          If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                          If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
+                                      End Sub, layers)
+        AssertSeen(seen, "Intersect_analysis")
+        Assert.Equal("Gage Manager: weights", IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))(0))
     End Sub
 End Class

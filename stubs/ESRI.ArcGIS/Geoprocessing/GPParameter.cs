@@ -1,27 +1,28 @@
-// Stand-in for the host's ESRI.ArcGIS.Geoprocessing.GPParameter: keeps what is set on it.
+// Stand-in for the host's ESRI.ArcGIS.Geoprocessing.GPParameter: as in the host's interop, the coclass interface of
+// GPParameterClass (the one implementation), so `New GPParameter` makes a GPParameterClass and either name takes the
+// other's objects. Its members repeat the class's, so a variable of this type reaches each without ambiguity.
 using System.Runtime.InteropServices;
 using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.Geoprocessing
 {
-    [ProgId("esriGeoprocessing.GPParameter")]
-    public class GPParameter : IGPParameter, IGPParameterEdit, IGPParameterEdit3, IGPParameter3, IGPParameter2
+    [ComImport, Guid("8b5c6e1d-3f2a-4c9e-9d71-0a6b2e4f5c13"), CoClass(typeof(GPParameterClass))]
+    public interface GPParameter : IGPParameter, IGPParameterEdit, IGPParameterEdit3, IGPParameter3, IGPParameter2
     {
-        public string Name { get; set; }
-        public string DisplayName { get; set; }
-        public IGPValue Value { get; set; }
-        public IGPDataType DataType { get; set; }
-        public IGPDomain Domain { get; set; }
-        public esriGPParameterDirection Direction { get; set; }
-        public esriGPParameterType ParameterType { get; set; }
-        public bool Enabled { get; set; } = true;
-        public bool Altered { get; set; }
-        public bool HasBeenValidated { get; set; }
-        public ESRI.ArcGIS.esriSystem.UID ControlCLSID { get; set; }
-        /// <summary>The names of the parameters this one depends on.</summary>
-        public System.Collections.Generic.List<string> Dependencies { get; } = new System.Collections.Generic.List<string>();
-        public void AddDependency(string dependency) { Dependencies.Add(dependency); }
-        public string Category { get; set; }
-        public int DisplayOrder { get; set; }
+        new string Name { get; set; }
+        new string DisplayName { get; set; }
+        new IGPValue Value { get; set; }
+        new IGPDataType DataType { get; set; }
+        new IGPDomain Domain { get; set; }
+        new esriGPParameterDirection Direction { get; set; }
+        new esriGPParameterType ParameterType { get; set; }
+        new bool Enabled { get; set; }
+        new bool Altered { get; set; }
+        new bool HasBeenValidated { get; set; }
+        new ESRI.ArcGIS.esriSystem.UID ControlCLSID { get; set; }
+        System.Collections.Generic.List<string> Dependencies { get; }
+        new void AddDependency(string dependency);
+        new string Category { get; set; }
+        new int DisplayOrder { get; set; }
     }
 }
