@@ -342,6 +342,11 @@ Namespace ESRI.PRIREFEN.ApFramework
             tlHelpFileKey = E_HelpFileName : tlHelpTopicKey = E_HelpTopic : tlToolConfigNodeKey = E_ConfigNodeName : tlToolNameKey = E_Title
             UseNames = E_UseDesc : User2VerifyData = E_Verify : UserFormCaption = E_Title : UserFormHelpCaption = E_HelpFileName
             UserFormHelpTopicCaption = E_HelpTopic : XML_Config_Node = E_ConfigNodeName
+            ' Names part 017 uses: the keys of the layer form's and the progressor's title, help file, help topic, mode, map and configuration node.
+            key_PromptFormCaption = E_Title : key_PromptFormHelpFile = E_HelpFileName : key_PromptFormHelpTopic = E_HelpTopic
+            key_PromptFormSilentMode = E_Verify : key_PromptFormCurrentMapName = E_MapName : key_PromptFormConfigNodeName = E_ConfigNodeName
+            apKeyProgressorLabel = E_Title : apKeyProgressorHelpFile = E_HelpFileName : apKeyProgressorHelpTopic = E_HelpTopic
+            apKeyProgressorMin = E_Verify : apKeyProgressorMap = E_MapName : apKeyProgressorConfigXML = E_ConfigNodeName
         End Enum
 
 

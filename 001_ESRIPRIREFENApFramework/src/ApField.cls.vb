@@ -623,6 +623,9 @@ Public Class ApField
         apReadOnly = E_Yes : apWillBeCreated = E_CheckOrCreate : eFieldForceAppend = E_CheckOrCreate : EmptyFieldIsValid = E_Check
         FieldIsNullble = E_Check : NewField = E_CheckOrCreate : NotApplicable = E_Check : NotDefined = E_Check
         Only_Once = E_Yes : tNo = E_NOT : WhileGP = E_Check
+        ' Names part 017 uses, each the value its name stands for.
+        eFieldMustExists = E_Yes : MustExistAndAddToApLayer = E_Yes : MustAlreadyExistButNotAdded = E_Yes
+        eAddIfMissing = E_CheckOrCreate : ApFieldMustExistNotRequired = E_NOT : apBypassExist = E_NOT
     End Enum
     ''' <summary>
     ''' Holds an ApFieldMustExist value as a Short. Nothing here checks that it is in the range 0 to

@@ -128,8 +128,8 @@ Partial Public Class ApLayer
         eExistingRasterLayer = RasterLayer : eSWMMLinkXLine = FeatureLayer : FileGDBFeatureclass = FeatureLayer : ImageLayer = RasterLayer
         LT_Temporary = FeatureLayer : None = Unknown : Output = FeatureLayer : RasterCatalog = RasterCatalogLayer
         RasterDataset = RasterLayer : TabularData = TableLayer : Vector = FeatureLayer
-        Undefined = Unknown : ALTUnknown = Unknown : AS_PASSED_IN = Unknown : AhUnknown = Unknown : ApAHTypeUnspecified = Unknown
-        ApLayerTypeNotDefined = Unknown : ApLayerUndefined = Unknown : ApLayerUnknown = Unknown : ApOther = Unknown
+        Undefined = Unknown : ALTUnknown = Unknown : AS_PASSED_IN = Unknown : AhUnknown = Unknown
+        ApLayerTypeNotDefined = Unknown : ApLayerUndefined = Unknown : ApLayerUnknown = Unknown
         ApUnSpecLayerType = Unknown : ApUndefined = Unknown : ApUnknownLayer = Unknown : ApWorkSpace = Unknown
         ApplyType = Unknown : LyrTypeUndefined = Unknown : N_A_Type = Unknown : SpecialFile = Unknown
         TABLE_VIEW_NONE = Unknown : UndefinedLayer = Unknown : apltNotDefined = Unknown : apltUnknown = Unknown
@@ -156,7 +156,9 @@ Partial Public Class ApLayer
         ApGDBTableType = TableLayer : ApLayerTypeTable = TableLayer : DomainLayer = TableLayer : apltXSectionTable = TableLayer
         esriArbitraryTable = TableLayer
         ApDataset = FeatureLayerOrTable
-        AH_GenLayer = AnyLayer : APPLAYER = AnyLayer : ApAHTypeAny = AnyLayer : ApAnyLayer = AnyLayer
+        ' The layers part 004's tools offer as parameters before (or without) their configuration: feature layers.
+        AH_GenLayer = FeatureLayer : ApOther = FeatureLayer : ApAHTypeUnspecified = FeatureLayer : ApAHTypeAny = FeatureLayer
+        APPLAYER = AnyLayer : ApAnyLayer = AnyLayer
         ApDataContainerIn = AnyLayer : ApEnumLayer = AnyLayer : ApLayer = AnyLayer : ApLayerContent = AnyLayer
         ApLayerTypeAll = AnyLayer : BaseApLayer = AnyLayer : DatLayer = AnyLayer : EOT_ANY_LAYER = AnyLayer
         EOT_DATA_LAYER = AnyLayer : JustLayer = AnyLayer : ParentLayer = AnyLayer : apAnyType = AnyLayer
@@ -203,6 +205,9 @@ Partial Public Class ApLayer
         ApTypePolygon = FeatureLayer : ApTypeRaster = RasterLayer : ApTypeRasterLayer = RasterLayer : ApVectorType = FeatureLayer
         CanBeFeatureLayer = FeatureLayer : eFcLayer = FeatureLayer : eGridLayer = RasterLayer : ESRI_FEATURE = FeatureLayer
         FeatureClassType = FeatureLayer : GridCellIntersect = FeatureLayer : LAYER_ANY = AnyLayer : SURFACE_GRID = RasterLayer
+        ' Names part 017 uses, each the value its name stands for.
+        TypeFeatureClass = FeatureLayer : eFeatureClassLayer = FeatureLayer : ApLayerTypeICPR = FeatureLayer
+        LayerOrTable = FeatureLayerOrTable : GeoDatabaseTable = TableLayer : ApLtOther = AnyLayer : eTagOnly = AnyLayer
     End Enum
     Public Enum ApLayerCreation
         E_CanNotCreate = 0
@@ -254,7 +259,7 @@ Partial Public Class ApLayer
         FeatureWith1DVinZ = E_CanNotCreate
         ForInputOptional = E_CanNotCreate
         LAYER_CAN_CREATE = E_CanCreateOrAppend
-        LAYER_VIEW_NEEDED_TO_CREATE = E_CanNotCreate
+        LAYER_VIEW_NEEDED_TO_CREATE = E_CanCreateOrAppend
         NoCreation = E_CanNotCreate
         NoDuplicates = E_CanNotCreate
         None = E_CanNotCreate
@@ -299,11 +304,11 @@ Partial Public Class ApLayer
         ' Names part 004 uses, each the value its name stands for.
         CR_CreateAndUse = E_CanCreateOrAppend : DuringProcess = E_CanCreateOrAppend : No = E_CanNotCreate : [Nothing] = E_CanNotCreate
         ApDontCreate = E_CanNotCreate : ApEnum_Required = E_CanNotCreate : ApEsriDataset = E_CanNotCreate : ApFromParent = E_CanNotCreate
-        ApFromView = E_CanNotCreate : ApLayerNoCreate = E_CanNotCreate : ApNotCreateDataset = E_CanNotCreate : ApShapefileorraster = E_CanNotCreate
-        DoNotCreate = E_CanNotCreate : EnumUseExisting = E_CanNotCreate : GeoDBFc = E_CanNotCreate : LOAD_FROM_GEODATABASE = E_CanNotCreate
+        ApFromView = E_CanNotCreate : ApLayerNoCreate = E_CanNotCreate : ApNotCreateDataset = E_CanCreateOrAppend : ApShapefileorraster = E_CanNotCreate
+        DoNotCreate = E_CanNotCreate : EnumUseExisting = E_CanNotCreate : GeoDBFc = E_CanCreateOrAppend : LOAD_FROM_GEODATABASE = E_CanNotCreate
         NeverCreate = E_CanNotCreate : RequiredDrawExisting = E_CanNotCreate : ReturnIfExist = E_CanNotCreate : SELECT_FROM_GEODATABASE = E_CanNotCreate
-        ahUserRequired = E_CanNotCreate : apRasterRequired = E_CanNotCreate : eLayerZeroModel = E_CanNotCreate : gridLayer = E_CanNotCreate
-        ALCCreate = E_CanCreateOrAppend : APCRTN_TYPE_OUTPUT = E_CanCreateOrAppend : APL_CRE_COPY_OF_RASTER = E_CanCreateOrAppend : AccLyr_GP = E_CanCreateOrAppend
+        apRasterRequired = E_CanNotCreate : eLayerZeroModel = E_CanNotCreate : gridLayer = E_CanNotCreate
+        ahUserRequired = E_CanCreateOrAppend : ALCCreate = E_CanCreateOrAppend : APCRTN_TYPE_OUTPUT = E_CanCreateOrAppend : APL_CRE_COPY_OF_RASTER = E_CanCreateOrAppend : AccLyr_GP = E_CanCreateOrAppend
         AddToMapAndGDB = E_CanCreateOrAppend : All = E_CanCreateOrAppend : ApCanCreateAndUpdate = E_CanCreateOrAppend : ApCreateByTemplate = E_CanCreateOrAppend
         ApCreateIfMissing = E_CanCreateOrAppend : ApCreateIfNotExist = E_CanCreateOrAppend : ApCreateLayerFromNone = E_CanCreateOrAppend : ApCreateNew = E_CanCreateOrAppend
         ApCreateQueryLater = E_CanCreateOrAppend : ApCreateTable = E_CanCreateOrAppend : ApCreatedLayer = E_CanCreateOrAppend : ApCreatedOrExistingLayer = E_CanCreateOrAppend
@@ -346,6 +351,10 @@ Partial Public Class ApLayer
         ApLayerCreationGDB = E_CanCreateOrAppend : ApLayerPreExist = E_CanNotCreate : apLayerPromptWhenCreate = E_CanCreateOrAppend : ApNew = E_CanCreateOrAppend
         ApPreferedCreate = E_CanCreateOrAppend : apTempLayer = E_CanCreateOrAppend : CopyCloneFromTemplate = E_CanCreateOrAppend : CREATE_NEW = E_CanCreateOrAppend
         layerCacheOnly = E_CanNotCreate : NewTempLayer = E_CanCreateOrAppend
+        ' Names part 017 uses, each the value its name stands for.
+        eCreateNever = E_CanNotCreate : eNoCreate = E_CanNotCreate : eNotSet = E_CanNotCreate
+        eNewGDBFClass = E_CanCreateOrAppend : ApLayerCreationCreateNew = E_CanCreateOrAppend
+        Always = E_CanCreateAndClear : eCreateAlways = E_CanCreateAndClear : MAKE_SURE_THERE_FILE_GDB_LAYERDATASET_OVERWRITE = E_CanCreateAndClear
     End Enum
     ' The state FindLayer (part 005) reports for a layer looked up in the map.
     Public Enum ApFindStatus
@@ -399,6 +408,8 @@ Partial Public Class ApLayer
         ' Names part 007 uses, each the value its name stands for.
         AP_FEAT_NO = E_HasNot : APHAS_NONE = E_HasNot : ApHasNothing = E_HasNot : apHasOptional = E_HasNot
         Geometry = E_Has
+        ' Name part 017 uses.
+        ApHNo = E_HasNot
     End Enum
 
     ''' <summary>

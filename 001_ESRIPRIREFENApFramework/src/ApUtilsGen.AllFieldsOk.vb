@@ -8,8 +8,9 @@ Partial Public Class ApUtilsGen
     ''' <summary>
     ''' Checks an ApLayer's table (its pTable, else its feature layer's feature class) against
     ''' cFields and sets each ApField's FieldExist. A missing field whose MustExist is E_Yes is an
-    ''' error; a missing Required field is added to the table (CheckOrCreate, and the parts that
-    ''' pass their missing Required fields); other missing fields are skipped. Returns 0 when every
+    ''' error on an input layer and is added to an output layer; a missing Required field is added to
+    ''' the table (CheckOrCreate, and the parts that pass their missing Required fields); other
+    ''' missing fields are skipped. Returns 0 when every
     ''' field passes, else the number of fields in error, listed in sMsg.
     ''' </summary>
     Public Function AllFieldsOk(ByRef pApp As ESRI.ArcGIS.Framework.IApplication, ByRef oApLayer As ApLayer,
@@ -33,10 +34,10 @@ Partial Public Class ApUtilsGen
             If oField Is Nothing Then Continue For
             oField.FieldExist = (pTable.FindField(oField.Name) >= 0)
             If oField.FieldExist Then Continue For
-            If oField.MustExist = ApField.ApFieldMustExist.E_Yes Then
+            If oField.MustExist = ApField.ApFieldMustExist.E_Yes AndAlso oApLayer.ForInput Then
                 nErrors += 1
                 sMsg = sMsg & "Field " & oField.Name & " is missing in " & oApLayer.Name & "." & vbCrLf
-            ElseIf oField.Required Then
+            ElseIf oField.Required OrElse oField.MustExist = ApField.ApFieldMustExist.E_Yes Then
                 Try
                     pTable.AddField(Me.CreateIField(oField.Name, oField.FieldType, oField.AliasName, , True, oField.FieldWidth, oField.FieldWidth, oField.Decimals))
                     oField.FieldExist = (pTable.FindField(oField.Name) >= 0)

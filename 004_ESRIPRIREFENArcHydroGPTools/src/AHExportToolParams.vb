@@ -309,7 +309,7 @@ Public Class AHExportToolParams
 
             ' The input value is opened as a tool so its parameter list can be read.
             Dim pTool As IGPTool = m_geoProcessor.Open(CObj(pToolParamValue))
-            Dim pToolParameters As IArray = CObj(pTool).ParameterInfo
+            Dim pToolParameters As IArray = pTool.ParameterInfo
 
             ' Rows are created inside this edit session; CleanupEditSession is only reached
             ' after every parameter row has been stored.
@@ -320,7 +320,7 @@ Public Class AHExportToolParams
             ' ahtools gives 'FlowDir_ahtools'), and single quotes are doubled so such names
             ' don't break the where clause. It must match the value written to TOOLNAME below,
             ' or older rows for the tool are not replaced.
-            pFilter.WhereClause = pToolNameField.Name & " = '" & Replace(pTool.Name & "_" & CObj(pTool.Toolbox).Alias, "'", "''") & "'"
+            pFilter.WhereClause = pToolNameField.Name & " = '" & Replace(pTool.Name & "_" & pTool.Toolbox.Alias, "'", "''") & "'"
 
             ' A failed delete is ignored and new rows are still added, so earlier rows for
             ' this tool can remain next to the new ones.
@@ -340,7 +340,7 @@ Public Class AHExportToolParams
                 Dim pRow As IRow = pTable.CreateRow
                 ' The toolbox path is stored here, while TOOLNAME uses the toolbox alias.
                 pRow.Value(pToolBoxNameField.index) = pTool.Toolbox.PathName
-                pRow.Value(pToolNameField.index) = pTool.Name & "_" & CObj(pTool.Toolbox).Alias
+                pRow.Value(pToolNameField.index) = pTool.Name & "_" & pTool.Toolbox.Alias
                 pRow.Value(pParamNameField.index) = pToolParameter.Name
                 pRow.Value(pParamDirectionField.index) = pToolParameter.Direction
                 pRow.Value(pParamTypeField.index) = pToolParameter.ParameterType

@@ -12,8 +12,6 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.esriSystem
 
 <ComClass(CreateICPRLink.ClassId, CreateICPRLink.InterfaceId, CreateICPRLink.EventsId)> _
-<ClassInterface(ClassInterfaceType.None)> _
-<Guid("61db6c37-4139-4fd1-9cb3-35c3385aed6d")> _
 Public Class CreateICPRLink
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool
 
@@ -233,7 +231,7 @@ Public Class CreateICPRLink
             dCol.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.key_PromptFormHelpTopic))     'help topic in help file
             dCol.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.key_PromptFormSilentMode)) 'flag to indicate if form is modal or not
             dCol.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.key_PromptFormCurrentMapName)) 'current map name
-            dCol.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.key_PromptFormConfigNodeName)) 'App ConfigNode
+            dCol.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.key_PromptFormConfigNodeName)) 'App ConfigNode
 
             ' The returned collection holds the matched layers at index 0 and any error at index
             ' 1.
@@ -349,7 +347,7 @@ Public Class CreateICPRLink
                 ArchydroTools.LoadXml(ApConfig.AppPath() & "ArcHydroTools.xml")
 
                 ' if the selected link is RATINGCURVE get from or to from the config file
-                nodeList = ArchydroTools.GetFunctionParamNode(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), "ICPR", "ICPRLinksManual", "", "")
+                nodeList = ArchydroTools.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ICPR", "ICPRLinksManual", "", "")
                 For nodeCount = 0 To nodeList.ChildNodes.Count - 1
                     xmlNode = nodeList.ChildNodes.Item(nodeCount)
                     ' The Type attribute of the matching entry becomes the prefix of the link
@@ -432,7 +430,7 @@ Public Class CreateICPRLink
                     If Not icprNodeTypeDomain Is Nothing Then
                         icprNodeTypeFrom = CStr(m_icprNodeFeatureFrom.Value(icprTypeFld.index))
                         icprNodeTypeTo = GDBHelper.ReturnCodedValueDomainName(icprNodeTypeDomain, icprNodeTypeFrom, outField)
-                        Dim icprNodeListNode As System.Xml.XmlNode = ArchydroTools.GetFunctionParamNode(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), "ICPR", "ICPRNodes", "", "")
+                        Dim icprNodeListNode As System.Xml.XmlNode = ArchydroTools.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ICPR", "ICPRNodes", "", "")
                         Dim icprNodeXml As System.Xml.XmlNode
                         Dim icprNodeListValue As String = ""
                         For nodeCount = 0 To icprNodeListNode.ChildNodes.Count - 1

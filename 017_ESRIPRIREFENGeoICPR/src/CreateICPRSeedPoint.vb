@@ -214,7 +214,7 @@ Public Class CreateICPRSeedPoint
             apCollection.Add(m_helpTopic, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyProgressorHelpTopic))
             apCollection.Add(0, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyProgressorMin))
             apCollection.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyProgressorMap))
-            apCollection.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyProgressorConfigXML))
+            apCollection.Add(ApConfig.ConfigNodeName("ArcHydroTools.xml"), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyProgressorConfigXML))
             ' The result holds the bound layers at index 0 and an ApError at index 1.
             apCollection = ApConfigWork.apProgMgr.GetApLayersByCollection(m_apLayers, apCollection)
             If apCollection Is Nothing Then
@@ -429,7 +429,7 @@ Public Class CreateICPRSeedPoint
             Dim unexistType As String = "S"
             Dim cfg As ApProgworkMgr = ApConfigWork.apProgMgr
             cfg.LoadXml(ApConfig.AppPath & "ArcHydroTools.xml")
-            Dim root As Xml.XmlNode = cfg.GetFunctionParamNode(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), "ICPR", "SeedPoints", "", "")
+            Dim root As Xml.XmlNode = cfg.GetFunctionParamNode(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ICPR", "SeedPoints", "", "")
             Dim i As Integer
             Dim xnKey As Xml.XmlNode
             For i = 0 To root.ChildNodes.Count - 1

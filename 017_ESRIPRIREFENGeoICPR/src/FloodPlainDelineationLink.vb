@@ -16,9 +16,7 @@ Imports System.Runtime.InteropServices.Marshal
 Imports APF = ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApFramework
 
-<Guid("b36805b2-d8d4-4af1-aa66-668ac52e3c13"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(FloodPlainDelineationLink.ClassId, FloodPlainDelineationLink.InterfaceId, FloodPlainDelineationLink.EventsId), _
+<ComClass(FloodPlainDelineationLink.ClassId, FloodPlainDelineationLink.InterfaceId, FloodPlainDelineationLink.EventsId), _
 ProgId("ESRI.PRIREFEN.GeoICPR.FloodPlainDelineationLink")> _
 Public NotInheritable Class FloodPlainDelineationLink
     Inherits BaseCommand

@@ -318,7 +318,7 @@ Public NotInheritable Class FloodPlainDelineationNode
                 '*********************************************************************************************
                 'Create the temporary file geodatabase
                 '*********************************************************************************************
-                sTempGDB = ApConfig.GetUniqueDirName(sTempOutputRasterWorkspace, "TMPX", , ".gdb", False, 10000)
+                sTempGDB = ApConfig.GetUniqueDirName(sTempOutputRasterWorkspace, "TMPX", "", ".gdb", False, 10000)
                 ApConfigWork.apProgMgr.SetMsg("Create " & sTempOutputRasterWorkspace & sTempGDB)
                 pWorkspace = ApConfigWork.apProgMgr.pUtils.Try2OpenOrCreateFileGDB(sTempOutputRasterWorkspace, sTempGDB, 0, bTempGDBExists, Nothing, True)
                 Call ApConfigGeoICPR.FloodPlainDelineation(ApConfigWork.apProgMgr, cApLayerNode, pAlterDEM, cApLayerNodeResult, pICPRbasin, _

@@ -1062,12 +1062,12 @@ Public Class FloodplainsMosaic
 
     Private ReadOnly Property IGPFunction2_DisplayName() As String Implements IGPFunction2.DisplayName
         Get
-            Return Nothing
+            Return DisplayName
         End Get
     End Property
 
     Public Sub Execute1(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
-
+        Execute(paramvalues, TrackCancel, envMgr, message)
     End Sub
 
     Private ReadOnly Property IGPFunction2_FullName() As IName Implements IGPFunction2.FullName
@@ -1093,7 +1093,7 @@ Public Class FloodplainsMosaic
     End Property
 
     Public Function IsLicensed1() As Boolean Implements IGPFunction2.IsLicensed
-        Return False
+        Return IsLicensed()
     End Function
 
     Private ReadOnly Property IGPFunction2_MetadataFile() As String Implements IGPFunction2.MetadataFile
@@ -1104,7 +1104,7 @@ Public Class FloodplainsMosaic
 
     Private ReadOnly Property IGPFunction2_Name() As String Implements IGPFunction2.Name
         Get
-            Return Nothing
+            Return Name
         End Get
     End Property
 

@@ -4,8 +4,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ADF.CATIDs
 
-<Guid("a5fdd5de-d7f6-4e6d-8ce1-c1740b560a95"), ProgId("ESRI.PRIREFEN.GeoICPR.GPFunctionFactoryGeoICPR")> _
-<ClassInterface(ClassInterfaceType.None)> _
+<ProgId("ESRI.PRIREFEN.GeoICPR.GPFunctionFactoryGeoICPR")> _
 <ComClass("a5fdd5de-d7f6-4e6d-8ce1-c1740b560a95", "dae60658-e15b-4720-8d32-28d793cc23ae", "8df46e1d-0182-46f5-8ee6-4c863772d0ff")> _
 Public Class GPFunctionFactoryGeoICPR : Implements IGPFunctionFactory
     Public Sub New()

@@ -424,69 +424,69 @@ Public Class GPGenerateICPRBasin
     End Sub
 
     'ArcGIS 10 And up
-    Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Function GetRenderer1(ByVal pParam As IGPParameter) As Object
         Return Nothing
 
     End Function
-    Public ReadOnly Property ParameterInfo1() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1() As IArray
         Get
             Return ParameterInfo
         End Get
     End Property
-    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
         Get
             Return DialogCLSID
         End Get
     End Property
-    Public ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1() As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         ' Each IGPFunction2 member delegates to its IGPFunction counterpart, so both interfaces
         ' behave the same.
         Call Execute(paramvalues, trackcancel, envMgr, message)
 
     End Sub
 
-    Public ReadOnly Property FullName1() As IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Public ReadOnly Property FullName1() As IName
         Get
             FullName1 = FullName
         End Get
     End Property
 
-    Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer
         Get
             Return HelpContext
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1() As String
         Get
             Return HelpFile
         End Get
     End Property
 
-    Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Function IsLicensed1() As Boolean
 
         Return IsLicensed()
     End Function
 
-    Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String
         Get
             Return MetadataFile
         End Get
     End Property
 
-    Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Public ReadOnly Property Name1() As String
         Get
             Return Name
         End Get
     End Property
 
-    Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 
         Return Validate(paramvalues, updateValues, envMgr)
     End Function

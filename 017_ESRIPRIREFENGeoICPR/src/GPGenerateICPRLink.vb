@@ -258,7 +258,7 @@ Public Class GPGenerateICPRLink
     ''' layer with optional HYDROID, TYPE and NAME fields is matched against the chosen ICPR Link
     ''' input, and the output parameter is refreshed from that input.
     ''' </summary>
-    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.UpdateParameters, ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
+    Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
         Try
             m_parameters = paramvalues
             'ICPR Link
@@ -301,7 +301,7 @@ Public Class GPGenerateICPRLink
     ''' Adds no messages of its own. The early return on errors leaves the validation messages
     ''' untouched.
     ''' </summary>
-    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.UpdateMessages, ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
+    Public Sub UpdateMessages(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal Messages As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateMessages
         Try
             If Messages.IsError Then
                 Return
@@ -500,7 +500,7 @@ Public Class GPGenerateICPRLink
 #Region "IGPFunction2 Members"
 
 
-    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+    Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 
     End Function
 
@@ -508,7 +508,7 @@ Public Class GPGenerateICPRLink
     ''' Every IGPFunction2 member forwards to its IGPFunction counterpart, so both interfaces behave
     ''' the same.
     ''' </summary>
-    Public ReadOnly Property ParameterInfo1 As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo1 As ESRI.ArcGIS.esriSystem.IArray
 
         Get
             Return ParameterInfo
@@ -516,58 +516,58 @@ Public Class GPGenerateICPRLink
 
     End Property
 
-    Public ReadOnly Property DialogCLSID1 As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID1 As ESRI.ArcGIS.esriSystem.UID
         Get
             Return DialogCLSID
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName1 As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName1 As String
         Get
             Return DisplayName
         End Get
     End Property
 
-    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+    Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
         Execute(paramvalues, trackcancel, envMgr, message)
     End Sub
 
-    Public ReadOnly Property FullName1 As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+    Public ReadOnly Property FullName1 As ESRI.ArcGIS.esriSystem.IName
         Get
             Dim pFullName As ESRI.ArcGIS.esriSystem.IName = FullName
             Return pFullName
         End Get
     End Property
 
-    Public ReadOnly Property HelpContext1 As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext1 As Integer
         Get
             Return HelpContext
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1 As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile1 As String
         Get
             Return HelpFile
         End Get
     End Property
 
-    Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+    Public Function IsLicensed1() As Boolean
         Return IsLicensed()
     End Function
 
-    Public ReadOnly Property MetadataFile1 As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile1 As String
         Get
             Return MetadataFile
         End Get
     End Property
 
-    Public ReadOnly Property Name1 As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+    Public ReadOnly Property Name1 As String
         Get
             Return Name
         End Get
     End Property
 
-    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+    Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
         Return Validate(paramvalues, updateValues, envMgr)
     End Function
 

@@ -556,7 +556,7 @@ Public Class GPImportFromICPR
 	End Function
 
 	'new GetRenderer for 3.0 release
-	Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
+	Public Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object
 		GetRenderer1 = Nothing
 	End Function
 
@@ -564,64 +564,64 @@ Public Class GPImportFromICPR
 	''' The IGPFunction members delegate to their IGPFunction2 counterparts, so both interfaces
 	''' report the same values.
 	''' </summary>
-	Public ReadOnly Property ParameterInfo1() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
+	Public ReadOnly Property ParameterInfo1() As IArray
 		Get
 			ParameterInfo1 = ParameterInfo
 		End Get
 	End Property
 
-	Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
+	Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID
 
 		Get
 			DialogCLSID1 = DialogCLSID
 		End Get
 	End Property
 
-	Public ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
+	Public ReadOnly Property DisplayName1() As String
 		Get
 			DisplayName1 = DisplayName
 		End Get
 	End Property
 
-	Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+	Public Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages)
 		Execute(paramvalues, trackcancel, envMgr, message)
 	End Sub
 
-	Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
+	Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
 		Get
 			FullName1 = FullName
 		End Get
 	End Property
 
-	Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
+	Public ReadOnly Property HelpContext1() As Integer
 		Get
 			HelpContext1 = HelpContext
 		End Get
 	End Property
 
-	Public ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
+	Public ReadOnly Property HelpFile1() As String
 		Get
 			HelpFile1 = HelpFile
 		End Get
 	End Property
 
-	Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
+	Public Function IsLicensed1() As Boolean
 		IsLicensed1 = IsLicensed()
 	End Function
 
-	Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
+	Public ReadOnly Property MetadataFile1() As String
 		Get
 			MetadataFile1 = MetadataFile
 		End Get
 	End Property
 
-	Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
+	Public ReadOnly Property Name1() As String
 		Get
 			Name1 = Name
 		End Get
 	End Property
 
-	Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
+	Public Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages
 		Validate1 = Validate(paramvalues, updateValues, envMgr)
 	End Function
 End Class

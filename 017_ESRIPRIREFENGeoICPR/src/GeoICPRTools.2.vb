@@ -7,11 +7,9 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.Geodatabase
 
 ''' <summary>
-''' The first GUID must match the Guid attribute below. Together they fix the CLSID under which this
-''' toolbar is registered.
+''' The first GUID is the CLSID under which this toolbar is registered.
 ''' </summary>
 <ComClass("a13f407c-abba-4723-89f9-0c8073866af6", "84b157af-efd0-453e-ab1e-cd434772de09", "7e4ae8ff-be4a-4655-a804-cd0ff3e4419c")> _
-<Guid("a13f407c-abba-4723-89f9-0c8073866af6"), ClassInterface(ClassInterfaceType.None)> _
 Public Class GeoICPRTools
     Implements IToolBarDef
 

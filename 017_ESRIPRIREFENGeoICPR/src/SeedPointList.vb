@@ -10,12 +10,9 @@ Imports System
 
 
 ''' <summary>
-''' Toolbar control that hosts the seed point type combo box of the shared seed point form. The
-''' Guid must stay equal to ClassId.
+''' Toolbar control that hosts the seed point type combo box of the shared seed point form.
 ''' </summary>
-<Guid("588596a5-9aaa-4043-9977-a5467accb432"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(SeedPointList.ClassId, SeedPointList.InterfaceId, SeedPointList.EventsId)> _
+<ComClass(SeedPointList.ClassId, SeedPointList.InterfaceId, SeedPointList.EventsId)> _
 Public Class SeedPointList
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
     Implements ESRI.ArcGIS.SystemUI.IToolControl

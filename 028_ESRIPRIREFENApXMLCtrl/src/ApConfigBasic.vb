@@ -40,6 +40,8 @@ Public Class ApConfigBasic
         Kilometer = 5
         Meter = 6
         AcreD
+        ' Name part 017 uses.
+        apMeter = Meter
     End Enum
 
     Public Const FeetPerMeter As Single = 3.281F

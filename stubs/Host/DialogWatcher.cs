@@ -44,6 +44,9 @@ namespace Host
 
         public bool Active { get { return timer.Enabled; } }
 
+        /// <summary>Leaves that open form alone (one its caller answers itself).</summary>
+        public void Leave(Form form) { handled.Add(form); }
+
         public void Stop() { timer.Stop(); }
 
         public void Dispose() { timer.Stop(); timer.Dispose(); }

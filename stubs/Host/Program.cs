@@ -55,7 +55,7 @@ namespace Host
                 if (doc != null) Session.OpenDocument(doc);
                 foreach (var a in adds)
                 {
-                    try { var l = LayerLoader.Add(app, a); if (commandLine) Console.WriteLine("[add] " + l.Name); }
+                    try { var l = LayerLoader.Add(app, a); if (commandLine) Console.WriteLine("[add] " + (l == null ? System.IO.Path.GetFileNameWithoutExtension(a) : l.Name)); }
                     catch (Exception ex) { Console.Error.WriteLine("[add] " + a + ": " + Session.Inner(ex).Message); rc = 1; }
                 }
                 if (!commandLine)
@@ -118,6 +118,7 @@ namespace Host
             if (item == null) { Console.WriteLine("[run] No command " + id + "."); return 1; }
             try
             {
+                ShowToolbarsOf(item.Type);
                 if (!item.Click()) { Console.WriteLine("[run] " + id + " is not enabled."); return 1; }
                 Console.WriteLine("[run] " + id + " clicked.");
                 return 0;
@@ -126,6 +127,35 @@ namespace Host
             {
                 Console.WriteLine("[run] " + id + " failed: " + Session.Inner(ex));
                 return 1;
+            }
+        }
+
+        /// <summary>As the host shows the registered toolbars that hold the command: their controls (IToolControl items,
+        /// such as a list on the toolbar) are made with their windows.</summary>
+        private static void ShowToolbarsOf(Type command)
+        {
+            foreach (var t in PartLoader.Category("MxCommandBars"))
+            {
+                ESRI.ArcGIS.SystemUI.IToolBarDef bar;
+                try { bar = Activator.CreateInstance(t) as ESRI.ArcGIS.SystemUI.IToolBarDef; } catch { continue; }
+                if (bar == null) continue;
+                if (bar is ESRI.ArcGIS.ADF.BaseClasses.BaseToolbar toolbar) toolbar.OnCreate(new ESRI.ArcGIS.Framework.AppRef());
+                var types = new List<Type>();
+                for (int i = 0; i < bar.ItemCount; i++)
+                {
+                    var def = new ItemDef();
+                    try { bar.GetItemInfo(i, def); } catch { continue; }
+                    var it = PartLoader.FindType(def.ID);
+                    if (it != null) types.Add(it);
+                }
+                if (!types.Contains(command)) continue;
+                foreach (var it in types)
+                {
+                    var item = Session.Commands.ItemOf(it);
+                    if (!(item.Command is ESRI.ArcGIS.SystemUI.IToolControl control)) continue;
+                    item.EnsureCreated();
+                    int window = control.hWnd;
+                }
             }
         }
 

@@ -16,7 +16,7 @@ Public Class ArcHydroToolsTests
     Private Const NoLicence As String = "Please activate Spatial Analyst license and try again!"
 
     Private Shared Function NewFolder() As String
-        Dim d As String = IO.Path.Combine(IO.Path.GetTempPath(), "aht005_" & Guid.NewGuid().ToString("N"))
+        Dim d As String = IO.Path.Combine(IO.Path.GetTempPath(), "t005_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(d)
         Return d
     End Function
@@ -122,17 +122,17 @@ Public Class ArcHydroToolsTests
     <InlineData("CmdAssignStreamSlope", "Assign Stream Slope")>
     <InlineData("CmdCalcDSLEdges", "No current network found, please add a network and try again!!")>
     <InlineData("CmdCalcDSLJunctions", "No current network found, please add a network and try again!!")>
-    <InlineData("CmdComputeLineParameter", "LineParams node not defined under ApFunctions.")>
+    <InlineData("CmdComputeLineParameter", "Select Parameters")>
     <InlineData("CmdComputeSubwatershedParameter", "Spatial Analyst is required for this operation.")>
     <InlineData("CmdConsolidateAttributes", "Consolidate Attributes")>
     <InlineData("CmdConstruct3DLine", "Construct 3D Line")>
-    <InlineData("CmdDataMgmtAttrib", "ApLayers[@TagName='DataMgmtAttrib'] does not exist")>
-    <InlineData("CmdDataMgmtDEMManip", "ApLayers[@TagName='DataMgmtDEMManip'] does not exist")>
-    <InlineData("CmdDataMgmtNet", "ApLayers[@TagName='DataMgmtNet'] does not exist")>
-    <InlineData("CmdDataMgmtTerMorphology", "ApLayers[@TagName='DataMgmtTerrainMorphology'] does not exist")>
-    <InlineData("CmdDataMgmtTerrain", "ApLayers[@TagName='DataMgmtTerrain'] does not exist")>
-    <InlineData("CmdDataMgmtWshed", "ApLayers[@TagName='DataMgmtWshed'] does not exist")>
-    <InlineData("CmdDataMgtWatershedChars", "ApLayers[@TagName='DataMgmtWshedChars'] does not exist")>
+    <InlineData("CmdDataMgmtAttrib", "Catchment")>
+    <InlineData("CmdDataMgmtDEMManip", "AGREE")>
+    <InlineData("CmdDataMgmtNet", "HydroJunction")>
+    <InlineData("CmdDataMgmtTerMorphology", "Drainage")>
+    <InlineData("CmdDataMgmtTerrain", "Adjoint")>
+    <InlineData("CmdDataMgmtWshed", "Batch")>
+    <InlineData("CmdDataMgtWatershedChars", "Longest")>
     <InlineData("CmdDrainageAreaCentroid", "Drainage Area Centroid")>
     <InlineData("CmdDrainageBoundaryCharacterization", "Drainage Boundary Characterization")>
     <InlineData("CmdDrainageBoundaryDefinition", "Drainage Boundary Definition")>
@@ -145,13 +145,12 @@ Public Class ArcHydroToolsTests
     <InlineData("CmdHydroNetworkGeneration", "Hydro Network Generation")>
     <InlineData("CmdNodeLinkSchemaGeneration", "Node/Link Schema Generation")>
     <InlineData("CmdNSSBasinCompare", "Basin Comparison")>
-    <InlineData("CmdNSSBatchRegression", "FindLayers,-192")>
-    <InlineData("CmdNSSDataMgt", "CmdNSSDataMgt:")>
-    <InlineData("CmdNSSFloodFrequency", "FindLayers,-192")>
+    <InlineData("CmdNSSBatchRegression", "GIS")>
+    <InlineData("CmdNSSDataMgt", "GIS")>
+    <InlineData("CmdNSSFloodFrequency", "Watershed")>
     <InlineData("CmdNSSGageSelection", "Similar Gage Selection")>
     <InlineData("CmdNSSLPGageExtrapolation", "LP Gage Extrapolation")>
     <InlineData("CmdNSSRecalcSlope", "Recalculate 1085 Slope")>
-    <InlineData("CmdNSSRemoveWatershed", "ApLayer[@TagName='FORUSERREMOVE'] is not found")>
     <InlineData("CmdPopulateDrainAreaforDL", "Populate DrainArea for Drainage Line")>
     <InlineData("CmdSetFlowDirection", "No current network found, please add a network and try again!!")>
     <InlineData("CmdSinkSelection", "Sink Selection")>
@@ -258,14 +257,103 @@ Public Class ArcHydroToolsTests
         CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
     End Sub
 
-    ' Behind its form: the limits typed in go to the sink selection, which marks the polygons through the host's
-    ' geoprocessing tools (not part of the stand-in): the run ends at the code's own message naming the tool.
+    ' Behind its form: the limits typed in go to the sink selection, which marks (ISSINK 1) the polygons deeper than
+    ' the minimum depth through the host's feature layer and field calculation tools.
     <Fact>
-    Public Sub SinkSelection_TakesTheFormsLimits_AndStopsAtTheHostsGeoprocessingTool()
-        DerangedPolygons({1, 3, 5})
+    Public Sub SinkSelection_MarksThePolygonsBeyondTheFormsLimits()
+        Dim fc = DerangedPolygons({1, 3, 5})
         Dim seen = Run("CmdSinkSelection", Sub(f) If f.GetType().Name = "FormSinkSelection" Then Accept(f, "txtMinDepth", "2", "chkOverwrite", "False"))
-        Assert.Equal(2, seen.Count)
-        AssertSeen(seen, "The geoprocessing tool MakeFeatureLayer_management is not available")
+        AssertSeen(seen, "Sink Selection successfully completed.")
+        Assert.Equal({0, 1, 1}, Values(fc, "ISSINK").Select(Function(v) CInt(v)))
+    End Sub
+
+    ' Populate DrainArea: each catchment's DRAINAREA is its area plus that of the adjoint catchment of its GRIDID (a
+    ' join), and each drainage line takes its catchment's (a join by DRAINID).
+    <Fact>
+    Public Sub PopulateDrainArea_AddsTheAdjointAreaAndPassesItToTheLines()
+        Dim d As String = NewFolder()
+        Dim lines = Shapes("DrainageLine", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I DRAINAREA:D",
+                           {New Object() {New Double() {0, 0, 1, 1}, 11, 1}, New Object() {New Double() {20, 0, 21, 1}, 12, 2}}, dir:=d)
+        Dim cats = Shapes("Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I GRIDID:I DRAINAREA:D",
+                          {New Object() {Square(0, 0), 1, 1}, New Object() {Square(20, 0), 2, 2}}, True, d)
+        Shapes("AdjointCatchment", esriGeometryType.esriGeometryPolygon, "GRIDID:I", {New Object() {New Double() {20, 10, 20, 40, 30, 40, 30, 10, 20, 10}, 2}}, True, d)
+        Dim seen = Run("CmdPopulateDrainAreaforDL", Sub(f) If f.GetType().Name = "frmInputs" Then Accept(f, "CBOAPINPUT1", "DrainageLine", "CBOAPINPUT2", "Catchment", "CBOAPINPUT3", "AdjointCatchment"))
+        AssertSeen(seen, "Populate DrainArea for Drainage Line successfully completed.")
+        Assert.Equal({100.0, 400.0}, Values(cats, "DRAINAREA").Select(Function(v) CDbl(v)))
+        Assert.Equal({100.0, 400.0}, Values(lines, "DRAINAREA").Select(Function(v) CDbl(v)))
+    End Sub
+
+    ' Store Area Outlets by Next Downstream Area: a selected area without an outlet takes the JUNCTIONID of the first
+    ' area downstream (by NEXTDOWNID) that has one, whether that one is selected or not; the others stay.
+    <Fact>
+    Public Sub StoreAreaOutletsByNextDownstreamArea_TakesTheOutletDownstream_AlsoBeyondTheSelection()
+        Dim fc = Shapes("Area", esriGeometryType.esriGeometryPolygon, "HYDROID:I NEXTDOWNID:I JUNCTIONID:I",
+                        {New Object() {Square(0, 0), 1, 2}, New Object() {Square(20, 0), 2, 3, -1}, New Object() {Square(40, 0), 3, -1, 100}})
+        CType(MapLayer("Area"), IFeatureSelection).Add(fc.GetFeature(0))
+        Dim seen = Run("CmdStoreAreaOutletsByNextDownstreamArea", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        AssertSeen(seen, "Next Downstream Area Method successfully completed.")
+        Assert.Equal({100, -1, 100}, Values(fc, "JUNCTIONID").Select(Function(v) CInt(v)))
+    End Sub
+
+    ' Node/Link Schema Generation: each schema polygon chosen on the form (an optional layer, Null unless chosen) gets
+    ' a node (source type 1) and a link (type 1) to its junction's node; the junctions with a next one downstream
+    ' (NEXTDOWNID) and a schema role get a node each (source type 2) and a link (type 2) to the next one.
+    <Fact>
+    Public Sub NodeLinkSchema_LinksEachJunctionToTheNextOne()
+        Dim d As String = NewFolder()
+        Shapes("SchemaPoly", esriGeometryType.esriGeometryPolygon, "HYDROID:I JUNCTIONID:I", {New Object() {Square(0, 0), 1, 11}, New Object() {Square(20, 0), 2, 12}}, dir:=d)
+        Shapes("SchemaJunction", esriGeometryType.esriGeometryPoint, "HYDROID:I NEXTDOWNID:I SCHEMAROLE:I", {New Object() {New Double() {5, 0}, 11, 12, 1}, New Object() {New Double() {25, 0}, 12, -1, 1}}, True, d)
+        Dim seen = Run("CmdNodeLinkSchemaGeneration", Sub(f) If f.GetType().Name = "frmInputs" Then Accept(f, "CBOAPINPUT1", "SchemaPoly"))
+        AssertSeen(seen, "Node/Link Schema Generation successfully completed.")
+        Assert.Equal({"1", "2", "1", "2"}, Values(MapLayer("SchemaNode").FeatureClass, "SRCTYPE").Select(Function(v) CStr(v)))
+        Assert.Equal({"1", "1", "2"}, Values(MapLayer("SchemaLink").FeatureClass, "LINKTYPE").Select(Function(v) CStr(v)))
+    End Sub
+
+    ' Smooth 3D Line: each 3D line gets a smoothed copy in the SmoothLine3D class it creates, keyed by its HydroID.
+    <Fact>
+    Public Sub Smooth3DLine_WritesASmoothedCopyOfEachLine()
+        Shapes("Line3D", esriGeometryType.esriGeometryPolyline, "HYDROID:I", {New Object() {New Double() {0, 0, 1, 1, 2, 0, 3, 1}, 7}})
+        Dim seen = Run("CmdSmooth3DLine", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        AssertSeen(seen, "Smooth 3D Line successfully completed.")
+        Assert.Equal({"7"}, Values(MapLayer("SmoothLine3D").FeatureClass, "LINE3DID").Select(Function(v) CStr(v)))
+    End Sub
+    ' Remove User Selected Watershed: the selected watershed goes, with the watershed points whose DRAINID is its
+    ' HYDROID (the layers the configuration's FORUSERREMOVE node names); the others stay.
+    <Fact>
+    Public Sub NSSRemoveWatershed_DeletesTheSelectedWatershedAndItsPoints()
+        Dim d As String = NewFolder()
+        Dim wsh = Shapes("Watershed", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 1}, New Object() {Square(20, 0), 2}}, dir:=d)
+        Dim pts = Shapes("WatershedPoint", esriGeometryType.esriGeometryPoint, "DRAINID:I", {New Object() {New Double() {5, 5}, 1}, New Object() {New Double() {25, 5}, 2}}, True, d)
+        CType(MapLayer("Watershed"), IFeatureSelection).Add(wsh.GetFeature(0))
+        Dim n As Integer = 0
+        Dim seen = Run("CmdNSSRemoveWatershed", Sub(f)
+                                                    If f.GetType().Name <> "frmInputs" Then Return
+                                                    n += 1
+                                                    Accept(f, "CBOAPINPUT1", If(n = 1, "Watershed", "WatershedPoint"))
+                                                End Sub)
+        AssertSeen(seen, "Please confirm to delete 1 feature(s) in Watershed layer")
+        Assert.Equal({"2"}, Values(wsh, "HYDROID").Select(Function(v) CStr(v)))
+        Assert.Equal({"2"}, Values(pts, "DRAINID").Select(Function(v) CStr(v)))
+    End Sub
+
+    ' Compute Line Parameters: the LENGTH parameter the configuration offers goes into each line's LENGTH field.
+    <Fact>
+    Public Sub ComputeLineParameters_WritesEachLinesLength()
+        Dim fc = Shapes("Lines", esriGeometryType.esriGeometryPolyline, "LENGTH:D", {New Object() {New Double() {0, 0, 3, 4}}, New Object() {New Double() {0, 0, 0, 2}}})
+        Dim seen = Run("CmdComputeLineParameter", Sub(f)
+                                                      If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                                      If f.GetType().Name = "FormSelectParameters" Then Accept(f)
+                                                  End Sub)
+        AssertSeen(seen, "Compute Line Parameters successfully completed!")
+        Assert.Equal({5.0, 2.0}, Values(fc, "LENGTH").Select(Function(v) CDbl(v)))
+    End Sub
+
+    ' Error path: when every area already has its outlet there is nothing to store, and the command says so.
+    <Fact>
+    Public Sub StoreAreaOutletsByNextDownstreamArea_WithEveryOutletStored_SaysSo()
+        Shapes("Area", esriGeometryType.esriGeometryPolygon, "HYDROID:I NEXTDOWNID:I JUNCTIONID:I", {New Object() {Square(0, 0), 1, -1, 100}})
+        Dim seen = Run("CmdStoreAreaOutletsByNextDownstreamArea", Sub(f) If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick())
+        AssertSeen(seen, "There are no features in the input Area layer with JUNCTIONID null or equal to -1.")
     End Sub
 
     ' Error path: OK on the layer form when no line layer is in the map is refused; the command ends with the form
@@ -366,6 +454,63 @@ Public Class ArcHydroToolsTests
         AssertSeen(seen, "Generate From/To Node for Lines successfully completed.")
         Assert.Equal({"1", "3", "2"}, Values(fc, "FROMNODE").Select(Function(v) CStr(v)))
         Assert.Equal({"2", "2", "4"}, Values(fc, "TONODE").Select(Function(v) CStr(v)))
+    End Sub
+
+    ' Clicks OK on a layer form under a watcher of its own and adds the dialogs the click opens to seen: they open
+    ' inside the outer watcher's timer tick, where that watcher gets no tick (the form itself is left to the outer).
+    Private Shared Sub ClickOK(ByVal f As Form, ByVal seen As List(Of Host.DialogWatcher.Dialog))
+        Using w As New Host.DialogWatcher()
+            w.Leave(f)
+            CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+            seen.AddRange(w.Seen)
+        End Using
+    End Sub
+
+    ' An empty polygon class in the feature dataset of the document's geodatabase named after the map (where the
+    ' layer form puts its outputs), not in the map.
+    Private Shared Function Target(ByVal name As String, ByVal fieldSpec As String) As IFeatureClass
+        Dim fds As String = IO.Path.Combine(Dir, "ah.gdb", "Layers")
+        IO.Directory.CreateDirectory(fds)
+        Dim fc = Shapes(name, esriGeometryType.esriGeometryPolygon, fieldSpec, {}, True, fds)
+        Host.Session.Document.FocusMap.DeleteLayer(MapLayer(name))
+        Return fc
+    End Function
+
+    ' Accumulate Shapes, traced by NextDownID: each area's target shape is its own merged with its upstream ones'.
+    <Fact>
+    Public Sub AccumulateShapes_ByNextDownID_MergesEachAreaWithItsUpstreamOnes()
+        Shapes("Areas", esriGeometryType.esriGeometryPolygon, "HYDROID:I NEXTDOWNID:I",
+               {New Object() {Square(0, 0), 1, 3}, New Object() {Square(20, 0), 2, 3}, New Object() {Square(10, 20), 3, -1}})
+        Dim acc = Target("ShapeAcc", "FEATUREID:I")
+        Dim inner As New List(Of Host.DialogWatcher.Dialog)
+        Dim seen = Run("CmdAccumulateShapes", Sub(f)
+                                                  If f.GetType().Name = "frmAccumulateShape" Then Accept(f, "cboNextDownFC", "Areas", "cboSourceFC", "Areas")
+                                                  If f.GetType().Name = "frmInputs" Then ClickOK(f, inner)
+                                              End Sub)
+        AssertSeen(seen, "Accumulate shapes completed successfully.")
+        Assert.Equal({"1", "2", "3"}, Values(acc, "FEATUREID").Select(Function(v) CStr(v)))
+        Assert.Equal({100.0, 100.0, 300.0}, Values(acc, "Shape").Select(Function(g) CType(g, IArea).Area))
+    End Sub
+
+    ' Adjoint Catchment Processing (layers in the document's geodatabase, which the layer form offers first): the
+    ' lines take their catchment's HydroID (by GRIDID), the catchments the next one down, and the catchment where
+    ' two meet gets an adjoint catchment of its upstream area.
+    <Fact>
+    Public Sub AdjointCatchmentProcessing_GivesTheConfluenceItsUpstreamArea()
+        Dim gdb As String = IO.Path.Combine(Dir, "ah.gdb")
+        Dim lines = Shapes("DrainageLine", esriGeometryType.esriGeometryPolyline, "FROMNODE:I TONODE:I GRIDID:I HYDROID:I NEXTDOWNID:I DRAINID:I",
+                           {New Object() {New Double() {5, 10, 15, 20}, 1, 3, 1, 11, 13}, New Object() {New Double() {25, 10, 15, 20}, 2, 3, 2, 12, 13},
+                            New Object() {New Double() {15, 20, 15, 30}, 3, 4, 3, 13, -1}}, dir:=gdb)
+        Dim cats = Shapes("Catchment", esriGeometryType.esriGeometryPolygon, "GRIDID:I HYDROID:I NEXTDOWNID:I",
+                          {New Object() {Square(0, 0), 1, 21}, New Object() {Square(20, 0), 2, 22}, New Object() {Square(10, 20), 3, 23}}, True, gdb)
+        Dim adj = Target("AdjointCatchment", "GRIDID:I HYDROID:I DRAINID:I")
+        Dim inner As New List(Of Host.DialogWatcher.Dialog)
+        Dim seen = Run("CmdAdjointCatchmentProcessing", Sub(f) If f.GetType().Name = "frmInputs" Then ClickOK(f, inner))
+        AssertSeen(seen, "Accumulate shapes completed successfully.")
+        Assert.Equal({"21", "22", "23"}, Values(lines, "DRAINID").Select(Function(v) CStr(v)))
+        Assert.Equal({"23", "23", "-1"}, Values(cats, "NEXTDOWNID").Select(Function(v) CStr(v)))
+        Assert.Equal({"23"}, Values(adj, "DRAINID").Select(Function(v) CStr(v)))
+        Assert.Equal({200.0}, Values(adj, "Shape").Select(Function(g) CType(g, IArea).Area))
     End Sub
 
 End Class

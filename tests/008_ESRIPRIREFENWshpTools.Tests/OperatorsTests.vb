@@ -132,13 +132,13 @@ Public Class OperatorsTests
     End Sub
 
     ' The flow path operators need Spatial Analyst (not available here) or the host's geoprocessing tools (refused by
-    ' the stand-in): they end with the code's own message. The geoprocessing operator keeps the refusal to itself.
+    ' the stand-in): they end with the code's own message; the geoprocessing operator's ends at its Buffer tool.
     <Theory>
     <InlineData("BASINLEN", "-1||Error when computing local parameter BASINLEN: The Spatial Analyst extension is not available: no licence for it here. lineposition 64.")>
     <InlineData("LFP", "0||Error when computing parameter LFP for the local watershed: The Spatial Analyst extension is not available: no licence for it here. line= 20.")>
     <InlineData("LFPPREPRO", "1||Error when computing parameter LFPPREPRO for the local watershed: The Spatial Analyst extension is not available: no licence for it here. line= 50.")>
-    <InlineData("MAINFLOWPATH", "1||Error when computing parameter MAINFLOWPATH for the local watershed: Object reference not set to an instance of an object line= 220.")>
-    <InlineData("GPRESULT", "0||")>
+    <InlineData("MAINFLOWPATH", "1||Error when computing parameter MAINFLOWPATH for the local watershed: The Spatial Analyst extension is not available: no licence for it here. line= 220.")>
+    <InlineData("GPRESULT", "0||Error when computing parameter GPRESULT for the local watershed: .")>
     Public Sub Operator_WithoutSpatialAnalystOrGeoprocessing_EndsWithTheCodesMessage(tag As String, result As String)
         Assert.Equal(result, Compute(tag).Split(ChrW(13), ChrW(10))(0))
     End Sub

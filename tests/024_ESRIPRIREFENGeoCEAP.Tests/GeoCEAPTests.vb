@@ -75,22 +75,48 @@ Public Class GeoCEAPTests
         Assert.Equal({New Double() {0, 2, 1}, New Double() {0, 4, 0}}, rows)
     End Sub
 
-    ' The functions that write a new dataset get past their validation and open their inputs; the output is
-    ' made by the host's own geoprocessing tools, which the stand-in does not have, and each function reports
-    ' that refusal as its error. Reservoir/pond characterization stops at the Spatial Analyst licence.
+    ' The functions that write a new dataset, run with the tables in the map as the tool dialog's table views: each
+    ' writes its output through the host's data management tools (rows listed as "field field ..|..").
+    ' Expansion: each SHRU row of a REDU the expansion table holds splits by EXPPCT; percentage reduction: rows under
+    ' MINPCT go and their share is spread over the others; maximum reduction and consolidation: a REDU group keeps
+    ' its largest row with the group's sum; lookup: A folds into B; hydric exclusion: the hydric soil rows of the
+    ' largest PCT; reaches: one for the subwatershed, a new HYDROID, DRAINID the subwatershed's HYDROID.
     <Theory>
-    <InlineData("GenerateReach", "CreateFeatureClass_management", "{0}\Subwatershed.shp", "{0}\Reach.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\NewReach.shp")>
-    <InlineData("ReservoirPondChar", "The Spatial Analyst extension is not available", "{0}\Subwatershed.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\Reservoir.shp", "{0}\Reservoir.shp")>
-    <InlineData("SHRUExpansion", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "{0}\SHRUExp.dbf", "EXPPCT", "NEWREDU", "{0}\SHRUMod.dbf")>
-    <InlineData("PctAreaReduction", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "{0}\SHRURedu.dbf", "MINPCT", "REDU", "{0}\SHRUMod.dbf")>
-    <InlineData("MaxAreaReduction", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "REDU", "{0}\SHRUMod.dbf")>
-    <InlineData("LookupReduction", "CreateTable_management", "{0}\SHRU.dbf", "REDU", "PCT", "{0}\SHRURedu.dbf", "TOVAL", "{0}\SHRUMod.dbf")>
-    <InlineData("ConsolidateRows", "CreateTable_management", "{0}\SHRU.dbf", "PCT", "REDU", "{0}\SHRUMod.dbf")>
-    <InlineData("HydricSoilExclusion", "CreateTable_management", "{0}\SHRU.dbf", "SOILCODE", "PCT", "{0}\SoilComponent.dbf", "HYDRIC", "{0}\HydricEx.dbf")>
-    Public Sub WritingFunctions_RunUntilTheHostsToolsOrLicence(tool As String, stop_ As String, ParamArray values As String())
-        Dim lines As List(Of String) = Run(tool, Data(), values)
-        Assert.Contains(stop_, String.Join(vbLf, lines))
-        Assert.Equal("Failed to execute (" & tool & ").", lines.Last())
+    <InlineData("SHRUExpansion", "SHRUMod", "REDU NEWREDU PCT", "A A1 30|A A2 20|A A1 18|A A2 12", "{0}\SHRU.dbf", "PCT", "{0}\SHRUExp.dbf", "EXPPCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("PctAreaReduction", "SHRUMod", "REDU PCT", "A 60|A 40", "{0}\SHRU.dbf", "PCT", "{0}\SHRURedu.dbf", "MINPCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("MaxAreaReduction", "SHRUMod", "REDU PCT", "A 80|B 20", "{0}\SHRU.dbf", "PCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("LookupReduction", "SHRUMod", "REDU PCT", "B 100", "{0}\SHRU.dbf", "REDU", "PCT", "{0}\SHRURedu.dbf", "TOVAL", "{0}\SHRUMod.dbf")>
+    <InlineData("ConsolidateRows", "SHRUMod", "REDU PCT", "A 80|B 20", "{0}\SHRU.dbf", "PCT", "REDU", "{0}\SHRUMod.dbf")>
+    <InlineData("HydricSoilExclusion", "HydricEx", "SOILCODE PCT", "S1 50", "{0}\SHRU.dbf", "SOILCODE", "PCT", "{0}\SoilComponent.dbf", "HYDRIC", "{0}\HydricEx.dbf")>
+    <InlineData("GenerateReach", "NewReach", "HYDROID DRAINID", "1 1", "{0}\Subwatershed.shp", "{0}\Reach.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\NewReach.shp")>
+    Public Sub WritingFunctions_WriteTheirOutput(tool As String, output As String, fields As String, rows As String, ParamArray values As String())
+        Dim dir As String = Data()
+        Assert.Equal("Succeeded (" & tool & ").", Run(tool, dir, values).Last())
+        Dim t As ITable = Open(dir).OpenTable(output)
+        Dim found As New List(Of String)
+        Dim c As ICursor = t.Search(Nothing, False)
+        Dim r As IRow = c.NextRow()
+        While r IsNot Nothing
+            found.Add(String.Join(" ", fields.Split(" "c).Select(Function(f) CStr(r.Value(t.FindField(f))))))
+            r = c.NextRow()
+        End While
+        Assert.Equal(rows, String.Join("|", found))
+    End Sub
+
+    ' Reservoir/pond characterization stops at the Spatial Analyst licence.
+    <Fact>
+    Public Sub ReservoirPondChar_StopsAtTheLicence()
+        Dim lines As List(Of String) = Run("ReservoirPondChar", Data(), "{0}\Subwatershed.shp", "{0}\Fac.asc", "{0}\Fac.asc", "{0}\Reservoir.shp", "{0}\Reservoir.shp")
+        Assert.Contains("The Spatial Analyst extension is not available", String.Join(vbLf, lines))
+        Assert.Equal("Failed to execute (ReservoirPondChar).", lines.Last())
+    End Sub
+
+    ' A table input the map does not hold by its name is not found by the host's tools the function runs on it.
+    <Fact>
+    Public Sub SHRUExpansion_ReportsATableNotInTheMap()
+        Dim dir As String = Data()
+        Dim lines As List(Of String) = RunMapped("SHRUExpansion", dir, {"SHRU"}, "{0}\SHRU.dbf", "PCT", "{0}\SHRUExp.dbf", "EXPPCT", "REDU", "{0}\SHRUMod.dbf")
+        Assert.Contains("Failed to execute (MakeQueryTable_management). The input SHRU does not exist.", String.Join(vbLf, lines))
     End Sub
 
     ' The inputs are checked before anything is written: a feature class that does not open and a field the
@@ -115,7 +141,18 @@ Public Class GeoCEAPTests
     ' Runs the function with its values ("{0}" stands for the data folder, written with backslashes as the host
     ' writes paths); gives the lines the geoprocessor prints.
     Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
+        Return RunMapped(tool, dir, {}, values)
+    End Function
+
+    ' The same with the folder's dBASE tables in the focus map (but those named in notInMap), as the user picks them
+    ' in the tool dialog.
+    Private Shared Function RunMapped(tool As String, dir As String, notInMap As String(), ParamArray values As String()) As List(Of String)
         Host.Session.Start()
+        For Each f As String In IO.Directory.GetFiles(dir, "*.dbf").Where(Function(x) Not IO.File.Exists(IO.Path.ChangeExtension(x, ".shp")))
+            If notInMap.Contains(IO.Path.GetFileNameWithoutExtension(f)) Then Continue For
+            CType(Host.Session.Document.FocusMap, ESRI.ArcGIS.Carto.IStandaloneTableCollection).AddStandaloneTable(
+                New ESRI.ArcGIS.Carto.StandaloneTable With {.Table = Open(dir).OpenTable(IO.Path.GetFileNameWithoutExtension(f))})
+        Next
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToArray(), AddressOf lines.Add)
         Return lines
@@ -141,8 +178,8 @@ Public Class GeoCEAPTests
         Layer(ws, "Reservoir", esriGeometryType.esriGeometryPolygon, {"ESD", "PSD", "ESA", "PSA", "EVOL", "PVOL"}, {Square(0.2, 0.2, 0.6), 1, 2, 0, 0, 0, 0})
         Layer(ws, "SHRU", Nothing, {"PCT", "REDU$", "SOILCODE$"}, {50, "A", "S1"}, {30, "A", "S2"}, {20, "B", "S1"})
         Layer(ws, "SHRUExp", Nothing, {"REDU$", "EXPPCT", "NEWREDU$"}, {"A", 60, "A1"}, {"A", 40, "A2"})
-        Layer(ws, "SHRURedu", Nothing, {"REDU$", "MINPCT", "TOVAL$"}, {"A", 25, "A2"}, {"B", 25, "B2"})
-        Layer(ws, "SoilComponent", Nothing, {"SOILCODE$", "HYDRIC$"}, {"S1", "Yes"}, {"S2", "No"})
+        Layer(ws, "SHRURedu", Nothing, {"REDU$", "MINPCT", "TOVAL$"}, {"A", 25, "B"}, {"B", 25, "B"})
+        Layer(ws, "SoilComponent", Nothing, {"SOILCODE$", "HYDRIC"}, {"S1", 1}, {"S2", 0})
         Return dir
     End Function
 

@@ -93,10 +93,9 @@ namespace ESRI.ArcGIS.Carto
         public virtual string DisplayField { get; set; } = "";
         public virtual IFeatureClass DisplayFeatureClass { get { return FeatureClass; } }
         public virtual Display.IColor SelectionColor { get; set; }
-        /// <summary>The features of the selection where there is one, else those of the feature class.</summary>
+        /// <summary>The features of the feature class, whatever is selected (as the host's layer searches).</summary>
         public virtual IFeatureCursor Search(IQueryFilter queryFilter, bool recycling)
         {
-            if (SelectionSet != null && SelectionSet.Count > 0) { ICursor c; SelectionSet.Search(queryFilter, recycling, out c); return (IFeatureCursor)c; }
             return FeatureClass.Search(queryFilter, recycling);
         }
         public virtual string DefinitionExpression { get; set; } = "";

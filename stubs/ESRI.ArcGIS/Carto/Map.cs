@@ -52,7 +52,8 @@ namespace ESRI.ArcGIS.Carto
         public void ClearLayers() { layers.Clear(); }
         public ISpatialReference SpatialReference { get; set; }
         public void ClearSelection() { }
-        public int SelectionCount { get { return 0; } }
+        /// <summary>The number of selected features of the map's feature layers.</summary>
+        public int SelectionCount { get { int n = 0; foreach (var l in layers) n += (l as IFeatureSelection)?.SelectionSet?.Count ?? 0; return n; } }
         public double MapScale { get; set; }
 
         public bool Expanded { get; set; } = true;
@@ -83,12 +84,14 @@ namespace ESRI.ArcGIS.Carto
         public void AddStandaloneTable(IStandaloneTable table) { if (table != null && !standaloneTables.Contains(table)) standaloneTables.Add(table); }
         public void RemoveStandaloneTable(IStandaloneTable table) { standaloneTables.Remove(table); }
 
-        // ITableCollection: the map's standalone tables.
-        private readonly List<ESRI.ArcGIS.Geodatabase.ITable> tables = new List<ESRI.ArcGIS.Geodatabase.ITable>();
-        public int TableCount { get { return tables.Count; } }
-        public ESRI.ArcGIS.Geodatabase.ITable Table(int index) { return tables[index]; }
-        public void AddTable(ESRI.ArcGIS.Geodatabase.ITable table) { if (table != null && !tables.Contains(table)) tables.Add(table); }
-        public void RemoveTable(ESRI.ArcGIS.Geodatabase.ITable table) { tables.Remove(table); }
+        // ITableCollection: the same standalone tables (as the host's map, one list), by their tables.
+        public int TableCount { get { return standaloneTables.Count; } }
+        public ESRI.ArcGIS.Geodatabase.ITable Table(int index) { return standaloneTables[index].Table; }
+        public void AddTable(ESRI.ArcGIS.Geodatabase.ITable table)
+        {
+            if (table != null && !standaloneTables.Exists(t => t.Table == table)) standaloneTables.Add(new StandaloneTable { Table = table });
+        }
+        public void RemoveTable(ESRI.ArcGIS.Geodatabase.ITable table) { standaloneTables.RemoveAll(t => t.Table == table); }
 
         // The map as its own view
         IMap IActiveView.FocusMap { get { return this; } set { } }

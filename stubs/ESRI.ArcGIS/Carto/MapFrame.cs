@@ -19,6 +19,8 @@ namespace ESRI.ArcGIS.Carto
         public IGeometry Geometry { get; set; }
         public void QueryBounds(ESRI.ArcGIS.Display.IDisplay Display, IEnvelope Bounds) { if (Geometry != null && Bounds != null) Geometry.QueryEnvelope(Bounds); }
         public void Draw(ESRI.ArcGIS.Display.IDisplay Display, ESRI.ArcGIS.esriSystem.ITrackCancel TrackCancel) { }
-        public string Name { get; set; } = "";
+        /// <summary>The frame's element name: its map's name unless set.</summary>
+        public string Name { get { return name ?? (Map != null ? Map.Name : ""); } set { name = value; } }
+        private string name;
     }
 }

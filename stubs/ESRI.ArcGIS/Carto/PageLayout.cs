@@ -47,6 +47,8 @@ namespace ESRI.ArcGIS.Carto
         public object FindFrame(object frameObject)
         {
             foreach (IElement e in elements) if (e is IMapFrame f && ReferenceEquals(f.Map, frameObject)) return e;
+            // The host's page holds a frame of each map of the document: a map without one gets it here.
+            if (frameObject is IMap map) { var frame = new MapFrame { Map = map }; elements.Insert(0, frame); if (position > 0) position++; return frame; }
             return null;
         }
         public void SendToBack(IEnumElement list)

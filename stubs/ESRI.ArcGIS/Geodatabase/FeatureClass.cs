@@ -186,7 +186,16 @@ namespace ESRI.ArcGIS.Geodatabase
         public IFeatureDataset FeatureDataset { get { return Dataset; } }
         public int FeatureClassID { get { return -1; } }
         public override UID CLSID { get { return new UID { Value = "esriGeoDatabase.Feature" }; } }
-        public IFeature CreateFeature() { return (IFeature)CreateRow(); }
+        /// <summary>A new feature: its shape an empty geometry of the class's type in the class's spatial reference.</summary>
+        public IFeature CreateFeature()
+        {
+            var f = (Feature)CreateRow();
+            IGeometry g = GeomType == esriGeometryType.esriGeometryPoint ? new Point() : GeomType == esriGeometryType.esriGeometryMultipoint ? new Multipoint()
+                : GeomType == esriGeometryType.esriGeometryPolyline ? (IGeometry)new Polyline() : new Polygon();
+            g.SpatialReference = SR;
+            f.Values[ShapeIndex] = g;
+            return f;
+        }
         public IFeature GetFeature(int ID) { return (IFeature)GetRow(ID); }
         public IFeatureCursor GetFeatures(object fids, bool recycling) { return new Cursor(this, ByIds(fids), false); }
         public IFeatureBuffer CreateFeatureBuffer() { return (IFeatureBuffer)CreateRowBuffer(); }

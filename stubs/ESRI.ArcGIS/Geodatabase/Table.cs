@@ -232,7 +232,7 @@ namespace ESRI.ArcGIS.Geodatabase
             return rows.ToList();
         }
         /// <summary>Makes a where clause fit System.Data's expressions: "quoted" names in brackets, no UPPER/LOWER.</summary>
-        private static string Sql(string where)
+        internal static string Sql(string where)
         {
             var sb = new System.Text.StringBuilder();
             bool inString = false;
@@ -364,7 +364,7 @@ namespace ESRI.ArcGIS.Geodatabase
             return new SelectionSet(this, ids.Select(v => (int)v[OidIndex]));
         }
 
-        // IObjectClass, IClassSchemaEdit, ISchemaLock, ISubtypes (no subtypes).
+        // IObjectClass, IClassSchemaEdit, ISchemaLock.
         public string AliasName { get { return string.IsNullOrEmpty(alias) ? DatasetName : alias; } }
         public int ObjectClassID { get { return -1; } }
         public IEnumRelationshipClass RelationshipClasses(esriRelRole role) { return Ws == null ? new EnumRelationshipClass() : Ws.RelationshipClassesOf(DatasetName, role); }
@@ -376,21 +376,59 @@ namespace ESRI.ArcGIS.Geodatabase
         }
         public void ChangeSchemaLock(esriSchemaLock schemaLock) { }
         public void GetCurrentSchemaLocks(out IEnumSchemaLockInfo schemaLockInfo) { schemaLockInfo = null; }
-        public bool HasSubtype { get { return false; } }
-        public int DefaultSubtypeCode { get; set; }
-        public string SubtypeFieldName { get; set; } = "";
-        public int SubtypeFieldIndex { get { return -1; } }
-        public IEnumSubtype Subtypes { get { return new EnumSubtype(); } }
+        // ISubtypes: in a geodatabase folder kept in the side file <name>.subtypes (SubtypeFile); elsewhere none.
+        public bool HasSubtype { get { return SubtypeFile.Read(this).Field != ""; } }
+        public int DefaultSubtypeCode
+        {
+            get { return SubtypeFile.Read(this).Default; }
+            set { var s = SubtypeFile.Read(this); s.Default = value; s.Write(this); }
+        }
+        public string SubtypeFieldName
+        {
+            get { return SubtypeFile.Read(this).Field; }
+            set
+            {
+                if (!string.IsNullOrEmpty(value) && FindField(value) < 0) throw new COMException("The field " + value + " is not in " + DatasetName + ".", unchecked((int)0x80040205));
+                var s = SubtypeFile.Read(this); s.Field = value ?? ""; s.Write(this);
+            }
+        }
+        public int SubtypeFieldIndex { get { var f = SubtypeFile.Read(this).Field; return f == "" ? -1 : FindField(f); } }
+        public IEnumSubtype Subtypes { get { var e = new EnumSubtype(); e.Items.AddRange(SubtypeFile.Read(this).Subtypes); return e; } }
         [System.Runtime.CompilerServices.IndexerName("Domain")]
     public IDomain this[int subtypeCode, string fieldName]
     {
-        get { int i = FieldList.FindField(fieldName); return i >= 0 ? FieldList.Field(i).Domain : null; }
-        set { int i = FieldList.FindField(fieldName); if (i >= 0 && FieldList.Field(i) is Field f) f.Domain = value; }
+        get
+        {
+            var name = SubtypeFile.Read(this).DomainName(subtypeCode, fieldName);
+            if (name != null) return Ws.DomainByName(name);
+            int i = FieldList.FindField(fieldName); return i >= 0 ? FieldList.Field(i).Domain : null;
+        }
+        set
+        {
+            var s = SubtypeFile.Read(this);
+            if (s.Field == "") { int i = FieldList.FindField(fieldName); if (i >= 0 && FieldList.Field(i) is Field f) f.Domain = value; return; }
+            if (!s.Subtypes.ContainsKey(subtypeCode) || FindField(fieldName) < 0) throw new COMException("No subtype " + subtypeCode + " or field " + fieldName + " in " + DatasetName + ".", unchecked((int)0x80040205));
+            if (value != null && Ws.DomainByName(value.Name) == null) throw new COMException("The domain " + value.Name + " is not in the workspace.", unchecked((int)0x80040205));
+            s.Domains.RemoveAll(d => d[0] == subtypeCode.ToString() && string.Equals(d[1], fieldName, StringComparison.OrdinalIgnoreCase));
+            if (value != null) s.Domains.Add(new[] { subtypeCode.ToString(), fieldName, value.Name });
+            s.Write(this);
+        }
     }
     public object get_DefaultValue(int subtypeCode, string fieldName) { int i = FieldList.FindField(fieldName); return i >= 0 ? FieldList.Field(i).DefaultValue : null; }
-        public void AddSubtype(int subtypeCode, string subtypeName) { }
-        public void DeleteSubtype(int subtypeCode) { }
-        public string get_SubtypeName(int subtypeCode) { return ""; }
+        public void AddSubtype(int subtypeCode, string subtypeName)
+        {
+            if (!Ws.IsGdb) return;
+            var s = SubtypeFile.Read(this);
+            if (s.Field == "") throw new COMException("The subtype field of " + DatasetName + " is not set.", unchecked((int)0x80040205));
+            if (s.Subtypes.ContainsKey(subtypeCode)) throw new COMException("The subtype " + subtypeCode + " already exists in " + DatasetName + ".", unchecked((int)0x80040205));
+            s.Subtypes[subtypeCode] = subtypeName; s.Write(this);
+        }
+        public void DeleteSubtype(int subtypeCode)
+        {
+            var s = SubtypeFile.Read(this);
+            s.Subtypes.Remove(subtypeCode); s.Domains.RemoveAll(d => d[0] == subtypeCode.ToString()); s.Write(this);
+        }
+        public string get_SubtypeName(int subtypeCode) { return SubtypeFile.Read(this).Subtypes.TryGetValue(subtypeCode, out var n) ? n : ""; }
 
         // IDataset.
         public string Name { get { return DatasetName; } }

@@ -39,6 +39,13 @@ namespace ESRI.ArcGIS.Geodatabase
         {
             return p.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) || p.EndsWith(".mdb", StringComparison.OrdinalIgnoreCase);
         }
+        /// <summary>The workspace folder of a catalog path's folder: a feature dataset's folder (a subfolder of a
+        /// geodatabase folder) gives its geodatabase, as the host's catalog paths gdb\dataset\class do.</summary>
+        internal static string CatalogWorkspace(string folder)
+        {
+            var parent = System.IO.Path.GetDirectoryName((folder ?? "").Replace('\\', '/').TrimEnd('/'));
+            return !IsGdbPath(folder ?? "") && !string.IsNullOrEmpty(parent) && IsGdbPath(parent) ? parent : folder;
+        }
         /// <summary>A dataset name without folder or extension.</summary>
         internal static string Clean(string name)
         {

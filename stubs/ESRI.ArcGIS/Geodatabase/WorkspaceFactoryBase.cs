@@ -20,7 +20,23 @@ namespace ESRI.ArcGIS.Geodatabase
         {
             if (string.IsNullOrEmpty(fileName) || !Directory.Exists(fileName))
                 throw new COMException("The workspace " + fileName + " cannot be opened: no such folder.", unchecked((int)0x80040228));
-            return new Workspace(this, fileName);
+            return new Workspace(this, OnDisk(fileName) ?? fileName);
+        }
+        /// <summary>The folder as it is spelt on disk, its names found ignoring case as the host's file system finds
+        /// them (of names that differ only in case, the one the path goes on in); null where there is none.</summary>
+        internal static string OnDisk(string path)
+        {
+            var full = System.IO.Path.GetFullPath(path.Replace('\\', '/'));
+            return OnDisk("/", full.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries), 0);
+        }
+        private static string OnDisk(string dir, string[] parts, int i)
+        {
+            if (i == parts.Length) return dir;
+            string[] found;
+            try { found = Directory.GetDirectories(dir); } catch (Exception) { return null; }
+            foreach (var d in System.Linq.Enumerable.OrderBy(found, d => System.IO.Path.GetFileName(d) == parts[i] ? 0 : 1))
+                if (string.Equals(System.IO.Path.GetFileName(d), parts[i], StringComparison.OrdinalIgnoreCase) && OnDisk(d, parts, i + 1) is string r) return r;
+            return null;
         }
         public virtual IWorkspace Open(IPropertySet connectionProperties, int hWnd)
         {
@@ -45,7 +61,8 @@ namespace ESRI.ArcGIS.Geodatabase
         }
         public virtual IWorkspaceName Create(string parentDirectory, string name, IPropertySet connectionProperties, int hWnd)
         {
-            var path = NewFolder(parentDirectory, name);
+            var path = NewFolder(OnDisk(parentDirectory ?? "") ?? parentDirectory, name);
+            path = OnDisk(path) ?? path;
             Directory.CreateDirectory(path);
             return new WorkspaceName { PathName = System.IO.Path.GetFullPath(path), WorkspaceFactoryProgID = ProgID };
         }

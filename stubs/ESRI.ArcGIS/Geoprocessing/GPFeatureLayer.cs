@@ -3,7 +3,7 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.Geoprocessing
 {
-    public class GPFeatureLayer : IGPFeatureLayer, IDEGeoDataset
+    public class GPFeatureLayer : IGPFeatureLayer, IDEGeoDataset, ESRI.ArcGIS.esriSystem.IClone
     {
         protected string _text;
         public virtual IGPDataType DataType { get { return new GPFeatureLayerType(); } }
@@ -25,5 +25,10 @@ namespace ESRI.ArcGIS.Geoprocessing
         }
         public ESRI.ArcGIS.Geometry.ISpatialReference SpatialReference { get { return _sr ?? Dataset()?.SpatialReference; } set { _sr = value; } }
         public ESRI.ArcGIS.Geometry.IEnvelope Extent { get { return _extent ?? Dataset()?.Extent; } set { _extent = value; } }
+        // IClone: a value of the same kind with the same text.
+        public ESRI.ArcGIS.esriSystem.IClone Clone() { var c = (GPFeatureLayer)System.Activator.CreateInstance(GetType()); c.SetAsText(GetAsText()); return c; }
+        public void Assign(ESRI.ArcGIS.esriSystem.IClone src) { SetAsText(((IGPValue)src).GetAsText()); }
+        public bool IsEqual(ESRI.ArcGIS.esriSystem.IClone other) { return other is GPFeatureLayer g && g.GetType() == GetType() && g.GetAsText() == GetAsText(); }
+        public bool IsIdentical(ESRI.ArcGIS.esriSystem.IClone other) { return ReferenceEquals(this, other); }
     }
 }

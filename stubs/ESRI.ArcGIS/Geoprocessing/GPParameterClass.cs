@@ -10,7 +10,13 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         public string Name { get; set; }
         public string DisplayName { get; set; }
-        public IGPValue Value { get; set; }
+        private IGPValue _value;
+        /// <summary>Until one is set, an empty value of the parameter's data type (made on first read).</summary>
+        public IGPValue Value
+        {
+            get { if (_value == null && DataType != null) { try { _value = DataType.CreateValue(""); } catch { } } return _value; }
+            set { _value = value; }
+        }
         public IGPDataType DataType { get; set; }
         public IGPDomain Domain { get; set; }
         public esriGPParameterDirection Direction { get; set; }

@@ -5,7 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Geoprocessing
 {
     [ProgId("esriGeoprocessing.GPString")]
-    public class GPString : IGPString, IGPValue
+    public class GPString : IGPString, IGPValue, ESRI.ArcGIS.esriSystem.IClone
     {
         public string Value { get; set; }
         public virtual IGPDataType DataType { get { return null; } }
@@ -13,5 +13,10 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void Empty() { Value = null; }
         public string GetAsText() { return Value ?? ""; }
         public IGPMessage SetAsText(string text) { Value = text; return new GPMessage(); }
+        // IClone: a value of the same kind with the same text.
+        public ESRI.ArcGIS.esriSystem.IClone Clone() { var c = (GPString)System.Activator.CreateInstance(GetType()); c.Value = Value; return c; }
+        public void Assign(ESRI.ArcGIS.esriSystem.IClone src) { Value = ((IGPValue)src).GetAsText(); }
+        public bool IsEqual(ESRI.ArcGIS.esriSystem.IClone other) { return other is GPString g && g.GetType() == GetType() && g.GetAsText() == GetAsText(); }
+        public bool IsIdentical(ESRI.ArcGIS.esriSystem.IClone other) { return ReferenceEquals(this, other); }
     }
 }

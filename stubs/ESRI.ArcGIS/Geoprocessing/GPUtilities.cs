@@ -40,23 +40,31 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void StartEditOperation(IWorkspace workspace, bool withUndoRedo) { ((IWorkspaceEdit)workspace).StartEditOperation(); }
         public void StopEditOperation(IWorkspace workspace, string operationName) { ((IWorkspaceEdit)workspace).StopEditOperation(); }
 
-        /// <summary>The feature class, table or raster dataset the catalog path names; a folder gives its workspace.</summary>
+        /// <summary>The feature class, table or raster dataset the catalog path names; a folder gives its workspace; null where there is none.</summary>
         public IDataset OpenDatasetFromLocation(string catalogPath)
         {
             string dir = (catalogPath ?? "").Replace('\\', '/');
             if (dir.Length > 0 && Directory.Exists(dir)) return (IDataset)WorkspaceFactoryBase.FromProgID(null, dir).OpenFromFile(dir, 0);
             try { return (IDataset)OpenFeatureClassFromString(catalogPath); } catch (Exception) { }
             try { return (IDataset)OpenRasterDatasetFromString(catalogPath); } catch (Exception) { }
-            return (IDataset)OpenTableFromString(catalogPath);
+            try { return (IDataset)OpenTableFromString(catalogPath); } catch (Exception) { return null; }
         }
 
         public object OpenFromString(string catalogPath) { return OpenDatasetFromLocation(catalogPath); }
 
-        /// <summary>A table value or a catalog path to one; the query filter is null (no definition query here).</summary>
+        /// <summary>A table value, a layer or view name or a catalog path to a table; the query filter is a layer's or view's.</summary>
         public void DecodeTableView(object value, out ITable table, out IQueryFilter queryFilter)
         {
-            table = value as ITable ?? OpenTableFromString(value is IGPValue ? ((IGPValue)value).GetAsText() : Convert.ToString(value));
+            string text = value is IGPValue ? ((IGPValue)value).GetAsText() : Convert.ToString(value);
+            string where;
             queryFilter = null;
+            // A layer or view by its name: its feature class, its definition query and selection as the filter.
+            if (!(value is ITable) && GeoProcessor.DecodeView(text, out table, out where))
+            {
+                if (where.Length > 0) queryFilter = new QueryFilter { WhereClause = where };
+                return;
+            }
+            table = value as ITable ?? OpenTableFromString(text);
         }
 
         public IFeatureClass OpenFeatureClassFromString(string catalogPath)
@@ -115,7 +123,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var p = paramValues.get_Element(i) as IGPParameter;
                 var v = UnpackGPValue(paramValues.get_Element(i));
                 var m = new GPMessage();
-                if (p != null && p.ParameterType == esriGPParameterType.esriGPParameterTypeRequired && p.Direction == esriGPParameterDirection.esriGPParameterDirectionInput && (v == null || v.IsEmpty()))
+                if (p != null && p.ParameterType == esriGPParameterType.esriGPParameterTypeRequired && (v == null || v.IsEmpty()))
                     m = new GPMessage(esriGPMessageType.esriGPMessageTypeError, 735, (p.DisplayName ?? p.Name) + ": Value is required");
                 else if (p != null && p.Domain != null && v != null && !v.IsEmpty())
                 {
@@ -149,7 +157,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             return de;
         }
 
-        /// <summary>The table the value names, as a data element with its fields.</summary>
+        /// <summary>The table the value names, as a data element with a copy of its fields.</summary>
         public IDETable DecodeDETable(IGPValue value)
         {
             var table = OpenTableFromString(value.GetAsText());
@@ -157,7 +165,8 @@ namespace ESRI.ArcGIS.Geoprocessing
             IDETable de = fc != null ? (IDETable)new DEFeatureClass() : new DETable();
             ((IDataElement)de).CatalogPath = value.GetAsText();
             ((IDataElement)de).Name = ((IDataset)table).Name;
-            de.Fields = table.Fields;
+            // A copy: the element describes the table; a field added to it is not added to the table.
+            de.Fields = (IFields)((ESRI.ArcGIS.esriSystem.IClone)table.Fields).Clone();
             return de;
         }
 
@@ -232,9 +241,11 @@ namespace ESRI.ArcGIS.Geoprocessing
             var layer = FindMapLayer(value.GetAsText()) as ESRI.ArcGIS.Carto.IRasterLayer;
             return layer != null ? layer.Raster : ((IRasterDataset)OpenRasterDatasetFromString(value.GetAsText())).CreateDefaultRaster();
         }
-        /// <summary>A layer of the feature class the path names (null where there is none).</summary>
+        /// <summary>A layer of the feature class the path names (null where there is none); a layer file (.lyr) is the
+        /// layer of the feature class of its name beside it (no symbology is kept).</summary>
         public ESRI.ArcGIS.Carto.IGeoFeatureLayer OpenFeatureLayerFromString(string catalogPath)
         {
+            if (catalogPath != null && catalogPath.EndsWith(".lyr", System.StringComparison.OrdinalIgnoreCase)) catalogPath = catalogPath.Substring(0, catalogPath.Length - 4);
             var fc = OpenFeatureClassFromString(catalogPath);
             return fc == null ? null : new ESRI.ArcGIS.Carto.FeatureLayer { FeatureClass = fc };
         }
@@ -268,7 +279,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 }
                 dir = next;
             }
-            folder = dir;
+            folder = ESRI.ArcGIS.Geodatabase.Workspace.CatalogWorkspace(dir);
             string last = parts[parts.Length - 1];
             name = last;
             if (Directory.Exists(dir))

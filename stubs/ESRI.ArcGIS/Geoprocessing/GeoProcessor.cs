@@ -42,7 +42,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             if (string.Equals(tool, "AddIndex", StringComparison.OrdinalIgnoreCase) || string.Equals(tool, "RemoveIndex", StringComparison.OrdinalIgnoreCase))
                 return IndexTool(name, string.Equals(tool, "AddIndex", StringComparison.OrdinalIgnoreCase), values);
             // The host's other tools here: a method "Tool<name>(name, values)" each, in a file GeoProcessor.<name>.cs.
-            var hostTool = GetType().GetMethod("Tool" + tool, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.IgnoreCase);
+            var hostTool = typeof(GeoProcessor).GetMethod("Tool" + tool, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.IgnoreCase);
             if (hostTool != null)
             {
                 try { return (IGeoProcessorResult)hostTool.Invoke(this, new object[] { name, values }); }
@@ -95,15 +95,42 @@ namespace ESRI.ArcGIS.Geoprocessing
             return new GeoProcessorResult(messages);
         }
 
+        /// <summary>The layers and table views the host's tools made (MakeFeatureLayer, MakeTableView, MakeQueryTable)
+        /// by their names: the host keeps them for the session, for the tools that name them later.</summary>
+        internal static readonly Dictionary<string, object> Views = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        /// <summary>A tool's input: a layer, a table, the name of a view the tools made or of a layer or standalone
+        /// table of the focus map, or a catalog path (folder\name).</summary>
         private static ITable TableOf(object input)
         {
+            input = Named(input);
             if (input is ESRI.ArcGIS.Carto.IFeatureLayer layer) return (ITable)layer.FeatureClass;
             if (input is ITable table) return table;
             var path = Convert.ToString(input).Replace('\\', '/');
-            var dir = System.IO.Path.GetDirectoryName(path);
+            var dir = Workspace.CatalogWorkspace(System.IO.Path.GetDirectoryName(path));
             if (string.IsNullOrEmpty(dir)) return null;
             try { return ((IFeatureWorkspace)WorkspaceFactoryBase.FromProgID(null, dir).OpenFromFile(dir, 0)).OpenTable(System.IO.Path.GetFileName(path)); }
             catch (COMException) { return null; }
+        }
+
+        /// <summary>The view the tools made of that name, else the layer or standalone table's table of the focus map
+        /// of that name (for a name without folder), else the input itself.</summary>
+        private static object Named(object input)
+        {
+            if (!(input is string name)) return input;
+            object view;
+            lock (Views) if (Views.TryGetValue(name, out view)) return view;
+            if (name.Contains("\\") || name.Contains("/")) return input;
+            return new GPUtilities().FindMapLayer(name) ?? (object)MapTable(name) ?? input;
+        }
+
+        /// <summary>The table of the focus map's standalone table of that name (null where there is none).</summary>
+        private static ITable MapTable(string name)
+        {
+            var tables = ((ESRI.ArcGIS.ArcMapUI.IMxDocument)new ESRI.ArcGIS.Framework.AppRef().Document).FocusMap as ESRI.ArcGIS.Carto.IStandaloneTableCollection;
+            for (int i = 0; tables != null && i < tables.StandaloneTableCount; i++)
+                if (string.Equals(tables.StandaloneTable(i).Name, name, StringComparison.OrdinalIgnoreCase)) return tables.StandaloneTable(i).Table;
+            return null;
         }
 
         /// <summary>The host's tools are not here: one error message saying so.</summary>
@@ -114,8 +141,15 @@ namespace ESRI.ArcGIS.Geoprocessing
             return m;
         }
 
-        /// <summary>The host's tools are not here, so none opens.</summary>
-        public object Open(object tool) { throw new COMException("The geoprocessing tool " + tool + " is not available."); }
+        /// <summary>A tool named by a value or text (toolbox\Name_alias, Name_alias or Name): a function of a registered
+        /// function factory; the host's own tools are not here, so none of them opens.</summary>
+        public object Open(object tool)
+        {
+            string text = ((tool is IGPValue v ? v.GetAsText() : Convert.ToString(tool)) ?? "").Replace('/', '\\');
+            var found = new ESRI.ArcGIS.GeoprocessingUI.ArcToolbox().GetToolbyNameString(text.Substring(text.LastIndexOf('\\') + 1));
+            if (found == null) throw new COMException("The geoprocessing tool " + tool + " is not available.");
+            return found;
+        }
 
         /// <summary>The toolboxes added so far whose names fit the wild card (* and ?).</summary>
         public IGpEnumList ListToolboxes(string wildCard)

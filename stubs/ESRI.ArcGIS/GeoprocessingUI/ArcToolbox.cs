@@ -24,7 +24,7 @@ namespace ESRI.ArcGIS.GeoprocessingUI
                 if (alias != null && !string.Equals(factory.Alias, alias, StringComparison.OrdinalIgnoreCase)) continue;
                 IGPFunction fn = null;
                 try { fn = factory.GetFunction(NameIn(factory, tool)); } catch (Exception) { }
-                if (fn != null) return new GPFunctionTool(fn, Name);
+                if (fn != null) return new GPFunctionTool(fn, fn.Name, factory);
             }
             return null;
         }

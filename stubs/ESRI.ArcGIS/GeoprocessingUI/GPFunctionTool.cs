@@ -9,10 +9,13 @@ namespace ESRI.ArcGIS.GeoprocessingUI
     public class GPFunctionTool : IGPTool
     {
         private readonly IGPFunction _function;
+        private readonly IGPFunctionFactory _factory;
         public GPFunctionTool(IGPFunction function, string name) { _function = function; Name = name; }
+        /// <summary>A tool of that factory: its toolbox is the factory's.</summary>
+        public GPFunctionTool(IGPFunction function, string name, IGPFunctionFactory factory) : this(function, name) { _factory = factory; }
 
         public string Name { get; set; }
-        public IGPToolbox Toolbox { get { return null; } }
+        public IGPToolbox Toolbox { get { return _factory == null ? null : new GPFunctionToolbox(_factory); } }
         public string PathName { get { return Name; } }
         public IGPFunction Function { get { return _function; } }
 

@@ -64,6 +64,12 @@ namespace ESRI.ArcGIS.Geoprocessing
             [return: MarshalAs(UnmanagedType.Interface)]
             get;
         }
+        // The member part 004 calls, after the ones above (appending moves no slot).
+        string Alias
+        {
+            [return: MarshalAs(UnmanagedType.BStr)]
+            get;
+        }
     }
 
    

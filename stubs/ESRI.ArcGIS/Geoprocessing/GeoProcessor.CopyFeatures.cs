@@ -1,0 +1,28 @@
+// Stand-in for the host's geoprocessing tool CopyFeatures (data management) of ESRI.ArcGIS.Geoprocessing.GeoProcessor.
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geodatabase;
+
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    public partial class GeoProcessor
+    {
+        /// <summary>CopyFeatures (in_features, out_feature_class): the features of a feature class or layer (its
+        /// selection where there is one) into a new feature class of the same fields.</summary>
+        private IGeoProcessorResult ToolCopyFeatures(string name, IVariantArray values)
+        {
+            var input = InputTable(name, values, 0);
+            int shape = ShapeField(input);
+            if (shape < 0) throw Failure(name, "The input " + Text(values, 0) + " has no features.");
+            var fields = new Fields();
+            for (int i = 0; i < input.Fields.FieldCount; i++)
+            {
+                var f = input.Fields.Field(i);
+                if (f.Type != esriFieldType.esriFieldTypeOID) fields.AddField((IField)((IClone)f).Clone());
+            }
+            string outName;
+            var ws = OutputWorkspace(name, values, 1, out outName);
+            var output = ws.CreateFeatureClass(outName, fields, null, null, esriFeatureType.esriFTSimple, input.Fields.Field(shape).Name, "");
+            return Done(name, "Copied " + AppendRows(input, (ITable)output) + " features.");
+        }
+    }
+}

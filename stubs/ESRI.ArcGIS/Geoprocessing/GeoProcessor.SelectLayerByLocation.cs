@@ -1,0 +1,62 @@
+// Stand-in for the host's geoprocessing tool SelectLayerByLocation (data management) of ESRI.ArcGIS.Geoprocessing.GeoProcessor.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geodatabase;
+using NtsGeometry = NetTopologySuite.Geometries.Geometry;
+
+namespace ESRI.ArcGIS.Geoprocessing
+{
+    public partial class GeoProcessor
+    {
+        /// <summary>SelectLayerByLocation (in_layer, INTERSECT/CONTAINS/CROSSED_BY_THE_OUTLINE_OF, select_features, search
+        /// distance (not used), NEW_SELECTION): the layer's features in that relation to one of the select features (their
+        /// selected ones where they have a selection) become its selection. CROSSED_BY_THE_OUTLINE_OF: lines (a polygon's outline) crossing.</summary>
+        private IGeoProcessorResult ToolSelectLayerByLocation(string name, IVariantArray values)
+        {
+            var layer = Named(values == null || values.Count < 1 ? null : values.Element(0)) as ESRI.ArcGIS.Carto.IFeatureLayer;
+            if (layer == null || layer.FeatureClass == null) throw Failure(name, "The input " + Text(values, 0) + " is not a layer.");
+            object by = Named(values.Count > 2 ? values.Element(2) : null);
+            var byCursor = by is ESRI.ArcGIS.Carto.IFeatureLayer bl ? Selected(bl) : TableOf(by)?.Search(null, false);
+            if (byCursor == null) throw Failure(name, "The selecting features " + Text(values, 2) + " do not exist.");
+            var shapes = new List<NtsGeometry>();
+            for (var r = byCursor.NextRow(); r != null; r = byCursor.NextRow())
+                if (r is IFeature f && f.Shape != null && !f.Shape.IsEmpty) shapes.Add(ESRI.ArcGIS.Geometry.Nts.ToNts(f.Shape));
+            Func<NtsGeometry, NtsGeometry> outline = g => g.Dimension == NetTopologySuite.Geometries.Dimension.Surface ? g.Boundary : g;
+            Func<NtsGeometry, NtsGeometry, bool> test;
+            switch (Text(values, 1).Trim().ToUpperInvariant())
+            {
+                case "": case "INTERSECT": test = (a, b) => a.Intersects(b); break;
+                case "CONTAINS": test = (a, b) => a.Covers(b); break;
+                case "CROSSED_BY_THE_OUTLINE_OF": test = (a, b) => outline(a).Crosses(outline(b)); break;
+                default: throw Failure(name, "The relationship " + Text(values, 1) + " is not valid here.");
+            }
+            var found = new List<int>();
+            var all = layer is LayerView lv ? lv.All(null) : ((ITable)layer.FeatureClass).Search(null, false);
+            for (var r = all.NextRow(); r != null; r = all.NextRow())
+                if (r is IFeature f && f.Shape != null && !f.Shape.IsEmpty && shapes.Any(s => test(ESRI.ArcGIS.Geometry.Nts.ToNts(f.Shape), s))) found.Add(r.OID);
+            var type = Text(values, 4).Trim().ToUpperInvariant();
+            if (type != "" && type != "NEW_SELECTION") throw Failure(name, "The selection type " + Text(values, 4) + " is not available here.");
+            var set = new SelectionSet((Table)layer.FeatureClass, found);
+            ((ESRI.ArcGIS.Carto.IFeatureSelection)layer).SelectionSet = set;
+            return Done(name, set.Count + " features selected.");
+        }
+
+        /// <summary>The feature class and the where clause (definition query and selection) of the layer or view of that
+        /// name the tools made, else of the focus map's layer; false where there is none.</summary>
+        internal static bool DecodeView(string name, out ITable table, out string where)
+        {
+            table = null; where = "";
+            object view = null;
+            if (!string.IsNullOrEmpty(name)) lock (Views) Views.TryGetValue(name, out view);
+            var layer = (view ?? new GPUtilities().FindMapLayer(name ?? "")) as ESRI.ArcGIS.Carto.IFeatureLayer;
+            if (layer == null || layer.FeatureClass == null) return false;
+            table = (ITable)layer.FeatureClass;
+            if (layer is LayerView lv) where = lv.Where;
+            var sel = (layer as ESRI.ArcGIS.Carto.IFeatureSelection)?.SelectionSet;
+            if (sel != null && sel.Count > 0) where = And(where, layer.FeatureClass.OIDFieldName + " IN (" + string.Join(",", ((SelectionSet)sel).Ids) + ")");
+            return true;
+        }
+    }
+}
