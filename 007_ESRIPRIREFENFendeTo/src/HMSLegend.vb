@@ -103,7 +103,7 @@ Public Class HMSLegend
             If m_progMgr Is Nothing Then
                 Dim uid As New ESRI.ArcGIS.esriSystem.UIDClass
                 uid = New UIDClass
-                uid.Value = "ApFramework.ApProgWorkMgr"
+                uid.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
                 m_progMgr = m_app.FindExtensionByCLSID(uid)
             End If
             If m_progMgr Is Nothing Then

@@ -71,7 +71,7 @@ Public Class LayerSetup
             m_mousecursor.SetCursor(2)
 
             uid = New UIDClass
-            uid.Value = "ApFramework.ApProgWorkMgr"
+            uid.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
             progWorkMgr = CType(m_app.FindExtensionByCLSID(uid), ApProgworkMgr)
             ' Stop here if the framework extension is absent, because the layer configuration
             ' below is read through it.

@@ -135,7 +135,7 @@ Public Class FendeToTests
     <InlineData("CreateHMSProject", "Create HMS Project: Select Gage File")>
     <InlineData("DistributedBasinModel", "Basin file location=")>
     <InlineData("ExportShapeFiles", "Background Shape File: Subbasin | River")>
-    <InlineData("FeaturesToRaster", "SubbasinParams node under ApFunctions not defined correctly!")>
+    <InlineData("FeaturesToRaster", "Select features for converting to raster: Cell Size in Data Units | Select a dataset for setting extent")>
     <InlineData("GageWeights", "Gage Weights: Subbasin | GagePoly")>
     <InlineData("GenerateProject", "No new project defined, start a new project and try again!")>
     <InlineData("GridCellFile", "Gridcell file location=")>
@@ -147,6 +147,7 @@ Public Class FendeToTests
     <InlineData("ImportBasinFile", "Model export data preparation definition is not defined in the XML.")>
     <InlineData("ImportBatchPoints", "Import Batch Points: BatchPoint")>
     <InlineData("InverseDistance", "Inverse Distance: Subbasin | Centroid | GagePoint")>
+    <InlineData("LayerSetup", "Data Management.: Subbasin | River | ProjectPoint")>
     <InlineData("LumpedBasinModel", "Basin Model File: Control file")>
     <InlineData("MapToHMSUnits", "Map to HMS fields are not defined in the XML.")>
     <InlineData("MuskingumCunge", "Muskingum-Cunge and Kinematic Wave Parameters: River")>
@@ -177,12 +178,12 @@ Public Class FendeToTests
     <InlineData("CentroidElevation", "Input Centroid not properly set.")>
     <InlineData("CentroidalLongestFlowpath", "Input LongestFlowPath not properly set.")>
     <InlineData("BasinAutoName", "Input Subbasin not properly set.")>
-    <InlineData("SubbasinParametersFromRaster", "SubbasinParams node under ApFunctions not defined correctly!")>
-    <InlineData("SubbasinParametersFromFeatures", "SubbasinParams node under ApFunctions not defined correctly!")>
+    <InlineData("SubbasinParametersFromRaster", "Input Subbasin not properly set.")>
+    <InlineData("SubbasinParametersFromFeatures", "Parameter Tag: Value is required")>
     <InlineData("GenerateCNGrid", "Input SoilLUPoly not properly set.")>
     <InlineData("GageThiessenPolygon", "Input GagePoint not properly set.")>
     <InlineData("AddLatitudeLongitude", "Input Point not properly set.")>
-    <InlineData("FeatureToRaster", "SubbasinParams node under ApFunctions not defined correctly!")>
+    <InlineData("FeatureToRaster", "Input ParamLayer not properly set.")>
     <InlineData("SelectHMSProcesses", "Input Subbasin not properly set.")>
     <InlineData("RiverAutoName", "Input River not properly set.")>
     <InlineData("GenerateASCIIGrid", "Input GridCellIntersect not properly set.")>
@@ -196,8 +197,9 @@ Public Class FendeToTests
 
     ' A shapefile made in a new folder (returned): fields as "NAME:I NAME:D NAME:S" (integer, double, text); each row
     ' holds the coordinates (x, y, x, y, ...) and then the values.
-    Private Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()()) As String
-        Dim folder As String = NewFolder()
+    Private Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()(), Optional ByVal folder As String = Nothing) As String
+        If folder Is Nothing Then folder = NewFolder()
+        IO.Directory.CreateDirectory(folder)
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(folder, 0), IFeatureWorkspace)
         Dim flds As IFieldsEdit = New FieldsClass
         Dim gd As IGeometryDefEdit = New GeometryDefClass
@@ -287,14 +289,21 @@ Public Class FendeToTests
                            {New Object() {Square(0, 0), 100.0, 0, 0, 70.0}, New Object() {Square(10, 0), 100.0, 1, 0, 80.0},
                             New Object() {Square(0, 10), 100.0, 0, 1, 60.0}})
         ' The project's raster location (set as the target locations tool sets it): the grid goes there.
+        ' Once the map has its own view in the configuration (a run that records its layers makes it), the grid goes
+        ' into the raster location's folder of the map's element name, which the project's setup makes.
         Dim rasters As String = NewFolder(), node As String = ""
-        ApConfigGP.GetProgMgrInMap(node, "BrinoDor.xml").SetRasterLocation(node, rasters)
+        Dim mgr = ApConfigGP.GetProgMgrInMap(node, "BrinoDor.xml")
+        Dim element As String = mgr.pUtils.GetMapElementName(mgr.pMxDoc, mgr.pMap.Name, mgr.pMap)
+        mgr.SetRasterLocation(node, rasters)
+        mgr.SetRasterLocation(node, rasters, element)
+        Dim folder As String = IO.Path.Combine(rasters, element)
+        IO.Directory.CreateDirectory(folder)
         Dim lines As New List(Of String)
         Dim msgs = Host.Geoprocessor.Run("GenerateASCIIGrid_geohms", New List(Of String) From {"CN", cells}, Sub(l) lines.Add(l))
         Assert.True(msgs.MaxSeverity <> ESRI.ArcGIS.Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError, String.Join(" / ", lines))
         ' Rows from the north; the cell missing at (1, 1) is no data; the cell size is the configured GridCellProcess one.
         Assert.Equal({"ncols         2", "nrows         2", "xllcorner     0", "yllcorner     0", "cellsize      2000",
-                      "NODATA_value  -9999", " 60 -9999", " 70 80"}, IO.File.ReadAllLines(IO.Path.Combine(rasters, "cn.asc")))
+                      "NODATA_value  -9999", " 60 -9999", " 70 80"}, IO.File.ReadAllLines(IO.Path.Combine(folder, "cn.asc")))
     End Sub
 
     ' Inverse Distance: behind the layer form and the met file form, the gage file holds each gage with its place in
@@ -361,5 +370,53 @@ Public Class FendeToTests
                                       End Sub, layers)
         AssertSeen(seen, "Intersect_analysis")
         Assert.Equal("Gage Manager: weights", IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))(0))
+    End Sub
+
+    ' Runs a function of the factory with these values; returns its messages' lines.
+    Private Shared Function RunGP(ByVal tool As String, ByVal ParamArray values() As String) As List(Of String)
+        Dim lines As New List(Of String)
+        Host.Geoprocessor.Run(tool & "_geohms", values.ToList(), Sub(l) lines.Add(l))
+        Return lines
+    End Function
+
+    ' A 2 x 2 ESRI ASCII grid of cells of 10 from (0, 0) (a new folder).
+    Private Shared Function Grid(ByVal name As String) As String
+        Dim path As String = IO.Path.Combine(NewFolder(), name & ".asc")
+        IO.File.WriteAllText(path, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "10 20" & vbLf & "30 40" & vbLf)
+        Return path
+    End Function
+
+    ' Subbasin Parameters from Raster (the configured SubbasinParams: the common PCTIMP and the current SCS loss
+    ' method's CN, one raster each): the mean of each raster a subbasin by its HYDROID is the Spatial Analyst's zonal
+    ' statistics tool, which is not licensed here.
+    <Fact>
+    Public Sub SubbasinParametersFromRaster_StopsAtTheZonalStatisticsOfTheFirstRaster()
+        Dim subbasins = Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HydroID:I", {New Object() {Square(0, 0), 1}})
+        Dim lines = RunGP("SubbasinParametersFromRaster", subbasins, Grid("ImpGrid"), Grid("CNGrid"))
+        Assert.True(lines.Any(Function(l) l.StartsWith("Computing Zonal Statistics for")), String.Join(" / ", lines))
+        Assert.True(lines.Any(Function(l) l.Contains("ZonalStatisticsAsTable_sa")), String.Join(" / ", lines))
+    End Sub
+
+    ' Subbasin Parameters from Features: a parameter layer in a geodatabase is intersected with the subbasins by the
+    ' host's Intersect tool, which the stand-in does not have.
+    <Fact>
+    Public Sub SubbasinParametersFromFeatures_IntersectsTheParameterLayerWithTheSubbasins()
+        Dim gdb As String = IO.Path.Combine(NewFolder(), "hms.gdb")
+        Dim subbasins = Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HydroID:I", {New Object() {Square(0, 0), 1}}, gdb)
+        Dim soils = Shapes("ParamLayer", esriGeometryType.esriGeometryPolygon, "CN:D", {New Object() {Square(0, 0), 70.0}}, gdb)
+        Dim lines = RunGP("SubbasinParametersFromFeatures", subbasins.Replace(".shp", ""), soils.Replace(".shp", ""), "CN", "CN")
+        Assert.Contains("Intersecting ParamLayer with Subbasin...", lines)
+        Assert.True(lines.Any(Function(l) l.Contains("Intersect_analysis")), String.Join(" / ", lines))
+    End Sub
+
+    ' Generate CN Grid: each soil and land use polygon's CN is its soil groups' curve numbers of its land use (from the
+    ' lookup table) weighted by their percentages; the grid of them is the Spatial Analyst's, not licensed here.
+    <Fact>
+    Public Sub GenerateCNGrid_WeighsEachPolygonsCN_ThenStopsAtTheGrid()
+        Dim soils = Shapes("SoilLUPoly", esriGeometryType.esriGeometryPolygon, "LANDUSE:I PCTA:D PCTB:D PCTC:D PCTD:D CN:D", {New Object() {Square(0, 0), 1, 50.0, 50.0, 0.0, 0.0, 0.0}})
+        Dim lookup = Shapes("CNLookUp", esriGeometryType.esriGeometryPolygon, "LUVALUE:I A:D B:D C:D D:D", {New Object() {Square(0, 0), 1, 60.0, 70.0, 80.0, 90.0}})
+        Dim lines = RunGP("GenerateCNGrid", Grid("dem"), soils, IO.Path.ChangeExtension(lookup, ".dbf"), IO.Path.Combine(NewFolder(), "CNGrid").Replace("/", "\"))
+        Assert.Equal(65.0, CDbl(Values(soils, "CN")(0)))
+        Assert.True(lines.Any(Function(l) l.Contains("The Spatial Analyst extension is not available")), String.Join(" / ", lines))
     End Sub
 End Class
