@@ -183,37 +183,6 @@ Public Class GeoCEAPTests
         Return dir
     End Function
 
-    ' A shapefile of the geometry type (a dBASE table where there is none) with the fields (a name ending in $ is
-    ' text, the others numbers) and its rows (the shape first for a shapefile).
-    Private Shared Sub Layer(ws As IFeatureWorkspace, name As String, geom As esriGeometryType?, fieldNames As String(), ParamArray rows As Object()())
-        Dim flds As IFieldsEdit = New FieldsClass
-        If geom.HasValue Then
-            Dim gd As IGeometryDefEdit = New GeometryDefClass
-            gd.GeometryType_2 = geom.Value
-            Dim shp As IFieldEdit = New FieldClass
-            shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
-            flds.AddField(shp)
-        End If
-        For Each f As String In fieldNames
-            Dim fe As IFieldEdit = New FieldClass
-            fe.Name_2 = f.TrimEnd("$"c)
-            fe.Type_2 = If(f.EndsWith("$"), esriFieldType.esriFieldTypeString, esriFieldType.esriFieldTypeDouble)
-            fe.Length_2 = 20
-            flds.AddField(fe)
-        Next
-        Dim t As ITable = If(geom.HasValue, CType(ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", ""), ITable),
-                             ws.CreateTable(name, flds, Nothing, Nothing, ""))
-        For Each values As Object() In rows
-            Dim row As IRow = t.CreateRow()
-            Dim v As IEnumerable(Of Object) = values
-            If geom.HasValue Then CType(row, IFeature).Shape = CType(values(0), IGeometry) : v = values.Skip(1)
-            For i As Integer = 0 To fieldNames.Length - 1
-                row.Value(t.FindField(fieldNames(i).TrimEnd("$"c))) = v(i)
-            Next
-            row.Store()
-        Next
-    End Sub
-
     Private Shared Function Line(x1 As Double, y1 As Double, x2 As Double, y2 As Double) As IGeometry
         Dim pl As IPointCollection = New PolylineClass
         pl.AddPoint(New PointClass With {.X = x1, .Y = y1})

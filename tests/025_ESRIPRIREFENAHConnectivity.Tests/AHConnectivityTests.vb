@@ -8,17 +8,6 @@ Public Class AHConnectivityTests
 
     Private Const P As String = "ESRI.PRIREFEN.AHConnectivity."
 
-    Private Shared Function Items(def As Object) As List(Of String)
-        Dim ids As New List(Of String)
-        Dim count As Integer = If(TypeOf def Is IToolBarDef, CType(def, IToolBarDef).ItemCount, CType(def, IMenuDef).ItemCount)
-        For i As Integer = 0 To count - 1
-            Dim d As New Host.ItemDef
-            If TypeOf def Is IToolBarDef Then CType(def, IToolBarDef).GetItemInfo(i, d) Else CType(def, IMenuDef).GetItemInfo(i, d)
-            ids.Add(d.ID)
-        Next
-        Return ids
-    End Function
-
     ' The toolbar holds the menu and the HEP tools; the menu holds the connectivity commands. Every item is a
     ' command of this part, but for HydraulicElementID, which the menu names and no class of the part is.
     <Fact>

@@ -1,0 +1,51 @@
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.SystemUI
+
+' Test data and definitions shared by the VB test projects that link this file.
+Public Module TestData
+
+    ' The ids of the items of a toolbar or menu definition, in order.
+    Public Function Items(def As Object) As List(Of String)
+        Dim ids As New List(Of String)
+        Dim count As Integer = If(TypeOf def Is IToolBarDef, CType(def, IToolBarDef).ItemCount, CType(def, IMenuDef).ItemCount)
+        For i As Integer = 0 To count - 1
+            Dim d As New Host.ItemDef
+            If TypeOf def Is IToolBarDef Then CType(def, IToolBarDef).GetItemInfo(i, d) Else CType(def, IMenuDef).GetItemInfo(i, d)
+            ids.Add(d.ID)
+        Next
+        Return ids
+    End Function
+
+    ' In a workspace or feature dataset, a shapefile of the geometry type (a dBASE table where there is none) with the fields (a name ending in $ is
+    ' text, the others numbers) and its rows (the shape first for a shapefile).
+    Public Sub Layer(ws As Object, name As String, geom As esriGeometryType?, fieldNames As String(), ParamArray rows As Object()())
+        Dim flds As IFieldsEdit = New FieldsClass
+        If geom.HasValue Then
+            Dim gd As IGeometryDefEdit = New GeometryDefClass
+            gd.GeometryType_2 = geom.Value
+            Dim shp As IFieldEdit = New FieldClass
+            shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+            flds.AddField(shp)
+        End If
+        For Each f As String In fieldNames
+            Dim fe As IFieldEdit = New FieldClass
+            fe.Name_2 = f.TrimEnd("$"c)
+            fe.Type_2 = If(f.EndsWith("$"), esriFieldType.esriFieldTypeString, esriFieldType.esriFieldTypeDouble)
+            fe.Length_2 = 20
+            flds.AddField(fe)
+        Next
+        Dim t As ITable = If(geom.HasValue, CType(ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", ""), ITable),
+                             ws.CreateTable(name, flds, Nothing, Nothing, ""))
+        For Each values As Object() In rows
+            Dim row As IRow = t.CreateRow()
+            Dim v As IEnumerable(Of Object) = values
+            If geom.HasValue Then CType(row, IFeature).Shape = CType(values(0), IGeometry) : v = values.Skip(1)
+            For i As Integer = 0 To fieldNames.Length - 1
+                row.Value(t.FindField(fieldNames(i).TrimEnd("$"c))) = v(i)
+            Next
+            row.Store()
+        Next
+    End Sub
+
+End Module
