@@ -296,13 +296,4 @@ Public Class GeoICPRTests
     Private Shared Function Pt(x As Double, y As Double) As IGeometry
         Return New PointClass With {.X = x, .Y = y}
     End Function
-
-    Private Shared Function Square(x As Double, y As Double, size As Double) As IGeometry
-        Dim pg As IPointCollection = New PolygonClass
-        Dim xs As Double() = {x, x, x + size, x + size, x}, ys As Double() = {y, y + size, y + size, y, y}
-        For i As Integer = 0 To 4
-            pg.AddPoint(New PointClass With {.X = xs(i), .Y = ys(i)})
-        Next
-        Return CType(pg, IGeometry)
-    End Function
 End Class

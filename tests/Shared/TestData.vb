@@ -48,4 +48,14 @@ Public Module TestData
         Next
     End Sub
 
+    ' The square polygon of that size with its lower left corner at x, y.
+    Public Function Square(x As Double, y As Double, size As Double) As IGeometry
+        Dim pg As IPointCollection = New PolygonClass
+        Dim xs As Double() = {x, x, x + size, x + size, x}, ys As Double() = {y, y + size, y + size, y, y}
+        For i As Integer = 0 To 4
+            pg.AddPoint(New PointClass With {.X = xs(i), .Y = ys(i)})
+        Next
+        Return CType(pg, IGeometry)
+    End Function
+
 End Module
