@@ -37,6 +37,26 @@ namespace ESRI.ArcGIS.Geodatabase
             }
             var def = list.Field(ShapeIndex).GeometryDef;
             if (def != null) { GeomType = def.GeometryType; HasZ = def.HasZ; SR = def.SpatialReference ?? SR; }
+            // A geodatabase's line and polygon classes carry Shape_Length (polygons also Shape_Area), kept from the shape.
+            LengthIndex = AreaIndex = -1;
+            if (!Ws.IsGdb || (GeomType != esriGeometryType.esriGeometryPolyline && GeomType != esriGeometryType.esriGeometryPolygon)) return;
+            LengthIndex = ShapeMeasure(list, "Shape_Length");
+            if (GeomType == esriGeometryType.esriGeometryPolygon) AreaIndex = ShapeMeasure(list, "Shape_Area");
+        }
+        internal int LengthIndex = -1, AreaIndex = -1;
+        private int ShapeMeasure(Fields list, string name)
+        {
+            int i = list.FindField(name);
+            if (i < 0) { list.AddField(new Field { Name = name, Type = esriFieldType.esriFieldTypeDouble, Editable = false }); i = list.FieldCount - 1; }
+            return i;
+        }
+        /// <summary>Shape_Length and Shape_Area are not written to the file: they are taken from the shape on reading and storing.</summary>
+        internal override bool Computed(int index) { return index == LengthIndex || index == AreaIndex; }
+        private void Measure(object[] v)
+        {
+            var g = v[ShapeIndex] as IGeometry;
+            if (LengthIndex >= 0) v[LengthIndex] = g is ICurve c && !g.IsEmpty ? c.Length : 0.0;
+            if (AreaIndex >= 0) v[AreaIndex] = g is IArea a && !g.IsEmpty ? a.Area : 0.0;
         }
 
         private NetTopologySuite.IO.Esri.ShapeType NtsShapeType
@@ -88,6 +108,7 @@ namespace ESRI.ArcGIS.Geodatabase
                         v[ShapeIndex] = g;
                     }
                     for (int i = 0; i < r.Fields.Count; i++) v[i + 2] = FromDbfValue(list.Field(i + 2), r.Fields[i].Value);
+                    Measure(v);
                     Records.Add(v);
                 }
                 nextOid = oid;
@@ -133,6 +154,7 @@ namespace ESRI.ArcGIS.Geodatabase
         /// <summary>A shape must be of the class's geometry type before it is stored.</summary>
         internal override void CheckRecord(object[] values)
         {
+            Measure(values);
             var g = values[ShapeIndex] as IGeometry;
             if (g == null || g.IsEmpty) return;
             var t = g.GeometryType;
@@ -181,8 +203,8 @@ namespace ESRI.ArcGIS.Geodatabase
         public esriGeometryType ShapeType { get { Refresh(); return GeomType; } }
         public esriFeatureType FeatureType { get { return FType; } }
         public string ShapeFieldName { get { return FieldList.Field(ShapeIndex).Name; } }
-        public IField AreaField { get { return null; } }
-        public IField LengthField { get { return null; } }
+        public IField AreaField { get { Refresh(); return AreaIndex < 0 ? null : FieldList.Field(AreaIndex); } }
+        public IField LengthField { get { Refresh(); return LengthIndex < 0 ? null : FieldList.Field(LengthIndex); } }
         public IFeatureDataset FeatureDataset { get { return Dataset; } }
         public int FeatureClassID { get { return -1; } }
         public override UID CLSID { get { return new UID { Value = "esriGeoDatabase.Feature" }; } }

@@ -77,12 +77,12 @@ namespace ESRI.ArcGIS.Geodatabase
         public IFeatureClass ClassByID(int classID) { return null; }
         public IFeatureClass get_ClassByID(int classID) { return null; }
         public IEnumFeatureClass Classes { get { return new EnumFeatureClass(FeatureClasses()); } }
-        // INetworkCollection: a folder holds no geometric networks.
+        // INetworkCollection: a folder holds no geometric networks; as in the host, a name not there is an error.
         public int GeometricNetworkCount { get { return 0; } }
         public IGeometricNetwork GeometricNetwork(int index) { throw new COMException("There is no geometric network " + index + "."); }
         public IGeometricNetwork get_GeometricNetwork(int index) { return GeometricNetwork(index); }
-        public IGeometricNetwork GeometricNetworkByName(string name) { return null; }
-        public IGeometricNetwork get_GeometricNetworkByName(string name) { return null; }
+        public IGeometricNetwork GeometricNetworkByName(string name) { throw new COMException("There is no geometric network named " + name + " in " + this.name + ".", unchecked((int)0x80040351)); }
+        public IGeometricNetwork get_GeometricNetworkByName(string name) { return GeometricNetworkByName(name); }
         public override string ToString() { return name; }
     }
 }

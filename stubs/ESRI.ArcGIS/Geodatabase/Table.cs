@@ -147,6 +147,7 @@ namespace ESRI.ArcGIS.Geodatabase
             for (int i = 0; i < FieldList.FieldCount; i++)
             {
                 var f = FieldList.Field(i);
+                if (Computed(i)) continue;
                 string name = f.Name.Length > 10 ? f.Name.Substring(0, 10) : f.Name;
                 for (int k = 1; used.Contains(name); k++) name = name.Substring(0, Math.Min(name.Length, 10 - k.ToString().Length)) + k;
                 DbfField d;
@@ -196,6 +197,8 @@ namespace ESRI.ArcGIS.Geodatabase
         internal int NewOid() { Refresh(); return nextOid++; }
         internal virtual Row MakeRow(object[] values) { return new Row(this, values); }
         internal virtual void CheckRecord(object[] values) { }
+        /// <summary>Whether a field's values are kept by the class itself (not written to the file).</summary>
+        internal virtual bool Computed(int index) { return false; }
         internal void StoreRecord(object[] values)
         {
             Refresh();
@@ -317,6 +320,7 @@ namespace ESRI.ArcGIS.Geodatabase
             int k = FieldList.FindField(field.Name);
             if (k < 0) return;
             if (k == OidIndex) throw new COMException("The object ID field cannot be deleted.");
+            if (Computed(k)) throw new COMException("The field " + field.Name + " is kept by the geodatabase and cannot be deleted.");
             FieldList.List.RemoveAt(k);
             for (int i = 0; i < Records.Count; i++) Records[i] = Records[i].Where((x, j) => j != k).ToArray();
             SetFields(FieldList);
