@@ -174,42 +174,10 @@ Public Class ArcHydroToolsTests
     Private Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()(), Optional ByVal keep As Boolean = False, Optional ByVal dir As String = Nothing) As IFeatureClass
         If dir Is Nothing Then dir = NewFolder()
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = kind
-        Dim shp As IFieldEdit = New FieldClass
-        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
-        flds.AddField(shp)
-        Dim names As String() = fieldSpec.Split(" "c)
-        For Each n As String In names
-            Dim f As IFieldEdit = New FieldClass
-            f.Name_2 = n.Split(":"c)(0)
-            f.Type_2 = If(n.EndsWith(":I"), esriFieldType.esriFieldTypeInteger, If(n.EndsWith(":D"), esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString))
-            flds.AddField(f)
-        Next
-        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
-        For Each row In rows
-            Dim xy As Double() = CType(row(0), Double())
-            Dim pc As IPointCollection = If(kind = esriGeometryType.esriGeometryPolygon, CType(New PolygonClass, IPointCollection), New PolylineClass)
-            For k As Integer = 0 To xy.Length - 1 Step 2
-                Dim p As IPoint = New PointClass
-                p.PutCoords(xy(k), xy(k + 1))
-                pc.AddPoint(p)
-            Next
-            Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = If(kind = esriGeometryType.esriGeometryPoint, CType(pc.Point(0), IGeometry), CType(pc, IGeometry))
-            For k As Integer = 1 To row.Length - 1
-                If row(k) IsNot Nothing Then feat.Value(fc.FindField(names(k - 1).Split(":"c)(0))) = row(k)
-            Next
-            feat.Store()
-        Next
+        Dim fc As IFeatureClass = Shapefile(ws, name, kind, fieldSpec, rows)
         If Not keep Then Host.Session.Document.FocusMap.ClearLayers()
         Host.LayerLoader.Add(App, IO.Path.Combine(dir, name & ".shp"))
         Return fc
-    End Function
-
-    Private Shared Function Square(ByVal x As Double, ByVal y As Double) As Double()
-        Return {x, y, x, y + 10, x + 10, y + 10, x + 10, y, x, y}
     End Function
 
     ' A polygon shapefile "DerangedPoly" with the sink fields: one square a feature, with the fill depths given and

@@ -201,40 +201,8 @@ Public Class FendeToTests
         If folder Is Nothing Then folder = NewFolder()
         IO.Directory.CreateDirectory(folder)
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(folder, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = kind
-        Dim shp As IFieldEdit = New FieldClass
-        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
-        flds.AddField(shp)
-        Dim names As String() = fieldSpec.Split(" "c).Select(Function(n) n.Split(":"c)(0)).ToArray()
-        For Each n As String In fieldSpec.Split(" "c)
-            Dim f As IFieldEdit = New FieldClass
-            f.Name_2 = n.Split(":"c)(0)
-            f.Type_2 = If(n.EndsWith(":I"), esriFieldType.esriFieldTypeInteger, If(n.EndsWith(":D"), esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString))
-            flds.AddField(f)
-        Next
-        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
-        For Each row In rows
-            Dim xy As Double() = CType(row(0), Double())
-            Dim pc As IPointCollection = If(kind = esriGeometryType.esriGeometryPolygon, CType(New PolygonClass, IPointCollection), New PolylineClass)
-            For k As Integer = 0 To xy.Length - 1 Step 2
-                Dim p As IPoint = New PointClass
-                p.PutCoords(xy(k), xy(k + 1))
-                pc.AddPoint(p)
-            Next
-            Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = If(kind = esriGeometryType.esriGeometryPoint, CType(pc.Point(0), IGeometry), CType(pc, IGeometry))
-            For k As Integer = 1 To row.Length - 1
-                If row(k) IsNot Nothing Then feat.Value(fc.FindField(names(k - 1))) = row(k)
-            Next
-            feat.Store()
-        Next
+        Shapefile(ws, name, kind, fieldSpec, rows)
         Return IO.Path.Combine(folder, name & ".shp")
-    End Function
-
-    Private Shared Function Square(ByVal x As Double, ByVal y As Double) As Double()
-        Return {x, y, x, y + 10, x + 10, y + 10, x + 10, y, x, y}
     End Function
 
     ' Sets text boxes of a form by name and clicks its button of that name.

@@ -58,4 +58,44 @@ Public Module TestData
         Return CType(pg, IGeometry)
     End Function
 
+    ' A shapefile in the workspace with the fields of the spec ("NAME:I" integer, ":D" double, else text) and its
+    ' rows: the coordinates x1, y1, x2, y2, ... of the shape first (a point takes the first pair), then the values.
+    Public Function Shapefile(ByVal ws As IFeatureWorkspace, ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()()) As IFeatureClass
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = kind
+        Dim shp As IFieldEdit = New FieldClass
+        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
+        flds.AddField(shp)
+        Dim names As String() = fieldSpec.Split(" "c)
+        For Each n As String In names
+            Dim f As IFieldEdit = New FieldClass
+            f.Name_2 = n.Split(":"c)(0)
+            f.Type_2 = If(n.EndsWith(":I"), esriFieldType.esriFieldTypeInteger, If(n.EndsWith(":D"), esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString))
+            flds.AddField(f)
+        Next
+        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        For Each row In rows
+            Dim xy As Double() = CType(row(0), Double())
+            Dim pc As IPointCollection = If(kind = esriGeometryType.esriGeometryPolygon, CType(New PolygonClass, IPointCollection), New PolylineClass)
+            For k As Integer = 0 To xy.Length - 1 Step 2
+                Dim p As IPoint = New PointClass
+                p.PutCoords(xy(k), xy(k + 1))
+                pc.AddPoint(p)
+            Next
+            Dim feat As IFeature = fc.CreateFeature()
+            feat.Shape = If(kind = esriGeometryType.esriGeometryPoint, CType(pc.Point(0), IGeometry), CType(pc, IGeometry))
+            For k As Integer = 1 To row.Length - 1
+                If row(k) IsNot Nothing Then feat.Value(fc.FindField(names(k - 1).Split(":"c)(0))) = row(k)
+            Next
+            feat.Store()
+        Next
+        Return fc
+    End Function
+
+    ' The corners of the 10 by 10 square with its lower left corner at x, y, as a closed ring of coordinates.
+    Public Function Square(ByVal x As Double, ByVal y As Double) As Double()
+        Return {x, y, x, y + 10, x + 10, y + 10, x + 10, y, x, y}
+    End Function
+
 End Module
