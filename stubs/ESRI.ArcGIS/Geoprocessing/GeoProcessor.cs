@@ -106,10 +106,9 @@ namespace ESRI.ArcGIS.Geoprocessing
             input = Named(input);
             if (input is ESRI.ArcGIS.Carto.IFeatureLayer layer) return (ITable)layer.FeatureClass;
             if (input is ITable table) return table;
-            var path = Convert.ToString(input).Replace('\\', '/');
-            var dir = Workspace.CatalogWorkspace(System.IO.Path.GetDirectoryName(path));
-            if (string.IsNullOrEmpty(dir)) return null;
-            try { return ((IFeatureWorkspace)WorkspaceFactoryBase.FromProgID(null, dir).OpenFromFile(dir, 0)).OpenTable(System.IO.Path.GetFileName(path)); }
+            var path = Convert.ToString(input);
+            if (string.IsNullOrEmpty(System.IO.Path.GetDirectoryName(path.Replace('\\', '/')))) return null;
+            try { return new GPUtilities().OpenTableFromString(path); }
             catch (COMException) { return null; }
         }
 
