@@ -116,6 +116,15 @@ Public Class AHGPFunctionFactory
                 Case "SetBatchTargetLocations"
                     Return New AHSetBatchTargetLocations
 
+                Case "CreateArcHydroConfig"
+                    Return New CreateArcHydroConfiguration
+
+                Case "OpenArcHydroConfig"
+                    Return New OpenArcHydroConfiguration
+
+                Case "CreateTargetLocations"
+                    Return New CreateArcHydroLocations
+
                 Case "CreateDrainageLineStructures"
                     Return New AHCreateDrainageLineStructures
 
@@ -209,6 +218,9 @@ Public Class AHGPFunctionFactory
                     Return New AHDrainageLineFromStream
                 Case "StreamSegmentationFromDrainageLine"
                     Return New AHStreamSegFromDrainageLine
+
+                Case "RiverLineCleanUp"
+                    Return New AHRiverLineCleanUp
 
                 Case "AdjustFlowDirectionInStreams"
                     Return New AHAdjustFlowDirectioninStreams
@@ -652,6 +664,36 @@ Public Class AHGPFunctionFactory
                         .Factory = CType(myFactory, IGPFunctionFactory)
                     End With
 
+                Case "CreateArcHydroConfig"
+                    myGPName = CType(myFunctionName, IGPName)
+                    With myGPName
+                        .Name = "CreateArcHydroConfig"
+                        .Category = "Arc Hydro Setup"
+                        .Description = "Arc Hydro New Arc Hydro Configuration function"
+                        .DisplayName = "Create Arc Hydro Configuration"
+                        .Factory = CType(myFactory, IGPFunctionFactory)
+                    End With
+
+                Case "OpenArcHydroConfig"
+                    myGPName = CType(myFunctionName, IGPName)
+                    With myGPName
+                        .Name = "OpenArcHydroConfig"
+                        .Category = "Arc Hydro Setup"
+                        .Description = "Arc Hydro Open Arc Hydro Configuration function"
+                        .DisplayName = "Open Arc Hydro Configuration"
+                        .Factory = CType(myFactory, IGPFunctionFactory)
+                    End With
+
+                Case "CreateTargetLocations"
+                    myGPName = CType(myFunctionName, IGPName)
+                    With myGPName
+                        .Name = "CreateTargetLocations"
+                        .Category = "Arc Hydro Setup"
+                        .Description = "Arc Hydro Create Arc Hydro Locations"
+                        .DisplayName = "Create Target Locations"
+                        .Factory = CType(myFactory, IGPFunctionFactory)
+                    End With
+
                 Case "CreateDrainageLineStructures"
                     myGPName = CType(myFunctionName, IGPName)
                     With myGPName
@@ -899,6 +941,16 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro DrainageLine from Stream function"
                         .DisplayName = "Drainage Line from Stream"
+                        .Factory = CType(myFactory, IGPFunctionFactory)
+                    End With
+
+                Case "RiverLineCleanUp"
+                    myGPName = CType(myFunctionName, IGPName)
+                    With myGPName
+                        .Name = "RiverLineCleanUp"
+                        .Category = "Terrain Preprocessing"
+                        .Description = "Arc Hydro River Line Cleanup function"
+                        .DisplayName = "River Line Cleanup"
                         .Factory = CType(myFactory, IGPFunctionFactory)
                     End With
 
@@ -2234,6 +2286,9 @@ Public Class AHGPFunctionFactory
             ' call returns Nothing instead of a tool entry.
             myArray.Add(GetFunctionName("SetTargetLocations"))
             myArray.Add(GetFunctionName("SetBatchTargetLocations"))
+            myArray.Add(GetFunctionName("CreateArcHydroConfig"))
+            myArray.Add(GetFunctionName("OpenArcHydroConfig"))
+            myArray.Add(GetFunctionName("CreateTargetLocations"))
             myArray.Add(GetFunctionName("CreateDrainageLineStructures"))
             myArray.Add(GetFunctionName("DEMReconditioning"))
             myArray.Add(GetFunctionName("DEMReconditioningfromStreamGrid"))
@@ -2250,6 +2305,7 @@ Public Class AHGPFunctionFactory
             myArray.Add(GetFunctionName("SinkSelection"))
             myArray.Add(GetFunctionName("LevelDEM"))
             myArray.Add(GetFunctionName("DrainageLineFromStream"))
+            myArray.Add(GetFunctionName("RiverLineCleanUp"))
             myArray.Add(GetFunctionName("StreamSegmentationFromDrainageLine"))
             myArray.Add(GetFunctionName("CombineStreamLinkAndSinkLink"))
             myArray.Add(GetFunctionName("DrainagePointProcessing"))
