@@ -9,11 +9,11 @@ Imports ESRI.PRIREFEN.FendeTo
 ' 001's framework extension and the toolbox, a document is open, and each command gets OnCreate(application) and
 ' OnClick. The modal forms and messages the commands open are recorded and closed by the start's DialogWatcher.
 Public Class FendeToTests
-    Private Shared ReadOnly Dir As String = NewFolder()
+    Friend Shared ReadOnly Dir As String = NewFolder()
     Private Shared ReadOnly App As IApplication = StartApp()
     Private Const NoLicence As String = "Please activate Spatial Analyst license and try again!"
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim d As String = IO.Path.Combine(IO.Path.GetTempPath(), "hms007_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(d)
         Return d
@@ -34,7 +34,7 @@ Public Class FendeToTests
     ' Clicks a command of this part as the start does, in a freshly started application with the document open (the
     ' commands keep their layers and settings in shared state); returns the dialogs seen.
     ' onDialog may fill in and accept a form before the watcher closes it; layers (paths) go into the focus map first.
-    Private Shared Function Run(ByVal className As String, Optional ByVal onDialog As Action(Of Form) = Nothing, Optional ByVal layers As String() = Nothing) As IList(Of Host.DialogWatcher.Dialog)
+    Friend Shared Function Run(ByVal className As String, Optional ByVal onDialog As Action(Of Form) = Nothing, Optional ByVal layers As String() = Nothing) As IList(Of Host.DialogWatcher.Dialog)
         Dim cmd As ICommand = CType(Activator.CreateInstance(Part.GetType("ESRI.PRIREFEN.FendeTo." & className, True)), ICommand)
         Using w As New Host.DialogWatcher()
             If onDialog IsNot Nothing Then AddHandler w.DialogSeen, Sub(d) onDialog(Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Visible AndAlso f.Modal))
@@ -57,7 +57,7 @@ Public Class FendeToTests
         End Using
     End Function
 
-    Private Shared Sub AssertSeen(ByVal seen As IList(Of Host.DialogWatcher.Dialog), ByVal expected As String)
+    Friend Shared Sub AssertSeen(ByVal seen As IList(Of Host.DialogWatcher.Dialog), ByVal expected As String)
         Assert.True(seen.Any(Function(d) d.ToString().Contains(expected)),
                     "expected '" & expected & "' in: " & String.Join(" / ", seen.Select(Function(d) d.ToString())))
     End Sub
@@ -197,7 +197,7 @@ Public Class FendeToTests
 
     ' A shapefile made in a new folder (returned): fields as "NAME:I NAME:D NAME:S" (integer, double, text); each row
     ' holds the coordinates (x, y, x, y, ...) and then the values.
-    Private Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()(), Optional ByVal folder As String = Nothing) As String
+    Friend Shared Function Shapes(ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()(), Optional ByVal folder As String = Nothing) As String
         If folder Is Nothing Then folder = NewFolder()
         IO.Directory.CreateDirectory(folder)
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(folder, 0), IFeatureWorkspace)
@@ -206,7 +206,7 @@ Public Class FendeToTests
     End Function
 
     ' Sets text boxes of a form by name and clicks its button of that name.
-    Private Shared Sub Fill(ByVal f As Form, ByVal button As String, ParamArray ByVal nameValues() As String)
+    Friend Shared Sub Fill(ByVal f As Form, ByVal button As String, ParamArray ByVal nameValues() As String)
         For i As Integer = 0 To nameValues.Length - 1 Step 2
             f.Controls.Find(nameValues(i), True)(0).Text = nameValues(i + 1)
         Next
@@ -302,7 +302,7 @@ Public Class FendeToTests
     End Sub
 
     ' The values of a field of a shapefile, in the order of its features.
-    Private Shared Function Values(ByVal shp As String, ByVal field As String) As List(Of Object)
+    Friend Shared Function Values(ByVal shp As String, ByVal field As String) As List(Of Object)
         Dim fc As IFeatureClass = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.GetDirectoryName(shp), 0), IFeatureWorkspace).OpenFeatureClass(IO.Path.GetFileNameWithoutExtension(shp))
         Dim l As New List(Of Object)
         Dim c As IFeatureCursor = fc.Search(Nothing, False)
@@ -348,7 +348,7 @@ Public Class FendeToTests
     End Function
 
     ' A 2 x 2 ESRI ASCII grid of cells of 10 from (0, 0) (a new folder).
-    Private Shared Function Grid(ByVal name As String) As String
+    Friend Shared Function Grid(ByVal name As String) As String
         Dim path As String = IO.Path.Combine(NewFolder(), name & ".asc")
         IO.File.WriteAllText(path, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "10 20" & vbLf & "30 40" & vbLf)
         Return path

@@ -1,0 +1,58 @@
+Imports System.Windows.Forms
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.PRIREFEN.FendeTo
+Imports ESRI.ArcGIS.Geometry
+
+' The jobs of part 007 that need a node of its configuration (BrinoDor.xml) or a join mended: each run from its
+' command as the start clicks it, its layer form accepted, on data made here.
+Public Class HmsConfigJoinsTests
+
+    ' Accepts the layer form (frmInputs) as a user does: each layer list set to the layer its label names.
+    Private Shared Sub OK(ByVal f As Form)
+        If f.GetType().Name <> "frmInputs" Then Return
+        For i As Integer = 1 To 20
+            Dim cbo = f.Controls.Find("CBOAPINPUT" & i, True), lbl = f.Controls.Find("LBLAPINPUT" & i, True)
+            If cbo.Length = 0 OrElse lbl.Length = 0 Then Continue For
+            Dim c As ComboBox = CType(cbo(0), ComboBox)
+            Dim ix As Integer = c.FindStringExact(lbl(0).Text.Trim())
+            If ix < 0 Then ix = c.FindStringExact(lbl(0).Text.Trim() & ".asc")
+            If ix >= 0 Then c.SelectedIndex = ix
+        Next
+        CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+    End Sub
+
+    ' Copies each dataset (shapefile or grid) into a new folder with a projected coordinate system in meters (a .prj
+    ' beside it); returns the copies' paths.
+    Private Shared Function Projected(ByVal ParamArray paths() As String) As String()
+        Dim d As String = FendeToTests.NewFolder()
+        For Each p As String In paths
+            For Each f As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(p), IO.Path.GetFileNameWithoutExtension(p) & ".*")
+                IO.File.Copy(f, IO.Path.Combine(d, IO.Path.GetFileName(f)))
+            Next
+            IO.File.WriteAllText(IO.Path.Combine(d, IO.Path.GetFileNameWithoutExtension(p) & ".prj"), "PROJCS[""NAD_1983_UTM_Zone_14N"",GEOGCS[""GCS_North_American_1983"",DATUM[""D_North_American_1983"",SPHEROID[""GRS_1980"",6378137.0,298.257222101]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-99.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]")
+        Next
+        Return paths.Select(Function(p) IO.Path.Combine(d, IO.Path.GetFileName(p))).ToArray()
+    End Function
+
+    ' A 2 x 2 ESRI ASCII grid of cells of 500 from (0, 0), falling to the south-east (a new folder).
+    Private Shared Function Grid(ByVal name As String) As String
+        Dim path As String = IO.Path.Combine(FendeToTests.NewFolder(), name & ".asc")
+        IO.File.WriteAllText(path, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 500" & vbLf & "NODATA_value -9999" & vbLf & "100 90" & vbLf & "90 80" & vbLf)
+        Return path
+    End Function
+
+    ' TR55 Flow Path Segments: its new FlowBreakPoints layer goes to the project's vector location (empty in the
+    ' configuration: the document's geodatabase, Layers): two break points on the longest flow path.
+    <Fact>
+    Public Sub TR55Segments_WritesTheBreakPointsIntoTheVectorLocation()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = Projected(FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 1000, 1000, 1000, 0, 0, 0}, 101}}, d),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I", {New Object() {New Double() {100, 500, 400, 900}, 201, 101}}, d),
+                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I", {New Object() {New Double() {50, 950, 500, 500, 950, 50}, 401, 101}}, d),
+                      Grid("RawDEM"), Grid("FlowDirGrid"))
+        Dim seen = FendeToTests.Run("TR55Segments", AddressOf OK, layers)
+        FendeToTests.AssertSeen(seen, "TR55 Flow Path Segments successfully completed.")
+        Dim out As String = IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers", "FlowBreakPoints999.shp")
+        Assert.Equal({"AA", "BB"}, FendeToTests.Values(out, "NAME").Cast(Of String)())
+    End Sub
+End Class
