@@ -9,7 +9,7 @@ Imports ESRI.PRIREFEN.ApUtilities
 ' The jobs of 018 run as the host runs them: the application with the framework's extension, the command's OnCreate
 ' and OnClick, the dialogs closed (or answered) by the start program's DialogWatcher. The commands load
 ' ApUtilitiesConfig.xml from beside the part's dll.
-Public Class ApUtilitiesTests
+Partial Public Class ApUtilitiesTests
 
     Private Shared Function NewFolder() As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "apu018_" & Guid.NewGuid().ToString("N"))
@@ -156,13 +156,6 @@ Public Class ApUtilitiesTests
     End Sub
 
     <Fact>
-    Public Sub TransferFieldValues_WithoutItsFunctionInTheConfig_SaysSo()
-        Dim app As IApplication = StartApp(NewFolder())
-        Dim seen = Click(New ApTransferFieldValues, app)
-        Assert.Equal("TransferFieldValues function definition node is not found under ApUtilities", seen.First().Text)
-    End Sub
-
-    <Fact>
     Public Sub UniqueIDSwitch_TurnsTheEditorsUniqueIDManagerOff_AndSaysWhenThereIsNoEditor()
         Dim app As IApplication = StartApp(NewFolder())
         Assert.Equal("Assign UniqueID: Could not find the editor.", Click(New ApUniqueIDSwitch, app).Single().ToString())
@@ -210,7 +203,7 @@ Public Class ApUtilitiesTests
         Assert.Empty(Click(New ApResetTargets, app))
     End Sub
 
-    ' The menus and the toolbar name the part's commands and menus by ProgID; ApCreateIDTables stands nowhere.
+    ' The menus and the toolbar name the part's commands and menus by ProgID.
     <Fact>
     Public Sub MenusAndToolbar_NameThePartsCommands()
         Dim progIds = GetType(ApAddNewMap).Assembly.GetTypes().
@@ -226,7 +219,7 @@ Public Class ApUtilitiesTests
             Next
         Next
         Assert.Equal(15, items.Count)
-        Assert.Equal({"ESRI.PRIREFEN.ApUtilities.ApCreateIDTables"}, items.Where(Function(id) Not progIds.Contains(id)).ToArray())
+        Assert.Empty(items.Where(Function(id) Not progIds.Contains(id)))
     End Sub
     ' Without its function in the config, the export asks whether to go on unconfigured; on Yes it asks for the layer.
     <Fact>

@@ -9,7 +9,7 @@ Public Class AHConnectivityTests
     Private Const P As String = "ESRI.PRIREFEN.AHConnectivity."
 
     ' The toolbar holds the menu and the HEP tools; the menu holds the connectivity commands. Every item is a
-    ' command of this part, but for HydraulicElementID, which the menu names and no class of the part is.
+    ' command of this part.
     <Fact>
     Public Sub ToolbarAndMenu_AreRegistered_AndTheirItemsAreTheCommands()
         Host.Session.Start()
@@ -18,7 +18,7 @@ Public Class AHConnectivityTests
         Dim menu As New MenuSurfaceConnectivity
         Dim ids As List(Of String) = Items(menu)
         Assert.Equal({"DataManagement", "HydraulicElementID", "SnapJunctions", "ConnectHydroJunctions", "CatJunctionConnectivity", "EdgeJunctionConnectivity"}.Select(Function(s) P & s), ids)
-        For Each id As String In Items(bar).Skip(1).Concat(ids.Where(Function(s) s <> P & "HydraulicElementID"))
+        For Each id As String In Items(bar).Skip(1).Concat(ids)
             Assert.NotNull(Host.Session.Commands.FindItem(id).AsCommand)
         Next
     End Sub

@@ -1,5 +1,6 @@
-' Written for the build: the project's XML viewer control (ESRI.PRIREFEN.ApXMLCtrl.ApXMLCtrl) that ApXMLForm hosts;
-' its source is not in the project, so this holds the members the form uses: a tree of the document's nodes.
+' Written for the build: the project's XML viewer control (ESRI.PRIREFEN.ApXMLCtrl.ApXMLCtrl) that 018's ApXMLForm hosts;
+' its source is not in the project, so this holds the members the form uses: a tree of the document's nodes, and
+' frmView (which opens frmEdit) on the node the user picks.
 Imports System.Windows.Forms
 Imports System.Xml
 
@@ -9,7 +10,7 @@ Public Class ApXMLCtrl
 
     Private ReadOnly tlbTools As New ToolStrip
     Private ReadOnly lblLocation As New Label
-    Private ReadOnly tvwXML As New TreeView
+    Private WithEvents tvwXML As New TreeView
 
     Public Property pApXMLMgr As ApXmlMgr
     Public Property IsInWindow As Boolean = True
@@ -54,5 +55,11 @@ Public Class ApXMLCtrl
         Next
         Return tn
     End Function
+
+    Private Sub tvwXML_AfterSelect(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles tvwXML.AfterSelect
+        Dim oView As New frmView
+        oView.FilllvwInfo(CType(e.Node.Tag, XmlNode), e.Node)
+        oView.Show(FindForm())
+    End Sub
 End Class
 End Namespace
