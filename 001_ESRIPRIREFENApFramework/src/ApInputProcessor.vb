@@ -668,14 +668,14 @@ Public Class ApInputProcessor
                             input.LayerType <> ApLayer.ApLayerType.TerrainLayer AndAlso
                             input.LayerType <> ApLayer.ApLayerType.ImageServerLayer AndAlso
                             input.LayerType <> ApLayer.ApLayerType.MosaicLayer Then
-                            If input.pTable IsNot Nothing Then
+                            If input0.pTable IsNot Nothing Then
                                 'now can all the fields be detected??
                                 lResult = pUtils.AllFieldsOk(pApProgMgr.pApp,
                                                              input0,
                                                              input.Fields,
                                                              pInputWk,
                                                              sErrMsg)
-                            ElseIf input.pLayer IsNot Nothing AndAlso TypeOf (input.pLayer) Is ESRI.ArcGIS.Carto.IFeatureLayer Then
+                            ElseIf input0.pLayer IsNot Nothing AndAlso TypeOf (input0.pLayer) Is ESRI.ArcGIS.Carto.IFeatureLayer Then
                                 'now can all the fields be detected??
                                 lResult = pUtils.AllFieldsOk(pApProgMgr.pApp,
                                                              input0,

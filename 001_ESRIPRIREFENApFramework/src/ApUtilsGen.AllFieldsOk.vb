@@ -7,8 +7,8 @@ Partial Public Class ApUtilsGen
 
     ''' <summary>
     ''' Checks an ApLayer's table (its pTable, else its feature layer's feature class) against
-    ''' cFields and sets each ApField's FieldExist. A missing field whose MustExist is E_Yes is an
-    ''' error on an input layer and is added to an output layer; a missing Required field is added to
+    ''' cFields and sets each ApField's FieldExist and index (its position in that table). A missing
+    ''' field whose MustExist is E_Yes is an error on an input layer and is added to an output layer; a missing Required field is added to
     ''' the table (CheckOrCreate, and the parts that pass their missing Required fields); other
     ''' missing fields are skipped. Returns 0 when every
     ''' field passes, else the number of fields in error, listed in sMsg.
@@ -32,7 +32,8 @@ Partial Public Class ApUtilsGen
         End If
         For Each oField As ApField In cFields.Values
             If oField Is Nothing Then Continue For
-            oField.FieldExist = (pTable.FindField(oField.Name) >= 0)
+            oField.index = pTable.FindField(oField.Name)
+            oField.FieldExist = (oField.index >= 0)
             If oField.FieldExist Then Continue For
             If oField.MustExist = ApField.ApFieldMustExist.E_Yes AndAlso oApLayer.ForInput Then
                 nErrors += 1
@@ -40,7 +41,8 @@ Partial Public Class ApUtilsGen
             ElseIf oField.Required OrElse oField.MustExist = ApField.ApFieldMustExist.E_Yes Then
                 Try
                     pTable.AddField(Me.CreateIField(oField.Name, oField.FieldType, oField.AliasName, , True, oField.FieldWidth, oField.FieldWidth, oField.Decimals))
-                    oField.FieldExist = (pTable.FindField(oField.Name) >= 0)
+                    oField.index = pTable.FindField(oField.Name)
+                    oField.FieldExist = (oField.index >= 0)
                 Catch ex As Exception
                     ApConfigBasic.write2Log("AllFieldsOk: " & oField.Name & ", " & ex.Message)
                 End Try
