@@ -221,7 +221,7 @@ Public Class FendeToTests
                                {New Object() {Square(0, 0), "W1", "G1", 2.5}, New Object() {Square(10, 0), "W2", "G1"}})
         Dim met As String = IO.Path.Combine(NewFolder(), "storm.met")
         Run("SpecifiedHyetograph", Sub(f)
-                                       If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                       HmsConfigJoinsTests.OK(f)
                                        If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
                                    End Sub, {subbasins})
         Dim metLines As String() = IO.File.ReadAllLines(met)
@@ -283,7 +283,7 @@ Public Class FendeToTests
                       Shapes("GagePoint", esriGeometryType.esriGeometryPoint, "NAME:S LATDMS:S LONGDMS:S", {New Object() {New Double() {2, 2}, "G1", "30_30_0", "-97_30_36"}})}
         Dim met As String = IO.Path.Combine(NewFolder(), "idw.met")
         Run("InverseDistance", Sub(f)
-                                   If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                   HmsConfigJoinsTests.OK(f)
                                    If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
                                End Sub, layers)
         Dim gage As String() = IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))
@@ -333,7 +333,7 @@ Public Class FendeToTests
                       Shapes("GagePoly", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "G1", 11}})}
         Dim met As String = IO.Path.Combine(NewFolder(), "weights.met")
         Dim seen = Run("GageWeights", Sub(f)
-                                          If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                          HmsConfigJoinsTests.OK(f)
                                           If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
                                       End Sub, layers)
         AssertSeen(seen, "Intersect_analysis")

@@ -8,7 +8,7 @@ Imports ESRI.ArcGIS.Geometry
 Public Class HmsConfigJoinsTests
 
     ' Accepts the layer form (frmInputs) as a user does: each layer list set to the layer its label names.
-    Private Shared Sub OK(ByVal f As Form)
+    Friend Shared Sub OK(ByVal f As Form)
         If f.GetType().Name <> "frmInputs" Then Return
         For i As Integer = 1 To 20
             Dim cbo = f.Controls.Find("CBOAPINPUT" & i, True), lbl = f.Controls.Find("LBLAPINPUT" & i, True)
