@@ -96,10 +96,12 @@ Partial Public Class ArcHydroOp
 
             pApLayerHydroJunction = apLayers.GetApLayerByTagName("HydroJunction")
             layerJunction = pApLayerHydroJunction.pLayer
+            pApLayerHydroJunction.Fields.UpdateFieldsIndex(CType(layerJunction.FeatureClass, ITable))
             junctionHydroIDFieldNum = pApLayerHydroJunction.Fields.GetApFieldByTagName("HYDROID").index
 
             pApLayerDrainagePoint = apLayers.GetApLayerByTagName("DrainagePoint")
             lyrDrainagePoint = pApLayerDrainagePoint.pLayer
+            pApLayerDrainagePoint.Fields.UpdateFieldsIndex(CType(lyrDrainagePoint.FeatureClass, ITable))
             drainPointDrainIDIndex = pApLayerDrainagePoint.Fields.GetApFieldByTagName("DRAINID").index
 
             Dim dblConv As Double = 1

@@ -121,6 +121,7 @@ namespace Host
                 var p = parameters.Element(i) as IGPParameter;
                 var edit = p as IGPParameterEdit;
                 if (p == null || edit == null) continue;
+                text = Keyword(p.Domain as IGPCodedValueDomain, text);
                 IGPValue v = null;
                 if (p.DataType != null) { try { v = p.DataType.CreateValue(text); } catch { v = null; } }
                 if (v == null && p.Value != null) { v = p.Value; v.SetAsText(text); }
@@ -158,6 +159,18 @@ namespace Host
                 text.Add(v is IGPValue g ? g.GetAsText() : Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture));
             }
             return Run(toolName, text, s => { });
+        }
+
+        /// <summary>As the host's tool dialog: a code's name (a keyword such as OVERWRITE_YES) stands for its value;
+        /// any other text stays.</summary>
+        private static string Keyword(IGPCodedValueDomain domain, string text)
+        {
+            if (domain == null) return text;
+            for (int k = 0; k < domain.CodeCount; k++)
+                if (string.Equals(domain.Value(k).GetAsText(), text, StringComparison.OrdinalIgnoreCase)) return text;
+            for (int k = 0; k < domain.CodeCount; k++)
+                if (string.Equals(domain.Name(k), text, StringComparison.OrdinalIgnoreCase)) return domain.Value(k).GetAsText();
+            return text;
         }
 
         private static void Write(IGPMessages messages, Action<string> write)

@@ -3,11 +3,12 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     public class GPBoolean : IGPBoolean
     {
-        public bool Value { get; set; }
+        private bool _value;
         private bool _empty = true;
+        public bool Value { get { return _value; } set { _value = value; _empty = false; } }
         public IGPDataType DataType { get { return new GPBooleanTypeClass(); } }
         public bool IsEmpty() { return _empty; }
-        public void Empty() { _empty = true; Value = default(bool); }
+        public void Empty() { _empty = true; _value = default(bool); }
         public string GetAsText() { return _empty ? "" : Value ? "true" : "false"; }
         public IGPMessage SetAsText(string text)
         {

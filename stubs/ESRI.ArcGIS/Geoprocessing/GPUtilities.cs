@@ -127,8 +127,13 @@ namespace ESRI.ArcGIS.Geoprocessing
                     m = new GPMessage(esriGPMessageType.esriGPMessageTypeError, 735, (p.DisplayName ?? p.Name) + ": Value is required");
                 else if (p != null && p.Domain != null && v != null && !v.IsEmpty())
                 {
-                    var d = p.Domain.ValidateValue(v);
-                    if (d != null && d.IsError()) m = (GPMessage)d;
+                    // A list of values is checked member by member.
+                    var mv = v as IGPMultiValue;
+                    for (int k = 0; k < (mv == null ? 1 : mv.Count) && !m.IsError(); k++)
+                    {
+                        var d = p.Domain.ValidateValue(mv == null ? v : mv.get_Value(k));
+                        if (d != null && d.IsError()) m = (GPMessage)d;
+                    }
                 }
                 msgs.Add(m);
             }
@@ -177,7 +182,19 @@ namespace ESRI.ArcGIS.Geoprocessing
             queryFilter = null;
         }
 
-        public ESRI.ArcGIS.Carto.ILayer DecodeLayer(IGPValue value) { return FindMapLayer(value.GetAsText()); }
+        /// <summary>The layer of the map the value names, or the layer the geoprocessor's tools made of that name (MakeFeatureLayer),
+        /// or a new layer of the feature class or raster its catalog path names.</summary>
+        public ESRI.ArcGIS.Carto.ILayer DecodeLayer(IGPValue value)
+        {
+            var layer = FindMapLayer(value.GetAsText());
+            object view = null;
+            lock (GeoProcessor.Views) GeoProcessor.Views.TryGetValue(value.GetAsText(), out view);
+            layer = layer ?? view as ESRI.ArcGIS.Carto.ILayer;
+            if (layer != null) return layer;
+            var ds = OpenDatasetFromLocation(value.GetAsText());
+            if (ds is IFeatureClass) return new ESRI.ArcGIS.Carto.FeatureLayer { FeatureClass = (IFeatureClass)ds, Name = ds.Name };
+            return ds is IRasterDataset ? OpenRasterLayerFromString(value.GetAsText()) : null;
+        }
 
         public void DecodeRasterLayer(IGPValue value, out object rasterDataset)
         {

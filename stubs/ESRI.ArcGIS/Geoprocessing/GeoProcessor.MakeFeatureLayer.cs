@@ -48,7 +48,10 @@ namespace ESRI.ArcGIS.Geoprocessing
                 f.WhereClause = And(Where, f.WhereClause);
                 return f;
             }
-            private bool HasSelection { get { var s = SelectionSet; return s != null && s.Count > 0; } }
+            /// <summary>A selection tool selected nothing: the view then holds no features (until another selection).</summary>
+            internal bool SelectedNone;
+            public override ISelectionSet SelectionSet { get { return base.SelectionSet; } set { base.SelectionSet = value; SelectedNone = false; } }
+            private bool HasSelection { get { var s = SelectionSet; return s != null && (s.Count > 0 || SelectedNone); } }
             /// <summary>The features the where clause selects, whatever is selected.</summary>
             internal ICursor All(IQueryFilter filter) { return ((ITable)FeatureClass).Search(Filter(filter), false); }
             private ICursor Rows(IQueryFilter filter, bool update)

@@ -14,7 +14,8 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         /// <summary>SelectLayerByAttribute (in_layer, NEW_SELECTION/ADD_TO_SELECTION/REMOVE_FROM_SELECTION/
         /// SUBSET_SELECTION/SWITCH_SELECTION/CLEAR_SELECTION, where_clause): the layer's features the where clause
-        /// selects (all where there is none), joined fields included, combined with its selection.</summary>
+        /// selects (all where there is none), joined fields included, combined with its selection. A layer the tools made
+        /// of which nothing is selected then holds no features (as GetCount and the other tools see it).</summary>
         private IGeoProcessorResult ToolSelectLayerByAttribute(string name, IVariantArray values)
         {
             var layer = Named(values == null || values.Count < 1 ? null : values.Element(0)) as ESRI.ArcGIS.Carto.IFeatureLayer;
@@ -40,6 +41,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             }
             var set = new SelectionSet((Table)layer.FeatureClass, ids);
             selection.SelectionSet = set;
+            if (layer is LayerView view) view.SelectedNone = set.Count == 0 && type != "CLEAR_SELECTION";
             return Done(name, set.Count + " features selected.");
         }
 
@@ -47,7 +49,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         private static List<int> Matching(ESRI.ArcGIS.Carto.IFeatureLayer layer, string where)
         {
             var records = Records(layer, true);
-            if (string.IsNullOrWhiteSpace(where)) return records.Select(r => r.Key.OID).ToList();
+            if (string.IsNullOrWhiteSpace(where) || records.Count == 0) return records.Select(r => r.Key.OID).ToList();
             var dt = new DataTable { CaseSensitive = false, Locale = System.Globalization.CultureInfo.InvariantCulture };
             var names = records.Count == 0 ? new List<string>() : records[0].Value.Keys.ToList();
             foreach (var n in names)

@@ -10,7 +10,7 @@ namespace ESRI.ArcGIS.Geoprocessing
 {
     public partial class GeoProcessor
     {
-        /// <summary>SelectLayerByLocation (in_layer, INTERSECT/CONTAINS/CROSSED_BY_THE_OUTLINE_OF, select_features, search
+        /// <summary>SelectLayerByLocation (in_layer, INTERSECT/CONTAINS/WITHIN/ARE_IDENTICAL_TO/CROSSED_BY_THE_OUTLINE_OF, select_features, search
         /// distance (not used), NEW_SELECTION): the layer's features in that relation to one of the select features (their
         /// selected ones where they have a selection) become its selection. CROSSED_BY_THE_OUTLINE_OF: lines (a polygon's outline) crossing.</summary>
         private IGeoProcessorResult ToolSelectLayerByLocation(string name, IVariantArray values)
@@ -29,6 +29,8 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 case "": case "INTERSECT": test = (a, b) => a.Intersects(b); break;
                 case "CONTAINS": test = (a, b) => a.Covers(b); break;
+                case "WITHIN": test = (a, b) => a.CoveredBy(b); break;
+                case "ARE_IDENTICAL_TO": test = (a, b) => a.EqualsTopologically(b); break;
                 case "CROSSED_BY_THE_OUTLINE_OF": test = (a, b) => outline(a).Crosses(outline(b)); break;
                 default: throw Failure(name, "The relationship " + Text(values, 1) + " is not valid here.");
             }
@@ -40,6 +42,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             if (type != "" && type != "NEW_SELECTION") throw Failure(name, "The selection type " + Text(values, 4) + " is not available here.");
             var set = new SelectionSet((Table)layer.FeatureClass, found);
             ((ESRI.ArcGIS.Carto.IFeatureSelection)layer).SelectionSet = set;
+            if (layer is LayerView view) view.SelectedNone = set.Count == 0;
             return Done(name, set.Count + " features selected.");
         }
 

@@ -78,7 +78,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var f = (IFieldEdit)((IClone)input.Fields.Field(i)).Clone();
                 if (f.Type == esriFieldType.esriFieldTypeOID || f.Type == esriFieldType.esriFieldTypeGeometry) continue;
                 string n = f.Name;
-                for (int k = 1; fields.FindField(n) >= 0; k++) n = f.Name + "_" + k;
+                for (int k = 1; Enumerable.Range(0, fields.FieldCount).Any(j => string.Equals(fields.Field(j).Name, n, System.StringComparison.OrdinalIgnoreCase)); k++) n = f.Name + "_" + k;
                 f.Name_2 = n;
                 fields.AddField((IField)f);
                 pairs.Add(new KeyValuePair<string, int>(n, i));

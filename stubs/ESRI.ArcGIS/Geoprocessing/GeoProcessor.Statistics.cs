@@ -11,49 +11,81 @@ namespace ESRI.ArcGIS.Geoprocessing
     {
         /// <summary>Statistics (in_table, out_table, "field STAT" ";"-separated with STAT one of SUM MEAN MIN MAX RANGE
         /// STD COUNT FIRST LAST, case fields ";"-separated): a new table with a row for each set of case values (one row
-        /// without case fields): the case fields, FREQUENCY and a field STAT_field for each statistic.</summary>
+        /// without case fields): the case fields, FREQUENCY and a field STAT_field for each statistic. On a layer or view
+        /// with joins the fields are "table.field" of its own and the joined tables, named table_field in the output.</summary>
         private IGeoProcessorResult ToolStatistics(string name, IVariantArray values)
         {
             var input = InputTable(name, values, 0);
-            var stats = new List<KeyValuePair<int, string>>();
+            // A layer or view with joins: its fields and the joined ones by "table.field"; the output names them
+            // "table_field", as the host does.
+            object view = Named(values.Element(0));
+            var joins = JoinsOf(view);
+            Func<string, Column> column = f =>
+            {
+                if (joins.Count == 0)
+                {
+                    int i = input.FindField(f);
+                    return i < 0 ? null : new Column { Field = input.Fields.Field(i), Name = input.Fields.Field(i).Name.Replace('.', '_'), Get = r => ((IRowBuffer)r.Key)[i] };
+                }
+                int dot = f.LastIndexOf('.');
+                string table = dot > 0 ? f.Substring(0, dot) : null, field = f.Substring(dot + 1);
+                var owners = new List<KeyValuePair<string, IFields>> { new KeyValuePair<string, IFields>(NameOf(view), input.Fields) };
+                owners.AddRange(joins.Select(j => new KeyValuePair<string, IFields>(j.Name, j.Table.Fields)));
+                foreach (var o in owners)
+                {
+                    int i = o.Value.FindField(field);
+                    if (i < 0 || (table != null && !string.Equals(table, o.Key, StringComparison.OrdinalIgnoreCase))) continue;
+                    string key = o.Key + "." + o.Value.Field(i).Name;
+                    return new Column { Field = o.Value.Field(i), Name = key.Replace('.', '_'), Get = r => r.Value.TryGetValue(key, out var x) ? x : DBNull.Value };
+                }
+                return null;
+            };
+            var stats = new List<KeyValuePair<Column, string>>();
             foreach (var item in Text(values, 2).Split(';'))
             {
                 var p = item.Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
                 if (p.Length == 0) continue;
-                int i = input.FindField(p[0]);
+                var col = column(p[0]);
                 string stat = p.Length > 1 ? p[1].ToUpperInvariant() : "";
-                if (i < 0) throw Failure(name, "The field " + p[0] + " does not exist.");
+                if (col == null) throw Failure(name, "The field " + p[0] + " does not exist.");
                 if (!new[] { "SUM", "MEAN", "MIN", "MAX", "RANGE", "STD", "COUNT", "FIRST", "LAST" }.Contains(stat)) throw Failure(name, "The statistic " + stat + " is not valid.");
-                stats.Add(new KeyValuePair<int, string>(i, stat));
+                stats.Add(new KeyValuePair<Column, string>(col, stat));
             }
-            var cases = new List<int>();
+            var cases = new List<Column>();
             foreach (var c in Text(values, 3).Split(';'))
             {
                 if (c.Trim().Length == 0) continue;
-                int i = input.FindField(c.Trim());
-                if (i < 0) throw Failure(name, "The case field " + c.Trim() + " does not exist.");
-                cases.Add(i);
+                var col = column(c.Trim());
+                if (col == null) throw Failure(name, "The case field " + c.Trim() + " does not exist.");
+                cases.Add(col);
             }
             // The rows by their case values, in the order of the values.
             var groups = new SortedDictionary<string, List<object[]>>(StringComparer.Ordinal);
-            var cursor = input is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : input.Search(null, false);
-            for (var r = cursor.NextRow(); r != null; r = cursor.NextRow())
+            var rows = new List<KeyValuePair<IRow, Dictionary<string, object>>>();
+            if (joins.Count > 0) rows = Records(view, false);
+            else
             {
-                var v = Enumerable.Range(0, input.Fields.FieldCount).Select(i => ((IRowBuffer)r)[i]).ToArray();
-                string key = string.Join("\u0001", cases.Select(i => v[i] is IComparable && !(v[i] is string) ? Convert.ToDouble(v[i]).ToString("000000000000000.000000000", System.Globalization.CultureInfo.InvariantCulture) : Convert.ToString(v[i])));
+                var cursor = input is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : input.Search(null, false);
+                for (var r = cursor.NextRow(); r != null; r = cursor.NextRow()) rows.Add(new KeyValuePair<IRow, Dictionary<string, object>>(r, null));
+            }
+            foreach (var r in rows)
+            {
+                // The case values, then the statistics' values.
+                var v = cases.Concat(stats.Select(x => x.Key)).Select(col => col.Get(r)).ToArray();
+                string key = string.Join("\u0001", v.Take(cases.Count).Select(x => x is IComparable && !(x is string) ? Convert.ToDouble(x).ToString("000000000000000.000000000", System.Globalization.CultureInfo.InvariantCulture) : Convert.ToString(x)));
                 if (!groups.TryGetValue(key, out var list)) groups[key] = list = new List<object[]>();
                 list.Add(v);
             }
             if (groups.Count == 0 && cases.Count == 0) groups[""] = new List<object[]>();
             var fields = new Fields();
-            foreach (var i in cases) { var f = (Field)((IClone)input.Fields.Field(i)).Clone(); f.Name = f.Name.Replace('.', '_'); fields.AddField(f); }
+            foreach (var c in cases) { var f = (Field)((IClone)c.Field).Clone(); f.Name = c.Name; fields.AddField(f); }
             fields.AddField(new Field { Name = "FREQUENCY", Type = esriFieldType.esriFieldTypeInteger, Length = 9 });
-            foreach (var s in stats)
+            foreach (var st in stats)
             {
-                var src = input.Fields.Field(s.Key);
-                var f = s.Value == "FIRST" || s.Value == "LAST" ? (Field)((IClone)src).Clone()
-                    : new Field { Type = s.Value == "COUNT" ? esriFieldType.esriFieldTypeInteger : esriFieldType.esriFieldTypeDouble, Length = s.Value == "COUNT" ? 9 : 19, Scale = s.Value == "COUNT" ? 0 : 11 };
-                f.Name = s.Value + "_" + src.Name.Replace('.', '_');
+                var src = st.Key.Field;
+                var f = st.Value == "FIRST" || st.Value == "LAST" ? (Field)((IClone)src).Clone()
+                    : new Field { Type = st.Value == "COUNT" ? esriFieldType.esriFieldTypeInteger : esriFieldType.esriFieldTypeDouble, Length = st.Value == "COUNT" ? 9 : 19, Scale = st.Value == "COUNT" ? 0 : 11 };
+                f.Name = st.Value + "_" + st.Key.Name;
                 fields.AddField(f);
             }
             string outName;
@@ -64,11 +96,11 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var v = output.NewValues();
                 v[output.OidIndex] = output.NewOid();
                 int k = output.FieldList.FindField("FREQUENCY") - cases.Count;
-                for (int c = 0; c < cases.Count; c++) v[k + c] = g.Count > 0 ? g[0][cases[c]] : DBNull.Value;
+                for (int c = 0; c < cases.Count; c++) v[k + c] = g.Count > 0 ? g[0][c] : DBNull.Value;
                 v[k + cases.Count] = g.Count;
                 for (int s = 0; s < stats.Count; s++)
                 {
-                    var all = g.Select(r => r[stats[s].Key]).ToList();
+                    var all = g.Select(r => r[cases.Count + s]).ToList();
                     var nums = all.Where(x => x != null && !(x is DBNull)).Select(x => { double d; return double.TryParse(Convert.ToString(x, System.Globalization.CultureInfo.InvariantCulture), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture, out d) ? (double?)d : null; }).Where(d => d.HasValue).Select(d => d.Value).ToList();
                     object value;
                     switch (stats[s].Value)
@@ -97,6 +129,14 @@ namespace ESRI.ArcGIS.Geoprocessing
             }
             output.Save();
             return Done(name);
+        }
+
+        /// <summary>A field Statistics reads: its definition, its name in the output and its value in a row.</summary>
+        private sealed class Column
+        {
+            internal IField Field;
+            internal string Name;
+            internal Func<KeyValuePair<IRow, Dictionary<string, object>>, object> Get;
         }
     }
 }
