@@ -51,12 +51,13 @@ Partial Public Class ArcHydroOp
             ' trace, then the report. Each step receives the table returned by the one before.
             ' An exception skips the remaining steps.
             htParams = ArcHydroOp.GetLinearRefCodeAndMeasure(pPoint, pMap, htParams, "", "NHDTrace", "", Nothing)
-            htParams = ArcHydroOp.doNHDTrace(pPoint, pMap, sLayers, intDir, htParams, pMapNet, Nothing, "", Nothing)
+            htParams = ArcHydroOp.doNHDTrace(pPoint, pMap, sLayers, intDir, htParams, "NHDTrace", pMapNet, exMessage, messages)
             htParams = ArcHydroOp.BuildTraceReport(pMap, sLayers, intDir, htParams, sRelatedLayers, sUploadedLayer, Nothing)
         Catch ex As Exception
             ' Errors are stored under the class name as the message plus the stack trace, not
             ' under RETURNCODE.
             ApConfigBasic.HashtableAddValue(htParams, _ClassName, ex.Message & "," & ex.StackTrace, False)
+            exMessage = ex.Message
             ApConfig.Write2Log("doStreamstatsNHDTrace: " & ex.Message, False, -1L, True, "", Nothing)
         Finally
             If (ApDebug And 1) = 1 Then

@@ -383,12 +383,18 @@ Public Class AHTraceFromOutlet
 
             '=======================================================
 
-            Dim pPoint As IPoint
-
-            Dim pMap As IMap
-            Dim pLayerName As String
-            Dim nDirection As Integer
-            Dim localDSDic1 As Hashtable
+            ' The trace starts at the outlet point (the first feature of the outlet point input), in the focus map, on
+            ' the network named (the trace reads its name as NetworkName), in the direction of the trace type; the
+            ' layers traced are the network's configured ones.
+            m_gpUtilities.DecodeFeatureLayer(pGPValueWatershedPoint, pFeatureClass, Nothing)
+            Dim pPoint As IPoint = CType(pFeatureClass.Search(Nothing, False).NextFeature.ShapeCopy, IPoint)
+            Dim pMap As IMap = m_apProgMgr.pMap
+            Dim pLayerName As String = ""
+            Dim nDirection As Integer = CInt(traceType.GetAsText)
+            Dim localDSDic1 As New Hashtable
+            localDSDic1("NetworkName") = layer_name.GetAsText
+            ' The trace reads its network's settings under the configuration node of the session (the tool's).
+            ESRI.PRIREFEN.ApHydro.ApConfig.ConfigNodeName = m_configNodeName
 
             ArcHydroOp.doStreamstatsNHDTrace(pPoint, pMap, pLayerName, nDirection, localDSDic1, "", "",
                                               Nothing,

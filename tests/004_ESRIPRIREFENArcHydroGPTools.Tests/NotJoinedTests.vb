@@ -68,4 +68,36 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.True(IO.File.Exists(IO.Path.Combine(basin, "basin.ahd")))
         Assert.Contains("CreateArcHydroConfig_archydro", String.Join(vbLf, lines))
     End Sub
+
+    ' Trace From Outlet traces the network named from the outlet point, on the network's line layer in the map
+    ' (HydroEdge, configured under NHDTrace): geometric networks are not in the host stand-in, so the trace ends at the
+    ' network not being found. Run by the start program in a session of its own (the part keeps the session's
+    ' manager once found, which a test process starting several sessions would hand on).
+    <Fact>
+    Public Sub TraceFromOutlet_TracesTheNetworkFromTheOutletPoint()
+        Dim dir As String = Data()
+        Dim ws As IFeatureWorkspace = Open(dir)
+        Layer(ws, "HydroEdge", {"HYDROID"}, {Line(0.5, 1.5, 1.5, 0.5), 1})
+        Dim outlet As IPoint = New PointClass With {.X = 1.5, .Y = 0.5}
+        outlet.SpatialReference = New SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJ(Utm)
+        Layer(ws, "Outlet", {"HYDROID", "DRAINID"}, {outlet, 1, 1})
+        Dim w As String = dir.Replace("/", "\")
+        Dim lines As List(Of String) = RunHost("--add", IO.Path.Combine(dir, "HydroEdge.shp"), "--gp", "TraceFromOutlet", w & "\Unit.shp", w & "\Outlet.shp", "ArcHydro", "1")
+        Assert.Contains("WARNING: Geometric network ArcHydro not found.", lines)
+        Assert.Equal("Succeeded (TraceFromOutlet).", lines.Last())
+    End Sub
+
+    ' Runs the start program as a user does, in a process of its own; gives the lines it prints.
+    Private Shared Function RunHost(ParamArray args As String()) As List(Of String)
+        Dim exe As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Host.Session).Assembly.Location), "Host.exe")
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a & """")))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p As Process = Process.Start(psi)
+            Dim text As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.TrimEnd(ChrW(13))).ToList()
+        End Using
+    End Function
 End Class
