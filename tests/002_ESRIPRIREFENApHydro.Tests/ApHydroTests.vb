@@ -149,7 +149,7 @@ Public Class ApHydroTests
         Assert.Equal("", sdf)
         IO.File.WriteAllText(IO.Path.Combine(dir, "river.prj"), "Proj Title=river")
         ArcHydroOp.RunRAS(IO.Path.Combine(dir, "river.prj"), 0, Nothing, Nothing, complete, sdf)
-        Assert.StartsWith("HEC-RAS is not available", complete)
+        Assert.StartsWith("HEC-RAS did not compute the current plan", complete)
         Dim hmsMsg As String = ""
         ArcHydroOp.RunHMS(IO.Path.Combine(dir, "basin.hms"), "01Jan2020", "02Jan2020", 60, "Run 1", 0, Nothing, Nothing, hmsMsg)
         Assert.Equal("HEC-HMS project file " & IO.Path.Combine(dir, "basin.hms") & " does not exist.", hmsMsg)

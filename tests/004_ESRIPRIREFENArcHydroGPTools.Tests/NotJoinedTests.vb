@@ -87,6 +87,38 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.Equal("Succeeded (TraceFromOutlet).", lines.Last())
     End Sub
 
+    ' Run RAS has HEC-RAS's controller compute the project's current plan (the stand-in checks the plan and the
+    ' files it names and records the run) and reports the computation's messages.
+    <Fact>
+    Public Sub RunRAS_ComputesTheCurrentPlanOfTheProject()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.prj"), "Proj Title=p" & vbLf & "Current Plan=p01" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.p01"), "Plan Title=Plan 1" & vbLf & "Geom File=g01" & vbLf & "Flow File=f01" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.g01"), "Geom Title=g" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.f01"), "Flow Title=f" & vbLf)
+        Dim lines As List(Of String) = Run("RunRAS", dir, "{0}\p.prj")
+        Assert.StartsWith("Plan 'Plan 1' (p.p01): geometry g01, flow f01." & vbCrLf & "Run recorded at ", lines(1))
+        Assert.Equal("Succeeded (RunRAS).", lines.Last())
+        Assert.True(IO.File.Exists(IO.Path.Combine(dir, "p.p01.computeMsgs.txt")))
+    End Sub
+
+    ' Run HMS gives the run's control specifications the time window and interval asked for, then has HEC-HMS
+    ' compute the run from a script (the stand-in records the run in the project folder).
+    <Fact>
+    Public Sub RunHMS_SetsTheRunsTimeWindowAndComputesIt()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.hms"), "Project: p" & vbLf & "End:" & vbLf & vbLf & "Control: Run 1_control" & vbLf &
+                             "     FileName: Run_1_control.control" & vbLf & "End:" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.run"), "Run: Run 1" & vbLf & "      Basin: p" & vbLf & "      Control: Run 1_control" & vbLf & "End:" & vbLf)
+        Dim lines As List(Of String) = Run("RunHMS", dir, "{0}\p.hms", "01/01/2020 00:00:00", "01/02/2020 06:00:00", "15", "Run 1")
+        Assert.Equal("Succeeded (RunHMS).", lines.Last())
+        Dim control As String = IO.File.ReadAllText(IO.Path.Combine(dir, "Run_1_control.control"))
+        Assert.Contains("     Start Date: 01 January 2020", control)
+        Assert.Contains("     End Date: 02 January 2020" & Environment.NewLine & "     End Time: 6:0", control)
+        Assert.Contains("     Time Interval: 15", control)
+        Assert.True(IO.File.Exists(IO.Path.Combine(dir, "Run 1.log")), String.Join(vbLf, lines))
+    End Sub
+
     ' Runs the start program as a user does, in a process of its own; gives the lines it prints.
     Private Shared Function RunHost(ParamArray args As String()) As List(Of String)
         Dim exe As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Host.Session).Assembly.Location), "Host.exe")
