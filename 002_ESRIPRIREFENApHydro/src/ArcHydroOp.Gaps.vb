@@ -189,22 +189,151 @@ Partial Public Class ArcHydroOp
 
     ' Names part 004 uses.
     ''' <summary>
-    ''' Writes the flows of HEC-HMS run runName (hmsFile) into the HEC-RAS flow file rasFlowFile
-    ''' (steady or unsteady) at the cross sections of apLayers. sError is empty on success, else
-    ''' the reason it failed. The HMS results are kept in a HEC-DSS file, which cannot be read
-    ''' here, so the flow file is never updated.
+    ''' Writes the flows of HEC-HMS run runName (project hmsFile) into the flow file of the HEC-RAS project
+    ''' rasFlowFile (its .prj: the current plan's flow file, else the project's first) at the cross sections
+    ''' of the XSCutLines layer of apLayers (RIVERCODE, REACHCODE, STATION): each gets the flow of the HMS
+    ''' element its NODENAME names, read from the run's results in its HEC-DSS file (path parts B the
+    ''' element, C FLOW, F RUN:runName). A steady flow file gets the peak flows as one profile named after
+    ''' the run, an unsteady one a flow hydrograph boundary at each cross section. sError is empty on
+    ''' success, else the reason it failed. Returns what was written.
     ''' </summary>
     Public Shared Function UpdateRASFlow(ByVal apLayers As ApLayers, ByVal rasFlowFile As String, ByVal hmsFile As String, ByVal runName As String,
                                          ByVal debuglevel As Integer, ByVal trackcancel As ITrackCancel, ByVal messages As IGPMessages,
                                          ByRef sError As String, ByVal isSteady As Boolean) As String
+        sError = ""
         If rasFlowFile = "" OrElse Not IO.File.Exists(rasFlowFile) Then
-            sError = "HEC-RAS flow file " & rasFlowFile & " does not exist."
+            sError = "HEC-RAS project file " & rasFlowFile & " does not exist."
+            Return ""
         ElseIf hmsFile = "" OrElse Not IO.File.Exists(hmsFile) Then
             sError = "HEC-HMS project file " & hmsFile & " does not exist."
-        Else
-            sError = "The HEC-HMS results of run " & runName & " (HEC-DSS) cannot be read on this machine; " & rasFlowFile & " was not updated."
+            Return ""
         End If
-        If (debuglevel And 1) = 1 Then ApConfig.Write2Log("UpdateRASFlow: " & sError)
+        ' The flow file of the RAS project.
+        Dim sFlowExt As String = RASFileValue(IO.Path.ChangeExtension(rasFlowFile, "." & RASFileValue(rasFlowFile, "Current Plan")), "Flow File")
+        If sFlowExt = "" Then sFlowExt = RASFileValue(rasFlowFile, If(isSteady, "Flow File", "Unsteady File"))
+        If sFlowExt = "" Then
+            sError = "The HEC-RAS project " & rasFlowFile & " names no flow file."
+            Return ""
+        End If
+        Dim sFlowFile As String = IO.Path.ChangeExtension(rasFlowFile, "." & sFlowExt)
+        ' The cross sections and the HMS elements whose flows they take.
+        Dim pXSLayer As ApLayer = apLayers.GetApLayerByTagName("XSCutLines")
+        Dim pXSFC As IFeatureClass = CType(pXSLayer.pLayer, IFeatureLayer).FeatureClass
+        Dim iRiver As Integer = pXSFC.FindField("RIVERCODE"), iReach As Integer = pXSFC.FindField("REACHCODE")
+        Dim iStation As Integer = pXSFC.FindField("STATION"), iNode As Integer = pXSFC.FindField("NODENAME")
+        ' The run's results: the DSS file its .run block names (else <project>.dss).
+        Dim sHMSDir As String = IO.Path.GetDirectoryName(IO.Path.GetFullPath(hmsFile))
+        Dim sDSSFile As String = HMSBlockValue(IO.Path.ChangeExtension(hmsFile, ".run"), "Run", runName, "DSS File")
+        If sDSSFile = "" Then sDSSFile = IO.Path.GetFileNameWithoutExtension(hmsFile) & ".dss"
+        sDSSFile = IO.Path.Combine(sHMSDir, sDSSFile)
+        If Not IO.File.Exists(sDSSFile) Then
+            sError = "The results of HEC-HMS run " & runName & " (" & sDSSFile & ") do not exist."
+            Return ""
+        End If
+        Dim htFlows As New Hashtable(StringComparer.OrdinalIgnoreCase)
+        Dim htInterval As New Hashtable(StringComparer.OrdinalIgnoreCase)
+        Dim idUser(600) As Integer
+        If Not OpenDSSFile(sDSSFile, idUser, sError) Then
+            If sError = "" Then sError = "The HEC-DSS file " & sDSSFile & " could not be opened."
+            Return ""
+        End If
+        Try
+            If Not GenerateDSSCatalog(sDSSFile, idUser, sError) Then Return ""
+            Dim nPaths As Long = 0
+            Dim sPaths() As String = Nothing
+            PathNamesInDSSCatalog(Left(sDSSFile, Len(sDSSFile) - 3) & "dsc", nPaths, sPaths, sError)
+            If sError <> "" Then Return ""
+            For i As Integer = 0 To CInt(nPaths) - 1
+                Dim sPath As String = sPaths(i)
+                Dim sB As String = "", sC As String = "", sD As String = "", sE As String = "", sF As String = ""
+                If ExtractPathPart(sPath, "B", sB) <> 0 OrElse ExtractPathPart(sPath, "C", sC) <> 0 OrElse ExtractPathPart(sPath, "D", sD) <> 0 OrElse
+                   ExtractPathPart(sPath, "E", sE) <> 0 OrElse ExtractPathPart(sPath, "F", sF) <> 0 Then Continue For
+                If Not String.Equals(sC.Trim, "FLOW", StringComparison.OrdinalIgnoreCase) OrElse
+                   Not String.Equals(sF.Trim, "RUN:" & runName, StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim nValues As Integer, nExist As Integer, iType As Integer, iStat As Integer, iOffset As Integer
+                Dim sType As String = Space(8), sUnits As String = Space(8)
+                ZDTYPE(idUser(1), sPath, Len(sPath), nValues, nExist, sType, Len(sType), iType)
+                If nValues <= 0 Then Continue For
+                Dim sValues(nValues) As Single
+                Dim sStart As String = sD.Trim, sTime As String = "0000"
+                ZRRTS(idUser(1), sPath, Len(sPath), sStart, Len(sStart), sTime, Len(sTime), nValues, sValues(1), sUnits, Len(sUnits), sType, Len(sType), iOffset, iStat)
+                If iStat <> 0 Then Continue For
+                Dim sSeries(nValues - 1) As Single
+                System.Array.Copy(sValues, 1, sSeries, 0, nValues)
+                htFlows(sB.Trim) = sSeries
+                htInterval(sB.Trim) = sE.Trim
+            Next
+        Finally
+            ZCLOSE(idUser(1))
+        End Try
+        ' The flow entries of the flow file, one per cross section whose element has flows.
+        Dim sEntries As New List(Of String)
+        Dim nEntries As Integer = 0
+        Dim pCursor As IFeatureCursor = pXSFC.Search(Nothing, False)
+        Dim pFeature As IFeature = pCursor.NextFeature
+        Do While pFeature IsNot Nothing
+            Dim sNode As String = ("" & pFeature.Value(iNode).ToString).Trim
+            If htFlows.ContainsKey(sNode) Then
+                Dim sSeries() As Single = CType(htFlows(sNode), Single())
+                Dim sLocation As String = ("" & pFeature.Value(iRiver).ToString).PadRight(16) & "," & ("" & pFeature.Value(iReach).ToString).PadRight(16) & "," &
+                                          ("" & pFeature.Value(iStation).ToString).PadRight(8)
+                If isSteady Then
+                    sEntries.Add("River Rch & RM=" & sLocation)
+                    sEntries.Add(sSeries.Max().ToString("0.###").PadLeft(8))
+                Else
+                    sEntries.Add("Boundary Location=" & sLocation & ",        ,                ,                ,                ,                ")
+                    sEntries.Add("Interval=" & htInterval(sNode).ToString)
+                    sEntries.Add("Flow Hydrograph= " & sSeries.Length & " ")
+                    For k As Integer = 0 To sSeries.Length - 1 Step 10
+                        sEntries.Add(String.Concat(sSeries.Skip(k).Take(10).Select(Function(v) v.ToString("0.###").PadLeft(8))))
+                    Next
+                    sEntries.Add("Use DSS=False")
+                End If
+                nEntries += 1
+            ElseIf messages IsNot Nothing Then
+                messages.AddWarning("No flow of " & sNode & " in run " & runName & ".")
+            End If
+            pFeature = pCursor.NextFeature
+        Loop
+        If nEntries = 0 Then
+            sError = "None of the cross sections' elements (NODENAME) has a flow in run " & runName & " of " & sDSSFile & "."
+            Return ""
+        End If
+        ' The flow file keeps its other lines; the flow entries are replaced.
+        Dim sKept As New List(Of String)
+        Dim sHead As New List(Of String)
+        If IO.File.Exists(sFlowFile) Then
+            Dim bSkip As Boolean = False
+            For Each sLine As String In IO.File.ReadAllLines(sFlowFile)
+                If isSteady Then
+                    If bSkip Then bSkip = False : Continue For
+                    If sLine.StartsWith("River Rch & RM=") Then bSkip = True : Continue For
+                    If sLine.StartsWith("Number of Profiles=") OrElse sLine.StartsWith("Profile Names=") Then Continue For
+                Else
+                    If sLine.StartsWith("Boundary Location=") Then bSkip = True : Continue For
+                    If bSkip Then Continue For
+                End If
+                If sLine.StartsWith("Flow Title=") OrElse sLine.StartsWith("Program Version=") Then sHead.Add(sLine) Else sKept.Add(sLine)
+            Next
+        End If
+        If sHead.Count = 0 Then sHead.Add("Flow Title=" & runName)
+        If isSteady Then
+            sHead.Add("Number of Profiles= 1 ")
+            sHead.Add("Profile Names=" & runName)
+        End If
+        IO.File.WriteAllLines(sFlowFile, sHead.Concat(sEntries).Concat(sKept).ToArray())
+        Dim sBack As String = sFlowFile & ": " & nEntries & " cross section(s) given the flows of HEC-HMS run " & runName & "."
+        If (debuglevel And 1) = 1 Then ApConfig.Write2Log("UpdateRASFlow: " & sBack)
+        Return sBack
+    End Function
+
+    ''' <summary>The value of a "Key=value" line of a HEC-RAS text file ("" when the file or the line is not there).</summary>
+    Private Shared Function RASFileValue(ByVal sFile As String, ByVal sKey As String) As String
+        If Not IO.File.Exists(sFile) Then Return ""
+        For Each sLine As String In IO.File.ReadAllLines(sFile)
+            Dim i As Integer = sLine.IndexOf("="c)
+            If i > 0 AndAlso String.Equals(sLine.Substring(0, i).Trim, sKey, StringComparison.OrdinalIgnoreCase) Then Return sLine.Substring(i + 1).Trim
+        Next
         Return ""
     End Function
 End Class

@@ -317,7 +317,7 @@ getParamInfoOver:
             If pGPValue.IsEmpty Then
                 isSteady = False
             Else
-                If pGPValue.GetAsText = "Unsteady" Then
+                If pGPValue.GetAsText = "Steady" Then
                     isSteady = True
                 Else
                     isSteady = False

@@ -119,6 +119,25 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.True(IO.File.Exists(IO.Path.Combine(dir, "Run 1.log")), String.Join(vbLf, lines))
     End Sub
 
+    ' Update RAS Flow takes the flows of the HMS run at the elements the cross sections name (NODENAME) from the run's
+    ' results, a HEC-DSS file, for the flow file of the RAS project's current plan. HEC-DSS files are read through the
+    ' HEC library heclib50.dll, a Windows library that is not here: the job ends there, the flow file untouched.
+    <Fact>
+    Public Sub UpdateRASFlow_ReadsTheRunsResultsThroughTheDSSLibrary()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.prj"), "Proj Title=p" & vbLf & "Current Plan=p01" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.p01"), "Plan Title=Plan 1" & vbLf & "Geom File=g01" & vbLf & "Flow File=f01" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.f01"), "Flow Title=f" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.hms"), "Project: p" & vbLf & "End:" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.run"), "Run: Run 1" & vbLf & "      DSS File: p.dss" & vbLf & "End:" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "p.dss"), "")
+        Layer(Open(dir), "XSCutLines", {"RIVERCODE", "REACHCODE", "STATION#", "NODENAME"}, {Line(0, 0, 1, 1), 1, 1, 25.0, 101})
+        Dim lines As List(Of String) = Run("UpdateRASFlow", dir, "{0}\p.prj", "{0}\XSCutLines.shp", "{0}\p.hms", "Run 1", "Steady")
+        Assert.Contains("heclib50.dll", String.Join(vbLf, lines))
+        Assert.Equal("Failed to execute (UpdateRASFlow).", lines.Last())
+        Assert.Equal("Flow Title=f" & vbLf, IO.File.ReadAllText(IO.Path.Combine(dir, "p.f01")))
+    End Sub
+
     ' Runs the start program as a user does, in a process of its own; gives the lines it prints.
     Private Shared Function RunHost(ParamArray args As String()) As List(Of String)
         Dim exe As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Host.Session).Assembly.Location), "Host.exe")
