@@ -268,6 +268,7 @@ Partial Public Class ArcHydroOp
         End Try
         ' The flow entries of the flow file, one per cross section whose element has flows.
         Dim sEntries As New List(Of String)
+        Dim sLocations As New List(Of String)
         Dim nEntries As Integer = 0
         Dim pCursor As IFeatureCursor = pXSFC.Search(Nothing, False)
         Dim pFeature As IFeature = pCursor.NextFeature
@@ -289,6 +290,7 @@ Partial Public Class ArcHydroOp
                     Next
                     sEntries.Add("Use DSS=False")
                 End If
+                sLocations.Add(sLocation)
                 nEntries += 1
             ElseIf messages IsNot Nothing Then
                 messages.AddWarning("No flow of " & sNode & " in run " & runName & ".")
@@ -299,18 +301,19 @@ Partial Public Class ArcHydroOp
             sError = "None of the cross sections' elements (NODENAME) has a flow in run " & runName & " of " & sDSSFile & "."
             Return ""
         End If
-        ' The flow file keeps its other lines; the flow entries are replaced.
+        ' The flow file keeps its other lines; the steady flow entries (with their value lines), or the boundaries
+        ' at the cross sections written, are replaced.
         Dim sKept As New List(Of String)
         Dim sHead As New List(Of String)
         If IO.File.Exists(sFlowFile) Then
             Dim bSkip As Boolean = False
             For Each sLine As String In IO.File.ReadAllLines(sFlowFile)
                 If isSteady Then
-                    If bSkip Then bSkip = False : Continue For
-                    If sLine.StartsWith("River Rch & RM=") Then bSkip = True : Continue For
-                    If sLine.StartsWith("Number of Profiles=") OrElse sLine.StartsWith("Profile Names=") Then Continue For
+                    If bSkip AndAlso Not sLine.Contains("=") Then Continue For
+                    bSkip = sLine.StartsWith("River Rch & RM=")
+                    If bSkip OrElse sLine.StartsWith("Number of Profiles=") OrElse sLine.StartsWith("Profile Names=") Then Continue For
                 Else
-                    If sLine.StartsWith("Boundary Location=") Then bSkip = True : Continue For
+                    If sLine.StartsWith("Boundary Location=") Then bSkip = sLocations.Any(Function(l) sLine.StartsWith("Boundary Location=" & l))
                     If bSkip Then Continue For
                 End If
                 If sLine.StartsWith("Flow Title=") OrElse sLine.StartsWith("Program Version=") Then sHead.Add(sLine) Else sKept.Add(sLine)
