@@ -1,0 +1,176 @@
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApFramework
+
+' The jobs of 004 that read their nodes, template layers and control files from 002's ArcHydroTools.xml, run as the
+' host's geoprocessor runs them on small shapefiles, grids and workbooks each test makes.
+Public Class Config17Tests
+
+    ' Export to XML offers the applications of PRIREFENApps and takes its default, ArcHydro: it writes the modified
+    ' control file and the exporter checks it (the exporter then looks for the workspace under the path the code
+    ' upper-cases, which this file system keeps apart from the real one).
+    <Fact>
+    Public Sub ExportToXML_TakesItsDefaultApplication_AndPreparesTheControlFile()
+        Dim dir As String = Data()
+        Dim gdb As String = IO.Path.Combine(dir, "src.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        TestData.Layer(Open(gdb), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
+        IO.File.WriteAllText(IO.Path.Combine(dir, "ctl.xml"), "<ROOT Name='GXDEDATA'><ELEMENT Name='FEATURECLASS' DataLocation='Workspace1' Identity='LayerName' DatasetName='Catchment'>" &
+                             "<ELEMENT Name='RECORD'><ELEMENT Name='HYDROID' Origin='Data' DataSource='Value' DataProperty='Value' Identity='FieldName' IdentityValue='HYDROID'/></ELEMENT></ELEMENT></ROOT>")
+        Host.Session.Start()
+        Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(gdb, "Catchment.shp"))
+        Dim text As String = String.Join(vbLf, Run("ExportToXML", dir, "#", "{0}\ctl.xml", "{0}\exp.xml"))
+        Assert.DoesNotContain("Value is not a member of the domain", text)
+        Assert.Contains("GIS data exchange parameters are correctly configured.", text)
+    End Sub
+
+    ' Excel to Map reads the cells of the configured worksheet back into the map layer's fields and runs the model
+    ' with the values of the cells its ModelParameters name (Assign HydroID on the dataset in cell 1, 1).
+    <Fact>
+    Public Sub ExcelToMap_WritesTheSheetsCellsToTheLayer_AndRunsTheModel()
+        Dim dir As String = Data()
+        TestData.Layer(Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NEXTDOWNID"}, {TestData.Square(0, 0, 10), 1, -1})
+        Dim path As String = IO.Path.Combine(dir, "Catchment.shp")
+        IO.File.WriteAllText(IO.Path.Combine(dir, "book.xls"), "[Sheet1]" & vbLf & "1" & vbTab & "1" & vbTab & path.Replace("/", "\") & vbLf &
+                             "2" & vbTab & "1" & vbTab & "1" & vbLf & "2" & vbTab & "2" & vbTab & "7" & vbLf)
+        Host.Session.Start()
+        Host.LayerLoader.Add(Host.Session.Application, path)
+        Dim lines As List(Of String) = Run("ExcelToMap", dir, "{0}\book.xls")
+        Assert.Equal("Succeeded (ExcelToMap).", lines.Last())
+        Assert.Contains("Running model using parameters from Excel...", lines)
+        Assert.Equal(7, CInt(Rows(dir, "Catchment", "NEXTDOWNID").Single()(0)))
+    End Sub
+
+    ' The terrain profile of a line takes its elevations from the DEM TerrainProfile names, found in the data folder
+    ' the user sets (GlobalPointDelineation DataPath), within the units of the global data (GlobalDataPath, HUCPoly),
+    ' and writes them as the Z of the profile line.
+    <Fact>
+    Public Sub TerrainProfile_TakesTheElevationsFromTheConfiguredDem()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 6" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 5" & vbLf & "NODATA_value -9999" & vbLf & "15 13 11 9 7 5" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.prj"), Utm)
+        Dim globalDir As String = IO.Path.Combine(dir, "Global")
+        IO.Directory.CreateDirectory(globalDir)
+        TestData.Layer(Open(globalDir), "HUCPoly", esriGeometryType.esriGeometryPolygon, {"Name$"}, {TestData.Square(0, 0, 30), "H1"})
+        Dim profile As IGeometry = Line(1, 2, 29, 2)
+        profile.SpatialReference = New SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJ(Utm)
+        TestData.Layer(Open(dir), "ProfileLine", esriGeometryType.esriGeometryPolyline, {"HYDROID", "ISDONE"}, {profile, 1, 0})
+        Host.Session.Start()
+        ' The configuration as the function loads it, with the user's two folders set.
+        If Not ESRI.PRIREFEN.ArcHydroGPTools.ApConfig.XMLLoaded("ArcHydroTools.xml") Then ESRI.PRIREFEN.ArcHydroGPTools.ApConfig.initConfig("ArcHydroTools.xml", False, "Ap", 0, "")
+        ApConfigWork.apProgMgr.SetFunctionParam("ArcHydroTools", "GlobalPointDelineation", "DataPath", dir.Replace("/", "\"))
+        ApConfigWork.apProgMgr.SetFunctionParam("ArcHydroTools", "GlobalPointDelineation", "GlobalDataPath", globalDir.Replace("/", "\"))
+        Dim lines As List(Of String) = Run("TerrainProfile", dir, "{0}\ProfileLine.shp", "{0}\Profile.shp", IO.Path.Combine(dir, "p.jpg"), "{0}\p.xml")
+        Assert.Equal("Succeeded (TerrainProfile).", lines.Last())
+        Dim pc As IPointCollection = CType(Rows(dir, "Profile", "Shape").Single()(0), IPointCollection)
+        Assert.Equal({15.0, 13.0, 11.0, 9.0, 7.0, 5.0}, Enumerable.Range(0, pc.PointCount).Select(Function(i) Math.Round(pc.Point(i).Z, 6)))
+    End Sub
+
+    ' Group terrain processing takes its group sink polygon and group flow direction outputs from the template layers:
+    ' it makes the group sink polygons, then stops at their conversion to a grid, a Spatial Analyst tool.
+    <Fact>
+    Public Sub GroupTerrainProcessing_MakesTheGroupSinkPolygons_ThenStopsAtSpatialAnalyst()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "3 2" & vbLf)
+        Dim ws As IFeatureWorkspace = Open(dir)
+        TestData.Layer(ws, "HydroJunction", esriGeometryType.esriGeometryPoint, {"HYDROID", "NEXTDOWNID", "FTYPE$"}, {New PointClass With {.X = 15, .Y = 5}, 301, -1, "Outlet"})
+        TestData.Layer(ws, "GroupBasin", esriGeometryType.esriGeometryPolygon, {"HYDROID", "ISPITTED"}, {TestData.Square(0, 0, 10), 1401, 0}, {TestData.Square(10, 0, 10), 1402, 0})
+        TestData.Layer(ws, "SinkPoly", esriGeometryType.esriGeometryPolygon, {"HYDROID", "GRIDID", "DRAINID", "ISSINK"}, {TestData.Square(1, 1, 3), 701, 1, 101, 0})
+        Dim text As String = String.Join(vbLf, Run("GroupTerrainProcessing", dir, "{0}\Dem.asc", "{0}\HydroJunction.shp", "{0}\GroupBasin.shp", "{0}\SinkPoly.shp", "{0}\GroupSinkPoly.shp", "{0}\GroupFdr.asc"))
+        Assert.Contains("Converting group sink polygons to raster...", text)
+        Assert.Contains("The Spatial Analyst extension is not available", text)
+        Assert.Equal(esriGeometryType.esriGeometryPolygon, Open(dir).OpenFeatureClass("GroupSinkPoly").ShapeType)
+    End Sub
+
+    ' Import from DSS maps the variables by the configuration's AHVariables and makes the time series table it was
+    ' given (reading the DSS file then needs the DSS library, a Windows DLL: no series here).
+    <Fact>
+    Public Sub ImportFromDSS_MakesTheTimeSeriesTable()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        TestData.Layer(Open(dir), "Gage", esriGeometryType.esriGeometryPoint, {"HYDROID", "NAME$"}, {New PointClass With {.X = 1, .Y = 1}, 1, "G1"})
+        TestData.Layer(Open(dir), "VarDef", Nothing, {"HYDROID", "VARNAME$"}, {1, "FLOW"})
+        Dim text As String = String.Join(vbLf, Run("ImportFromDSS", dir, "{0}\Gage.shp", "{0}\VarDef.dbf", "1", "{0}\flows.dss", "{0}\TS.dbf"))
+        Assert.DoesNotContain("NullReferenceException", text)
+        Dim t As ITable = Open(dir).OpenTable("TS")
+        Assert.True({"FEATUREID", "VARID", "TSTIME", "TSVALUE"}.All(Function(f) t.FindField(f) >= 0))
+    End Sub
+
+    ' Update Vector Data finds the layers of ORIGLAYERS and NEWLAYERS and copies the original workspace with the
+    ' host's Copy tool, which the stand-in's geoprocessor does not have: the run ends there.
+    <Fact>
+    Public Sub UpdateVectorData_EndsAtTheHostsCopyTool()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        For Each g As String In {"orig.gdb", "newer.gdb"}
+            IO.Directory.CreateDirectory(IO.Path.Combine(dir, g))
+            TestData.Layer(Open(IO.Path.Combine(dir, g)), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
+        Next
+        Dim text As String = String.Join(vbLf, Run("UpdateVectorData", dir, "{0}\orig.gdb", "{0}\newer.gdb", "{0}\upd.gdb"))
+        Assert.DoesNotContain("not found.", text)
+        Assert.Contains("The geoprocessing tool Copy_Management is not available.", text)
+    End Sub
+
+    ' Export to ICPR (Green-Ampt excess rain) exports the subwatersheds through Export to XML with the control file the
+    ' configuration names, shipped beside it; the exporter then stops at the upper-cased workspace path (as above).
+    <Fact>
+    Public Sub ExportToICPRGARainfallExcess_ExportsWithItsControlFile()
+        Dim dir As String = Data()
+        Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        TestData.Layer(Open(gdb), "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 1, "B1"})
+        Host.Session.Start()
+        Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(gdb, "Subwatershed.shp"))
+        Dim text As String = String.Join(vbLf, Run("ExportToICPRGARainfallExcess", dir, "{0}\AH.gdb\Subwatershed", "{0}", "{0}\icpr.xml"))
+        Assert.DoesNotContain("not found!", text)
+        Assert.Contains("Exporting to XML...", text)
+        Assert.Contains("Failed to execute (ExportToXML_archydro). Exporter has not been properly initialized.", text)
+    End Sub
+
+    ' Runs the function as the host does ("{0}" stands for the data folder, written with backslashes as the host writes
+    ' paths; "#" keeps the default) in the session the test started (with the layers it added to the map).
+    Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
+        Dim lines As New List(Of String)
+        Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)
+        Return lines
+    End Function
+
+    ' The values of the fields of each row of a table of the folder.
+    Private Shared Function Rows(dir As String, table As String, ParamArray fields As String()) As List(Of Object())
+        Dim t As ITable = Open(dir).OpenTable(table)
+        Dim list As New List(Of Object())
+        Dim c As ICursor = t.Search(Nothing, False)
+        Dim r As IRow = c.NextRow()
+        While r IsNot Nothing
+            list.Add(fields.Select(Function(f) r.Value(t.FindField(f))).ToArray())
+            r = c.NextRow()
+        End While
+        Return list
+    End Function
+
+    Private Shared Function Open(dir As String) As IFeatureWorkspace
+        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+    End Function
+
+    ' A new empty folder for a test's data.
+    Private Shared Function Data() As String
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "archydrocfg_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ' A 2D line through the x, y pairs.
+    Private Shared Function Line(ParamArray c As Double()) As IGeometry
+        Dim pl As IPointCollection = New PolylineClass
+        For i As Integer = 0 To c.Length - 1 Step 2
+            pl.AddPoint(New PointClass With {.X = c(i), .Y = c(i + 1)})
+        Next
+        Return CType(pl, IGeometry)
+    End Function
+
+    Private Const Utm As String = "PROJCS[""NAD_1983_UTM_Zone_15N"",GEOGCS[""GCS_North_American_1983"",DATUM[""D_North_American_1983"",SPHEROID[""GRS_1980"",6378137.0,298.257222101]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-93.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
+End Class
