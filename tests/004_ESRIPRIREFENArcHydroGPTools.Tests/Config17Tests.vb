@@ -86,6 +86,31 @@ Public Class Config17Tests
         Assert.Equal(esriGeometryType.esriGeometryPolygon, Open(dir).OpenFeatureClass("GroupSinkPoly").ShapeType)
     End Sub
 
+    ' Removing duplicate terminal sinks takes its boundary drainage lines from the template layer BoundaryDrainageLine
+    ' (with LINKID): a group basin holding one terminal catchment needs no update.
+    <Fact>
+    Public Sub RemoveDuplicateTerminalSinks_FindsNoneInABasinWithOneTerminalCatchment()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "3 2" & vbLf)
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "AH.gdb"))
+        Dim ws As IFeatureWorkspace = Open(IO.Path.Combine(dir, "AH.gdb"))
+        Dim pt As New PointClass With {.X = 5, .Y = 5}
+        TestData.Layer(ws, "GroupBasin", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NbTerminalSinks", "ISPITTED"}, {TestData.Square(0, 0, 10), 1401, 1, 0})
+        TestData.Layer(ws, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "JUNCTIONID", "GROUPID", "ISTERMINAL"}, {TestData.Square(0, 0, 10), 201, 1, -1, 101, 301, 1401, 1})
+        TestData.Layer(ws, "SinkPoint", esriGeometryType.esriGeometryPoint, {"HYDROID", "ISTERMINAL", "DRAINID"}, {pt, 501, 1, 201})
+        TestData.Layer(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FLOWDIR", "FTYPE$", "DRAINID", "ISPREFERRED", "FROMNODE", "TONODE", "NEXTDOWNID"}, {Line(1, 9, 5, 5), 601, 1, "Edge", 201, 0, 0, 301, -1})
+        TestData.Layer(ws, "HydroJunction", esriGeometryType.esriGeometryPoint, {"HYDROID", "NEXTDOWNID", "DRAINID", "FTYPE$", "ELEV"}, {pt, 301, -1, 201, "Outlet", 2})
+        TestData.Layer(ws, "DrainageBoundary", esriGeometryType.esriGeometryPolygon, {"HYDROID", "DRAINID"}, {TestData.Square(0, 0, 10), 801, 201})
+        TestData.Layer(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "LINKID", "FTYPE$"}, {Line(1, 9, 5, 5), 101, 1, -1, 201, 0, "Boundary"})
+        TestData.Layer(ws, "DrainConn", Nothing, {"FEATUREID", "FEATUREID1", "FEATUREID2", "CONNECTTYPE$"}, {801, 201, -1, "Outlet"})
+        Dim lines As List(Of String) = Run("RemoveDuplicateTerminalSinksfromGroupBasin", dir, "{0}\AH.gdb\GroupBasin", "{0}\AH.gdb\Catchment", "{0}\AH.gdb\SinkPoint", "{0}\AH.gdb\HydroEdge",
+                                           "{0}\AH.gdb\HydroJunction", "{0}\AH.gdb\DrainageBoundary", "{0}\AH.gdb\DrainageLine", "{0}\AH.gdb\DrainConn", "{0}\Dem.asc", "{0}\AH.gdb\PrefNode", "{0}\AH.gdb\PrefLink")
+        Assert.Contains("There are no duplicate terminal catchments in any of the group basins. No updates are required.", lines)
+        Assert.Equal("Succeeded (RemoveDuplicateTerminalSinksfromGroupBasin).", lines.Last())
+    End Sub
+
     ' Import from DSS maps the variables by the configuration's AHVariables and makes the time series table it was
     ' given (reading the DSS file then needs the DSS library, a Windows DLL: no series here).
     <Fact>
@@ -127,6 +152,27 @@ Public Class Config17Tests
         Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(gdb, "Subwatershed.shp"))
         Dim text As String = String.Join(vbLf, Run("ExportToICPRGARainfallExcess", dir, "{0}\AH.gdb\Subwatershed", "{0}", "{0}\icpr.xml"))
         Assert.DoesNotContain("not found!", text)
+        Assert.Contains("Exporting to XML...", text)
+        Assert.Contains("Failed to execute (ExportToXML_archydro). Exporter has not been properly initialized.", text)
+    End Sub
+
+    ' Export to ICPR (Green-Ampt parameters) checks the fields of its soil and land use inputs and exports them through
+    ' Export to XML with its own control file; the exporter then stops at the upper-cased workspace path (as above).
+    <Fact>
+    Public Sub ExportToICPRGAParams_ExportsWithItsControlFile()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        Dim ws As IFeatureWorkspace = Open(gdb)
+        TestData.Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 1, "B1"})
+        TestData.Layer(ws, "SoilLUPrecipPoly", esriGeometryType.esriGeometryPolygon, {"HYDROID", "KEYFROM", "SOILCODE$", "LANDUSECODE$"}, {TestData.Square(0, 0, 10), 11, 1, "A", "U"})
+        TestData.Layer(ws, "SoilLookup", Nothing, {"SOILCODE$", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"}, {"A", 1, 0.2, 2, 0.4})
+        TestData.Layer(ws, "LandUseLookup", Nothing, {"LANDUSECODE$", "PCTIMP", "DCIA"}, {"U", 50, 40})
+        For Each f As String In {"Subwatershed.shp", "SoilLUPrecipPoly.shp", "SoilLookup.dbf", "LandUseLookup.dbf"}
+            Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(gdb, f))
+        Next
+        Dim text As String = String.Join(vbLf, Run("ExportToICPRGAParams", dir, "{0}\AH.gdb\Subwatershed", "{0}\AH.gdb\SoilLUPrecipPoly", "{0}\AH.gdb\SoilLookup", "{0}\AH.gdb\LandUseLookup", "{0}", "{0}\icprga.xml"))
         Assert.Contains("Exporting to XML...", text)
         Assert.Contains("Failed to execute (ExportToXML_archydro). Exporter has not been properly initialized.", text)
     End Sub
