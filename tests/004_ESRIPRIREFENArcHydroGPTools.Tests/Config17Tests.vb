@@ -177,6 +177,15 @@ Public Class Config17Tests
         Assert.Contains("Failed to execute (ExportToXML_archydro). Exporter has not been properly initialized.", text)
     End Sub
 
+    ' Batch terrain preprocessing runs the model GlobalBatchTerrainProcessing names in each folder of the global data; it
+    ' then looks for the host's toolboxes under its install folder in the registry, which has none here.
+    <Fact>
+    Public Sub BatchDendriticTerrainPrepro_TakesTheConfiguredModel()
+        Host.Session.Start()
+        Dim text As String = String.Join(vbLf, Run("BatchDendriticTerrainPrepro", Data(), "{0}"))
+        Assert.Contains("Model used: FillSinks_archydro", text)
+    End Sub
+
     ' Runs the function as the host does ("{0}" stands for the data folder, written with backslashes as the host writes
     ' paths; "#" keeps the default) in the session the test started (with the layers it added to the map).
     Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
