@@ -10,7 +10,7 @@ Imports ESRI.PRIREFEN.TimeSeriesMgr
 
 ' The jobs of 015 run as the host runs them: the application with the framework's extension, the command's OnCreate
 ' and OnClick; the dialogs a job opens are noted and answered as a user would (or closed).
-Public Class TimeSeriesMgrTests
+Partial Public Class TimeSeriesMgrTests
 
     Private Shared Function NewFolder() As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ts015_" & Guid.NewGuid().ToString("N"))

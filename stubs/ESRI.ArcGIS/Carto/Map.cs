@@ -7,7 +7,7 @@ using ESRI.ArcGIS.Geometry;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.Map")]
-    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IStandaloneTableCollection, IActiveViewEvents_Event, ISelectionEvents
+    public class Map : IMap, IActiveView, IBasicMap, ITableCollection, IStandaloneTableCollection, IActiveViewEvents_Event, ISelectionEvents, IViewManager
     {
         public event IActiveViewEvents_SelectionChangedEventHandler SelectionChanged;
         public event IActiveViewEvents_FocusMapChangedEventHandler FocusMapChanged;
@@ -21,6 +21,8 @@ namespace ESRI.ArcGIS.Carto
         public ESRI.ArcGIS.esriSystem.esriUnits MapUnits { get; set; }
         public int LayerCount { get { return layers.Count; } }
         public bool UseSymbolLevels { get; set; }
+        /// <summary>Whether the view raises its per-item drawing events (kept; nothing is drawn).</summary>
+        public bool VerboseEvents { get; set; }
         public ILayer Layer(int index) { return layers[index]; }
 
         /// <summary>The layers of the map; with a uid, those whose class answers to it (an interface name or a type name).</summary>

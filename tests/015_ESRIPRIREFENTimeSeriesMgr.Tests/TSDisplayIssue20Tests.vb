@@ -1,0 +1,27 @@
+Imports System.Windows.Forms
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.PRIREFEN.TimeSeriesMgr
+
+' Display Time Series past its layer form.
+Partial Public Class TimeSeriesMgrTests
+
+    ' With the display layer and its time series table in one workspace, OK on the layer form opens the time steps
+    ' window on the first step of the variable.
+    <Fact>
+    Public Sub TSDisplay_OpensTheTimeStepsOfTheVariable()
+        Dim dir As String = NewFolder()
+        Dim app As IApplication = StartApp(dir)
+        AddPolygonLayer(app, dir, "Subbasins", Square(0, 0, 10), "HYDROID", 5, "DISPFIELD", 0.0)
+        AddTable(app, dir, "TIMESERIES", {"FEATUREID", esriFieldType.esriFieldTypeInteger, "VARID", esriFieldType.esriFieldTypeInteger, "TSTIME", esriFieldType.esriFieldTypeDate, "TSVALUE", esriFieldType.esriFieldTypeDouble},
+                 New Object() {5, 2, #1/1/2020#, 0.25}, New Object() {5, 2, #1/2/2020#, 0.5})
+        AddTable(app, dir, "VariableDefinition", {"HYDROID", esriFieldType.esriFieldTypeInteger, "VARNAME", esriFieldType.esriFieldTypeString}, New Object() {2, "Rain"})
+
+        Click(New CmdTSDisplay, app, Sub(f) ChooseSameNamedLayers(f, "Target Layer", "Subbasins", "TSTABLE", "TIMESERIES"))
+
+        Dim steps As Form = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.GetType().Name = "frmTimeSteps")
+        Assert.Equal("1 of 2 time steps. Rain", steps.Text)
+        steps.Close()
+    End Sub
+
+End Class
