@@ -249,6 +249,22 @@ Public NotInheritable Class IXDEZODelineate
             Xlongitude = pPoint.X.ToString
             ' Longitude comes first, for example X=-97.5 and Y=30.25 give "POINT(-97.5 30.25)".
             pointParam = "POINT(" & Xlongitude & " " & Ylatitude & ")"
+            ' Point indexing: the COMID and measure of the flowline at the point, asked of the service the
+            ' configuration names (EPAWSDelineation/EPAWSPointIndexing), as IXDEZODelineateTopo asks it.
+            Dim sPointUrl As String = ApConfigWork.apProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "EPAWSDelineation", "EPAWSPointIndexing", "", "")
+            If sPointUrl = "" Then sPointUrl = "http://ofmpub.ixdezo.gov/waters10/WATERS_SERVICES.PointIndexingService"
+            Try
+                Dim pIndexing As Jayrock.Json.JsonObject = Jayrock.Json.Conversion.JsonConvert.Import(New System.Net.WebClient().DownloadString(sPointUrl & "?pGeometry=" & pointParam))
+                If Not pIndexing("output") Is Nothing Then
+                    For Each pFlowline As Jayrock.Json.JsonObject In CType(CType(pIndexing("output"), Jayrock.Json.JsonObject)("ary_flowlines"), Jayrock.Json.JsonArray)
+                        comid = "" & pFlowline("comid").ToString
+                        measure = "" & pFlowline("fmeasure").ToString
+                    Next
+                End If
+            Catch ex As System.Net.WebException
+                MsgBox(ex.Message, , m_caption)
+                Exit Sub
+            End Try
 
             Dim streamUrl As String
 

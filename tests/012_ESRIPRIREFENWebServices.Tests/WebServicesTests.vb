@@ -13,7 +13,7 @@ Imports ESRI.PRIREFEN.WebServices
 ' The jobs of 012: the two delineation tools as the host runs them (registration, OnCreate, OnClick, a click in the
 ' map), asking the local stand-in of the two web services; ArcHydroTools.xml's EPAWSDelineation setting points them
 ' at it. One class: the framework, the application and the loaded config are shared.
-Public Class WebServicesTests
+Partial Public Class WebServicesTests
     Private Shared ReadOnly Port As Integer = FreePort()
     Private Shared ReadOnly Service As New DelineationService.Server("http://127.0.0.1:" & Port & "/")
     Private Shared PointClass, ShedClass As IFeatureClass
@@ -171,10 +171,4 @@ Public Class WebServicesTests
         Assert.Equal(before, ShedClass.FeatureCount(Nothing))
     End Sub
 
-    <Fact>
-    Public Sub OldDelineate_StopsForWantOfACOMID_BeforeAskingAnyService()
-        Dim tool As IXDEZODelineate = Created(Of IXDEZODelineate)()
-        Assert.Equal({"COMID could not be retrieved."}, ClickAt(tool, -97.503, 30.507))
-        Assert.Empty(Service.Requests)
-    End Sub
 End Class
