@@ -36,10 +36,11 @@ namespace Host
             Controls.Add(menu);
             MainMenuStrip = menu;
             mapArea.Controls.Add(new Label { Text = "Map", AutoSize = true, ForeColor = Color.Gray, Location = new Point(8, 8) });
-            mapArea.MouseDown += (s, e) => ToTool(t => t.OnMouseDown(ButtonsOf(e), Shift(), e.X, e.Y));
+            mapArea.MouseDown += (s, e) => { pressedAt = e.Location; try { ToTool(t => t.OnMouseDown(ButtonsOf(e), Shift(), e.X, e.Y)); } finally { pressedAt = null; } };
             mapArea.MouseUp += (s, e) => ToTool(t => t.OnMouseUp(ButtonsOf(e), Shift(), e.X, e.Y));
             mapArea.MouseMove += (s, e) => ToTool(t => t.OnMouseMove(ButtonsOf(e), Shift(), e.X, e.Y));
             mapArea.DoubleClick += (s, e) => ToTool(t => t.OnDblClick());
+            ESRI.ArcGIS.Display.RubberLine.Track = TrackLine;
             BuildMenu();
             var bar = new AppRef().StatusBar as ESRI.ArcGIS.Framework.StatusBar;
             if (bar != null) bar.Changed += (s, e) => { if (!IsDisposed) { statusText.Text = bar[0]; } };
@@ -169,8 +170,34 @@ namespace Host
             RefreshLayers();
         }
 
+        private Point? pressedAt;
+        private bool tracking;
+
+        /// <summary>
+        /// The host's rubber line, for a tool that tracks one from its press on the map area: the press and each release
+        /// away from the last vertex are the line's vertices, a double-click ends it (meanwhile the map area's events go
+        /// to the tracking, not to the tool). Nothing when not asked from a press on the map area or with one vertex.
+        /// </summary>
+        private ESRI.ArcGIS.Geometry.IPolyline TrackLine(ESRI.ArcGIS.Display.IScreenDisplay display)
+        {
+            if (pressedAt == null || tracking) return null;
+            var vertices = new List<Point> { pressedAt.Value };
+            bool done = false;
+            MouseEventHandler up = (s, e) => { if (vertices[vertices.Count - 1] != e.Location) vertices.Add(e.Location); };
+            EventHandler dbl = (s, e) => done = true;
+            mapArea.MouseUp += up; mapArea.DoubleClick += dbl; tracking = true;
+            try { while (!done && !IsDisposed) { Application.DoEvents(); System.Threading.Thread.Sleep(10); } }
+            finally { mapArea.MouseUp -= up; mapArea.DoubleClick -= dbl; tracking = false; }
+            if (IsDisposed || vertices.Count < 2) return null;
+            var line = new ESRI.ArcGIS.Geometry.Polyline();
+            object missing = Type.Missing;
+            foreach (var v in vertices) ((ESRI.ArcGIS.Geometry.IPointCollection)line).AddPoint(display.DisplayTransformation.ToMapPoint(v.X, v.Y), ref missing, ref missing);
+            return line;
+        }
+
         private void ToTool(Action<ITool> call)
         {
+            if (tracking) return;
             var item = new AppRef().CurrentTool as CommandItem;
             var tool = item == null ? null : item.Command as ITool;
             if (tool != null) Guard(() => call(tool));

@@ -10,7 +10,7 @@ Imports Steema.TeeChart
 ' The jobs of 003 as the start program runs them: the toolbar, the profile window (its dockable window and form) and
 ' the three profile tools, which ask for their layers, show the window and profile the clicked river (with the model's
 ' water levels and flows), the clicked line or the hand-drawn line over a DEM; an unsaved map is refused.
-Public Class ApProfilorTests
+Partial Public Class ApProfilorTests
     Private Const ProfileWinId As String = "{afd649eb-1c5d-46f9-acfa-6c6f11f27bf6}"
 
     Private Shared Function Ctl(Of T As Control)(frm As Control, name As String) As T
