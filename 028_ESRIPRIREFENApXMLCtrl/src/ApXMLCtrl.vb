@@ -56,7 +56,7 @@ Public Class ApXMLCtrl
         Return tn
     End Function
 
-    Private Sub tvwXML_AfterSelect(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles tvwXML.AfterSelect
+    Private Sub tvwXML_NodeMouseClick(ByVal sender As Object, ByVal e As TreeNodeMouseClickEventArgs) Handles tvwXML.NodeMouseClick
         Dim oView As New frmView
         oView.FilllvwInfo(CType(e.Node.Tag, XmlNode), e.Node)
         oView.Show(FindForm())

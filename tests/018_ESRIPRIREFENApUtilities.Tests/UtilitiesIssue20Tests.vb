@@ -30,7 +30,7 @@ Partial Public Class ApUtilitiesTests
         Host.LayerLoader.Add(app, IO.Path.Combine(dir, name & ".shp"))
     End Sub
 
-    ' Picking a node in the XML Manager's tree opens its attributes in the node view.
+    ' Clicking a node in the XML Manager's tree opens its attributes in the node view (and nothing opens before).
     <Fact>
     Public Sub XMLEditor_PickingANodeShowsItsAttributes()
         Dim app As IApplication = StartApp(NewFolder())
@@ -38,7 +38,10 @@ Partial Public Class ApUtilitiesTests
         Dim f As Form = OpenWindow("XMLViewer - ApUtilities")
         Dim tree As TreeView = FindControls(f).OfType(Of TreeView)().Single()
         Dim node As TreeNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().First(Function(n) n.Text.StartsWith("ApUtilities"))
-        tree.SelectedNode = node
+        Application.DoEvents()
+        Assert.DoesNotContain(Application.OpenForms.Cast(Of Form)(), Function(x) x.Text.StartsWith("Attributes of"))
+        ' The tree's own click on the node, as the user's mouse raises it.
+        GetType(TreeView).GetMethod("OnNodeMouseClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(tree, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
         Dim view As Form = OpenWindow("Attributes of ApUtilities")
         Assert.NotNull(view)
         view.Close()
