@@ -149,7 +149,7 @@ Public Class FendeToTests
     <InlineData("InverseDistance", "Inverse Distance: Subbasin | Centroid | GagePoint")>
     <InlineData("LayerSetup", "Data Management.: Subbasin | River | ProjectPoint")>
     <InlineData("LumpedBasinModel", "Basin Model File: Control file")>
-    <InlineData("MapToHMSUnits", "Map to HMS fields are not defined in the XML.")>
+    <InlineData("MapToHMSUnits", "Map to HMS Units: RawDEM | Subbasin")>
     <InlineData("MuskingumCunge", "Muskingum-Cunge and Kinematic Wave Parameters: River")>
     <InlineData("PrepareDataForModelExport", "Model export data preparation definition is not defined in the XML.")>
     <InlineData("RemoveProject", "Remove Project: ProjectPoint | ProjectArea")>

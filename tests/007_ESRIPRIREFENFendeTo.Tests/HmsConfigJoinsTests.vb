@@ -5,7 +5,14 @@ Imports ESRI.ArcGIS.Geometry
 
 ' The jobs of part 007 that need a node of its configuration (BrinoDor.xml) or a join mended: each run from its
 ' command as the start clicks it, its layer form accepted, on data made here.
+' Each test leaves a freshly started session with the document open and an empty map, as the others expect.
 Public Class HmsConfigJoinsTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Session.Start()
+        Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
+    End Sub
 
     ' Accepts the layer form (frmInputs) as a user does: each layer list set to the layer its label names.
     Private Shared Sub OK(ByVal f As Form)
@@ -54,5 +61,46 @@ Public Class HmsConfigJoinsTests
         FendeToTests.AssertSeen(seen, "TR55 Flow Path Segments successfully completed.")
         Dim out As String = IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers", "FlowBreakPoints999.shp")
         Assert.Equal({"AA", "BB"}, FendeToTests.Values(out, "NAME").Cast(Of String)())
+    End Sub
+
+    ' The document's geodatabase, opened as a workspace.
+    Private Shared Function ProjectWorkspace() As IFeatureWorkspace
+        Dim gdb As String = IO.Path.Combine(FendeToTests.Dir, "hms.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        Return CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass().OpenFromFile(gdb, 0), IFeatureWorkspace)
+    End Function
+
+    ' Sets the project's vector location in the running session as its setup does (also the map's own, once the
+    ' configuration holds a view of it) to the document's geodatabase, then accepts the layer form; the units form
+    ' with its first units.
+    Private Shared Sub InProjectOK(ByVal f As Form)
+        If TypeOf f Is frmHMSUnitSelection Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+        If f.GetType().Name <> "frmInputs" Then Return
+        Dim mgr = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr
+        mgr.SetVectorLocation(HMSConfig.HMSConfigNodeName, IO.Path.Combine(FendeToTests.Dir, "hms.gdb"))
+        mgr.SetVectorLocation(HMSConfig.HMSConfigNodeName, IO.Path.Combine(FendeToTests.Dir, "hms.gdb"), mgr.pMap.Name)
+        OK(f)
+    End Sub
+
+    ' Map to HMS Units: the units are the coded values of the project's BasinHeader PROJUNIT (a domain of its
+    ' workspace); with the first (English) chosen, each subbasin's Area_HMS is its AREA in square miles and the header
+    ' keeps the units' code.
+    <Fact>
+    Public Sub MapToHMSUnits_WritesTheAreaInTheUnitsChosen()
+        Dim ws = ProjectWorkspace()
+        Dim units As ICodedValueDomain = New CodedValueDomainClass
+        CType(units, IDomain).Name = "HMSUnits"
+        units.AddCode("EN", "English")
+        units.AddCode("SI", "Metric")
+        If CType(ws, IWorkspaceDomains).DomainByName("HMSUnits") Is Nothing Then CType(ws, IWorkspaceDomains).AddDomain(CType(units, IDomain))
+        If CType(ws, IWorkspace2).NameExists(esriDatasetType.esriDTTable, "BasinHeader") Then CType(ws.OpenTable("BasinHeader"), IDataset).Delete()
+        Layer(ws, "BasinHeader", Nothing, {"PROJUNIT$"}, New Object() {""})
+        Dim header As ITable = ws.OpenTable("BasinHeader")
+        CType(header.Fields.Field(header.FindField("PROJUNIT")), IFieldEdit).Domain_2 = CType(units, IDomain)
+        Dim layers = Projected(FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "AREA:D Area_HMS:D", {New Object() {New Double() {0, 0, 0, 1609.344, 1609.344, 1609.344, 1609.344, 0, 0, 0}, 1609.344 * 1609.344 * 2, 0.0}}), Grid("RawDEM"))
+        FendeToTests.AssertSeen(FendeToTests.Run("MapToHMSUnits", AddressOf InProjectOK, layers), "Map to HMS Units successfully completed.")
+        Assert.Equal(2.0, CDbl(FendeToTests.Values(layers(0), "Area_HMS")(0)), 6)
+        Dim row As IRow = ws.OpenTable("BasinHeader").Search(Nothing, False).NextRow()
+        Assert.Equal("EN", CStr(row.Value(row.Fields.FindField("PROJUNIT"))))
     End Sub
 End Class
