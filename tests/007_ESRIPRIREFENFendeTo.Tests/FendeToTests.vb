@@ -144,14 +144,14 @@ Public Class FendeToTests
     <InlineData("HMSLegendRegular", "Regular Legend: HMSLink | HMSNode")>
     <InlineData("HMSSchematicTopo", "HMS Schematic: ProjectPoint | Centroid | River | Subbasin")>
     <InlineData("IdentifyContributingArea", "Identify Contributing Area: FlowAccGrid")>
-    <InlineData("ImportBasinFile", "Model export data preparation definition is not defined in the XML.")>
+    <InlineData("ImportBasinFile", "Import: Subbasin | River")>
     <InlineData("ImportBatchPoints", "Import Batch Points: BatchPoint")>
     <InlineData("InverseDistance", "Inverse Distance: Subbasin | Centroid | GagePoint")>
     <InlineData("LayerSetup", "Data Management.: Subbasin | River | ProjectPoint")>
     <InlineData("LumpedBasinModel", "Basin Model File: Control file")>
     <InlineData("MapToHMSUnits", "Map to HMS Units: RawDEM | Subbasin")>
     <InlineData("MuskingumCunge", "Muskingum-Cunge and Kinematic Wave Parameters: River")>
-    <InlineData("PrepareDataForModelExport", "Model export data preparation definition is not defined in the XML.")>
+    <InlineData("PrepareDataForModelExport", "Prepare Data for Model Export: Subbasin | River")>
     <InlineData("RemoveProject", "Remove Project: ProjectPoint | ProjectArea")>
     <InlineData("RiverMerge", "River Merge: ProjectPoint | River | Subbasin")>
     <InlineData("RiverProfileTool", "River Profile: Line2Profile | HydroDEM | FlowDirGrid")>

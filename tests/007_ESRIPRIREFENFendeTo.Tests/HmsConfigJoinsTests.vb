@@ -103,4 +103,55 @@ Public Class HmsConfigJoinsTests
         Dim row As IRow = ws.OpenTable("BasinHeader").Search(Nothing, False).NextRow()
         Assert.Equal("EN", CStr(row.Value(row.Fields.FindField("PROJUNIT"))))
     End Sub
+
+    ' Prepare Data for Model Export: each model table in the subbasins' workspace is emptied and gets a row for each
+    ' subbasin whose method field holds its method's code (the field's coded values name the methods), with the
+    ' values its fields copy from the subbasin.
+    <Fact>
+    Public Sub PrepareDataForModelExport_FillsTheModelTableOfEachSubbasinsMethod()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim subbasins = FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S LOSSMET:S TRANSMET:S BASEMET:S BASINCN:D",
+                                            {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1", "SCS", "", "", 70.0},
+                                             New Object() {New Double() {10, 0, 10, 10, 20, 10, 20, 0, 10, 0}, 102, "W2", "", "", "", 80.0}}, d)
+        Dim rivers = FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I NAME:S ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, 201, "R1", ""}}, d)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+        Layer(ws, "LossRate_SCS", Nothing, {"FEATUREID", "BasinCN"}, New Object() {999.0, 1.0})
+        Dim methods As ICodedValueDomain = New CodedValueDomainClass
+        CType(methods, IDomain).Name = "LossMethods"
+        methods.AddCode("SCS", "SCS")
+        methods.AddCode("IC", "Initial+Constant")
+        CType(ws, IWorkspaceDomains).AddDomain(CType(methods, IDomain))
+        Dim fc As IFeatureClass = ws.OpenFeatureClass("Subbasin")
+        CType(fc.Fields.Field(fc.FindField("LOSSMET")), IFieldEdit).Domain_2 = CType(methods, IDomain)
+        FendeToTests.AssertSeen(FendeToTests.Run("PrepareDataForModelExport", AddressOf OK, {subbasins, rivers}), "Prepare Data for Model Export successfully completed.")
+        Dim scs As ITable = ws.OpenTable("LossRate_SCS")
+        Assert.Equal(1, scs.RowCount(Nothing))
+        Dim row As IRow = scs.Search(Nothing, False).NextRow()
+        Assert.Equal({101.0, 70.0}, {CDbl(row.Value(scs.FindField("FEATUREID"))), CDbl(row.Value(scs.FindField("BasinCN")))})
+    End Sub
+
+    ' Import Basin File: the subbasin named in the basin file gets its area, loss method and the method's values,
+    ' and the loss method's model table a row for it. The file form's OK closes it through its DialogResult, which
+    ' Mono reports as the user's closing (the form then forgets itself and the run ends); .NET reports no reason and
+    ' the form stays for the run to read: the test hides it, as that OK leaves it.
+    <Fact>
+    Public Sub ImportBasinFile_WritesTheSubbasinsMethodAndValues()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim subbasins = FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S LOSSMET:S TRANSMET:S BASEMET:S BASINCN:D PctImp:D Area_HMS:D",
+                                            {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1", "", "", "", 0.0, 0.0, 0.0}}, d)
+        Dim rivers = FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I NAME:S ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, 201, "R1", ""}}, d)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+        Layer(ws, "LossRate_SCS", Nothing, {"FeatureID", "PctImp", "BasinCN"})
+        Dim basin As String = IO.Path.Combine(FendeToTests.NewFolder(), "hms.basin")
+        IO.File.WriteAllLines(basin, {"Subbasin: W1", "     Area: 2.5", "     LossRate: SCS", "     Percent Impervious Area: 5", "     Curve Number: 75", "End:"})
+        Dim seen = FendeToTests.Run("ImportBasinFile", Sub(f)
+                                                           OK(f)
+                                                           If TypeOf f Is frmSelectFileLocation Then f.Controls.Find("txtLocation", True)(0).Text = basin : f.Hide()
+                                                       End Sub, {subbasins, rivers})
+        FendeToTests.AssertSeen(seen, "HMS file is successfully imported!")
+        Assert.Equal({2.5, 5.0, 75.0}, {"Area_HMS", "PctImp", "BASINCN"}.Select(Function(n) CDbl(FendeToTests.Values(subbasins, n)(0))))
+        Assert.Equal("SCS", FendeToTests.Values(subbasins, "LOSSMET")(0))
+        Dim row As IRow = ws.OpenTable("LossRate_SCS").Search(Nothing, False).NextRow()
+        Assert.Equal({101.0, 5.0, 75.0}, {"FeatureID", "PctImp", "BasinCN"}.Select(Function(n) CDbl(row.Value(row.Fields.FindField(n)))))
+    End Sub
 End Class
