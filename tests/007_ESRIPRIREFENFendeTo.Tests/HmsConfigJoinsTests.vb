@@ -154,4 +154,24 @@ Public Class HmsConfigJoinsTests
         Dim row As IRow = ws.OpenTable("LossRate_SCS").Search(Nothing, False).NextRow()
         Assert.Equal({101.0, 5.0, 75.0}, {"FeatureID", "PctImp", "BasinCN"}.Select(Function(n) CDbl(row.Value(row.Fields.FindField(n)))))
     End Sub
+
+    ' TR55 Export to Excel: a workbook made from the template (TcV3.xls) in the document's XLSFiles folder holds a
+    ' column a subbasin (its HydroID, name and its longest flow path's TR55 values) and the header cells; the
+    ' workbook's own macro (TR55Copy), which the run then calls, is not in the Excel replacement.
+    <Fact>
+    Public Sub TR55ExportTt_WritesTheWorkbookOfTheSubbasins()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1"}}, d),
+                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 850.5, 0.005}}, d)}
+        Dim folder As String = IO.Path.Combine(FendeToTests.Dir, "XLSFiles")
+        Dim before As String() = If(IO.Directory.Exists(folder), IO.Directory.GetFiles(folder), New String() {})
+        FendeToTests.AssertSeen(FendeToTests.Run("TR55ExportTt", AddressOf OK, layers), "Public member 'Run' on type 'ApplicationClass' not found.")
+        Dim book As String = IO.Directory.GetFiles(folder, "Tc_*.xls").Except(before).Single()
+        Dim cells As String() = IO.File.ReadAllLines(book)
+        Assert.Equal("[Tc]", cells(0))
+        For Each c As String In {"1" & vbTab & "2" & vbTab & "101", "2" & vbTab & "2" & vbTab & "1", "3" & vbTab & "2" & vbTab & "Subbasin",
+                                 "6" & vbTab & "2" & vbTab & "W1", "7" & vbTab & "2" & vbTab & "100.00", "9" & vbTab & "2" & vbTab & "850.50", "10" & vbTab & "2" & vbTab & "0.0050"}
+            Assert.Contains(c, cells)
+        Next
+    End Sub
 End Class
