@@ -198,7 +198,7 @@ Partial Public Class ApLayer
         ' Names part 007 uses, each the value its name stands for.
         AP_FEATURE_LAYER = FeatureLayer : AP_RASTER_LAYER = RasterLayer : APANY_LAYER = AnyLayer : ApFolderType = Unknown
         ApGeometricNetworkType = Unknown : ApGridLayer = RasterLayer : ApLayerType_FeatureLayer = FeatureLayer : ApLayerTypeFeatureDataset = FeatureLayer
-        ApLayerTypeStandard = AnyLayer : apLayGeoDBFC = FeatureLayer : apLtHydrographyLine = FeatureLayer : apLtRaster = RasterLayer
+        ApLayerTypeStandard = FeatureLayer : apLayGeoDBFC = FeatureLayer : apLtHydrographyLine = FeatureLayer : apLtRaster = RasterLayer
         apLtVector = FeatureLayer : ApNetDatasetExtensionType = Unknown : apOtherLayer = AnyLayer : ApPGNetType = Unknown
         ApRaster = RasterLayer : ApRasterCatalogType = RasterCatalogLayer : ApTableLayer = TableLayer : ApTabularDatasetType = TableLayer
         apTemplate = AnyLayer : ApTINLayerType = TinLayer : apTpRasLayer = RasterLayer : apTpVectLayer = FeatureLayer

@@ -174,4 +174,20 @@ Public Class HmsConfigJoinsTests
             Assert.Contains(c, cells)
         Next
     End Sub
+
+    ' HMS Schematic: its new HMSNode and HMSLink layers (of the active project, 999 by default) are made in the vector
+    ' location: a junction at the end of each river and a node at each centroid; a reach along each river and a link
+    ' from each centroid to its subbasin's outlet.
+    <Fact>
+    Public Sub HMSSchematicTopo_MakesTheNodesAndLinks()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {10, 5}, 901}}, d),
+                      FendeToTests.Shapes("Centroid", esriGeometryType.esriGeometryPoint, "DRAINID:I", {New Object() {New Double() {5, 5}, 101}}, d),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I", {New Object() {New Double() {0, 8, 10, 5}, 201, 101}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101}}, d)}
+        FendeToTests.AssertSeen(FendeToTests.Run("HMSSchematicTopo", AddressOf OK, layers), "HMS Schematic is created.")
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers"), 0), IFeatureWorkspace)
+        Assert.Equal(2, ws.OpenFeatureClass("HMSNode999").FeatureCount(Nothing))
+        Assert.Equal(2, ws.OpenFeatureClass("HMSLink999").FeatureCount(Nothing))
+    End Sub
 End Class
