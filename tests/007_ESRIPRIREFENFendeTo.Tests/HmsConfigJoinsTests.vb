@@ -5,7 +5,14 @@ Imports ESRI.ArcGIS.Geometry
 
 ' The jobs of part 007 that need a node of its configuration (BrinoDor.xml) or a join mended: each run from its
 ' command as the start clicks it, its layer form accepted, on data made here.
+' Each test leaves a freshly started session with the document open and an empty map, as the others expect.
 Public Class HmsConfigJoinsTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Session.Start()
+        Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
+    End Sub
 
     ' Accepts the layer form (frmInputs) as a user does: each layer list set to the layer its label names.
     Friend Shared Sub OK(ByVal f As Form)
@@ -54,5 +61,133 @@ Public Class HmsConfigJoinsTests
         FendeToTests.AssertSeen(seen, "TR55 Flow Path Segments successfully completed.")
         Dim out As String = IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers", "FlowBreakPoints999.shp")
         Assert.Equal({"AA", "BB"}, FendeToTests.Values(out, "NAME").Cast(Of String)())
+    End Sub
+
+    ' The document's geodatabase, opened as a workspace.
+    Private Shared Function ProjectWorkspace() As IFeatureWorkspace
+        Dim gdb As String = IO.Path.Combine(FendeToTests.Dir, "hms.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        Return CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass().OpenFromFile(gdb, 0), IFeatureWorkspace)
+    End Function
+
+    ' Sets the project's vector location in the running session as its setup does (also the map's own, once the
+    ' configuration holds a view of it) to the document's geodatabase, then accepts the layer form; the units form
+    ' with its first units.
+    Private Shared Sub InProjectOK(ByVal f As Form)
+        If TypeOf f Is frmHMSUnitSelection Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+        If f.GetType().Name <> "frmInputs" Then Return
+        Dim mgr = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr
+        mgr.SetVectorLocation(HMSConfig.HMSConfigNodeName, IO.Path.Combine(FendeToTests.Dir, "hms.gdb"))
+        mgr.SetVectorLocation(HMSConfig.HMSConfigNodeName, IO.Path.Combine(FendeToTests.Dir, "hms.gdb"), mgr.pMap.Name)
+        OK(f)
+    End Sub
+
+    ' Map to HMS Units: the units are the coded values of the project's BasinHeader PROJUNIT (a domain of its
+    ' workspace); with the first (English) chosen, each subbasin's Area_HMS is its AREA in square miles and the header
+    ' keeps the units' code.
+    <Fact>
+    Public Sub MapToHMSUnits_WritesTheAreaInTheUnitsChosen()
+        Dim ws = ProjectWorkspace()
+        Dim units As ICodedValueDomain = New CodedValueDomainClass
+        CType(units, IDomain).Name = "HMSUnits"
+        units.AddCode("EN", "English")
+        units.AddCode("SI", "Metric")
+        If CType(ws, IWorkspaceDomains).DomainByName("HMSUnits") Is Nothing Then CType(ws, IWorkspaceDomains).AddDomain(CType(units, IDomain))
+        If CType(ws, IWorkspace2).NameExists(esriDatasetType.esriDTTable, "BasinHeader") Then CType(ws.OpenTable("BasinHeader"), IDataset).Delete()
+        Layer(ws, "BasinHeader", Nothing, {"PROJUNIT$"}, New Object() {""})
+        Dim header As ITable = ws.OpenTable("BasinHeader")
+        CType(header.Fields.Field(header.FindField("PROJUNIT")), IFieldEdit).Domain_2 = CType(units, IDomain)
+        Dim layers = Projected(FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "AREA:D Area_HMS:D", {New Object() {New Double() {0, 0, 0, 1609.344, 1609.344, 1609.344, 1609.344, 0, 0, 0}, 1609.344 * 1609.344 * 2, 0.0}}), Grid("RawDEM"))
+        FendeToTests.AssertSeen(FendeToTests.Run("MapToHMSUnits", AddressOf InProjectOK, layers), "Map to HMS Units successfully completed.")
+        Assert.Equal(2.0, CDbl(FendeToTests.Values(layers(0), "Area_HMS")(0)), 6)
+        Dim row As IRow = ws.OpenTable("BasinHeader").Search(Nothing, False).NextRow()
+        Assert.Equal("EN", CStr(row.Value(row.Fields.FindField("PROJUNIT"))))
+    End Sub
+
+    ' Prepare Data for Model Export: each model table in the subbasins' workspace is emptied and gets a row for each
+    ' subbasin whose method field holds its method's code (the field's coded values name the methods), with the
+    ' values its fields copy from the subbasin.
+    <Fact>
+    Public Sub PrepareDataForModelExport_FillsTheModelTableOfEachSubbasinsMethod()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim subbasins = FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S LOSSMET:S TRANSMET:S BASEMET:S BASINCN:D",
+                                            {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1", "SCS", "", "", 70.0},
+                                             New Object() {New Double() {10, 0, 10, 10, 20, 10, 20, 0, 10, 0}, 102, "W2", "", "", "", 80.0}}, d)
+        Dim rivers = FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I NAME:S ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, 201, "R1", ""}}, d)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+        Layer(ws, "LossRate_SCS", Nothing, {"FEATUREID", "BasinCN"}, New Object() {999.0, 1.0})
+        Dim methods As ICodedValueDomain = New CodedValueDomainClass
+        CType(methods, IDomain).Name = "LossMethods"
+        methods.AddCode("SCS", "SCS")
+        methods.AddCode("IC", "Initial+Constant")
+        CType(ws, IWorkspaceDomains).AddDomain(CType(methods, IDomain))
+        Dim fc As IFeatureClass = ws.OpenFeatureClass("Subbasin")
+        CType(fc.Fields.Field(fc.FindField("LOSSMET")), IFieldEdit).Domain_2 = CType(methods, IDomain)
+        FendeToTests.AssertSeen(FendeToTests.Run("PrepareDataForModelExport", AddressOf OK, {subbasins, rivers}), "Prepare Data for Model Export successfully completed.")
+        Dim scs As ITable = ws.OpenTable("LossRate_SCS")
+        Assert.Equal(1, scs.RowCount(Nothing))
+        Dim row As IRow = scs.Search(Nothing, False).NextRow()
+        Assert.Equal({101.0, 70.0}, {CDbl(row.Value(scs.FindField("FEATUREID"))), CDbl(row.Value(scs.FindField("BasinCN")))})
+    End Sub
+
+    ' Import Basin File: the subbasin named in the basin file gets its area, loss method and the method's values,
+    ' and the loss method's model table a row for it. The file form's OK closes it through its DialogResult, which
+    ' Mono reports as the user's closing (the form then forgets itself and the run ends); .NET reports no reason and
+    ' the form stays for the run to read: the test hides it, as that OK leaves it.
+    <Fact>
+    Public Sub ImportBasinFile_WritesTheSubbasinsMethodAndValues()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim subbasins = FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S LOSSMET:S TRANSMET:S BASEMET:S BASINCN:D PctImp:D Area_HMS:D",
+                                            {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1", "", "", "", 0.0, 0.0, 0.0}}, d)
+        Dim rivers = FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I NAME:S ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, 201, "R1", ""}}, d)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+        Layer(ws, "LossRate_SCS", Nothing, {"FeatureID", "PctImp", "BasinCN"})
+        Dim basin As String = IO.Path.Combine(FendeToTests.NewFolder(), "hms.basin")
+        IO.File.WriteAllLines(basin, {"Subbasin: W1", "     Area: 2.5", "     LossRate: SCS", "     Percent Impervious Area: 5", "     Curve Number: 75", "End:"})
+        Dim seen = FendeToTests.Run("ImportBasinFile", Sub(f)
+                                                           OK(f)
+                                                           If TypeOf f Is frmSelectFileLocation Then f.Controls.Find("txtLocation", True)(0).Text = basin : f.Hide()
+                                                       End Sub, {subbasins, rivers})
+        FendeToTests.AssertSeen(seen, "HMS file is successfully imported!")
+        Assert.Equal({2.5, 5.0, 75.0}, {"Area_HMS", "PctImp", "BASINCN"}.Select(Function(n) CDbl(FendeToTests.Values(subbasins, n)(0))))
+        Assert.Equal("SCS", FendeToTests.Values(subbasins, "LOSSMET")(0))
+        Dim row As IRow = ws.OpenTable("LossRate_SCS").Search(Nothing, False).NextRow()
+        Assert.Equal({101.0, 5.0, 75.0}, {"FeatureID", "PctImp", "BasinCN"}.Select(Function(n) CDbl(row.Value(row.Fields.FindField(n)))))
+    End Sub
+
+    ' TR55 Export to Excel: a workbook made from the template (TcV3.xls) in the document's XLSFiles folder holds a
+    ' column a subbasin (its HydroID, name and its longest flow path's TR55 values) and the header cells; the
+    ' workbook's own macro (TR55Copy), which the run then calls, is not in the Excel replacement.
+    <Fact>
+    Public Sub TR55ExportTt_WritesTheWorkbookOfTheSubbasins()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1"}}, d),
+                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 850.5, 0.005}}, d)}
+        Dim folder As String = IO.Path.Combine(FendeToTests.Dir, "XLSFiles")
+        Dim before As String() = If(IO.Directory.Exists(folder), IO.Directory.GetFiles(folder), New String() {})
+        FendeToTests.AssertSeen(FendeToTests.Run("TR55ExportTt", AddressOf OK, layers), "Public member 'Run' on type 'ApplicationClass' not found.")
+        Dim book As String = IO.Directory.GetFiles(folder, "Tc_*.xls").Except(before).Single()
+        Dim cells As String() = IO.File.ReadAllLines(book)
+        Assert.Equal("[Tc]", cells(0))
+        For Each c As String In {"1" & vbTab & "2" & vbTab & "101", "2" & vbTab & "2" & vbTab & "1", "3" & vbTab & "2" & vbTab & "Subbasin",
+                                 "6" & vbTab & "2" & vbTab & "W1", "7" & vbTab & "2" & vbTab & "100.00", "9" & vbTab & "2" & vbTab & "850.50", "10" & vbTab & "2" & vbTab & "0.0050"}
+            Assert.Contains(c, cells)
+        Next
+    End Sub
+
+    ' HMS Schematic: its new HMSNode and HMSLink layers (of the active project, 999 by default) are made in the vector
+    ' location: a junction at the end of each river and a node at each centroid; a reach along each river and a link
+    ' from each centroid to its subbasin's outlet.
+    <Fact>
+    Public Sub HMSSchematicTopo_MakesTheNodesAndLinks()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {10, 5}, 901}}, d),
+                      FendeToTests.Shapes("Centroid", esriGeometryType.esriGeometryPoint, "DRAINID:I", {New Object() {New Double() {5, 5}, 101}}, d),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I", {New Object() {New Double() {0, 8, 10, 5}, 201, 101}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101}}, d)}
+        FendeToTests.AssertSeen(FendeToTests.Run("HMSSchematicTopo", AddressOf OK, layers), "HMS Schematic is created.")
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers"), 0), IFeatureWorkspace)
+        Assert.Equal(2, ws.OpenFeatureClass("HMSNode999").FeatureCount(Nothing))
+        Assert.Equal(2, ws.OpenFeatureClass("HMSLink999").FeatureCount(Nothing))
     End Sub
 End Class
