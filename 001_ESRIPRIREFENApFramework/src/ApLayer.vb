@@ -120,7 +120,7 @@ Partial Public Class ApLayer
         exRaster = RasterLayer
         hydUnSpecified = AnyLayer
         keyWord_None = AnyLayer
-        keyWord_Polygon = FeatureLayer
+        keyWord_Polygon = TableLayer
         tLayerFeature = FeatureLayer
         ' Names part 004 uses, each the value its name stands for.
         ExistingOptional = FeatureLayer
@@ -261,7 +261,7 @@ Partial Public Class ApLayer
         LAYER_CAN_CREATE = E_CanCreateOrAppend
         LAYER_VIEW_NEEDED_TO_CREATE = E_CanCreateOrAppend
         NoCreation = E_CanNotCreate
-        NoDuplicates = E_CanNotCreate
+        NoDuplicates = E_CanCreateAndClear
         None = E_CanNotCreate
         alAutoCreate = E_CanCreateOrAppend
         alCanCreate = E_CanCreateOrAppend
@@ -298,7 +298,7 @@ Partial Public Class ApLayer
         hydCreate = E_CanCreateOrAppend
         lyrIfNameExist = E_CanCreateOrAppend
         lyrMustExist = E_CanNotCreate
-        other = E_CanNotCreate
+        other = E_CanCreateOrAppend
         yes = E_CanCreateOrAppend
         yesAddtoMap = E_CanCreateOrAppend
         ' Names part 004 uses, each the value its name stands for.

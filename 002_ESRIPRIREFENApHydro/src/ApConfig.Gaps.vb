@@ -20,7 +20,7 @@ Partial Public Class ApConfig
     Public Const FN_ValidCount As String = "ValidCount"
     Public Const LN_FUNCTIONALPATCH As String = "FunctionalPatch"
     Public Const LN_FITGRID As String = "FITGRID"
-    Public Const LN_EFMUnitPATCH As String = "UnitPatch"
+    Public Const LN_EFMUnitPATCH As String = "EFMHD"
     Public Const LN_EFMHD As String = "EFMHD"
     Public Const LN_EFMCENTROID As String = "EFMCENTROID"
     Public Const LN_GLOBALWATERSHEDPOINT As String = "GlobalWatershedPoint"

@@ -270,8 +270,10 @@ Public Class AHAccumulateShapes
       'add accumulated shape grid layer for sorting ID table
       pApLayer = ApLayers.Create(C_AccumulateShape, False, 0, 3)
       With pApLayer.Fields
-        ' The accumulated output carries an integer GRIDID field declared with hasMustExistID.
+        ' The accumulated output carries integer GRIDID and FEATUREID fields declared with hasMustExistID.
         pApField = .Create("GRIDID", ApField.ApFieldMustExist.hasMustExistID, esriFieldType.esriFieldTypeInteger)
+        .Add(pApField, pApField.TagName)
+        pApField = .Create(FD_FEATUREID, ApField.ApFieldMustExist.hasMustExistID, esriFieldType.esriFieldTypeInteger)
         .Add(pApField, pApField.TagName)
       End With
       ApLayers.Add(pApLayer, pApLayer.TagName)

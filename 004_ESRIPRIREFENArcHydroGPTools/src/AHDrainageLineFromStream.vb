@@ -449,7 +449,7 @@ Imports System.Runtime.InteropServices
             pApLayers.Add(pApLayer, pApLayer.TagName)
             inputParams.Add(pApLayer.TagName, out_drainagelineGV)
 
-            pApLayer = pApLayers.Create("SinkWatershed", True)
+            pApLayer = pApLayers.Create("SinkWatershedGrid", True)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             inputParams.Add(pApLayer.TagName, in_sinkwatershedGV)
 

@@ -389,6 +389,8 @@ Public Class AHGenerateGroupLink
                 .Add(pField, pField.TagName)
                 pField = .Create("DRAINID", ApField.ApFieldMustExist.ReadOnly)
                 .Add(pField, pField.TagName)
+                pField = .Create("FTYPE", ApField.ApFieldMustExist.ReadOnly)
+                .Add(pField, pField.TagName)
                 ' GROUPFDR and GROUPLINK are ReadWrite with explicit types, so the HydroEdge
                 ' input is written to as well as read.
                 pField = .Create("GROUPFDR", ApField.ApFieldMustExist.ReadWrite, esriFieldType.esriFieldTypeInteger)
