@@ -31,4 +31,60 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.Equal(3, ids.Select(Function(v) CInt(v)).Distinct().Count())
     End Sub
 
+    ' Drainage Line from Stream: the stream lines (their next-down table made first) are traced down the flow
+    ' direction grid, the sink watershed and sink link grids taken as given; the tracing needs the Spatial Analyst
+    ' extension, which is not available here, and the run ends with that message.
+    <Fact>
+    Public Sub DrainageLineFromStream_WithSinkGrids_EndsAtTheSpatialAnalystExtension()
+        Dim dir As String = Data()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Fdr.asc"), "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "2 4" & vbLf & "1 4" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Sink.asc"), "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "1 -9999" & vbLf & "-9999 -9999" & vbLf)
+        Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        Layer(Open(gdb), "Stream", {"HYDROID", "FROMNODE", "TONODE", "NEXTDOWNID"}, {Line(0.5, 1.5, 1.5, 0.5), 1, 1, 2, 0}, {Line(1.5, 0.5, 1.5, 0), 2, 2, 3, 0})
+        Run("FindNextDownstreamLine", dir, "{0}\AH.gdb\Stream")
+        Dim text As String = String.Join(vbLf, Run("DrainageLineFromStream", dir, "{0}\Fdr.asc", "{0}\AH.gdb\Stream", "{0}\AH.gdb\DLOut", "{0}\Sink.asc", "{0}\Sink.asc"))
+        Assert.Contains("The Spatial Analyst extension is not available", text)
+        Assert.EndsWith("Failed to execute (DrainageLineFromStream).", text)
+    End Sub
+
+    ' Export to DSS: the time series of the features (TSTABLE, a dBASE table) with their variable's DSS names from
+    ' the configuration go to the DSS file, which the HEC library writes: that Windows library is not here, and the
+    ' run ends where the file is opened.
+    <Fact>
+    Public Sub ExportToDSS_TakesTheTimeSeriesTable_AndEndsAtTheDSSLibrary()
+        Dim dir As String = Data()
+        Dim ws As IFeatureWorkspace = Open(dir)
+        Layer(ws, "Subwatershed", {"HYDROID"}, {Box(0, 0), 1}, {Box(1, 0), 2})
+        Table(ws, "TS", {"FEATUREID", "VARID", "TSTIME@", "TSVALUE#"}, {1, 1, #1/1/2020#, 0.5}, {1, 1, #1/2/2020#, 0.7})
+        Table(ws, "VarDef", {"HYDROID", "VARNAME$", "TIMESTEP", "TIMEUNITS$", "DATATYPE", "ISREGULAR", "VARUNITS$"}, {1, "Rain", 1, "Day", 1, 1, "in"})
+        Dim lines As List(Of String) = Run("ExportToDSS", dir, "{0}\Subwatershed.shp", "{0}\TS.dbf", "{0}\VarDef.dbf", "1", "01/01/2020", "01/03/2020", "{0}\out.dss")
+        Assert.Contains("Opening DSS file", lines)
+        Assert.Contains("heclib50.dll", String.Join(vbLf, lines))
+        Assert.Equal("Failed to execute (ExportToDSS).", lines.Last())
+    End Sub
+
+    ' A dBASE table of the workspace with the fields (whole numbers; a name ending in # a double, $ text, @ a date)
+    ' and its rows.
+    Private Shared Sub Table(ws As IFeatureWorkspace, name As String, fieldNames As String(), ParamArray rows As Object()())
+        Dim flds As IFieldsEdit = New FieldsClass
+        For Each f As String In fieldNames
+            Dim fe As IFieldEdit = New FieldClass
+            fe.Name_2 = f.TrimEnd("#"c, "$"c, "@"c)
+            fe.Type_2 = If(f.EndsWith("#"), esriFieldType.esriFieldTypeDouble, If(f.EndsWith("$"), esriFieldType.esriFieldTypeString,
+                           If(f.EndsWith("@"), esriFieldType.esriFieldTypeDate, esriFieldType.esriFieldTypeInteger)))
+            flds.AddField(fe)
+        Next
+        Dim t As ITable = ws.CreateTable(name, flds, Nothing, Nothing, "")
+        For Each values As Object() In rows
+            Dim r As IRow = t.CreateRow()
+            For i As Integer = 0 To fieldNames.Length - 1
+                r.Value(t.FindField(fieldNames(i).TrimEnd("#"c, "$"c, "@"c))) = values(i)
+            Next
+            r.Store()
+        Next
+    End Sub
+
 End Class
