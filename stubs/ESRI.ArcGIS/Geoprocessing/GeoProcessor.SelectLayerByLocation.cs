@@ -11,8 +11,9 @@ namespace ESRI.ArcGIS.Geoprocessing
     public partial class GeoProcessor
     {
         /// <summary>SelectLayerByLocation (in_layer, INTERSECT/CONTAINS/CROSSED_BY_THE_OUTLINE_OF, select_features, search
-        /// distance (not used), NEW_SELECTION): the layer's features in that relation to one of the select features (their
-        /// selected ones where they have a selection) become its selection. CROSSED_BY_THE_OUTLINE_OF: lines (a polygon's outline) crossing.</summary>
+        /// distance (not used), NEW_SELECTION/SUBSET_SELECTION): the layer's
+        /// features in that relation to one of the select features (their selected ones where they have a selection),
+        /// become its selection (SUBSET_SELECTION: those of them already selected). CROSSED_BY_THE_OUTLINE_OF: lines (a polygon's outline) crossing.</summary>
         private IGeoProcessorResult ToolSelectLayerByLocation(string name, IVariantArray values)
         {
             var layer = Named(values == null || values.Count < 1 ? null : values.Element(0)) as ESRI.ArcGIS.Carto.IFeatureLayer;
@@ -36,9 +37,15 @@ namespace ESRI.ArcGIS.Geoprocessing
             var all = layer is LayerView lv ? lv.All(null) : ((ITable)layer.FeatureClass).Search(null, false);
             for (var r = all.NextRow(); r != null; r = all.NextRow())
                 if (r is IFeature f && f.Shape != null && !f.Shape.IsEmpty && shapes.Any(s => test(ESRI.ArcGIS.Geometry.Nts.ToNts(f.Shape), s))) found.Add(r.OID);
-            var type = Text(values, 4).Trim().ToUpperInvariant();
-            if (type != "" && type != "NEW_SELECTION") throw Failure(name, "The selection type " + Text(values, 4) + " is not available here.");
-            var set = new SelectionSet((Table)layer.FeatureClass, found);
+            var old = new HashSet<int>(((SelectionSet)((ESRI.ArcGIS.Carto.IFeatureSelection)layer).SelectionSet).Ids);
+            IEnumerable<int> ids;
+            switch (Text(values, 4).Trim().ToUpperInvariant())
+            {
+                case "": case "NEW_SELECTION": ids = found; break;
+                case "SUBSET_SELECTION": ids = found.Where(old.Contains); break;
+                default: throw Failure(name, "The selection type " + Text(values, 4) + " is not available here.");
+            }
+            var set = new SelectionSet((Table)layer.FeatureClass, ids);
             ((ESRI.ArcGIS.Carto.IFeatureSelection)layer).SelectionSet = set;
             return Done(name, set.Count + " features selected.");
         }

@@ -68,7 +68,8 @@ namespace ESRI.ArcGIS.Geoprocessing
             v[k] = RowValues.ToFieldType(output.FieldList.Field(k), value);
         }
 
-        /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1"): the
+        /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1", within the
+        /// ten characters of a dBASE name): the
         /// pairs (output field name, input field position).</summary>
         private static KeyValuePair<string, int>[] Copy(ITable input, Fields fields)
         {
@@ -78,7 +79,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var f = (IFieldEdit)((IClone)input.Fields.Field(i)).Clone();
                 if (f.Type == esriFieldType.esriFieldTypeOID || f.Type == esriFieldType.esriFieldTypeGeometry) continue;
                 string n = f.Name;
-                for (int k = 1; fields.FindField(n) >= 0; k++) n = f.Name + "_" + k;
+                for (int k = 1; fields.FindField(n) >= 0; k++) n = f.Name.Substring(0, System.Math.Min(f.Name.Length, 10 - ("_" + k).Length)) + "_" + k;
                 f.Name_2 = n;
                 fields.AddField((IField)f);
                 pairs.Add(new KeyValuePair<string, int>(n, i));
