@@ -337,7 +337,7 @@ Partial Public Class ApLayer
         ' Names parts 003, 013, 014, 024 and 025 use (as the build before part 005 had them).
         Open_Layer = E_CanNotCreate
         PROMPT_ERROR_IF_NOTALREADY_EXISTS = E_CanNotCreate
-        iCreateRequired = E_CanNotCreate
+        iCreateRequired = E_CanCreateOrAppend
         apLcDefault = E_CanCreateOrAppend
         ApLayerCreationAny = E_CanCreateOrAppend
         CREATE_IF_NOTALREADY_EXISTS = E_CanCreateOrAppend
