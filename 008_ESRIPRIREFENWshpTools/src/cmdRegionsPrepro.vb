@@ -171,7 +171,7 @@ Public Class CmdRegionsPrepro
             ' The HUC/region table must match its configured name. All of its fields are optional,
             ' so a missing field does not fail the check.
             pApLayer = cApLayers.Create("HUCRegionTable", False, _
-            ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanNotCreate)
+            ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppend)
             With pApLayer.Fields
                 pField = .Create("HUCOID", ApField.ApFieldMustExist.E_Check)
                 .Add(pField, pField.TagName)
