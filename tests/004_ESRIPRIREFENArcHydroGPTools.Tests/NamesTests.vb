@@ -66,6 +66,22 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.Equal("Failed to execute (ExportToDSS).", lines.Last())
     End Sub
 
+    ' Select Upstream Catchments using Preferential Link: the most downstream catchment (level 0) gets a new GROUPID,
+    ' taken through Assign Unique ID from the counter of that ID name.
+    <Fact>
+    Public Sub SelectUpstreamCatchmentsUsingPrefLink_GivesTheOutletCatchmentAGroupID()
+        Dim dir As String = Data()
+        Dim ws As IFeatureWorkspace = Open(dir)
+        Layer(ws, "Catchment", {"HYDROID", "NEXTDOWNID", "DRAINID", "JUNCTIONID", "GROUPID", "ISTERMINAL"},
+              {Box(0, 0), 101, 102, 101, 301, Nothing, 0}, {Box(1, 0), 102, 103, 102, 302, Nothing, 1}, {Box(2, 0), 103, -1, 103, 303, Nothing, 1})
+        Layer(ws, "PreferentialLink", {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED", "FEATUREID"},
+              {Line(0.25, 0.25, 1, 0.5), 1101, 1201, 1202, 101, 102, 0, 501}, {Line(1.25, 0.25, 2, 0.5), 1102, 1203, 1204, 102, 103, 0, 503})
+        Dim lines As List(Of String) = Run("SelectUpstreamCatchmentsUsingPreferentialLink", dir, "{0}\Catchment.shp", "{0}\PreferentialLink.shp", "OVERWRITE_YES")
+        Dim outlet As Object = Rows(dir, "Catchment", "HYDROID", "GROUPID").Single(Function(r) CInt(r(0)) = 103)(1)
+        Assert.False(IsDBNull(outlet) OrElse outlet Is Nothing, String.Join(vbLf, lines))
+        Assert.True(CInt(outlet) > 0)
+    End Sub
+
     ' A dBASE table of the workspace with the fields (whole numbers; a name ending in # a double, $ text, @ a date)
     ' and its rows.
     Private Shared Sub Table(ws As IFeatureWorkspace, name As String, fieldNames As String(), ParamArray rows As Object()())

@@ -47,7 +47,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         private static List<int> Matching(ESRI.ArcGIS.Carto.IFeatureLayer layer, string where)
         {
             var records = Records(layer, true);
-            if (string.IsNullOrWhiteSpace(where)) return records.Select(r => r.Key.OID).ToList();
+            if (string.IsNullOrWhiteSpace(where) || records.Count == 0) return records.Select(r => r.Key.OID).ToList();
             var dt = new DataTable { CaseSensitive = false, Locale = System.Globalization.CultureInfo.InvariantCulture };
             var names = records.Count == 0 ? new List<string>() : records[0].Value.Keys.ToList();
             foreach (var n in names)
