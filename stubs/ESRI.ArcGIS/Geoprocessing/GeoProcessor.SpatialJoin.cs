@@ -68,7 +68,8 @@ namespace ESRI.ArcGIS.Geoprocessing
             v[k] = RowValues.ToFieldType(output.FieldList.Field(k), value);
         }
 
-        /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1"): the
+        /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1", within the
+        /// ten characters of a dBASE name): the
         /// pairs (output field name, input field position).</summary>
         private static KeyValuePair<string, int>[] Copy(ITable input, Fields fields)
         {
