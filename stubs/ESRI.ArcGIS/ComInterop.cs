@@ -5,6 +5,8 @@
 // - The parts find the host's classes with Type.GetTypeFromProgID, which Mono doesn't implement: it answers the
 //   loaded class whose ProgId attribute or full name fits (esriSystem.ProgIDLookup), as CreateObject does; so are
 //   Type/Marshal.GetTypeFromCLSID (Mono answers __ComObject or refuses): the loaded class whose Guid attribute fits.
+// - Visual Basic's CreateObject under Mono looks for the ProgID only in the assemblies beside the calling one and the
+//   program: it answers first the loaded class whose ProgId attribute or full name fits, as GetTypeFromProgID does.
 // - Some parts wait for a full collection with GC.WaitForFullGCComplete, which Mono doesn't implement: it answers
 //   NotApplicable, as .NET does when no full-collection notification is registered.
 using System.Runtime.InteropServices;
@@ -34,6 +36,10 @@ namespace ESRI.ArcGIS
             foreach (var m in typeof(System.Type).GetMethods())
                 if (m.Name == nameof(System.Type.GetTypeFromCLSID)) harmony.Patch(m, clsid);
             harmony.Patch(typeof(Marshal).GetMethod(nameof(Marshal.GetTypeFromCLSID)), clsid);
+            var vbProgId = System.Type.GetType("Microsoft.VisualBasic.OnMono, Microsoft.VisualBasic, Version=10.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a");
+            var typeOfProgId = vbProgId == null ? null : vbProgId.GetMethod("TypeOfProgId", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
+            if (typeOfProgId != null)
+                harmony.Patch(typeOfProgId, new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(LoadedProgIdPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)));
             var gcWait = new HarmonyMethod(typeof(ComInterop).GetMethod(nameof(GCWaitPrefix), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static));
             foreach (var m in typeof(System.GC).GetMethods())
                 if (m.Name == nameof(System.GC.WaitForFullGCComplete)) harmony.Patch(m, gcWait);
@@ -57,6 +63,13 @@ namespace ESRI.ArcGIS
         {
             __result = System.GCNotificationStatus.NotApplicable;
             return false;
+        }
+
+        // A loaded class first; else the run-time's own search beside the caller.
+        private static bool LoadedProgIdPrefix(string progId, ref System.Type __result)
+        {
+            __result = esriSystem.ProgIDLookup.GetTypeFromProgID(progId);
+            return __result == null;
         }
 
         private static bool ProgIdPrefix(string progID, ref System.Type __result)

@@ -1,6 +1,6 @@
 // Replacement for Microsoft Excel's interop types (Application, ApplicationClass, Workbooks, Workbook, Sheets,
 // Worksheet, Range, Cell) with the members the parts call. A workbook file here is plain text: a line "[name]" starts a
-// sheet, each following line "row<TAB>column<TAB>value" is a cell. Open reads such a file, SaveAs writes one; after
+// sheet, each following line "row<TAB>column<TAB>value" is a cell. Open reads such a file, SaveAs writes one, Save writes it back; after
 // a SaveAs each cell the caller sets is written through to that file, as the visible workbook would show it.
 using System;
 using System.Collections.Generic;
@@ -34,7 +34,7 @@ namespace Microsoft.Office.Interop.Excel
         public Workbook Open(string Filename)
         {
             if (!File.Exists(Filename)) throw new FileNotFoundException("Workbook not found: " + Filename, Filename);
-            var wb = new Workbook();
+            var wb = new Workbook { _file = Filename };
             wb.Sheets.Book = wb;
             Worksheet cur = null;
             foreach (string line in File.ReadAllLines(Filename))
@@ -53,6 +53,7 @@ namespace Microsoft.Office.Interop.Excel
     public class Workbook
     {
         private string _savedAs;
+        internal string _file;
         public Sheets Sheets { get; } = new Sheets();
 
         /// <summary>Closes the workbook (part 005); what SaveAs wrote stays written.</summary>
@@ -60,8 +61,15 @@ namespace Microsoft.Office.Interop.Excel
 
         public void SaveAs(string Filename)
         {
-            _savedAs = Filename;
+            _savedAs = _file = Filename;
             Write(Filename);
+        }
+
+        /// <summary>Writes the workbook to the file it was opened from or saved as (part 004).</summary>
+        public void Save()
+        {
+            if (_file == null) throw new COMException("The workbook has no file yet: save it with SaveAs.");
+            Write(_file);
         }
 
         internal void CellChanged() { if (_savedAs != null) Write(_savedAs); }

@@ -4,6 +4,7 @@
 //   --run <ProgID|{CLSID}|name> clicks that command (OnCreate once, then OnClick when enabled)
 //   --gp <tool name> <value>... runs a geoprocessing function of a registered factory ("#" keeps a default)
 //   --add <path>                puts a layer (shapefile .shp, ESRI ASCII grid .asc) into the focus map first
+//   --select <layer> <where>    then selects the features of that layer of the focus map that the where clause gives
 //   --doc <path>                names the open document's file first (its side files lie beside it)
 // In the command-line modes every modal dialog is recorded, closed and printed ("[dialog] title: text"); windows
 // left open are named ("[window] title"), and the status bar's message is printed ("[status] text").
@@ -23,6 +24,7 @@ namespace Host
             string run = null, gp = null, doc = null;
             var gpValues = new List<string>();
             var adds = new List<string>();
+            var selects = new List<KeyValuePair<string, string>>();
             for (int i = 0; i < args.Length; i++)
             {
                 switch (args[i])
@@ -30,13 +32,14 @@ namespace Host
                     case "--list": list = true; break;
                     case "--run": if (++i < args.Length) run = args[i]; break;
                     case "--add": if (++i < args.Length) adds.Add(args[i]); break;
+                    case "--select": if (i + 2 < args.Length) selects.Add(new KeyValuePair<string, string>(args[++i], args[++i])); break;
                     case "--doc": if (++i < args.Length) doc = args[i]; break;
                     case "--gp":
                         if (++i < args.Length) gp = args[i];
                         while (i + 1 < args.Length && !args[i + 1].StartsWith("--")) gpValues.Add(args[++i]);
                         break;
                     case "--help": case "-h": case "/?":
-                        Console.WriteLine("Host [--doc <path>] [--add <path>]... [--list | --run <ProgID> | --gp <tool> <value>...]");
+                        Console.WriteLine("Host [--doc <path>] [--add <path>]... [--select <layer> <where clause>]... [--list | --run <ProgID> | --gp <tool> <value>...]");
                         return 0;
                     default:
                         Console.Error.WriteLine("Unknown argument: " + args[i]);
@@ -58,6 +61,11 @@ namespace Host
                     try { var l = LayerLoader.Add(app, a); if (commandLine) Console.WriteLine("[add] " + (l == null ? System.IO.Path.GetFileNameWithoutExtension(a) : l.Name)); }
                     catch (Exception ex) { Console.Error.WriteLine("[add] " + a + ": " + Session.Inner(ex).Message); rc = 1; }
                 }
+                foreach (var sel in selects)
+                {
+                    try { int n = Select(app, sel.Key, sel.Value); if (commandLine) Console.WriteLine("[select] " + sel.Key + ": " + n); }
+                    catch (Exception ex) { Console.Error.WriteLine("[select] " + sel.Key + ": " + Session.Inner(ex).Message); rc = 1; }
+                }
                 if (!commandLine)
                 {
                     System.Windows.Forms.Application.Run(new MainForm());
@@ -77,6 +85,19 @@ namespace Host
                 if (watcher != null) watcher.Dispose();
             }
             return rc;
+        }
+
+        /// <summary>Selects the features of the focus map's layer that the where clause gives (a new selection); gives their count.</summary>
+        private static int Select(ESRI.ArcGIS.Framework.IApplication app, string layerName, string where)
+        {
+            var map = ((ESRI.ArcGIS.ArcMapUI.IMxDocument)app.Document).FocusMap;
+            for (int i = 0; i < map.LayerCount; i++)
+            {
+                if (!(map.Layer(i) is ESRI.ArcGIS.Carto.IFeatureSelection selection) || !string.Equals(map.Layer(i).Name, layerName, StringComparison.OrdinalIgnoreCase)) continue;
+                selection.SelectFeatures(new ESRI.ArcGIS.Geodatabase.QueryFilter { WhereClause = where }, ESRI.ArcGIS.Carto.esriSelectionResultEnum.esriSelectionResultNew, false);
+                return selection.SelectionSet.Count;
+            }
+            throw new ArgumentException("No feature layer " + layerName + " in the map.");
         }
 
         private static void List()

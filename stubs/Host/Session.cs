@@ -31,6 +31,9 @@ namespace Host
         public static AppRef Start(string root = null)
         {
             PartLoader.LoadAndRegister(root);
+            // As the installed host, its install folder in the registry (the parts read it to find the host's files).
+            using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\ESRI\ArcGIS"))
+                key.SetValue("InstallDir", AppDomain.CurrentDomain.BaseDirectory);
             started.Clear();
             failed.Clear();
             AppRef.Reset();

@@ -194,8 +194,8 @@ Public Class GeoICPRTests
     ' The floodplain commands with their layers in the map (the tables offered as standalone tables): OK on the layer
     ' form, all nodes taken, the Stage field picked; they stop at the Spatial Analyst licence.
     <Theory>
-    <InlineData("FloodPlainDelineationNode", "ICPRNode,ICPRNodeResult,VariableDefinition,ICPRBasin,RawDEM.asc")>
-    <InlineData("FloodPlainDelineationLink", "ICPRLink,ICPRNode,ICPRNodeResult,VariableDefinition,ICPRBasin,RawDEM.asc")>
+    <InlineData("FloodPlainDelineationNode", "ICPRNode,ICPRNodeResult,VariableDefinition,ICPRBasin,RawDEM")>
+    <InlineData("FloodPlainDelineationLink", "ICPRLink,ICPRNode,ICPRNodeResult,VariableDefinition,ICPRBasin,RawDEM")>
     Public Sub FloodplainCommands_WithTheirLayers_StopAtTheSpatialAnalystLicence(cmd As String, picks As String)
         Host.Session.Start()
         Dim dir As String = Data()

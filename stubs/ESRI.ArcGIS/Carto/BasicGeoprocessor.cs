@@ -5,6 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [System.Runtime.InteropServices.ProgId("esriCarto.BasicGeoprocessor")]
+    [System.Runtime.InteropServices.Guid("4C1FD612-F3A3-11D3-9FDE-00C04F6BC78E")]
     public class BasicGeoprocessor : IBasicGeoprocessor
     {
         public IFeatureClass Intersect(ITable inputTable, bool useSelectedInput, ITable overlayTable, bool useSelectedOverlay, double tol, IFeatureClassName outputName)

@@ -42,11 +42,11 @@ namespace ESRI.ArcGIS.Carto
             if (ds != null && Name == null) Name = ds.Name;
         }
 
-        /// <summary>Opens the raster file (an ESRI ASCII grid here) through the raster workspace of its folder; the name is the file's name.</summary>
+        /// <summary>Opens the raster file (an ESRI ASCII grid here) through the raster workspace of its folder; the name is the dataset's (the file's without its extension).</summary>
         public virtual void CreateFromFilePath(string filePath)
         {
             FilePath = Path.GetFullPath(filePath);
-            if (Name == null) Name = Path.GetFileName(filePath);
+            if (Name == null) Name = Path.GetFileNameWithoutExtension(filePath);
             Type factoryType = typeof(RasterLayer).Assembly.GetType("ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory");
             var factory = factoryType == null ? null : Activator.CreateInstance(factoryType) as IWorkspaceFactory;
             var ws = factory == null ? null : factory.OpenFromFile(Path.GetDirectoryName(FilePath), 0) as IRasterWorkspace;

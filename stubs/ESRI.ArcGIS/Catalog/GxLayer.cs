@@ -3,6 +3,7 @@
 namespace ESRI.ArcGIS.Catalog
 {
     [System.Runtime.InteropServices.ProgId("esriCatalog.GxLayer")]
+    [System.Runtime.InteropServices.Guid("BDBBB40F-D0B2-11D1-AED9-080009EC734B")]
     public class GxLayer : IGxLayer, IGxFile
     {
         public string Path { get; set; } = "";

@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.DataSourcesFile
 {
     /// <summary>Opens a folder (a coverage workspace here holds shapefiles like any folder).</summary>
     [ProgId("esriDataSourcesFile.ArcInfoWorkspaceFactory")]
+    [System.Runtime.InteropServices.Guid("1D887452-D9F2-11D1-AA81-00C04FA33A15")]
     public class ArcInfoWorkspaceFactory : WorkspaceFactoryBase
     {
         public override string ProgID { get { return "esriDataSourcesFile.ArcInfoWorkspaceFactory"; } }

@@ -8,6 +8,7 @@ namespace ESRI.ArcGIS.DataSourcesGDB
 {
     /// <summary>Creates a scratch geodatabase: here a new folder under the temporary folder.</summary>
     [ProgId("esriDataSourcesGDB.InMemoryWorkspaceFactory")]
+    [System.Runtime.InteropServices.Guid("7F2BC55C-B902-43D0-A566-AA47EA9FDA2C")]
     public class InMemoryWorkspaceFactory : WorkspaceFactoryBase
     {
         public override string ProgID { get { return "esriDataSourcesGDB.InMemoryWorkspaceFactory"; } }

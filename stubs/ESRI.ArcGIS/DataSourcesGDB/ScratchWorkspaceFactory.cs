@@ -8,6 +8,7 @@ namespace ESRI.ArcGIS.DataSourcesGDB
 {
     /// <summary>Gives a scratch geodatabase: here a folder scratch.gdb under the temporary folder.</summary>
     [ProgId("esriDataSourcesGDB.ScratchWorkspaceFactory")]
+    [System.Runtime.InteropServices.Guid("06DC8E4C-951C-11D2-AE75-080009EC732A")]
     public class ScratchWorkspaceFactory : WorkspaceFactoryBase, IScratchWorkspaceFactory
     {
         public override string ProgID { get { return "esriDataSourcesGDB.ScratchWorkspaceFactory"; } }

@@ -11,6 +11,7 @@ using ESRI.ArcGIS.Catalog;
 namespace ESRI.ArcGIS.Display
 {
     [System.Runtime.InteropServices.ProgId("esriDisplay.RgbColor")]
+    [System.Runtime.InteropServices.Guid("7EE9C496-D123-11D0-8383-080009B996CC")]
     public class RgbColor : IRgbColor
     {
         // A colour kept as its red, green and blue parts; RGB packs them as red + green*256 + blue*65536.

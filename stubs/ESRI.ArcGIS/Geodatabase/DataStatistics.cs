@@ -10,6 +10,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     /// <summary>Statistics and unique values of one field over the rows of a cursor (read once, when first asked).</summary>
     [ProgId("esriGeodatabase.DataStatistics")]
+    [System.Runtime.InteropServices.Guid("BF64319C-9062-11D2-AE71-080009EC732A")]
     public class DataStatistics : IDataStatistics
     {
         private List<object> values;

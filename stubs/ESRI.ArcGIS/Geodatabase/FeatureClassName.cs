@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     /// <summary>The name of a feature class.</summary>
     [ProgId("esriGeodatabase.FeatureClassName")]
+    [System.Runtime.InteropServices.Guid("198846D0-CA42-11D1-AA7C-00C04FA33A15")]
     public class FeatureClassName : DatasetName, IFeatureClassName, ITableName
     {
         public FeatureClassName() { Type = esriDatasetType.esriDTFeatureClass; }

@@ -6,6 +6,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     /// <summary>A field definition; every property keeps what is set (also through the _2 forms).</summary>
     [ProgId("esriGeodatabase.Field")]
+    [System.Runtime.InteropServices.Guid("F94F7534-9FDF-11D0-BEC7-00805F7C4268")]
     public class Field : IField, IFieldEdit, IFieldEdit2, ESRI.ArcGIS.esriSystem.IClone
     {
         private string alias;

@@ -9,6 +9,7 @@ namespace ESRI.ArcGIS.Geodatabase
     /// <summary>A where clause (SQL-like, evaluated by System.Data's expression engine), the subfields and an
     /// optional ORDER BY postfix.</summary>
     [ProgId("esriGeodatabase.QueryFilter")]
+    [System.Runtime.InteropServices.Guid("FDFEBD95-ED75-11D0-9A95-080009EC734B")]
     public class QueryFilter : IQueryFilter2, IQueryFilterDefinition, ESRI.ArcGIS.esriSystem.IClone
     {
         private readonly Dictionary<string, ISpatialReference> outputSR = new Dictionary<string, ISpatialReference>(StringComparer.OrdinalIgnoreCase);

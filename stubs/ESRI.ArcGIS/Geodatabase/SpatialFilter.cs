@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     /// <summary>A query filter with a geometry and a spatial relation (tested with NetTopologySuite).</summary>
     [ProgId("esriGeodatabase.SpatialFilter")]
+    [System.Runtime.InteropServices.Guid("FDFEBD96-ED75-11D0-9A95-080009EC734B")]
     public class SpatialFilter : QueryFilter, ISpatialFilter
     {
         public IGeometry Geometry { get; set; }

@@ -18,9 +18,10 @@ namespace ESRI.ArcGIS.Geodatabase
         protected virtual string NewFolder(string parentDirectory, string name) { return System.IO.Path.Combine(parentDirectory ?? "", name ?? ""); }
         public virtual IWorkspace OpenFromFile(string fileName, int hWnd)
         {
-            if (string.IsNullOrEmpty(fileName) || !Directory.Exists(fileName))
+            var onDisk = string.IsNullOrEmpty(fileName) ? null : OnDisk(fileName);
+            if (onDisk == null)
                 throw new COMException("The workspace " + fileName + " cannot be opened: no such folder.", unchecked((int)0x80040228));
-            return new Workspace(this, OnDisk(fileName) ?? fileName);
+            return new Workspace(this, onDisk);
         }
         /// <summary>The folder as it is spelt on disk, its names found ignoring case as the host's file system finds
         /// them (of names that differ only in case, the one the path goes on in); null where there is none.</summary>
@@ -45,7 +46,7 @@ namespace ESRI.ArcGIS.Geodatabase
                 object v;
                 try { v = connectionProperties.GetProperty(key); } catch (COMException) { continue; }
                 var s = Convert.ToString(v);
-                if (!string.IsNullOrEmpty(s) && Directory.Exists(s)) return OpenFromFile(s, hWnd);
+                if (!string.IsNullOrEmpty(s) && OnDisk(s) != null) return OpenFromFile(s, hWnd);
             }
             throw new COMException("The connection properties name no folder that can be opened.", unchecked((int)0x80040228));
         }
@@ -66,7 +67,7 @@ namespace ESRI.ArcGIS.Geodatabase
             Directory.CreateDirectory(path);
             return new WorkspaceName { PathName = System.IO.Path.GetFullPath(path), WorkspaceFactoryProgID = ProgID };
         }
-        public bool IsWorkspace(string fileName) { return !string.IsNullOrEmpty(fileName) && Directory.Exists(fileName); }
+        public bool IsWorkspace(string fileName) { return !string.IsNullOrEmpty(fileName) && OnDisk(fileName) != null; }
         public bool ContainsWorkspace(string parentDirectory, object fileNames) { return Directory.Exists(parentDirectory); }
 
         /// <summary>The factory a ProgID names; without one, a folder of .gdb/.mdb gets that kind and any other the shapefile kind.</summary>

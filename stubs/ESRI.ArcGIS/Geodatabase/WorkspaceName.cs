@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.Geodatabase
 {
     /// <summary>The name of a workspace: its folder and the ProgID of its factory; Open opens the folder.</summary>
     [ProgId("esriGeodatabase.WorkspaceName")]
+    [System.Runtime.InteropServices.Guid("5A350011-E371-11D1-AA82-00C04FA33A15")]
     public class WorkspaceName : IWorkspaceName, IName, IDatasetName
     {
         public string PathName { get; set; } = "";

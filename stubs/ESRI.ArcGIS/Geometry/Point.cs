@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>A point: X, Y, Z, M and ID. A new point is empty (NaN) until its coordinates are put.</summary>
     [ProgId("esriGeometry.Point")]
+    [System.Runtime.InteropServices.Guid("00A5CB41-52DA-11D0-A8F2-00608C85EDE5")]
     public class Point : GeometryBase, IPoint, IZ
     {
         public Point() { }

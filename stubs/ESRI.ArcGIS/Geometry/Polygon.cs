@@ -7,6 +7,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>An area bounded by rings: outer rings clockwise, holes counter-clockwise.</summary>
     [ProgId("esriGeometry.Polygon")]
+    [System.Runtime.InteropServices.Guid("00A5CB42-52DA-11D0-A8F2-00608C85EDE5")]
     public class Polygon : PolycurveBase, IPolygon, IPolygon4, IArea
     {
         internal override CurveBase NewPart() { return new Ring(); }
