@@ -1,8 +1,8 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' 004's functions on what the start does as the host: it selects features (--select) and keeps its install folder in
-' the registry.
+' 004's functions on what the start does as the host: it selects features (--select), keeps its install folder in the
+' registry, and Excel's workbook saves.
 Public Class HostDataTests
 
     Private Shared Function NewFolder() As String
@@ -10,6 +10,39 @@ Public Class HostDataTests
         IO.Directory.CreateDirectory(dir)
         Return dir
     End Function
+
+    ' Catchment: three areas 101 -> 102 -> 103.
+    Private Shared Sub Catchments(dir As String)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I NEXTDOWNID:I",
+                  {New Object() {Square(0, 0), 101, 102}, New Object() {Square(10, 0), 102, 103}, New Object() {Square(20, 0), 103, -1}})
+    End Sub
+
+    ' Runs the function on the layer (a shapefile) added by the start, with the configuration ArcHydroTools.xml beside
+    ' the part given the ApFunction entry too. The configuration manager of the map outlives a session in this process
+    ' (a static of the part) and keeps the configuration it read first under its root's name: the changed one goes
+    ' under a root name of its own, then the shipped one is read again.
+    Private Shared Function RunWithConfig(entry As String, layer As String, tool As String, ParamArray values As String()) As List(Of String)
+        Dim cfg As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ESRI.PRIREFEN.ArcHydroGPTools.AHMapToExcel).Assembly.Location), "ArcHydroTools.xml")
+        Dim shipped As String = IO.File.ReadAllText(cfg)
+        IO.File.WriteAllText(cfg, shipped.Replace("<ApFunctions>", "<ApFunctions>" & entry).Replace("<ArcHydroTools>", "<ArcHydroToolsTest>").Replace("</ArcHydroTools>", "</ArcHydroToolsTest>"))
+        Try
+            Host.Session.Start()
+            Reload(cfg)
+            Host.LayerLoader.Add(Host.Session.Application, layer)
+            Dim lines As New List(Of String)
+            Host.Geoprocessor.Run(tool, values.ToList(), AddressOf lines.Add)
+            Return lines
+        Finally
+            IO.File.WriteAllText(cfg, shipped)
+            Reload(cfg)
+        End Try
+    End Function
+
+    Private Shared Sub Reload(cfg As String)
+        Dim mgr As ESRI.PRIREFEN.ApFramework.ApProgworkMgr = ESRI.PRIREFEN.ArcHydroGPTools.ApConfigGP.ApProgMgrInMap
+        If mgr IsNot Nothing Then mgr.LoadXml(cfg)
+    End Sub
 
     ' What the start prints for its command line.
     Private Shared Function Start(ParamArray args As String()) As String
@@ -52,4 +85,18 @@ Public Class HostDataTests
         Assert.Contains("WARNING: HydroDEM does not exist in directory " & IO.Path.Combine(dir, "area1") & ". area1 was not processed.", lines)
     End Sub
 
+    ' The map's layer goes into the workbook's sheet as configured; the workbook is saved to its file.
+    <Fact>
+    Public Sub MapToExcel_SavesTheLayersValuesInTheWorkbook()
+        Dim dir As String = NewFolder()
+        Catchments(dir)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "map.xls"), "[Sheet1]" & vbLf)
+        Dim lines As List(Of String) = RunWithConfig("<ApFunction TagName=""MapToExcel""><WorkSheets><WorkSheet Name=""Sheet1""><ApLayers><ApLayer TagName=""Catchment"" Name=""Catchment"" LayerType=""0"" AdditionalParams=""R=1;C=1"">" &
+            "<ApFields><ApField TagName=""HYDROID"" Name=""HYDROID"" Type=""1"" AdditionalParams=""R=2;C=1"" /><ApField TagName=""NEXTDOWNID"" Name=""NEXTDOWNID"" Type=""1"" AdditionalParams=""R=2;C=2"" /></ApFields>" &
+            "</ApLayer></ApLayers></WorkSheet></WorkSheets></ApFunction>", IO.Path.Combine(dir, "Catchment.shp"), "MapToExcel", dir & "\map.xls")
+        Assert.True("Succeeded (MapToExcel)." = lines.Last(), String.Join(vbLf, lines))
+        ' The layer's name at its cell, then a row a feature from the fields' cells down.
+        Assert.Equal({"[Sheet1]", "1" & vbTab & "1" & vbTab & dir & "\Catchment", "2" & vbTab & "1" & vbTab & "101", "2" & vbTab & "2" & vbTab & "102", "3" & vbTab & "1" & vbTab & "102", "3" & vbTab & "2" & vbTab & "103", "4" & vbTab & "1" & vbTab & "103", "4" & vbTab & "2" & vbTab & "-1"},
+                     IO.File.ReadAllLines(IO.Path.Combine(dir, "map.xls")))
+    End Sub
 End Class
