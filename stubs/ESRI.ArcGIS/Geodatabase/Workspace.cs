@@ -263,7 +263,9 @@ namespace ESRI.ArcGIS.Geodatabase
         {
             if (System.IO.Path.IsPathRooted(name) && File.Exists(name)) return name;
             name = Clean(name);
-            return System.IO.Path.Combine(Root, name + ".asc");
+            var path = System.IO.Path.Combine(Root, name + ".asc");
+            // The host's file names ignore case.
+            return File.Exists(path) ? path : Files(Root, "*.asc").FirstOrDefault(f => string.Equals(System.IO.Path.GetFileName(f), name + ".asc", StringComparison.OrdinalIgnoreCase)) ?? path;
         }
         public IRasterDataset OpenRasterDataset(string name)
         {
