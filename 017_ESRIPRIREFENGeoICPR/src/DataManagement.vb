@@ -86,7 +86,7 @@ Public Class DataManagement
                     ap.ForInput = True
                     ap.AllowNull = True
                 Next
-                ApConfig.FindApLayers(pAL, m_caption, m_helpTopic, 1, ApConfig.AppPath() & m_helpFile, ApConfigBasic.ProgDebugLevel, 1, ApConfig.ConfigNodeName("ArcHydroTools.xml"), 1, 5, 100, 110, 0.8, 1, Nothing, 1)
+                ApConfig.FindApLayers(pAL, ApConfig.ConfigNodeName("ArcHydroTools.xml"), "", m_caption, ApConfig.AppPath() & m_helpFile, m_helpTopic, 1, 0, 1, 5, 100, 110, 0.8, 1, Nothing, 1)
 
             End If
         Catch ex As Exception
@@ -106,6 +106,7 @@ Public Class DataManagement
 
         ' The hook must implement IApplication, or this cast throws.
         m_app = CType(hook, IApplication)
+        If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then ApConfig.init(m_app, "ArcHydroTools.xml", True, "ApR", "")
 
         ' The caption is also the dialog title and the help topic fallback.
         m_caption = "Data Management Connectivity"

@@ -78,16 +78,16 @@ Public Class GeoICPRTests
         End Using
     End Sub
 
-    ' Data Management finds no control layers in the configuration (as for part 025) and ends there without a
-    ' message; Help reports the missing Windows help viewer itself.
+    ' Data Management loads the configuration and asks for its control layers (DataMgtConnectivity, as for part 025)
+    ' on the layer form (closed here); Help reports the missing Windows help viewer itself.
     <Fact>
-    Public Sub DataManagement_EndsWithoutControlLayers_HelpReportsTheMissingViewer()
+    Public Sub DataManagement_AsksForTheControlLayers_HelpReportsTheMissingViewer()
         Host.Session.Start()
         Using w As New Host.DialogWatcher
             Host.Session.Commands.FindItem(P & "DataManagement").Click()
-            Assert.Empty(w.Seen)
+            Assert.Equal("Data Management Connectivity: HydroJunction | HydroEdge | Drainage Area | Drainage Boundary", w.Seen.Single().ToString())
             Host.Session.Commands.FindItem(P & "Help").Click()
-            Assert.Equal("Help", w.Seen.Single().Title)
+            Assert.Equal("Help", w.Seen.Last().Title)
         End Using
     End Sub
 

@@ -26,9 +26,9 @@ Public Class AHConnectivityTests
     ' Each connectivity command asks for its layers on the layer form (closed here, as a cancel); the one that
     ' builds on Spatial Analyst stops at its licence check.
     <Theory>
-    <InlineData("CatJunctionConnectivity", "Drainage Area Junction Connectivity: HydroJunction | DrainageArea | DAJnConn | DAJnConn")>
+    <InlineData("CatJunctionConnectivity", "Drainage Area Junction Connectivity: HydroJunction | Drainage Area | DAJnConn | DAJnConn")>
     <InlineData("EdgeJunctionConnectivity", "Edge Junction Connectivity: HydroJunction | HydroEdge | EdgeJnConn | EdgeJnConn")>
-    <InlineData("SnapJunctions", "Snap HydroJunctions: DrainageBoundary | HydroJunction")>
+    <InlineData("SnapJunctions", "Snap HydroJunctions: Drainage Boundary | HydroJunction")>
     <InlineData("ConnectHydroJunctions", "Connect HydroJunctions: Please activate Spatial Analyst license and try again!")>
     Public Sub ConnectivityCommands_AskForTheirLayers_OrStopAtTheLicence(cmd As String, dialog As String)
         Host.Session.Start()
@@ -249,17 +249,17 @@ Public Class AHConnectivityTests
         Assert.False(ApConfigLANVANEX.BOOL_BRIDGE_CANCEL)
     End Sub
 
-    ' Data Management loads the configuration (ArcHydroTools.xml, beside the library) and, as it names no
-    ' control layers, ends there; Help reports the missing Windows help viewer itself.
+    ' Data Management loads the configuration (ArcHydroTools.xml, beside the library) and asks for its control
+    ' layers (DataMgtConnectivity) on the layer form (closed here); Help reports the missing Windows help viewer itself.
     <Fact>
     Public Sub DataManagement_LoadsTheConfiguration_HelpReportsTheMissingViewer()
         Host.Session.Start()
         Using w As New Host.DialogWatcher
             Host.Session.Commands.FindItem(P & "DataManagement").Click()
-            Assert.Empty(w.Seen)
+            Assert.Equal("Data Management Connectivity: HydroJunction | HydroEdge | Drainage Area | Drainage Boundary", w.Seen.Single().ToString())
             Assert.True(ESRI.PRIREFEN.ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml"))
             Host.Session.Commands.FindItem(P & "Help").Click()
-            Assert.Equal("Help", w.Seen.Single().Title)
+            Assert.Equal("Help", w.Seen.Last().Title)
         End Using
     End Sub
 
