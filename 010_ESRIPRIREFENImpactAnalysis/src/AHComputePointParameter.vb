@@ -82,6 +82,7 @@ Public Class AHComputePointParameter
             If TypeOf (hook) Is IMxApplication Then
                 m_app = CType(hook, IApplication)
                 m_doc = m_app.Document
+                ApHydro.ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApHydro.ApConfig.helpFileName
                 m_helpTopic = "Compute Point Parameters"
                 m_helpTopic = IIf(m_helpTopic = "", CStr(m_caption), m_helpTopic)

@@ -76,6 +76,7 @@ Public Class AHExportData
 
                 m_app = hook
                 m_doc = m_app.Document
+                ApHydro.ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApHydro.ApConfig.helpFileName
                 m_helpTopic = "Export Data"
                 'Build selected lyr help topic if exist

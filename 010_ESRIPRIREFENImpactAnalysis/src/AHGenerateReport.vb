@@ -98,6 +98,7 @@ Partial Public Class AHGenerateReport
                 m_doc = m_app.Document
 
                 'set help file: 
+                init(m_app, "ArcHydroTools.xml")
                 MyBase.m_helpFile = helpFileName
 
                 'set the help topic:

@@ -67,6 +67,7 @@ Public Class ImpactDelineation
             ' assigned.
             Me.m_name = MyBase.m_category & "_" & MyBase.m_caption
             Me.m_toolTip = MyBase.m_caption
+            ApConfig.init(m_app, "ArcHydroTools.xml")
             Me.m_helpFile = ApConfig.helpFileName
 
             m_cursor = Cursors.Cross

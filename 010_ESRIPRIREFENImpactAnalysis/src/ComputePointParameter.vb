@@ -78,6 +78,7 @@ Public Class ComputePointParameter
             If TypeOf hook Is IMxApplication Then
                 m_app = hook
                 m_doc = m_app.Document
+                ApHydro.ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApHydro.ApConfig.helpFileName
 
                 m_helpTopic = "Characterize Impact Point"

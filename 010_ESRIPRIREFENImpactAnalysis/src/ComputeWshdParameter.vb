@@ -82,6 +82,7 @@ Public Class ComputeWshdParameter
                 m_doc = CType(m_app.Document, IMxDocument)
 
                 'access the help file
+                ApHydro.ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApHydro.ApConfig.helpFileName
 
                 m_helpTopic = "Characterize Impact Watershed"

@@ -118,6 +118,7 @@ Public Class DataManagement
 
                 m_app = CType(hook, IApplication)
                 Me.m_doc = CType(m_app.Document, IMxDocument)
+                ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApConfig.helpFileName
 
             End If

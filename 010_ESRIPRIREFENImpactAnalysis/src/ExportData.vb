@@ -91,6 +91,7 @@ Public Class ExportData
             If TypeOf hook Is IMxApplication Then
                 m_app = hook
                 m_doc = m_app.Document
+                ApHydro.ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApHydro.ApConfig.helpFileName
                 m_helpTopic = "Export Analysis Data"
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

@@ -85,6 +85,7 @@ Public Class GenerateImpactTrace
             If TypeOf hook Is IMxApplication Then
                 m_app = CType(hook, IApplication)
                 m_doc = CType(m_app.Document, IMxDocument)
+                ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApConfig.helpFileName
                 m_helpTopic = "Generate Impact Trace"
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

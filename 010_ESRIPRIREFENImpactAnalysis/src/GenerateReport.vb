@@ -82,6 +82,7 @@ Partial Public Class GenerateReport
             If TypeOf hook Is ESRI.ArcGIS.ArcMapUI.IMxApplication Then
                 m_app = hook
                 m_doc = m_app.Document
+                ApConfig.init(m_app, "ArcHydroTools.xml")
                 m_helpFile = ApConfig.helpFileName
                 m_helpTopic = "Generate Impact Report"
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

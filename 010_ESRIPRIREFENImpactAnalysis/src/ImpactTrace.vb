@@ -67,6 +67,7 @@ Public Class ImpactTrace
             m_app = CType(hook, IApplication)
 
             'Class members
+            ApConfig.init(m_app, "ArcHydroTools.xml")
             With Me
                 .m_bitmap = Nothing
                 .m_category = "ImpactAnalysis" 'localizable
