@@ -250,6 +250,7 @@ Public NotInheritable Class GLCreateRoad
             m_helpTopic = IIf(m_helpTopic = "", Me.m_caption, m_helpTopic)
             m_helpTopic = "Create Road"
 
+            ApConfigWork.apProgMgr.VerifyTargetLocation(ApConfigWork.apProgMgr.enumProgMode.Vector, ApConfig.ConfigNodeName(""), "")
             sQueryFileName = ApConfigWork.apProgMgr.GetVectorLocation(ApConfig.ConfigNodeName(""))
             pWorkspace = Nothing
             ' The test ignores case, so "roads.mdb" and "ROADS.MDB" both open as an Access
