@@ -160,9 +160,9 @@ Public Class HmsConfigJoinsTests
     ' workbook's own macro (TR55Copy), which the run then calls, is not in the Excel replacement.
     <Fact>
     Public Sub TR55ExportTt_WritesTheWorkbookOfTheSubbasins()
-        Dim d As String = FendeToTests.NewFolder()
+        Dim d As String = IO.Path.Combine(FendeToTests.NewFolder(), "tr55.gdb")
         Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1"}}, d),
-                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 850.5, 0.005}}, d)}
+                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CONSHLENGTHFT:D CONSHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 0.0, 0.0, 850.5, 0.005}}, d)}
         Dim folder As String = IO.Path.Combine(FendeToTests.Dir, "XLSFiles")
         Dim before As String() = If(IO.Directory.Exists(folder), IO.Directory.GetFiles(folder), New String() {})
         FendeToTests.AssertSeen(FendeToTests.Run("TR55ExportTt", AddressOf OK, layers), "Public member 'Run' on type 'ApplicationClass' not found.")

@@ -66,8 +66,8 @@ Public Class Points3DPreproTests
             seen = w.Seen
         End Using
 
-        ' Its last message is the one the Z point's spatial reference (none here) gives; the point is written.
-        Assert.Equal("OID 0 XY coordinate unit is not set ", seen.Last().Text)
+        ' Its last message says it completed; the point is written.
+        Assert.Equal("Points 3D Prepro successfully completed.", seen.Last().Text)
         point3D = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace).OpenFeatureClass("Point3D")
         Dim p As IFeature = point3D.Search(Nothing, False).NextFeature()
         Assert.Equal(201, CInt(p.Value(point3D.FindField("POINT2DID"))))
