@@ -141,7 +141,7 @@ Public Class Config17Tests
     End Sub
 
     ' Export to ICPR (Green-Ampt excess rain) exports the subwatersheds through Export to XML with the control file the
-    ' configuration names, shipped beside it; the exporter then stops at the upper-cased workspace path (as above).
+    ' configuration names, shipped beside it, and transforms the export with its stylesheet.
     <Fact>
     Public Sub ExportToICPRGARainfallExcess_ExportsWithItsControlFile()
         Dim dir As String = Data()
@@ -153,11 +153,12 @@ Public Class Config17Tests
         Dim text As String = String.Join(vbLf, Run("ExportToICPRGARainfallExcess", dir, "{0}\AH.gdb\Subwatershed", "{0}", "{0}\icpr.xml"))
         Assert.DoesNotContain("not found!", text)
         Assert.Contains("Exporting to XML...", text)
-        Assert.Contains("Failed to execute (ExportToXML_archydro). Exporter has not been properly initialized.", text)
+        Assert.Contains("Transforming XML...", text)
+        Assert.EndsWith("Succeeded (ExportToICPRGARainfallExcess).", text)
     End Sub
 
     ' Export to ICPR (Green-Ampt parameters) checks the fields of its soil and land use inputs and exports them through
-    ' Export to XML with its own control file; the exporter then stops at the upper-cased workspace path (as above).
+    ' Export to XML with its own control file, and transforms the export with its stylesheet.
     <Fact>
     Public Sub ExportToICPRGAParams_ExportsWithItsControlFile()
         Host.Session.Start()
@@ -174,7 +175,8 @@ Public Class Config17Tests
         Next
         Dim text As String = String.Join(vbLf, Run("ExportToICPRGAParams", dir, "{0}\AH.gdb\Subwatershed", "{0}\AH.gdb\SoilLUPrecipPoly", "{0}\AH.gdb\SoilLookup", "{0}\AH.gdb\LandUseLookup", "{0}", "{0}\icprga.xml"))
         Assert.Contains("Exporting to XML...", text)
-        Assert.Contains("Failed to execute (ExportToXML_archydro). Exporter has not been properly initialized.", text)
+        Assert.Contains("Transforming XML...", text)
+        Assert.EndsWith("Succeeded (ExportToICPRGAParams).", text)
     End Sub
 
     ' Batch terrain preprocessing runs the model GlobalBatchTerrainProcessing names in each folder of the global data; it

@@ -82,7 +82,7 @@ Public Class HostDataTests
         Host.Session.Start()
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run("BatchDendriticTerrainPrepro", {dir.Replace("/", "\")}.ToList(), AddressOf lines.Add)
-        Assert.Contains("WARNING: HydroDEM does not exist in directory " & IO.Path.Combine(dir, "area1") & ". area1 was not processed.", lines)
+        Assert.Contains("WARNING: Dem does not exist in directory " & IO.Path.Combine(dir, "area1") & ". area1 was not processed.", lines)
     End Sub
 
     ' The map's layer goes into the workbook's sheet as configured; the workbook is saved to its file.

@@ -340,6 +340,8 @@ Public Class ArcHydroToolsTests
         Dim fc = Shapes("Pts", esriGeometryType.esriGeometryPoint, "HydroID:I", {New Object() {New Double() {1, 1}}, New Object() {New Double() {2, 2}}})
         Dim seen = Run("CmdAssignHydroID", Sub(f)
                                                 If f.GetType().Name <> "FormAssignHydroID" Then Return
+                                                Dim ws As ComboBox = CType(f.Controls.Find("cboWorkspace", True)(0), ComboBox)
+                                                ws.SelectedIndex = ws.FindStringExact(CType(fc, IDataset).Workspace.PathName)
                                                 CType(f.Controls.Find("lstLayers", True)(0), ListBox).SelectedItems.Add("Pts")
                                                 CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
                                             End Sub)

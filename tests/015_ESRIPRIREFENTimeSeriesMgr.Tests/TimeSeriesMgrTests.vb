@@ -194,9 +194,9 @@ Partial Public Class TimeSeriesMgrTests
     ' form ends the job without a message. (The framework's own target check reports to the log box first when a job
     ' has an output table; that message is left aside.)
     <Theory>
-    <InlineData(GetType(CmdSCurve), "Scale Design SCurve: HydroResponseUnit | TSTABLE | VariableDefinition | TSTARGET")>
-    <InlineData(GetType(CmdTSDisplay), "Display Time Series: Target Layer | TSTABLE | VariableDefinition")>
-    <InlineData(GetType(CmdTSValueTrans), "Transfer Value: TSTO | TSINT | TSTABLE | TSTARGET")>
+    <InlineData(GetType(CmdSCurve), "Scale Design SCurve: HydroResponseUnit | Time Series Table | VariableDefinition | Target Time Series Table")>
+    <InlineData(GetType(CmdTSDisplay), "Display Time Series: Target Layer | Time Series Table | VariableDefinition")>
+    <InlineData(GetType(CmdTSValueTrans), "Transfer Value: TSTO | TSINT | Time Series Table | Target Time Series Table")>
     Public Sub Command_AsksForItsLayers_AndStopsQuietlyWhenCancelled(command As Type, layerForm As String)
         Dim app As IApplication = StartApp(NewFolder())
         Dim seen = Click(CType(Activator.CreateInstance(command), ESRI.ArcGIS.SystemUI.ICommand), app)
