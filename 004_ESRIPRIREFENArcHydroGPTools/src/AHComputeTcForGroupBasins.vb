@@ -335,6 +335,8 @@ Public Class AHComputeTcForGroupBasins
                     .Add(apField, apField.TagName)
                     apField = .Create("ISTERMINAL", ApField.ApFieldMustExist.Required)
                     .Add(apField, apField.TagName)
+                    apField = .Create("GROUPID", ApField.ApFieldMustExist.Required)
+                    .Add(apField, apField.TagName)
                 End With
                 pApLayers.Add(apLayer, apLayer.TagName)
             End With

@@ -125,21 +125,6 @@ Public Class Config17Tests
         Assert.True({"FEATUREID", "VARID", "TSTIME", "TSVALUE"}.All(Function(f) t.FindField(f) >= 0))
     End Sub
 
-    ' Update Vector Data finds the layers of ORIGLAYERS and NEWLAYERS and copies the original workspace with the
-    ' host's Copy tool, which the stand-in's geoprocessor does not have: the run ends there.
-    <Fact>
-    Public Sub UpdateVectorData_EndsAtTheHostsCopyTool()
-        Host.Session.Start()
-        Dim dir As String = Data()
-        For Each g As String In {"orig.gdb", "newer.gdb"}
-            IO.Directory.CreateDirectory(IO.Path.Combine(dir, g))
-            TestData.Layer(Open(IO.Path.Combine(dir, g)), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
-        Next
-        Dim text As String = String.Join(vbLf, Run("UpdateVectorData", dir, "{0}\orig.gdb", "{0}\newer.gdb", "{0}\upd.gdb"))
-        Assert.DoesNotContain("not found.", text)
-        Assert.Contains("The geoprocessing tool Copy_Management is not available.", text)
-    End Sub
-
     ' Export to ICPR (Green-Ampt excess rain) exports the subwatersheds through Export to XML with the control file the
     ' configuration names, shipped beside it; the exporter then stops at the upper-cased workspace path (as above).
     <Fact>

@@ -1,0 +1,124 @@
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+
+' Jobs of 004 that stopped before their result (a field the tool never declared, a host tool the stand-in lacked), run
+' as the host's geoprocessor runs them on small shapefiles and tables each test makes.
+Public Class FollowUpTests
+
+    ' Group basin Tc walks each catchment of the group (by its GROUPID) down the preferential links to the terminal
+    ' one: the longest time becomes the basin's TC and that of its new group longest flow path.
+    <Fact>
+    Public Sub ComputeTcGroupBasin_WritesTheLongestTimeOfTheGroupsCatchments()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        Dim ws As IFeatureWorkspace = Open(dir)
+        TestData.Layer(ws, "GroupBasin", esriGeometryType.esriGeometryPolygon, {"HYDROID", "TC"}, {TestData.Square(0, 0, 20), 222, 0})
+        TestData.Layer(ws, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "TC", "ISTERMINAL", "GROUPID"},
+                       {TestData.Square(0, 10, 10), 1, 0.5, 0, 222}, {TestData.Square(0, 0, 10), 3, 0.7, 1, 222})
+        TestData.Layer(ws, "PrefLink", esriGeometryType.esriGeometryPolyline, {"FEATUREID1", "FEATUREID2", "TT_CONCENTRATED", "TT_PIPE", "TT_CHANNEL"}, {Line(5, 15, 5, 5), 1, 3, 1.0, 0, 0})
+        TestData.Layer(ws, "LongestFlowPath", esriGeometryType.esriGeometryPolyline, {"DRAINID"}, {Line(2, 18, 5, 15), 1})
+        Dim lines As List(Of String) = Run("ComputeTcGroupBasin", dir, "{0}\GroupBasin.shp", "{0}\Catchment.shp", "{0}\PrefLink.shp", "{0}\LongestFlowPath.shp", "{0}\GroupLfp.shp")
+        Assert.Equal("Succeeded (ComputeTcGroupBasin).", lines.Last())
+        Assert.Equal(1.5, CDbl(Rows(dir, "GroupBasin", "TC").Single()(0)), 6)
+        Dim lfp As Object() = Rows(dir, "GroupLfp", "DRAINID", "TC").Single()
+        Assert.Equal(222, CInt(lfp(0)))
+        Assert.Equal(1.5, CDbl(lfp(1)), 6)
+    End Sub
+
+    ' Update Vector Data copies the original workspace to the updated one with the host's Copy tool, then refills its
+    ' HydroID table from the new workspace's.
+    <Fact>
+    Public Sub UpdateVectorData_CopiesTheOriginalWorkspace_AndTakesTheNewHydroIDTable()
+        Host.Session.Start()
+        Dim dir As String = Data()
+        For Each g As String In {"orig.gdb", "newer.gdb"}
+            IO.Directory.CreateDirectory(IO.Path.Combine(dir, g))
+            TestData.Layer(Open(IO.Path.Combine(dir, g)), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
+            TestData.Layer(Open(IO.Path.Combine(dir, g)), "APUNIQUEID", Nothing, {"LAYERKEY$", "UNIQUEID"}, {"Catchment", If(g = "orig.gdb", 3, 5)})
+        Next
+        Dim lines As List(Of String) = Run("UpdateVectorData", dir, "{0}\orig.gdb", "{0}\newer.gdb", "{0}\upd.gdb")
+        Assert.Equal("Succeeded (UpdateVectorData).", lines.Last())
+        Dim upd As String = IO.Path.Combine(dir, "upd.gdb")
+        Assert.Equal(1, CInt(Rows(upd, "Catchment", "HYDROID").Single()(0)))
+        Assert.Equal(5, CInt(Rows(upd, "APUNIQUEID", "UNIQUEID").Single()(0)))
+    End Sub
+
+    ' A culvert junction with a preferred edge upstream gets a preferential link from the catchment of the structure's
+    ' upstream point (its POINT_TYPE_DESC UIC in the hydraulic element points) to that of the culvert.
+    <Fact>
+    Public Sub AddPointStructureHydroEdges_AddsAPreferentialLinkAtTheCulvert()
+        Host.Session.Start()
+        Dim dir As String = IO.Path.Combine(Data(), "AH.gdb")
+        IO.Directory.CreateDirectory(dir)
+        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim jct As Object()() = {New Object() {Pt(10, 35), 61, "Inlet", "Point Structure", 8.0, 0, 61, "UIC"},
+                                 New Object() {Pt(20, 20), 63, "CULV", "Point Structure", 5.0, 1, 63, ""},
+                                 New Object() {Pt(20, 0), 64, "Outfall", "Outlet", 2.0, 0, 64, ""}}
+        TestData.Layer(ws, "Junction", esriGeometryType.esriGeometryPoint, {"HYDROID", "HYDRAULIC_TYPE_DESC$", "FTYPE$", "ELEV", "ISPREFERRED", "JUNCTIONID", "POINT_TYPE_DESC$"}, jct)
+        TestData.Layer(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "ISPREFERRED", "FTYPE$"},
+                       {Line(10, 35, 20, 20), 71, 1, "Linear Structure"}, {Line(20, 20, 20, 0), 72, 0, "Stream"})
+        TestData.Layer(ws, "SinkPoint", esriGeometryType.esriGeometryPoint, {"HYDROID"}, {Pt(15, 25), 111}, {Pt(25, 5), 112})
+        TestData.Layer(ws, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"},
+                       {TestData.Square(0, 20, 20), 1}, {TestData.Square(20, 20, 20), 2}, {Square2(0, 0, 40, 20), 3})
+        TestData.Layer(ws, "PrefNode", esriGeometryType.esriGeometryPoint, {"HYDROID", "SINKID", "DRAINID"}, {Pt(10, 30), 211, 0, 1}, {Pt(20, 10), 213, 0, 3})
+        TestData.Layer(ws, "PrefLink", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED"}, {Line(10, 30, 20, 10), 201, 211, 213, 1, 3, 0})
+        Dim lines As List(Of String) = Run("AddPointStructureHydroEdgesToPreferentialLink", dir, "{0}\Junction", "{0}\HydroEdge", "{0}\SinkPoint", "{0}\Catchment",
+                                           "{0}\PrefNode", "{0}\PrefLink", "{0}\Junction")
+        Assert.Contains("1 new preferential link(s) generated.", lines)
+        Assert.Equal("Succeeded (AddPointStructureHydroEdgesToPreferentialLink).", lines.Last())
+        Assert.Equal(2, Rows(dir, "PrefLink", "HYDROID").Count)
+    End Sub
+
+    Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
+        Dim lines As New List(Of String)
+        Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)
+        Return lines
+    End Function
+
+    ' The values of the fields of each row of a table of the folder.
+    Private Shared Function Rows(dir As String, table As String, ParamArray fields As String()) As List(Of Object())
+        Dim t As ITable = Open(dir).OpenTable(table)
+        Dim list As New List(Of Object())
+        Dim c As ICursor = t.Search(Nothing, False)
+        Dim r As IRow = c.NextRow()
+        While r IsNot Nothing
+            list.Add(fields.Select(Function(f) r.Value(t.FindField(f))).ToArray())
+            r = c.NextRow()
+        End While
+        Return list
+    End Function
+
+    Private Shared Function Open(dir As String) As IFeatureWorkspace
+        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+    End Function
+
+    ' A new empty folder for a test's data.
+    Private Shared Function Data() As String
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "archydrofollow_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    Private Shared Function Pt(x As Double, y As Double) As IGeometry
+        Return New PointClass With {.X = x, .Y = y}
+    End Function
+
+    ' The rectangle from x0, y0 to x1, y1.
+    Private Shared Function Square2(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
+        Dim pg As IPointCollection = New PolygonClass
+        For Each c As Double() In {New Double() {x0, y0}, New Double() {x0, y1}, New Double() {x1, y1}, New Double() {x1, y0}, New Double() {x0, y0}}
+            pg.AddPoint(New PointClass With {.X = c(0), .Y = c(1)})
+        Next
+        Return CType(pg, IGeometry)
+    End Function
+
+    ' A 2D line through the x, y pairs.
+    Private Shared Function Line(ParamArray c As Double()) As IGeometry
+        Dim pl As IPointCollection = New PolylineClass
+        For i As Integer = 0 To c.Length - 1 Step 2
+            pl.AddPoint(New PointClass With {.X = c(i), .Y = c(i + 1)})
+        Next
+        Return CType(pl, IGeometry)
+    End Function
+End Class
