@@ -70,6 +70,48 @@ Public Class FollowUpTests
         Assert.Equal(2, Rows(dir, "PrefLink", "HYDROID").Count)
     End Sub
 
+    ' Accumulate Incremental Time Series sums each subwatershed's incremental series (of the selected ones, all where
+    ' the layer has no selection) into its S-curve, written to the target table.
+    <Fact>
+    Public Sub AccumulateIncrementalTimeSeries_WritesEachSubwatershedsSCurve()
+        Host.Session.Start()
+        Dim dir As String = TimeSeriesData()
+        Dim lines As List(Of String) = Run("AccumulateIncrementalTimeSeries", dir, "{0}\Subwatershed", "{0}\TimeSeries", "{0}\VariableDefinition", "1", "2", "01/01/2020", "01/03/2020", "{0}\TSOut")
+        Assert.Equal("Succeeded (AccumulateIncrementalTimeSeries).", lines.Last())
+        Assert.Equal({0.5, 1.2}, Rows(dir, "TSOut", "FEATUREID", "TSVALUE").Where(Function(r) CInt(r(0)) = 181).Select(Function(r) Math.Round(CDbl(r(1)), 6)))
+    End Sub
+
+    ' Green-Ampt excess rain joins the soil and land use lookup tables to the SLURP polygons (read through the layer's
+    ' display table), writes their values into the polygons and the excess rain series of each subwatershed.
+    <Fact>
+    Public Sub ComputeGreenAmptExcessRain_TakesTheJoinedLookupValues_AndWritesTheExcessRain()
+        Host.Session.Start()
+        Dim dir As String = TimeSeriesData()
+        Dim ws As IFeatureWorkspace = Open(dir)
+        TestData.Layer(ws, "SoilLUPrecipPoly", esriGeometryType.esriGeometryPolygon, {"HYDROID", "KEYFROM", "PCTFROM", "SOILCODE$", "LANDUSECODE$", "PCTIMP", "DCIA", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"},
+                       {TestData.Square(0, 10, 10), 171, 181, 100, "A", "U", 0, 0, 0, 0, 0, 0}, {TestData.Square(0, 0, 10), 172, 182, 100, "B", "F", 0, 0, 0, 0, 0, 0})
+        TestData.Layer(ws, "SoilLookup", Nothing, {"SOILCODE$", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"}, {"A", 1.0, 0.1, 2.0, 0.4}, {"B", 0.5, 0.2, 4.0, 0.3})
+        TestData.Layer(ws, "LandUseLookup", Nothing, {"LANDUSECODE$", "PCTIMP", "DCIA"}, {"U", 50, 40}, {"F", 5, 2})
+        Dim lines As List(Of String) = Run("ComputeGreenAmptExcessRain", dir, "{0}\Subwatershed", "{0}\SoilLUPrecipPoly", "{0}\SoilLookup", "{0}\LandUseLookup", "{0}\TimeSeries", "{0}\VariableDefinition",
+                                           "1", "2", "01/01/2020", "01/03/2020", "1", "0.4", "1", "0.3", "{0}\TSOut")
+        Assert.Equal("Succeeded (ComputeGreenAmptExcessRain).", lines.Last())
+        Assert.Equal({New Object() {40.0, 1.0}, New Object() {2.0, 0.5}}, Rows(dir, "SoilLUPrecipPoly", "DCIA", "KSAT").Select(Function(r) New Object() {CDbl(r(0)), CDbl(r(1))}))
+        Assert.Equal(4, Rows(dir, "TSOut", "TSVALUE").Count)
+    End Sub
+
+    ' A geodatabase folder with two subwatersheds, their incremental rain (variable 1) of two days and the variable
+    ' definitions (1 rain, 2 excess, both incremental).
+    Private Shared Function TimeSeriesData() As String
+        Dim dir As String = IO.Path.Combine(Data(), "TS.gdb")
+        IO.Directory.CreateDirectory(dir)
+        Dim ws As IFeatureWorkspace = Open(dir)
+        TestData.Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 10, 10), 181, "S1"}, {TestData.Square(0, 0, 10), 182, "S2"})
+        TestData.Layer(ws, "TimeSeries", Nothing, {"FEATUREID", "VARID", "TSTIME$", "TSVALUE", "TSTIME_DBL"},
+                       {181, 1, "01/01/2020", 0.5, 43831}, {181, 1, "01/02/2020", 0.7, 43832}, {182, 1, "01/01/2020", 0.2, 43831}, {182, 1, "01/02/2020", 0.4, 43832})
+        TestData.Layer(ws, "VariableDefinition", Nothing, {"HYDROID", "VARNAME$", "TIMESTEP", "TIMEUNITS$", "DATATYPE"}, {1, "Rain", 1, "Day", 3}, {2, "Excess", 1, "Day", 3})
+        Return dir
+    End Function
+
     Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)

@@ -5,7 +5,7 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.FeatureLayer"), Guid("E663A651-8AAD-11D0-BEC7-00805F7C4268")]
-    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass, ITable, ITableSelection, IGeoDataset, IDataset
+    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass, IDisplayTable, ITable, ITableSelection, IGeoDataset, IDataset
     {
         // IDataset (as the host's feature layer is one): that of its feature class.
         private IDataset Dataset { get { return (IDataset)FeatureClass; } }
@@ -81,10 +81,18 @@ namespace ESRI.ArcGIS.Carto
 
         // IGeoFeatureLayer, IFeatureLayerDefinition: kept, nothing is drawn.
         public virtual IFeatureRenderer Renderer { get; set; }
-        // IDisplayRelationshipClass: the join the layer shows (Nothing removes every join); kept, nothing is joined.
+        // IDisplayRelationshipClass: the joins the layer shows, the last one given first (Nothing removes every join).
         public virtual IRelationshipClass RelationshipClass { get; private set; }
         public virtual esriJoinType JoinType { get; private set; }
-        public virtual void DisplayRelationshipClass(IRelationshipClass relClass, esriJoinType joinType) { RelationshipClass = relClass; JoinType = joinType; }
+        private readonly System.Collections.Generic.List<IRelationshipClass> joins = new System.Collections.Generic.List<IRelationshipClass>();
+        public virtual void DisplayRelationshipClass(IRelationshipClass relClass, esriJoinType joinType)
+        {
+            RelationshipClass = relClass; JoinType = joinType;
+            if (relClass == null) joins.Clear(); else joins.Add(relClass);
+        }
+        // IDisplayTable: the table of the feature class, with the joins where the layer has any; its selection.
+        public virtual ITable DisplayTable { get { return joins.Count == 0 ? (ITable)FeatureClass : new RelQueryTable((ITable)FeatureClass, joins); } }
+        public virtual ISelectionSet DisplaySelectionSet { get { return SelectionSet; } }
         public virtual ESRI.ArcGIS.esriSystem.UID RendererPropertyPageClassID { get; set; }
         /// <summary>The label classes: one "Default" class to begin with.</summary>
         public virtual IAnnotateLayerPropertiesCollection AnnotationProperties { get; set; } = DefaultLabels();

@@ -8,6 +8,8 @@ namespace ESRI.ArcGIS.Geodatabase
     {
         IObjectClass OriginClass { get; }
         IObjectClass DestinationClass { get; }
+        string OriginPrimaryKey { get; }
+        string OriginForeignKey { get; }
         ISet GetObjectsRelatedToObject(IObject anObject);
     }
 }
