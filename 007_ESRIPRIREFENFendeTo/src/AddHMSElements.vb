@@ -202,6 +202,8 @@ Public Class AddHMSElements
             Call pApFields.Add(pApField, pApField.TagName)
             pApField = pApFields.Create("NAME", ApField.ApFieldMustExist.apFldOptional, esriFieldType.esriFieldTypeString)
             Call pApFields.Add(pApField, pApField.TagName)
+            pApField = pApFields.Create("PROJECTID", ApField.ApFieldMustExist.apFldOptional, esriFieldType.esriFieldTypeInteger)
+            Call pApFields.Add(pApField, pApField.TagName)
             pApField = pApFields.Create("DESCRIPTION", ApField.ApFieldMustExist.apFldOptional, esriFieldType.esriFieldTypeString)
             Call pApFields.Add(pApField, pApField.TagName)
             pApField = pApFields.Create("TYPE", ApField.ApFieldMustExist.apFldOptional, esriFieldType.esriFieldTypeSmallInteger)

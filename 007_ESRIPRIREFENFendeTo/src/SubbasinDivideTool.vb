@@ -510,8 +510,12 @@ Partial Public Class SubbasinDivideTool
             fldLayer = m_apLayers.Create("ProjectPoint", True, ApLayer.ApLayerType.apFeatureLayer, ApLayer.ApLayerCreation.apLayerPromptWhenCreate)
             m_apLayers.Add(fldLayer, fldLayer.TagName)
             fldLayer = m_apLayers.Create("River", True, ApLayer.ApLayerType.apFeatureLayer, ApLayer.ApLayerCreation.apLayerPromptWhenCreate)
+            fldField = fldLayer.Fields.Create("DRAINID", ApField.ApFieldMustExist.apFldRequired, esriFieldType.esriFieldTypeInteger)
+            fldLayer.Fields.Add(fldField, fldField.TagName)
             m_apLayers.Add(fldLayer, fldLayer.TagName)
             fldLayer = m_apLayers.Create("Subbasin", True, ApLayer.ApLayerType.apFeatureLayer, ApLayer.ApLayerCreation.apLayerPromptWhenCreate)
+            fldField = fldLayer.Fields.Create("HYDROID", ApField.ApFieldMustExist.apFldRequired, esriFieldType.esriFieldTypeInteger)
+            fldLayer.Fields.Add(fldField, fldField.TagName)
             m_apLayers.Add(fldLayer, fldLayer.TagName)
 
 

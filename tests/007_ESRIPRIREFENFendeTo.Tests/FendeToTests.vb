@@ -283,7 +283,7 @@ Public Class FendeToTests
                       Shapes("GagePoint", esriGeometryType.esriGeometryPoint, "NAME:S LATDMS:S LONGDMS:S", {New Object() {New Double() {2, 2}, "G1", "30_30_0", "-97_30_36"}})}
         Dim met As String = IO.Path.Combine(NewFolder(), "idw.met")
         Run("InverseDistance", Sub(f)
-                                   If f.GetType().Name = "frmInputs" Then CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+                                   HmsConfigJoinsTests.OK(f)
                                    If TypeOf f Is frmMetFileSelection Then Fill(f, "btnOK", "txtMetFile", met)
                                End Sub, layers)
         Dim gage As String() = IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))

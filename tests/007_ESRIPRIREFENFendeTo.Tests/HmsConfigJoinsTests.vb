@@ -14,9 +14,16 @@ Public Class HmsConfigJoinsTests
         Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
     End Sub
 
-    ' Accepts the layer form (frmInputs) as a user does: each layer list set to the layer its label names.
-    Private Shared Sub OK(ByVal f As Form)
+    Private Shared ReadOnly Accepted As New HashSet(Of Form)
+
+    ' Accepts the layer form (frmInputs) as a user does: each layer list set to the layer its label names; a form
+    ' that comes back after its OK (it found a layer wanting) is cancelled.
+    Friend Shared Sub OK(ByVal f As Form)
         If f.GetType().Name <> "frmInputs" Then Return
+        If Not Accepted.Add(f) Then
+            CType(f.Controls.Find("cmdCancel", True)(0), Button).PerformClick()
+            Return
+        End If
         For i As Integer = 1 To 20
             Dim cbo = f.Controls.Find("CBOAPINPUT" & i, True), lbl = f.Controls.Find("LBLAPINPUT" & i, True)
             If cbo.Length = 0 OrElse lbl.Length = 0 Then Continue For
@@ -162,7 +169,7 @@ Public Class HmsConfigJoinsTests
     Public Sub TR55ExportTt_WritesTheWorkbookOfTheSubbasins()
         Dim d As String = FendeToTests.NewFolder()
         Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1"}}, d),
-                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 850.5, 0.005}}, d)}
+                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CONSHLENGTHFT:D CONSHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 300.0, 0.01, 850.5, 0.005}}, d)}
         Dim folder As String = IO.Path.Combine(FendeToTests.Dir, "XLSFiles")
         Dim before As String() = If(IO.Directory.Exists(folder), IO.Directory.GetFiles(folder), New String() {})
         FendeToTests.AssertSeen(FendeToTests.Run("TR55ExportTt", AddressOf OK, layers), "Public member 'Run' on type 'ApplicationClass' not found.")
@@ -170,7 +177,7 @@ Public Class HmsConfigJoinsTests
         Dim cells As String() = IO.File.ReadAllLines(book)
         Assert.Equal("[Tc]", cells(0))
         For Each c As String In {"1" & vbTab & "2" & vbTab & "101", "2" & vbTab & "2" & vbTab & "1", "3" & vbTab & "2" & vbTab & "Subbasin",
-                                 "6" & vbTab & "2" & vbTab & "W1", "7" & vbTab & "2" & vbTab & "100.00", "9" & vbTab & "2" & vbTab & "850.50", "10" & vbTab & "2" & vbTab & "0.0050"}
+                                 "6" & vbTab & "2" & vbTab & "W1", "7" & vbTab & "2" & vbTab & "100.00", "9" & vbTab & "2" & vbTab & "300.00", "11" & vbTab & "2" & vbTab & "850.50", "12" & vbTab & "2" & vbTab & "0.0050"}
             Assert.Contains(c, cells)
         Next
     End Sub
@@ -189,5 +196,57 @@ Public Class HmsConfigJoinsTests
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers"), 0), IFeatureWorkspace)
         Assert.Equal(2, ws.OpenFeatureClass("HMSNode999").FeatureCount(Nothing))
         Assert.Equal(2, ws.OpenFeatureClass("HMSLink999").FeatureCount(Nothing))
+    End Sub
+
+    ' Selects a tool of this part as the start does (the controls of its toolbar made first, as the host makes them
+    ' when it shows the toolbar) in a freshly started session with the layers in the map, whose view shows 0..3200 by
+    ' 0..2400, and clicks the map at x, y; returns the dialogs seen.
+    Private Shared Function RunTool(ByVal className As String, ByVal onDialog As Action(Of Form), ByVal layers As String(), ByVal x As Double, ByVal y As Double) As IList(Of Host.DialogWatcher.Dialog)
+        Using w As New Host.DialogWatcher()
+            AddHandler w.DialogSeen, Sub(dlg) onDialog(Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Visible AndAlso f.Modal))
+            Dim a = Host.Session.Start()
+            Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
+            For Each path As String In layers
+                Host.LayerLoader.Add(a, path)
+            Next
+            Dim env As New Envelope
+            env.PutCoords(0, 0, 3200, 2400)
+            CType(Host.Session.Document.FocusMap, ESRI.ArcGIS.Carto.IActiveView).ScreenDisplay.DisplayTransformation.VisibleBounds = env
+            For Each t As Type In Host.PartLoader.Category("MxCommands").Where(Function(c) GetType(ESRI.ArcGIS.SystemUI.IToolControl).IsAssignableFrom(c) AndAlso c.Assembly Is GetType(HMSConfig).Assembly)
+                Dim control = Host.Session.Commands.ItemOf(t)
+                control.EnsureCreated()
+                Dim window As Integer = CType(control.Command, ESRI.ArcGIS.SystemUI.IToolControl).hWnd
+            Next
+            Dim item = Host.Session.Commands.FindItem("ESRI.PRIREFEN.FendeTo." & className)
+            item.Click()
+            Dim tool = CType(item.Command, ESRI.ArcGIS.SystemUI.ITool)
+            tool.OnMouseDown(1, 0, CInt(x / 4), CInt((2400 - y) / 4))
+            tool.OnMouseUp(1, 0, CInt(x / 4), CInt((2400 - y) / 4))
+            Application.DoEvents()
+            Return w.Seen
+        End Using
+    End Function
+
+    ' Add HMS Elements: the project point clicked becomes an element of the type chosen on the toolbar's element list
+    ' (its first, Source): its name, type, element type code (of its field's coded values) and marks.
+    <Fact>
+    Public Sub AddHMSElements_MakesTheClickedProjectPointAnElement()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim points = FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I PROJECTID:I NAME:S DESCRIPTION:S TYPE:I HYELEMTYPE:S ISDONE:I ISINTERACTIVE:I",
+                                         {New Object() {New Double() {1000, 500}, 901, 1, "P1", "", 0, "", 0, 0}}, d)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+        Dim types As ICodedValueDomain = New CodedValueDomainClass
+        CType(types, IDomain).Name = "HMSElementTypes"
+        types.AddCode("S", "Source")
+        types.AddCode("J", "Junction")
+        CType(ws, IWorkspaceDomains).AddDomain(CType(types, IDomain))
+        Dim fc As IFeatureClass = ws.OpenFeatureClass("ProjectPoint")
+        CType(fc.Fields.Field(fc.FindField("HYELEMTYPE")), IFieldEdit).Domain_2 = CType(types, IDomain)
+        RunTool("AddHMSElements", Sub(f)
+                                      OK(f)
+                                      If TypeOf f Is frmProjectPoints Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                  End Sub, {points}, 1000, 500)
+        Assert.Equal({"Source0", "S"}, {"NAME", "HYELEMTYPE"}.Select(Function(n) CStr(FendeToTests.Values(points, n)(0))))
+        Assert.Equal({CInt(HMSConfig.HMSPointType.Source), 1, 1}, {"TYPE", "ISDONE", "ISINTERACTIVE"}.Select(Function(n) CInt(FendeToTests.Values(points, n)(0))))
     End Sub
 End Class

@@ -95,7 +95,12 @@ namespace ESRI.ArcGIS.Carto
 
         // The map as its own view
         IMap IActiveView.FocusMap { get { return this; } set { } }
-        public IEnvelope Extent { get; set; }
+        /// <summary>The view's visible extent: a copy of its display's visible bounds (setting it sets them).</summary>
+        public IEnvelope Extent
+        {
+            get { var b = ScreenDisplay.DisplayTransformation.VisibleBounds; var e = new ESRI.ArcGIS.Geometry.Envelope(); e.PutCoords(b.XMin, b.YMin, b.XMax, b.YMax); return e; }
+            set { ScreenDisplay.DisplayTransformation.VisibleBounds = value; }
+        }
         public void Refresh() { }
         public void Activate(int hWnd) { }
         /// <summary>The view's frame in 96-dpi pixels.</summary>
