@@ -249,4 +249,19 @@ Public Class HmsConfigJoinsTests
         Assert.Equal({"Source0", "S"}, {"NAME", "HYELEMTYPE"}.Select(Function(n) CStr(FendeToTests.Values(points, n)(0))))
         Assert.Equal({CInt(HMSConfig.HMSPointType.Source), 1, 1}, {"TYPE", "ISDONE", "ISINTERACTIVE"}.Select(Function(n) CInt(FendeToTests.Values(points, n)(0))))
     End Sub
+
+    ' River Profile: the line clicked is profiled along the DEM: its profile window's chart holds each vertex's
+    ' distance along the line and its DEM elevation.
+    <Fact>
+    Public Sub RiverProfileTool_ChartsTheProfileOfTheLineClicked()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("Line2Profile", esriGeometryType.esriGeometryPolyline, "HYDROID:I", {New Object() {New Double() {100, 248, 900, 248}, 1201}}, d),
+                      FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {900, 248}, 901}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 1000, 1000, 1000, 0, 0, 0}, 101}}, d),
+                      Grid("HydroDEM"), Grid("FlowDirGrid"), Grid("FlowAccGrid")}
+        RunTool("RiverProfileTool", AddressOf OK, layers, 500, 248)
+        Dim chart = Application.OpenForms.OfType(Of frmProfileWin)().Single().Controls.Find("TChart1", True)(0)
+        Dim points = CType(chart, Steema.TeeChart.TChart).Series(0)
+        Assert.Equal({"0,90", "800,80"}, Enumerable.Range(0, points.Count).Select(Function(i) points.XValues(i) & "," & points.YValues(i)))
+    End Sub
 End Class
