@@ -251,7 +251,7 @@ Public Class HmsConfigJoinsTests
     End Sub
 
     ' River Profile: the line clicked is profiled along the DEM: its profile window's chart holds each vertex's
-    ' distance along the line and its DEM elevation.
+    ' distance along the line and its DEM elevation (the window of this session: the last opened).
     <Fact>
     Public Sub RiverProfileTool_ChartsTheProfileOfTheLineClicked()
         Dim d As String = FendeToTests.NewFolder()
@@ -260,7 +260,7 @@ Public Class HmsConfigJoinsTests
                       FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 1000, 1000, 1000, 0, 0, 0}, 101}}, d),
                       Grid("HydroDEM"), Grid("FlowDirGrid"), Grid("FlowAccGrid")}
         RunTool("RiverProfileTool", AddressOf OK, layers, 500, 248)
-        Dim chart = Application.OpenForms.OfType(Of frmProfileWin)().Single().Controls.Find("TChart1", True)(0)
+        Dim chart = Application.OpenForms.OfType(Of frmProfileWin)().Last().Controls.Find("TChart1", True)(0)
         Dim points = CType(chart, Steema.TeeChart.TChart).Series(0)
         Assert.Equal({"0,90", "800,80"}, Enumerable.Range(0, points.Count).Select(Function(i) points.XValues(i) & "," & points.YValues(i)))
     End Sub
