@@ -235,6 +235,7 @@ Public Class CatJunctionConnectivity
             ' CatJunctionConnectivityWk uses this cursor, so it has to be created before that
             ' call.
             m_mouseCursor = New MouseCursor
+            If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then ApConfig.init(m_app, "ArcHydroTools.xml", True, "ApR", "")
             ' Passing 0 means not silent, so the result message is shown.
             CatJunctionConnectivityWp(0)
         Catch ex As Exception

@@ -78,6 +78,7 @@ Public Class EdgeJunctionConnectivity
             m_map = m_doc.FocusMap 'data frame in current document
             m_activeView = CType(m_map, IActiveView)
             m_mouseCursor = New MouseCursor
+            If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then ApConfig.init(m_app, "ArcHydroTools.xml", True, "ApR", "")
 
             EdgeJunctionConnectivityWp(0)
 

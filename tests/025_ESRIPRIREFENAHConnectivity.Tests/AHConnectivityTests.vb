@@ -26,7 +26,7 @@ Public Class AHConnectivityTests
     ' Each connectivity command asks for its layers on the layer form (closed here, as a cancel); the one that
     ' builds on Spatial Analyst stops at its licence check.
     <Theory>
-    <InlineData("CatJunctionConnectivity", "Drainage Area Junction Connectivity: HydroJunction | DrainageArea | DAJnConn | DAJnConn")>
+    <InlineData("CatJunctionConnectivity", "Drainage Area Junction Connectivity: HydroJunction | Drainage Area | DAJnConn | DAJnConn")>
     <InlineData("EdgeJunctionConnectivity", "Edge Junction Connectivity: HydroJunction | HydroEdge | EdgeJnConn | EdgeJnConn")>
     <InlineData("SnapJunctions", "Snap HydroJunctions: DrainageBoundary | HydroJunction")>
     <InlineData("ConnectHydroJunctions", "Connect HydroJunctions: Please activate Spatial Analyst license and try again!")>
