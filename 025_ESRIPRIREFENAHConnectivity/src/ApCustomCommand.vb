@@ -216,7 +216,6 @@ Public Class CatJunctionConnectivity
             If TypeOf hook Is IMxApplication Then
                 m_app = hook
                 m_doc = m_app.Document
-                If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then ApConfig.init(m_app, "ArcHydroTools.xml", True, "ApR", "")
                 m_helpFile = ApConfigLANVANEX.helpFileName
                 m_helpTopic = ApConfigBasic.ConstructHelpTopic(m_helpTopic)
             End If

@@ -60,7 +60,6 @@ Public Class EdgeJunctionConnectivity
             If (TypeOf hook Is IMxApplication) Then
                 m_app = CType(hook, IApplication)
                 m_doc = CType(m_app.Document, IMxDocument)
-                If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then ApConfig.init(m_app, "ArcHydroTools.xml", True, "ApR", "")
 
                 m_helpFile = ApConfigLANVANEX.helpFileName
                 m_helpTopic = ApConfigBasic.ConstructHelpTopic(m_helpTopic)
