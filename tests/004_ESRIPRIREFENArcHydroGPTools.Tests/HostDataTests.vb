@@ -82,7 +82,8 @@ Public Class HostDataTests
         Host.Session.Start()
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run("BatchDendriticTerrainPrepro", {dir.Replace("/", "\")}.ToList(), AddressOf lines.Add)
-        Assert.Contains("WARNING: Dem does not exist in directory " & IO.Path.Combine(dir, "area1") & ". area1 was not processed.", lines)
+        ' The grid it looks for is the one the configuration names for the batch (HydroDEM, or the model's own input).
+        Assert.Contains(lines, Function(l) l.StartsWith("WARNING: ") AndAlso l.EndsWith(" does not exist in directory " & IO.Path.Combine(dir, "area1") & ". area1 was not processed."))
     End Sub
 
     ' The map's layer goes into the workbook's sheet as configured; the workbook is saved to its file.
