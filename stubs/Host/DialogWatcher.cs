@@ -59,9 +59,14 @@ namespace Host
                 handled.Add(f);
                 var d = Record(f);
                 seen.Add(d);
-                var h = DialogSeen; if (h != null) h(d);
-                if (f.IsDisposed || !f.Visible) continue; // the handler closed or hid it: left as it left it
-                Close(f, d);
+                // Answered from the dialog's own loop, once this tick is over, so that a dialog that the answer opens
+                // in turn (a message box of its OK) is watched too.
+                f.BeginInvoke((Action)(() =>
+                {
+                    var h = DialogSeen; if (h != null) h(d);
+                    if (f.IsDisposed || !f.Visible) return; // the handler closed or hid it: left as it left it
+                    Close(f, d);
+                }));
             }
             handled.RemoveWhere(f => f.IsDisposed || !f.Visible);
         }

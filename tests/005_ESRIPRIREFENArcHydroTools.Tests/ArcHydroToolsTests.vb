@@ -337,6 +337,11 @@ Public Class ArcHydroToolsTests
     ' Assign HydroID: the layers chosen on the form get HydroIDs from the unique-ID tables of their workspace.
     <Fact>
     Public Sub AssignHydroID_GivesEachFeatureAHydroID()
+        ' The map holds just the layer (the tables earlier tests left in it are taken out).
+        Dim tables As IStandaloneTableCollection = CType(CType(App.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap, IStandaloneTableCollection)
+        While tables.StandaloneTableCount > 0
+            tables.RemoveStandaloneTable(tables.StandaloneTable(0))
+        End While
         Dim fc = Shapes("Pts", esriGeometryType.esriGeometryPoint, "HydroID:I", {New Object() {New Double() {1, 1}}, New Object() {New Double() {2, 2}}})
         Dim seen = Run("CmdAssignHydroID", Sub(f)
                                                 If f.GetType().Name <> "FormAssignHydroID" Then Return

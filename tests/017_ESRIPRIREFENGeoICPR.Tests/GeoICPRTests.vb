@@ -199,7 +199,7 @@ Public Class GeoICPRTests
     Public Sub FloodplainCommands_WithTheirLayers_StopAtTheSpatialAnalystLicence(cmd As String, picks As String)
         Host.Session.Start()
         Dim dir As String = Data()
-        Layer(Open(dir), "ICPRLink", esriGeometryType.esriGeometryPolyline, {"HYDROID", "NAME$"}, {Line(0.5, 0.5, 3.5, 0.5), 21, "L1"})
+        Layer(Open(dir), "ICPRLink", esriGeometryType.esriGeometryPolyline, {"HYDROID", "NAME$", "TYPE$"}, {Line(0.5, 0.5, 3.5, 0.5), 21, "L1", "CHANNEL"})
         For Each n As String In {"RawDEM.asc", "ICPRLink.shp", "ICPRNode.shp", "ICPRBasin.shp", "VariableDefinition.dbf", "ICPRNodeResult.dbf"}
             Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(dir, n))
         Next
