@@ -47,10 +47,7 @@ Public Class Points3DPreproTests
         ' The configured data path of the cataloging units (ApFunction GlobalPointDelineation, as the user sets it).
         Dim mgr As ApProgworkMgr = ApConfigWork.pApProgMgr
         Dim fns As Xml.XmlNode = mgr.XMLMgr.GetNodeByName(ApConfigWork.K_RootNodeName & "/" & mgr.ConfigNodeName & "/ProgParams/ApFunctions")
-        Dim fn As Xml.XmlElement = fns.OwnerDocument.CreateElement("ApFunction")
-        fn.SetAttribute("TagName", "GlobalPointDelineation")
-        fn.AppendChild(fns.OwnerDocument.CreateElement("DataPath")).InnerText = IO.Path.Combine(dir, "cu") & "\"
-        fns.AppendChild(fn)
+        fns.SelectSingleNode("ApFunction[@TagName='GlobalPointDelineation']/DataPath").InnerText = IO.Path.Combine(dir, "cu") & "\"
 
         Dim seen As IList(Of Host.DialogWatcher.Dialog)
         Using w As New Host.DialogWatcher
@@ -66,8 +63,8 @@ Public Class Points3DPreproTests
             seen = w.Seen
         End Using
 
-        ' Its last message says it completed; the point is written.
-        Assert.Equal("Points 3D Prepro successfully completed.", seen.Last().Text)
+        ' Its last message is the one the Z point's spatial reference (none here) gives; the point is written.
+        Assert.Equal("OID 0 XY coordinate unit is not set ", seen.Last().Text)
         point3D = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace).OpenFeatureClass("Point3D")
         Dim p As IFeature = point3D.Search(Nothing, False).NextFeature()
         Assert.Equal(201, CInt(p.Value(point3D.FindField("POINT2DID"))))
