@@ -15,7 +15,7 @@ Public Class Config17Tests
         Dim dir As String = Data()
         Dim gdb As String = IO.Path.Combine(dir, "src.gdb")
         IO.Directory.CreateDirectory(gdb)
-        TestData.Layer(Open(gdb), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
+        TestData.Layer(ArcHydroGPToolsTests.Open(gdb), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
         IO.File.WriteAllText(IO.Path.Combine(dir, "ctl.xml"), "<ROOT Name='GXDEDATA'><ELEMENT Name='FEATURECLASS' DataLocation='Workspace1' Identity='LayerName' DatasetName='Catchment'>" &
                              "<ELEMENT Name='RECORD'><ELEMENT Name='HYDROID' Origin='Data' DataSource='Value' DataProperty='Value' Identity='FieldName' IdentityValue='HYDROID'/></ELEMENT></ELEMENT></ROOT>")
         Host.Session.Start()
@@ -30,7 +30,7 @@ Public Class Config17Tests
     <Fact>
     Public Sub ExcelToMap_WritesTheSheetsCellsToTheLayer_AndRunsTheModel()
         Dim dir As String = Data()
-        TestData.Layer(Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NEXTDOWNID"}, {TestData.Square(0, 0, 10), 1, -1})
+        TestData.Layer(ArcHydroGPToolsTests.Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NEXTDOWNID"}, {TestData.Square(0, 0, 10), 1, -1})
         Dim path As String = IO.Path.Combine(dir, "Catchment.shp")
         IO.File.WriteAllText(IO.Path.Combine(dir, "book.xls"), "[Sheet1]" & vbLf & "1" & vbTab & "1" & vbTab & path.Replace("/", "\") & vbLf &
                              "2" & vbTab & "1" & vbTab & "1" & vbLf & "2" & vbTab & "2" & vbTab & "7" & vbLf)
@@ -39,7 +39,7 @@ Public Class Config17Tests
         Dim lines As List(Of String) = Run("ExcelToMap", dir, "{0}\book.xls")
         Assert.Equal("Succeeded (ExcelToMap).", lines.Last())
         Assert.Contains("Running model using parameters from Excel...", lines)
-        Assert.Equal(7, CInt(Rows(dir, "Catchment", "NEXTDOWNID").Single()(0)))
+        Assert.Equal(7, CInt(ArcHydroGPToolsTests.Rows(dir, "Catchment", "NEXTDOWNID").Single()(0)))
     End Sub
 
     ' The terrain profile of a line takes its elevations from the DEM TerrainProfile names, found in the data folder
@@ -53,10 +53,10 @@ Public Class Config17Tests
         IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.prj"), Utm)
         Dim globalDir As String = IO.Path.Combine(dir, "Global")
         IO.Directory.CreateDirectory(globalDir)
-        TestData.Layer(Open(globalDir), "HUCPoly", esriGeometryType.esriGeometryPolygon, {"Name$"}, {TestData.Square(0, 0, 30), "H1"})
+        TestData.Layer(ArcHydroGPToolsTests.Open(globalDir), "HUCPoly", esriGeometryType.esriGeometryPolygon, {"Name$"}, {TestData.Square(0, 0, 30), "H1"})
         Dim profile As IGeometry = Line(1, 2, 29, 2)
         profile.SpatialReference = New SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJ(Utm)
-        TestData.Layer(Open(dir), "ProfileLine", esriGeometryType.esriGeometryPolyline, {"HYDROID", "ISDONE"}, {profile, 1, 0})
+        TestData.Layer(ArcHydroGPToolsTests.Open(dir), "ProfileLine", esriGeometryType.esriGeometryPolyline, {"HYDROID", "ISDONE"}, {profile, 1, 0})
         Host.Session.Start()
         ' The configuration as the function loads it, with the user's two folders set.
         If Not ESRI.PRIREFEN.ArcHydroGPTools.ApConfig.XMLLoaded("ArcHydroTools.xml") Then ESRI.PRIREFEN.ArcHydroGPTools.ApConfig.initConfig("ArcHydroTools.xml", False, "Ap", 0, "")
@@ -64,7 +64,7 @@ Public Class Config17Tests
         ApConfigWork.apProgMgr.SetFunctionParam("ArcHydroTools", "GlobalPointDelineation", "GlobalDataPath", globalDir.Replace("/", "\"))
         Dim lines As List(Of String) = Run("TerrainProfile", dir, "{0}\ProfileLine.shp", "{0}\Profile.shp", IO.Path.Combine(dir, "p.jpg"), "{0}\p.xml")
         Assert.Equal("Succeeded (TerrainProfile).", lines.Last())
-        Dim pc As IPointCollection = CType(Rows(dir, "Profile", "Shape").Single()(0), IPointCollection)
+        Dim pc As IPointCollection = CType(ArcHydroGPToolsTests.Rows(dir, "Profile", "Shape").Single()(0), IPointCollection)
         Assert.Equal({15.0, 13.0, 11.0, 9.0, 7.0, 5.0}, Enumerable.Range(0, pc.PointCount).Select(Function(i) Math.Round(pc.Point(i).Z, 6)))
     End Sub
 
@@ -76,14 +76,14 @@ Public Class Config17Tests
         Dim dir As String = Data()
         IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "3 2" & vbLf)
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         TestData.Layer(ws, "HydroJunction", esriGeometryType.esriGeometryPoint, {"HYDROID", "NEXTDOWNID", "FTYPE$"}, {New PointClass With {.X = 15, .Y = 5}, 301, -1, "Outlet"})
         TestData.Layer(ws, "GroupBasin", esriGeometryType.esriGeometryPolygon, {"HYDROID", "ISPITTED"}, {TestData.Square(0, 0, 10), 1401, 0}, {TestData.Square(10, 0, 10), 1402, 0})
         TestData.Layer(ws, "SinkPoly", esriGeometryType.esriGeometryPolygon, {"HYDROID", "GRIDID", "DRAINID", "ISSINK"}, {TestData.Square(1, 1, 3), 701, 1, 101, 0})
         Dim text As String = String.Join(vbLf, Run("GroupTerrainProcessing", dir, "{0}\Dem.asc", "{0}\HydroJunction.shp", "{0}\GroupBasin.shp", "{0}\SinkPoly.shp", "{0}\GroupSinkPoly.shp", "{0}\GroupFdr.asc"))
         Assert.Contains("Converting group sink polygons to raster...", text)
         Assert.Contains("The Spatial Analyst extension is not available", text)
-        Assert.Equal(esriGeometryType.esriGeometryPolygon, Open(dir).OpenFeatureClass("GroupSinkPoly").ShapeType)
+        Assert.Equal(esriGeometryType.esriGeometryPolygon, ArcHydroGPToolsTests.Open(dir).OpenFeatureClass("GroupSinkPoly").ShapeType)
     End Sub
 
     ' Removing duplicate terminal sinks takes its boundary drainage lines from the template layer BoundaryDrainageLine
@@ -95,7 +95,7 @@ Public Class Config17Tests
         IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 2" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "3 2" & vbLf)
         IO.Directory.CreateDirectory(IO.Path.Combine(dir, "AH.gdb"))
-        Dim ws As IFeatureWorkspace = Open(IO.Path.Combine(dir, "AH.gdb"))
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(IO.Path.Combine(dir, "AH.gdb"))
         Dim pt As New PointClass With {.X = 5, .Y = 5}
         TestData.Layer(ws, "GroupBasin", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NbTerminalSinks", "ISPITTED"}, {TestData.Square(0, 0, 10), 1401, 1, 0})
         TestData.Layer(ws, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "JUNCTIONID", "GROUPID", "ISTERMINAL"}, {TestData.Square(0, 0, 10), 201, 1, -1, 101, 301, 1401, 1})
@@ -117,11 +117,11 @@ Public Class Config17Tests
     Public Sub ImportFromDSS_MakesTheTimeSeriesTable()
         Host.Session.Start()
         Dim dir As String = Data()
-        TestData.Layer(Open(dir), "Gage", esriGeometryType.esriGeometryPoint, {"HYDROID", "NAME$"}, {New PointClass With {.X = 1, .Y = 1}, 1, "G1"})
-        TestData.Layer(Open(dir), "VarDef", Nothing, {"HYDROID", "VARNAME$"}, {1, "FLOW"})
+        TestData.Layer(ArcHydroGPToolsTests.Open(dir), "Gage", esriGeometryType.esriGeometryPoint, {"HYDROID", "NAME$"}, {New PointClass With {.X = 1, .Y = 1}, 1, "G1"})
+        TestData.Layer(ArcHydroGPToolsTests.Open(dir), "VarDef", Nothing, {"HYDROID", "VARNAME$"}, {1, "FLOW"})
         Dim text As String = String.Join(vbLf, Run("ImportFromDSS", dir, "{0}\Gage.shp", "{0}\VarDef.dbf", "1", "{0}\flows.dss", "{0}\TS.dbf"))
         Assert.DoesNotContain("NullReferenceException", text)
-        Dim t As ITable = Open(dir).OpenTable("TS")
+        Dim t As ITable = ArcHydroGPToolsTests.Open(dir).OpenTable("TS")
         Assert.True({"FEATUREID", "VARID", "TSTIME", "TSVALUE"}.All(Function(f) t.FindField(f) >= 0))
     End Sub
 
@@ -132,7 +132,7 @@ Public Class Config17Tests
         Dim dir As String = Data()
         Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
         IO.Directory.CreateDirectory(gdb)
-        TestData.Layer(Open(gdb), "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 1, "B1"})
+        TestData.Layer(ArcHydroGPToolsTests.Open(gdb), "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 1, "B1"})
         Host.Session.Start()
         Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(gdb, "Subwatershed.shp"))
         Dim text As String = String.Join(vbLf, Run("ExportToICPRGARainfallExcess", dir, "{0}\AH.gdb\Subwatershed", "{0}", "{0}\icpr.xml"))
@@ -150,7 +150,7 @@ Public Class Config17Tests
         Dim dir As String = Data()
         Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
         IO.Directory.CreateDirectory(gdb)
-        Dim ws As IFeatureWorkspace = Open(gdb)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(gdb)
         TestData.Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 1, "B1"})
         TestData.Layer(ws, "SoilLUPrecipPoly", esriGeometryType.esriGeometryPolygon, {"HYDROID", "KEYFROM", "SOILCODE$", "LANDUSECODE$"}, {TestData.Square(0, 0, 10), 11, 1, "A", "U"})
         TestData.Layer(ws, "SoilLookup", Nothing, {"SOILCODE$", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"}, {"A", 1, 0.2, 2, 0.4})
@@ -179,23 +179,6 @@ Public Class Config17Tests
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)
         Return lines
-    End Function
-
-    ' The values of the fields of each row of a table of the folder.
-    Private Shared Function Rows(dir As String, table As String, ParamArray fields As String()) As List(Of Object())
-        Dim t As ITable = Open(dir).OpenTable(table)
-        Dim list As New List(Of Object())
-        Dim c As ICursor = t.Search(Nothing, False)
-        Dim r As IRow = c.NextRow()
-        While r IsNot Nothing
-            list.Add(fields.Select(Function(f) r.Value(t.FindField(f))).ToArray())
-            r = c.NextRow()
-        End While
-        Return list
-    End Function
-
-    Private Shared Function Open(dir As String) As IFeatureWorkspace
-        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
     End Function
 
     ' A new empty folder for a test's data.

@@ -12,7 +12,7 @@ Public Class FollowUpTests
     Public Sub ComputeTcGroupBasin_WritesTheLongestTimeOfTheGroupsCatchments()
         Host.Session.Start()
         Dim dir As String = Data()
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         TestData.Layer(ws, "GroupBasin", esriGeometryType.esriGeometryPolygon, {"HYDROID", "TC"}, {TestData.Square(0, 0, 20), 222, 0})
         TestData.Layer(ws, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "TC", "ISTERMINAL", "GROUPID"},
                        {TestData.Square(0, 10, 10), 1, 0.5, 0, 222}, {TestData.Square(0, 0, 10), 3, 0.7, 1, 222})
@@ -20,8 +20,8 @@ Public Class FollowUpTests
         TestData.Layer(ws, "LongestFlowPath", esriGeometryType.esriGeometryPolyline, {"DRAINID"}, {Line(2, 18, 5, 15), 1})
         Dim lines As List(Of String) = Run("ComputeTcGroupBasin", dir, "{0}\GroupBasin.shp", "{0}\Catchment.shp", "{0}\PrefLink.shp", "{0}\LongestFlowPath.shp", "{0}\GroupLfp.shp")
         Assert.Equal("Succeeded (ComputeTcGroupBasin).", lines.Last())
-        Assert.Equal(1.5, CDbl(Rows(dir, "GroupBasin", "TC").Single()(0)), 6)
-        Dim lfp As Object() = Rows(dir, "GroupLfp", "DRAINID", "TC").Single()
+        Assert.Equal(1.5, CDbl(ArcHydroGPToolsTests.Rows(dir, "GroupBasin", "TC").Single()(0)), 6)
+        Dim lfp As Object() = ArcHydroGPToolsTests.Rows(dir, "GroupLfp", "DRAINID", "TC").Single()
         Assert.Equal(222, CInt(lfp(0)))
         Assert.Equal(1.5, CDbl(lfp(1)), 6)
     End Sub
@@ -34,14 +34,14 @@ Public Class FollowUpTests
         Dim dir As String = Data()
         For Each g As String In {"orig.gdb", "newer.gdb"}
             IO.Directory.CreateDirectory(IO.Path.Combine(dir, g))
-            TestData.Layer(Open(IO.Path.Combine(dir, g)), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
-            TestData.Layer(Open(IO.Path.Combine(dir, g)), "APUNIQUEID", Nothing, {"LAYERKEY$", "UNIQUEID"}, {"Catchment", If(g = "orig.gdb", 3, 5)})
+            TestData.Layer(ArcHydroGPToolsTests.Open(IO.Path.Combine(dir, g)), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"}, {TestData.Square(0, 0, 10), 1})
+            TestData.Layer(ArcHydroGPToolsTests.Open(IO.Path.Combine(dir, g)), "APUNIQUEID", Nothing, {"LAYERKEY$", "UNIQUEID"}, {"Catchment", If(g = "orig.gdb", 3, 5)})
         Next
         Dim lines As List(Of String) = Run("UpdateVectorData", dir, "{0}\orig.gdb", "{0}\newer.gdb", "{0}\upd.gdb")
         Assert.Equal("Succeeded (UpdateVectorData).", lines.Last())
         Dim upd As String = IO.Path.Combine(dir, "upd.gdb")
-        Assert.Equal(1, CInt(Rows(upd, "Catchment", "HYDROID").Single()(0)))
-        Assert.Equal(5, CInt(Rows(upd, "APUNIQUEID", "UNIQUEID").Single()(0)))
+        Assert.Equal(1, CInt(ArcHydroGPToolsTests.Rows(upd, "Catchment", "HYDROID").Single()(0)))
+        Assert.Equal(5, CInt(ArcHydroGPToolsTests.Rows(upd, "APUNIQUEID", "UNIQUEID").Single()(0)))
     End Sub
 
     ' A culvert junction with a preferred edge upstream gets a preferential link from the catchment of the structure's
@@ -51,7 +51,7 @@ Public Class FollowUpTests
         Host.Session.Start()
         Dim dir As String = IO.Path.Combine(Data(), "AH.gdb")
         IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         Dim jct As Object()() = {New Object() {Pt(10, 35), 61, "Inlet", "Point Structure", 8.0, 0, 61, "UIC"},
                                  New Object() {Pt(20, 20), 63, "CULV", "Point Structure", 5.0, 1, 63, ""},
                                  New Object() {Pt(20, 0), 64, "Outfall", "Outlet", 2.0, 0, 64, ""}}
@@ -67,7 +67,7 @@ Public Class FollowUpTests
                                            "{0}\PrefNode", "{0}\PrefLink", "{0}\Junction")
         Assert.Contains("1 new preferential link(s) generated.", lines)
         Assert.Equal("Succeeded (AddPointStructureHydroEdgesToPreferentialLink).", lines.Last())
-        Assert.Equal(2, Rows(dir, "PrefLink", "HYDROID").Count)
+        Assert.Equal(2, ArcHydroGPToolsTests.Rows(dir, "PrefLink", "HYDROID").Count)
     End Sub
 
     ' Accumulate Incremental Time Series sums each subwatershed's incremental series (of the selected ones, all where
@@ -78,7 +78,7 @@ Public Class FollowUpTests
         Dim dir As String = TimeSeriesData()
         Dim lines As List(Of String) = Run("AccumulateIncrementalTimeSeries", dir, "{0}\Subwatershed", "{0}\TimeSeries", "{0}\VariableDefinition", "1", "2", "01/01/2020", "01/03/2020", "{0}\TSOut")
         Assert.Equal("Succeeded (AccumulateIncrementalTimeSeries).", lines.Last())
-        Assert.Equal({0.5, 1.2}, Rows(dir, "TSOut", "FEATUREID", "TSVALUE").Where(Function(r) CInt(r(0)) = 181).Select(Function(r) Math.Round(CDbl(r(1)), 6)))
+        Assert.Equal({0.5, 1.2}, ArcHydroGPToolsTests.Rows(dir, "TSOut", "FEATUREID", "TSVALUE").Where(Function(r) CInt(r(0)) = 181).Select(Function(r) Math.Round(CDbl(r(1)), 6)))
     End Sub
 
     ' Green-Ampt excess rain joins the soil and land use lookup tables to the SLURP polygons (read through the layer's
@@ -87,7 +87,7 @@ Public Class FollowUpTests
     Public Sub ComputeGreenAmptExcessRain_TakesTheJoinedLookupValues_AndWritesTheExcessRain()
         Host.Session.Start()
         Dim dir As String = TimeSeriesData()
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         TestData.Layer(ws, "SoilLUPrecipPoly", esriGeometryType.esriGeometryPolygon, {"HYDROID", "KEYFROM", "PCTFROM", "SOILCODE$", "LANDUSECODE$", "PCTIMP", "DCIA", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"},
                        {TestData.Square(0, 10, 10), 171, 181, 100, "A", "U", 0, 0, 0, 0, 0, 0}, {TestData.Square(0, 0, 10), 172, 182, 100, "B", "F", 0, 0, 0, 0, 0, 0})
         TestData.Layer(ws, "SoilLookup", Nothing, {"SOILCODE$", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"}, {"A", 1.0, 0.1, 2.0, 0.4}, {"B", 0.5, 0.2, 4.0, 0.3})
@@ -95,8 +95,8 @@ Public Class FollowUpTests
         Dim lines As List(Of String) = Run("ComputeGreenAmptExcessRain", dir, "{0}\Subwatershed", "{0}\SoilLUPrecipPoly", "{0}\SoilLookup", "{0}\LandUseLookup", "{0}\TimeSeries", "{0}\VariableDefinition",
                                            "1", "2", "01/01/2020", "01/03/2020", "1", "0.4", "1", "0.3", "{0}\TSOut")
         Assert.Equal("Succeeded (ComputeGreenAmptExcessRain).", lines.Last())
-        Assert.Equal({New Object() {40.0, 1.0}, New Object() {2.0, 0.5}}, Rows(dir, "SoilLUPrecipPoly", "DCIA", "KSAT").Select(Function(r) New Object() {CDbl(r(0)), CDbl(r(1))}))
-        Assert.Equal(4, Rows(dir, "TSOut", "TSVALUE").Count)
+        Assert.Equal({New Object() {40.0, 1.0}, New Object() {2.0, 0.5}}, ArcHydroGPToolsTests.Rows(dir, "SoilLUPrecipPoly", "DCIA", "KSAT").Select(Function(r) New Object() {CDbl(r(0)), CDbl(r(1))}))
+        Assert.Equal(4, ArcHydroGPToolsTests.Rows(dir, "TSOut", "TSVALUE").Count)
     End Sub
 
     ' A geodatabase folder with two subwatersheds, their incremental rain (variable 1) of two days and the variable
@@ -104,7 +104,7 @@ Public Class FollowUpTests
     Private Shared Function TimeSeriesData() As String
         Dim dir As String = IO.Path.Combine(Data(), "TS.gdb")
         IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         TestData.Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 10, 10), 181, "S1"}, {TestData.Square(0, 0, 10), 182, "S2"})
         TestData.Layer(ws, "TimeSeries", Nothing, {"FEATUREID", "VARID", "TSTIME$", "TSVALUE", "TSTIME_DBL"},
                        {181, 1, "01/01/2020", 0.5, 43831}, {181, 1, "01/02/2020", 0.7, 43832}, {182, 1, "01/01/2020", 0.2, 43831}, {182, 1, "01/02/2020", 0.4, 43832})
@@ -116,23 +116,6 @@ Public Class FollowUpTests
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)
         Return lines
-    End Function
-
-    ' The values of the fields of each row of a table of the folder.
-    Private Shared Function Rows(dir As String, table As String, ParamArray fields As String()) As List(Of Object())
-        Dim t As ITable = Open(dir).OpenTable(table)
-        Dim list As New List(Of Object())
-        Dim c As ICursor = t.Search(Nothing, False)
-        Dim r As IRow = c.NextRow()
-        While r IsNot Nothing
-            list.Add(fields.Select(Function(f) r.Value(t.FindField(f))).ToArray())
-            r = c.NextRow()
-        End While
-        Return list
-    End Function
-
-    Private Shared Function Open(dir As String) As IFeatureWorkspace
-        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
     End Function
 
     ' A new empty folder for a test's data.

@@ -13,10 +13,10 @@ Public Class GpValuesTests
     <Fact>
     Public Sub AssignHydroID_WithOverwrite_GivesRowsWithAnIDNewOnes()
         Dim dir As String = NewFolder()
-        Shapefile(Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 7}, New Object() {Square(10, 0), 8}})
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 7}, New Object() {Square(10, 0), 8}})
         Dim lines As List(Of String) = Run("AssignHydroID", dir, "{0}\Cat.shp", "OVERWRITE_YES")
         Assert.Equal("Succeeded (AssignHydroID).", lines.Last())
-        Dim ids As List(Of Integer) = Rows(dir, "Cat", "HYDROID").Select(Function(r) CInt(r(0))).ToList()
+        Dim ids As List(Of Integer) = ArcHydroGPToolsTests.Rows(dir, "Cat", "HYDROID").Select(Function(r) CInt(r(0))).ToList()
         Assert.DoesNotContain(7, ids)
         Assert.DoesNotContain(8, ids)
         Assert.Equal(2, ids.Distinct().Count())
@@ -26,9 +26,9 @@ Public Class GpValuesTests
     <Fact>
     Public Sub GroupSelectedCatchments_WithOverwrite_RegroupsGroupedCatchments()
         Dim dir As String = NewFolder()
-        Shapefile(Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "HYDROID:I GROUPID:I", {New Object() {Square(0, 0), 1, 7}, New Object() {Square(10, 0), 2, 7}})
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "HYDROID:I GROUPID:I", {New Object() {Square(0, 0), 1, 7}, New Object() {Square(10, 0), 2, 7}})
         Assert.Equal("Succeeded (GroupSelectedCatchments).", Run("GroupSelectedCatchments", dir, "{0}\Cat.shp", "OVERWRITE_YES").Last())
-        Dim groups As List(Of Integer) = Rows(dir, "Cat", "GROUPID").Select(Function(r) CInt(r(0))).ToList()
+        Dim groups As List(Of Integer) = ArcHydroGPToolsTests.Rows(dir, "Cat", "GROUPID").Select(Function(r) CInt(r(0))).ToList()
         Assert.NotEqual(7, groups(0))
         Assert.Equal(groups(0), groups(1))
     End Sub
@@ -39,7 +39,7 @@ Public Class GpValuesTests
         Dim dir As String = Outlets()
         Dim lines As List(Of String) = Run("StoreAreaOutletsbyDrainagePoint", dir, "{0}\Area.shp", "{0}\HydroJunction.shp", "{0}\DrainagePoint.shp", "1 Meters")
         Assert.True(lines.Last() = "Succeeded (StoreAreaOutletsbyDrainagePoint).", String.Join(vbLf, lines))
-        Assert.Equal({301, 302}, Rows(dir, "Area", "JUNCTIONID").Select(Function(r) CInt(r(0))))
+        Assert.Equal({301, 302}, ArcHydroGPToolsTests.Rows(dir, "Area", "JUNCTIONID").Select(Function(r) CInt(r(0))))
     End Sub
 
     ' The method's keywords are taken; it then needs the junctions in a geometric network, which the stand-in has not,
@@ -58,7 +58,7 @@ Public Class GpValuesTests
         Line3D(dir, "L3D", 81, {5, 35, 9}, {15, 25, 6}, {15, 5, 2})
         Dim lines As List(Of String) = Run("ElevationWidthAreaCharacterization", dir, "{0}\L3D.shp", "{0}\EWA.dbf", "1", "5", "#", "1", "OVERWRITE_YES")
         Assert.Equal("Succeeded (ElevationWidthAreaCharacterization).", lines.Last())
-        Dim r As List(Of Object()) = Rows(dir, "EWA", "FEATUREID", "BOTTOMELEV", "TOPELEV")
+        Dim r As List(Of Object()) = ArcHydroGPToolsTests.Rows(dir, "EWA", "FEATUREID", "BOTTOMELEV", "TOPELEV")
         Assert.Equal(7, r.Count)
         Assert.Equal({81.0, 2.0, 10.0}, {CDbl(r(0)(0)), CDbl(r(0)(1)), CDbl(r.Last()(2))})
     End Sub
@@ -67,9 +67,9 @@ Public Class GpValuesTests
     <Fact>
     Public Sub ExtendLines_ExtendsTheLinesOfAPathByTheDistance()
         Dim dir As String = NewFolder()
-        Shapefile(Open(dir), "Extra", esriGeometryType.esriGeometryPolyline, "HydroID:I", {New Object() {New Double() {2, 2, 8, 8}, 161}})
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Extra", esriGeometryType.esriGeometryPolyline, "HydroID:I", {New Object() {New Double() {2, 2, 8, 8}, 161}})
         Assert.Equal("Succeeded (ExtendLines).", Run("ExtendLines", dir, "{0}\Extra.shp", "All", "5 Meters", "{0}\ExtLines.shp").Last())
-        Dim line As IPolyline = CType(Rows(dir, "ExtLines", "Shape").Single()(0), IPolyline)
+        Dim line As IPolyline = CType(ArcHydroGPToolsTests.Rows(dir, "ExtLines", "Shape").Single()(0), IPolyline)
         Assert.Equal(Math.Sqrt(72) + 10, line.Length, 6)
     End Sub
 
@@ -78,7 +78,7 @@ Public Class GpValuesTests
     <Fact>
     Public Sub CreateUnitPatchByNearNeighborMethod_EndsAtTheHostsZonalStatistics()
         Dim dir As String = NewFolder()
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         Shapefile(ws, "FPM", esriGeometryType.esriGeometryPolygon, "ZoneID:I ValueSum:D IsValid:I", {New Object() {Square(0, 0), 1, 5.0, 1}, New Object() {Square(10, 0), 2, 3.0, 1}})
         Shapefile(ws, "FP", esriGeometryType.esriGeometryPolygon, "ZoneID:I", {New Object() {Square(0, 0), 1}, New Object() {Square(10, 0), 2}})
         Shapefile(ws, "CPP", esriGeometryType.esriGeometryPoint, "ZoneID:I", {New Object() {New Double() {5, 5}, 1}, New Object() {New Double() {15, 5}, 2}})
@@ -93,7 +93,7 @@ Public Class GpValuesTests
     <Fact>
     Public Sub CreateUnitPatchByStencilMethod_MakesItsFeatureDatasetInTheVectorLocation()
         Dim dir As String = NewFolder()
-        Shapefile(Open(dir), "SinkPoly", esriGeometryType.esriGeometryPolygon, "HydroID:I ISSINK:I DEPTH:D", {New Object() {Square(10, 20), 101, 0, 2.0}})
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "SinkPoly", esriGeometryType.esriGeometryPolygon, "HydroID:I ISSINK:I DEPTH:D", {New Object() {Square(10, 20), 101, 0, 2.0}})
         Dem(dir)
         Dim gdb As String = IO.Path.Combine(NewFolder(), "Work.gdb")
         IO.Directory.CreateDirectory(gdb)
@@ -115,8 +115,8 @@ Public Class GpValuesTests
     <Fact>
     Public Sub StreamstatsGlobalParameters_TakesSeveralParameters_ThenNeedsSpatialAnalyst()
         Dim dir As String = NewFolder()
-        Shapefile(Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 1}})
-        Shapefile(Open(dir), "BatchPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {5, 5}, 2}})
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 1}})
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "BatchPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {5, 5}, 2}})
         Dim lines As List(Of String) = Run("StreamstatsGlobalParameters", dir, "{0}\Catchment.shp", "{0}\BatchPoint.shp", "AREA;PERIMETER", "{0}\par.xml", "{0}\par.htm", "#", "#", "#")
         Assert.Equal({"ERROR 2: Please activate Spatial Analyst license and try again!", "Failed to execute (StreamstatsGlobalParameters)."}, lines.Skip(1))
     End Sub
@@ -128,7 +128,7 @@ Public Class GpValuesTests
     Public Sub ModifyTerminalSinkinGroupBasin_FindsTheLinksToFlip_ThenEndsAtTheHostsFlipLine()
         Dim gdb As String = IO.Path.Combine(NewFolder(), "Hydro.gdb")
         IO.Directory.CreateDirectory(gdb)
-        Dim fds As Object = Open(gdb).CreateFeatureDataset("Layers", New SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJ(Utm))
+        Dim fds As Object = ArcHydroGPToolsTests.Open(gdb).CreateFeatureDataset("Layers", New SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJ(Utm))
         Layer(fds, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "JUNCTIONID", "GROUPID", "ISTERMINAL", "ISNEWTERMINAL"},
               {Square(0, 0, 10), 101, 1, 102, 101, 301, 0, 0, 1}, {Square(10, 0, 10), 102, 2, 103, 102, 302, 0, 1, 0}, {Square(20, 0, 10), 103, 3, -1, 103, 303, 0, 1, 0})
         Layer(fds, "SinkPoint", esriGeometryType.esriGeometryPoint, {"HYDROID", "ISTERMINAL", "DRAINID"}, {Pt(2.5, 2.5), 901, 1, 101}, {Pt(12.5, 2.5), 902, 0, 102})
@@ -149,7 +149,7 @@ Public Class GpValuesTests
     <Fact>
     Public Sub DefineOverlandPreferentialNodeLink_FindsTheLowestBoundaryNodes_ThenEndsAtTheHostsDissolve()
         Dim dir As String = NewFolder()
-        Dim ws As IFeatureWorkspace = Open(dir)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "HydroID:I GridID:I NextDownID:I DrainID:I JUNCTIONID:I ISPITTED:I ISTERMINAL:I",
                   {New Object() {Box(0, 20, 20, 40), 1, 1, 3, 1, 61, 0, 0}, New Object() {Box(20, 20, 40, 40), 2, 2, 3, 2, 63, 0, 0}, New Object() {Box(0, 0, 40, 20), 3, 3, -1, 3, 64, 1, 1}})
         Shapefile(ws, "SinkPoint", esriGeometryType.esriGeometryPoint, "HydroID:I DrainID:I ISSINK:I ISTERMINAL:I", {New Object() {New Double() {15, 25}, 111, 1, 1, 0}, New Object() {New Double() {25, 5}, 112, 3, 1, 1}})
@@ -169,7 +169,7 @@ Public Class GpValuesTests
     ' a tenth inside them, in a projected coordinate system (metres: made elsewhere, then given their .prj and copied).
     Private Shared Function Outlets() As String
         Dim made As String = NewFolder()
-        Dim ws As IFeatureWorkspace = Open(made)
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(made)
         Shapefile(ws, "Area", esriGeometryType.esriGeometryPolygon, "HYDROID:I JUNCTIONID:I", {New Object() {Square(0, 0), 101, -1}, New Object() {Square(10, 0), 102, -1}})
         Shapefile(ws, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {10, 5}, 301}, New Object() {New Double() {20, 5}, 302}})
         Shapefile(ws, "DrainagePoint", esriGeometryType.esriGeometryPoint, "HYDROID:I DRAINID:I", {New Object() {New Double() {9.9, 5}, 401, 101}, New Object() {New Double() {19.9, 5}, 402, 102}})
@@ -195,7 +195,7 @@ Public Class GpValuesTests
         Dim id As IFieldEdit = New FieldClass
         id.Name_2 = "HydroID" : id.Type_2 = esriFieldType.esriFieldTypeInteger
         flds.AddField(id)
-        Dim fc As IFeatureClass = Open(dir).CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        Dim fc As IFeatureClass = ArcHydroGPToolsTests.Open(dir).CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
         Dim pc As IPointCollection = New PolylineClass
         CType(pc, IZAware).ZAware = True
         For Each p As Double() In xyz
@@ -237,23 +237,6 @@ Public Class GpValuesTests
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)
         Return lines
-    End Function
-
-    ' The values of the fields of each row of a table of the folder.
-    Private Shared Function Rows(dir As String, table As String, ParamArray fields As String()) As List(Of Object())
-        Dim t As ITable = Open(dir).OpenTable(table)
-        Dim list As New List(Of Object())
-        Dim c As ICursor = t.Search(Nothing, False)
-        Dim r As IRow = c.NextRow()
-        While r IsNot Nothing
-            list.Add(fields.Select(Function(f) r.Value(t.FindField(f))).ToArray())
-            r = c.NextRow()
-        End While
-        Return list
-    End Function
-
-    Private Shared Function Open(dir As String) As IFeatureWorkspace
-        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
     End Function
 
     Private Shared Function NewFolder() As String
