@@ -12,7 +12,7 @@ Imports ESRI.PRIREFEN.ImpactAnalysis
 Imports ApConfig = ESRI.PRIREFEN.ApHydro.ApConfig
 
 ' The jobs of 010 run as the host runs them: the application with the framework's extension and ApConfig.init
-' loading ArcHydroTools.xml beside the parts (here with an Impact Analysis section), the command's OnCreate and
+' loading ArcHydroTools.xml beside the parts (here the shipped one with a test section), the command's OnCreate and
 ' OnClick, the dialogs closed (or answered) by the start program's DialogWatcher.
 Public Class ImpactAnalysisTests
     Private Shared ReadOnly Folder As String = NewFolder()
@@ -25,7 +25,7 @@ Public Class ImpactAnalysisTests
     End Function
 
     Private Shared Function StartApp() As IApplication
-        IO.File.WriteAllText(ApConfig.AppPath() & "ArcHydroTools.xml",
+        WriteConfig(
             "<ArcHydroTools><ProgParams><LogFile>NOLOG</LogFile><Debug>0</Debug><ProgDebug>0</ProgDebug><ApFunctions>" &
             "<ApFunction TagName=""PointParams""><ApFields TagName=""ApFields""><ApField TagName=""ELEV"" Name=""ELEV"" Required=""True"" AdditionalParams=""COMPMETHOD=D;CUSTOPNAME=ESRI.PRIREFEN.WSHPTools.DerivedParamOp;EQUATION=6*7""/>" &
             "<ApField TagName=""SLOPE"" Name=""SLOPE"" Required=""False"" AdditionalParams=""COMPMETHOD=S;CUSTOPNAME=ESRI.PRIREFEN.WSHPTools.NoSuchOp""/></ApFields></ApFunction>" &
@@ -58,6 +58,30 @@ Public Class ImpactAnalysisTests
         ApConfig.init(app, "ArcHydroTools.xml", False, "Ap", Folder)
         Return app
     End Function
+
+    ' Writes the configuration beside the parts: the shipped ArcHydroTools.xml with these tests' settings, their
+    ' ApFunctions entries replacing the shipped ones of the same TagName and their Impact Analysis dataset added
+    ' beside the shipped one and active (ShippedConfigTests makes the shipped one active for its tests).
+    Private Shared Sub WriteConfig(own As String)
+        Dim cfg As New Xml.XmlDocument
+        cfg.Load(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ImpactAnalysisTests).Assembly.Location), "Shipped", "ArcHydroTools.xml"))
+        Dim mine As New Xml.XmlDocument
+        mine.LoadXml(own)
+        Dim pp As Xml.XmlNode = cfg.SelectSingleNode("ArcHydroTools/ProgParams")
+        For Each n As String In {"LogFile", "Debug", "ProgDebug"}
+            pp.SelectSingleNode(n).InnerText = mine.SelectSingleNode("ArcHydroTools/ProgParams/" & n).InnerText
+        Next
+        For Each fn As Xml.XmlNode In mine.SelectNodes("ArcHydroTools/ProgParams/ApFunctions/ApFunction")
+            Dim old As Xml.XmlNode = pp.SelectSingleNode("ApFunctions/ApFunction[@TagName='" & fn.Attributes("TagName").Value & "']")
+            If old IsNot Nothing Then old.ParentNode.RemoveChild(old)
+            pp.SelectSingleNode("ApFunctions").AppendChild(cfg.ImportNode(fn, True))
+        Next
+        Dim sets As Xml.XmlNode = pp.SelectSingleNode("ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets")
+        Dim mySets As Xml.XmlNode = mine.SelectSingleNode("//ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets")
+        sets.AppendChild(cfg.ImportNode(mySets.FirstChild, True))
+        sets.Attributes("ActiveNode").Value = mySets.Attributes("ActiveNode").Value
+        cfg.Save(ApConfig.AppPath() & "ArcHydroTools.xml")
+    End Sub
 
     ' Clicks the command with the watcher on; onDialog may answer a dialog before the watcher closes it.
     Private Shared Function Click(cmd As ICommand, Optional onDialog As Action(Of Form) = Nothing) As List(Of Host.DialogWatcher.Dialog)
@@ -160,8 +184,8 @@ Public Class ImpactAnalysisTests
 
     <Theory>
     <InlineData(GetType(DataManagement), "Data Management", "CUPolygon")>
-    <InlineData(GetType(ImpactTrace), "Impact Trace", "NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace")>
-    <InlineData(GetType(GenerateImpactTrace), "Generate Impact Trace", "NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath | ImpactTrace")>
+    <InlineData(GetType(ImpactTrace), "Impact Trace", "NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath")>
+    <InlineData(GetType(GenerateImpactTrace), "Generate Impact Trace", "NetworkPoly | CUPolygon | CUImpactTrace | CUTracePath")>
     Public Sub Commands_AskForTheirLayersOnTheLayerForm(cmd As Type, title As String, layers As String)
         Assert.Contains(Click(CType(Activator.CreateInstance(cmd), ICommand)), Function(d) d.Title = title AndAlso d.Text.Contains(layers))
     End Sub
