@@ -1,6 +1,7 @@
-// The start program's command table (ICommandBars): one CommandItem per part class, found by ProgID, "{CLSID}" or name.
+// The start program's command table (ICommandBars): one CommandItem per part class (or host command of the stand-in), found by ProgID, "{CLSID}" or name.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.Framework;
 
@@ -40,7 +41,8 @@ namespace Host
         {
             var uid = identifier as UID;
             string id = uid != null ? Convert.ToString(uid.Value) : Convert.ToString(identifier);
-            var t = PartLoader.FindType(id);
+            // the parts' commands, else the host's own that the stand-in has (by ProgID)
+            var t = PartLoader.FindType(id) ?? typeof(ESRI.ArcGIS.SystemUI.ICommand).Assembly.GetTypes().FirstOrDefault(h => typeof(ESRI.ArcGIS.SystemUI.ICommand).IsAssignableFrom(h) && string.Equals(PartLoader.ProgIdOf(h), id, StringComparison.OrdinalIgnoreCase));
             return t == null ? null : ItemOf(t);
         }
     }

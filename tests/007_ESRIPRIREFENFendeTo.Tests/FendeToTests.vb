@@ -290,7 +290,12 @@ Public Class FendeToTests
         Dim at As Integer = Array.IndexOf(gage, "Gage: G1")
         Assert.True(at > 0, String.Join(" / ", gage))
         Assert.Equal({"     Latitude Degrees: 30.5", "     Longitude Degrees: -97.51", "End:"}, gage.Skip(at + 6).Take(3).ToArray())
-        Assert.Contains("   Precipitation Method: Inverse Distance Squared", IO.File.ReadAllLines(met))
+        Dim metLines As String() = IO.File.ReadAllLines(met)
+        Assert.Contains("   Precipitation Method: Inverse Distance Squared", metLines)
+        ' The met file: each subbasin's node at its centroid's place, from the centroid table joined to the subbasins.
+        at = Array.IndexOf(metLines, "Subbasin: W1")
+        Assert.True(at > 0, String.Join(" / ", metLines))
+        Assert.Equal({"Node: W1", "Node Latitude Degrees: 30", "Node Longitude Degrees: -97"}, metLines.Skip(at + 1).Take(3).ToArray())
     End Sub
 
     ' River Auto Name: each river's NAME becomes "R" and ten times its HydroID.

@@ -264,4 +264,28 @@ Public Class HmsConfigJoinsTests
         Dim points = CType(chart, Steema.TeeChart.TChart).Series(0)
         Assert.Equal({"0,90", "800,80"}, Enumerable.Range(0, points.Count).Select(Function(i) points.XValues(i) & "," & points.YValues(i)))
     End Sub
+
+    ' Subbasin Divide: the point clicked on the subbasin's river is snapped to the river's nearest vertex; the upstream
+    ' watershed of the snapped point then needs the Spatial Analyst extension, which the host does not have.
+    <Fact>
+    Public Sub SubbasinDivideTool_SnapsTheClickToTheRiverAndStopsAtSpatialAnalyst()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {Grid("FlowDirGrid"), Grid("FlowAccGrid"),
+                      FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {1000, 500}, 901}}, d),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I", {New Object() {New Double() {0, 500, 500, 500, 1000, 500}, 201, 101}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 1000, 1000, 1000, 0, 0, 0}, 101}}, d)}
+        Dim seen = RunTool("SubbasinDivideTool", AddressOf OK, layers, 500, 500)
+        FendeToTests.AssertSeen(seen, "The Spatial Analyst extension is not available")
+    End Sub
+
+    ' Terrain Preprocessing: the DEM and the method chosen (Dendritic), its tool runs with the DEM's path and the stream
+    ' threshold; Arc Hydro's Stream Definition then asks for its output grid, which those two values do not give.
+    <Fact>
+    Public Sub TerrainPreprocessing_RunsTheMethodsToolOnTheDem()
+        Dim seen = FendeToTests.Run("TerrainPreprocessing", Sub(f)
+                                                                OK(f)
+                                                                If TypeOf f Is frmTerrainPreProSelection Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                                            End Sub, {Grid("RawDEM")})
+        FendeToTests.AssertSeen(seen, "StreamDefinition_archydro")
+    End Sub
 End Class

@@ -8,7 +8,7 @@ namespace ESRI.ArcGIS.Geometry
     /// <summary>A rectangle parallel to the axes; empty until its corners are put.</summary>
     [ProgId("esriGeometry.Envelope")]
     [System.Runtime.InteropServices.Guid("30707212-52D5-11D0-A8F2-00608C85EDE5")]
-    public class Envelope : GeometryBase, IEnvelope, IArea
+    public class Envelope : GeometryBase, IEnvelope, IEnvelope2, IArea
     {
         public double XMin { get; set; } = double.NaN;
         public double YMin { get; set; } = double.NaN;

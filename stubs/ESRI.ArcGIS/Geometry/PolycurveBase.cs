@@ -8,7 +8,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>A curve of several parts (paths of a polyline, rings of a polygon); the point and segment
     /// collections run over all parts in order.</summary>
-    public abstract class PolycurveBase : GeometryBase, IPolycurve, IGeometryCollection, IPointCollection, IPointCollection2, ISegmentCollection, IZ
+    public abstract class PolycurveBase : GeometryBase, IPolycurve, IGeometryCollection, IPointCollection, IPointCollection2, ISegmentCollection, IZ, IHitTest
     {
         internal readonly List<CurveBase> Parts = new List<CurveBase>();
         internal abstract CurveBase NewPart();
@@ -34,6 +34,40 @@ namespace ESRI.ArcGIS.Geometry
             if (!copy && part.GetType() == want.GetType()) return part;
             want.Pts.AddRange(part.Pts.Select(p => p.Copy()));
             return want;
+        }
+
+        // IHitTest: the vertex (or a part's end point) nearest the query point, or the nearest point on the boundary,
+        // within the search radius; its distance, part and segment (for a vertex: its index in the part).
+        public bool HitTest(IPoint QueryPoint, double searchRadius, esriGeometryHitPartType geometryPart, IPoint hitPoint,
+                            ref double hitDistance, ref int hitPartIndex, ref int hitSegmentIndex, ref bool bRightSide)
+        {
+            Point best = null; double bestD = double.MaxValue; int bestPart = -1, bestSeg = -1; bool right = false;
+            for (int pi = 0; pi < Parts.Count; pi++)
+            {
+                var pts = Parts[pi].Pts;
+                if (geometryPart == esriGeometryHitPartType.esriGeometryPartBoundary)
+                {
+                    CurveMath.Nearest(new List<List<Point>> { pts }, QueryPoint.X, QueryPoint.Y, out var n, out var along, out var from, out var r);
+                    if (n == null || from >= bestD) continue;
+                    int seg = 0; double acc = 0;
+                    for (int i = 0; i + 1 < pts.Count; i++) { double l = Math.Sqrt(Math.Pow(pts[i + 1].X - pts[i].X, 2) + Math.Pow(pts[i + 1].Y - pts[i].Y, 2)); if (acc + l >= along) { seg = i; break; } acc += l; seg = i; }
+                    best = n; bestD = from; bestPart = pi; bestSeg = seg; right = r;
+                }
+                else if (geometryPart == esriGeometryHitPartType.esriGeometryPartVertex || geometryPart == esriGeometryHitPartType.esriGeometryPartEndpoint)
+                {
+                    for (int i = 0; i < pts.Count; i++)
+                    {
+                        if (geometryPart == esriGeometryHitPartType.esriGeometryPartEndpoint && i != 0 && i != pts.Count - 1) continue;
+                        double d = Math.Sqrt(Math.Pow(pts[i].X - QueryPoint.X, 2) + Math.Pow(pts[i].Y - QueryPoint.Y, 2));
+                        if (d < bestD) { best = pts[i]; bestD = d; bestPart = pi; bestSeg = i; right = false; }
+                    }
+                }
+                else throw new NotSupportedException("The stand-in's hit test finds vertices, end points and the boundary.");
+            }
+            if (best == null || bestD > searchRadius) return false;
+            if (hitPoint != null) { hitPoint.PutCoords(best.X, best.Y); hitPoint.Z = best.Z; hitPoint.SpatialReference = SpatialReference; }
+            hitDistance = bestD; hitPartIndex = bestPart; hitSegmentIndex = bestSeg; bRightSide = right;
+            return true;
         }
 
         // ICurve over all parts.
