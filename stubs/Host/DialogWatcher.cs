@@ -103,8 +103,7 @@ namespace Host
                 return;
             }
             d.Answer = "";
-            f.DialogResult = DialogResult.Cancel;
-            f.Close();
+            f.Close(); // as a user's close: a modal form's DialogResult becomes Cancel
         }
     }
 }

@@ -138,9 +138,7 @@ Public Class HmsConfigJoinsTests
     End Sub
 
     ' Import Basin File: the subbasin named in the basin file gets its area, loss method and the method's values,
-    ' and the loss method's model table a row for it. The file form's OK closes it through its DialogResult, which
-    ' Mono reports as the user's closing (the form then forgets itself and the run ends); .NET reports no reason and
-    ' the form stays for the run to read: the test hides it, as that OK leaves it.
+    ' and the loss method's model table a row for it (the file form's OK ends it through its DialogResult).
     <Fact>
     Public Sub ImportBasinFile_WritesTheSubbasinsMethodAndValues()
         Dim d As String = FendeToTests.NewFolder()
@@ -153,7 +151,7 @@ Public Class HmsConfigJoinsTests
         IO.File.WriteAllLines(basin, {"Subbasin: W1", "     Area: 2.5", "     LossRate: SCS", "     Percent Impervious Area: 5", "     Curve Number: 75", "End:"})
         Dim seen = FendeToTests.Run("ImportBasinFile", Sub(f)
                                                            OK(f)
-                                                           If TypeOf f Is frmSelectFileLocation Then f.Controls.Find("txtLocation", True)(0).Text = basin : f.Hide()
+                                                           If TypeOf f Is frmSelectFileLocation Then FendeToTests.Fill(f, "cmdOK", "txtLocation", basin)
                                                        End Sub, {subbasins, rivers})
         FendeToTests.AssertSeen(seen, "HMS file is successfully imported!")
         Assert.Equal({2.5, 5.0, 75.0}, {"Area_HMS", "PctImp", "BASINCN"}.Select(Function(n) CDbl(FendeToTests.Values(subbasins, n)(0))))
