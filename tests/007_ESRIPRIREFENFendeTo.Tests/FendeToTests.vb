@@ -148,7 +148,7 @@ Public Class FendeToTests
     <InlineData("ImportBatchPoints", "Import Batch Points: BatchPoint")>
     <InlineData("InverseDistance", "Inverse Distance: Subbasin | Centroid | GagePoint")>
     <InlineData("LayerSetup", "Data Management.: Subbasin | River | ProjectPoint")>
-    <InlineData("LumpedBasinModel", "Basin Model File: Control file")>
+    <InlineData("LumpedBasinModel", "Basin file location=")>
     <InlineData("MapToHMSUnits", "Map to HMS Units: RawDEM | Subbasin")>
     <InlineData("MuskingumCunge", "Muskingum-Cunge and Kinematic Wave Parameters: River")>
     <InlineData("PrepareDataForModelExport", "Prepare Data for Model Export: Subbasin | River")>

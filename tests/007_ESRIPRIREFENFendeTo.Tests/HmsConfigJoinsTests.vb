@@ -286,4 +286,55 @@ Public Class HmsConfigJoinsTests
                                                             End Sub, {Grid("RawDEM")})
         FendeToTests.AssertSeen(seen, "StreamDefinition_archydro")
     End Sub
+
+    ' Clicks an HMS export of this part in a freshly started session, with the layers in the map and the project's
+    ' raster location (where the exports write) set to a new folder; returns that folder and the dialogs seen.
+    Private Shared Function RunExport(ByVal className As String, ByVal layers As String(), ByRef seen As IList(Of Host.DialogWatcher.Dialog)) As String
+        Dim rasters As String = FendeToTests.NewFolder()
+        Using w As New Host.DialogWatcher()
+            Dim a = Host.Session.Start()
+            Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
+            For Each path As String In layers
+                Host.LayerLoader.Add(a, path)
+            Next
+            Dim cmd = CType(Activator.CreateInstance(GetType(HMSConfig).Assembly.GetType("ESRI.PRIREFEN.FendeTo." & className, True)), ESRI.ArcGIS.SystemUI.ICommand)
+            cmd.OnCreate(a)
+            ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.SetRasterLocation(HMSConfig.HMSConfigNodeName, rasters, Host.Session.Document.FocusMap.Name)
+            cmd.OnClick()
+            Application.DoEvents()
+            seen = w.Seen
+        End Using
+        Return rasters
+    End Function
+
+    ' The basin model exports: the subbasins and rivers of the project's geodatabase go through the Arc Hydro export
+    ' and the two stylesheets into the basin file (the map's element name, .basin) in the raster location.
+    <Theory>
+    <InlineData("LumpedBasinModel")> <InlineData("DistributedBasinModel")>
+    Public Sub BasinModelExport_WritesTheBasinFile(ByVal className As String)
+        Dim gdb As String = IO.Path.Combine(FendeToTests.NewFolder(), "hms.gdb", "Layers")
+        IO.Directory.CreateDirectory(gdb)
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S AREA:D LOSSMET:S TRANSMET:S BASEMET:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, "W1", 2.5, "SCS", "Clark", "Recession"}}, gdb),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "NAME:S ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, "R1", "Lag"}}, gdb)}
+        Dim seen As IList(Of Host.DialogWatcher.Dialog) = Nothing
+        Dim folder As String = RunExport(className, layers, seen)
+        FendeToTests.AssertSeen(seen, "GIS data exported successfully")
+        Dim basin As String = IO.Directory.GetFiles(folder, "*.basin").SingleOrDefault()
+        Assert.True(basin IsNot Nothing, folder & ": " & String.Join(" / ", seen.Select(Function(d) d.ToString())))
+        Assert.Equal({"Subbasin: W1", "     Area: 2.5", "     LossRate: SCS", "     Transform: Clark", "     Baseflow: Recession", "End:", "", "Reach: R1", "     Route: Lag", "End:"},
+                     IO.File.ReadAllLines(basin).Take(10).ToArray())
+    End Sub
+
+    ' Grid Cell File: the cells of the grid cell intersect layer (its coordinates and area) into the grid cell file
+    ' (the map's element name, .mod) in the raster location.
+    <Fact>
+    Public Sub GridCellFile_WritesEachCell()
+        Dim gdb As String = IO.Path.Combine(FendeToTests.NewFolder(), "hms.gdb", "Layers")
+        IO.Directory.CreateDirectory(gdb)
+        Dim cells = FendeToTests.Shapes("GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_X:I CELL_Y:I CELL_Area:D", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 3, 4, 100.0}}, gdb)
+        Dim seen As IList(Of Host.DialogWatcher.Dialog) = Nothing
+        Dim folder As String = RunExport("GridCellFile", {cells}, seen)
+        FendeToTests.AssertSeen(seen, "GIS data exported successfully")
+        Assert.Equal({"Parameter Order: Xcoord Ycoord Area", "End:", "", "     Grid Cell: 3 4 100"}, IO.File.ReadAllLines(IO.Directory.GetFiles(folder, "*.mod").Single()))
+    End Sub
 End Class

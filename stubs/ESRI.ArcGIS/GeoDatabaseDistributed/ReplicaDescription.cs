@@ -6,7 +6,7 @@ using ESRI.ArcGIS.esriSystem;
 
 namespace ESRI.ArcGIS.GeoDatabaseDistributed
 {
-    /// <summary>The tables of an extraction (from the names given to Init2), each with its excluded flag and rows type, and the target XML file.</summary>
+    /// <summary>The tables of an extraction (from the names given to Init2, a feature dataset's its classes), each with its excluded flag and rows type, and the target XML file.</summary>
     [ProgId("esriGeoDatabaseDistributed.ReplicaDescription")]
     public class ReplicaDescription : IReplicaDescription2, IXMLReplicaDescription, IReplicaFilterDescriptionEdit
     {
@@ -24,10 +24,22 @@ namespace ESRI.ArcGIS.GeoDatabaseDistributed
             sourceEnumName.Reset();
             for (IName n = sourceEnumName.Next(); n != null; n = sourceEnumName.Next())
             {
-                Tables.Add(n);
-                Excluded.Add(false);
-                RowsTypes.Add(esriRowsType.esriRowsTypeAll);
+                // a feature dataset gives its feature classes
+                var dn = n as ESRI.ArcGIS.Geodatabase.IDatasetName;
+                if (dn != null && dn.Type == ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTFeatureDataset)
+                {
+                    var subsets = dn.SubsetNames;
+                    for (var s = subsets.Next(); s != null; s = subsets.Next()) AddTable((IName)s);
+                }
+                else AddTable(n);
             }
+        }
+
+        private void AddTable(IName n)
+        {
+            Tables.Add(n);
+            Excluded.Add(false);
+            RowsTypes.Add(esriRowsType.esriRowsTypeAll);
         }
 
         public int TableNameCount { get { return Tables.Count; } }

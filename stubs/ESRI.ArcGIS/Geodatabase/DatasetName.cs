@@ -13,7 +13,17 @@ namespace ESRI.ArcGIS.Geodatabase
         public virtual esriDatasetType Type { get; set; } = esriDatasetType.esriDTAny;
         public string Category { get; set; } = "";
         public IWorkspaceName WorkspaceName { get; set; }
-        public IEnumDatasetName SubsetNames { get { return new EnumDatasetName(new List<IDatasetName>()); } }
+        /// <summary>The names of the datasets a feature dataset holds; none for another dataset.</summary>
+        public IEnumDatasetName SubsetNames
+        {
+            get
+            {
+                var names = new List<IDatasetName>();
+                var subsets = Type == esriDatasetType.esriDTFeatureDataset ? ((IDataset)Open()).Subsets : null;
+                for (var d = subsets == null ? null : subsets.Next(); d != null; d = subsets.Next()) names.Add((IDatasetName)d.FullName);
+                return new EnumDatasetName(names);
+            }
+        }
         public string NameString { get { return (WorkspaceName == null ? "" : WorkspaceName.PathName + "|") + Name; } set { } }
         public virtual object Open()
         {
