@@ -138,9 +138,7 @@ Public Class HmsConfigJoinsTests
     End Sub
 
     ' Import Basin File: the subbasin named in the basin file gets its area, loss method and the method's values,
-    ' and the loss method's model table a row for it. The file form's OK closes it through its DialogResult, which
-    ' Mono reports as the user's closing (the form then forgets itself and the run ends); .NET reports no reason and
-    ' the form stays for the run to read: the test hides it, as that OK leaves it.
+    ' and the loss method's model table a row for it (the file form's OK ends it through its DialogResult).
     <Fact>
     Public Sub ImportBasinFile_WritesTheSubbasinsMethodAndValues()
         Dim d As String = FendeToTests.NewFolder()
@@ -153,7 +151,7 @@ Public Class HmsConfigJoinsTests
         IO.File.WriteAllLines(basin, {"Subbasin: W1", "     Area: 2.5", "     LossRate: SCS", "     Percent Impervious Area: 5", "     Curve Number: 75", "End:"})
         Dim seen = FendeToTests.Run("ImportBasinFile", Sub(f)
                                                            OK(f)
-                                                           If TypeOf f Is frmSelectFileLocation Then f.Controls.Find("txtLocation", True)(0).Text = basin : f.Hide()
+                                                           If TypeOf f Is frmSelectFileLocation Then FendeToTests.Fill(f, "cmdOK", "txtLocation", basin)
                                                        End Sub, {subbasins, rivers})
         FendeToTests.AssertSeen(seen, "HMS file is successfully imported!")
         Assert.Equal({2.5, 5.0, 75.0}, {"Area_HMS", "PctImp", "BASINCN"}.Select(Function(n) CDbl(FendeToTests.Values(subbasins, n)(0))))
@@ -263,5 +261,80 @@ Public Class HmsConfigJoinsTests
         Dim chart = Application.OpenForms.OfType(Of frmProfileWin)().Last().Controls.Find("TChart1", True)(0)
         Dim points = CType(chart, Steema.TeeChart.TChart).Series(0)
         Assert.Equal({"0,90", "800,80"}, Enumerable.Range(0, points.Count).Select(Function(i) points.XValues(i) & "," & points.YValues(i)))
+    End Sub
+
+    ' Subbasin Divide: the point clicked on the subbasin's river is snapped to the river's nearest vertex; the upstream
+    ' watershed of the snapped point then needs the Spatial Analyst extension, which the host does not have.
+    <Fact>
+    Public Sub SubbasinDivideTool_SnapsTheClickToTheRiverAndStopsAtSpatialAnalyst()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {Grid("FlowDirGrid"), Grid("FlowAccGrid"),
+                      FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {1000, 500}, 901}}, d),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I", {New Object() {New Double() {0, 500, 500, 500, 1000, 500}, 201, 101}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 1000, 1000, 1000, 0, 0, 0}, 101}}, d)}
+        Dim seen = RunTool("SubbasinDivideTool", AddressOf OK, layers, 500, 500)
+        FendeToTests.AssertSeen(seen, "The Spatial Analyst extension is not available")
+    End Sub
+
+    ' Terrain Preprocessing: the DEM and the method chosen (Dendritic), its tool runs with the DEM's path and the stream
+    ' threshold; Arc Hydro's Stream Definition then asks for its output grid, which those two values do not give.
+    <Fact>
+    Public Sub TerrainPreprocessing_RunsTheMethodsToolOnTheDem()
+        Dim seen = FendeToTests.Run("TerrainPreprocessing", Sub(f)
+                                                                OK(f)
+                                                                If TypeOf f Is frmTerrainPreProSelection Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                                            End Sub, {Grid("RawDEM")})
+        FendeToTests.AssertSeen(seen, "StreamDefinition_archydro")
+    End Sub
+
+    ' Clicks an HMS export of this part in a freshly started session, with the layers in the map and the project's
+    ' raster location (where the exports write) set to a new folder; returns that folder and the dialogs seen.
+    Private Shared Function RunExport(ByVal className As String, ByVal layers As String(), ByRef seen As IList(Of Host.DialogWatcher.Dialog)) As String
+        Dim rasters As String = FendeToTests.NewFolder()
+        Using w As New Host.DialogWatcher()
+            Dim a = Host.Session.Start()
+            Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
+            For Each path As String In layers
+                Host.LayerLoader.Add(a, path)
+            Next
+            Dim cmd = CType(Activator.CreateInstance(GetType(HMSConfig).Assembly.GetType("ESRI.PRIREFEN.FendeTo." & className, True)), ESRI.ArcGIS.SystemUI.ICommand)
+            cmd.OnCreate(a)
+            ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.SetRasterLocation(HMSConfig.HMSConfigNodeName, rasters, Host.Session.Document.FocusMap.Name)
+            cmd.OnClick()
+            Application.DoEvents()
+            seen = w.Seen
+        End Using
+        Return rasters
+    End Function
+
+    ' The basin model exports: the subbasins and rivers of the project's geodatabase go through the Arc Hydro export
+    ' and the two stylesheets into the basin file (the map's element name, .basin) in the raster location.
+    <Theory>
+    <InlineData("LumpedBasinModel")> <InlineData("DistributedBasinModel")>
+    Public Sub BasinModelExport_WritesTheBasinFile(ByVal className As String)
+        Dim gdb As String = IO.Path.Combine(FendeToTests.NewFolder(), "hms.gdb", "Layers")
+        IO.Directory.CreateDirectory(gdb)
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S AREA:D LOSSMET:S TRANSMET:S BASEMET:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, "W1", 2.5, "SCS", "Clark", "Recession"}}, gdb),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "NAME:S ROUTEMET:S", {New Object() {New Double() {0, 5, 10, 5}, "R1", "Lag"}}, gdb)}
+        Dim seen As IList(Of Host.DialogWatcher.Dialog) = Nothing
+        Dim folder As String = RunExport(className, layers, seen)
+        FendeToTests.AssertSeen(seen, "GIS data exported successfully")
+        Dim basin As String = IO.Directory.GetFiles(folder, "*.basin").SingleOrDefault()
+        Assert.True(basin IsNot Nothing, folder & ": " & String.Join(" / ", seen.Select(Function(d) d.ToString())))
+        Assert.Equal({"Subbasin: W1", "     Area: 2.5", "     LossRate: SCS", "     Transform: Clark", "     Baseflow: Recession", "End:", "", "Reach: R1", "     Route: Lag", "End:"},
+                     IO.File.ReadAllLines(basin).Take(10).ToArray())
+    End Sub
+
+    ' Grid Cell File: the cells of the grid cell intersect layer (its coordinates and area) into the grid cell file
+    ' (the map's element name, .mod) in the raster location.
+    <Fact>
+    Public Sub GridCellFile_WritesEachCell()
+        Dim gdb As String = IO.Path.Combine(FendeToTests.NewFolder(), "hms.gdb", "Layers")
+        IO.Directory.CreateDirectory(gdb)
+        Dim cells = FendeToTests.Shapes("GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_X:I CELL_Y:I CELL_Area:D", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 3, 4, 100.0}}, gdb)
+        Dim seen As IList(Of Host.DialogWatcher.Dialog) = Nothing
+        Dim folder As String = RunExport("GridCellFile", {cells}, seen)
+        FendeToTests.AssertSeen(seen, "GIS data exported successfully")
+        Assert.Equal({"Parameter Order: Xcoord Ycoord Area", "End:", "", "     Grid Cell: 3 4 100"}, IO.File.ReadAllLines(IO.Directory.GetFiles(folder, "*.mod").Single()))
     End Sub
 End Class
