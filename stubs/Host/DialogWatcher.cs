@@ -63,9 +63,8 @@ namespace Host
                 // in turn (a message box of its OK) is watched too.
                 f.BeginInvoke((Action)(() =>
                 {
-                    var h = DialogSeen; if (h != null) h(d);
-                    if (f.IsDisposed || !f.Visible) return; // the handler closed or hid it: left as it left it
-                    Close(f, d);
+                    try { var h = DialogSeen; if (h != null) h(d); }
+                    finally { if (!f.IsDisposed && f.Visible) Close(f, d); } // else the handler closed or hid it: left as it left it
                 }));
             }
             handled.RemoveWhere(f => f.IsDisposed || !f.Visible);
