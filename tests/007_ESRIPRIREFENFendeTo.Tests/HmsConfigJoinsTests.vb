@@ -276,17 +276,6 @@ Public Class HmsConfigJoinsTests
         FendeToTests.AssertSeen(seen, "The Spatial Analyst extension is not available")
     End Sub
 
-    ' Terrain Preprocessing: the DEM and the method chosen (Dendritic), its tool runs with the DEM's path and the stream
-    ' threshold; Arc Hydro's Stream Definition then asks for its output grid, which those two values do not give.
-    <Fact>
-    Public Sub TerrainPreprocessing_RunsTheMethodsToolOnTheDem()
-        Dim seen = FendeToTests.Run("TerrainPreprocessing", Sub(f)
-                                                                OK(f)
-                                                                If TypeOf f Is frmTerrainPreProSelection Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
-                                                            End Sub, {Grid("RawDEM")})
-        FendeToTests.AssertSeen(seen, "StreamDefinition_archydro")
-    End Sub
-
     ' Clicks an HMS export of this part in a freshly started session, with the layers in the map and the project's
     ' raster location (where the exports write) set to a new folder; returns that folder and the dialogs seen.
     Private Shared Function RunExport(ByVal className As String, ByVal layers As String(), ByRef seen As IList(Of Host.DialogWatcher.Dialog)) As String

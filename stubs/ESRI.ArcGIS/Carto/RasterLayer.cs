@@ -8,24 +8,8 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.RasterLayer"), Guid("D02371C9-35F7-11D2-B1F2-00C04F8EDEFF")]
-    public class RasterLayer : IRasterLayer, IIdentify, IGeoDataset, IDataset
+    public class RasterLayer : IRasterLayer, IIdentify, IGeoDataset
     {
-        // IDataset (as the host's raster layer is one): that of its raster's dataset.
-        private IDataset Dataset { get { return (IDataset)((IRaster2)Raster).RasterDataset; } }
-        string IDataset.Name { get { return Dataset.Name; } }
-        string IDataset.BrowseName { get { return Dataset.BrowseName; } set { Dataset.BrowseName = value; } }
-        esriDatasetType IDataset.Type { get { return Dataset.Type; } }
-        string IDataset.Category { get { return Dataset.Category; } }
-        IWorkspace IDataset.Workspace { get { return Dataset.Workspace; } }
-        ESRI.ArcGIS.esriSystem.IName IDataset.FullName { get { return Dataset.FullName; } }
-        IEnumDataset IDataset.Subsets { get { return Dataset.Subsets; } }
-        ESRI.ArcGIS.esriSystem.IPropertySet IDataset.PropertySet { get { return Dataset.PropertySet; } }
-        bool IDataset.CanCopy() { return Dataset.CanCopy(); }
-        bool IDataset.CanDelete() { return Dataset.CanDelete(); }
-        bool IDataset.CanRename() { return Dataset.CanRename(); }
-        void IDataset.Delete() { Dataset.Delete(); }
-        void IDataset.Rename(string name) { Dataset.Rename(name); }
-        IDataset IDataset.Copy(string copyName, IWorkspace copyWorkspace) { return Dataset.Copy(copyName, copyWorkspace); }
         // IGeoDataset (as the host's raster layer is one): that of its raster.
         ESRI.ArcGIS.Geometry.ISpatialReference IGeoDataset.SpatialReference { get { return ((IGeoDataset)Raster).SpatialReference; } }
         ESRI.ArcGIS.Geometry.IEnvelope IGeoDataset.Extent { get { return ((IGeoDataset)Raster).Extent; } }
