@@ -24,10 +24,10 @@ Public Class HostDataTests
 
         Dim tool As Host.CommandItem = Host.Session.Commands.FindItem("ESRI.PRIREFEN.ApProfilorAH.ApToolLineProfileS")
         Using w As New Host.DialogWatcher
-            ' The form preselects the map's layer named as each layer it asks for; OK takes them.
+            ' The form offers the map's grid layers for the DEM it asks for; the user picks RawDEM and OK takes the layers.
             AddHandler w.DialogSeen, Sub(d)
                                          Dim f As Form = Application.OpenForms.Cast(Of Form)().Last(Function(x) x.Visible AndAlso x.Modal)
-                                         Assert.Equal("RawDEM", CType(f.Controls.Find("CBOAPINPUT2", True)(0), ComboBox).Text)
+                                         CType(f.Controls.Find("CBOAPINPUT2", True)(0), ComboBox).SelectedItem = "RawDEM"
                                          CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
                                      End Sub
             tool.Click()

@@ -326,4 +326,15 @@ Public Class HmsConfigJoinsTests
         FendeToTests.AssertSeen(seen, "GIS data exported successfully")
         Assert.Equal({"Parameter Order: Xcoord Ycoord Area", "End:", "", "     Grid Cell: 3 4 100"}, IO.File.ReadAllLines(IO.Directory.GetFiles(folder, "*.mod").Single()))
     End Sub
+
+    ' Terrain Preprocessing: the DEM and the method chosen (Dendritic), the geoprocessor runs the method's tool with the
+    ' DEM's path and the stream threshold.
+    <Fact>
+    Public Sub TerrainPreprocessing_RunsTheMethodsToolOnTheDem()
+        Dim seen = FendeToTests.Run("TerrainPreprocessing", Sub(f)
+                                                                OK(f)
+                                                                If TypeOf f Is frmTerrainPreProSelection Then CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                                            End Sub, {Grid("RawDEM")})
+        FendeToTests.AssertSeen(seen, "Failed to execute (StreamDefinition_archydro)")
+    End Sub
 End Class

@@ -5,24 +5,10 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.FeatureLayer"), Guid("E663A651-8AAD-11D0-BEC7-00805F7C4268")]
-    public class FeatureLayer : IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass, IDisplayTable, ITable, ITableSelection, IGeoDataset, IDataset
+    public class FeatureLayer : DatasetLayer, IFeatureLayer, IGeoFeatureLayer, IFeatureLayerDefinition, IFeatureSelection, IDisplayRelationshipClass, IDisplayTable, ITable, ITableSelection, IGeoDataset
     {
         // IDataset (as the host's feature layer is one): that of its feature class.
-        private IDataset Dataset { get { return (IDataset)FeatureClass; } }
-        string IDataset.Name { get { return Dataset.Name; } }
-        string IDataset.BrowseName { get { return Dataset.BrowseName; } set { Dataset.BrowseName = value; } }
-        esriDatasetType IDataset.Type { get { return Dataset.Type; } }
-        string IDataset.Category { get { return Dataset.Category; } }
-        IWorkspace IDataset.Workspace { get { return Dataset.Workspace; } }
-        ESRI.ArcGIS.esriSystem.IName IDataset.FullName { get { return Dataset.FullName; } }
-        IEnumDataset IDataset.Subsets { get { return Dataset.Subsets; } }
-        ESRI.ArcGIS.esriSystem.IPropertySet IDataset.PropertySet { get { return Dataset.PropertySet; } }
-        bool IDataset.CanCopy() { return Dataset.CanCopy(); }
-        bool IDataset.CanDelete() { return Dataset.CanDelete(); }
-        bool IDataset.CanRename() { return Dataset.CanRename(); }
-        void IDataset.Delete() { Dataset.Delete(); }
-        void IDataset.Rename(string name) { Dataset.Rename(name); }
-        IDataset IDataset.Copy(string copyName, IWorkspace copyWorkspace) { return Dataset.Copy(copyName, copyWorkspace); }
+        protected override IDataset Dataset { get { return (IDataset)FeatureClass; } }
         // IGeoDataset (as the host's feature layer is one): that of its feature class.
         ESRI.ArcGIS.Geometry.ISpatialReference IGeoDataset.SpatialReference { get { return ((IGeoDataset)FeatureClass).SpatialReference; } }
         ESRI.ArcGIS.Geometry.IEnvelope IGeoDataset.Extent { get { return ((IGeoDataset)FeatureClass).Extent; } }

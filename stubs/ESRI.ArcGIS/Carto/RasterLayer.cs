@@ -8,8 +8,10 @@ using ESRI.ArcGIS.Geodatabase;
 namespace ESRI.ArcGIS.Carto
 {
     [ProgId("esriCarto.RasterLayer"), Guid("D02371C9-35F7-11D2-B1F2-00C04F8EDEFF")]
-    public class RasterLayer : IRasterLayer, IIdentify, IGeoDataset
+    public class RasterLayer : DatasetLayer, IRasterLayer, IIdentify, IGeoDataset
     {
+        // IDataset (as the host's raster layer is one): that of its raster's dataset.
+        protected override IDataset Dataset { get { return (IDataset)((IRaster2)Raster).RasterDataset; } }
         // IGeoDataset (as the host's raster layer is one): that of its raster.
         ESRI.ArcGIS.Geometry.ISpatialReference IGeoDataset.SpatialReference { get { return ((IGeoDataset)Raster).SpatialReference; } }
         ESRI.ArcGIS.Geometry.IEnvelope IGeoDataset.Extent { get { return ((IGeoDataset)Raster).Extent; } }
