@@ -68,20 +68,7 @@ Partial Public Class ArcHydroOp
         End If
         Dim sControlFile As String = HMSBlockValue(hmsFile, "Control", sControl, "FileName")
         If sControlFile = "" Then sControlFile = sControl & ".control"
-        ' The control specifications as 007's CreateHMSProject writes them.
-        Dim dtStart As Date = CDate(startDate)
-        Dim dtEnd As Date = CDate(endDate)
-        Using tw As New IO.StreamWriter(IO.Path.Combine(sDir, sControlFile))
-            tw.WriteLine("Control: " & sControl)
-            tw.WriteLine("     Last Modified Date: " & Now.ToString("dd MMMM yyyy"))
-            tw.WriteLine("     Last Modified Time: " & Now.Hour & ":" & Now.Minute)
-            tw.WriteLine("     Start Date: " & dtStart.ToString("dd MMMM yyyy"))
-            tw.WriteLine("     Start Time: " & dtStart.Hour & ":" & dtStart.Minute)
-            tw.WriteLine("     End Date: " & dtEnd.ToString("dd MMMM yyyy"))
-            tw.WriteLine("     End Time: " & dtEnd.Hour & ":" & dtEnd.Minute)
-            tw.WriteLine("     Time Interval: " & timeInterval)
-            tw.WriteLine("End:")
-        End Using
+        WriteHMSControlFile(IO.Path.Combine(sDir, sControlFile), sControl, CDate(startDate), CDate(endDate), timeInterval)
         ' The script HEC-HMS runs: open the project, compute the run.
         Dim sScript As String = IO.Path.Combine(sDir, sProject & "_" & runName.Replace(" ", "_") & ".script")
         IO.File.WriteAllLines(sScript, New String() {"from hms.model.JythonHms import *",
@@ -103,6 +90,25 @@ Partial Public Class ArcHydroOp
             messages.AddMessage(sOut)
         End If
         If (debuglevel And 1) = 1 Then ApConfig.Write2Log("RunHMS: " & sOut)
+    End Sub
+
+    ''' <summary>
+    ''' Writes a HEC-HMS control file: the control's name, when it was written, the start and end of the run and its
+    ''' time interval (minutes). Hour and minute are written without zero padding, so 09:05 becomes 9:5. Also 007's
+    ''' CreateHMSProject writes its control file here.
+    ''' </summary>
+    Public Shared Sub WriteHMSControlFile(ByVal path As String, ByVal controlName As String, ByVal dtStart As Date, ByVal dtEnd As Date, ByVal timeInterval As Long)
+        Using tw As New IO.StreamWriter(path)
+            tw.WriteLine("Control: " & controlName)
+            tw.WriteLine("     Last Modified Date: " & Now.ToString("dd MMMM yyyy"))
+            tw.WriteLine("     Last Modified Time: " & Now.Hour & ":" & Now.Minute)
+            tw.WriteLine("     Start Date: " & dtStart.ToString("dd MMMM yyyy"))
+            tw.WriteLine("     Start Time: " & dtStart.Hour & ":" & dtStart.Minute)
+            tw.WriteLine("     End Date: " & dtEnd.ToString("dd MMMM yyyy"))
+            tw.WriteLine("     End Time: " & dtEnd.Hour & ":" & dtEnd.Minute)
+            tw.WriteLine("     Time Interval: " & timeInterval)
+            tw.WriteLine("End:")
+        End Using
     End Sub
 
     ''' <summary>

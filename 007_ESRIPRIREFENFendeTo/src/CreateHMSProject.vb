@@ -335,20 +335,7 @@ Public Class CreateHMSProject
                     End If
                     tw.Close()
                     'Write fresh control file
-                    Using tw2 As New StreamWriter(pControlFilePath)
-                        tw2.WriteLine("Control: " & strCurrentRunName & "_control")
-                        tw2.WriteLine("     Last Modified Date: " & Now.ToString("dd MMMM yyyy"))
-                        ' Hour and minute are written without zero padding, so 09:05 becomes 9:5.
-                        tw2.WriteLine("     Last Modified Time: " & Now.Hour & ":" & Now.Minute)
-                        tw2.WriteLine("     Start Date: " & dtStart.ToString("dd MMMM yyyy"))
-                        tw2.WriteLine("     Start Time: " & dtStart.Hour & ":" & dtStart.Minute)
-                        tw2.WriteLine("     End Date: " & dtEnd.ToString("dd MMMM yyyy"))
-                        tw2.WriteLine("     End Time: " & dtEnd.Hour & ":" & dtEnd.Minute)
-                        tw2.WriteLine("     Time Interval: " & lInterval)
-                        tw2.WriteLine("End:")
-                        tw2.Flush()
-                        tw2.Close()
-                    End Using
+                    ArcHydroOp.WriteHMSControlFile(pControlFilePath, strCurrentRunName & "_control", dtStart, dtEnd, lInterval)
                     pReportString.Append(strCurrentRunName & "_control.control successfully copied")
                     pReportString.Append(vbCrLf)
 

@@ -234,7 +234,7 @@ Public Class FendeToTests
     End Sub
 
     ' Create HMS Project: with the met, basin and gage files and a run name on its form, the run file names the run's
-    ' basin, precipitation and control.
+    ' basin, precipitation and control, and the control file the interval chosen.
     <Fact>
     Public Sub CreateHMSProject_WritesTheRunFile()
         Dim src As String = NewFolder(), hms As String = NewFolder()
@@ -247,6 +247,7 @@ Public Class FendeToTests
         AssertSeen(seen, "Layers.run successfully copied")
         Dim runFile As String() = IO.File.ReadAllLines(IO.Path.Combine(hms, "Layers.run"))
         Assert.Equal({"Run: Run1", "      Default Description: Yes", "      Basin: Layers", "      Precip: storm", "      Control: Run1_control", "End:"}, runFile)
+        Assert.Contains("     Time Interval: 60", IO.File.ReadAllText(IO.Path.Combine(hms, "Run1_control.control")))
     End Sub
 
     ' Generate ASCII Grid (the configured CN grid): the grid cell intersect's CN, area-weighted a cell, written as an
