@@ -383,6 +383,8 @@ Public Class AHAddPointStructureToPreferentialLink
                 .Add(apField, apField.TagName)
                 apField = .Create("FTYPE", ApField.ApFieldMustExist.ApFieldMustExistYes)
                 .Add(apField, apField.TagName)
+                apField = .Create("FLOWDIR", ApField.ApFieldMustExist.ApFieldMustExistYes)
+                .Add(apField, apField.TagName)
             End With
             apLayers.Add(apLayer, apLayer.TagName)
             unpackValues.Add(apLayer.TagName, inHydroEdgeFC)

@@ -396,11 +396,13 @@ Public Class AHTraceFromOutlet
             ' The trace reads its network's settings under the configuration node of the session (the tool's).
             ESRI.PRIREFEN.ApHydro.ApConfig.ConfigNodeName = m_configNodeName
 
-            ArcHydroOp.doStreamstatsNHDTrace(pPoint, pMap, pLayerName, nDirection, localDSDic1, "", "",
+            Dim htTrace As Hashtable = ArcHydroOp.doStreamstatsNHDTrace(pPoint, pMap, pLayerName, nDirection, localDSDic1, "", "",
                                               Nothing,
                                               0, trackcancel, message, strLocalDS)
 
-            ' The trace reports failure the same way, through the text left in strLocalDS.
+            ' The trace reports failure the same way, through the text left in strLocalDS, or through the message of
+            ' its result table (RETURNMSG), which the trace's other callers report.
+            If strLocalDS = "" Then strLocalDS = ApConfigBasic.HashtableGetString(htTrace, "RETURNMSG", "")
             If strLocalDS <> "" Then
                 message.AddError(2, strLocalDS)
                 Exit Sub

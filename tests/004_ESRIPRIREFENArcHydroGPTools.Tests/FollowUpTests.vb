@@ -56,8 +56,8 @@ Public Class FollowUpTests
                                  New Object() {Pt(20, 20), 63, "CULV", "Point Structure", 5.0, 1, 63, ""},
                                  New Object() {Pt(20, 0), 64, "Outfall", "Outlet", 2.0, 0, 64, ""}}
         TestData.Layer(ws, "Junction", esriGeometryType.esriGeometryPoint, {"HYDROID", "HYDRAULIC_TYPE_DESC$", "FTYPE$", "ELEV", "ISPREFERRED", "JUNCTIONID", "POINT_TYPE_DESC$"}, jct)
-        TestData.Layer(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "ISPREFERRED", "FTYPE$"},
-                       {Line(10, 35, 20, 20), 71, 1, "Linear Structure"}, {Line(20, 20, 20, 0), 72, 0, "Stream"})
+        TestData.Layer(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "ISPREFERRED", "FTYPE$", "FLOWDIR"},
+                       {Line(10, 35, 20, 20), 71, 1, "Linear Structure", 0}, {Line(20, 20, 20, 0), 72, 0, "Stream", 0})
         TestData.Layer(ws, "SinkPoint", esriGeometryType.esriGeometryPoint, {"HYDROID"}, {Pt(15, 25), 111}, {Pt(25, 5), 112})
         TestData.Layer(ws, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID"},
                        {TestData.Square(0, 20, 20), 1}, {TestData.Square(20, 20, 20), 2}, {Square2(0, 0, 40, 20), 3})
