@@ -203,8 +203,8 @@ Public Class CmdSCurve
 
             'create a rass layer list and display
             Dim pGFTLayers As ApLayers
-            ' Only the first entry of the returned result is used.
-            pGFTLayers = docExt.GetApLayersByCollection(pLayers, colLayersByType)(0)
+            ' Only the entry under the key 0 of the returned result is used.
+            pGFTLayers = docExt.GetApLayersByCollection(pLayers, colLayersByType).GetValue(0)
 
             If Not pGFTLayers Is Nothing Then
 

@@ -397,9 +397,9 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
         sApResults.Add(sMapName, pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_MapName))
         sApResults.Add(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), pApProgworkMgr.GetResString(ApConfigWork.ApKeyConstants.E_ConfigNodeName))
 
-        ' GetApLayersByCollection returns a collection of results; element 0 holds the resolved
+        ' GetApLayersByCollection returns a collection of results; the key 0 holds the resolved
         ' layers. Nothing or an empty result aborts below.
-        pApLayers = pApProgworkMgr.GetApLayersByCollection(pApLayers, sApResults)(0)
+        pApLayers = pApProgworkMgr.GetApLayersByCollection(pApLayers, sApResults).GetValue(0)
         If pApLayers Is Nothing Then
             bContinue = True
             GoTo CLEAN_UP
