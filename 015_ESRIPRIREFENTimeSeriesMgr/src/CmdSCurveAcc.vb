@@ -129,7 +129,7 @@ Public Class CmdSCurveAcc
     ' Adds the fields given as tag and type pairs, each required.
     Private Shared Sub AddFields(ByVal pApLayer As ApLayer, ByVal ParamArray tagsAndTypes() As Object)
         For i As Integer = 0 To tagsAndTypes.Length - 1 Step 2
-            pApLayer.Fields.Add(pApLayer.Fields.Create(tagsAndTypes(i), ApField.ApFieldMustExist.E_Yes, tagsAndTypes(i + 1)))
+            pApLayer.Fields.Add(pApLayer.Fields.Create(CStr(tagsAndTypes(i)), ApField.ApFieldMustExist.E_Yes, CType(tagsAndTypes(i + 1), esriFieldType)))
         Next
     End Sub
 
