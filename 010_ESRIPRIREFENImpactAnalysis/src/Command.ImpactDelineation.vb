@@ -339,8 +339,8 @@ Public Class ImpactDelineation
             hshReturn = ApConfigImpact.doGlobalDelineationWork(m_point, m_map, True, hshFunctionInfo)
             'Get Watershed
             'If the delineation was successful, the WatershedID will not equal -1 and the pointID will not equal -1.
-            Dim iWatershedID As Integer = ApConfigBasic.HashtableGetValue(hshReturn, "MOID", -1, True)
-            Dim iPointID As Integer = ApConfigBasic.HashtableGetValue(hshReturn, "PNTOID", -1, True)
+            Dim iWatershedID As Integer = ApConfigBasic.HashtableGetInteger(hshReturn, "MOID", -1)
+            Dim iPointID As Integer = ApConfigBasic.HashtableGetInteger(hshReturn, "PNTOID", -1)
             If iWatershedID <> -1 And iPointID <> -1 Then
                 'We have a watershed
                 Dim pointApLayer As ApLayer = apLayers.GetApLayerByTagname("GlobalWatershedPoint")

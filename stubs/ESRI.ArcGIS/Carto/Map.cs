@@ -48,8 +48,15 @@ namespace ESRI.ArcGIS.Carto
             return string.Equals(o.GetType().FullName, id, System.StringComparison.OrdinalIgnoreCase);
         }
 
-        /// <summary>A new layer goes to the top of the list (index 0).</summary>
-        public void AddLayer(ILayer layer) { if (layer != null) layers.Insert(0, layer); }
+        /// <summary>A new layer goes to the top of the list (index 0); a map without a coordinate system takes that of the
+        /// first layer's data, as the host's does.</summary>
+        public void AddLayer(ILayer layer)
+        {
+            if (layer == null) return;
+            if (SpatialReference == null && ((layer as IFeatureLayer)?.FeatureClass ?? (object)(layer as IRasterLayer)?.Raster) is ESRI.ArcGIS.Geodatabase.IGeoDataset data)
+                SpatialReference = data.SpatialReference;
+            layers.Insert(0, layer);
+        }
         public void DeleteLayer(ILayer layer) { layers.Remove(layer); }
         public void ClearLayers() { layers.Clear(); }
         public ISpatialReference SpatialReference { get; set; }
