@@ -121,7 +121,7 @@ Partial Public Class BasinSplit
 
     ''' <summary>
     ''' Splits the selected subbasin (one) at the confluences inside it: each river in the subbasin that flows into
-    ''' another river of the subbasin gets its own subbasin, cut at that river's downstream end through
+    ''' another river of the subbasin gets its own subbasin, cut just above that river's downstream end through
     ''' HMSFunctions.doRiverSplit. False when nothing was split (the user is told why).
     ''' </summary>
     Private Function doSplitBasin() As Boolean
@@ -141,7 +141,8 @@ Partial Public Class BasinSplit
         Next
         Dim htRivers As New Hashtable, htOrders As New Hashtable
         getHtRivers(pRiverLayer.FeatureClass.Search(Nothing, False), htRivers, htOrders, CType(pBasin.ShapeCopy, IPolygon))
-        ' the rivers that flow into another river of the subbasin: the confluences to split at
+        ' the rivers that flow into another river of the subbasin: the confluences to split at, each by a point on that
+        ' river alone (twice the search tolerance above its end), as a user would click it
         Dim ids As New List(Of String)
         For Each de As DictionaryEntry In htRivers
             ids.Add(CStr(FieldValue(CType(de.Value, IFeature), "HYDROID")))
@@ -149,7 +150,9 @@ Partial Public Class BasinSplit
         Dim splitPoints As New List(Of IPoint)
         For Each de As DictionaryEntry In htRivers
             Dim pRiver As IFeature = CType(de.Value, IFeature)
-            If ids.Contains(CStr(FieldValue(pRiver, "NEXTDOWNID"))) Then splitPoints.Add(CType(pRiver.ShapeCopy, IPolyline).ToPoint)
+            Dim pLine As IPolyline = CType(pRiver.ShapeCopy, IPolyline), pPoint As IPoint = New PointClass
+            pLine.QueryPoint(esriSegmentExtension.esriNoExtension, pLine.Length - 2 * m_doc.SearchTolerance, False, pPoint)
+            If ids.Contains(CStr(FieldValue(pRiver, "NEXTDOWNID"))) Then splitPoints.Add(pPoint)
         Next
         If splitPoints.Count = 0 Then
             MsgBox("The selected subbasin has no confluence to split at.", MsgBoxStyle.Information, m_caption)

@@ -341,8 +341,9 @@ Partial Public Class BasinSplit
 
             m_aplayers = New ApLayers
 
-            ' The four layers must already exist in the map and are never created.
+            ' The five layers must already exist in the map and are never created (the split reads StreamLink too).
             tmpLayer = m_aplayers.Create("FlowDirGrid", True, ApLayer.ApLayerType.apGridLayer, ApLayer.ApLayerCreation.apLayerNoCreate) : m_aplayers.Add(tmpLayer, tmpLayer.TagName)
+            tmpLayer = m_aplayers.Create("StreamLink", True, ApLayer.ApLayerType.apGridLayer, ApLayer.ApLayerCreation.apLayerNoCreate) : m_aplayers.Add(tmpLayer, tmpLayer.TagName)
             tmpLayer = m_aplayers.Create("ProjectPoint", True, ApLayer.ApLayerType.apFeatureLayer, ApLayer.ApLayerCreation.apLayerNoCreate) : m_aplayers.Add(tmpLayer, tmpLayer.TagName)
             tmpLayer = m_aplayers.Create("River", True, ApLayer.ApLayerType.apFeatureLayer, ApLayer.ApLayerCreation.apLayerNoCreate) : m_aplayers.Add(tmpLayer, tmpLayer.TagName)
             tmpLayer = m_aplayers.Create("Subbasin", True, ApLayer.ApLayerType.apFeatureLayer, ApLayer.ApLayerCreation.apLayerNoCreate) : m_aplayers.Add(tmpLayer, tmpLayer.TagName)

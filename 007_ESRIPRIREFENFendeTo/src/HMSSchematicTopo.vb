@@ -360,6 +360,11 @@ Imports System.Runtime.InteropServices
                     CType(0, ESRI.ArcGIS.Geodatabase.esriFeatureType), False, "HMSLink" & HMSConfig.ProjectID)
             ' HMSLink and HMSNode are created in the geodatabase and named with the project ID,
             ' e.g. HMSLink999 and HMSNode999.
+            pApFields = pApLayer.Fields
+            pApField = pApFields.Create("HYDROID", ApField.ApFieldMustExist.apFieldMustCreate, esriFieldType.esriFieldTypeInteger)
+            pApFields.Add(pApField, pApField.TagName)
+            pApField = pApFields.Create("LINKTYPE", ApField.ApFieldMustExist.apFieldMustCreate, esriFieldType.esriFieldTypeSmallInteger)
+            pApFields.Add(pApField, pApField.TagName)
             cApLayers.Add(pApLayer, pApLayer.TagName)
             'HMSNode
             pApLayer = cApLayers.Create("HMSNode", False, _
@@ -367,6 +372,11 @@ Imports System.Runtime.InteropServices
                     ApLayer.ApLayerCreation.ApLayerCreationGDB, Nothing, _
                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                     CType(0, ESRI.ArcGIS.Geodatabase.esriFeatureType), False, "HMSNode" & HMSConfig.ProjectID)
+            pApFields = pApLayer.Fields
+            pApField = pApFields.Create("HYDROID", ApField.ApFieldMustExist.apFieldMustCreate, esriFieldType.esriFieldTypeInteger)
+            pApFields.Add(pApField, pApField.TagName)
+            pApField = pApFields.Create("NODETYPE", ApField.ApFieldMustExist.apFieldMustCreate, esriFieldType.esriFieldTypeSmallInteger)
+            pApFields.Add(pApField, pApField.TagName)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             pDCProjectSetup = New dCollection

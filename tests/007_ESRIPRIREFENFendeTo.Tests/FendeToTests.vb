@@ -128,7 +128,7 @@ Public Class FendeToTests
     <Theory>
     <InlineData("AddCoordinates", "Add Coordinates: RawDEM | HMSNode | HMSLink")>
     <InlineData("BasinMerge", "Basin Merge: ProjectPoint | River | Subbasin")>
-    <InlineData("BasinSplit", "Split Basin at Confluences: FlowDirGrid | ProjectPoint | River | Subbasin")>
+    <InlineData("BasinSplit", "Split Basin at Confluences: FlowDirGrid | StreamLink | ProjectPoint | River | Subbasin")>
     <InlineData("BatchPointsDelineate", "Delineate Batch Points: FlowDirGrid | FlowAccGrid | StreamLink")>
     <InlineData("BackgroundMap", "Map file location=")>
     <InlineData("CNLagMethod", "CN Lag: Subbasin | LongestFlowPath")>

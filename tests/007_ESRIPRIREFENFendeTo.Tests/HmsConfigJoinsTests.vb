@@ -194,6 +194,12 @@ Public Class HmsConfigJoinsTests
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers"), 0), IFeatureWorkspace)
         Assert.Equal(2, ws.OpenFeatureClass("HMSNode999").FeatureCount(Nothing))
         Assert.Equal(2, ws.OpenFeatureClass("HMSLink999").FeatureCount(Nothing))
+        ' Each carries its river's or subbasin's HydroID (a basin link none) and its type.
+        Dim nodes As String = IO.Path.Combine(FendeToTests.Dir, "hms.gdb", "Layers", "HMSNode999.shp"), links As String = nodes.Replace("HMSNode", "HMSLink")
+        Assert.Equal({201, 101}, FendeToTests.Values(nodes, "HYDROID").Select(Function(v) CInt(v)))
+        Assert.Equal({CInt(HMSConfig.HMSNodeType.JunctionNode), CInt(HMSConfig.HMSNodeType.BasinNode)}, FendeToTests.Values(nodes, "NODETYPE").Select(Function(v) CInt(v)))
+        Assert.Equal(201, CInt(FendeToTests.Values(links, "HYDROID")(0)))
+        Assert.Equal({CInt(HMSConfig.HMSLinkType.ReachLink), CInt(HMSConfig.HMSLinkType.BasinLink)}, FendeToTests.Values(links, "LINKTYPE").Select(Function(v) CInt(v)))
     End Sub
 
     ' Selects a tool of this part as the start does (the controls of its toolbar made first, as the host makes them
