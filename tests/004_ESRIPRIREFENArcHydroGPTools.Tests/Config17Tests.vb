@@ -147,6 +147,16 @@ Public Class Config17Tests
     <Fact>
     Public Sub ExportToICPRGAParams_ExportsWithItsControlFile()
         Host.Session.Start()
+        Dim dir As String = GreenAmptInMap()
+        Dim text As String = String.Join(vbLf, Run("ExportToICPRGAParams", dir, "{0}\AH.gdb\Subwatershed", "{0}\AH.gdb\SoilLUPrecipPoly", "{0}\AH.gdb\SoilLookup", "{0}\AH.gdb\LandUseLookup", "{0}", "{0}\icprga.xml"))
+        Assert.Contains("Exporting to XML...", text)
+        Assert.Contains("Transforming XML...", text)
+        Assert.EndsWith("Succeeded (ExportToICPRGAParams).", text)
+    End Sub
+
+    ' A new folder with AH.gdb holding a subwatershed, its soil and land use polygon and the soil and land use lookup
+    ' tables, all put into the map.
+    Friend Shared Function GreenAmptInMap() As String
         Dim dir As String = Data()
         Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
         IO.Directory.CreateDirectory(gdb)
@@ -158,11 +168,8 @@ Public Class Config17Tests
         For Each f As String In {"Subwatershed.shp", "SoilLUPrecipPoly.shp", "SoilLookup.dbf", "LandUseLookup.dbf"}
             Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(gdb, f))
         Next
-        Dim text As String = String.Join(vbLf, Run("ExportToICPRGAParams", dir, "{0}\AH.gdb\Subwatershed", "{0}\AH.gdb\SoilLUPrecipPoly", "{0}\AH.gdb\SoilLookup", "{0}\AH.gdb\LandUseLookup", "{0}", "{0}\icprga.xml"))
-        Assert.Contains("Exporting to XML...", text)
-        Assert.Contains("Transforming XML...", text)
-        Assert.EndsWith("Succeeded (ExportToICPRGAParams).", text)
-    End Sub
+        Return dir
+    End Function
 
     ' Batch terrain preprocessing runs the model GlobalBatchTerrainProcessing names in each folder of the global data; it
     ' then looks for the host's toolboxes under its install folder in the registry, which has none here.
@@ -175,21 +182,21 @@ Public Class Config17Tests
 
     ' Runs the function as the host does ("{0}" stands for the data folder, written with backslashes as the host writes
     ' paths; "#" keeps the default) in the session the test started (with the layers it added to the map).
-    Private Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
+    Friend Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
         Dim lines As New List(Of String)
         Host.Geoprocessor.Run(tool, values.Select(Function(v) String.Format(v, dir.Replace("/", "\"))).ToList(), AddressOf lines.Add)
         Return lines
     End Function
 
     ' A new empty folder for a test's data.
-    Private Shared Function Data() As String
+    Friend Shared Function Data() As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "archydrocfg_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Return dir
     End Function
 
     ' A 2D line through the x, y pairs.
-    Private Shared Function Line(ParamArray c As Double()) As IGeometry
+    Friend Shared Function Line(ParamArray c As Double()) As IGeometry
         Dim pl As IPointCollection = New PolylineClass
         For i As Integer = 0 To c.Length - 1 Step 2
             pl.AddPoint(New PointClass With {.X = c(i), .Y = c(i + 1)})

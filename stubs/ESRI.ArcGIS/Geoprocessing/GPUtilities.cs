@@ -52,7 +52,8 @@ namespace ESRI.ArcGIS.Geoprocessing
 
         public object OpenFromString(string catalogPath) { return OpenDatasetFromLocation(catalogPath); }
 
-        /// <summary>A table value, a layer or view name or a catalog path to a table; the query filter is a layer's or view's.</summary>
+        /// <summary>A table value, a layer or view name, the name of a standalone table of the map or a catalog path to a
+        /// table; the query filter is a layer's or view's.</summary>
         public void DecodeTableView(object value, out ITable table, out IQueryFilter queryFilter)
         {
             string text = value is IGPValue ? ((IGPValue)value).GetAsText() : Convert.ToString(value);
@@ -64,7 +65,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 if (where.Length > 0) queryFilter = new QueryFilter { WhereClause = where };
                 return;
             }
-            table = value as ITable ?? OpenTableFromString(text);
+            table = value as ITable ?? GeoProcessor.MapTable(text) ?? OpenTableFromString(text);
         }
 
         public IFeatureClass OpenFeatureClassFromString(string catalogPath)
@@ -236,10 +237,11 @@ namespace ESRI.ArcGIS.Geoprocessing
             return null;
         }
 
+        /// <summary>The table of the focus map's feature layer or standalone table of this name (null where there is none).</summary>
         public ITable FindMapTable(string name)
         {
             var layer = FindMapLayer(name) as ESRI.ArcGIS.Carto.IFeatureLayer;
-            return layer != null ? (ITable)layer.FeatureClass : null;
+            return layer != null ? (ITable)layer.FeatureClass : GeoProcessor.MapTable(name);
         }
 
         public ESRI.ArcGIS.Carto.IEnumLayer GetMapLayers() { return FocusMap.Layers(null, true); }

@@ -10,7 +10,13 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// selection where there is one) into a new feature class of the same fields.</summary>
         private IGeoProcessorResult ToolCopyFeatures(string name, IVariantArray values)
         {
-            var input = InputTable(name, values, 0);
+            return CopyFeatures(name, InputTable(name, values, 0), values, 1, false);
+        }
+
+        /// <summary>Copies the features of the input into a new feature class of its fields, named by the values from the
+        /// index as OutputWorkspace takes them.</summary>
+        private IGeoProcessorResult CopyFeatures(string name, ITable input, IVariantArray values, int index, bool nameFollows)
+        {
             int shape = ShapeField(input);
             if (shape < 0) throw Failure(name, "The input " + Text(values, 0) + " has no features.");
             var fields = new Fields();
@@ -20,7 +26,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 if (f.Type != esriFieldType.esriFieldTypeOID) fields.AddField((IField)((IClone)f).Clone());
             }
             string outName;
-            var ws = OutputWorkspace(name, values, 1, out outName);
+            var ws = OutputWorkspace(name, values, index, out outName, nameFollows);
             var output = ws.CreateFeatureClass(outName, fields, null, null, esriFeatureType.esriFTSimple, input.Fields.Field(shape).Name, "");
             return Done(name, "Copied " + AppendRows(input, (ITable)output) + " features.");
         }

@@ -21,8 +21,11 @@ namespace ESRI.ArcGIS.Geoprocessing
             object by = Named(values.Count > 2 ? values.Element(2) : null);
             var byCursor = by is ESRI.ArcGIS.Carto.IFeatureLayer bl ? Selected(bl) : TableOf(by)?.Search(null, false);
             if (byCursor == null) throw Failure(name, "The selecting features " + Text(values, 2) + " do not exist.");
+            // The select features; of a layer with joins, those its KEEP_COMMON joins keep.
+            IEnumerable<IRow> cursorRows() { for (var r = byCursor.NextRow(); r != null; r = byCursor.NextRow()) yield return r; }
+            var byRows = JoinsOf(by).Count > 0 ? Records(by, false).Select(x => x.Key) : cursorRows();
             var shapes = new List<NtsGeometry>();
-            for (var r = byCursor.NextRow(); r != null; r = byCursor.NextRow())
+            foreach (var r in byRows)
                 if (r is IFeature f && f.Shape != null && !f.Shape.IsEmpty) shapes.Add(ESRI.ArcGIS.Geometry.Nts.ToNts(f.Shape));
             Func<NtsGeometry, NtsGeometry> outline = g => g.Dimension == NetTopologySuite.Geometries.Dimension.Surface ? g.Boundary : g;
             Func<NtsGeometry, NtsGeometry, bool> test;

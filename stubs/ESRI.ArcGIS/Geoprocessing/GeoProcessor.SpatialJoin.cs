@@ -11,7 +11,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// <summary>SpatialJoin (target_features, join_features, out_feature_class, JOIN_ONE_TO_ONE/JOIN_ONE_TO_MANY,
         /// KEEP_ALL/KEEP_COMMON, field mapping (not used), INTERSECT/WITHIN, search radius (not used)): a new feature class
         /// of the target features (their selection where there is one) with Join_Count, TARGET_FID (and JOIN_FID one to
-        /// many), the target's fields and the join features' fields (a name already there gets "_1"): one to one a row a
+        /// many), the target's fields and the join features' fields (a name already there gets "_1", see Copy): one to one a row a
         /// target with its first match, one to many a row a match; KEEP_COMMON leaves out targets without a match.</summary>
         private IGeoProcessorResult ToolSpatialJoin(string name, IVariantArray values)
         {
@@ -68,9 +68,9 @@ namespace ESRI.ArcGIS.Geoprocessing
             v[k] = RowValues.ToFieldType(output.FieldList.Field(k), value);
         }
 
-        /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1", within the
-        /// ten characters of a dBASE name): the
-        /// pairs (output field name, input field position).</summary>
+        /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1", and where
+        /// that is there too "_12", "_13", ...: a second join's HYDROID next to the first's HYDROID and HYDROID_1 is
+        /// HYDROID_12, as 002's ArcHydroOp.37.vb reads it): the pairs (output field name, input field position).</summary>
         private static KeyValuePair<string, int>[] Copy(ITable input, Fields fields)
         {
             var pairs = new List<KeyValuePair<string, int>>();
@@ -79,7 +79,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var f = (IFieldEdit)((IClone)input.Fields.Field(i)).Clone();
                 if (f.Type == esriFieldType.esriFieldTypeOID || f.Type == esriFieldType.esriFieldTypeGeometry) continue;
                 string n = f.Name;
-                for (int k = 1; Enumerable.Range(0, fields.FieldCount).Any(j => string.Equals(fields.Field(j).Name, n, System.StringComparison.OrdinalIgnoreCase)); k++) n = f.Name + "_" + k;
+                for (int k = 1; Enumerable.Range(0, fields.FieldCount).Any(j => string.Equals(fields.Field(j).Name, n, System.StringComparison.OrdinalIgnoreCase)); k++) n = f.Name + "_1" + (k > 1 ? k.ToString() : "");
                 f.Name_2 = n;
                 fields.AddField((IField)f);
                 pairs.Add(new KeyValuePair<string, int>(n, i));

@@ -15,6 +15,15 @@ namespace ESRI.ArcGIS.Geoprocessing
         /// with joins the fields are "table.field" of its own and the joined tables, named table_field in the output.</summary>
         private IGeoProcessorResult ToolStatistics(string name, IVariantArray values)
         {
+            return Summarize(name, values, Text(values, 2), Text(values, 3), false);
+        }
+
+        /// <summary>The table of Statistics and Frequency (in_table at 0, out_table at 1): a row for each set of values
+        /// of the case fields ("field STAT" items and case fields ";"-separated). Statistics puts the case fields before
+        /// FREQUENCY and names a statistic STAT_field; Frequency (frequency) puts FREQUENCY first and names it after the
+        /// field, of the field's type.</summary>
+        private IGeoProcessorResult Summarize(string name, IVariantArray values, string statistics, string caseFields, bool frequency)
+        {
             var input = InputTable(name, values, 0);
             // A layer or view with joins: its fields and the joined ones by "table.field"; the output names them
             // "table_field", as the host does.
@@ -41,7 +50,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 return null;
             };
             var stats = new List<KeyValuePair<Column, string>>();
-            foreach (var item in Text(values, 2).Split(';'))
+            foreach (var item in statistics.Split(';'))
             {
                 var p = item.Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
                 if (p.Length == 0) continue;
@@ -52,7 +61,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 stats.Add(new KeyValuePair<Column, string>(col, stat));
             }
             var cases = new List<Column>();
-            foreach (var c in Text(values, 3).Split(';'))
+            foreach (var c in caseFields.Split(';'))
             {
                 if (c.Trim().Length == 0) continue;
                 var col = column(c.Trim());
@@ -78,14 +87,15 @@ namespace ESRI.ArcGIS.Geoprocessing
             }
             if (groups.Count == 0 && cases.Count == 0) groups[""] = new List<object[]>();
             var fields = new Fields();
+            if (frequency) fields.AddField(new Field { Name = "FREQUENCY", Type = esriFieldType.esriFieldTypeInteger, Length = 9 });
             foreach (var c in cases) { var f = (Field)((IClone)c.Field).Clone(); f.Name = c.Name; fields.AddField(f); }
-            fields.AddField(new Field { Name = "FREQUENCY", Type = esriFieldType.esriFieldTypeInteger, Length = 9 });
+            if (!frequency) fields.AddField(new Field { Name = "FREQUENCY", Type = esriFieldType.esriFieldTypeInteger, Length = 9 });
             foreach (var st in stats)
             {
                 var src = st.Key.Field;
-                var f = st.Value == "FIRST" || st.Value == "LAST" ? (Field)((IClone)src).Clone()
+                var f = frequency || st.Value == "FIRST" || st.Value == "LAST" ? (Field)((IClone)src).Clone()
                     : new Field { Type = st.Value == "COUNT" ? esriFieldType.esriFieldTypeInteger : esriFieldType.esriFieldTypeDouble, Length = st.Value == "COUNT" ? 9 : 19, Scale = st.Value == "COUNT" ? 0 : 11 };
-                f.Name = st.Value + "_" + st.Key.Name;
+                f.Name = frequency ? st.Key.Name : st.Value + "_" + st.Key.Name;
                 fields.AddField(f);
             }
             string outName;
@@ -95,9 +105,10 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 var v = output.NewValues();
                 v[output.OidIndex] = output.NewOid();
-                int k = output.FieldList.FindField("FREQUENCY") - cases.Count;
+                // The case fields from k, FREQUENCY at n, the statistics from n + 1.
+                int n = output.FieldList.FindField("FREQUENCY"), k = frequency ? n + 1 : n - cases.Count;
                 for (int c = 0; c < cases.Count; c++) v[k + c] = g.Count > 0 ? g[0][c] : DBNull.Value;
-                v[k + cases.Count] = g.Count;
+                v[n] = g.Count;
                 for (int s = 0; s < stats.Count; s++)
                 {
                     var all = g.Select(r => r[cases.Count + s]).ToList();
@@ -122,7 +133,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                             }
                             break;
                     }
-                    int j = k + cases.Count + 1 + s;
+                    int j = n + (frequency ? cases.Count : 0) + 1 + s;
                     try { v[j] = RowValues.ToFieldType(output.FieldList.Field(j), value); } catch (System.Runtime.InteropServices.COMException) { v[j] = DBNull.Value; }
                 }
                 output.Records.Add(v);

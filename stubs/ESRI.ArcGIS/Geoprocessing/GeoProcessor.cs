@@ -124,7 +124,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         }
 
         /// <summary>The table of the focus map's standalone table of that name (null where there is none).</summary>
-        private static ITable MapTable(string name)
+        internal static ITable MapTable(string name)
         {
             var tables = ((ESRI.ArcGIS.ArcMapUI.IMxDocument)new ESRI.ArcGIS.Framework.AppRef().Document).FocusMap as ESRI.ArcGIS.Carto.IStandaloneTableCollection;
             for (int i = 0; tables != null && i < tables.StandaloneTableCount; i++)
