@@ -20,8 +20,8 @@ namespace ESRI.ArcGIS.Geoprocessing
 
         /// <summary>The table of Statistics and Frequency (in_table at 0, out_table at 1): a row for each set of values
         /// of the case fields ("field STAT" items and case fields ";"-separated). Statistics puts the case fields before
-        /// FREQUENCY and names a statistic STAT_field; Frequency (frequency) puts FREQUENCY first and names it after the
-        /// field, of the field's type.</summary>
+        /// FREQUENCY and names a statistic STAT_field; Frequency (frequency) puts FREQUENCY first and gives a statistic
+        /// the name and type of its field.</summary>
         private IGeoProcessorResult Summarize(string name, IVariantArray values, string statistics, string caseFields, bool frequency)
         {
             var input = InputTable(name, values, 0);
@@ -105,7 +105,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 var v = output.NewValues();
                 v[output.OidIndex] = output.NewOid();
-                // The case fields from k, FREQUENCY at n, the statistics from n + 1.
+                // The case fields from k, FREQUENCY at n, the statistics after both.
                 int n = output.FieldList.FindField("FREQUENCY"), k = frequency ? n + 1 : n - cases.Count;
                 for (int c = 0; c < cases.Count; c++) v[k + c] = g.Count > 0 ? g[0][c] : DBNull.Value;
                 v[n] = g.Count;
