@@ -80,7 +80,7 @@ namespace ESRI.ArcGIS.Geometry
             var r = Nts.ToNts(this).Intersection(Nts.ToNts(other));
             return Result(r, Nts.TypeOfDimension(resultDimension, GeometryType));
         }
-        public IGeometry Union(IGeometry other) { return Result(Nts.ToNts(this).Union(Nts.ToNts(other)), ResultType); }
+        public IGeometry Union(IGeometry other) { return JoinPaths(Result(Nts.ToNts(this).Union(Nts.ToNts(other)), ResultType)); }
         public IGeometry Difference(IGeometry other) { return Result(Nts.ToNts(this).Difference(Nts.ToNts(other)), ResultType); }
         public IGeometry SymmetricDifference(IGeometry other) { return Result(Nts.ToNts(this).SymmetricDifference(Nts.ToNts(other)), ResultType); }
         public IGeometry ConvexHull() { return Result(Nts.ToNts(this).ConvexHull(), esriGeometryType.esriGeometryPolygon); }
@@ -129,7 +129,27 @@ namespace ESRI.ArcGIS.Geometry
             geometries.Reset();
             for (var g = geometries.Next(); g != null; g = geometries.Next()) all.Add(Nts.ToNts(g));
             var u = NetTopologySuite.Operation.Union.UnaryUnionOp.Union(all);
-            AssignFrom((GeometryBase)Result(u ?? Nts.Factory.CreateGeometryCollection(), ResultType));
+            AssignFrom((GeometryBase)JoinPaths(Result(u ?? Nts.Factory.CreateGeometryCollection(), ResultType)));
+        }
+        /// <summary>As the host's union of lines: a path that ends where another starts, with no third path meeting
+        /// there, goes on as one path with it.</summary>
+        private static IGeometry JoinPaths(IGeometry g)
+        {
+            var parts = (g as Polyline)?.Parts;
+            if (parts == null) return g;
+            Func<Point, Point, bool> at = (p, q) => p.X == q.X && p.Y == q.Y;
+            for (bool again = true; again; )
+            {
+                again = false;
+                foreach (var a in parts)
+                {
+                    var end = a.Pts[a.Pts.Count - 1];
+                    var b = parts.FirstOrDefault(p => p != a && at(p.Pts[0], end));
+                    if (b == null || parts.Sum(p => (at(p.Pts[0], end) ? 1 : 0) + (at(p.Pts[p.Pts.Count - 1], end) ? 1 : 0)) != 2) continue;
+                    a.Pts.AddRange(b.Pts.Skip(1)); parts.Remove(b); again = true; break;
+                }
+            }
+            return g;
         }
         private esriGeometryType ResultType
         {
