@@ -22,8 +22,19 @@ namespace ESRI.ArcGIS.ArcMapUI
 
         // IDocument
         public string Title { get; set; } = "Untitled";
-        /// <summary>How near, in map units, a click finds a feature.</summary>
-        public double SearchTolerance { get; set; } = 3;
+        /// <summary>How near, in map units, a click finds a feature: 3 pixels of the active view's display (a view
+        /// that shows no extent yet takes a pixel for a map unit).</summary>
+        public double SearchTolerance { get { return searchPixels * MapUnitsPerPixel(); } set { searchPixels = value / MapUnitsPerPixel(); } }
+        private double searchPixels = 3;
+        private double MapUnitsPerPixel()
+        {
+            var t = activeView?.ScreenDisplay?.DisplayTransformation;
+            var b = t?.VisibleBounds;
+            if (b == null || b.IsEmpty) return 1;
+            var f = t.DeviceFrame;
+            double r = System.Math.Max((b.XMax - b.XMin) / System.Math.Max(1, f.right - f.left), (b.YMax - b.YMin) / System.Math.Max(1, f.bottom - f.top));
+            return r > 0 ? r : 1;
+        }
         public IApplication Parent { get; set; }
         /// <summary>Set by the program that holds the commands.</summary>
         public ICommandBars CommandBars { get; set; }

@@ -1,4 +1,6 @@
 // Stand-in for the host's ESRI.ArcGIS.Carto.FeatureLayer: keeps its feature class and name (no drawing).
+using System.Collections.Generic;
+using System.Linq;
 using System.Runtime.InteropServices;
 using ESRI.ArcGIS.Geodatabase;
 
@@ -98,11 +100,28 @@ namespace ESRI.ArcGIS.Carto
         private ISelectionSet selectionSet;
         /// <summary>The selection: an empty one of the feature class until features are selected.</summary>
         public virtual ISelectionSet SelectionSet { get { if (selectionSet == null && FeatureClass != null) Clear(); return selectionSet; } set { selectionSet = value; } }
-        /// <summary>Selects the layer's features that meet the filter (a new selection replaces the old one).</summary>
+        /// <summary>Selects the layer's features that meet the filter (only the first found where justOne), combined with
+        /// the old selection by the method.</summary>
         public virtual void SelectFeatures(IQueryFilter filter, esriSelectionResultEnum method, bool justOne)
         {
             if (FeatureClass == null) return;
-            SelectionSet = FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, null);
+            var old = Ids(SelectionSet);
+            var hit = Ids(FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, null));
+            if (justOne) hit = hit.Take(1).ToList();
+            IEnumerable<int> ids = hit;
+            if (method == esriSelectionResultEnum.esriSelectionResultAdd) ids = old.Union(hit);
+            else if (method == esriSelectionResultEnum.esriSelectionResultSubtract) ids = old.Except(hit);
+            else if (method == esriSelectionResultEnum.esriSelectionResultAnd) ids = old.Intersect(hit);
+            else if (method == esriSelectionResultEnum.esriSelectionResultXOR) ids = old.Except(hit).Union(hit.Except(old));
+            var set = FeatureClass.Select(null, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionEmpty, null);
+            foreach (var id in ids.ToList()) set.Add(id);
+            SelectionSet = set;
+        }
+        private static List<int> Ids(ISelectionSet set)
+        {
+            var l = new List<int>(); var e = set.IDs; e.Reset();
+            for (int id = e.Next(); id >= 0; id = e.Next()) l.Add(id);
+            return l;
         }
         public virtual void SelectionChanged() { }
         /// <summary>Adds the feature to the selection (an empty one of the feature class where there is none).</summary>
