@@ -31,9 +31,14 @@ namespace Host
         public static AppRef Start(string root = null)
         {
             PartLoader.LoadAndRegister(root);
-            // As the installed host, its install folder in the registry (the parts read it to find the host's files).
+            // As the installed host, its install folder and version in the registry (the parts read them to find the
+            // host's files and to tell its releases apart). The version is that of the host the parts are built for:
+            // 008 runs the Python that host release 10.5 installs (its path in DerivedParamOp.vb, WshParam.vb, ...).
             using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\ESRI\ArcGIS"))
+            {
                 key.SetValue("InstallDir", AppDomain.CurrentDomain.BaseDirectory);
+                key.SetValue("RealVersion", "10.5");
+            }
             started.Clear();
             failed.Clear();
             AppRef.Reset();

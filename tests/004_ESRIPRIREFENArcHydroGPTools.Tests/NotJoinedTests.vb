@@ -19,7 +19,7 @@ Partial Public Class ArcHydroGPToolsTests
 
     ' Create Arc Hydro Configuration writes the document: the configuration with a view of the project holding the
     ' template layers and the raster and vector locations given. Then it reads the host's version from the host's
-    ' registry key, which is not there.
+    ' registry key, which the start records.
     <Fact>
     Public Sub CreateArcHydroConfig_WritesTheDocumentWithTheProjectView()
         Dim dir As String = Data()
@@ -32,7 +32,7 @@ Partial Public Class ArcHydroGPToolsTests
         Dim view As Xml.XmlNode = doc.SelectSingleNode("//MapView[@TagName='Proj1']/ProgParams")
         Assert.EndsWith("\rast", view.SelectSingleNode("RasterLocation").InnerText)
         Assert.EndsWith("\Vec.gdb\Layers", view.SelectSingleNode("VectorLocation").InnerText)
-        Assert.Equal("Failed to execute (CreateArcHydroConfig).", lines.Last())
+        Assert.Equal("Succeeded (CreateArcHydroConfig).", lines.Last())
     End Sub
 
     ' Open Arc Hydro Configuration loads a document and makes it and its project the current ones.
@@ -46,9 +46,8 @@ Partial Public Class ArcHydroGPToolsTests
     End Sub
 
     ' Create Target Locations makes, beside the DEM, a file geodatabase named for the DEM's folder with the Layers
-    ' dataset and the unique ID tables, and a document for it (through Create Arc Hydro Configuration, which ends
-    ' at the host's registry key). With no current document it records the DEM in the configuration beside the
-    ' program, which is put back after.
+    ' dataset and the unique ID tables, and a document for it (through Create Arc Hydro Configuration). With no
+    ' current document it records the DEM in the configuration beside the program, which is put back after.
     <Fact>
     Public Sub CreateTargetLocations_MakesTheGeodatabaseBesideTheDem()
         Dim dir As String = Data()
@@ -66,7 +65,7 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.True(IO.Directory.Exists(IO.Path.Combine(basin, "basin.gdb", "Layers")), String.Join(vbLf, lines))
         Assert.True(IO.File.Exists(IO.Path.Combine(basin, "basin.gdb", "LAYERKEYTABLE.dbf")))
         Assert.True(IO.File.Exists(IO.Path.Combine(basin, "basin.ahd")))
-        Assert.Contains("CreateArcHydroConfig_archydro", String.Join(vbLf, lines))
+        Assert.Equal("Succeeded (CreateTargetLocations).", lines.Last())
     End Sub
 
     ' Trace From Outlet traces the network named from the outlet point, on the network's line layer in the map
