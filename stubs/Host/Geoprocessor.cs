@@ -114,6 +114,7 @@ namespace Host
             var env = new EnvironmentManager();
             IArray parameters = fn.ParameterInfo;
             if (parameters == null) { messages.AddError(1, "Tool " + fn.Name + " gives no parameters."); Write(messages, write); return messages; }
+            var untyped = new List<int>();
             for (int i = 0; i < values.Count && i < parameters.Count; i++)
             {
                 string text = values[i];
@@ -125,7 +126,7 @@ namespace Host
                 IGPValue v = null;
                 if (p.DataType != null) { try { v = p.DataType.CreateValue(text); } catch { v = null; } }
                 if (v == null && p.Value != null) { v = p.Value; v.SetAsText(text); }
-                if (v == null) v = new GPString { Value = text };
+                if (v == null) { v = new GPString { Value = text }; untyped.Add(i); }
                 edit.Value = v;
                 edit.Altered = true;
             }
@@ -133,6 +134,15 @@ namespace Host
             // As the host's tool dialog: the values updated as they are entered (the tool's UpdateParameters), then
             // validated once more without update before the run.
             fn.Validate(parameters, true, env);
+            // The host reads the function's parameters again after their update: a value entered where the parameter
+            // had no data type yet (the function gives it once UpdateParameters has run) is one of the data type given now.
+            var typed = untyped.Count == 0 ? null : fn.ParameterInfo;
+            foreach (int i in untyped)
+            {
+                var t = (typed != null && i < typed.Count ? typed.Element(i) as IGPParameter : null)?.DataType;
+                var edit = parameters.Element(i) as IGPParameterEdit;
+                if (t != null && edit?.Value != null) { try { edit.Value = t.CreateValue(edit.Value.GetAsText()); } catch { } }
+            }
             var validation = fn.Validate(parameters, false, env);
             if (validation != null && validation.MaxSeverity == esriGPMessageSeverity.esriGPMessageSeverityError)
             {
