@@ -399,7 +399,8 @@ Public Class frmGraph
                     g.DrawLines(System.Drawing.Pens.Blue, pts)
                 Next
             End If
-            bmp.Save(sFileName, System.Drawing.Imaging.ImageFormat.Jpeg)
+            ' GDI+ takes the path as it is: a path joined with backslashes gets the separators of this system first.
+            bmp.Save(sFileName.Replace("\"c, IO.Path.DirectorySeparatorChar), System.Drawing.Imaging.ImageFormat.Jpeg)
         End Using
     End Sub
 End Class

@@ -20,7 +20,8 @@ namespace Steema.TeeChart
             int h = Height > 0 ? Height : Math.Max(chart.Height, 1);
             if (kind == "svg") { File.WriteAllText(fileName, chart.ToSvg(w, h)); return; }
             if (format == null) throw new NotSupportedException(kind.ToUpperInvariant() + " export is not available in this replacement.");
-            using (var bmp = chart.Render(w, h)) bmp.Save(fileName, format);
+            // GDI+ takes the path as it is: a path joined with backslashes gets the separators of this system first.
+            using (var bmp = chart.Render(w, h)) bmp.Save(fileName.Replace('\\', Path.DirectorySeparatorChar), format);
         }
     }
 }

@@ -44,7 +44,7 @@ Public Class Config17Tests
 
     ' The terrain profile of a line takes its elevations from the DEM TerrainProfile names, found in the data folder
     ' the user sets (GlobalPointDelineation DataPath), within the units of the global data (GlobalDataPath, HUCPoly),
-    ' and writes them as the Z of the profile line.
+    ' and writes them as the Z of the profile line; its chart picture goes to the path given (joined with backslashes).
     <Fact>
     Public Sub TerrainProfile_TakesTheElevationsFromTheConfiguredDem()
         Dim dir As String = Data()
@@ -62,8 +62,9 @@ Public Class Config17Tests
         If Not ESRI.PRIREFEN.ArcHydroGPTools.ApConfig.XMLLoaded("ArcHydroTools.xml") Then ESRI.PRIREFEN.ArcHydroGPTools.ApConfig.initConfig("ArcHydroTools.xml", False, "Ap", 0, "")
         ApConfigWork.apProgMgr.SetFunctionParam("ArcHydroTools", "GlobalPointDelineation", "DataPath", dir.Replace("/", "\"))
         ApConfigWork.apProgMgr.SetFunctionParam("ArcHydroTools", "GlobalPointDelineation", "GlobalDataPath", globalDir.Replace("/", "\"))
-        Dim lines As List(Of String) = Run("TerrainProfile", dir, "{0}\ProfileLine.shp", "{0}\Profile.shp", IO.Path.Combine(dir, "p.jpg"), "{0}\p.xml")
+        Dim lines As List(Of String) = Run("TerrainProfile", dir, "{0}\ProfileLine.shp", "{0}\Profile.shp", "{0}\p.jpg", "{0}\p.xml")
         Assert.Equal("Succeeded (TerrainProfile).", lines.Last())
+        Assert.True(IO.File.Exists(IO.Path.Combine(dir, "p.jpg")))
         Dim pc As IPointCollection = CType(ArcHydroGPToolsTests.Rows(dir, "Profile", "Shape").Single()(0), IPointCollection)
         Assert.Equal({15.0, 13.0, 11.0, 9.0, 7.0, 5.0}, Enumerable.Range(0, pc.PointCount).Select(Function(i) Math.Round(pc.Point(i).Z, 6)))
     End Sub
