@@ -19,7 +19,10 @@ Public Class FendeToTests
         Return d
     End Function
 
-    Private Shared Function StartApp() As IApplication
+    Friend Shared Function StartApp() As IApplication
+        ' The part keeps the framework extension its tools found first (ApConfigGP's ApProgMgrInMap), as for the one
+        ' session of a host process: a session started anew here is a new process's, so that is let go.
+        GetType(ApConfigGP).GetField("m_apProgMgr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Dim a As IApplication = Host.Session.Start()
         Host.Session.OpenDocument(IO.Path.Combine(Dir, "hms.mxd"))
         Return a
@@ -100,8 +103,8 @@ Public Class FendeToTests
         Assert.Contains(NoLicence, Run(className).Select(Function(d) d.Text))
     End Sub
 
-    ' The commands that open a toolbox tool find it among the functions of the registered factory (GeoHMS Tools),
-    ' hand it to the tool helper and show nothing of their own.
+    ' The commands that open a toolbox tool find it among the functions of the registered factory (GeoHMS Tools)
+    ' and hand it to the tool helper: its dialog (cancelled here) is all they show.
     <Theory>
     <InlineData("AddLatLong")> <InlineData("BasinAutoName")> <InlineData("BasinCentroid")> <InlineData("BasinSlope")>
     <InlineData("CentroidalFlowPath")> <InlineData("CentroidElevationUpdate")> <InlineData("GageThiessenPolygon")>
@@ -109,18 +112,17 @@ Public Class FendeToTests
     <InlineData("LongestFlowPath")> <InlineData("RiverAutoName")> <InlineData("RiverLength")> <InlineData("RiverSlope")>
     <InlineData("SelectHMSProcess")> <InlineData("SubbasinParamFromFeatures")> <InlineData("SubbasinParamFromRaster")>
     Public Sub ToolboxCommand_FindsItsGeoHMSTool(ByVal className As String)
-        Assert.Empty(Run(className))
+        Assert.False(Run(className).Single().IsMessageBox)
     End Sub
 
-    ' AssignHydroID opens the Arc Hydro tool (part 004's, when built) and shows nothing of its own; without it, the
-    ' code's own message.
+    ' AssignHydroID opens the Arc Hydro tool's dialog (part 004's, when built); without it, the code's own message.
     <Fact>
     Public Sub AssignHydroID_OpensTheArcHydroTool_OrSaysItIsNotFound()
         Dim seen = Run("AssignHydroID")
         If New ESRI.ArcGIS.GeoprocessingUI.ArcToolbox().GetToolbyNameString("AssignHydroID_archydro") Is Nothing Then
             AssertSeen(seen, "AssignHydroID tool not found. Please add ArcHydro Tools to the toolbox")
         Else
-            Assert.Empty(seen)
+            Assert.False(seen.Single().IsMessageBox)
         End If
     End Sub
 

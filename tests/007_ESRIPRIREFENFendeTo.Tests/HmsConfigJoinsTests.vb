@@ -37,7 +37,7 @@ Public Class HmsConfigJoinsTests
 
     ' Copies each dataset (shapefile or grid) into a new folder with a projected coordinate system in meters (a .prj
     ' beside it); returns the copies' paths.
-    Private Shared Function Projected(ByVal ParamArray paths() As String) As String()
+    Friend Shared Function Projected(ByVal ParamArray paths() As String) As String()
         Dim d As String = FendeToTests.NewFolder()
         For Each p As String In paths
             For Each f As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(p), IO.Path.GetFileNameWithoutExtension(p) & ".*")

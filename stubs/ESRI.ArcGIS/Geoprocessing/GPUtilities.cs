@@ -199,7 +199,7 @@ namespace ESRI.ArcGIS.Geoprocessing
         public void DecodeRasterLayer(IGPValue value, out object rasterDataset)
         {
             var layer = FindMapLayer(value.GetAsText()) as ESRI.ArcGIS.Carto.IRasterLayer;
-            rasterDataset = layer != null ? (object)layer.Raster : OpenRasterDatasetFromString(value.GetAsText());
+            rasterDataset = layer != null ? (object)(layer.Raster as ESRI.ArcGIS.DataSourcesRaster.IRaster2)?.RasterDataset : OpenRasterDatasetFromString(value.GetAsText());
         }
 
         /// <summary>Puts the feature class or raster the value names into the focus map under the name.</summary>

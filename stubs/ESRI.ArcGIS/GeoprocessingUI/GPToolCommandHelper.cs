@@ -1,5 +1,7 @@
-// Stand-in for the host's ESRI.ArcGIS.GeoprocessingUI.GPToolCommandHelper: keeps the tool it is given. A tool's
-// dialog can't be shown here, so Invoke does nothing and InvokeModal answers as a cancelled dialog (result false).
+// Stand-in for the host's ESRI.ArcGIS.GeoprocessingUI.GPToolCommandHelper: keeps the tool it is given and opens its
+// dialog (GPToolDialog: the tool's parameters, filled with the values passed, else the tool's defaults; OK runs the
+// tool). InvokeModal's result is true when the tool ran without an error. Invoke opens the same dialog, modal here too
+// (the host's is modeless), so that the start's dialog watcher answers it like any form.
 namespace ESRI.ArcGIS.GeoprocessingUI
 {
     [System.Runtime.InteropServices.ProgId("esriGeoprocessingUI.GPToolCommandHelper")]
@@ -7,7 +9,17 @@ namespace ESRI.ArcGIS.GeoprocessingUI
     {
         public ESRI.ArcGIS.Geoprocessing.IGPTool Tool { get; private set; }
         public void SetTool(ESRI.ArcGIS.Geoprocessing.IGPTool tool) { Tool = tool; }
-        public void Invoke(object parameters) { }
-        public void InvokeModal(int hWnd, ESRI.ArcGIS.esriSystem.IArray parameters, ref bool result, object messages) { result = false; }
+        public void Invoke(object parameters) { Show(parameters as ESRI.ArcGIS.esriSystem.IArray); }
+        public void InvokeModal(int hWnd, ESRI.ArcGIS.esriSystem.IArray parameters, ref bool result, object messages) { result = Show(parameters); }
+
+        private bool Show(ESRI.ArcGIS.esriSystem.IArray values)
+        {
+            if (Tool == null) return false;
+            using (var dialog = new GPToolDialog(Tool, values))
+            {
+                dialog.ShowDialog();
+                return dialog.Ran;
+            }
+        }
     }
 }
