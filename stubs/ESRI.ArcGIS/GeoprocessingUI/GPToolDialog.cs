@@ -1,5 +1,5 @@
-// Stand-in helper (no host type of its own): the tool dialog GPToolCommandHelper opens, as a plain form: one row a
-// parameter of the tool (its display name; a text box, named as the parameter, holding the value passed for it, else
+// Stand-in helper (no host type of its own): the tool dialog GPToolCommandHelper opens, as a plain form: a row a
+// parameter of the tool (its display name over a text box, named as the parameter, holding the value passed for it, else
 // the tool's default). OK runs the tool through the stand-in's geoprocessor (as --gp runs it: an unchanged default is
 // passed as "#"), shows its messages and closes; Ran says whether the run ended without an error. Cancel runs nothing.
 using System;
@@ -27,17 +27,15 @@ namespace ESRI.ArcGIS.GeoprocessingUI
             int n = info == null ? 0 : info.Count;
             boxes = new TextBox[n];
             defaults = new string[n];
-            var rows = new TableLayoutPanel { Dock = DockStyle.Fill, ColumnCount = 2, AutoScroll = true };
-            rows.ColumnStyles.Add(new ColumnStyle(SizeType.AutoSize));
-            rows.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 100));
+            var rows = new FlowLayoutPanel { Dock = DockStyle.Fill, FlowDirection = FlowDirection.TopDown, WrapContents = false, AutoScroll = true };
             for (int i = 0; i < n; i++)
             {
                 var p = (IGPParameter)info.Element(i);
                 defaults[i] = p.Value == null ? "" : p.Value.GetAsText() ?? "";
                 string passed = values != null && i < values.Count ? TextOf(values.Element(i)) : null;
-                boxes[i] = new TextBox { Name = p.Name, Text = string.IsNullOrEmpty(passed) ? defaults[i] : passed, Dock = DockStyle.Fill };
-                rows.Controls.Add(new Label { Text = p.DisplayName, AutoSize = true, Anchor = AnchorStyles.Left }, 0, i);
-                rows.Controls.Add(boxes[i], 1, i);
+                boxes[i] = new TextBox { Name = p.Name, Text = string.IsNullOrEmpty(passed) ? defaults[i] : passed, Width = 510 };
+                rows.Controls.Add(new Label { Text = p.DisplayName, AutoSize = true, MaximumSize = new System.Drawing.Size(510, 0) });
+                rows.Controls.Add(boxes[i]);
             }
             var ok = new Button { Name = "btnOK", Text = "OK" };
             var cancel = new Button { Name = "btnCancel", Text = "Cancel", DialogResult = DialogResult.Cancel };
@@ -50,7 +48,7 @@ namespace ESRI.ArcGIS.GeoprocessingUI
             AcceptButton = ok;
             CancelButton = cancel;
             Width = 560;
-            Height = Math.Min(110 + 28 * n, 640);
+            Height = Math.Min(100 + 46 * n, 640);
         }
 
         private static string TextOf(object v)
