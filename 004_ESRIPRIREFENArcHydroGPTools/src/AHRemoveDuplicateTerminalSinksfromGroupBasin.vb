@@ -499,9 +499,9 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
             pApLayers.Add(pApLayer, pApLayer.TagName)
             directlyInputFCNames.Add(pApLayer.TagName, pInDrainageConnGPValue)
 
-            ' The output layers use createNew False with NeverCreate, so they are resolved
-            ' from the given value rather than created by this layer definition.
-            pApLayer = pApLayers.Create("PreferentialNode", False, ApLayer.ApLayerType.ApRasterType, ApLayer.ApLayerCreation.NeverCreate)
+            ' The output layers are not new (NeverCreate): the existing classes given are resolved
+            ' from their values, as inputs are, and updated by the run.
+            pApLayer = pApLayers.Create("PreferentialNode", True, ApLayer.ApLayerType.ApRasterType, ApLayer.ApLayerCreation.NeverCreate)
             pApFields = pApLayer.Fields
 
             pApField = pApFields.Create("HYDROID", 3)
@@ -522,7 +522,7 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
             directlyInputFCNames.Add(pApLayer.TagName, pPreferentialNodeGPValue)
 
             '===== create PreferentialLink
-            pApLayer = pApLayers.Create("PreferentialLink", False, ApLayer.ApLayerType.ApRasterType, ApLayer.ApLayerCreation.NeverCreate)
+            pApLayer = pApLayers.Create("PreferentialLink", True, ApLayer.ApLayerType.ApRasterType, ApLayer.ApLayerCreation.NeverCreate)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("HYDROID", 3)
             pApFields.Add(pApField, pApField.TagName)

@@ -106,6 +106,8 @@ Public Class Config17Tests
         TestData.Layer(ws, "DrainageBoundary", esriGeometryType.esriGeometryPolygon, {"HYDROID", "DRAINID"}, {TestData.Square(0, 0, 10), 801, 201})
         TestData.Layer(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "LINKID", "FTYPE$"}, {Line(1, 9, 5, 5), 101, 1, -1, 201, 0, "Boundary"})
         TestData.Layer(ws, "DrainConn", Nothing, {"FEATUREID", "FEATUREID1", "FEATUREID2", "CONNECTTYPE$"}, {801, 201, -1, "Outlet"})
+        TestData.Layer(ws, "PrefNode", esriGeometryType.esriGeometryPoint, {"HYDROID", "SINKID", "DRAINID", "ISCONNECTED"})
+        TestData.Layer(ws, "PrefLink", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED"})
         Dim lines As List(Of String) = Run("RemoveDuplicateTerminalSinksfromGroupBasin", dir, "{0}\AH.gdb\GroupBasin", "{0}\AH.gdb\Catchment", "{0}\AH.gdb\SinkPoint", "{0}\AH.gdb\HydroEdge",
                                            "{0}\AH.gdb\HydroJunction", "{0}\AH.gdb\DrainageBoundary", "{0}\AH.gdb\DrainageLine", "{0}\AH.gdb\DrainConn", "{0}\Dem.asc", "{0}\AH.gdb\PrefNode", "{0}\AH.gdb\PrefLink")
         Assert.Contains("There are no duplicate terminal catchments in any of the group basins. No updates are required.", lines)

@@ -31,10 +31,13 @@ Public Class Issue25GpTests
         TestData.Layer(ws, "BndDL", ln, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "LINKID", "FTYPE$"},
                        {Config17Tests.Line(10, 0, 10, 10), 2201, 1, -1, 101, 2101, "Boundary"}, {Config17Tests.Line(20, 0, 20, 10), 2202, 2, -1, 102, 2102, "Boundary"})
         TestData.Layer(ws, "DrainConn", Nothing, {"FEATUREID", "FEATUREID1", "FEATUREID2", "CONNECTTYPE$"}, {2101, 101, 102, "Boundary"}, {2102, 102, 103, "Boundary"})
+        TestData.Layer(ws, "PrefNode", pnt, {"HYDROID", "SINKID", "DRAINID", "ISCONNECTED"})
+        TestData.Layer(ws, "PrefLink", ln, {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED"})
         Dim lines As List(Of String) = Config17Tests.Run("RemoveDuplicateTerminalSinksfromGroupBasin", dir, "{0}\AH.gdb\GroupBasin", "{0}\AH.gdb\Catchment", "{0}\AH.gdb\SinkPoint", "{0}\AH.gdb\HydroEdge",
                                            "{0}\AH.gdb\HydroJunction", "{0}\AH.gdb\DrainageBoundary", "{0}\AH.gdb\BndDL", "{0}\AH.gdb\DrainConn", "{0}\Dem.asc", "{0}\AH.gdb\PrefNode", "{0}\AH.gdb\PrefLink")
         Dim text As String = String.Join(vbLf, lines)
         Assert.Contains("1 edge(s) updated and set as preferred.", text)
+        Assert.EndsWith("Succeeded (RemoveDuplicateTerminalSinksfromGroupBasin).", text)
         Assert.Equal({0, 1}, ArcHydroGPToolsTests.Rows(gdb, "HydroEdge", "ISPREFERRED").Select(Function(r) CInt(r(0))))
     End Sub
 
