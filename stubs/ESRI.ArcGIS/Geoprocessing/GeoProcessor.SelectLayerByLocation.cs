@@ -11,7 +11,7 @@ namespace ESRI.ArcGIS.Geoprocessing
     public partial class GeoProcessor
     {
         /// <summary>SelectLayerByLocation (in_layer, INTERSECT/CONTAINS/WITHIN/ARE_IDENTICAL_TO/CROSSED_BY_THE_OUTLINE_OF, select_features,
-        /// search distance (not used), NEW_SELECTION/SUBSET_SELECTION): the layer's features in that relation to one of the
+        /// search distance (INTERSECT: within it), NEW_SELECTION/SUBSET_SELECTION): the layer's features in that relation to one of the
         /// select features (their selected ones where they have a selection) become its selection (SUBSET_SELECTION: those
         /// of them already selected). CROSSED_BY_THE_OUTLINE_OF: lines (a polygon's outline) crossing.</summary>
         private IGeoProcessorResult ToolSelectLayerByLocation(string name, IVariantArray values)
@@ -29,9 +29,10 @@ namespace ESRI.ArcGIS.Geoprocessing
                 if (r is IFeature f && f.Shape != null && !f.Shape.IsEmpty) shapes.Add(ESRI.ArcGIS.Geometry.Nts.ToNts(f.Shape));
             Func<NtsGeometry, NtsGeometry> outline = g => g.Dimension == NetTopologySuite.Geometries.Dimension.Surface ? g.Boundary : g;
             Func<NtsGeometry, NtsGeometry, bool> test;
+            double d = SearchDistance(Text(values, 3), (layer.FeatureClass as IGeoDataset)?.SpatialReference);
             switch (Text(values, 1).Trim().ToUpperInvariant())
             {
-                case "": case "INTERSECT": test = (a, b) => a.Intersects(b); break;
+                case "": case "INTERSECT": test = (a, b) => d > 0 ? a.IsWithinDistance(b, d) : a.Intersects(b); break;
                 case "CONTAINS": test = (a, b) => a.Covers(b); break;
                 case "WITHIN": test = (a, b) => a.CoveredBy(b); break;
                 case "ARE_IDENTICAL_TO": test = (a, b) => a.EqualsTopologically(b); break;
@@ -54,6 +55,18 @@ namespace ESRI.ArcGIS.Geoprocessing
             ((ESRI.ArcGIS.Carto.IFeatureSelection)layer).SelectionSet = set;
             if (layer is LayerView view) view.SelectedNone = set.Count == 0;
             return Done(name, set.Count + " features selected.");
+        }
+
+        /// <summary>The search distance "<number> <unit>" (Feet, Meters) in the linear unit of the data's spatial reference
+        /// (the number as is without a unit or without a linear unit); 0 where none is given.</summary>
+        private static double SearchDistance(string text, ESRI.ArcGIS.Geometry.ISpatialReference sr)
+        {
+            var p = text.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            string u = p.Length > 1 ? p[1].ToUpperInvariant() : "";
+            double d, m = u == "FEET" ? 0.3048 : u == "METERS" ? 1 : 0;
+            if (p.Length == 0 || !double.TryParse(p[0], out d)) return 0;
+            var unit = (sr as ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem)?.CoordinateUnit;
+            return m > 0 && unit != null ? d * m / unit.MetersPerUnit : d;
         }
 
         /// <summary>The feature class and the where clause (definition query and selection) of the layer or view of that

@@ -9,8 +9,8 @@ namespace ESRI.ArcGIS.Geoprocessing
     public partial class GeoProcessor
     {
         /// <summary>SpatialJoin (target_features, join_features, out_feature_class, JOIN_ONE_TO_ONE/JOIN_ONE_TO_MANY,
-        /// KEEP_ALL/KEEP_COMMON, field mapping (not used), INTERSECT/WITHIN, search radius (not used)): a new feature class
-        /// of the target features (their selection where there is one) with Join_Count, TARGET_FID (and JOIN_FID one to
+        /// KEEP_ALL/KEEP_COMMON, field mapping (not used), INTERSECT/WITHIN, search radius (INTERSECT: within it)): a new
+        /// feature class of the target features (their selection where there is one) with Join_Count, TARGET_FID (and JOIN_FID one to
         /// many), the target's fields and the join features' fields (a name already there gets "_1", see Copy): one to one a row a
         /// target with its first match, one to many a row a match; KEEP_COMMON leaves out targets without a match.</summary>
         private IGeoProcessorResult ToolSpatialJoin(string name, IVariantArray values)
@@ -23,6 +23,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             bool common = Text(values, 4).Trim().ToUpperInvariant() == "KEEP_COMMON";
             string match = Text(values, 6).Trim().ToUpperInvariant();
             if (match != "" && match != "INTERSECT" && match != "WITHIN") throw Failure(name, "The match option " + Text(values, 6) + " is not available here.");
+            double d = SearchDistance(Text(values, 7), target.Fields.Field(tShape).GeometryDef?.SpatialReference);
             var fields = new Fields();
             var names = new List<string> { "Join_Count", "TARGET_FID" };
             if (many) names.Add("JOIN_FID");
@@ -42,7 +43,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 var shape = ((IRowBuffer)t)[tShape] as ESRI.ArcGIS.Geometry.IGeometry;
                 if (shape == null || shape.IsEmpty) continue;
                 var ts = ESRI.ArcGIS.Geometry.Nts.ToNts(shape);
-                var found = joins.Where(j => { var js = ESRI.ArcGIS.Geometry.Nts.ToNts((ESRI.ArcGIS.Geometry.IGeometry)((IRowBuffer)j)[jShape]); return match == "WITHIN" ? ts.CoveredBy(js) : ts.Intersects(js); }).ToList();
+                var found = joins.Where(j => { var js = ESRI.ArcGIS.Geometry.Nts.ToNts((ESRI.ArcGIS.Geometry.IGeometry)((IRowBuffer)j)[jShape]); return match == "WITHIN" ? ts.CoveredBy(js) : d > 0 ? ts.IsWithinDistance(js, d) : ts.Intersects(js); }).ToList();
                 if (found.Count == 0 && common) continue;
                 foreach (var j in many && found.Count > 0 ? found : new List<IRow> { found.FirstOrDefault() })
                 {
