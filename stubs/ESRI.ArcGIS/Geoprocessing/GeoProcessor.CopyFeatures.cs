@@ -13,22 +13,18 @@ namespace ESRI.ArcGIS.Geoprocessing
             return CopyFeatures(name, InputTable(name, values, 0), values, 1, false);
         }
 
-        /// <summary>Copies the features of the input into a new feature class of its fields, named by the values from the
-        /// index as OutputWorkspace takes them.</summary>
+        /// <summary>Copies the features of the input into a new feature class of its fields (CopyFields), named by the
+        /// values from the index as OutputWorkspace takes them.</summary>
         private IGeoProcessorResult CopyFeatures(string name, ITable input, IVariantArray values, int index, bool nameFollows)
         {
             int shape = ShapeField(input);
             if (shape < 0) throw Failure(name, "The input " + Text(values, 0) + " has no features.");
-            var fields = new Fields();
-            for (int i = 0; i < input.Fields.FieldCount; i++)
-            {
-                var f = input.Fields.Field(i);
-                if (f.Type != esriFieldType.esriFieldTypeOID) fields.AddField((IField)((IClone)f).Clone());
-            }
+            var keys = new System.Collections.Generic.Dictionary<string, string>(System.StringComparer.OrdinalIgnoreCase);
+            var fields = CopyFields(input, true, keys);
             string outName;
             var ws = OutputWorkspace(name, values, index, out outName, nameFollows);
             var output = ws.CreateFeatureClass(outName, fields, null, null, esriFeatureType.esriFTSimple, input.Fields.Field(shape).Name, "");
-            return Done(name, "Copied " + AppendRows(input, (ITable)output) + " features.");
+            return Done(name, "Copied " + AppendRows(input, (ITable)output, keys.Count > 0 ? keys : null) + " features.");
         }
     }
 }

@@ -13,20 +13,37 @@ namespace ESRI.ArcGIS.Geoprocessing
     public partial class GeoProcessor
     {
         /// <summary>CopyRows (in_rows, out_table): the rows of a table, view or layer (its selection where there is one)
-        /// into a new table, the fields but the object ID and the shape by name.</summary>
+        /// into a new table, the fields but the object ID and the shape by name (CopyFields).</summary>
         private IGeoProcessorResult ToolCopyRows(string name, IVariantArray values)
         {
             var input = InputTable(name, values, 0);
-            var fields = new Fields();
-            for (int i = 0; i < input.Fields.FieldCount; i++)
-            {
-                var f = input.Fields.Field(i);
-                if (f.Type != esriFieldType.esriFieldTypeOID && f.Type != esriFieldType.esriFieldTypeGeometry) fields.AddField((IField)((IClone)f).Clone());
-            }
+            var keys = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            var fields = CopyFields(input, false, keys);
             string outName;
             var ws = OutputWorkspace(name, values, 1, out outName);
             var output = ws.CreateTable(outName, fields, null, null, "");
-            return Done(name, "Copied " + AppendRows(input, output) + " rows.");
+            return Done(name, "Copied " + AppendRows(input, output, keys.Count > 0 ? keys : null) + " rows.");
+        }
+
+        /// <summary>The fields of a copy of the input, but the object ID (and the shape where shape is false). A layer or
+        /// view with joins gives its own and the joined tables' fields ("table.field"), named table_field in the copy, as
+        /// the host names them (the shape keeps its name); keys takes each copy's name with its "table.field".</summary>
+        private static Fields CopyFields(ITable input, bool shape, Dictionary<string, string> keys)
+        {
+            var joins = JoinsOf(input);
+            var owners = new List<KeyValuePair<string, IFields>> { new KeyValuePair<string, IFields>(NameOf(input), input.Fields) };
+            foreach (var j in joins) owners.Add(new KeyValuePair<string, IFields>(j.Name, j.Table.Fields));
+            var fields = new Fields();
+            for (int k = 0; k < owners.Count; k++)
+                for (int i = 0; i < owners[k].Value.FieldCount; i++)
+                {
+                    var f = (IFieldEdit)((IClone)owners[k].Value.Field(i)).Clone();
+                    string table = owners[k].Key;
+                    if (f.Type == esriFieldType.esriFieldTypeOID || (f.Type == esriFieldType.esriFieldTypeGeometry && (!shape || k > 0))) continue;
+                    if (joins.Count > 0 && f.Type != esriFieldType.esriFieldTypeGeometry) { keys[table + "_" + f.Name] = table + "." + f.Name; f.Name_2 = table + "_" + f.Name; }
+                    fields.AddField((IField)f);
+                }
+            return fields;
         }
 
         /// <summary>The value at the index as text ("" where there is none).</summary>
@@ -74,8 +91,9 @@ namespace ESRI.ArcGIS.Geoprocessing
         }
 
         /// <summary>Appends the rows of the source to the target: each field of the target but the object ID takes the
-        /// source's field of that name (the shape the source's shape) where there is one; gives the rows appended.</summary>
-        private static int AppendRows(ITable source, ITable target)
+        /// source's field of that name (the shape the source's shape) where there is one; gives the rows appended. With
+        /// keys (a layer or view with joins, CopyFields) the source's joined rows, each field the value of its key.</summary>
+        private static int AppendRows(ITable source, ITable target, Dictionary<string, string> keys = null)
         {
             var t = (Table)target;
             var map = new List<KeyValuePair<int, int>>();
@@ -83,19 +101,21 @@ namespace ESRI.ArcGIS.Geoprocessing
             {
                 var f = t.FieldList.Field(j);
                 if (f.Type == esriFieldType.esriFieldTypeOID) continue;
-                int i = f.Type == esriFieldType.esriFieldTypeGeometry ? ShapeField(source) : source.FindField(f.Name);
+                int i = f.Type == esriFieldType.esriFieldTypeGeometry ? ShapeField(source) : keys != null ? (keys.ContainsKey(f.Name) ? j : -1) : source.FindField(f.Name);
                 if (i >= 0) map.Add(new KeyValuePair<int, int>(j, i));
             }
             int count = 0;
-            var cursor = source is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : source.Search(null, false);
-            for (var row = cursor.NextRow(); row != null; row = cursor.NextRow())
+            var rows = keys != null ? Records(source, false) : new List<KeyValuePair<IRow, Dictionary<string, object>>>();
+            var cursor = keys != null ? null : source is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : source.Search(null, false);
+            for (var row = cursor?.NextRow(); row != null; row = cursor.NextRow()) rows.Add(new KeyValuePair<IRow, Dictionary<string, object>>(row, null));
+            foreach (var r in rows)
             {
                 var v = t.NewValues();
                 v[t.OidIndex] = t.NewOid();
                 foreach (var m in map)
                 {
                     var f = t.FieldList.Field(m.Key);
-                    object value = ((IRowBuffer)row)[m.Value];
+                    object value = r.Value != null && f.Type != esriFieldType.esriFieldTypeGeometry ? r.Value[keys[f.Name]] : ((IRowBuffer)r.Key)[m.Value];
                     if (f.Type == esriFieldType.esriFieldTypeGeometry) { v[m.Key] = value is IClone c ? c.Clone() : value ?? DBNull.Value; continue; }
                     try { v[m.Key] = RowValues.ToFieldType(f, value); } catch (COMException) { v[m.Key] = DBNull.Value; }
                 }
