@@ -3,17 +3,18 @@ Imports ESRI.ArcGIS.Geometry
 
 ' Issue 29: Global Adjoint Catchment Processing delineates each unit on the flow direction and stream grids that the
 ' shipped configuration names among the unit's local layers.
-Public Class Issue29GlobalAdjointTests
+Partial Public Class ArcHydroGPToolsTests
 
-    ' Units U1 (x 0-20) and U2 (x 20-40) beside the folder of the global layers, the edge of U2 (river order 2) below U1's: U2's delineation opens its Fdr and
-    ' Str grids and goes on to the watershed, where the Spatial Analyst check stops it.
+    ' Units U1 (x 0-20) and U2 (x 20-40) beside the folder of the global layers, the edge of U2 (river order 2) below
+    ' U1's: U2's delineation opens its Fdr and Str grids and goes on to the watershed, where the Spatial Analyst check
+    ' stops it. Run by the start in a process of its own (the map's configuration manager outlives a session here).
     <Fact>
     Public Sub GlobalAdjointCatchmentProcessing_DelineatesOnTheUnitsGrids()
         Host.Session.Start()
         Dim dir As String = Config17Tests.Data()
         Dim pnt = esriGeometryType.esriGeometryPoint
         IO.Directory.CreateDirectory(IO.Path.Combine(dir, "global"))
-        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(IO.Path.Combine(dir, "global"))
+        Dim ws As IFeatureWorkspace = Open(IO.Path.Combine(dir, "global"))
         TestData.Layer(ws, "CUPolygon", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 20), 1, "U1"}, {TestData.Square(20, 0, 20), 2, "U2"})
         TestData.Layer(ws, "CUEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "RIVERORDER", "NEXTDOWNID"},
                        {Config17Tests.Line(5, 5, 20, 5), 11, 1, 12}, {Config17Tests.Line(20, 5, 40, 5), 12, 2, -1})
@@ -21,7 +22,7 @@ Public Class Issue29GlobalAdjointTests
         For Each u As Integer In {0, 1}
             Dim unit As String = IO.Path.Combine(dir, "U" & (u + 1))
             IO.Directory.CreateDirectory(IO.Path.Combine(unit, "U" & (u + 1) & ".gdb"))
-            Dim local As IFeatureWorkspace = ArcHydroGPToolsTests.Open(IO.Path.Combine(unit, "U" & (u + 1) & ".gdb"))
+            Dim local As IFeatureWorkspace = Open(IO.Path.Combine(unit, "U" & (u + 1) & ".gdb"))
             TestData.Layer(local, "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "GRIDID"}, {TestData.Square(20 * u, 0, 10), 1, 1}, {TestData.Square(20 * u + 10, 0, 10), 2, 2})
             TestData.Layer(local, "AdjointCatchment", esriGeometryType.esriGeometryPolygon, {"GRIDID"})
             For Each g As String In {"Fdr", "Str"}
@@ -29,7 +30,8 @@ Public Class Issue29GlobalAdjointTests
                                      "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "-9999 -9999" & vbLf & "1 1" & vbLf)
             Next
         Next
-        Dim text As String = String.Join(vbLf, Config17Tests.Run("GlobalAdjointCatchmentProcessing", dir, "{0}\global\CUPolygon.shp", "{0}\global\CUEdge.shp", "{0}\global\CUJunction.shp"))
+        Dim w As String = IO.Path.Combine(dir, "global").Replace("/", "\")
+        Dim text As String = String.Join(vbLf, RunHost("--gp", "GlobalAdjointCatchmentProcessing", w & "\CUPolygon.shp", w & "\CUEdge.shp", w & "\CUJunction.shp"))
         Assert.Contains("The Spatial Analyst extension is not available", text)
     End Sub
 End Class
