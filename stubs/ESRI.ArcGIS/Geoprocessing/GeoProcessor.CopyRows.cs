@@ -105,10 +105,7 @@ namespace ESRI.ArcGIS.Geoprocessing
                 if (i >= 0) map.Add(new KeyValuePair<int, int>(j, i));
             }
             int count = 0;
-            var rows = keys != null ? Records(source, false) : new List<KeyValuePair<IRow, Dictionary<string, object>>>();
-            var cursor = keys != null ? null : source is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : source.Search(null, false);
-            for (var row = cursor?.NextRow(); row != null; row = cursor.NextRow()) rows.Add(new KeyValuePair<IRow, Dictionary<string, object>>(row, null));
-            foreach (var r in rows)
+            foreach (var r in SourceRows(source, keys != null))
             {
                 var v = t.NewValues();
                 v[t.OidIndex] = t.NewOid();
@@ -124,6 +121,17 @@ namespace ESRI.ArcGIS.Geoprocessing
             }
             t.Save();
             return count;
+        }
+
+        /// <summary>The rows of a table, view or layer (its selection where there is one): joined, those Records gives
+        /// with their own and their joined values; else each row alone.</summary>
+        private static List<KeyValuePair<IRow, Dictionary<string, object>>> SourceRows(ITable input, bool joined)
+        {
+            if (joined) return Records(input, false);
+            var rows = new List<KeyValuePair<IRow, Dictionary<string, object>>>();
+            var cursor = input is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : input.Search(null, false);
+            for (var r = cursor.NextRow(); r != null; r = cursor.NextRow()) rows.Add(new KeyValuePair<IRow, Dictionary<string, object>>(r, null));
+            return rows;
         }
 
         private static int ShapeField(ITable table)

@@ -70,13 +70,7 @@ namespace ESRI.ArcGIS.Geoprocessing
             }
             // The rows by their case values, in the order of the values.
             var groups = new SortedDictionary<string, List<object[]>>(StringComparer.Ordinal);
-            var rows = new List<KeyValuePair<IRow, Dictionary<string, object>>>();
-            if (joins.Count > 0) rows = Records(view, false);
-            else
-            {
-                var cursor = input is ESRI.ArcGIS.Carto.IFeatureLayer layer ? (ICursor)layer.Search(null, false) : input.Search(null, false);
-                for (var r = cursor.NextRow(); r != null; r = cursor.NextRow()) rows.Add(new KeyValuePair<IRow, Dictionary<string, object>>(r, null));
-            }
+            var rows = SourceRows(input, joins.Count > 0);
             foreach (var r in rows)
             {
                 // The case values, then the statistics' values.
