@@ -939,7 +939,7 @@ namespace ESRI.PRIREFEN.ApFramework
 				{
 					this.m_XMLinMxd = new XmlDocument();
 				}
-				pNodeRoot = this.AddRootNode(this.m_XMLinMxd, ApConfigWork.K_RootNodeName);
+				pNodeRoot = this.m_XMLinMxd.DocumentElement ?? this.AddRootNode(this.m_XMLinMxd, ApConfigWork.K_RootNodeName);
 				vNoAttributes = null;
 				nodeType = XmlNodeType.Element;
 				pNodeDefault = this.oXMLMgr.CreateNode(ref ApConfigWork.K_DefaultNodeName, ref vNoAttributes, ref nodeType, ref this.m_XMLinMxd);
@@ -1394,7 +1394,7 @@ namespace ESRI.PRIREFEN.ApFramework
 						pNodeAdditionalParams = this.oXMLMgr.GetChildNodeByName(ref pNode, ref ApConfigWork.K_AdditionalParams, ref bDirectChild);
 						if (pNodeAdditionalParams != null)
 						{
-							pApLayer.AdditionalParams = pNodeAdditionalParams.Value;
+							pApLayer.AdditionalParams = pNodeAdditionalParams.InnerText;
 						}
 
 						// The source node is kept so UpdateNode can write changes back into the
@@ -2554,7 +2554,7 @@ namespace ESRI.PRIREFEN.ApFramework
                                         break;
                                     case esriWorkspaceType.esriRemoteDatabaseWorkspace:
                                         iStatus = pProcessor.OutputFeatureLayerMgr(ref pWorkspace, ref oApLayer, pSchemaWorkspace, ref sMsg);
-                                        bUpdateKey = !(iStatus == 0);
+                                        bUpdateKey = (iStatus == 0);
                                         break;
                                     case esriWorkspaceType.esriLocalDatabaseWorkspace:
                                         iStatus = pProcessor.OutputFeatureLayerMgr(ref pWorkspace, ref oApLayer, pSchemaWorkspace, ref sMsg);
@@ -2572,6 +2572,7 @@ namespace ESRI.PRIREFEN.ApFramework
                             }
                             if (!bUpdateKey)
                             {
+                                vOk = false;
                                 return vOk;
                             }
                             // Layer keys are recorded only in geodatabase workspaces, and only for
@@ -2781,7 +2782,7 @@ namespace ESRI.PRIREFEN.ApFramework
                                         break;
                                     case esriWorkspaceType.esriRemoteDatabaseWorkspace:
                                         iStatus = pProcessor.OutputFeatureLayerMgr(ref pWorkspace, ref oApLayer, pSchemaWorkspace, ref this.sMsg);
-                                        bUpdateKey = !(iStatus == 0);
+                                        bUpdateKey = (iStatus == 0);
                                         break;
                                     case esriWorkspaceType.esriLocalDatabaseWorkspace:
                                         iStatus = pProcessor.OutputFeatureLayerMgr(ref pWorkspace, ref oApLayer, pSchemaWorkspace, ref this.sMsg);
@@ -2799,6 +2800,7 @@ namespace ESRI.PRIREFEN.ApFramework
                             }
                             if (!bUpdateKey)
                             {
+                                vOk = false;
                                 return vOk;
                             }
                             if (pWorkspace.Type != esriWorkspaceType.esriFileSystemWorkspace && Operators.CompareString(oApLayer.LayerKey, "", false) != 0)
@@ -3973,9 +3975,10 @@ namespace ESRI.PRIREFEN.ApFramework
                                 pRow.Store();
                             }
                         }
-                        if (vCond && wEdit != null)
+                        if (!vCond && wEdit != null)
                         {
                             wEdit.StopEditing(true);
+                            wEdit = null;
                         }
                     }
                 }
@@ -3997,7 +4000,7 @@ namespace ESRI.PRIREFEN.ApFramework
                 }
                 if (wEdit != null)
                 {
-                    if (vCond)
+                    if (!vCond)
                     {
                         wEdit.StopEditing(true);
                     }
