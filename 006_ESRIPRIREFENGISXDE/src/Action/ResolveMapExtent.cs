@@ -32,6 +32,10 @@ namespace ESRI.PRIREFEN.GISXDE.Action
         private Double m_dMiny;
         private Double m_dMaxx;
         private Double m_dMaxy;
+        private bool m_bMinxSet;
+        private bool m_bMinySet;
+        private bool m_bMaxxSet;
+        private bool m_bMaxySet;
         #endregion
 
         #region Properties
@@ -107,11 +111,10 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                     }
                     catch
                     { }
-                    // Zero serves as "not yet set", so the first value seeds the minimum. A true 0
-                    // seen later is dropped and replaced by the next value: for 0, 5, -2 the
-                    // result is -2, while for 0, 5 it is 5.
-                    if (m_dMinx == 0)
+                    // The first value seen seeds the minimum.
+                    if (!m_bMinxSet)
                         m_dMinx = val;
+                    m_bMinxSet = true;
                     if (val < m_dMinx)
                         m_dMinx = val;
                 }
@@ -130,8 +133,9 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                     }
                     catch
                     { }
-                    if (m_dMiny == 0)
+                    if (!m_bMinySet)
                         m_dMiny = val;
+                    m_bMinySet = true;
                     if (val < m_dMiny)
                         m_dMiny = val;
                 }
@@ -150,9 +154,10 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                     }
                     catch
                     { }
-                    // Same zero-as-unset seeding as the minimums, applied to the maximums.
-                    if (m_dMaxx == 0)
+                    // Same first-value seeding as the minimums, applied to the maximums.
+                    if (!m_bMaxxSet)
                         m_dMaxx = val;
+                    m_bMaxxSet = true;
                     if (val > m_dMaxx)
                         m_dMaxx = val;
                 }
@@ -171,8 +176,9 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                     }
                     catch
                     { }
-                    if (m_dMaxy == 0)
+                    if (!m_bMaxySet)
                         m_dMaxy = val;
+                    m_bMaxySet = true;
                     if (val > m_dMaxy)
                         m_dMaxy = val;
                 }
