@@ -238,6 +238,8 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
          // false. Any exception is reported as a missing-workspace message.
          try
          {
+             this.m_isModelPopulated = false;
+             this.m_GDEWSExports = null;
              this.m_oGXDEExporterConfig = new GXDEExporterConfig(xmlConfig, this.Messages);
              if (!this.m_oGXDEExporterConfig.IsValid)
              {
