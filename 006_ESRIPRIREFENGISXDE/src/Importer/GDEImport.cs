@@ -329,12 +329,12 @@ namespace ESRI.PRIREFEN.GISXDE.Importer
 
                     if (m_IEnvelope != null)
                     {
-                        // ToString uses the current culture, so the style sheet may receive a
-                        // comma as the decimal separator under some locales.
-                        parameters.AddParam("XMin", "", m_IEnvelope.XMin.ToString());
-                        parameters.AddParam("YMin", "", m_IEnvelope.YMin.ToString());
-                        parameters.AddParam("XMax", "", m_IEnvelope.XMax.ToString());
-                        parameters.AddParam("YMax", "", m_IEnvelope.YMax.ToString());
+                        // ToString uses the invariant culture, so the style sheet always receives
+                        // a period as the decimal separator.
+                        parameters.AddParam("XMin", "", m_IEnvelope.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture));
+                        parameters.AddParam("YMin", "", m_IEnvelope.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture));
+                        parameters.AddParam("XMax", "", m_IEnvelope.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture));
+                        parameters.AddParam("YMax", "", m_IEnvelope.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture));
                     }
 
                     // Exactly one of WKID or WKT is passed: WKID when a factory code is set,
