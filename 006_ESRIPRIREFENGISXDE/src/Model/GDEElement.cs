@@ -382,6 +382,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             if (sw == null)
                 return;
 
+        writeRecord:
             // Write header.
             this.WriteHeader(ref sw);
 
@@ -476,7 +477,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                 if (this.Elements[0].DomainValue != null)
                     if (this.Elements[0].DomainValue.XPathIterator != null)
                         if (this.Elements[0].DomainValue.XPathIterator.CurrentPosition < this.Elements[0].DomainValue.XPathIterator.Count)
-                            this.WrtieToXml(sw);
+                            goto writeRecord;
         }
 
         private bool IsThisRootNode(XmlNode nd)
@@ -513,13 +514,13 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                 {
                     sw.Write(" " + childElement.Name);
                     sw.Write("=" + "\"");
-                    // A single-node result writes InnerXml as is. The multi-node branch writes the
+                    // A single-node result writes InnerXml with double quotes escaped. The multi-node branch writes the
                     // next node's value through this.Value, which escapes it and overwrites this
                     // element's own Value.
                     if ((childElement.DomainValue != null) && (childElement.DomainValue.XPathIterator != null) && childElement.DomainValue.XPathIterator.Count == 1)
                     {
                         childElement.DomainValue.XPathIterator.MoveNext();
-                        sw.Write(childElement.DomainValue.XPathIterator.Current.InnerXml);
+                        sw.Write(childElement.DomainValue.XPathIterator.Current.InnerXml.Replace("\"", "&quot;"));
                     }
                     else if ((childElement.DomainValue != null) && (childElement.DomainValue.XPathIterator != null))
                     {
@@ -553,11 +554,10 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         /// </summary>
         internal GDEElements GetSameLevelElements(int iLevel, string sKey)
         {
-            // Descends only through the first child, and the result of that call is discarded;
-            // this element's own Elements are returned. It throws when Elements is empty and the
-            // key does not match.
-            if ((this.Level < iLevel && this.Elements.Count > 0) || this.Key != sKey)
-                this.Elements[0].GetSameLevelElements(iLevel, sKey);
+            // Descends only through the first child and returns the result of that call;
+            // otherwise this element's own Elements are returned.
+            if ((this.Level < iLevel || this.Key != sKey) && this.Elements.Count > 0)
+                return this.Elements[0].GetSameLevelElements(iLevel, sKey);
 
             return this.Elements;
 
