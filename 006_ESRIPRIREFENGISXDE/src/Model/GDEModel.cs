@@ -772,11 +772,11 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                     if (th != null)
                     {
                         GxDEConfig.AddInformativeMessage("Still exporting...");
-                        // Polls until the writer thread leaves Running, so the writer is not
+                        // Polls until the writer thread has ended, so the writer is not
                         // flushed and closed while still in use.
                         do
                         {
-                        } while (th.ThreadState == ThreadState.Running);
+                        } while (th.IsAlive);
                     }
                 
             }
@@ -929,8 +929,8 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         {
             sb = new StringBuilder();
             if (m_dimension == "2D")
-                sb.Append("<Point X=\"" + m_X + "\" Y=\"" + m_Y + "\"/>");
-            else sb.Append("<Point X=\"" + m_X + "\" Y=\"" + m_Y + "\" Z=\"" + m_Z + "\"/>");
+                sb.Append("<Point X=\"" + m_X.ToString(System.Globalization.CultureInfo.InvariantCulture) + "\" Y=\"" + m_Y.ToString(System.Globalization.CultureInfo.InvariantCulture) + "\"/>");
+            else sb.Append("<Point X=\"" + m_X.ToString(System.Globalization.CultureInfo.InvariantCulture) + "\" Y=\"" + m_Y.ToString(System.Globalization.CultureInfo.InvariantCulture) + "\" Z=\"" + m_Z.ToString(System.Globalization.CultureInfo.InvariantCulture) + "\"/>");
             return sb.ToString();
         }
         public string ToXmlAsElements()
