@@ -157,7 +157,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                 sXpath = m_pXPath.Substring(0, pos);
                 // Steps back over "=" for position(), or over "='" for a quoted parameter, so pos
                 // lands just past the name.
-                if (sXpath.IndexOf("position()=") >= 0)
+                if (sXpath.EndsWith("position()="))
                 {
                     pos--;
                 }
