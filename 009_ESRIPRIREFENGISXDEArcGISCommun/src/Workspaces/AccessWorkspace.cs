@@ -18,12 +18,12 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         /// <param name="parameters">Connection parameters</param>
         internal AccessWorkspace(AccessWSCParams parameters)
         {
-            // The exceptions created in these checks are never thrown, so null or invalid
-            // parameters only fail later when they are used.
+            // The exceptions created in these checks are thrown, so null or invalid
+            // parameters fail before they are used.
             if (parameters == null)
-                new System.Exception("Argument is null");
+                throw new System.Exception("Argument is null");
             if (!parameters.IsValid)
-                new System.ApplicationException("Invalid connection parameters");
+                throw new System.ApplicationException("Invalid connection parameters");
 
             try
             {
