@@ -61,13 +61,13 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
         /// <param name="sMDBLocation">Path to MS Access mdb file</param>
         internal AccessWSCParams(string sMDBLocation)
         {
-           // Because these exceptions are never thrown, IsValid is set to true even for a missing
-           // or empty path.
+           // A missing or empty path raises an exception, so IsValid is only set to true for an
+           // existing file.
            if (sMDBLocation == null || sMDBLocation.Length == 0 )
-             new System.Exception("Null or empty argument");
+             throw new System.Exception("Null or empty argument");
 
            if (!System.IO.File.Exists(sMDBLocation))
-             new System.Exception("file is not found");
+             throw new System.Exception("file is not found");
 
            m_IsValid = true;
            m_Type = Enumerations.WorkspaceType.Access;
@@ -105,11 +105,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
         internal CoverageWSCParams(string sCoverageLocation)
         {
             if (sCoverageLocation == null || sCoverageLocation.Length == 0)
-                new System.Exception("Null or empty argument");
+                throw new System.Exception("Null or empty argument");
 
             // A coverage location must be a directory, not a single file.
             if (!System.IO.Directory.Exists(sCoverageLocation))
-                new System.Exception("Directory is not found");
+                throw new System.Exception("Directory is not found");
 
             m_IsValid = true;
             m_Type = Enumerations.WorkspaceType.Coverage;
@@ -146,12 +146,12 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
         internal EntConFileParams(string sSDEConnectionFileLocation)
         {
             if (sSDEConnectionFileLocation == null || sSDEConnectionFileLocation.Length == 0)
-                new System.Exception("Null or empty argument");
+                throw new System.Exception("Null or empty argument");
 
             // An enterprise connection takes a path to a connection file, not to a database
             // folder.
             if (!System.IO.File.Exists(sSDEConnectionFileLocation))
-                new System.Exception("file is not found");
+                throw new System.Exception("file is not found");
 
             m_IsValid = true;
             m_Type = Enumerations.WorkspaceType.Entreprise_Connection_File;
@@ -190,11 +190,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
         internal ShapefileWSCParams(string sShapefileLocation)
         {
             if (sShapefileLocation == null || sShapefileLocation.Length == 0)
-                new System.Exception("Null or empty argument");
+                throw new System.Exception("Null or empty argument");
 
             // A shapefile location must be the containing directory, not the .shp file.
             if (!System.IO.Directory.Exists(sShapefileLocation))
-                new System.Exception("Directory is not found");
+                throw new System.Exception("Directory is not found");
 
             m_IsValid = true;
             m_Type = Enumerations.WorkspaceType.Shapefile;
@@ -232,10 +232,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
         internal GDBWSParams(string sGDBLocation)
         {
             if (sGDBLocation == null || sGDBLocation.Length == 0)
-                new System.Exception("Null or empty argument");
+                throw new System.Exception("Null or empty argument");
 
             // A file geodatabase is a directory, so it is checked with Directory.Exists, not
-            // File.Exists.
+            // File.Exists. A missing folder is not refused: an import names the geodatabase that
+            // WSFactory.Create makes at this path.
             if (!System.IO.Directory.Exists(sGDBLocation))
                 new System.Exception("file is not found");
 
