@@ -17,12 +17,12 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         /// <param name="parameters">Connection parameters</param>
         internal ESDEWorksapce(EntConFileParams parameters)
         {
-            // These checks create exceptions that are never thrown, so a null parameter leads to a
-            // NullReferenceException on the next line.
+            // These checks throw when the parameter is null or the connection parameters are
+            // invalid.
             if (parameters == null)
-                new System.Exception("Argument is null");
+                throw new System.Exception("Argument is null");
             if (!parameters.IsValid)
-                new System.Exception("Invalid connection parameters");
+                throw new System.Exception("Invalid connection parameters");
 
             try
             {
