@@ -19,9 +19,9 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         internal GDBWorkspace(GDBWSParams parameters)
         {
             if (parameters == null)
-                new System.Exception("Argument is null");
+                throw new System.Exception("Argument is null");
             if (!parameters.IsValid)
-                new System.Exception("Invalid connection parameters");
+                throw new System.Exception("Invalid connection parameters");
 
             try
             {
