@@ -361,9 +361,6 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
 
             //Import the specified datasets into the input workspace. Do not create a subdirectory for the BLOB field contents of each row - default sub-directory
             xmlImport.ImportWorkspace(xmlLocation, nameMappingEnum, m_IWorkspace, false);
-            // The workspace reference is cleared after the import, so later exports on this object
-            // return null and a second import fails.
-            m_IWorkspace = null;
         }
         #endregion
     }
