@@ -798,9 +798,9 @@ Partial Public Class ApProgworkMgr
             If Me.m_XMLinMxd Is Nothing Then
                 Me.m_XMLinMxd = New System.Xml.XmlDocument
             End If
-            ' An XmlDocument holds one document element, so this expects m_XMLinMxd to have no
-            ' root yet.
-            Dim pRootNode As Xml.XmlNode = Me.AddRootNode(Me.m_XMLinMxd, ApConfigWork.K_RootNodeName)
+            ' An XmlDocument holds one document element: a loaded document keeps its root, and the
+            ' defaults go under it.
+            Dim pRootNode As Xml.XmlNode = If(Me.m_XMLinMxd.DocumentElement, Me.AddRootNode(Me.m_XMLinMxd, ApConfigWork.K_RootNodeName))
 
             'Add the ApConfig node
             pNode1 = Me.oXMLMgr.CreateNode(ApConfigWork.K_DefaultNodeName, , Xml.XmlNodeType.Element, Me.m_XMLinMxd)
@@ -1088,7 +1088,7 @@ Partial Public Class ApProgworkMgr
                         End If
                         pNodeAdditionalParams = Me.oXMLMgr.GetChildNodeByName(pXmlNode, ApConfigWork.K_AdditionalParams)
                         If Not pNodeAdditionalParams Is Nothing Then
-                            oApLayer.AdditionalParams = pNodeAdditionalParams.Value
+                            oApLayer.AdditionalParams = pNodeAdditionalParams.InnerText
                         End If
 
                         oApLayer.XMLNode = pXmlNode
@@ -2226,10 +2226,12 @@ Partial Public Class ApProgworkMgr
                         If pWorkspace Is Nothing Then
                             bOK = False
                         Else
+                            bOK = False
                             If oApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                                 ' Creation depends on the workspace type. Shapefile folders,
                                 ' remote geodatabases and local geodatabases each have their own
-                                ' processor call. GoTo OK leaves the Try block with bOK unchanged.
+                                ' processor call. A failed call (nonzero, or True for a table)
+                                ' leaves with GoTo OK and the bOK False set before the calls.
                                 Select Case pWorkspace.Type
                                     Case esriWorkspaceType.esriFileSystemWorkspace
                                         If pProcessor.OutputShapefileMgr(pWorkspace, oApLayer, sErrorMsg) Then
@@ -2240,7 +2242,6 @@ Partial Public Class ApProgworkMgr
 
                                     Case esriWorkspaceType.esriRemoteDatabaseWorkspace
                                         If pProcessor.OutputFeatureLayerMgr(pWorkspace, oApLayer, pSchemaWorkspace, sErrorMsg) Then
-                                        Else
                                             GoTo OK
                                         End If
                                     Case esriWorkspaceType.esriLocalDatabaseWorkspace
@@ -2442,6 +2443,7 @@ OK:
                         If pWorkspace Is Nothing Then
                             bOK = False
                         Else
+                            bOK = False
                             If oApLayer.LayerType = ApLayer.ApLayerType.FeatureLayer Then
                                 Select Case pWorkspace.Type
                                     Case esriWorkspaceType.esriFileSystemWorkspace
@@ -2453,7 +2455,6 @@ OK:
 
                                     Case esriWorkspaceType.esriRemoteDatabaseWorkspace
                                         If pProcessor.OutputFeatureLayerMgr(pWorkspace, oApLayer, pSchemaWorkspace, sMsg) Then
-                                        Else
                                             GoTo OK
                                         End If
                                     Case esriWorkspaceType.esriLocalDatabaseWorkspace

@@ -108,6 +108,30 @@ Public Class ApFrameworkTests
     End Sub
 
     <Fact>
+    Public Sub SideFileWithoutDefaultConfig_GetsTheDefaultsUnderItsOwnRoot_AndKeepsItsApplicationConfig()
+        Dim dir As String = NewFolder()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "flood.xml"),
+            "<FrameworkConfig TagName='FrameworkConfig'>" & String.Format(HydroConfigXml, dir) & "</FrameworkConfig>")
+        Dim mgr As ApProgworkMgr = StartManager(dir)
+
+        Assert.Equal("0", mgr.GetProgramParam("DefaultConfig", "ApDebug"))
+        Assert.Equal(dir, mgr.GetVectorLocation("HydroConfig"))
+    End Sub
+
+    <Fact>
+    Public Sub ALayerDefinitionsAdditionalParamsElement_ReachesTheLayersParameters()
+        Dim dir As String = NewFolder()
+        Dim mgr As ApProgworkMgr = StartManager(dir)
+        Dim appConfig As String = IO.Path.Combine(dir, "hydroconfig.xml")
+        IO.File.WriteAllText(appConfig, String.Format(HydroConfigXml, dir).Replace("LayerType='0' />",
+            "LayerType='0'><AdditionalParams>USEINDEXLAYER=1</AdditionalParams></ApLayer>"))
+        mgr.LoadXml(appConfig)
+
+        Dim layer As ApLayer = mgr.GetApLayersViaPath("FrameworkConfig/HydroConfig/TemplateView/ApLayers")("Catchment")
+        Assert.Equal("1", layer.GetAdditionalParams("", ";", "=", False).GetValueString("USEINDEXLAYER", ""))
+    End Sub
+
+    <Fact>
     Public Sub GetApLayersByCollection_BindsTheShapefileLayerOfTheMap_AndChecksItsFields()
         Dim dir As String = NewFolder()
         Dim mgr As ApProgworkMgr = StartManager(dir)
@@ -137,6 +161,30 @@ Public Class ApFrameworkTests
             Assert.Contains(w.Seen, Function(d) d.Title = "Catchment input" AndAlso d.Text.Contains("Catchment"))
         End Using
         Assert.IsType(Of ApError)(result.GetValue(1))
+    End Sub
+
+    <Fact>
+    Public Sub GetApLayersByCollection_AnOutputTableThatCannotBePrepared_OpensTheInputForm()
+        Dim dir As String = NewFolder()
+        Dim mgr As ApProgworkMgr = StartManager(dir)
+        mgr.LoadXml(WriteHydroConfig(dir, dir))
+        ' An edit session is open; the output table manager asks to save it, and Cancel stops it.
+        Dim editor As New ESRI.ArcGIS.Editor.Editor
+        AppRef.AddExtension(editor, "esriEditor.Editor")
+        editor.StartEditing(Nothing)
+
+        Dim layers As New ApLayers
+        Dim output As ApLayer = layers.Create("Outlets", False, ApLayer.ApLayerType.TableLayer, ApLayer.ApLayerCreation.E_CanCreateOrAppendSilent)
+        layers.Add(output, output.TagName)
+        Dim params As New dCollection
+        params.Add("HydroConfig", ApConfigWork.K_ConfigNodeName)
+        params.Add("Outlets output", ApConfigWork.K_Title)
+        params.Add("0", ApConfigWork.K_Verify)
+        Using w As New Host.DialogWatcher With {.PressDefaultButton = False}
+            mgr.GetApLayersByCollection(layers, params)
+            Assert.Contains(w.Seen, Function(d) d.Text.Contains("Save the Edits?"))
+            Assert.Contains(w.Seen, Function(d) d.Title = "Outlets output")
+        End Using
     End Sub
 
     <Fact>
