@@ -939,14 +939,14 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             sb.Append("<Point>");
             if (m_dimension == "2D")
             {
-                sb.Append("<X>" + m_X + "</X>");
-                sb.Append("<Y>" + m_Y + "</Y>");
+                sb.Append("<X>" + m_X.ToString(System.Globalization.CultureInfo.InvariantCulture) + "</X>");
+                sb.Append("<Y>" + m_Y.ToString(System.Globalization.CultureInfo.InvariantCulture) + "</Y>");
             }
             else
             {
-                sb.Append("<X>" + m_X + "</X>");
-                sb.Append("<Y>" + m_Y + "</Y>");
-                sb.Append("<Z>" + m_Z + "</Z>");
+                sb.Append("<X>" + m_X.ToString(System.Globalization.CultureInfo.InvariantCulture) + "</X>");
+                sb.Append("<Y>" + m_Y.ToString(System.Globalization.CultureInfo.InvariantCulture) + "</Y>");
+                sb.Append("<Z>" + m_Z.ToString(System.Globalization.CultureInfo.InvariantCulture) + "</Z>");
             }
             sb.Append("</Point>");
             return sb.ToString();
