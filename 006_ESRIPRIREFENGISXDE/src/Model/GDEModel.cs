@@ -845,7 +845,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                         GxDEConfig.AddInformativeMessage("Still exporting...");
                         do
                         {
-                        } while (th.ThreadState == ThreadState.Running); 
+                        } while (th.IsAlive); 
                     }
                 }
                 catch (Exception exception)
