@@ -32,7 +32,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
                    return (Workspace)gdbWs;
                case  Enumerations.WorkspaceType.Entreprise_Connection_File:
                    EntConFileParams EntconFile = (EntConFileParams)WSConnParams;
-                   ESDEWorksapce ESDEWs1 = new ESDEWorksapce(EntconFile);
+                   ESDEWorkspace ESDEWs1 = new ESDEWorkspace(EntconFile);
                    return (Workspace)ESDEWs1;
                default:
                    return null;

@@ -11,11 +11,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
    /// <summary>
     /// Represents an enterprise SDE workspace opened from a connection file
     /// </summary>
-    class ESDEWorksapce : Workspace
+    class ESDEWorkspace : Workspace
     {
         /// <summary>Constructor</summary>
         /// <param name="parameters">Connection parameters</param>
-        internal ESDEWorksapce(EntConFileParams parameters)
+        internal ESDEWorkspace(EntConFileParams parameters)
         {
             // These checks throw when the parameter is null or the connection parameters are
             // invalid.
