@@ -105,7 +105,7 @@ namespace GISXDE.Tests
                 Assert.Equal("Bad argument value", Assert.Throws<Exception>(() => importer.Import("", WSConnectionParamsFactory.getGDBWorkspaceConnection(d.Source))).Message);
 
                 Assert.Equal("Unknown Workspace Type", Assert.Throws<ApplicationException>(() => new GDEWorkspace(new UnknownParams(), "w")).Message);
-                Assert.Equal("Unable to create a Workspace", Assert.Throws<Exception>(() => new GDEWorkspace(WSConnectionParamsFactory.getShapfileConnection(d.Dir), "w")).Message);
+                Assert.Equal("Unable to create a Workspace", Assert.Throws<Exception>(() => new GDEWorkspace(WSConnectionParamsFactory.getShapefileConnection(d.Dir), "w")).Message);
             }
         }
     }

@@ -127,7 +127,7 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
             {
                 m_Type = GDEWorkspaceType.Shapefile;
                 string path = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.ShapefilePathAttrName);
-                m_WSConnParams = WSConnectionParamsFactory.getShapfileConnection(path);
+                m_WSConnParams = WSConnectionParamsFactory.getShapefileConnection(path);
             }
             else if (nodeName == GXDEConstants.ConfigXmlSchema.EntrepriseSdeGDBNodeName)
             {
