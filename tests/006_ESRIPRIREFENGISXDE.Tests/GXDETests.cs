@@ -30,7 +30,7 @@ namespace GISXDE.Tests
             {
                 GDEExporter exporter = new GXDE().newGDEExporter();
                 exporter.LoadConfigurationPath(d.Config);
-                Assert.True(exporter.IsIntialized, Msgs(exporter.Messages));
+                Assert.True(exporter.IsInitialized, Msgs(exporter.Messages));
                 string outFile = Path.Combine(d.Dir, "out.xml");
                 Assert.True(exporter.Export(outFile), Msgs(exporter.Messages));
 
@@ -75,7 +75,7 @@ namespace GISXDE.Tests
 
                 File.WriteAllText(d.Config, File.ReadAllText(d.Config).Replace("<ROOT Name='GXDEDATA'>", "<ROOT>"));
                 exporter.LoadConfigurationPath(d.Config);
-                Assert.False(exporter.IsIntialized);
+                Assert.False(exporter.IsInitialized);
                 Assert.Contains(exporter.Messages, m => m.Type == GDEMessageType.Error && m.Message == "GXDE Configuration file is not valid");
 
                 string xsl = Path.Combine(d.Dir, "t.xsl");

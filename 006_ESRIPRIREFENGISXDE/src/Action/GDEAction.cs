@@ -42,7 +42,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
         /// first and only then the given shape type. Returns an empty string when neither lookup
         /// yields exactly one node, so zero or several matches count as not found.
         /// </summary>
-        internal static String RetreivePropertyXpath(String dataProperty, String dataSource, String dataType, String shapeType, XmlDocument Properties)
+        internal static String RetrievePropertyXpath(String dataProperty, String dataSource, String dataType, String shapeType, XmlDocument Properties)
         {
             String xPath = "";                       
             GXDEConstants.PropertyXpaths propXpath=new GXDEConstants.PropertyXpaths();

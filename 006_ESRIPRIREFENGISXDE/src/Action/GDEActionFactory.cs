@@ -10,7 +10,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
         /// Builds the action named by the label, matched without regard to case. Returns null for a
         /// null workspace or any label other than "fieldname" or "mapextent".
         /// </summary>
-        internal static GDEAction newGDEAcion(GDEWorkspace gdeWS, String label)
+        internal static GDEAction newGDEAction(GDEWorkspace gdeWS, String label)
         {
             if (gdeWS == null)
                 return null;

@@ -96,7 +96,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                 || fieldName==null ||fieldName.Length==0
                 ||datasetName==null || datasetName.Length ==0)
                 return null;
-            String xPathForFldValues = GDEAction.RetreivePropertyXpath("Name", "Fields", "Data", "All", wsProperties);
+            String xPathForFldValues = GDEAction.RetrievePropertyXpath("Name", "Fields", "Data", "All", wsProperties);
             GDEPropertyXPath fldValsXpath = new GDEPropertyXPath(xPathForFldValues);
             // The configured XPath is expected to carry the dataset name as its first parameter.
             String paramNameDSN = fldValsXpath.GetParameterName(1);

@@ -71,7 +71,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         GDEDomainValue m_DomainValue;
 
         GDEElement m_GDEEParent;
-        XmlDocument m_XmlWorkpace;
+        XmlDocument m_XmlWorkspace;
         XPathDocument m_XPathDocument;
         XPathNavigator m_XPathNavigator;
         XmlNamespaceManager m_XmlNSManager;
@@ -146,7 +146,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                     if (pStringTest == GXDEConstants.ConfigXmlSchema.ElementAttrDataLocation.ToLower())
                         m_sDataLocation = attr.Value;
 
-                    if (pStringTest == GXDEConstants.ConfigXmlSchema.ELementAttrTarget.ToLower())
+                    if (pStringTest == GXDEConstants.ConfigXmlSchema.ElementAttrTarget.ToLower())
                         m_sTarget = attr.Value;
 
                     if (pStringTest == GXDEConstants.ConfigXmlSchema.ElementAttrEntries.ToLower())
@@ -297,8 +297,8 @@ namespace ESRI.PRIREFEN.GISXDE.Model
 
         internal XmlDocument XmlWorkspace
         {
-            get { return m_XmlWorkpace; }
-            set { m_XmlWorkpace = value; }
+            get { return m_XmlWorkspace; }
+            set { m_XmlWorkspace = value; }
         }
 
         internal XPathDocument WSXPathDocument
@@ -312,7 +312,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
 
         /// <summary>
         /// The namespace manager is rebuilt from the new navigator's NameTable on every set, so the
-        /// esri, xsi and xs prefixes are available to XPath queries in WrtieToXml; assigning null
+        /// esri, xsi and xs prefixes are available to XPath queries in WriteToXml; assigning null
         /// throws here.
         /// </summary>
         internal XPathNavigator WSXPathNavigator
@@ -376,7 +376,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         /// again while its first child's iterator still has nodes left, so each pass emits one more
         /// record.
         /// </summary>
-        public void WrtieToXml(object obj)
+        public void WriteToXml(object obj)
         {
             StreamWriter sw = (StreamWriter)obj;
             if (sw == null)
@@ -456,7 +456,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             {
                 // Level up to the children of this element
                 foreach (GDEElement gdeElement in this.Elements)
-                    gdeElement.WrtieToXml(sw);
+                    gdeElement.WriteToXml(sw);
             }
 
             // Write the node footer

@@ -62,7 +62,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             get { return m_oGXDEConfig; }
         }
 
-        public GDEWorkspaces GDEWorksapces
+        public GDEWorkspaces GDEWorkspaces
         {
             get { return m_oGDEWkspaces; }
             // A null assignment is ignored, so the collection is never null.
@@ -73,7 +73,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         /// The level is the number of '/' in the key, e.g. "/a/b/c" gives 3 and "/a" gives 1. A
         /// null or empty key gives -1.
         /// </summary>
-        private int RetreiveLevel(string sNodeXpath)
+        private int RetrieveLevel(string sNodeXpath)
         {
             if (sNodeXpath == null || sNodeXpath.Length == 0) return -1;
             System.Text.RegularExpressions.Regex regex = new System.Text.RegularExpressions.Regex("/");
@@ -123,7 +123,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                 // element's key and as the source of its level and parent key.
                 string sNodeXpath = node.InnerText;
                 XmlNode nodeXmlConfig = m_oGXDEConfig.Configuration.SelectSingleNode(sNodeXpath);
-                int iElementLevel = RetreiveLevel(sNodeXpath);
+                int iElementLevel = RetrieveLevel(sNodeXpath);
                 GDEElement gdeElt = new GDEElement(nodeXmlConfig);
                 gdeElt.Level = iElementLevel;
                 gdeElt.Key = sNodeXpath;
@@ -304,18 +304,18 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             }
 
         }
-        private string RetreivePropertyXpath(GDEElement GDEElt)
+        private string RetrievePropertyXpath(GDEElement GDEElt)
         {
             if (GDEElt == null) return "";
             // Any origin other than Data is treated as Schema. Every shape other than Point or
             // Polyline, including Unknown, is queried as Polygon.
             string dataType = GDEElt.Origin == GDEElementCategory.Data ? "Data" : "Schema";
             string shapeType = GDEElt.ShapeType == GDEShapeType.Point ? "Point" : (GDEElt.ShapeType == GDEShapeType.Polyline ? "Polyline" : "Polygon");
-            return RetreivePropertyXpath(GDEElt.DataProperty, GDEElt.DataSource, dataType, shapeType);
+            return RetrievePropertyXpath(GDEElt.DataProperty, GDEElt.DataSource, dataType, shapeType);
         }
-        private string RetreivePropertyXpath(string dataProperty, string dataSource, string dataType, string shapeType)
+        private string RetrievePropertyXpath(string dataProperty, string dataSource, string dataType, string shapeType)
         {
-            return GDEAction.RetreivePropertyXpath(dataProperty, dataSource, dataType, shapeType, m_oGXDEConfig.Properties);
+            return GDEAction.RetrievePropertyXpath(dataProperty, dataSource, dataType, shapeType, m_oGXDEConfig.Properties);
         }
         private void SetShapeType(GDEElement GDEElt)
         {
@@ -325,7 +325,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             if (GDEElt.DatasetName != "" && GDEElt.WSXPathDocument != null)
             {
                 // Parameter 1 of the schema query receives the dataset name.
-                string xpath = RetreivePropertyXpath("ShapeType", "DataElement", "Schema", "All");
+                string xpath = RetrievePropertyXpath("ShapeType", "DataElement", "Schema", "All");
                 GDEPropertyXPath gdePropXpath = new GDEPropertyXPath(xpath);
                 string param_name = gdePropXpath.GetParameterName(1);
                 gdePropXpath.SetParameterValue(param_name, GDEElt.DatasetName);
@@ -378,7 +378,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             if (GDEElt.DataProperty != "")
             {
                 string sPropXpath = "";
-                sPropXpath = RetreivePropertyXpath(GDEElt);
+                sPropXpath = RetrievePropertyXpath(GDEElt);
                 GDEPropertyXPath gdePropXpath = new GDEPropertyXPath(sPropXpath);
                 // The "gdeaction" test ignores case. An action element is processed even when its
                 // XPath has no parameters.
@@ -392,7 +392,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                     {
                         //The GDEElt need to have a IdentityValue
                         GDEWorkspace gdeWksp = m_oGDEWkspaces.Find(GDEElt.DataLocation);
-                        GDEAction gdeAction = GDEActionFactory.newGDEAcion(gdeWksp,GDEElt.Identity);
+                        GDEAction gdeAction = GDEActionFactory.newGDEAction(gdeWksp,GDEElt.Identity);
                         if (gdeAction != null)
                         {
                             /*When the parent has an GDEDataProperty equal to Action, the parent will contains a list
@@ -528,7 +528,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             // Index 0 puts the virtual sibling ahead of the element's other siblings.
             GDEElt.Parent.Elements.Insert(0, gdeVirtEle); //add the virtual element as the first element
             string sPropXpath = "";
-            sPropXpath = RetreivePropertyXpath(gdeVirtEle);
+            sPropXpath = RetrievePropertyXpath(gdeVirtEle);
             GDEPropertyXPath gdePropXpath = new GDEPropertyXPath(sPropXpath);
             gdePropXpath.SetParameterValue("DatasetName", gdeVirtEle.DatasetName);
             gdePropXpath.SetParameterValue("position()", gdeVirtEle.IdentityValue);
@@ -589,7 +589,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             // An invalid or missing configuration leaves the model without a root. The later
             // processing and writing need that root.
             if (m_oGXDEConfig == null || !m_oGXDEConfig.IsValid) return;
-            //Retreive the workspace node
+            //Retrieve the workspace node
             nodelstWS = m_oGXDEConfig.Configuration.GetElementsByTagName(GXDEConstants.ConfigXmlSchema.WorkspaceNodeName);
 
                 BuildWorkspaces(nodelstWS);
@@ -711,7 +711,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             // written.
             if (s == null) return "";
             System.IO.StreamWriter sw = new System.IO.StreamWriter(s);
-            m_Model.WrtieToXml(sw);
+            m_Model.WriteToXml(sw);
             sw.Flush();
             sw.Close();
             return sFileName;
@@ -754,14 +754,14 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                        // First try a thread with the large stack. If that cannot be created or
                        // started, fall back to the default stack size. If that also fails, nothing
                        // is written, yet the file is still created and closed.
-                       th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml), StackSize);
+                       th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml), StackSize);
                        th.Start(sw);
                    }
                    catch            
                    {
                         try
                         {
-                             th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml));
+                             th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml));
                             th.Start(sw);
                         }
                         catch
@@ -825,14 +825,14 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                     Thread th; 
                     try
                     {
-                        th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml), StackSize);
+                        th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml), StackSize);
                         th.Start(sw);
                     }
                     catch            
                     {
                         try
                         {
-                            th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml));
+                            th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml));
                             th.Start(sw);
                         }
                         catch

@@ -123,7 +123,7 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
                 string accessDB = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.CoverageNodeName);
                 m_WSConnParams = WSConnectionParamsFactory.getCoverageConnection(accessDB);
             }
-            else  if (nodeName == GXDEConstants.ConfigXmlSchema.ShapfileNodeName)
+            else  if (nodeName == GXDEConstants.ConfigXmlSchema.ShapefileNodeName)
             {
                 m_Type = GDEWorkspaceType.Shapefile;
                 string path = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.ShapefilePathAttrName);
