@@ -102,8 +102,8 @@ namespace ESRI.PRIREFEN.GISXDE.Action
             String paramNameDSN = fldValsXpath.GetParameterName(1);
             fldValsXpath.SetParameterValue(paramNameDSN, datasetName);
             XPathNodeIterator fldValsXpthNI = GDEAction.ProcessPropertyXpath(wsXPathNavigator, fldValsXpath);
-            int res = 0;
-            Boolean resB = false;
+            int position = 0;
+            Boolean found = false;
             while (fldValsXpthNI != null && fldValsXpthNI.MoveNext())
             {
                 String fldName = fldValsXpthNI.Current.Value;
@@ -111,22 +111,22 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                 {
                     // Nodes are counted before the comparison, so the match's own slot is
                     // included: a field third in the list gives 3.
-                    res++;
+                    position++;
                     if (fldName == fieldName)
                     {
-                        resB = true;
+                        found = true;
                         break;
                     }
                 }
             }
-            if (resB && fldValsXpthNI != null)
+            if (found && fldValsXpthNI != null)
             {
                 new GDEDomainValue(fldValsXpath, fldValsXpthNI);
                 param = new GDEParameter();
                 param.Direction = GDEParameterDirection.output;
                 // Named "position()" so that an XPath template can substitute the result directly.
                 param.Name = "position()";
-                param.Value = res.ToString();
+                param.Value = position.ToString();
                 parameters.Add(param);
             }
             return parameters;

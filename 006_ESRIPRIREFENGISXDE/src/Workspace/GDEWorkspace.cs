@@ -120,8 +120,8 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
                 // The coverage node is typed Geodatabase here, unlike the other constructor, and
                 // its attribute is read by the node name.
                 m_Type = GDEWorkspaceType.Geodatabase;
-                string accessDB = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.CoverageNodeName);
-                m_WSConnParams = WSConnectionParamsFactory.getCoverageConnection(accessDB);
+                string coveragePath = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.CoverageNodeName);
+                m_WSConnParams = WSConnectionParamsFactory.getCoverageConnection(coveragePath);
             }
             else  if (nodeName == GXDEConstants.ConfigXmlSchema.ShapefileNodeName)
             {

@@ -25,9 +25,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
 
             try
             {
-                // Despite its name, this method takes a folder path and builds the property set
-                // internally.
-                IWorkspace = FileGdbWorkspaceFromPropertySet(parameters.Location);
+                IWorkspace = FileGdbWorkspaceFromPath(parameters.Location);
             }
             catch (Exception ex)
             {
@@ -39,7 +37,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         /// <summary>Creates an instance of the IWorkspace from a file geodatabase workspace</summary>
         /// <param name="database">Path to the file geodatabase folder</param>
         /// <returns>An IWorkspace object instance</returns>
-        private IWorkspace FileGdbWorkspaceFromPropertySet(string database)
+        private IWorkspace FileGdbWorkspaceFromPath(string database)
         {
             IPropertySet propertySet = new PropertySetClass();
             // The DATABASE property holds the path to the file geodatabase folder.
