@@ -84,7 +84,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
             try
             {
                 XmlNamespaceManager nsmgr = new XmlNamespaceManager(wsXPathNavigator.NameTable);
-                nsmgr.AddNamespace("esri", "http://www.esri.com/schemas/ArcGIS/9.3");
+                nsmgr.AddNamespace("esri", GXDEConstants.XMLNameSpace.esriNS);
                 // The cast assumes the expression returns a number, such as count(); a node-set or
                 // string result throws and falls through to 0.
                 Double i = (Double)wsXPathNavigator.Evaluate(gdePropXpath.XPath, nsmgr);
@@ -109,7 +109,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
             try
             {  
                 XmlNamespaceManager nsmgr = new XmlNamespaceManager(wsXPathNavigator.NameTable);
-                nsmgr.AddNamespace("esri", "http://www.esri.com/schemas/ArcGIS/9.3");
+                nsmgr.AddNamespace("esri", GXDEConstants.XMLNameSpace.esriNS);
                 XPathNodeIterator resNI = wsXPathNavigator.Select(gdePropXpath.XPath, nsmgr);
                 return resNI;
             }

@@ -33,7 +33,7 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
       /// Thread stack size in bytes handed to the model; it has to be set before LoadConfiguration,
       /// since that is when the value is copied into the model.
       /// </summary>
-      private int m_ThreadStackSize = 80000000; // default size 
+      private int m_ThreadStackSize = GXDEConstants.ExportThreadDefaultStackSize; // default size 
 
       /// <summary>
       /// Constructor

@@ -22,7 +22,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         /// Stack size in bytes, about 80 MB, for the thread that writes the model. Both
         /// Serialize(string) and SerializeTo pass it when they create that thread.
         /// </summary>
-        private int m_ThreadStackSize = 80000000;//Needs to be run in a thread because of the recursion to big for Longhorn machines
+        private int m_ThreadStackSize = GXDEConstants.ExportThreadDefaultStackSize;//Needs to be run in a thread because of the recursion to big for Longhorn machines
         private GDEWorkspaces m_oGDEWkspaces = new GDEWorkspaces();
         private Collection<GXDEDataset> m_oDatasets = new Collection<GXDEDataset>();
         internal GDEModel(GXDEExporterConfig oGXDEConfig)
@@ -1031,11 +1031,11 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                 // The esri and xsi namespace declarations are added to the root before ArcObjects
                 // deserialises the geometry.
                 XmlAttribute documentElementNs = aoDoc.CreateAttribute("xmlns", "esri", "http://www.w3.org/2000/xmlns/");
-                documentElementNs.Value = "http://www.esri.com/schemas/ArcGIS/9.3";
+                documentElementNs.Value = GXDEConstants.XMLNameSpace.esriNS;
                 newDocumentElement.Attributes.Append(documentElementNs);
 
                 documentElementNs = aoDoc.CreateAttribute("xmlns", "xsi", "http://www.w3.org/2000/xmlns/");
-                documentElementNs.Value = "http://www.w3.org/2001/XMLSchema-instance";
+                documentElementNs.Value = GXDEConstants.XMLNameSpace.xsiNS;
                 newDocumentElement.Attributes.Append(documentElementNs);
                 
                 ESRI.ArcGIS.Geometry.IGeometry geom = ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.WSFactory.DeserializeAO(aoDoc.OuterXml);
