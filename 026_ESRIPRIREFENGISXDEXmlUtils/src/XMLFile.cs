@@ -91,7 +91,6 @@ namespace ESRI.PRIREFEN.GISXDE.XmlUtils
             {
                 xmlContents = null;
                 msLastError = "Exception: " + e.InnerException;
-                xmlContents = null;
                 throw new Exception(msLastError, e);
             }
 

@@ -63,10 +63,9 @@ namespace ESRI.PRIREFEN.GISXDE.XmlUtils
 				return false;
 			}	
 
-			string val = "";
 			// The cast assumes the parameter was stored as a string, which is true when it was
 			// added through AddParam. An empty string value counts as absent.
-			val = (string)mArgs.GetParam(paramName, namespaceURI);
+			string val = (string)mArgs.GetParam(paramName, namespaceURI);
 			return (val != null && val.Length > 0);
 		}
 

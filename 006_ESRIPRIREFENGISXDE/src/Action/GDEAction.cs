@@ -110,8 +110,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
             {  
                 XmlNamespaceManager nsmgr = new XmlNamespaceManager(wsXPathNavigator.NameTable);
                 nsmgr.AddNamespace("esri", GXDEConstants.XMLNameSpace.esriNS);
-                XPathNodeIterator resNI = wsXPathNavigator.Select(gdePropXpath.XPath, nsmgr);
-                return resNI;
+                return wsXPathNavigator.Select(gdePropXpath.XPath, nsmgr);
             }
             catch { }
             return null;

@@ -16,7 +16,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                 if (param.Name == name)
                     return param;           
             }
-            return null; ;
+            return null;
         }
         /// <summary>
         /// Lets a caller pick an action's result even when an input parameter shares the same name.
@@ -29,7 +29,7 @@ namespace ESRI.PRIREFEN.GISXDE.Action
                     param.Direction==GDEParameterDirection.output)
                     return param;   
             }
-            return null; ;
+            return null;
         }
     }
 }

@@ -356,9 +356,8 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                 if (gdeElt1 == null)
                     return this.getParentXpath(gdeElt);
 
-                GDEElement gdeElt2 = gdeElt1;
-                if (gdeElt2.DataProperty != "" && gdeElt2.DomainValue != null && gdeElt2.DomainValue.XPathIterator != null)
-                    return gdeElt2.DomainValue.XPathIterator;
+                if (gdeElt1.DataProperty != "" && gdeElt1.DomainValue != null && gdeElt1.DomainValue.XPathIterator != null)
+                    return gdeElt1.DomainValue.XPathIterator;
                 else
                     return this.getParentXpath(gdeElt);
 
@@ -433,8 +432,6 @@ namespace ESRI.PRIREFEN.GISXDE.Model
 
                             // Select the geometry node given the GDEShapeType
                             GDEPoints points = new GDEPoints(this.ShapeType, nodeIt);
-
-                            StringBuilder stringBuilder = new StringBuilder();
                             foreach (GDEPoint point in points)
                             {
                                 if (this.Serializable)

@@ -377,8 +377,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         {
             if (GDEElt.DataProperty != "")
             {
-                string sPropXpath = "";
-                sPropXpath = RetrievePropertyXpath(GDEElt);
+                string sPropXpath = RetrievePropertyXpath(GDEElt);
                 GDEPropertyXPath gdePropXpath = new GDEPropertyXPath(sPropXpath);
                 // The "gdeaction" test ignores case. An action element is processed even when its
                 // XPath has no parameters.
@@ -527,8 +526,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             gdeVirtEle.Parent = GDEElt.Parent;
             // Index 0 puts the virtual sibling ahead of the element's other siblings.
             GDEElt.Parent.Elements.Insert(0, gdeVirtEle); //add the virtual element as the first element
-            string sPropXpath = "";
-            sPropXpath = RetrievePropertyXpath(gdeVirtEle);
+            string sPropXpath = RetrievePropertyXpath(gdeVirtEle);
             GDEPropertyXPath gdePropXpath = new GDEPropertyXPath(sPropXpath);
             gdePropXpath.SetParameterValue("DatasetName", gdeVirtEle.DatasetName);
             gdePropXpath.SetParameterValue("position()", gdeVirtEle.IdentityValue);
@@ -801,8 +799,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         /// </summary>
         public void SerializeTo(System.IO.FileStream s)
         {
-            string msg = "Starting to export GIS data from geodatabase";
-            GxDEConfig.AddInformativeMessage(msg);
+            GxDEConfig.AddInformativeMessage("Starting to export GIS data from geodatabase");
             StreamWriter sw = null;
             try
             {

@@ -251,9 +251,6 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
                 pEnumNamesEdit.Add(datasetName);
             }
 
-            IDataset dataset = (IDataset)m_Workspace.IWorkspace;
-            IName datasetFullName = dataset.FullName;
-            
             IEnumName pEnumName = (IEnumName)pEnumNamesEdit;
 
             m_Workspace.ExportDatasets(pEnumName, ref xmlDoc);
@@ -276,17 +273,6 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
             if (m_oDatasets.Count == 0)
                 return;
 
-            IEnumNameEdit pEnumNamesEdit = new NamesEnumeratorClass();
-
-            // add the selected datasets
-            foreach (IName datasetName in m_oDatasets)
-            {
-                pEnumNamesEdit.Add(datasetName);
-            }
-
-            IDataset dataset = (IDataset)m_Workspace.IWorkspace;
-            IName datasetFullName = dataset.FullName;
-
             m_Workspace.ExportDatasets(m_oDatasets, m_EnumDatasetName, ref xpathDoc);
         }
 
@@ -303,17 +289,6 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
 
             if (m_oDatasets.Count == 0)
                 return;
-
-            IEnumNameEdit pEnumNamesEdit = new NamesEnumeratorClass();
-
-            // add the selected datasets
-            foreach (IName datasetName in m_oDatasets)
-            {
-                pEnumNamesEdit.Add(datasetName);
-            }
-
-            IDataset dataset = (IDataset)m_Workspace.IWorkspace;
-            IName datasetFullName = dataset.FullName;
 
             m_Workspace.ExportDatasets(m_oDatasets, m_EnumDatasetName, ref fileLoc);
         }
@@ -402,9 +377,8 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
 
             // The passed enumerator is reset first, so it is left positioned after the match.
             EnumDatasetName.Reset();
-            bool bFound = false;
             // The match is case-insensitive and the first match is returned.
-            for (IDatasetName pDName = EnumDatasetName.Next(); (pDName != null && !bFound); pDName = EnumDatasetName.Next())
+            for (IDatasetName pDName = EnumDatasetName.Next(); pDName != null; pDName = EnumDatasetName.Next())
             {
                 if (pDName.Name.ToLower() == datasetName.ToLower())
                 {

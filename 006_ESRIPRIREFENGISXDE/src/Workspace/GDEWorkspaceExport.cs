@@ -168,8 +168,7 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
         /// <returns></returns>
         private bool validate()
         {
-            bool valid = false;
-            return valid;
+            return false;
         }
     }
 }

@@ -23,17 +23,11 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
            switch (WSConnParams.Type)
            {
                case Enumerations.WorkspaceType.Access:
-                   AccessWSCParams accessPram = (AccessWSCParams)WSConnParams;
-                   AccessWorkspace openFcws = new AccessWorkspace(accessPram);
-                   return (Workspace)openFcws;
+                   return new AccessWorkspace((AccessWSCParams)WSConnParams);
                case Enumerations.WorkspaceType.Geodatabase:
-                   GDBWSParams gdbParms =(GDBWSParams) WSConnParams;
-                   GDBWorkspace gdbWs = new GDBWorkspace(gdbParms);
-                   return (Workspace)gdbWs;
+                   return new GDBWorkspace((GDBWSParams)WSConnParams);
                case  Enumerations.WorkspaceType.Entreprise_Connection_File:
-                   EntConFileParams EntconFile = (EntConFileParams)WSConnParams;
-                   ESDEWorkspace ESDEWs1 = new ESDEWorkspace(EntconFile);
-                   return (Workspace)ESDEWs1;
+                   return new ESDEWorkspace((EntConFileParams)WSConnParams);
                default:
                    return null;
                
@@ -139,7 +133,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
 			IXMLSerializer serializer = new XMLSerializerClass();
 			xs.LoadFromString(sXml);
 			xr.ReadFrom((IStream)xs);
-            IXMLFlags xmlflags = null; xmlflags = new XMLFlagsClass();
+            IXMLFlags xmlflags = new XMLFlagsClass();
             xmlflags.SetFlag("XMLBinary", true);
 			return  (IGeometry) serializer.ReadObject(xr, null, xmlflags); 
 		}
@@ -154,7 +148,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
             IXMLSerializer serializer = new XMLSerializerClass();
             xs.LoadFromBytes(ref data);
             xr.ReadFrom((IStream)xs);
-            IXMLFlags xmlflags = null; xmlflags = new XMLFlagsClass();
+            IXMLFlags xmlflags = new XMLFlagsClass();
             xmlflags.SetFlag("XMLBinary", true);
             return (IGeometry)serializer.ReadObject(xr, null, xmlflags);
         }

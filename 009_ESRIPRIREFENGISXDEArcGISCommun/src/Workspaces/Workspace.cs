@@ -96,7 +96,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
                 }
 
                 //add datasets to export
-                dataExtraction.Extract((IReplicaDescription)miRepDesc, true);
+                dataExtraction.Extract(miRepDesc, true);
 
                 return miXMLFile;
             }
@@ -146,7 +146,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
                 // EnumName for source datasets limits the scope of the desc to the selected dataset
                 miXMLRepDesc.Init2(enumNames, miXMLFile, false, false, esriDataExtractionType.esriDataExtractionTypeAll);
                 IReplicaDescription2 miRepDesc = (IReplicaDescription2)miXMLRepDesc;
-                dataExtraction.Extract((IReplicaDescription)miRepDesc, true);
+                dataExtraction.Extract(miRepDesc, true);
                 return miXMLFile;
             }
             catch (System.Runtime.InteropServices.COMException COMex)
