@@ -70,7 +70,7 @@ namespace ESRI.PRIREFEN.GISXDE.Config
 
 
             /// <summary>
-            /// Gets the Shapfile workspace node Name
+            /// Gets the Shapefile workspace node Name
             /// </summary>
             public static string ShapefileNodeName = "SHAPEFILE_WORKSPACE";
             public static string ShapefilePathAttrName = "Shapefile_Path";

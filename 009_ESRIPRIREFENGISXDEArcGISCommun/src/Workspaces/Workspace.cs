@@ -186,7 +186,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         }
         #endregion
 
-        #region Export Methods (Availible to outside code)
+        #region Export Methods (Available to outside code)
         /// <summary>Creates the xml data file containing the data for a given set of entities/datasets</summary>
         /// <param name="enumNameMapping">IEnumNameMapping object containing the the target datasets for importing</param>
         /// <returns>Xml data file representing the data from the list of entities</returns>
@@ -227,7 +227,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         }
         #endregion
 
-        #region Export Methods (Availible to outside code)
+        #region Export Methods (Available to outside code)
         /// <summary>Creates the xml data file containing the data for a given set of entities/datasets</summary>
         /// <param name="enumNameMapping">IEnumNameMapping object containing the the target datasets for importing</param>
         /// <returns>Xml data file representing the specified data</returns>
@@ -263,7 +263,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces
         }
         #endregion
 
-        #region Export Methods (Availible to outside code)
+        #region Export Methods (Available to outside code)
         /// <summary>Creates the xml data file containing the data for a given set of entities/datasets</summary>
         /// <param name="enumNameMapping">IEnumNameMapping object containing the the target datasets for importing</param>
         /// <returns>Xml data file representing the specified data</returns>
