@@ -636,8 +636,8 @@ namespace ESRI.PRIREFEN.ApFramework
 
 		public string ExePath()
 		{
-			FileInfo thisExe = new FileInfo(Assembly.GetExecutingAssembly().Location);
-			return thisExe.DirectoryName;
+			FileInfo assemblyFile = new FileInfo(Assembly.GetExecutingAssembly().Location);
+			return assemblyFile.DirectoryName;
 		}
 
 		public string GetResString(ApConfigWork.ApKeyConstants lngIndex)

@@ -508,11 +508,9 @@ Partial Public Class ApProgworkMgr
     ''' Returns the folder of this assembly, not that of the host executable.
     ''' </summary>
     Public Function ExePath() As String
-        Dim path As String
-        Dim pAoPath As IO.FileInfo
-        pAoPath = New IO.FileInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
-        path = pAoPath.DirectoryName
-        Return path
+        Dim assemblyFile As IO.FileInfo
+        assemblyFile = New IO.FileInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
+        Return assemblyFile.DirectoryName
     End Function
 
     ''' <summary>
