@@ -9,6 +9,7 @@ using ESRI.ArcGIS.DataSourcesGDB;
 using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.Geometry;
 using ESRI.PRIREFEN.GISXDE;
+using ESRI.PRIREFEN.GISXDE.Config;
 using ESRI.PRIREFEN.GISXDE.Exporter;
 using Xunit;
 
@@ -73,7 +74,7 @@ namespace GISXDE.Tests
                 main.Store();
                 File.WriteAllText(d.Config, File.ReadAllText(d.Config).Replace("<ELEMENT Name='NAME' ", "<ELEMENT Name='NAME' Target='Attribute' "));
 
-                XmlDocument doc = Export(d, 80000000);
+                XmlDocument doc = Export(d, GXDEConstants.ExportThreadDefaultStackSize);
                 Assert.Equal("Main \"A\"", ((XmlElement)doc.SelectSingleNode("//RECORD")).GetAttribute("NAME"));
             }
         }
@@ -104,11 +105,11 @@ namespace GISXDE.Tests
                 CultureInfo.DefaultThreadCurrentCulture = Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
                 try
                 {
-                    XmlDocument doc = ModelExportTests.Export(d, 80000000);
+                    XmlDocument doc = ModelExportTests.Export(d, GXDEConstants.ExportThreadDefaultStackSize);
                     Assert.Equal("0.5", doc.SelectSingleNode("//RECORD[NAME='Main']/SHAPE/Point[1]/X").InnerText);
 
                     File.WriteAllText(d.Config, File.ReadAllText(d.Config).Replace("<ELEMENT Name='SHAPE' ", "<ELEMENT Name='SHAPE' Target='Attribute' "));
-                    doc = ModelExportTests.Export(d, 80000000);
+                    doc = ModelExportTests.Export(d, GXDEConstants.ExportThreadDefaultStackSize);
                     Assert.Equal("1.25", ((XmlElement)doc.SelectSingleNode("//RECORD[NAME='Main']/SHAPE/Point[1]")).GetAttribute("Y"));
                 }
                 finally
