@@ -5,7 +5,7 @@ Imports ESRI.PRIREFEN.AHConnectivity
 
 ' The connectivity commands that read the shared configuration (ArcHydroTools.xml) in a fresh session: each loads it
 ' itself, so their layers, tables and settings come from it.
-Public Class Config17Tests
+Public Class ConfigurationTests
 
     Private Const P As String = "ESRI.PRIREFEN.AHConnectivity."
 

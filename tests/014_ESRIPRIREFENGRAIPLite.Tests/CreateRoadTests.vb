@@ -7,7 +7,7 @@ Imports ESRI.ArcGIS.SystemUI
 
 ' Create New Road on its own in a session (the GRAIP Lite panel not opened first): with the configuration's empty
 ' VectorLocation it works in the work geodatabase beside the saved map document, as the panel does.
-Public Class Config17Tests
+Public Class CreateRoadTests
 
     <Fact>
     Public Sub GLCreateRoad_WithoutThePanel_AddsTheDrawnRoadToTheTargetLayerOfTheDocumentsGeodatabase()

@@ -4,7 +4,7 @@ Imports ESRI.PRIREFEN.FendeTo
 
 ' Basin Split's point and the HMS legends' layer files (issues 26 and 24): each run from its command as the start
 ' clicks it, its layer form accepted, on data made here.
-Public Class Issue26HmsTests
+Public Class BasinSplitAndLegendTests
     Implements IDisposable
 
     ' Basin Split: the selected subbasin is split at its confluence (river 202 into 201) by a point on river 202 alone,

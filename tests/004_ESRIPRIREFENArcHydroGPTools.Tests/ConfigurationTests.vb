@@ -5,7 +5,7 @@ Imports ESRI.PRIREFEN.ApFramework
 
 ' The jobs of 004 that read their nodes, template layers and control files from 002's ArcHydroTools.xml, run as the
 ' host's geoprocessor runs them on small shapefiles, grids and workbooks each test makes.
-Public Class Config17Tests
+Public Class ConfigurationTests
 
     ' Export to XML offers the applications of PRIREFENApps and takes its default, ArcHydro: it writes the modified
     ' control file and the exporter checks it (the exporter then looks for the workspace under the path the code

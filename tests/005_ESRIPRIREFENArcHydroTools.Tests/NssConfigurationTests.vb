@@ -8,7 +8,7 @@ Imports ESRI.ArcGIS.SystemUI
 
 ' The NSS commands that take their settings and workbooks from the shared configuration (ArcHydroTools.xml,
 ' NSSParams) and from the workbooks beside it: Basin Comparison and Flood Frequency.
-Public Class Config17Tests
+Public Class NssConfigurationTests
 
     ' A saved document in a new folder with the watershed W7 (HYDROID 7, region 1, drainage area 16, flows C_Q<n> and
     ' Q<n> = 10 n) and two gages G1 and G2 (areas 4 and 8, flows 5 n and 8 n) in the map, all selected.

@@ -6,7 +6,7 @@ Imports ESRI.ArcGIS.Geometry
 
 ' The commands that load the shared configuration (ArcHydroTools.xml, shipped beside the library) in a fresh session
 ' of the start: with it they make their target table TSTARGET in the saved document's work geodatabase.
-Public Class Config17Tests
+Public Class TargetTableTests
 
     Private Shared Sub AddLayer(ws As IFeatureWorkspace, name As String, geom As esriGeometryType?, fields As String(), ParamArray rows As Object()())
         TestData.Layer(ws, name, geom, fields, rows)

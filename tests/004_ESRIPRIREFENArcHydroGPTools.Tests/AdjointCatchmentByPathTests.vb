@@ -3,12 +3,12 @@ Imports ESRI.ArcGIS.Geometry
 
 ' Adjoint Catchment run by the start's geoprocessor with its layers given by path (issue 25): the catchment value
 ' the function reads its spatial reference from is a dataset of the data type its parameter takes.
-Public Class Issue25MiscTests
+Public Class AdjointCatchmentByPathTests
 
     ' Lines 1 and 2 meet at line 3: catchment 23's adjoint catchment is the area of the two upstream catchments.
     <Fact>
     Public Sub AdjointCatchment_GivesTheConfluenceItsUpstreamArea()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "issue25_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "adjointpath_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "FROMNODE:I TONODE:I GRIDID:I HYDROID:I NEXTDOWNID:I DRAINID:I",

@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.Geometry
 
 ' Issue 25: the jobs of 004 that run the geoprocessor's Spatial Join (its names of repeated fields) and Frequency
 ' tools, and look for the map's standalone tables by name.
-Public Class Issue25GpTests
+Public Class SpatialJoinAndFrequencyTests
 
     ' Remove Duplicate Terminal Sinks: group basin 1401 holds terminal catchments 101 and 103 (102 between them); the
     ' boundary node 301 of 101 is the lower one, so 103 is the duplicate. Its boundary node 302 joins it and 102 (a
@@ -12,7 +12,7 @@ Public Class Issue25GpTests
     <Fact>
     Public Sub RemoveDuplicateTerminalSinks_SetsTheEdgeBetweenTheDuplicateAndItsNeighbourPreferred()
         Host.Session.Start()
-        Dim dir As String = Config17Tests.Data()
+        Dim dir As String = ConfigurationTests.Data()
         IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 3" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "3 2 1" & vbLf)
         Dim gdb As String = IO.Path.Combine(dir, "AH.gdb")
@@ -24,16 +24,16 @@ Public Class Issue25GpTests
                        {TestData.Square(0, 0, 10), 101, 1, -1, 101, 301, 1401, 1}, {TestData.Square(10, 0, 10), 102, 2, 101, 102, 301, 1401, 0}, {TestData.Square(20, 0, 10), 103, 3, -1, 103, 302, 1401, 1})
         TestData.Layer(ws, "SinkPoint", pnt, {"HYDROID", "ISTERMINAL", "DRAINID"}, {New PointClass With {.X = 5, .Y = 5}, 501, 1, 101}, {New PointClass With {.X = 25, .Y = 5}, 502, 1, 103})
         TestData.Layer(ws, "HydroEdge", ln, {"HYDROID", "FLOWDIR", "FTYPE$", "DRAINID", "ISPREFERRED", "FROMNODE", "TONODE", "NEXTDOWNID"},
-                       {Config17Tests.Line(10, 0, 10, 10), 601, 1, "Boundary", 101, 0, 0, 0, -1}, {Config17Tests.Line(20, 0, 20, 10), 602, 1, "Boundary", 102, 0, 0, 0, -1})
+                       {ConfigurationTests.Line(10, 0, 10, 10), 601, 1, "Boundary", 101, 0, 0, 0, -1}, {ConfigurationTests.Line(20, 0, 20, 10), 602, 1, "Boundary", 102, 0, 0, 0, -1})
         TestData.Layer(ws, "HydroJunction", pnt, {"HYDROID", "NEXTDOWNID", "DRAINID", "FTYPE$", "ELEV"},
                        {New PointClass With {.X = 10, .Y = 5}, 301, -1, 101, "Boundary Node", 2}, {New PointClass With {.X = 20, .Y = 5}, 302, -1, 103, "Boundary Node", 5})
-        TestData.Layer(ws, "DrainageBoundary", ln, {"HYDROID", "DRAINID"}, {Config17Tests.Line(10, 0, 10, 10), 801, 101}, {Config17Tests.Line(20, 0, 20, 10), 802, 102})
+        TestData.Layer(ws, "DrainageBoundary", ln, {"HYDROID", "DRAINID"}, {ConfigurationTests.Line(10, 0, 10, 10), 801, 101}, {ConfigurationTests.Line(20, 0, 20, 10), 802, 102})
         TestData.Layer(ws, "BndDL", ln, {"HYDROID", "GRIDID", "NEXTDOWNID", "DRAINID", "LINKID", "FTYPE$"},
-                       {Config17Tests.Line(10, 0, 10, 10), 2201, 1, -1, 101, 2101, "Boundary"}, {Config17Tests.Line(20, 0, 20, 10), 2202, 2, -1, 102, 2102, "Boundary"})
+                       {ConfigurationTests.Line(10, 0, 10, 10), 2201, 1, -1, 101, 2101, "Boundary"}, {ConfigurationTests.Line(20, 0, 20, 10), 2202, 2, -1, 102, 2102, "Boundary"})
         TestData.Layer(ws, "DrainConn", Nothing, {"FEATUREID", "FEATUREID1", "FEATUREID2", "CONNECTTYPE$"}, {2101, 101, 102, "Boundary"}, {2102, 102, 103, "Boundary"})
         TestData.Layer(ws, "PrefNode", pnt, {"HYDROID", "SINKID", "DRAINID", "ISCONNECTED"})
         TestData.Layer(ws, "PrefLink", ln, {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED"})
-        Dim lines As List(Of String) = Config17Tests.Run("RemoveDuplicateTerminalSinksfromGroupBasin", dir, "{0}\AH.gdb\GroupBasin", "{0}\AH.gdb\Catchment", "{0}\AH.gdb\SinkPoint", "{0}\AH.gdb\HydroEdge",
+        Dim lines As List(Of String) = ConfigurationTests.Run("RemoveDuplicateTerminalSinksfromGroupBasin", dir, "{0}\AH.gdb\GroupBasin", "{0}\AH.gdb\Catchment", "{0}\AH.gdb\SinkPoint", "{0}\AH.gdb\HydroEdge",
                                            "{0}\AH.gdb\HydroJunction", "{0}\AH.gdb\DrainageBoundary", "{0}\AH.gdb\BndDL", "{0}\AH.gdb\DrainConn", "{0}\Dem.asc", "{0}\AH.gdb\PrefNode", "{0}\AH.gdb\PrefLink")
         Dim text As String = String.Join(vbLf, lines)
         Assert.Contains("1 edge(s) updated and set as preferred.", text)
@@ -47,13 +47,13 @@ Public Class Issue25GpTests
     <Fact>
     Public Sub SetFlowDirectionUsingPreferentialLink_SetsEachEdgeAlongItsLink()
         Host.Session.Start()
-        Dim dir As String = Config17Tests.Data()
+        Dim dir As String = ConfigurationTests.Data()
         Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
         TestData.Layer(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FLOWDIR", "FTYPE$", "DRAINID", "ISPREFERRED"},
-                       {Config17Tests.Line(0, 0, 10, 0), 501, 0, "Link", 101, 1}, {Config17Tests.Line(10, 0, 20, 0), 502, 0, "Link", 102, 1})
+                       {ConfigurationTests.Line(0, 0, 10, 0), 501, 0, "Link", 101, 1}, {ConfigurationTests.Line(10, 0, 20, 0), 502, 0, "Link", 102, 1})
         TestData.Layer(ws, "PreferentialLink", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED", "FEATUREID"},
-                       {Config17Tests.Line(0, 0, 20, 0), 1101, 1201, 1202, 101, 102, 0, 501})
-        Dim text As String = String.Join(vbLf, Config17Tests.Run("SetFlowDirectionUsingPreferentialLink", dir, "{0}\HydroEdge.shp", "{0}\PreferentialLink.shp"))
+                       {ConfigurationTests.Line(0, 0, 20, 0), 1101, 1201, 1202, 101, 102, 0, 501})
+        Dim text As String = String.Join(vbLf, ConfigurationTests.Run("SetFlowDirectionUsingPreferentialLink", dir, "{0}\HydroEdge.shp", "{0}\PreferentialLink.shp"))
         Assert.EndsWith("Succeeded (SetFlowDirectionUsingPreferentialLink).", text)
         Assert.Equal({2, 1}, ArcHydroGPToolsTests.Rows(dir, "HydroEdge", "FLOWDIR").Select(Function(r) CInt(r(0))))
     End Sub
@@ -63,8 +63,8 @@ Public Class Issue25GpTests
     <Fact>
     Public Sub ExportToICPRGAParams_FindsTheLookupTablesOfTheMapByName()
         Host.Session.Start()
-        Dim dir As String = Config17Tests.GreenAmptInMap()
-        Dim text As String = String.Join(vbLf, Config17Tests.Run("ExportToICPRGAParams", dir, "Subwatershed", "SoilLUPrecipPoly", "SoilLookup", "LandUseLookup", "{0}", "{0}\icprga.xml"))
+        Dim dir As String = ConfigurationTests.GreenAmptInMap()
+        Dim text As String = String.Join(vbLf, ConfigurationTests.Run("ExportToICPRGAParams", dir, "Subwatershed", "SoilLUPrecipPoly", "SoilLookup", "LandUseLookup", "{0}", "{0}\icprga.xml"))
         Assert.EndsWith("Succeeded (ExportToICPRGAParams).", text)
         Dim xml As String = IO.File.ReadAllText(IO.Path.Combine(dir, "icprga.xml"))
         Assert.Contains("<SoilZone Name=""A"" KSat=""1""", xml)

@@ -5,14 +5,14 @@ Imports ESRI.ArcGIS.SystemUI
 
 ' Assign Related Identifier by map clicks (issue 25): the click finds features within the document's search
 ' tolerance (3 pixels of the map's display), and the tool's selection takes one feature.
-Public Class Issue25MiscTests
+Public Class AssignRelatedIdentifierTests
 
     ' Drainage points 601 and 602 lie one map unit apart (10 pixels); a click on 602, then a right click on catchment
     ' 202 and its menu's command: 202 takes 602.
     <Fact>
     Public Sub AssignRelatedIdentifier_AClickOnAPointRelatesThatPointToTheCatchment()
         Dim app As ESRI.ArcGIS.Framework.IApplication = Host.Session.Start()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "issue25_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "assignrelated_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Host.Session.OpenDocument(IO.Path.Combine(dir, "ah.mxd"))
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)

@@ -11,13 +11,13 @@ Partial Public Class ArcHydroGPToolsTests
     <Fact>
     Public Sub GlobalAdjointCatchmentProcessing_DelineatesOnTheUnitsGrids()
         Host.Session.Start()
-        Dim dir As String = Config17Tests.Data()
+        Dim dir As String = ConfigurationTests.Data()
         Dim pnt = esriGeometryType.esriGeometryPoint
         IO.Directory.CreateDirectory(IO.Path.Combine(dir, "global"))
         Dim ws As IFeatureWorkspace = Open(IO.Path.Combine(dir, "global"))
         TestData.Layer(ws, "CUPolygon", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 20), 1, "U1"}, {TestData.Square(20, 0, 20), 2, "U2"})
         TestData.Layer(ws, "CUEdge", esriGeometryType.esriGeometryPolyline, {"HYDROID", "RIVERORDER", "NEXTDOWNID"},
-                       {Config17Tests.Line(5, 5, 20, 5), 11, 1, 12}, {Config17Tests.Line(20, 5, 40, 5), 12, 2, -1})
+                       {ConfigurationTests.Line(5, 5, 20, 5), 11, 1, 12}, {ConfigurationTests.Line(20, 5, 40, 5), 12, 2, -1})
         TestData.Layer(ws, "CUJunction", pnt, {"HYDROID", "NEXTDOWNID"}, {New PointClass With {.X = 20, .Y = 5}, 21, 22}, {New PointClass With {.X = 40, .Y = 5}, 22, -1})
         For Each u As Integer In {0, 1}
             Dim unit As String = IO.Path.Combine(dir, "U" & (u + 1))

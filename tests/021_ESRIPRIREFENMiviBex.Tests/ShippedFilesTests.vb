@@ -8,7 +8,7 @@ Imports ESRI.PRIREFEN.MiviBex
 
 ' Issue 24, items 4 and 5: Data Management and Clear Display in a session of the start program, on what ships beside
 ' the part: the suite's ArcHydroTools.xml (its MiviBex control layers) and lyrfiles\ModelGrid.lyr.
-Public Class Issue24ShippedFilesTests
+Public Class ShippedFilesTests
 
     ' Clicks the command in a session with a saved document whose map holds a polygon layer ModelGrid (given
     ' renderer) and answers its layer form with OK. The framework keeps the configuration it loaded by file name and
@@ -16,7 +16,7 @@ Public Class Issue24ShippedFilesTests
     ' file and the name kept before come back afterwards.
     Private Shared Function Click(id As String, renderer As IFeatureRenderer, ByRef grid As IGeoFeatureLayer) As List(Of Host.DialogWatcher.Dialog)
         Host.Session.Start()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "i24_021_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "shipped021_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Host.Session.OpenDocument(IO.Path.Combine(dir, "dep.mxd"))
         Dim flds As IFieldsEdit = New FieldsClass

@@ -4,7 +4,7 @@ Imports ESRI.ArcGIS.Geometry
 
 ' Jobs of 004 that stopped before their result (a field the tool never declared, a host tool the stand-in lacked), run
 ' as the host's geoprocessor runs them on small shapefiles and tables each test makes.
-Public Class FollowUpTests
+Public Class RunsToResultTests
 
     ' Group basin Tc walks each catchment of the group (by its GROUPID) down the preferential links to the terminal
     ' one: the longest time becomes the basin's TC and that of its new group longest flow path.

@@ -4,7 +4,7 @@ Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.FendeTo
 
 ' Issue 25: the geoprocessor's FeatureClassToFeatureClass tool, which Export Shape Files runs.
-Public Class Issue25ExportShapeFilesTests
+Public Class ExportShapeFilesTests
 
     ' Export Shape Files (its layer form accepted): the Subbasin and River layers are copied into the map's raster
     ' location as shapefiles of their names, with their features and fields.
