@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Adjoint Catchment run by the start's geoprocessor with its layers given by path (issue 25): the catchment value
+' Adjoint Catchment run by the start's geoprocessor with its layers given by path: the catchment value
 ' the function reads its spatial reference from is a dataset of the data type its parameter takes.
 Public Class AdjointCatchmentByPathTests
 

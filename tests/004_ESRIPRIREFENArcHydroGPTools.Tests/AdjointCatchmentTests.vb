@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Adjoint Catchment run by the start's geoprocessor with drainage lines that have no catchment (issue 29): their DrainID
+' Adjoint Catchment run by the start's geoprocessor with drainage lines that have no catchment: their DrainID
 ' comes from the line below them, two levels deep through the copy of a joined view.
 Public Class AdjointCatchmentTests
 

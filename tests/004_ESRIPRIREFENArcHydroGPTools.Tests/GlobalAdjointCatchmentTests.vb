@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Issue 29: Global Adjoint Catchment Processing delineates each unit on the flow direction and stream grids that the
+' Global Adjoint Catchment Processing delineates each unit on the flow direction and stream grids that the
 ' shipped configuration names among the unit's local layers.
 Partial Public Class ArcHydroGPToolsTests
 

@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Jobs of 004 that ran into names the caller and the code it calls did not share (issue 19).
+' Jobs of 004 that ran into names the caller and the code it calls did not share.
 Partial Public Class ArcHydroGPToolsTests
 
     ' Accumulate Shapes: the output gets a row per catchment, keyed by the catchment's HYDROID in FEATUREID, whose

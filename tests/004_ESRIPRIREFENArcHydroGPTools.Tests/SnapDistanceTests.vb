@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Issue 29: the search distance that Remove Duplicate Terminal Sinks passes to the geoprocessor's Spatial Join and
+' The search distance that Remove Duplicate Terminal Sinks passes to the geoprocessor's Spatial Join and
 ' Select Layer By Location (the DEM cell size / 100 "Feet", here 0.05 Feet = 0.01524 m on data in metres).
 Public Class SnapDistanceTests
 

@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Issue 25: the jobs of 004 that run the geoprocessor's Spatial Join (its names of repeated fields) and Frequency
+' The jobs of 004 that run the geoprocessor's Spatial Join (its names of repeated fields) and Frequency
 ' tools, and look for the map's standalone tables by name.
 Public Class SpatialJoinAndFrequencyTests
 

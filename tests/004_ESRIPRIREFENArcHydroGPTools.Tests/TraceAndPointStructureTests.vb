@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Issue 26: Trace From Outlet reports the trace's own message; Add Point Structure HydroEdges To Preferential Link
+' Trace From Outlet reports the trace's own message; Add Point Structure HydroEdges To Preferential Link
 ' writes the flow direction of a culvert's two preferred edges. Part of the class of 004's other tests (its helpers).
 Partial Public Class ArcHydroGPToolsTests
 

@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.SystemUI
 
-' Assign Related Identifier by map clicks (issue 25): the click finds features within the document's search
+' Assign Related Identifier by map clicks: the click finds features within the document's search
 ' tolerance (3 pixels of the map's display), and the tool's selection takes one feature.
 Public Class AssignRelatedIdentifierTests
 

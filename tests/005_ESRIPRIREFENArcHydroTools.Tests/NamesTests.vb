@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Jobs of 005 whose outputs were declared under names the framework would not create (issue 19).
+' Jobs of 005 whose outputs were declared under names the framework would not create.
 Partial Public Class ArcHydroToolsTests
 
     ' Drainage Boundary Characterization: the elevation-width-area table it creates in the document's geodatabase

@@ -2,7 +2,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.FendeTo
 
-' Basin Split's point and the HMS legends' layer files (issues 26 and 24): each run from its command as the start
+' Basin Split's point and the HMS legends' layer files: each run from its command as the start
 ' clicks it, its layer form accepted, on data made here.
 Public Class BasinSplitAndLegendTests
     Implements IDisposable

@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.FendeTo
 
-' Issue 25: the geoprocessor's FeatureClassToFeatureClass tool, which Export Shape Files runs.
+' The geoprocessor's FeatureClassToFeatureClass tool, which Export Shape Files runs.
 Public Class ExportShapeFilesTests
 
     ' Export Shape Files (its layer form accepted): the Subbasin and River layers are copied into the map's raster

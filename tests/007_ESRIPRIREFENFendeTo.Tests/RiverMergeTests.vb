@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' River Merge of connected rivers (issue 25), run from its command as the start clicks it, its layer form accepted.
+' River Merge of connected rivers, run from its command as the start clicks it, its layer form accepted.
 ' Part of the class of the jobs whose layer form is accepted (its OK, and the fresh session it leaves after each test).
 Partial Public Class HmsConfigJoinsTests
 

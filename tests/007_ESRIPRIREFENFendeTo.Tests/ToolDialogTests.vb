@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Geometry
 
-' Issue 25, item 1: a command that opens a toolbox tool shows the tool's dialog (the start's, through the tool command
+' A command that opens a toolbox tool shows the tool's dialog (the start's, through the tool command
 ' helper): its parameters filled with the values passed, else the tool's defaults; OK runs the tool as the
 ' geoprocessor does and shows its messages.
 Public Class ToolDialogTests

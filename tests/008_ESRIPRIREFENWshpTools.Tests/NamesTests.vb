@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Jobs of 008 whose outputs were declared under names the framework would not create (issue 19).
+' Jobs of 008 whose outputs were declared under names the framework would not create.
 Partial Public Class WshpToolsTests
 
     ' Regions Prepro: OK on its layer form creates the HUCRegionTable output (its fields) in the document's

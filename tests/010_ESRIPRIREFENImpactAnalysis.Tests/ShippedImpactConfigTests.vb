@@ -5,8 +5,8 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ImpactAnalysis
 
-' What the shipped ArcHydroTools.xml gives Compute Point Parameters, Impact Delineation and Generate Impact Trace
-' (issue 24): the point parameters, the units' data layers and the trace network's line layer; the folders a user
+' What the shipped ArcHydroTools.xml gives Compute Point Parameters, Impact Delineation and Generate Impact Trace:
+' the point parameters, the units' data layers and the trace network's line layer; the folders a user
 ' fills in are made here (the global data, the units' data, the network's units).
 Partial Public Class ImpactAnalysisTests
     Private Const Functions As String = "FrameworkConfig/ArcHydroTools/ProgParams/ApFunctions"

@@ -6,7 +6,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.MiviBex
 
-' Issue 24, items 4 and 5: Data Management and Clear Display in a session of the start program, on what ships beside
+' Data Management and Clear Display in a session of the start program, on what ships beside
 ' the part: the suite's ArcHydroTools.xml (its MiviBex control layers) and lyrfiles\ModelGrid.lyr.
 Public Class ShippedFilesTests
 

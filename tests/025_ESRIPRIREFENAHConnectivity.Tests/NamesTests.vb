@@ -1,4 +1,4 @@
-' Jobs of 025 whose outputs were declared under names the framework would not create (issue 19).
+' Jobs of 025 whose outputs were declared under names the framework would not create.
 Partial Public Class AHConnectivityTests
 
     ' Edge Junction Connectivity: OK on its layer form creates the EdgeJnConn table with the connectivity fields
