@@ -349,9 +349,9 @@ Partial Public Class ArcHydroOp
                 expandZones(0) = 1
                 expandZonesObj = expandZones
                 rstOuterWall = pGenOp.Expand(outRasterBand, 3, expandZonesObj)
-                Dim rpob As IGeoDataset
+                Dim rIsNull As IGeoDataset
                 lOp = New RasterMathOps
-                rpob = lOp.IsNull(outRasterBand)
+                rIsNull = lOp.IsNull(outRasterBand)
                 Dim cellcon2w, cellcon3w As IGeoDataset
                 Dim rMakerOp As IRasterMakerOp = New RasterMakerOp
                 ' Two wall levels are used: 2 * innerWallHeight over the DEM, and 2 *
@@ -368,7 +368,7 @@ Partial Public Class ArcHydroOp
                 ' polygons are NoData. Cells inside the polygons become NoData, so the 3-cell ring
                 ' added by the expansion is what remains as the wall footprint.
                 dAresArray = New VarArray
-                dAresArray.Add(rpob)
+                dAresArray.Add(rIsNull)
                 dAresArray.Add(rstOuterWall)
                 dAresArray.Add(wspFile.PathName & "extwalon1")
                 gp.Execute("Con_sa", dAresArray, Nothing)

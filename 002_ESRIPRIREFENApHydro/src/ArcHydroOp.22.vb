@@ -294,7 +294,7 @@ ErrHandler:
         On Error GoTo ErrHandler
         Dim pColout As New Collection
         Dim sKey As Object
-        Dim sell As String
+        Dim sStationKey As String
         Dim sTopKey, sBottomKey As Double
         Dim dStn1, dElev1 As Double
         Dim dStn2, dElev2 As Double
@@ -316,18 +316,18 @@ ErrHandler:
         For Each sKey In pCol.ReturnKeys
             i = i + 1
             If i = 1 Then
-                sell = sKey
-                dElev1 = pCol.GetValue(sell)
-                dStn1 = sell
+                sStationKey = sKey
+                dElev1 = pCol.GetValue(sStationKey)
+                dStn1 = sStationKey
                 ' When the first point is below water, the rise from bed to water level counts as
                 ' a vertical wall in the perimeter.
                 If dElev1 < dSlcElev Then dPeri = dSlcElev - dElev1
             End If
 
             If i >= 2 Then
-                sell = sKey
-                dElev2 = pCol.GetValue(sell)
-                dStn2 = sell
+                sStationKey = sKey
+                dElev2 = pCol.GetValue(sStationKey)
+                dStn2 = sStationKey
                 sTopKey = GetMax(dElev1, dElev2)
                 sBottomKey = GetMin(dElev1, dElev2)
 

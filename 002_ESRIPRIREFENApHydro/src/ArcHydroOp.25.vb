@@ -43,7 +43,7 @@ Partial Public Class ArcHydroOp
         Dim edgeLowestJncMultipleFeatCursor As IFeatureCursor
         Dim lowerJctJDIndex As Integer
         Dim CatchSinkPointIndex As Integer
-        Dim whereclausiness As String
+        Dim whereClause As String
         Dim qualifiedNamesFields As String
         Dim applicaProgressor As IStepProgressor
         Dim lunits As String = "Feet"
@@ -67,7 +67,7 @@ Partial Public Class ArcHydroOp
             End If
 
             Dim pointonCurve As IPoint
-            Dim groodles As Boolean
+            Dim bAtEdgeEnd As Boolean
             Dim vArray As IVariantArray
             Dim lowestJncObject As Object
             Dim lowestJncFeature As IFeature
@@ -1061,7 +1061,7 @@ Partial Public Class ArcHydroOp
 
                     End Try
 
-                    whereclausiness = ""
+                    whereClause = ""
 
                     lowestJncFeatureClass = gpUtilities2.OpenFeatureClassFromString(tempWSName & "lowestjunccopy")
                     Dim LowerjctHydroIDIndex As Integer = lowestJncFeatureClass.Fields.FindField(hydroJunctionLayer.Name & "_HydroID")
@@ -1123,16 +1123,16 @@ Partial Public Class ArcHydroOp
                         exCSingleLine.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, lowestJncFeature.ShapeCopy, False, pointonCurve, z1, z2, split)
 
                         ' the junction must lie at one end of the edge
-                        groodles = False
+                        bAtEdgeEnd = False
                         If z1 = 0.0 Then
-                            groodles = True
+                            bAtEdgeEnd = True
                         Else
                             ' Both sides are rounded to 6 decimals so a junction sitting on the
                             ' end still matches despite floating error. For example, length
                             ' 87.1234567 and z1 87.12345671 both become 87.123457. The start is
                             ' tested by exact equality only.
                             If System.Math.Round(z1, 6) = System.Math.Round(exCSingleLine.Length, 6) Then
-                                groodles = True
+                                bAtEdgeEnd = True
                             End If
                         End If
 
@@ -1141,11 +1141,11 @@ Partial Public Class ArcHydroOp
                         ' is deleted, so the same edge is kept where it ends at another lowest
                         ' junction. Field names carry the "edgelowjct_spj." prefix because the
                         ' clause is applied to the joined view edgelowestjunct_view.
-                        If groodles = False Then
-                            If whereclausiness = "" Then
-                                whereclausiness = "(edgelowjct_spj.HydroID = " & edgeLowestJncMultipleFeat.Value(CatchSinkPointIndex) & " AND edgelowjct_spj." & hydroJunctionLayer.Name & "_HydroID = " & lowestJncObject & ")"
+                        If bAtEdgeEnd = False Then
+                            If whereClause = "" Then
+                                whereClause = "(edgelowjct_spj.HydroID = " & edgeLowestJncMultipleFeat.Value(CatchSinkPointIndex) & " AND edgelowjct_spj." & hydroJunctionLayer.Name & "_HydroID = " & lowestJncObject & ")"
                             Else
-                                whereclausiness = whereclausiness & " OR (edgelowjct_spj.HydroID = " & edgeLowestJncMultipleFeat.Value(CatchSinkPointIndex) & " AND edgelowjct_spj." & hydroJunctionLayer.Name & "_HydroID =  " & lowestJncObject & ")"
+                                whereClause = whereClause & " OR (edgelowjct_spj.HydroID = " & edgeLowestJncMultipleFeat.Value(CatchSinkPointIndex) & " AND edgelowjct_spj." & hydroJunctionLayer.Name & "_HydroID =  " & lowestJncObject & ")"
                             End If
 
                         End If
@@ -1193,13 +1193,13 @@ Partial Public Class ArcHydroOp
                 vArray = New VarArrayClass
                 vArray.Add("edgelowestjunct_view")
                 ' Clears the FREQUENCY > 1 selection so the deletion below acts only on rows
-                ' picked by whereclausiness.
+                ' picked by whereClause.
                 vArray.Add("CLEAR_SELECTION")
                 vArray.Add("")
 
                 gpTemp.Execute("SelectLayerByAttribute_management", vArray, trackcancel)
 
-                If whereclausiness <> "" Then
+                If whereClause <> "" Then
 
                     If Not messages Is Nothing Then
                         messages.AddMessage("Select invalid duplicates...")
@@ -1207,7 +1207,7 @@ Partial Public Class ArcHydroOp
                     vArray = New VarArrayClass
                     vArray.Add("edgelowestjunct_view")
                     vArray.Add("NEW_SELECTION")
-                    vArray.Add(whereclausiness)
+                    vArray.Add(whereClause)
                     gpTemp.Execute("SelectLayerByAttribute_management", vArray, trackcancel)
 
                     If Not messages Is Nothing Then
@@ -1216,7 +1216,7 @@ Partial Public Class ArcHydroOp
                     vArray = New VarArrayClass
                     vArray.Add("edgelowestjunct_view")
                     ' DeleteRows removes the selected rows from edgelowjct_spj itself, not only
-                    ' from the view. The whereclausiness check above keeps this from running with
+                    ' from the view. The whereClause check above keeps this from running with
                     ' no selection, where every row of the view would be deleted.
                     gpTemp.Execute("DeleteRows", vArray, trackcancel)
 

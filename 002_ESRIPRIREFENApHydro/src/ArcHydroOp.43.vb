@@ -99,7 +99,7 @@ Partial Public Class ArcHydroOp
         Dim legacyDefault As Boolean
         Dim legacyOverwrite As Boolean
         Dim chainLenD As Double
-        Dim zonepointER As IPoint
+        Dim pFirstVertex As IPoint
         Dim EQ As IGeoDataset
         Dim tempLocation As String
 
@@ -430,8 +430,8 @@ Partial Public Class ArcHydroOp
                         ' The length is read before the clip below replaces the shape, so it
                         ' measures the whole traced path down to where tracing stopped.
                         chainLenD = pCurveGeom.Length
-                        zonepointER = New Point
-                        pCurveGeom.QueryFromPoint(zonepointER)
+                        pFirstVertex = New Point
+                        pCurveGeom.QueryFromPoint(pFirstVertex)
 
                         ' The containment test uses this area's own polygon, built once per
                         ' examined path.
@@ -441,7 +441,7 @@ Partial Public Class ArcHydroOp
                         ' Paths traced from upstream areas also cross this polygon but start
                         ' outside it, so they are left alone here whatever order the areas are
                         ' read in.
-                        If relOp.Contains(zonepointER) Then
+                        If relOp.Contains(pFirstVertex) Then
                             Dim pGeom As IGeometry
                             ' Clip the flow path to the drainage area polygon.
                             pGeom = CType(pIndexFDS.ShapeCopy, ITopologicalOperator).Intersect(pLineFD.ShapeCopy, esriGeometryDimension.esriGeometry1Dimension)

@@ -108,7 +108,7 @@ Partial Public Class ArcHydroOp
             Dim pStepProgessor As IStepProgressor
             Dim pValTCOutlet As Object
             Dim pcatHt As Hashtable, pGpHt As Hashtable, pValGp As Object
-            Dim pRundown As Boolean
+            Dim bHasTerminal As Boolean
             Dim outletCount As Long, lngHeadstream As Long = 0, htlngp As Hashtable
             Dim pDonw As Boolean
 
@@ -160,7 +160,7 @@ Partial Public Class ArcHydroOp
                 pGpHt = New Hashtable
                 pValTCOutlet = Nothing
                 pDonw = False
-                pRundown = False
+                bHasTerminal = False
                 htlngp = New Hashtable
                 ' A basin with a null HydroID is skipped entirely: no TC, no flow path and no
                 ' progress step.
@@ -183,7 +183,7 @@ Partial Public Class ArcHydroOp
                                 pValIST = 0
                             Else
                                 If pValIST = 1 Then
-                                    pRundown = True
+                                    bHasTerminal = True
                                 End If
                             End If
                             pValDrainTCGp = pFcat.Value(apFldTCcat.index)
@@ -203,7 +203,7 @@ Partial Public Class ArcHydroOp
                         pFCatCursor = Nothing
                     End If
                     ' A group with no terminal catchment keeps its old TC and flow path.
-                    If pRundown Then
+                    If bHasTerminal Then
                         ' Every catchment in the group is tried as a headstream. Its own TC plus
                         ' the link travel times down to a terminal catchment gives that path's
                         ' total.
@@ -367,7 +367,7 @@ Partial Public Class ArcHydroOp
                     pGpHt = Nothing
                     htlngp = Nothing
                     outletCount = 0
-                    pRundown = False
+                    bHasTerminal = False
                 End If
                 pFcatGp = pFCGpCur.NextFeature
             End While

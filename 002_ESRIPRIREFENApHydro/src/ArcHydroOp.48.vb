@@ -107,11 +107,11 @@ Partial Public Class ArcHydroOp
             If Not fsTable Is Nothing AndAlso fsTable.RowCount(Nothing) > 0 Then
                 catchmentFSExist = True
 
-                Dim enrichmentLayer = apLayers.GetApLayerByTagName("DrainageLine_FS")
-                catchmentFSFeatureIDField = enrichmentLayer.Fields.GetApFieldByTagName("FEATUREID")
-                catchmentFSNextDownIDField = enrichmentLayer.Fields.GetApFieldByTagName("NEXTDOWNID")
+                Dim flowSplitLayer = apLayers.GetApLayerByTagName("DrainageLine_FS")
+                catchmentFSFeatureIDField = flowSplitLayer.Fields.GetApFieldByTagName("FEATUREID")
+                catchmentFSNextDownIDField = flowSplitLayer.Fields.GetApFieldByTagName("NEXTDOWNID")
 
-                enrichmentLayer.Fields.UpdateFieldsIndex(fsTable)
+                flowSplitLayer.Fields.UpdateFieldsIndex(fsTable)
 
                 If catchmentFSFeatureIDField.index > -1 And catchmentFSNextDownIDField.index > -1 Then
                     catchmentFSExist = True

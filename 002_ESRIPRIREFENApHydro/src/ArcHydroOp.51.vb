@@ -50,17 +50,17 @@ Partial Public Class ArcHydroOp
         Dim pUtilityNetwork As IUtilityNetwork = Nothing
 
         Dim pGeoDataset As IGeoDataset
-        Dim pDASymblease As ApFramework.ApLayer
+        Dim pDAApLayer As ApFramework.ApLayer
         Dim pDrainageAreaFC As IFeatureClass
-        Dim pBoundarySymblease As ApFramework.ApLayer
+        Dim pBoundaryApLayer As ApFramework.ApLayer
         Dim pBoundFC As IFeatureClass
-        Dim pBoundaryLineSymblease As ApFramework.ApLayer
+        Dim pBoundaryLineApLayer As ApFramework.ApLayer
         Dim pBoundaryLineFC As IFeatureClass
-        Dim pHJSymblease As ApFramework.ApLayer
+        Dim pHJApLayer As ApFramework.ApLayer
         Dim pHJunctionsFC As IFeatureClass
-        Dim pHEdgeSymblease As ApFramework.ApLayer
+        Dim pHEdgeApLayer As ApFramework.ApLayer
         Dim pHEdgeFC As IFeatureClass
-        Dim pDrainConnSymblease As ApFramework.ApLayer
+        Dim pDrainConnApLayer As ApFramework.ApLayer
         Dim pConnectionTable As ITable
         Dim pHydroTypeFld, pJuncPlFld, pCONNECTDONEFld, pINCLUDEFld As ApField
         Dim pEdgeFlowDirFld, pEdgeFtypeFld, pEdgeTypeFld, pEdgeEnabledFld, pEdgeDIDFld, pEdgeIsPrefFld As ApField
@@ -84,36 +84,36 @@ Partial Public Class ArcHydroOp
             pGeoDataset = CType(CType(apLayers.GetApLayerByTagName("FlowDirGrid").pLayer, IRasterLayer).Raster, IGeoDataset)
 
             'get the DrainageArea featurelayer to be used for polygon area calculations
-            pDASymblease = apLayers.GetApLayerByTagName("DrainageArea")
-            pDrainageAreaFC = CType(pDASymblease.pLayer, IFeatureLayer).FeatureClass
+            pDAApLayer = apLayers.GetApLayerByTagName("DrainageArea")
+            pDrainageAreaFC = CType(pDAApLayer.pLayer, IFeatureLayer).FeatureClass
             'update the field indexes to avoid previously deleted fields causing errors
-            pDASymblease.Fields.UpdateFieldsIndex(pDrainageAreaFC)
+            pDAApLayer.Fields.UpdateFieldsIndex(pDrainageAreaFC)
 
             'get the DrainageBoundary polygon layer to be used for the spatial query
-            pBoundarySymblease = apLayers.GetApLayerByTagName("DrainageBoundary")
-            pBoundFC = CType(pBoundarySymblease.pLayer, IFeatureLayer).FeatureClass
-            pBoundarySymblease.Fields.UpdateFieldsIndex(pBoundFC)
+            pBoundaryApLayer = apLayers.GetApLayerByTagName("DrainageBoundary")
+            pBoundFC = CType(pBoundaryApLayer.pLayer, IFeatureLayer).FeatureClass
+            pBoundaryApLayer.Fields.UpdateFieldsIndex(pBoundFC)
 
             'get the BoundaryDrainageLine layer to receive the structure link lines
-            pBoundaryLineSymblease = apLayers.GetApLayerByTagName("BoundaryDrainageLine")
-            pBoundaryLineFC = CType(pBoundaryLineSymblease.pLayer, IFeatureLayer).FeatureClass
-            pBoundaryLineSymblease.Fields.UpdateFieldsIndex(pBoundaryLineFC)
+            pBoundaryLineApLayer = apLayers.GetApLayerByTagName("BoundaryDrainageLine")
+            pBoundaryLineFC = CType(pBoundaryLineApLayer.pLayer, IFeatureLayer).FeatureClass
+            pBoundaryLineApLayer.Fields.UpdateFieldsIndex(pBoundaryLineFC)
 
             'get the HydroJunction layer to be updated
-            pHJSymblease = apLayers.GetApLayerByTagName("HydroJunction")
-            Dim pHJFLayer As IFeatureLayer = CType(pHJSymblease.pLayer, IFeatureLayer)
+            pHJApLayer = apLayers.GetApLayerByTagName("HydroJunction")
+            Dim pHJFLayer As IFeatureLayer = CType(pHJApLayer.pLayer, IFeatureLayer)
             pHJunctionsFC = pHJFLayer.FeatureClass
-            pHJSymblease.Fields.UpdateFieldsIndex(pHJunctionsFC)
+            pHJApLayer.Fields.UpdateFieldsIndex(pHJunctionsFC)
 
             'get the HydroEdge layer to receive the new edges
-            pHEdgeSymblease = apLayers.GetApLayerByTagName("HydroEdge")
-            pHEdgeFC = CType(pHEdgeSymblease.pLayer, IFeatureLayer).FeatureClass
-            pHEdgeSymblease.Fields.UpdateFieldsIndex(pHEdgeFC)
+            pHEdgeApLayer = apLayers.GetApLayerByTagName("HydroEdge")
+            pHEdgeFC = CType(pHEdgeApLayer.pLayer, IFeatureLayer).FeatureClass
+            pHEdgeApLayer.Fields.UpdateFieldsIndex(pHEdgeFC)
 
             'get the DrainConn table
-            pDrainConnSymblease = apLayers.GetApLayerByTagName("DrainConn")
-            pConnectionTable = pDrainConnSymblease.pTable
-            pDrainConnSymblease.Fields.UpdateFieldsIndex(pConnectionTable)
+            pDrainConnApLayer = apLayers.GetApLayerByTagName("DrainConn")
+            pConnectionTable = pDrainConnApLayer.pTable
+            pDrainConnApLayer.Fields.UpdateFieldsIndex(pConnectionTable)
 
             Dim pTopoOp As ITopologicalOperator
             Dim pOutGeometry As IGeometry
@@ -134,31 +134,31 @@ Partial Public Class ArcHydroOp
             If sResult <> "" Then
                 ' Unlike the exception path, this failure is reported in the return value, and
                 ' exMessage holds what GetLayerSelection wrote.
-                ConnectHydroJunctions = "Could not get the selection set for " & pHJSymblease.Name & ",Operation cancelled!"
+                ConnectHydroJunctions = "Could not get the selection set for " & pHJApLayer.Name & ",Operation cancelled!"
                 Exit Function
             End If
 
-            pHydroTypeFld = pHJSymblease.Fields.GetApFieldByTagName("HYDRAULIC_TYPE_DESC")
-            pJuncPlFld = pHJSymblease.Fields.GetApFieldByTagName("JUNCTION_PLACEMENT_DESC")
-            pHydroIDFld2 = pHJSymblease.Fields.GetApFieldByTagName("HYDROID")
-            pCONNECTDONEFld = pHJSymblease.Fields.GetApFieldByTagName("CONNECTDONE")
-            pINCLUDEFld = pHJSymblease.Fields.GetApFieldByTagName("INCLUDECONNECT_DESC")
-            pEdgeFlowDirFld = pHEdgeSymblease.Fields.GetApFieldByTagName("FLOWDIR")
-            pEdgeFtypeFld = pHEdgeSymblease.Fields.GetApFieldByTagName("FTYPE")
-            pEdgeTypeFld = pHEdgeSymblease.Fields.GetApFieldByTagName("EDGETYPE")
-            pEdgeEnabledFld = pHEdgeSymblease.Fields.GetApFieldByTagName("ENABLED")
-            pEdgeDIDFld = pHEdgeSymblease.Fields.GetApFieldByTagName("DRAINID")
-            pEdgeIsPrefFld = pHEdgeSymblease.Fields.GetApFieldByTagName("ISPREFERRED")
-            pHydroIDFld = pBoundarySymblease.Fields.GetApFieldByTagName("HYDROID")
-            pIsDAFld = pDASymblease.Fields.GetApFieldByTagName("HYDROID")
-            pCPAreaJunctionIDFld = pDASymblease.Fields.GetApFieldByTagName("JUNCTIONID")
-            pCPLineTypeFld = pBoundaryLineSymblease.Fields.GetApFieldByTagName("FTYPE")
-            pCPLineDRAINIDFld = pBoundaryLineSymblease.Fields.GetApFieldByTagName("DRAINID")
-            pCPLineLINKIDFld = pBoundaryLineSymblease.Fields.GetApFieldByTagName("LINKID")
-            pCPLineFEATUREIDFld = pDrainConnSymblease.Fields.GetApFieldByTagName("FEATUREID")
-            pCPLineFEATUREID1Fld = pDrainConnSymblease.Fields.GetApFieldByTagName("FEATUREID1")
-            pCPLineFEATUREID2Fld = pDrainConnSymblease.Fields.GetApFieldByTagName("FEATUREID2")
-            pCPLineCONNECTTYPEFld = pDrainConnSymblease.Fields.GetApFieldByTagName("CONNECTTYPE")
+            pHydroTypeFld = pHJApLayer.Fields.GetApFieldByTagName("HYDRAULIC_TYPE_DESC")
+            pJuncPlFld = pHJApLayer.Fields.GetApFieldByTagName("JUNCTION_PLACEMENT_DESC")
+            pHydroIDFld2 = pHJApLayer.Fields.GetApFieldByTagName("HYDROID")
+            pCONNECTDONEFld = pHJApLayer.Fields.GetApFieldByTagName("CONNECTDONE")
+            pINCLUDEFld = pHJApLayer.Fields.GetApFieldByTagName("INCLUDECONNECT_DESC")
+            pEdgeFlowDirFld = pHEdgeApLayer.Fields.GetApFieldByTagName("FLOWDIR")
+            pEdgeFtypeFld = pHEdgeApLayer.Fields.GetApFieldByTagName("FTYPE")
+            pEdgeTypeFld = pHEdgeApLayer.Fields.GetApFieldByTagName("EDGETYPE")
+            pEdgeEnabledFld = pHEdgeApLayer.Fields.GetApFieldByTagName("ENABLED")
+            pEdgeDIDFld = pHEdgeApLayer.Fields.GetApFieldByTagName("DRAINID")
+            pEdgeIsPrefFld = pHEdgeApLayer.Fields.GetApFieldByTagName("ISPREFERRED")
+            pHydroIDFld = pBoundaryApLayer.Fields.GetApFieldByTagName("HYDROID")
+            pIsDAFld = pDAApLayer.Fields.GetApFieldByTagName("HYDROID")
+            pCPAreaJunctionIDFld = pDAApLayer.Fields.GetApFieldByTagName("JUNCTIONID")
+            pCPLineTypeFld = pBoundaryLineApLayer.Fields.GetApFieldByTagName("FTYPE")
+            pCPLineDRAINIDFld = pBoundaryLineApLayer.Fields.GetApFieldByTagName("DRAINID")
+            pCPLineLINKIDFld = pBoundaryLineApLayer.Fields.GetApFieldByTagName("LINKID")
+            pCPLineFEATUREIDFld = pDrainConnApLayer.Fields.GetApFieldByTagName("FEATUREID")
+            pCPLineFEATUREID1Fld = pDrainConnApLayer.Fields.GetApFieldByTagName("FEATUREID1")
+            pCPLineFEATUREID2Fld = pDrainConnApLayer.Fields.GetApFieldByTagName("FEATUREID2")
+            pCPLineCONNECTTYPEFld = pDrainConnApLayer.Fields.GetApFieldByTagName("CONNECTTYPE")
 
             'Criteria--JType in the connectionHash keys; Junction_Placement = MAN;
             '   Connect Done is null or 0; hydroid is not Null; IncludeConnect is 1 or null
@@ -663,7 +663,7 @@ Partial Public Class ArcHydroOp
             'assign HydroIDs to new edges
             Dim GP As New ESRI.ArcGIS.Geoprocessing.GeoProcessor
             pVarArray2 = New VarArray
-            pVarArray2.Add(pHEdgeSymblease.FullDataPathFC)
+            pVarArray2.Add(pHEdgeApLayer.FullDataPathFC)
             pVarArray2.Add("OVERWRITE_NO")
             ' This must run after the flow direction pass, because that pass finds the new edges
             ' by their null HydroID. OVERWRITE_NO is passed so existing HydroIDs are kept.

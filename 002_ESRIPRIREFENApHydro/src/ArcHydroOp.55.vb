@@ -228,7 +228,7 @@ AndAlso Not apSinkWatershedLayer.pLayer Is Nothing AndAlso Not apFieldSinkID Is 
     Dim uIDgen As ApUIDGen
 
     Dim polygonFC As IFeatureClass
-    Dim pointpurseFC As IFeatureClass
+    Dim wshdPointFC As IFeatureClass
 
     Dim ipolygon As IFeature
     Dim ipoint As IFeature
@@ -243,12 +243,12 @@ AndAlso Not apSinkWatershedLayer.pLayer Is Nothing AndAlso Not apFieldSinkID Is 
       Dim apWshdName As ApField = apWshdLayer.Fields.GetApFieldByTagName("NAME")
       Dim apWshdHydroID As ApField = apWshdLayer.Fields.GetApFieldByTagName("HYDROID")
 
-      Dim apWshdPurseLayer As ApLayer = apLayers.GetApLayerByTagName("WatershedPoint")
-      pointpurseFC = CType(apWshdPurseLayer.pLayer, IFeatureLayer).FeatureClass
-      Dim apPurseName As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("NAME")
-      Dim apPurseDesc As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("DESCRIPTION")
-      Dim apPurseHydroID As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("HYDROID")
-      Dim apPurseDrainID As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("DRAINID")
+      Dim apWshdPointLayer As ApLayer = apLayers.GetApLayerByTagName("WatershedPoint")
+      wshdPointFC = CType(apWshdPointLayer.pLayer, IFeatureLayer).FeatureClass
+      Dim apPointName As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("NAME")
+      Dim apPointDesc As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("DESCRIPTION")
+      Dim apPointHydroID As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("HYDROID")
+      Dim apPointDrainID As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("DRAINID")
       Dim pGeometry As IGeometry
       Dim PPGeometry As IGeometry
 
@@ -275,15 +275,15 @@ AndAlso Not apSinkWatershedLayer.pLayer Is Nothing AndAlso Not apFieldSinkID Is 
 
       gpUtil = New GPUtilities
       gpUtil.SetupEditSession(polygonFC)
-      ipoint = pointpurseFC.CreateFeature
+      ipoint = wshdPointFC.CreateFeature
       Try
         ipoint.Shape = PPGeometry
-        ipoint.Value(apPurseName.index) = wshdName
-        ipoint.Value(apPurseDesc.index) = wshdDesc
+        ipoint.Value(apPointName.index) = wshdName
+        ipoint.Value(apPointDesc.index) = wshdDesc
         ' With two IDs, retUID(0) is the watershed polygon's HYDROID and the point's DRAINID, so
         ' the point drains to the polygon; retUID(1) is the point's own HYDROID.
-        ipoint.Value(apPurseHydroID.index) = retUID(1)
-        ipoint.Value(apPurseDrainID.index) = retUID(0)
+        ipoint.Value(apPointHydroID.index) = retUID(1)
+        ipoint.Value(apPointDrainID.index) = retUID(0)
       Catch ex As Exception
 
       End Try
@@ -323,7 +323,7 @@ AndAlso Not apSinkWatershedLayer.pLayer Is Nothing AndAlso Not apFieldSinkID Is 
     Dim uIDgen As ApUIDGen
 
     Dim polygonFC As IFeatureClass
-    Dim pointpurseFC As IFeatureClass
+    Dim wshdPointFC As IFeatureClass
 
     Dim ipolygon As IFeature
     Dim localipolygon As IFeature
@@ -342,12 +342,12 @@ AndAlso Not apSinkWatershedLayer.pLayer Is Nothing AndAlso Not apFieldSinkID Is 
       Dim apWshdRelatedOid As ApField = apWshdLayer.Fields.GetApFieldByTagName("RELATEDOIDS")
       Dim strRelatedOids As String = ""
 
-      Dim apWshdPurseLayer As ApLayer = apLayers.GetApLayerByTagName("GlobalWatershedPoint")
-      pointpurseFC = CType(apWshdPurseLayer.pLayer, IFeatureLayer).FeatureClass
-      Dim apPurseName As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("NAME")
-      Dim apPurseDesc As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("DESCRIPTION")
-      Dim apPurseHydroID As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("HYDROID")
-      Dim apPurseDrainID As ApField = apWshdPurseLayer.Fields.GetApFieldByTagName("DRAINID")
+      Dim apWshdPointLayer As ApLayer = apLayers.GetApLayerByTagName("GlobalWatershedPoint")
+      wshdPointFC = CType(apWshdPointLayer.pLayer, IFeatureLayer).FeatureClass
+      Dim apPointName As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("NAME")
+      Dim apPointDesc As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("DESCRIPTION")
+      Dim apPointHydroID As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("HYDROID")
+      Dim apPointDrainID As ApField = apWshdPointLayer.Fields.GetApFieldByTagName("DRAINID")
 
       Dim pGlobalWshdGeometry As IGeometry
       Dim pLocalWshdGeometry As IGeometry
@@ -385,12 +385,12 @@ AndAlso Not apSinkWatershedLayer.pLayer Is Nothing AndAlso Not apFieldSinkID Is 
       End If
 
       gpUtil.SetupEditSession(polygonFC)
-      ipoint = pointpurseFC.CreateFeature
+      ipoint = wshdPointFC.CreateFeature
       ipoint.Shape = PPGeometry
-      ipoint.Value(apPurseName.index) = wshdName
-      ipoint.Value(apPurseDesc.index) = wshdDesc
-      ipoint.Value(apPurseHydroID.index) = retUID(requireNumberUID - 1)
-      ipoint.Value(apPurseDrainID.index) = retUID(requireNumberUID - 2)
+      ipoint.Value(apPointName.index) = wshdName
+      ipoint.Value(apPointDesc.index) = wshdDesc
+      ipoint.Value(apPointHydroID.index) = retUID(requireNumberUID - 1)
+      ipoint.Value(apPointDrainID.index) = retUID(requireNumberUID - 2)
       ipoint.Store()
       pointOID = ipoint.OID
 

@@ -46,7 +46,7 @@ Partial Public Class ArcHydroOp
         Dim pCurve As ICurve
         Dim pGPUtil As IGPUtilities2
         Dim geoDataset As IGeoDataset
-        Dim catchificateExtent As IGeometry
+        Dim catchmentExtent As IGeometry
         Dim geoFlowDir As IGeoDataset
         Dim tDataset As IDataset
         Dim pFCurCat As IFeatureCursor
@@ -57,7 +57,7 @@ Partial Public Class ArcHydroOp
         Dim pCLinePath As ICurve
         Dim pGeoCollection As IGeometry
         Dim pHydrOp As IHydrologyOp
-        Dim ghkraName As String
+        Dim rasterName As String
         Dim pRasterEnv As IRasterAnalysisEnvironment
 
         'Set envrionments
@@ -280,8 +280,8 @@ Partial Public Class ArcHydroOp
                     pTopoOp = pWSFeature.ShapeCopy
                     ' The part of the catchment inside the watershed is used both to clip the
                     ' drainage line and as the raster extent.
-                    catchificateExtent = pTopoOp.Intersect(pCFeat.ShapeCopy, esriGeometryDimension.esriGeometry2Dimension)
-                    catchificateExtent = ApConfig.SimplifyGeometry(catchificateExtent)
+                    catchmentExtent = pTopoOp.Intersect(pCFeat.ShapeCopy, esriGeometryDimension.esriGeometry2Dimension)
+                    catchmentExtent = ApConfig.SimplifyGeometry(catchmentExtent)
 
                     ' Find the DrainLine within the watershed and catchment
                     ' Intersect with CatchmentExtent(the extent of watershed)
@@ -309,7 +309,7 @@ Partial Public Class ArcHydroOp
                     'intersect in order to simplify the geometry, and just need that the catchment S value to extract
                     '03/19/209 change from .equals to within to account for when the drainageline actually goes throu the WS.
                     pTopoOp = pDlfeat.ShapeCopy
-                    pGeoCollection = pTopoOp.Intersect(catchificateExtent, esriGeometryDimension.esriGeometry1Dimension)
+                    pGeoCollection = pTopoOp.Intersect(catchmentExtent, esriGeometryDimension.esriGeometry1Dimension)
                     If Not pGeoCollection Is Nothing Then   '(03/17/2009 if intersect is empty then
                         ' if the watershed fully encompasses the drainage line geocollection becomes empty and should instead be the 
                         ' entirety of the selected drainage line
@@ -317,7 +317,7 @@ Partial Public Class ArcHydroOp
                             ' An empty intersection is replaced by the whole drainage line
                             ' only when the line lies within the area. Otherwise the path
                             ' stays empty.
-                            If CType(pDlfeat.ShapeCopy, IRelationalOperator).Within(catchificateExtent) Then
+                            If CType(pDlfeat.ShapeCopy, IRelationalOperator).Within(catchmentExtent) Then
                                 pGeoCollection = pDlfeat.ShapeCopy
                             End If
                         End If
@@ -400,7 +400,7 @@ Partial Public Class ArcHydroOp
                     '---- after the intersect of the geometry, we reset the extent --------'
                     'Set the output extent to the input catFeature extent
                     'for raster data, extent is the maximum rectangle------ 
-                    pRasterEnv.SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, catchificateExtent.Envelope)
+                    pRasterEnv.SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, catchmentExtent.Envelope)
                     ' Making this the default environment means the raster operators created
                     ' below pick up the new extent. They have to be created after this call.
                     pRasterEnv.SetAsNewDefaultEnvironment()
@@ -424,7 +424,7 @@ Partial Public Class ArcHydroOp
                     pConvOp = New RasterConversionOp
 
                     'raster of watershed
-                    geoDataset = ApConfigWork.pApProgMgr.pUtils.ExtractByPolygon(geoFlowDir, catchificateExtent, 6, 0)
+                    geoDataset = ApConfigWork.pApProgMgr.pUtils.ExtractByPolygon(geoFlowDir, catchmentExtent, 6, 0)
 
                     'get each single catchment
                     Dim geoZone As IGeoDataset
@@ -434,14 +434,14 @@ Partial Public Class ArcHydroOp
                     ' direction to 1 and all others to NoData. This makes the whole clipped
                     ' area one zone.
                     geoZone = pConstRast.MakeConstant(1, True)
-                    ghkraName = pUtils.GetUniqueName("geozone", pRasterEnv.OutWorkspace.PathName)
+                    rasterName = pUtils.GetUniqueName("geozone", pRasterEnv.OutWorkspace.PathName)
 
                     Dim pVariant As New VarArray
                     pVariant.Add(geoDataset)
                     pVariant.Add(geoZone)
-                    pVariant.Add(pRasterEnv.OutWorkspace.PathName & ghkraName)
+                    pVariant.Add(pRasterEnv.OutWorkspace.PathName & rasterName)
                     gp.Execute("Con_sa", pVariant, Nothing)
-                    geoZone = pGPUtil.OpenRasterDatasetFromString(pRasterEnv.OutWorkspace.PathName & ghkraName).CreateDefaultRaster
+                    geoZone = pGPUtil.OpenRasterDatasetFromString(pRasterEnv.OutWorkspace.PathName & rasterName).CreateDefaultRaster
 
                     'shrink catchment and get the boundary-- Focal statistics does not work. what happens if the raster
                     'has less than 4 cells or less than 4 cell in any direction....
@@ -460,13 +460,13 @@ Partial Public Class ArcHydroOp
                     Dim pBitwiseOp As IBitwiseOp
                     Dim geoZoneBound As IGeoDataset
                     pBitwiseOp = New RasterMathOps
-                    ghkraName = pUtils.GetUniqueName("geobnd", pRasterEnv.OutWorkspace.PathName)
+                    rasterName = pUtils.GetUniqueName("geobnd", pRasterEnv.OutWorkspace.PathName)
                     pVariant = New VarArray
                     pVariant.Add(pBitwiseOp.And(pMathOps.IsNull(geoDatasetBound), geoZone))
                     pVariant.Add(geoZone)
-                    pVariant.Add(pRasterEnv.OutWorkspace.PathName & ghkraName)
+                    pVariant.Add(pRasterEnv.OutWorkspace.PathName & rasterName)
                     gp.Execute("Con_sa", pVariant, Nothing)
-                    geoZoneBound = pGPUtil.OpenRasterDatasetFromString(pRasterEnv.OutWorkspace.PathName & ghkraName).CreateDefaultRaster
+                    geoZoneBound = pGPUtil.OpenRasterDatasetFromString(pRasterEnv.OutWorkspace.PathName & rasterName).CreateDefaultRaster
 
                     'setNULL all the areas where the flowlength at cell = flowlength at the cell drain to
                     ' changes to use points farther from the stream in areas with really big catchments.
@@ -484,33 +484,33 @@ Partial Public Class ArcHydroOp
                     geoDStreamLength1 = pZonalOpr.ZonalStatistics(geoZoneBound, geoDStreamLength, esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMaximum, True)
                     Dim geoOutput As IGeoDataset
                     geoOutput = pMathOps.NotEqual(geoDStreamLength, geoDStreamLength1)
-                    ghkraName = pUtils.GetUniqueName("geoinpt", pRasterEnv.OutWorkspace.PathName)
+                    rasterName = pUtils.GetUniqueName("geoinpt", pRasterEnv.OutWorkspace.PathName)
                     pVariant = New VarArray
                     pVariant.Add(geoOutput)
                     pVariant.Add(geoDStreamLength1)
-                    pVariant.Add(pRasterEnv.OutWorkspace.PathName & ghkraName)
+                    pVariant.Add(pRasterEnv.OutWorkspace.PathName & rasterName)
                     gp.Execute("SetNull_sa", pVariant, Nothing)
-                    geoOutput = pGPUtil.OpenRasterDatasetFromString(pRasterEnv.OutWorkspace.PathName & ghkraName).CreateDefaultRaster()
+                    geoOutput = pGPUtil.OpenRasterDatasetFromString(pRasterEnv.OutWorkspace.PathName & rasterName).CreateDefaultRaster()
 
                     'Change output type to permanent raster
                     Dim outputFileName5 As String
                     outputFileName5 = pUtils.GetUniqueFeatureClassName(CType(pWS3, IFeatureWorkspace), "InPntTemp")
 
-                    Dim pTmpOutTown As String
-                    pTmpOutTown = System.IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+                    Dim pTmpOutName As String
+                    pTmpOutName = System.IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
                     ' The inlet raster is stored permanently under a temp-file base name so
                     ' the conversion tool can read it by path.
-                    RasterHelper.MakePermanentGrid(geoOutput, pFileGdb, pTmpOutTown, True, exMessage)
+                    RasterHelper.MakePermanentGrid(geoOutput, pFileGdb, pTmpOutName, True, exMessage)
 
                     s = ""
                     Dim extStrCatch As String
-                    extStrCatch = catchificateExtent.Envelope.XMin & " " & catchificateExtent.Envelope.YMin & " " & catchificateExtent.Envelope.XMax & " " & catchificateExtent.Envelope.YMax
+                    extStrCatch = catchmentExtent.Envelope.XMin & " " & catchmentExtent.Envelope.YMin & " " & catchmentExtent.Envelope.XMax & " " & catchmentExtent.Envelope.YMax
                     ' The geoprocessor extent is given as "xmin ymin xmax ymax" from the
                     ' clipped area's envelope.
                     gp.SetEnvironmentValue("Extent", extStrCatch)
                     Try
                         vArray = New VarArray
-                        vArray.Add(pFileGdb & pTmpOutTown)
+                        vArray.Add(pFileGdb & pTmpOutName)
                         vArray.Add(pWS3.PathName & "\" & outputFileName5)
                         gp.Execute("RasterToPoint_conversion", vArray, Nothing)
                         pInPointFC = pGPUtil.OpenFeatureClassFromString(pWS3.PathName & "\" & outputFileName5)

@@ -72,7 +72,7 @@ Partial Public Class ArcHydroOp
             Dim featureCount As Long = 0
             'progress bar
             Dim pStepProgressor As IStepProgressor = Nothing
-            Dim aLapse As Integer = lineIDHash.Count
+            Dim lineCount As Integer = lineIDHash.Count
             ' These locals hide the shared fields i and j. They hold the current block's column
             ' and row indices, which come from ReturnIJLocationofPixelBlock below.
             Dim i As Integer
@@ -90,7 +90,7 @@ Partial Public Class ArcHydroOp
                     ' The progressor restarts for each block and steps once per line, so its range
                     ' is the line count.
                     pStepProgressor.MinRange = 0
-                    pStepProgressor.MaxRange = aLapse
+                    pStepProgressor.MaxRange = lineCount
                     pStepProgressor.StepValue = 1
                     pStepProgressor.Message = "Adjusting Flow Direction under edit points for block " & i & "," & j & "..."
                     pStepProgressor.Position = 0

@@ -270,7 +270,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
 
                                     Next
                                 Else
-                                    Dim gooseNo As String = "No network found for feature class " & pFeatureClass.AliasName & "."
+                                    Dim noNetworkMsg As String = "No network found for feature class " & pFeatureClass.AliasName & "."
 
                                 End If
 

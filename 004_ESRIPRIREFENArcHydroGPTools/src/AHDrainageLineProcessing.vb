@@ -118,7 +118,7 @@ Public Class AHDrainageLineProcessing
                 Dim paramVars As ESRI.ArcGIS.esriSystem.IArray
                 Dim param As IGPParameterEdit3
                 Dim paramStreamOutlets As IGPParameterEdit3
-                Dim paramDietLine As IGPParameterEdit3
+                Dim paramDrainageLine As IGPParameterEdit3
                 Dim apLayer As ApFramework.ApLayer
 
 
@@ -210,11 +210,11 @@ Public Class AHDrainageLineProcessing
                 End If
                 ' Only the output parameter gets a default name, taken from the last GetApLayer
                 ' call. In the placeholder branch sLayerName is still Nothing.
-                paramDietLine = ApConfigGP.GetGPParameterFromApLayer(sLayerName, apLayer, "Output_Drainage_Line_Feature_Class",
+                paramDrainageLine = ApConfigGP.GetGPParameterFromApLayer(sLayerName, apLayer, "Output_Drainage_Line_Feature_Class",
                                      esriGPParameterDirection.esriGPParameterDirectionOutput,
                                      esriGPParameterType.esriGPParameterTypeRequired, m_iInitTool)
 
-                paramVars.Add(paramDietLine)
+                paramVars.Add(paramDrainageLine)
                 m_drainageLineIndex = 2
 
                 ' Only the placeholder array is cached. The configured array is rebuilt each time

@@ -442,11 +442,11 @@ Public Class AHFlowAccumulation
             ' Output properties are derived from the input only after the input has a value. An
             ' empty input leaves the output untouched.
             If Not GPVaules.IsEmpty Then
-                Dim targetTrashParameter As IGPParameter = paramvalues.Element(m_FlowAccIndex)
+                Dim targetParameter As IGPParameter = paramvalues.Element(m_FlowAccIndex)
                 Dim targetGPValue As IGPValue
-                targetGPValue = m_gpUtilities.UnpackGPValue(targetTrashParameter)
+                targetGPValue = m_gpUtilities.UnpackGPValue(targetParameter)
                 ApConfigGP.UpdateOutputProperties(pEnvMgr, GPVaules, targetGPValue)
-                m_gpUtilities.PackGPValue(targetGPValue, targetTrashParameter)
+                m_gpUtilities.PackGPValue(targetGPValue, targetParameter)
 
             End If
 

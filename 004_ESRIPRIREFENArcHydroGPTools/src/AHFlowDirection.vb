@@ -69,7 +69,7 @@ Public Class AHFlowDirection
         Dim workFC As IFeatureClass
         Dim workDS As IDataset
         Dim gpGPMessages As IGPMessages
-        Dim employBoundary As Boolean
+        Dim hasError As Boolean
         Dim strError As String
 
 
@@ -89,7 +89,7 @@ Public Class AHFlowDirection
             If gpGPMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 ' Any error marks the parameters for a second validation, even if no default gets
                 ' applied below.
-                employBoundary = True
+                hasError = True
             End If
 
             '2. change application path to the one when arcmap is running, 
@@ -118,7 +118,7 @@ Public Class AHFlowDirection
                 apHydroDEMLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "HydroDEM", strTargetEnvelop, True, ApLayer.ApLayerType.ApUndefined, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ApNo, ApLayer.ApHas.ApNo, Nothing)
                 gpVHydroDEM = ApConfigGP.GPValueFromApLayer(strTargetEnvelop, apHydroDEMLayer, esriGPParameterDirection.esriGPParameterDirectionInput)
                 m_gpUtilities.PackGPValue(gpVHydroDEM, gpHydroDEM)
-                employBoundary = True
+                hasError = True
             End If
 
             Dim gpExtWall As IGPParameter
@@ -131,35 +131,35 @@ Public Class AHFlowDirection
                 apSubWall = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ExtWallPoly", strTargetEnvelop, True, ApLayer.ApLayerType.ApUndefined, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ApNo, ApLayer.ApHas.ApNo, Nothing)
                 gpVSubWall = ApConfigGP.GPValueFromApLayer(strTargetEnvelop, apSubWall, esriGPParameterDirection.esriGPParameterDirectionInput)
                 m_gpUtilities.PackGPValue(gpVSubWall, gpExtWall)
-                employBoundary = True
+                hasError = True
             End If
 
             ' Validate again so the checks below see the defaults just packed into the parameters,
             ' not the first result.
-            If employBoundary = True Then
+            If hasError = True Then
                 gpGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
 
             End If
 
             ' The flag changes meaning here. Up to this point it asked for a second validation;
             ' from here on it means stop before running.
-            employBoundary = False
+            hasError = False
             If gpGPMessages.GetMessage(0).IsError Then  'DEMGrid
                 message.AddError(2, "Input_Hydro_DEM_Raster not defined properly.")
-                employBoundary = True
+                hasError = True
             End If
 
             If gpGPMessages.GetMessage(1).IsError Then  'FlowDirGrid
                 message.AddError(2, "Output_Flow_Direction_Raster not defined properly.")
-                employBoundary = True
+                hasError = True
             End If
 
             If gpGPMessages.GetMessage(2).IsError Then  'ExtWallPoly
                 message.AddError(2, "Input_External_Wall_Features not defined properly.")
-                employBoundary = True
+                hasError = True
             End If
 
-            If employBoundary = True Then
+            If hasError = True Then
                 Exit Sub
             End If
 

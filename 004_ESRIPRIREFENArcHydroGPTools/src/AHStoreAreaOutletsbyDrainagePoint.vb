@@ -397,15 +397,15 @@ Public Class AHStoreAreaOutletsbyDrainagePoint
             End If
 
             ''''''''''''''''''''send return values back to original parameters and file path names
-            Dim apVernetFL As ApLayer
+            Dim apAreaFL As ApLayer
             ' The tag "Area" must match the tag used in the layer definitions above, or no
             ' layer is found here.
-            apVernetFL = apLayersVal.GetApLayerByTagName("Area")
+            apAreaFL = apLayersVal.GetApLayerByTagName("Area")
             ' The area layer is updated in place, so its full path is written back to both the
             ' input and the derived output parameter.
-            areaparam.Value.SetAsText(apVernetFL.FullDataPathFC)
+            areaparam.Value.SetAsText(apAreaFL.FullDataPathFC)
 
-            CType(paramvalues.Element(m_outputAreaIndex), IGPParameter).Value.SetAsText(apVernetFL.FullDataPathFC)
+            CType(paramvalues.Element(m_outputAreaIndex), IGPParameter).Value.SetAsText(apAreaFL.FullDataPathFC)
 
         Catch ex As Exception
             message.AddError(2, ex.ToString)

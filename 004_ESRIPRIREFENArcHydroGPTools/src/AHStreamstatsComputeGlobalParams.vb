@@ -847,8 +847,8 @@ Public Class AHStreamstatsComputeGlobalParams
 
             ' session ID
             Dim psessionPGPPAram As IGPParameter = paramvalues.Element(m_sessionIDIndex)
-            Dim pnessionGPValue As IGPValue = m_gpUtilities.UnpackGPValue(psessionPGPPAram)
-            Dim psSessionID As String = Trim(pnessionGPValue.GetAsText)
+            Dim psessionGPValue As IGPValue = m_gpUtilities.UnpackGPValue(psessionPGPPAram)
+            Dim psSessionID As String = Trim(psessionGPValue.GetAsText)
             If psSessionID = "" Then
                 ' The default session ID is "AH" followed by the 14-digit yyyyMMddHHmmss stamp.
                 psSessionID = "AH" & Now().ToString("yyyyMMddHHmmss")

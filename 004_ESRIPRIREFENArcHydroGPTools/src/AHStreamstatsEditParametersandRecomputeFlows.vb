@@ -502,7 +502,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
                 ' This area is read from the copy of NSSproject taken before any edit. Every
                 ' region of the scenario is compared against the original area, even after an
                 ' earlier region changed it in XmlDoc.
-                Dim areaValetter As String = DirectCast(tmpXmlDoc.SelectSingleNode("NSSproject/NSSScenario"), XmlElement).GetAttribute("area")
+                Dim areaValue As String = DirectCast(tmpXmlDoc.SelectSingleNode("NSSproject/NSSScenario"), XmlElement).GetAttribute("area")
 
                 ' This is the default when the STREAMFLOW element has no areaparam attribute.
                 ' GetAttribute is case-sensitive, so if no region attribute has exactly this name,
@@ -525,11 +525,11 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
                     Dim regionnames As String = NSSprojRegionXMLElem.GetAttribute("name")
 
                     ' user may change the basin areaparamName, we need to find the correct areaparamnme and the areaValeter
-                    If NSSprojRegionXMLElem.GetAttribute(areaparamName) <> areaValetter Then
+                    If NSSprojRegionXMLElem.GetAttribute(areaparamName) <> areaValue Then
                         Dim aaindex As Integer = 1
                         'reset areaparamName
                         Do While aaindex <> NSSprojRegionXMLElem.Attributes.Count
-                            If NSSprojRegionXMLElem.Attributes.Item(aaindex).InnerXml = areaValetter Then
+                            If NSSprojRegionXMLElem.Attributes.Item(aaindex).InnerXml = areaValue Then
                                 areaparamName = NSSprojRegionXMLElem.Attributes.Item(aaindex).Name
                                 Exit Do
                             End If

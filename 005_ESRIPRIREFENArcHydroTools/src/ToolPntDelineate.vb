@@ -438,7 +438,7 @@ Imports ESRI.PRIREFEN.ApHydro
             Dim iCol As Integer = 5
             Dim iWidth As Integer = 100
             Dim iHeight As Integer = 60
-            Dim dugThickness As Double = 0.8
+            Dim dChar2Width As Double = 0.8
             Dim iDistance As Integer = 1
             Dim frmThis As ApForm = Nothing
             lFound = ApConfig.FindApLayers( _
@@ -454,7 +454,7 @@ Imports ESRI.PRIREFEN.ApHydro
                 iCol, _
                 iWidth, _
                 iHeight, _
-                dugThickness, _
+                dChar2Width, _
                 iDistance, _
                 frmThis, _
                 iVerifyWhenNull)

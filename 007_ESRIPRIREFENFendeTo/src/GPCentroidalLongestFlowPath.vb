@@ -445,7 +445,7 @@ Public Class GPCentroidalLongestFlowPath
         Dim pCursor As ICursor
         Dim intCursor As IFeatureCursor
         Dim pCentroidFCursor As IFeatureCursor
-        Dim stouf As IStepProgressor
+        Dim pStepProgressor As IStepProgressor
         Dim drainIDq As String
         Dim pCentroidPoint As IFeature
         Dim intFeat As IFeature
@@ -623,13 +623,13 @@ Public Class GPCentroidalLongestFlowPath
             Dim pPolyline2 As IPolyline
 
             If Not trackcancel Is Nothing Then
-                stouf = trackcancel
-                stouf.MinRange = 0
-                stouf.MaxRange = selSubbasins * 2
-                stouf.StepValue = 1
-                stouf.Message = "Computing centroidal longest flowpath.."
-                stouf.Position = 0
-                stouf.Show()
+                pStepProgressor = trackcancel
+                pStepProgressor.MinRange = 0
+                pStepProgressor.MaxRange = selSubbasins * 2
+                pStepProgressor.StepValue = 1
+                pStepProgressor.Message = "Computing centroidal longest flowpath.."
+                pStepProgressor.Position = 0
+                pStepProgressor.Show()
             End If
             If Not messages Is Nothing Then messages.AddMessage("Computing centroidal longest flowpath..")
             For i As Integer = 0 To sel1OutletPoints.Count - 1
@@ -717,8 +717,8 @@ Public Class GPCentroidalLongestFlowPath
                     fc = 0
                 End If
 
-                If Not stouf Is Nothing Then
-                    stouf.Step()
+                If Not pStepProgressor Is Nothing Then
+                    pStepProgressor.Step()
                 End If
             Next
             pGPUtils1.CleanupEditSession(False)
@@ -750,8 +750,8 @@ Public Class GPCentroidalLongestFlowPath
                 Marshal.ReleaseComObject(pCentroidCur)
                 pCentroidCur = Nothing
             End If
-            If Not stouf Is Nothing Then
-                stouf.Hide()
+            If Not pStepProgressor Is Nothing Then
+                pStepProgressor.Hide()
             End If
         End Try
 

@@ -163,9 +163,9 @@ Public Class RemoveProject
       apLayers = apTmp.GetValue(ApConfigWork.ApFunctionsResults.apFunctionsResultsApLayers)
       ' With no layers and no error object, exMessage stays empty and OnClick shows nothing.
       If apLayers Is Nothing Then
-        Dim ApexpTmp As ApError = apTmp.GetValue(ApConfigWork.ApFunctionsResults.apFunctionsResultsApError)
-        If Not ApexpTmp Is Nothing Then
-          exMessage = ApexpTmp.Message
+        Dim apErrTmp As ApError = apTmp.GetValue(ApConfigWork.ApFunctionsResults.apFunctionsResultsApError)
+        If Not apErrTmp Is Nothing Then
+          exMessage = apErrTmp.Message
         End If
         Exit Sub
       End If

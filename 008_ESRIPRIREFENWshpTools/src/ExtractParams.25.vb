@@ -155,9 +155,9 @@ Partial Public Class ExtractParams
                 sReachCode = ApConfigBasic.HashtableGetString(htParams, "REACHCODE", "")
             End If
             ' A missing Measure key gives 0, and the measure test then compares against 0.
-            Dim sekm As String = ApConfigBasic.HashtableGetDouble(htParams, "Measure", 0)
-            If IsNumeric(sekm) Then
-                dblMeasure = sekm
+            Dim sMeasure As String = ApConfigBasic.HashtableGetDouble(htParams, "Measure", 0)
+            If IsNumeric(sMeasure) Then
+                dblMeasure = sMeasure
             End If
             If sReachCode <> "" Then
                 AllowReachCodeFieldValue = True

@@ -32,7 +32,7 @@ Partial Public Class ExtractParams
         Dim nMin As Integer, nMax As Integer
         Dim EleMin As Integer
         Dim nCount As Integer, nSum As Integer
-        Dim GeoZafo As IRasterAnalysisEnvironment
+        Dim pRasterAnalysisEnv As IRasterAnalysisEnvironment
         Dim pFeatCursor As IFeatureCursor
         Dim pFeature As IFeature
         Dim pFeatLayerDesc As IFeatureClassDescriptor
@@ -110,7 +110,7 @@ Partial Public Class ExtractParams
                     End If
 
                     pExtractRaster = pDemRaster
-                    GeoZafo = pProgmgr.pUtils.SetAnalysisEnvironment(pDemRaster, pExtractRaster.Extent)
+                    pRasterAnalysisEnv = pProgmgr.pUtils.SetAnalysisEnvironment(pDemRaster, pExtractRaster.Extent)
                     pRasterConversionOp = New RasterConversionOp
                     OutRasterName = "grd00"
 
@@ -360,9 +360,9 @@ lrtBox:
 
             ExtParametersByLaye = False
         Finally
-            If Not GeoZafo Is Nothing Then
+            If Not pRasterAnalysisEnv Is Nothing Then
                 ' Undoes the analysis environment set from the DEM extent above.
-                GeoZafo.Reset()
+                pRasterAnalysisEnv.Reset()
             End If
 
             pFeatLayerDesc = Nothing
@@ -397,7 +397,7 @@ lrtBox:
             pTmpRasDS = Nothing
             cws = Nothing
             AField = Nothing
-            GeoZafo = Nothing
+            pRasterAnalysisEnv = Nothing
             ' Clears the caller's ByRef north raster, so it is never handed back, unlike
             ' pSlpRaster and pSlpGE30.
             pSlopeGE30N = Nothing

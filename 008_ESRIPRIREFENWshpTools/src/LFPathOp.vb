@@ -176,7 +176,7 @@ Public Class LFPathOp
         Dim dSupportingDataTemp As dCollection
         Dim ixLayer As Short = 65
         Dim pGPUtilities2 As IGPUtilities2
-        Dim pSaneGeomGP As IGeometry
+        Dim pIntersectGeom As IGeometry
         Dim sProjection As String
         Dim pLongestFlowPathGeom As IGeometry
         Dim pDist2Point As Double
@@ -455,8 +455,8 @@ Public Class LFPathOp
 
                 ' Intersecting with the watershed polygon trims the traced path to the part inside
                 ' it, as a 1-dimensional result.
-                pSaneGeomGP = CType(pPolygon, ITopologicalOperator).Intersect(pGeoCollection.Geometry(0), esriGeometryDimension.esriGeometry1Dimension)
-                pLongestFlowpath = pSaneGeomGP
+                pIntersectGeom = CType(pPolygon, ITopologicalOperator).Intersect(pGeoCollection.Geometry(0), esriGeometryDimension.esriGeometry1Dimension)
+                pLongestFlowpath = pIntersectGeom
 
 
                 ' Reversing restores the direction from the farthest cell downstream, which the
@@ -466,7 +466,7 @@ Public Class LFPathOp
                 End If
                 ixLayer = 50
 
-                pLongestFlowpath = pSaneGeomGP
+                pLongestFlowpath = pIntersectGeom
                 If pLongestFlowpath Is Nothing = False Then
                     ' The path takes the spatial reference of the local feature, so "LOCALFEATURE"
                     ' must be present.

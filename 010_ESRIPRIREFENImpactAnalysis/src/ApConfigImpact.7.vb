@@ -519,7 +519,7 @@ Partial Public Class ApConfigImpact
         Dim pGCSShpSpatialRef As ISpatialReference2
 
         Dim pPointSpatialRef As ISpatialReference2 '4.0 Change to NAD83
-        Dim pCityOnPri As IPoint
+        Dim pPointNAD27 As IPoint
         Dim pGCSShpSpatialRef1 As ISpatialReference2
         'Change to nad27
         Dim pSpatialRefFact2 As ISpatialReferenceFactory2
@@ -527,26 +527,26 @@ Partial Public Class ApConfigImpact
 
             'For CXL data, PRI = NAD27, NRI = NAD83, Lat/lon USE NAD27 system
 
-            pCityOnPri = pPoint
+            pPointNAD27 = pPoint
             pPointSpatialRef = CType(pPointFC, IGeoDataset).SpatialReference
 
             pSpatialRefFact2 = New SpatialReferenceEnvironment
             pGCSShpSpatialRef = pSpatialRefFact2.CreateGeographicCoordinateSystem(esriSRGeoCSType.esriSRGeoCS_NAD1983)
 
-            ' pCityOnPri keeps the input reference taken before pPoint is reassigned here, and the
+            ' pPointNAD27 keeps the input reference taken before pPoint is reassigned here, and the
             ' NAD27 projection below starts from it.
             pPoint = ApHydro.ApConfig.doProjection(pPoint, pGCSShpSpatialRef, pPointSpatialRef, "", "")
 
             'LatLon
             pSpatialRefFact2 = New SpatialReferenceEnvironment
             pGCSShpSpatialRef1 = pSpatialRefFact2.CreateGeographicCoordinateSystem(esriSRGeoCSType.esriSRGeoCS_NAD1927)
-            pCityOnPri = ApHydro.ApConfig.doProjection(pCityOnPri, pGCSShpSpatialRef1, pPointSpatialRef, "", "")
+            pPointNAD27 = ApHydro.ApConfig.doProjection(pPointNAD27, pGCSShpSpatialRef1, pPointSpatialRef, "", "")
 
             ApConfigBasic.HashtableAddValue(htparams, "LAT", pPoint.Y, True)
             ApConfigBasic.HashtableAddValue(htparams, "LON", pPoint.X, True)
 
-            ApConfigBasic.HashtableAddValue(htparams, K_LATNAD27, pCityOnPri.Y, True)
-            ApConfigBasic.HashtableAddValue(htparams, K_LONNAD27, pCityOnPri.X, True)
+            ApConfigBasic.HashtableAddValue(htparams, K_LATNAD27, pPointNAD27.Y, True)
+            ApConfigBasic.HashtableAddValue(htparams, K_LONNAD27, pPointNAD27.X, True)
 
         Catch ex As Exception
             ' On error htparams is returned with only the keys added before the failure.

@@ -53,7 +53,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
         Dim pCursor As IMouseCursor
 
         Dim currFuncPchFtrLayer As IFeatureLayer
-        Dim currSkinDstFitWkspFL As ApLayer
+        Dim fitGridLayer As ApLayer
         Dim currEFMUnitPchApLayer As ApLayer
         Dim foutname As String
         Dim pgp As IGeoProcessor
@@ -113,7 +113,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             currEFMUnitPchApLayer = cApLayers.GetApLayerByTagName(LN_EFMUnitPATCH)
 
             Dim currFtrApLayer As ApLayer = cApLayers.GetApLayerByTagName(LN_FUNCTIONALPATCH)
-            currSkinDstFitWkspFL = cApLayers.GetApLayerByTagName(LN_FITGRID)
+            fitGridLayer = cApLayers.GetApLayerByTagName(LN_FITGRID)
 
             pchName = currEFMUnitPchApLayer.Name
 
@@ -128,7 +128,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             idxFrom = pFtrFields.FindField("HYDROID")
 
             ' Snapping to the fit grid keeps the extracted cells aligned with the source raster.
-            pgp.SetEnvironmentValue("SnapRaster", currSkinDstFitWkspFL.FullDataPathFC)
+            pgp.SetEnvironmentValue("SnapRaster", fitGridLayer.FullDataPathFC)
             pgp.AddOutputsToMap = True
 
             Dim pVA As IVariantArray
@@ -137,10 +137,10 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             Dim FNfitGrid As String = "FitGrid"
             ' Picks a scratch name that the input path does not end with, so ExtractByMask does
             ' not write over its own input.
-            If currSkinDstFitWkspFL.FullDataPathFC.EndsWith(FNfitGrid) Then
+            If fitGridLayer.FullDataPathFC.EndsWith(FNfitGrid) Then
                 For idxFrom = 0 To 30
                     Dim TstFN As String = FNfitGrid & Trim(Str(idxFrom))
-                    If Not currSkinDstFitWkspFL.FullDataPathFC.EndsWith(TstFN) Then
+                    If Not fitGridLayer.FullDataPathFC.EndsWith(TstFN) Then
                         FNfitGrid = TstFN
                         Exit For
                     End If
@@ -150,7 +150,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             scrtchFCWs = "%scratchworkspace%\" & FNfitGrid
 
             pVA = New VarArray
-            pVA.Add(currSkinDstFitWkspFL.FullDataPathFC)
+            pVA.Add(fitGridLayer.FullDataPathFC)
             pVA.Add(currFuncPchFtrLayer)
             pVA.Add(scrtchFCWs)
             pgp.Execute("ExtractByMask", pVA, Nothing)
@@ -173,7 +173,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             End If
 
             Dim pRstLyr As IRasterLayer
-            pRstLyr = currSkinDstFitWkspFL.pLayer
+            pRstLyr = fitGridLayer.pLayer
             Dim pSpatialReference As ISpatialReference = Nothing
             Dim env As IEnvelope = Nothing
             Dim XMin As Double = 0
@@ -182,7 +182,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             cellSize = GetCellSize(pRstLyr, pSpatialReference, env, XMin, YMin)
 
             pMap.AddLayer(currFuncPchFtrLayer)
-            pMap.AddLayer(currSkinDstFitWkspFL.pLayer)
+            pMap.AddLayer(fitGridLayer.pLayer)
 
             currEFMUnitPchApLayer.TargetDataset = currEFMUnitPchApLayer.Name
 

@@ -428,13 +428,13 @@ Public Class GPConsolidateRows
             ' and every later edit goes to this copy.
             modelW1DTable = gpUtilities2.OpenTableFromString(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName)
 
-            Dim consodiLateCodeField As String = "ConsolidateCode"
+            Dim consolidateCodeField As String = "ConsolidateCode"
             ' The helper field is added only when missing and is dropped again at the end of a run
             ' that completes.
-            If modelW1DTable.FindField(consodiLateCodeField) = -1 Then
+            If modelW1DTable.FindField(consolidateCodeField) = -1 Then
                 Dim codeField = New ApField
-                codeField.Name = consodiLateCodeField
-                codeField.TagName = consodiLateCodeField
+                codeField.Name = consolidateCodeField
+                codeField.TagName = consolidateCodeField
                 codeField.FieldType = esriFieldType.esriFieldTypeString
                 If Not ApConfigGP.AddFieldGP(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName, codeField, exMessage) Then
                     messages.AddError(2, exMessage)
@@ -475,7 +475,7 @@ Public Class GPConsolidateRows
             '
             gpValueArray = New VarArray
             gpValueArray.Add(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName)
-            gpValueArray.Add(consodiLateCodeField)
+            gpValueArray.Add(consolidateCodeField)
             gpValueArray.Add(reductField)
             gpValueArray.Add("PYTHON")
             '
@@ -489,7 +489,7 @@ Public Class GPConsolidateRows
             cursor = modelW1DTable.Search(Nothing, False)
 
             dstat = New DataStatistics
-            dstat.Field = consodiLateCodeField
+            dstat.Field = consolidateCodeField
             dstat.Cursor = cursor
             Dim enumVar As IEnumerator
 
@@ -637,7 +637,7 @@ Public Class GPConsolidateRows
             'removing the consolidate code support field
             gpValueArray = New VarArray
             gpValueArray.Add(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName)
-            gpValueArray.Add(consodiLateCodeField)
+            gpValueArray.Add(consolidateCodeField)
             ' This step runs only after all groups are done, so the helper field survives on the
             ' cancel and error paths.
             gp.Execute("DeleteField_management", gpValueArray, trackcancel)
