@@ -67,7 +67,7 @@ Partial Public Class ApConfig
             Dim f2 As Double = 2.0 * dR * Math.Cos(60 / 180 * Math.PI)
             Dim dx As Double = 2.0 * dR
             Dim dy As Double = 2.0 * dR * Math.Sin(60 / 180 * Math.PI)
-            Dim raptor, ncircle, icircle, xdir, ydir As Integer
+            Dim iLine, ncircle, icircle, xdir, ydir As Integer
             Dim pSFeatureSelection As IFeatureSelection
             Dim pGeoProcessor As IGeoProcessor
             Dim pGPUtils As IGPUtilities2
@@ -197,14 +197,14 @@ Partial Public Class ApConfig
                 ppointCollSel.AddPoint(pPointColl.Point(1))
                 ppointCollSel.AddPoint(pPointColl.Point(2))
                 lcurvCollection.Add(pline)
-                For raptor = 0 To lcurvCollection.Count - 1
+                For iLine = 0 To lcurvCollection.Count - 1
                     If Not trackCancel Is Nothing Then
                         If Not trackCancel.Continue Then Exit Function
                     End If
-                    pline = lcurvCollection(raptor)
+                    pline = lcurvCollection(iLine)
                     ' The count comes from the first side only, so both sides get the same number
                     ' of points and can be paired by index.
-                    If raptor = 0 Then
+                    If iLine = 0 Then
                         dLevel = pline.Length
                         ' For example, a side of length 100 with dx = 20 gives ncircle = 6, so
                         ' points are queried at 0, 20, …, 120.
@@ -225,7 +225,7 @@ Partial Public Class ApConfig
                             pline.QueryPoint(esriSegmentExtension.esriExtendEmbedded, (icircle - 1) * dx + f2, False, pcp1)
                         End If
 
-                        If raptor = 0 Then
+                        If iLine = 0 Then
                             lleftstart.Add(pcenter)
                             lleftend.Add(pcp1)
                         Else
@@ -234,7 +234,7 @@ Partial Public Class ApConfig
                         End If
                     Next icircle
                     If (debugLevel And 4) = 4 Then pApProgMgr.pUtils.AddGraphicLine(pline, pApProgMgr.pMap)
-                Next raptor
+                Next iLine
                 pline = New Polyline
                 ppointCollSel = pline
                 ' Index 0 always exists, because each side loop adds ncircle + 1 points.
@@ -244,19 +244,19 @@ Partial Public Class ApConfig
                 ' The cross line length divided by dy sets the row count, measured once on the
                 ' first pair.
                 ncircle = Int(dLevel / dy) + 1.0
-                For raptor = 0 To lleftstart.Count - 1
+                For iLine = 0 To lleftstart.Count - 1
                     If Not trackCancel Is Nothing Then
                         If Not trackCancel.Continue Then Exit Function
                     End If
                     pline = New Polyline
                     ppointCollSel = pline
-                    ppointCollSel.AddPoint(lleftstart(raptor))
-                    ppointCollSel.AddPoint(lrightstart(raptor))
+                    ppointCollSel.AddPoint(lleftstart(iLine))
+                    ppointCollSel.AddPoint(lrightstart(iLine))
 
                     plineSel = New Polyline
                     plineColl = plineSel
-                    plineColl.AddPoint(lleftend(raptor))
-                    plineColl.AddPoint(lrighttend(raptor))
+                    plineColl.AddPoint(lleftend(iLine))
+                    plineColl.AddPoint(lrighttend(iLine))
 
                     ' Even rows come from the main cross line and odd rows from the shifted one,
                     ' so neighbouring rows are offset by R. With dy ≈ 17.32 the rows fall at 0,
@@ -275,7 +275,7 @@ Partial Public Class ApConfig
                         If (debugLevel And 4) = 4 Then pApProgMgr.pUtils.AddGraphicPoint(pcp1, pApProgMgr.pMap, 4, New RgbColor With {.Red = 127, .Blue = 120})
                         lcpoints.Add(pcp1)
                     Next icircle
-                Next raptor
+                Next iLine
                 smsg = lcpoints.Count & " centroid points. dt=" & GetDSMsg(lt00)
                 SetMsg(smsg)
                 lt00 = Date.Now.Ticks

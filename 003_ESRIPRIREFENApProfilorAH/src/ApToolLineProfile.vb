@@ -942,7 +942,7 @@ Public NotInheritable Class ApToolLineProfile
     '' Find all the required layers in the data frame.
     Private Function FindLayers(ByRef m_apLayers As ApLayers, Optional ByVal verbose As Integer = 1) As Integer
         Dim debugLevel As Integer = IIf(ApConfigBasic.ProgDebugLevel = 0, 0, 1)
-        Dim mhalcx As Integer = 0
+        Dim lFound As Integer = 0
         Try
             If m_lFlowItems Is Nothing OrElse m_lFlowItems.Count = 0 Then
                 m_lFlowItems = ConstructFlowList()
@@ -1005,12 +1005,12 @@ Public NotInheritable Class ApToolLineProfile
                     .lModelNames = lModelNames
                 }
             End If
-            mhalcx = ApConfig.FindApLayers(m_apLayers, ApConfig.ConfigNodeName("ApProfilorAH.Config"), initFname,
+            lFound = ApConfig.FindApLayers(m_apLayers, ApConfig.ConfigNodeName("ApProfilorAH.Config"), initFname,
                               msg, strHelpFile, sConfigFileName, forInput, verbose, forOutput,
                               loadOrder, geoType, icon, pixelSize, showOptions, apForm, bIsSearchLast)
             ' The form results are read only when it was shown and the layer search succeeded.
             ' bFrom2To is True when "from downstream" is unchecked.
-            If mhalcx = 0 AndAlso verbose > 0 Then
+            If lFound = 0 AndAlso verbose > 0 Then
                 Dim inputFrm As ApProfileInputForm = apForm
                 Dim strFlowItemsColors As String = ""
                 bFrom2To = Not inputFrm.chkFromDownStream.Checked
@@ -1035,7 +1035,7 @@ Public NotInheritable Class ApToolLineProfile
                 ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ApProfilorAH.Config"),
                                                                     "ApProfilor", "LineColors", strFlowItemsColors, "")
             End If
-            Return mhalcx
+            Return lFound
         Catch ex As Exception
             ' Any error is reported as 2, which OnMouseUp shows as layers not set up.
             Return 2

@@ -305,7 +305,7 @@ Public Class AHAccumulateAttributes
             '------------------------------------------------------
             Dim useNT As Boolean = True
             Dim useSelected As Boolean = True
-            Dim aclayercan As IContentsView
+            Dim pContentsView As IContentsView
             Dim param As IGPParameter
             Dim gpValue As IGPValue
             Dim paramvalue As IGPValue
@@ -511,8 +511,8 @@ Public Class AHAccumulateAttributes
             'Update contents view
             If Not ApConfigGP.ApProgMgrInMap Is Nothing Then
                 ' The table of contents is refreshed only when a map-hosted manager exists.
-                aclayercan = m_apProgMgr.pMxDoc.ContentsView(0)
-                m_apProgMgr.pMxDoc.CurrentContentsView = aclayercan
+                pContentsView = m_apProgMgr.pMxDoc.ContentsView(0)
+                m_apProgMgr.pMxDoc.CurrentContentsView = pContentsView
                 m_apProgMgr.pMxDoc.UpdateContents()
             End If
             'end-----------------------------------------

@@ -353,7 +353,7 @@ Public Class AHBatchWatershedDelineationforPolygons
             ' the output.
             Dim pSpatialRef As ISpatialReference = DirectCast(pFlowDirectionGPValue, IDEGeoDataset).SpatialReference
 
-            Dim pAmendApLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayers, pDictionary, errMsg, pSpatialRef)
+            Dim pGPApLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayers, pDictionary, errMsg, pSpatialRef)
             If errMsg <> "" Then
                 message.AddError(2, errMsg)
                 Return
@@ -363,7 +363,7 @@ Public Class AHBatchWatershedDelineationforPolygons
 
             ' A non-empty return value is informational and is shown as a message, not as an
             ' error.
-            Dim backValue As String = DelineateBatchWatershedforPolygons(pAmendApLayers, iDebug, trackcancel, message, errMsg)
+            Dim backValue As String = DelineateBatchWatershedforPolygons(pGPApLayers, iDebug, trackcancel, message, errMsg)
             If errMsg <> "" Then
                 message.AddError(2, errMsg)
                 Return
@@ -376,7 +376,7 @@ Public Class AHBatchWatershedDelineationforPolygons
             ' Make sure we only publish inmem fcs etc.
             If m_gpUtilities.CanAddToMap = True AndAlso m_geoProcessor.AddOutputsToMap = True Then
 
-                pApLayer = pAmendApLayers.GetApLayerByTagName("Watershed")
+                pApLayer = pGPApLayers.GetApLayerByTagName("Watershed")
                 Dim TagName As String
                 Dim outputPath As String = ApConfigGP.GetApLayerFullPath(pApLayer, TagName)
                 ' The output parameter is repacked as a feature layer that points at the path

@@ -249,9 +249,9 @@ Public Class AHElevationWidthAreaCharacterization
 
                 pALayer = pApLayers.GetApLayerByTagName("BndEWA")
 
-                Dim pApLayerSplashOutput As ApLayer
-                pApLayerSplashOutput = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pALayer.TagName, "")
-                ApConfigGP.UpdateGPParameterWithFields(pParam, pApLayerSplashOutput)
+                Dim pApLayerOutput As ApLayer
+                pApLayerOutput = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, pALayer.TagName, "")
+                ApConfigGP.UpdateGPParameterWithFields(pParam, pApLayerOutput)
             End If
 
             'update slice options

@@ -268,7 +268,7 @@ Public Class AHStreamstatsDoNHDTrace
 
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, _
                    ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
-        Dim focussr As ISpatialReference
+        Dim sourceSpatialRef As ISpatialReference
         Try
             Dim mstr As String
             Dim s As String = ""
@@ -337,7 +337,7 @@ Public Class AHStreamstatsDoNHDTrace
             ' If the batch point value is not a geodataset, this cast throws. The outer Catch
             ' then turns that into an error message.
             Dim sourcefds As IDEGeoDataset = CType(pGPValue, IDEGeoDataset)
-            focussr = sourcefds.SpatialReference
+            sourceSpatialRef = sourcefds.SpatialReference
 
             'get netname
             pGPparam = paramvalues.Element(m_networknameIndex)
@@ -399,7 +399,7 @@ Public Class AHStreamstatsDoNHDTrace
 
 
             getDataInfo.Add(pApLayer.TagName, pGPValue)
-            Dim selLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, ApConfig.ConfigNodeName(), m_ahProjName, appLayers, getDataInfo, mstr, focussr)
+            Dim selLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, ApConfig.ConfigNodeName(), m_ahProjName, appLayers, getDataInfo, mstr, sourceSpatialRef)
 
             ' A non-empty mstr means the layers could not be resolved. Nothing is traced in
             ' that case.
@@ -501,9 +501,9 @@ Public Class AHStreamstatsDoNHDTrace
         Finally
             ' The Finally block releases the COM spatial reference on every exit, including
             ' the early Returns after license or layer errors.
-            If Not focussr Is Nothing Then
-                Marshal.ReleaseComObject(focussr)
-                focussr = Nothing
+            If Not sourceSpatialRef Is Nothing Then
+                Marshal.ReleaseComObject(sourceSpatialRef)
+                sourceSpatialRef = Nothing
             End If
         End Try
 

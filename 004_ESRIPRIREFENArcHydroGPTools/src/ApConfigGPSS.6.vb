@@ -293,7 +293,7 @@ Partial Public Class ApConfigGPSS
 
                 Dim nl As Integer = pTBLXLine3D.Fields.FindField("FEATUREID")
                 Dim npi As Integer = pTBLXLine3D.Fields.FindField(FN_POINTINDEX)
-                Dim nncl As Integer = pTBLXLine3D.Fields.FindField(FN_INCLUDED)
+                Dim iIncludedField As Integer = pTBLXLine3D.Fields.FindField(FN_INCLUDED)
                 Dim ngpct As Integer = pTBLXLine3D.Fields.FindField(FN_AREAPCT)
                 Dim nAcreageA As Integer = pTBLXLine3D.Fields.FindField(FN_ACCAREA0)
                 Dim nAcreageB As Integer = pTBLXLine3D.Fields.FindField(FN_ACCAREA1)
@@ -328,7 +328,7 @@ Partial Public Class ApConfigGPSS
                     pGeoProc.Execute("AddField_management", vArr, trackcancel)
                     npi = pTBLXLine3D.Fields.FindField(FN_POINTINDEX)
                 End If
-                If nncl < 0 Then
+                If iIncludedField < 0 Then
                     ' Create the new field
                     Dim vArr As IVariantArray = New VarArray
                     vArr.Add(pTBLXLine3D)
@@ -341,7 +341,7 @@ Partial Public Class ApConfigGPSS
                     vArr.Add("NULLABLE")
                     vArr.Add("")
                     pGeoProc.Execute("AddField_management", vArr, trackcancel)
-                    nncl = pTBLXLine3D.Fields.FindField(FN_INCLUDED)
+                    iIncludedField = pTBLXLine3D.Fields.FindField(FN_INCLUDED)
                 End If
                 If ngpct < 0 Then
                     ' Create the new field
@@ -1037,7 +1037,7 @@ Partial Public Class ApConfigGPSS
                                         pRowBuffer.Value(nl) = pVPoints.HID
                                         ' The value is 1 when the vertex survives in the output
                                         ' and 0 when it was thinned out.
-                                        pRowBuffer.Value(nncl) = IIf(pXLineZ.IsDeleted, 0, 1)
+                                        pRowBuffer.Value(iIncludedField) = IIf(pXLineZ.IsDeleted, 0, 1)
                                         pRowBuffer.Value(nAcreageA) = pXLineZ.AccArea0
                                         ' Deleted vertices get 0 for the thinned accumulated area.
                                         If Not pXLineZ.IsDeleted Then
@@ -1092,7 +1092,7 @@ Partial Public Class ApConfigGPSS
                                     pRowBuffer.Value(ngpct) = 100
                                     pRowBuffer.Value(npi) = nIdx
                                     pRowBuffer.Value(nl) = nHydroID
-                                    pRowBuffer.Value(nncl) = 1
+                                    pRowBuffer.Value(iIncludedField) = 1
                                     pRowBuffer.Value(nAcreageA) = 0
                                     itInsert.InsertRow(pRowBuffer)
                                 Next

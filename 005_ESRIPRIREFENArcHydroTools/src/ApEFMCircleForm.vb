@@ -56,7 +56,7 @@ Public Class ApEFMCircleForm
                                    ByVal pApProgMgrIn As ApProgworkMgr,
                                    ByVal pProcessorIn As ESRI.PRIREFEN.ApFramework.ApInputProcessor) _
                                    As System.Drawing.Point
-        Dim pircle As System.Drawing.Point
+        Dim ptPos As System.Drawing.Point
         Dim sWinTitle As String
 
         dFormParams = dUserFormParams
@@ -78,7 +78,7 @@ Public Class ApEFMCircleForm
         Me.Text = sWinTitle
 
         ' This is never assigned, so it returns Point (0,0).
-        Return pircle
+        Return ptPos
 
     End Function
 

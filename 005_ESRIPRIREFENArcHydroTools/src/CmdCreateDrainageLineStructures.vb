@@ -232,15 +232,15 @@ Public Class CmdCreateDrainageLineStructures
 
             ''handle input optional parameter 
             ''note: make sure input parameter makes sense
-            Dim sleploc As String = ApConfigWork.apProgMgr.GetFunctionParam(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), _
+            Dim sStructTypes As String = ApConfigWork.apProgMgr.GetFunctionParam(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), _
                                "CreateDrainageLineStructures", "StructTypes", "", "")
 
             Dim lstDLStructType As List(Of String)
             ' Entries are split on commas and kept as written, without trimming, so "A, B" yields
             ' "A" and " B". An empty setting passes Nothing to the operation.
-            If sleploc <> "" Then
+            If sStructTypes <> "" Then
                 lstDLStructType = New List(Of String)
-                Dim arrTypes() As String = sleploc.Split(CChar(","))
+                Dim arrTypes() As String = sStructTypes.Split(CChar(","))
                 For Each sType As String In arrTypes
                     lstDLStructType.Add(sType)
                 Next

@@ -130,7 +130,7 @@ Public Class CmdFindNextDownstreamJunction
         ' shows the options form, wraps each selected junction layer with a NEXTDOWNID integer
         ' field, then fills that field. The form is closed and the view refreshed on every exit
         ' path.
-        Dim effl As FormFindNextDownstreamJunction
+        Dim findForm As FormFindNextDownstreamJunction
         Dim layername As String
         Dim pFeatLayer As IFeatureLayer
         Dim pApLayer As ApLayer
@@ -178,14 +178,14 @@ Public Class CmdFindNextDownstreamJunction
 
             ' The form is modal and is built from the current network. It stays alive after
             ' ShowDialog so its controls can be read below.
-            effl = New FormFindNextDownstreamJunction(geometricnetwork)
-            effl.ShowDialog()
+            findForm = New FormFindNextDownstreamJunction(geometricnetwork)
+            findForm.ShowDialog()
 
-            If effl Is Nothing Then Exit Sub
+            If findForm Is Nothing Then Exit Sub
             ' bCancelled is set by the form. Cancelling exits before any layer is wrapped or
             ' edited.
-            If effl.bCancelled = True Then
-                effl = Nothing
+            If findForm.bCancelled = True Then
+                findForm = Nothing
                 Exit Sub
             End If
 
@@ -193,9 +193,9 @@ Public Class CmdFindNextDownstreamJunction
 
             ' The index runs from 0 to Count - 1. With no selection the loop is skipped and the
             ' empty check below reports it.
-            For i = 0 To effl.lstJunctionLayers.SelectedItems.Count - 1
+            For i = 0 To findForm.lstJunctionLayers.SelectedItems.Count - 1
 
-                layername = CStr(effl.lstJunctionLayers.SelectedItems(i))
+                layername = CStr(findForm.lstJunctionLayers.SelectedItems(i))
 
                 ' The layer is found by feature class alias name, and pApLayers is keyed by that
                 ' same alias.
@@ -222,8 +222,8 @@ Public Class CmdFindNextDownstreamJunction
             Dim hydroIDField As String
             Dim CoincidentJunction As Boolean
             ' Both settings are read from the closed form before the long operation starts.
-            hydroIDField = effl.cboHydroIDField.Text
-            CoincidentJunction = effl.radCoincidentYes.Checked
+            hydroIDField = findForm.cboHydroIDField.Text
+            CoincidentJunction = findForm.radCoincidentYes.Checked
 
 
             ' The tracker given to the dialog is the one the operation polls, so Cancel in the
@@ -255,11 +255,11 @@ Public Class CmdFindNextDownstreamJunction
         Catch exp As Exception
             MsgBox(exp.Message, , m_caption)
         Finally
-            ' Finally also runs on the early Returns above. There effl is still Nothing, so only
+            ' Finally also runs on the early Returns above. There findForm is still Nothing, so only
             ' the refresh happens.
-            If Not effl Is Nothing Then
-                effl.Close()
-                effl = Nothing
+            If Not findForm Is Nothing Then
+                findForm.Close()
+                findForm = Nothing
             End If
 
             ApHydro.ApConfig.pDoc.ActiveView.Refresh()

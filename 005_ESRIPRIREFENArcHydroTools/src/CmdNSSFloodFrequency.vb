@@ -174,10 +174,10 @@ Public Class CmdNSSFloodFrequency
             Dim ContentFontSize As Integer = 60
             Dim dTooltipWidthFactor As Double = 0.8
             Dim btnOKVisible As Integer = 1
-            Dim apApap As ApForm = Nothing
-            If appType = 0 Then apApap = Nothing
+            Dim oApForm As ApForm = Nothing
+            If appType = 0 Then oApForm = Nothing
 
-            status = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, sDescription, sFilePath, sHelpTopic, helpContextId, appType, ShowState, UserType, TitleFontSize, ContentFontSize, dTooltipWidthFactor, btnOKVisible, apApap, 1)
+            status = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, sDescription, sFilePath, sHelpTopic, helpContextId, appType, ShowState, UserType, TitleFontSize, ContentFontSize, dTooltipWidthFactor, btnOKVisible, oApForm, 1)
 
         Catch ex As Exception
             ' Status 2 routes the caller to the error branch with this message.

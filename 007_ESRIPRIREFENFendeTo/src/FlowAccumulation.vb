@@ -142,15 +142,15 @@ Public NotInheritable Class FlowAccumulation : Inherits BaseCommand
             ' Configuration is written only when res is still True after the modal dialog returns.
             If res Then
                 ApConfig.initConfig(configfile, False, "Ap", 0, "")
-                Dim blebase As String = ApConfig.ConfigNodeName(configfile)
+                Dim sConfigNodeName As String = ApConfig.ConfigNodeName(configfile)
                 ' A config file with no node name falls back to "GeoHMSConfig".
-                If blebase = "" Then blebase = "GeoHMSConfig"
+                If sConfigNodeName = "" Then sConfigNodeName = "GeoHMSConfig"
                 Dim pMap As ESRI.ArcGIS.Carto.IMap = ApConfigWork.pApProgMgr.pMap
                 ' With no current map, no layer settings are copied.
                 If Not pMap Is Nothing Then
                     Dim mapname As String = pMap.Name
                     mapname = ApConfigWork.pApProgMgr.GetXMLMapName(mapname)
-                    HMSConfig.CopyApLayerConfigNodes(lyrnames, mapname, HMSConfig.C_HydroConfigNodeName, blebase, True)
+                    HMSConfig.CopyApLayerConfigNodes(lyrnames, mapname, HMSConfig.C_HydroConfigNodeName, sConfigNodeName, True)
                 End If
             End If
         Catch ex As Exception

@@ -145,15 +145,15 @@ Public NotInheritable Class FlowDirection : Inherits BaseCommand
                 Const configfile As String = "BrinoDor.xml"
                 If res Then
                     ApConfig.initConfig(configfile, False, "Ap", 0, "")
-                    Dim blebase As String = ApConfig.ConfigNodeName(configfile)
+                    Dim sConfigNodeName As String = ApConfig.ConfigNodeName(configfile)
                     ' Fallback used when the config file yields no node name.
-                    If blebase = "" Then blebase = "GeoHMSConfig"
+                    If sConfigNodeName = "" Then sConfigNodeName = "GeoHMSConfig"
                     Dim pMap As ESRI.ArcGIS.Carto.IMap = ApConfigWork.pApProgMgr.pMap
                     ' Without a current map, the layer settings are not copied.
                     If Not pMap Is Nothing Then
                         Dim mapname As String = pMap.Name
                         mapname = ApConfigWork.pApProgMgr.GetXMLMapName(mapname)
-                        HMSConfig.CopyApLayerConfigNodes(lyrnames, mapname, HMSConfig.C_HydroConfigNodeName, blebase, True)
+                        HMSConfig.CopyApLayerConfigNodes(lyrnames, mapname, HMSConfig.C_HydroConfigNodeName, sConfigNodeName, True)
                     End If
                 End If
         Catch ex As Exception

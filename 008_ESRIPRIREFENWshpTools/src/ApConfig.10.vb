@@ -609,16 +609,16 @@ Partial Public Class ApConfig
         End Try
     End Function
     Public Shared Function GetMeanCellSize(ByVal pRaster As IRaster) As Double
-        Dim pRasterProposes As IRasterProps
+        Dim pRasterProps As IRasterProps
 
         Try
-            pRasterProposes = pRaster
+            pRasterProps = pRaster
             ' Example: cells of 30 by 10 give 20. On error the result is 0.
-            Return (pRasterProposes.MeanCellSize.X + pRasterProposes.MeanCellSize.Y) / 2
+            Return (pRasterProps.MeanCellSize.X + pRasterProps.MeanCellSize.Y) / 2
         Catch ex As Exception
             Return Nothing
         Finally
-            pRasterProposes = Nothing
+            pRasterProps = Nothing
         End Try
     End Function
 

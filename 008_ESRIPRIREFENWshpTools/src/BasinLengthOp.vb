@@ -755,20 +755,20 @@ Public Class BasinLengthOp
                     cPDFC1.Create(pBasinLengthLongoutFC, Nothing, DrainIdField)
 
                     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-                    Dim dbeeWeightString As String
+                    Dim sCostGridPower As String
 
                     Dim pParams As dCollection
 
                     pParams = pApField.GetAdditionalParams("", ";", "=", False)
 
                     If Not pParams Is Nothing Then
-                        dbeeWeightString = CType(pParams.GetValueString("COSTGRIDPOWER", ""), String)
+                        sCostGridPower = CType(pParams.GetValueString("COSTGRIDPOWER", ""), String)
                     End If
 
 
                     ' Any missing or non-numeric COSTGRIDPOWER falls back to power 1.
-                    If IsNumeric(dbeeWeightString) = True Then
-                        weight = CDbl(dbeeWeightString)
+                    If IsNumeric(sCostGridPower) = True Then
+                        weight = CDbl(sCostGridPower)
                     Else
                         weight = 1
                     End If

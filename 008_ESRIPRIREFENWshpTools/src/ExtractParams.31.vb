@@ -39,7 +39,7 @@ Partial Public Class ExtractParams
         Dim pMxFeaturecursorClass As IFeatureCursor
         Dim hstArea As Hashtable
         Dim DIRSTRING As String
-        Dim aized As Double
+        Dim dStationArea As Double
         Dim MinAreaStationname As String
         Dim minarea As Double
         Dim bIsRegulate As String
@@ -232,15 +232,15 @@ Partial Public Class ExtractParams
                         ' strIsRegulated.
                         regulated = ApConfigBasic.HashtableGetString(htStStatName, strStatid, "")
                         strIsRegulated = ApConfigBasic.HashtableGetString(htStCode, strStatid, "")
-                        ' A value that is not numeric leaves aized and the ratio from the
+                        ' A value that is not numeric leaves dStationArea and the ratio from the
                         ' previous station (0 for the first). The ratio is station area
                         ' divided by watershed area; for example, 40 / 20 gives 2. The ratio
                         ' is computed only when the watershed area is above zero.
                         If IsNumeric(strStatname) Then
                             strStatname = ApConfigWSHP.ParseNumberWithRegionalSettingsDelimiter(strStatname)
-                            aized = CDbl(strStatname)
+                            dStationArea = CDbl(strStatname)
                             If NumArearatio > 0 Then
-                                MinArearation = aized / NumArearatio
+                                MinArearation = dStationArea / NumArearatio
                             End If
 
                         End If
@@ -249,14 +249,14 @@ Partial Public Class ExtractParams
                         ' station the Hashtable enumerates last, not the smallest area. The
                         ' rest of the method queries statistics for this station.
                         MinAreaStationname = strStatid
-                        minarea = aized
+                        minarea = dStationArea
                         bIsRegulate = strIsRegulated
 
-                        aryArea(j) = aized
+                        aryArea(j) = dStationArea
                         ' Stations are looked up again by their area value, so stations with
                         ' equal areas share one key. The field order must match the header
                         ' written into aryGage(0).
-                        ApConfigBasic.HashtableAddValue(hstArea, aized, strStatid & "|" & regulated & "|" & strStatname & "|" & MinArearation & "|" & strIsRegulated, False)
+                        ApConfigBasic.HashtableAddValue(hstArea, dStationArea, strStatid & "|" & regulated & "|" & strStatname & "|" & MinArearation & "|" & strIsRegulated, False)
                         j = j + 1
                     Next
                     System.Array.Sort(aryArea)

@@ -353,7 +353,7 @@ Public Class GenerateImpactTrace
         Dim distunits As String
         Dim convfactor As Double
         Dim xym3units As ApConfigBasic.OtherUnit
-        Dim vertsped As Double
+        Dim dDistance As Double
         Dim selectionCount As Long
         Dim selectionSet As ISelectionSet
         Dim noSelection As Boolean
@@ -679,16 +679,16 @@ Public Class GenerateImpactTrace
                             ' and seq 2 B at 200/380 (DISTANCE/CUMDIST). An empty or non-numeric
                             ' DISTANCE value makes this conversion throw, which discards the
                             ' current point's edits and ends the run.
-                            vertsped = CType(fieldvalues(incrementalindex), Double) * convfactor
-                            aTracePathTableRowBuffer.Value(tracePathDISTANCE.index) = vertsped
+                            dDistance = CType(fieldvalues(incrementalindex), Double) * convfactor
+                            aTracePathTableRowBuffer.Value(tracePathDISTANCE.index) = dDistance
 
                             nvalue = nvalue + 1
                             updaterow = False
                         Else
                             ' Same name as the previous segment, so the row already stored is
                             ' extended and stored again rather than a new row being created.
-                            vertsped = vertsped + (CType(fieldvalues(incrementalindex), Double) * convfactor)
-                            aTracePathTableRowBuffer.Value(tracePathDISTANCE.index) = vertsped
+                            dDistance = dDistance + (CType(fieldvalues(incrementalindex), Double) * convfactor)
+                            aTracePathTableRowBuffer.Value(tracePathDISTANCE.index) = dDistance
                         End If
                         Try
                             incrementaldist = incrementaldist + (CType(fieldvalues(incrementalindex), Double) * convfactor)

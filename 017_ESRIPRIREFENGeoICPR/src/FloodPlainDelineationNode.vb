@@ -135,7 +135,7 @@ Public NotInheritable Class FloodPlainDelineationNode
         Dim cApLayerNode As ApLayer
         Dim cApLayerNodeResult As ApLayer
         Dim cApLayerFloodPlain As ApLayer
-        Dim iValence As Integer
+        Dim iRet As Integer
 
         Dim pICPR_Node As ITable
         Dim frmFldPicker As frmFieldPicker
@@ -171,10 +171,10 @@ Public NotInheritable Class FloodPlainDelineationNode
                 bUseICPRField = True
             End If
             '******************************************************
-            iValence = FindLayersR(cApLayers, bIncludeDisconnected, sMsg)
+            iRet = FindLayersR(cApLayers, bIncludeDisconnected, sMsg)
             ' 0 means continue, 1 means the user cancelled (exit silently), and any other value
             ' means an error whose text is in sMsg.
-            Select Case iValence
+            Select Case iRet
                 Case 0
 
                 Case 1
@@ -363,7 +363,7 @@ TheExit:
 
         Dim lTickStart As Long = System.DateTime.Now.Ticks
 
-        Dim iValence As Integer = 0
+        Dim iRet As Integer = 0
         Dim cApLayer As ApLayer
 
         Dim cFields As ApFields
@@ -502,14 +502,14 @@ TheExit:
             sTitle = Replace(sTitle, "(", "", , , CompareMethod.Binary)
             sTitle = Replace(sTitle, ")", "", , , CompareMethod.Binary)
 
-            iValence = ApConfig.FindApLayers(cApLayers, sHelpTopicLocation, sMsg, sCaption, sAppHelpFile, sTitle, _
+            iRet = ApConfig.FindApLayers(cApLayers, sHelpTopicLocation, sMsg, sCaption, sAppHelpFile, sTitle, _
                                              iProgrammedMaxScale, iStep, iProgrammedAutoLabel, iProgrammedLabelPlacement, _
                                              iProgrammedShowVisibleRange, iProgrammedHideSearchFieldInfo, dblDMAFC, _
                                              iProgrammedCreateFeatureLayer, frmApForm, 1)
 
             ' iStep is 1, so frmApForm is always created and bCancelled can be read here.
             If frmApForm.bCancelled Then
-                iValence = 1
+                iRet = 1
                 GoTo TheExit
             End If
 
@@ -520,14 +520,14 @@ TheExit:
         Catch ex As Exception
             ' Any exception is reported as code 2, and the message is prefixed so its source can
             ' be found.
-            iValence = 2
+            iRet = 2
             sMsg = "FindLayers,-192 " & ex.Message
         Finally
             frmForm = Nothing
 
         End Try
 
-        Return iValence
+        Return iRet
 
     End Function
 

@@ -98,7 +98,7 @@ Public Class GPLookupReduction
     Public ReadOnly Property ParameterInfo As IArray Implements IGPFunction2.ParameterInfo
         Get
             Dim [paramArray] As IArray
-            Dim pngap As IGPParameterEdit3
+            Dim gpParam As IGPParameterEdit3
             Dim pngap2 As IGPParameterEdit3
             Dim outFGDBName As String
             Dim pLayer As ApLayer
@@ -124,7 +124,7 @@ Public Class GPLookupReduction
 
                 [paramArray] = New esriSystem.Array
 
-                pngap = New GPParameter
+                gpParam = New GPParameter
                 pngap2 = New GPParameter
 
                 'Add SHRUTable
@@ -133,32 +133,32 @@ Public Class GPLookupReduction
                                                        True, ApLayer.ApLayerType.ApTableType, _
                                                        esriGeometryType.esriGeometryPoint, _
                                                        ApLayer.ApHas.ApNo, ApLayer.ApHas.ApNo, Nothing)
-                pngap = ApConfigGP.GetGPParameterFromApLayer("", pLayer, _
+                gpParam = ApConfigGP.GetGPParameterFromApLayer("", pLayer, _
                                                               "in_shru_table", _
                                                               esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                               esriGPParameterType.esriGPParameterTypeRequired, 0)
-                [paramArray].Add(pngap)
+                [paramArray].Add(gpParam)
                 m_hruIndex = 0
 
                 'Add Reduction Field
-                pngap = ApConfigGP.GetGPParameterField(Nothing, "", _
+                gpParam = ApConfigGP.GetGPParameterField(Nothing, "", _
                                                       "redcution_field", _
                                                       "Reduction Field", _
                                                       esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                       esriGPParameterType.esriGPParameterTypeRequired)
-                pngap.AddDependency("in_shru_table")
-                [paramArray].Add(pngap)
+                gpParam.AddDependency("in_shru_table")
+                [paramArray].Add(gpParam)
                 m_hruReduFieldIndex = 1
 
                 'Add Percent Field
                 fieldDomain = ApConfigGP.ReturnNumericFieldDomain(0)
-                pngap = ApConfigGP.GetGPParameterField(fieldDomain, "", _
+                gpParam = ApConfigGP.GetGPParameterField(fieldDomain, "", _
                                                       "pct_field", _
                                                       "Percent Field", _
                                                       esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                       esriGPParameterType.esriGPParameterTypeRequired)
-                pngap.AddDependency("in_shru_table")
-                [paramArray].Add(pngap)
+                gpParam.AddDependency("in_shru_table")
+                [paramArray].Add(gpParam)
                 m_pctSubFieldIndex = 2
 
                 'Add SHRUReducTable
@@ -167,21 +167,21 @@ Public Class GPLookupReduction
                                                        True, ApLayer.ApLayerType.ApTableType, _
                                                        esriGeometryType.esriGeometryPoint, _
                                                        ApLayer.ApHas.ApNo, ApLayer.ApHas.ApNo, Nothing)
-                pngap = ApConfigGP.GetGPParameterFromApLayer("", pLayer, _
+                gpParam = ApConfigGP.GetGPParameterFromApLayer("", pLayer, _
                                                               "in_shru_reduction_table", _
                                                               esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                               esriGPParameterType.esriGPParameterTypeRequired, 0)
-                [paramArray].Add(pngap)
+                [paramArray].Add(gpParam)
                 m_hruReduTableIndex = 3
 
                 'Add To Field
-                pngap = ApConfigGP.GetGPParameterField(fieldDomain, "", _
+                gpParam = ApConfigGP.GetGPParameterField(fieldDomain, "", _
                                                       "to_field", _
                                                       "To Field", _
                                                       esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                       esriGPParameterType.esriGPParameterTypeRequired)
-                pngap.AddDependency("in_shru_reduction_table")
-                [paramArray].Add(pngap)
+                gpParam.AddDependency("in_shru_reduction_table")
+                [paramArray].Add(gpParam)
                 m_hruReduToFieldIndex = 4
 
                 'Add modified SHRUTable
@@ -199,22 +199,22 @@ Public Class GPLookupReduction
 
                 'Add Consolidate Variable
                 fieldDomain = ApConfigGP.ReturnBooleanDomain("CONSOLIDATE_YES", "CONSOLIDATE_NO")
-                pngap = ApConfigGP.GetGPParameterBoolean(fieldDomain, True, _
+                gpParam = ApConfigGP.GetGPParameterBoolean(fieldDomain, True, _
                                                      "consolidate", _
                                                      "Consolidate", _
                                                      esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                      esriGPParameterType.esriGPParameterTypeOptional)
-                [paramArray].Add(pngap)
+                [paramArray].Add(gpParam)
                 m_consolidateIndex = 6
 
                 'Add Group Field
-                pngap = ApConfigGP.GetGPParameterField(Nothing, "", _
+                gpParam = ApConfigGP.GetGPParameterField(Nothing, "", _
                                                      "group_field", _
                                                      "Group Field", _
                                                      esriGPParameterDirection.esriGPParameterDirectionInput, _
                                                      esriGPParameterType.esriGPParameterTypeOptional)
-                pngap.AddDependency("in_shru_reduction_table")
-                [paramArray].Add(pngap)
+                gpParam.AddDependency("in_shru_reduction_table")
+                [paramArray].Add(gpParam)
                 m_hruGroupFieldIndex = 7
 
 
@@ -289,7 +289,7 @@ Public Class GPLookupReduction
         Dim ht As Hashtable
         Dim pApLayers As ApLayers
         Dim pApLayer As ApLayer
-        Dim pngap As IGPParameter
+        Dim gpParam As IGPParameter
         Dim pInValue As IGPValue
         Dim groupField As String
         Dim reductionField As String
@@ -321,37 +321,37 @@ Public Class GPLookupReduction
             ht = New Hashtable
             pApLayers = New ApLayers
             'SHRUTable
-            pngap = paramvalues.Element(m_hruIndex)
-            pInValue = m_gpUtilities.UnpackGPValue(pngap)
+            gpParam = paramvalues.Element(m_hruIndex)
+            pInValue = m_gpUtilities.UnpackGPValue(gpParam)
             pApLayer = pApLayers.Create("SHRUTable", True)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             ht.Add(pApLayer.TagName, pInValue)
             'SHRUReduTable
-            pngap = paramvalues.Element(m_hruReduTableIndex)
-            pInValue = m_gpUtilities.UnpackGPValue(pngap)
+            gpParam = paramvalues.Element(m_hruReduTableIndex)
+            pInValue = m_gpUtilities.UnpackGPValue(gpParam)
             pApLayer = pApLayers.Create("SHRUReduTable", True)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             ht.Add(pApLayer.TagName, pInValue)
             'Modified SHRUTable
-            pngap = paramvalues.Element(m_hruModIndex)
-            pInValue = m_gpUtilities.UnpackGPValue(pngap)
+            gpParam = paramvalues.Element(m_hruModIndex)
+            pInValue = m_gpUtilities.UnpackGPValue(gpParam)
             pApLayer = pApLayers.Create("SHRUModTable", False)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             ht.Add(pApLayer.TagName, pInValue)
 
             'Reduction Field
-            pngap = paramvalues.Element(m_hruReduFieldIndex)
-            reductionField = m_gpUtilities.UnpackGPValue(pngap).GetAsText
+            gpParam = paramvalues.Element(m_hruReduFieldIndex)
+            reductionField = m_gpUtilities.UnpackGPValue(gpParam).GetAsText
             'Percent Field
-            pngap = paramvalues.Element(m_pctSubFieldIndex)
-            pctSubField = m_gpUtilities.UnpackGPValue(pngap).GetAsText
+            gpParam = paramvalues.Element(m_pctSubFieldIndex)
+            pctSubField = m_gpUtilities.UnpackGPValue(gpParam).GetAsText
             'To Field
-            pngap = paramvalues.Element(m_hruReduToFieldIndex)
-            toField = m_gpUtilities.UnpackGPValue(pngap).GetAsText
+            gpParam = paramvalues.Element(m_hruReduToFieldIndex)
+            toField = m_gpUtilities.UnpackGPValue(gpParam).GetAsText
 
             ' Retrieve the consolidate boolean
-            pngap = paramvalues.Element(m_consolidateIndex)
-            pValue = m_gpUtilities.UnpackGPValue(pngap)
+            gpParam = paramvalues.Element(m_consolidateIndex)
+            pValue = m_gpUtilities.UnpackGPValue(gpParam)
 
             ' fix values that could be passed from the scripts 1-true(1), 2-default, 3-false(1)
             If (pValue.IsEmpty) Then
@@ -365,8 +365,8 @@ Public Class GPLookupReduction
             End If
 
             'Group Field
-            pngap = paramvalues.Element(m_hruGroupFieldIndex)
-            pValue = m_gpUtilities.UnpackGPValue(pngap)
+            gpParam = paramvalues.Element(m_hruGroupFieldIndex)
+            pValue = m_gpUtilities.UnpackGPValue(gpParam)
             ' An empty string means no grouping.
             If (pValue Is Nothing) Then
                 groupField = ""
