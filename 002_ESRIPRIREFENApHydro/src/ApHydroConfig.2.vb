@@ -272,7 +272,7 @@ Partial Public Class ApHydroConfig
             While Not pPyGeoFeature Is Nothing
                 If Not pPyGeoFeature Is Nothing Then
                     pTPy = pPyGeoFeature.Shape
-                    pGPy = CType(pPyGeoFeature.ShapeCopy, IGeometry)
+                    pGPy = pPyGeoFeature.ShapeCopy
 
 
                     If i = 1 Then

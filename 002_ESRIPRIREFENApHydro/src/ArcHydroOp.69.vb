@@ -102,11 +102,11 @@ Partial Public Class ArcHydroOp
                 If pLayerRef.LayerType = ApLayer.ApLayerType.ApFeatureLayer Then
                     pLayer = pLayerRef.pLayer
                     pInputDS = CType(pLayer.FeatureClass, IDataset)
-                    pFields = CType(pLayer.FeatureClass, IFeatureClass).Fields
+                    pFields = pLayer.FeatureClass.Fields
                     pTable = CType(pLayer.FeatureClass, ITable)
-                    addMessage = CType(pLayer.FeatureClass, IFeatureClass).AliasName
+                    addMessage = pLayer.FeatureClass.AliasName
                     pSelection = CType(pLayer, ITableSelection)
-                    totalRows = CType(pLayer.FeatureClass, IFeatureClass).FeatureCount(Nothing)
+                    totalRows = pLayer.FeatureClass.FeatureCount(Nothing)
                 End If
                 '&&& Check for StandAloneTable
                 If pLayerRef.LayerType = ApLayer.ApLayerType.ApStandAloneTable Then

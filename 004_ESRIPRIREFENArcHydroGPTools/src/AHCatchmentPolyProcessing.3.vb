@@ -360,7 +360,7 @@ Public Class AHCatchmentPolyProcessing
             ' 4. attrbute process            
 
             ' first to get GridID, HydroID field
-            apGridID = (CType(outAppLayer.Fields, ApFramework9._ApFields)).GetApFieldByTagName(CStr("GridID"))
+            apGridID = (CType(outAppLayer.Fields, ApFramework9._ApFields)).GetApFieldByTagName("GridID")
             outputFields = ""
 
             ' 3. create field list

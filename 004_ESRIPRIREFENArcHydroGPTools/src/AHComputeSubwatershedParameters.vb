@@ -494,7 +494,7 @@ Public Class AHComputeSubwatershedParameters
                                                 ' instead of reading the lookup table again.
                                                 If pTempApFields3.Count > 0 Then
                                                     Dim pNewApLayer As ApLayer = New ApLayer
-                                                    pNewApLayer = pApField1.ApLayers.Create(CStr("DerivedParams"), True)
+                                                    pNewApLayer = pApField1.ApLayers.Create("DerivedParams", True)
                                                     pNewApLayer.Fields = pTempApFields3
                                                     pApField1.ApLayers.Add(pNewApLayer, CStr(pNewApLayer.TagName))
                                                 End If
@@ -962,7 +962,7 @@ Public Class AHComputeSubwatershedParameters
                                                 ' way Execute does it.
                                                 If pTempApFields3.Count > 0 Then
                                                     Dim pNewApLayer As ApLayer = New ApLayer
-                                                    pNewApLayer = pApField1.ApLayers.Create(CStr("DerivedParams"), True)
+                                                    pNewApLayer = pApField1.ApLayers.Create("DerivedParams", True)
                                                     pNewApLayer.Fields = pTempApFields3
                                                     pApField1.ApLayers.Add(pNewApLayer, CStr(pNewApLayer.TagName))
                                                 End If

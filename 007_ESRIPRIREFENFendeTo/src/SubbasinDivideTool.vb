@@ -350,7 +350,7 @@ Partial Public Class SubbasinDivideTool
 
 
                     pRPFeatureLayer = CType(layerGP.pLayer, IFeatureLayer)
-                    pRPFC = CType(pRPFeatureLayer.FeatureClass, IFeatureClass)
+                    pRPFC = pRPFeatureLayer.FeatureClass
 
                     Dim sConfirm = "Confirm to remove the selected point."
 

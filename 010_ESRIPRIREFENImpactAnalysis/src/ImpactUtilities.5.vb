@@ -71,7 +71,7 @@ Partial Public Class ImpactUtilities
                 If TypeOf ThePointRow.Value(FieldIndex) Is System.DBNull Then
                     Select Case ThePointRow.Fields.Field(FieldIndex).Type
                         Case esriFieldType.esriFieldTypeSingle
-                            Return CStr("")
+                            Return ""
                         Case esriFieldType.esriFieldTypeDouble
                             Return CInt(0)
                         Case esriFieldType.esriFieldTypeInteger
