@@ -382,11 +382,9 @@ Partial Public Class ApConfig
 #Region "get app name"
     Public Shared Function GetApplicationNames() As ArrayList
 
-        Dim retricks As Long
         Dim pNodeList As XmlNodeList = Nothing
         Dim pNode As XmlNode
         Dim sAppNode As String
-        retricks = DateTime.Now.Ticks
         ' Returns an empty list when there is no manager or no project-names node. Errors are
         ' swallowed.
         GetApplicationNames = New ArrayList

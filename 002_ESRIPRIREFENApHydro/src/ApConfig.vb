@@ -58,7 +58,6 @@ Partial Public Class ApConfig
         Dim lt As Integer = 0
         Dim lt0 As Long = Date.Now.Ticks
         Dim lt00 As Long = Date.Now.Ticks
-        Dim nraptor As Integer = 0
         Dim pFeatureCur As IFeatureCursor = Nothing
         Dim pFcCirc As IFeatureClass = Nothing
         Try

@@ -281,7 +281,6 @@ Imports System.Runtime.InteropServices
     ''' is returned.
     ''' </summary>
     Private Function GetOIDs(ByVal htFeatures As Hashtable) As String
-        Dim mills As Long = System.DateTime.Now.Ticks
         Dim pFeatureBasin As IFeature
         GetOIDs = ""
         Try

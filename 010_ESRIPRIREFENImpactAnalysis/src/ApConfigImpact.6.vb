@@ -223,7 +223,6 @@ Partial Public Class ApConfigImpact
         Dim DayInt As Int32 = 0
         Dim YearInt As Int32 = 0
         Dim Quarter As Int32 = 0
-        Dim TheSeason As Integer = 0
 
         Dim DelineateFromPointResult As ESRI.PRIREFEN.ApFramework.dCollection
         Dim projectText As String
