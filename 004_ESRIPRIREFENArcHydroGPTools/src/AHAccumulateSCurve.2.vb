@@ -236,7 +236,7 @@ Public Class AHAccumulateSCurve
             End If
 
             'field info for the output table depends on the target layer.
-            If messages.MaxSeverity < 2 Then
+            If messages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 ' These lines run only when no error is left; severity 2 is an error, and 0 and 1
                 ' are informative and warning.
                 Dim pApLayerS As ApLayers

@@ -202,7 +202,7 @@ Public Class AHAdjointCatchment
 
             'once the drainageline parameter has a value
             'update the output properties of the adjoint catchment parameter
-            If gpMessages.MaxSeverity < 2 Then
+            If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 ' Element 0 is the drainage line parameter, whatever the local name says. The
                 ' output properties are derived from it.
                 Dim pInCatchmentSrcParam As IGPParameter = paramvalues.Element(0)

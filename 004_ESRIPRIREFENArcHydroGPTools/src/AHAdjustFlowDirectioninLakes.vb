@@ -195,7 +195,7 @@ Public Class AHAdjustFlowDirectioninLakes
       'validate the parameters
       Dim msg As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
       'update parameters to avoid null data source
-      If msg.MaxSeverity = 2 Then isUpdated = True
+      If msg.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then isUpdated = True
       ' Validation messages are indexed by parameter position. An input that fails validation is
       ' replaced by the configured default layer. The output parameter is never defaulted.
       If msg.GetMessage(m_flowDirIndex).IsError Then

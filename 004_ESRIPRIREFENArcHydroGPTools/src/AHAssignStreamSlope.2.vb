@@ -202,7 +202,7 @@ Public Class AHAssignStreamSlope
             End If
 
             'Derived out-features fields
-            If valueTable.MaxSeverity < 2 Then
+            If valueTable.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim pGPParam As IGPParameter = paramvalues.Element(0)
                 Dim pValue As IGPValue = m_gpUtilities.UnpackGPValue(pGPParam)
 

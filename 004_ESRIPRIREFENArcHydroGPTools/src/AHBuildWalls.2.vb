@@ -254,7 +254,7 @@ Public Class AHBuildWalls
 
             ' Based on the input parameters from the user, set the values of the output parameters to reasonable default value.
             ' Only set the defaults if the inputs have meaningful values and if the output values don't already have defaults.
-            If (validateMsgs.MaxSeverity < 2) Then
+            If (validateMsgs.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError) Then
                 Dim paramIn As IGPParameter = paramvalues.Element(0)
                 Dim gpValue As IGPValue = m_gpUtilities.UnpackGPValue(paramIn)
                 If (Not gpValue.IsEmpty) Then

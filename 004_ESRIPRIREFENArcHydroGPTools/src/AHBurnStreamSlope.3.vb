@@ -153,7 +153,7 @@ Imports ApUniqueIDMgr
             End If
 
             'Update the output raster properties from the input DEM.
-            If gpMessages.MaxSeverity < 2 Then
+            If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim outParam As IGPParameter
 
                 outParam = CType(paramvalues.Element(0), IGPParameter)

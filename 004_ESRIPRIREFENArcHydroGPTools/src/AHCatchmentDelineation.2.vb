@@ -230,7 +230,7 @@ Public Class AHCatchmentDelineation
         End If
 
         'the following code is added due to extra dependencies of the 3rd step of catchment delineation
-        If errorCode.MaxSeverity < 2 Then
+        If errorCode.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
 
             Dim pInputParam As IGPParameter = paramvalues.Element(1)
             Dim pInputValue As IGPValue = m_gpUtilities.UnpackGPValue(pInputParam)

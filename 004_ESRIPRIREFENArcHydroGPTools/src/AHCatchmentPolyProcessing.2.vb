@@ -217,7 +217,7 @@ Public Class AHCatchmentPolyProcessing
 
             ' update output properties
             'Catchment
-            If pGPMessages.MaxSeverity < 2 Then
+            If pGPMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim pGPParam As IGPParameter
                 Dim pGPValue As IGPValue
                 pGPParam = paramvalues.Element(0)
@@ -253,7 +253,7 @@ Public Class AHCatchmentPolyProcessing
             pGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             Dim bParamError As Boolean
             ' Severity 2 means at least one parameter has an error.
-            If pGPMessages.MaxSeverity = 2 Then bParamError = True
+            If pGPMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then bParamError = True
 
             '
             'populating parameters with error using default names

@@ -183,7 +183,7 @@ Public Class AHCombineStreamLinkAndSinkLink
 
             ' A severity of 2 is an error, so output properties are copied only when there are
             ' just informative messages or warnings.
-            If pGPMessages.MaxSeverity < 2 Then
+            If pGPMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 'Inherit some properties such as extension, ahtarget, etc. from the input grid to the output grid
                 Dim inGPValue As IGPValue
                 ' Output properties come from the stream link raster only. The sink link raster is

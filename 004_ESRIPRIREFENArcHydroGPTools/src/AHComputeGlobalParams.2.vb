@@ -238,7 +238,7 @@ Public Class AHComputeGlobalParams
 
             ' A severity below 2 means there is no error message. The output properties are only
             ' derived from parameters that passed validation.
-            If messages.MaxSeverity < 2 Then
+            If messages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim outFC As IGPParameter
                 Dim gpValue As IGPValue
                 outFC = paramvalues.Element(0)

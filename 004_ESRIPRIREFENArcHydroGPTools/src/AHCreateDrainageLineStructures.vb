@@ -316,7 +316,7 @@ Public Class AHCreateDrainageLineStructures
             Dim bValidated As Boolean
             ' From here on bValidated means errors were found (severity 2 is an error). Only then,
             ' or after a repair below, is validation run again.
-            If gpMessagesValidate.MaxSeverity = 2 Then bValidated = True
+            If gpMessagesValidate.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then bValidated = True
 
             'OK, lets get our data source right
 

@@ -275,7 +275,7 @@ Public Class AHDEMReconditioning
         End If
 
         'if no errors then set the output properties based on the input raster
-        If messages.MaxSeverity < 2 Then
+        If messages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
             Dim outputParamValue As IGPValue
             Dim outputParam As IGPParameter
             Dim inputParamValue As IGPValue

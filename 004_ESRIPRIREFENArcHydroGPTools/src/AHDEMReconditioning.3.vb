@@ -276,7 +276,7 @@ Public Class AHDEMReconditioning
         End If
 
         'check the list of input layers
-        If gpMessages.MaxSeverity < 2 Then
+        If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
             'rawdem_raster
             Dim param As IGPParameter
             Dim value As IGPValue
@@ -325,7 +325,7 @@ Public Class AHDEMReconditioning
             gpMessages = m_gpUtilities.InternalValidate(m_parameters, _
                             paramvalues, False, False, envMgr)
             ' Severity 2 is an error. The flag also forces revalidation below.
-            If gpMessages.MaxSeverity = 2 Then bHasError = True
+            If gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then bHasError = True
 
             'when opening interactively
             gpMessage = gpMessages.GetMessage(inRawDem)

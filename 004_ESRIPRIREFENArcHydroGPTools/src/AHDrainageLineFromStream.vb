@@ -208,7 +208,7 @@ Imports System.Runtime.InteropServices
 
             'check errors in out_drainageline_feature parameter 
             'If only if there is no errors in other parameters before output
-            If gpMessages.MaxSeverity < 2 Then
+            If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
 
                 ' This DrainageLine layer holds the same field list that Execute creates. Keep the
                 ' two lists in step.

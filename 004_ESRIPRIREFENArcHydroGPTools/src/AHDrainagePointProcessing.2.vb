@@ -229,7 +229,7 @@ Public Class AHDrainagePointProcessing
             End If
 
             ' Set the output properties to match the input.
-            If outMessages.MaxSeverity < 2 Then
+            If outMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim dFields As ApFields
                 Dim dField As ApField
                 Dim apLayers As New ApLayers
@@ -285,7 +285,7 @@ Public Class AHDrainagePointProcessing
             Dim codeblockFailure As Boolean
             ' Severity 2 marks an error, so an error on any parameter triggers revalidation after
             ' the substitutions below.
-            If outMessages.MaxSeverity = 2 Then
+            If outMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 codeblockFailure = True
             End If
             Dim gpMsg As IGPMessage

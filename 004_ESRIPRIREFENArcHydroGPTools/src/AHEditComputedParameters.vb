@@ -213,7 +213,7 @@ Partial Public Class AHEditComputedParameters
             '2 Error Message.
             '50 Abort Message. The tool stops at the first abort message.
             '100 Indicates a problem with the software.
-            If outmsgs.MaxSeverity = 2 Then
+            If outmsgs.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 ValidateFlag = True
             End If
             ' This reuses the program manager already held by the map when there is one. Otherwise

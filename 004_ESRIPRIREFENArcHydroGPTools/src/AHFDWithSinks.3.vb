@@ -197,7 +197,7 @@ Public Class AHFDWithSinks
 
             ' Severity 2 is esriGPMessageSeverityError, so output properties are derived only when
             ' no parameter is in error.
-            If pMessages.MaxSeverity < 2 Then
+            If pMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter
                 Dim FlowDirName As Geodatabase.IGPValue
                 pParam = paramvalues.Element(0) 'in_hydrodem_raster

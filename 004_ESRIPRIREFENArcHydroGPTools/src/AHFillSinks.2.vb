@@ -263,7 +263,7 @@ Public Class AHFillSinks
 
         ' Severity 2 is esriGPMessageSeverityError. Output properties are derived only when there
         ' are no errors and the input DEM has a value.
-        If gpMessages.MaxSeverity < 2 Then
+        If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
             Dim pDataParam, pDataParam2 As IGPParameter
             pDataParam = paramvalues.Element(0)
             Dim pDataValue As IGPValue = m_gpUtilities.UnpackGPValue(pDataParam)

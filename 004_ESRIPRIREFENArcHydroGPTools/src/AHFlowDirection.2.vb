@@ -192,7 +192,7 @@ Public Class AHFlowDirection
 
        ' Severity 2 is an error. Warnings still let the output properties be derived from the
        ' HydroDEM.
-       If GpMessages.MaxSeverity < 2 Then
+       If GpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
            'HYDRODEM present: request update of filename
            Dim hydrodem As IGPParameter = paramvalues.Element(0)
            Dim gpHydrodemValue As IGPValue = m_gpUtilities.UnpackGPValue(hydrodem)

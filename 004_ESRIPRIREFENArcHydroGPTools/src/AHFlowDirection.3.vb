@@ -193,7 +193,7 @@ Public Class AHFlowDirection
 
 
         'validates if there is no error with respect of parameters
-        If errorMessages.MaxSeverity < 2 Then
+        If errorMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
             'define output ArcHydro definition
             Dim pGpParamA As ESRI.ArcGIS.Geoprocessing.IGPParameter
             Dim pValA As ESRI.ArcGIS.Geodatabase.IGPValue

@@ -183,7 +183,7 @@ Public Class AHFlowDirectionWithStreams
 
             ' Severity 2 is esriGPMessageSeverityError. Output defaults are only updated when no
             ' parameter is in error.
-            If Not messages.MaxSeverity >= 2 Then
+            If Not messages.MaxSeverity >= esriGPMessageSeverity.esriGPMessageSeverityError Then
                 '// Do post code to update output parameters inside the current workspace environment
 
                 Dim pTargetGPValue As IGPValue

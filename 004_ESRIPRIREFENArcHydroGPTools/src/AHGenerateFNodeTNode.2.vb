@@ -125,7 +125,7 @@ Public Class AHGenerateFNodeTNode
             End If
             ' Severity 2 is the error level, so the schema update below runs only when no errors
             ' remain.
-            If returnMessages.MaxSeverity < 2 Then
+            If returnMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 'create input line layer
                 Dim apLyrs As ApFramework9.ApLayers = New ApFramework9.ApLayers
                 Dim inputStreamLayer As ApFramework9.ApLayer

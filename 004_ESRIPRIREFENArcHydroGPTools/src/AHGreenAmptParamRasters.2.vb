@@ -275,7 +275,7 @@ Public Class AHGreenAmptParamRasters
 
             ' A severity below 2 means there are no errors. Informative is 0, warning is 1 and
             ' error is 2, so warnings alone still let the output properties be updated.
-            If gpMessages.MaxSeverity < 2 Then
+            If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim workDir As IGPValue
                 Dim inParam As IGPParameter
                 inParam = paramvalues.Element(0)

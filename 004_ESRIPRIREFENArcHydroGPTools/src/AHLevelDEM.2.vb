@@ -243,7 +243,7 @@ Public Class AHLevelDEM
 
             ' Severity 2 is an error. The schema and field updates below run only when no
             ' parameter is in error.
-            If (msgs.MaxSeverity < 2) Then
+            If (msgs.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError) Then
 
                 'Add Lake layer to a new layers withaddtional fields
                 Dim feaLayers As ApFramework9.ApLayers
@@ -319,7 +319,7 @@ Public Class AHLevelDEM
 
             ' Any error at all forces a second validation pass, even when neither input is
             ' replaced below.
-            If (msgs.MaxSeverity = 2) Then
+            If (msgs.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError) Then
                 updateParameters = True
             End If
 

@@ -182,7 +182,7 @@ Public Class AHNextDownID
             iErrors = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             ' Severity 2 is the error level. Any error forces a second validation after the line
             ' parameter may have been rebuilt.
-            If iErrors.MaxSeverity = 2 Then pError = True
+            If iErrors.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then pError = True
             m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
             If (m_apProgMgr Is Nothing) Then
                 m_apProgMgr = New ApProgworkMgr 'New Global ap Progresswork manager 

@@ -205,7 +205,7 @@ Public Class AHSinkPrescreen
 
             'make sure empty
 
-            If msgs.MaxSeverity < 2 Then
+            If msgs.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim pRawDEM As ESRI.ArcGIS.Geoprocessing.IGPParameter
                 Dim pVal As IGPValue
 

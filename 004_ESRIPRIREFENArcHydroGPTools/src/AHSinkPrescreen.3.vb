@@ -152,7 +152,7 @@ Public Class AHSinkPrescreen
 
             ' A severity of 2 is an error. Output properties are copied from the input only when
             ' no parameter has an error.
-            If gpMessages.MaxSeverity < 2 Then
+            If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim tmpParam As IGPParameter
                 Dim tmpValue As IGPValue
 

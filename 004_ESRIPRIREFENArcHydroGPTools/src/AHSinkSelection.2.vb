@@ -150,7 +150,7 @@ Public Class AHSinkSelection
             End If
 
             'update output path if input filename parameter is supplied and output path parameter is not enabled by the user
-            If pGPMessages.MaxSeverity < 2 Then
+            If pGPMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
                 Dim pInputSurfaceParameter As IGPParameter
                 Dim pInputSurface As IGPValue
                 pInputSurfaceParameter = paramvalues.Element(0)
@@ -182,7 +182,7 @@ Public Class AHSinkSelection
             pGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
 
             ' Any error forces a second validation, even if the packing step below does not run.
-            If pGPMessages.MaxSeverity = 2 Then
+            If pGPMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 updated = True
             End If
 

@@ -240,7 +240,7 @@ Public Class AHStreamDefinition
         End If
 
         '***If no errors, do the calculations and write output
-        If gpMessages.MaxSeverity < 2 Then
+        If gpMessages.MaxSeverity < esriGPMessageSeverity.esriGPMessageSeverityError Then
             'update the ouput hydrolayer name parameter
             Dim pRasterGPVal As IGPValue
 
@@ -275,7 +275,7 @@ Public Class AHStreamDefinition
 
             ' This flag only decides whether to revalidate. It is cleared before the per-parameter
             ' checks below.
-            If gpMessages.MaxSeverity = 2 Then errFlag = True
+            If gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then errFlag = True
             Dim pGPMessage As IGPMessage
             Dim pGPParam As IGPParameter
             Dim rasterGPVal As IGPValue

@@ -511,7 +511,7 @@ Public Class CmdComputeGlobalParameters
 
                         ' Severity 2 is an error. The run stops at the first failed field, and
                         ' fields added before it stay on the table.
-                        If pGPResults1.MaxSeverity >= 2 Then
+                        If pGPResults1.MaxSeverity >= esriGPMessageSeverity.esriGPMessageSeverityError Then
                             strError = "Cannot create field " & pApField2.Name & "."
                             MsgBox(strError, , m_caption)
                             Exit Sub

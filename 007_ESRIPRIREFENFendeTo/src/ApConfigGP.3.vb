@@ -290,7 +290,7 @@ Public Partial Class ApConfigGP
                                 ByVal tagName As String, Optional ByRef targetLocation As String = "", _
                                 Optional ByVal bUseDefaultTarget As Boolean = True, _
                                 Optional ByVal LayerType As ApLayer.ApLayerType = 100, _
-                                Optional ByVal ShapeType As ESRI.ArcGIS.Geometry.esriGeometryType = 1, _
+                                Optional ByVal ShapeType As ESRI.ArcGIS.Geometry.esriGeometryType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                 Optional ByVal HasZ As ApLayer.ApHas = False, _
                                 Optional ByVal HasM As ApLayer.ApHas = False, _
                                 Optional ByVal cApFields As ApFields = Nothing) As ApLayer
