@@ -22,7 +22,7 @@ Imports ESRI.PRIREFEN.WshpTools.ExtractParams
 Public Class AHComputeLineParameters
 	Implements IGPFunction2
 	Private m_metaDataFile As String = "ComputeLineParameters_archydro.xml"
-	Private m_helpContextID As Long = CLng(60020021)
+	Private m_helpContextID As Long = 60020021
 	Private m_gpUtilities As IGPUtilities2
 	Private m_parameters As IArray
 	Private m_geoProcessor As GeoProcessor = New GeoProcessor

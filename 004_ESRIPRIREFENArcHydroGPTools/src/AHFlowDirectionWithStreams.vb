@@ -23,7 +23,7 @@ Public Class AHFlowDirectionWithStreams
     Public Const EventsId As String = "cc073603-cf0b-4e65-8fdd-4cb5c66944b4"
 
     Private m_metaDataFile As String = "FlowDirectionWithStreams_archydro.xml"
-    Private m_helpContextID As Long = CLng(60030022)
+    Private m_helpContextID As Long = 60030022
     Private m_gpUtilities As IGPUtilities2 'thin layer above the native geoprocessor
     Private m_parameters As IArray 'for validation
     Private m_geoProcessor As New GeoProcessor

@@ -686,7 +686,7 @@ Public Class AHGreenAmptCalculation : Implements IGPFunction2
             ' nothing is computed.
             pApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayers, pHshGPValue2Layer, pMsg, Nothing)
             If pMsg <> "" Then
-                message.AddError(CInt(2), pMsg)
+                message.AddError(2, pMsg)
                 Exit Sub
             End If
             ' unpack paraneters including default ones
@@ -785,7 +785,7 @@ Public Class AHGreenAmptCalculation : Implements IGPFunction2
                                                     pMsg, apMStatusBar)
             ' When pMsg is set, the config is not updated and no output is added to the map.
             If pMsg <> "" Then
-                message.AddError(CInt(2), pMsg)
+                message.AddError(2, pMsg)
                 Exit Sub
             End If
             ' Save used environment

@@ -100,7 +100,7 @@ Partial Public Class ApConfigGPSS
 
             ' A zero or negative count would divide by zero or give a negative spacing below.
             If nIntervals <= 0 Then  ' Too small cell size
-                nIntervals = CInt(5)
+                nIntervals = 5
             End If
             lPointsNew = New List(Of PointElev)
             'Loop through the existing 2D points of the line and insert new points between them

@@ -167,7 +167,7 @@ Public NotInheritable Class ToolWshFPInteractive
                 Case 0 'done
                     ltOutDrainID = ToolWshFPInteractiveWk(cApLayers, pmappoint, m_caption, strErrStr)
                     ' 20000 means the user declined to save the path, so no message is shown.
-                    If ltOutDrainID = CLng(20000) Then ' canceled do nothing
+                    If ltOutDrainID = 20000 Then ' canceled do nothing
 
                     Else
                         ' 0 means success. Any other code, such as 20003, shows errmessage, or a
@@ -328,13 +328,13 @@ Public NotInheritable Class ToolWshFPInteractive
             ' both return 20003 with a message.
             If pDraiangeAreaFC.FeatureCount(pSpatialFilter) = 0 Then
                 errmessage = "No drainage area found for the clicked point!"
-                ToolWshFPInteractiveWk = CLng(20003)
+                ToolWshFPInteractiveWk = 20003
                 Exit Function
             End If
 
             If pDraiangeAreaFC.FeatureCount(pSpatialFilter) > 1 Then
                 errmessage = "More than one drainage area found for the clicked point. Click only one area and try again!"
-                ToolWshFPInteractiveWk = CLng(20003)
+                ToolWshFPInteractiveWk = 20003
                 Exit Function
             End If
 
@@ -381,7 +381,7 @@ Public NotInheritable Class ToolWshFPInteractive
             ' Answering No returns 20000 before anything is edited. The caller treats that code as
             ' a silent cancel.
             If MsgBox("Do you want to create a longest flow path as shown?", MsgBoxStyle.YesNo, m_caption) = MsgBoxResult.No Then
-                ToolWshFPInteractiveWk = CLng(20000)
+                ToolWshFPInteractiveWk = 20000
                 Exit Function
             End If
             'add the flow path to the feature layer
@@ -394,7 +394,7 @@ Public NotInheritable Class ToolWshFPInteractive
             'assign the same HydroID to the longestflowpath
             If IsDBNull(pHydroIDValue) Then
                 errmessage = "HydroID is not assigned to the drainage feature!"
-                ToolWshFPInteractiveWk = CLng(20003)
+                ToolWshFPInteractiveWk = 20003
                 Exit Function
             End If
 

@@ -558,7 +558,7 @@ NotInteger:
         pScreenDisplay = pActiveView.ScreenDisplay
         ' 0 is the device context handle. esriNoScreenCache draws on the window itself rather than
         ' into a cache.
-        pScreenDisplay.StartDrawing(CInt(0), ESRI.ArcGIS.Display.esriScreenCache.esriNoScreenCache)
+        pScreenDisplay.StartDrawing(0, ESRI.ArcGIS.Display.esriScreenCache.esriNoScreenCache)
         Select Case pGeo.GeometryType
 
             Case esriGeometryType.esriGeometryPolyline

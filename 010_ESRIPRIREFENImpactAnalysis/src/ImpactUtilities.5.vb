@@ -73,13 +73,13 @@ Partial Public Class ImpactUtilities
                         Case esriFieldType.esriFieldTypeSingle
                             Return ""
                         Case esriFieldType.esriFieldTypeDouble
-                            Return CInt(0)
+                            Return 0
                         Case esriFieldType.esriFieldTypeInteger
-                            Return CInt(0)
+                            Return 0
                         Case esriFieldType.esriFieldTypeSmallInteger
-                            Return CInt(0)
+                            Return 0
                         Case esriFieldType.esriFieldTypeOID
-                            Return CInt(0)
+                            Return 0
                         Case esriFieldType.esriFieldTypeString
                             Return ""
                     End Select
