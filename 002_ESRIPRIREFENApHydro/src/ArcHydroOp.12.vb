@@ -146,7 +146,7 @@ Partial Public Class ArcHydroOp
         ' the error, also placed in exMessage.
         Dim gp As GeoProcessor
         Dim getLayerSelectionString As String
-        Dim pObisCursor As IFeatureCursor = Nothing
+        Dim pLakesCursor As IFeatureCursor = Nothing
         Dim oIds As Long
         Dim retSelFeatures As Boolean
         Dim pSelSet As ISelectionSet2
@@ -248,7 +248,7 @@ Partial Public Class ArcHydroOp
             End If
 
             ' A non-empty return means the selection could not be read.
-            getLayerSelectionString = GDBHelper.GetLayerSelection(lakesFLayer, pObisCursor, oIds, exMessage, pSelSet, retSelFeatures)
+            getLayerSelectionString = GDBHelper.GetLayerSelection(lakesFLayer, pLakesCursor, oIds, exMessage, pSelSet, retSelFeatures)
             If getLayerSelectionString <> "" Then
                 exMessage = "Could not get the selection set for " & apLakeLayer.Name & ",Operation cancelled!"
                 LevelDEM = exMessage
@@ -404,15 +404,15 @@ Partial Public Class ArcHydroOp
 
                 If retSelFeatures = True Then
                     'there is no selection update all
-                    pObisCursor = lakesFC.Update(Nothing, False)
+                    pLakesCursor = lakesFC.Update(Nothing, False)
                 Else
-                    pSelSet.Update(Nothing, False, pObisCursor)
+                    pSelSet.Update(Nothing, False, pLakesCursor)
                     pSelSet.Refresh()
                 End If
-                levelElevFieldIndex = pObisCursor.Fields.FindField(apLevelElevField.Name)
-                fillElevFieldIndex = pObisCursor.Fields.FindField(apFillElevField.Name)
+                levelElevFieldIndex = pLakesCursor.Fields.FindField(apLevelElevField.Name)
+                fillElevFieldIndex = pLakesCursor.Fields.FindField(apFillElevField.Name)
 
-                itLakesFeat = pObisCursor.NextFeature()
+                itLakesFeat = pLakesCursor.NextFeature()
 
                 While Not (itLakesFeat Is Nothing)
                     ' Reads the fill raster at one point derived from each lake polygon. The
@@ -430,24 +430,24 @@ Partial Public Class ArcHydroOp
                         itLakesFeat.Value(levelElevFieldIndex) = Val(pointElev) * zUnitFactor - fillElevOffset
                     End If
 
-                    pObisCursor.UpdateFeature(itLakesFeat)
+                    pLakesCursor.UpdateFeature(itLakesFeat)
                     layerCount += 1
                     ' Flushes every 2500 updates to limit buffered edits.
                     If layerCount = 2500 Then
-                        pObisCursor.Flush()
+                        pLakesCursor.Flush()
                         layerCount = 0
                     End If
-                    itLakesFeat = pObisCursor.NextFeature()
+                    itLakesFeat = pLakesCursor.NextFeature()
                 End While
 
-                If Not pObisCursor Is Nothing Then pObisCursor.Flush()
+                If Not pLakesCursor Is Nothing Then pLakesCursor.Flush()
 
                 getutils.CleanupEditSession(False)
 
                 'close shapefile cursor (release lock of the file)
-                If Not pObisCursor Is Nothing Then
-                    Marshal.ReleaseComObject(pObisCursor)
-                    pObisCursor = Nothing
+                If Not pLakesCursor Is Nothing Then
+                    Marshal.ReleaseComObject(pLakesCursor)
+                    pLakesCursor = Nothing
                 End If
 
 
@@ -570,9 +570,9 @@ Partial Public Class ArcHydroOp
                 gp.SetEnvironmentValue("SnapRaster", gpEnvSnapRaster)
                 gp.SetEnvironmentValue("Mask", gpEnvMask)
             End If
-            If Not pObisCursor Is Nothing Then
-                Marshal.ReleaseComObject(pObisCursor)
-                pObisCursor = Nothing
+            If Not pLakesCursor Is Nothing Then
+                Marshal.ReleaseComObject(pLakesCursor)
+                pLakesCursor = Nothing
             End If
         End Try
 

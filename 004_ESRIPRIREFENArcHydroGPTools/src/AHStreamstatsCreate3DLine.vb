@@ -292,15 +292,15 @@ Public Class AHStreamstatsCreate3DLine
             Dim hshLayerInputs As New Hashtable
             Dim apls As New ApLayers
             'add input Line2D layer information to Layer
-            Dim Line2DInahe As ApLayer = apls.Create("Line2D", True)
-            Dim apfs0 As ApFields = Line2DInahe.Fields
+            Dim line2DLayer As ApLayer = apls.Create("Line2D", True)
+            Dim apfs0 As ApFields = line2DLayer.Fields
             Dim apField As ApField
             apField = apfs0.Create("HYDROID", ApField.ApFieldMustExist.Yes)
             apfs0.Add(apField, apField.TagName)
-            apls.Add(Line2DInahe, Line2DInahe.TagName)
+            apls.Add(line2DLayer, line2DLayer.TagName)
             ' hshLayerInputs maps each layer tag name to its GP value. Tag names must match the
             ' ones passed to apls.Create and looked up later, such as "Line3D".
-            hshLayerInputs.Add(Line2DInahe.TagName, gpValue0)
+            hshLayerInputs.Add(line2DLayer.TagName, gpValue0)
 
             'add output Line3D shapefile or feature class to layer
             Dim Line3DInahe As ApLayer = apls.Create("Line3D", False, ApLayer.ApLayerType.ZLine3D, ApLayer.ApLayerCreation.Recreate)

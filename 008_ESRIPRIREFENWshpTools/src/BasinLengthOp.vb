@@ -741,12 +741,12 @@ Public Class BasinLengthOp
 
                     GDBHelper.AddFieldToObjectClass(outWorkspace1.PathName & "\OutletPointPrj", "DRAINID", "LONG", errPrefix, False)
 
-                    Dim pLongPathFPMaplyaftAddProj1 As IFeature
-                    pLongPathFPMaplyaftAddProj1 = pBasinLengthLongoutFC.CreateFeature()
-                    pLongPathFPMaplyaftAddProj1.Shape = pPtSPPTProj
+                    Dim pLongPathFeature As IFeature
+                    pLongPathFeature = pBasinLengthLongoutFC.CreateFeature()
+                    pLongPathFeature.Shape = pPtSPPTProj
                     'Add DRAINID field
-                    pLongPathFPMaplyaftAddProj1.Value(pLongPathFPMaplyaftAddProj1.Fields.FindField("DRAINID")) = hydroIdAvailable
-                    pLongPathFPMaplyaftAddProj1.Store()
+                    pLongPathFeature.Value(pLongPathFeature.Fields.FindField("DRAINID")) = hydroIdAvailable
+                    pLongPathFeature.Store()
 
                     Dim cPDFC1 As ESRI.ArcGIS.GeoAnalyst.IFeatureClassDescriptor
                     cPDFC1 = New ESRI.ArcGIS.GeoAnalyst.FeatureClassDescriptor
