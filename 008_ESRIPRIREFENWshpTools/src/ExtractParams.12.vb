@@ -56,7 +56,7 @@ Partial Public Class ExtractParams
         Dim apfldF As ApField
         Dim sxmlstr As String
         Dim sXMLSTRParse As String
-        Dim sgisden As String
+        Dim sTotalRegionArea As String
         Dim apTag As String
         Dim dNSSRegionParameters As dCollection
         Dim nssparamname As String
@@ -146,7 +146,7 @@ Partial Public Class ExtractParams
 
             End If
 
-            sgisden = CStr(0)
+            sTotalRegionArea = CStr(0)
             apfldA = apfldColl.GetApFieldByTagName(CStr(sTargetArea))
 
             Dim sdwfarea As String
@@ -197,8 +197,8 @@ Partial Public Class ExtractParams
                 End If
                 '
                 ' AreaTag Field
-                sgisden = CStr(CDbl(sgisden) + CDbl(apfldF.Value) * dStationArea)
-                ApConfig.Write2Log("sRegion " & apTag & "sarea " & sgisden & " capfieldforregion " & apfldF.Value & " dbflowcoef " & dStationArea, False, -1, True, "", Nothing)
+                sTotalRegionArea = CStr(CDbl(sTotalRegionArea) + CDbl(apfldF.Value) * dStationArea)
+                ApConfig.Write2Log("sRegion " & apTag & "sarea " & sTotalRegionArea & " capfieldforregion " & apfldF.Value & " dbflowcoef " & dStationArea, False, -1, True, "", Nothing)
             Next
 
             sdwfarea = CStr(0)
@@ -219,7 +219,7 @@ Partial Public Class ExtractParams
                     ' This scales each weighted region by target area / weighted total. With
                     ' target 13 and total 65, A gives 13/65*30 = 6 and B gives 13/65*70*0.5 = 7,
                     ' so the sum comes back to 13.
-                    sdwfarea = CStr(CDbl(sdwfarea) + (dFlowArea / CDbl(sgisden)) * apfldF.Value * dStationArea)
+                    sdwfarea = CStr(CDbl(sdwfarea) + (dFlowArea / CDbl(sTotalRegionArea)) * apfldF.Value * dStationArea)
                 Next
 
             Else
@@ -237,7 +237,7 @@ Partial Public Class ExtractParams
                         End If
 
                         '  dFlowArea from the area tag field, sdwfarea is the total area from all the eligible primary region tag field
-                        sdwfarea = CStr(CDbl(sdwfarea) + (dFlowArea / CDbl(sgisden)) * apfldF.Value * dStationArea)
+                        sdwfarea = CStr(CDbl(sdwfarea) + (dFlowArea / CDbl(sTotalRegionArea)) * apfldF.Value * dStationArea)
                     End If
                 Next
 
@@ -308,7 +308,7 @@ Partial Public Class ExtractParams
                 If Trim(UCase(apTag)) <> Trim(UCase(sUndefinedRegionID)) Then
 
                     If IsNumeric(apfldA.Value) Then
-                        sPrimaryNSSRegionValue = CStr(dFlowArea / CDbl(sgisden) * CDbl(apfldA.Value) * dStationArea)
+                        sPrimaryNSSRegionValue = CStr(dFlowArea / CDbl(sTotalRegionArea) * CDbl(apfldA.Value) * dStationArea)
                     End If
 
                     sRegionValue = ""
@@ -419,7 +419,7 @@ Partial Public Class ExtractParams
                                 End If
 
                                 sRegionValue = sRegionValue & " " & nssparamname & "=""" & nssparavalue & """"
-                                ApConfig.Write2Log("sgeopara " & parasource & " sAreaTag " & sTargetArea & " sArea  " & sgisden & " sParaValue " & nssparavalue & " sNFFPara " & nssparamname, False, -1, True, "", Nothing)
+                                ApConfig.Write2Log("sgeopara " & parasource & " sAreaTag " & sTargetArea & " sArea  " & sTotalRegionArea & " sParaValue " & nssparavalue & " sNFFPara " & nssparamname, False, -1, True, "", Nothing)
 
                                 If parasource = sTargetArea Then
                                     ' The single-region test XML gives the drainage-area parameter
@@ -521,7 +521,7 @@ Partial Public Class ExtractParams
             ApConfigBasic.HashtableAddValue(htParams, "NSSGISPARAMS", htGISParams, True)
 
             'If the total area = 0, then the flow cannot be calculated
-            If CDbl(sgisden) = 0 Then
+            If CDbl(sTotalRegionArea) = 0 Then
                 bCalculateFlow = False
 
 

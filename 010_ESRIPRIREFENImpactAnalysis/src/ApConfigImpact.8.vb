@@ -41,7 +41,7 @@ Partial Public Class ApConfigImpact
         Dim pHydroOp As ESRI.ArcGIS.SpatialAnalyst.IHydrologyOp
         Dim pConvertO As ESRI.ArcGIS.GeoAnalyst.IConversionOp
         Dim SnapPnt As IPoint = Nothing
-        Dim strPurewshName As String
+        Dim strTmpWshPolyName As String
         Dim TmpWS As String
         Dim strPourPntName As String
         Dim TmpWS_future As IWorkspace
@@ -110,8 +110,8 @@ Partial Public Class ApConfigImpact
 
             ' The tick count keeps names distinct between calls. An existing class with the same
             ' name is deleted if possible; otherwise a unique name is derived from it.
-            strPurewshName = "TMPPLY" & System.DateTime.Now.Ticks()
-            TmppPolyFC = pProgmgr.pUtils.GetDatasetByName(0, TmpWS_future.PathName, "*", strPurewshName, esriDatasetType.esriDTFeatureClass, pfeatureWS_Future)
+            strTmpWshPolyName = "TMPPLY" & System.DateTime.Now.Ticks()
+            TmppPolyFC = pProgmgr.pUtils.GetDatasetByName(0, TmpWS_future.PathName, "*", strTmpWshPolyName, esriDatasetType.esriDTFeatureClass, pfeatureWS_Future)
             If Not TmppPolyFC Is Nothing Then
                 pdatasetNameVector = TmppPolyFC
                 If pdatasetNameVector.CanDelete Then
@@ -122,24 +122,24 @@ Partial Public Class ApConfigImpact
 
                     End Try
                 Else
-                    strPurewshName = pProgmgr.pUtils.GetUniqueFeatureClassName(pfeatureWS_Future, strPurewshName)
+                    strTmpWshPolyName = pProgmgr.pUtils.GetUniqueFeatureClassName(pfeatureWS_Future, strTmpWshPolyName)
                 End If
             End If
 
 
             ' Leftover files with the output name would make the conversion fail, so they are
             ' removed first.
-            ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strPurewshName)
+            ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strTmpWshPolyName)
             Try
                 ' On failure, the conversion is retried once after another cleanup, but only when
                 ' no output class was returned.
-                TmppPolyFC = pConvertO.RasterDataToPolygonFeatureData(pOutGeoDs, TmpWS_future, strPurewshName, False)
+                TmppPolyFC = pConvertO.RasterDataToPolygonFeatureData(pOutGeoDs, TmpWS_future, strTmpWshPolyName, False)
             Catch ex As Exception
                 Write2Log("Error converting to polygon: " & ex.Message)
                 If Not TmppPolyFC Is Nothing Then
                 Else
-                    ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strPurewshName)
-                    TmppPolyFC = pConvertO.RasterDataToPolygonFeatureData(pOutGeoDs, TmpWS_future, strPurewshName, False)
+                    ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strTmpWshPolyName)
+                    TmppPolyFC = pConvertO.RasterDataToPolygonFeatureData(pOutGeoDs, TmpWS_future, strTmpWshPolyName, False)
                 End If
             End Try
 
@@ -368,7 +368,7 @@ Partial Public Class ApConfigImpact
             End If
             pGeoWshPnt = Nothing
             If Not TmpWS_future Is Nothing Then
-                ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strPurewshName)
+                ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strTmpWshPolyName)
                 ApConfigWork.apProgMgr.pUtils.Try2RemoveTempFiles(TmpWS_future.PathName, strPourPntName)
             End If
             ' Bit 1 of WebDebug turns on the elapsed-time log entry.
