@@ -284,7 +284,7 @@ Public Class AHXMLExchangeExport
                 Next
             End If
 
-            If (Not gxdeExporter.IsInitialized) Then
+            If (Not gxdeExporter.IsIntialized) Then
                 message.AddError(2, "Exporter has not been properly initialized. Review the modified control file " + tempControlFile + ".")
                 Exit Try
             End If

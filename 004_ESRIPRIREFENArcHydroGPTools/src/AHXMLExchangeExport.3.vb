@@ -221,7 +221,7 @@ Public Class AHXMLExchangeExport
                     Next
                 End If
             End If
-            If Not gdeExporter.IsInitialized Then
+            If Not gdeExporter.IsIntialized Then
                 ' The modified control file is not deleted, so the path given here still points to
                 ' a file the user can inspect.
                 message.AddError(2, "Exporter has not been properly initialized. " & _

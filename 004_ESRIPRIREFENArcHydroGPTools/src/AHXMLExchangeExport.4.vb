@@ -221,7 +221,7 @@ Public Class AHXMLExchangeExport
                     message.AddMessage((theExporter.Messages(i).Message.ToString()))
                 Next
             End If
-            If Not theExporter.IsInitialized Then
+            If Not theExporter.IsIntialized Then
                 message.AddError(2, "Exporter has not been properly initialized. Review the modified control file " _
                 & tempXMLFile & ".")
                 Exit Sub

@@ -293,7 +293,7 @@ Imports System.Xml
             End If
             ' Checked after relaying the loader messages, so the user sees why initialisation
             ' failed before the error.
-            If Not exporter.IsInitialized Then
+            If Not exporter.IsIntialized Then
                 message.AddError(2, "Exporter has not been properly initialized. Review the modified control file " & modifiedControlFile)
                 Exit Sub
             End If

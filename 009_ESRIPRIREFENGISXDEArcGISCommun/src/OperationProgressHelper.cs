@@ -131,7 +131,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun
             featureCount += stepValue;
             // This updates the count without raising StepChanged, so listeners hear of counts only
             // through SetCount.
-            steps.Increment(currentProcessedEntity, featureCount);
+            steps.Inrement(currentProcessedEntity, featureCount);
         }
 
         /// <summary>Number of features added to the count on each step</summary>

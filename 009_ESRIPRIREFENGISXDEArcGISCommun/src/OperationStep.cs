@@ -91,7 +91,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun
         /// <summary>Changes step count.</summary>
         /// <param name="entity">Entity or feature class name</param>
         /// <param name="count">Number of records that have been processed</param>
-        public void Increment(string entity, int count)
+        public void Inrement(string entity, int count)
         {
             // Unlike SetCount, this method leaves Operation unchanged and raises no event.
             foreach (OperationStep step in this)

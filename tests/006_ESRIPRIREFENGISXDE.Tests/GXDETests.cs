@@ -30,7 +30,7 @@ namespace GISXDE.Tests
             {
                 GDEExporter exporter = new GXDE().newGDEExporter();
                 exporter.LoadConfigurationPath(d.Config);
-                Assert.True(exporter.IsInitialized, Msgs(exporter.Messages));
+                Assert.True(exporter.IsIntialized, Msgs(exporter.Messages));
                 string outFile = Path.Combine(d.Dir, "out.xml");
                 Assert.True(exporter.Export(outFile), Msgs(exporter.Messages));
 
@@ -75,7 +75,7 @@ namespace GISXDE.Tests
 
                 File.WriteAllText(d.Config, File.ReadAllText(d.Config).Replace("<ROOT Name='GXDEDATA'>", "<ROOT>"));
                 exporter.LoadConfigurationPath(d.Config);
-                Assert.False(exporter.IsInitialized);
+                Assert.False(exporter.IsIntialized);
                 Assert.Contains(exporter.Messages, m => m.Type == GDEMessageType.Error && m.Message == "GXDE Configuration file is not valid");
 
                 string xsl = Path.Combine(d.Dir, "t.xsl");
@@ -105,7 +105,7 @@ namespace GISXDE.Tests
                 Assert.Equal("Bad argument value", Assert.Throws<Exception>(() => importer.Import("", WSConnectionParamsFactory.getGDBWorkspaceConnection(d.Source))).Message);
 
                 Assert.Equal("Unknown Workspace Type", Assert.Throws<ApplicationException>(() => new GDEWorkspace(new UnknownParams(), "w")).Message);
-                Assert.Equal("Unable to create a Workspace", Assert.Throws<Exception>(() => new GDEWorkspace(WSConnectionParamsFactory.getShapefileConnection(d.Dir), "w")).Message);
+                Assert.Equal("Unable to create a Workspace", Assert.Throws<Exception>(() => new GDEWorkspace(WSConnectionParamsFactory.getShapfileConnection(d.Dir), "w")).Message);
             }
         }
     }

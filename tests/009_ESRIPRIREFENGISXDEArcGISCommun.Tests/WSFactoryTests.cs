@@ -22,7 +22,7 @@ namespace GISXDE.ArcGISCommun.Tests
             Assert.Equal(Path.GetFullPath(gdb), Path.GetFullPath(WSFactory.CreateWorkspace(p).IWorkspace.PathName));
 
             // Only file geodatabases are created, and shapefile folders have no workspace wrapper.
-            WSConnectionParams shp = WSConnectionParamsFactory.getShapefileConnection(dir);
+            WSConnectionParams shp = WSConnectionParamsFactory.getShapfileConnection(dir);
             Assert.Null(WSFactory.Create(shp));
             Assert.Null(WSFactory.CreateWorkspace(shp));
         }

@@ -72,7 +72,7 @@ namespace ESRI.PRIREFEN.GISXDE.Config
             /// <summary>
             /// Gets the Shapefile workspace node Name
             /// </summary>
-            public static string ShapefileNodeName = "SHAPEFILE_WORKSPACE";
+            public static string ShapfileNodeName = "SHAPEFILE_WORKSPACE";
             public static string ShapefilePathAttrName = "Shapefile_Path";
 
             /// <summary>
@@ -130,7 +130,7 @@ namespace ESRI.PRIREFEN.GISXDE.Config
             /// <summary>
             /// Gets target node name attribution
             /// </summary>
-            public static string ElementAttrTarget = "Target";
+            public static string ELementAttrTarget = "Target";
             /// <summary>
             /// Gets entries node name attribution
             /// </summary>

@@ -47,7 +47,7 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
       /// True only once a configuration has loaded, the model has been built, and both report
       /// themselves valid.
       /// </summary>
-      public Boolean IsInitialized
+      public Boolean IsIntialized
       {
           get
           {
@@ -148,7 +148,7 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
       /// <param name="gdeWS">A reference to a geodatabase</param>
       private void AddGDEWorkspace(GDEWorkspace gdeWS)
       {
-         if (!this.IsInitialized)
+         if (!this.IsIntialized)
             return;
          if (gdeWS == null)
             return;
@@ -195,7 +195,7 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
       /// </summary>
       private void PopulateModel()
       {
-         if (!this.IsInitialized)
+         if (!this.IsIntialized)
             throw new Exception("GxDEExporter has not been intialized!");
          try
          {
@@ -210,12 +210,12 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
       }
       private void SerializeModel(String outFile)
       {
-         if (!this.IsInitialized)
+         if (!this.IsIntialized)
             return;          
          this.m_oGDEModel.Serialize(outFile);
       }
       /// <summary>
-      /// Unlike the path overload, this does not check IsInitialized and throws if no model has been
+      /// Unlike the path overload, this does not check IsIntialized and throws if no model has been
       /// loaded.
       /// </summary>
       private void SerializeModel(FileStream s)
@@ -234,7 +234,7 @@ namespace ESRI.PRIREFEN.GISXDE.Exporter
       /// <param name="xmlConfig"></param>
       public void LoadConfiguration(String xmlConfig)
       {
-         // On an invalid configuration it returns before the model is built, so IsInitialized stays
+         // On an invalid configuration it returns before the model is built, so IsIntialized stays
          // false. Any exception is reported as a missing-workspace message.
          try
          {

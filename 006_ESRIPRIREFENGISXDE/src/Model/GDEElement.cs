@@ -146,7 +146,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                     if (pStringTest == GXDEConstants.ConfigXmlSchema.ElementAttrDataLocation.ToLower())
                         m_sDataLocation = attr.Value;
 
-                    if (pStringTest == GXDEConstants.ConfigXmlSchema.ElementAttrTarget.ToLower())
+                    if (pStringTest == GXDEConstants.ConfigXmlSchema.ELementAttrTarget.ToLower())
                         m_sTarget = attr.Value;
 
                     if (pStringTest == GXDEConstants.ConfigXmlSchema.ElementAttrEntries.ToLower())
@@ -312,7 +312,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
 
         /// <summary>
         /// The namespace manager is rebuilt from the new navigator's NameTable on every set, so the
-        /// esri, xsi and xs prefixes are available to XPath queries in WriteToXml; assigning null
+        /// esri, xsi and xs prefixes are available to XPath queries in WrtieToXml; assigning null
         /// throws here.
         /// </summary>
         internal XPathNavigator WSXPathNavigator
@@ -375,7 +375,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
         /// again while its first child's iterator still has nodes left, so each pass emits one more
         /// record.
         /// </summary>
-        public void WriteToXml(object obj)
+        public void WrtieToXml(object obj)
         {
             StreamWriter sw = (StreamWriter)obj;
             if (sw == null)
@@ -453,7 +453,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             {
                 // Level up to the children of this element
                 foreach (GDEElement gdeElement in this.Elements)
-                    gdeElement.WriteToXml(sw);
+                    gdeElement.WrtieToXml(sw);
             }
 
             // Write the node footer

@@ -709,7 +709,7 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             // written.
             if (s == null) return "";
             System.IO.StreamWriter sw = new System.IO.StreamWriter(s);
-            m_Model.WriteToXml(sw);
+            m_Model.WrtieToXml(sw);
             sw.Flush();
             sw.Close();
             return sFileName;
@@ -752,14 +752,14 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                        // First try a thread with the large stack. If that cannot be created or
                        // started, fall back to the default stack size. If that also fails, nothing
                        // is written, yet the file is still created and closed.
-                       th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml), StackSize);
+                       th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml), StackSize);
                        th.Start(sw);
                    }
                    catch            
                    {
                         try
                         {
-                             th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml));
+                             th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml));
                             th.Start(sw);
                         }
                         catch
@@ -822,14 +822,14 @@ namespace ESRI.PRIREFEN.GISXDE.Model
                     Thread th; 
                     try
                     {
-                        th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml), StackSize);
+                        th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml), StackSize);
                         th.Start(sw);
                     }
                     catch            
                     {
                         try
                         {
-                            th = new Thread(new ParameterizedThreadStart(m_Model.WriteToXml));
+                            th = new Thread(new ParameterizedThreadStart(m_Model.WrtieToXml));
                             th.Start(sw);
                         }
                         catch

@@ -123,11 +123,11 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
                 string coveragePath = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.CoverageNodeName);
                 m_WSConnParams = WSConnectionParamsFactory.getCoverageConnection(coveragePath);
             }
-            else  if (nodeName == GXDEConstants.ConfigXmlSchema.ShapefileNodeName)
+            else  if (nodeName == GXDEConstants.ConfigXmlSchema.ShapfileNodeName)
             {
                 m_Type = GDEWorkspaceType.Shapefile;
                 string path = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.ShapefilePathAttrName);
-                m_WSConnParams = WSConnectionParamsFactory.getShapefileConnection(path);
+                m_WSConnParams = WSConnectionParamsFactory.getShapfileConnection(path);
             }
             else if (nodeName == GXDEConstants.ConfigXmlSchema.EntrepriseSdeGDBNodeName)
             {

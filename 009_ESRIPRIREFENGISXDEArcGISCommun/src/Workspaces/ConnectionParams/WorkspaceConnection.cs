@@ -37,7 +37,7 @@ namespace ESRI.PRIREFEN.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
         
         /// <summary>Builds an Shapefile connection object</summary>
         /// <param name="sShapefileLocation">Shapefile data file</param>
-        public static WSConnectionParams getShapefileConnection(string sShapefileLocation)
+        public static WSConnectionParams getShapfileConnection(string sShapefileLocation)
         {
             return new ShapefileWSCParams(sShapefileLocation);
         }
