@@ -45,11 +45,7 @@ namespace GISXDE.Tests
                 IFeatureBuffer buffer = roads.CreateFeatureBuffer();
                 for (int i = 0; i < 1500; i++)
                 {
-                    IPointCollection line = new PolylineClass();
-                    object missing = Type.Missing;
-                    IPoint p = new PointClass(); p.PutCoords(i, 0); line.AddPoint(p, ref missing, ref missing);
-                    p = new PointClass(); p.PutCoords(i, 1); line.AddPoint(p, ref missing, ref missing);
-                    buffer.Shape = (IGeometry)line;
+                    buffer.Shape = TestData.Line(i, 0, i, 1);
                     buffer[roads.FindField("NAME")] = "R" + i;
                     insert.InsertFeature(buffer);
                 }
@@ -94,11 +90,7 @@ namespace GISXDE.Tests
             {
                 IFeatureClass roads = ModelExportTests.Roads(d);
                 IFeature main = roads.GetFeature(1);
-                IPointCollection line = new PolylineClass();
-                object missing = Type.Missing;
-                IPoint p = new PointClass(); p.PutCoords(0.5, 1.25); line.AddPoint(p, ref missing, ref missing);
-                p = new PointClass(); p.PutCoords(10, 5); line.AddPoint(p, ref missing, ref missing);
-                main.Shape = (IGeometry)line;
+                main.Shape = TestData.Line(0.5, 1.25, 10, 5);
                 main.Store();
 
                 CultureInfo before = CultureInfo.DefaultThreadCurrentCulture, current = Thread.CurrentThread.CurrentCulture;

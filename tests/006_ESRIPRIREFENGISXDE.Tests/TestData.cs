@@ -43,14 +43,19 @@ namespace GISXDE.Tests
                 "</ELEMENT></ELEMENT></ROOT>");
         }
 
-        static void AddRoad(IFeatureClass fc, string name, double x1, double y1, double x2, double y2)
+        internal static IGeometry Line(double x1, double y1, double x2, double y2)
         {
             IPointCollection line = new PolylineClass();
             object missing = Type.Missing;
             IPoint p = new PointClass(); p.PutCoords(x1, y1); line.AddPoint(p, ref missing, ref missing);
             p = new PointClass(); p.PutCoords(x2, y2); line.AddPoint(p, ref missing, ref missing);
+            return (IGeometry)line;
+        }
+
+        static void AddRoad(IFeatureClass fc, string name, double x1, double y1, double x2, double y2)
+        {
             IFeature f = fc.CreateFeature();
-            f.Shape = (IGeometry)line;
+            f.Shape = Line(x1, y1, x2, y2);
             f[fc.FindField("NAME")] = name;
             f.Store();
         }
