@@ -442,7 +442,7 @@ Namespace ESRI.PRIREFEN.ApFramework
                         Dim pUID As UID
                         pUID = New UIDClass
                         ' The extension is named by a ProgID string rather than a GUID.
-                        pUID.Value = "esriCore.editor"
+                        pUID.Value = "esriEditor.Editor"
                         m_editor = pApp.FindExtensionByCLSID(pUID)
                         pUID = Nothing
                     Catch ex As Exception
@@ -608,7 +608,7 @@ Namespace ESRI.PRIREFEN.ApFramework
 
         Public Shared Function GetWorkspacePath(ByVal pWorkspace As IWorkspace,
                                                 Optional ByVal pDataset As IDataset = Nothing,
-                                                Optional ByVal sVersion As String = "") As String
+                                                Optional ByRef sVersion As String = "") As String
 
             ' A failed call skips to the next statement. The method returns whatever path was read
             ' before the failure, or "" when pWorkspace is Nothing.
