@@ -664,7 +664,7 @@ SkipSetProperty:
                                   ByVal MustExist As ApField.ApFieldMustExist, _
                                   ByVal FieldType As esriFieldType, _
                                   ByVal Name As String) As ApField
-            Return Create(TagName, MustExist, FieldType, TagName, Name)
+            Return Create(TagName, MustExist, FieldType, Name, TagName)
         End Function
 
         Overloads Function Create(ByVal TagName As String, _
