@@ -16,7 +16,7 @@ Partial Public Class ApForm
     'Help functions
     Public Declare Function WinHelp Lib "user32" Alias "WinHelpA" (ByVal hwnd As Integer, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As Long) As Long
     Public Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As Integer, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As String) As Long
-    Public Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Long, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Long) As Long
+    Public Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As IntPtr, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Long
 
     Public Const K_CboApInput As String = "CBOAPINPUT"
     Public Const K_TxtApOutput As String = "TXTAPOUTPUT"
@@ -105,6 +105,7 @@ Partial Public Class ApForm
     Private Sub ApForm_Closed(
                 ByVal sender As System.Object,
                 ByVal e As System.EventArgs) Handles MyBase.Closed
+        If pToolTip IsNot Nothing Then pToolTip.Dispose()
         pToolTip = Nothing
     End Sub
 
@@ -158,7 +159,7 @@ Partial Public Class ApForm
             If Trim(UCase(sHelpFileNameIn)).EndsWith(".HLP") Then
                 ' A name ending in .HLP is switched to the .CHM of the same base name, so it is
                 ' handled by the HTML Help branch below.
-                sHelpFileNameIn = Replace(sHelpFileNameIn, ".HLP", ".CHM")
+                sHelpFileNameIn = Replace(sHelpFileNameIn, ".HLP", ".CHM", 1, -1, CompareMethod.Text)
             End If
             If Trim(UCase(sHelpFileNameIn)).EndsWith(".CHM") Then
                 If Not Trim(sHelpTopicIn) = "" Then 'Show specific topic
@@ -178,7 +179,7 @@ Partial Public Class ApForm
                 lngHwnd = 0
                 lngShowCmd = 1
                 ' The file opens with whatever program the shell associates with its type.
-                ShellExecute(lngHwnd, "open", sHelpFileNameIn, 1, 1, lngShowCmd)
+                ShellExecute(lngHwnd, "open", sHelpFileNameIn, vbNullString, vbNullString, lngShowCmd)
             End If
         Else
             ' With no file name at all, the topic text is shown in a message box.
