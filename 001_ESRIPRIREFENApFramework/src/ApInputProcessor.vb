@@ -479,7 +479,7 @@ Public Class ApInputProcessor
     ''' Stops at the first blank input combo. Outputs are checked only when every input is set. On
     ''' failure it sets the status message and beeps.
     ''' </summary>
-    Private Function AllInputsOk(ByVal strMsg As String,
+    Private Function AllInputsOk(ByRef strMsg As String,
                                  ByVal oForm As Object) As Boolean
         Dim bOK As Boolean = True
         Dim oControl As Object
@@ -488,7 +488,7 @@ Public Class ApInputProcessor
             For Each oControl In oForm.CboInputs
                 If Trim(oControl.Text) = "" Then
                     'there is a input layer that was not set
-                    oLayer = cLayers.GetApLayerByTagName(oControl.Tag)
+                    oLayer = oControl.Tag
                     strMsg = "InputLayer: " & oLayer.TagName & " is not set."
                     bOK = False
                     Exit For
@@ -500,7 +500,7 @@ Public Class ApInputProcessor
                 For Each oControl In oForm.txtOutputs
                     If Trim(oControl.Text) = "" Then
                         'there is a output layer that was not set
-                        oLayer = cLayers.GetApLayerByTagName(oControl.Tag)
+                        oLayer = oControl.Tag
                         strMsg = "OutputLayer: " & oLayer.TagName & " is not set."
                         bOK = False
                         Exit For
@@ -699,7 +699,7 @@ Public Class ApInputProcessor
                         End If
                     Else
                         input.pLayer = input0.pLayer
-                        input.pLayer = input0.pTable
+                        input.pTable = input0.pTable
                     End If
                     'update oApLayer based on which is clicked and what is clicked
                     input.TargetLocation = input0.TargetLocation
@@ -887,10 +887,10 @@ Public Class ApInputProcessor
                             sRasterName = IIf(sRasterName = "",
                                               input.Name,
                                               sRasterName)
-                            ' The directory is TargetLocation followed directly by TargetDataset.
+                            ' The directory is TargetLocation, a separator and then TargetDataset.
                             ' A return of 0 from MakeSureDirectoryPathExists is treated as failure
                             ' and returns 5.
-                            If ApConfigWork.MakeSureDirectoryPathExists(GetPathNameWithBackSlash(input.TargetLocation & input.TargetDataset)) = 0 Then
+                            If ApConfigWork.MakeSureDirectoryPathExists(GetPathNameWithBackSlash(GetPathNameWithBackSlash(input.TargetLocation) & input.TargetDataset)) = 0 Then
                                 MsgBox("WorkSpace: " & input.TargetLocation & " does not exist.")
                                 iReturn = 5
                                 Return iReturn
@@ -1168,6 +1168,7 @@ Public Class ApInputProcessor
         Catch ex As Exception
             ShowMsg("InputProcessor,-847 " & ex.ToString, MsgBoxStyle.OkOnly, "", False, -1L)
             write2Log("InputProcessor,-847" & ex.ToString)
+            iReturn = 10
         Finally
             ' Forced collection runs only at debug level 1. WaitForFullGCComplete waits at most
             ' 3000 ms.
@@ -1610,6 +1611,7 @@ Public Class ApInputProcessor
         Dim bOK1 As Boolean = pUtils.ChkEditState(pApProgMgr.pApp)
         If Not bOK1 Then
             iReturn = 1
+            GoTo ExitHere
         End If
         Dim iStep As Integer = 0
         Dim psrTol As ESRI.ArcGIS.Geometry.ISpatialReferenceTolerance
@@ -2024,7 +2026,7 @@ ExitHere:
             sName1 = oApLayer.AliasName
             sName1 = IIf(sName1 = "", oApLayer.Name, sName1)
             If pUtils.ChkEditState(pApProgMgr.pApp) = False Then
-                iReturn = 0
+                iReturn = 1
                 Return iReturn
             End If
             ' The shapefile folder is the workspace path, a separator, and then TargetDataset.
@@ -2043,6 +2045,7 @@ ExitHere:
                     If pDataset IsNot Nothing Then
                         MsgBox(pDataset.Name & " already exists for Layer " &
                               oApLayer.TagName & " (" & sName1 & "). Please remove the dataset before continuing.")
+                        iReturn = 1
                         Return iReturn
                     End If
                 Case ApLayer.ApLayerCreation.E_CreatedByBIF
@@ -2182,6 +2185,7 @@ ExitHere:
                                 If pFC IsNot Nothing Then
                                     If MsgBox("Append records to " & pFC.AliasName & "?",
                                                        MsgBoxStyle.OkCancel) <> MsgBoxResult.Ok Then
+                                        iReturn = 1
                                         Return iReturn
                                     End If
                                 End If
@@ -2199,6 +2203,7 @@ ExitHere:
             End Select
         Catch ex As Exception
             ShowMsg("OutputShapeFileMgr,1720 " & ex.ToString, MsgBoxStyle.OkOnly, "", False, -1L)
+            iReturn = 10
         End Try
         Return iReturn
     End Function
