@@ -1026,6 +1026,9 @@ Partial Public Class ApLayer
             .Fields = Me.Fields.Clone()
             .HasM = Me.HasM
             .HasZ = Me.HasZ
+            .SubTypeName = Me.SubTypeName
+            .LayerKey = Me.LayerKey
+            .Index = Me.Index
             .KeyValueSep = Me.KeyValueSep
             .Name = Me.Name
             .ParamSep = Me.ParamSep
@@ -1681,7 +1684,11 @@ Partial Public Class ApLayer
                                     Case "Boolean"
                                         AplayerProperty.SetValue(Me, CBool(oattribute.Value), Nothing)
                                     Case Else
-                                        AplayerProperty.SetValue(Me, oattribute.Value, Nothing)
+                                        If AplayerProperty.PropertyType.IsEnum Then
+                                            AplayerProperty.SetValue(Me, [Enum].Parse(AplayerProperty.PropertyType, oattribute.Value), Nothing)
+                                        Else
+                                            AplayerProperty.SetValue(Me, oattribute.Value, Nothing)
+                                        End If
                                 End Select
                             Catch ex As Exception
 
