@@ -280,9 +280,13 @@ Public Class ApLayers
                 Try
                     oTempObj = CreateLayerInstance(Type.GetType(xmlChildNode.Name))
                 Catch ex As Exception
-                    ' If this second lookup also throws, the exception escapes to the outer
-                    ' handler, and no later child elements are read.
-                    oTempObj = CreateLayerInstance(Type.GetType(ApConfigBasic.GetAppNameBase() + "." + xmlChildNode.Name))
+                    ' If this second lookup also throws, this element is skipped and later
+                    ' child elements are still read.
+                    Try
+                        oTempObj = CreateLayerInstance(Type.GetType(ApConfigBasic.GetAppNameBase() + "." + xmlChildNode.Name))
+                    Catch ex2 As Exception
+                        oTempObj = Nothing
+                    End Try
                 End Try
                 Try
                     If Not oTempObj Is Nothing Then
