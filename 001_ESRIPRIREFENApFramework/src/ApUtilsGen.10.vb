@@ -63,8 +63,8 @@ Partial Public Class ApUtilsGen
                             pGroupLayer = pLayer
                             With pGroupLayer
                                 For lcnt = 0 To .Count - 1
-                                    pFL = .Layer(lcnt)
-                                    If TypeOf pFL Is IFeatureLayer Then
+                                    If TypeOf .Layer(lcnt) Is IFeatureLayer Then
+                                        pFL = .Layer(lcnt)
                                         ' Layers inside groups are also required to be Valid;
                                         ' top-level feature layers are not checked for it.
                                         If pFL.Valid Then
@@ -367,6 +367,7 @@ ErrHandler:
                                 ' its existing value.
                                 If "" & pFeatureSource.Value(ifld) <> "" Then
                                     pFeatureTarget.Value(i) = "" & pFeatureSource.Value(ifld)
+                                    CopyFeatureAttributes = CopyFeatureAttributes + 1
                                 End If
                             End If
                         End If
