@@ -407,7 +407,7 @@ ReturnPoint:
         ' Any failure leaves the result as Nothing, and so does a Nothing application.
         On Error Resume Next
         If Not (pApp Is Nothing) Then
-            pUID.Value = "esriCore.editor"
+            pUID.Value = "esriEditor.Editor"
             GetEditor = CType(pApp.FindExtensionByCLSID(pUID), ESRI.ArcGIS.Editor.IEditor)
         End If
     End Function
@@ -546,7 +546,7 @@ ExitPoint:
     Public Function OpenRasterWorkspaceEx(sPath As String, hwnd As Integer) As ESRI.ArcGIS.Geodatabase.IRasterWorkspaceEx
         Dim pWorkspaceFactory As IWorkspaceFactory2 = Nothing
         Dim pWorkspaceFactory_Access As IWorkspaceFactory = Nothing
-        Dim pRasterWorkspace As IRasterWorkspace2 = Nothing
+        Dim pRasterWorkspace As IRasterWorkspaceEx = Nothing
 
         Try
             ' The extension test ignores case. A path ending in neither .gdb nor .mdb returns
@@ -557,7 +557,7 @@ ExitPoint:
                 pRasterWorkspace = CType(pWorkspaceFactory.OpenFromFile(sPath, hwnd), IRasterWorkspaceEx)
             ElseIf sLowerPath.EndsWith(".mdb") Then
                 pWorkspaceFactory_Access = New AccessWorkspaceFactoryClass
-                pRasterWorkspace = CType(pWorkspaceFactory_Access.OpenFromFile(sPath, hwnd), IRasterWorkspace2)
+                pRasterWorkspace = CType(pWorkspaceFactory_Access.OpenFromFile(sPath, hwnd), IRasterWorkspaceEx)
             End If
 
         Catch ex As Exception
