@@ -47,10 +47,10 @@ Partial Public Class ApUtilsGen
                         .Name = IndexName
                     End With
                     pTable.AddIndex(pIdx)
+                    iFieldIndex = 1
                 Catch ex As Exception
                     iFieldIndex = -2
                 End Try
-                iFieldIndex = 1
             Else
                 iFieldIndex = 0
             End If
@@ -183,6 +183,8 @@ ByeBye:
 
     End Function
 
+    Private Shared m_ScratchSeq As Integer = 0
+
     Public Shared Function ConOpGP(ByVal conGrid As IRaster,
                                    ByVal trueGrid As IRaster,
                                    Optional ByVal falseGrid As Object = Nothing,
@@ -203,9 +205,11 @@ ByeBye:
         Try
             If rsltPath = "" Then
                 lCurrentTime = DateTime.Now.Ticks
-                ' Ticks \ 10000000 gives whole seconds, e.g. 63845123456 gives "xrs123456". Calls
-                ' in the same second, or 1,000,000 seconds apart, produce the same name.
-                rsltPath = "%ScratchWorkspace%/xrs" & Trim(Right(Str(lCurrentTime \ 10000000), 6))
+                ' Ticks \ 10000000 gives whole seconds, followed by a three-digit call sequence,
+                ' e.g. 63845123456 gives "xrs123456001". Calls 1,000,000 seconds apart with the
+                ' same sequence number produce the same name.
+                rsltPath = "%ScratchWorkspace%/xrs" & Trim(Right(Str(lCurrentTime \ 10000000), 6)) &
+                    ((System.Threading.Interlocked.Increment(m_ScratchSeq) And Integer.MaxValue) Mod 1000).ToString("000")
             End If
 
             pArgArr = New VarArray
