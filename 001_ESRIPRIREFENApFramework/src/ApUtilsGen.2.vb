@@ -89,6 +89,8 @@ ErrHand:
                 End If
 ' Reached both after normal flow and after an error in the block above.
 ErrHandInner1:
+                On Error GoTo -1
+                On Error GoTo ErrHand
                 pRb = Nothing
             End If
         Next
@@ -149,7 +151,7 @@ ErrHand:
         pFLayer.FeatureClass = pFClass
         Dim pDs As ESRI.ArcGIS.Geodatabase.IDataset
         If sName = "" Then
-            pDs = pFClass.FeatureDataset
+            pDs = CType(pFClass, ESRI.ArcGIS.Geodatabase.IDataset)
             pFLayer.Name = pDs.Name
         Else
             pFLayer.Name = sName
@@ -461,18 +463,18 @@ ErrHand:
                     ElseIf pWs.Type = ESRI.ArcGIS.Geodatabase.esriWorkspaceType.esriFileSystemWorkspace Then
                         sDir = pWs.PathName
                         sDir = ApConfigBasic.GetPathNameWithBackSlash(sDir)
-                        ' The shapefile path is built from the layer name plus ".shp", not from
-                        ' the dataset name.
-                        sLayerPath = sDir & pFLayer.Name & ".shp"
+                        ' The shapefile path is built from the dataset name plus ".shp", not from
+                        ' the layer name.
+                        sLayerPath = sDir & pDs.Name & ".shp"
                     ElseIf pWs.Type = ESRI.ArcGIS.Geodatabase.esriWorkspaceType.esriLocalDatabaseWorkspace Then
                         sDir = pWs.PathName
                         sDir = ApConfigBasic.GetPathNameWithBackSlash(sDir)
                         pFd = pFCls.FeatureDataset
                         If Not pFd Is Nothing Then
-                            ' Local geodatabase paths use the feature class alias name.
-                            sLayerPath = sDir & pFd.Name & "\" & pFLayer.FeatureClass.AliasName
+                            ' Local geodatabase paths use the feature class dataset name.
+                            sLayerPath = sDir & pFd.Name & "\" & pDs.Name
                         Else
-                            sLayerPath = sDir & pFLayer.FeatureClass.AliasName
+                            sLayerPath = sDir & pDs.Name
                         End If
 
                     Else
