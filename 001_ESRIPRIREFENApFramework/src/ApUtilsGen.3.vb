@@ -92,9 +92,13 @@ Partial Public Class ApUtilsGen
 
         Try
 
-            ' An exception here goes straight to Catch and skips the SDE factory fallback. The
-            ' fallback runs only when this call returns Nothing.
-            pWorkspace = pGPUtils.OpenFromString(sLocation)
+            ' An exception here leaves pWorkspace Nothing, so the SDE factory fallback still
+            ' runs. The fallback runs only when this call yields Nothing.
+            Try
+                pWorkspace = pGPUtils.OpenFromString(sLocation)
+            Catch
+                pWorkspace = Nothing
+            End Try
 
             If pWorkspace Is Nothing Then
                 pWorkspace = OpenSDEFromString(sLocation)
