@@ -110,7 +110,7 @@ Namespace ESRI.PRIREFEN.ApFramework
                         ' pEnumDataset.Next exactly once. A path that did neither would test the
                         ' same dataset forever.
                         While Not (pDataset) Is Nothing
-                            If DatasetName = Trim(UCase(pDataset.Name)) Then
+                            If sDatasetName = Trim(UCase(pDataset.Name)) Then
                                 ' With esriDTAny the first name match is taken whatever its type.
                                 If DatasetType = esriDatasetType.esriDTAny Then
                                     pOutDataset = pDataset
@@ -158,7 +158,7 @@ Namespace ESRI.PRIREFEN.ApFramework
                 ApConfigBasic.write2Log("GetDatasetByName,-3024 " & ex.Message, False)
                 pOutDataset = Nothing
             Finally
-                If Not pSubDataset Is Nothing Then
+                If Not pSubDataset Is Nothing AndAlso Not pSubDataset Is pOutDataset Then
                     Marshal.ReleaseComObject(pSubDataset)
                     pSubDataset = Nothing
 
@@ -412,7 +412,7 @@ Namespace ESRI.PRIREFEN.ApFramework
                     End If
 
                 Next
-                CreateWorkspaceFeatureClass2 = pFeatureWorkspace.CreateFeatureClass(sName, pFields, pCLSID, pCLSEXT, CType(intFeatType, ESRI.ArcGIS.Geodatabase.esriFeatureType), shpFieldName, ConfigKeyWord)
+                CreateWorkspaceFeatureClass2 = pFeatureWorkspace.CreateFeatureClass(sName, pFields, pCLSID, pCLSEXT, CType(intFeatType, ESRI.ArcGIS.Geodatabase.esriFeatureType), FldShape, ConfigKeyWord)
                 ' As in CreateWorkspaceFeatureClass, the alias is set only outside file system
                 ' workspaces.
                 If pWS.Type <> esriWorkspaceType.esriFileSystemWorkspace Then
