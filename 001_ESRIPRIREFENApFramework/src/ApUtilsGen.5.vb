@@ -139,6 +139,7 @@ ErrHand:
         With pGeoDefEdit
             .GeometryType = geomType
             .GridCount = 1
+            .set_GridSize(0, GridSize)
             ' An avgNumPts of 0 means not given and falls back to 2.
             If avgNumPts <> 0 Then
                 .AvgNumPoints = avgNumPts
@@ -251,7 +252,7 @@ ErrHand:
             Fieldedit.Name = strName
             Fieldedit.Type = FieldType
             ' With an empty alias the field name is also used as alias.
-            If strAliasName = "" Then Fieldedit.AliasName = strName
+            If strAliasName = "" Then Fieldedit.AliasName = strName Else Fieldedit.AliasName = strAliasName
             ' Nullability is never set on an OID field.
             If Not FieldType = esriFieldType.esriFieldTypeOID Then
                 If Not IsNothing(blnNullable) Then Fieldedit.IsNullable = blnNullable
