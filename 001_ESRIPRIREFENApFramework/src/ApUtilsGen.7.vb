@@ -100,7 +100,9 @@ Partial Public Class ApUtilsGen
       Dim iRecCount As Integer
       Dim i As Integer
       Dim lTemp As Integer
+      Dim iGroupLoops As Integer
       iRecCount = 0
+      iGroupLoops = 0
 
       GetLayersInMap = New List(Of ESRI.ArcGIS.Carto.ILayer)
       Try
@@ -108,9 +110,9 @@ Partial Public Class ApUtilsGen
             pLayer = pMap.Layer(i)
             If Not pLayer.Valid Then Continue For
             If TypeOf pLayer Is IGroupLayer Then
-               ' iRecCount goes in ByRef and GetLayers increases it for each nested group. A
+               ' iGroupLoops goes in ByRef and GetLayers increases it for each nested group. A
                ' negative result is only logged, and the layers gathered so far are kept.
-               lTemp = GetLayers(pLayer, GetLayersInMap, iRecCount)
+               lTemp = GetLayers(pLayer, GetLayersInMap, iGroupLoops)
                If lTemp < 0 Then write2Log("GetLayersInMap,-4796 " & lTemp, False)
             Else
                GetLayersInMap.Add(pLayer)
@@ -127,6 +129,7 @@ Partial Public Class ApUtilsGen
       Dim mCount As Integer
       Dim j As Short
       Dim pTempLayer As ILayer
+      Dim lSub As Integer
       GetLayers = 0
       Try
          ' iLoops is shared across the whole walk and never decremented, so it counts every nested
@@ -145,10 +148,15 @@ Partial Public Class ApUtilsGen
             If Not pTempLayer.Valid Then Continue For
             If TypeOf pTempLayer Is IGroupLayer Then
                iLoops += 1
-               GetLayers = GetLayers(pTempLayer, lLayers, iLoops)
+               lSub = GetLayers(pTempLayer, lLayers, iLoops)
+               If lSub < 0 Or GetLayers < 0 Then
+                  GetLayers = -1
+               Else
+                  GetLayers += lSub
+               End If
             Else
                lLayers.Add(pTempLayer)
-               GetLayers += 1
+               If GetLayers >= 0 Then GetLayers += 1
             End If
          Next
       Catch ex As Exception
