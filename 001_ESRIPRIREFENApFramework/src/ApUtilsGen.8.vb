@@ -110,13 +110,15 @@ Partial Public Class ApUtilsGen
                             If iWidth <= 0 Or iWidth > 255 Then
                                 iWidth = 10
                             End If
+                        Else
+                            iWidth = 10
                         End If
                         If IsNumeric(strHeads(3)) Then
                             iPrecision = CShort(strHeads(3))
                             ' Out-of-range precision falls back to 2. For "CODE,9,300,-1" the type
                             ' falls back to 4 (esriFieldTypeString), the width 300 becomes 10 and
                             ' the precision -1 becomes 2.
-                            If iPrecision < 0 Or iPrecision > CDbl(strHeads(2)) Then
+                            If iPrecision < 0 Or iPrecision > iWidth Then
                                 iPrecision = 2
                             End If
                         End If
@@ -263,7 +265,7 @@ ErrHandler:
         On Error GoTo ErrHandler
         ' This counts the rows matched before deletion and returns that count. It returns 0 when
         ' nothing matches and -1 on error. A Nothing filter matches every row.
-        Dim i As Short = pTable.RowCount(pQF)
+        Dim i As Integer = pTable.RowCount(pQF)
         If i > 0 Then
             Dim pWks As ESRI.ArcGIS.Geodatabase.IWorkspace
             pWks = CType(pTable, ESRI.ArcGIS.Geodatabase.IDataset).Workspace
@@ -279,6 +281,7 @@ ErrHandler:
                 pWkspEdit.StopEditOperation()
 
                 pWkspEdit.StopEditing(True)
+                pWkspEdit = Nothing
 
             Else
                 pTable.DeleteSearchedRows(pQF)
@@ -294,7 +297,7 @@ ErrHandler:
         Try2RemoveRecords = i
 
 CleanUp:
-        ' pWkspEdit is set only for a remote workspace, so non-session deletes skip this block.
+        ' pWkspEdit stays set only while a remote workspace session is still open, so other deletes skip this block.
         If pWkspEdit IsNot Nothing Then
             pWkspEdit.StopEditOperation()
             If i < 0 Then
@@ -315,11 +318,12 @@ CleanUp:
             Dim pFldEdit As ESRI.ArcGIS.Geodatabase.IFieldEdit = Nothing
             pFld = New ESRI.ArcGIS.Geodatabase.Field
             pFldEdit = pFld
+            pFldEdit.IsNullable = blnNullable
 
             If FieldType = esriFieldType.esriFieldTypeGeometry Then
                 pFldEdit.Name = strName
                 pFldEdit.Type = FieldType
-                If strAliasName = "" Then pFldEdit.AliasName = strName
+                pFldEdit.AliasName = IIf(strAliasName = "", strName, strAliasName)
                 If geoDef IsNot Nothing And Not IsNothing(geoDef) Then
                     pFldEdit.GeometryDef = geoDef
                 End If
