@@ -248,10 +248,10 @@ Partial Public Class ApUtilsGen
             MouseCursor.SetCursor(2)
             'step 2: Copy ALL features-----------------------------
             While Not pSourceFeature Is Nothing
-                ' iRow is counted before the copy attempt, so the returned number includes rows
-                ' whose CreateFeature or Store failed and were skipped by the empty Catch.
-                iRow = iRow + 1
+                ' iRow is counted after Store, so the returned number includes only rows actually
+                ' written; a feature that fails is logged and its unfilled target removed.
                 Try '------------------------
+                    pTargetFeature = Nothing
                     pTargetFeature = pTargetFeatureClass.CreateFeature
                     For i = 0 To lFieldTrns - 1
                         FieldTrns = FieldTrnsArr(i)
@@ -268,12 +268,22 @@ Partial Public Class ApUtilsGen
                     Next
                     pTargetFeature.Shape = pSourceFeature.Shape
                     pTargetFeature.Store()
+                    pTargetFeature = Nothing
+                    iRow = iRow + 1
                     ' update progress
                     If Not pApp Is Nothing Then
                         pProgressBar.Step()
                         pProgressBar.Message = "Copy " & iRow & " features"
                     End If
                 Catch ex As Exception
+                    write2Log("CopyFeatureClassWithData, " & ex.Message, False)
+                    If Not pTargetFeature Is Nothing Then
+                        Try
+                            pTargetFeature.Delete()
+                        Catch
+                        End Try
+                        pTargetFeature = Nothing
+                    End If
                 End Try
                 System.Windows.Forms.Application.DoEvents()
                 pSourceFeature = pSourceRowCursor.NextFeature
@@ -649,6 +659,7 @@ ExitFunc:
     Public Function IsFormLoadedByName(ByVal FormName As String, Optional ByVal Forms As Object = Nothing) As Boolean
         Dim frm As System.Windows.Forms.Form
         IsFormLoadedByName = False
+        If Forms Is Nothing Then Exit Function
         For Each frm In Forms
             ' Names are compared trimmed and case-insensitively, and the caller supplies the
             ' collection to search.
