@@ -180,8 +180,8 @@ Public Class ApUtilsSup
         Dim bFound As Boolean
         Dim sNewChk As String
 
-        ' Return codes: the matched index, -1 when sText was added, -2 when no match was found and
-        ' index 0 was selected, and -3 on any exception.
+        ' Return codes: the matched index, -1 when sText was added, -2 when no match was found (index
+        ' 0 is selected when the list has items), and -3 on any exception.
         Try
             lStartTime = Date.Now.Ticks
             If Not bCaseSensitive Then
@@ -197,6 +197,8 @@ Public Class ApUtilsSup
                 If bAdd Then
                     cboBox.Items.Add(sText)
                     retVal = -1
+                Else
+                    retVal = -2
                 End If
             Else
                 For i = 0 To iCnt - 1
@@ -381,7 +383,10 @@ ECDAT:
 
         If ctr > 1 Then
             For x = 1 To UBound(Fi1)
-                DelFile(Fi1(x))
+                If Not DelFile(Fi1(x)) Then
+                    DelDirFiles = False
+                    Exit For
+                End If
             Next x
         End If
         Exit Function
@@ -473,6 +478,7 @@ err:
         Dim dirPos As Integer
         Dim nextD As Object
         Dim sPath As String
+        Dim lastD As String = ""
         ' Assume error is due to nonexistent drive.
         On Error GoTo Err_Handler
         ' Save current directory on current drive.
@@ -505,7 +511,8 @@ err:
             ' If there are directories...
             Do While True
                 ' The recursive call resets Dir's shared state, so enumeration restarts on each
-                ' pass. The loop ends when only "." and ".." remain.
+                ' pass. The loop ends when only "." and ".." remain, or when the same subfolder
+                ' comes back because it could not be removed.
                 nextD = Dir("*.*", FileAttribute.Directory)
 
                 Do While nextD = "." Or nextD = ".."
@@ -513,7 +520,8 @@ err:
                 Loop
 
                 If nextD = "" Then Exit Do
-
+                If nextD = lastD Then Exit Do
+                lastD = nextD
                 NukeDir(nextD)
             Loop
             ' RmDir uses sPath relative to the parent, so the process must step out first.
@@ -570,13 +578,15 @@ Err_Handler:
     ''' <remarks></remarks>
     Public Function GetXMLMapName(ByVal strMapName As String) As String
 
-        ' Numeric names get a letter prefix, e.g. "10715" gives "Z10715". Other names only have
-        ' spaces and '-' changed to '_', e.g. "A 1-2" gives "A_1_2".
+        ' Numeric names get a letter prefix, e.g. "10715" gives "Z10715". Other names have
+        ' spaces and '-' changed to '_', e.g. "A 1-2" gives "A_1_2", and get the prefix too when
+        ' they start with a digit.
         If IsNumeric(strMapName) Then
             GetXMLMapName = "Z" & Trim(strMapName)
         Else
             strMapName = strMapName.Replace(" ", "_")
             strMapName = strMapName.Replace("-", "_")
+            If IsNumeric(Left(strMapName, 1)) Then strMapName = "Z" & strMapName
             GetXMLMapName = strMapName
         End If
 
@@ -967,7 +977,7 @@ Err_Handler:
             sRet = sRet & IIf(iDay < 10, "0" & CStr(iDay), CStr(iDay))
             sRet = sRet & IIf(iHr < 10, "0" & CStr(iHr), CStr(iHr))
             sRet = sRet & IIf(iMin < 10, "0" & CStr(iMin), CStr(iMin))
-            sRet = sRet & CStr(iSec)
+            sRet = sRet & IIf(iSec < 10, "0" & CStr(iSec), CStr(iSec))
         Else
             ' Without padding, stamps can collide: month 1 day 15 and month 11 day 5 both give
             ' "115".
