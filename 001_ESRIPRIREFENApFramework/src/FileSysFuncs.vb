@@ -155,7 +155,7 @@ Error_Handler:
             'Delete files.
             If NumFiles > 1 Then
                 For I = 1 To UBound(FileArray)
-                    DelFile(FileArray(I))
+                    If Not DelFile(FileArray(I)) Then DelDirFiles = False
                 Next
             End If
         End If
@@ -280,6 +280,15 @@ Error_Handler:
         End If
         Exit Sub
 Error_Handler:
+        Dim errNum As Integer = Err.Number
+        Dim errDesc As String = Err.Description
+        '  change back to original drive and dir, then pass the error on
+        p1 = InStr(DDrv, ":")
+        If p1 > 0 Then
+            ChDrive(Left$(DDrv, p1))
+            ChDir(Right$(DDrv, Len(DDrv) - p1))
+        End If
+        Err.Raise(errNum, , errDesc)
     End Sub
 
     Private Sub Class_Initialize_Renamed()
