@@ -66,7 +66,7 @@ Friend Class clsFilterSDE
 #End Region
 
     ''' <summary>
-    ''' Returns at most four characters from the last dot: "prod.sde" gives ".sde".
+    ''' Returns the text from the last dot onward: "prod.sde" gives ".sde".
     ''' </summary>
     Private Function GetExtension(ByRef sFileName As String) As String
 
@@ -76,7 +76,7 @@ Friend Class clsFilterSDE
 
         idx = InStrRev(sFileName, ".")
         If idx > 0 Then
-            GetExtension = Mid(sFileName, idx, 4)
+            GetExtension = Mid(sFileName, idx)
         Else
             GetExtension = ""
         End If
