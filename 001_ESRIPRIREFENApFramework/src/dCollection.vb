@@ -103,7 +103,7 @@ Public Class dCollection
                 'vntIndexKey contains either the Index or Key to the collection,
                 'this is why it is declared as a Variant
                 'Syntax: Set foo = x.Item(xyz) or Set foo = x.Item(5)
-                If mkey.Contains(vntIndexKey) Then
+                If mkey.Contains(vntIndexKey) OrElse Not TypeOf vntIndexKey Is String Then
                     Return mCol.Item(vntIndexKey)
                 Else
                     Return Nothing
@@ -141,19 +141,19 @@ Public Class dCollection
             'vntIndexKey contains either the Index or Key to the collection,
             'this is why it is declared as a Variant
             'Syntax: Set foo = x.Item(xyz) or Set foo = x.Item(5)
-            If mkey.Contains(vntIndexKey) Then
+            If mkey.Contains(vntIndexKey) OrElse Not TypeOf vntIndexKey Is String Then
                 get_Item2 = mCol.Item(vntIndexKey)
             Else
-                get_Item2 = Nothing
+                get_Item2 = DefaultValue
             End If
         Catch ex As Exception
-            get_Item2 = Nothing
+            get_Item2 = DefaultValue
         End Try
     End Function
 
     ''' <summary>
-    ''' The two removals sit in separate Try blocks so mkey is still cleaned when mCol has no such
-    ''' key. False then means mCol.Remove failed. List.Remove drops only the first matching entry.
+    ''' The two removals sit in separate Try blocks; mkey is cleaned only when mCol removed the
+    ''' key. False then means mCol.Remove failed. Only the first entry matching without regard to case is dropped.
     ''' </summary>
     Public Function RemoveByKey(ByVal sKey As String) As Boolean
         Dim bReturn As Boolean = True
@@ -169,7 +169,7 @@ Public Class dCollection
             bReturn = False
         End Try
         Try
-            mkey.Remove(sKey)
+            If bReturn Then mkey.RemoveAt(mkey.FindIndex(Function(k) String.Compare(k, sKey, True) = 0))
         Catch ex As Exception
             bReturn = False
         End Try
@@ -324,7 +324,7 @@ Public Class dCollection
 
 
         For Each sKey As String In mkey
-            If mCol.Item(sKey).Equals(v) Then
+            If sKey <> "" AndAlso mCol.Item(sKey).Equals(v) Then
                 FindValueKey = sKey
                 Exit For
             End If
