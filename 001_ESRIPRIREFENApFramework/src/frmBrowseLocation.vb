@@ -266,7 +266,9 @@ Public Class frmBrowseLocation
 
                 End If
             Else
+                MsgBox("Vectorlocation cannot be blank.")
                 bOK = False
+                Exit Try
             End If
             If sRasterlocation <> "" Then
                 Dim sPathName As String = Me.txtRasterLocation.Text.Trim.ToLower
@@ -285,7 +287,7 @@ Public Class frmBrowseLocation
                 ' Either open result counts as success, because only one of the two is assigned.
                 If Not pRWorkspace Is Nothing Or Not pRWorkspaceEx Is Nothing Then
                     If IsAppLevel = True Then
-                        pProgworkMgr.SetRasterLocation(sLocationPath, txtRasterLocation.Text, "")
+                        pProgworkMgr.SetRasterLocation(sConfigNodeName, txtRasterLocation.Text, "")
                     Else
                         pProgworkMgr.SetRasterLocation(sConfigNodeName, txtRasterLocation.Text, sName)
                         If pProgworkMgr.GetRasterLocation(sConfigNodeName, "") = "" Or UCase(pProgworkMgr.GetRasterLocation(sConfigNodeName, "")) = UCase(K_DefaultLocation) Then
@@ -310,7 +312,11 @@ Public Class frmBrowseLocation
             bOK = False
 
         Finally
-            ' Both COM references are released even when an error occurred.
+            ' All three COM references are released even when an error occurred.
+            If Not pRWorkspaceEx Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRWorkspaceEx)
+                pRWorkspaceEx = Nothing
+            End If
             If Not pRWorkspace Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pRWorkspace)
                 pRWorkspace = Nothing
