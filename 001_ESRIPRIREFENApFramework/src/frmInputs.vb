@@ -63,10 +63,10 @@ Public Class frmInputs
             End If
             '1cols or ncols, depends on application configuration file
             s = dFormParams.GetValueString("nCols", "")
-            ' Unparsable means one column; a value below 0 or above 3 becomes 2 columns.
+            ' Unparsable means one column; a value below 1 or above 3 becomes 2 columns.
             If Integer.TryParse(s, nCols) = False Then
                 nCols = 1
-            ElseIf nCols < 0 Or nCols > 3 Then
+            ElseIf nCols < 1 Or nCols > 3 Then
                 nCols = 2
             End If
 
@@ -115,6 +115,7 @@ Public Class frmInputs
                 iInputControlWidth = pProcessor.iInputWidth * iFontSize
             End If
 
+            If oGraph IsNot Nothing Then oGraph.Dispose()
             If iInputControlWidth < MinInputWidth Then iInputControlWidth = MinInputWidth
             ''auto layout, 28july2010
             If nCols = 1 Then
