@@ -34,9 +34,9 @@ Partial Public Class ApConfig
             ' A trailing backslash is needed because file names are appended to this path by
             ' plain concatenation.
             targetLocation = IIf(Right(targetLocation, 1) = "\", targetLocation, targetLocation & "\")
-            ' When the target folder already existed, every matching file is overwritten
-            ' whatever the caller passed. bOverwrite only takes effect when MakeSureDirExist
-            ' reports the folder as new.
+            ' MakeSureDirExist sets bNotExist when the folder already existed (its ByRef
+            ' parameter is bExist): then the caller's bOverwrite is kept. A new folder holds
+            ' nothing that could be overwritten, so bOverwrite is set.
             If bNotExist Then
                 'nothing needs to be done
             Else
@@ -84,6 +84,7 @@ Partial Public Class ApConfig
                 Dim bNotExist As Boolean
                 ApConfigBasic.MakeSureDirExist(layerFilesPath, bNotExist)
             End If
+            layerFilesPath = IIf(Right(layerFilesPath, 1) = "\", layerFilesPath, layerFilesPath & "\")
 
             Dim aplayer As ApLayer
             Dim lyrFile As String
@@ -388,9 +389,9 @@ Partial Public Class ApConfig
     Public Shared Function stopEditor(ByRef pWorkspace As IWorkspace, Optional bSave As Boolean = True, Optional sMsg As String = "") As Boolean
         stopEditor = True
         Try
-            ' Only workspaces that are not file-system are stopped here; local database
-            ' workspaces are included.
-            If pWorkspace.Type <> esriWorkspaceType.esriFileSystemWorkspace Then
+            ' Workspaces of every type that startEditor starts are stopped here, including
+            ' file-system and local database workspaces.
+            If pWorkspace.Type <> esriWorkspaceType.esriFileSystemWorkspace Or ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ' The operation is stopped before the session so the pending edits are inside
                 ' the operation when bSave decides whether they are kept.
                 If ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
@@ -460,6 +461,7 @@ Partial Public Class ApConfig
                         zFactor = Math.Round(pLinearUnit.ConversionFactor / Math.Abs(dMapUnit2OutUnit), 4)
                     End If
                 End If
+            End If
                 ' An unknown XY unit returns False with the factor reset to 1. Exiting here
                 ' also skips the output-unit multiplication.
                 If dMapUnit2OutUnit = -1 Then
@@ -472,7 +474,6 @@ Partial Public Class ApConfig
                     bOK = False
                     Exit Function
                 End If
-            End If
             ' Converts "meters (or angular units) per map unit" into "output units per map
             ' unit". Example: a projected system in feet gives 0.3048 times
             ' Meter2OtherUnit(eOutUnit).
