@@ -176,7 +176,7 @@ Partial Public Class ApConfig
 
             If Not pField Is Nothing Then
                 'Delete the field.
-                pFieldsEdit.DeleteField(pField)
+                pFC.DeleteField(pField)
                 Return True
             End If
             ' A field that is not found gives False without raising.
@@ -287,7 +287,7 @@ Partial Public Class ApConfig
                 pMC = New MouseCursor
                 pMC.SetCursor(2)
 
-                Dim mdbwks As IWorkspace = apProgMgr.pUtils.OpenAccessWorkSpace(strPath & strName & ".mdb", pApp.hWnd)
+                Dim mdbwks As IWorkspace = apProgMgr.pUtils.OpenAccessWorkSpace(System.IO.Path.Combine(strPath, strName & ".mdb"), pApp.hWnd)
                 pWS = openAIWorkspace(strPath)
 
                 For Each vLayers In pDatasetFileInfor.Values
@@ -357,7 +357,7 @@ Partial Public Class ApConfig
                     '' add the location info to db
                     pNode = apProgMgr.GetFunctionNode(sConfigNodeNameIn, apFunctionName, "")
                     pOutNode = apProgMgr.XMLMgr.CreateNode(sLocationNodeName, Nothing, XmlNodeType.Element, Nothing)
-                    pOutNode.Value = sBaseNumber   ' set value to the base HUC number.
+                    pOutNode.InnerText = sBaseNumber   ' set value to the base HUC number.
                     apProgMgr.XMLMgr.InsertNodeUnder(pNode, pOutNode, True, Nothing, Nothing, True)
                     apProgMgr.SetMsg("Save the data location ...")
                 End If
