@@ -201,6 +201,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
                 End If
                 aFeat = pFeatCursor.NextFeature
             End While
+            If Not GetClosestFeature Is Nothing Then dAway = nMinAway
         Catch ex As Exception
             Write2Log("GetClosestFeature: " & ex.ToString, True)
         Finally
@@ -296,7 +297,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
         Try
             Dim pVersionEdit3 As ESRI.ArcGIS.Geodatabase.IVersionEdit3 = pVersion
             'reconcile with self
-            ReconcileWithSelf = pVersionEdit3.Reconcile3(pVersion.VersionName, False, False)
+            ReconcileWithSelf = Not pVersionEdit3.Reconcile3(pVersion.VersionName, False, False)
             ' The version is refreshed only after a successful reconcile, so it reflects the
             ' reconciled state.
             If ReconcileWithSelf Then pVersion.RefreshVersion()
