@@ -69,7 +69,7 @@ Partial Public Class ApConfig
                     Dim trnField As TrnField
                     For Each trnField In token
                         iFieldIndex = toFields.FindField(trnField.FromField)
-                        If iFieldIndex > 0 Then
+                        If iFieldIndex >= 0 Then
                             Dim pField As IField
                             pField = toFields.Field(iFieldIndex)
                             If trnField.FromField <> trnField.ToField Then
@@ -204,7 +204,7 @@ Partial Public Class ApConfig
                     Dim pField As IField
                     For Each trnField In token
                         iFieldIndex = tmpFields.FindField(trnField.FromField)
-                        If iFieldIndex > 0 Then
+                        If iFieldIndex >= 0 Then
                             pField = tmpFields.Field(iFieldIndex)
                             If trnField.FromField <> trnField.ToField Then
                                 Dim pField2 As IFieldEdit2
@@ -294,7 +294,7 @@ Partial Public Class ApConfig
                     ' class fills those itself. The map stores the target index for each field
                     ' name.
                     If Not pFCFld.Type = esriFieldType.esriFieldTypeOID And Not pFCFld.Type = esriFieldType.esriFieldTypeGeometry Then
-                        htFieldNames.Add(pFCFld.Name, iFieldIndex)
+                        htFieldNames.Add(pTField.Name, iFieldIndex)
                     End If
                 End If
             Next
@@ -578,6 +578,7 @@ Partial Public Class ApConfig
                 ' The pause also follows the last failed attempt.
                 Thread.Sleep(nSleepIntervel)
             Next
+            tryToStopEditor = bStop
         Catch ex As Exception
             tryToStopEditor = False
         End Try
