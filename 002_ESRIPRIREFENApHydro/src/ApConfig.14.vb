@@ -366,7 +366,7 @@ Partial Public Class ApConfig
         OpenDatasetByName = Nothing
         'open dataset in order to update the field names
         sName = sName.ToLower.Trim
-        pEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTTable)
+        pEnumDataset = pWorkspace.Datasets(DataType)
 
         pDataset = pEnumDataset.Next
         Do Until pDataset Is Nothing
@@ -542,6 +542,7 @@ Partial Public Class ApConfig
             End If
         Catch ex As Exception
             sMsg = ex.Message
+            Return 5
         End Try
 
     End Function
