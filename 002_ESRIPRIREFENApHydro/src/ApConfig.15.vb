@@ -54,7 +54,7 @@ Partial Public Class ApConfig
         Dim lStatus As Long
         Const LL As Long = 1
 
-        ' This stays 0 on every path, including the outer catch. Failures show only in the log and
+        ' This stays 0 unless a feature or the whole pass fails. Failures also show in the log and
         ' in sMsg.
         SetFromToNode = 0
         Try
@@ -82,7 +82,7 @@ Partial Public Class ApConfig
 
             ' A missing Shape_Length field or failed statistics leave dblTol at zero, so the
             ' shortest length is found by a full scan instead. If that is also zero, nTol is zero
-            ' and no distance is below it, so every endpoint gets its own new node.
+            ' and only endpoints that coincide exactly share a node.
             If dblTol <= 0.0F Then
                 dblTol = GetMinLengthFC(pFC)
             End If
@@ -126,7 +126,7 @@ Partial Public Class ApConfig
 
                             If fromNodeID < 0 Then
                                 nDist = (pPt.X - ptFrom.X) * (pPt.X - ptFrom.X) + (pPt.Y - ptFrom.Y) * (pPt.Y - ptFrom.Y)
-                                If nDist < nTol Then
+                                If nDist <= nTol Then
                                     ' Node IDs are the list index plus one, so they start at 1 and
                                     ' equal ptList.Count right after an Add.
                                     fromNodeID = ndx + 1
@@ -134,7 +134,7 @@ Partial Public Class ApConfig
                             End If
                             If toNodeID < 0 Then
                                 nDist = (pPt.X - ptTo.X) * (pPt.X - ptTo.X) + (pPt.Y - ptTo.Y) * (pPt.Y - ptTo.Y)
-                                If nDist < nTol Then
+                                If nDist <= nTol Then
                                     toNodeID = ndx + 1
                                 End If
                             End If
@@ -167,6 +167,7 @@ Partial Public Class ApConfig
                 Catch ex As Exception
 
                     write2Log("SetFromToNode,-289 " & ex.ToString() & ", " & nStart.ToString(), False, sTemp)
+                    SetFromToNode = -1
                 End Try
                 pFeat = pCursor.NextFeature
 
@@ -183,7 +184,8 @@ Partial Public Class ApConfig
             GoTo exitFunc
         Catch ex As Exception
 
-            If (ApConfigBasic.ProgDebugLevel And LL) = LL Then write2Log("SetFromToNode,_3049 " & ex.ToString(), False, sTemp)
+            write2Log("SetFromToNode,_3049 " & ex.ToString(), False, sTemp)
+            SetFromToNode = -1
         Finally
             ' The COM cursor is released now rather than at garbage collection. This runs on
             ' success and on failure.
@@ -392,7 +394,8 @@ exitFunc:
             GoTo exitFunts
         Catch ex As Exception
 
-            If (ApConfigBasic.ProgDebugLevel And LL) = LL Then write2Log("SetFromToNode,_3049 " & ex.ToString(), False, sTemp)
+            write2Log("SetFromToNode,_3049 " & ex.ToString(), False, sTemp)
+            SetFromToNodeDict = -1
         Finally
             If pCursor IsNot Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
@@ -550,7 +553,8 @@ exitFunts:
             GoTo exitFunts
         Catch ex As Exception
 
-            If (ApConfigBasic.ProgDebugLevel And LL) = LL Then write2Log("SetFromToNode,_3049 " & ex.ToString(), False, sTemp)
+            write2Log("SetFromToNode,_3049 " & ex.ToString(), False, sTemp)
+            SetFromToNodeList = -1
         Finally
             If pCursor IsNot Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
