@@ -143,15 +143,16 @@ Partial Public Class ApConfig
                         If TypeOf (pCompLayer.Layer(j)) Is IFeatureLayer Then
                             pFLayer = pCompLayer.Layer(j)
                             pTmpFeatCls = pFLayer.FeatureClass
-                            If UCase(pTmpFeatCls.AliasName) = UCase(sFeatureClassAliasName) Then
+                            If pTmpFeatCls IsNot Nothing AndAlso UCase(pTmpFeatCls.AliasName) = UCase(sFeatureClassAliasName) Then
                                 pResultLayer = pFLayer
-                                ' This Exit For leaves only the group loop. The outer scan goes
-                                ' on, so a later match can replace a group match, while a
-                                ' top-level match ends the search.
+                                ' This Exit For leaves only the group loop. The check after
+                                ' the group loop then ends the outer scan, so the first match
+                                ' is kept.
                                 Exit For
                             End If
                         End If
                     Next
+                    If pResultLayer IsNot Nothing Then Exit For
                 End If
                 If TypeOf (pMap.Layer(i)) Is IFeatureLayer Then
                     pFLayer = pMap.Layer(i)
@@ -185,7 +186,7 @@ Partial Public Class ApConfig
         Try
             ' When a field with this name already exists, nothing is added and True is still
             ' returned.
-            If pTable.Fields.FindField(pApField.Name) < 0 AndAlso pTable.Fields.FindFieldByAliasName(pApField.Name) <> 0 Then
+            If pTable.Fields.FindField(pApField.Name) < 0 AndAlso pTable.Fields.FindFieldByAliasName(pApField.Name) < 0 Then
                 Try
                     ' The domain is used only when both a domain name and a config node are given.
                     ' A domain missing from the table's workspace is cloned from the schema
@@ -505,6 +506,7 @@ Partial Public Class ApConfig
             Return featureCursor
         Catch ex As Exception
             SpatialQuery = Nothing
+            featureCursor = Nothing
         Finally
             spatialFilter = Nothing
         End Try
