@@ -83,15 +83,15 @@ Partial Public Class ApConfig
                                 If StrComp(sName(lIndex), sLayerDatabaseName, CompareMethod.Text) = 0 Then
                                     ReturnFeatureLayerByDatabaseName = pTmpFeatLayer
                                     iNumbers = iNumbers + 1
-                                    Exit For
+                                    If iNumbers > 1 Then Exit For
                                 End If
                             End If
                         End If
                     Next j
                 End If
-                ' A match inside a group stops the outer loop, so the group layer itself is never
-                ' tested as a feature layer.
-                If ReturnFeatureLayerByDatabaseName IsNot Nothing Then
+                ' A second match inside a group stops the outer loop, so the group layer itself is
+                ' then never tested as a feature layer.
+                If iNumbers > 1 Then
                     Exit For
                 End If
                 If TypeOf pLayer Is IFeatureLayer Then
@@ -103,7 +103,7 @@ Partial Public Class ApConfig
                         If StrComp(sName(lIndex), sLayerDatabaseName, CompareMethod.Text) = 0 Then
                             ReturnFeatureLayerByDatabaseName = pTmpFeatLayer
                             iNumbers = iNumbers + 1
-                            Exit For
+                            If iNumbers > 1 Then Exit For
                         End If
                     End If
                 End If
@@ -278,7 +278,7 @@ Partial Public Class ApConfig
         Return flowDir
     End Function
     Public Shared Function FindpLayer4ApLayerWithoutMap(ByVal pApLayer As ApFramework.ApLayer, _
-                               ByVal sErrorMsg As String, Optional ByVal sDataPath As String = "") As Integer
+                               ByRef sErrorMsg As String, Optional ByVal sDataPath As String = "") As Integer
         Dim pInFC As IFeatureClass, pInFeatureLayer As IFeatureLayer
         Dim pApProgressor As ApUtilsGen, pLyr As ILayer, pIniWorkspace As IWorkspace
         Dim pRasterDS As IRasterDataset
@@ -542,7 +542,7 @@ Partial Public Class ApConfig
 
         Try
             di = System.IO.Directory.GetParent(path)
-            strParentPath = di.FullName
+            If di IsNot Nothing Then strParentPath = di.FullName
         Catch e As ArgumentNullException
             ' On bad input the returned string is an explanatory message, not a path.
             strParentPath = "Path is a null reference."
