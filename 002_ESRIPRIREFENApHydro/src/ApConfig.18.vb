@@ -314,11 +314,11 @@ Partial Public Class ApConfig
             ' argument never affects the result.
             If pFDS Is Nothing Then sFD = "" Else sFD = pFDS.Name
 
-            ' The path is built from AliasName, not the dataset name. Example: workspace
-            ' "D:\gis\basin.gdb", dataset "Hydro" and alias "Streams" give
+            ' The path is built from the dataset name, not AliasName. Example: workspace
+            ' "D:\gis\basin.gdb", dataset "Hydro" and feature class name "Streams" give
             ' "D:\gis\basin.gdb\Hydro\Streams". Without a dataset the result is
             ' "D:\gis\basin.gdb\Streams".
-            GetFCFullPath = sWKSPath & IIf(sFD = "", "", sFD & "\") & pFC.AliasName
+            GetFCFullPath = sWKSPath & IIf(sFD = "", "", sFD & "\") & pDS.Name
 
         Catch ex As Exception
             ' The return value stays unset, so the caller gets Nothing after the error is
