@@ -38,6 +38,10 @@ Partial Public Class ApConfig
                                             ByVal dLevel As Double, ByVal Path2Circles As String, _
                                             Optional ByVal debugLevel As Integer = 15) As IFeatureClass
         Dim pFeatureCursor As IFeatureCursor = Nothing
+        Dim pGP As IGeoProcessor = Nothing
+        Dim bOverwriteOut As Boolean
+        Dim bViewOut As Boolean
+        Dim bSettingsSaved As Boolean = False
         Try
             Dim m As Double = 0
             Dim n As Double = 0
@@ -59,7 +63,7 @@ Partial Public Class ApConfig
             Dim dR5 As Double = 2 * dR * Math.Sin(Math.PI / 180 * 60)
 
             Dim pGPU As IGPUtilities2 = New GPUtilities
-            Dim pGP As IGeoProcessor = New GeoProcessor
+            pGP = New GeoProcessor
             Dim pFC As IFeatureClass = pFLPolygon.FeatureClass
 
             Dim iCol_HydroID As Integer = pFC.Fields.FindField("HYDROID")
@@ -88,10 +92,9 @@ Partial Public Class ApConfig
             pGPU.SetupEditSession(pFCCenterPoint)
 
             Dim pVariantArray2 As IVariantArray = New VarArray
-            Dim bOverwriteOut As Boolean
-            Dim bViewOut As Boolean
             bOverwriteOut = pGP.OverwriteOutput
             bViewOut = pGP.AddOutputsToMap
+            bSettingsSaved = True
             pGP.AddOutputsToMap = False
             ' Overwrite is turned on so Buffer_analysis can replace a circles class left at
             ' the same path.
@@ -402,6 +405,10 @@ Partial Public Class ApConfig
         Catch ex As Exception
             Write2Log("ConstructCircles: " & ex.ToString, False, -1, True, "", Nothing)
         Finally
+            If bSettingsSaved Then
+                pGP.OverwriteOutput = bOverwriteOut
+                pGP.AddOutputsToMap = bViewOut
+            End If
             ' The COM cursor is released even on failure, so its hold on the data is not left
             ' to the garbage collector.
             If pFeatureCursor IsNot Nothing Then
