@@ -258,6 +258,7 @@ Partial Public Class ApConfig
                     dt = System.DateTime.Now.Ticks
                     ' Errors in one offset are swallowed, so the remaining offsets still run.
                     Try
+                        pFL = Nothing
                         pMouseCursor.SetCursor(2)
 
                         Dim pApLayer_unitChecked As New ApLayer
@@ -292,8 +293,9 @@ Partial Public Class ApConfig
                         pMap.AddLayer(pFL)
                         pFL.Visible = False
 
-                        ' Every offset layer that gets this far is kept here. Both the ranking
-                        ' pass and the merge pass go through this list in loop order.
+                        ' Every offset layer that gets this far is kept here, unless a later step
+                        ' fails. Both the ranking pass and the merge pass go through this list in
+                        ' loop order.
                         pFLayers.Add(pFL)
 
 
@@ -356,6 +358,7 @@ Partial Public Class ApConfig
                                     End If
                                     ReDim Preserve arrHabitat_N(0 To nSt)
                                     arrHabitat_N(nSt) = pField.Name
+                                    pListDlg.AddString(pField.Name)
                                     nSt += 1
                                 Next
                                 If pListDlg.DoModal("Select a field", 0, pApProgMgr.pApp.hWnd) = True Then statistic = arrHabitat_N(pListDlg.Choice)
@@ -422,6 +425,7 @@ Partial Public Class ApConfig
                         '-------------------------------------------------------------------
 
                     Catch ex As Exception
+                        pFLayers.Remove(pFL)
 
                     Finally
                         ' This runs for every offset, even after a failure. It removes the join
