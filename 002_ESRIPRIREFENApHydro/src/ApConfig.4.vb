@@ -34,6 +34,7 @@ Partial Public Class ApConfig
         Dim pFCCircleLayer As ESRI.ArcGIS.Carto.IFeatureLayer
         Dim pFCBestCircleLayer As ESRI.ArcGIS.Carto.IFeatureLayer = Nothing
         Dim pListFC As List(Of ESRI.ArcGIS.Carto.IFeatureLayer)
+        Dim pListCenterFL As New List(Of ESRI.ArcGIS.Carto.IFeatureLayer)
 
         Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor
         Dim pFCCircles As ESRI.ArcGIS.Geodatabase.IFeatureClass
@@ -66,6 +67,7 @@ Partial Public Class ApConfig
         Dim pFeatureNew As ESRI.ArcGIS.Geodatabase.IFeature
         Dim pPolygon As ESRI.ArcGIS.Geometry.IPolygon
         Dim pPolygon2 As ESRI.ArcGIS.Geometry.IPolygon
+        Dim pAddedPolygons As ESRI.ArcGIS.Geometry.IGeometry
         Dim pFCRO As ESRI.ArcGIS.Geometry.IRelationalOperator
         Dim sS_Expr As String
         Dim sS_Expr2 As String
@@ -210,6 +212,7 @@ Partial Public Class ApConfig
                         ' RemoveJoin below address the circle layer by its name.
                         pMap.AddLayer(pFCCircleLayer)
                         pFCCircleLayer.Visible = False
+                        pListCenterFL.Add(pFCCircleLayer)
                         pFeaureLayer = New ESRI.ArcGIS.Carto.FeatureLayerClass()
                         pFeaureLayer.FeatureClass = pFCCircles
                         pFeaureLayer.Name = pFCCircles.AliasName
@@ -557,6 +560,7 @@ Partial Public Class ApConfig
                                     pIDQKey.WhereClause = "IsValid=1"
 
                                     pFCCursor2 = pFCCircles.Search(pIDQKey, False)
+                                    pAddedPolygons = Nothing
                                     pFeature1a = pFCCursor2.NextFeature()
 
                                     While Not pFeature1a Is Nothing
@@ -564,9 +568,9 @@ Partial Public Class ApConfig
                                         ' Disjoint is true only when the circle shares no point
                                         ' with the union of the winning placement's qualifying
                                         ' circles, so circles that merely touch that union are
-                                        ' rejected too. The union is not extended as circles are
-                                        ' added, so each candidate is tested against the winner
-                                        ' only, not against circles taken from other placements.
+                                        ' rejected too. After each placement, the circles taken
+                                        ' from it join the union, so later placements are tested
+                                        ' against them as well.
                                         If pFCRO.Disjoint(pPolygon2) Then
                                             pFeatureNew = pFCBest.CreateFeature
                                             CopyAttributes(pFeatureNew, pFeature1a, Nothing)
@@ -591,12 +595,21 @@ Partial Public Class ApConfig
                                             pFeatureNew.Shape = pPolygon2
                                             pFeatureNew.Store()
                                             nCntAdded += 1
+                                            If pAddedPolygons Is Nothing Then
+                                                pAddedPolygons = pPolygon2
+                                            Else
+                                                pAddedPolygons = CType(pAddedPolygons, ESRI.ArcGIS.Geometry.ITopologicalOperator).Union(pPolygon2)
+                                            End If
                                             sS_Expr = CStr(nCntAdded) + " unit patche(s) added to " + _
                                                 sPath + sLayerName + "_Best layer."
                                             SetMsg(sS_Expr)
                                         End If
                                         pFeature1a = pFCCursor2.NextFeature()
                                     End While
+                                    If Not pAddedPolygons Is Nothing Then
+                                        pPolygon = CType(CType(pPolygon, ESRI.ArcGIS.Geometry.ITopologicalOperator).Union(pAddedPolygons), ESRI.ArcGIS.Geometry.IPolygon)
+                                        pFCRO = CType(pPolygon, ESRI.ArcGIS.Geometry.IRelationalOperator)
+                                    End If
                                 End If
                                 pMouseCursor.SetCursor(2)
                             Catch ex As Exception
@@ -632,10 +645,25 @@ Partial Public Class ApConfig
         End If
 
         ' Returns Nothing when no placement was ranked or when the copy could not be opened.
-        Return pFCBest
-
 L_EXIT:
+        RemoveLayersFromMap(pMap, pListFC)
+        RemoveLayersFromMap(pMap, pListCenterFL)
+        If Not pGeoProcessor Is Nothing Then
+            pGeoProcessor.AddOutputsToMap = bAddOutputsToMap_Def
+            pGeoProcessor.OverwriteOutput = bOverwrite_Def
+        End If
+        Return pFCBest
     End Function
+
+    Private Shared Sub RemoveLayersFromMap(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByVal pLayers As List(Of ESRI.ArcGIS.Carto.IFeatureLayer))
+        If pLayers Is Nothing Then Return
+        For Each pLayer As ESRI.ArcGIS.Carto.IFeatureLayer In pLayers
+            Try
+                pMap.DeleteLayer(pLayer)
+            Catch ex As System.Exception
+            End Try
+        Next
+    End Sub
 
 #End Region
 
