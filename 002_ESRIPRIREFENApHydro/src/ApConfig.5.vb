@@ -44,6 +44,7 @@ Partial Public Class ApConfig
         Dim pMouseCursor As IMouseCursor
         Dim gpAddPrevious As Boolean
         Dim gpOverwrite As Boolean
+        Dim strBValue As String = Nothing
         Dim pGPUtil As IGPUtilities2
         Dim strCName As String = "SUM"
         ' This Python code block is passed to CalculateField, so the line breaks and the 4 and
@@ -64,7 +65,6 @@ Partial Public Class ApConfig
             Dim pFLay As IFeatureLayer
             Dim tFLay As IFeatureLayer
             Dim pTbl As ITable
-            Dim strBValue As String
             pMouseCursor = New MouseCursor
             pMouseCursor.SetCursor(2)
             lstCircles = New List(Of IFeatureLayer)
@@ -278,6 +278,7 @@ Partial Public Class ApConfig
                                     End If
                                     ReDim Preserve strNumeric(nflds)
                                     strNumeric(nflds) = pFld.Name
+                                    pListDlg.AddString(pFld.Name)
                                     nflds = nflds + 1
                                 Next
                                 If pListDlg.DoModal("Select a field", 0, pApProgMgr.pApp.hWnd) Then
@@ -742,6 +743,7 @@ Partial Public Class ApConfig
             If Not pGeoProc Is Nothing Then
                 pGeoProc.AddOutputsToMap = gpAddPrevious
                 pGeoProc.OverwriteOutput = gpOverwrite
+                pGeoProc.SetEnvironmentValue("SnapRaster", strBValue)
             End If
             If Not pMouseCursor Is Nothing Then
                 ' The busy cursor set throughout is reset here whatever the outcome.
