@@ -476,6 +476,7 @@ Partial Public Class ApConfig
 
                                 ReDim Preserve sList(iTick)
                                 sList(iTick) = pField.Name
+                                pListDialog.AddString(pField.Name)
                                 iTick = iTick + 1
                         End Select
                     Next i
@@ -526,7 +527,7 @@ Partial Public Class ApConfig
                 pVarAry = New VarArrayClass
                 pVarAry.Add(pFeatureLayer.Name)
                 pVarAry.Add(sCode)
-                pVarAry.Add("IsOK(!" & sCenterPt & "!," & dLevel & ")")
+                pVarAry.Add("IsOK(!" & sCenterPt & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                 pVarAry.Add("Python")
                 pVarAry.Add(sTmpFormat)
                 pGP.Execute("CalculateField_management", pVarAry, Nothing)
@@ -536,6 +537,10 @@ Partial Public Class ApConfig
             ' Errors are logged, not rethrown. The function returns 0 in every case.
             Write2Log("DoGeoEFMwork60A" & ex.ToString, False, -1, True, "", Nothing)
         Finally
+            If Not pFCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                pFCursor = Nothing
+            End If
             If Not pGP Is Nothing Then
                 pGP.AddOutputsToMap = bOld_AddOutputsToMap
                 pGP.OverwriteOutput = bOld_OverwriteOutput
