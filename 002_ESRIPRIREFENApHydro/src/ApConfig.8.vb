@@ -362,6 +362,7 @@ Partial Public Class ApConfig
                             Dim pProperty As PropertyInfo = InObject.GetType().GetProperty(cName)
                             objValue = pProperty.GetValue(InObject, Nothing)
                         Catch ex As Exception
+                            objValue = Nothing
                         End Try
                         If Not objValue Is Nothing Then
                             sb.Append(vbCrLf & cspaces & cName & "=" & objValue.ToString)
