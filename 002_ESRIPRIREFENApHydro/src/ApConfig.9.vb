@@ -187,14 +187,10 @@ Partial Public Class ApConfig
                 pGeoProc.OverwriteOutput = bOverWriteOutput
                 'put back some geoprocessor environment variables.
 
-                If sSnapRasterSave <> "" Then
-                    pGeoProc.SetEnvironmentValue("SnapRaster", sSnapRasterSave)
-                End If
-                ' Snap raster and cell size are put back only when a value was saved. The
-                ' extent is always written back, even when it is empty.
-                If sCellSize <> "" Then
-                    pGeoProc.SetEnvironmentValue("CellSize", sCellSize)
-                End If
+                pGeoProc.SetEnvironmentValue("SnapRaster", sSnapRasterSave)
+                ' Snap raster, cell size and extent are always written back, even when the
+                ' saved value is empty.
+                pGeoProc.SetEnvironmentValue("CellSize", sCellSize)
                 pGeoProc.SetEnvironmentValue("Extent", sExtent)
             End If
         End Try
@@ -516,7 +512,7 @@ Partial Public Class ApConfig
 
                     ElseIf pLayer.LayerType = ApLayer.ApLayerType.EngineLayer Then
                         ' Engine layers must be valid unless AllowNull is set.
-                        If pLyr.Valid = False AndAlso pLayer.AllowNull = False Then
+                        If Not pLyr Is Nothing AndAlso pLyr.Valid = False AndAlso pLayer.AllowNull = False Then
                             sMsg = sMsg & " " & pLayer.Name & "'s pLayer is not valid."
                             bRlt = False
                             Exit For
@@ -762,7 +758,7 @@ Partial Public Class ApConfig
         If targetLocation = "" Then
             targetLocation = pApProgMgr.pUtils.GetMxdPath(pApProgMgr.pApp) & "lyrFiles\"
         End If
-        Call copyFiles(srcLocation, targetLocation, "*.*", False)
+        Call copyFiles(srcLocation, targetLocation, IIf(pattern = "", "*.*", pattern), bOverwrite)
     End Sub
 
     Public Shared Function getMXDPath() As String
