@@ -60,6 +60,9 @@ Partial Public Class ApConfig
         Dim lt00 As Long = Date.Now.Ticks
         Dim pFeatureCur As IFeatureCursor = Nothing
         Dim pFcCirc As IFeatureClass = Nothing
+        Dim pGPRestore As IGeoProcessor = Nothing
+        Dim bOverwrite As Boolean = False
+        Dim bAddOutput As Boolean = False
         Try
             ' Hexagonal packing: f2 = R, dx = 2R, dy = R*sqrt(3). With R = 10 that gives f2 = 10,
             ' dx = 20, dy ≈ 17.32, so every centre is 2R from its six neighbours.
@@ -129,8 +132,9 @@ Partial Public Class ApConfig
             ' Inserts into the centre point class below run inside this edit session.
             pGPUtils.SetupEditSession(pFCCenterPoint)
             pVArray = New VarArray
-            Dim bOverwrite As Boolean = pGeoProcessor.OverwriteOutput
-            Dim bAddOutput As Boolean = pGeoProcessor.AddOutputsToMap
+            bOverwrite = pGeoProcessor.OverwriteOutput
+            bAddOutput = pGeoProcessor.AddOutputsToMap
+            pGPRestore = pGeoProcessor
             pGeoProcessor.AddOutputsToMap = False
             ' Lets Buffer_analysis replace an existing output at Path2Circles.
             pGeoProcessor.OverwriteOutput = True
@@ -304,7 +308,7 @@ Partial Public Class ApConfig
                 ' Points are tested against the buffered polygon, not the original, so centres
                 ' within dR outside the boundary are stored too.
                 lcpointsSel = GetPointsInPolygon(lcpoints, pEnvpPoly, 0.0)
-                nCircles = nCircles + lcpoints.Count
+                nCircles = nCircles + lcpointsSel.Count
 
                 smsg = lcpointsSel.Count & " centroid points selected. dt=" & GetDSMsg(lt00)
                 SetMsg(smsg)
@@ -372,6 +376,10 @@ Partial Public Class ApConfig
             ' Errors are only logged; the caller gets whatever pFcCirc held at that point.
             Write2Log("ConstructCircles: " & ex.ToString)
         Finally
+            If (pGPRestore IsNot Nothing) Then
+                pGPRestore.OverwriteOutput = bOverwrite
+                pGPRestore.AddOutputsToMap = bAddOutput
+            End If
             If (pFeatureCur IsNot Nothing) Then
                 Marshal.ReleaseComObject(pFeatureCur)
                 pFeatureCur = Nothing
