@@ -366,6 +366,9 @@ Partial Public Class ApHydroConfig
                     If iGridIDTrace > -1 Then iGridID = pTraceLayerFeature.Value(iGridIDTrace)
                     pMFeatureToGet.TRACEHYDROID = iHydroIDFromTraceLayer
                     pMFeatureToGet.OmitUp = iOmitUpFromTrace
+                    iHydroIDFromSourceLayer = 0
+                    iGridCode = 0
+                    iNextDownId = 0
                     'get HydroID from source layer
                     If bHasSourceLayer Then
                         Dim pEnumObjects As ISet
@@ -376,7 +379,7 @@ Partial Public Class ApHydroConfig
                             iHydroIDFromSourceLayer = pSourceFeature.Value(iHydroIDSource)
                             If iGridIDSource > -1 Then iGridCode = pSourceFeature.Value(iGridIDSource)
                             Try
-                                iNextDownId = pSourceFeature.Value(iNextDownIDIndex)
+                                iNextDownId = pSourceFeature.Value(pSourceFeature.Fields.FindField(NextDownFld))
                             Catch ex As Exception
                                 strMsg = pSourceFeature.OID
                             End Try
@@ -436,9 +439,8 @@ Partial Public Class ApHydroConfig
                     pMFeatureToGet.NextDownIDs.Add(iNextDownId)
                     pMFeatureToGet.IsDone = False
                     ' This counts the tracing features that drain into this one, which is the
-                    ' number of its direct upstreams. The literal NEXTDOWNID field is used
-                    ' here, not NextDownFld.
-                    pQueryFilter.WhereClause = "NEXTDOWNID=" & iHydroIDFromTraceLayer
+                    ' number of its direct upstreams. The NextDownFld field is used here.
+                    pQueryFilter.WhereClause = NextDownFld & "=" & iHydroIDFromTraceLayer
                     Dim nCount As Integer = pFCTracing.FeatureCount(pQueryFilter)
                     ' A feature with no upstream tracing features, or with OmitUp=1, is
                     ' normally finished at once with order 1. The exception is a table run
@@ -555,11 +557,11 @@ Partial Public Class ApHydroConfig
                     messages.AddMessage("Error " & ex.ToString)
                 End If
 
-                ' An exception in the first pass does not end the method. The edit session is
-                ' closed in Finally, and the repeat passes below still run on whatever was
-                ' collected up to the error.
+                ' An exception in the first pass ends the method. The edit session is
+                ' closed in Finally, and the exception is passed to the outer handler.
                 bStopProcessingNextDownID = False
                 Call ApConfigBasic.write2Log("MergeShapeWK_ND,-568 " & ex.ToString, False)
+                Throw
             Finally
                 If Not pTraceLayerFeatureCursor Is Nothing Then
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(pTraceLayerFeatureCursor)
