@@ -90,18 +90,18 @@ Public Class ApSplitters
     End Sub
 
     ''' <summary>
-    ''' These lookups read the backing list directly, not the Splitters property, so Add or
-    ''' Splitters must have run first. Returns every record whose NextDownID is NID, possibly none.
+    ''' These lookups read through the Splitters property, so a new collection gives empty
+    ''' results. Returns every record whose NextDownID is NID, possibly none.
     ''' </summary>
     Public Function GetUpStreams(ByVal NID As Integer) As List(Of ApSplitter)
-        Return (lSplitters.Where(Function(o) o.NextDownID = NID).ToList)
+        Return (Splitters.Where(Function(o) o.NextDownID = NID).ToList)
     End Function
 
     ''' <summary>
     ''' Returns every branch leaving FID; an empty list means FID has no split record.
     ''' </summary>
     Public Function GetDownStreams(ByVal FID As Integer) As List(Of ApSplitter)
-        Return (lSplitters.Where(Function(o) o.FeatureID = FID).ToList)
+        Return (Splitters.Where(Function(o) o.FeatureID = FID).ToList)
     End Function
 
     ''' <summary>
@@ -109,7 +109,7 @@ Public Class ApSplitters
     ''' </summary>
     Public Function HasDownStreamSplits(ByVal FID As Integer) As Boolean
         Dim lShads As List(Of ApSplitter)
-        lShads = lSplitters.Where(Function(o) o.FeatureID = FID).ToList
+        lShads = Splitters.Where(Function(o) o.FeatureID = FID).ToList
         Return lShads.Count > 0
     End Function
 
