@@ -149,7 +149,7 @@ Imports System.Collections.Generic
                         If i > 0 Then
                             bNewFCCreated = True
                             pDs = pFC
-                            sCatFCName = pFC.AliasName
+                            sCatFCName = pDs.Name
                             sMyNewFCName = pApProgMgr.pUtils.GetUniqueFeatureClassName(pDs.Workspace, sCatFCName)
                             ' Only the last occurrence of the class name in the path is replaced,
                             ' so a folder with the same name is left as it is.
@@ -256,6 +256,10 @@ Imports System.Collections.Generic
                         End If
                         pFeat = pFCursor.NextFeature
                     End While
+                    If pFCursor IsNot Nothing Then
+                        Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                        pFCursor = Nothing
+                    End If
 
                     sMsg = "Collect " & lToDeleteLnIDs.Count & " buffered lines to delete..."
                     WriteMsg(sMsg, lT0, lTm)
@@ -354,6 +358,9 @@ Imports System.Collections.Generic
                                 pFeat = pFCursor.NextFeature
                             End While
                         Catch ex As Exception
+                            ApConfig.Write2Log("Polygon2Polyline: -5556" & ex.ToString, False, -1, True, "", Nothing)
+                            ' The temporary class is kept so the converted lines remain available.
+                            pFCResult = Nothing
                         Finally
                             If pFCBufferSub IsNot Nothing Then
                                 pFCBufferSub.Flush()
@@ -373,7 +380,7 @@ Imports System.Collections.Generic
                             ' Leftover COM wrappers are collected so they do not keep the
                             ' temporary class locked when it is deleted.
                             System.GC.Collect()
-                            System.GC.WaitForFullGCComplete(300)
+                            System.GC.WaitForPendingFinalizers()
 
                             If pFCResult IsNot Nothing Then
                                 pDs = pFCResult
@@ -471,6 +478,8 @@ Imports System.Collections.Generic
             iDeg = Int(LatDD)
             iMin = Int((LatDD - iDeg) * 60)
             iSec = Math.Round(((LatDD - iDeg - (iMin / 60)) * 3600), 0)
+            If iSec = 60 Then iSec = 0 : iMin = iMin + 1
+            If iMin = 60 Then iMin = 0 : iDeg = iDeg + 1
             iDeg = iDeg * Negative
             ConvertDecimalDegreesToDegMinSec = True
         Catch ex As Exception
@@ -505,6 +514,10 @@ Imports System.Collections.Generic
 
             'Start the process
             process.Start()
+            ' Standard output is read on another thread so that neither pipe can fill up
+            ' while the other one is being read.
+            Dim readOutput As Func(Of String) = AddressOf process.StandardOutput.ReadToEnd
+            Dim outputResult As IAsyncResult = readOutput.BeginInvoke(Nothing, Nothing)
             Dim errormsg As String = process.StandardError.ReadToEnd
             Console.WriteLine(errormsg)
             If errormsg <> "" Then
@@ -512,8 +525,10 @@ Imports System.Collections.Generic
             End If
 
             'Read the output from the external program
-            Dim output As String = process.StandardOutput.ReadToEnd()
+            Dim output As String = readOutput.EndInvoke(outputResult)
             Console.WriteLine(output)
+            process.WaitForExit()
+            process.Dispose()
 
 
         Catch ex As Exception
