@@ -110,14 +110,22 @@ Imports ESRI.PRIREFEN
                             '//Query diversions that from polygon
                             Dim lPVal As Object = pRow.Value(lRefID)
                             pRelateQFilter = New QueryFilter
-                            pRelateQFilter.WhereClause = pNextName & " = " & lPVal
+                            If TypeOf lPVal Is String Then
+                                pRelateQFilter.WhereClause = pNextName & " = '" & Replace(CStr(lPVal), "'", "''") & "'"
+                            Else
+                                pRelateQFilter.WhereClause = pNextName & " = " & lPVal
+                            End If
                             cDiverCursor = pSplitTable.Search(pRelateQFilter, False)
                             pRelateFeature = cDiverCursor.NextRow
                             While Not pRelateFeature Is Nothing
                                 Dim jID As Object = pRelateFeature.Value(lDivFromFld)
                                 If Not IsDBNull(jID) Then
                                     pRelateQFilter = New QueryFilter
-                                    pRelateQFilter.WhereClause = "HYDROID = " & jID
+                                    If TypeOf jID Is String Then
+                                        pRelateQFilter.WhereClause = "HYDROID = '" & Replace(CStr(jID), "'", "''") & "'"
+                                    Else
+                                        pRelateQFilter.WhereClause = "HYDROID = " & jID
+                                    End If
                                     cFeatureCursor = pTable.Search(pRelateQFilter, False)
                                     pFeature = cFeatureCursor.NextRow
                                     While Not pFeature Is Nothing
@@ -130,9 +138,13 @@ Imports ESRI.PRIREFEN
                                         End If
                                         pFeature = cFeatureCursor.NextRow
                                     End While
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(cFeatureCursor)
+                                    cFeatureCursor = Nothing
                                 End If
                                 pRelateFeature = cDiverCursor.NextRow
                             End While
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(cDiverCursor)
+                            cDiverCursor = Nothing
                         End If
                         '////end diversions
                         'Query features toHydroID = fromHydroID
@@ -150,6 +162,8 @@ Imports ESRI.PRIREFEN
                             End If
                             pFeature = cFeatureCursor.NextRow
                         End While
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(cFeatureCursor)
+                        cFeatureCursor = Nothing
                     Else
                         ' A row with a null link value is recorded and not traced further.
                         ' Caller-supplied collections see these additions.
