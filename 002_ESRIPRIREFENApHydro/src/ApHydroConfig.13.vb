@@ -11,6 +11,7 @@ Partial Public Class ApHydroConfig
 
     Public Shared Function WriteList2File(ByVal fileName As String, ByVal stringList As ArrayList, ByVal overwrite As Boolean) As Boolean
         Dim bWriteList2File As Boolean = True
+        Dim fStream As IO.FileStream = Nothing
         Try
             ' Deleting first and then opening in Append mode starts a fresh file. Without
             ' overwrite, the lines are added to the end of any existing file.
@@ -18,7 +19,7 @@ Partial Public Class ApHydroConfig
                 Dim fInfo As New IO.FileInfo(fileName)
                 fInfo.Delete()
             End If
-            Dim fStream As New IO.FileStream(fileName, IO.FileMode.Append)
+            fStream = New IO.FileStream(fileName, IO.FileMode.Append)
             Dim writer As IO.TextWriter = New IO.StreamWriter(fStream)
             Dim str As String
             For Each str In stringList
@@ -31,6 +32,8 @@ Partial Public Class ApHydroConfig
             ' Any I/O failure is reported only through the False result. Nothing is thrown or
             ' logged.
             bWriteList2File = False
+        Finally
+            If Not fStream Is Nothing Then fStream.Close()
         End Try
         Return bWriteList2File
     End Function
@@ -109,7 +112,7 @@ Partial Public Class ApHydroConfig
                 If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then Write2Log("System.Reflection.Assembly.GetExecutingAssembly.Location()=" + System.Reflection.Assembly.GetExecutingAssembly().Location)
 
             Catch ex As Exception
-
+                Write2Log("ApHydroConfig " & ex.ToString, True)
             Finally
 
             End Try
@@ -220,7 +223,7 @@ Partial Public Class ApHydroConfig
                     pPointFeature = pPointFeatureCursor.NextFeature
                 Loop
             Catch ex As Exception
-
+                Write2Log("SnapToGrid " & ex.ToString, True)
             End Try
             ' With no cell centre inside the snap distance, the input point comes back unchanged.
             If pSnapPoint Is Nothing Then
