@@ -419,7 +419,11 @@ Partial Public Class ApHydroConfig
                 Dim pDT As IDataset
                 pDT = pPourPntFC
                 If pDT.CanDelete = True Then
-                    pDT.Delete()
+                    Try
+                        pDT.Delete()
+                    Catch ex As Exception
+                        Write2Log("WshDelineateFromPointAndAggWsh: " & ex.ToString)
+                    End Try
                 End If
             End If
 
@@ -427,7 +431,11 @@ Partial Public Class ApHydroConfig
                 Dim pDT As IDataset
                 pDT = pPourPoint
                 If pDT.CanDelete = True Then
-                    pDT.Delete()
+                    Try
+                        pDT.Delete()
+                    Catch ex As Exception
+                        Write2Log("WshDelineateFromPointAndAggWsh: " & ex.ToString)
+                    End Try
                 End If
             End If
 
@@ -514,17 +522,21 @@ Partial Public Class ApHydroConfig
     Public Function FindFlowElements(ByVal pGeoNet As IGeometricNetwork, ByVal pPoint As IPoint, ByVal esriFlowMethod As Integer, ByVal esriFlowElements As Integer) As Long
 
         Dim pUID As UID = New ESRI.ArcGIS.esriSystem.UIDClass
+        Dim pNetExt As INetworkAnalysisExt = Nothing
+        Dim pCurGeoNetwork As IGeometricNetwork = Nothing
+        Dim bNetSet As Boolean = False
 
 
         Try
 
             pUID.Value = "esriEditorExt.UtilityNetworkAnalysisExt"
-            Dim pNetExt As INetworkAnalysisExt = CType(CreateObject("esriEditorExt.UtilityNetworkAnalysisExt"), INetworkAnalysisExt)
+            pNetExt = CType(CreateObject("esriEditorExt.UtilityNetworkAnalysisExt"), INetworkAnalysisExt)
             Dim pNetExtRes As INetworkAnalysisExtResults = pNetExt
 
             ' The extension's current network is saved and put back after the selection is made.
-            Dim pCurGeoNetwork As IGeometricNetwork = pNetExt.CurrentNetwork
+            pCurGeoNetwork = pNetExt.CurrentNetwork
             pNetExt.CurrentNetwork = pGeoNet
+            bNetSet = True
             Dim pNetwork As INetwork = pGeoNet.Network
 
             Dim pTraceFlowSolver As ITraceFlowSolver = New TraceFlowSolverClass
@@ -585,15 +597,23 @@ Partial Public Class ApHydroConfig
             ' The traced junctions and edges become the extension's selection.
             pNetExtRes.CreateSelection(pJEIDs, pEEIDs)
 
-            ' Returns the Visual Basic Err number. If an exception is caught, the default value 0
+            ' Returns the Visual Basic Err number. If an exception is caught, its Err number
             ' is returned.
             FindFlowElements = Err.Number
 
             pNetExt.CurrentNetwork = pCurGeoNetwork
 
         Catch ex As Exception
+            FindFlowElements = Err.Number
 
             Write2Log("FindFlowElements: " & ex.ToString, True)
+            If bNetSet Then
+                Try
+                    pNetExt.CurrentNetwork = pCurGeoNetwork
+                Catch ex2 As Exception
+                    Write2Log("FindFlowElements: " & ex2.ToString, True)
+                End Try
+            End If
 
         End Try
 
