@@ -271,6 +271,7 @@ Partial Public Class ApHydroConfig
                                 HashtableAddValue(htPLines, lOID, pPolyline, True)
                             Else
                                 If SplitFirstLine Then
+                                    pPolylineOut = New PolylineClass
                                     ' Only the remainder after the point is stored; the part
                                     ' before it, returned here, is dropped. The split uses the raw
                                     ' point, not the buffer.
@@ -467,7 +468,7 @@ Partial Public Class ApHydroConfig
                             End If
                         Next
                     End If
-                    If iReachCodeFld >= 0 Then
+                    If iReachCodeFld >= 0 AndAlso pFeature.OID = lEdgeID Then
                         ' Concatenating with "" turns a null field into an empty code before CStr.
                         sReachCode = CStr("" & pFeature.Value(iReachCodeFld))
                     End If
