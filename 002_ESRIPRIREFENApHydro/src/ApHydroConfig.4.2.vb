@@ -220,6 +220,7 @@ Public Class ApHydroConfig
                                     ' A hit line is split at the point itself, not at the
                                     ' buffer, and the part after the point is what gets
                                     ' stored.
+                                    pLine2 = New Polyline
                                     pLine = SplitPolyline(pLine, pPoint, pLine2)
                                 Else
                                     pLine2 = pLine
@@ -401,6 +402,8 @@ Public Class ApHydroConfig
                                 dMinDist = dblDistance
                                 pPointIntersect = pPointIntersectTmp
                                 lEdgeID = pFeatureRiver.OID
+                                ' Set together with lEdgeID, so both refer to the same reach.
+                                If iReachCodeFld >= 0 Then sReachCode = "" & pFeatureRiver.Value(iReachCodeFld)
                                 ' The crossing is also snapped onto the river line; that point
                                 ' replaces pPointIntersect at the end.
                                 pLineRiver.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPointLeastCost, True, pPointIntersectTmp1, dblDistance, dblAngle, bRight)
@@ -408,10 +411,6 @@ Public Class ApHydroConfig
                             End If
                         Next
                     End If
-
-                    ' Set for every reach visited, so the value left is that of the last reach
-                    ' read from the table.
-                    If iReachCodeFld >= 0 Then sReachCode = "" & pFeatureRiver.Value(iReachCodeFld)
 
                 Catch ex As Exception
                     Write2Log("GetLine2River: 1 " & ex.ToString, False, -1, True, "", Nothing)
