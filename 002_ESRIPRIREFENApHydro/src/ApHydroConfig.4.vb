@@ -183,13 +183,19 @@ Partial Public Class ApHydroConfig : Inherits ApConfig
                 ' A distance of 0 skips a river starting exactly at the flow line's start, and
                 ' a negative value is the error result of GetPointsDistance.
                 If dDist > 0 Then
-                    ' Keeps up to three candidate rivers under keys 1, 2 and 3. A new nearest
-                    ' line only takes key 1; the previous holder is not moved to key 2.
+                    ' Keeps up to three candidate rivers under keys 1, 2 and 3. A new nearer
+                    ' line takes its key and the previous holders move down one key.
                     If dDist < dMinDist Then
+                        dMinDist3 = dMinDist2
+                        dMinDist2 = dMinDist
                         dMinDist = dDist
+                        If htLine.ContainsKey(2) Then ApHydroConfig.HashtableAddValue(htLine, 3, htLine(2), True)
+                        If htLine.ContainsKey(1) Then ApHydroConfig.HashtableAddValue(htLine, 2, htLine(1), True)
                         ApHydroConfig.HashtableAddValue(htLine, 1, pPolyLine2, True)
                     ElseIf dDist < dMinDist2 Then
+                        dMinDist3 = dMinDist2
                         dMinDist2 = dDist
+                        If htLine.ContainsKey(2) Then ApHydroConfig.HashtableAddValue(htLine, 3, htLine(2), True)
                         ApHydroConfig.HashtableAddValue(htLine, 2, pPolyLine2, True)
                     ElseIf dDist < dMinDist3 Then
                         dMinDist3 = dDist
