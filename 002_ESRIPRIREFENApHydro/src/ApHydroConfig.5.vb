@@ -64,7 +64,7 @@ Partial Public Class ApHydroConfig
                 If pTrnFields IsNot Nothing Then
                     For Each oTrn As TrnField In pTrnFields
                         Dim ifd As Long = pFields.FindField(oTrn.FromField)
-                        If ifd > 0 Then
+                        If ifd >= 0 Then
                             Dim pField As IField = pFields.Field(ifd)
                             Dim pFieldEdit2 As IFieldEdit2
                             Dim pFieldEdit As IFieldEdit
@@ -125,9 +125,9 @@ Partial Public Class ApHydroConfig
                             ' Shapefile (dBASE) field names hold at most 10 characters. Names of
                             ' 10 or more are cut to their first 10 and made unique against names
                             ' already issued.
-                            If sFName.Length >= 10 Then sShapeFName = getUniqueName(htFieldNames, sFName.Substring(0, 10))
-                            ' Dots are replaced after the uniqueness check, so the check sees the
-                            ' dotted form.
+                            If sFName.Length >= 10 Then sShapeFName = getUniqueName(htFieldNames, Replace(sFName.Substring(0, 10), ".", "_"))
+                            ' Dots are replaced before the uniqueness check, so the check sees the
+                            ' stored form; shorter names have their dots replaced here.
                             sShapeFName = Replace(sShapeFName, ".", "_")
                             CType(pField1, IFieldEdit).Name = sShapeFName
                             ' Records the original name against its shapefile name. getUniqueName
@@ -144,6 +144,7 @@ Partial Public Class ApHydroConfig
                 bExist = True
             End If
         Catch ex As Exception
+            Write2Log(ex.ToString() + " in CopyFeatureClass2ShapeFile", False, -1, True, "", Nothing)
         End Try
         Return pOutFC
     End Function
@@ -495,7 +496,7 @@ Partial Public Class ApHydroConfig
             End If
         Catch
         End Try
-        Return CStr(dValue)
+        Return sValue
     End Function
 
     Public Shared Function SignificantDigits(ByVal val As Double, ByVal digits As Long) As Double
@@ -509,11 +510,11 @@ Partial Public Class ApHydroConfig
                 val = -val
             End If
 
-            ' Fix truncates toward zero, so 0.0456 gives -1 and 1234.5 gives 3. Only non-negative
-            ' exponents get +1 below, which makes expon the count of integer digits for values of
+            ' Floor rounds down, so 0.0456 gives -2 and 1234.5 gives 3. Adding 1 below makes
+            ' expon the position of the leading digit, the count of integer digits for values of
             ' 1 and up.
-            expon = CLng(Fix(Log10(val)))
-            If (expon >= 0) Then expon = expon + 1
+            expon = CLng(Floor(Log10(val)))
+            expon = expon + 1
 
             ' Worked example for 1234.5 with 3 digits: expon 4, pow 0.1, 123.45 rounds to 123,
             ' result 1230. For 0.0456 with 2 digits: expon -1, pow 1000, 45.6 rounds to 46, result
@@ -552,6 +553,7 @@ Partial Public Class ApHydroConfig
         Dim pLineFeat As IFeature
         Dim pCurve As ICurve
         Dim dFrom As Double
+        Dim dDist As Double
         Dim bAsRatio As Boolean
         Dim dMinDist As Double
         Dim pMinLineFeature As IFeature
@@ -587,12 +589,13 @@ Partial Public Class ApHydroConfig
                 pCurve = pLineFeat.Shape
                 Dim pCPoint = New ESRI.ArcGIS.Geometry.Point
                 ' No segment extension, so the closest point always lies on the line itself. dAway
-                ' is overwritten for every feature and ends as the distance of the last one
-                ' examined; the minimum is tracked in dMinDist.
-                pCurve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoint, False, pCPoint, dFrom, dAway, bAsRatio)
+                ' is set only when a closer feature is found, so it ends as the distance to the
+                ' returned feature; the minimum is tracked in dMinDist.
+                pCurve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoint, False, pCPoint, dFrom, dDist, bAsRatio)
                 ' Strict comparison keeps the first feature found when distances tie.
-                If dAway < dMinDist Then
-                    dMinDist = dAway
+                If dDist < dMinDist Then
+                    dMinDist = dDist
+                    dAway = dDist
                     pMinLineFeature = pLineFeat
                     pClosestPoint = pCPoint
                     ' Distance cannot go below zero, so a point lying on a line ends the scan.
