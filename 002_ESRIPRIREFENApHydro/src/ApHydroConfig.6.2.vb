@@ -368,6 +368,7 @@ Partial Public Class ApHydroConfig
                         ' target's area and length fields and any field in cApExcludedFields
                         ' are left out. Excluded names are looked up in upper case.
                         If sFldName = sExcFields Or sFldName = sArea Then
+                            bCopy = False
                         ElseIf Not cApExcludedFields Is Nothing Then
                             Dim pApFld As ApField
                             pApFld = cApExcludedFields.GetApFieldByName(sFldName)
@@ -483,7 +484,7 @@ Partial Public Class ApHydroConfig
         pFieldEdit.Name = "Shape" : pFieldEdit.Type = esriFieldType.esriFieldTypeGeometry
         pGeoDef = New GeometryDef : pGeoDefEdit = pGeoDef
         With pGeoDefEdit
-            .GeometryType = esriGeometryType.esriGeometryEnvelope
+            .GeometryType = esriGeometryType.esriGeometryPolygon
             .SpatialReference = New UnknownCoordinateSystem
         End With
         pFieldEdit.GeometryDef = pGeoDef
