@@ -247,7 +247,7 @@ Partial Public Class ApHydroConfig
                                         Next
 
                                         pPolylinePart = New PolylineClass
-                                        pPolylinePart = pPolylineStartToTo
+                                        pPolylinePart = pPolylineEndToTo
 
                                     Else
                                         pPolylinePart = New PolylineClass
