@@ -63,7 +63,7 @@ Public Class ApHydroConfig
                     ' first rename those record to be updated
                     For Each trnFld As TrnField In TrnFields
                         lIndex = pTargetFields.FindField(trnFld.FromField)
-                        If lIndex > 0 Then
+                        If lIndex >= 0 Then
                             Dim pField As IField = pTargetFields.Field(lIndex)
                             Dim pFieldEdit As IFieldEdit
                             Dim pFieldEdit2 As IFieldEdit2
@@ -517,7 +517,7 @@ Public Class ApHydroConfig
         Catch ex As Exception
 
         End Try
-        Return CType(v, String)
+        Return FormatNumberOSW
     End Function
 
     ''' <summary>
@@ -544,7 +544,7 @@ Public Class ApHydroConfig
             ' For values of 1 or more, the exponent becomes the count of digits before the point.
             ' For 12345 with 4 digits, Log10 is 4.09, so the exponent is 5 and power_10 is 0.1.
             ' That gives 1234.5, which rounds to 1235 and scales back to 12350.
-            If exponent >= 0 Then exponent = exponent + 1
+            If val >= 1 Then exponent = exponent + 1
             power_10 = (10 ^ (digits - exponent))
             val = val * power_10
             val = Fix(val + 0.5)
