@@ -258,7 +258,7 @@ Partial Public Class ApHydroConfig
                 Dim lR As New List(Of PointElev)
                 If bReverse = False Then
                     For i = 0 To lFinalReversingPoint
-                        lR.Add(lSmoothedPoints(lSmoothedPoints.Count - 1 - i))
+                        lR.Add(lSmoothedPoints(lFinalReversingPoint - i))
                     Next
                     For i = lFinalReversingPoint + 1 To lSmoothedPoints.Count - 1
                         lR.Add(lPoints(i))
