@@ -290,7 +290,7 @@ Partial Public Class ApHydroConfig
                                             End Try
                                         Next i
                                         pLineNext = New Polyline
-                                        pLineNext = pSplittedLine
+                                        pLineNext = pSplittedLine2
                                     Else
                                         pLineNext = New Polyline
                                         pPointColNext = pLineNext
@@ -488,13 +488,13 @@ Partial Public Class ApHydroConfig
                                 pLineCurrent.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoint, False, pTopoPointTemp, dPrevDistFrom, dEnd, bCurrentLineReversed)
 
                                 ' Only vertices strictly between the two distances are kept. The
-                                ' first vertex past the end adds the projected end point and stops
-                                ' the walk.
+                                ' first vertex at or past the end adds the projected end point and
+                                ' stops the walk.
                                 If dPrevDistFrom > dCurDistFrom AndAlso dPrevDistFrom < dCurDistTo Then
                                     pPointColPrev.AddPoint(pPoint)
 
                                 Else
-                                    If dPrevDistFrom > dCurDistTo Then
+                                    If dPrevDistFrom >= dCurDistTo Then
                                         pPointColPrev.AddPoint(pPointToTemp)
                                         Exit For
                                     End If
@@ -518,7 +518,7 @@ Partial Public Class ApHydroConfig
                                     pPointColPrev.AddPoint(pPoint)
 
                                 Else
-                                    If dPrevDistFrom < dCurDistTo Then
+                                    If dPrevDistFrom <= dCurDistTo Then
                                         pPointColPrev.AddPoint(pPointToTemp)
                                         Exit For
                                     End If
