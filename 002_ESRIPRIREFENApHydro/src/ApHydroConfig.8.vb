@@ -50,6 +50,7 @@ Partial Public Class ApHydroConfig
         Dim iHydroID As Integer
         Dim iGridID As Integer
         Dim iNextDownID As Integer
+        Dim bNextDownSet As Boolean
         Dim pCursorFS As ICursor
         Dim pRowAtt As IRow
         Dim pStepProg As IStepProgressor
@@ -213,6 +214,10 @@ Partial Public Class ApHydroConfig
             End If
             If bCancelled Then Exit Try
 
+            If NextDownFld = "" Then
+                NextDownFld = FN_NEXTDOWNID
+            End If
+
             ' The upstream lookup below queries the tracing layer once per feature, and an
             ' attribute index avoids a full scan each time.
             If Not pApProgMgr.pUtils.FieldIndexExists(CType(pFCTracing, ITable), NextDownFld & K_FN_INDEX) Then
@@ -288,6 +293,7 @@ Partial Public Class ApHydroConfig
                 iOrder = 1
                 While pFTr IsNot Nothing
                     iOmitup = 0
+                    bNextDownSet = False
                     iFtrCounter += 1
                     If iFtrCounter Mod iRcStep = 0 AndAlso trackCancel IsNot Nothing Then
                         If Not trackCancel.Continue() Then
@@ -331,7 +337,8 @@ Partial Public Class ApHydroConfig
                                 iGridID = CInt(pFtrSrc.Value(iGRIDIDIndexSrc))
                             End If
                             Try
-                                iNextDownID = CInt(pFtrSrc.Value(iNextDownIDIndex))
+                                iNextDownID = CInt(pFtrSrc.Value(pFtrSrc.Fields.FindField(NextDownFld)))
+                                bNextDownSet = True
                             Catch ex As Exception
                                 msg = CStr(pFtrSrc.OID)
                             End Try
@@ -371,6 +378,7 @@ Partial Public Class ApHydroConfig
                         iHydroID = iHYDROIDTracing
                         Try
                             iNextDownID = CInt(pFTr.Value(iNextDownIDIndex))
+                            bNextDownSet = True
                         Catch ex As Exception
                             msg = CStr(pFTr.OID)
                         End Try
@@ -381,14 +389,14 @@ Partial Public Class ApHydroConfig
                     pMFtr.TRACEHYDROID = iHYDROIDTracing
                     pMFtr.HYDROID = iHydroID
                     pMFtr.GRIDID = iGridID
-                    ' The feature's own next-down ID comes first in NextDownIDs. Flow-table links
+                    ' The feature's own next-down ID, when set, comes first in NextDownIDs. Flow-table links
                     ' are appended below, and a count above 1 marks a split used by the pass
                     ' checks.
-                    pMFtr.NextDownIDs.Add(iNextDownID)
+                    If bNextDownSet Then pMFtr.NextDownIDs.Add(iNextDownID)
                     pMFtr.IsDone = False
 
-                    pQfil.WhereClause = "NEXTDOWNID=" & iHYDROIDTracing
-                    ' A feature that no tracing feature points to through the NEXTDOWNID field, or
+                    pQfil.WhereClause = NextDownFld & "=" & iHYDROIDTracing
+                    ' A feature that no tracing feature points to through the next-down field, or
                     ' that has OmitUp = 1, is a headwater candidate.
                     If pFCTracing.FeatureCount(pQfil) = 0 Or iOmitup = 1 Then
                         bProcessFeature = False
@@ -474,6 +482,7 @@ Partial Public Class ApHydroConfig
                 If messages IsNot Nothing Then messages.AddMessage("Error " & ex.ToString())
                 ok = False
                 ApConfigBasic.write2Log("MergeShapeWK_ND,-568 " & ex.ToString(), False)
+                Throw
             Finally
                 If pFTrCursor IsNot Nothing Then
                     Marshal.ReleaseComObject(pFTrCursor)
@@ -782,8 +791,9 @@ Partial Public Class ApHydroConfig
             If messages IsNot Nothing Then messages.AddWarning("Error4 " & ex.ToString())
             ApConfigBasic.write2Log("MergeShape,-5014" & ex.ToString(), False, tBeginMS)
             ok = False
+            Throw
         Finally
-            pGPUtils.CleanupEditSession(False)
+            pGPUtils.CleanupEditSession(Not ok)
             If pRowAtt IsNot Nothing Then
                 Marshal.ReleaseComObject(pRowAtt)
                 pRowAtt = Nothing
