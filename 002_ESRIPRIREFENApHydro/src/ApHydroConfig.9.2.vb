@@ -15,7 +15,7 @@ Public Class ApHydroConfig
     ''' <param name="lPoints">Input list of points</param>
     ''' <remarks>New</remarks>
     Public Shared Function SmoothListofPoints(ByVal lPoints As List(Of PointElev), ByRef lSmoothedPoints As List(Of PointElev),
-                                           Optional ByVal strMsg As String = "", Optional bReverse As Boolean = False,
+                                           Optional ByRef strMsg As String = "", Optional bReverse As Boolean = False,
                                            Optional ByVal lFinalReversingPoint As Integer = -1) As Boolean
         '2013-04-11
         '2015-01-27: changed smooth method with predefined slope on selected path
@@ -141,9 +141,9 @@ Public Class ApHydroConfig
                                 For j = k + 1 To l - 1
                                     ptElev = lPoints(j)
                                     dl = CDbl(ddCollection3.GetValue(Str(j)))
-                                    ' A point whose running distance from k is zero is not added
-                                    ' to the output, so coincident points drop out and the list
-                                    ' can shrink. This check also keeps d_dist=0 from being a
+                                    ' A point whose running distance from k is zero takes z(k),
+                                    ' so coincident points stay in the output.
+                                    ' This check also keeps d_dist=0 from being a
                                     ' divisor.
                                     If dl <> 0 Then
                                         ' Interpolates by distance from k. Example: z(k)=10, next
@@ -153,8 +153,10 @@ Public Class ApHydroConfig
                                         dReverseZ = (lstNewPointElev.Z - pList.Z) / d_dist * dl
                                         dz = lstNewPointElev.Z - dReverseZ
                                         ptElev.Z = dz
-                                        lSmoothedPoints.Add(ptElev)
+                                    Else
+                                        ptElev.Z = lstNewPointElev.Z
                                     End If
+                                    lSmoothedPoints.Add(ptElev)
                                 Next
                             End If
                             ' Next turns k into l, so the rewritten run is skipped and point l
@@ -235,8 +237,10 @@ Public Class ApHydroConfig
                                             dReverseZ = (lstNewPointElev.Z - pList.Z) / d_dist * dl
                                             dz = lstNewPointElev.Z - dReverseZ
                                             ptElev.Z = dz
-                                            lSmoothedPoints3.Add(ptElev)
+                                        Else
+                                            ptElev.Z = lstNewPointElev.Z
                                         End If
+                                        lSmoothedPoints3.Add(ptElev)
                                     Next
                                 End If
                                 k = l - 1
