@@ -257,6 +257,8 @@ Partial Public Class ApHydroConfig
                         End If
                         pLFeature = pFeatureCursor.NextFeature
                     Loop
+                    Marshal.ReleaseComObject(pFeatureCursor)
+                    pFeatureCursor = Nothing
                     strReport = "Collect " & lDeleteLines.Count & " buffered lines to delete..."
                     WriteMsg(strReport, tN0, tN1)
                     tN1 = DateTime.Now.Ticks
@@ -349,6 +351,11 @@ Partial Public Class ApHydroConfig
                             End While
 
                         Catch ee As Exception
+                            exMessage = ee.Message
+                            If Not (messages Is Nothing) Then
+                                messages.AddError(2, exMessage)
+                            End If
+                            pLFC = Nothing
                         Finally
                             If Not (pClsFilFeatureCrsrToApp Is Nothing) Then
                                 pClsFilFeatureCrsrToApp.Flush()
@@ -356,6 +363,7 @@ Partial Public Class ApHydroConfig
                             End If
                             If Not pWorkspace Is Nothing Then
                                 appGPUtils.StopEditOperation(pWorkspace, "Polyline Created " & sTableName)
+                                pWorkspace = Nothing
                             End If
                             If Not (pFeatureCursor Is Nothing) Then
                                 Marshal.ReleaseComObject(pFeatureCursor)
@@ -439,7 +447,8 @@ Partial Public Class ApHydroConfig
         End If
     End Sub
     ''' <summary>
-    ''' Only the degrees carry the sign, and minutes and seconds stay positive. For example, 12.5125
+    ''' The degrees carry the sign, or the first non-zero part when the degrees are 0, and the other
+    ''' parts stay positive. For example, 12.5125
     ''' gives 12, 30 and 45, and -12.5125 gives -12, 30 and 45. Seconds are rounded to whole
     ''' numbers. On an exception all three parts are set to 0 and False is returned.
     ''' </summary>
@@ -455,8 +464,22 @@ Partial Public Class ApHydroConfig
             iMin = Int((coordAbs - iDeg) * 60)
 
             iSec = Math.Round((coordAbs - iDeg - (iMin / 60)) * 3600, 0)
+            If iSec = 60 Then
+                iSec = 0
+                iMin = iMin + 1
+                If iMin = 60 Then
+                    iMin = 0
+                    iDeg = iDeg + 1
+                End If
+            End If
 
-            iDeg = iDeg * sign
+            If iDeg <> 0 Then
+                iDeg = iDeg * sign
+            ElseIf iMin <> 0 Then
+                iMin = iMin * sign
+            Else
+                iSec = iSec * sign
+            End If
             ConvertDecimalDegreesToDegMinSec = True
         Catch ex As Exception
             iDeg = 0
@@ -467,8 +490,8 @@ Partial Public Class ApHydroConfig
         End Try
     End Function
     ''' <summary>
-    ''' Runs Command through cmd /c with no window. All of stderr is read before stdout, and both
-    ''' are echoed to the console. exMessage is overwritten only when stderr is non-empty, so an
+    ''' Runs Command through cmd /c with no window. stdout is read in the background while stderr is
+    ''' read, and both are echoed to the console, stderr first. exMessage is overwritten only when stderr is non-empty, so an
     ''' earlier value survives a clean run.
     ''' </summary>
     Public Shared Sub ExecuteCommandSync(ByVal Command As Object, Optional ByRef exMessage As String = "")
@@ -483,13 +506,15 @@ Partial Public Class ApHydroConfig
 
             Process = New Process() With {.StartInfo = start}
             Process.Start()
+            Dim readOut As Func(Of String) = AddressOf Process.StandardOutput.ReadToEnd
+            Dim outResult As IAsyncResult = readOut.BeginInvoke(Nothing, Nothing)
             Dim err As String = Process.StandardError.ReadToEnd()
             Console.WriteLine(err)
             If Not (err = "") Then
                 exMessage = err
             End If
 
-            Console.WriteLine(Process.StandardOutput.ReadToEnd())
+            Console.WriteLine(readOut.EndInvoke(outResult))
         Catch ex As Exception
             System.Console.WriteLine(ex.Message)
         End Try
@@ -588,6 +613,7 @@ Partial Public Class ApHydroConfig
                             oidFld = pRow.Value(lFIDIDFld)
                             pSortQF = New QueryFilter()
                             pSortQF.WhereClause = newIDField & " = " & oidFld
+                            If Not (pSplitCur Is Nothing) Then Marshal.ReleaseComObject(pSplitCur)
                             pSplitCur = pSplitTable.Search(pSortQF, False)
                             pSortedRowCol = pSplitCur.NextRow
                             Do Until pSortedRowCol Is Nothing
@@ -595,6 +621,7 @@ Partial Public Class ApHydroConfig
                                 If Not IsDBNull(sortedID) Then
                                     pSortQF = New QueryFilter()
                                     pSortQF.WhereClause = "HYDROID = " & sortedID
+                                    If Not (pCur Is Nothing) Then Marshal.ReleaseComObject(pCur)
                                     pCur = pUpTable.Search(pSortQF, False)
                                     pRowToTbl = pCur.NextRow
                                     Do Until pRowToTbl Is Nothing
@@ -608,6 +635,7 @@ Partial Public Class ApHydroConfig
                                 pSortedRowCol = pSplitCur.NextRow
                             Loop
                         End If
+                        If Not (pCur Is Nothing) Then Marshal.ReleaseComObject(pCur)
                         pCur = pUpTable.Search(pQF, False)
                         pRowToTbl = pCur.NextRow
                         Do Until pRowToTbl Is Nothing
