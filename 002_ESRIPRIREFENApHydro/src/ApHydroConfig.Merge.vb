@@ -479,8 +479,8 @@ Partial Public Class ApHydroConfig
         pFieldE.Type = esriFieldType.esriFieldTypeGeometry
         pGeometryDef = New ESRI.ArcGIS.Geodatabase.GeometryDef
         pGeometryDefEdit = pGeometryDef
-        ' The class stores envelopes in an unknown coordinate system.
-        pGeometryDefEdit.GeometryType_2 = esriGeometryType.esriGeometryEnvelope
+        ' The class stores polygons in an unknown coordinate system.
+        pGeometryDefEdit.GeometryType_2 = esriGeometryType.esriGeometryPolygon
         pGeometryDefEdit.SpatialReference_2 = New ESRI.ArcGIS.Geometry.UnknownCoordinateSystem
         pFieldE.GeometryDef_2 = pGeometryDef
         pFieldsE.AddField(pField)
