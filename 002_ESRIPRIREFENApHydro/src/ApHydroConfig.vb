@@ -210,15 +210,17 @@ Partial Public Class ApHydroConfig
             End If
             ' Append mode both creates a new file and extends an existing one, so one open call
             ' serves both cases.
-            Dim fs As New FileStream(fileName, FileMode.Append)
-            Dim streamwriter As TextWriter = New StreamWriter(fs)
-            Dim strLine As String
-            For Each strLine In stringList
-                streamwriter.WriteLine(strLine)
-            Next
-            streamwriter.Flush()
-            streamwriter.Close()
-            fs.Close()
+            Using fs As New FileStream(fileName, FileMode.Append)
+                Using streamwriter As TextWriter = New StreamWriter(fs)
+                    Dim strLine As String
+                    For Each strLine In stringList
+                        streamwriter.WriteLine(strLine)
+                    Next
+                    streamwriter.Flush()
+                    streamwriter.Close()
+                    fs.Close()
+                End Using
+            End Using
         Catch ex As Exception
             WriteList2File = False
         End Try
@@ -287,7 +289,7 @@ Partial Public Class ApHydroConfig
                 ' Bit 1 of the debug level turns on logging of the assembly location.
                 If (ProgDebugLevel And 1) = 1 Then ApConfig.Write2Log("System.Reflection.Assembly.GetExecutingAssembly.Location()=" & System.Reflection.Assembly.GetExecutingAssembly().Location, False, -1L, True, "", Nothing)
             Catch ex As Exception
-
+                ApConfig.Write2Log("ApHydroConfig.New " & ex.ToString, True, -1L, True, "", Nothing)
             End Try
         End If
         ' The return messages are stored in a shared table keyed by EnumReturns values, so every
@@ -389,7 +391,7 @@ NextFeature:
                     pFeature = pFeatureCursor.NextFeature
                 End While
             Catch ex As Exception
-
+                Write2Log("SnapToGrid " & ex.ToString, True, -1L, True, "", Nothing)
             End Try
             ' When no stream cell lies within the snap distance, the input point itself is
             ' returned unchanged.
