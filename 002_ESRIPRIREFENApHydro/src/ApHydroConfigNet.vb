@@ -319,6 +319,8 @@ Partial Public Class ApHydroConfig
             ' edges from the path.
             If Not pJunctionEIDs Is Nothing Then
                 cGeoContatns = pJunctionEIDs.Count
+            Else
+                cGeoContatns = 0
             End If
             If Not pEdgeEIDs Is Nothing Then
                 cGeoContatns = cGeoContatns + pEdgeEIDs.Count
