@@ -173,8 +173,8 @@ Partial Public Class ArcHydroOp
             If selectionSet.Count = 0 Then
                 If Not messages Is Nothing Then
                     messages.AddWarning("There are no catchments to process (e.g. with Null GroupID if overwrite is not selected).")
-                    Exit Function
                 End If
+                Exit Function
             Else
                 If Not messages Is Nothing Then
                     messages.AddMessage("Processing " & selectionSet.Count & " " & inputCatchment.Name & " feature(s)...")
@@ -324,6 +324,7 @@ Partial Public Class ArcHydroOp
                     If Not messages Is Nothing Then
                         messages.AddMessage("Selecting upstream catchments using preferential node link completed successfully.")
                     End If
+                    DeleteGPItems(gp, inputPrefNode.Name & "_view", inputCatchment.Name & "_down", inputCatchment.Name & "_view")
                     Exit Function
                 Else
                     If Not messages Is Nothing Then
@@ -398,7 +399,7 @@ Partial Public Class ArcHydroOp
             ' Each upstream catchment (FEATUREID1) gets the smallest GroupID among its linked
             ' downstream catchments. For example, if catchment 7 links down to catchments with
             ' GroupIDs 12 and 4, catchment 7 gets 4.
-            pVariantArray.Add(inputCatchment.Name & "_downnonisolated.GroupID MIN")
+            pVariantArray.Add(inputCatchment.Name & "_downnonisolated." & groupID.Name & " MIN")
             pVariantArray.Add(inputPrefNode.Name & "." & featureid1.Name)
             gp.Execute("Statistics_analysis", pVariantArray, trackcancel)
 
@@ -411,10 +412,12 @@ Partial Public Class ArcHydroOp
                 End If
                 Try
                     pVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
+                    pVariantArray.Add(inputPrefNode.Name & "_view")
                     pVariantArray.Add(inputCatchment.Name & "_downnonisolated")
                     gp.Execute("RemoveJoin_management", pVariantArray, Nothing)
                 Catch ex As Exception
                 End Try
+                DeleteGPItems(gp, tmpWorkspace & inputPrefNode.Name & "_stats0", inputPrefNode.Name & "_view", inputCatchment.Name & "_down", inputCatchment.Name & "_view")
                 Exit Function
             End If
 
@@ -551,6 +554,7 @@ Partial Public Class ArcHydroOp
                     If Not messages Is Nothing Then
                         messages.AddMessage("Selecting upstream catchments using preferential node link completed successfully.")
                     End If
+                    DeleteGPItems(gp, tmpWorkspace & inputPrefNode.Name & "_stats0", inputPrefNode.Name & "_view", inputCatchment.Name & "_down", inputCatchment.Name & "_candidate", inputCatchment.Name & "_view")
                     Exit Function
                 End If
             End If
@@ -779,6 +783,17 @@ Partial Public Class ArcHydroOp
         End Try
         Return exMessage
     End Function
+
+    Private Shared Sub DeleteGPItems(ByVal gp As IGeoProcessor, ByVal ParamArray items() As String)
+        For Each item As String In items
+            Try
+                Dim pVariantArray As ESRI.ArcGIS.esriSystem.IVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
+                pVariantArray.Add(item)
+                gp.Execute("Delete_management", pVariantArray, Nothing)
+            Catch ex As Exception
+            End Try
+        Next
+    End Sub
 
 #End Region
 
