@@ -115,7 +115,9 @@ Partial Public Class ArcHydroOp
                 pApLayer = ApConfigBasic.HashtableGetValue(pHash, CStr(key), Nothing, True)
                 ' Each grid gets a fresh unique name, so its zonal table and join do not collide
                 ' with the previous grid's. RemoveJoin uses the same name.
-                rasterName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+                Dim tempFileName As String = IO.Path.GetTempFileName
+                rasterName = IO.Path.GetFileNameWithoutExtension(tempFileName)
+                IO.File.Delete(tempFileName)
                 pParamVars = New VarArrayClass
                 pParamVars.Add(pSw.Name & "_view")
                 pParamVars.Add(pHydroIDApField.Name)
@@ -148,6 +150,10 @@ Partial Public Class ArcHydroOp
                 pParamVars.Add(pSw.Name & "_view")
                 pParamVars.Add(rasterName)
                 pGP.Execute("RemoveJoin_Management", pParamVars, trackcancel)
+
+                pParamVars = New VarArrayClass
+                pParamVars.Add(tempWorkspace & rasterName)
+                pGP.Execute("Delete_management", pParamVars, trackcancel)
             Next key
 
             pParamVars = New VarArrayClass
