@@ -121,6 +121,7 @@ Partial Public Class ArcHydroOp
         Dim pRasterProps As IRasterProps
         Dim apflfields As ApFields
         Dim pShapeField As ApField
+        Dim pInsertCursor As IFeatureCursor
 
         ' %scratchworkspace% is expanded by the geoprocessor to its scratch workspace.
         sStructTypeLineLayerName = "%scratchworkspace%\StructType"
@@ -312,7 +313,6 @@ Partial Public Class ArcHydroOp
             Dim pIntersectPoints As IPointCollection
             Dim iLine As Integer
             Dim sTemp As String
-            Dim pInsertCursor As IFeatureCursor
             Dim fBuffer As IFeatureBuffer
             Dim iLinkIDIdx, iFlowDirIdx, iHydroIDIdx, iNextDownIDIdx, iLineHydroID, iNextDownID, iTotalPoints, iPointsAdded As Integer
             Dim strNext As String
@@ -799,7 +799,7 @@ Partial Public Class ArcHydroOp
                     remainPoints = New List(Of String)
 
                     'first vertex inside the raster
-                    Do While strRC = ""
+                    Do While strRC = "" AndAlso iFirstVertex < pLinePoints.PointCount - 1
                         ' Vertices off the raster get an empty cell key. The scan moves forward to
                         ' the first vertex with a key, which becomes the line's first point.
                         iFirstVertex += 1
@@ -823,7 +823,7 @@ Partial Public Class ArcHydroOp
                     iLastVertex = lastIndex + 1
                     ' Same scan from the end: vertices after the last in-raster vertex are
                     ' dropped.
-                    Do While strLastRC = ""
+                    Do While strLastRC = "" AndAlso iLastVertex > 0
                         iLastVertex -= 1
                         pPoint = pLinePoints.Point(iLastVertex)
                         strLastRC = RasterHelper.GetPointIJForCreateDL(dMapExtentXMIN, dMapExtentYMAX, pPoint, dMeanCellSize, iCol, iRow, exMessage)
@@ -1307,7 +1307,9 @@ Partial Public Class ArcHydroOp
                                                     ' The same move is tried on the other line, now
                                                     ' checked against this line's trimmed copy.
                                                     pRelOp2 = CType(pNewLine, IRelationalOperator2)
-                                                    ApConfigWork.pApProgMgr.pUtils.AddGraphicLine(CType(pSrcLineSeg, ICurve), ApConfigWork.pApProgMgr.pMap, 2, Nothing, 0, "line", False, 0, False)
+                                                    If debugLevel <> 0 AndAlso Not ApConfigWork.pApProgMgr.pMap Is Nothing Then
+                                                        ApConfigWork.pApProgMgr.pUtils.AddGraphicLine(CType(pSrcLineSeg, ICurve), ApConfigWork.pApProgMgr.pMap, 2, Nothing, 0, "line", False, 0, False)
+                                                    End If
                                                     If pRelOp2.Disjoint(pStepLine) Then
                                                         i = ApConfig.GetPointIndex(pTrgPoints, pActualPoint, False)
                                                         If i < 0 AndAlso Math.Sqrt((pActualPoint.X - pNextPoint.X) * (pActualPoint.X - pNextPoint.X) + (pActualPoint.Y - pNextPoint.Y) * (pActualPoint.Y - pNextPoint.Y)) < dNeighborDistance Then
@@ -1978,19 +1980,19 @@ Partial Public Class ArcHydroOp
                             sLinkGrids = sLinkGrids & ";" & tmpworkspace & "\" & pLinkLayer.Name & CStr(iGrid)
                         Next
                     End If
-                    ' With LAST, the grid listed later wins where grids overlap, and the final
-                    ' grid is the target.
-                    copyparam = New VarArray
-                    copyparam.Add(sLinkGrids)
-                    copyparam.Add(pLinkLayer.FullDataPathFC)
-                    copyparam.Add("LAST")
-                    pGeoProcessor.Execute("Mosaic_management", copyparam, trackcancel)
-                    copyparam = New VarArray
-                    copyparam.Add(sFdrGrids)
-                    copyparam.Add(lyrStreamFlowDir.FullDataPathFC)
-                    copyparam.Add("LAST")
-                    pGeoProcessor.Execute("Mosaic_management", copyparam, trackcancel)
                 End If
+                ' With LAST, the grid listed later wins where grids overlap, and the final
+                ' grid is the target.
+                copyparam = New VarArray
+                copyparam.Add(sLinkGrids)
+                copyparam.Add(pLinkLayer.FullDataPathFC)
+                copyparam.Add("LAST")
+                pGeoProcessor.Execute("Mosaic_management", copyparam, trackcancel)
+                copyparam = New VarArray
+                copyparam.Add(sFdrGrids)
+                copyparam.Add(lyrStreamFlowDir.FullDataPathFC)
+                copyparam.Add("LAST")
+                pGeoProcessor.Execute("Mosaic_management", copyparam, trackcancel)
             End If
 
             ' Both grids take the DEM spatial reference; failures are ignored.
@@ -2059,10 +2061,11 @@ Partial Public Class ArcHydroOp
                                     pSpatialFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                                     pSpatialFilter.Geometry = pGeometry
                                     pDownCursor = pFeatureClassDL.Search(pSpatialFilter, False)
+                                    pDownFeature = pDownCursor.NextFeature()
                                     Do While Not pDownFeature Is Nothing
                                         ApConfigWork.pApProgMgr.pUtils.SetValue(pDownFeature, "NEXTDOWNID", ApConfigWork.pApProgMgr.pUtils.GetValue(piFeature4, "HYDROID"))
                                         pDownFeature.Store()
-                                        pDownCursor = pFeatureClassDL.Search(pSpatialFilter, False)
+                                        pDownFeature = pDownCursor.NextFeature()
                                     Loop
                                 Catch ex As Exception
                                 Finally
@@ -2076,7 +2079,7 @@ Partial Public Class ArcHydroOp
                                 ' last vertex. Its ends thus fall on the same cell centres as the
                                 ' snapped lines.
                                 pTrgPoints.AddPoint(pCellCenterPoint)
-                                apUtil.AddGraphicPoint(pSnappedPoint, ApConfigWork.pApProgMgr.pMap, 6, New RgbColor With {.Green = 255}, 0, "pnt", False, 0, False)
+                                If debugLevel <> 0 AndAlso Not ApConfigWork.pApProgMgr.pMap Is Nothing Then apUtil.AddGraphicPoint(pCellCenterPoint, ApConfigWork.pApProgMgr.pMap, 6, New RgbColor With {.Green = 255}, 0, "pnt", False, 0, False)
                                 lastIndex = uPs.PointCount - 1
                                 For iCol = 0 To lastIndex
                                     pPoint = uPs.Point(iCol)
@@ -2085,7 +2088,7 @@ Partial Public Class ArcHydroOp
                                 Next
                                 pPoint = uPs.Point(lastIndex)
                                 pCellCenterPoint = RasterHelper.SnapToCellCenterWithXYMin(pPoint, dMapExtentXMIN, dMapExtentYMIN, dMeanCellSize, dMeanCellSize)
-                                apUtil.AddGraphicPoint(pSnappedPoint, ApConfigWork.pApProgMgr.pMap, 6, Nothing, 0, "pnt", False, 0, False)
+                                If debugLevel <> 0 AndAlso Not ApConfigWork.pApProgMgr.pMap Is Nothing Then apUtil.AddGraphicPoint(pCellCenterPoint, ApConfigWork.pApProgMgr.pMap, 6, Nothing, 0, "pnt", False, 0, False)
                                 pTrgPoints.AddPoint(pCellCenterPoint)
                                 pOtherFeature = CType(ApConfig.CopyRow2Table(CType(pFeatureClassDL, ITable), piFeature4, apflfields, Nothing), IFeature)
                                 pOtherFeature.Shape = pTrgLineSeg
@@ -2126,6 +2129,10 @@ Partial Public Class ArcHydroOp
                 messages.AddError(2, exMessage)
             End If
         Finally
+            If Not pInsertCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pInsertCursor)
+                pInsertCursor = Nothing
+            End If
             If Not pFeatureClassHydroPoints Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureClassHydroPoints)
                 pFeatureClassHydroPoints = Nothing
