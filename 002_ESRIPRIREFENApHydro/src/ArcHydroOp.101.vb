@@ -97,7 +97,7 @@ Partial Public Class ArcHydroOp
                     pFeature = pFCursor.NextFeature
                 End While
             Catch ex As Exception
-
+                Throw
             Finally
                 If Not pFCursor Is Nothing Then
                     ReleaseComObject(pFCursor)
@@ -216,9 +216,15 @@ Partial Public Class ArcHydroOp
                         End If
                         pFeature = pFCursor.NextFeature
                     End While
+                    ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
                 Next
             End If
         Catch ex As Exception
+            If Not pFCursor Is Nothing Then
+                ReleaseComObject(pFCursor)
+                pFCursor = Nothing
+            End If
             ApConfig.ShowMsgGP(messages, "RemoveZeroLengthLines: " & ex.Message, True, False, Nothing, 3)
         End Try
         ' Returns the count found by the length filter; an error after that point is reported but
@@ -400,6 +406,7 @@ Partial Public Class ArcHydroOp
         Dim bInsert As Boolean
         Dim pStepProgessor As IStepProgressor
         Dim flowdir As Integer
+        Dim bEditSession As Boolean = False
 
         Try
             pGPUTIL = New GPUtilitiesClass()
@@ -409,6 +416,7 @@ Partial Public Class ArcHydroOp
             ' run.
             CType(rivPointFC, ITable).DeleteSearchedRows(Nothing)
             pGPUTIL.SetupEditSession(rivPointFC)
+            bEditSession = True
             ftrCursorP = rivPointFC.Insert(True)
             nFeatureBuffer = rivPointFC.CreateFeatureBuffer()
             Dim inserted_count As Long
@@ -535,10 +543,12 @@ Partial Public Class ArcHydroOp
             Next
             If pStepProgessor IsNot Nothing Then pStepProgessor.Hide()
             ftrCursorP.Flush()
+            bEditSession = False
             pGPUTIL.CleanupEditSession(False)
             Return True
         Catch ex As Exception
             exMessage = ex.ToString
+            If bEditSession Then pGPUTIL.CleanupEditSession(False)
             Return False
         Finally
             If Not ftrCursorP Is Nothing Then
