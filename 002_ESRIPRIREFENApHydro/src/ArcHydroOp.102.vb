@@ -152,6 +152,10 @@ Partial Public Class ArcHydroOp
             pVarArray.Add(draftSinkLayerPath)
             pGP.Execute("CreateSinkStructures_archydro", pVarArray, trackCancel)
 
+            sMsg = "Sink structures successfully created!"
+        Catch ex As Exception
+            exMessage = ex.ToString()
+            sMsg = exMessage
         Finally
             If pGP IsNot Nothing Then
                 pGP.AddOutputsToMap = bOldAddOutputsToMap
@@ -267,6 +271,8 @@ Partial Public Class ArcHydroOp
 
             If sTemp <> "" Then
                 exMessage = "Could not get the selection set for " + apBatchPointLayer.Name + "."
+                If Not pFCursor Is Nothing Then Marshal.ReleaseComObject(pFCursor)
+                myutilgp.CleanupEditSession(True)
                 Return 20003
             End If
 
@@ -294,8 +300,8 @@ Partial Public Class ArcHydroOp
             Dim dCellSizeY As Double = pRasterProps.MeanCellSize().Y
 
             Dim lFeatureCount As Long = 0
-            ' Cancellation is checked on this new tracker, not on the trackcancel argument.
-            pTrackCancel = New CancelTracker
+            ' Cancellation is checked on the trackcancel argument.
+            pTrackCancel = trackcancel
 
             Dim sWorkspace As String = apFlowDirGridLayer.FullDataPath
             pFlowDirWorkspace = apUtils.OpenRasterWorkspace(sWorkspace)
@@ -305,7 +311,10 @@ Partial Public Class ArcHydroOp
             Dim lStoreCount As Long = 0
             While Not pProcFeat Is Nothing
                 lFeatureCount = lFeatureCount + 1
-                If Not pTrackCancel.Continue Then
+                Dim bEnvPushed As Boolean = False
+                If Not pTrackCancel Is Nothing AndAlso Not pTrackCancel.Continue Then
+                    If Not pFCursor Is Nothing Then Marshal.ReleaseComObject(pFCursor)
+                    myutilgp.CleanupEditSession(True)
                     Return 20000    'return this if user presses on cancel
 
                 End If
@@ -333,6 +342,7 @@ Partial Public Class ArcHydroOp
                                 ' Each point's extent is undone in the loop's Finally, so the next
                                 ' point starts from the default again.
                                 pGeoANAEnv.SetAsNewDefaultEnvironment()
+                                bEnvPushed = True
                             End If
                         End If
                     Catch ex As Exception
@@ -352,6 +362,8 @@ Partial Public Class ArcHydroOp
                     ' A point without a HydroID ends the whole run, not just this point.
                     If IsDBNull(val) Then
                         exMessage = "HydroID is not assigned to the point feature!"
+                        If Not pFCursor Is Nothing Then Marshal.ReleaseComObject(pFCursor)
+                        myutilgp.CleanupEditSession(True)
                         Return 20003
                     End If
 
@@ -418,6 +430,7 @@ Partial Public Class ArcHydroOp
                             Dim pOutLineSeg As ISegmentCollection = Nothing
 
                             pInLine = CType(pFeat.ShapeCopy, ICurve)
+                            pPnt = New ESRI.ArcGIS.Geometry.Point
 
                             ' A zero-length trace has no usable end point, so the batch point
                             ' itself is projected onto the drainage line.
@@ -525,7 +538,7 @@ Partial Public Class ArcHydroOp
                     End If
                     ' Runs even after a failure, so a narrowed catchment extent never carries over
                     ' to the next point.
-                    If Not pGeoANAEnv Is Nothing Then pGeoANAEnv.RestoreToPreviousDefaultEnvironment()
+                    If bEnvPushed AndAlso Not pGeoANAEnv Is Nothing Then pGeoANAEnv.RestoreToPreviousDefaultEnvironment()
                 End Try
 
                 pProcFeat = pFCursor.NextFeature()
