@@ -352,7 +352,7 @@ Partial Public Class ArcHydroOp
                     End If
                 End If
                 ' Exit Function inside Try still runs Finally, which restores the GP settings
-                ' and writes sErrorDetails into MSG. The temporary _ML1 layer is not deleted
+                ' and writes sErrorDetails into MSG. The temporary _ML1 layer is deleted there
                 ' on this path.
                 Exit Function
             End Try
@@ -523,7 +523,7 @@ Partial Public Class ArcHydroOp
                         pGPVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
                         pGPVariantArray.Add(soutLayerName)
                         pGPVariantArray.Add(pDataset.Name & "." & pApField.Name)
-                        pGPVariantArray.Add("calcParam(!" & sTableName & ":" & sFieldNameRes & "!)")
+                        pGPVariantArray.Add("calcParam(!" & sTableName & ":" & pGPResultTable.Fields.Field(lresultValueIndex).Name & "!)")
                         pGPVariantArray.Add("PYTHON")
                         Dim sfunction As String
                         sfunction = "def calcParam(param): \n      \n    #equation\n    if str(param)=='None':\n     return 0\n    else:\n     return param\n"
@@ -602,7 +602,11 @@ Partial Public Class ArcHydroOp
                                             And UCase(pFieldChech.Name) <> "HYDROID" _
                                             And UCase(pFieldChech.Name) <> "DRAINID" _
                                             And UCase(pFieldChech.Name) <> "FEATUREID" Then
-                                            sFieldVal = pInputRowAdditional.Value(iField)
+                                            If IsDBNull(pInputRowAdditional.Value(iField)) Then
+                                                sFieldVal = "0"
+                                            Else
+                                                sFieldVal = pInputRowAdditional.Value(iField)
+                                            End If
                                             pInputRow.Value(pInputRow.Fields.FindField(pApFieldAdditional.Name)) = sFieldVal
                                         End If
                                     Else
@@ -726,6 +730,10 @@ Partial Public Class ArcHydroOp
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
+            If Not pOpCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pOpCursor)
+                pOpCursor = Nothing
+            End If
             If Not pGPResultTable Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pGPResultTable)
                 pGPResultTable = Nothing
@@ -733,6 +741,14 @@ Partial Public Class ArcHydroOp
             ' The GP settings captured at the start are restored, so later tool runs see the
             ' caller's settings.
             If Not psGP Is Nothing Then
+                If iError = 1 AndAlso soutLayerName <> "" Then
+                    Try
+                        pGPVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
+                        pGPVariantArray.Add(soutLayerName)
+                        psGP.Execute("Delete_management", pGPVariantArray, Nothing)
+                    Catch eDelete As Exception
+                    End Try
+                End If
                 psGP.AddOutputsToMap = addoutputtomap
                 psGP.OverwriteOutput = overwrite
                 If scurrentCExt <> "" Then
