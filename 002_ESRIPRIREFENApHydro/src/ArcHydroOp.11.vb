@@ -29,6 +29,7 @@ Partial Public Class ArcHydroOp
         Dim pFeatureCursor As IFeatureCursor
         Dim pRow As IRow
         Dim pApUtils As New ApUtilsGen
+        Dim joinedFL As IFeatureLayer = Nothing
         Try
             Dim gpUtilities As IGPUtilities2
             gpUtilities = New GPUtilitiesClass
@@ -135,16 +136,16 @@ Partial Public Class ArcHydroOp
             End If
 
 
-            ' Incremental series need an explicit range because every row of the variable would
-            ' otherwise be read.
-            If vd_timeData = False And (startDate = "" Or endDate = "") Then
+            ' Non-design incremental series need an explicit range because every row of the
+            ' variable would otherwise be read.
+            If vd_timeData = False And designRainConst = 1 And (startDate = "" Or endDate = "") Then
                 exMessage = "StartDate and EndDate needed for non-design events!"
                 Return exMessage
             End If
 
             If (Not pRowC2 Is Nothing) Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pRowC2)
-                pRowC = Nothing
+                pRowC2 = Nothing
             End If
 
             ' A zero step would make every intensity divide by zero.
@@ -239,7 +240,7 @@ Partial Public Class ArcHydroOp
             If designEvent Or vd_timeData Then
                 where_clause = apTsVarId.Name & " = " & rainTSTypeID
             Else
-                where_clause = apTsVarId.Name & " = " & rainTSTypeID & " AND " & apTstime_dbl.Name & " >= " & st & " AND " & apTstime_dbl.Name & " <= " & en
+                where_clause = apTsVarId.Name & " = " & rainTSTypeID & " AND " & apTstime_dbl.Name & " >= " & st.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND " & apTstime_dbl.Name & " <= " & en.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             Dim where_clause_target As String
 
@@ -414,6 +415,7 @@ Partial Public Class ArcHydroOp
 
             'join the two layers: combined with soil properties and land use lookup table
             Dim pFL As ESRI.ArcGIS.Carto.IGeoFeatureLayer = soilLUPrecipPolyFL
+            joinedFL = soilLUPrecipPolyFL
             GDBHelper.JoinTableToLayer(pFL, soilLookupTbl, apSoilLUPPSoilCode.Name, apSoilLookupSoilCode.Name, exMessage)
             GDBHelper.JoinTableToLayer(pFL, luLookupTbl, apSoilLUPPLUCode.Name, apLuLookupLuCode.Name, exMessage)
 
@@ -528,14 +530,14 @@ Partial Public Class ArcHydroOp
 
                     Dim pQf2 As IQueryFilter
                     ' Previous per-SLURP excess in the target range is removed before new rows are
-                    ' written. A failed delete is ignored.
+                    ' written. A failed delete ends the run.
                     If aggregateSlurp = True Then
                         pQf2 = New QueryFilterClass
                         pQf2.WhereClause = where_clause_target & " AND " & apTgtFeatureId.Name & " = " & slurpHydroId
                         Try
                             tsTargetT.DeleteSearchedRows(pQf2)
                         Catch ex As Exception
-                            'no need to throw any message
+                            Throw
                         End Try
                     End If
 
@@ -736,7 +738,7 @@ Partial Public Class ArcHydroOp
                 Try
                     tsTargetT.DeleteSearchedRows(pQf)
                 Catch ex As Exception
-                    'no need to throw any message
+                    Throw
                 End Try
 
 
@@ -744,9 +746,9 @@ Partial Public Class ArcHydroOp
                 Dim slurpHydroId_dblh(,) As Double = htHydroIdExcessMin(CType(slurpAreaHydroId, Long))
                 If Not slurpHydroId_dblh Is Nothing Then
                     If rainPath <> "" Then
-                        ' The header's first value is Length - 1, which equals the number of input
-                        ' records.
-                        pOutSeries.Add(slurpHydroId_dblh.Length - 1 & "       1")
+                        ' The header's first value is the number of records written to the file
+                        ' below.
+                        pOutSeries.Add(((slurpHydroId_dblh.Length - 2) \ aggregateTimeFactor + 1) & "       1")
                         pOutSeries.Add(currentDate)
                     End If
 
@@ -764,7 +766,7 @@ Partial Public Class ArcHydroOp
                         pRowCIns.Flush()
                         If rainPath <> "" Then
                             pOutSeries.Add(FormatNumber(currentHr_sw, roundingConst) & "      " & FormatNumber(CType(slurpHydroId_dblh(0, count_1), Double), roundingConst))
-                            currentHr_sw += timeStep_hr
+                            currentHr_sw += timeStep_hr * aggregateTimeFactor
                         End If
                     Next
                     If rainPath <> "" Then
@@ -791,6 +793,7 @@ Partial Public Class ArcHydroOp
             End If
             'finally remove all joins
             GDBHelper.RemoveAllJoinsLayer(soilLUPrecipPolyFL, exMessage)
+            joinedFL = Nothing
 
             Return "Green&Ampt excess rainfall computed successfully!"
         Catch ex As Exception
@@ -818,6 +821,12 @@ Partial Public Class ArcHydroOp
             If (Not pFeatureCursor Is Nothing) Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
+            End If
+
+            If (Not joinedFL Is Nothing) Then
+                Dim joinMessage As String = ""
+                GDBHelper.RemoveAllJoinsLayer(joinedFL, joinMessage)
+                joinedFL = Nothing
             End If
 
             Application.DoEvents()
