@@ -65,9 +65,12 @@ Partial Public Class ArcHydroOp
             Dim iteration As Long
             cumInfiltrationCurrent = cumInfiltration
             cumInfiltrationAdj = cumInfiltration
+            cumInfiltrationNext = Double.NaN
+            ' Without a suction term the step is F + K*dt; the log below would be 0/0 at F = 0.
+            If phiDeltaTheta = 0 Then Return cumInfiltration + hydraulicK * deltaT
 
-            ' cumInfiltrationNext starts at 0, so the loop body runs whenever cumInfiltration
-            ' is not 0 at 4 decimals.
+            ' cumInfiltrationNext starts as NaN, so the loop body always runs at least
+            ' once.
             While Math.Round(cumInfiltrationCurrent, 4) <> Math.Round(cumInfiltrationNext, 4)
                 cumInfiltrationCurrent = cumInfiltrationAdj
                 ' F(t+dt) = F(t) + K*dt +
@@ -259,7 +262,8 @@ Partial Public Class ArcHydroOp
             ' ends here with a message instead of failing in the tools.
             If retSelFeatures = True Then
                 If lakesFC.FeatureCount(Nothing) = 0 Then
-                    LevelDEM = lakesFC.AliasName & " is an empty feature class."
+                    exMessage = lakesFC.AliasName & " is an empty feature class."
+                    LevelDEM = exMessage
                     Exit Function
                 End If
             End If
