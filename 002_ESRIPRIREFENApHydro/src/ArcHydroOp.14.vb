@@ -25,7 +25,7 @@ Partial Public Class ArcHydroOp
         Dim drainageLineFeatureClass As IFeatureClass
         Dim nextDownID As Object
         Dim rowCount As Long
-        Dim ndCursor As ICursor
+        Dim ndCursor As ICursor = Nothing
         Dim gp As GeoProcessor
         Dim streamFeatureCursor As IFeatureCursor = Nothing
         Dim closestFC As IFeatureCursor = Nothing
@@ -269,11 +269,13 @@ Partial Public Class ArcHydroOp
                 featureID = row.Value(fidIndex)
                 firstPoint1 = Nothing
                 If IsDBNull(featureID) Then
+                    gpUtilities2.CleanupEditSession(True)
                     Return "Null value found for FeatureID in FlowSplit Table. Please run 'Find Next Downstream Line' function and try again!"
                 End If
 
                 nextDownID = row.Value(nextDownIDIndex)
                 If IsDBNull(nextDownID) Then
+                    gpUtilities2.CleanupEditSession(True)
                     Return "Null value found for NextDownID in FlowSplit Table. Please run 'Find Next Downstream Line' function and try again!"
                 End If
 
@@ -288,6 +290,7 @@ Partial Public Class ArcHydroOp
                     ' again for the second trace below.
                     nextDownID = searchStreamLine.Value(nextDownIndex)
                     If IsDBNull(nextDownID) Then
+                        gpUtilities2.CleanupEditSession(True)
                         Return "Null value found for NextDownID for line feature. Please run 'Find Next Downstream Line' function and try again!"
                     End If
 
@@ -782,6 +785,10 @@ Partial Public Class ArcHydroOp
             If Not closestFC Is Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(closestFC)
                 closestFC = Nothing
+            End If
+            If Not ndCursor Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(ndCursor)
+                ndCursor = Nothing
             End If
             If Not rasterEnv Is Nothing Then
                 ' Undoes the default raster environment set from the flow direction grid at the
