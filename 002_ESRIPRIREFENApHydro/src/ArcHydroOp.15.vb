@@ -539,7 +539,7 @@ Partial Public Class ArcHydroOp
             ' along its boundary. A sink touching a stream therefore takes that stream's link
             ' ID, and an isolated sink takes the max plus one value.
             variantEnv = New VarArrayClass
-            variantEnv.Add(layerSinkLink.Name)
+            variantEnv.Add(layerSinkLink.FullDataPathFC)
             variantEnv.Add(tempFolder & strConditionGridResult)
             variantEnv.Add(tempFolder & strExpandGridResult)
             gpTmp.Execute("ZonalFill_sa", variantEnv, trackcancel)
@@ -586,6 +586,17 @@ Partial Public Class ArcHydroOp
                 variantEnv.Add(layerLinkGrid.FullDataPathFC)
                 gpTmp.Execute("CopyRaster_management", variantEnv, Nothing)
             End If
+
+            ' Cleanup failures are ignored so leftover temporary files never fail a finished
+            ' run.
+            Try
+                For Each strTempName As String In New String() {strSinkLinkName, strMaxGridValueName, strSinkLinkGridResult, strCombinedGrid, strStreamLinkName, strConditionGridResult, strExpandGridResult, strExpandGridResultonlyExpandGrid, strExpandGrid}
+                    If Not strTempName Is Nothing Then File.Delete(System.IO.Path.Combine(System.IO.Path.GetTempPath, strTempName & ".tmp"))
+                Next
+                Directory.Delete(tempFolder, True)
+            Catch ex As Exception
+
+            End Try
 
             strMessage = "Link grid successfully generated!"
 
