@@ -174,12 +174,15 @@ Partial Public Class ArcHydroOp
             system_start_time = DateTime.Now.Ticks
             params = New VarArrayClass()
             params.Add(tempGDB + "dpsetnullgr")
-            ' Path.GetTempFileName also creates an empty file on disk. Only its base name is used
-            ' here, to get a unique feature class name.
-            tempFCName = Path.GetFileNameWithoutExtension(Path.GetTempFileName)
+            ' Path.GetTempFileName also creates an empty file on disk, which is deleted at once.
+            ' Only its base name is used here, to get a unique feature class name.
+            Dim tempFilePath As String = Path.GetTempFileName
+            tempFCName = Path.GetFileNameWithoutExtension(tempFilePath)
+            File.Delete(tempFilePath)
             tempFullFCPath = podscWorkspace.PathName & "\" & tempFCName
             params.Add(tempFullFCPath)
             gp.Execute("RasterToPoint_conversion", params, trackcancel)
+            pDs = CType(gpUtilities3.OpenFeatureClassFromString(tempFullFCPath), IDataset)
 
             If messages IsNot Nothing Then
                 messages.AddMessage("RasterToPoint completed. " + "(Elapsed Time: " + ApConfigBasic.GetDSMsg(system_start_time, -1, 10000000, "0.0", "s") + ")")
@@ -188,7 +191,6 @@ Partial Public Class ArcHydroOp
             'Step 5: copy features to drainage point fc
             system_start_time = DateTime.Now.Ticks
             params = New VarArrayClass()
-            overwriteOutputFlag = gp.OverwriteOutput
             gp.OverwriteOutput = True
             params.Add(podscWorkspace.PathName & "\" & tempFCName)
             params.Add(gpDrainagePoint.FullDataPathFC)
@@ -272,6 +274,7 @@ Partial Public Class ArcHydroOp
                     End If
                     ' The cancel text is also the function's return value.
                     exMessage = "Operation cancelled by the user!"
+                    gpUtilities3.CleanupEditSession(True)
                     Return exMessage
                 End If
 
