@@ -147,17 +147,16 @@ Partial Public Class ArcHydroOp
             Dim endDateinOADouble As Double = endDateOa.ToOADate
             ' Source rows are matched on the OLE Automation date number, so the comparison does
             ' not depend on the workspace's date literal syntax.
-            paramQueryFilterStrSource = varidField.Name & " = " & sourceTSTypeID & " AND " & tstimeDProw.Name & " >= " & startDateInOADouble & " AND " & tstimeDProw.Name & " <= " & endDateinOADouble
+            paramQueryFilterStrSource = varidField.Name & " = " & sourceTSTypeID & " AND " & tstimeDProw.Name & " >= " & startDateInOADouble.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND " & tstimeDProw.Name & " <= " & endDateinOADouble.ToString(System.Globalization.CultureInfo.InvariantCulture)
             ' Target rows are matched on TSTIME itself. A file geodatabase needs date '...', a
             ' personal (.mdb) geodatabase needs #...#, and other workspaces get a quoted string.
             If targetwkspace.PathName.ToLower.EndsWith(".gdb") Then
-                ' The filter uses the source table's VARID and TSTIME column names, so the target
-                ' table must use the same names.
-                paramQueryFilterStrTarget = varidField.Name & " = " & targetTSTypeID & " AND " & tstimeField.Name & " >= date '" & startDate & "' AND " & tstimeField.Name & " <= date '" & endDate & "'"
+                ' The filter uses the target table's own VARID and TSTIME column names.
+                paramQueryFilterStrTarget = varidTSTField.Name & " = " & targetTSTypeID & " AND " & tstimeTSTField.Name & " >= date '" & startDate & "' AND " & tstimeTSTField.Name & " <= date '" & endDate & "'"
             ElseIf targetwkspace.PathName.ToLower.EndsWith(".mdb") Then
-                paramQueryFilterStrTarget = varidField.Name & " = " & targetTSTypeID & " AND " & tstimeField.Name & " >= #" & startDate & "# AND " & tstimeField.Name & " <= #" & endDate & "#"
+                paramQueryFilterStrTarget = varidTSTField.Name & " = " & targetTSTypeID & " AND " & tstimeTSTField.Name & " >= #" & startDate & "# AND " & tstimeTSTField.Name & " <= #" & endDate & "#"
             Else
-                paramQueryFilterStrTarget = varidField.Name & " = " & targetTSTypeID & " AND " & tstimeField.Name & " >= '" & startDate & "' AND " & tstimeField.Name & " <= '" & endDate & "'"
+                paramQueryFilterStrTarget = varidTSTField.Name & " = " & targetTSTypeID & " AND " & tstimeTSTField.Name & " >= '" & startDate & "' AND " & tstimeTSTField.Name & " <= '" & endDate & "'"
             End If
 
             ' Only the features selected in the layer are processed. With no selection, a snapshot
@@ -305,6 +304,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then 'Use trackcancel to allow escape
                     If trackcancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        pUnitGP.CleanupEditSession(True)
                         Return exMessage
                     End If
                 End If
@@ -320,6 +320,7 @@ Partial Public Class ArcHydroOp
                 Try
                     targettsTbl.DeleteSearchedRows(pQFilterDeleteTarget)
                 Catch
+                    Throw
                 End Try
                 If Not pQFilterDeleteTarget Is Nothing Then
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(pQFilterDeleteTarget)
