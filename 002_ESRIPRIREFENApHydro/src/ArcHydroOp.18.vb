@@ -48,6 +48,7 @@ Partial Public Class ArcHydroOp
         Dim strSnapRaster As String = Nothing
         Dim expandZones(0) As Integer
         Dim expandZonesObj As Object
+        Dim editUtil As IGPUtilities2 = Nothing
 
         Try
 
@@ -129,9 +130,12 @@ Partial Public Class ArcHydroOp
                         Dim pFeature As IFeature = selLine.NextFeature
                         ' Only the base name of the temp file is used, as a unique feature class
                         ' name.
-                        Dim lineTemp As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                        Dim tempFilePath As String = System.IO.Path.GetTempFileName
+                        System.IO.File.Delete(tempFilePath)
+                        Dim lineTemp As String = System.IO.Path.GetFileNameWithoutExtension(tempFilePath)
                         pFCT = GDBHelper.CreateFeatureClassGP(wspImdFile.PathName, lineTemp, esriGeometryType.esriGeometryPolygon, exMessage, "", "DISABLED", "DISABLED", projSR, False)
                         gpUtil.SetupEditSession(CType(pFCT, IClass))
+                        editUtil = gpUtil
                         ' Ticks are 100 ns units, so the 10000000 divisor passed below reports
                         ' seconds.
                         Dim lngStart As Long = Date.Now.Ticks
@@ -159,6 +163,7 @@ Partial Public Class ArcHydroOp
                         End If
 
                         gpUtil.CleanupEditSession(False)
+                        editUtil = Nothing
                         If Not messages Is Nothing Then messages.AddMessage("Buffering inner walls completed, dt= " & ApConfigBasic.GetDSMsg(lngStart, -1L, 10000000L, "0", "s") & ".")
                     End If
 
@@ -193,13 +198,16 @@ Partial Public Class ArcHydroOp
                 ' buffered. Only the boundary is raised, not the interior.
                 If pFClass.ShapeType = esriGeometryType.esriGeometryPolygon Then
                     Dim pFCT2 As IFeatureClass
-                    Dim lineTemp As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
-                    If extBuff > 0 Then
+                    Dim tempFilePath As String = System.IO.Path.GetTempFileName
+                    System.IO.File.Delete(tempFilePath)
+                    Dim lineTemp As String = System.IO.Path.GetFileNameWithoutExtension(tempFilePath)
+                    If intWallBuffer > 0 Then
                         pFCT2 = GDBHelper.CreateFeatureClassGP(wspImdFile.PathName, lineTemp, esriGeometryType.esriGeometryPolygon, exMessage, "", "DISABLED", "DISABLED", projSR, False)
                     Else
                         pFCT2 = GDBHelper.CreateFeatureClassGP(wspImdFile.PathName, lineTemp, esriGeometryType.esriGeometryPolyline, exMessage, "", "DISABLED", "DISABLED", projSR, False)
                     End If
                     gpUtil.SetupEditSession(CType(pFCT2, IClass))
+                    editUtil = gpUtil
                     Dim pFeature As IFeature = selLine.NextFeature
                     Dim tPG As ITopologicalOperator
                     While Not pFeature Is Nothing
@@ -218,10 +226,15 @@ Partial Public Class ArcHydroOp
                         ' remaining features still form walls.
                         Try
                             tPG.Simplify()
-                            pbFeature.Shape = tPG.Buffer(intWallBuffer)
+                            If intWallBuffer > 0 Then
+                                pbFeature.Shape = tPG.Buffer(intWallBuffer)
+                            Else
+                                pbFeature.Shape = CType(pgeom, IGeometry)
+                            End If
                             pbFeature.Store()
                         Catch ex As Exception
                             Dim errMsg As String = ex.Message & " oid " & pFeature.OID
+                            If Not messages Is Nothing Then messages.AddWarning(errMsg)
                         End Try
                         If Not tPG Is Nothing Then
                             Marshal.ReleaseComObject(tPG)
@@ -236,6 +249,7 @@ Partial Public Class ArcHydroOp
                         selLine = Nothing
                     End If
                     gpUtil.CleanupEditSession(False)
+                    editUtil = Nothing
 
                     dAresArray = New VarArray
                     dAresArray.Add(pFCT2)
@@ -427,12 +441,15 @@ Partial Public Class ArcHydroOp
                 If extBuff > 0 Then
                     Dim pFeatureBL As IFeature = selBreach.NextFeature
                     Dim pFCBL As IFeatureClass
-                    Dim lineTemp As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                    Dim tempFilePath As String = System.IO.Path.GetTempFileName
+                    System.IO.File.Delete(tempFilePath)
+                    Dim lineTemp As String = System.IO.Path.GetFileNameWithoutExtension(tempFilePath)
                     ' projSR was last set by the outer wall layer if present, otherwise by the
                     ' inner wall layer. It is always set here because this branch needs one of
                     ' them.
                     pFCBL = GDBHelper.CreateFeatureClassGP(wspImdFile.PathName, lineTemp, esriGeometryType.esriGeometryPolygon, exMessage, "", "DISABLED", "DISABLED", projSR, False)
                     gpUtil.SetupEditSession(CType(pFCBL, IClass))
+                    editUtil = gpUtil
                     While Not pFeatureBL Is Nothing
                         If Not trackcancel Is Nothing Then
                             If trackcancel.Continue() = False Then
@@ -453,6 +470,7 @@ Partial Public Class ArcHydroOp
                         selBreach = Nothing
                     End If
                     gpUtil.CleanupEditSession(False)
+                    editUtil = Nothing
                     dAresArray = New VarArray
                     ' A path is passed rather than the class object. The backslash is needed
                     ' because lineTemp is a bare name inside the file geodatabase.
@@ -533,6 +551,10 @@ Partial Public Class ArcHydroOp
 
         Finally
 
+            If Not editUtil Is Nothing Then
+                editUtil.CleanupEditSession(False)
+                editUtil = Nothing
+            End If
             If Not (lyrExtent Is Nothing) Then
                 lyrExtent.Reset()
             End If
