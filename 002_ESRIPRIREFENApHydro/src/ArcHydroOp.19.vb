@@ -219,7 +219,8 @@ Partial Public Class ArcHydroOp
 
             'delete all drainage boundary lines that may already exist for the selected sub-basins
             If pTable.RowCount(Nothing) > 0 Then
-                Dim pEnumIDs As IEnumIDs = pFeatureSelection.SelectionSet.IDs
+                Dim pEnumIDs As IEnumIDs = If(bUseSelectedSet, pFeatureSelection.SelectionSet.IDs, _
+                    pFeatureClass.Select(Nothing, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionNormal, CType(pFeatureClass, IDataset).Workspace).IDs)
                 pEnumIDs.Reset()
                 Dim currentOID As Integer = pEnumIDs.Next
                 Dim nDrainageHydroID As Integer
@@ -685,6 +686,8 @@ Partial Public Class ArcHydroOp
                 valueID1 = -1
                 valueID2 = -1
                 valueIspitted = 0
+                selHashTable_int = Nothing
+                selHashTable_int2 = Nothing
 
                 If Not IsDBNull(valueLeftFID) Then
                     If CType(valueLeftFID, Integer) <> -1 Then
