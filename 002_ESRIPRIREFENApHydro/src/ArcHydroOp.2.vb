@@ -204,7 +204,9 @@ Partial Public Class ArcHydroOp
             outputCopyName = inputDS.BrowseName & "_copy"
             ' A unique temp-file name is used so concurrent or repeated runs do not collide in the
             ' input workspace. This copy is deleted again near the end.
-            outputCopyName = System.IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+            Dim tempFileName As String = IO.Path.GetTempFileName()
+            outputCopyName = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
+            IO.File.Delete(tempFileName)
             argArray = New VarArray
             argArray.Add(inputFullName & "\" & inputDS.BrowseName)
             argArray.Add(inputDS.Workspace.PathName & "\" & outputCopyName)
@@ -229,9 +231,9 @@ Partial Public Class ArcHydroOp
             ' Self-join on the node fields: one row for each upstream segment whose ToNode equals
             ' a downstream segment's FromNode, so a segment that splits into two branches gives
             ' two rows. Downstream rows with both nodes zero never match.
-            argArray.Add(inputDS.BrowseName & "." & toNodeFieldName & " = " & outputCopyName & ".FROM_NODE AND " & _
-                         "(" & outputCopyName & ".FROM_NODE <> 0 OR " & _
-                         outputCopyName & ".TO_NODE <> 0)")
+            argArray.Add(inputDS.BrowseName & "." & toNodeFieldName & " = " & outputCopyName & "." & fromNodeFieldName & " AND " & _
+                         "(" & outputCopyName & "." & fromNodeFieldName & " <> 0 OR " & _
+                         outputCopyName & "." & toNodeFieldName & " <> 0)")
             geoProc.Execute("MakeQueryTable_management", argArray, Nothing)
 
 
