@@ -221,7 +221,6 @@ Partial Public Class ArcHydroOp
         ' Reference time for the dt values. GetDSMsg divides tick differences by 10000000, the
         ' number of 100-nanosecond ticks in a second.
         Dim beginTicks As Long = DateTime.Now.Ticks
-        FishNetRowColumnCountDivider = 400
         Dim startTicks As Long
         Dim pCostModifiedFDGridCreated As Boolean
         Dim flowDirModifiedGrid As String
@@ -230,6 +229,7 @@ Partial Public Class ArcHydroOp
         Dim costPathGrid As String
         Dim snapPointGrid As String
         Dim costPathLinkGrid As String
+        Dim tempFiles As New List(Of String)
 
         Try
             pCostModifiedFDGridCreated = False
@@ -385,7 +385,8 @@ Partial Public Class ArcHydroOp
 
             ' The temporary file name only supplies a unique base name. GetTempFileName also
             ' creates an empty file in the temp folder.
-            fileFolder = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+            tempFiles.Add(System.IO.Path.GetTempFileName())
+            fileFolder = System.IO.Path.GetFileNameWithoutExtension(tempFiles(tempFiles.Count - 1))
             SpatialRefObj = CType(drainageAreaFeatureClass, IGeoDataset).SpatialReference
 
             If CType(pApUtilsG.GetDatasetByName(0, "", "", fileFolder, esriDatasetType.esriDTFeatureDataset, projectWorkspace), IFeatureDataset) Is Nothing Then
@@ -562,7 +563,8 @@ Partial Public Class ArcHydroOp
 
                 ' Each iteration creates snap point and path point classes under new unique
                 ' names.
-                snappointFCName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                tempFiles.Add(System.IO.Path.GetTempFileName())
+                snappointFCName = System.IO.Path.GetFileNameWithoutExtension(tempFiles(tempFiles.Count - 1))
                 SnappointPts = GDBHelper.CreateFeatureClassGP(projectWorkspace.PathName, snappointFCName, esriGeometryType.esriGeometryPoint, exMessage, "", "DISABLED", "DISABLED", junctionGeoDataset.SpatialReference, False)
 
                 snapPathDir = projectWorkspace.PathName & "\" & snappointFCName
@@ -576,7 +578,8 @@ Partial Public Class ArcHydroOp
                 snapPointIsPittedIdx = SnappointPts.FindField("ISPITTED")
                 snapPointJunctionIDIdx = SnappointPts.FindField("JUNCTIONID")
 
-                pathFCName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                tempFiles.Add(System.IO.Path.GetTempFileName())
+                pathFCName = System.IO.Path.GetFileNameWithoutExtension(tempFiles(tempFiles.Count - 1))
                 pathFC = GDBHelper.CreateFeatureClassGP(projectWorkspace.PathName, pathFCName, esriGeometryType.esriGeometryPoint, exMessage, "", "DISABLED", "DISABLED", junctionGeoDataset.SpatialReference, False)
                 pathFCNamePath = projectWorkspace.PathName & "\" & pathFCName
                 GDBHelper.AddFieldToObjectClass(pathFCNamePath, "FEATUREID", "LONG", exMessage, False)
@@ -963,7 +966,7 @@ Partial Public Class ArcHydroOp
                                             hydroJunctionFeatureBuffer.Value(elevationIdx) = System.DBNull.Value
                                             hydroJunctionFeatureBuffer.Value(nextDownIDIdx) = -1
                                             hydroJunctionFeatureCursor.InsertFeature(hydroJunctionFeatureBuffer)
-                                            dictSP.Add(sPt, CInt(featureID1Value))
+                                            dictSP.Add(sPt, CInt(featureID2Value))
                                         End If
                                     End If
 
@@ -1457,9 +1460,9 @@ Partial Public Class ArcHydroOp
                     queryFilter = New QueryFilterClass()
                     queryFilter.WhereClause = boundaryLayer.Fields.GetApFieldByTagName("ISINCLUDED").Name & " = 1 AND (" & boundaryLayer.Fields.GetApFieldByTagName("ISDONE").Name & " = 0 OR " & boundaryLayer.Fields.GetApFieldByTagName("ISDONE").Name & " is null)"
                     queryFilter.WhereClause = queryFilter.WhereClause & " AND (" & boundaryLayer.Fields.GetApFieldByTagName("HYDROID").Name & " is not null)"
-                    If queryFilter IsNot Nothing Then
-                        Marshal.ReleaseComObject(queryFilter)
-                        queryFilter = Nothing
+                    If featureCursor IsNot Nothing Then
+                        Marshal.ReleaseComObject(featureCursor)
+                        featureCursor = Nothing
                     End If
 
                     ' Reopens an update cursor over the same source the first pass used (the
@@ -1617,6 +1620,7 @@ Partial Public Class ArcHydroOp
                                     ' snap point is used. If none does, the cursor runs out,
                                     ' pathFeature ends as Nothing, and no edge is written for
                                     ' this snap point.
+                                    pathFeature = Nothing
                                     If pathCount > 1 Then
                                         isFound = False
                                         While Not isFound
@@ -2083,6 +2087,18 @@ Partial Public Class ArcHydroOp
                 Marshal.ReleaseComObject(hydroJunctionFeatureCursor)
                 hydroJunctionFeatureCursor = Nothing
             End If
+            If snapPointFeatureCursor IsNot Nothing Then
+                Marshal.ReleaseComObject(snapPointFeatureCursor)
+                snapPointFeatureCursor = Nothing
+            End If
+            If pathFeatureCursor IsNot Nothing Then
+                Marshal.ReleaseComObject(pathFeatureCursor)
+                pathFeatureCursor = Nothing
+            End If
+            If boundaryLineFeatureCursor IsNot Nothing Then
+                Marshal.ReleaseComObject(boundaryLineFeatureCursor)
+                boundaryLineFeatureCursor = Nothing
+            End If
             If drawatFeatureSelectionSet IsNot Nothing Then
                 Marshal.ReleaseComObject(drawatFeatureSelectionSet)
                 drawatFeatureSelectionSet = Nothing
@@ -2246,6 +2262,12 @@ Partial Public Class ArcHydroOp
                 Marshal.ReleaseComObject(pSptialReference)
                 pSptialReference = Nothing
             End If
+            For Each tempFile As String In tempFiles
+                Try
+                    System.IO.File.Delete(tempFile)
+                Catch ex As Exception
+                End Try
+            Next
             ' Lets pending window messages run and collects the remaining COM wrappers before
             ' returning.
             Application.DoEvents()
