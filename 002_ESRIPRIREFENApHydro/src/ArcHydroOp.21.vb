@@ -145,6 +145,7 @@ Partial Public Class ArcHydroOp
       Do Until pFeature Is Nothing
         If Not trackcancel Is Nothing Then
           If Not trackcancel.Continue Then
+            pGPUtilities.CleanupEditSession(True)
             exMessage = "Operation cancelled by the user!"
             Return exMessage
           End If
