@@ -96,7 +96,7 @@ Partial Public Class ArcHydroOp
             sFeatureOIDs = sFeatureOIDs & ")"
             ' With overwrite, the features' old rows are deleted before insertion; otherwise new
             ' rows are added next to any existing ones.
-            If overwrite Then
+            If overwrite AndAlso sFeatureOIDs <> ")" Then
                 '------------------------------------------------------------------
                 IQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                 IQueryFilter.WhereClause = pTBLFieldFEATUREID.Name & " in " & sFeatureOIDs
@@ -105,6 +105,8 @@ Partial Public Class ArcHydroOp
                         pTable.DeleteSearchedRows(IQueryFilter)
                     End If
                 Catch ex As Exception
+                    exMessage = ex.ToString
+                    Return exMessage
                 End Try
                 If Not IQueryFilter Is Nothing Then
                     Marshal.ReleaseComObject(IQueryFilter)
@@ -141,6 +143,10 @@ Partial Public Class ArcHydroOp
             ITableBufferCursor = pTable.Insert(True)
             Dim pTableRowBuffer As IRowBuffer = pTable.CreateRowBuffer()
 
+            If Not fCursor Is Nothing Then
+                Marshal.ReleaseComObject(fCursor)
+                fCursor = Nothing
+            End If
             pSelectionSet.Search(Nothing, False, fCursor)
             iCounter = 0
             Dim pRow As IFeature = fCursor.NextFeature()
@@ -148,6 +154,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If (Not trackcancel.Continue()) Then
                         exMessage = "Operation cancelled by the user!"
+                        gpUtilities.CleanupEditSession(False)
                         Return exMessage
                     End If
                 End If
@@ -540,8 +547,8 @@ ErrHandler:
                 exMessage = ""
             Else
                 exMessage = GDBHelper.ReturnGPMessages(gpResult)
-                messages.AddError(2, exMessage)
-                Exit Function
+                If Not messages Is Nothing Then messages.AddError(2, exMessage)
+                Return exMessage
             End If
 
             '--------------------------------------------------------------------------
@@ -556,7 +563,7 @@ ErrHandler:
             GDBHelper.AccordionInterpolateZ(pFeatureClassDA, pLineFCSmth, pCatFieldHydroID.Name, pCatFieldHydroID.Name, trackcancel, exMessage)
 
             If exMessage <> "" Then
-                messages.AddError(2, exMessage)
+                If Not messages Is Nothing Then messages.AddError(2, exMessage)
                 Return exMessage
             End If
 
@@ -564,7 +571,7 @@ ErrHandler:
             pVariantArray = New VarArrayClass
             pVariantArray.Add(pApLayerDrainageBoundarySmooth.FullDataPathFC)
             pVariantArray.Add(pCatFieldFEATUREID.Name)
-            pVariantArray.Add("!HYDROID!")
+            pVariantArray.Add("!" & pCatFieldHydroID.Name & "!")
             pVariantArray.Add("PYTHON")
             ' Must run before DeleteField, because the expression reads HYDROID, which is deleted
             ' next.
@@ -574,7 +581,7 @@ ErrHandler:
             pVariantArray.Add(pApLayerDrainageBoundarySmooth.FullDataPathFC)
             ' Removes HYDROID, which has been copied into FEATUREID, along with IsIncluded and
             ' IsDone.
-            pVariantArray.Add("HYDROID;IsIncluded;IsDone")
+            pVariantArray.Add(pCatFieldHydroID.Name & ";IsIncluded;IsDone")
             gpProcessor.Execute("DeleteField_management", pVariantArray, trackcancel)
 
             Return "Drainage Boundary Smoothing completed successfully!"
