@@ -294,7 +294,11 @@ Partial Public Class ArcHydroOp
             ' Barrier edges are those whose hydraulic type is not a connection key. IS NULL is
             ' needed because NOT IN never matches a null value in SQL. Downstream traces with this
             ' barrier therefore only pass along structure edges.
-            edgeQueryFilter.WhereClause = edgeHydraulicTypeField.Name & " NOT IN " & keyEdgeID & " OR " & edgeHydraulicTypeField.Name & " IS NULL"
+            If keyEdgeID = "" Then
+                edgeQueryFilter.WhereClause = ""
+            Else
+                edgeQueryFilter.WhereClause = edgeHydraulicTypeField.Name & " NOT IN " & keyEdgeID & " OR " & edgeHydraulicTypeField.Name & " IS NULL"
+            End If
             Dim excludeEIDSelection As ISelectionSet = edgeFeatureClass.Select(edgeQueryFilter, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionNormal, Nothing)
 
             Dim ClassID1 As Integer = edgeFeatureClass.FeatureClassID
@@ -314,7 +318,11 @@ Partial Public Class ArcHydroOp
             edgeQueryFilter = New QueryFilter
             ' The opposite set: structure edges act as barriers, so traces with this barrier only
             ' pass along non-structure edges.
-            edgeQueryFilter.WhereClause = edgeHydraulicTypeField.Name & " IN " & keyEdgeID
+            If keyEdgeID = "" Then
+                edgeQueryFilter.WhereClause = edgeHydraulicTypeField.Name & " IS NULL AND " & edgeHydraulicTypeField.Name & " IS NOT NULL"
+            Else
+                edgeQueryFilter.WhereClause = edgeHydraulicTypeField.Name & " IN " & keyEdgeID
+            End If
             Dim includeEIDSelection As ISelectionSet = edgeFeatureClass.Select(edgeQueryFilter, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionNormal, Nothing)
 
             ClassID1 = edgeFeatureClass.FeatureClassID
@@ -346,6 +354,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtilities.CleanupEditSession(True)
                         Return exMessage
                     End If
                 End If
@@ -364,6 +373,7 @@ Partial Public Class ArcHydroOp
                     If Not messages Is Nothing Then
                         messages.AddWarning(exMessage)
                     End If
+                    pGPUtilities.CleanupEditSession(True)
                     Return exMessage
                 End If
 
@@ -907,8 +917,8 @@ Partial Public Class ArcHydroOp
             queryFilter = New QueryFilter
             ' New edges are the rows without a HydroID, so this pass must run before
             ' AssignHydroID. Any older edge that still has no HydroID is also included. The field
-            ' tag name is used as the column name here.
-            queryFilter.WhereClause = edgeHydroIDField.TagName & " is null"
+            ' name from the layer is used as the column name here.
+            queryFilter.WhereClause = edgeHydroIDField.Name & " is null"
             edgeSearchCursor = edgeFeatureClass.Search(queryFilter, False)
             edgePointObj = edgeSearchCursor.NextFeature
 
