@@ -226,12 +226,16 @@ Partial Public Class ArcHydroOp
             pFeat = featureCursor.NextFeature()
 
             ' All writes through the update cursor happen inside this edit session. It is cleaned
-            ' up with False on success and with True when an exception is caught.
+            ' up with False on success and with True on cancel or when an exception is caught.
             pGPUtil2.SetupEditSession(pSinkFClass)
             Do Until pFeat Is Nothing
                 ' Cancel is checked once per feature, before that feature is queried.
                 If (Not trackcancel Is Nothing) AndAlso Not trackcancel.Continue Then
                     exMessage = "Operation cancelled by the user!"
+                    If Not pStepPro Is Nothing Then
+                        pStepPro.Hide()
+                    End If
+                    pGPUtil2.CleanupEditSession(True)
                     Return exMessage
                 End If
                 hepCursor = GDBHelper.SpatialQuery(pHEPFClass, pFeat.ShapeCopy, esriSpatialRelEnum.esriSpatialRelContains, count, exMessage)
@@ -410,7 +414,7 @@ Partial Public Class ArcHydroOp
                 messages.AddMessage("IdentifyLowestJunctionOnBoundary Elapsed Time: " & ApConfigBasic.GetDSMsg(stTicks, -1L, 1000 * 10000, "0", "s"))
             End If
 
-            If bSuccess = False AndAlso messages IsNot Nothing Then
+            If bSuccess = False Then
                 Return exMessage
             End If
 
@@ -443,7 +447,7 @@ Partial Public Class ArcHydroOp
 
             ' With no lowest junctions there are no edges to merge, so the link step is skipped.
             If rowCountTempHyJFC = 0 Then
-                Return True
+                Return "No lowest junctions identified along the boundaries; no preferential links defined."
             End If
 
             If (Not messages Is Nothing) Then
@@ -458,7 +462,7 @@ Partial Public Class ArcHydroOp
             If (Not messages Is Nothing) Then
                 messages.AddMessage("MergeEdgesConnectedAtLowestJunction Elapsed Time: " & ApConfigBasic.GetDSMsg(stTicks, -1L, 1000 * 10000, "0", "s"))
             End If
-            If bSuccess = False AndAlso messages IsNot Nothing Then
+            If bSuccess = False Then
                 Return exMessage
             End If
             Return "Defining overland preferential node link schema completed successfully!"
