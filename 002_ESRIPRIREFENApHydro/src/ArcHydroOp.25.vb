@@ -1482,7 +1482,7 @@ Partial Public Class ArcHydroOp
                 vArray = New VarArrayClass
                 vArray.Add("edgeconnToDuplicates_View")
                 vArray.Add("NEW_SELECTION")
-                vArray.Add("edgelowjct_spj_" + hydroJunctionLayer.Name + "_HydroID IS NOT NULL")
+                vArray.Add("edgelowjct_spj_" + hydroJunctionLayer.Name + "_HydroID IS NULL")
                 gpTemp.Execute("SelectLayerByAttribute_management", vArray, trackcancel)
 
                 If Not messages Is Nothing Then
