@@ -292,6 +292,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        gpUtilities3.CleanupEditSession(True)
                         ' The cancel message is returned as the result.
                         Return exMessage
                     End If
@@ -523,8 +524,8 @@ Partial Public Class ArcHydroOp
                                                 End If
                                             End If
 
-                                            If Math.Round(dMeasure, 6) = Math.Round(pCurve.Length, 6) Then
-                                                If messages IsNot Nothing Then messages.AddWarning("Curve reversed " & CObj(pCurve).oid & " when checking for location of lowest hydrojunction at from point.")
+                                            If Math.Round(dMeasure, 6) = 1 Then
+                                                If messages IsNot Nothing Then messages.AddWarning("Curve reversed " & pRFeature2.OID & " when checking for location of lowest hydrojunction at from point.")
                                             End If
                                         End If
                                     Next lDOID
@@ -582,7 +583,7 @@ Partial Public Class ArcHydroOp
                                             bFirstVertex = False
                                             If dMeasure = 0 Then
                                                 bFirstVertex = True
-                                            ElseIf Math.Round(dMeasure, 6) = Math.Round(pCurve2.Length) Then
+                                            ElseIf Math.Round(dMeasure, 6) = 1 Then
                                                 bFirstVertex = True
                                             End If
 
