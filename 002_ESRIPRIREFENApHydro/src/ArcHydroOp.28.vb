@@ -274,6 +274,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtil.CleanupEditSession(True)
                         ' Cancellation is checked once per junction. The Finally block still
                         ' releases any open cursors.
                         Return exMessage
@@ -381,6 +382,10 @@ Partial Public Class ArcHydroOp
                                     End If
 
                                     If strDanglePointType <> "" Then
+                                        If Not pIntersectingCatchmentCursor Is Nothing Then
+                                            Marshal.ReleaseComObject(pIntersectingCatchmentCursor)
+                                            pIntersectingCatchmentCursor = Nothing
+                                        End If
                                         pIntersectingCatchmentCursor = GDBHelper.SpatialQuery(pFtCls_Catchment, pStructFeature.ShapeCopy, esriSpatialRelEnum.esriSpatialRelIntersects, lNOIntersectingCatchment, exMessage)
                                         If lNOIntersectingCatchment > 1 Then
                                             If Not messages Is Nothing Then
@@ -413,6 +418,10 @@ Partial Public Class ArcHydroOp
                             Else
                                 'Determine the upstream and downstream catchments
                                 pNodeFromPoint = CType(pHydroJunctionFeature.ShapeCopy, ITopologicalOperator).Buffer(dEdgeBufferRatio)
+                                If Not pIntersectingCatchmentCursor Is Nothing Then
+                                    Marshal.ReleaseComObject(pIntersectingCatchmentCursor)
+                                    pIntersectingCatchmentCursor = Nothing
+                                End If
                                 pIntersectingCatchmentCursor = GDBHelper.SpatialQuery(pFtCls_Catchment, pNodeFromPoint, esriSpatialRelEnum.esriSpatialRelIntersects, lNOIntersectingCatchment, exMessage)
                                 pCatchment = pIntersectingCatchmentCursor.NextFeature
                                 If lNOIntersectingCatchment > 2 Then
@@ -551,9 +560,13 @@ Partial Public Class ArcHydroOp
                                     Dim pFromPoint As IPoint = pPolyline.ToPoint
 
                                     'Find the node sitting at the location
+                                    If Not pIntersectingCatchmentCursor Is Nothing Then
+                                        Marshal.ReleaseComObject(pIntersectingCatchmentCursor)
+                                        pIntersectingCatchmentCursor = Nothing
+                                    End If
                                     pIntersectingCatchmentCursor = GDBHelper.SpatialQuery(pFtCls_Catchment, pFromPoint, esriSpatialRelEnum.esriSpatialRelIntersects, lNOIntersectingCatchment, exMessage)
                                     pCatchment = pIntersectingCatchmentCursor.NextFeature
-                                    If Not IsDBNull(pCatchment.Value(pApField_Catchment_HydroID.index)) Then
+                                    If Not pCatchment Is Nothing AndAlso Not IsDBNull(pCatchment.Value(pApField_Catchment_HydroID.index)) Then
                                         lSinkCatchment = CLng(pCatchment.Value(pApField_Catchment_HydroID.index))
                                         pQueryFilter = New QueryFilter
                                         pQueryFilter.WhereClause = pApField_PfLink_Node_Drain_HydroID.Name & " = " & CStr(lSinkCatchment)
@@ -573,7 +586,7 @@ Partial Public Class ArcHydroOp
                                         ' HydroID of the first SinkPoint within dEdgeBufferRatio
                                         ' of the edge end. If no sink point is found, no node is
                                         ' made.
-                                        If lNumPFNodes = 0 Then
+                                        If lNumPFNodes = 0 AndAlso Not hashExist.ContainsKey(lSinkCatchment) Then
                                             pNodeFromPoint = CType(pFromPoint, ITopologicalOperator).Buffer(dEdgeBufferRatio)
                                             pISpatialFilter = New SpatialFilter
                                             pISpatialFilter.Geometry = pNodeFromPoint
@@ -592,6 +605,7 @@ Partial Public Class ArcHydroOp
                                                 pPfNodeFeatureBuf.Value(pApField_PfLink_Node_Sink_HydroID.index) = pSinkPointFeature.Value(pApField_SinkPoint_HydroID.index)
                                                 pPfNodeFeatureBuf.Value(pApField_PfLink_Node_Drain_HydroID.index) = lSinkCatchment
                                                 pPfLink_NodeFtrCur.InsertFeature(pPfNodeFeatureBuf)
+                                                hashExist(lSinkCatchment) = True
                                             End If
                                         End If
                                     End If
@@ -599,7 +613,7 @@ Partial Public Class ArcHydroOp
                                     ' Maps catchment HydroID to catchment OID; the first OID seen
                                     ' wins. The second pass uses it to fetch the catchment polygon
                                     ' for the from-node and to-node search.
-                                    If Not hashSinkDrainInfo.ContainsKey(lSinkCatchment) Then
+                                    If Not pCatchment Is Nothing AndAlso Not hashSinkDrainInfo.ContainsKey(lSinkCatchment) Then
                                         hashSinkDrainInfo.Add(lSinkCatchment, pCatchment.OID)
                                     End If
 
@@ -610,11 +624,11 @@ Partial Public Class ArcHydroOp
                                     ' stored edge geometry is untouched because pPolyline is a
                                     ' ShapeCopy. If the upstream and downstream IDs are equal, the
                                     ' upstream branch wins.
-                                    If lSinkCatchment = lUpstreamCatchment Then
+                                    If Not pCatchment Is Nothing AndAlso lSinkCatchment = lUpstreamCatchment Then
                                         pPolyline.ReverseOrientation()
                                         pIntersectingEdgeFeature.Value(pApField_HydroEdge_FlowDir.index) = 2
                                         pIntersectingEdgeCursor.UpdateFeature(pIntersectingEdgeFeature)
-                                    ElseIf lSinkCatchment = lDownstreamCatchment Then
+                                    ElseIf Not pCatchment Is Nothing AndAlso lSinkCatchment = lDownstreamCatchment Then
                                         pIntersectingEdgeFeature.Value(pApField_HydroEdge_FlowDir.index) = 1
                                         pIntersectingEdgeCursor.UpdateFeature(pIntersectingEdgeFeature)
                                     End If
@@ -636,6 +650,12 @@ Partial Public Class ArcHydroOp
                                 End If
                                 pIntersectingEdgeFeature = pIntersectingEdgeCursor.NextFeature
                             End While
+
+                            If Not pIntersectingEdgeCursor Is Nothing Then
+                                pIntersectingEdgeCursor.Flush()
+                                Marshal.ReleaseComObject(pIntersectingEdgeCursor)
+                                pIntersectingEdgeCursor = Nothing
+                            End If
 
                             'must have two edges
                             If lEdgeCount = 1 Then
@@ -814,6 +834,10 @@ Partial Public Class ArcHydroOp
 
                 ' The stored clause also matches any earlier link with the same catchment pair, so
                 ' such links get their FNID and TNID rewritten too.
+                If Not pPfLink_LineFtrCur Is Nothing Then
+                    Marshal.ReleaseComObject(pPfLink_LineFtrCur)
+                    pPfLink_LineFtrCur = Nothing
+                End If
                 pPfLink_LineFtrCur = pFtCls_PFLine.Update(pQueryFilter, False)
 
                 pPFLine_CurUpdateFeature = pPfLink_LineFtrCur.NextFeature
@@ -854,9 +878,12 @@ Partial Public Class ArcHydroOp
 
                         If Not pPfLink_NodeFtrCur Is Nothing Then
                             ' Only the first node returned is used.
-                            Dim varId As Object = pPfLink_NodeFtrCur.NextFeature.Value(pApField_PfLink_Node_HydroID.index)
-                            pPFLine_CurUpdateFeature.Value(pApField_PfLink_PfLine_From_HydroID.index) = varId
-                            pPfLink_LineFtrCur.UpdateFeature(pPFLine_CurUpdateFeature)
+                            Dim pNodeFeature As IFeature = pPfLink_NodeFtrCur.NextFeature
+                            If Not pNodeFeature Is Nothing Then
+                                Dim varId As Object = pNodeFeature.Value(pApField_PfLink_Node_HydroID.index)
+                                pPFLine_CurUpdateFeature.Value(pApField_PfLink_PfLine_From_HydroID.index) = varId
+                                pPfLink_LineFtrCur.UpdateFeature(pPFLine_CurUpdateFeature)
+                            End If
                         End If
 
                         If Not pPfLink_NodeFtrCur Is Nothing Then
@@ -885,9 +912,12 @@ Partial Public Class ArcHydroOp
                         End If
 
                         If Not pPfLink_NodeFtrCur Is Nothing Then
-                            Dim varId As Object = pPfLink_NodeFtrCur.NextFeature.Value(pApField_PfLink_Node_HydroID.index)
-                            pPFLine_CurUpdateFeature.Value(pApField_PfLink_PfLine_To_HydroID.index) = varId
-                            pPfLink_LineFtrCur.UpdateFeature(pPFLine_CurUpdateFeature)
+                            Dim pNodeFeature As IFeature = pPfLink_NodeFtrCur.NextFeature
+                            If Not pNodeFeature Is Nothing Then
+                                Dim varId As Object = pNodeFeature.Value(pApField_PfLink_Node_HydroID.index)
+                                pPFLine_CurUpdateFeature.Value(pApField_PfLink_PfLine_To_HydroID.index) = varId
+                                pPfLink_LineFtrCur.UpdateFeature(pPFLine_CurUpdateFeature)
+                            End If
                         End If
 
                         If Not pPfLink_NodeFtrCur Is Nothing Then
