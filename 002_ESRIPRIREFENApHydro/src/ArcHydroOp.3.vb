@@ -138,26 +138,25 @@ Partial Public Class ArcHydroOp
             'Flowsplit
             'create a flowsplit table if None exists
             If pFSTable Is Nothing Then
-                ' The default flowsplit table is "<workspace path>\<browse name>_FS". If it fails
+                ' The default flowsplit table is "<workspace path>\<alias name>_FS". If it fails
                 ' to open it stays Nothing, so it can be created below when bCreateFSTable is
                 ' True.
                 Try
-                    pFSTable = pGPUtil.OpenTableFromString(pWS.PathName & "\" & pDS.BrowseName & "_FS")
+                    pFSTable = pGPUtil.OpenTableFromString(pWS.PathName & "\" & pFCRiver.AliasName & "_FS")
                 Catch ex As Exception
                     pFSTable = Nothing
                 End Try
             End If
             If Not pFSTable Is Nothing Then
-                ' Old flowsplit rows are deleted only when messages is set. TypeOf on Nothing is
-                ' False, so without messages the existing rows stay and new ones are added to
-                ' them.
+                ' Old flowsplit rows are deleted before new ones are added. The table name is
+                ' returned only when messages is set.
                 If TypeOf messages Is IGPMessages Then
-                    flowsplitTableName = pWS.PathName & "\" & CType(pDS, IDataset).BrowseName & "_FS"
-
-                    pGPUtil.SetupEditSession(pFSTable)
-                    pFSTable.DeleteSearchedRows(Nothing)
-                    pGPUtil.CleanupEditSession(False)
+                    flowsplitTableName = pWS.PathName & "\" & pFCRiver.AliasName & "_FS"
                 End If
+
+                pGPUtil.SetupEditSession(pFSTable)
+                pFSTable.DeleteSearchedRows(Nothing)
+                pGPUtil.CleanupEditSession(False)
             End If
 
             If pFSTable Is Nothing Then
@@ -268,16 +267,15 @@ Partial Public Class ArcHydroOp
                     If iCounter Mod dUpdStep = 0 Then
                         If Not pStepProg Is Nothing Then
                             If iCounter Mod dUpdStep = 0 Then
-                                ' A cancel seen at a checkpoint skips only that row. The cursor
-                                ' keeps being read, so later rows are still updated.
+                                ' A cancel seen at a checkpoint ends the row loop.
                                 If Not trackcancel.Continue Then
-                                    messages.AddMessage("Cancelled by user...")
+                                    If Not messages Is Nothing Then messages.AddMessage("Cancelled by user...")
                                     pNextRow = pUpCursor.NextRow
-                                    Continue Do
+                                    Exit Do
                                 End If
                                 strMsg = iCounter & " of " & nNumFeatSel & ". dt=" & ApConfigBasic.GetDSMsg(ltimer2, -1, 10000000, "0.00", "s") & " " & System.DateTime.Now.ToString
                                 pStepProg.Message = "Processing " & strMsg
-                                messages.AddMessage(strMsg)
+                                If Not messages Is Nothing Then messages.AddMessage(strMsg)
                                 ltimer2 = System.DateTime.Now.Ticks
                             End If
                         End If
@@ -395,7 +393,7 @@ Partial Public Class ArcHydroOp
 
             sMsg = System.DateTime.Now.ToString
 
-            sMsg = "Starts: " & dText & vbCrLf & "Update " & NextDownIDField & " " & iCounter & " of " & nNumFeat - nNumFeatSel & " in " & ApConfigBasic.GetDSMsg(ltimer, -1, 10000000, "0.00", "s") & vbCrLf & "Ends: " & sMsg
+            sMsg = "Starts: " & dText & vbCrLf & "Update " & NextDownIDField & " " & iCounter & " of " & nNumFeatSel & " in " & ApConfigBasic.GetDSMsg(ltimer, -1, 10000000, "0.00", "s") & vbCrLf & "Ends: " & sMsg
 
             ApHydroConfig.WriteMsg(sMsg, ltimer, ltimer2)
 
@@ -590,6 +588,10 @@ Partial Public Class ArcHydroOp
                 ' Layers whose cursor gives no rows are skipped before any edit session starts.
                 GDBHelper.GetCursorSelNoSel(pTable, pJunctionCursor, cRow, False)
                 If cRow <= 0 Then
+                    If Not pJunctionCursor Is Nothing Then
+                        Runtime.InteropServices.Marshal.ReleaseComObject(pJunctionCursor)
+                        pJunctionCursor = Nothing
+                    End If
                     Continue For
                 End If
                 pDataset = pFClass
@@ -619,6 +621,8 @@ Partial Public Class ArcHydroOp
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            pWSE.AbortEditOperation()
+                            pWSE.StopEditing(False)
                             ' A cancel counts as success, and exMessage carries the notice.
                             Return True
                         End If
