@@ -67,7 +67,7 @@ Partial Public Class WebServicesTests
         CType(mgr, IPersistVariant).Load(Nothing)
         AppRef.AddExtension(mgr, "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr")
         Dim editor As New ESRI.ArcGIS.Editor.Editor
-        AppRef.AddExtension(editor, "esriCore.Editor")
+        AppRef.AddExtension(editor, "esriEditor.Editor")
         editor.Startup(init)
 
         Dim map As IMap = CType(host.Document, IMxDocument).FocusMap
