@@ -409,7 +409,7 @@ Partial Public Class HMSFunctions
             ' An edit session is opened only for remote database workspaces or datasets that hold
             ' geometric networks.
             If pTargetWorkSpace.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace Or bGeomeNetworksExists Then
-                uid.Value = "esriCore.Editor"
+                uid.Value = "esriEditor.Editor"
                 pEditor = pApp.FindExtensionByCLSID(uid)
 
                 ' bEditing is True when an edit session was already open. Only a session started
