@@ -573,7 +573,7 @@ ErrHandler:
         ''' used instead. Any failure returns what was found so far, which may be "".
         ''' </summary>
         Public Function GetWorkspacePath(ByVal pWorkspace As IWorkspace, _
-                                         Optional ByVal pDataset As IDataset = Nothing, Optional ByVal sVersion As String = "") As String
+                                         Optional ByVal pDataset As IDataset = Nothing, Optional ByRef sVersion As String = "") As String
             Dim pVObj As IVersionedObject2
             Dim pVWkspace As IVersionedWorkspace
             Dim pVer As IVersion
