@@ -541,8 +541,8 @@ Public Class ApFields
         Return Me.Create(TagName, MustExist, FieldType, TagName)
     End Function
     Public Function Create(ByVal TagName As String, ByVal MustExist As ApField.ApFieldMustExist, ByVal FieldType As esriFieldType, ByVal Name As String) As ApField
-        ' This overload passes TagName as Name and passes the given Name on as Desc.
-        Return Me.Create(TagName, MustExist, FieldType, TagName, Name)
+        ' This overload passes the given Name on as Name and TagName as Desc.
+        Return Me.Create(TagName, MustExist, FieldType, Name, TagName)
     End Function
     Public Function Create(ByVal TagName As String, ByVal MustExist As ApField.ApFieldMustExist, ByVal FieldType As esriFieldType, ByVal Name As String, ByVal Desc As String) As ApField
         ' The chained defaults are width 15, decimals 0, AliasName equal to Name, and
