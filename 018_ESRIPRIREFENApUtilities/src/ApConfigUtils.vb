@@ -178,7 +178,7 @@ Public Class ApConfigUtils
             End If
             ' A name ending in .HLP is switched to .CHM and opened as HTML Help.
             If Right(Trim(UCase(sHelpFileName)), 4) = ".HLP" Then
-                sHelpFileName = Replace(sHelpFileName, ".HLP", ".CHM")
+                sHelpFileName = Replace(sHelpFileName, ".HLP", ".CHM", 1, -1, CompareMethod.Text)
             End If
             If InStr(UCase(sHelpFileName), ".CHM") > 0 Then
                 Dim e As Long
@@ -194,7 +194,7 @@ Public Class ApConfigUtils
             Else
                 ' Any other file type is opened with its associated program through the shell
                 ' "open" verb.
-                ApConfigBasic.ShellExecute(hwnd, "open", sHelpFileName, 1, 1, 1)
+                ApConfigBasic.ShellExecute(hwnd, "open", sHelpFileName, vbNullString, vbNullString, 1)
             End If
         End If
     End Sub

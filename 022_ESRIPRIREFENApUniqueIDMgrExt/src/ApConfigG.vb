@@ -90,7 +90,7 @@ Public Class ApConfigG
             ElseIf InStr(UCase(sHelpFileName), ".HLP") > 0 Then
                 WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
             Else
-                nret = ShellExecute(hwnd, "open", sHelpFileName, 1, 1, 1)
+                nret = ShellExecute(hwnd, "open", sHelpFileName, vbNullString, vbNullString, 1)
             End If
         Else
             MsgBox(sHelpTopic)

@@ -68,7 +68,7 @@ Public Class ApConfigG
             ElseIf InStr(UCase(sHelpFileName), ".HLP") > 0 Then
                 WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
             Else
-                OpenHelp = ShellExecute(hwnd, "open", sHelpFileName, SW_SHOWNORMAL, SW_SHOWNORMAL, SW_SHOWNORMAL)
+                OpenHelp = ShellExecute(hwnd, "open", sHelpFileName, vbNullString, vbNullString, SW_SHOWNORMAL)
             End If
         Else
             MsgBox(sHelpTopic)
