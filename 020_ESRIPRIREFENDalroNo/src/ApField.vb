@@ -194,9 +194,13 @@ Public Class ApField
                         ' and the name is retried under GetAppNameBase().
                         pObjKid = System.Activator.CreateInstance(Type.GetType(pNodeKid.Name))
                     Catch ex As Exception
-                        ' If this retry also fails, the exception leaves the loop and the whole
-                        ' load returns False. Attributes and earlier children stay applied.
-                        pObjKid = System.Activator.CreateInstance(Type.GetType(ApConfigBasic.GetAppNameBase() & "." & pNodeKid.Name))
+                        ' If this retry also fails, this child is skipped and later children
+                        ' are still read.
+                        Try
+                            pObjKid = System.Activator.CreateInstance(Type.GetType(ApConfigBasic.GetAppNameBase() & "." & pNodeKid.Name))
+                        Catch ex2 As Exception
+                            pObjKid = Nothing
+                        End Try
                     End Try
                     If Not pObjKid Is Nothing Then
                         Dim sub1 As MethodInfo

@@ -251,12 +251,15 @@ Public Class ApFields
                 Try
                     ' Type.GetType with a bare element name only finds types in the calling
                     ' assembly or mscorlib. On TypeLoadException the lookup retries with the
-                    ' GetAppNameBase() prefix. If that second call also fails it throws
-                    ' outside the inner Try, which ends the loop and skips all later child
-                    ' elements.
+                    ' GetAppNameBase() prefix. If that second call also fails, this child
+                    ' is skipped and later child elements are still read.
                     pobjclsBaseItems = CreateApFieldItem(pNodeChild.Name)
                 Catch ex As Exception
-                    pobjclsBaseItems = CreateApFieldItem(GetAppNameBase() & "." & pNodeChild.Name)
+                    Try
+                        pobjclsBaseItems = CreateApFieldItem(GetAppNameBase() & "." & pNodeChild.Name)
+                    Catch ex2 As Exception
+                        pobjclsBaseItems = Nothing
+                    End Try
                 End Try
 
                 Try

@@ -367,12 +367,15 @@ Imports System.Reflection
                                 ' The element name is first tried as a type name on its own. An
                                 ' unknown name makes GetType return Nothing, CreateInstance then
                                 ' throws, and the name is retried with the application base
-                                ' prefixed. If that also fails, the exception leaves the loop and
-                                ' the whole load returns False, with the attributes already
-                                ' applied.
+                                ' prefixed. If that also fails, this element is skipped and later
+                                ' elements are still read.
                                 pObj = System.Activator.CreateInstance(System.Type.GetType(pXMLNode.Name))
                             Catch ex As Exception
-                                pObj = System.Activator.CreateInstance(System.Type.GetType(ApConfigBasic.GetAppNameBase() & "." & pXMLNode.Name))
+                                Try
+                                    pObj = System.Activator.CreateInstance(System.Type.GetType(ApConfigBasic.GetAppNameBase() & "." & pXMLNode.Name))
+                                Catch ex2 As Exception
+                                    pObj = Nothing
+                                End Try
                             End Try
                             If Not pObj Is Nothing Then
                                 pMtd = pObj.GetType.GetMethod(_LoadXMLNode)

@@ -1526,10 +1526,13 @@ Public Class ApConfigBasic
                         oObject = Activator.CreateInstance(System.Type.GetType(pNodeInChild.Name))
                     Catch
                         ' The retry prefixes the part of this assembly's file name before the
-                        ' first dot. This retry is not guarded. A child whose type resolves
-                        ' neither way, including a text or comment node, ends the loop and makes
-                        ' the function return False.
-                        oObject = Activator.CreateInstance(System.Type.GetType(GetAppNameBase() & "." & pNodeInChild.Name))
+                        ' first dot. A child whose type resolves neither way, including a text or
+                        ' comment node, is skipped and later children are still read.
+                        Try
+                            oObject = Activator.CreateInstance(System.Type.GetType(GetAppNameBase() & "." & pNodeInChild.Name))
+                        Catch ex2 As Exception
+                            oObject = Nothing
+                        End Try
                     End Try
 
                     Try
