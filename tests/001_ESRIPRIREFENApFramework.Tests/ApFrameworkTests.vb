@@ -19,14 +19,14 @@ Public Class ApFrameworkTests
 
     ' A new folder with a document path (flood.mxd) in it; the folder name is lower case, as the manager
     ' lower-cases the side file's name.
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "apfw001_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Return dir
     End Function
 
     ' As the host: the part's registration, the application with the document, Startup, then Load as the map opens.
-    Private Shared Function StartManager(dir As String) As ApProgworkMgr
+    Friend Shared Function StartManager(dir As String) As ApProgworkMgr
         ApProgworkMgr.RegisterFunction(GetType(ApProgworkMgr))
         AppRef.Reset()
         Dim app As New AppRef
@@ -39,7 +39,7 @@ Public Class ApFrameworkTests
     End Function
 
     ' A polygon shapefile Catchment with an AREA field, put into the focus map as a feature layer.
-    Private Shared Function AddCatchmentLayer(dir As String, mgr As ApProgworkMgr) As IFeatureLayer
+    Friend Shared Function AddCatchmentLayer(dir As String, mgr As ApProgworkMgr) As IFeatureLayer
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         Dim flds As IFieldsEdit = New FieldsClass
         Dim gd As IGeometryDefEdit = New GeometryDefClass
@@ -205,7 +205,7 @@ Public Class ApFrameworkTests
         Assert.False(utils.CheckSpatialAnalystLicense())
     End Sub
 
-    Private Shared Function WriteHydroConfig(dir As String, vectorLocation As String) As String
+    Friend Shared Function WriteHydroConfig(dir As String, vectorLocation As String) As String
         Dim f As String = IO.Path.Combine(dir, "hydroconfig.xml")
         IO.File.WriteAllText(f, String.Format(HydroConfigXml, vectorLocation))
         Return f
