@@ -317,6 +317,8 @@ Public Class ApConfigWSAO
                 pFieldEdit2.Type = FieldType
                 If strAliasName = "" Then
                     pFieldEdit.AliasName = strName
+                Else
+                    pFieldEdit.AliasName = strAliasName
                 End If
                 If FieldType <> esriFieldType.esriFieldTypeOID Then
                     pFieldEdit.IsNullable = blnNullable
