@@ -83,7 +83,7 @@ Public Class ApConfigBasic
     Public Const g_CHMHelpTopicPrefix As String = "::/ARCHYDRO_rtf/"
     Public Const K_Debug As String = "Debug"
     Public Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As IntPtr, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Long
-    Public Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As Long, ByVal lpHelpFile As String, ByVal wCommand As Long, ByVal dwData As String) As Long
+    Public Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As Integer, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As String) As Integer
     Public Const SW_SHOWNORMAL As Integer = 1
     Private Const HKEY_CLASSES_ROOT As Integer = &H80000000
     Private Const HKEY_CURRENT_USER As Integer = &H80000001
