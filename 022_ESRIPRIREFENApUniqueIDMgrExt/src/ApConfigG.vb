@@ -132,6 +132,8 @@ Public Class ApConfigG
                 If bAdd Then
                     cboBox.Items.Add(sText)
                     nRet = -1
+                Else
+                    nRet = -2
                 End If
             Else ' now search it
                 For i = 0 To n - 1

@@ -103,6 +103,8 @@ Public Class ApConfigG
                 If bAdd Then
                     cboBox.Items.Add(sText)
                     CboSetText = -1
+                Else
+                    CboSetText = -2
                 End If
             Else
 
