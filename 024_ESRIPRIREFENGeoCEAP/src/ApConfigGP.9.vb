@@ -342,10 +342,9 @@ Partial Public Class ApConfigGP
                         pDataset = pSubsetDatasets.Next
 
                         Do While Not pDataset Is Nothing
-                            ' This compares DatasetName exactly as passed in against the trimmed,
-                            ' upper-cased dataset name. Only the base-name check below upper-cases
-                            ' both sides.
-                            If DatasetName = Trim(UCase(pDataset.Name)) Then
+                            ' This compares the upper-cased DatasetName against the trimmed,
+                            ' upper-cased dataset name.
+                            If baseDatasetName = Trim(UCase(pDataset.Name)) Then
                                 If DatasetType = esriDatasetType.esriDTAny Then
                                     Return pDataset
                                 Else
