@@ -89,7 +89,7 @@ Err_CanDisplayObject:
 #End Region
 
     ''' <summary>
-    ''' Keeps at most four characters from the last dot, dot included: "roads.gdb" gives ".gdb",
+    ''' Returns the text from the last dot onward, dot included: "roads.gdb" gives ".gdb",
     ''' "a.b" gives ".b", and no dot gives "".
     ''' </summary>
     Private Function GetExtension(ByRef sFileName As String) As String
@@ -100,7 +100,7 @@ Err_CanDisplayObject:
 
         idx = InStrRev(sFileName, ".")
         If idx > 0 Then
-            GetExtension = Mid(sFileName, idx, 4)
+            GetExtension = Mid(sFileName, idx)
         Else
             GetExtension = ""
         End If

@@ -88,7 +88,7 @@ Err_CanDisplayObject:
 #End Region
 
     ''' <summary>
-    ''' Same four-character cut as the other filters: "parcels.mdb" gives ".mdb".
+    ''' Returns the text from the last dot onward: "parcels.mdb" gives ".mdb".
     ''' </summary>
     Private Function GetExtension(ByRef sFileName As String) As String
 
@@ -98,7 +98,7 @@ Err_CanDisplayObject:
 
         idx = InStrRev(sFileName, ".")
         If idx > 0 Then
-            GetExtension = Mid(sFileName, idx, 4)
+            GetExtension = Mid(sFileName, idx)
         Else
             GetExtension = ""
         End If
