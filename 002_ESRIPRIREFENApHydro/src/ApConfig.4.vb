@@ -282,6 +282,7 @@ Partial Public Class ApConfig
                                     End If
                                     ReDim Preserve pListFields(q2)
                                     pListFields(q2) = pField.Name
+                                    pListDialog.AddString(pField.Name)
                                     q2 += 1
                                 Next
                                 If pListDialog.DoModal("Select a field", 0, pApProgMgr.pApp.hWnd) Then

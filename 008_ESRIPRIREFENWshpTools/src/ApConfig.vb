@@ -561,6 +561,7 @@ Partial Public Class ApConfig
                         If pField.Type = esriFieldType.esriFieldTypeDouble OrElse pField.Type = esriFieldType.esriFieldTypeSingle OrElse pField.Type = esriFieldType.esriFieldTypeInteger OrElse pField.Type = esriFieldType.esriFieldTypeSmallInteger Then
                             ReDim Preserve strFNames(nNCnt)
                             strFNames(nNCnt) = pField.Name
+                            pFieldDialog.AddString(pField.Name)
                             nNCnt = nNCnt + 1
                         End If
                     Next

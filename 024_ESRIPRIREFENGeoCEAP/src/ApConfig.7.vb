@@ -166,6 +166,7 @@ Partial Public Class ApConfig
                             fld.Type = esriFieldType.esriFieldTypeInteger OrElse fld.Type = esriFieldType.esriFieldTypeSmallInteger) Then
                             ReDim Preserve fields(iNumOfField)
                             fields(iNumOfField) = fld.Name
+                            listDlg.AddString(fld.Name)
                             iNumOfField += 1
                         End If
                     Next

@@ -440,6 +440,7 @@ Partial Public Class ApConfig
                         If pField.Type = esriFieldType.esriFieldTypeDouble OrElse pField.Type = esriFieldType.esriFieldTypeInteger OrElse pField.Type = esriFieldType.esriFieldTypeSingle OrElse pField.Type = esriFieldType.esriFieldTypeSmallInteger Then
                             ReDim Preserve strSA(i2)
                             strSA(i2) = pField.Name
+                            pSF.AddString(pField.Name)
                             i2 = i2 + 1
                         End If
                     Next
