@@ -80,6 +80,8 @@ Partial Public Class ApConfig
         Dim pFea As IFeature
         Dim fid As Integer
         Dim pFSet As IFeatureSelection
+        Dim pGPRestore As IGeoProcessor = Nothing
+        Dim owr, adstm As Boolean
         Try
             ' Hexagonal lattice spacing for radius dR: dx = 2R along a row, dy = 2R·sin60°
             ' between rows, and alternate rows shift by dxHalf = 2R·cos60° = R. For example, R
@@ -118,8 +120,9 @@ Partial Public Class ApConfig
             pGPUT.SetupEditSession(pFCCenterPoint)
 
             Dim vArr As IVariantArray = New VarArrayClass
-            Dim owr As Boolean = pGP.OverwriteOutput
-            Dim adstm As Boolean = pGP.AddOutputsToMap
+            owr = pGP.OverwriteOutput
+            adstm = pGP.AddOutputsToMap
+            pGPRestore = pGP
             pGP.AddOutputsToMap = False
             ' OverwriteOutput lets Buffer_analysis replace an existing output at Path2Circles.
             pGP.OverwriteOutput = True
@@ -315,7 +318,7 @@ Partial Public Class ApConfig
                 ' Candidates are tested against the buffered polygon, not the original
                 ' catchment.
                 pPtNew = GetPointsInPolygon(pPtUR, pPolygon, 0)
-                nCircles += pPtUR.Count
+                nCircles += pPtNew.Count
                 SetMsg(pPtNew.Count & " centroid points selected. dt=" & GetDSMsg(start_time, -1, 10000000, "0.00", "s"))
                 start_time = System.DateTime.Now.Ticks
                 For Each pPt In pPtNew
@@ -379,6 +382,10 @@ Partial Public Class ApConfig
         Catch ex As Exception
             Write2Log("ConstructCircles: " & ex.ToString, False, -1, True, "", Nothing)
         Finally
+            If Not pGPRestore Is Nothing Then
+                pGPRestore.OverwriteOutput = owr
+                pGPRestore.AddOutputsToMap = adstm
+            End If
             ' The cursor is released explicitly so the COM object does not keep holding the
             ' feature class until garbage collection.
             If Not pFCursor Is Nothing Then

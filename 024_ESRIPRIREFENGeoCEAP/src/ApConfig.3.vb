@@ -66,6 +66,7 @@ Partial Public Class ApConfig
         Dim FeatureID As Integer
 
         Dim pFCPolygon As IFeatureClass, pFeatCurs As IFeatureCursor = Nothing
+        Dim pGPRestore As IGeoProcessor = Nothing, bOverwriteOutput As Boolean, bAddOutputs As Boolean
 
         Try
             If dShiftDelta > 0 Then 'Make sure to initialize DeltaX and DeltaY for the whole process if necessary
@@ -112,7 +113,9 @@ Partial Public Class ApConfig
             ' The edit session must be open before the CreateFeature/Store calls below.
             pGPU.SetupEditSession(pFCCenterPoint)
             Dim pParam As IVariantArray = New VarArrayClass
-            Dim bOverwriteOutput As Boolean = pGP.OverwriteOutput, bAddOutputs As Boolean = pGP.AddOutputsToMap
+            bOverwriteOutput = pGP.OverwriteOutput
+            bAddOutputs = pGP.AddOutputsToMap
+            pGPRestore = pGP
             pGP.AddOutputsToMap = False
             ' Lets Buffer_analysis replace an existing class at Path2Circles instead of failing.
             pGP.OverwriteOutput = True
@@ -354,6 +357,10 @@ Partial Public Class ApConfig
             ' Callers must check for Nothing; the cause is only written to the log.
             Return Nothing
         Finally
+            If Not pGPRestore Is Nothing Then
+                pGPRestore.OverwriteOutput = bOverwriteOutput
+                pGPRestore.AddOutputsToMap = bAddOutputs
+            End If
             If Not pFeatCurs Is Nothing Then
                 ' The cursor is released even when an exception was thrown.
                 Marshal.ReleaseComObject(pFeatCurs)
