@@ -42,6 +42,7 @@ Partial Public Class ApConfig
         Dim pFLCircleBestTmp As ESRI.ArcGIS.Carto.IFeatureLayer = Nothing
         Dim pTblMult As ITable = Nothing
         Dim pLstFLayer As List(Of ESRI.ArcGIS.Carto.IFeatureLayer) = Nothing
+        Dim pLstCenterFL As New List(Of ESRI.ArcGIS.Carto.IFeatureLayer)
         Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor = Nothing
         Dim pFCircleCurr As ESRI.ArcGIS.Carto.IFeatureLayer = Nothing '' This is current circle.
         Dim pFCircleBest As ESRI.ArcGIS.Carto.IFeatureLayer = Nothing '' This is the BEST
@@ -135,11 +136,11 @@ Partial Public Class ApConfig
             For i As Integer = 0 To nSteps
                 x0 = i * nStep
                 For j = 0 To nSteps
-                    ' Cancelling returns Nothing before any summary row is written; layers already
-                    ' added to the map stay there.
+                    ' Cancelling returns Nothing before any summary row is written; the layers
+                    ' added to the map so far are removed at L_EXIT.
                     If (TypeOf trackCancel Is ITrackCancel) Then
                         If trackCancel.Continue = False Then
-                            Return Nothing
+                            GoTo L_EXIT
                         End If
                     End If
 
@@ -199,6 +200,7 @@ Partial Public Class ApConfig
                         pFLCircles.Name = pFCNewCntrPnt.AliasName
                         pMap.AddLayer(pFLCircles)
                         pFLCircles.Visible = False
+                        pLstCenterFL.Add(pFLCircles)
 
                         pFLCircleBestTmp = New FeatureLayer
                         pFLCircleBestTmp.FeatureClass = pFCPatchBufferBest
@@ -530,6 +532,7 @@ Partial Public Class ApConfig
                 Dim pFESld As ESRI.ArcGIS.Geodatabase.IFeature
                 Dim pRelOp As ESRI.ArcGIS.Geometry.IRelationalOperator
                 Dim nFE As Integer = 0
+                Dim pAdded As ESRI.ArcGIS.Geometry.IGeometry
 
                 Try
                     Dim nLayerFldSld As Integer
@@ -575,14 +578,15 @@ Partial Public Class ApConfig
                                     pQF.WhereClause = FN_IsValid & "=1"
 
                                     pFCursor = pFC.Search(pQF, False)
+                                    pAdded = Nothing
                                     pFE = pFCursor.NextFeature()
                                     While Not pFE Is Nothing
                                         pPolyGon = CType(pFE.ShapeCopy, ESRI.ArcGIS.Geometry.IPolygon)
 
-                                        ' Candidates are tested only against the union of the best
-                                        ' layer's valid circles, and that union is not updated as
-                                        ' circles are added, so circles taken from two different
-                                        ' other layers can overlap each other.
+                                        ' Candidates are tested against the union of the best
+                                        ' layer's valid circles. After each layer, the circles taken
+                                        ' from it join the union, so later layers are tested against
+                                        ' them as well.
                                         If pRelOp.Disjoint(pPolyGon) Then
                                             ''Pair layers with patches. Select next patch-feature where the circle is not contained in the patch-buffer-circle
                                             ''IF(disjoint) add circle to Best layer; 
@@ -610,6 +614,11 @@ Partial Public Class ApConfig
 
                                             pFESld.Shape = pPolyGon
                                             pFESld.Store()
+                                            If pAdded Is Nothing Then
+                                                pAdded = pPolyGon
+                                            Else
+                                                pAdded = CType(pAdded, ESRI.ArcGIS.Geometry.ITopologicalOperator).Union(pPolyGon)
+                                            End If
                                             nFE = nFE + 1
 
                                             sMsg = CStr(nFE) & " unit patche(s) added to " _
@@ -620,6 +629,7 @@ Partial Public Class ApConfig
                                         End If
                                         pFE = pFCursor.NextFeature()
                                     End While
+                                    If Not pAdded Is Nothing Then pRelOp = CType(pRelOp, ESRI.ArcGIS.Geometry.ITopologicalOperator).Union(pAdded)
                                 End If
 
                                 pMouse.SetCursor(2) ' Start Wait
@@ -662,6 +672,19 @@ Partial Public Class ApConfig
         ' This is the feature class of the best copy, or Nothing when no best layer was chosen or
         ' the copy could not be opened.
         pOutFD = pFCSldBest
+L_EXIT:
+        For Each pFLTmp As ESRI.ArcGIS.Carto.IFeatureLayer In pLstCenterFL
+            pMap.DeleteLayer(pFLTmp)
+        Next
+        If Not pLstFLayer Is Nothing Then
+            For Each pFLTmp As ESRI.ArcGIS.Carto.IFeatureLayer In pLstFLayer
+                pMap.DeleteLayer(pFLTmp)
+            Next
+        End If
+        If Not pGP Is Nothing Then
+            pGP.AddOutputsToMap = bAddOutputsToMap
+            pGP.OverwriteOutput = bOverwriteOutput
+        End If
         Return pOutFD
 
     End Function
