@@ -52,6 +52,7 @@ Partial Public Class ApConfig
 
 		Dim pGeoProcessor As IGeoProcessor
 		Dim bAddOutputsToMap As Boolean, bOverwriteOutput As Boolean
+		Dim snapRasterVal As String = Nothing
 		Dim pFCursor As IFeatureCursor
 		Dim otherCursor As IFeatureCursor
 		Dim pFLList As List(Of IFeatureLayer)
@@ -112,7 +113,7 @@ Partial Public Class ApConfig
 			' below do not leak out of this call.
 			bAddOutputsToMap = pGeoProcessor.AddOutputsToMap
 			bOverwriteOutput = pGeoProcessor.OverwriteOutput
-			Dim snapRasterVal As String = CStr(pGeoProcessor.GetEnvironmentValue("SnapRaster"))
+			snapRasterVal = CStr(pGeoProcessor.GetEnvironmentValue("SnapRaster"))
 
 			pGeoProcessor.AddOutputsToMap = False
 			pGeoProcessor.OverwriteOutput = True
@@ -677,6 +678,7 @@ Partial Public Class ApConfig
 			If pGeoProcessor IsNot Nothing Then
 				pGeoProcessor.AddOutputsToMap = bAddOutputsToMap
 				pGeoProcessor.OverwriteOutput = bOverwriteOutput
+				pGeoProcessor.SetEnvironmentValue("SnapRaster", snapRasterVal)
 			End If
 			If pCurMouse IsNot Nothing Then pCurMouse.SetCursor(1)
 			msg = "Patch creation process completed. dt=" & GetDSMsg(t0)
