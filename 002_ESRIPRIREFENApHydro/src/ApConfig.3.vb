@@ -756,6 +756,7 @@ Partial Public Class ApConfig
             If Not pGeoProcessor Is Nothing Then
                 pGeoProcessor.AddOutputsToMap = bAddOutputsToMap
                 pGeoProcessor.OverwriteOutput = bOverwriteOutput
+                pGeoProcessor.SetEnvironmentValue("SnapRaster", sSnapRaster)
             End If
 
             If Not pMouseCursor Is Nothing Then
