@@ -110,10 +110,10 @@ Public Class dCollection
                 If mkey.Contains(vntIndexKey) = True Then
                     Item2 = mCol(vntIndexKey)
                 Else
-                    Item2 = Nothing
+                    Item2 = DefaultValue
                 End If
             Catch ex As Exception
-                Item2 = Nothing
+                Item2 = DefaultValue
             End Try
 
         End Get
@@ -121,8 +121,8 @@ Public Class dCollection
 
 
     ''' <summary>
-    ''' Returns False when the Collection has no such key. List.Remove drops only the first matching
-    ''' entry and returns False rather than throwing when the key is absent.
+    ''' Returns False when the Collection has no such key; mkey is cleaned only when the Collection
+    ''' removed the key. Only the first entry matching without regard to case is dropped.
     ''' </summary>
     Public Function RemoveByKey(ByVal sKey As String) As Boolean
         RemoveByKey = True
@@ -134,7 +134,7 @@ Public Class dCollection
         End Try
 
         Try
-            mkey.Remove(sKey)
+            If RemoveByKey Then mkey.RemoveAt(mkey.FindIndex(Function(k) String.Compare(k, sKey, True) = 0))
         Catch ex As Exception
             RemoveByKey = False
         End Try
@@ -288,7 +288,7 @@ Public Class dCollection
     Public Function FindValueKey(ByVal v As Object) As String
         Dim i As String = "-1"
         For Each sKey As String In mkey
-            If mCol.Item(sKey).Equals(v) Then
+            If sKey <> "" AndAlso mCol.Item(sKey).Equals(v) Then
                 Return sKey
             End If
         Next
