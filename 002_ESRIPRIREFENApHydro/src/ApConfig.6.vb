@@ -163,7 +163,7 @@ Partial Public Class ApConfig
                 pVarArray.Add(sInfoValueSum)
                 ' The level is placed into the expression as text, as in
                 ' IsOK(!Circles.ValueSum!,10).
-                pVarArray.Add("IsOK(!" & sValueSum & "!," & dLevel & ")")
+                pVarArray.Add("IsOK(!" & sValueSum & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                 pVarArray.Add("Python")
                 pVarArray.Add(sCode)
                 pGP.Execute("CalculateField_management", pVarArray, Nothing)

@@ -325,7 +325,7 @@ Partial Public Class ApConfigGPSS
             pVA = New VarArray
             pVA.Add(pFLPatchMR.Name)
             pVA.Add(sVolumeField)
-            pVA.Add("IsOK(!" & sValueField & "!," & CStr(dMinPatchVolume) & ")")
+            pVA.Add("IsOK(!" & sValueField & "!," & dMinPatchVolume.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
             pVA.Add("Python")
             pVA.Add(sVolumeCode)
 

@@ -188,7 +188,7 @@ Partial Public Class ApConfigGPSS
             pVarArr = New VarArray
             pVarArr.Add(pFLPatchMR.Name)
             pVarArr.Add(strShortFldName)
-            pVarArr.Add("IsOK(!" & ApFld1 & "!," & CStr(dMinPatchVolume) & ")")
+            pVarArr.Add("IsOK(!" & ApFld1 & "!," & dMinPatchVolume.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
             pVarArr.Add("Python")
             pVarArr.Add(messageFN_checkIsValid)
             pGP.Execute("CalculateField_management", pVarArr, Nothing)
@@ -589,7 +589,7 @@ Partial Public Class ApConfigGPSS
             pVarArr = New VarArray
             pVarArr.Add(pFCUnitPatch)
             pVarArr.Add(strShortFldName)
-            pVarArr.Add("IsOK(!" & strValueSum & "!," & CStr(dMinPatchVolume) & ")")
+            pVarArr.Add("IsOK(!" & strValueSum & "!," & dMinPatchVolume.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
             pVarArr.Add("Python")
             pVarArr.Add(messageFN_checkIsValid)
             pGP.Execute("CalculateField_management", pVarArr, Nothing)

@@ -257,7 +257,7 @@ Partial Public Class ApConfigGPSS
             pVarArray.Add(strFNIsLowerValue)
             ' CStr formats the number with the current culture, so its decimal separator lands
             ' in the Python expression as is.
-            pVarArray.Add("IsOK(!" & strFPValueField & "!," & CStr(dMinPatchVolume) & ")")
+            pVarArray.Add("IsOK(!" & strFPValueField & "!," & dMinPatchVolume.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
             pVarArray.Add("Python")
             ' The code block relies on vbCrLf plus four spaces to give the Python function a
             ' valid indented body.

@@ -612,7 +612,7 @@ Partial Public Class ApConfig
                 pVarArray.Add(strFieldName)
                 ' Called once per row. For example, ValueSum 7.5 with level 5 gives 1, and
                 ' ValueSum 4 gives 0.
-                pVarArray.Add("IsOK(!" & strCalFName & "!," & dLevel & ")")
+                pVarArray.Add("IsOK(!" & strCalFName & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                 pVarArray.Add("Python")
                 pVarArray.Add(strPy)
                 pGP.Execute("CalculateField_management", pVarArray, Nothing)

@@ -319,7 +319,7 @@ Partial Public Class ApConfig
                             args = New VarArray
                             args.Add(pFL.Name)
                             args.Add(msgsubject)
-                            args.Add("IsOK(!" & ExpressionIsValid & "!," & dLevel & ")")
+                            args.Add("IsOK(!" & ExpressionIsValid & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                             args.Add("Python")
                             args.Add(sFunctionCalcIsValid)
                             pGeoProcessor.Execute("CalculateField_management", args, Nothing)

@@ -215,7 +215,7 @@ Partial Public Class ApConfig
                 pIVArray = New VarArray
                 pIVArray.Add(pTableLayer.Name)
                 pIVArray.Add(sValueTarget)
-                pIVArray.Add("IsOK(!" & sValueSrc & "!," & dLevel & ")")
+                pIVArray.Add("IsOK(!" & sValueSrc & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                 pIVArray.Add("Python")
                 pIVArray.Add(sFunc)
                 pApGP.Execute("CalculateField_management", pIVArray, Nothing)

@@ -484,7 +484,7 @@ Partial Public Class ApConfig
                 vArray = New VarArray
                 vArray.Add(pPatchFtLayer.Name)
                 vArray.Add(s2)
-                vArray.Add("IsOK(!" & s1 & "!," & dLevel & ")")
+                vArray.Add("IsOK(!" & s1 & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                 vArray.Add("Python")
                 vArray.Add(strc)
                 pGP.Execute("CalculateField_management", vArray, Nothing)
