@@ -78,6 +78,7 @@ Partial Public Class ApConfig
                             pi = InObject.GetType.GetProperty(myObjectType)
                             myObj = pi.GetValue(InObject, Nothing)
                         Catch ex As Exception
+                            myObj = Nothing
                         End Try
                         If Not myObj Is Nothing Then
                             sb.Append(vbCrLf + sLeft + myObjectType + "=" + myObj.ToString)

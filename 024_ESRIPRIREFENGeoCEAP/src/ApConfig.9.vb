@@ -403,6 +403,7 @@ Partial Public Class ApConfig
                             ' reported.
                             oValue = InObject.GetType.GetProperty(sName).GetValue(InObject, Nothing)
                         Catch
+                            oValue = Nothing
                         End Try
                         If oValue IsNot Nothing Then
                             oStrBuilder.Append("" & vbNewLine & sPrefix & sName & "=" & oValue.ToString)

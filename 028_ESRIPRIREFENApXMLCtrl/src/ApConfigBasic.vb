@@ -2333,6 +2333,7 @@ Public Class ApConfigBasic
                             Try
                                 oValue = InObject.GetType.GetProperty(sName).GetValue(InObject, Nothing)
                             Catch
+                                oValue = Nothing
                             End Try
                             If oValue IsNot Nothing Then
                                 sb.Append(vbCrLf & sSpace & sName & "=" & oValue.ToString)
