@@ -418,7 +418,7 @@ foot:
 
         End If
 
-        copyFiles(srcLocation, targetLocation, "*.*")
+        copyFiles(srcLocation, targetLocation, IIf(pattern = "", "*.*", pattern), bOverwrite)
 
     End Sub
 

@@ -171,7 +171,7 @@ Partial Public Class ApConfig
             ' The default target is the lyrFiles folder beside the current map document.
             targetLocation = ApConfigWork.pApProgMgr.pUtils.GetMxdPath(ApConfigWork.pApProgMgr.pApp) & "lyrFiles\"
         End If
-        copyFiles(srcLocation, targetLocation, "*.*")
+        copyFiles(srcLocation, targetLocation, IIf(pattern = "", "*.*", pattern), bOverwrite)
     End Sub
     Public Shared Function getMXDPath() As String
         getMXDPath = ApConfigWork.apProgMgr.pUtils.GetMxdPath(ApConfigWork.apProgMgr.pApp)
