@@ -288,9 +288,10 @@ Partial Public Class ApConfig
             If Not gp Is Nothing Then
                 gp.AddOutputsToMap = bkAddOutputsToMap
                 gp.OverwriteOutput = bkOverwriteOutput
-                If sBkSnapRaster <> "" Then gp.SetEnvironmentValue("SnapRaster", sBkSnapRaster)
-                If sBkCellSize <> "" Then gp.SetEnvironmentValue("CellSize", sBkCellSize)
-                ' Extent is always written back, even when the saved value is empty.
+                gp.SetEnvironmentValue("SnapRaster", sBkSnapRaster)
+                gp.SetEnvironmentValue("CellSize", sBkCellSize)
+                ' Snap raster, cell size and extent are always written back, even when the saved
+                ' value is empty.
                 gp.SetEnvironmentValue("Extent", sBkExtent)
             End If
         End Try

@@ -135,14 +135,10 @@ Partial Public Class ApConfig
             If pGP IsNot Nothing Then
                 pGP.AddOutputsToMap = bAddOutputsOld
                 pGP.OverwriteOutput = bOverwriteOld
-                If sSnapRasterOld <> "" Then
-                    pGP.SetEnvironmentValue("SnapRaster", sSnapRasterOld)
-                End If
-                If sCellSizeOld <> "" Then
-                    pGP.SetEnvironmentValue("CellSize", sCellSizeOld)
-                End If
-                ' Extent is written back even when the saved value is empty, which clears the mask
-                ' envelope set above.
+                pGP.SetEnvironmentValue("SnapRaster", sSnapRasterOld)
+                pGP.SetEnvironmentValue("CellSize", sCellSizeOld)
+                ' Snap raster, cell size and extent are written back even when the saved value is
+                ' empty, which clears the mask envelope set above.
                 pGP.SetEnvironmentValue("Extent", sExtentOld)
             End If
         End Try
