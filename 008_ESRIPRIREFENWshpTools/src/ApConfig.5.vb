@@ -65,9 +65,9 @@ Partial Public Class ApConfig
         'In current project, no EnterpriseGDB is maintained with version
         Dim bSuccess As Boolean = True
         Try
-            ' Only esriFileSystemWorkspace is skipped here. Local database workspaces, which
-            ' startEditor also handles directly, are stopped.
-            If pWorkspace.Type <> ESRI.ArcGIS.Geodatabase.esriWorkspaceType.esriFileSystemWorkspace Then 
+            ' Workspaces of every type that startEditor starts are stopped here, including
+            ' file-system and local database workspaces.
+            If pWorkspace.Type <> ESRI.ArcGIS.Geodatabase.esriWorkspaceType.esriFileSystemWorkspace Or CType(ApConfigWork.Editor, ESRI.ArcGIS.Editor.IEditor).EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then 
                 If CType(ApConfigWork.Editor, ESRI.ArcGIS.Editor.IEditor).EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                     ' The operation is stopped before the session so the edits fall inside it when
                     ' saving.

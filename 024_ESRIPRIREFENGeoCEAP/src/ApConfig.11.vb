@@ -315,8 +315,9 @@ Partial Public Class ApConfig
     Public Shared Function stopEditor(ByRef pWorkspace As IWorkspace, ByVal bSave As Boolean, ByVal sMsg As String) As Boolean
         Dim bRtn As Boolean = True
         Try
-            ' File-system workspaces are never stopped here.
-            If pWorkspace.Type <> esriWorkspaceType.esriFileSystemWorkspace Then
+            ' Workspaces of every type that startEditor starts are stopped here, including
+            ' file-system workspaces.
+            If pWorkspace.Type <> esriWorkspaceType.esriFileSystemWorkspace Or Editor.EditState = esriEditState.esriStateEditing Then
                 If Editor.EditState = esriEditState.esriStateEditing Then
                     ' The open operation is closed first, so its edits belong to what StopEditing
                     ' saves or discards.
