@@ -776,7 +776,7 @@ Partial Public Class ApConfig
             End If
 
             If Not pField Is Nothing Then
-                pFieldsEdit.DeleteField(pField)
+                pFC.DeleteField(pField)
                 Return True
             Else
                 Return False

@@ -514,7 +514,7 @@ Partial Public Class ApConfig
                 End If
             End If
             If pField Is Nothing = False Then
-                pFieldsEdit.DeleteField(pField)
+                pFC.DeleteField(pField)
                 deleteField = True
             Else
                 deleteField = False

@@ -623,7 +623,7 @@ Partial Public Class ApConfig
                 End If
             End If
             If Not pField Is Nothing Then
-                pFieldsEdit.DeleteField(pField)
+                pFC.DeleteField(pField)
                 Return True
             Else
                 Return False
