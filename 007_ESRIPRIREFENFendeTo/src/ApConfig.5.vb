@@ -183,7 +183,7 @@ Partial Public Class ApConfig
         Try
             Dim pVersionEdit3 As IVersionEdit3
             pVersionEdit3 = pVersion
-            ReconcileWithSelf = pVersionEdit3.Reconcile3(pVersion.VersionName, False, False)
+            ReconcileWithSelf = Not pVersionEdit3.Reconcile3(pVersion.VersionName, False, False)
             If ReconcileWithSelf = True Then
                 pVersion.RefreshVersion()
             End If

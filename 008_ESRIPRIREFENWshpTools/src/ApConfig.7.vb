@@ -108,9 +108,9 @@ Partial Public Class ApConfig
         Try
             Dim pVersionEdit3 As ESRI.ArcGIS.Geodatabase.IVersionEdit3 = pVersion
             ' Reconciles the version against its own name with both flags False. It refreshes only
-            ' when the call returns True. Any exception gives False, which makes StopEditing try
-            ' again.
-            bSuccess = pVersionEdit3.Reconcile3(pVersion.VersionName, False, False)
+            ' when the call reports no conflicts. Any exception gives False, which makes
+            ' StopEditing try again.
+            bSuccess = Not pVersionEdit3.Reconcile3(pVersion.VersionName, False, False)
             If bSuccess Then pVersion.RefreshVersion()
         Catch ex As Exception : Write2Log("ReconcileWithSelf: " & ex.ToString) : bSuccess = False
         End Try

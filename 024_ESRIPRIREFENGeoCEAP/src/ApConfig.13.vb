@@ -194,7 +194,7 @@ Partial Public Class ApConfig
         Dim bGood As Boolean = False
 
         Try
-            bGood = CType(pVersion, IVersionEdit3).Reconcile3(pVersion.VersionName, False, False)
+            bGood = Not CType(pVersion, IVersionEdit3).Reconcile3(pVersion.VersionName, False, False)
             If bGood Then
                 pVersion.RefreshVersion()
             End If
