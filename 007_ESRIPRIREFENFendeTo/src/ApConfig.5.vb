@@ -71,6 +71,7 @@ Partial Public Class ApConfig
                 End If
                 feature = fcor.NextFeature()
             End While
+            If Not GetClosestFeature Is Nothing Then dAway = dMin
         Catch ex As Exception
             ' On error the nearest feature found up to that point is still returned, or Nothing if
             ' none was found.

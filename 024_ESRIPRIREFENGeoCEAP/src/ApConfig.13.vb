@@ -72,6 +72,7 @@ Partial Public Class ApConfig
                 End If
                 pFeat = pFeatCur.NextFeature
             End While
+            If Not pClosestFeat Is Nothing Then dAway = dMinAway
 
         Catch ex As Exception
             Write2Log("GetClosestFeature: " & ex.ToString, True, -1, True, "", Nothing)
