@@ -522,9 +522,7 @@ Next_File:
             If Not pFieldsMapMap Is Nothing Then
                 For Each pTrnField In pFieldsMapMap
                     iFieldid = pFields.FindField(pTrnField.FromField)
-                    ' Only indexes above 0 are renamed, so the field at position 0 is never
-                    ' renamed even when it is listed in TRNFIELDS.
-                    If iFieldid > 0 Then
+                    If iFieldid >= 0 Then
                         pField = pFields.Field(iFieldid)
                         If Not pTrnField.FromField = pTrnField.ToField Then
                             With CType(pField, IFieldEdit)

@@ -383,9 +383,8 @@ Partial Public Class ApConfig
                 If Not (cTrnFields Is Nothing) Then
                     For Each pTrnField In cTrnFields
                         index = pFieldsFC.FindField(pTrnField.FromField)
-                        ' The test is greater than zero, so the field at position 0 is never
-                        ' renamed, and names that are not found (-1) are skipped.
-                        If index > 0 Then
+                        ' Names that are not found (-1) are skipped.
+                        If index >= 0 Then
                             pField = pFieldsFC.Field(CInt(index))
                             If pTrnField.FromField <> pTrnField.ToField Then 'new slick way to change field names 10/17/07
                                 pFieldEdit = pField
@@ -522,9 +521,8 @@ Partial Public Class ApConfig
                 If Not (cTrnFields Is Nothing) Then
                     For Each pTrnField In cTrnFields
                         index = pFields.FindField(pTrnField.FromField)
-                        ' The field at position 0 is never renamed, and names that are not found
-                        ' are skipped.
-                        If index > 0 Then
+                        ' Names that are not found are skipped.
+                        If index >= 0 Then
                             pField = pFields.Field(CInt(index))
                             If pTrnField.FromField <> pTrnField.ToField Then 'new slick way to change field names 10/17/07
                                 pFieldEdit = pField

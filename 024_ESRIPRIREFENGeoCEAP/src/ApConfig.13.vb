@@ -407,7 +407,7 @@ NextPApLayer:
                 If Not pTRNFields Is Nothing Then
                     For Each pField In pTRNFields
                         nIndex = pFields.FindField(pField.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pFld = pFields.Field(CInt(nIndex))
                             ' A rename sets both the name and the alias to ToField.
                             If pField.FromField <> pField.ToField Then
@@ -529,7 +529,7 @@ NextPApLayer:
                 If Not pTRNFields Is Nothing Then
                     For Each pField In pTRNFields
                         nIndex = pFields.FindField(pField.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pFld = pFields.Field(CInt(nIndex))
                             If pField.FromField <> pField.ToField Then
                                 Dim pFldEdit As IFieldEdit2 = CType(pFld, IFieldEdit2)
