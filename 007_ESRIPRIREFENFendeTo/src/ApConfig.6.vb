@@ -332,7 +332,7 @@ Partial Public Class ApConfig
             ByVal sMsg As String, _
             Optional ByVal nTry As Integer = 2, _
             Optional ByVal nSleepIntervel As Integer = 500) As Boolean
-        ' Returns False only when an exception is thrown; running out of tries still returns True.
+        ' Returns False when every try fails or an exception is thrown.
         tryToStopEditor = True
         Try
             ' Clamps tries to 1..10 and the pause to 1..5000 ms; the worst case blocks the UI
@@ -349,6 +349,7 @@ Partial Public Class ApConfig
                 ' Also sleeps after the last failed try.
                 System.Threading.Thread.Sleep(nSleepIntervel)
             Next
+            tryToStopEditor = False
         Catch ex As Exception
             tryToStopEditor = False
         End Try

@@ -186,8 +186,7 @@ Partial Public Class ApConfig
     ''' <remarks></remarks>
     Public Shared Function tryToStopEditor(ByRef pWorkspace As IWorkspace, ByVal bSave As Boolean, ByVal sMsg As String, Optional ByVal nTry As Integer = 2 _
                                     , Optional ByVal nSleepIntervel As Integer = 500) As Boolean
-        ' This stays True when every attempt returns False. Only an exception makes the result
-        ' False.
+        ' This is False when every attempt returns False or an exception is thrown.
         tryToStopEditor = True
         Dim i As Integer
         Try
@@ -203,12 +202,13 @@ Partial Public Class ApConfig
             For i = 1 To nTry
                 ' The message passed on depends only on bSave.
                 If stopEditor(pWorkspace, bSave, IIf(bSave, "Editing Saved.", "Editing Aborted.")) Then
-                    Exit For
+                    Exit Function
                 Else
                     'try to sleep because of interoperability delays
                     Threading.Thread.Sleep(nSleepIntervel)
                 End If
             Next
+            tryToStopEditor = False
         Catch ex As Exception
             tryToStopEditor = False
         End Try

@@ -319,9 +319,10 @@ Partial Public Class ApConfig
             For i As Integer = 1 To nTry
                 ' Stops at the first attempt that succeeds. Otherwise it waits nSleepIntervel ms
                 ' before the next attempt.
-                If stopEditor(pWorkspace, bSave, IIf(bSave = True, "Editing Saved.", "Editing Aborted.")) Then Exit For
+                If stopEditor(pWorkspace, bSave, IIf(bSave = True, "Editing Saved.", "Editing Aborted.")) Then Return bOK
                 Threading.Thread.Sleep(nSleepIntervel)
             Next
+            bOK = False
         Catch ex As Exception
             bOK = False
         End Try
