@@ -85,9 +85,8 @@ Partial Public Class ApConfig
                     ' OID is assigned on Store and the shape comes only from the X/Y columns, so
                     ' neither is copied.
                     If pToField.Type <> esriFieldType.esriFieldTypeOID And pToField.Type <> esriFieldType.esriFieldTypeGeometry Then
-                        ' Keyed by the target field name but looked up below by the source field
-                        ' name, so a column is copied only when both names match exactly.
-                        htFieldIndex.Add(pToField.Name, ival)
+                        ' Keyed by the source field name, as it is looked up below.
+                        htFieldIndex.Add(pFromField.Name, ival)
                     End If
                 End If
             Next

@@ -61,9 +61,9 @@ Partial Public Class ApConfig
                     ' coordinate fields, so neither is copied.
                     If Not (pFC00.Type = esriFieldType.esriFieldTypeOID) And _
                        Not (pFC00.Type = esriFieldType.esriFieldTypeGeometry) Then
-                        ' Keys are the feature class field names and values are their index in
+                        ' Keys are the table field names and values are the matching index in
                         ' pFC, so the row loop can write by index.
-                        htFields.Add(pFC00.Name, j)
+                        htFields.Add(pField.Name, j)
                     End If
                 End If
             Next
