@@ -329,8 +329,7 @@ Partial Public Class ApConfig
                 p = dOut.GetValue(1)
                 If p IsNot Nothing Then
                     ' An error whose message is "20000" is reported as code 1. Any other error
-                    ' is rethrown into the handler below, which only fills sMsg, so the caller
-                    ' then gets 0 and has to check sMsg.
+                    ' is rethrown into the handler below, which fills sMsg and gives code 5.
                     If p.Message = CStr(20000) Then
                         FindApLayers = 1
                     Else
@@ -343,6 +342,7 @@ Partial Public Class ApConfig
             End If
         Catch ex As Exception
             sMsg = ex.Message
+            FindApLayers = 5
         End Try
     End Function
 

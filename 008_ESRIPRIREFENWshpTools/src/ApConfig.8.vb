@@ -276,7 +276,7 @@ Partial Public Class ApConfig
 
         Catch ex As Exception
             sMsg = ex.Message
-
+            Return 2
         End Try
 
         Return 0

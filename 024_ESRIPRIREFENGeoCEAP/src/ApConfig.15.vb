@@ -329,9 +329,10 @@ Partial Public Class ApConfig
             End If
             Return iRes
         Catch ex As Exception
-            ' On an exception sMsg gets the message and the function returns 0, the default value
-            ' of the result.
+            ' On an exception sMsg gets the message and the function returns 5, as the other
+            ' overload does on its own failure.
             sMsg = ex.Message
+            Return 5
         End Try
     End Function
 
