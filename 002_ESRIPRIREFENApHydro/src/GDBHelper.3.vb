@@ -94,8 +94,8 @@ Partial Public Class GDBHelper
             ' --------------------------------------------------------------------------------------------------
             Tol = dMin / 20
             ' Worked example: a shortest line of 2.0 gives 2.0 / 20 = 0.1, squared to 0.01, so two
-            ' end points count as the same node only when they are closer than 0.1. When dMin is
-            ' 0, nothing is ever within tolerance and every end point gets its own node.
+            ' end points count as the same node only when they are at most 0.1 apart. When dMin
+            ' is 0, only end points that coincide exactly share a node.
             Tol *= Tol
 
             FromPoints = New List(Of ESRI.ArcGIS.Geometry.Point)(npSubString)
@@ -154,14 +154,14 @@ Partial Public Class GDBHelper
                         For i = nTotal To 0 Step -1
                             CurPnt = FromPoints(i)
                             If (iFNodeIndex < 0) Then
-                                If (((CurPnt.X - FNode.X) * (CurPnt.X - FNode.X)) + ((CurPnt.Y - FNode.Y) * (CurPnt.Y - FNode.Y))) < Tol Then
+                                If (((CurPnt.X - FNode.X) * (CurPnt.X - FNode.X)) + ((CurPnt.Y - FNode.Y) * (CurPnt.Y - FNode.Y))) <= Tol Then
                                     ' The node number is the list position plus one, keeping it
                                     ' 1-based.
                                     iFNodeIndex = i + 1
                                 End If
                             End If
                             If (iTNodeIndex < 0) Then
-                                If (((CurPnt.X - TNode.X) * (CurPnt.X - TNode.X)) + ((CurPnt.Y - TNode.Y) * (CurPnt.Y - TNode.Y))) < Tol Then
+                                If (((CurPnt.X - TNode.X) * (CurPnt.X - TNode.X)) + ((CurPnt.Y - TNode.Y) * (CurPnt.Y - TNode.Y))) <= Tol Then
                                     iTNodeIndex = i + 1
                                 End If
                             End If
