@@ -348,6 +348,7 @@ exitFunc:
                     ' If the failure came before the keys were formatted, strfromN and strtoN
                     ' still hold the previous feature's values in this line.
                     write2Log("SetFromToNodeDict,-289 " & pFeat.OID & "|" & strfromN & "|" & strtoN & "; " & nStart.ToString(), False, sTemp)
+                    SetFromToNodeDict = -1
                 Finally
                     ' Point and polyline wrappers are released per feature so COM references do
                     ' not accumulate across a large feature class.
@@ -536,6 +537,7 @@ exitFunts:
                 Catch ex As Exception
 
                     write2Log("SetFromToNode,-289 " & ex.ToString() & ", " & nStart.ToString(), False, sTemp)
+                    SetFromToNodeList = -1
                 End Try
 
 
