@@ -628,7 +628,7 @@ tonext:
                 ' This runs only while FindField found no field of that name, so an existing
                 ' field is never added twice; the method still returns True when nothing was
                 ' added.
-                If pTable.Fields.FindFieldByAliasName(pApField.Name) <> 0 Then
+                If pTable.Fields.FindFieldByAliasName(pApField.Name) < 0 Then
                     'doesn't exist so add it
                     Try
                         If pApField.DomainName <> "" AndAlso sConfigNodeName <> "" Then
