@@ -427,17 +427,16 @@ Public Class ApConfigAHT
                             pFeatureLayer = pCLayer.Layer(m)
                             ' Members of a group are matched on feature class alias or layer name,
                             ' ignoring case. Only one level of grouping is searched. A member with
-                            ' no feature class raises an error, and the method then returns
-                            ' Nothing.
-                            If UCase(pFeatureLayer.FeatureClass.AliasName) = UCase(sFeatureClassAliasName) OrElse UCase(pFeatureLayer.Name) = UCase(sFeatureClassAliasName) Then
+                            ' no feature class is skipped, as a top-level layer is.
+                            If pFeatureLayer.FeatureClass IsNot Nothing AndAlso (UCase(pFeatureLayer.FeatureClass.AliasName) = UCase(sFeatureClassAliasName) OrElse UCase(pFeatureLayer.Name) = UCase(sFeatureClassAliasName)) Then
                                 ReturnLayerByFeatureClassAliasName = pFeatureLayer
                                 ' Exit For here leaves only the loop over the group's members. The
-                                ' scan of top-level layers goes on, and a later match replaces
-                                ' this result.
+                                ' check after it ends the scan, so the first match is kept.
                                 Exit For
                             End If
                         End If
                     Next
+                    If ReturnLayerByFeatureClassAliasName IsNot Nothing Then Exit For
                 End If
                 If TypeOf pMap.Layer(k) Is IFeatureLayer Then
                     pFeatureLayer = pMap.Layer(k)

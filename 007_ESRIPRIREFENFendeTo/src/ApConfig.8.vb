@@ -588,12 +588,13 @@ Partial Public Class ApConfig
                         If TypeOf pComLayer.Layer(ino) Is IFeatureLayer Then
                             pFLay = CType(pComLayer.Layer(ino), IFeatureLayer)
                             pFC = pFLay.FeatureClass
-                            If UCase(pFC.AliasName) = UCase(sFeatureClassAliasName) Then
+                            If pFC IsNot Nothing AndAlso UCase(pFC.AliasName) = UCase(sFeatureClassAliasName) Then
                                 pFL = pFLay
                                 Exit For
                             End If
                         End If
                     Next
+                    If pFL IsNot Nothing Then Exit For
                 End If
                 If TypeOf pMap.Layer(inx) Is IFeatureLayer Then
                     pFLay = CType(pMap.Layer(inx), IFeatureLayer)

@@ -165,17 +165,18 @@ Handler:
                         pLayer = pCompositeLayer.Layer(j)
                         ' Matching is on the feature class alias, case-insensitive, and covers
                         ' top-level layers and those directly inside a group layer.
-                        If UCase(pLayer.FeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
+                        If pLayer.FeatureClass IsNot Nothing AndAlso UCase(pLayer.FeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
                             ReturnLayerByFeatureClassAliasName = pLayer
                             Exit For
                         End If
                     End If
 
                 Next j
+                If ReturnLayerByFeatureClassAliasName IsNot Nothing Then Exit For
             End If
             If TypeOf pMap.Layer(i) Is IFeatureLayer Then
                 pLayer = pMap.Layer(i)
-                If (UCase(pLayer.FeatureClass.AliasName) = UCase(sFeatureClassAliasName)) Then
+                If pLayer.FeatureClass IsNot Nothing AndAlso (UCase(pLayer.FeatureClass.AliasName) = UCase(sFeatureClassAliasName)) Then
                     ReturnLayerByFeatureClassAliasName = pLayer
                     Exit For
                 End If

@@ -58,11 +58,12 @@ Partial Public Class ApConfig
                 If TypeOf pMap.Layer(i) Is IGroupLayer Then
                     Dim pCompLayer As ICompositeLayer = pMap.Layer(i)
                     For j As Integer = 0 To pCompLayer.Count - 1
-                        If TypeOf pCompLayer.Layer(j) Is IFeatureLayer AndAlso UCase(CType(pCompLayer.Layer(j), IFeatureLayer).FeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
+                        If TypeOf pCompLayer.Layer(j) Is IFeatureLayer AndAlso CType(pCompLayer.Layer(j), IFeatureLayer).FeatureClass IsNot Nothing AndAlso UCase(CType(pCompLayer.Layer(j), IFeatureLayer).FeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
                             pResultLayer = pCompLayer.Layer(j)
                             Exit For
                         End If
                     Next
+                    If pResultLayer IsNot Nothing Then Exit For
                 End If
                 If TypeOf pMap.Layer(i) Is IFeatureLayer Then
                     Dim pFLayer As IFeatureLayer = pMap.Layer(i)
