@@ -151,6 +151,7 @@ Partial Public Class ApConfig
             returnValue = returnFeatureCursor
         Catch ex As Exception
             returnValue = Nothing
+            returnFeatureCursor = Nothing
         Finally
             spatialFilter = Nothing
         End Try

@@ -651,6 +651,7 @@ Partial Public Class ApConfig
 
             featureCount = featureClass.FeatureCount(spatialFilter)
         Catch
+            SpatialQuery = Nothing
         Finally
             spatialFilter = Nothing
         End Try
