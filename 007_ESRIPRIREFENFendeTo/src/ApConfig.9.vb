@@ -568,13 +568,13 @@ Partial Public Class ApConfig
                                 If StrComp(LayerName(iLayer), sLayerDatabaseName, CompareMethod.Text) = 0 Then
                                     ReturnFeatureLayerByDatabaseName = pFLayer
                                     iOK += 1
-                                    Exit For
+                                    If iOK > 1 Then Exit For
                                 End If
                             End If
                         End If
                     Next iSubLayer
                 End If
-                If Not ReturnFeatureLayerByDatabaseName Is Nothing Then
+                If iOK > 1 Then
                     Exit For
                 ElseIf TypeOf pLayer Is IFeatureLayer Then
                     pFLayer = pLayer
@@ -585,7 +585,7 @@ Partial Public Class ApConfig
                         If StrComp(LayerName(iLayer), sLayerDatabaseName, CompareMethod.Text) = 0 Then
                             ReturnFeatureLayerByDatabaseName = pFLayer
                             iOK += 1
-                            Exit For
+                            If iOK > 1 Then Exit For
                         End If
                     End If
                 End If

@@ -400,15 +400,15 @@ Partial Public Class ApConfig
                                 If StrComp(sLayerNameArr(cLayerNameSplit), sLayerDatabaseName, CompareMethod.Text) = 0 Then
                                     pFeatLayer = cFeatLayer
                                     nCount = nCount + 1
-                                    Exit For
+                                    If nCount > 1 Then Exit For
                                 End If
                             End If
                         End If
                     Next j
                 End If
                 ' A group's children are checked before the search moves on to later top-level
-                ' layers.
-                If Not pFeatLayer Is Nothing Then
+                ' layers. A second match ends the search.
+                If nCount > 1 Then
                     Exit For
                 End If
                 If TypeOf pLayer Is IFeatureLayer Then
@@ -421,7 +421,7 @@ Partial Public Class ApConfig
                         If StrComp(sLayerNameArr(cLayerNameSplit), sLayerDatabaseName, CompareMethod.Text) = 0 Then
                             pFeatLayer = cFeatLayer
                             nCount = nCount + 1
-                            Exit For
+                            If nCount > 1 Then Exit For
                         End If
                     End If
                 End If
