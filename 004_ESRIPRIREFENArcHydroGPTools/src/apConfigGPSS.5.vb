@@ -107,7 +107,8 @@ Partial Public Class ApConfigGPSS
     Public Shared Function GetParentPath(ByVal path As String) As String
         Dim parentPath As String
         Try
-            parentPath = Directory.GetParent(path).FullName
+            Dim di As DirectoryInfo = Directory.GetParent(path)
+            If di IsNot Nothing Then parentPath = di.FullName Else parentPath = ""
         Catch e As ArgumentNullException
             ' On bad input this returns message text instead of a path, so callers must check the
             ' result before using it as a folder.

@@ -422,7 +422,7 @@ Partial Public Class ApConfig
         Try
             Dim parent As System.IO.DirectoryInfo
             parent = System.IO.Directory.GetParent(path)
-            folder = parent.FullName
+            If parent IsNot Nothing Then folder = parent.FullName Else folder = ""
         Catch e As ArgumentNullException
             ' Path is a null reference.
             folder = "Path is a null reference."

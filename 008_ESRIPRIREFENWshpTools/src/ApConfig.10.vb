@@ -254,7 +254,7 @@ Partial Public Class ApConfig
 
         Try
             Dim sdi As System.IO.DirectoryInfo = System.IO.Directory.GetParent(path)
-            sParentPath = sdi.FullName
+            If sdi IsNot Nothing Then sParentPath = sdi.FullName
         Catch ex As ArgumentNullException
             ' On bad input the return is this message text instead of a path, so callers cannot
             ' tell the two apart by type.

@@ -577,7 +577,8 @@ Partial Public Class ApConfig
         Dim sParentPath As String
         sParentPath = ""
         Try
-            sParentPath = Directory.GetParent(path).FullName
+            Dim di As DirectoryInfo = Directory.GetParent(path)
+            If di IsNot Nothing Then sParentPath = di.FullName
         Catch ex As ArgumentNullException
             ' On a bad argument the text returned is an explanation rather than a path, so callers
             ' cannot tell it from a parent path by type.

@@ -2862,7 +2862,8 @@ Public Class ApConfigBasic
     Public Shared Function GetParentPath(ByVal path As String) As String
         Dim d As String
         Try
-            d = Directory.GetParent(path).FullName
+            Dim di As DirectoryInfo = Directory.GetParent(path)
+            If di IsNot Nothing Then d = di.FullName Else d = ""
         Catch ex As ArgumentNullException
             ' A Nothing path returns this message text, not Nothing or "".
             d = "Path is a null reference."
