@@ -170,7 +170,7 @@ Partial Public Class ApConfig
     ''' pApLayer is Nothing and the error number when an exception occurs. Otherwise it returns
     ''' 0, even if nothing was found.
     ''' </summary>
-    Public Shared Function FindpLayer4ApLayerWithoutMap(ByVal pApLayer As ApFramework.ApLayer, ByVal sErrorMsg As String, Optional ByVal sDataPath As String = "") As Integer
+    Public Shared Function FindpLayer4ApLayerWithoutMap(ByVal pApLayer As ApFramework.ApLayer, ByRef sErrorMsg As String, Optional ByVal sDataPath As String = "") As Integer
         'GIS procedure
 
         Dim pLayer As ILayer

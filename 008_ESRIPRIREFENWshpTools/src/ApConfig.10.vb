@@ -12,7 +12,7 @@ Partial Public Class ApConfig
 
 #Region "Namespace function"
 
-    Public Overloads Shared Function FindpLayer4ApLayerWithoutMap(ByVal pApLayer As ApLayer, ByVal sErrorMsg As String, Optional ByVal sDataPath As String = "") As Integer
+    Public Overloads Shared Function FindpLayer4ApLayerWithoutMap(ByVal pApLayer As ApLayer, ByRef sErrorMsg As String, Optional ByVal sDataPath As String = "") As Integer
         Try
             Dim pDS As IDataset
             Dim pFtCls As IFeatureClass

@@ -348,7 +348,7 @@ Partial Public Class ApConfig
     End Function
 
 
-    Public Shared Function FindpLayer4ApLayerWithoutMap(pApLayer As ApLayer, sErrorMsg As String, Optional sDataPath As String = "") As Integer
+    Public Shared Function FindpLayer4ApLayerWithoutMap(pApLayer As ApLayer, ByRef sErrorMsg As String, Optional sDataPath As String = "") As Integer
         Dim pWksp As IWorkspace = Nothing
         Dim pBasicToc As ILayer = Nothing
         Dim pItemDataset As IDataset
