@@ -592,15 +592,15 @@ Partial Public Class ApConfig
             pFD = pFC.FeatureDataset
             sWKSPath = pWKS.PathName
             ' The backslash is added only when it is missing. Example: workspace C:\gis\basin.gdb,
-            ' feature dataset Hydro and alias Streams give C:\gis\basin.gdb\Hydro\Streams.
+            ' feature dataset Hydro and class Streams give C:\gis\basin.gdb\Hydro\Streams.
             sWKSPath = IIf(sWKSPath.EndsWith("\"), sWKSPath, sWKSPath & "\")
             If pFD Is Nothing Then
                 sFD = ""
             Else
                 sFD = pFD.Name
             End If
-            ' The last part is the class alias name, not the dataset name.
-            Return sWKSPath & IIf(sFD = "", "", sFD & "\") & pFC.AliasName
+            ' The last part is the class's dataset name, not its alias.
+            Return sWKSPath & IIf(sFD = "", "", sFD & "\") & pDS.Name
         Catch ex As Exception
             ' On error the message is logged and the function returns Nothing.
             Write2Log("GetFCFullPath: " & ex.Message, False, -1L, True, "", Nothing)

@@ -456,9 +456,9 @@ Partial Public Class ApConfig
                 sFD = pFDS.Name
             End If
 
-            ' Built from the alias name. For workspace X:\w.gdb, dataset D and alias L the result
-            ' is X:\w.gdb\D\L. On failure the error is logged and Nothing is returned.
-            GetFCFullPath = sWKSPath & IIf(sFD = "", "", sFD & "\") & pFC.AliasName
+            ' Built from the class's dataset name. For workspace X:\w.gdb, dataset D and class L
+            ' the result is X:\w.gdb\D\L. On failure the error is logged and Nothing is returned.
+            GetFCFullPath = sWKSPath & IIf(sFD = "", "", sFD & "\") & CType(pFC, IDataset).Name
 
         Catch ex As Exception
             Write2Log("GetFCFullPath: " & ex.Message, False, -1L, True, "", Nothing)
