@@ -82,6 +82,16 @@ Public Class ApConfigDataEditTests
     End Sub
 
     <Fact>
+    Public Sub GetFCFullPath_NamesTheClassByItsDatasetName_NotItsAlias()
+        Dim dir As String = NewFolder()
+        Dim fc As IFeatureClass = NewClass(dir, "Streams", esriGeometryType.esriGeometryPolyline)
+        CType(fc, IClassSchemaEdit).AlterAliasName("River lines")
+        Dim wks As String = ""
+        Dim full As String = ApConfig.GetFCFullPath(fc, wks)
+        Assert.Equal(wks & "Streams", full)
+    End Sub
+
+    <Fact>
     Public Sub CopyTable2FC_CopiesAColumnWhoseNameDiffersOnlyInCase()
         Dim dir As String = NewFolder()
         Dim fc As IFeatureClass = NewClass(dir, "Station", esriGeometryType.esriGeometryPoint,
