@@ -490,6 +490,7 @@ foot:
                     MakeSureDirExist(layerFilesPath, bCreated)
                 End If
             End If
+            layerFilesPath = IIf(Right(layerFilesPath, 1) = "\", layerFilesPath, layerFilesPath & "\")
 
 
             ' Lookup order is alias, name, tag, first in the requested folder and then in the

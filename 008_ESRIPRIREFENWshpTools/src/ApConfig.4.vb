@@ -239,6 +239,7 @@ Partial Public Class ApConfig
                     ApConfigBasic.MakeSureDirExist(layerFilesPath, bExist)
                 End If
             End If
+            layerFilesPath = IIf(Right(layerFilesPath, 1) = "\", layerFilesPath, layerFilesPath & "\")
             ' The catch sits outside the loop, so an exception on one layer ends the pass for all
             ' remaining layers.
             For Each apLayer In apLayers.Values

@@ -34,6 +34,7 @@ Partial Public Class ApConfig
                 layerFilesPath = AppPath() & "lyrfiles\"
                 MakeSureDirExist(layerFilesPath, bMakeDir)
             End If
+            layerFilesPath = IIf(Right(layerFilesPath, 1) = "\", layerFilesPath, layerFilesPath & "\")
             ' Any exception ends the whole loop silently, so the layers after the failing one keep
             ' their current rendering.
             For Each aLayer In apLayers.Values
