@@ -478,6 +478,7 @@ Partial Public Class ApConfig
                     End If
 
                 End If
+            End If
 
                 If dMapUnit2OutUnit = -1 Then ' The map unit is not properly set
                     If sMsg = "" Then
@@ -491,8 +492,6 @@ Partial Public Class ApConfig
                     bResult = False
                     Return bResult ' Error condition
                 End If
-
-            End If
 
             ' Converts map units to meters and then to eOutUnit. For example, a projected system
             ' in feet (0.3048 m per unit) gives 0.3048 × Meter2OtherUnit(eOutUnit).

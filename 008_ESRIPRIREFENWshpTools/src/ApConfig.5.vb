@@ -169,6 +169,7 @@ Partial Public Class ApConfig
                         zFactor = Math.Round(pLinUnit.ConversionFactor / Math.Abs(dMapUnit2OutUnit), 4)
                     End If
                 End If
+            End If
                 ' An unset unit returns False with a factor of 1 and skips the output-unit
                 ' scaling. Finally still runs on Exit Function.
                 If dMapUnit2OutUnit = -1 Then
@@ -181,7 +182,6 @@ Partial Public Class ApConfig
                     bSuccess = False
                     Exit Function
                 End If
-            End If
             ' The chain is map unit to meters to output unit. A PCS in feet (0.3048 m per unit)
             ' with an output unit worth 0.001 per meter gives 0.0003048.
             dMapUnit2OutUnit = dMapUnit2OutUnit * ApConfigBasic.Meter2OtherUnit(eOutUnit)

@@ -388,6 +388,7 @@ Partial Public Class ApConfig
 
 
                 End If
+            End If
 
                 ' An unknown XY unit returns False with dMapUnit2OutUnit reset to 1 and the reason
                 ' in sMsg.
@@ -403,7 +404,6 @@ Partial Public Class ApConfig
 
                 End If
 
-            End If
             dMapUnit2OutUnit = dMapUnit2OutUnit * Meter2OtherUnit(eOutUnit)
             Return bFlag
         Catch ex As Exception
