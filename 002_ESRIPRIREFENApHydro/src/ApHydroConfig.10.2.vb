@@ -247,6 +247,9 @@ Partial Public Class ApHydroConfig
             ' cleared. The Finally block still closes the edit session.
             If bolStoppOnValueProcessed Then GoTo gpError
 
+            ' NextDownFld is ByRef, so an empty value is replaced with FN_NEXTDOWNID in the
+            ' caller's variable too, before the index is made on it.
+            If NextDownFld = "" Then NextDownFld = FN_NEXTDOWNID
             If Not pApProgMgr.pUtils.FieldIndexExists(pFCTracing, NextDownFld & K_FN_INDEX) Then
                 timeFuncStart2 = Date.Now.Ticks
                 pApProgMgr.pUtils.AddFieldIndex(pFCTracing, NextDownFld, NextDownFld & K_FN_INDEX)
@@ -263,10 +266,6 @@ Partial Public Class ApHydroConfig
                 timeFuncStart = Date.Now.Ticks
             End If
 
-            ' NextDownFld is ByRef, so an empty value is replaced with FN_NEXTDOWNID in the
-            ' caller's variable too. The index check above has already run with the empty
-            ' value.
-            If NextDownFld = "" Then NextDownFld = FN_NEXTDOWNID
             ' A relationship class must link the tracing layer to the source layer, on either
             ' its origin or its destination side, matched by alias name. If none matches,
             ' pRelationshipClass ends up Nothing.
