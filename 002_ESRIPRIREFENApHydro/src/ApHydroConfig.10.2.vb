@@ -989,7 +989,7 @@ Partial Public Class ApHydroConfig
             lgDone = -1
             Call ApConfigBasic.write2Log("MergeShape,-5014" & ex.ToString, False, timeFuncStart)
             bStopProcessingNextDownID = False
-            GoTo gpError
+            Throw
         Finally
             pGPUtilities2.CleanupEditSession(False)
             If Not pRow Is Nothing Then
