@@ -991,7 +991,7 @@ Partial Public Class ApHydroConfig
             bStopProcessingNextDownID = False
             Throw
         Finally
-            pGPUtilities2.CleanupEditSession(False)
+            pGPUtilities2.CleanupEditSession(lgDone = -1)
             If Not pRow Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pRow)
                 pRow = Nothing
