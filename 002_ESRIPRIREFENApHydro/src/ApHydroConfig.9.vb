@@ -159,7 +159,7 @@ Partial Public Class ApHydroConfig
                         If i > 0 Then
                             bDelShpFieldTable = True
                             pDS = newFeatureClass
-                            sTableName = newFeatureClass.AliasName
+                            sTableName = pDS.Name
                             NewTableName = pApProgMgr.pUtils.GetUniqueFeatureClassName(pDS.Workspace, sTableName)
                             PolylineFCPath = ApConfig.StringReplaceLast(PolylineFCPath, sTableName, NewTableName, True)
                         End If
