@@ -377,7 +377,7 @@ Partial Public Class ApHydroConfig
                             ' Cursors are released and a collection is forced so that nothing from
                             ' this method still holds the intermediate class when it is deleted.
                             GC.Collect()
-                            GC.WaitForFullGCComplete(300)
+                            GC.WaitForPendingFinalizers()
                             ' pLFC is the uniquely named intermediate class. Its lines now live in
                             ' the existing target.
                             If Not (pLFC Is Nothing) Then
