@@ -515,6 +515,8 @@ Partial Public Class ApHydroConfig
             End If
 
             Console.WriteLine(readOut.EndInvoke(outResult))
+            Process.WaitForExit()
+            Process.Dispose()
         Catch ex As Exception
             System.Console.WriteLine(ex.Message)
         End Try
