@@ -614,7 +614,11 @@ Partial Public Class ApHydroConfig
                         If Not pSplitTable Is Nothing Then
                             oidFld = pRow.Value(lFIDIDFld)
                             pSortQF = New QueryFilter()
-                            pSortQF.WhereClause = newIDField & " = " & oidFld
+                            If TypeOf oidFld Is String Then
+                                pSortQF.WhereClause = newIDField & " = '" & Replace(CStr(oidFld), "'", "''") & "'"
+                            Else
+                                pSortQF.WhereClause = newIDField & " = " & oidFld
+                            End If
                             If Not (pSplitCur Is Nothing) Then Marshal.ReleaseComObject(pSplitCur)
                             pSplitCur = pSplitTable.Search(pSortQF, False)
                             pSortedRowCol = pSplitCur.NextRow
@@ -622,7 +626,11 @@ Partial Public Class ApHydroConfig
                                 sortedID = pSortedRowCol.Value(lSortedIDFld)
                                 If Not IsDBNull(sortedID) Then
                                     pSortQF = New QueryFilter()
-                                    pSortQF.WhereClause = "HYDROID = " & sortedID
+                                    If TypeOf sortedID Is String Then
+                                        pSortQF.WhereClause = "HYDROID = '" & Replace(CStr(sortedID), "'", "''") & "'"
+                                    Else
+                                        pSortQF.WhereClause = "HYDROID = " & sortedID
+                                    End If
                                     If Not (pCur Is Nothing) Then Marshal.ReleaseComObject(pCur)
                                     pCur = pUpTable.Search(pSortQF, False)
                                     pRowToTbl = pCur.NextRow
