@@ -461,7 +461,7 @@ Imports System.Collections.Generic
     ''' Splits decimal degrees into whole degrees, minutes and rounded seconds. Only the degrees
     ''' carry the sign. For example, -45.7625 gives 45.7625, then 45 degrees, then Int(0.7625*60) =
     ''' 45 minutes, then round(0.0125*3600) = 45 seconds, so the result is -45 45 45. For values
-    ''' between -1 and 0 the degrees are 0, so no sign is kept. It returns False with all outputs
+    ''' between -1 and 0 the degrees are 0, so the first non-zero part carries the sign. It returns False with all outputs
     ''' set to 0 if an exception occurs.
     ''' </summary>
     Public Overloads Shared Function ConvertDecimalDegreesToDegMinSec(ByRef dCoordDD As Double, _
@@ -480,7 +480,13 @@ Imports System.Collections.Generic
             iSec = Math.Round(((LatDD - iDeg - (iMin / 60)) * 3600), 0)
             If iSec = 60 Then iSec = 0 : iMin = iMin + 1
             If iMin = 60 Then iMin = 0 : iDeg = iDeg + 1
-            iDeg = iDeg * Negative
+            If iDeg <> 0 Then
+                iDeg = iDeg * Negative
+            ElseIf iMin <> 0 Then
+                iMin = iMin * Negative
+            Else
+                iSec = iSec * Negative
+            End If
             ConvertDecimalDegreesToDegMinSec = True
         Catch ex As Exception
             iDeg = 0
