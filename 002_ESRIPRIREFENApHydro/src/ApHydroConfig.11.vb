@@ -368,6 +368,7 @@ Imports System.Collections.Generic
                             End If
 
                             If pWorkspace IsNot Nothing Then pGPUtilities2.StopEditOperation(pWorkspace, "Polyline Created " & sCatFCName)
+                            pWorkspace = Nothing
                             If pFCursor IsNot Nothing Then
                                 Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
                                 pFCursor = Nothing
