@@ -324,6 +324,8 @@ Partial Public Class ApHydroConfig
                     End If
                     pMFtr.TRACEHYDROID = iHYDROIDTracing
                     pMFtr.OmitUp = iOmitup
+                    iHydroID = 0
+                    iGridID = 0
 
                     If bSourceTracingIndependentOF Then
                         ' In related-class mode, the first related source feature supplies
