@@ -758,7 +758,11 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
                             vFeatureID = pRow.Value(lOrigIDFld)
                             'get a search cursor on HydroID
                             pRSQ = New QueryFilter
-                            pRSQ.WhereClause = sNextDownFld & " = " & vFeatureID
+                            If TypeOf vFeatureID Is String Then
+                                pRSQ.WhereClause = sNextDownFld & " = '" & Replace(CStr(vFeatureID), "'", "''") & "'"
+                            Else
+                                pRSQ.WhereClause = sNextDownFld & " = " & vFeatureID
+                            End If
                             pSplitCursor = pSplitTable.Search(pRSQ, False)
 
 
@@ -772,7 +776,11 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
                                     'now, we basically need to redo this whole thing!!
                                     'for the case when all junctions have been tagged with the velvatec id from the splitpoint shapefile.
                                     pRSQ = New QueryFilter
-                                    pRSQ.WhereClause = "HYDROID" & " = " & vSplitID
+                                    If TypeOf vSplitID Is String Then
+                                        pRSQ.WhereClause = "HYDROID" & " = '" & Replace(CStr(vSplitID), "'", "''") & "'"
+                                    Else
+                                        pRSQ.WhereClause = "HYDROID" & " = " & vSplitID
+                                    End If
                                     pSearchCursor = pTable.Search(pRSQ, False)
 
                                     'do this while pFRow is not nothing
