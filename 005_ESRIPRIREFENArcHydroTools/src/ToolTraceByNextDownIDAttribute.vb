@@ -794,6 +794,8 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
 
                                         pFRow = pSearchCursor.NextRow
                                     End While
+                                    Marshal.ReleaseComObject(pSearchCursor)
+                                    pSearchCursor = Nothing
                                 End If
 
                                 pSplitRow = pSplitCursor.NextRow
