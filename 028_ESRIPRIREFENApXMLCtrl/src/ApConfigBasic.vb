@@ -2011,6 +2011,8 @@ Public Class ApConfigBasic
             s.Close()
         Catch ex As Exception
             WriteList2File = False
+        Finally
+            If Not s Is Nothing Then s.Close()
         End Try
 
     End Function
