@@ -130,8 +130,14 @@ CleanupAndExit:
             iMin = CShort(Int((dDecDeg - iDeg) * 60))
             ' Each part is truncated, not rounded: 45.5125 gives 45, 30 and 45.
             iSec = CShort(Int(((dDecDeg - iDeg) - (iMin / 60)) * 3600))
-            ' Only degrees carry the sign; minutes and seconds are never negative.
-            iDeg *= iSign
+            ' Only degrees carry the sign (below one degree, the first non-zero part does).
+            If iDeg <> 0 Then
+                iDeg *= iSign
+            ElseIf iMin <> 0 Then
+                iMin *= iSign
+            Else
+                iSec *= iSign
+            End If
         Catch ex As Exception
             iDeg = 0 : iMin = 0 : iSec = 0
             ConvertDDToDegMinSec = False

@@ -88,13 +88,19 @@ Public Class LatPointOp
         ConvertDDToDegMinSec = True
         Try
             ' The sign is removed so Int truncates the magnitude, then restored on the degrees
-            ' only. For example, 42.25 gives 42, 15, 0. Seconds are truncated, not rounded.
+            ' only (below one degree, on the first non-zero part). For example, 42.25 gives 42, 15, 0. Seconds are truncated, not rounded.
             Dim iSign As Short = System.Math.Sign(dDecDeg)
             dDecDeg = System.Math.Abs(dDecDeg)
             iDeg = Int(dDecDeg)
             iMin = Int((dDecDeg - iDeg) * 60)
             iSec = Int((dDecDeg - iDeg - iMin / 60) * 3600)
-            iDeg = iDeg * iSign
+            If iDeg <> 0 Then
+                iDeg = iDeg * iSign
+            ElseIf iMin <> 0 Then
+                iMin = iMin * iSign
+            Else
+                iSec = iSec * iSign
+            End If
         Catch ex As Exception
             ' On failure all three parts are zeroed and False is returned.
             iDeg = 0 : iMin = 0 : iSec = 0

@@ -167,7 +167,13 @@ Public Class LonLineOp
             ' Minutes and seconds come from the absolute value, so they are never negative.
             iMin = Int((dDecDeg - iDeg) * 60)
             iSec = Int(((dDecDeg - iDeg) - (iMin / 60)) * 3600)
-            iDeg = iDeg * iSign
+            If iDeg <> 0 Then
+                iDeg = iDeg * iSign
+            ElseIf iMin <> 0 Then
+                iMin = iMin * iSign
+            Else
+                iSec = iSec * iSign
+            End If
         Catch ex As Exception
             iDeg = 0
             iMin = 0

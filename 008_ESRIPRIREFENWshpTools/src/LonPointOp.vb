@@ -97,7 +97,7 @@ Public Class LonPointOp
         Dim iSign As Short
         ConvertDDToDegMinSec = True
         Try
-            ' Only the degrees keep the sign; minutes and seconds are always positive and
+            ' Only the degrees keep the sign (below one degree, the first non-zero part); the parts are
             ' truncated, not rounded. For example, -117.25 gives -117, 15, 0.
             iSign = Math.Sign(dDecDeg)
             ' The sign is taken first because Int on a negative value rounds away from zero.
@@ -105,7 +105,13 @@ Public Class LonPointOp
             iDeg = CShort(Int(dDecDeg))
             iMin = CShort(Int((dDecDeg - iDeg) * 60))
             iSec = CShort(Int(((dDecDeg - iDeg) - iMin / 60) * 3600))
-            iDeg = iDeg * iSign
+            If iDeg <> 0 Then
+                iDeg = iDeg * iSign
+            ElseIf iMin <> 0 Then
+                iMin = iMin * iSign
+            Else
+                iSec = iSec * iSign
+            End If
         Catch ex As Exception
             ' On failure, all three parts are zero, so the field reads "0 0 0".
             iDeg = 0
