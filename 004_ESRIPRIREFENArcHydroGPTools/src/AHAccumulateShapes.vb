@@ -344,8 +344,8 @@ Public Class AHAccumulateShapes
       piFT = m_apProgMgr.pUtils.OpenTable(pWS, mergePath)
 
       Dim tempmessage As String
-      ' MergeShape returns text rather than raising. Non-empty text is reported as an
-      ' informational message, not an error.
+      ' MergeShape returns its summary text, reported as an informational message. A failure
+      ' raises, and the handler below reports it as an error.
       tempmessage = ApHydroConfig.MergeShape(m_apProgMgr, pTraceFC, pSourceFC, pAccFC, piFT, pTracelyrField, iMaxLoops, True, False, FD_FEATUREID, trackcancel, message)
       If tempmessage <> "" Then
         message.AddMessage(tempmessage)
