@@ -454,7 +454,9 @@ Partial Public Class ArcHydroOp
             Dim slurpCount As Long = 0
             Dim curPercentFullName As String
             ' A unique temp name keeps debug logs from separate runs apart.
-            curPercentFullName = System.IO.Path.GetTempPath & "GA_" & System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName) & ".log"
+            curPercentFullName = System.IO.Path.GetTempFileName
+            System.IO.File.Delete(curPercentFullName)
+            curPercentFullName = System.IO.Path.GetTempPath & "GA_" & System.IO.Path.GetFileNameWithoutExtension(curPercentFullName) & ".log"
 
             gpUtilities.SetupEditSession(tsTargetT)
             If Not messages Is Nothing Then

@@ -189,6 +189,7 @@ Partial Public Class ArcHydroOp
             ' Temporary file names serve only as unique dataset names, so repeated runs don't
             ' collide inside the shared temporary geodatabase.
             Dim LineFC_GDB_temp As String = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+            IO.File.Delete(IO.Path.Combine(IO.Path.GetTempPath, LineFC_GDB_temp & ".tmp"))
             ' Intermediate outputs of the geoprocessing tools must not be added to the map.
             ' The previous setting is restored in Finally.
             pGeoProcessor.AddOutputsToMap = False
@@ -198,6 +199,7 @@ Partial Public Class ArcHydroOp
             Dim tmpGDBFolder As String = RasterHelper.GetTempRasterWorkspace("")
             pWSFromAOI = pUtils.Try2OpenOrCreateFileGDB(tmpGDBFolder, "AHTemp.gdb", 0, bNoTempToDelete, Nothing, True)
             Dim sFDS As String = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+            IO.File.Delete(IO.Path.Combine(IO.Path.GetTempPath, sFDS & ".tmp"))
             sTempPolyLineFC = pWSFromAOI.PathName & "\" & sFDS & "\" & LineFC_GDB_temp
 
             pSpRef = CType(pFeatureClass, IGeoDataset).SpatialReference
@@ -352,6 +354,7 @@ Partial Public Class ArcHydroOp
 
             Dim sDissolvedFC As String
             sDissolvedFC = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+            IO.File.Delete(IO.Path.Combine(IO.Path.GetTempPath, sDissolvedFC & ".tmp"))
 
             sDissolvedFC = pWSFromAOI.PathName & "\" & sFDS & "\" & sDissolvedFC
 
