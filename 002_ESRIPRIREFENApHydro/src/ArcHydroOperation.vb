@@ -374,7 +374,7 @@ Partial Public Class ArcHydroOp
                             ' Existing rows for this feature and variable between the first and
                             ' last kept date, both inclusive, are removed so the import replaces
                             ' them. Rows outside that range are kept.
-                            qFilter1.WhereClause = sFIDField.Name & " = " & sFID & " AND " & varField.Name & " = " & tsTypeID & " AND " & dateNumField.Name & " >= " & startNum & " AND " & dateNumField.Name & " <= " & endNum
+                            qFilter1.WhereClause = sFIDField.Name & " = " & sFID & " AND " & varField.Name & " = " & tsTypeID & " AND " & dateNumField.Name & " >= " & startNum.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND " & dateNumField.Name & " <= " & endNum.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                             tsTable.DeleteSearchedRows(qFilter1)
 
