@@ -1,48 +1,37 @@
+Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 
-' Find Next Downstream Line on a stream that splits, run again as a user reruns it; and the Green-Ampt step of a dry
-' soil, as the excess rain computation takes it.
+' Find Next Downstream Line on a stream that splits, run again as a user reruns it; and the Green-Ampt excess rain of
+' a subwatershed, from a dry soil, written to its rain file.
 Public Class NextDownAndInfiltrationTests
-    ' ApHydroTests starts the application and loads the configuration that UpdateNextDownID's utilities need.
+    ' ApHydroTests starts the application and loads the configuration that the operations' utilities need.
     Private Shared ReadOnly Started As New ApHydroTests
 
-    ' Stream 1 (nodes 1 to 2) splits into streams 2 and 3, which both start at node 2.
-    Private Shared Function SplitStreams() As IFeatureClass
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "nextdown_" & Guid.NewGuid().ToString("N"))
+    Private Shared Function NewWorkspace(ByRef dir As String) As IFeatureWorkspace
+        dir = IO.Path.Combine(IO.Path.GetTempPath(), "nextdown_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = esriGeometryType.esriGeometryPolyline
-        Dim shp As IFieldEdit = New FieldClass
-        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
-        flds.AddField(shp)
-        For Each name As String In {"HYDROID", "FROMNODE", "TONODE", "NEXTDOWNID"}
-            Dim f As IFieldEdit = New FieldClass
-            f.Name_2 = name : f.Type_2 = esriFieldType.esriFieldTypeInteger
-            flds.AddField(f)
-        Next
-        Dim fc As IFeatureClass = ws.CreateFeatureClass("Stream", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
-        For Each s As Integer() In {New Integer() {1, 1, 2, 0, 10, 10, 10}, New Integer() {2, 2, 3, 10, 10, 0, 20}, New Integer() {3, 2, 4, 10, 10, 20, 20}}
-            Dim line As IPointCollection = New PolylineClass
-            line.AddPoint(New PointClass With {.X = s(3), .Y = s(4)})
-            line.AddPoint(New PointClass With {.X = s(5), .Y = s(6)})
-            Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = CType(line, IGeometry)
-            feat.Value(fc.FindField("HYDROID")) = s(0)
-            feat.Value(fc.FindField("FROMNODE")) = s(1)
-            feat.Value(fc.FindField("TONODE")) = s(2)
-            feat.Store()
-        Next
-        Return fc
+        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+    End Function
+
+    Private Shared Function Line(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
+        Dim pc As IPointCollection = New PolylineClass
+        pc.AddPoint(New PointClass With {.X = x0, .Y = y0})
+        pc.AddPoint(New PointClass With {.X = x1, .Y = y1})
+        Return CType(pc, IGeometry)
     End Function
 
     <Fact>
     Public Sub UpdateNextDownID_RunAgain_ReplacesTheFlowSplitRows()
-        Dim fc As IFeatureClass = SplitStreams()
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = NewWorkspace(dir)
+        ' Stream 1 (nodes 1 to 2) splits into streams 2 and 3, which both start at node 2.
+        TestData.Layer(ws, "Stream", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FROMNODE", "TONODE", "NEXTDOWNID"},
+                       {Line(0, 10, 10, 10), 1, 1, 2, 0}, {Line(10, 10, 0, 20), 2, 2, 3, 0}, {Line(10, 10, 20, 20), 3, 2, 4, 0})
+        Dim fc As IFeatureClass = ws.OpenFeatureClass("Stream")
         Dim fsTable As ITable = Nothing
         For run As Integer = 1 To 2
             fsTable = Nothing
@@ -65,5 +54,52 @@ Public Class NextDownAndInfiltrationTests
         Assert.True(f > 1)
         ' A soil without suction (no storage left) takes K*dt.
         Assert.Equal(0.5, ArcHydroOp.GAndACumulativeInfiltrationNext(0, 0.5, 1, 0, 100))
+    End Sub
+
+    ' A layer or table of the excess rain computation under its tag, its fields named as their tags.
+    Private Shared Sub Add(layers As ApLayers, ws As IFeatureWorkspace, tag As String, name As String, ParamArray fieldTags As String())
+        Dim lyr As ApLayer = layers.Create(tag)
+        If tag = "Subwatershed" OrElse tag = "SoilLUPrecipPoly" Then
+            lyr.pLayer = New FeatureLayerClass With {.FeatureClass = ws.OpenFeatureClass(name)}
+        Else
+            lyr.pTable = ws.OpenTable(name)
+        End If
+        For Each t As String In fieldTags
+            lyr.Fields.Add(lyr.Fields.Create(t))
+        Next
+        layers.Add(lyr, tag)
+    End Sub
+
+    <Fact>
+    Public Sub GreenAmptExcessRain_EveryOtherStepInTheRainFile_TakesTheHoursItCovers()
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = NewWorkspace(dir)
+        TestData.Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 181, "S1"})
+        TestData.Layer(ws, "SoilLU", esriGeometryType.esriGeometryPolygon, {"HYDROID", "KEYFROM", "PCTFROM", "SOILCODE$", "LANDUSECODE$", "PCTIMP", "DCIA", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"},
+                       {TestData.Square(0, 0, 10), 171, 181, 100, "A", "U", 0, 0, 0, 0, 0, 0})
+        TestData.Layer(ws, "SoilLookup", Nothing, {"SOILCODE$", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"}, {"A", 0.1, 1.0, 2.0, 0.4})
+        TestData.Layer(ws, "LandUseLookup", Nothing, {"LANDUSECODE$", "PCTIMP", "DCIA"}, {"U", 0, 0})
+        TestData.Layer(ws, "TimeSeries", Nothing, {"FEATUREID", "VARID", "TSTIME$", "TSVALUE", "TSTIME_DBL"},
+                       {181, 1, "01/01/2020", 0.5, 43831}, {181, 1, "01/02/2020", 0.7, 43832}, {181, 1, "01/03/2020", 0.2, 43833})
+        TestData.Layer(ws, "VariableDefinition", Nothing, {"HYDROID", "TIMESTEP", "TIMEUNITS$", "DATATYPE"}, {1, 1, "Day", 3})
+        TestData.Layer(ws, "TSOut", Nothing, {"FEATUREID", "VARID", "TSTIME$", "TSVALUE"})
+        Dim layers As New ApLayers
+        Add(layers, ws, "Subwatershed", "Subwatershed", "HYDROID", "NAME")
+        Add(layers, ws, "SoilLUPrecipPoly", "SoilLU", "HYDROID", "KEYFROM", "PCTFROM", "SOILCODE", "LANDUSECODE", "PCTIMP", "DCIA", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY")
+        Add(layers, ws, "SoilLookup", "SoilLookup", "SOILCODE", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY")
+        Add(layers, ws, "LandUseLookup", "LandUseLookup", "LANDUSECODE", "PCTIMP", "DCIA")
+        Add(layers, ws, "TSTABLE", "TimeSeries", "FEATUREID", "VARID", "TSTIME", "TSVALUE", "TSTIME_DBL")
+        Add(layers, ws, "VariableDefinition", "VariableDefinition", "HYDROID", "TIMESTEP", "TIMEUNITS", "DATATYPE")
+        Add(layers, ws, "TSTARGET", "TSOut", "FEATUREID", "VARID", "TSTIME", "TSVALUE")
+        Dim ex As String = ""
+        ' Three daily steps, written every second step (aggregate time factor 2) to the rain file in dir.
+        Assert.Equal("Green&Ampt excess rainfall computed successfully!",
+                     ArcHydroOp.GreenAmptExcessRainCalc(layers, 1, 1, 0, "01/01/2020", "01/03/2020", 1, 2, False, 2, 1, 3, dir, 0, Nothing, Nothing, ex))
+        Dim rai As String() = IO.File.ReadAllLines(IO.Path.Combine(dir, "S1.rai"))
+        ' Header: the number of records that follow; then the start date and the records at hours 0 and 48.
+        Assert.Equal(4, rai.Length)
+        Assert.StartsWith("2 ", rai(0))
+        Assert.StartsWith("0.000 ", rai(2))
+        Assert.StartsWith("48.000 ", rai(3))
     End Sub
 End Class
