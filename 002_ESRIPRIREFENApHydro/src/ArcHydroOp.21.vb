@@ -374,6 +374,7 @@ Partial Public Class ArcHydroOp
       Do Until pFeature Is Nothing
         If Not trackcancel Is Nothing Then
           If Not trackcancel.Continue Then
+            pGPUtilities.CleanupEditSession(True)
             exMessage = "Operation cancelled by the user!"
             Return exMessage
           End If
@@ -634,6 +635,7 @@ Partial Public Class ArcHydroOp
       Do Until pCrossSectionFeature Is Nothing
         If Not trackcancel Is Nothing Then
           If Not trackcancel.Continue Then
+            pGPUtilities.CleanupEditSession(True)
             exMessage = "Operation cancelled by the user!"
             Return exMessage
           End If
