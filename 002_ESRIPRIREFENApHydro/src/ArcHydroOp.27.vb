@@ -325,6 +325,7 @@ Partial Public Class ArcHydroOp
                 pFeature = CType(startLSList(HEHydroID), IFeature)
                 If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue() Then
                     exMessage = "Operation cancelled by the user!"
+                    helper.CleanupEditSession(True)
                     Return exMessage
                 End If
                 ' The network is taken from the first network feature and reused for every later
