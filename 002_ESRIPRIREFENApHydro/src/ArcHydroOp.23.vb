@@ -222,6 +222,7 @@ Partial Public Class ArcHydroOp
             ' For example: HYDRAULIC_TYPE_DESC IN ('A','B') AND INCLUDECONNECT_DESC = 1, with the
             ' actual field names taken from the layer.
             junctionQueryFilter.WhereClause = junctionHydraulicTypeField.Name & " IN " & keyJunctionID & " AND " & includeConnectField.Name & " = " & valString & "1" & valString
+            If keyJunctionID = "" Then junctionQueryFilter.WhereClause = junctionHydraulicTypeField.Name & " IS NULL AND " & junctionHydraulicTypeField.Name & " IS NOT NULL"
 
             ' The layer selection is kept so it can be restored at the end, because
             ' junctionSelection is replaced by the filtered set below.

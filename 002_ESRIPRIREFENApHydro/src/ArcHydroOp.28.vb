@@ -213,6 +213,7 @@ Partial Public Class ArcHydroOp
             pQueryFilter = New QueryFilter
             pQueryFilter.WhereClause = pApField_Junc_HYDRAULIC_TYPE_DESC.Name & " IN " + sHydraulicTypes + _
                                             " AND " & pApField_Junc_IsPreferred.Name & " = 1"
+            If sHydraulicTypes = "" Then pQueryFilter.WhereClause = pApField_Junc_HYDRAULIC_TYPE_DESC.Name & " IS NULL AND " & pApField_Junc_HYDRAULIC_TYPE_DESC.Name & " IS NOT NULL"
             If pHydraulicElementPtSelSet.Count = 0 Then
                 'no selection
                 pHydraulicElementPtSelSet = pFtCls_HydroJunction.Select(pQueryFilter, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionNormal, Nothing)
