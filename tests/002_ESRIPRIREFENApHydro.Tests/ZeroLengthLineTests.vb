@@ -1,0 +1,56 @@
+Imports ESRI.ArcGIS.DataSourcesGDB
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApHydro
+
+' RemoveZeroLengthLines, the clean-up that drainage line processing runs on its lines, on a file geodatabase class
+' (which has Shape_Length) made in a folder of the test's own.
+Public Class ZeroLengthLineTests
+    Private Shared Function Line(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
+        Dim pc As IPointCollection = New PolylineClass
+        Dim p As IPoint = New PointClass
+        p.PutCoords(x0, y0)
+        pc.AddPoint(p)
+        p = New PointClass
+        p.PutCoords(x1, y1)
+        pc.AddPoint(p)
+        Return CType(pc, IGeometry)
+    End Function
+
+    <Fact>
+    Public Sub AZeroLengthLineWithoutNextDownID_LeavesNoLineFlowingIntoARemovedOne()
+        Dim gdb As String = IO.Path.Combine(IO.Path.GetTempPath(), "zll002_" & Guid.NewGuid().ToString("N"), "AH.gdb")
+        IO.Directory.CreateDirectory(gdb)
+        Dim ws As IFeatureWorkspace = CType(New FileGDBWorkspaceFactoryClass().OpenFromFile(gdb, 0), IFeatureWorkspace)
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = esriGeometryType.esriGeometryPolyline
+        flds.AddField(New FieldClass With {.Name_2 = "Shape", .Type_2 = esriFieldType.esriFieldTypeGeometry, .GeometryDef_2 = CType(gd, IGeometryDef)})
+        Dim names As String() = {"HYDROID", "NEXTDOWNID", "FROM_NODE", "TO_NODE"}
+        For Each f As String In names
+            flds.AddField(New FieldClass With {.Name_2 = f, .Type_2 = esriFieldType.esriFieldTypeInteger})
+        Next
+        Dim fc As IFeatureClass = ws.CreateFeatureClass("DrainageLine", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        ' An outlet's zero-length line with no NEXTDOWNID yet (2), then line 1 flowing through the zero-length line 3
+        ' into line 4.
+        For Each row As Object() In {New Object() {Line(50, 50, 50, 50), 2, DBNull.Value, 9, 9},
+                                     New Object() {Line(0, 0, 10, 0), 1, 3, 1, 2},
+                                     New Object() {Line(10, 0, 10, 0), 3, 4, 2, 4},
+                                     New Object() {Line(10, 0, 20, 0), 4, -1, 4, 5}}
+            Dim feat As IFeature = fc.CreateFeature()
+            feat.Shape = CType(row(0), IGeometry)
+            For i As Integer = 1 To 4
+                feat.Value(fc.FindField(names(i - 1))) = row(i)
+            Next
+            feat.Store()
+        Next
+
+        ArcHydroOp.RemoveZeroLengthLines(fc, 0.000000000001)
+
+        Dim qf As IQueryFilter = New QueryFilterClass With {.WhereClause = "HYDROID = 1"}
+        Dim upstream As IFeature = fc.Search(qf, False).NextFeature()
+        Dim nextDown As Integer = CInt(upstream.Value(fc.FindField("NEXTDOWNID")))
+        qf.WhereClause = "HYDROID = " & nextDown
+        Assert.Equal(1, fc.FeatureCount(qf))
+    End Sub
+End Class
