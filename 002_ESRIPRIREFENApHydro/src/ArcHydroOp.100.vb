@@ -601,7 +601,7 @@ Partial Public Class ArcHydroOp
             copyparam = New VarArray
             copyparam.Add(pDrainageLineLayer.FullDataPathFC)
             copyparam.Add(pDLFeatureIDField.Name)
-            copyparam.Add("!HYDROID!")
+            copyparam.Add("!" & pDLFieldHydroID.Name & "!")
             copyparam.Add("PYTHON")
             pGeoProcessor.Execute("CalculateField_management", copyparam, trackcancel)
 
@@ -620,7 +620,7 @@ Partial Public Class ArcHydroOp
                 copyparam = New VarArray
                 copyparam.Add(pDrainageLineLayer.FullDataPathFC)
                 copyparam.Add(pDrainageLineGridCodeField.Name)
-                copyparam.Add("!HYDROID!")
+                copyparam.Add("!" & pDLFieldHydroID.Name & "!")
                 copyparam.Add("PYTHON")
                 pGeoProcessor.Execute("CalculateField_management", copyparam, trackcancel)
             End If

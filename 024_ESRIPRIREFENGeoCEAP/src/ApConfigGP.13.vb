@@ -570,7 +570,7 @@ Partial Public Class ApConfigGP
             pVarArray = New VarArrayClass
             pVarArray.Add(pStreamQCLayer.FullDataPathFC)
             pVarArray.Add(pstrmQC_featureID.Name)
-            pVarArray.Add("!HYDROID!")
+            pVarArray.Add("!" & pstrmQC_HydroID.Name & "!")
             pVarArray.Add("PYTHON")
             pGP.Execute("CalculateField_management", pVarArray, pTrackcancel)
 
