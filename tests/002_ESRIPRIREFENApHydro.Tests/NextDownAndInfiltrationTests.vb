@@ -17,13 +17,6 @@ Public Class NextDownAndInfiltrationTests
         Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
     End Function
 
-    Private Shared Function Line(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
-        Dim pc As IPointCollection = New PolylineClass
-        pc.AddPoint(New PointClass With {.X = x0, .Y = y0})
-        pc.AddPoint(New PointClass With {.X = x1, .Y = y1})
-        Return CType(pc, IGeometry)
-    End Function
-
     <Fact>
     Public Sub UpdateNextDownID_RunAgain_ReplacesTheFlowSplitRows()
         Dim dir As String = Nothing

@@ -17,13 +17,6 @@ Public Class PointStructureLinkTests
         Return p
     End Function
 
-    Private Shared Function Line(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
-        Dim pc As IPointCollection = New PolylineClass
-        pc.AddPoint(Pt(x0, y0))
-        pc.AddPoint(Pt(x1, y1))
-        Return CType(pc, IGeometry)
-    End Function
-
     Private Shared Function Box(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
         Dim pc As IPointCollection = New PolygonClass
         For Each c As Double() In {New Double() {x0, y0}, New Double() {x0, y1}, New Double() {x1, y1}, New Double() {x1, y0}, New Double() {x0, y0}}

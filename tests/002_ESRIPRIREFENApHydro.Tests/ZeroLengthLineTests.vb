@@ -6,17 +6,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ' RemoveZeroLengthLines, the clean-up that drainage line processing runs on its lines, on a file geodatabase class
 ' (which has Shape_Length) made in a folder of the test's own.
 Public Class ZeroLengthLineTests
-    Private Shared Function Line(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
-        Dim pc As IPointCollection = New PolylineClass
-        Dim p As IPoint = New PointClass
-        p.PutCoords(x0, y0)
-        pc.AddPoint(p)
-        p = New PointClass
-        p.PutCoords(x1, y1)
-        pc.AddPoint(p)
-        Return CType(pc, IGeometry)
-    End Function
-
     <Fact>
     Public Sub AZeroLengthLineWithoutNextDownID_LeavesNoLineFlowingIntoARemovedOne()
         Dim gdb As String = IO.Path.Combine(IO.Path.GetTempPath(), "zll002_" & Guid.NewGuid().ToString("N"), "AH.gdb")
