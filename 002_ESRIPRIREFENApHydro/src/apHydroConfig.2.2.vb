@@ -365,11 +365,19 @@ Public Class ApHydroConfig
             'If we created a dataset, delete it here
             If Not pPourWshPolyFC Is Nothing Then
                 pGeoDs = pPourWshPolyFC
-                If pGeoDs.CanDelete Then pGeoDs.Delete()
+                Try
+                    If pGeoDs.CanDelete Then pGeoDs.Delete()
+                Catch ex As Exception
+                    Write2Log("WshDelineateFromPointAndAggWsh: " & ex.ToString)
+                End Try
             End If
             If Not pPourPntFC Is Nothing Then
                 pGeoDs = pPourPntFC
-                If pGeoDs.CanDelete Then pGeoDs.Delete()
+                Try
+                    If pGeoDs.CanDelete Then pGeoDs.Delete()
+                Catch ex As Exception
+                    Write2Log("WshDelineateFromPointAndAggWsh: " & ex.ToString)
+                End Try
             End If
             pGeoDs2 = Nothing
 
@@ -508,8 +516,10 @@ Public Class ApHydroConfig
             pNetAnalysisExtBarrier.CurrentNetwork = pGeoNetOld
 
         Catch ex As Exception
-            ' On an exception the function returns its default value of 0.
+            ' On an exception the function returns its Err number.
+            FindFlowElements = Err.Number
             Write2Log("FindFlowElements: " & ex.ToString, True)
+            If Not pGeoNetOld Is Nothing Then pNetAnalysisExtBarrier.CurrentNetwork = pGeoNetOld
         Finally
         End Try
 
