@@ -540,6 +540,7 @@ Partial Public Class ApConfigGPSS
                             If SplitFirstLine Then
                                 ' For a line that meets the search geometry, the value stored is
                                 ' pTempPoly as SplitPolyline leaves it.
+                                pTempPoly = New PolylineClass()
                                 pPolyline = SplitPolyline(pPolyline, pPoint, pTempPoly)
                             Else
                                 pTempPoly = pPolyline

@@ -383,7 +383,7 @@ Partial Public Class ApConfigImpact
 
         pRopPoint = pBuffer
 
-        ' One polyline is created for all OIDs and passed ByRef to every split.
+        ' Each split gets a polyline of its own, passed ByRef to it.
         pPolyLine = New ESRI.ArcGIS.Geometry.Polyline
         For Each iOID In lOIDs
             Try
@@ -400,6 +400,7 @@ Partial Public Class ApConfigImpact
                             If pRopPoint.Disjoint(pIPolyline) Then
                                 HashtableAddValue(rstTable, iOID, pIPolyline, True)
                             Else
+                                pPolyLine = New ESRI.ArcGIS.Geometry.Polyline
                                 If SplitFirstLine Then pIPolyline = SplitPolyline(pIPolyline, pPoint, pPolyLine) Else pPolyLine = pIPolyline
                                 ' The table stores pPolyLine, which SplitPolyline filled with the
                                 ' part after the split point. The part before the split is

@@ -125,7 +125,7 @@ Partial Public Class ApConfigImpact
                             End If
                         Next
                     End If
-                    If iReachCodeFld >= 0 Then
+                    If iReachCodeFld >= 0 AndAlso pFeature.OID = lEdgeID Then
                         ' Concatenating with an empty string turns a null field value into an
                         ' empty string.
                         sReachCode = "" & pFeature.Value(iReachCodeFld)
