@@ -178,15 +178,20 @@ Public Class ApHydroConfig
                     ' A distance of 0, a river starting exactly at the line start, is skipped,
                     ' and so is the -9999 error value from GetPointsDistance.
                     If dPtsDist > 0 Then
-                        ' Slots 1 to 3 each take a feature closer than their own best that
-                        ' does not beat the earlier slots; earlier holders are not moved down,
-                        ' so the kept set is not strictly the three nearest. In this pass
+                        ' Slots 1 to 3 keep the three nearest features; a nearer one takes its
+                        ' slot and the earlier holders move down one slot. In this pass
                         ' dMinDist is a map distance.
                         If dPtsDist < dMinDist Then
+                            dMinDist2 = dMinDist1
+                            dMinDist1 = dMinDist
                             dMinDist = dPtsDist
+                            If pFeaturesHT.ContainsKey(2) Then HashtableAddValue(pFeaturesHT, 3, pFeaturesHT(2), True)
+                            If pFeaturesHT.ContainsKey(1) Then HashtableAddValue(pFeaturesHT, 2, pFeaturesHT(1), True)
                             HashtableAddValue(pFeaturesHT, 1, pRiverFeature, True)
                         ElseIf dPtsDist < dMinDist1 Then
+                            dMinDist2 = dMinDist1
                             dMinDist1 = dPtsDist
+                            If pFeaturesHT.ContainsKey(2) Then HashtableAddValue(pFeaturesHT, 3, pFeaturesHT(2), True)
                             HashtableAddValue(pFeaturesHT, 2, pRiverFeature, True)
                         ElseIf dPtsDist < dMinDist2 Then
                             dMinDist2 = dPtsDist
