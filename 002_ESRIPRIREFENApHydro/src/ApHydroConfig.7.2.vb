@@ -119,7 +119,7 @@ Public Class ApHydroConfig
                             ' Names of 10 or more characters, the dBASE limit for shapefile
                             ' fields, are cut to the first 10 and made unique against the values
                             ' already in htFieldNames. Shorter names keep their length.
-                            If slen >= 10 Then xName = getUniqueName(htFieldNames, sFldName.Substring(0, 10))
+                            If slen >= 10 Then xName = getUniqueName(htFieldNames, Replace(sFldName.Substring(0, 10), ".", "_"))
                             xName = Replace(xName, ".", "_")
                             pFieldEdit = pField
                             pFieldEdit.Name = xName
@@ -135,6 +135,7 @@ Public Class ApHydroConfig
             End If
             Return pOutFeatureClass
         Catch ex As Exception
+            Write2Log(ex.ToString() + " in CopyFeatureClass2ShapeFile", False, -1, True, "", Nothing)
         End Try
     End Function
     ''' <summary>

@@ -1872,7 +1872,7 @@ Public Class GeometryHelper
         '       Create buffer around the outfall point location
         Dim pTopo As ITopologicalOperator
         Dim pCurve As ICurve
-        Dim dist, Sdist As Double
+        Dim dist, Sdist, dAwayFeature As Double
         Dim ispointon As Boolean
         Dim mShape As IFeature
         Dim pPnt As IPoint
@@ -1913,11 +1913,12 @@ Public Class GeometryHelper
                 pCurve = pFeature.Shape
                 pPnt = New Point
                 pCurve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, _
-                                pPoint, False, pPnt, dist, dAway, ispointon)
+                                pPoint, False, pPnt, dist, dAwayFeature, ispointon)
                 ' A strict less-than means the earliest feature wins ties, and an exact hit at
                 ' distance 0 ends the search.
-                If dAway < Sdist Then
-                    Sdist = dAway
+                If dAwayFeature < Sdist Then
+                    Sdist = dAwayFeature
+                    dAway = dAwayFeature
                     mShape = pFeature
                     pClosestPoint = pPnt
                     If Sdist = 0 Then Exit Do

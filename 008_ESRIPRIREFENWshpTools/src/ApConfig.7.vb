@@ -235,10 +235,9 @@ Partial Public Class ApConfig
                 If Not TrnFields Is Nothing Then
                     For Each pTrnField In TrnFields
                         ' FindField returns -1 for a missing name, so unknown FromField entries
-                        ' are skipped. Because the test is i > 0, the field at position 0 is never
-                        ' renamed either.
+                        ' are skipped.
                         i = pFieldsInClone.FindField(pTrnField.FromField)
-                        If i > 0 Then 'found the field
+                        If i >= 0 Then 'found the field
                             pField = pFieldsInClone.Field(CInt(i))
                             If pTrnField.FromField <> pTrnField.ToField Then
                                 ' The rename is made on the cloned fields, so the source class
@@ -334,7 +333,7 @@ Partial Public Class ApConfig
                 If Not TrnFields Is Nothing Then
                     For Each pTrnField In TrnFields
                         i = pFieldsInClone.FindField(pTrnField.FromField)
-                        If i > 0 Then 'found the field 
+                        If i >= 0 Then 'found the field 
                             pField = pFieldsInClone.Field(CInt(i))
                             If pTrnField.FromField <> pTrnField.ToField Then
                                 pFieldEdit2 = pField : pFieldEdit2.AliasName_2 = pTrnField.ToField : pFieldEdit2.Name_2 = pTrnField.ToField

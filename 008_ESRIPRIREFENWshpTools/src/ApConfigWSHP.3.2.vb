@@ -249,7 +249,7 @@ ErrHandler:
 
         ' Get the scaling factor.
         x = Fix(Log10(val_Renamed))
-        If x >= 0 Then
+        If val_Renamed >= 1 Then
             x = x + 1
         End If
         factor = 10 ^ (digits - x)

@@ -546,7 +546,7 @@ Handler:
         End If
         ' Get the log base 10 of the number.
         Dim lg As Integer = Fix(Log10(val_Renamed))
-        If lg >= 0 Then lg += 1
+        If val_Renamed >= 1 Then lg += 1
         ' Remove the integer part of the number.
         Dim factor As Double = 10 ^ (digits - lg)
         val_Renamed *= factor

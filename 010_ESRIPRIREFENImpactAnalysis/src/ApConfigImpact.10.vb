@@ -80,7 +80,7 @@ Partial Public Class ApConfigImpact
                 If Not pTrnFields Is Nothing Then
                     For Each pTrnField In pTrnFields
                         i = pFieldsOriginal.FindField(pTrnField.FromField)
-                        If i > 0 Then
+                        If i >= 0 Then
                             pField = pFieldsOriginal.Field(CInt(i))
                             If pTrnField.FromField <> pTrnField.ToField Then
                                 pFieldEdit = pField

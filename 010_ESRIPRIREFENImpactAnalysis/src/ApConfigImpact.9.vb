@@ -91,7 +91,7 @@ Partial Public Class ApConfigImpact
                     If Not pTrnFields Is Nothing Then
                         For Each pTrnField In pTrnFields
                             icnt = pFields.FindField(pTrnField.FromField)
-                            If icnt > 0 Then
+                            If icnt >= 0 Then
                                 pField = pFields.Field(icnt)
                                 If pTrnField.FromField <> pTrnField.ToField Then
                                     pFieldEdit = pField
@@ -148,10 +148,10 @@ Partial Public Class ApConfigImpact
                                 ' "DISCHARGE_RATE" becomes "DISCHARGE_", or "DISCHARGE0" if that
                                 ' is already taken.
                                 If fdName.Length >= 10 Then
-                                    s = getUniqueName1(htFieldNames, fdName.Substring(0, 10))
+                                    s = getUniqueName1(htFieldNames, Replace(fdName.Substring(0, 10), ".", "_"))
                                 End If
-                                ' Dots become underscores after the uniqueness check, so the name
-                                ' stored in htFieldNames is the one with underscores.
+                                ' Dots become underscores before the uniqueness check, so the name
+                                ' checked is the one stored in htFieldNames.
                                 s = Replace(s, ".", "_")
                                 CType(pField_cloned, IFieldEdit).Name = s
                                 ' Records the source name against the name written to the new
@@ -440,7 +440,7 @@ Partial Public Class ApConfigImpact
                     If Not pTrnFields Is Nothing Then
                         For Each pTrnField In pTrnFields
                             icnt = pFields.FindField(pTrnField.FromField)
-                            If icnt > 0 Then
+                            If icnt >= 0 Then
                                 pField = pFields.Field(icnt)
                                 If pTrnField.FromField <> pTrnField.ToField Then
                                     pFieldEdit = pField
@@ -479,7 +479,7 @@ Partial Public Class ApConfigImpact
                                 ' Every field except the OID is shortened and recorded here,
                                 ' following the same rules as the feature class version.
                                 If fdName.Length >= 10 Then
-                                    s = getUniqueName1(htFieldNames, fdName.Substring(0, 10))
+                                    s = getUniqueName1(htFieldNames, Replace(fdName.Substring(0, 10), ".", "_"))
                                 End If
 
                                 s = Replace(s, ".", "_")
@@ -544,7 +544,7 @@ Partial Public Class ApConfigImpact
                     If Not pTrnFields Is Nothing Then
                         For Each pTrnField In pTrnFields
                             Dim icnt As Long = pFields.FindField(pTrnField.FromField)
-                            If icnt > 0 Then
+                            If icnt >= 0 Then
                                 pField = pFields.Field(icnt)
                                 If pTrnField.FromField <> pTrnField.ToField Then
                                     pFieldEdit = pField
