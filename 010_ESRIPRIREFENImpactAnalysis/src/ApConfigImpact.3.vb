@@ -311,6 +311,8 @@ Partial Public Class ApConfigImpact
 
                 If pJunctionEIDs IsNot Nothing Then
                     iCount = pJunctionEIDs.Count
+                Else
+                    iCount = 0
                 End If
                 If pEdgeEIDs IsNot Nothing Then
                     iCount += pEdgeEIDs.Count
