@@ -193,6 +193,7 @@ Partial Public Class ApConfigImpact
                     pStrFeature = pCursor.NextFeature
                 Loop
             Catch ex As Exception
+                ApHydro.ApConfig.Write2Log("SnapToGrid " & ex.ToString, True, -1, True, "", Nothing)
             End Try
 
             'use input point
