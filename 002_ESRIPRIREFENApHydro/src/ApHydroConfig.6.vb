@@ -515,13 +515,11 @@ Partial Public Class ApHydroConfig
 
 
                                 If dPointDistanceAlongCurve > dDistanceAlongCurve AndAlso dPointDistanceAlongCurve < pLength Then
-                                    ' Only vertices strictly between the two distances are kept,
-                                    ' so a vertex exactly at either distance is dropped. The
-                                    ' snapped end point is added only when some vertex lies beyond
-                                    ' it. If the to point projects onto the last vertex, the
-                                    ' output ends at the last kept vertex.
+                                    ' Only vertices strictly between the two distances are kept.
+                                    ' The first vertex at or past the to point adds the snapped
+                                    ' to point and ends the walk.
                                     pPointColl.AddPoint(pPoint)
-                                ElseIf dPointDistanceAlongCurve > pLength Then
+                                ElseIf dPointDistanceAlongCurve >= pLength Then
                                     pPointColl.AddPoint(pNToPoint)
                                     Exit For
                                 End If
@@ -537,7 +535,7 @@ Partial Public Class ApHydroConfig
 
                         ' This walks from the last vertex down. With from at 50, to at 15 and
                         ' vertices at 30, 31 and 60, the vertex at 60 matches neither test and is
-                        ' skipped. Then 31 and 30 are added, and the first vertex below 15 adds
+                        ' skipped. Then 31 and 30 are added, and the first vertex at or below 15 adds
                         ' the snapped to point and stops the loop.
                         For i = intPointCount To 0 Step -1
                             Try
@@ -552,7 +550,7 @@ Partial Public Class ApHydroConfig
 
                                 If dPointDistanceAlongCurve > pLength AndAlso dPointDistanceAlongCurve < dDistanceAlongCurve Then
                                     pPointColl.AddPoint(pPoint)
-                                ElseIf dPointDistanceAlongCurve < pLength Then
+                                ElseIf dPointDistanceAlongCurve <= pLength Then
                                     pPointColl.AddPoint(pNToPoint)
                                     Exit For
                                 End If
