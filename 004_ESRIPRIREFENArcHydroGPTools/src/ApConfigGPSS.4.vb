@@ -487,14 +487,12 @@ Partial Public Class ApConfigGPSS
                                      pPointIn, _
                                      dVertexDistance, dDistFromCurve, bRight)
 
-                                ' The comparisons are strict, so a vertex lying exactly at
-                                ' either projection is not added. The snapped end point is
-                                ' appended only once a vertex lies beyond dDistTo. When
-                                ' pPointTo projects onto or past the last vertex, it is never
-                                ' appended.
+                                ' Only vertices strictly between the two projections are added.
+                                ' The first vertex at or beyond dDistTo appends the snapped end
+                                ' point and ends the walk.
                                 If dVertexDistance > dDistFrom And dVertexDistance < dDistTo Then
                                     pReturnPointCollection.AddPoint(pRevPoint)
-                                ElseIf dVertexDistance > dDistTo Then
+                                ElseIf dVertexDistance >= dDistTo Then
                                     pReturnPointCollection.AddPoint(pPointTo1)
                                     Exit For
                                 End If
@@ -515,10 +513,10 @@ Partial Public Class ApConfigGPSS
                                      dVertexDistance, dDistFromCurve, bRight)
 
                                 ' This mirrors the forward walk: the snapped end point is
-                                ' appended only once a vertex lies before dDistTo.
+                                ' appended at the first vertex at or before dDistTo.
                                 If dVertexDistance > dDistTo And dVertexDistance < dDistFrom Then
                                     pReturnPointCollection.AddPoint(pRevPoint)
-                                ElseIf dVertexDistance < dDistTo Then
+                                ElseIf dVertexDistance <= dDistTo Then
                                     pReturnPointCollection.AddPoint(pPointTo1)
                                     Exit For
                                 End If
