@@ -297,7 +297,7 @@ Partial Public Class ApConfigGPSS
                                             End Try
                                         Next
                                         pSortedLine = New PolylineClass
-                                        pSortedLine = LineSegmentLeft
+                                        pSortedLine = LineSegmentRight
                                     Else
                                         pSortedLine = New PolylineClass
                                         Dim pdesPointCollection As IPointCollection = pSortedLine
