@@ -18,23 +18,14 @@ Public Class HydroConfigResultTests
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aphres_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = esriGeometryType.esriGeometryPolyline
-        Dim shp As IFieldEdit = New FieldClass
-        shp.Name_2 = "Shape" : shp.Type_2 = esriFieldType.esriFieldTypeGeometry : shp.GeometryDef_2 = CType(gd, IGeometryDef)
-        flds.AddField(shp)
-        fc = ws.CreateFeatureClass("River", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        fc = TestData.Shapefile(ws, "River", esriGeometryType.esriGeometryPolyline, "HYDROID:I", ends.Select(Function(e) New Object() {e}).ToArray())
         Dim oids As New List(Of Long)
-        For Each e As Double() In ends
-            Dim line As IPointCollection = New PolylineClass
-            line.AddPoint(Pt(e(0), e(1)))
-            line.AddPoint(Pt(e(2), e(3)))
-            Dim f As IFeature = fc.CreateFeature()
-            f.Shape = CType(line, IGeometry)
-            f.Store()
+        Dim cur As IFeatureCursor = fc.Search(Nothing, False)
+        Dim f As IFeature = cur.NextFeature()
+        While f IsNot Nothing
             oids.Add(f.OID)
-        Next
+            f = cur.NextFeature()
+        End While
         Return oids
     End Function
 

@@ -11,47 +11,6 @@ Imports ESRI.PRIREFEN.ApHydro
 ' preferred edges, a sink point at the junction, and empty preferential node and link classes, all shapefiles in a
 ' folder of the test's own.
 Public Class PointStructureLinkTests
-    Private Shared Function Pt(x As Double, y As Double) As IPoint
-        Dim p As IPoint = New PointClass
-        p.PutCoords(x, y)
-        Return p
-    End Function
-
-    Private Shared Function Box(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
-        Dim pc As IPointCollection = New PolygonClass
-        For Each c As Double() In {New Double() {x0, y0}, New Double() {x0, y1}, New Double() {x1, y1}, New Double() {x1, y0}, New Double() {x0, y0}}
-            pc.AddPoint(Pt(c(0), c(1)))
-        Next
-        Return CType(pc, IGeometry)
-    End Function
-
-    ' A shapefile with integer fields (text fields where the name ends in $) and one feature per row: its shape,
-    ' then its values.
-    Private Shared Function Shapefile(dir As String, name As String, kind As esriGeometryType, fieldNames As String(), ParamArray rows As Object()()) As IFeatureClass
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = kind
-        flds.AddField(New FieldClass With {.Name_2 = "Shape", .Type_2 = esriFieldType.esriFieldTypeGeometry, .GeometryDef_2 = CType(gd, IGeometryDef)})
-        For Each f As String In fieldNames
-            If f.EndsWith("$") Then
-                flds.AddField(New FieldClass With {.Name_2 = f.TrimEnd("$"c), .Type_2 = esriFieldType.esriFieldTypeString, .Length_2 = 20})
-            Else
-                flds.AddField(New FieldClass With {.Name_2 = f, .Type_2 = esriFieldType.esriFieldTypeInteger})
-            End If
-        Next
-        Dim fc As IFeatureClass = ws.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
-        For Each row As Object() In rows
-            Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = CType(row(0), IGeometry)
-            For i As Integer = 1 To row.Length - 1
-                feat.Value(fc.FindField(fieldNames(i - 1).TrimEnd("$"c))) = row(i)
-            Next
-            feat.Store()
-        Next
-        Return fc
-    End Function
-
     Private Shared Sub AddLayer(layers As ApLayers, tag As String, dir As String, fc As IFeatureClass, ParamArray tags As String())
         Dim layer As ApLayer = layers.Create(tag, True)
         Dim fl As IFeatureLayer = New FeatureLayerClass
@@ -71,21 +30,22 @@ Public Class PointStructureLinkTests
     Public Sub AnEdgeEndingOutsideEveryCatchment_IsLinked_AndKeepsItsFlowDirection()
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "psl002_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         Dim layers As New ApLayers
         ' The bridge junction at (10,10) on the border of catchments 101 and 102; its downstream edge runs on to
         ' (30,10), beyond both.
-        AddLayer(layers, "HydroJunction", dir, Shapefile(dir, "HydroJunction", esriGeometryType.esriGeometryPoint,
-            {"HYDROID", "ISPREF", "HTYPE$", "FTYPE$", "ELEV"}, New Object() {Pt(10, 10), 1, 1, "BRID", "Structure", 0}),
+        AddLayer(layers, "HydroJunction", dir, TestData.Shapefile(ws, "HydroJunction", esriGeometryType.esriGeometryPoint,
+            "HYDROID:I ISPREF:I HTYPE FTYPE ELEV:I", {New Object() {New Double() {10, 10}, 1, 1, "BRID", "Structure", 0}}),
             "HYDROID", "ISPREFERRED=ISPREF", "HYDRAULIC_TYPE_DESC=HTYPE", "FTYPE", "ELEV")
-        Dim edges As IFeatureClass = Shapefile(dir, "HydroEdge", esriGeometryType.esriGeometryPolyline,
-            {"ISPREF", "FTYPE$", "FLOWDIR"}, New Object() {Line(0, 10, 10, 10), 1, "Edge", 0}, New Object() {Line(10, 10, 30, 10), 1, "Edge", 0})
+        Dim edges As IFeatureClass = TestData.Shapefile(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline,
+            "ISPREF:I FTYPE FLOWDIR:I", {New Object() {New Double() {0, 10, 10, 10}, 1, "Edge", 0}, New Object() {New Double() {10, 10, 30, 10}, 1, "Edge", 0}})
         AddLayer(layers, "HydroEdge", dir, edges, "ISPREFERRED=ISPREF", "FTYPE", "FLOWDIR")
-        AddLayer(layers, "SinkPoint", dir, Shapefile(dir, "SinkPoint", esriGeometryType.esriGeometryPoint, {"HYDROID"}, New Object() {Pt(10, 10), 501}), "HYDROID")
-        AddLayer(layers, "Catchment", dir, Shapefile(dir, "Catchment", esriGeometryType.esriGeometryPolygon,
-            {"HYDROID"}, New Object() {Box(0, 0, 10, 20), 101}, New Object() {Box(10, 0, 20, 20), 102}), "HYDROID")
-        AddLayer(layers, "PreferentialNode", dir, Shapefile(dir, "PrefNode", esriGeometryType.esriGeometryPoint, {"HYDROID", "SINKID", "DRAINID"}),
+        AddLayer(layers, "SinkPoint", dir, TestData.Shapefile(ws, "SinkPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {10, 10}, 501}}), "HYDROID")
+        AddLayer(layers, "Catchment", dir, TestData.Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon,
+            "HYDROID:I", {New Object() {New Double() {0, 0, 0, 20, 10, 20, 10, 0, 0, 0}, 101}, New Object() {New Double() {10, 0, 10, 20, 20, 20, 20, 0, 10, 0}, 102}}), "HYDROID")
+        AddLayer(layers, "PreferentialNode", dir, TestData.Shapefile(ws, "PrefNode", esriGeometryType.esriGeometryPoint, "HYDROID:I SINKID:I DRAINID:I", {}),
             "HYDROID", "SINKID", "DRAINID")
-        Dim links As IFeatureClass = Shapefile(dir, "PrefLink", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED"})
+        Dim links As IFeatureClass = TestData.Shapefile(ws, "PrefLink", esriGeometryType.esriGeometryPolyline, "HYDROID:I FNID:I TNID:I FEATUREID1:I FEATUREID2:I ISFLIPPED:I", {})
         AddLayer(layers, "PreferentialLink", dir, links, "HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED")
         Dim types As New Hashtable From {{"BRID", "BridgeType"}}
 

@@ -11,28 +11,13 @@ Public Class ZeroLengthLineTests
         Dim gdb As String = IO.Path.Combine(IO.Path.GetTempPath(), "zll002_" & Guid.NewGuid().ToString("N"), "AH.gdb")
         IO.Directory.CreateDirectory(gdb)
         Dim ws As IFeatureWorkspace = CType(New FileGDBWorkspaceFactoryClass().OpenFromFile(gdb, 0), IFeatureWorkspace)
-        Dim flds As IFieldsEdit = New FieldsClass
-        Dim gd As IGeometryDefEdit = New GeometryDefClass
-        gd.GeometryType_2 = esriGeometryType.esriGeometryPolyline
-        flds.AddField(New FieldClass With {.Name_2 = "Shape", .Type_2 = esriFieldType.esriFieldTypeGeometry, .GeometryDef_2 = CType(gd, IGeometryDef)})
-        Dim names As String() = {"HYDROID", "NEXTDOWNID", "FROM_NODE", "TO_NODE"}
-        For Each f As String In names
-            flds.AddField(New FieldClass With {.Name_2 = f, .Type_2 = esriFieldType.esriFieldTypeInteger})
-        Next
-        Dim fc As IFeatureClass = ws.CreateFeatureClass("DrainageLine", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
         ' An outlet's zero-length line with no NEXTDOWNID yet (2), then line 1 flowing through the zero-length line 3
         ' into line 4.
-        For Each row As Object() In {New Object() {Line(50, 50, 50, 50), 2, DBNull.Value, 9, 9},
-                                     New Object() {Line(0, 0, 10, 0), 1, 3, 1, 2},
-                                     New Object() {Line(10, 0, 10, 0), 3, 4, 2, 4},
-                                     New Object() {Line(10, 0, 20, 0), 4, -1, 4, 5}}
-            Dim feat As IFeature = fc.CreateFeature()
-            feat.Shape = CType(row(0), IGeometry)
-            For i As Integer = 1 To 4
-                feat.Value(fc.FindField(names(i - 1))) = row(i)
-            Next
-            feat.Store()
-        Next
+        Dim fc As IFeatureClass = TestData.Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "HYDROID:I NEXTDOWNID:I FROM_NODE:I TO_NODE:I",
+                                                     {New Object() {New Double() {50, 50, 50, 50}, 2, DBNull.Value, 9, 9},
+                                                      New Object() {New Double() {0, 0, 10, 0}, 1, 3, 1, 2},
+                                                      New Object() {New Double() {10, 0, 10, 0}, 3, 4, 2, 4},
+                                                      New Object() {New Double() {10, 0, 20, 0}, 4, -1, 4, 5}})
 
         ArcHydroOp.RemoveZeroLengthLines(fc, 0.000000000001)
 
