@@ -22,9 +22,8 @@ Public Class NextDownAndInfiltrationTests
         Dim dir As String = Nothing
         Dim ws As IFeatureWorkspace = NewWorkspace(dir)
         ' Stream 1 (nodes 1 to 2) splits into streams 2 and 3, which both start at node 2.
-        TestData.Layer(ws, "Stream", esriGeometryType.esriGeometryPolyline, {"HYDROID", "FROMNODE", "TONODE", "NEXTDOWNID"},
-                       {Line(0, 10, 10, 10), 1, 1, 2, 0}, {Line(10, 10, 0, 20), 2, 2, 3, 0}, {Line(10, 10, 20, 20), 3, 2, 4, 0})
-        Dim fc As IFeatureClass = ws.OpenFeatureClass("Stream")
+        Dim fc As IFeatureClass = TestData.Shapefile(ws, "Stream", esriGeometryType.esriGeometryPolyline, "HYDROID:D FROMNODE:D TONODE:D NEXTDOWNID:D",
+                       {New Object() {New Double() {0, 10, 10, 10}, 1, 1, 2, 0}, New Object() {New Double() {10, 10, 0, 20}, 2, 2, 3, 0}, New Object() {New Double() {10, 10, 20, 20}, 3, 2, 4, 0}})
         Dim fsTable As ITable = Nothing
         For run As Integer = 1 To 2
             fsTable = Nothing

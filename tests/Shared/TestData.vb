@@ -58,14 +58,6 @@ Public Module TestData
         Return CType(pg, IGeometry)
     End Function
 
-    ' The straight polyline from x0, y0 to x1, y1.
-    Public Function Line(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As IGeometry
-        Dim pc As IPointCollection = New PolylineClass
-        pc.AddPoint(New PointClass With {.X = x0, .Y = y0})
-        pc.AddPoint(New PointClass With {.X = x1, .Y = y1})
-        Return CType(pc, IGeometry)
-    End Function
-
     ' A shapefile in the workspace with the fields of the spec ("NAME:I" integer, ":D" double, else text) and its
     ' rows: the coordinates x1, y1, x2, y2, ... of the shape first (a point takes the first pair), then the values.
     Public Function Shapefile(ByVal ws As IFeatureWorkspace, ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()()) As IFeatureClass
