@@ -121,9 +121,14 @@ Partial Public Class ArcHydroOp
                                     1, aryIDs, "HYDROID", "", "")   'to make groupID unique
             End If
 
-            ' The first feature is fetched before the edit session is set up.
-            pFeature = pFeatureCursor.NextFeature
+            ' The edit session is set up first, and the update cursor is opened again inside it.
             pUtility.SetupEditSession(CType(pFeatureClassCatchment, ESRI.ArcGIS.Geodatabase.IClass))
+            If Not pFeatureCursor Is Nothing Then
+                Marshal.ReleaseComObject(pFeatureCursor)
+                pFeatureCursor = Nothing
+            End If
+            pSelectionSet.Update(pQfilter, False, pFeatureCursor)
+            pFeature = pFeatureCursor.NextFeature
             catList = New Hashtable
             While Not pFeature Is Nothing
 
@@ -131,6 +136,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue Then
                     ' Exit Function inside Try still runs Finally, so the cursor and feature are
                     ' released on cancel.
+                    pUtility.CleanupEditSession(True)
                     exMessage = "Operation cancelled by the user!"
                     GroupSelectedCatchments = exMessage
                     Exit Function
@@ -191,12 +197,12 @@ Partial Public Class ArcHydroOp
                 If Not pFeatureCursor Is Nothing Then
                     pFeatureCursor.Flush()
                 End If
-                pUtility.CleanupEditSession(False)
                 If Not pFeatureCursor Is Nothing Then
                     Marshal.ReleaseComObject(pFeatureCursor)
                     pFeatureCursor = Nothing
                 End If
             Next
+            pUtility.CleanupEditSession(False)
 
             GroupSelectedCatchments = "Grouping selected catchments completed successfully!"
 
@@ -251,6 +257,7 @@ Partial Public Class ArcHydroOp
         Dim pFeature As IFeature
         Dim pStepProgressor As IStepProgressor
         Dim cnt As Long
+        Dim pQfilter As IQueryFilter
 
         Try
 
@@ -310,6 +317,7 @@ Partial Public Class ArcHydroOp
 
                 'Check for cancellation of operation
                 If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue Then
+                    pUtility.CleanupEditSession(True)
                     exMessage = "Operation cancelled by the user!"
                     UngroupSelectedCatchments = exMessage
                     Exit Function
@@ -323,9 +331,18 @@ Partial Public Class ArcHydroOp
                 ' edits are committed in batches rather than in one session.
                 If cnt = 5000 Then
                     ''flush and cleanup
+                    pFeatureCursor.Flush()
+                    Marshal.ReleaseComObject(pFeatureCursor)
+                    pFeatureCursor = Nothing
                     pUtility.CleanupEditSession(False)
                     ' start new edit cycle
                     pUtility.SetupEditSession(CType(pFeatureClassCatchment, ESRI.ArcGIS.Geodatabase.IClass))
+                    ' reopen the cursor on the selected catchments that still have a GroupID
+                    If pQfilter Is Nothing Then
+                        pQfilter = New QueryFilterClass
+                        pQfilter.WhereClause = pField.Name & " Is Not Null"
+                    End If
+                    pSelectionSet.Update(pQfilter, False, pFeatureCursor)
                     cnt = 0
                 End If
 
