@@ -340,7 +340,7 @@ Partial Public Class ArcHydroOp
             End If
 
             pVArray = New VarArray()
-            pVArray.Add(apPCatchLayer.Name)
+            pVArray.Add(apPCatchLayer.Name & "_view")
             pVArray.Add("CLEAR_SELECTION")
             pVArray.Add("")
             pGeoProcessor.Execute("SelectLayerByAttribute_management", pVArray, trackcancel)
