@@ -35,7 +35,7 @@ Partial Public Class ArcHydroOp
     Dim progressor As IStepProgressor
     Dim HydroIDPreFn As Long
     Dim noEntriesFN As Long
-    Dim apUtils As ApFramework.ApUtilsGen
+    Dim apUtils As New ApFramework.ApUtilsGen
     Dim gp As GeoProcessor = New GeoProcessor
 
     Try
@@ -126,7 +126,7 @@ Partial Public Class ArcHydroOp
            apUtils.FieldIndexExists(CType(fcatchment, ITable), catchmentGrpIDField.Name & "_Index") = False Then
 
           Results = New VarArray
-          Results.Add(CObj(fcatchment).FullDataPathFC)
+          Results.Add(pFCatchmentLayer.FullDataPathFC)
           Results.Add(catchmentGrpIDField.Name)
           Results.Add(catchmentGrpIDField.Name & "_Index")
           Results.Add("NON_UNIQUE")
@@ -141,7 +141,7 @@ Partial Public Class ArcHydroOp
     apUtils.FieldIndexExists(CType(fcatchment, ITable), catchmentHydroIDField.Name & "_Index") = False Then
 
           Results = New VarArray
-          Results.Add(CObj(fcatchment).FullDataPathFC)
+          Results.Add(pFCatchmentLayer.FullDataPathFC)
           Results.Add(catchmentHydroIDField.Name)
           Results.Add(catchmentHydroIDField.Name & "_Index")
           Results.Add("NON_UNIQUE")
@@ -215,6 +215,7 @@ Partial Public Class ArcHydroOp
       Else
         exMessage = GDBHelper.ReturnGPMessages(gpResult)
         messages.AddError(2, exMessage)
+        GenerateGroupBasinOld = exMessage
         Exit Try
       End If
 
@@ -248,7 +249,9 @@ Partial Public Class ArcHydroOp
       Results = New VarArray
       Results.Add(pGroupBasinLayer.FullDataPathFC)
       Results.Add("True")
-      messages.AddMessage("Assigning HydroID to group basins features")
+      If Not (messages Is Nothing) Then
+        messages.AddMessage("Assigning HydroID to group basins features")
+      End If
       gpResult = gp.Execute("AssignHydroID_archydro", Results, trackcancel)
 
       If gpResult.MaxSeverity < 2 Then
@@ -256,6 +259,7 @@ Partial Public Class ArcHydroOp
       Else
         exMessage = GDBHelper.ReturnGPMessages(gpResult)
         messages.AddError(2, exMessage)
+        GenerateGroupBasinOld = exMessage
         Exit Try
       End If
 
@@ -277,7 +281,7 @@ Partial Public Class ArcHydroOp
       End Try
       If Not progressor Is Nothing Then
         progressor.MinRange = 0
-        progressor.MaxRange = noEntries * 2
+        progressor.MaxRange = noEntries
         progressor.StepValue = 1
         progressor.Message = "Identifying terminal catchments.."
         progressor.Position = 0
@@ -301,6 +305,10 @@ Partial Public Class ArcHydroOp
           If Not trackcancel.Continue Then
             exMessage = "Operation cancelled by the user!"
             GenerateGroupBasinOld = exMessage
+            If Not progressor Is Nothing Then
+              progressor.Hide()
+            End If
+            gpUtils.CleanupEditSession(False)
             ' Cancelling returns the message; Finally still releases cursors and restores
             ' AddOutputsToMap.
             Exit Try
