@@ -21,8 +21,15 @@ Partial Public Class ArcHydroOp
         Dim bCreated As Boolean
         Dim AHTempPath As String
         Dim pGP As GeoProcessor = New GeoProcessorClass()
+        bAddOpToMap = CType(pGP, IGeoProcessor).AddOutputsToMap
+        bOverwrite = CType(pGP, IGeoProcessor).OverwriteOutput
         Dim linearUnit As String = "Feet"
         Try
+            ' Outputs reuse fixed names in the temp geodatabase and in the layer namespace.
+            ' Overwrite must be on or a rerun fails on the existing names. The Finally block
+            ' puts back the values read when pGP was created.
+            CType(pGP, IGeoProcessor).OverwriteOutput = True
+            CType(pGP, IGeoProcessor).AddOutputsToMap = False
             Dim pUtils As New ApUtilsGen
 
             Dim pGPUtilities As IGPUtilities2 = New GPUtilitiesClass
@@ -93,20 +100,14 @@ Partial Public Class ArcHydroOp
             pTable = CType(pGroupJunctionFC, ITable)
             Try
                 ' All existing group junctions are removed first so the appends below do not
-                ' stack on a previous run's rows. A failed delete is ignored and the appends
-                ' still run.
+                ' stack on a previous run's rows. A failed delete stops the run before any
+                ' append.
                 pTable.DeleteSearchedRows(Nothing)
             Catch ex As Exception
+                Throw
             End Try
 
             '---initialize---
-            bAddOpToMap = CType(pGP, IGeoProcessor).AddOutputsToMap
-            bOverwrite = CType(pGP, IGeoProcessor).OverwriteOutput
-            ' Outputs reuse fixed names in the temp geodatabase and in the layer namespace.
-            ' Overwrite must be on or a rerun fails on the existing names. The Finally block
-            ' puts back the values read just above.
-            CType(pGP, IGeoProcessor).OverwriteOutput = True
-            CType(pGP, IGeoProcessor).AddOutputsToMap = False
 
             '---iterate throug connection hash
             Dim sQuery As String = ""
