@@ -151,6 +151,7 @@ Partial Public Class ArcHydroOp
             Do While Not pSpFeature Is Nothing
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue() Then
+                        pGPUtilities.CleanupEditSession(True)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -164,12 +165,14 @@ Partial Public Class ArcHydroOp
                 ' The edit session is closed and reopened every 5000 inserts, so edits are
                 ' committed in batches.
                 If intI = 5000 Then
+                    pFeatCursorInsert.Flush()
                     pGPUtilities.CleanupEditSession(False)
                     pGPUtilities.SetupEditSession(pGroupSinkFC)
                     intI = 0
                 End If
                 pSpFeature = pSpFeatCurSink.NextFeature
             Loop
+            pFeatCursorInsert.Flush()
             pGPUtilities.CleanupEditSession(False)
 
             If Not pSpFeatCurSink Is Nothing Then
@@ -210,9 +213,17 @@ Partial Public Class ArcHydroOp
             End If
 
             Dim pGen As IGeneralizeOp = New RasterGeneralizeOp()
-            Dim whichcells(0) As Integer
-            whichcells(0) = 1
-            ' Cells of zone value 1 are grown by one cell around the sinks.
+            Dim sinkIDs As New System.Collections.Generic.List(Of Integer)
+            pFeatCursor = pGroupSinkFC.Search(Nothing, True)
+            Dim pOIDFeat As IFeature = pFeatCursor.NextFeature()
+            Do While Not pOIDFeat Is Nothing
+                sinkIDs.Add(pOIDFeat.OID)
+                pOIDFeat = pFeatCursor.NextFeature()
+            Loop
+            Marshal.ReleaseComObject(pFeatCursor)
+            pFeatCursor = Nothing
+            Dim whichcells() As Integer = sinkIDs.ToArray()
+            ' Cells of every group sink zone are grown by one cell around the sinks.
             Dim pRasterBandColl_Sink As IGeoDataset = pGen.Expand(pSinkPolyGeoDS, 1, whichcells)
 
             Dim pFCD_POSinkSelect As IFeatureClassDescriptor = New FeatureClassDescriptorClass()
@@ -318,6 +329,7 @@ Partial Public Class ArcHydroOp
             exMessage = ex.ToString
             Return exMessage
         Finally
+            pGeoProc.AddOutputsToMap = AddOutputsBool
             If Not pFeatCursor Is Nothing Then
                 Marshal.ReleaseComObject(pFeatCursor)
                 pFeatCursor = Nothing
