@@ -142,10 +142,11 @@ Partial Public Class ArcHydroOp
             Dim pTable As ITable = DirectCast(fcGrpSinkPoly, ITable)
 
             Try
-                ' Empties GroupSinkPoly before it is refilled. A failed delete is ignored and the
-                ' inserts still run.
+                ' Empties GroupSinkPoly before it is refilled. A failed delete stops the run before
+                ' any inserts.
                 pTable.DeleteSearchedRows(Nothing)
             Catch ex As Exception
+                Throw
             End Try
             ' A buffered insert cursor may hold rows until it is flushed or released.
             tmpBuffCursor = fcGrpSinkPoly.Insert(True)
@@ -173,6 +174,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtil2.CleanupEditSession(True)
                         Return exMessage
                     End If
                 End If
@@ -192,6 +194,7 @@ Partial Public Class ArcHydroOp
                 ' Every 5000 inserts the edit session is closed and reopened, so one session never
                 ' carries an unbounded batch.
                 If cBuff = 5000 Then
+                    tmpBuffCursor.Flush()
                     pGPUtil2.CleanupEditSession(False)
                     pGPUtil2.SetupEditSession(DirectCast(fcGrpSinkPoly, IClass))
                     cBuff = 0
@@ -210,6 +213,7 @@ Partial Public Class ArcHydroOp
                 pStepProg.Hide()
             End If
 
+            tmpBuffCursor.Flush()
             pGPUtil2.CleanupEditSession(False)
             ' Clean up processors
 
@@ -290,7 +294,7 @@ Partial Public Class ArcHydroOp
             If Not trackcancel Is Nothing Then
                 If trackcancel.Continue = False Then
                     exMessage = "Operation cancelled by the user!"
-                    Return Nothing
+                    Return exMessage
                 End If
             End If
 
@@ -505,7 +509,8 @@ Partial Public Class ArcHydroOp
                 Dim FDRcommand As String
                 ' we need to update the flow direction grid to the lastest flow direction
 
-                FDRcommand = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                Dim tmpFileName As String = System.IO.Path.GetTempFileName()
+                FDRcommand = System.IO.Path.GetFileNameWithoutExtension(tmpFileName)
 
                 ' Cells outside the basin take the basin raster's NoData, so only this basin's own
                 ' cells reach the mosaic and the 3-cell ring is dropped.
@@ -544,6 +549,7 @@ Partial Public Class ArcHydroOp
                 ' The per-basin temporary grid is removed once it has been merged. The result of
                 ' the delete is not checked.
                 pResult = pGP.Execute("Delete_management", ivArrayVariable, Nothing)
+                System.IO.File.Delete(tmpFileName)
 
                 If numMsgs > 1 Then
                     If Not pStepProg Is Nothing Then
