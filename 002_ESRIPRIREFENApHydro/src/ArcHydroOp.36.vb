@@ -136,6 +136,7 @@ Partial Public Class ArcHydroOp
                 parameters.Add(pGroupLinkLayer.FullDataPathFC)
                 gpProcessor.Execute("DeleteRows", parameters, trackcancel)
             Catch ex As Exception
+                Throw
             End Try
 
             Try
@@ -143,6 +144,7 @@ Partial Public Class ArcHydroOp
                 parameters.Add(pGroupNodeLayer.FullDataPathFC)
                 gpProcessor.Execute("DeleteRows", parameters, trackcancel)
             Catch ex As Exception
+                Throw
             End Try
 
             '/******* Retrieve Selected Group Basin *******/
@@ -335,7 +337,7 @@ Partial Public Class ArcHydroOp
             Dim nLowestJunc As Integer
             Try
                 nLowestJunc = 0
-                ipFeatureClass = pGPUtilities.OpenFeatureClassFromString(auxStr & "\bndNodeLowestSingle")
+                ipFeatureClass = pGPUtilities.OpenFeatureClassFromString(auxStr & "bndNodeLowestSingle")
                 nLowestJunc = ipFeatureClass.FeatureCount(Nothing)
             Catch ex As Exception
                 nLowestJunc = 0
