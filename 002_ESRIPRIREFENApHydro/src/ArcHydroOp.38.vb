@@ -239,14 +239,15 @@ Partial Public Class ArcHydroOp
                 End If
 
                 ' Old links where this catchment is either feature are removed before new ones are
-                ' built. Any error from the delete is swallowed.
+                ' built. An error from the delete ends the run, except for a null HydroID, which
+                ' leaves the filter without a value.
                 pDelQFilter = New QueryFilter
                 pDelQFilter.WhereClause = pPreferentialLinkFID1.Name & " = " & pHydroIDVar & " OR " & pPreferentialLinkFID2.Name & "=" & pHydroIDVar
 
                 Try
                     pRTable.DeleteSearchedRows(pDelQFilter)
                 Catch ex As Exception
-
+                    If Not IsDBNull(pHydroIDVar) Then Throw
                 End Try
                 pCatFeature = pCatFCursor.NextFeature
             End While
@@ -297,6 +298,7 @@ Partial Public Class ArcHydroOp
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
                         UpdateOverlandPreferentialNodeLink = exMessage
+                        pGeoProcessor2.CleanupEditSession(True)
                         ' Cancelling returns the message as the result. The Finally block still
                         ' runs.
                         Exit Function
@@ -551,6 +553,7 @@ Partial Public Class ArcHydroOp
                                                                         Continue For
                                                                     End If
                                                                     bIsFound = True
+                                                                    bIsPreferredDup = CBool(htUniqueConnectedHE.Item(nCurSmlCatID))
                                                                     Exit For
                                                                 Else
                                                                     If Math.Round(dFromDist, 6) = Math.Round(pDupCurve.Length, 6) Then
