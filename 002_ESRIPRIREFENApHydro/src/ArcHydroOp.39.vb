@@ -37,6 +37,7 @@ Partial Public Class ArcHydroOp
         Dim overwritedata As Boolean
         Dim gdbCreated As Boolean
         Dim unitFactor As Double
+        Dim pCursor As IFeatureCursor = Nothing
         Try
             Dim gputil As IGPUtilities2 = New GPUtilitiesClass
             Dim apu As New ApUtilsGen
@@ -197,7 +198,6 @@ Partial Public Class ArcHydroOp
             Dim pCurve As ICurve
             Dim startdistance As Integer
             Dim pFC As IFeature
-            Dim pCursor As IFeatureCursor = Nothing
             If Not edgeAlreadyIntersected Then
                 Dim selectionset As ISelectionSet = CType(pLflpFLayer, IFeatureSelection).SelectionSet
                 ' Without channel edges, the layer's selection is used when there is one.
@@ -223,6 +223,9 @@ Partial Public Class ArcHydroOp
                 Dim finalpFC As IFeatureClass = gputil.OpenFeatureClassFromString(tmpworkspace.PathName + "\lfp_notinzone3")
                 pCursor = finalpFC.Search(Nothing, False)
                 startdistance = finalpFC.FindField("DRAINID")
+                If LFPOverlandDistancefield > -1 Then
+                    LFPOverlandDistancefield = finalpFC.FindField(overlandDistance)
+                End If
             End If
 
             pFC = pCursor.NextFeature
@@ -280,6 +283,11 @@ Partial Public Class ArcHydroOp
             If Not gp Is Nothing Then
                 gp.AddOutputsToMap = addoutputstomap
                 gp.OverwriteOutput = overwritedata
+            End If
+
+            If Not pCursor Is Nothing Then
+                Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
             End If
 
             If Not tmpworkspace Is Nothing Then
