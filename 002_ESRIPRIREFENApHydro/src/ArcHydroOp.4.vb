@@ -66,6 +66,8 @@ Partial Public Class ArcHydroOp
                 ' The where clauses below need both node values, so a single null stops the whole
                 ' run with this message.
                 If IsDBNull(nodeIDUp) Or IsDBNull(nodeIDDown) Then
+                    Marshal.ReleaseComObject(pFeatureCursor)
+                    pGPUtilities.CleanupEditSession(True)
                     Return "Null value found for FromNode/ToNode. Please assign FromNode/ToNode and try again!"
                 End If
 
@@ -122,6 +124,7 @@ Partial Public Class ArcHydroOp
             End If
             If Not trackcancel Is Nothing Then
                 If Not (trackcancel.[Continue]()) Then
+                    pGPUtilities.CleanupEditSession(True)
                     Return Nothing
                 End If
             End If
@@ -202,6 +205,7 @@ Partial Public Class ArcHydroOp
 
             If Not trackcancel Is Nothing Then
                 If Not (trackcancel.[Continue]()) Then
+                    pGPUtilities.CleanupEditSession(True)
                     Return Nothing
                 End If
             End If
@@ -354,10 +358,12 @@ Partial Public Class ArcHydroOp
 
                 If IsDBNull(elevOld) Then
                     exMessage = "Null value found for From Elevation field. Run Assign Stream Slope first and try again! "
+                    pGPUtilities.CleanupEditSession(True)
                     Return Nothing
                 End If
                 If IsDBNull(elevTo) Then
                     exMessage = "Null value found for To Elevation field. Run Assign Stream Slope first and try again! "
+                    pGPUtilities.CleanupEditSession(True)
                     Return Nothing
                 End If
 
@@ -458,9 +464,9 @@ Partial Public Class ArcHydroOp
                         Dim column, row As Long
                         Dim upCell As Double
                         exMessage = RasterHelper.ReturnIJofPixelBlock(demDsMinx, demDsMaxy, Cur_Sub_Line.ToPoint, demCellsize, column, row, exMessage)
-                        Dim cellCol_Row As String = column & row
+                        Dim cellCol_Row As String = column & "_" & row
                         ' If another line already set this cell, the new point takes the lower of
-                        ' the two averages. The cell key joins column and row without a separator.
+                        ' the two averages. The cell key joins column and row with a separator.
                         If hashCalArr.ContainsKey(cellCol_Row) Then
                             upCell = CType(hashCalArr(cellCol_Row), Double)
                             hashCalArr.Remove(cellCol_Row)
@@ -505,6 +511,7 @@ Partial Public Class ArcHydroOp
                     points_new_feature_count = 0
                     If Not trackcancel Is Nothing Then
                         If Not (trackcancel.[Continue]()) Then
+                            pGPUtilities.CleanupEditSession(True)
                             Return Nothing
                         End If
                     End If
@@ -519,6 +526,7 @@ Partial Public Class ArcHydroOp
             End If
             If Not trackcancel Is Nothing Then
                 If Not (trackcancel.[Continue]()) Then
+                    pGPUtilities.CleanupEditSession(True)
                     Return Nothing
                 End If
             End If
