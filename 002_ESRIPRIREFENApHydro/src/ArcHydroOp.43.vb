@@ -197,9 +197,9 @@ Partial Public Class ArcHydroOp
                             End If
                             pLineFD = pLFFeatureCursor1.NextFeature
                         End While
-                        If Not pLFFeatureCursor Is Nothing Then
-                            Marshal.ReleaseComObject(pLFFeatureCursor)
-                            pLFFeatureCursor = Nothing
+                        If Not pLFFeatureCursor1 Is Nothing Then
+                            Marshal.ReleaseComObject(pLFFeatureCursor1)
+                            pLFFeatureCursor1 = Nothing
                         End If
                         If pOIDlst <> "" Then
                             Dim pQFilter As IQueryFilter
@@ -214,9 +214,9 @@ Partial Public Class ArcHydroOp
                         End If
                     Catch ex As Exception
                     Finally
-                        If Not pLFFeatureCursor Is Nothing Then
-                            Marshal.ReleaseComObject(pLFFeatureCursor)
-                            pLFFeatureCursor = Nothing
+                        If Not pLFFeatureCursor1 Is Nothing Then
+                            Marshal.ReleaseComObject(pLFFeatureCursor1)
+                            pLFFeatureCursor1 = Nothing
                         End If
                     End Try
                     pIndexFDS = pFeatureCursor.NextFeature
@@ -247,7 +247,7 @@ Partial Public Class ArcHydroOp
             pFDesc.CreateFromSelectionSet((pSelectionSet), Nothing, pDrainageAreaPolygon.OIDFieldName)
             ' GetTempFileName only supplies a unique base name; the grid itself is written to the
             ' output workspace under that name.
-            strGridDA = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            strGridDA = GetTempBaseName()
 
             If Not messages Is Nothing Then messages.AddMessage("Creating zone raster from drainage area polygons")
 
@@ -283,15 +283,15 @@ Partial Public Class ArcHydroOp
             pMaxFLenBGrid = pZonalOp.ZonalStatistics(pOutputBGrid, pFLenBGrid, esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatisticsMaximum, True)
 
             ' NotEqual gives 1 wherever a cell's flow length differs from its zone's maximum and 0
-            ' at the farthest cells. SetNull then blanks the 1 cells and copies the maximum flow
-            ' length into the rest. The inlet raster therefore holds values only at each zone's
-            ' farthest cells.
+            ' at the farthest cells. SetNull then blanks the 1 cells and copies the zone's
+            ' drainage area OID into the rest. The inlet raster therefore holds values only at
+            ' each zone's farthest cells.
             EQ = pMathOp.NotEqual(pFLenBGrid, pMaxFLenBGrid)
             tempLocation = pUGN.GetUniqueName("inlet", sTargetDir)
 
             pLayersArray = New VarArrayClass()
             pLayersArray.Add(EQ)
-            pLayersArray.Add(pMaxFLenBGrid)
+            pLayersArray.Add(pOutputBGrid)
             pLayersArray.Add(sTargetDir & tempLocation)
             pGeoProcessor.Execute("SetNull_sa", pLayersArray, Nothing)
 
@@ -305,12 +305,12 @@ Partial Public Class ArcHydroOp
 
             Dim sLFTempFC As String
             Dim FGDB As String = "AHTemp.gdb"
-            sLFTempFC = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            sLFTempFC = GetTempBaseName()
             pLFFileGDB = pUGN.Try2OpenOrCreateFileGDB(sTargetDir, FGDB, 0, bGDBCreated, Nothing, True)
 
             'convert raster to polygon
             Dim inletagreegate As String
-            inletagreegate = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            inletagreegate = GetTempBaseName()
 
             s = ""
             Try
@@ -320,8 +320,7 @@ Partial Public Class ArcHydroOp
                 pLayersArray = New VarArrayClass()
                 pLayersArray.Add(sTargetDir & tempLocation)
                 pLayersArray.Add(sTargetDir & inletagreegate)
-                ' Raster to Polygon accepts only integer rasters, hence this step, which truncates
-                ' the fractional flow lengths.
+                ' Raster to Polygon accepts only integer rasters, hence this step.
                 pGeoProcessor.Execute("Int_sa", pLayersArray, trackcancel)
 
                 If Not messages Is Nothing Then messages.AddMessage("Converting " & sTargetDir & inletagreegate & " to " & pLFFileGDB.PathName & "\" & sLFTempFC)
@@ -335,6 +334,15 @@ Partial Public Class ArcHydroOp
 
                 pGeoProcessor.Execute("RasterToPolygon_conversion", pLayersArray, Nothing)
                 pNewPolygonFC = m_gpUtilities.OpenFeatureClassFromString(pLFFileGDB.PathName & "\" & sLFTempFC)
+                Try
+                    pLayersArray = New VarArrayClass()
+                    pLayersArray.Add(sTargetDir & inletagreegate)
+                    pGeoProcessor.Execute("Delete_management", pLayersArray, Nothing)
+                    pLayersArray = New VarArrayClass()
+                    pLayersArray.Add(sTargetDir & tempLocation)
+                    pGeoProcessor.Execute("Delete_management", pLayersArray, Nothing)
+                Catch ex As Exception
+                End Try
             Catch ex As Exception
                 pNewPolygonFC = Nothing
                 exMessage = ex.ToString
@@ -353,9 +361,8 @@ Partial Public Class ArcHydroOp
             Dim pArea As IArea
             ' Collect one centroid per zone as start points for the flow paths
             While (Not pOutputFeature Is Nothing)
-                ' gridcode carries the truncated maximum flow length from the inlet raster, not a
-                ' drainage area ID; e.g. 1523.8 becomes 1523. Only the first polygon read for each
-                ' value adds a start point.
+                ' gridcode carries the drainage area OID from the inlet raster. Only the first
+                ' polygon read for each zone adds a start point.
                 iZoneID = pOutputFeature.Value(iZoneFieldIdx)
                 If Not pZoneIDList.Contains(iZoneID) Then
                     pZoneIDList.Add(iZoneID)
@@ -461,9 +468,11 @@ Partial Public Class ArcHydroOp
                                 If Not pLongestFlFld Is Nothing Then
                                     pLineFD.Value(pLongestFlFld.index) = pCurveGeom.Length
                                 End If
+                                If relOp.Contains(pCurveGeom.ToPoint) Then
+                                    pCurveGeom.ReverseOrientation()
+                                    pLineFD.Shape = pCurveGeom
+                                End If
                                 pLineFD.Store()
-
-                                If relOp.Contains(pCurveGeom.ToPoint) Then pCurveGeom.ReverseOrientation()
 
                                 pGeom = Nothing
                                 pCurveGeom = Nothing
@@ -563,5 +572,11 @@ Partial Public Class ArcHydroOp
 
     End Function
 #End Region ' "Sub ComputeLongestFlowPath"
+
+    Private Shared Function GetTempBaseName() As String
+        Dim sTempFile As String = System.IO.Path.GetTempFileName
+        System.IO.File.Delete(sTempFile)
+        Return System.IO.Path.GetFileNameWithoutExtension(sTempFile)
+    End Function
 
 End Class
