@@ -71,7 +71,9 @@ Partial Public Class ArcHydroOp
             If pTableTtGrid.TargetLocation <> "" Then
                 ' GetTempFileName is used only for a unique base name; the zonal table itself is
                 ' created in the raster workspace.
-                strZonalTableName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                Dim strTempFile As String = System.IO.Path.GetTempFileName
+                strZonalTableName = System.IO.Path.GetFileNameWithoutExtension(strTempFile)
+                System.IO.File.Delete(strTempFile)
                 strZonalTableName = strTTGridLayerName & "\" & strZonalTableName
                 Dim [paramArray] As VarArray = New VarArray
                 ' Zones come from the flow path layer's DrainID, not the basin polygons, so each
@@ -116,6 +118,7 @@ Partial Public Class ArcHydroOp
                 ''''''''''''''''''''''''''''''''''''''''''''''''
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
+                        gpUtils2.CleanupEditSession(False)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -177,6 +180,7 @@ Partial Public Class ArcHydroOp
                 ''''''''''''''''''''''''''''''''''''''''''''''''
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
+                        gpUtils2.CleanupEditSession(False)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -521,6 +525,8 @@ Partial Public Class ArcHydroOp
                                         avgWp = pFeatureHydroEdge.Value(pFieldWP.index)
                                         avgCs = pFeatureHydroEdge.Value(pFieldArea.index)
                                         If IsDBNull(avgn) = False And IsDBNull(avgWp) = False And IsDBNull(avgCs) = False Then
+                                            pElevationUS = Double.NaN
+                                            pElevationDS = Double.NaN
                                             pArray = pIdentify.Identify(pCurveIntDiff.FromPoint)
                                             If Not pArray Is Nothing Then
                                                 '*** get elev US
@@ -556,7 +562,14 @@ Partial Public Class ArcHydroOp
                                             ' 0.05 = 2.98 ft/s.
                                             avgVel = ((1.49 * (avgCs / avgWp) ^ (2 / 3) * pFlowLineSlope ^ 0.5) / avgn)
 
-                                            TtChanTemp = TtChanTemp + (pCurveIntDiff.Length * pTimeFactor) / (avgVel * 3600)
+                                            If Double.IsNaN(pFlowLineSlope) Then
+                                                If Not messages Is Nothing Then
+                                                    messages.AddWarning("DEM elevation not found for channel " & _
+                                                                    pTableHydroEdge.Name & " with OID=" & pFeatureHydroEdge.OID)
+                                                End If
+                                            Else
+                                                TtChanTemp = TtChanTemp + (pCurveIntDiff.Length * pTimeFactor) / (avgVel * 3600)
+                                            End If
 
                                         Else
                                             '*** not all required fields populated
@@ -590,6 +603,8 @@ Partial Public Class ArcHydroOp
                                         '*** shallow concentrated flow
                                         avgCs = pFeatureHydroEdge.Value(pFieldPave.index)
                                         If IsDBNull(avgCs) = False Then
+                                            pElevationUS = Double.NaN
+                                            pElevationDS = Double.NaN
                                             pArray = pIdentify.Identify(pCurveIntDiff.FromPoint)
                                             If Not pArray Is Nothing Then
                                                 sValUS = CType(pArray.Element(0), IRasterIdentifyObj).MapTip
@@ -618,7 +633,14 @@ Partial Public Class ArcHydroOp
                                                 avgVel = (20.3282 * pFlowLineSlope ^ 0.5)
                                             End If
 
-                                            TtConcTemp = TtConcTemp + (pCurveIntDiff.Length * pTimeFactor) / (avgVel * 3600)
+                                            If Double.IsNaN(pFlowLineSlope) Then
+                                                If Not messages Is Nothing Then
+                                                    messages.AddWarning("DEM elevation not found for shallow concentrated " & _
+                                                                    pTableHydroEdge.Name & " with OID=" & pFeatureHydroEdge.OID)
+                                                End If
+                                            Else
+                                                TtConcTemp = TtConcTemp + (pCurveIntDiff.Length * pTimeFactor) / (avgVel * 3600)
+                                            End If
                                         Else
                                             If Not messages Is Nothing Then
                                                 messages.AddWarning("Paved field " & pFieldPave.Name & " not populated for shallow concentrated " & _
