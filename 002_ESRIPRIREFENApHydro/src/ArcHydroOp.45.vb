@@ -25,6 +25,7 @@ Partial Public Class ArcHydroOp
         Dim pFCatCursor As IFeatureCursor
         Dim pFCGpCur As IFeatureCursor
         Dim pFcstrCurLfp As IFeatureCursor
+        Dim pFCurLfp As IFeatureCursor
 
         Try
 
@@ -91,7 +92,7 @@ Partial Public Class ArcHydroOp
             Dim apFldTCLfp As ApField
             apFldTCLfp = apLayer5.Fields.GetApFieldByTagName(TagName.TC)
 
-            Dim pTableLFP As ITable, pTableLFPBuffer As IFeatureBuffer, pFCurLfp As IFeatureCursor
+            Dim pTableLFP As ITable, pTableLFPBuffer As IFeatureBuffer
             pTableLFP = pFC5
             Dim pValDrainID As Object
             Dim pFcatGp As IFeature
@@ -145,13 +146,14 @@ Partial Public Class ArcHydroOp
             pGpUtil.SetupEditSession(pFC5)
             pFselSet.Search(Nothing, False, pFCGpCur)
             pFcatGp = pFCGpCur.NextFeature
-            ' Buffered insert cursor. Rows are flushed in batches of 5000 below, and the rest when
-            ' the cursor is released.
+            ' Buffered insert cursor. Rows are flushed in batches of 5000 below, and the rest before
+            ' the edits are saved.
             pFCurLfp = pFC5.Insert(True)
             While Not pFcatGp Is Nothing
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        pGpUtil.CleanupEditSession(True)
                         Return exMessage
                     End If
                 End If
@@ -371,6 +373,11 @@ Partial Public Class ArcHydroOp
                 End If
                 pFcatGp = pFCGpCur.NextFeature
             End While
+            If Not pFCurLfp Is Nothing Then
+                pFCurLfp.Flush()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCurLfp)
+                pFCurLfp = Nothing
+            End If
             pGpUtil.CleanupEditSession(False)
 
             If Not pFCGpCur Is Nothing Then
@@ -413,6 +420,10 @@ Partial Public Class ArcHydroOp
             If Not pFCatCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCatCursor)
                 pFCatCursor = Nothing
+            End If
+            If Not pFCurLfp Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCurLfp)
+                pFCurLfp = Nothing
             End If
         End Try
     End Function
