@@ -160,8 +160,8 @@ Partial Public Class ArcHydroOp
             If Not messages Is Nothing Then messages.AddMessage("Updating FeatureID1...")
             pVarray = New VarArray
             pVarray.Add(apl_preferpath.Name + "_flip")
-            pVarray.Add(apl_preferpath.Name + ".FeatureID1")
-            pVarray.Add("!" + apl_preferpath.Name + "_table.FeatureID2!")
+            pVarray.Add(apl_preferpath.Name + "." + pref_featureid1.Name)
+            pVarray.Add("!" + apl_preferpath.Name + "_table." + pref_featureid2.Name + "!")
             pVarray.Add("PYTHON")
             geoproc.Execute("CalculateField_management", pVarray, trackcancel)
 
@@ -169,8 +169,8 @@ Partial Public Class ArcHydroOp
             If Not messages Is Nothing Then messages.AddMessage("Updating FeatureID2...")
             pVarray = New VarArray
             pVarray.Add(apl_preferpath.Name + "_flip")
-            pVarray.Add(apl_preferpath.Name + ".FeatureID2")
-            pVarray.Add("!" + apl_preferpath.Name + "_table.FeatureID1!")
+            pVarray.Add(apl_preferpath.Name + "." + pref_featureid2.Name)
+            pVarray.Add("!" + apl_preferpath.Name + "_table." + pref_featureid1.Name + "!")
             pVarray.Add("PYTHON")
             geoproc.Execute("CalculateField_management", pVarray, trackcancel)
 
@@ -178,8 +178,8 @@ Partial Public Class ArcHydroOp
             If Not messages Is Nothing Then messages.AddMessage("Updating FNID...")
             pVarray = New VarArray
             pVarray.Add(apl_preferpath.Name + "_flip")
-            pVarray.Add(apl_preferpath.Name + ".FNID")
-            pVarray.Add("!" + apl_preferpath.Name + "_table.TNID!")
+            pVarray.Add(apl_preferpath.Name + "." + pref_fnid.Name)
+            pVarray.Add("!" + apl_preferpath.Name + "_table." + pref_tnid.Name + "!")
             pVarray.Add("PYTHON")
             geoproc.Execute("CalculateField_management", pVarray, trackcancel)
 
@@ -187,8 +187,8 @@ Partial Public Class ArcHydroOp
             If Not messages Is Nothing Then messages.AddMessage("Updating TNID...")
             pVarray = New VarArray
             pVarray.Add(apl_preferpath.Name + "_flip")
-            pVarray.Add(apl_preferpath.Name + ".TNID")
-            pVarray.Add("!" + apl_preferpath.Name + "_table.FNID!")
+            pVarray.Add(apl_preferpath.Name + "." + pref_tnid.Name)
+            pVarray.Add("!" + apl_preferpath.Name + "_table." + pref_fnid.Name + "!")
             pVarray.Add("PYTHON")
             geoproc.Execute("CalculateField_management", pVarray, trackcancel)
 
