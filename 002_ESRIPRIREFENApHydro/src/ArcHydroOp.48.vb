@@ -105,7 +105,7 @@ Partial Public Class ArcHydroOp
 
             ' A flow-split table that exists but has no rows is treated as absent.
             If Not fsTable Is Nothing AndAlso fsTable.RowCount(Nothing) > 0 Then
-                catchmentFSExist = True
+                catchmentFSExist = False
 
                 Dim flowSplitLayer = apLayers.GetApLayerByTagName("DrainageLine_FS")
                 catchmentFSFeatureIDField = flowSplitLayer.Fields.GetApFieldByTagName("FEATUREID")
@@ -192,7 +192,7 @@ Partial Public Class ArcHydroOp
                     pGPUtils2.CleanupEditSession(False)
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
 
             ' DateTime ticks are 100 ns each, 10,000,000 per second, which is the divisor passed
@@ -534,7 +534,7 @@ Partial Public Class ArcHydroOp
                     vBuilder.Add(catchmentFSNextDownIDField.Name)
                     vBuilder.Add(dlLayer.Name & "_mainview")
                     vBuilder.Add(dlHydroIDField.Name)
-                    vBuilder.Add("KEEP_ALL")
+                    vBuilder.Add("KEEP_COMMON")
                     pGPTool.Execute("AddJoin_Management", vBuilder, trackcancel)
 
                     vBuilder = New VarArray
