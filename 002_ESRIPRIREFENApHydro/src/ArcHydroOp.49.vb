@@ -171,7 +171,7 @@ Partial Public Class ArcHydroOp
             'removing all existing records in adjoint catchment layer
             Dim icount As Int32
             ' Existing output rows are removed before processing, so every run rebuilds the
-            ' layer from scratch. A failure here is swallowed and processing continues.
+            ' layer from scratch. A failure here ends the run with an error.
             Try
                 icount = pAdjCatFC.FeatureCount(Nothing)
                 If icount > 0 Then
@@ -184,6 +184,7 @@ Partial Public Class ArcHydroOp
                     pGPUtilities.CleanupEditSession(False)
                 End If
             Catch ex As Exception
+                Throw
             End Try
 
             ' A newly declared Int32 is 0, so this always sets the level cap to 500.
