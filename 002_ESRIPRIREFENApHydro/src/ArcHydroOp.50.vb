@@ -127,8 +127,9 @@ Partial Public Class ArcHydroOp
                     Try
 
                         ' With one geometric network in the dataset it is used directly. With
-                        ' several, the first network whose classes include this class's alias name
+                        ' several, the first network whose classes include this class's name
                         ' is used.
+                        pGeoNetwork = Nothing
                         If pNetworkColl.GeometricNetworkCount = 1 Then
                             pGeoNetwork = pNetworkColl.GeometricNetwork(0)
                         ElseIf pNetworkColl.GeometricNetworkCount > 1 Then
@@ -138,7 +139,7 @@ Partial Public Class ArcHydroOp
                                 ' ClassByName may throw for a network that lacks the class. The
                                 ' error is swallowed so the search goes on to the next network.
                                 Try
-                                    If Not pFeatClassCont.ClassByName(pFeatClass.AliasName) Is Nothing Then
+                                    If Not pFeatClassCont.ClassByName(CType(pFeatClass, IDataset).Name) Is Nothing Then
                                         pGeoNetwork = pNetworkColl.GeometricNetwork(i)
                                         Exit For
                                     End If
@@ -153,6 +154,10 @@ Partial Public Class ArcHydroOp
                         pNetElements = pUtilNetwork
                     Catch
                     End Try
+                    If pGeoNetwork Is Nothing Then
+                        exMessage = "No network found for feature class " & pFeatLayer.Name & "."
+                        Return exMessage
+                    End If
 
                     pTable = pFeatLayer
 
@@ -190,6 +195,8 @@ Partial Public Class ArcHydroOp
                     ' processed.
                     If nOut = 0 Then
                         exMessage = "No features found in " & pFeatLayer.Name
+                        pEdit.StopEditOperation()
+                        pEdit.StopEditing(False)
                         Return exMessage
                     End If
 
@@ -221,6 +228,8 @@ Partial Public Class ArcHydroOp
                         If Not trackcancel Is Nothing Then
                             If trackcancel.Continue = False Then
                                 exMessage = "Operation cancelled by the user!"
+                                pEdit.StopEditOperation()
+                                pEdit.StopEditing(False)
                                 Return exMessage
                             End If
                         End If
@@ -429,8 +438,9 @@ Partial Public Class ArcHydroOp
                     Try
 
                         ' With one geometric network in the dataset it is used directly. With
-                        ' several, the first network whose classes include this class's alias name
+                        ' several, the first network whose classes include this class's name
                         ' is used.
+                        pGeoNetwork = Nothing
                         If pNetworkColl.GeometricNetworkCount = 1 Then
                             pGeoNetwork = pNetworkColl.GeometricNetwork(0)
                         ElseIf pNetworkColl.GeometricNetworkCount > 1 Then
@@ -440,7 +450,7 @@ Partial Public Class ArcHydroOp
                                 ' ClassByName may throw for a network that lacks the class. The
                                 ' error is swallowed so the search goes on to the next network.
                                 Try
-                                    If Not pFeatClassCont.ClassByName(pFeatClass.AliasName) Is Nothing Then
+                                    If Not pFeatClassCont.ClassByName(CType(pFeatClass, IDataset).Name) Is Nothing Then
                                         pGeoNetwork = pNetworkColl.GeometricNetwork(i)
                                         Exit For
                                     End If
@@ -455,6 +465,10 @@ Partial Public Class ArcHydroOp
                         pNetElements = pUtilNetwork
                     Catch
                     End Try
+                    If pGeoNetwork Is Nothing Then
+                        exMessage = "No network found for feature class " & pFeatLayer.Name & "."
+                        Return exMessage
+                    End If
 
                     pTable = pFeatLayer
 
@@ -494,6 +508,8 @@ Partial Public Class ArcHydroOp
                     ' processed.
                     If nOut = 0 Then
                         exMessage = "No features found in " & pFeatLayer.Name
+                        pEdit.StopEditOperation()
+                        pEdit.StopEditing(False)
                         Return exMessage
                     End If
 
@@ -524,6 +540,8 @@ Partial Public Class ArcHydroOp
                         If Not trackcancel Is Nothing Then
                             If trackcancel.Continue = False Then
                                 exMessage = "Operation cancelled by the user!"
+                                pEdit.StopEditOperation()
+                                pEdit.StopEditing(False)
                                 Return exMessage
                             End If
                         End If
@@ -557,6 +575,13 @@ Partial Public Class ArcHydroOp
                             pEdit.StartEditing(False)
                             pEdit.StartEditOperation()
                         End If
+
+                        If Not pEnumNetEID Is Nothing Then
+                            Marshal.ReleaseComObject(pEnumNetEID)
+                            pEnumNetEID = Nothing
+                        End If
+                        Marshal.ReleaseComObject(pRow)
+                        pRow = Nothing
 
                         pRow = pCursor.NextRow
 
