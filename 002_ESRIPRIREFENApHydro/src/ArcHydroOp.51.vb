@@ -300,6 +300,10 @@ Partial Public Class ArcHydroOp
                                 ' FEATUREID2 are the HydroIDs of the two drainage areas, used
                                 ' below as fId1 and fId2.
                                 pQueryFilter.WhereClause = pCPLineFEATUREIDFld.Name & " = " & objRef
+                                If Not pCursor Is Nothing Then
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                                    pCursor = Nothing
+                                End If
                                 pCursor = pConnectionTable.Search(pQueryFilter, False)
                                 pRow = pCursor.NextRow
                                 If Not pRow Is Nothing Then
@@ -307,7 +311,8 @@ Partial Public Class ArcHydroOp
                                     fId1 = pRow.Value(pCPLineFEATUREID1Fld.index)
                                     fId2 = pRow.Value(pCPLineFEATUREID2Fld.index)
                                     ' A DrainConn row is written only when both area IDs are
-                                    ' present. The edge searches below run either way.
+                                    ' present. The edge searches below run for each area ID
+                                    ' that is present.
                                     If Not IsDBNull(fId1) And Not IsDBNull(fId2) Then
                                         ' juncType holds the structure junction's HYDROID value.
                                         ' It becomes FEATUREID of the new row and LINKID of each
@@ -334,8 +339,12 @@ Partial Public Class ArcHydroOp
                                     ' compared with the drainage area HYDROID. The first matching
                                     ' area is used.
                                     pQueryFilter.WhereClause = pIsDAFld.Name & " = " & fId1
-                                    pDrainAreaFeatCursor = pDrainageAreaFC.Search(pQueryFilter, False)
-                                    pFirstBoundFeature = pDrainAreaFeatCursor.NextFeature
+                                    If IsDBNull(fId1) Then
+                                        pFirstBoundFeature = Nothing
+                                    Else
+                                        pDrainAreaFeatCursor = pDrainageAreaFC.Search(pQueryFilter, False)
+                                        pFirstBoundFeature = pDrainAreaFeatCursor.NextFeature
+                                    End If
                                     If Not pFirstBoundFeature Is Nothing Then
                                         'connect to bd
                                         'check area of basin is not smaller than expectedlinearea
@@ -439,8 +448,12 @@ Partial Public Class ArcHydroOp
 
                                     pQueryFilter = New QueryFilter
                                     pQueryFilter.WhereClause = pIsDAFld.Name & " = " & fId2
-                                    pDrainAreaFeatCursor = pDrainageAreaFC.Search(pQueryFilter, False)
-                                    pFirstSinkFeature = pDrainAreaFeatCursor.NextFeature
+                                    If IsDBNull(fId2) Then
+                                        pFirstSinkFeature = Nothing
+                                    Else
+                                        pDrainAreaFeatCursor = pDrainageAreaFC.Search(pQueryFilter, False)
+                                        pFirstSinkFeature = pDrainAreaFeatCursor.NextFeature
+                                    End If
                                     If Not pFirstSinkFeature Is Nothing Then
 
                                         'connect to sink
