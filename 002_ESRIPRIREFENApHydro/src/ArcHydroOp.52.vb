@@ -66,7 +66,7 @@ Partial Public Class ArcHydroOp
                 gpargs.Add(cellsize)
                 gp.Execute("PolygonToRaster_conversion", gpargs, trackcancel)
             Catch ex As Exception
-
+                Throw
             End Try
 
             Dim pRas As ESRI.ArcGIS.DataSourcesRaster.IRaster2 = CType(pGPUtilities2.OpenRasterDatasetFromString(tDir + "sinkGeo").CreateDefaultRaster, ESRI.ArcGIS.DataSourcesRaster.IRaster2)
