@@ -658,6 +658,11 @@ Partial Public Class ArcHydroOp
                 rowTabl2 = cursor2.NextRow
             Loop
 
+            If Not cursor2 Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(cursor2)
+                cursor2 = Nothing
+            End If
+
             DrainAreaDEMStatDict = New Dictionary(Of Integer, List(Of Double))
 
             cursor2 = drainAreaDEMStatTable.Search(Nothing, False)
