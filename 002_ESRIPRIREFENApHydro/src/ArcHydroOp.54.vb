@@ -240,9 +240,10 @@ Partial Public Class ArcHydroOp
                 qf = New QueryFilterClass
                 qf.WhereClause = sliceFeatureIDField.Name & " in " & featureIDList
                 Try
-                    ' A failed delete is ignored, and processing continues.
+                    ' A failed delete stops processing.
                     pEAVTable.DeleteSearchedRows(qf)
                 Catch ex As Exception
+                    Throw
                 End Try
 
                 If pDrainSel.Count > 0 Then  ' selected features only
@@ -269,6 +270,7 @@ Partial Public Class ArcHydroOp
             Do Until pFeature Is Nothing
                 ' continue only if it's not cancelled
                 If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue Then
+                    gpUtilitiesEdit.CleanupEditSession(False)
                     exMessage = "Operation cancelled by the user!"
                     Return exMessage
                 End If
@@ -640,6 +642,7 @@ Partial Public Class ArcHydroOp
             Return GetAreaAndVolume
         Catch ex As Exception
             GetAreaAndVolume = False
+            Throw
 
         Finally
             If Not pRowCur Is Nothing Then
