@@ -166,9 +166,8 @@ Partial Public Class ArcHydroOp
             Dim pTestID As ESRI.ArcGIS.Carto.IRasterIdentifyObj = CType(pTestIDresults.Element(0), ESRI.ArcGIS.Carto.IRasterIdentifyObj)
             If pTestID.MapTip = "NoData" Then
                 exMessage = "Point: x = " & pPntProj.X & ", y = " & pPntProj.Y & " is outside of supporting data for delineation."
-                ' A point on a NoData cell sets exMessage but returns Nothing, just as success
-                ' does, so callers should check exMessage as well as the return value.
-                Return Nothing
+                ' A point on a NoData cell sets exMessage and returns it, like the other failures.
+                Return exMessage
             End If
 
             ' Snapping scratch data goes to AHTemp.gdb, opened or created under tempdir, or under
