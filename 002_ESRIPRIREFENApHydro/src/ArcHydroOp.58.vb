@@ -30,7 +30,7 @@ Partial Public Class ArcHydroOp
         Try
             Dim sMsg As String
             Dim iNumFeaturesProcessed As Integer = 0
-            Dim iDebugLevel As Integer
+            Dim iDebugLevel As Integer = debug
 
 
             Dim gpu As IGPUtilities2 = New GPUtilitiesClass
@@ -153,7 +153,7 @@ Partial Public Class ArcHydroOp
                 exMessage = ""
 
                 ArcHydroOp.DoSnapPoint(batchpointpoint, apLayers, hydroID_tmp, bSnap, dsnapdist_tmp, _
-                                        iDebugLevel, 0, trackcancel, messages, exMessage, tempWorkspace, lSnapPointCount)
+                                        0, iDebugLevel, trackcancel, messages, exMessage, tempWorkspace, lSnapPointCount)
 
                 ' Per-point errors are logged and the loop continues. The point still counts as
                 ' processed.
@@ -546,7 +546,7 @@ Partial Public Class ArcHydroOp
             ' The raw DEM is the condition here, so cells where it is NoData or 0 come out as
             ' NoData in AgreeDEM.
             gp.Execute("Con_sa", iesArr, trackcancel)
-            RasterHelper.OpenGridDataset(agreePath.FullDataPath, agreePath.Name, exMessage)
+            Return CType(RasterHelper.OpenGridDataset(agreePath.FullDataPath, agreePath.Name, exMessage), IRasterDataset)
 
         Catch ex As Exception
             exMessage = ex.ToString
