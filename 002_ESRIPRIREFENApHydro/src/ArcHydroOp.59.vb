@@ -252,7 +252,7 @@ Partial Public Class ArcHydroOp
 
             Dim catchGrid As ApLayer = aplayers.GetApLayerByTagName("CatchmentGrid")
             Dim catchment As ApLayer = aplayers.GetApLayerByTagName("Catchment")
-            Dim hydroIDField As ApField = catchment.Fields.GetApFieldByName("HYDROID")
+            Dim hydroIDField As ApField = catchment.Fields.GetApFieldByTagName("HYDROID")
 
             ' open or create the temporary file geodatabase
             s = RasterHelper.GetTempRasterWorkspace("")
@@ -374,7 +374,7 @@ Partial Public Class ArcHydroOp
             ' Forces a collection so COM wrappers that were not released explicitly are finalized
             ' before the caller continues.
             GC.Collect()
-            GC.WaitForFullGCComplete(500)
+            GC.WaitForPendingFinalizers()
         End Try
 
 Catch_Exception_Finally:
