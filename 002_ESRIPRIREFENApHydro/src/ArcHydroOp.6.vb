@@ -180,14 +180,14 @@ Partial Public Class ArcHydroOp
             ' A Nothing string compares equal to "" in Visual Basic, so only a real message
             ' stops the run here.
             If exMessage <> "" Then
-                messages.AddMessage(exMessage)
+                If (Not messages Is Nothing) Then messages.AddMessage(exMessage)
                 Return Nothing
             End If
 
             If (Not messages Is Nothing) Then messages.AddMessage(("Creating drainage line from points..."))
             Dim DlFeatureHash As Hashtable = CreateEditPointsAndLines(pEditPtFC, pDrgApLayer, pFdGridLayer, pEditPtsColl, exMessage, trackcancel)
             If exMessage <> "" Then
-                messages.AddMessage(exMessage)
+                If (Not messages Is Nothing) Then messages.AddMessage(exMessage)
                 Return Nothing
             End If
 
@@ -239,7 +239,7 @@ Partial Public Class ArcHydroOp
             pRasEnv = RasterHelper.SetNewDefaultEnvironment(pGeoDataset, exMessage, Nothing)
             ' A failed adjustment is only reported, and the link grid is still created.
             Dim bIsAdjusted As Boolean = AdjustFlowDirectionUnderEditPoints(pFeatApLayer.TargetLocation + strPtsApLayer.TargetDataset, CType(pFdGridLayer.Raster, IRaster), pFeatApLayer.Name, xMin, yMax, DlFeatureHash, pRiverPtsFC, featureHydroIDHash, exMessage, trackcancel)
-            If Not bIsAdjusted Then messages.AddMessage(exMessage)
+            If Not bIsAdjusted AndAlso Not messages Is Nothing Then messages.AddMessage(exMessage)
 
             Dim pLinkField As ApField = rpApLayer.Fields.GetApFieldByTagName("LINKID")
             Dim pFeatDescriptor As IFeatureClassDescriptor = New FeatureClassDescriptorClass
@@ -501,7 +501,7 @@ Partial Public Class ArcHydroOp
                                 If IsNumeric(CType(pArray.Element(0), IRasterIdentifyObj).MapTip) Then
                                     'insert an edit point
                                     pFtBuf.Shape = pOutMidPoint
-                                    pFtBuf.Value(editFeatureIDIdx) = streamLineID
+                                    If editFeatureIDIdx > -1 Then pFtBuf.Value(editFeatureIDIdx) = streamLineID
                                     pFeatCur.InsertFeature(pFtBuf)
                                     NewdrglinePtsColl.AddPoint(pOutMidPoint)
                                     pDrgPtColl.AddPoint(pOutMidPoint)
@@ -543,6 +543,8 @@ Partial Public Class ArcHydroOp
                 ' Every 5000 streams the edit session is ended and a new one is started, so no
                 ' session spans more than 5000 lines.
                 If layerCount = 5000 Then
+                    pFeatCur.Flush()
+                    pdrgFeatCur.Flush()
                     pGPUtilities.CleanupEditSession(False)
                     pGPUtilities.SetupEditSession(editpointFC)
                     layerCount = 0
