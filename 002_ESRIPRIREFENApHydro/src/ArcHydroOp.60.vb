@@ -196,7 +196,7 @@ Partial Public Class ArcHydroOp
 
                         gp.Execute("Fill_sa", pArr, trackCancel)
                     Catch ex1 As Exception
-                        'Do nothing
+                        Throw
                     End Try
 
                     pArr = New VarArray
@@ -424,6 +424,9 @@ Partial Public Class ArcHydroOp
                 exMessage = ""
             Else
                 exMessage = GDBHelper.ReturnGPMessages(pGPMsgs2)
+                pVarArr2 = New VarArray
+                pVarArr2.Add(pApLayerCatchment.Name & "_ML1")
+                gp.Execute("Delete_management", pVarArr2, trackCancel)
                 Return 0
             End If
 
