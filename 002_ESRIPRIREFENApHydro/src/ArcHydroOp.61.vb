@@ -116,6 +116,7 @@ Partial Public Class ArcHydroOp
                 ' feature can be changed and stored.
                 If Not (pSelSet Is Nothing) Then
                     pSelSet.Refresh()
+                    If Not pFCur Is Nothing Then Marshal.ReleaseComObject(pFCur)
                     pSelSet.Search(Nothing, False, pFCur)
                 End If
                 Dim lTotalCnt As Long = 0
@@ -188,7 +189,9 @@ Partial Public Class ArcHydroOp
                             Dim p4BatchOutGrd As String
                             ' GetTempFileName is used only to get a unique base name; the raster
                             ' itself is written under strTempDir.
-                            p4BatchOutGrd = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+                            p4BatchOutGrd = IO.Path.GetTempFileName
+                            IO.File.Delete(p4BatchOutGrd)
+                            p4BatchOutGrd = IO.Path.GetFileNameWithoutExtension(p4BatchOutGrd)
                             p4BatchOutGrd = strTempDir + p4BatchOutGrd
                             paramvalues = New ESRI.ArcGIS.esriSystem.VarArray
                             paramvalues.Add(pApPolyLayer.Name & "_ML" & pFeat.OID)
@@ -210,11 +213,12 @@ Partial Public Class ArcHydroOp
                             pGPTemp.SetEnvironmentValue("SnapRaster", strSnapOrig)
                             pGPTemp.SetEnvironmentValue("Extent", strExtentOrig)
 
+                            exMessage = ""
                             Dim F5RetGeom = WshDelineateFromAggWshForPolygons(pFlowDirPtr, layer.FullDataPathFC,
                                 p4BatchOutGrd, exMessage, strTempDir)
 
                             ' Success is signalled only by exMessage still being empty. It is
-                            ' cleared after each feature only inside the messages block below.
+                            ' cleared before each polygon is delineated.
                             If exMessage = "" Then
                                 Dim newWshdPt As IFeature
                                 newWshdPt = pWshdPtr.CreateFeature
@@ -261,13 +265,15 @@ Partial Public Class ArcHydroOp
                                     ' DRAINID links the source polygon to the HYDROID of its
                                     ' watershed.
                                     pFeat.Value(DrainIdIdx) = OIDVals(0)
-                                End If
-
-                                If BatchDoneIdx > -1 Then
-                                    pFeat.Value(BatchDoneIdx) = ApHydroConfig.IsDone.Done
+                                    If BatchDoneIdx > -1 Then
+                                        pFeat.Value(BatchDoneIdx) = ApHydroConfig.IsDone.Done
+                                    End If
+                                    lcChangeCnt = lcChangeCnt + 1
+                                Else
+                                    newWshdPt.Delete()
+                                    exMessage = "No HydroID could be obtained for polygon " & pFeat.OID & "."
                                 End If
                                 pFeat.Store()
-                                lcChangeCnt = lcChangeCnt + 1
                             Else
                                 If BatchDoneIdx > -1 Then
                                     pFeat.Value(BatchDoneIdx) = ApHydroConfig.IsDone.Failed
@@ -639,7 +645,9 @@ Partial Public Class ArcHydroOp
             strSnapOrig = pGPTemp.GetEnvironmentValue("SnapRaster")
             pGPTemp.SetEnvironmentValue("SnapRaster", layer.FullDataPathFC)
             Dim p4BatchOutGrd As String
-            p4BatchOutGrd = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+            p4BatchOutGrd = IO.Path.GetTempFileName
+            IO.File.Delete(p4BatchOutGrd)
+            p4BatchOutGrd = IO.Path.GetFileNameWithoutExtension(p4BatchOutGrd)
             ' The raster is placed in the temp raster workspace path, not inside AHTemp.gdb.
             p4BatchOutGrd = p9aTempGDB + p4BatchOutGrd
             paramvalues = New ESRI.ArcGIS.esriSystem.VarArray
@@ -685,6 +693,21 @@ Partial Public Class ArcHydroOp
                     pApUIDGen.GetUniqueIDs(pApWshedLayer.Name,
                         pLWatershedPolygon, 1, OIDVals, "HYDROID", "", "")
                 End If
+                If OIDVals Is Nothing And Not pApUIDGen Is Nothing Then
+                    Dim tmpWS As IWorkspace
+                    tmpWS = CType(pLWatershedPolygon, IDataset).Workspace
+                    apProgMgr.CreateUniqueIdTables(tmpWS,
+                                                apProgMgr.GetResString(ApKeyConstants.ApPath_Key),
+                                                apProgMgr.GetResString(ApKeyConstants.ApUidConfig_Key),
+                                                "LAYERKEY", "HYDROID", "LAYERNAME", "")
+                    pApUIDGen.GetUniqueIDs(pApWshedLayer.Name,
+                        pLWatershedPolygon, 1, OIDVals, "HYDROID", "", "")
+                End If
+                If OIDVals Is Nothing Then
+                    exMessage = "No HydroID could be obtained for the watershed."
+                    DelineatefromMultipleInletsandOutlets = exMessage
+                    Exit Function
+                End If
                 pGPUtilities.SetupEditSession(pLWatershedPolygon)
                 pGeoDataset = F5RetGeom
 
@@ -706,7 +729,7 @@ Partial Public Class ArcHydroOp
                 pQFilter4AHSave = New QueryFilter
                 ' for delineating inlets
 
-                pQFilter4AHSave.WhereClause = "DRAINID = -99 "
+                pQFilter4AHSave.WhereClause = pDrainIDWpt.Name & " = " & "-99 "
                 pFCursor = pLWatershedPointFC.Search(pQFilter4AHSave, False)
                 pFeat = pFCursor.NextFeature
                 While Not pFeat Is Nothing
