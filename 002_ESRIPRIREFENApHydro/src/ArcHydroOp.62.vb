@@ -87,7 +87,7 @@ Partial Public Class ArcHydroOp
 
             If featureSelectionResult <> "" Then
                 exMessage = "Could not get the selection set for " & drainageAreasApLayer.Name & "."
-                DrainageAreaCentroid = exMessage
+                DrainageAreaCentroid = 20003
                 Exit Function
             End If
 
@@ -203,6 +203,8 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
                         ' A cancel returns 20000, and any exception returns 20003.
+                        If stepProgressor IsNot Nothing Then stepProgressor.Hide()
+                        gpUtilities.CleanupEditSession(True)
                         Return 20000
                     End If
                 End If
@@ -292,7 +294,8 @@ Partial Public Class ArcHydroOp
                 geoProcessor.Execute("AssignHydroID_archydro", parameters, trackcancel)
 
             Catch ex As Exception
-
+                exMessage = ex.Message
+                Return 20003
             End Try
         Catch ex As Exception
             If gpUtilities IsNot Nothing Then gpUtilities.CleanupEditSession(True)
