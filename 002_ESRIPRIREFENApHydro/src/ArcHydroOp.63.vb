@@ -280,10 +280,14 @@ Partial Public Class ArcHydroOp
                                                                                         "geoinpt")
 
                                 'go back to polygon from raster
+                                Dim sTempInFile As String = System.IO.Path.GetTempFileName()
+                                Dim sTempOutFile As String = System.IO.Path.GetTempFileName()
                                 Dim sTempInFCRaster As String =
-                                    System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                                    System.IO.Path.GetFileNameWithoutExtension(sTempInFile)
                                 Dim sTempOutFCRaster As String =
-                                    System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                                    System.IO.Path.GetFileNameWithoutExtension(sTempOutFile)
+                                System.IO.File.Delete(sTempInFile)
+                                System.IO.File.Delete(sTempOutFile)
                                 s = ""
                                 Try
                                     pGeoprocessor.AddOutputsToMap = False
@@ -469,6 +473,7 @@ NextLine:
                     pDrainAreaFt = pCurFeatureCursor.NextFeature
                     If Not pStepProg Is Nothing Then
                         pStepProg.Message = "Computing longest flow path " & lngAreaIdx
+                        pStepProg.Step()
                     End If
                 End While
 
@@ -537,6 +542,10 @@ NextLine:
             If Not pWsFeatureWS Is Nothing Then
                 Marshal.ReleaseComObject(pWsFeatureWS)
                 pWsFeatureWS = Nothing
+            End If
+            If Not pCurFeatureCursor Is Nothing Then
+                Marshal.ReleaseComObject(pCurFeatureCursor)
+                pCurFeatureCursor = Nothing
             End If
         End Try
     End Function
