@@ -208,7 +208,7 @@ Partial Public Class ArcHydroOp
 
                 ' Cancelling returns 20000 straight away, and the Finally block still restores
                 ' the geoprocessor settings.
-                If Not trackcancel.Continue = True Then Return 20000
+                If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue = True Then Return 20000
                 iCount = iCount + 1
                 pPoly = pNewFeat.ShapeCopy
                 pTopoOp2 = pPoly
@@ -294,6 +294,10 @@ Partial Public Class ArcHydroOp
 
             If Not messages Is Nothing Then messages.AddMessage("Converting catchment boundary polygon to grid. dt=" & ApConfigBasic.GetDSMsg(ptime, -1, 10000000, "0", "s"))
             pet = DateTime.Now.Ticks
+            Dim pBndDataset As IDataset = pGdbUtil.OpenDatasetFromLocation(curextent & "\BoundaryGrid")
+            If Not pBndDataset Is Nothing Then
+                If pBndDataset.CanDelete Then pBndDataset.Delete()
+            End If
             pFNBndRaster = pConversionOp.ToRasterDataset(pFeatClass, "GRID", pApWorkspace, "BoundaryGrid")
             If Not messages Is Nothing Then messages.AddMessage("Converting catchment boundary polygon to grid completed.  (Elapsed Time: " & ApConfigBasic.GetDSMsg(pet, -1, 10000000, "0", "s") & ")")
 
@@ -404,8 +408,12 @@ Partial Public Class ArcHydroOp
 
             ' GetTempFileName creates an empty file in the temp folder, and only its base name
             ' is used here as a unique grid and feature class name.
-            Dim OutputGridName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
-            Dim OutputGridNameIntermediate As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+            Dim OutputGridTempFile As String = System.IO.Path.GetTempFileName()
+            Dim OutputGridIntermediateTempFile As String = System.IO.Path.GetTempFileName()
+            Dim OutputGridName As String = System.IO.Path.GetFileNameWithoutExtension(OutputGridTempFile)
+            Dim OutputGridNameIntermediate As String = System.IO.Path.GetFileNameWithoutExtension(OutputGridIntermediateTempFile)
+            System.IO.File.Delete(OutputGridTempFile)
+            System.IO.File.Delete(OutputGridIntermediateTempFile)
             ' The source grid is saved under a name so the RasterToPoint tool can open it by
             ' path.
             RasterHelper.MakePermanentGrid(pSourceGeo, curextent, OutputGridNameIntermediate, True, exMessage)
@@ -494,7 +502,7 @@ Partial Public Class ArcHydroOp
                 pGdbUtil.SetupEditSession(pLFPFeatureClass)
                 Do Until pNewFeat Is Nothing
                     catCounter = catCounter + 1
-                    If Not trackcancel.Continue = True Then Return 20000
+                    If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue = True Then pGdbUtil.CleanupEditSession(False) : Return 20000
                     ' A catchment with a null HydroID skips both the deletion and the
                     ' one-path-per-catchment step. Its clipped paths are still stored, with a
                     ' null DRAINID.
@@ -553,7 +561,7 @@ Partial Public Class ArcHydroOp
                                     presFeat1.Store()
                                     pCurve = presFeat1.Shape
                                     prelOp = pCurve.FromPoint
-                                    If Not prelOp.Equals(pFromPoint) Then pCurve.ReverseOrientation()
+                                    If Not prelOp.Equals(pFromPoint) Then pCurve.ReverseOrientation() : presFeat1.Shape = pCurve : presFeat1.Store()
                                     If Not pIntersectGeom Is Nothing Then Marshal.ReleaseComObject(pIntersectGeom) : pIntersectGeom = Nothing
                                 End If
                             End If
@@ -567,7 +575,7 @@ Partial Public Class ArcHydroOp
                         pQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                         ' Keeps the first feature the cursor returns and deletes the rest. The
                         ' survivor depends on cursor order, not on which path is longer.
-                        pQueryFilter.WhereClause = "DRAINID = " & Val(HydroIDVal) & ""
+                        pQueryFilter.WhereClause = drainIDFld.Name & " = " & Val(HydroIDVal) & ""
                         pFeatCursor3 = pLFPFeatureClass.Search(pQueryFilter, False)
                         presFeat2 = pFeatCursor3.NextFeature
                         i = 0
