@@ -126,6 +126,7 @@ Partial Public Class ArcHydroOp
 
             If GDBHelper.GetLayerSelection(pADcatFLayer, pADcatCursor, lCount, exMessage, pFSelection, False) <> 0 Then
                 exMessage = "Could not get the selection set for " & pADcatLayer.Name & "."
+                gputil.CleanupEditSession(True)
                 Return 20003
             End If
 
@@ -149,13 +150,13 @@ Partial Public Class ArcHydroOp
             End If
 
             Dim lADcount As Long = 0
-            Dim esritrackercancel As ITrackCancel = New CancelTracker
             pDistanceOp = New RasterDistanceOp
             pFeature = pADcatCursor.NextFeature
             Do While (Not pFeature Is Nothing)
                 i = 0
                 lADcount += 1
-                If Not esritrackercancel.Continue Then
+                If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue Then
+                    gputil.CleanupEditSession(True)
                     Return 20000
                 End If
                 'Extent will reduce the analysis when the region is huge.
@@ -166,6 +167,7 @@ Partial Public Class ArcHydroOp
                 ' A catchment without a HydroID stops the whole run, not just this feature.
                 If IsDBNull(vDrainID) Then
                     exMessage = "HydroID is not assigned to the adjoint catchment feature!"
+                    gputil.CleanupEditSession(True)
                     Return 20003
                 End If
                 pSpatialFilter = New SpatialFilter
@@ -180,6 +182,7 @@ Partial Public Class ArcHydroOp
                 ' Stops the run if no path intersects the catchment at all.
                 If pStartFeature Is Nothing Then
                     exMessage = "No corresponding flowpath found for catchments!"
+                    gputil.CleanupEditSession(True)
                     Return 20003
                 End If
 
@@ -241,6 +244,11 @@ Partial Public Class ArcHydroOp
                     pSearchCursor = Nothing
                 End If
 
+                If pMinFeature Is Nothing Then
+                    exMessage = "No corresponding flowpath found for catchments!"
+                    gputil.CleanupEditSession(True)
+                    Return 20003
+                End If
                 pCurve = pMinFeature.ShapeCopy
                 Dim Frompnt As IPoint
                 Frompnt = New Point
@@ -298,12 +306,16 @@ Partial Public Class ArcHydroOp
                     'but we do not know for sure that this is required
                     'first, buffer inlet to allow for some tolerance in coordinates
                     Dim pTopoOper As ITopologicalOperator
-                    Dim dBufferDistance As Double
+                    Dim dBufferDistance As Double = CType(pCurve.SpatialReference, ISpatialReferenceTolerance).XYTolerance
                     pTopoOper = CType(Frompnt, ITopologicalOperator)
                     pGeom = pTopoOper.Buffer(dBufferDistance)
                     'if pCurve.FromPoint is not within pGeom, reverse curve orientation
                     pRelOper = CType(pCurve.FromPoint, IRelationalOperator)
-                    If Not pRelOper.Within(pGeom) Then pCurve.ReverseOrientation()
+                    If Not pRelOper.Within(pGeom) Then
+                        pCurve.ReverseOrientation()
+                        pFpathFeature.Shape = pCurve
+                        pFpathFeature.Store()
+                    End If
                     If Not pTopoOper Is Nothing Then
                         ReleaseComObject(pTopoOper)
                         pTopoOper = Nothing
