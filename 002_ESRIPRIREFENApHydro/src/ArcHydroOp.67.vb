@@ -293,8 +293,8 @@ Partial Public Class ArcHydroOp
 			pNetworkLoader = New ESRI.ArcGIS.NetworkAnalysis.NetworkLoader
 			pNetworkLoader.FeatureDatasetName = pNetworkDatasetName
 
-			' The existence check uses the name as passed in. An empty name becomes ArcHydro only
-			' after this check.
+			' An empty name becomes ArcHydro before the existence check.
+			If networkName = "" Then networkName = "ArcHydro"
 			If NetworkHelper.CheckNetworkExist(WaterJunctionDataset, networkName) Then
 				exMessage = "A network called " + networkName + " already exists. Please select another name for the network."
 				Return 20003
@@ -702,6 +702,13 @@ Partial Public Class ArcHydroOp
 		Finally
 			If Not pStepPro Is Nothing Then
 				pStepPro.Hide()
+			End If
+
+			If Not pWorkspaceEdit Is Nothing Then
+				If pWorkspaceEdit.IsBeingEdited Then
+					pWorkspaceEdit.StopEditOperation()
+					pWorkspaceEdit.StopEditing(False)
+				End If
 			End If
 
 			If Not pDCur Is Nothing Then
