@@ -150,6 +150,7 @@ Partial Public Class ArcHydroOp
                             ' even if earlier layers already received IDs.
                             If pSelectionSet.Count = 0 Then
                                 exMessage = "You must select features if you want to assign " & vbCrLf & sIDFieldName & "s to selected features only."
+                                pgpUtils.CleanupEditSession(False)
                                 Return 20003
                             End If
                             pQFilter = New QueryFilterClass
@@ -187,9 +188,13 @@ Partial Public Class ArcHydroOp
                             pRow = pCursor.NextRow
                         End If
                         If Not pRow Is Nothing Then
-                            ' A row without an ObjectID ends the loop over layers, so this layer
+                            ' A row without an ObjectID ends the run with 20003, so this layer
                             ' and all later ones get no IDs.
-                            If pRow.HasOID = False Then Exit For
+                            If pRow.HasOID = False Then
+                                exMessage = addMessage & " has no ObjectID; " & sIDFieldName & "s were not assigned."
+                                pgpUtils.CleanupEditSession(False)
+                                Return 20003
+                            End If
                         End If
 
                         If rowCount > 0 Then
@@ -215,7 +220,7 @@ Partial Public Class ArcHydroOp
                                     pStepPro.MaxRange = n
                                     pStepPro.MinRange = 0
                                     pStepPro.Message = "Assigning " & sIDFieldName
-                                    pStepPro.StepValue = 1
+                                    pStepPro.StepValue = 100
                                     pStepPro.Position = 0
                                 End If
                                 pStepPro.Show()
@@ -229,6 +234,7 @@ Partial Public Class ArcHydroOp
                                 If Not trackcancel Is Nothing Then
                                     If Not trackcancel.Continue Then
                                         exMessage = "Operation cancelled by the user"
+                                        pgpUtils.CleanupEditSession(True)
                                         Return 20000
                                     End If
                                 End If
@@ -283,6 +289,11 @@ Partial Public Class ArcHydroOp
                     End If
                 End If
 
+                If Not pCursor Is Nothing Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                    pCursor = Nothing
+                End If
+
                 ' False saves this layer's edits before the next layer opens its own session.
                 pgpUtils.CleanupEditSession(False)
             Next
@@ -301,6 +312,7 @@ Partial Public Class ArcHydroOp
             ' layers finished earlier are kept.
             pgpUtils.CleanupEditSession(True) '&&& Safeguard logic rollback if error occurs.
             exMessage = ex.Message
+            Return 20003
         Finally
             If Not pStepPro Is Nothing Then
                 pStepPro.Hide()
@@ -374,6 +386,14 @@ Partial Public Class ArcHydroOp
             ' The relationship is looked up by the alias name of the source feature class.
             pRelClass = GDBHelper.GetRelationshipByName(pTargetFC, sourceFC.AliasName)
 
+            Try
+                If Not trackcancel Is Nothing Then
+                    pStepPro = CType(trackcancel, ESRI.ArcGIS.esriSystem.IStepProgressor)
+                End If
+            Catch ex As Exception
+
+            End Try
+
             If Not pStepPro Is Nothing Then
                 If count > 0 Then
                     pStepPro.MaxRange = count
@@ -390,6 +410,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pgpUtils.CleanupEditSession(True)
                         Return 20000
                     End If
                 End If
@@ -436,6 +457,8 @@ Partial Public Class ArcHydroOp
             ' A single edit session covers every target feature, so an error discards all values
             ' written in this run.
             pgpUtils.CleanupEditSession(True)
+            exMessage = ex.Message
+            Return 20003
         Finally
 
             If Not pStepPro Is Nothing Then
@@ -575,6 +598,7 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pgpUtils.CleanupEditSession(True)
                         Return 20000
                     End If
                 End If
