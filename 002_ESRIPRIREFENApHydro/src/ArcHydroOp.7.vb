@@ -279,6 +279,7 @@ Partial Public Class ArcHydroOp
             While Not dpFeat Is Nothing
                 If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue() Then
                     exMessage = "Operation cancelled by the user!"
+                    myUtility.CleanupEditSession(True)
                     Return exMessage
                 End If
 
@@ -298,6 +299,7 @@ Partial Public Class ArcHydroOp
                         exMessage = ""
                     End If
                 Catch centroidEx As Exception
+                    mPoint = Nothing
                 End Try
 
                 If Not mPoint Is Nothing Then
@@ -474,7 +476,7 @@ Partial Public Class ArcHydroOp
                 End If
 
                 'getSelection function used to get selection set
-                GDBHelper.GetLayerSelection(extWallFLyr, ewCursor, ewCount, exMessage, ewSelectionSet, False)
+                sdErr = GDBHelper.GetLayerSelection(extWallFLyr, ewCursor, ewCount, exMessage, ewSelectionSet, False)
 
                 extWallDesc = New FeatureClassDescriptorClass
 
