@@ -167,6 +167,7 @@ Partial Public Class ArcHydroOp
                 ' In this method trackcancel must not be Nothing. Continue() is called without
                 ' a check, and an exception here rolls back the edit session in the Catch.
                 If trackcancel.Continue() = False Then
+                    GPUtilities.CleanupEditSession(True)
                     exMessage = "Operation cancelled by the user!"
                     Return CStr(20000)
                 End If
@@ -186,10 +187,10 @@ Partial Public Class ArcHydroOp
                     Dim fpnt2d As IPoint = pPLine.FromPoint
                     Dim tpnt2d As IPoint = pPLine.ToPoint
 
-                    Dim elevXYPnt1 As Double
-                    Dim elevXYPnt2 As Double
-                    Dim elevXYFPnt2d As Double
-                    Dim elevXYTPnt2d As Double
+                    Dim elevXYPnt1 As Double = 0
+                    Dim elevXYPnt2 As Double = 0
+                    Dim elevXYFPnt2d As Double = 0
+                    Dim elevXYTPnt2d As Double = 0
 
                     ' The first identify result's MapTip is the raster value as text. CDbl
                     ' throws on any non-numeric tip other than "NoData", which aborts the
@@ -439,6 +440,7 @@ Partial Public Class ArcHydroOp
 
                 ' Here a Nothing trackcancel is allowed and simply disables cancellation.
                 If Not trackcancel Is Nothing AndAlso trackcancel.Continue() = False Then
+                    GPUtilities.CleanupEditSession(True)
                     exMessage = "Operation cancelled by the user!"
                     Return CStr(20000)
                 End If
@@ -448,8 +450,8 @@ Partial Public Class ArcHydroOp
                     Dim fpnt2d As IPoint = pLFPoint.FromPoint
                     Dim tpnt2d As IPoint = pLFPoint.ToPoint
 
-                    Dim elevXYFPnt2d As Double
-                    Dim elevXYTPnt2d As Double
+                    Dim elevXYFPnt2d As Double = 0
+                    Dim elevXYTPnt2d As Double = 0
 
                     ' As above, a MapTip that is neither numeric nor "NoData" makes CDbl throw
                     ' and rolls back all edits.
