@@ -188,6 +188,7 @@ Partial Public Class ArcHydroOp
                 cnt = cnt + 1
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue() = False Then
+                        utility.CleanupEditSession(True)
                         exMessage = "Operation cancelled by the user!"
                         Return CStr(20000)
                     End If
@@ -561,6 +562,8 @@ Partial Public Class ArcHydroOp
                 For Each oAreaOID In AreaIDColl
                     'check for Cancel button
                     If Not trackcancel.Continue() Then
+                        utility.CleanupEditSession(True)
+                        CType(AreaFeatureLayer, IFeatureSelection).SelectionSet = pSelectionSet
                         exMessage = "Operation cancelled by the user!"
                         Return CStr(20000)
                     End If
