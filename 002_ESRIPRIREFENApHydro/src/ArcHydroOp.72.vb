@@ -92,9 +92,9 @@ Partial Public Class ArcHydroOp
             ' or FEET is used unchanged.
             Select Case Trim(UCase(toleranceUnit))
                 Case "METERS"
-                    dMultiplier = iUnitsPerMeter
+                    dMultiplier = 1.0 / iUnitsPerMeter
                 Case "FEET"
-                    dMultiplier = iUnitsPerMeter / 3.280839895
+                    dMultiplier = 1.0 / (iUnitsPerMeter * 3.280839895)
                 Case Else
                     dMultiplier = 1.0
             End Select
@@ -255,7 +255,9 @@ Partial Public Class ArcHydroOp
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
-                        Return CStr(20000)
+                        gpUtil.CleanupEditSession(True)
+                        StoreAreaOutletsByJunctionIntersect = CStr(20000)
+                        GoTo CleanUpAndExit
                     End If
                 End If
 
@@ -455,6 +457,8 @@ CleanUpAndExit:
                 End If
             Next
 
+            ' doGlobalDelineationWork reads the two output layers from TARGETLAYERS and every
+            ' other layer from GLOBALLAYERS.
             ApConfigBasic.HashtableAddValue(hTable, "GLOBALLAYERS", targetLayers, False)
             ApConfigBasic.HashtableAddValue(hTable, "TARGETLAYERS", globalLayers, False)
 
