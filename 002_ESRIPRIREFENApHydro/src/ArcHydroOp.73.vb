@@ -257,9 +257,9 @@ Partial Public Class ArcHydroOp
             End If
 
             If s_cu_fc Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Cannot find " & pApLayer.Name & _
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Cannot find " & If(pApLayer Is Nothing, "HUCPoly", pApLayer.Name) & _
                         " from path " & dataPath & ".", True)
-                ApConfig.Write2Log("HUCPoly_ERR Cannot find " & pApLayer.Name & _
+                ApConfig.Write2Log("HUCPoly_ERR Cannot find " & If(pApLayer Is Nothing, "HUCPoly", pApLayer.Name) & _
                             " from path " & dataPath & ".", True)
                 Exit Try
             End If
@@ -533,7 +533,7 @@ Partial Public Class ArcHydroOp
                 End If
 
             ElseIf (exWatershed Is Nothing) Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", watershedLayer.Name & " layer not found.", True)
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", If(watershedLayer Is Nothing, "GlobalWatershed", watershedLayer.Name) & " layer not found.", True)
             End If
 
             ' This is reached on every Exit Try path as well. Callers find failures through
@@ -559,8 +559,8 @@ Partial Public Class ArcHydroOp
                             End If
 
                             ' If StopEditOperation throws, blnOK becomes False and SystemErr is
-                            ' returned, and that value is what is passed to StopEditing below.
-                            blnOK = True
+                            ' returned. blnOK, including a False left by a failed run, is what is
+                            ' passed to StopEditing below.
                         Catch ex As Exception
                             blnOK = False
 
@@ -608,7 +608,7 @@ Partial Public Class ArcHydroOp
             End If
             ' A forced collection finalises any remaining COM wrappers before the method returns.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(5000)
+            System.GC.WaitForPendingFinalizers()
 
         End Try
 
