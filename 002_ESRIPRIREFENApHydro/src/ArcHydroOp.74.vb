@@ -15,8 +15,9 @@ Partial Public Class ArcHydroOp
     ''' <summary>
     ''' Delineates the watershed draining to ipPoint and returns htParams with the results.
     ''' RETURNCODE is HucUnitNotFound when the HUC workspaces cannot be opened, SystemErr on any
-    ''' exception, and Success otherwise. Success is also returned when no network edge or upstream
-    ''' unit is found. Results go under CELLSIZE, GLOBALWATERSHEDPOLY, GLOBALWATERSHEDPOINT and
+    ''' exception or an empty local delineation, and Success otherwise. Success is also returned
+    ''' when no network edge or upstream unit is found. Results go under CELLSIZE,
+    ''' GLOBALWATERSHEDPOLY, GLOBALWATERSHEDPOINT and
     ''' SelectUpstream.Count. When features are stored, PNTOID, LOID and RELATEDOIDS are also set.
     ''' </summary>
     Public Shared Function DoGlobalDelineationWorkR(ByVal ipPoint As IPoint, ByVal pMap As IMap, _
@@ -411,6 +412,7 @@ Partial Public Class ArcHydroOp
 
             ' Whichever folder was chosen, AHTemp.gdb inside it replaces the workspace opened
             ' above. Snapping and the analysis environment write into this geodatabase.
+            If Not pTempWorkspace Is Nothing Then Marshal.ReleaseComObject(pTempWorkspace)
             pTempWorkspace = New ApUtilsGen().Try2OpenOrCreateFileGDB(sTempLocation, "AHTemp.gdb", 0, bnew, Nothing, True)
 
             If Not messages Is Nothing AndAlso (ApConfigBasic.ProgDebugLevel And 1) = 1 Then
@@ -503,14 +505,15 @@ Partial Public Class ArcHydroOp
                 lStartTimeTmr = Date.Now.Ticks
             End If
 
-            ' Messages stored here stay in htParams. If an exception follows, the catch handler
-            ' appends the exception text after them.
+            ' An empty result ends the run here with SystemErr and its message in htParams.
             If cWshAry Is Nothing Then
                 If sMsg <> "" Then
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Delineation Error: " & sMsg, True)
                 Else
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Delineation Error: The delineation did not return any watershed.", True)
                 End If
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr, True)
+                Exit Try
             End If
             pWshPol = cWshAry.GetValue("POURWSH")
             pPourPointFeature = cWshAry.GetValue("POURPNT")
@@ -520,6 +523,8 @@ Partial Public Class ArcHydroOp
                 Else
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Delineation Error: The delineation did not return any point.", True)
                 End If
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr, True)
+                Exit Try
             End If
 
             ' The default name is "T" followed by the current date-time string. Both features use
