@@ -320,9 +320,9 @@ Partial Public Class ArcHydroOp
                 If pStrmDataset Is Nothing Then
                     If Not pWS2 Is Nothing Then
                         pStrmDataset = pProgWork.pUtils.OpenRasterDataset(Trim(pFlnStrmApLayer.Name), pWS2.PathName, pRasterWS2)
-                        If pStrmDataset Is Nothing Then
-                            Throw New ApplicationException("Problem with:StreamGrid")
-                        End If
+                    End If
+                    If pStrmDataset Is Nothing Then
+                        Throw New ApplicationException("Problem with:StreamGrid")
                     End If
                 End If
 
@@ -763,7 +763,7 @@ Partial Public Class ArcHydroOp
 
                     HashtableAddValue(htParams, "LinearRefLayerName", pLcNetworkApLayer.AliasName, True)
 
-                    strLinearref = pLayerApLayer.Name
+                    strLinearref = pLcNetworkApLayer.Name
                     If Not pTargetLayer Is Nothing Then
 
                         If pTargetLayer.Valid = True Then
@@ -935,6 +935,8 @@ Partial Public Class ArcHydroOp
                 Else
                     HashtableAddValue(htParams, "RETURNMSG", "Delineation Error: The delineation did not return any watershed.", True)
                 End If
+                HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr, True)
+                GoTo Done
             End If
 
             pGeom = pDrainageLine.GetValue("POURWSH")
@@ -947,6 +949,8 @@ Partial Public Class ArcHydroOp
                 Else
                     HashtableAddValue(htParams, "RETURNMSG", "Delineation Error: The delineation did not return any point.", True)
                 End If
+                HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.SystemErr, True)
+                GoTo Done
             End If
 
 
@@ -1458,7 +1462,7 @@ Partial Public Class ArcHydroOp
 
                                                 If Not pDestSpatialRef Is Nothing Then
                                                     If Not pcleanupWshd.SpatialReference Is Nothing Then
-                                                        If pDestSpatialRef.Name = pcleanupWshd.SpatialReference.Name Then
+                                                        If pDestSpatialRef.Name <> pcleanupWshd.SpatialReference.Name Then
                                                             strReturnMsgX = ""
                                                             pGeom = GeometryHelper.projectGeo(pcleanupWshd, pDestSpatialRef, strReturnCode, strReturnMsgX)
                                                         End If
