@@ -97,7 +97,7 @@ Partial Public Class ArcHydroOp
             Dim xyTolerance As Double
             Dim i As Integer
             Dim iSnapCellCount As Integer
-            Dim cellSize As Long
+            Dim cellSize As Double
             Dim pNewPoint As IPoint
             Dim sTempPath As String
             Dim pTempFWorkspace As IFeatureWorkspace
@@ -410,9 +410,9 @@ Partial Public Class ArcHydroOp
             End If
 
             pRasterProps = pFdrGeoDs
-            ' CLng rounds the mean cell width to a whole number. With a 30.0 cell and 6 cells
+            ' The mean cell width is used as is. With a 30.0 cell and 6 cells
             ' to search, xyTolerance = 180 map units.
-            cellSize = CLng(pRasterProps.MeanCellSize.X)
+            cellSize = pRasterProps.MeanCellSize.X
             xyTolerance = cellSize * i
 
             sTempPath = ""
@@ -618,7 +618,7 @@ Partial Public Class ArcHydroOp
                     If pLayer Is Nothing Then
                         pLayer = gp.pUtils.GetpLayerByName(pMap, pLinearRefLayer.AliasName, False)
                         ApConfigBasic.HashtableAddValue(htParams, "LinearRefLayerName", pLinearRefLayer.AliasName, True)
-                        sLinearRefLayerName = pApLayer.Name
+                        sLinearRefLayerName = pLinearRefLayer.AliasName
                     End If
                     If Not pLayer Is Nothing Then
                         If pLayer.Valid Then
