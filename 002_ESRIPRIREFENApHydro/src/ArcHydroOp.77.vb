@@ -101,7 +101,7 @@ Partial Public Class ArcHydroOp
             Dim iFieldBasinLengthDist As Long = pBasinLength.Fields.GetApFieldByTagName("LENGTHMI").index
 
             ' Set up ProgressBar
-            trackCancel = New CancelTracker
+            If trackCancel Is Nothing Then trackCancel = New CancelTracker
             Dim pSelectionSet As ISelectionSet
             Dim bIsSelectionSet As Boolean
             Dim lSelDrainageIndex As Long
@@ -146,11 +146,17 @@ Partial Public Class ArcHydroOp
             ''Set the properties (The important ones are cell size, the extent )
             'Set analysis environment
             pRA_Env = pRasterHelper.SetNewDefaultEnvironment(pDEMGrid, exMessage, Nothing)
-            If exMessage <> "" Then Return APCONST.gErrorClusterNetwork
+            If exMessage <> "" Then
+                aGPUtitlites.CleanupEditSession(True)
+                Return APCONST.gErrorClusterNetwork
+            End If
 
             Dim dMeanCellSize As Double
             dMeanCellSize = pRasterHelper.GetMeanCellSize(CType(pDEMGrid, IRaster), exMessage)
-            If exMessage <> "" Then Return APCONST.gErrorClusterNetwork
+            If exMessage <> "" Then
+                aGPUtitlites.CleanupEditSession(True)
+                Return APCONST.gErrorClusterNetwork
+            End If
 
             Dim dLinearUnit As Double
 
@@ -547,12 +553,13 @@ Partial Public Class ArcHydroOp
 errorHandler:
         ' The GoTo jumps from inside the Try, so Finally runs before gErrorVectorNetwork is
         ' returned.
+        aGPUtitlites.CleanupEditSession(True)
         Return APCONST.gErrorVectorNetwork
     End Function
 
     ''' <summary>
-    ''' Exceptions are caught and dropped, and no value is assigned, so the result is always
-    ''' Nothing.
+    ''' Returns APCONST.gErrorNoError on success. An exception is reported in exMessage and
+    ''' APCONST.gErrorUnknown is returned.
     ''' </summary>
     Public Shared Function GenerateSlope(ByRef aplayers As ApLayers, ByVal slopeUnitMeasurement As String, ByVal trackCancel As ITrackCancel, ByVal messages As IGPMessages, ByRef exMessage As String) As String
         Dim pGeoProcesser As GeoProcessor
@@ -598,8 +605,10 @@ errorHandler:
 
             pGeoProcesser.AddOutputsToMap = False
             pGeoProcesser.Execute("Slope_sa", pParameters, trackCancel)
-
+            Return APCONST.gErrorNoError
         Catch ex As Exception
+            exMessage = ex.ToString
+            Return APCONST.gErrorUnknown
         Finally
             If Not pGeoProcesser Is Nothing Then
                 pGeoProcesser.AddOutputsToMap = origAddOutPutToMap
