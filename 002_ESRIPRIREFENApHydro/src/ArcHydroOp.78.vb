@@ -153,7 +153,7 @@ Partial Public Class ArcHydroOp
             If Not pXMLNode Is Nothing Then
                 oApGlobalLayers = ApConfigWork.apProgMgr.GetApLayers(pXMLNode)
                 oApWatershedLayer = oApGlobalLayers.GetApLayerByTagName("HUCPoly")
-                pFCHUC = oApProgMGR.pUtils.OpenFeatureClass(pFWSInput, Trim(oApWatershedLayer.Name))
+                If Not oApWatershedLayer Is Nothing Then pFCHUC = oApProgMGR.pUtils.OpenFeatureClass(pFWSInput, Trim(oApWatershedLayer.Name))
                 If pFCHUC Is Nothing Then
                     sHUCDataPath = "HUCPoly"
                     If Not oApWatershedLayer Is Nothing Then
@@ -239,6 +239,7 @@ Partial Public Class ArcHydroOp
                 Next
             Else
                 HashtableAddValue(htParams, "TargetLayersNotDefined", "TargetLayers XML Node is not defined")
+                Exit Try
             End If
 
             ' The watershed layers are matched by tag first, then by name.
@@ -288,7 +289,7 @@ Partial Public Class ArcHydroOp
                 End If
 
             ElseIf pFCWatershed Is Nothing Then
-                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", oApWatershedLayer.Name & " layer not found.")
+                ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", If(oApWatershedLayer Is Nothing, "GlobalWatershed", oApWatershedLayer.Name) & " layer not found.")
             End If
             Try
                 ' ForWS above zero adds the result records as serialized web layers. Errors
@@ -538,7 +539,7 @@ Partial Public Class ArcHydroOp
 
                 ' Any intersecting feature with code 1 blocks delineation, regardless of the
                 ' other features found.
-                If pFeature.Value(ExcludeCodeFieldIndex) = 1 Then
+                If Not IsDBNull(pFeature.Value(ExcludeCodeFieldIndex)) AndAlso pFeature.Value(ExcludeCodeFieldIndex) = 1 Then
                     bDelineate = False
                 End If
                 pFeature = pFeatCursor.NextFeature
