@@ -224,6 +224,7 @@ Partial Public Class ArcHydroOp
                 HashtableAddValue(htParams, "ds_doDelineation", ApConfigBasic.GetDSMsg(t1, -1L, 10000000L, "0.00", "s"), False)
             End If
             If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("doDelineation: ", False, t1, True, "", Nothing)
+            If Not pFeature Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeature)
             If Not pFClass Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFClass)
             If Not pEnsureworkspace Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnsureworkspace)
 
