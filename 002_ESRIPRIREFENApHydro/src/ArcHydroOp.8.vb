@@ -181,6 +181,9 @@ Partial Public Class ArcHydroOp
         Dim apUtils As New ApUtilsGen
         Dim rasterAnalysisEnv As ESRI.ArcGIS.GeoAnalyst.IRasterAnalysisEnvironment
         Dim outputWorkSpace As String
+        Dim gp As IGeoProcessor
+        Dim dOldAddOutputsToMapstate As Boolean
+        Dim dOldOverwriteOutput As Boolean
 
         Try
             Dim pGPUtilities2 As IGPUtilities2 = New GPUtilitiesClass
@@ -208,9 +211,9 @@ Partial Public Class ArcHydroOp
             Dim sinkCutoff As Long
 
             'set geoprocessor 
-            Dim gp As IGeoProcessor = New GeoProcessorClass
-            Dim dOldAddOutputsToMapstate As Boolean = gp.AddOutputsToMap
-            Dim dOldOverwriteOutput As Boolean = gp.OverwriteOutput
+            gp = New GeoProcessorClass
+            dOldAddOutputsToMapstate = gp.AddOutputsToMap
+            dOldOverwriteOutput = gp.OverwriteOutput
 
             ' Overwrite lets reruns replace fixed-name intermediates such as sinkwshcon,
             ' demMaskGeo and screenFill.
@@ -543,6 +546,10 @@ Partial Public Class ArcHydroOp
             SinkPreScreen = ex.ToString
             Return SinkPreScreen
         Finally
+            If Not gp Is Nothing Then
+                gp.AddOutputsToMap = dOldAddOutputsToMapstate
+                gp.OverwriteOutput = dOldOverwriteOutput
+            End If
             ' The mask is cleared and made the default again so later raster operations are not
             ' restricted to the last mask.
             If Not rasterAnalysisEnv Is Nothing Then
