@@ -77,7 +77,7 @@ Partial Public Class ArcHydroOp
             Dim dSnapTolerance As Double
             Dim lNumCellsToSearch, iFlag As Integer
             Dim iCounter As Integer
-            Dim lCellSize As Long
+            Dim lCellSize As Double
             Dim sProcessLayer As String
             Dim pApStationField, pApNameField, pApDescrField, pPointHydroIdField, pReachCodeField, pMeasureField, pLatitudeField, pLongitudeField As ApFramework.ApField
             Dim pWshdHydroIdField, pWatershedDrainIDField, pWshdNameField, pWshdDescrField, pWatershedRelateOid1Field, pGlobalWshdField, pWarningMsgField, pEditedField, pExcludeCodeField As ApFramework.ApField
@@ -225,7 +225,7 @@ Partial Public Class ArcHydroOp
             Try
                 pApLayer = cApLayersLocal.GetApLayerByTagName("RawDEM")
                 ' RawDEM is opened only to check that it exists. The dataset is not kept.
-                apProgMgr.pUtils.OpenRasterDataset(Trim(pApLayer.Name), pWorkspaceV.PathName, pRasterWorkspace2)
+                If apProgMgr.pUtils.OpenRasterDataset(Trim(pApLayer.Name), pWorkspaceV.PathName, pRasterWorkspace2) Is Nothing Then Throw New ApplicationException("Problem with:RawDEM")
             Catch ex As Exception
                 Throw New ApplicationException("Problem with:RawDEM")
             End Try
@@ -294,10 +294,10 @@ Partial Public Class ArcHydroOp
             End If
 
             pRasterProps = pGeodatasetR
-            ' CLng rounds the mean cell size to a whole number (30.2 becomes 30). Every cell-based
+            ' The mean cell size is kept unrounded. Every cell-based
             ' distance below is a multiple of this value. For example, 30 units with 6 cells gives
             ' a snap tolerance of 180.
-            lCellSize = CLng(pRasterProps.MeanCellSize.X)
+            lCellSize = pRasterProps.MeanCellSize.X
             dSnapTolerance = lCellSize * lNumCellsToSearch
             sProcessLayer = ""
             ' The temp workspace is TempLocation\SessionTimeStamp, and the folder is created if
@@ -529,7 +529,7 @@ Partial Public Class ArcHydroOp
                     If ipLayer Is Nothing Then
                         ipLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pApLinearRefLayer.AliasName, False)
                         ApConfigBasic.HashtableAddValue(htParams, "LinearRefLayerName", pApLinearRefLayer.AliasName, True)
-                        sLinRefLayerName = pApLayer.Name
+                        sLinRefLayerName = pApLinearRefLayer.AliasName
                     End If
                     If ipLayer IsNot Nothing AndAlso ipLayer.Valid Then
                         pFLinRef = CType(CType(ipLayer, IFeatureLayer).FeatureClass, FeatureClass)
