@@ -211,6 +211,7 @@ Partial Public Class ArcHydroOp
         Dim pXmlNode As XmlNode
         Dim pSWks As IWorkspace
         Dim pSPt As IFeature
+        Dim pSFC As IFeatureClass
 
         Try
             ' This changes the shared config node name, which later lookups that read
@@ -227,7 +228,7 @@ Partial Public Class ArcHydroOp
             Else
                 pSWks = ApConfig.OpenSDEWorkspace(s, ";", "=")
             End If
-            Dim pSFC As IFeatureClass = CType(pSWks, IFeatureWorkspace).OpenFeatureClass("GlobalWatershedPoint")
+            pSFC = CType(pSWks, IFeatureWorkspace).OpenFeatureClass("GlobalWatershedPoint")
             pSPt = pSFC.CreateFeature
             pSPt.Shape = pPoint
             pSPt.Store()
@@ -240,6 +241,7 @@ Partial Public Class ArcHydroOp
             System.Runtime.InteropServices.Marshal.ReleaseComObject(pSWks)
 
             pSPt = Nothing
+            pSFC = Nothing
             pSWks = Nothing
         Catch ex As Exception
             ' On failure the error text goes into htParams under a fixed key instead of being
@@ -249,6 +251,18 @@ Partial Public Class ArcHydroOp
                 HashtableAddValue(htParams, "ERR: ApHydroServer.ApHydroFunctions.doDelineation", ex.ToString, False)
             End If
         Finally
+            If pSPt IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSPt)
+                pSPt = Nothing
+            End If
+            If pSFC IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSFC)
+                pSFC = Nothing
+            End If
+            If pSWks IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSWks)
+                pSWks = Nothing
+            End If
             ' WebDebug bit 8 adds the elapsed time to htParams; bit 1 writes it to the log.
             If (ApConfigBasic.WebDebug And &H8) = &H8 Then HashtableAddValue(htParams, "ds_doDelineation", ApConfigBasic.GetDSMsg(StartTicks, -1L, 10000000L, "0.00", "s"), False)
             If (ApConfigBasic.WebDebug And &H1) = &H1 Then ApConfig.Write2Log("doDelineation: ", False, StartTicks, True, "", Nothing)
