@@ -207,6 +207,11 @@ Partial Public Class ArcHydroOp
                             Next
                         End If
                         otherFeatureLayers = False
+                        pGeometryCollection = Nothing
+                        pPolyline = Nothing
+                        pMultiPoint = Nothing
+                        pPoints = Nothing
+                        pGeo = Nothing
                         Try
                             pgt = pFeatureClass.ShapeType
                             pSpatialRef = CType(pFeatureClass, IGeoDataset).SpatialReference
@@ -234,7 +239,7 @@ Partial Public Class ArcHydroOp
                                                     If pPolyline Is Nothing Then
                                                         pPolyline = CType(pGeometry, IPolyline)
                                                     Else
-                                                        CType(pPolyline, IGeometryCollection).AddGeometry(pGeometry)
+                                                        pPolyline = CType(CType(pPolyline, ITopologicalOperator).Union(pGeometry), IPolyline)
                                                     End If
                                                 Catch ex As Exception
                                                 End Try
@@ -347,7 +352,13 @@ Partial Public Class ArcHydroOp
                                                         pFeCur1 = Nothing
                                                     End If
                                                 Catch ex As Exception
+                                                    ApConfig.Write2Log("doDownload,AssociatedLayer " & pAWL.LayerName & ": " & ex.ToString, True, -1, True, "", Nothing)
+                                                    Throw
                                                 Finally
+                                                    If Not pFeCur1 Is Nothing Then
+                                                        Marshal.ReleaseComObject(pFeCur1)
+                                                        pFeCur1 = Nothing
+                                                    End If
                                                     If Not pWkSpcEd Is Nothing AndAlso pWkSpcEd.IsBeingEdited Then
                                                         pWkSpcEd.StopEditOperation()
                                                         pWkSpcEd.StopEditing(True)
@@ -369,9 +380,9 @@ Partial Public Class ArcHydroOp
             Next
             Directory.SetCurrentDirectory(sWorkDir)
             Try
-                Shell("wzzip.exe -rp " & sDateTime & ".zip  " & sDateTime, AppWinStyle.Hide, True, 5000)
+                Shell("wzzip.exe -rp " & sDateTime & ".zip  " & sDateTime, AppWinStyle.Hide, True, -1)
             Catch ex0 As Exception
-                Shell("zip -r " & sDateTime & ".zip  " & sDateTime, AppWinStyle.Hide, True, 5000)
+                Shell("zip -r " & sDateTime & ".zip  " & sDateTime, AppWinStyle.Hide, True, -1)
             End Try
             ReturnURL = IIf(ReturnURL.EndsWith("/"), ReturnURL, ReturnURL & "/") & "Download/" & sDateTime & ".zip"
             ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", 0, False)
