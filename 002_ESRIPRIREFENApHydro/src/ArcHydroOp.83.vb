@@ -346,7 +346,7 @@ Partial Public Class ArcHydroOp
                     If sNetDatapath = "" Then
                         If messages IsNot Nothing Then
                             messages.AddWarning("NetworkGDBPath node not set under node ApFunction(" & strTempDataset & ")\" & ApConfigWork.K_LayersNode & "[@TagName='" & sNetworkName & "']")
-                            Exit Function
+                            GoTo ExitSub
                         End If
                     End If
                     tmpWorkspace = ApConfigWork.apProgMgr.pUtils.OpenFeatureWorkspace(sNetDatapath)
@@ -459,9 +459,9 @@ Partial Public Class ArcHydroOp
 
                 pDistFilter = New SpatialFilter()
                 pDistFilter.GeometryField = ipLineFeatureClass.ShapeFieldName
-                ' Crosses only matches lines that run both inside and outside the buffer. A line
-                ' lying wholly inside the circle is not returned.
-                pDistFilter.SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelCrosses
+                ' Intersects matches any line touching the buffer, including a line lying wholly
+                ' inside the circle.
+                pDistFilter.SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
                 pDistFilter.Geometry = pGeo
 
                 n = ipLineFeatureClass.FeatureCount(pDistFilter)
@@ -605,7 +605,7 @@ Partial Public Class ArcHydroOp
                             pFlowDirPath = pDistOp.CostPathAsPolyline(pHucPointColl, CType(pFdrGrid, IGeoDataset), CType(pFdrGrid, IGeoDataset))
                             If Not pFlowDirPath Is Nothing Then
                                 If pFlowDirPath.GeometryCount > 0 Then
-                                    If (ApDebug And 2) = 2 Then ApConfig.Write2Log("bHasReachCode=" & bNetworkLayerExist & ", Field index= " & pLinerefField.index, False, -1, True, "", Nothing)
+                                    If (ApDebug And 2) = 2 Then ApConfig.Write2Log("bHasReachCode=" & bNetworkLayerExist & ", Field index= " & If(pLinerefField Is Nothing, -1, pLinerefField.index), False, -1, True, "", Nothing)
                                     If Not pPointIntersect Is Nothing Then ApConfig.Write2Log("pPointIntersect xy " & pPointIntersect.X & " " & pPointIntersect.Y, False, -1, True, "", Nothing)
                                     ' Only the first path returned by the cost path is used.
                                     pPolyLine = CType(pFlowDirPath.Geometry(0), IPolyline)
@@ -714,8 +714,10 @@ Partial Public Class ArcHydroOp
             Next
             ApFramework.ApConfigBasic.HashtableAddValue(htParams, "MERGEDLINE", pPolylineCol, True)
 
-            DirectCast(pPolyLine, IZAware).ZAware = True
-            DirectCast(pPolyLine, IZ2).SetNonSimpleZs(0)
+            If pPolyLine IsNot Nothing Then
+                DirectCast(pPolyLine, IZAware).ZAware = True
+                DirectCast(pPolyLine, IZ2).SetNonSimpleZs(0)
+            End If
             ApFramework.ApConfigBasic.HashtableAddValue(htParams, "PATHTONETWORK", pPolyLine, True)
             ' NETFEATURES keeps the lines per key; MERGEDLINE holds the same paths combined in one
             ' Z-aware polyline.
