@@ -86,9 +86,7 @@ Partial Public Class ArcHydroOp
             ' Capture the caller's spatial reference before pPoint is reprojected below; the
             ' finished flow path is returned in this reference.
             pSpatialRef = CType(pPoint.SpatialReference, ISpatialReference2)
-            ApFramework.ApConfigBasic.HashtableGetString(htParams, "XMLCONFIG", "")
-
-            Dim sXmlApFuncName As String = ApConfig.ConfigNodeName("")
+            Dim sXmlApFuncName As String = ApConfig.ConfigNodeName(ApFramework.ApConfigBasic.HashtableGetString(htParams, "XMLCONFIG", ""))
 
             Try
                 ' A missing or non-numeric ApDebug falls back to the global web debug level. Bit 1
@@ -197,7 +195,7 @@ Partial Public Class ArcHydroOp
             End If
 
             ' Errors during raster work are reported as warnings and in RETURNMSG, then the
-            ' function ends here instead of in the outer handler.
+            ' trace ends here instead of in the outer handler.
             Try
                 'flowdir dataset name
                 apLayer = apLayers.GetApLayerByTagName("FlowDirGrid")
@@ -289,7 +287,7 @@ Partial Public Class ArcHydroOp
                     messages.AddWarning(ex.ToString)
                 End If
                 ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ex.Message, False)
-                Exit Function
+                Exit Try
             End Try
         Catch ex As Exception
             ApFramework.ApConfigBasic.HashtableAddValue(htParams, _ClassName, ex.Message & "," & ex.StackTrace, False)
