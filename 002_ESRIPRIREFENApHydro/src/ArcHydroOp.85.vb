@@ -131,8 +131,8 @@ Partial Public Class ArcHydroOp
             pIPointCollection = pPolyline
             nScreen = 1
             ' Thins long lines to about 500 samples. Assigning the Double quotient to an Integer
-            ' rounds it, so 1800 vertices give a step of 4 and samples 0, 4, ... 1796 (450 in
-            ' all).
+            ' rounds it, so 1800 vertices give a step of 4 and samples 0, 4, ... 1792, then the
+            ' end vertex 1799 (450 in all).
             If nPoints > 500 Then
                 nScreen = nPoints / 500
             End If
@@ -146,6 +146,7 @@ Partial Public Class ArcHydroOp
                 ElseIf iPointsScreened = Int(CDbl(nPoints - 1) / nScreen) * nScreen Then
                     pPolyline.QueryToPoint(pMyPoint)
                     dDistanceAlongCurve = pPolyline.Length
+                    iPointsScreened = nPoints - 1
                 Else
                     'recreate insure the point is on polyline
                     pMyPoint = pIPointCollection.Point(iPointsScreened)
@@ -241,6 +242,7 @@ Partial Public Class ArcHydroOp
                     ElseIf iPointsScreened = Int(CDbl(nPoints - 1) / nScreen) * nScreen Then
                         pPolyline.QueryToPoint(pMyPoint)
                         dDistanceAlongCurve = pPolyline.Length
+                        iPointsScreened = nPoints - 1
                     Else
                         'recreate insure the point is on polyline
                         pMyPoint = pIPointCollection.Point(iPointsScreened)
