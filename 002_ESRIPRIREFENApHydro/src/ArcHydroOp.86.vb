@@ -182,6 +182,8 @@ Partial Public Class ArcHydroOp
                         exFieldName = pLayerNetwork.Fields.GetApFieldByTagName("Name")
                         If exFieldName Is Nothing Then
                             ApConfig.Write2Log("Name field not found in " & pFClass2.AliasName & ".", False, -1L, True, "", Nothing)
+                            ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Name field not found in " & pFClass2.AliasName & ".", False)
+                            Return htParams
                         End If
                         If Not pFClass2 Is Nothing Then
                             pGeoDataset = pFClass2
@@ -266,8 +268,12 @@ Partial Public Class ArcHydroOp
                         ApConfigBasic.HashtableAddValue(pFCDic, LinearRefLayer.Name, pFClass, False)
                     End If
                 Catch ex As Exception
-
+                    ApConfig.Write2Log("doZProfilePoints: " & ex.ToString & ", " & linearRefWorkspacePath1, False, -1L, True, "", Nothing)
                 End Try
+                If pFClass Is Nothing Then
+                    ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Linear reference layer not found in workspace " & linearRefWorkspacePath1 & ".", False)
+                    Return htParams
+                End If
             ElseIf Not LinearRefLayer Is Nothing Then
                 If Not pMap Is Nothing Then
                     pFL = pUtils.GetpLayerByDatasetName(pMap, LinearRefLayer.Name, "")
@@ -327,6 +333,7 @@ Partial Public Class ArcHydroOp
                 pGeoDataset = pFClass
                 pSpRef2 = pGeoDataset.SpatialReference
                 pSpRef1 = pPointFrom.SpatialReference
+                If pSpRef1 Is Nothing AndAlso Not pMap Is Nothing Then pSpRef1 = pMap.SpatialReference
 
                 ' When both references have the same name, no conversion is made and the
                 ' tolerance is used as given.
@@ -334,13 +341,13 @@ Partial Public Class ArcHydroOp
                 dSearchTolScaleGeo = dSearchTolScale
 
 
-                If Not pSpRef2 Is Nothing AndAlso Not pSpRef1.Name = pSpRef2.Name Then
+                If Not pSpRef2 Is Nothing AndAlso Not pSpRef1 Is Nothing AndAlso Not pSpRef1.Name = pSpRef2.Name Then
                     pPointFromGeo = GeometryHelper.projectGeo(pPointFrom, pSpRef2, GeoTransformationArea, exMessage) ''geo transformation here
                     pPointToGeo = GeometryHelper.projectGeo(pPointTo, pSpRef2, GeoTransformationArea, exMessage) ''geo transformation here
                 End If
                 If pPointFromGeo Is Nothing Then pPointFromGeo = pPointFrom
                 If pPointToGeo Is Nothing Then pPointToGeo = pPointTo
-                If Not pSpRef2 Is Nothing AndAlso Not pSpRef2.Name = pSpRef1.Name Then
+                If Not pSpRef2 Is Nothing AndAlso Not pSpRef1 Is Nothing AndAlso Not pSpRef2.Name = pSpRef1.Name Then
                     ' The search tolerance is given in the units of the input point. To get it
                     ' in network units, a point is offset by the tolerance along X, projected
                     ' together with the start point, and the distance between them is
@@ -636,8 +643,8 @@ Partial Public Class ArcHydroOp
             ' wrappers free the underlying objects.
             GC.Collect()
         End Try
-        Return htParams
 BreakPoint:
+        Return htParams
     End Function
 
 End Class
