@@ -185,20 +185,21 @@ Partial Public Class ArcHydroOp
                     ' Segments no longer than one cell get no inserted points.
                     If dLength > dCellSize Then
                         'D = L / (Segments)
-                        Dim d As Double = dLength / nIntervals
+                        Dim nSegIntervals As Integer = nIntervals
+                        Dim d As Double = dLength / nSegIntervals
                         ' Keeps spacing at least one cell. For example, length 100, 5
                         ' intervals and cell 30 give d = 20, so the count drops to
-                        ' floor(100/30) = 3 and d becomes 33.3. The reduced count carries over
-                        ' to later segments.
+                        ' floor(100/30) = 3 and d becomes 33.3. The reduced count applies
+                        ' to this segment only.
                         If d < dCellSize Then
-                            nIntervals = CInt(System.Math.Floor(dLength / dCellSize))
-                            d = dLength / nIntervals
+                            nSegIntervals = CInt(System.Math.Floor(dLength / dCellSize))
+                            d = dLength / nSegIntervals
                         End If
                         ' One interval has no interior points. This happens for a length of 50
                         ' with cell 30.
-                        If (d >= dCellSize) AndAlso (nIntervals > 1) Then 'Loop through and place new points
+                        If (d >= dCellSize) AndAlso (nSegIntervals > 1) Then 'Loop through and place new points
                             Dim j As Integer
-                            For j = 1 To nIntervals - 1
+                            For j = 1 To nSegIntervals - 1
                                 Dim S As Double = D0 + d * j
                                 ' With asRatio False, S is a distance from the polyline start,
                                 ' so the S values of the input points must use that same
