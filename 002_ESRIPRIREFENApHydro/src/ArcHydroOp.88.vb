@@ -158,7 +158,7 @@ Partial Public Class ArcHydroOp
             Else
                 ' intDir = 2 is the only direction for which MAINDOWNSTREAMPATH=1 in the
                 ' LinearRefLayer parameters switches on pUpDown.
-                If intDir - 1 = 1 Then
+                If intDir - 1 = 1 AndAlso Not pApLayerTemp Is Nothing Then
                     Dim pDCollection As dCollection = pApLayerTemp.GetAdditionalParams("", ";", "=", False)
                     If Not pDCollection Is Nothing Then
                         sMsg = pDCollection.GetValueString("MAINDOWNSTREAMPATH", "")
@@ -317,17 +317,18 @@ Partial Public Class ArcHydroOp
                     sNetworkGDB = ApConfigWork.apProgMgr.GetFunctionParam(ApConfig.ConfigNodeName, functionParam, ApConfigWork.K_LayersNode & "[@TagName='" & sNetworkName & "']" & "/" & "NetworkGDBPath")
                     If sNetworkGDB = "" AndAlso Not messages Is Nothing Then
                         messages.AddWarning("NetworkGDBPath node not set under node ApFunction(" & functionParam & ")\" & ApConfigWork.K_LayersNode & "[@TagName='" & sNetworkName & "']")
-                        GoTo lb_Exit2
+                        GoTo lb_Exit
                     End If
                     pWS = ApConfigWork.apProgMgr.pUtils.OpenFeatureWorkspace(sNetworkGDB)
                     If pWS Is Nothing AndAlso Not messages Is Nothing Then
                         messages.AddWarning("Invalid path " & sNetworkGDB & " set for NetworkGDBPath node not set under node ApFunction(" & functionParam & ")\" & ApConfigWork.K_LayersNode & "[@TagName='" & sNetworkName & "']")
-                        GoTo lb_Exit2
+                        GoTo lb_Exit
                     End If
                 End If
 
                 For Each idx As String In arrayNHD
                     sName = idx
+                    pFeatCls = Nothing
                     If Not pMap Is Nothing Then
                         pApFLayer = pApUtils.GetpLayerByDatasetName(pMap, sName)
 
@@ -366,7 +367,7 @@ Partial Public Class ArcHydroOp
             ' workspace holds the network, or else the last one enumerated. That class is searched
             ' for the nearest edge and gives the barrier class ID. Hashtable order is not the
             ' order of sLayers.
-            If Not pFeatCls Is Nothing Then
+            If hashNHD.Count > 0 Then
 
                 For Each pFeatCls In hashNHD.Values
                     pGeoDataset = pFeatCls
@@ -399,7 +400,7 @@ Partial Public Class ArcHydroOp
                     pSpRef2 = pMap.SpatialReference
                 End If
                 pSpRefOri = pSpRef
-                If Not (pSpRefOri Is Nothing) Then
+                If Not (pSpRefOri Is Nothing) AndAlso Not pSpRef2 Is Nothing Then
                     If pSpRef2.Name <> pSpRefOri.Name Then
                         pSpRefGeo = pSpRef2
                         sGeotransformation = CStr(ApConfig.HashtableGetValue(htParams, "GeoTransformationArea", Nothing, True))
@@ -491,8 +492,6 @@ Partial Public Class ArcHydroOp
 
                     Dim pBuffer As IGeometry
                     pBuffer = pTopologicalOperator.Buffer(dQueryDistance)
-
-                    pBuffer = pTopologicalOperator.Buffer(0.005)
                     pFilterGeo = New SpatialFilter
                     Dim pPolyLine As IPolyline
                     pFilterGeo.GeometryField = pFeatCls.ShapeFieldName
@@ -647,8 +646,12 @@ Partial Public Class ArcHydroOp
             If (iDebug And 8) = 8 Then
                 ApConfig.HashtableAddValue(htParams, "ArcHydroOp_ds:", ApConfig.GetDSMsg(dStartTicks, sUnit:="s"), False)
             End If
-            ' COM references to the network and workspace are released here rather than left to
-            ' finalization. The Finally also runs on every GoTo out of the Try.
+            ' COM references to the search cursor, network and workspace are released here rather
+            ' than left to finalization. The Finally also runs on every GoTo out of the Try.
+            If Not pSearchCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSearchCursor)
+                pSearchCursor = Nothing
+            End If
             If Not pNet Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pNet)
                 pNet = Nothing
