@@ -24,6 +24,7 @@ Partial Public Class ArcHydroOp
         Dim pGPUtils2 As IGPUtilities2
         Dim pGeoProcessor As IGeoProcessor
         Dim pAddOutputsToMap As Boolean
+        Dim pTempView As String = Nothing
 
         Dim Utils As New ApUtilsGen
         Try
@@ -58,6 +59,7 @@ Partial Public Class ArcHydroOp
             If overwrite Then
 
                 If Not (messages Is Nothing) Then messages.AddMessage("Making feature layer to reset IsSink to 0...")
+                pTempView = pFeatLayer.Name & "_mainview"
                 pVarArray = New VarArray
                 pVarArray.Add(pFeatLayer)
                 pVarArray.Add(pFeatLayer.Name & "_mainview")
@@ -80,6 +82,7 @@ Partial Public Class ArcHydroOp
                 ' The view name is fixed for each layer, so the view is deleted as soon as the
                 ' reset is done.
                 pGeoProcessor.Execute("Delete_management", pVarArray, Nothing)
+                pTempView = Nothing
             End If
 
             'sink selection
@@ -88,27 +91,27 @@ Partial Public Class ArcHydroOp
             ' included, adds a strict greater-than test, and all active tests are joined with
             ' AND, so a polygon must pass every one of them.
             If Not (depthMin = 0) Then
-                pQueryFilter.WhereClause = fldFillDepth.Name & " > " & depthMin
+                pQueryFilter.WhereClause = fldFillDepth.Name & " > " & depthMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If Not (areaMin = 0) Then
                 If pQueryFilter.WhereClause = "" Then
-                    pQueryFilter.WhereClause = fldFillarea.Name & " > " & areaMin
+                    pQueryFilter.WhereClause = fldFillarea.Name & " > " & areaMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Else
-                    pQueryFilter.WhereClause = pQueryFilter.WhereClause + " AND " + fldFillarea.Name + " > " & areaMin
+                    pQueryFilter.WhereClause = pQueryFilter.WhereClause + " AND " + fldFillarea.Name + " > " & areaMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 End If
             End If
             If Not (volumeMin = 0) Then
                 If pQueryFilter.WhereClause = "" Then
-                    pQueryFilter.WhereClause = fldFillVolume.Name & " > " & volumeMin
+                    pQueryFilter.WhereClause = fldFillVolume.Name & " > " & volumeMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Else
-                    pQueryFilter.WhereClause = pQueryFilter.WhereClause + " AND " + fldFillVolume.Name + " > " & volumeMin
+                    pQueryFilter.WhereClause = pQueryFilter.WhereClause + " AND " + fldFillVolume.Name + " > " & volumeMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 End If
             End If
             If Not (drainAreaMin = 0) Then
                 If pQueryFilter.WhereClause = "" Then
-                    pQueryFilter.WhereClause = fldDrainArea.Name & " > " & drainAreaMin
+                    pQueryFilter.WhereClause = fldDrainArea.Name & " > " & drainAreaMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Else
-                    pQueryFilter.WhereClause = pQueryFilter.WhereClause + " AND " + fldDrainArea.Name + " > " & drainAreaMin
+                    pQueryFilter.WhereClause = pQueryFilter.WhereClause + " AND " + fldDrainArea.Name + " > " & drainAreaMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 End If
             End If
 
@@ -125,6 +128,7 @@ Partial Public Class ArcHydroOp
             End If
 
             If Not (messages Is Nothing) Then messages.AddMessage("Making feature layer to update IsSink...")
+            pTempView = pFeatLayer.Name & "_mainview1"
             pVarArray = New VarArray
             pVarArray.Add(pFeatLayer)
             pVarArray.Add(pFeatLayer.Name & "_mainview1")
@@ -147,6 +151,7 @@ Partial Public Class ArcHydroOp
             ' Same as above for the selection view, so the next run can create it again under
             ' the same name.
             pGeoProcessor.Execute("Delete_management", pVarArray, Nothing)
+            pTempView = Nothing
 
             If Not (messages Is Nothing) Then messages.AddMessage("Sink Selection operation successfully completed!")
             Return "Sink Selection operation successfully completed!"
@@ -158,6 +163,14 @@ Partial Public Class ArcHydroOp
             If Not pUpdateFCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpdateFCursor)
                 pUpdateFCursor = Nothing
+            End If
+            If Not pGeoProcessor Is Nothing AndAlso Not pTempView Is Nothing Then
+                Try
+                    Dim pDelArray As IVariantArray = New VarArray
+                    pDelArray.Add(pTempView)
+                    pGeoProcessor.Execute("Delete_management", pDelArray, Nothing)
+                Catch
+                End Try
             End If
             ' Restores the caller's AddOutputsToMap value whether the run succeeded or failed.
             If Not pGeoProcessor Is Nothing Then pGeoProcessor.AddOutputsToMap = pAddOutputsToMap
