@@ -312,7 +312,7 @@ Partial Public Class ArcHydroOp
         Dim pRFlowlineLayer As IFeatureLayer = Nothing
         Dim blnLayerExist As Boolean
         Dim pApLayers As ApLayers
-        Dim pApLayer As ApLayer
+        Dim pApLayer As ApLayer = Nothing
         Dim pRFeatureClass As IFeatureClass = Nothing
         Dim iFIndex As Integer
 
@@ -377,9 +377,9 @@ Partial Public Class ArcHydroOp
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pRFeatureClass)
                 pRFeatureClass = Nothing
             End If
-            ' The layer is released only when a map was passed; with pMap Nothing the layer can
-            ' only have come from TARGETLAYERS and is left alone here.
-            If Not pMap Is Nothing AndAlso Not pRFlowlineLayer Is Nothing Then
+            ' The layer is released only when it was found in the map passed; a layer that came
+            ' from TARGETLAYERS is left alone here.
+            If Not pMap Is Nothing AndAlso Not pRFlowlineLayer Is Nothing AndAlso (pApLayer Is Nothing OrElse Not pRFlowlineLayer Is pApLayer.pLayer) Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pRFlowlineLayer)
                 pRFlowlineLayer = Nothing
             End If
