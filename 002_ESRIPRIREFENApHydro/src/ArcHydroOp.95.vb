@@ -132,7 +132,7 @@ Partial Public Class ArcHydroOp
             ' The result is abbreviated weekday, abbreviated month, day, year, then ShortTime
             ' (24-hour hh:mm). Seconds are padded to two digits by taking the right two characters
             ' of "0" & seconds: 7 gives "07" and 42 gives "42".
-            sDateTime = WeekdayName(Weekday(Now, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) & " " & MonthName(Month(Now), True) & " " & Now.Day & " " & Year(Now) & " " & FormatDateTime(Now, DateFormat.ShortTime) & ":" & Strings.Right("0" & Second(Now), 2) & " " & standardabbr
+            sDateTime = WeekdayName(Weekday(Now, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.Sunday) & " " & MonthName(Month(Now), True) & " " & Now.Day & " " & Year(Now) & " " & FormatDateTime(Now, DateFormat.ShortTime) & ":" & Strings.Right("0" & Second(Now), 2) & " " & standardabbr
 
             sw.WriteLine("<p class=MsoNormal><b><span style='font-family:Tahoma;color:black;font-size:10.0pt'>Date: " & sDateTime & "<br></b>")
 
@@ -323,7 +323,6 @@ Partial Public Class ArcHydroOp
                             sw.WriteLine("</b>")
                             sw.WriteLine("</td>")
                             sw.WriteLine("</tr>")
-                            sw.WriteLine("<tr>")
                             sw.WriteLine("<tr>")
                             sw.WriteLine("<td valign=top style = 'padding:.75pt .75pt .75pt .75pt'>")
                             sw.WriteLine("<p class=MsoNormal align=right style='text-align:left'><span")
