@@ -452,6 +452,8 @@ Partial Public Class ArcHydroOp
             ApConfigBasic.HashtableAddValue(htParams, "RegressionYears", years)
 
         Catch ex As Exception
+            ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.Warning)
+            ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "GetRegressionFlowsandYears: " & ex.Message)
             ApConfig.Write2Log("GetRegressionFlows " & ex.Message)
 
         End Try
