@@ -106,6 +106,8 @@ Partial Public Class ArcHydroOp
                     pWorkspaceEdit = pWorkspace
                     If pWorkspaceEdit.IsBeingEdited() = False Then
                         pWorkspaceEdit.StartEditing(False)
+                    Else
+                        pWorkspaceEdit = Nothing
                     End If
                 End If
 
@@ -286,6 +288,10 @@ Partial Public Class ArcHydroOp
                         'get the HYDROID value from the APHydroIDTable
                         i = pTable.RowCount(pQueryFilter)
                         If i > 0 Then
+                            If Not (pLayerKeyCursor Is Nothing) Then
+                                Runtime.InteropServices.Marshal.ReleaseComObject(pLayerKeyCursor)
+                                pLayerKeyCursor = Nothing
+                            End If
                             pLayerKeyCursor = pTable.Search(pQueryFilter, False)
                             pLayerKeyRow = pLayerKeyCursor.NextRow()
                             If Not pLayerKeyRow Is Nothing Then
@@ -312,6 +318,10 @@ Partial Public Class ArcHydroOp
                         ' Every other layer key in HYDROIDTABLE is copied as an IDName row, with
                         ' its HYDROID as LASTID. Existing rows are overwritten with that value and
                         ' missing ones are created.
+                        If Not (pLayerKeyCursor Is Nothing) Then
+                            Runtime.InteropServices.Marshal.ReleaseComObject(pLayerKeyCursor)
+                            pLayerKeyCursor = Nothing
+                        End If
                         pLayerKeyCursor = pTable.Search(Nothing, False)
 
                         'read the row values, and compare the values to the APUNIQUEIDTABLE
@@ -338,6 +348,10 @@ Partial Public Class ArcHydroOp
                                     pRow = Nothing
                                 End If
                                 If i > 0 Then
+                                    If Not (pUniqueCursor Is Nothing) Then
+                                        Runtime.InteropServices.Marshal.ReleaseComObject(pUniqueCursor)
+                                        pUniqueCursor = Nothing
+                                    End If
                                     pUniqueCursor = pUniqueIDTable.Search(pQueryFilter, False)
                                     pRow = pUniqueCursor.NextRow()
                                 Else
@@ -373,9 +387,8 @@ Partial Public Class ArcHydroOp
 
             End If
 
-            ' Only a missing workspace or an exception makes this function return False. Every
-            ' path that reaches this line returns True.
-            FunctionReturn = True
+            ' Only a missing workspace, a unique-id table that cannot be opened or created, or
+            ' an exception makes this function return False.
 
         Catch ex As Exception
             FunctionReturn = False
@@ -386,9 +399,9 @@ Partial Public Class ArcHydroOp
         Finally
 
             If Not (pWorkspaceEdit Is Nothing) Then
-                ' The edit session is saved and stopped on every exit, success or failure,
-                ' whenever the workspace is a remote database.
-                pWorkspaceEdit.StopEditing(True)
+                ' An edit session started here is stopped on every exit, and its edits are
+                ' saved only on success.
+                pWorkspaceEdit.StopEditing(FunctionReturn)
             End If
 
             If Not (pLayerKeyCursor Is Nothing) Then
@@ -410,6 +423,11 @@ Partial Public Class ArcHydroOp
             If Not (pLayerKeyTable Is Nothing) Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pLayerKeyTable)
                 pLayerKeyTable = Nothing
+            End If
+
+            If Not (pTable Is Nothing) Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(pTable)
+                pTable = Nothing
             End If
 
             If (pLayerKeyRow IsNot Nothing) Then
