@@ -178,7 +178,7 @@ Partial Public Class ArcHydroOp
             Else
                 ' With an XML path given, the HTML path is the same path with .htm in place of
                 ' .xml.
-                sFileName = Regex.Replace(sOutputParamsXMLFile, ".xml", ".htm", RegexOptions.IgnoreCase)
+                sFileName = Regex.Replace(sOutputParamsXMLFile, "\.xml$", ".htm", RegexOptions.IgnoreCase)
             End If
             ' An explicit HTML path overrides the derived name. The XML path is left as it is.
             If sOutputParamsHTMFile <> "" Then
@@ -240,7 +240,7 @@ Partial Public Class ArcHydroOp
 
                 ' Weekday and month are abbreviated. Seconds are padded to two digits, so 7
                 ' becomes "07".
-                sToday = WeekdayName(Weekday(Now, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) & " " & MonthName(Month(Now), True) & " " & _
+                sToday = WeekdayName(Weekday(Now, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.Sunday) & " " & MonthName(Month(Now), True) & " " & _
                         Now.Day & " " & Year(Now) & " " & FormatDateTime(Now, DateFormat.ShortTime) & ":" & Microsoft.VisualBasic.Right("0" & Second(Now), 2) & _
                         " " & sDayLightName
 
@@ -422,6 +422,11 @@ Partial Public Class ArcHydroOp
             errStr = ex.Message
             nErrorCode = -1
         Finally
+            If Not writer Is Nothing Then
+                writer.Close()
+            ElseIf Not fs Is Nothing Then
+                fs.Close()
+            End If
             ' New error text goes on a new line after any existing RETURNMSG text, so earlier
             ' messages are kept.
             If errStr <> "" Then
