@@ -17,6 +17,7 @@ Partial Public Class ArcHydroOp
     ' writing the site location and read later as the denominator for region percentages, so
     ' that step must run first.
     Dim htRegionArea2 As New Hashtable
+    Dim fso As StreamWriter = Nothing
     Try
       Dim outputFlowHtmFile As String = ApConfigBasic.HashtableGetString(htParams, "OUTPUTFLOWHTMFILE", "")
       Dim outputFlowXMLFileURL As String = ApConfigBasic.HashtableGetString(htParams, "OUTPUTFLOWXMLFILE", "")
@@ -47,7 +48,7 @@ Partial Public Class ArcHydroOp
         ' the same folder under the same name.
         outputFlowXMLFileURL = System.Text.RegularExpressions.Regex.Replace(outputFlowFileURL, ".htm", ".xml", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
       Else
-        outputFlowFileURL = System.Text.RegularExpressions.Regex.Replace(outputFlowXMLFileURL, ".xml", ".htm", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        outputFlowFileURL = System.Text.RegularExpressions.Regex.Replace(outputFlowXMLFileURL, "\.xml$", ".htm", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
       End If
 
       ' An explicit HTML file name replaces only the HTML path. The XML path stays as derived
@@ -62,7 +63,7 @@ Partial Public Class ArcHydroOp
 
       ' FileMode.Create overwrites a file already at this path, and the page is written as
       ' UTF-8.
-      Dim fso As New StreamWriter(New FileStream(outputFlowFileURL, FileMode.Create), System.Text.Encoding.UTF8)
+      fso = New StreamWriter(New FileStream(outputFlowFileURL, FileMode.Create), System.Text.Encoding.UTF8)
 
       Dim htregionnssareatag As Hashtable = ApConfigBasic.HashtableGetValue(htParams, "REGIONNSSAREATAG", Nothing, True)
       Dim onCoordReach As Boolean = False
@@ -449,6 +450,7 @@ Partial Public Class ArcHydroOp
                       ' coordinated reach it is empty, so no percentage is computed and the area
                       ' is shown without one.
                       regionArea = ApConfigBasic.HashtableGetString(htRegionArea2, statname, "")  'for Coordinated reaches
+                      statPercent = ""
                       If IsNumeric(regionArea) AndAlso CDbl(regionArea) > 0 AndAlso IsNumeric(statArea) Then
                         ' This gives the region's share of the whole drainage area, rounded to a
                         ' whole percent. For example, 25.3 / 101.2 × 100 = 25.
@@ -457,6 +459,8 @@ Partial Public Class ArcHydroOp
 
                       Dim statParamNode As XmlNode
                       Dim borrowregionNodeList As XmlNodeList = Nothing
+                      flowParam = Nothing
+                      rowXmlNodeList = Nothing
                       For Each statParamNode In compstatNode.ChildNodes
                         If statParamNode.Name = "PARAMETERS" Then
                           ' Item(0) returns Nothing for an empty PARAMETERS node. That
@@ -1237,20 +1241,23 @@ Partial Public Class ArcHydroOp
             Dim tmptmp2 As String = ApConfigBasic.HashtableGetString(withdrawaltab, CStr(idxx), "")
             ' Net is discharge minus withdrawal, so a positive value means more was discharged
             ' than withdrawn. For example, 1.5 − 2.0 shows −0.5.
+            Dim netStr As String = ""
             If IsNumeric(tmptmp) And IsNumeric(tmptmp2) Then
               dShowRes = CDbl(tmptmp) - CDbl(tmptmp2)
+              netStr = CStr(System.Math.Round(dShowRes, 4))
             End If
             fso.WriteLine("<td valign=top style='padding:.75pt .75pt .75pt .75pt'>")
             fso.WriteLine("<p class=MsoNormal align=right style='text-align:right'>")
-            fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(dShowRes, 4)) + "<o:p></o:p></span></p>")
+            fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + netStr + "<o:p></o:p></span></p>")
             fso.WriteLine("</td>")
           Next
 
           fso.WriteLine("<td valign=top style='padding:.75pt .75pt .75pt .75pt'>")
           fso.WriteLine("<p class=MsoNormal align=right style='text-align:right'>")
-          ' The net annual columns subtract the day-weighted withdrawal sum from the plain
-          ' discharge sum computed above.
-          fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(CDbl((dischargetotal - totalsum) / 365), 4)) + "<o:p></o:p></span></p>")
+          ' The net annual mean is the discharge annual mean less the withdrawal annual mean. The
+          ' net annual sum subtracts the day-weighted withdrawal sum from the plain discharge sum
+          ' computed above.
+          fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(CDbl((dischargetotal / 12) - (totalsum / 365)), 4)) + "<o:p></o:p></span></p>")
           fso.WriteLine("</td>")
 
           fso.WriteLine("<td valign=top style='padding:.75pt .75pt .75pt .75pt'>")
@@ -1279,6 +1286,7 @@ Partial Public Class ArcHydroOp
       ' the HTML file may already hold a partial page.
       ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ex.Message & ", " & ex.StackTrace, False)
       iRet = -1
+      If Not fso Is Nothing Then fso.Close()
     End Try
 
     Return iRet
