@@ -319,8 +319,14 @@ Partial Public Class ArcHydroOp
             Return strMsg
         Catch ex As Exception
             ' If an exception is raised, the summary is not built. The caller gets the exMessage
-            ' text gathered so far, and iFailed holds only the points handled before the error.
+            ' text gathered so far followed by the exception text, and iFailed holds only the
+            ' points handled before the error.
             If Not pGeoProc Is Nothing Then pGeoProc.CleanupEditSession(True)
+            If exMessage = "" Then
+                exMessage = ex.Message
+            Else
+                exMessage = exMessage & vbCrLf & ex.Message
+            End If
             Return exMessage
         Finally
             ' The cursor and filter are COM objects, released here instead of waiting for garbage
