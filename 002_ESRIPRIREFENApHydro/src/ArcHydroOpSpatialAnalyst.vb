@@ -361,6 +361,8 @@ Partial Public Class ArcHydroOp
         Dim pGeoProc As IGeoProcessor
         Dim addToMap, overwrite As Boolean
         Dim workspace As String
+        Dim existingSnapLayerValue, existingMaskValue As String
+        Dim snapChanged, maskChanged As Boolean
 
         Try
             Dim pGPUtil As IGPUtilities2 = New GPUtilitiesClass
@@ -373,7 +375,7 @@ Partial Public Class ArcHydroOp
 
             Dim pDataset As IDataset
 
-            Dim existingSnapLayerValue, existingExtentValue As String
+            Dim existingExtentValue As String
 
             pGeoProc = New ESRI.ArcGIS.Geoprocessing.GeoProcessorClass
             overwrite = pGeoProc.OverwriteOutput()
@@ -443,6 +445,7 @@ Partial Public Class ArcHydroOp
 
 
                 existingSnapLayerValue = CStr(pGeoProc.GetEnvironmentValue("SnapRaster"))
+                snapChanged = True
                 pGeoProc.SetEnvironmentValue("SnapRaster", pRawDEMLayer.FullDataPathFC)
 
                 Dim meanCellSize As Double = RasterHelper.GetMeanCellSize(pHydroDEMGeoDS, exMessage)
@@ -460,7 +463,8 @@ Partial Public Class ArcHydroOp
                 varArray.Add(meanCellSize)
                 pGeoProc.Execute("PolygonToRaster_conversion", varArray, trackCancel)
 
-                Dim existingMaskValue As String = CStr(pGeoProc.GetEnvironmentValue("Mask"))
+                existingMaskValue = CStr(pGeoProc.GetEnvironmentValue("Mask"))
+                maskChanged = True
                 ' With the wall raster as mask, Plus 0 copies flow direction only inside the wall
                 ' polygons, and cells outside become NoData in FlowDirGrid. The mask is put back
                 ' right after, since it applies to every later Spatial Analyst tool on this
@@ -492,6 +496,12 @@ Partial Public Class ArcHydroOp
             If Not pGeoProc Is Nothing Then
                 pGeoProc.AddOutputsToMap = addToMap
                 pGeoProc.OverwriteOutput = overwrite
+                If maskChanged Then
+                    pGeoProc.SetEnvironmentValue("Mask", existingMaskValue)
+                End If
+                If snapChanged Then
+                    pGeoProc.SetEnvironmentValue("SnapRaster", existingSnapLayerValue)
+                End If
             End If
 
             If Not pExtWallFC Is Nothing Then
