@@ -275,7 +275,7 @@ Partial Public Class ArcHydroOp
                     ' skipped for a different C part.
                     featureCount += 1
                     sFID = sFeature.Value(hydroIDFieldInd)
-                    pCursor = tsTable.Insert(True)
+                    If pCursor Is Nothing Then pCursor = tsTable.Insert(True)
 
                     ' part C (Variable Code)
                     If ExtractPathPart(pathName, "C", cPartStr) Then
@@ -354,6 +354,7 @@ Partial Public Class ArcHydroOp
                                     If jDay2 = 1 Then
                                         startTime = CDate(dateString)
                                         startNum = startTime.ToOADate
+                                        endNum = startNum
                                     Else
                                         endTime = CDate(dateString)
                                         endNum = endTime.ToOADate
@@ -376,7 +377,7 @@ Partial Public Class ArcHydroOp
                             ' them. Rows outside that range are kept.
                             qFilter1.WhereClause = sFIDField.Name & " = " & sFID & " AND " & varField.Name & " = " & tsTypeID & " AND " & dateNumField.Name & " >= " & startNum.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND " & dateNumField.Name & " <= " & endNum.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
-                            tsTable.DeleteSearchedRows(qFilter1)
+                            If jDay2 > 0 Then tsTable.DeleteSearchedRows(qFilter1)
 
 
                             If numObservations > 1 Then
@@ -446,6 +447,8 @@ Partial Public Class ArcHydroOp
 
             'Close Dss File
             Call ZCLOSE(idUser(1))
+            iStatus = FORTRANCLOSEFILE(numPathNames)
+            dssFileIsOpen = False
             ' count totals rows across all paths and features.
             Return count & " records imported to " & featureCount & " features from DSS File " & dssFileFullName & "!"
 
