@@ -153,8 +153,8 @@ Partial Public Class ArcHydroOp
                 dist = GDBHelper.ReturnMetersPerLinearUnit(LfpFC, exMessage)
             End If
 
-            ' This assignment takes the text as is, with no division by dist.
-            If (IsNumeric(overlandDistance)) Then sOverlandDis = overlandDistance
+            ' This assignment converts the fixed distance in meters to dataset units by dividing by dist.
+            If (IsNumeric(overlandDistance)) Then sOverlandDis = CDbl(overlandDistance) / dist
 
             '**LFP VERSION**
             If Trim(UCase(sheetFlowMethod)) = "LONGEST FLOW PATH" Then
@@ -255,6 +255,10 @@ Partial Public Class ArcHydroOp
                         Else
                             exMessage = "Overland distance field " & overlandDistance & " not populated for Drainage area feature associated to longest flow path feature " & aLFPfeature.OID & " in layer " & lfpLayer.Name & "."
                             retVal = -1
+                            If Not lfpfeatCursor Is Nothing Then
+                                Marshal.ReleaseComObject(lfpfeatCursor)
+                                lfpfeatCursor = Nothing
+                            End If
                             Return retVal
                         End If
                     End If
