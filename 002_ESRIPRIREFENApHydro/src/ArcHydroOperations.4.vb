@@ -165,7 +165,7 @@ Partial Public Class ArcHydroOp
             errCount = 0
 
             ' Node and link features are created inside this edit session. It is closed with False
-            ' on normal completion and with True from the catch block.
+            ' on normal completion and with True on cancel or from the catch block.
             pGPUtilities.SetupEditSession(pSchemaLinkFeatureClass)
             Dim logFilePath As String
             Try
@@ -224,6 +224,7 @@ Partial Public Class ArcHydroOp
                     counter += 1
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
+                            pGPUtilities.CleanupEditSession(True)
                             exMessage = "Operation cancelled by the user!"
                             GenerateNodeLinkSchema = 20000
                             ' Exit Function still runs the Finally block, which hides the
@@ -302,6 +303,8 @@ Partial Public Class ArcHydroOp
                         ' type 1 marks a basin node.
                         NextLink = SchemaNodeAdd(pSchemaNodeFeatureClass, SchemaNode_FeatureIDFld, SchemaNode_HydroIDFld, SchemaNode_SrcTypeFld, lBasinHydroID, 1, pCentroidPt, pUniqueIDGen)
                         SchemaNodes.Add(NextLink, lBasinHydroID)
+                    Else
+                        NextLink = SchemaNodes.GetValueString(lBasinHydroID, "")
                     End If
 
                     'Check for SchemaJunction HydroID Key
@@ -375,6 +378,7 @@ cont:
                 counter += 1
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
+                        pGPUtilities.CleanupEditSession(True)
                         exMessage = "Operation cancelled by the user!"
                         GenerateNodeLinkSchema = 20000
                         Exit Function
@@ -421,6 +425,11 @@ cont:
                 pLinks.AddSegment(CType(newLink, ESRI.ArcGIS.Geometry.ISegment), Type.Missing, Type.Missing)
 
                 'Search for existing FromNode and ToNode
+                If IsDBNull(pHydroJctFeat.Value(SchemaJunction_HydroIDFld)) Then
+                    _file.WriteLine("HydroID is Null for SchemaJunction with OID = " & pHydroJctFeat.OID)
+                    errCount += 1
+                    GoTo finishloop
+                End If
                 lSchemaJctHydroID = pHydroJctFeat.Value(SchemaJunction_HydroIDFld)
                 ' This re-reads the HydroID of the junction found by that same ID, so the key is
                 ' unchanged. It is used to find or create the to-node.
@@ -513,8 +522,7 @@ finishloop:
 
     ''' <summary>
     ''' Creates one SchemaNode at a copy of pPoint and returns the value stored in iHydroIDFld. Any
-    ''' exception is caught here, and the function then returns Nothing, which the caller stores as
-    ''' the node ID.
+    ''' exception is passed on to the caller.
     ''' </summary>
     Private Shared Function SchemaNodeAdd(ByVal pSchemaNodeFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
     ByVal iFeatureIDFld As Integer, ByVal iHydroIDFld As Integer, ByVal iSrcTypeFld As Integer, ByVal lFeatureID As Long, _
@@ -525,10 +533,9 @@ finishloop:
 
             'Check for HydroID field
             Dim hydroIDField As Integer
-            ' This looks up the literal name "HYDROID", not the tagged field passed in as
-            ' iHydroIDFld. A fresh unique ID is only generated and written when a field of that
-            ' exact name exists.
-            hydroIDField = pSchemaNodeFeatureClass.FindField("HYDROID")
+            ' This uses the tagged field passed in as iHydroIDFld. A fresh unique ID is only
+            ' generated and written when that field exists.
+            hydroIDField = iHydroIDFld
 
             'Generate the JETID key if the HYDROID field was defined
             If hydroIDField > -1 Then
@@ -565,13 +572,13 @@ finishloop:
             SchemaNodeAdd = lNewSchemaNode.Value(iHydroIDFld)
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
     ''' <summary>
     ''' Creates one SchemaLink between two node IDs with the given link type. It returns nothing,
-    ''' and the callers ignore the result; exceptions are caught and dropped here.
+    ''' and the callers ignore the result; exceptions are passed on to the caller.
     ''' </summary>
     Public Shared Function SchemaLinkAdd(ByVal pSchemaLinkFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
     ByVal iLinkTypeFld As Integer, ByVal iFromNodeIDFld As Integer, ByVal iToNodeIDFld As Integer, _
@@ -584,8 +591,7 @@ finishloop:
 
             'Check for HydroID field
             Dim hydroIDField As Integer
-            ' As in SchemaNodeAdd, the literal "HYDROID" field decides whether a unique ID is
-            ' generated.
+            ' The literal "HYDROID" field decides whether a unique ID is generated.
             hydroIDField = pSchemaLinkFeatureClass.FindField("HYDROID")
 
             'Generate the JETID key if the HYDROID field was defined
@@ -613,7 +619,7 @@ finishloop:
             lNewSchemaLink.Store()
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
