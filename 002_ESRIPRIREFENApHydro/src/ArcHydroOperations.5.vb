@@ -83,6 +83,7 @@ Partial Public Class ArcHydroOp
             If GDBHelper.GetLayerSelection(pFLayer, pCursor, featCount, exMessage, pSelSet, False) <> "" Then
                 exMessage = "Could not get the selection set for " & line2DLayer.Name & ",Operation cancelled!"
                 Construct3DLine = CStr(20003)
+                inGPUtil.CleanupEditSession(True)
                 Exit Function
             End If
 
@@ -143,6 +144,7 @@ Partial Public Class ArcHydroOp
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
                         Construct3DLine = CStr(20000)
+                        inGPUtil.CleanupEditSession(True)
                         Exit Function
                     End If
                 End If
@@ -329,6 +331,7 @@ Partial Public Class ArcHydroOp
                 exMessage = "Could not get the selection set for " & line3DLayer.Name & ", Operation cancelled!"
 
                 Smooth3DLine = CStr(20003)
+                inGPUtil.CleanupEditSession(True)
                 Exit Function
             End If
 
@@ -381,6 +384,7 @@ Partial Public Class ArcHydroOp
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
                         Smooth3DLine = CStr(20000)
+                        inGPUtil.CleanupEditSession(True)
                         Exit Function
                     End If
                 End If
