@@ -116,11 +116,11 @@ Partial Public Class ArcHydroOp
             ' meters or feet leaves the tolerance unscaled.
             Select Case Trim(UCase(toleranceUnit))
                 Case "METERS"
-                    dblConv = metersPerUnit
+                    dblConv = 1 / metersPerUnit
                 Case "FEET"
                     ' 3.280839895 is feet per meter. For example, with metersPerUnit = 1, a
                     ' tolerance of 10 feet gives tol = 10 / 3.2808 ≈ 3.048.
-                    dblConv = metersPerUnit / (3.280839895)
+                    dblConv = 1 / (metersPerUnit * 3.280839895)
                 Case Else
                     dblConv = 1
             End Select
@@ -260,6 +260,7 @@ Partial Public Class ArcHydroOp
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            gpObjects.CleanupEditSession(True)
                             Return CStr(20000) 'Operation Cancelled by user
                         End If
                     End If
