@@ -109,7 +109,7 @@ Partial Public Class ArcHydroOp
             ' The stamp is abbreviated weekday, abbreviated month, day, year, short time, ":"
             ' seconds, then the time zone name. Right("0" & s, 2) pads seconds, e.g. 7 gives "07"
             ' and 42 gives "42".
-            outputDateTimeStamp = WeekdayName(Weekday(Now, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) & " " & MonthName(Month(Now), True) & " " & Now.Day & " " & Year(Now) & " " & _
+            outputDateTimeStamp = WeekdayName(Weekday(Now, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.Sunday) & " " & MonthName(Month(Now), True) & " " & Now.Day & " " & Year(Now) & " " & _
              FormatDateTime(Now, DateFormat.ShortTime) & ":" & _
              Microsoft.VisualBasic.Right("0" & Second(Now), 2) & " " & strTimeZone
             sb.Append(",""Date"":""" & outputDateTimeStamp & """")
@@ -269,7 +269,7 @@ Partial Public Class ArcHydroOp
                             Next
 
                             ' Closes the features array and then the layer object.
-                            sb.Append("]")
+                            If cLayerFields.Length > 1 Then sb.Append("]")
                             sb.Append("}")
                         Else
                             If isFirst Then
@@ -416,7 +416,7 @@ Partial Public Class ArcHydroOp
                                 End While
                             Next
 
-                            sb.Append("]")
+                            If cLayerFields.Length > 1 Then sb.Append("]")
                             sb.Append("}")
                         Else
                             If isFirst Then
