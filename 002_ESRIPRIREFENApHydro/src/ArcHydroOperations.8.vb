@@ -25,6 +25,7 @@ Partial Public Class ArcHydroOp
         Dim drainageArea As String = ""
         Dim arrValue As String()
         Dim UpstreamDownstream As String
+        Dim writer As TextWriter = Nothing
         Try
             Dim outHTMLFile As String = ApConfigBasic.HashtableGetString(htParams, "OUTPUTFLOWHTMFILE", "")
             Dim outputXMLFile As String = ApConfigBasic.HashtableGetString(htParams, "OUTPUTFLOWXMLFILE", "")
@@ -62,9 +63,9 @@ Partial Public Class ArcHydroOp
                 outFileName = "StreamgageFlows" & resultName & drainageID & "_" & ApConfigBasic.GetDateTimeAsString(DateTime.Now, False, 0, 0, 0, 0, 0, 0, 0) & ".htm"
                 htmlFile = outPath & outFileName
 
-                outputXMLFile = System.Text.RegularExpressions.Regex.Replace(htmlFile, ".htm", ".xml", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                outputXMLFile = System.Text.RegularExpressions.Regex.Replace(htmlFile, "\.htm$", ".xml", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Else
-                htmlFile = System.Text.RegularExpressions.Regex.Replace(outputXMLFile, ".xml", ".htm", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                htmlFile = System.Text.RegularExpressions.Regex.Replace(outputXMLFile, "\.xml$", ".htm", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             End If
             ' An explicit OUTPUTFLOWHTMFILE replaces only the HTML path. The XML copy still goes
             ' to the path chosen above.
@@ -74,7 +75,7 @@ Partial Public Class ArcHydroOp
             ApConfigBasic.HashtableAddValue(htParams, "RDURL", htmlFile, False)
 
             ' FileMode.Create overwrites any report already at this path.
-            Dim writer As TextWriter = New StreamWriter(New FileStream(htmlFile, FileMode.Create))
+            writer = New StreamWriter(New FileStream(htmlFile, FileMode.Create))
 
             Dim xmlString As String = ApConfigBasic.HashtableGetValue(htParams, "RESULTXMLSTRING", Nothing, True)
             ' A missing RESULTXMLSTRING comes back as Nothing, which VB compares equal to "", so
@@ -280,7 +281,7 @@ Partial Public Class ArcHydroOp
                         writer.WriteLine("</tr>")
                         Dim jjj As Integer
                         Dim ii As Long
-                        Dim nRatio As Integer
+                        Dim nRatio As Integer = 0
                         For jjj = 0 To arrValue.Length - 1
                             writer.WriteLine("<tr>")
                             strField = arrValue(jjj)
@@ -799,6 +800,7 @@ Partial Public Class ArcHydroOp
         Catch ex As Exception
             ' The stack trace is appended so the caller sees where the failure occurred.
             ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ex.Message & ", " & ex.StackTrace, False)
+            If Not writer Is Nothing Then writer.Close()
             Return -1
         End Try
 
