@@ -80,6 +80,7 @@ Partial Public Class ArcHydroOp
             pWtmp = pApUtils.Try2OpenOrCreateFileGDB(ReturnString, "AHTemp.gdb", 0, bCreatedNewGDB, Nothing, True)
             tempGDB = pWtmp.PathName
             If Not tempGDB.EndsWith("\") Then tempGDB &= "\"
+            If Not ReturnString.EndsWith("\") Then ReturnString &= "\"
 
             ' Leftovers from an earlier run are removed first. If one cannot be deleted, the
             ' function stops before any geoprocessing.
