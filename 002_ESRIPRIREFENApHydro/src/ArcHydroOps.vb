@@ -46,6 +46,7 @@ Partial Public Class ArcHydroOp
         Dim pRasterPointFC As ESRI.ArcGIS.Geodatabase.IFeatureClass
         Dim pFeatDataset As ESRI.ArcGIS.Geodatabase.IDataset
         Dim pNumString(0) As Integer
+        Dim editSessionOpen As Boolean = False
         Try
             gptEdit = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
             Dim pApUtilsGen As New ESRI.PRIREFEN.ApFramework.ApUtilsGen
@@ -122,6 +123,7 @@ Partial Public Class ArcHydroOp
 
             '5.2 open edit session by gpeditor
             gptEdit.SetupEditSession(CType(pLFPFC, ESRI.ArcGIS.Geodatabase.IClass))
+            editSessionOpen = True
 
             Dim pQueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter
             Dim selectFlag As Boolean = False
@@ -210,7 +212,10 @@ Partial Public Class ArcHydroOp
             Dim pVariantArray As ESRI.ArcGIS.esriSystem.IVariantArray
 
             Dim pTrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel
-            pTrackCancel = New ESRI.ArcGIS.Display.CancelTracker
+            pTrackCancel = trackcancel
+            If pTrackCancel Is Nothing Then
+                pTrackCancel = New ESRI.ArcGIS.Display.CancelTracker
+            End If
 
             ' loop each subwatershed
             Dim intBoundary As ESRI.ArcGIS.Geometry.ITopologicalOperator
@@ -222,15 +227,15 @@ Partial Public Class ArcHydroOp
             pFeature_SW = pFeatureCursor.NextFeature
             While Not pFeature_SW Is Nothing
                 currentSWOrder = currentSWOrder + 1
-                ' Cancellation is checked on the tracker created in this method, not on the
-                ' trackcancel argument.
+                ' Cancellation is checked on the trackcancel argument, or on a tracker created
+                ' in this method when none is passed.
                 If pTrackCancel.Continue() = False Then
                     exMessage = "Operation cancelled by the user!"
                     Return 20000
                 End If
                 pCatHYDROIDFieldValue = pFeature_SW.Value(pCatHydroIDField.index)
-                ' A null HydroID stops the whole run. Subwatersheds processed earlier in the loop
-                ' have already been written.
+                ' A null HydroID stops the whole run. The paths of subwatersheds processed earlier
+                ' in the loop are rolled back with the edit session.
                 If IsDBNull(pCatHYDROIDFieldValue) Then
                     exMessage = "HydroID is not assigned to the drainage feature!"
                     Return 20003
@@ -309,6 +314,7 @@ Partial Public Class ArcHydroOp
                     pLFPCatCursor = pLFPCatFC.Search(pQueryFilter_Cat, False)
                     pLFPCatFeature = pLFPCatCursor.NextFeature
                     If pLFPCatFeature Is Nothing Then
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pLFPCatCursor)
                         'the subwatershed intersect with lfpcat only at the flow path node and when it is a island of
                         'some basin. (on the top of upper slope of the basin. )
                         pQueryFilter_Cat = New ESRI.ArcGIS.Geodatabase.SpatialFilter
@@ -464,7 +470,9 @@ Partial Public Class ArcHydroOp
 
                     concatfieldsInRasterFilePoint = pApUtilsGen.GetUniqueFeatureClassName(CType(pTempFgdbWS, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace), "InPntTemp")
                     Dim tmpFilePointGridName As String
-                    tmpFilePointGridName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                    Dim tmpFilePath As String = System.IO.Path.GetTempFileName()
+                    tmpFilePointGridName = System.IO.Path.GetFileNameWithoutExtension(tmpFilePath)
+                    System.IO.File.Delete(tmpFilePath)
                     'accumulation only accept the persistent grid file
                     RasterHelper.MakePermanentGrid(CType(tmpFlowRaster, ESRI.ArcGIS.Geodatabase.IRaster), tempWorkspace, tmpFilePointGridName, True, exMessage)
                     ' The extent is given as "XMin YMin XMax YMax" separated by spaces, for
@@ -472,9 +480,8 @@ Partial Public Class ArcHydroOp
                     ' iteration.
                     Dim extentStr As String = projectedInGeometry.Envelope.XMin & " " & projectedInGeometry.Envelope.YMin & " " & projectedInGeometry.Envelope.XMax & " " & projectedInGeometry.Envelope.YMax
                     pGp.SetEnvironmentValue("Extent", extentStr)
-                    ' If the conversion fails, s keeps the exception text, and this subwatershed
-                    ' gets no new feature even though its old one was already deleted. The loop
-                    ' then continues.
+                    ' If the conversion fails, s keeps the exception text and the exception is
+                    ' passed on, so the run stops here.
                     s = ""
                     Try
                         pVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
@@ -485,6 +492,7 @@ Partial Public Class ArcHydroOp
                     Catch ex As Exception
                         s = ex.ToString
                         pRasterPointFC = Nothing
+                        Throw
                     End Try
 
                     If pRasterPointFC Is Nothing = False Then
@@ -562,6 +570,7 @@ Partial Public Class ArcHydroOp
 
             ' Edits are closed before AssignHydroID runs on the same feature class.
             gptEdit.CleanupEditSession(False)
+            editSessionOpen = False
 
             pVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
             pVariantArray.Add(pApLFPLayer.FullDataPathFC)
@@ -573,8 +582,12 @@ Partial Public Class ArcHydroOp
             If Not gptEdit Is Nothing Then
                 gptEdit.CleanupEditSession(True)
             End If
+            editSessionOpen = False
             exMessage = ex.ToString
         Finally
+            If editSessionOpen AndAlso Not gptEdit Is Nothing Then
+                gptEdit.CleanupEditSession(True)
+            End If
             ' These are the settings saved at the start, put back even after a cancel, an error
             ' return or an exception.
             If Not pGp Is Nothing Then
