@@ -31,8 +31,9 @@ Partial Public Class ArcHydroOp
         Dim pixelblock3 As IPixelBlock3 = Nothing
         Dim pCursor As IRasterCursor = Nothing
         Dim hshPtID As New Dictionary(Of String, String)
+        Dim pGpUtilities As IGPUtilities2 = New GPUtilitiesClass
+        Dim editOpen As Boolean = False
         Try
-            Dim pGpUtilities As IGPUtilities2 = New GPUtilitiesClass
             Dim lineIDindex As Long = _
                 rivPointFC.FindField("LINKID")
             'delete existing points
@@ -52,7 +53,7 @@ Partial Public Class ArcHydroOp
             ' Blocks are sized to hold about ten million cells. With 5000 columns and 4000 rows,
             ' nCells is 2, so each block keeps all 5000 columns and 2001 rows. At or below ten
             ' million cells, the whole grid is read as one block.
-            Dim nCells As Double = nCols * nRows / 10000000.0
+            Dim nCells As Double = CDbl(nCols) * nRows / 10000000.0
             If nCells > 1 Then
                 nRows = CInt(nRows / nCells) + 1
             End If
@@ -67,6 +68,7 @@ Partial Public Class ArcHydroOp
             pCursor = rFlowDirRaster.CreateCursorEx(pCorner)
             Dim pRasterEdit As IRasterEdit = DirectCast(rFlowDirRaster, IRasterEdit)
             pGpUtilities.SetupEditSession(rivPointFC)
+            editOpen = True
             pFcursor = rivPointFC.Insert(True)
             Dim pFeaBuffer As IFeatureBuffer = rivPointFC.CreateFeatureBuffer()
             Dim featureCount As Long = 0
@@ -106,7 +108,7 @@ Partial Public Class ArcHydroOp
                 Dim H As Long = pixelblock3.Height
                 pixelblock3.Mask(255)
 
-                RasterHelper.ReturnIJLocationofPixelBlock(startX, startY, W, H, i, j, _
+                RasterHelper.ReturnIJLocationofPixelBlock(startX, startY, nCols, nRows, i, j, _
                     exMessage)
 
                 Dim band1 As Long = 0
@@ -158,10 +160,10 @@ Partial Public Class ArcHydroOp
                             ' block width of 1000 and block column i = 2, grid columns 2000 to
                             ' 2999 map to block columns 0 to 999. Vertices outside the current
                             ' block are skipped here and handled on the pass for their own block.
-                            If newJ - j * pixelblock3.Height >= 0 And newJ - j * H < H _
-                                And newI - i * pixelblock3.Width >= 0 And _
-                                newI - i * W < W Then
-                                pPix(newI - i * pixelblock3.Width, newJ - j * pixelblock3.Height) = _
+                            If newJ - j * nRows >= 0 And newJ - j * nRows < H _
+                                And newI - i * nCols >= 0 And _
+                                newI - i * nCols < W Then
+                                pPix(newI - i * nCols, newJ - j * nRows) = _
                                     ReturnD8FlowDir(newI, newJ, nextI, nextJ, exMessage)
 
                                 If kI = 0 Then
@@ -211,9 +213,13 @@ Partial Public Class ArcHydroOp
 
             pFcursor.Flush()
             pGpUtilities.CleanupEditSession(False)
+            editOpen = False
             Return True
         Catch ex As Exception
             exMessage = ex.ToString
+            If editOpen Then
+                pGpUtilities.CleanupEditSession(False)
+            End If
             Return False
         Finally
             If Not pFcursor Is Nothing Then
@@ -245,6 +251,7 @@ Partial Public Class ArcHydroOp
 
         Dim pGpUtilities As IGPUtilities2 = New GPUtilitiesClass
         Dim pFcursor As IFeatureCursor = Nothing
+        Dim editOpen As Boolean = False
 
         Try
             Dim rivPtFeatClass As IFeatureClass = DirectCast(rivPointApLayer.pLayer, IFeatureLayer).FeatureClass
@@ -316,6 +323,7 @@ Partial Public Class ArcHydroOp
             Dim pFeature As IFeature = CType(pFeaBuffer, IFeature)
             'beginedit
             pGpUtilities.SetupEditSession(rivPtFeatClass)
+            editOpen = True
             For Each aLine In lineIDHash.Keys
 
                 rivPtColl = DirectCast(lineIDHash(CLng(aLine)), IPointCollection)
@@ -352,6 +360,7 @@ Partial Public Class ArcHydroOp
             Next aLine
             pFcursor.Flush()
             pGpUtilities.CleanupEditSession(False)
+            editOpen = False
             Dim pPntref As IPnt = New PntClass
             pPntref.SetCoords(0.0, 0.0)
 
@@ -375,6 +384,9 @@ Partial Public Class ArcHydroOp
         Catch ex As Exception
 
             exMessage = ex.ToString
+            If editOpen Then
+                pGpUtilities.CleanupEditSession(False)
+            End If
             Return False
         Finally
             If Not pFcursor Is Nothing Then
