@@ -330,6 +330,7 @@ Partial Public Class GDBHelper
                 ' Cancelling returns False with exMessage set, and Finally still releases any open
                 ' cursors.
                 If Not TrackCancel Is Nothing AndAlso Not TrackCancel.Continue() Then
+                    geoUtil.CleanupEditSession(True)
                     exMessage = "Operation cancelled by the user!"
                     Return False
                 End If
@@ -456,6 +457,10 @@ Partial Public Class GDBHelper
 
                                     'Check if point structure is before or after culvert (UIC or DIC)
                                     If sType <> "" Then
+                                        If Not catchmentFCur Is Nothing Then
+                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(catchmentFCur)
+                                            catchmentFCur = Nothing
+                                        End If
                                         catchmentFCur = SpatialQuery(catchmentFC, catchmentfeatureFrLoss.ShapeCopy, _
                                         esriSpatialRelEnum.esriSpatialRelIntersects, numCatchmentIntersectedFrLoss, _
                                         exMessage)
@@ -494,6 +499,10 @@ Partial Public Class GDBHelper
 
                                 pGeometry = CType(preferNodeFeatureSelected.ShapeCopy, ITopologicalOperator).Buffer(bufferDist)
 
+                                If Not catchmentFCur Is Nothing Then
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(catchmentFCur)
+                                    catchmentFCur = Nothing
+                                End If
                                 catchmentFCur = SpatialQuery(catchmentFC, pGeometry, _
                                                   esriSpatialRelEnum.esriSpatialRelIntersects, numCatchmentIntersectedFrLoss, _
                                                   exMessage)
@@ -641,11 +650,15 @@ Partial Public Class GDBHelper
                                     ' assigned to.
                                     fromPoint = newEdgeCurve.ToPoint
                                     ' Use end point to get the catchment ID
+                                    If Not catchmentFCur Is Nothing Then
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(catchmentFCur)
+                                        catchmentFCur = Nothing
+                                    End If
                                     catchmentFCur = SpatialQuery(catchmentFC, fromPoint, esriSpatialRelEnum.esriSpatialRelIntersects, numCatchmentIntersectedFrLoss, exMessage)
                                     catchmentFeature = catchmentFCur.NextFeature
 
 
-                                    If Not IsDBNull(catchmentFeature.Value(catchmentApFieldHydroID.index)) Then
+                                    If Not catchmentFeature Is Nothing AndAlso Not IsDBNull(catchmentFeature.Value(catchmentApFieldHydroID.index)) Then
 
                                         catchmentHydroID = CLng(catchmentFeature.Value(catchmentApFieldHydroID.index))
 
@@ -700,7 +713,7 @@ Partial Public Class GDBHelper
                                     ' The first catchment OID recorded for a HydroID wins. The
                                     ' second pass uses it to fetch the catchment polygon for FNID
                                     ' and TNID lookups.
-                                    If DIDDirectionhash.ContainsKey(catchmentHydroID) = False Then
+                                    If Not catchmentFeature Is Nothing AndAlso DIDDirectionhash.ContainsKey(catchmentHydroID) = False Then
                                         DIDDirectionhash.Add(catchmentHydroID, catchmentFeature.OID)
                                     End If
 
@@ -710,7 +723,7 @@ Partial Public Class GDBHelper
                                     ' the downstream catchment gets 1. An edge in neither
                                     ' catchment is not updated, but it still becomes part of the
                                     ' link geometry.
-                                    If catchmentHydroID = UIDFlowDirection Then
+                                    If Not catchmentFeature Is Nothing AndAlso catchmentHydroID = UIDFlowDirection Then
 
                                         newEdgeCurve.ReverseOrientation()
                                         newEdgeFeature.Value(pApFieldGroupFDR.index) = 2
@@ -723,7 +736,7 @@ Partial Public Class GDBHelper
                                         End If
                                         hydroEdgeFCur.UpdateFeature(newEdgeFeature)
 
-                                    ElseIf catchmentHydroID = DIDFlowDirectionG Then
+                                    ElseIf Not catchmentFeature Is Nothing AndAlso catchmentHydroID = DIDFlowDirectionG Then
 
                                         newEdgeFeature.Value(pApFieldGroupFDR.index) = 1
                                         If bForGroup Then
@@ -753,6 +766,11 @@ Partial Public Class GDBHelper
                                 newEdgeFeature = hydroEdgeFCur.NextFeature
 
                             Loop ' newEdgeFeature Is Nothing
+                            If Not hydroEdgeFCur Is Nothing Then
+                                hydroEdgeFCur.Flush()
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(hydroEdgeFCur)
+                                hydroEdgeFCur = Nothing
+                            End If
 
 
                             ' When the link uses one edge, the junction is the link's open end. A
@@ -817,7 +835,7 @@ Partial Public Class GDBHelper
 
                                     hydroLine1 = pFeatureCurPrefLink.ShapeCopy
                                     If Math.Round(hydroLine1.Length, 6) = Math.Round(hydroLine2.Length, 6) Then
-                                        relOperatorPref = hydroLine2
+                                        relOperatorPref = CType(hydroLine2, IClone).Clone()
                                         If relOperatorPref.Equals(hydroLine1) = True Then
                                             bDupLink = True
                                             Exit Do
@@ -1043,6 +1061,11 @@ Partial Public Class GDBHelper
                     End If
                     prefLinkUpdateFeature = prefLinkFCur.NextFeature
                 Loop
+                If Not prefLinkFCur Is Nothing Then
+                    prefLinkFCur.Flush()
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(prefLinkFCur)
+                    prefLinkFCur = Nothing
+                End If
             Next prefLinkKey
 
             If Not prefLinkFCur Is Nothing Then prefLinkFCur.Flush()
