@@ -343,6 +343,7 @@ Partial Public Class GDBHelper
                 If Not TrackCancel Is Nothing Then
                     If TrackCancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        geoproc.CleanupEditSession(True)
                         Return False
                     End If
                 End If
@@ -357,6 +358,7 @@ Partial Public Class GDBHelper
                 If pNetwork Is Nothing Then
                     exMessage = "No geometric network found for tracing..."
                     If Not messages Is Nothing Then messages.AddWarning(exMessage)
+                    geoproc.CleanupEditSession(True)
                     Return False
                 End If
 
@@ -364,7 +366,7 @@ Partial Public Class GDBHelper
                 Dim traceFlowJunctions As Hashtable
 
                 ' Edges already reached by an earlier downstream trace are not traced again.
-                If eidHashTable.ContainsKey(pFeat.OID) = False Then
+                If eidHashTable.ContainsKey(CType(pFeat.OID, Long)) = False Then
                     Dim junctionEIDHash As Hashtable
                     Dim seEIDHash As Hashtable
                     Dim tjEIDHash As Hashtable
@@ -460,9 +462,9 @@ Partial Public Class GDBHelper
                                 End If
 
                             End If
-                            pQFilter = New QueryFilter
-                            pQFilter.WhereClause = nodeDrainidField.Name & " = " & CType(fNodeDrainID, String)
                         End If
+                        pQFilter = New QueryFilter
+                        pQFilter.WhereClause = nodeDrainidField.Name & " = " & CType(fNodeDrainID, String)
                         ' A failed count leaves iRowCount as it was from the previous check.
                         Try
                             iRowCount = prefNodeTable.RowCount(pQFilter)
@@ -649,8 +651,8 @@ Partial Public Class GDBHelper
                                             tFeat.Store()
                                             pFeat.Value(flowdirField.index) = 2 'to-from direction is through the connected pr
                                             pFeat.Store()
-                                            tNodeDrainID = CType(tFeat.Value(drainidField.index), Long)
-                                            If IsDBNull(tNodeDrainID) = False Then
+                                            If IsDBNull(tFeat.Value(drainidField.index)) = False Then
+                                                tNodeDrainID = CType(tFeat.Value(drainidField.index), Long)
                                                 'Add the new preferred node if it doesn't exist
                                                 If bForGroup Then
                                                     ' selTraceEID keeps the unmapped DRAINID of the
@@ -797,7 +799,7 @@ Partial Public Class GDBHelper
                                         ' 12.3456784 both round to 12.345678. A pair that already
                                         ' has a link with a different shape still gets a new one.
                                         If Math.Round(pCurve.Length, 6) = Math.Round(lineCurve.Length, 6) Then
-                                            pRelatOp = CType(lineCurve, IRelationalOperator)
+                                            pRelatOp = CType(CType(lineCurve, IClone).Clone, IRelationalOperator)
                                             If pRelatOp.Equals(pCurve) Then
                                                 bMatched = True
                                                 Exit Do
@@ -916,6 +918,10 @@ Partial Public Class GDBHelper
             For Each lNewPreID As Long In processedPreFeatOIDHash.Keys 'Select the newly created preferred edges to update the sink id's
                 pQFilter = New QueryFilter
                 pQFilter.WhereClause = CType(processedPreFeatOIDHash.Item(lNewPreID), String)
+                If Not prefLinkCrsr Is Nothing Then
+                    Marshal.ReleaseComObject(prefLinkCrsr)
+                    prefLinkCrsr = Nothing
+                End If
                 prefLinkCrsr = prefLinkFC.Update(pQFilter, False)
                 Dim pLinkFeat As IFeature
                 Dim pPolyLine As ICurve
