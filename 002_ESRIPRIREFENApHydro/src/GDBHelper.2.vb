@@ -252,6 +252,7 @@ Partial Public Class GDBHelper
             DirectCast(lNewGeometry, IZAware).ZAware = True
             lFeature.Shape = lNewGeometry
             lFeature.Store()
+            lCounter = lCounter + 1
             If lCounter = 2500 Then
                lGPUtilities2.CleanupEditSession(False)
                lGPUtilities2.SetupEditSession(featureClass)
@@ -260,6 +261,7 @@ Partial Public Class GDBHelper
             lFeature = lFeatureCursor.NextFeature
 
          End While
+         lGPUtilities2.CleanupEditSession(False)
          CalculateZValuesFromSurface = True
 
       Catch ex As Exception
