@@ -544,7 +544,7 @@ Partial Public Class ArcHydroOp
 
                     Try
                         ' With one geometric network in the dataset, that network is used. With
-                        ' several, the one holding a class named like the junction class's alias
+                        ' several, the one holding a class named like the junction class
                         ' is used. With none, the lookup for this layer ends here.
                         If pAeFeatDS.GeometricNetworkCount = 1 Then
                             pGNW = pAeFeatDS.GeometricNetwork(0)
@@ -552,7 +552,7 @@ Partial Public Class ArcHydroOp
                             For i = 0 To pAeFeatDS.GeometricNetworkCount - 1
                                 pFCC = pAeFeatDS.GeometricNetwork(i)
                                 Try
-                                    If Not pFCC.ClassByName(pFClassJunction.AliasName) Is Nothing Then
+                                    If Not pFCC.ClassByName(CType(pFClassJunction, IDataset).Name) Is Nothing Then
                                         pGNW = pAeFeatDS.GeometricNetwork(i)
                                         Exit For
                                     End If
