@@ -126,7 +126,7 @@ Partial Public Class ArcHydroOp
 
                     Try
                         ' With one network it is taken directly. With several, the first one whose
-                        ' container holds a class by this layer's alias name wins, and a
+                        ' container holds a class by this layer's class name wins, and a
                         ' ClassByName error only moves on to the next network. With none,
                         ' pGeoNetwork keeps whatever an earlier layer set. The network resolved
                         ' for the last edge layer is then used for every layer.
@@ -136,7 +136,7 @@ Partial Public Class ArcHydroOp
                             For iCount = 0 To pNetworkCollection.GeometricNetworkCount - 1
                                 pContainer = pNetworkCollection.GeometricNetwork(iCount)
                                 Try
-                                    If pContainer.ClassByName(pFeatureClass.AliasName) Is Nothing Then
+                                    If pContainer.ClassByName(CType(pFeatureClass, IDataset).Name) Is Nothing Then
                                     Else
                                         pGeoNetwork = pNetworkCollection.GeometricNetwork(iCount)
                                         Exit For
@@ -473,7 +473,7 @@ Partial Public Class ArcHydroOp
                             For iCount = 0 To pNetworkCollection.GeometricNetworkCount - 1
                                 pContainer = pNetworkCollection.GeometricNetwork(iCount)
                                 Try
-                                    If pContainer.ClassByName(pFeatureClass.AliasName) Is Nothing Then
+                                    If pContainer.ClassByName(CType(pFeatureClass, IDataset).Name) Is Nothing Then
                                     Else
                                         pGeoNetwork = pNetworkCollection.GeometricNetwork(iCount)
                                         Exit For
