@@ -246,7 +246,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
                                 Dim pdatasetContainer As INetworkCollection = featdset
 
                                 ' With one network it is taken directly. With several, the first
-                                ' whose class container resolves the junction's alias name is
+                                ' whose class container resolves the junction's class name is
                                 ' used.
                                 If (pdatasetContainer.GeometricNetworkCount = 1) Then
                                     pNetwrk = pdatasetContainer.GeometricNetwork(0)
@@ -260,7 +260,7 @@ Public Class AHCalculateLengthDownstreamforJunctions
                                         Try
                                             ' A ClassByName lookup that throws counts as no match,
                                             ' and the search moves on to the next network.
-                                            If Not Containe.ClassByName(pFeatureClass.AliasName) Is Nothing Then
+                                            If Not Containe.ClassByName(CType(pFeatureClass, IDataset).Name) Is Nothing Then
                                                 pNetwrk = pdatasetContainer.GeometricNetwork(l)
                                                 Exit For
                                             End If
