@@ -245,7 +245,7 @@ Public Class AHCalculateLengthDownstreamforEdges
                 Dim pFeatureDataset As INetworkCollection = pInFeatureClass.FeatureDataset
 
                 ' With one network in the dataset it is taken directly. With several, the first
-                ' network that holds a class under the layer's alias name is used. Errors from
+                ' network that holds a class under the layer's class name is used. Errors from
                 ' ClassByName count as not found.
                 If pFeatureDataset.GeometricNetworkCount = 1 Then
                   pGeoNetwork = pFeatureDataset.GeometricNetwork(0)
@@ -257,7 +257,7 @@ Public Class AHCalculateLengthDownstreamforEdges
 
                     pFeatClsContainer = pFeatureDataset.GeometricNetwork(iNet)
                     Try
-                      If pFeatClsContainer.ClassByName(pInFeatureClass.AliasName) Is Nothing Then
+                      If pFeatClsContainer.ClassByName(CType(pInFeatureClass, IDataset).Name) Is Nothing Then
                         Continue For
                       Else
                         pGeoNetwork = pFeatureDataset.GeometricNetwork(iNet)
