@@ -389,7 +389,7 @@ Partial Public Class ArcHydroOp
             i = 1
             nCount = 0
             pTopoOperator = pPProj
-            ' The search radius grows as 1, 2, … 9 times the tolerance until some line crosses
+            ' The search radius grows as 1, 2, … 9 times the tolerance until some line meets
             ' the buffer. With a tolerance of 80, that is 80, 160, up to 720. The loop exits
             ' with i = 10 after nine tries, and the filter from the last try is reused by the
             ' search below.
@@ -397,13 +397,13 @@ Partial Public Class ArcHydroOp
                 pBufferedPoint = pTopoOperator.Buffer(i * dSearchTolScale2GeoProjUnit)
                 pSpaFilter = New SpatialFilterClass
                 pSpaFilter.GeometryField = pFClass.ShapeFieldName
-                pSpaFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelCrosses
+                pSpaFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                 pSpaFilter.Geometry = pBufferedPoint
                 nCount = pFClass.FeatureCount(pSpaFilter)
                 i = i + 1
             Loop
             dfMinDist = Double.MaxValue
-            ' Among the lines that cross the buffer, the one whose nearest point is closest to
+            ' Among the lines that meet the buffer, the one whose nearest point is closest to
             ' the start point is kept. Its snapped point becomes the profile start and its OID
             ' the trace start. If no line is found within nine radii, nFindOID stays -1.
             If nCount > 0 Then
@@ -442,7 +442,7 @@ Partial Public Class ArcHydroOp
                 pBufferedPoint = pTopoOperator.Buffer(i * dSearchTolScale2GeoProjUnit)
                 pSpaFilter = New SpatialFilterClass
                 pSpaFilter.GeometryField = pFClass.ShapeFieldName
-                pSpaFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelCrosses
+                pSpaFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                 pSpaFilter.Geometry = pBufferedPoint
                 nCount = pFClass.FeatureCount(pSpaFilter)
                 i = i + 1
