@@ -495,9 +495,9 @@ Partial Public Class ArcHydroOp
                     pFilterGeo = New SpatialFilter
                     Dim pPolyLine As IPolyline
                     pFilterGeo.GeometryField = pFeatCls.ShapeFieldName
-                    ' Crosses only returns lines that pass through the buffer outline. A line
-                    ' lying wholly inside the circle is not matched.
-                    pFilterGeo.SpatialRel = esriSpatialRelEnum.esriSpatialRelCrosses
+                    ' Intersects matches any line touching the buffer, including a line lying
+                    ' wholly inside the circle.
+                    pFilterGeo.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                     pFilterGeo.Geometry = pBuffer
                     Dim iFeatureCount As Integer = pFeatCls.FeatureCount(pFilterGeo)
                     Dim dDistanceC As Double = System.Double.MaxValue
