@@ -413,9 +413,9 @@ Partial Public Class ApConfigImpact
                 Dim pSpatialFilter As ISpatialFilter
                 pSpatialFilter = New SpatialFilter
                 pSpatialFilter.GeometryField = pNHDFC.ShapeFieldName
-                ' Under the Crosses relation, a line must pass both inside and outside the buffer
-                ' to be selected. A line lying wholly inside the buffer is not returned.
-                pSpatialFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelCrosses
+                ' Intersects selects any line touching the buffer, including a line lying wholly
+                ' inside it.
+                pSpatialFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                 pSpatialFilter.Geometry = pBuffer
 
                 Dim lFCount As Integer
