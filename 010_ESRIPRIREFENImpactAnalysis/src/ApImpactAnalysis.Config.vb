@@ -283,6 +283,7 @@ Partial Public Class ApConfigImpact
                 ElseIf iInt = Int((pntCount - 1) / iStepInt) * iStepInt Then
                     pPolyline.QueryToPoint(pntP)
                     dS = pPolyline.Length
+                    iInt = pntCount - 1
                 Else
                     pntP = pPtC.Point(iInt)
                     pPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pntP, False, pntDrop, dS, dDist, bRight)
@@ -392,6 +393,7 @@ Partial Public Class ApConfigImpact
                         ElseIf iInt = Int((pntCount - 1) / iStepInt) * iStepInt Then
                             pPolyline.QueryToPoint(pntP)
                             dS = pPolyline.Length
+                            iInt = pntCount - 1
                         Else
                             pntP = pPtC.Point(iInt)
                             pPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pntP, False, pntDrop, dS, dDist, bRight)
