@@ -105,6 +105,7 @@ Partial Public Class ApConfigGPSS
             lPointsNew = New List(Of PointElev)
             'Loop through the existing 2D points of the line and insert new points between them
             nPointCount = lPoints.Count
+            Dim nIntervalsAsked As Integer = nIntervals
             For i = 0 To nPointCount - 2
                 Try
                     Dim pNewPoint As PointElev
@@ -121,14 +122,14 @@ Partial Public Class ApConfigGPSS
                     ' Gaps of dCellSize or less get no new points. Because the gap exceeds
                     ' dCellSize, the Floor below is at least 1, so it never divides by zero.
                     If dInterval > dCellSize Then
+                        nIntervals = nIntervalsAsked
                         Dim dInt As Double = dInterval / nIntervals
                         ' Example: a gap of 100 with cell size 30 and 5 intervals gives a
                         ' spacing of 20, which is below 30. The count drops to Floor(100 / 30)
                         ' = 3 and the spacing becomes 33.3, so points go in at S + 33.3 and S
                         ' + 66.7.
                         If dInt < dCellSize Then
-                            ' nIntervals is not restored afterwards, so the following segments
-                            ' start from this reduced count.
+                            ' The reduced count holds for this segment only.
                             nIntervals = CInt(Math.Floor(dInterval / dCellSize))
                             dInt = dInterval / nIntervals
                         End If
