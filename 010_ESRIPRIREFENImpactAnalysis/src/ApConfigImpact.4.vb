@@ -161,6 +161,7 @@ Partial Public Class ApConfigImpact
             If nIntervals <= 0 Then nIntervals = 5
             InsertPoints = New List(Of PointElev)
             Dim iPointCount As Integer = lPoints.Count
+            Dim nIntervalsAsked As Integer = nIntervals
             For i = 0 To iPointCount - 2
                 Try
                     Dim ptFrom As PointElev = lPoints(i)
@@ -169,6 +170,7 @@ Partial Public Class ApConfigImpact
                     Dim dElev As Double = ptFrom.S
                     dTopDistance = ptTo.S - dElev
                     If dTopDistance > dCellSize Then
+                        nIntervals = nIntervalsAsked
                         dNewInterval = dTopDistance / nIntervals
                         If dNewInterval < dCellSize Then
                             ' This keeps added points at least one cell apart. For example, a gap
