@@ -164,7 +164,7 @@ Partial Public Class ArcHydroOp
       ' Seconds are appended after the short time and padded to two digits, so 7 seconds prints
       ' as ":07". The time zone uses the daylight name only while daylight saving time is in
       ' effect.
-      dateMon = WeekdayName(Weekday(Now, vbSunday), True, vbSystem) + " " + MonthName(Month(Now), True) + " " + CStr(Now.Day) + " " + CStr(Year(Now())) + " " + FormatDateTime(Now(), vbShortTime) + ":" + Right("0" & Second(Now), 2) + " " + timezoneName
+      dateMon = WeekdayName(Weekday(Now, vbSunday), True, vbSunday) + " " + MonthName(Month(Now), True) + " " + CStr(Now.Day) + " " + CStr(Year(Now())) + " " + FormatDateTime(Now(), vbShortTime) + ":" + Right("0" & Second(Now), 2) + " " + timezoneName
       fso.WriteLine("<p class=MsoNormal><b><span style='font-family:Tahoma;color:black;font-size:10.0pt'>Date: " + dateMon + "<br>")
       stateName = ApConfigBasic.HashtableGetString(htParams, "STATENAME", "")
       If stateName <> "" Then fso.WriteLine("Site Location: " & stateName & "<br>")
