@@ -118,7 +118,7 @@ Partial Public Class ArcHydroOp
             Dim dateResult As String
             ' The seconds are padded to two digits: 7 becomes 07, while 45 stays 45 once Right
             ' takes the last two characters.
-            dateResult = WeekdayName(Weekday(Now), True) & " " & MonthName(Month(Now), True) & " " & CStr(Now.Day) & " " & CStr(Year(Now)) & " " & FormatDateTime(Now, DateFormat.ShortTime) & ":" & Microsoft.VisualBasic.Right("0" & CStr(Second(Now)), 2) & " " & strTimeZone
+            dateResult = WeekdayName(Weekday(Now), True, FirstDayOfWeek.Sunday) & " " & MonthName(Month(Now), True) & " " & CStr(Now.Day) & " " & CStr(Year(Now)) & " " & FormatDateTime(Now, DateFormat.ShortTime) & ":" & Microsoft.VisualBasic.Right("0" & CStr(Second(Now)), 2) & " " & strTimeZone
             writer.WriteLine("<p class=MsoNormal><b><span style='font-family:Tahoma;color:black;font-size:10.0pt'>Date: " & dateResult & "<br>")
 
             Dim watershedArea As String = ""
