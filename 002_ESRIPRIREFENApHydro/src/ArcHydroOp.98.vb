@@ -174,7 +174,7 @@ Partial Public Class ArcHydroOp
                 sShortFileName = "Params" & sShortName & sDrainID & "_" & ApConfigBasic.GetDateTimeAsString(DateTime.Now, False, 0, 0, 0, 0, 0, 0, 0) & ".htm"
                 sFileName = sOutputParamsDir & sShortFileName
                 ' Make XML from fileName
-                sOutputParamsXMLFile = Regex.Replace(sFileName, ".htm", ".xml", RegexOptions.IgnoreCase)
+                sOutputParamsXMLFile = Regex.Replace(sFileName, "\.htm$", ".xml", RegexOptions.IgnoreCase)
             Else
                 ' With an XML path given, the HTML path is the same path with .htm in place of
                 ' .xml.
