@@ -46,7 +46,7 @@ Partial Public Class ArcHydroOp
         outputFlowFileURL = reportdir & outputFlowFileName
         ' The XML file takes the HTML file's path with the extension swapped, so both land in
         ' the same folder under the same name.
-        outputFlowXMLFileURL = System.Text.RegularExpressions.Regex.Replace(outputFlowFileURL, ".htm", ".xml", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        outputFlowXMLFileURL = System.Text.RegularExpressions.Regex.Replace(outputFlowFileURL, "\.htm$", ".xml", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
       Else
         outputFlowFileURL = System.Text.RegularExpressions.Regex.Replace(outputFlowXMLFileURL, "\.xml$", ".htm", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
       End If
