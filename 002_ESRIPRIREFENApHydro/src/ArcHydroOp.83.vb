@@ -255,6 +255,8 @@ Partial Public Class ArcHydroOp
                         hucField2 = pApLayer3.Fields.GetApFieldByTagName("Name")
                         If hucField2 Is Nothing Then
                             ApConfig.Write2Log("Name field not found in " & ipHUCPOlyfclass.AliasName & ".", False, -1, True, "", Nothing)
+                            ApFramework.ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Name field not found in " & ipHUCPOlyfclass.AliasName & ".", False)
+                            GoTo ExitSub
                         End If
                         If ipHUCPOlyfclass IsNot Nothing Then
                             pGeoDataset = CType(ipHUCPOlyfclass, ESRI.ArcGIS.Geodatabase.IGeoDataset)
