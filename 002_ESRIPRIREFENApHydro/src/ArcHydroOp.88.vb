@@ -216,6 +216,8 @@ Partial Public Class ArcHydroOp
                             pProjection = pApLayer.Fields.GetApFieldByTagName("Name")
                             If pProjection Is Nothing Then
                                 ApConfig.Write2Log("Name field not found in " & pFeatClsPoly.AliasName & ".")
+                                ApConfig.HashtableAddValue(htParams, "RETURNMSG", "Name field not found in " & pFeatClsPoly.AliasName & ".", False)
+                                GoTo lb_Exit
                             End If
 
                             If Not pFeatClsPoly Is Nothing Then
@@ -240,9 +242,7 @@ Partial Public Class ArcHydroOp
                                     pPointProj = pPoint
                                 End If
                                 ' The Name value of the polygon containing the point names the
-                                ' per-area network database. If the Name field is not configured,
-                                ' .Index throws, the catch below logs it and sHuc8 stays empty,
-                                ' which selects the map or NetworkGDBPath branch.
+                                ' per-area network database.
                                 sHuc8 = getHucIndex(pPointProj, pFeatClsPoly, pProjection.Index)
 
                             End If
