@@ -12,7 +12,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ' by each test in a folder of its own.
 Public Class ApHydroTests
     Private Shared ReadOnly LogDir As String = NewFolder()
-    Private Shared ReadOnly App As IApplication = StartApp()
+    Friend Shared ReadOnly App As IApplication = StartApp()
 
     Private Shared Function NewFolder() As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aph002_" & Guid.NewGuid().ToString("N"))
