@@ -285,8 +285,6 @@ Partial Public Class ArcHydroOp
 
             ' The count is taken before the update cursor is opened and sizes the progress range.
             nSelected = pSelectionSet.Count
-            ''update groupid selected catchments
-            pSelectionSet.Update(Nothing, False, pFeatureCursor)
             ''add status bar
             Try
                 If Not trackcancel Is Nothing Then
@@ -309,9 +307,10 @@ Partial Public Class ArcHydroOp
                 messages.AddMessage("Ungrouping selected catchments...")
             End If
             ''set cursor
-            pFeature = pFeatureCursor.NextFeature
-            ' As in grouping, the first feature is read before the edit session starts.
             pUtility.SetupEditSession(CType(pFeatureClassCatchment, ESRI.ArcGIS.Geodatabase.IClass))
+            ''update groupid selected catchments
+            pSelectionSet.Update(Nothing, False, pFeatureCursor)
+            pFeature = pFeatureCursor.NextFeature
 
             While Not pFeature Is Nothing
 
