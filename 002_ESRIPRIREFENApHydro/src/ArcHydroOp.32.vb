@@ -158,7 +158,7 @@ Partial Public Class ArcHydroOp
     apUtils.FieldIndexExists(CType(fSinkPoint, ITable), sinkPointHydroIDField.Name & "_Index") = False Then
 
           Results = New VarArray
-          Results.Add(CObj(fSinkPoint).FullDataPathFC)
+          Results.Add(pSinkPointLayer.FullDataPathFC)
           Results.Add(sinkPointHydroIDField.Name)
           Results.Add(sinkPointHydroIDField.Name & "_Index")
           Results.Add("NON_UNIQUE")
