@@ -65,7 +65,7 @@ Partial Public Class ArcHydroOp
         Dim dSnapDistance As Double
         Dim iSnapNumCells As Integer
         Dim lRetCode As Integer
-        Dim lCellSize As Long
+        Dim lCellSize As Double
         Dim pRasterProps As IRasterProps
         Dim pNewPointProjected As IPoint
         Dim sTempLocation As String
@@ -378,9 +378,8 @@ Partial Public Class ArcHydroOp
             End If
 
             pRasterProps = pFlowAccGrid
-            ' CLng rounds the mean cell size to a whole number. For example, 30.0 becomes 30, and
-            ' a size below 0.5 becomes 0, which turns snapping off.
-            lCellSize = CLng(pRasterProps.MeanCellSize().X)
+            ' The mean cell size is kept unrounded, so a size below 0.5 map units still snaps.
+            lCellSize = pRasterProps.MeanCellSize().X
             ApConfigBasic.HashtableAddValue(htParams, "CELLSIZE", lCellSize, False)
 
             ' For example, 30 m cells with 6 cells of tolerance give a 180 m snap distance. An
@@ -422,7 +421,7 @@ Partial Public Class ArcHydroOp
             End If
 
             ' A zero distance keeps the point as given. This happens when the point is already on
-            ' a stream, the tolerance is 0, or the cell size rounded to 0.
+            ' a stream or the tolerance is 0.
             If dSnapDistance = 0 Then
                 pNewPointProjected = ipPoint
             Else
