@@ -85,7 +85,7 @@ Partial Public Class ArcHydroOp
         Dim pArray As IArray
         Dim pRasterBuf As Double
         Dim pNumPixels As Integer
-        Dim lCellSize As Long
+        Dim lCellSize As Double
         Dim pSnapStrmDS As IRasterDataset
         Dim lToHydroID As Integer
         Dim pAdjointGeoDS, pCatGeoDS As IFeatureClass
@@ -444,10 +444,9 @@ Partial Public Class ArcHydroOp
             End If
 
             pRasterProp = aoiGDS
-            ' CLng rounds the cell size to a whole number, so a cell size below 0.5 map units (for
-            ' example degrees) gives 0. Then the snap buffer, cleanup area and every search
-            ' distance built from lCellSize are also 0.
-            lCellSize = CLng(pRasterProp.MeanCellSize.X)
+            ' The cell size is kept unrounded, so a cell size below 0.5 map units (for example
+            ' degrees) still gives a snap buffer, cleanup area and search distances.
+            lCellSize = pRasterProp.MeanCellSize.X
             pRasterBuf = lCellSize * pNumPixels
 
             Dim pTempFolder As String
@@ -490,8 +489,7 @@ Partial Public Class ArcHydroOp
 
 
 
-            ' A zero buffer skips SnapToGrid entirely; this also happens when the cell size rounds
-            ' to 0.
+            ' A zero buffer skips SnapToGrid entirely.
             If (pRasterBuf = 0) Then
                 snapP = ipPoint
             Else
