@@ -96,7 +96,7 @@ Partial Public Class ApConfigImpact
         Dim iInStream As Integer
         Dim iInExclude As Integer
         Dim iCounts As Integer
-        Dim dCellSize As Long
+        Dim dCellSize As Double
         Dim isearchtoleranceDistance As Double
         Dim pTempWorkSpace As IWorkspace
         Dim pNewPoint As IPoint
@@ -505,10 +505,10 @@ Partial Public Class ApConfigImpact
 
 
             pRasterProps = pGeoDataset
-            ' The cell size comes from the flow-direction raster and is converted to Long. For
+            ' The cell size comes from the flow-direction raster, unrounded. For
             ' example, 30-unit cells with the default 6-cell tolerance give a 180-unit snap search
             ' distance.
-            dCellSize = CLng(pRasterProps.MeanCellSize.X)
+            dCellSize = pRasterProps.MeanCellSize.X
             isearchtoleranceDistance = dCellSize * iInStream
 
 
