@@ -419,7 +419,7 @@ Partial Public Class ApConfigImpact
             Try
                 pAplayerCur = cApLayersLocal.GetApLayerByTagName("RawDEM")
                 ' RawDEM is opened only to confirm it exists. The dataset itself is not kept.
-                ap_progMgr.pUtils.OpenRasterDataset(Trim(pAplayerCur.Name), pWorkspace.PathName, pRasterWorkspace)
+                If ap_progMgr.pUtils.OpenRasterDataset(Trim(pAplayerCur.Name), pWorkspace.PathName, pRasterWorkspace) Is Nothing Then Throw New ApplicationException("Problem with:RawDEM")
             Catch ex As Exception
                 Throw New ApplicationException("Problem with:RawDEM")
             End Try
