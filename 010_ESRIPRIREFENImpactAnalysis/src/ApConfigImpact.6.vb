@@ -738,7 +738,7 @@ Partial Public Class ApConfigImpact
                     If pExcFLayer Is Nothing Then
                         pExcFLayer = ap_progMgr.pUtils.GetpLayerByName(pMap, LinearRefLayer.AliasName, False)
                         ApFramework.ApConfigBasic.HashtableAddValue(htParams, "LinearRefLayerName", LinearRefLayer.AliasName, True)
-                        pLinearRefLayerName = pApLayerNetworkPoly.Name
+                        pLinearRefLayerName = LinearRefLayer.AliasName
                     End If
                     If (Not pExcFLayer Is Nothing) AndAlso (pExcFLayer.Valid) Then
                         pFClassLinearRef1 = CType(pExcFLayer, IFeatureLayer).FeatureClass
