@@ -234,9 +234,9 @@ Partial Public Class ArcHydroOp
                 If pStrDataset Is Nothing AndAlso Not pSdeWorkspace Is Nothing Then
                     'search in sde raster workspace
                     pStrDataset = pProgWork.pUtils.OpenRasterDataset(Trim(oStrLayer.Name), pSdeWorkspace.PathName, pSdeRasterWorkspace)
-                    If pStrDataset Is Nothing Then
-                        Throw New ApplicationException("Problem with:StreamGrid")
-                    End If
+                End If
+                If pStrDataset Is Nothing Then
+                    Throw New ApplicationException("Problem with:StreamGrid")
                 End If
 
             Catch ex As Exception
