@@ -347,7 +347,7 @@ Partial Public Class ArcHydroOp
                 pApLayer = cApLayersLocal.GetApLayerByTagName("RawDEM")
                 ' RawDEM is opened only to confirm it exists. The dataset itself is not used
                 ' here.
-                gp.pUtils.OpenRasterDataset(Trim(pApLayer.Name), pWorkspace.PathName, pFileWorkspace)
+                If gp.pUtils.OpenRasterDataset(Trim(pApLayer.Name), pWorkspace.PathName, pFileWorkspace) Is Nothing Then Throw New ApplicationException("Problem with:RawDEM")
             Catch ex As Exception
                 Throw New ApplicationException("Problem with:RawDEM")
             End Try
