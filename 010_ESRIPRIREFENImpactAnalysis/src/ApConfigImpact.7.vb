@@ -415,7 +415,7 @@ Partial Public Class ApConfigImpact
                 End If
 
                 'Check whether to delineate the point
-                If pFeature.Value(ExcludeCodeFieldIndex) = 1 Then
+                If Not IsDBNull(pFeature.Value(ExcludeCodeFieldIndex)) AndAlso pFeature.Value(ExcludeCodeFieldIndex) = 1 Then
                     bDelineate = False
                 End If
 
