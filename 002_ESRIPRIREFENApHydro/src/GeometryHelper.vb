@@ -1830,7 +1830,7 @@ Public Class GeometryHelper
                 End If
 
                 If Not IsDBNull(pFeature.Value(ExcludeCodeFieldIndex)) Then sCode = pFeature.Value(ExcludeCodeFieldIndex)
-                If pFeature.Value(ExcludeCodeFieldIndex) = 1 Then bDelineate = False
+                If Not IsDBNull(pFeature.Value(ExcludeCodeFieldIndex)) AndAlso pFeature.Value(ExcludeCodeFieldIndex) = 1 Then bDelineate = False
                 pFeature = pFeatCursor.NextFeature
 
             Loop
