@@ -255,6 +255,7 @@ Partial Public Class ApConfigImpact
                 Next
             Else
                 ApConfigBasic.HashtableAddValue(htParams, "TargetLayersNotDefined", "TargetLayers XML Node is not defined", False)
+                Return htParams
             End If
             ' The watershed layers are looked up by tag first, then by name, so configurations
             ' using either form are found.
