@@ -309,7 +309,7 @@ Partial Public Class ApConfigImpact
 
             Else
                 If pFClass Is Nothing Then
-                    ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", oWatershedLayer.Name & " layer not found.", False)
+                    ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", If(oWatershedLayer Is Nothing, "GlobalWatershed", oWatershedLayer.Name) & " layer not found.", False)
                 End If
             End If
 
