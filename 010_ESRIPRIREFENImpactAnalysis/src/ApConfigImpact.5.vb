@@ -339,7 +339,6 @@ Partial Public Class ApConfigImpact
                         If Not bSession Then
                             pWSpc.StopEditOperation()
                         End If
-                        IsWorkspaceAvail = True
                     Catch ex As Exception
                         IsWorkspaceAvail = False
                         ApHydro.ApConfig.Write2Log("err_SavingEdit:" & ex.Message & ", " & ex.StackTrace, True, lTickcount, True, "", Nothing)
