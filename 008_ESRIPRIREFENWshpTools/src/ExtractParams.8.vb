@@ -127,6 +127,7 @@ Partial Public Class ExtractParams
             ' fails, the code 20003 is returned, converted to the function's String result.
             ApHydro.RasterHelper.SetNewDefaultEnvironment(plBasinLength, exMessage, Nothing)
             If exMessage <> "" Then
+                Call gputil.CleanupEditSession(True)
                 Return 20003
             End If
             While (Not pDmnFeat_1 Is Nothing)
@@ -135,6 +136,7 @@ Partial Public Class ExtractParams
                     If Not trackCancel.Continue() Then
                         exMessage = ""
                         ' Operation cancelled
+                        Call gputil.CleanupEditSession(True)
                         Exit Function
                     End If
                 End If
@@ -142,6 +144,7 @@ Partial Public Class ExtractParams
                 Dim DrainId_1 As Object = pDmnFeat_1.Value(idxDmnHydroids_1)
                 If IsDBNull(DrainId_1) Then
                     exMessage = "HydroId is not assigned to the watershed feature!"
+                    Call gputil.CleanupEditSession(True)
                     Exit Function
                 Else
                     Dim pQueryFilter As gdb.IQueryFilter
@@ -152,6 +155,7 @@ Partial Public Class ExtractParams
                     Dim pFeatureLongestFlowPath_1 As gdb.IFeature = pFCur.NextFeature
                     If pFeatureLongestFlowPath_1 Is Nothing Then
                         exMessage = "There is no longest flow path feature with " & sLongestFlowPathHydroids_1_Name & " = " & DrainId_1 & "."
+                        Call gputil.CleanupEditSession(True)
                         Exit Function
                     Else
                         ' The flow path cursor is released before the point class is searched and
