@@ -1,0 +1,26 @@
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApHydro
+
+' The exclusion zone check before a delineation, at a point in a zone without a code and in a zone with code 1.
+Public Class ExcludeZoneTests
+
+    <Fact>
+    Public Sub CheckExcludeZone_ZoneWithoutCodeBesideBlockingZone_BlocksAndKeepsBothReasons()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "exclude_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim fc As IFeatureClass = TestData.Shapefile(ws, "Exclude", esriGeometryType.esriGeometryPolygon, "REASON CODE:I",
+                       {New Object() {TestData.Square(0, 0), "Lake", Nothing}, New Object() {TestData.Square(0, 0), "Dam", 1}})
+        Dim pt As IPoint = New PointClass
+        pt.PutCoords(5, 5)
+        Dim bDelineate As Boolean = True
+        Dim code As Integer = -1
+        Dim reason As String = GeometryHelper.CheckExcludeZone(pt, fc, fc.FindField("REASON"), fc.FindField("CODE"), bDelineate, code)
+        Assert.False(bDelineate)
+        Assert.Equal("Lake;Dam", reason)
+        Assert.Equal(1, code)
+    End Sub
+
+End Class
