@@ -314,9 +314,9 @@ Partial Public Class ArcHydroOp
         Finally
             If (ApConfigBasic.WebDebug And 1) = 1 Then ApConfig.Write2Log("ds_doGlobalDelineationWork", True, ticks, True)
             ' lret is True only when the body ran to the end, so an early exit or exception
-            ' reaches cleanup as False.
+            ' reaches cleanup as False and its edits are aborted.
             If Not pFCWatershed Is Nothing Then
-                pGPUtility.CleanupEditSession(lret)
+                pGPUtility.CleanupEditSession(Not lret)
             End If
             Try
                 If Not pFCHUC Is Nothing Then
