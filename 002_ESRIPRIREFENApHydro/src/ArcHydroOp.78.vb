@@ -334,7 +334,7 @@ Partial Public Class ArcHydroOp
             ' Forcing a collection lets the runtime release COM wrappers that were not
             ' released explicitly above.
             GC.Collect()
-            GC.WaitForFullGCComplete(5000)
+            GC.WaitForPendingFinalizers()
         End Try
         Return htParams
     End Function
