@@ -243,7 +243,7 @@ Partial Public Class ApConfigGPSS
                 pFCursor = Nothing
             End If
             If Not pGPUtil Is Nothing Then
-                pGPUtil.CleanupEditSession(bSuccess)
+                pGPUtil.CleanupEditSession(Not bSuccess)
             End If
         End Try
         Return bSuccess
