@@ -1170,12 +1170,11 @@ Public Class ApInputProcessor
             write2Log("InputProcessor,-847" & ex.ToString)
             iReturn = 10
         Finally
-            ' Forced collection runs only at debug level 1. WaitForFullGCComplete waits at most
-            ' 3000 ms.
+            ' Forced collection runs only at debug level 1.
             If (ProgDebugLevel And 1) = 1 Then
                 write2Log(sProc, False, iStart)
                 GC.Collect()
-                GC.WaitForFullGCComplete(3000)
+                GC.WaitForPendingFinalizers()
             End If
         End Try
         Return iReturn
