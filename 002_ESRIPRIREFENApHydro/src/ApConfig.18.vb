@@ -143,7 +143,7 @@ Partial Public Class ApConfig
             ' Every call forces a full garbage collection, so calling this once per vertex
             ' means one collection per vertex.
             GC.Collect()
-            GC.WaitForFullGCComplete(100)
+            GC.WaitForPendingFinalizers()
         End Try
     End Function
 
