@@ -722,7 +722,7 @@ Partial Public Class ApHydroConfig
                                     pFeatureCursor = Nothing
                                     pGeoCol = Nothing
                                     System.GC.Collect()
-                                    System.GC.WaitForFullGCComplete(200)
+                                    System.GC.WaitForPendingFinalizers()
                                 End If
                                 If dcStaticSourceFeature.Count > 1 Then
                                 End If
@@ -1003,7 +1003,7 @@ Partial Public Class ApHydroConfig
             ' The forced collection lets released COM wrappers for cursors and features be
             ' finalized before returning.
             GC.Collect()
-            GC.WaitForFullGCComplete(2000)
+            GC.WaitForPendingFinalizers()
         End Try
 gpError:
         Return strOutputMsg
