@@ -596,7 +596,7 @@ Partial Public Class ApHydroConfig
                                 ipFromFeatCursor = Nothing
                                 pGeomColl = Nothing
                                 GC.Collect()
-                                GC.WaitForFullGCComplete(200)
+                                GC.WaitForPendingFinalizers()
                             End If
                         End Try
 
@@ -803,7 +803,7 @@ Partial Public Class ApHydroConfig
             ' Bit 1 of ProgDebugLevel turns on the timing log entry.
             If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then ApConfigBasic.write2Log("MergeShape", False, tBeginMS)
             GC.Collect()
-            GC.WaitForFullGCComplete(2000)
+            GC.WaitForPendingFinalizers()
         End Try
 
         Return sMsg
