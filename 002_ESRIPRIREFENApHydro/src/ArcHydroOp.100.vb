@@ -556,7 +556,7 @@ Partial Public Class ArcHydroOp
                 pFeatureClassDL = Nothing
 
                 GC.Collect()
-                System.GC.WaitForFullGCComplete(300)
+                System.GC.WaitForPendingFinalizers()
 
                 pFeatureClassDL = gpUtilites2.OpenFeatureClassFromString(pDrainageLineLayer.FullDataPathFC)
             End Try
@@ -670,7 +670,7 @@ Partial Public Class ArcHydroOp
             End If
 
             GC.Collect()
-            System.GC.WaitForFullGCComplete(500)
+            System.GC.WaitForPendingFinalizers()
 
             '*** Remove the structure lines from the drainage lines, keep a copy to append them back later
             sTempLayerName = "FL4Copy2DL"
@@ -718,7 +718,7 @@ Partial Public Class ArcHydroOp
                         pFeatCursor = Nothing
                     End If
                     GC.Collect()
-                    System.GC.WaitForFullGCComplete(300)
+                    System.GC.WaitForPendingFinalizers()
                 End Try
                 ' Structure lines are deleted only after their copy is made and their HydroIDs are
                 ' read.
