@@ -1178,7 +1178,7 @@ Partial Public Class ArcHydroOp
                         pathFeatureCursor.Flush()
                         flushCounter = 0
                         GC.Collect()
-                        GC.WaitForFullGCComplete(2000)
+                        GC.WaitForPendingFinalizers()
                     End If
 
                     ' TOTALSELECTIONINTERNAL was reset to 0 before the loop and now counts the
@@ -1254,7 +1254,7 @@ Partial Public Class ArcHydroOp
                 End If
 
                 GC.Collect()
-                GC.WaitForFullGCComplete(200)
+                GC.WaitForPendingFinalizers()
 
                 ' Only snap points need cost paths. Direct links were already written and
                 ' counted in cntDPT.
@@ -1336,7 +1336,7 @@ Partial Public Class ArcHydroOp
                     End Try
 
                     GC.Collect()
-                    GC.WaitForFullGCComplete(200)
+                    GC.WaitForPendingFinalizers()
 
                     costPathGrid = rasterWorkspace & "\costpath"
                     gp = New GeoProcessorClass()
@@ -1359,7 +1359,7 @@ Partial Public Class ArcHydroOp
                     End If
 
                     GC.Collect()
-                    GC.WaitForFullGCComplete(200)
+                    GC.WaitForPendingFinalizers()
 
                     ' The snap point raster is deleted only when it was the cost path source.
                     ' In the fallback case the source is the feature class, which is deleted
