@@ -249,7 +249,7 @@ Partial Public Class ArcHydroOp
                     End If
                     pFeatCursor2.Flush()
                     GC.Collect()
-                    GC.WaitForFullGCComplete(500)
+                    GC.WaitForPendingFinalizers()
                 End If
                 If Not pPolyOutBuffer Is Nothing Then Marshal.ReleaseComObject(pPolyOutBuffer) : pPolyOutBuffer = Nothing
 
@@ -270,7 +270,7 @@ Partial Public Class ArcHydroOp
             If Not messages Is Nothing Then messages.AddMessage("Converting polygons to polylines completed.  (Elapsed Time: " & ApConfigBasic.GetDSMsg(pet, -1, 10000000, "0", "s") & ")")
 
             GC.Collect()
-            GC.WaitForFullGCComplete(3000)
+            GC.WaitForPendingFinalizers()
 
             If Not messages Is Nothing Then messages.AddMessage("Converting catchment polygon to grid. dt=" & ApConfigBasic.GetDSMsg(ptime, -1, 10000000, "0", "s"))
             pet = DateTime.Now.Ticks
