@@ -456,7 +456,7 @@ Public Class AHCreateAnalysisLine
             ' A collection is forced here so that COM wrappers dropped during the run are
             ' finalized before the tool returns.
             GC.Collect()
-            GC.WaitForFullGCComplete(300)
+            GC.WaitForPendingFinalizers()
         End Try
     End Sub
 
