@@ -302,7 +302,7 @@ Public Class AHCreateUnitPatchByStencilMethod
                 ' Forces collection so that COM objects created while building the parameters are
                 ' released before the dialog continues.
                 GC.Collect()
-                GC.WaitForFullGCComplete(500)
+                GC.WaitForPendingFinalizers()
             End Try
 
         End Get
