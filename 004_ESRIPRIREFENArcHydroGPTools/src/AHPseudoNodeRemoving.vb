@@ -397,7 +397,7 @@ Public Class AHPseudoNodeRemoving
                 ahSpatialRef = Nothing
             End If
             GC.Collect()
-            GC.WaitForFullGCComplete(300)
+            GC.WaitForPendingFinalizers()
         End Try
 
     End Sub
