@@ -170,7 +170,7 @@ Public Class AHRiverLineCleanUp
                 ' Runs on success and failure alike. It forces a collection so that runtime
                 ' wrappers created while building parameters can be finalized.
                 System.GC.Collect()
-                System.GC.WaitForFullGCComplete(500)
+                System.GC.WaitForPendingFinalizers()
             End Try
 
             Return parameterArray
