@@ -396,7 +396,7 @@ Public Class AHStreamQC : Implements IGPFunction2
         Finally
             ' Forces a collection after every run, including failed ones.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(300)
+            System.GC.WaitForPendingFinalizers()
         End Try
     End Sub
 
