@@ -286,7 +286,7 @@ Public Class AHTerrainProfile
                 ' A full collection is forced each time the parameter list is rebuilt, after
                 ' the many COM objects created above.
                 GC.Collect()
-                GC.WaitForFullGCComplete(500)
+                GC.WaitForPendingFinalizers()
             End Try
 
         End Get
