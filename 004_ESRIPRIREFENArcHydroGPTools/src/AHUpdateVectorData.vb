@@ -2015,7 +2015,7 @@ ContinueCLayer:    'Next layer
                                 ' Forces release of COM objects after each layer's cursor
                                 ' loop.
                                 GC.Collect()
-                                GC.WaitForFullGCComplete(300)
+                                GC.WaitForPendingFinalizers()
                             End Try
                             GoTo ContinueNewLayer
                         End If
@@ -2120,7 +2120,7 @@ ContinueNewLayer:
             End If
 
             GC.Collect()
-            GC.WaitForFullGCComplete(300)
+            GC.WaitForPendingFinalizers()
             If (ApConfig.AppDebugLevel And 1) = 1 Then
                 ApConfigBasic.write2Log("UpdateVectorData", False, t0)
             End If
