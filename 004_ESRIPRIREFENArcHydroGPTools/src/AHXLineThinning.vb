@@ -499,7 +499,7 @@ Public Class AHXLineThinning
                 pSpatialReference = Nothing
             End If
             GC.Collect()
-            GC.WaitForFullGCComplete(300)
+            GC.WaitForPendingFinalizers()
 
         End Try
 
