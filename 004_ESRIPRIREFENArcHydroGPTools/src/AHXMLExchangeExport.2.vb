@@ -324,8 +324,7 @@ Public Class AHXMLExchangeExport
             ' References are released before the wait, so they are not held during it.
             gxdeExporter = Nothing
             gxdeApp = Nothing
-            ' The wait is limited to 3000 ms.
-            System.GC.WaitForFullGCComplete(3000)
+            System.GC.WaitForPendingFinalizers()
 
         End Try
 
