@@ -264,7 +264,7 @@ Public Class AHXMLExchangeExport
             ' including the early returns.
             gdeExporter = Nothing
             gdeInst = Nothing
-            GC.WaitForFullGCComplete(3000)
+            GC.WaitForPendingFinalizers()
 
         End Try
     End Sub
