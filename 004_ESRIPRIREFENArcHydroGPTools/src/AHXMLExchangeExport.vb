@@ -327,7 +327,7 @@ Imports System.Xml
         Finally
             exporter = Nothing
 
-            GC.WaitForFullGCComplete(3000)
+            GC.WaitForPendingFinalizers()
         End Try
     End Sub
 
