@@ -212,7 +212,7 @@ Partial Public Class ApConfigGPSS
                 End If
             End If
             GC.Collect()
-            GC.WaitForFullGCComplete(300)
+            GC.WaitForPendingFinalizers()
         End Try
         Return nFCount
     End Function
