@@ -207,7 +207,7 @@ Partial Public Class ApConfigGPSS
                         ' Forces a collection so runtime callable wrappers of dropped ArcObjects
                         ' are finalized on each pass rather than piling up across rings.
                         System.GC.Collect()
-                        System.GC.WaitForFullGCComplete(200)
+                        System.GC.WaitForPendingFinalizers()
                     End Try
                 Else
                     iGridCodeFN = GetGridCodeFieldIndex(pFCFitPnt)
@@ -530,7 +530,7 @@ Partial Public Class ApConfigGPSS
                                         pFCom = Nothing
                                     End If
                                     System.GC.Collect()
-                                    System.GC.WaitForFullGCComplete(200)
+                                    System.GC.WaitForPendingFinalizers()
                                 End Try
                             Next
 
@@ -606,7 +606,7 @@ Partial Public Class ApConfigGPSS
                 End If
             End If
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(300)
+            System.GC.WaitForPendingFinalizers()
         End Try
 
     End Function
