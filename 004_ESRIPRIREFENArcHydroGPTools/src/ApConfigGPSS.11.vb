@@ -247,7 +247,7 @@ Partial Public Class ApConfigGPSS
                         End If
                         ' A full collection runs on every ring, which adds time per ring.
                         System.GC.Collect()
-                        GC.WaitForFullGCComplete(200)
+                        GC.WaitForPendingFinalizers()
                     End Try
 
                     If bEndLoop Then Exit For
@@ -294,7 +294,7 @@ Partial Public Class ApConfigGPSS
                 If sOriginalyst <> "" Then pGP.SetEnvironmentValue("SnapRaster", sOriginalyst)
             End If
             System.GC.Collect()
-            GC.WaitForFullGCComplete(300)
+            GC.WaitForPendingFinalizers()
         End Try
     End Function
     '------------------------------------------------------------------------
