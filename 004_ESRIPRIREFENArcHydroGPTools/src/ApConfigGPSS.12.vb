@@ -309,7 +309,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
             ' Forces a collection so COM wrappers from cursors and features left unreleased in
             ' this call are freed before the next patch.
             GC.Collect()
-            GC.WaitForFullGCComplete(200)
+            GC.WaitForPendingFinalizers()
         End Try
 
     End Function
