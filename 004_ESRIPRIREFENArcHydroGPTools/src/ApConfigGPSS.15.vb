@@ -533,8 +533,8 @@ Partial Public Class ApConfigGPSS
                             pStepPro.Message = msg
                             GC.Collect()
                             ' Collection runs in step with progress to free COM wrappers from the
-                            ' per-level searches. The wait is capped at 300 ms.
-                            GC.WaitForFullGCComplete(300)
+                            ' per-level searches.
+                            GC.WaitForPendingFinalizers()
 
                         End If
 
