@@ -1118,7 +1118,7 @@ Partial Public Class ApConfigGPSS
                             pXLineZ = Nothing
                         End If
                         GC.Collect()
-                        GC.WaitForFullGCComplete(300)
+                        GC.WaitForPendingFinalizers()
                     End Try
 
                     ' Cancel is checked every nStepValue lines. Returning from here still runs the
