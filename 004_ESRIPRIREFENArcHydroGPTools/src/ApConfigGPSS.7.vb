@@ -493,7 +493,7 @@ Partial Public Class ApConfigGPSS
             End If
             ' A forced collection releases COM wrappers not freed explicitly above.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(300)
+            System.GC.WaitForPendingFinalizers()
         End Try
         ' The output layer is returned even after an error, so it may hold only part of the
         ' unit patches.
