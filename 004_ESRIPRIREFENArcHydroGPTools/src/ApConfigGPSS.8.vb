@@ -611,7 +611,7 @@ Partial Public Class ApConfigGPSS
             ' A forced collection runs after every parent, so unreferenced COM wrappers from this
             ' call are reclaimed before the next parent.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(300)
+            System.GC.WaitForPendingFinalizers()
             ' The log always receives the parent OID and the sub-patch OIDs visited in step 0,
             ' even after a failure.
             ApConfig.Write2Log(msgAll, False, -1, True, "", Nothing)
