@@ -505,7 +505,7 @@ Partial Public Class ApConfig
             pArea = Nothing
             ' A full garbage collection runs on every call, which makes this costly inside loops.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(100)
+            System.GC.WaitForPendingFinalizers()
         End Try
     End Function
 
