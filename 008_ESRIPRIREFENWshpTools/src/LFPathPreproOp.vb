@@ -748,7 +748,7 @@ Public Class LFPathPreproOp
             ' A collection is forced so that the raster and feature wrappers dropped above are
             ' released before the next call.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(2000)
+            System.GC.WaitForPendingFinalizers()
         End Try
 
         Evaluate = nRetVal
