@@ -497,7 +497,7 @@ Public Class ApTS2Points
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(pcrsr)
                         pcrsr = Nothing
                         GC.Collect()
-                        GC.WaitForFullGCComplete(3000)
+                        GC.WaitForPendingFinalizers()
                         If apVarID.Count > 0 Then
                             Dim pTableDS As IDataset = inMTable
                             Dim pFWorkspace As IFeatureWorkspace = pTableDS.Workspace
