@@ -479,7 +479,7 @@ Imports ESRI.PRIREFEN.ApFramework
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(loCursor)
                         loCursor = Nothing
                         GC.Collect()
-                        GC.WaitForFullGCComplete(3000)
+                        GC.WaitForPendingFinalizers()
                         If loVariableIDList.Count > 0 Then
                             Dim loTableVariable As ITable
                             ' Variable names come from a VariableDefinition table in the same
