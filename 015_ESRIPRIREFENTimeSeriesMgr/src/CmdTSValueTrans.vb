@@ -664,7 +664,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
                     Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pIFeatCur)
                     pIFeatCur = Nothing
                     System.GC.Collect()
-                    System.GC.WaitForFullGCComplete(3000)
+                    System.GC.WaitForPendingFinalizers()
                 End If
 
             '===========================================================================
