@@ -414,7 +414,7 @@ ErrHandler:
                                 ' The per-feature cursor is released inside the loop so that open
                                 ' cursors do not pile up over many features.
                                 GC.Collect()
-                                GC.WaitForFullGCComplete(300)
+                                GC.WaitForPendingFinalizers()
                             End If
                         End If
                     Else
