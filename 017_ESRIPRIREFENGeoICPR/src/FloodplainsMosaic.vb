@@ -184,7 +184,7 @@ Public Class FloodplainsMosaic
             Finally
                 ' GP 10.1 needs this
                 System.GC.Collect()
-                System.GC.WaitForFullGCComplete(500)
+                System.GC.WaitForPendingFinalizers()
             End Try
 
             ParameterInfo = [paramArray]
