@@ -315,7 +315,7 @@ Public Class ApTransferFieldValues
                             ' cursors do not pile up across thousands of spatial queries.
                             If Not pFCursorS Is Nothing Then Marshal.ReleaseComObject(pFCursorS) : pFCursorS = Nothing
                             GC.Collect()
-                            GC.WaitForFullGCComplete(3000)
+                            GC.WaitForPendingFinalizers()
                         End Try
                         pFeatureT = pFCursorT.NextFeature
                     Loop
@@ -328,7 +328,7 @@ Public Class ApTransferFieldValues
                     If Not pFCursorS Is Nothing Then Marshal.ReleaseComObject(pFCursorS) : pFCursorS = Nothing
                     If Not pFCursorT Is Nothing Then Marshal.ReleaseComObject(pFCursorT) : pFCursorT = Nothing
                     GC.Collect()
-                    GC.WaitForFullGCComplete()
+                    GC.WaitForPendingFinalizers()
                 End Try
                 sResultMsg = sResultMsg & vbCrLf & sStatusMsg
             Next
