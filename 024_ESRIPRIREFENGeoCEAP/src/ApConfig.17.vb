@@ -271,7 +271,7 @@ Partial Public Class ApConfig
             ' Forces a collection so the cloned COM geometries are released before returning. This
             ' costs time on every call.
             GC.Collect()
-            GC.WaitForFullGCComplete(100)
+            GC.WaitForPendingFinalizers()
         End Try
 
     End Function
