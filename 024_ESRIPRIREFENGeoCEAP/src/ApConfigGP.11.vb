@@ -572,7 +572,7 @@ Partial Public Class ApConfigGP
                                     Marshal.FinalReleaseComObject(pCursor2)
                                     pCursor2 = Nothing
                                     System.GC.Collect()
-                                    System.GC.WaitForFullGCComplete(200)
+                                    System.GC.WaitForPendingFinalizers()
                                 End If
                             End Try
                             ' Only reaches that have upstream IDs can get an order here.
