@@ -528,7 +528,7 @@ Partial Public Class ApConfigGP
                 End If
                 pOutputFC = Nothing
                 GC.Collect()
-                GC.WaitForFullGCComplete(300)
+                GC.WaitForPendingFinalizers()
                 pOutputFC = pGPUtil.OpenFeatureClassFromString(pStreamQCLayer.FullDataPathFC)
             End Try
 
@@ -589,7 +589,7 @@ Partial Public Class ApConfigGP
 
             pOutputFC = pGPUtil.OpenFeatureClassFromString(pStreamQCLayer.FullDataPathFC)
             GC.Collect()
-            GC.WaitForFullGCComplete(500)
+            GC.WaitForPendingFinalizers()
 
             dt = DateTime.Now.Ticks
 
