@@ -485,7 +485,7 @@ Partial Public Class ApConfigGP
                                 ' Forced collections run only on reporting steps, not for
                                 ' every point.
                                 System.GC.Collect()
-                                System.GC.WaitForFullGCComplete(300)
+                                System.GC.WaitForPendingFinalizers()
                             End If
                         End If
                     End If
@@ -649,7 +649,7 @@ Partial Public Class ApConfigGP
                             If pStepProgressor IsNot Nothing Then
                                 pStepProgressor.Message = strHelp
                                 System.GC.Collect()
-                                System.GC.WaitForFullGCComplete(300)
+                                System.GC.WaitForPendingFinalizers()
                             End If
                         End If
                     End If
@@ -789,7 +789,7 @@ Partial Public Class ApConfigGP
                             If pStepProgressor IsNot Nothing Then
                                 pStepProgressor.Message = strHelp
                                 System.GC.Collect()
-                                System.GC.WaitForFullGCComplete(300)
+                                System.GC.WaitForPendingFinalizers()
                             End If
                         End If
                     End If
