@@ -1073,7 +1073,7 @@ RasExec:
             ' Forced collection runs on every exit, including the empty-value return at the top,
             ' because leaving the Try block with GoTo still runs this Finally block.
             System.GC.Collect()
-            System.GC.WaitForFullGCComplete(300)
+            System.GC.WaitForPendingFinalizers()
         End Try
 Exithere:
         Return bReturn
