@@ -348,10 +348,18 @@ Partial Public Class ArcHydroOp
 
             ' Expand the group sink grid by one cell
             Dim expandOrigGrpSinkDataset As IGeoDataset
-            Dim nullIndexByFDCodes2(0) As Integer
+            Dim grpSinkOIDs As New System.Collections.Generic.List(Of Integer)
+            tmpCursor = fcGrpSinkPoly.Search(Nothing, True)
+            pSinkFeature = tmpCursor.NextFeature
+            Do Until pSinkFeature Is Nothing
+                grpSinkOIDs.Add(pSinkFeature.OID)
+                pSinkFeature = tmpCursor.NextFeature
+            Loop
+            Marshal.ReleaseComObject(tmpCursor)
+            tmpCursor = Nothing
             Dim pGeneralizeOp2 As IGeneralizeOp = New RasterGeneralizeOp
-            nullIndexByFDCodes2(0) = 1
-            Dim nullIndexByFD2 As Object = nullIndexByFDCodes2
+            ' Every group sink zone (its OID) is expanded, not only zone 1.
+            Dim nullIndexByFD2 As Object = grpSinkOIDs.ToArray()
             expandOrigGrpSinkDataset = pGeneralizeOp2.Expand(pGrpSinkDataset, 1, nullIndexByFD2)
 
 
