@@ -423,7 +423,7 @@ Partial Public Class ArcHydroOp
 
             'Step 3: for each Catchment of the input hydrojunction, calling GDBHelper.selectLowestFromBoundary and check
             'distance between identified boundary node and the junction 
-            sErrBoundaryLowJunctions = tempPGDBPath & "\bndNodeLowestSingle"
+            sErrBoundaryLowJunctions = tempPGDBPath & "bndNodeLowestSingle"
             ' The bndNodeLowestSingle output may not exist when the previous step produced
             ' nothing. Opening it then throws, and the count is taken as 0.
             Try
