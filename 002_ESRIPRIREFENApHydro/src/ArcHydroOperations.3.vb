@@ -229,6 +229,7 @@ Partial Public Class ArcHydroOp
                     Dim lfpNotinZone3FC As IFeatureClass = GPUtils.OpenFeatureClassFromString(ws.PathName & "\lfp_notinzone3")
                     lfpfeatCursor = lfpNotinZone3FC.Search(Nothing, False)
                     cursorDrainIDfldIDX = lfpNotinZone3FC.FindField("DRAINID") 'the append works by name not by position
+                    If iOverlandIdx > -1 Then iOverlandIdx = lfpNotinZone3FC.FindField(overlandDistance)
                 End If
 
                 'get the field so we can get the study da length
