@@ -229,6 +229,7 @@ Public Class AHFlowDirection
        Dim flowDirFenceApLayer As ApFramework9.ApLayer
        Dim fenceWallFC As IFeatureClass = Nothing, fenceWallLayer As IFeatureLayer
        Dim oldMask As String
+       Dim oldSnapRaster As String = m_geoProcessor.GetEnvironmentValue("SnapRaster")
 
        'Input Hydro DEM
        Dim hydroDemGeoDS As IGeoDataset, hydroRasterLayer As IRasterLayer
@@ -452,7 +453,6 @@ Public Class AHFlowDirection
                    End If
                End If
 
-               Dim oldSnapRaster As String = m_geoProcessor.GetEnvironmentValue("SnapRaster")
                ' Snapping to the HydroDEM, together with its mean cell size below, keeps the
                ' rasterized walls aligned cell for cell with the flow direction grid.
                m_geoProcessor.SetEnvironmentValue("SnapRaster", hydroDEMGPvalue.GetAsText)
@@ -513,6 +513,7 @@ Public Class AHFlowDirection
            message.AddError(2, ex.ToString)
        Finally
            m_geoProcessor.SetEnvironmentValue("Mask", oldMask)
+           m_geoProcessor.SetEnvironmentValue("SnapRaster", oldSnapRaster)
            If Not fenceWallFC Is Nothing Then
                Marshal.ReleaseComObject(fenceWallFC)
                fenceWallFC = Nothing
