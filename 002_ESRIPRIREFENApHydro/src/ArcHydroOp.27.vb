@@ -342,7 +342,7 @@ Partial Public Class ArcHydroOp
                     Return exMessage
                 End If
 
-                If Not ndProcessed.ContainsKey(pFeature.OID) Then
+                If Not ndProcessed.ContainsKey(CLng(pFeature.OID)) Then
                     tracedJunctions = New Hashtable
                     tracedEdges = New Hashtable
                     endJunctions = New Hashtable
