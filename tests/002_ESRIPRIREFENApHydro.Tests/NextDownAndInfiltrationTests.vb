@@ -11,7 +11,7 @@ Public Class NextDownAndInfiltrationTests
     ' ApHydroTests starts the application and loads the configuration that the operations' utilities need.
     Private Shared ReadOnly Started As New ApHydroTests
 
-    Private Shared Function NewWorkspace(ByRef dir As String) As IFeatureWorkspace
+    Friend Shared Function NewWorkspace(ByRef dir As String) As IFeatureWorkspace
         dir = IO.Path.Combine(IO.Path.GetTempPath(), "nextdown_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)

@@ -11,7 +11,7 @@ Imports ESRI.PRIREFEN.ApHydro
 ' preferred edges, a sink point at the junction, and empty preferential node and link classes, all shapefiles in a
 ' folder of the test's own.
 Public Class PointStructureLinkTests
-    Private Shared Sub AddLayer(layers As ApLayers, tag As String, dir As String, fc As IFeatureClass, ParamArray tags As String())
+    Friend Shared Sub AddLayer(layers As ApLayers, tag As String, dir As String, fc As IFeatureClass, ParamArray tags As String())
         Dim layer As ApLayer = layers.Create(tag, True)
         Dim fl As IFeatureLayer = New FeatureLayerClass
         fl.FeatureClass = fc
