@@ -816,6 +816,10 @@ Public Class ApConfigUtils
                         End If
                     End If
                 End If
+                If Not pCur Is Nothing Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCur)
+                    pCur = Nothing
+                End If
                 ' Each layer gets its own SetupEditSession and CleanupEditSession pair.
                 pGPUtilities.CleanupEditSession(False)
             Next
