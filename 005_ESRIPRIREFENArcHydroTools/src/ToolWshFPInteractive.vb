@@ -430,6 +430,8 @@ Public NotInheritable Class ToolWshFPInteractive
             ' buffer around FromPoint, the line runs the other way and is reversed.
             If pRelOperator.Contains(ppoint) = False Then
                 pCurve.ReverseOrientation()
+                pNewFeature.Shape = pCurve
+                pNewFeature.Store()
             End If
 
             'RELEASE EDIT SESSION
