@@ -401,7 +401,7 @@ Imports ESRI.PRIREFEN.ApFramework
                 If Not IsDBNull(sFieldValue) Then
                     pQueryFilter = New QueryFilter
                     ' Val makes the DRAINID value numeric before it is put into the where clause.
-                    pQueryFilter.WhereClause = "DRAINID = " & CStr(Val(sFieldValue)) & ""
+                    pQueryFilter.WhereClause = pInputLFP_ApFld_DRAINID.Name & " = " & CStr(Val(sFieldValue)) & ""
                     lfpCursor = pFCLFP.Search(pQueryFilter, False)
                     feature = lfpCursor.NextFeature
                     ' Only the first longest flow path found for this DRAINID is used.
@@ -412,7 +412,7 @@ Imports ESRI.PRIREFEN.ApFramework
                     pQueryFilter = New QueryFilter
                     ' This second deletion catches old points with this DRAINID that lie outside
                     ' the subbasin polygon, which the spatial pass above would miss.
-                    pQueryFilter.WhereClause = "DRAINID = " & CStr(Val(sFieldValue)) & ""
+                    pQueryFilter.WhereClause = pOutputPFB_ApFld_DRAINID.Name & " = " & CStr(Val(sFieldValue)) & ""
                     pfbCursor = pFCPFB.Search(pQueryFilter, False)
                     oldPoint = pfbCursor.NextFeature()
                     Do Until oldPoint Is Nothing
