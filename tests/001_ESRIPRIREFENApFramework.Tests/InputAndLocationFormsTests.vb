@@ -22,8 +22,7 @@ Public Class InputAndLocationFormsTests
 
     <Fact>
     Public Sub LocationForm_OKWithABlankVectorLocation_IsRefused()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "apfwloc_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
+        Dim dir As String = ApFrameworkTests.NewFolder()
         AppRef.Reset()
         Dim app As New AppRef
         AppRef.SetDocumentPath(IO.Path.Combine(dir, "flood.mxd"))

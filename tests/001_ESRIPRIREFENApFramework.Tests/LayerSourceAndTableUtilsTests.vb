@@ -8,9 +8,7 @@ Imports ESRI.PRIREFEN.ApFramework
 ' renamed shapefile layer, and the field widths of a table built from "name,type,width,precision" entries.
 Public Class LayerSourceAndTableUtilsTests
     Private Shared Function NewWorkspace() As IFeatureWorkspace
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aputils001_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(ApFrameworkTests.NewFolder(), 0), IFeatureWorkspace)
     End Function
 
     ' A line shapefile in ws, put into a feature layer of the given name.

@@ -1,5 +1,4 @@
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -16,9 +15,8 @@ Public Class AdjointCatchmentFlowSplitTests
     ' into line 14, which is not among the drainage lines: that row keeps its next line rather than losing it.
     <Fact>
     Public Sub AFlowSplitWhoseNextLineIsNotADrainageLine_KeepsIt()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "adjfs002_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim lines As IFeatureClass = TestData.Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "GRIDID:I HYDROID:I NEXTDOWNID:I DRAINID:I",
             {New Object() {New Double() {5, 10, 15, 20}, 1, 11, 13}, New Object() {New Double() {25, 10, 15, 20}, 2, 12, 13}, New Object() {New Double() {15, 20, 15, 30}, 3, 13, -1}})
         Dim catchments As IFeatureClass = TestData.Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "GRIDID:I HYDROID:I NEXTDOWNID:I",

@@ -1,4 +1,3 @@
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApHydro
@@ -8,15 +7,9 @@ Public Class ApConfigDataEditTests
     ' ApHydroTests starts the application and loads the configuration that ApConfig's messages need.
     Private Shared ReadOnly Started As New ApHydroTests
 
-    Private Shared Function NewWorkspace() As IFeatureWorkspace
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "apcde_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-    End Function
-
     <Fact>
     Public Sub SetFromToNode_JoinsReachesThatMeet_WhenOneReachHasNoLength()
-        Dim fc As IFeatureClass = TestData.Shapefile(NewWorkspace(), "Reach", esriGeometryType.esriGeometryPolyline, "FROM_NODE:I TO_NODE:I",
+        Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "Reach", esriGeometryType.esriGeometryPolyline, "FROM_NODE:I TO_NODE:I",
             {New Object() {New Double() {0, 0, 10, 0}}, New Object() {New Double() {10, 0, 20, 0}}, New Object() {New Double() {30, 0, 30, 0}}})
         Assert.Equal(0L, ApConfig.SetFromToNode(fc))
         Dim cur As IFeatureCursor = fc.Search(Nothing, False)
@@ -29,7 +22,7 @@ Public Class ApConfigDataEditTests
 
     <Fact>
     Public Sub GetClosestFeature_GivesTheDistanceOfTheFeatureItReturns()
-        Dim fc As IFeatureClass = TestData.Shapefile(NewWorkspace(), "River", esriGeometryType.esriGeometryPolyline, "HYDROID:I",
+        Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "River", esriGeometryType.esriGeometryPolyline, "HYDROID:I",
             {New Object() {New Double() {0, 1, 10, 1}, 1}, New Object() {New Double() {0, 3, 10, 3}, 3}})
         Dim dAway As Double = -1
         Dim nearest As IFeature = ApConfig.GetClosestFeature(New PointClass With {.X = 5, .Y = 0}, fc, 10, dAway)
@@ -39,7 +32,7 @@ Public Class ApConfigDataEditTests
 
     <Fact>
     Public Sub GetFCFullPath_NamesTheClassByItsDatasetName_NotItsAlias()
-        Dim fc As IFeatureClass = TestData.Shapefile(NewWorkspace(), "Streams", esriGeometryType.esriGeometryPolyline, "HYDROID:I", {})
+        Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "Streams", esriGeometryType.esriGeometryPolyline, "HYDROID:I", {})
         CType(fc, IClassSchemaEdit).AlterAliasName("River lines")
         Dim wks As String = ""
         Dim full As String = ApConfig.GetFCFullPath(fc, wks)
@@ -48,7 +41,7 @@ Public Class ApConfigDataEditTests
 
     <Fact>
     Public Sub CopyTable2FC_CopiesAColumnWhoseNameDiffersOnlyInCase()
-        Dim ws As IFeatureWorkspace = NewWorkspace()
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
         Dim fc As IFeatureClass = TestData.Shapefile(ws, "Station", esriGeometryType.esriGeometryPoint, "HYDROID:I", {})
         TestData.Layer(ws, "StationPts", Nothing, {"HydroID", "X", "Y"}, {42, 5.0, 7.0})
         Dim tbl As ITable = ws.OpenTable("StationPts")

@@ -12,7 +12,7 @@ Public Class AttributeFailureReportTests
     <Fact>
     Public Sub DrainageAreaCentroid_WhoseHydroIDAssignmentFails_ReturnsTheError()
         Dim dir As String = Nothing
-        Dim ws As IFeatureWorkspace = NextDownAndInfiltrationTests.NewWorkspace(dir)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim layers As New ApLayers
         PointStructureLinkTests.AddLayer(layers, "DrainageArea", dir, TestData.Shapefile(ws, "DrainageArea", esriGeometryType.esriGeometryPolygon,
             "HYDROID:I", {New Object() {TestData.Square(0, 0), 7}}), "HYDROID")
@@ -38,7 +38,7 @@ Public Class AttributeFailureReportTests
     <Fact>
     Public Sub ConsolidateAttributes_WithoutARelationshipToTheSource_ReturnsTheError()
         Dim dir As String = Nothing
-        Dim ws As IFeatureWorkspace = NextDownAndInfiltrationTests.NewWorkspace(dir)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim source As IFeatureClass = TestData.Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:I VAL:D",
             {New Object() {New Double() {1, 1, 9, 9}, 201, 1.5}})
         Dim target As IFeatureClass = TestData.Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I SUMVAL:D",

@@ -1,5 +1,4 @@
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
@@ -21,14 +20,13 @@ Public Class BurnStreamSlopeEditPointTests
 
     <Fact>
     Public Sub CellsOfOtherColumnsAndRows_KeepTheirOwnInterpolatedElevation()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "bss002_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim row As String = String.Join(" ", Enumerable.Repeat("200", 20))
         IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 20" & vbLf & "nrows 20" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & String.Join(vbLf, Enumerable.Repeat(row, 20)) & vbLf)
         Dim dem As IRasterLayer = New RasterLayerClass
         dem.CreateFromFilePath(IO.Path.Combine(dir, "Dem.asc"))
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         ' Streams falling 3 over 4 units: the low one in row 12 from x 0, the high one in row 2 from x 10.
         Dim streams As IFeatureClass = TestData.Shapefile(ws, "Stream", esriGeometryType.esriGeometryPolyline, "FROMELEV:D TOELEV:D",
                                                           {New Object() {New Double() {0, 7.5, 4, 7.5}, 50.0, 47.0},

@@ -1,5 +1,4 @@
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApHydro
@@ -9,9 +8,8 @@ Public Class CircleConstructionTests
 
     <Fact>
     Public Sub ConstructCirclesDXDY_CountsTheCentresItStores()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aphcirc_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim patch As IFeatureClass = TestData.Shapefile(ws, "Patch", esriGeometryType.esriGeometryPolygon, "HYDROID:I",
                                                         {New Object() {New Double() {0, 0, 0, 100, 100, 100, 100, 0, 0, 0}}})
         Dim layer As IFeatureLayer = New FeatureLayerClass With {.FeatureClass = patch, .Name = "Patch"}

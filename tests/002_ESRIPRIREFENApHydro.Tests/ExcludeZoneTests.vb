@@ -1,4 +1,3 @@
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApHydro
@@ -8,9 +7,7 @@ Public Class ExcludeZoneTests
 
     <Fact>
     Public Sub CheckExcludeZone_ZoneWithoutCodeBesideBlockingZone_BlocksAndKeepsBothReasons()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "exclude_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
         Dim fc As IFeatureClass = TestData.Shapefile(ws, "Exclude", esriGeometryType.esriGeometryPolygon, "REASON CODE:I",
                        {New Object() {TestData.Square(0, 0), "Lake", Nothing}, New Object() {TestData.Square(0, 0), "Dam", 1}})
         Dim pt As IPoint = New PointClass

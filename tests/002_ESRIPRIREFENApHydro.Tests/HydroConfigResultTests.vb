@@ -1,4 +1,3 @@
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApHydro
@@ -15,9 +14,7 @@ Public Class HydroConfigResultTests
 
     ' A line shapefile holding the given two-point lines; returns their OIDs.
     Private Shared Function Lines(ends As Double()(), ByRef fc As IFeatureClass) As List(Of Long)
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aphres_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
         fc = TestData.Shapefile(ws, "River", esriGeometryType.esriGeometryPolyline, "HYDROID:I", ends.Select(Function(e) New Object() {e}).ToArray())
         Dim oids As New List(Of Long)
         Dim cur As IFeatureCursor = fc.Search(Nothing, False)

@@ -1,4 +1,3 @@
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
@@ -10,9 +9,7 @@ Public Class MergeShapeTests
 
     <Fact>
     Public Sub ANextDownFieldOfAnotherName_IsTheOneTraced()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "merge002_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
         Dim areas = TestData.Shapefile(ws, "Areas", esriGeometryType.esriGeometryPolygon, "HYDROID:I DOWNID:I",
                                        {New Object() {TestData.Square(0, 0), 1, 3}, New Object() {TestData.Square(20, 0), 2, 3}, New Object() {TestData.Square(10, 20), 3, -1}})
         Dim acc = TestData.Shapefile(ws, "Acc", esriGeometryType.esriGeometryPolygon, "FEATUREID:I", {})

@@ -1,5 +1,4 @@
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
@@ -11,16 +10,10 @@ Public Class NextDownAndInfiltrationTests
     ' ApHydroTests starts the application and loads the configuration that the operations' utilities need.
     Private Shared ReadOnly Started As New ApHydroTests
 
-    Friend Shared Function NewWorkspace(ByRef dir As String) As IFeatureWorkspace
-        dir = IO.Path.Combine(IO.Path.GetTempPath(), "nextdown_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Return CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-    End Function
-
     <Fact>
     Public Sub UpdateNextDownID_RunAgain_ReplacesTheFlowSplitRows()
         Dim dir As String = Nothing
-        Dim ws As IFeatureWorkspace = NewWorkspace(dir)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         ' Stream 1 (nodes 1 to 2) splits into streams 2 and 3, which both start at node 2.
         Dim fc As IFeatureClass = TestData.Shapefile(ws, "Stream", esriGeometryType.esriGeometryPolyline, "HYDROID:D FROMNODE:D TONODE:D NEXTDOWNID:D",
                        {New Object() {New Double() {0, 10, 10, 10}, 1, 1, 2, 0}, New Object() {New Double() {10, 10, 0, 20}, 2, 2, 3, 0}, New Object() {New Double() {10, 10, 20, 20}, 3, 2, 4, 0}})
@@ -65,7 +58,7 @@ Public Class NextDownAndInfiltrationTests
     <Fact>
     Public Sub GreenAmptExcessRain_EveryOtherStepInTheRainFile_TakesTheHoursItCovers()
         Dim dir As String = Nothing
-        Dim ws As IFeatureWorkspace = NewWorkspace(dir)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         TestData.Layer(ws, "Subwatershed", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NAME$"}, {TestData.Square(0, 0, 10), 181, "S1"})
         TestData.Layer(ws, "SoilLU", esriGeometryType.esriGeometryPolygon, {"HYDROID", "KEYFROM", "PCTFROM", "SOILCODE$", "LANDUSECODE$", "PCTIMP", "DCIA", "KSAT", "SOILSTORAGE", "SOILSUCTION", "POROSITY"},
                        {TestData.Square(0, 0, 10), 171, 181, 100, "A", "U", 0, 0, 0, 0, 0, 0})

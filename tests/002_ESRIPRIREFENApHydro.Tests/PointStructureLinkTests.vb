@@ -1,5 +1,4 @@
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -28,9 +27,8 @@ Public Class PointStructureLinkTests
 
     <Fact>
     Public Sub AnEdgeEndingOutsideEveryCatchment_IsLinked_AndKeepsItsFlowDirection()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "psl002_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim layers As New ApLayers
         ' The bridge junction at (10,10) on the border of catchments 101 and 102; its downstream edge runs on to
         ' (30,10), beyond both.

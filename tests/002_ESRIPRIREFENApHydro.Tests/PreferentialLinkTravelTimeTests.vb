@@ -1,5 +1,4 @@
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
@@ -13,12 +12,11 @@ Public Class PreferentialLinkTravelTimeTests
     ' over 10 m; the second ends on the cell without data, so it has no slope of its own and adds no time.
     <Fact>
     Public Sub AChannelEdgeEndingWhereTheDemHasNoData_AddsNoTime()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ttlink002_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         IO.File.WriteAllText(IO.Path.Combine(dir, "dem.asc"), "ncols 4" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf &
             "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "8 6 4 -9999" & vbLf)
         IO.File.WriteAllText(IO.Path.Combine(dir, "dem.prj"), "PROJCS[""UTM"",PROJECTION[""Transverse_Mercator""],UNIT[""Meter"",1.0]]")
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         Dim links As IFeatureClass = TestData.Shapefile(ws, "PrefLink", esriGeometryType.esriGeometryPolyline, "TT_PIPE:D TT_CHANNEL:D TT_CONC:D",
             {New Object() {New Double() {2, 5, 32, 5}, 0.0, 0.0, 0.0}})
         Dim edges As IFeatureClass = TestData.Shapefile(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HTYPE VEL:D AREA:D WP:D N:D PAVED:I",

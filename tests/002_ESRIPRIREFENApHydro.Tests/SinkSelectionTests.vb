@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.Threading
 Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
@@ -12,9 +11,8 @@ Imports ESRI.PRIREFEN.ApHydro
 Public Class SinkSelectionTests
     <Fact>
     Public Sub AFractionalDepthThreshold_UnderACommaCulture_FlagsTheDeeperPolygon()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "sks002_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim fc As IFeatureClass = TestData.Shapefile(ws, "SinkPoly", esriGeometryType.esriGeometryPolygon, "ISSINK:I FILLDEPTH:D FILLAREA:D FILLVOLUME:D DRAINAREA:D",
                                                      {New Object() {TestData.Square(0, 0), 0, 2.0, 10.0, 5.0, 50.0},
                                                       New Object() {TestData.Square(20, 0), 0, 0.2, 10.0, 5.0, 50.0}})

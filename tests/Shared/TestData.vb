@@ -58,6 +58,13 @@ Public Module TestData
         Return CType(pg, IGeometry)
     End Function
 
+    ' A shapefile workspace on a new folder of its own in the temporary folder; dir is set to that folder.
+    Public Function ShapefileWorkspace(Optional ByRef dir As String = Nothing) As IFeatureWorkspace
+        dir = IO.Path.Combine(IO.Path.GetTempPath(), "testdata_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Return CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+    End Function
+
     ' A shapefile in the workspace with the fields of the spec ("NAME:I" integer, ":D" double, else text) and its
     ' rows: the coordinates x1, y1, x2, y2, ... of the shape first (a point takes the first pair), then the values.
     Public Function Shapefile(ByVal ws As IFeatureWorkspace, ByVal name As String, ByVal kind As esriGeometryType, ByVal fieldSpec As String, ByVal rows As Object()()) As IFeatureClass
