@@ -229,8 +229,8 @@ Partial Public Class GDBHelper
 					' value is kept.
 					iLastOccurences = 0
 					iModeOccurences = 0
+					dCurrentValue = dValues(numValues - 1)
 					For k = 1 To numValues - 1
-						dCurrentValue = dValues(numValues)
 						If dValues(k - 1) = dValues(k) Then
 							If Not bLastValueLikeCurrent Then
 								' this value is like the last one; a "streak" begins
@@ -415,7 +415,7 @@ Partial Public Class GDBHelper
 			End If
 
 		Catch ex As Exception
-
+			AccumulateFieldValuesWeightedAverageFromRelationNew = -1
 		Finally
 			If Not pCursor Is Nothing Then
 				Marshal.ReleaseComObject(pCursor)
@@ -645,7 +645,11 @@ Partial Public Class GDBHelper
 			Dim connectedHash As Hashtable
 			Dim lJunctionFeatureOID As Long
 
-			nodeIndex = lineFeature.Fields.FindField(fromNodeField)
+			If upstream Then
+				nodeIndex = lineFeature.Fields.FindField(fromNodeField)
+			Else
+				nodeIndex = lineFeature.Fields.FindField(toNodeField)
+			End If
 			lineFeature.Fields.FindField(toNodeField)
 
 			' Okay, we have two better be fields or it'll never work.
@@ -669,9 +673,9 @@ Partial Public Class GDBHelper
 			Dim lObjectID As Long
 			Dim stopNow As Boolean = False
 			While stopNow = False
-				' Each round visits the current frontier and looks for lines whose to-node equals
-				' a frontier feature's from-node value, so the trace moves to lines that end where
-				' the frontier line starts.
+				' Each round visits the current frontier; upstream it looks for lines whose to-node
+				' equals a frontier feature's from-node value, so the trace moves to lines that end
+				' where the frontier line starts. Downstream the two node fields swap roles.
 				For Each lObjectID In nodeHash.Keys
 					' Get the feature for that Object.
 					lJunctionFeatureOID = lObjectID
@@ -682,9 +686,9 @@ Partial Public Class GDBHelper
 					If Not IsDBNull(nodeValue) Then
 						pQueryFilter = New QueryFilter
 
-						' With a node value of 42 the filter reads "<toNodeField> = 42"; the value
-						' is added unquoted.
-						pQueryFilter.WhereClause = toNodeField & " = " & nodeValue
+						' With a node value of 42 the filter reads "<toNodeField> = 42" upstream
+						' ("<fromNodeField> = 42" downstream); the value is added unquoted.
+						pQueryFilter.WhereClause = If(upstream, toNodeField, fromNodeField) & " = " & nodeValue
 						pFeatureCursor = lineFC.Search(pQueryFilter, False)
 						' Now we need to check to see if this relates to a feature we've already cataloged.   
 						' Handles duplicate links or duplicate records that would produce unexpected
