@@ -142,6 +142,8 @@ Partial Public Class GDBHelper
                                         End If
                                         pDownRow = pFromCursor.NextRow
                                     Loop
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFromCursor)
+                                    pFromCursor = Nothing
                                 End If
                                 pSplitRow = pRelCursor.NextRow
                             Loop
@@ -218,6 +220,7 @@ Partial Public Class GDBHelper
             FindFlowElementsById = Err.Number
 
         Catch ex As Exception
+            FindFlowElementsById = Err.Number
         Finally
             If Not pRelCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pRelCursor)
@@ -275,6 +278,7 @@ Err:
 
             SetRelatedFeaturesValueNew = Err.Number
         Catch ex As Exception
+            SetRelatedFeaturesValueNew = Err.Number
         End Try
     End Function
 
@@ -361,6 +365,7 @@ Err:
 
 
         Catch ex As Exception
+            AccumulateFieldValuesFromRelationNew = Err.Number
         Finally
             If Not ftrCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(ftrCursor)
@@ -592,12 +597,13 @@ Err:
                     ' field.
                     pQFilter.WhereClause = strAHIDFld & " = " & _
                                          pTempFeat.Value(lngNDIDFld)
+                    If Not pFeatCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
                     pFeatCursor = pAreaLayer.Search(pQFilter, False)
                     pNextFeat = pFeatCursor.NextFeature
                     If Not pNextFeat Is Nothing Then
-                        ' An area whose next-down ID returns the same object as the current area
+                        ' An area whose next-down ID returns the same area as the current area
                         ' ends the chain with -1.
-                        If pNextFeat Is pTempFeat Then
+                        If pNextFeat.OID = pTempFeat.OID AndAlso pNextFeat.Class Is pTempFeat.Class Then
                             Exit Do
                         Else
                             ' Outlet IDs of 0 and -1 count as no outlet, so the walk moves on to
@@ -689,7 +695,7 @@ Err:
             End If
 
             pQFilter = New QueryFilter
-            pQFilter.SubFields = strPtID
+            pQFilter.SubFields = strPtID & "," & pDrainPtLayer.FeatureClass.ShapeFieldName
             ' The HydroID value is written unquoted, so strPtID must be a numeric field.
             pQFilter.WhereClause = strPtID & " = " & (pAFeature.Value(lAreaHydroIDField))
             pDrainFeatCursor = pDrainPtLayer.FeatureClass.Search(pQFilter, False)
