@@ -116,6 +116,10 @@ Partial Public Class GDBHelper
                 Else
                     strJ = strJ & vbCrLf & str
                 End If
+                If pFCursor IsNot Nothing Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
+                End If
                 OutletByIntersect = -1
                 Exit Function
             End If
@@ -385,6 +389,7 @@ NextJunc:
                                 Err.Raise(Err.Number, , Err.Description)
                             End If
 
+                            pnt = New Point
                             bArea.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pJFeature.ShapeCopy, False, pnt, dComparison, distFromBoundary, bResult)
                             If distFromBoundary < minDistFromBoundary Then
                                 gaugeinfo.OIDValue = pJFeature.OID
