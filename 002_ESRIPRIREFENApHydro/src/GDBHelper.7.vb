@@ -49,7 +49,7 @@ Partial Public Class GDBHelper
         ApConfigBasic.HashtableAddValue(htparams, "RETURNCODE", EnumReturns.LayerNotFound, False)
         ApConfigBasic.HashtableAddValue(htparams, "RETURNMSG", "WatershedPoint layer not found.", False)
         Call ApConfig.Write2Log("ComputeLatLon: Watershed Point layer not found.", False, -1, True, "", Nothing)
-        ' Finally still runs, so the layer is released on this path too.
+        ' Finally still runs on this path too.
         Exit Try
       End If
 
@@ -65,8 +65,8 @@ Partial Public Class GDBHelper
 
     Finally
       If pPntFeat IsNot Nothing Then ReleaseComObject(pPntFeat) : pPntFeat = Nothing
-      If pPointFC IsNot Nothing Then ReleaseComObject(pPointFC) : pPointFC = Nothing
-      If pFeatLayerpoint IsNot Nothing Then ReleaseComObject(pFeatLayerpoint) : pFeatLayerpoint = Nothing
+      If pPointFC IsNot Nothing Then pPointFC = Nothing
+      If pFeatLayerpoint IsNot Nothing Then pFeatLayerpoint = Nothing
 
     End Try
     Return htparams
