@@ -592,6 +592,19 @@ Partial Public Class GDBHelper
         Catch ex As Exception
             exMessage = ex.ToString
             Return False
+        Finally
+            ' Delete the views made above, so later calls can make them again.
+            If gp IsNot Nothing AndAlso catchmentapLayer IsNot Nothing Then
+                For Each viewName As String In New String() {"bndNodeAllCat_view", "bndNodeAllCat_spj_view", "bndNodeAllIntCat_View", "bndNodeAll_View", catchmentapLayer.Name & "_Layer"}
+                    Try
+                        pParams = New ESRI.ArcGIS.esriSystem.VarArray
+                        pParams.Add(viewName)
+                        gp.Execute("Delete_management", pParams, Nothing)
+                    Catch ex As Exception
+
+                    End Try
+                Next
+            End If
         End Try
 
     End Function
