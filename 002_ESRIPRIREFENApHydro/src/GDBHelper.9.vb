@@ -39,6 +39,7 @@ Partial Public Class GDBHelper
         Dim segmentCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor
         Dim idx As Integer
         Dim lCount As Double
+        Dim bStalled As Boolean = False
         ' The same 0.05 ft search distance is used for both spatial joins, so ends closer than
         ' this count as touching.
         Dim XTolerance As Double = 0.05
@@ -207,11 +208,11 @@ Partial Public Class GDBHelper
                                     End If
                                 End If
                                 ' Returns True even though some ends stay open; the only signal is
-                                ' the warning. Finally still restores the geoprocessor
-                                ' environments, but the per-level layer deletions after the loop
-                                ' are not reached.
+                                ' the warning. Leaving the loop lets the per-level layer deletions
+                                ' after it run as well.
                                 ExtendGroupLinkToGroupJunctions = True
-                                Exit Function
+                                bStalled = True
+                                Exit Do
                             Else
                                 lCount = maxLength
                                 If (messages IsNot Nothing) Then
@@ -410,7 +411,7 @@ Partial Public Class GDBHelper
                     vArgs.Add(tempDBPath & groupLinkApLayer.Name & "_notconn" & iLevel)
                     vArgs.Add(tempDBPath & groupLinkApLayer.Name & "_diss" & iLevel)
                     vArgs.Add("HydroID")
-                    vArgs.Add("FNID MAX;TNID MAX;FEATUREID1 MAX;FEATUREID2 MAX;ISFLIPPED MAX;CatchmentID1 MAX;CatchmentID2 MAX")
+                    vArgs.Add("DRAINID MAX;FNID MAX;TNID MAX;FEATUREID1 MAX;FEATUREID2 MAX;ISFLIPPED MAX;CatchmentID1 MAX;CatchmentID2 MAX")
                     vArgs.Add("SINGLE_PART")
                     gp.Execute("Dissolve_management", vArgs, Nothing)
 
@@ -699,9 +700,9 @@ Partial Public Class GDBHelper
             End Try
 
 
-            ' Removes the layers made on each completed level. Delete failures are ignored, since
-            ' a layer may not exist for a level that stopped early.
-            For ApFramework.ApConfigWork.j = 0 To iLevel - 1
+            ' Removes the layers made on each level, including the last. Delete failures are
+            ' ignored, since a layer may not exist for a level that stopped early.
+            For ApFramework.ApConfigWork.j = 0 To iLevel
                 Try
                     vArgs = New VarArray
                     vArgs.Add(groupLinkApLayer.Name & "_spjview" & ApFramework.ApConfigWork.j)
@@ -753,7 +754,7 @@ Partial Public Class GDBHelper
             Next
 
 
-            If messages IsNot Nothing Then
+            If messages IsNot Nothing AndAlso Not bStalled Then
                 messages.AddMessage(connType & " connections successfully completed.")
             End If
 
