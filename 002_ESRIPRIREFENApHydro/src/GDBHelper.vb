@@ -23,10 +23,10 @@ Partial Public Class GDBHelper
         ' Copies every feature of fromFeatureClass into toFeatureClass, carrying only the geometry
         ' and the GRIDCODE value. Returns False with message and stack trace on the first failure;
         ' features stored before it stay in the target.
+        Dim pFeatCur As IFeatureCursor = Nothing
         Try
             Dim pTopoDS As IGeoDataset
             Dim sSpRef As ISpatialReference
-            Dim pFeatCur As IFeatureCursor
             Dim pFeature As IFeature
             Dim pNewFeature As IFeature
             Dim oGeometry As IGeometry
@@ -75,6 +75,11 @@ Partial Public Class GDBHelper
         Catch ex As Exception
             exceptionMessage = ex.Message & "," & ex.StackTrace
             Return False
+        Finally
+            If Not pFeatCur Is Nothing Then
+                Marshal.ReleaseComObject(pFeatCur)
+                pFeatCur = Nothing
+            End If
         End Try
     End Function
 
@@ -146,6 +151,10 @@ Partial Public Class GDBHelper
                 If Not trackCancel Is Nothing Then
                     If Not trackCancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGeoUtil.CleanupEditSession(True)
+                        If Not pStepProg Is Nothing Then
+                            pStepProg.Hide()
+                        End If
                         Return False
                     End If
                 End If
@@ -186,11 +195,12 @@ Partial Public Class GDBHelper
                         ' 3D target.
                         DirectCast(pNewGeometry, IZAware).ZAware = True
                         fBuffer.Shape = pNewGeometry
-                        ' Any message this writes to exMessage is cleared at the end once the loop
-                        ' completes.
-                        CopyFieldValues(pFeature, fBuffer, exMessage)
+                        ' A copy failure ends the run with its message.
+                        If Not CopyFieldValues(pFeature, fBuffer, exMessage) Then
+                            Throw New Exception(exMessage)
+                        End If
 
-                        If iMaxElevFieldIndex > -1 Or iMinElevFieldIndex > 1 Then
+                        If iMaxElevFieldIndex > -1 Or iMinElevFieldIndex > -1 Then
                             'retrieve the min/max elevation from the 3d line and copy them to the user specified fields
                             Dim dMinElev As Double
                             Dim dMaxElev As Double
@@ -306,8 +316,10 @@ Partial Public Class GDBHelper
                 End While
 
             Next
+            Return True
         Catch ex As Exception
-
+            exMessage = ex.Message & "," & ex.StackTrace
+            Return False
         End Try
     End Function
 
@@ -369,6 +381,7 @@ Partial Public Class GDBHelper
                 If Not trackCancel Is Nothing Then
                     If Not trackCancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGeoUtil.CleanupEditSession(True)
                         Return exMessage
                     End If
                 End If
@@ -385,6 +398,7 @@ Partial Public Class GDBHelper
                     pNewGeometry = InterpolateZFromSource(pSourceFeature.ShapeCopy, pFlowline.ShapeCopy, exMessage)
                     'if function returned an error message, then exit function
                     If Not exMessage = "" Then
+                        pGeoUtil.CleanupEditSession(True)
                         Return exMessage
                     End If
 
@@ -465,7 +479,7 @@ Partial Public Class GDBHelper
                 'for non-geodatabase feature class, the field name maybe like SDO_GEOMETRY.NUM
                 If lToFieldIdx = -1 AndAlso pField.Name.Contains(".") Then
                     Dim splitName() As String = pField.Name.Split("."c)
-                    lToFieldIdx = pToFields.FindField(splitName(1))
+                    lToFieldIdx = pToFields.FindField(splitName(splitName.Length - 1))
                 End If
 
                 If Not lToFieldIdx = -1 Then
