@@ -8,11 +8,13 @@ Imports ESRI.PRIREFEN.ApFramework
 Partial Public Class GDBHelper
     Public Shared Function SelectFeaturesByLocationGP(ByVal inputName As String, ByVal selectLayerName As String, ByVal overlapType As String, ByRef exMessage As String) As Boolean
         Try
+            Dim gpSelfByLoc As Geoprocessing.GeoProcessorClass = Nothing
+            Dim andToOutput As Boolean
             Try
-                Dim gpSelfByLoc As New Geoprocessing.GeoProcessorClass
+                gpSelfByLoc = New Geoprocessing.GeoProcessorClass
                 ' The current AddOutputsToMap setting is saved so that the selection run does
                 ' not add output to the map. It is put back after Execute.
-                Dim andToOutput As Boolean = gpSelfByLoc.AddOutputsToMap
+                andToOutput = gpSelfByLoc.AddOutputsToMap
                 gpSelfByLoc.AddOutputsToMap = False
                 Dim v As IVariantArray
                 v = New ESRI.ArcGIS.esriSystem.VarArrayClass
@@ -27,6 +29,7 @@ Partial Public Class GDBHelper
                 Return True
             Catch ex As Exception
                 exMessage = ex.ToString()
+                If gpSelfByLoc IsNot Nothing Then gpSelfByLoc.AddOutputsToMap = andToOutput
                 Return False
             End Try
         Catch ex As Exception
@@ -410,7 +413,7 @@ Partial Public Class GDBHelper
                 table.AddIndex(index)
             End If
         Catch ex As System.Exception
-
+            exMessage = "AddFieldIndexOrig : " & ex.ToString
         End Try
     End Function
 
