@@ -941,8 +941,8 @@ ByRef exMessage As String) As Boolean
     'Traces downstream from the given junction EID.
 
     Public Shared Function DSEIDsByDSTrace(ByVal lJunctionEID As Long, ByVal pGeoNet As IGeometricNetwork, _
-                                                    Optional ByVal pResultEdges As IEnumNetEID = Nothing, _
-                                                     Optional ByVal pResultJunctions As IEnumNetEID = Nothing) As Boolean
+                                                    Optional ByRef pResultEdges As IEnumNetEID = Nothing, _
+                                                     Optional ByRef pResultJunctions As IEnumNetEID = Nothing) As Boolean
 
         Dim pJunctionFlag As IJunctionFlag
         Dim pJunctionFlags(0) As IJunctionFlag
@@ -1260,8 +1260,8 @@ ByRef exMessage As String) As Boolean
                         If lSiD <> lJEID Then
                             If EIDsByPath(lJEID, lSiD, pGN, pPathEdges, Nothing, dSegmentCost) Then
                                 If UseLengthField Then
-                                    If pEnumNetEID.Count > 0 Then
-                                        dTempLen = SumAttribsFromEIDs(pEnumNetEID, esriElementType.esriETEdge, pGN, FieldIndices, ApHydroConfig.ApSummarizeOperation.ApSum, True, bError)
+                                    If pPathEdges.Count > 0 Then
+                                        dTempLen = SumAttribsFromEIDs(pPathEdges, esriElementType.esriETEdge, pGN, FieldIndices, ApHydroConfig.ApSummarizeOperation.ApSum, True, bError)
                                     Else
                                         dTempLen = 0.0# 'no lengths downstream
                                     End If
@@ -1307,6 +1307,7 @@ ByRef exMessage As String) As Boolean
             End Select
             Return dTempLen
         Catch ex As Exception
+            bError = True
         Finally
             pEnumNetEID = Nothing
             pEnumJunct = Nothing
@@ -1468,7 +1469,7 @@ Skip1:
 #End Region
 
 
-    Public Shared Sub GetSinks(ByVal lJunctionEID As Long, ByVal theGeometricNetwork As IGeometricNetwork, ByVal enforceAncillaryRole As Boolean, ByVal SinkCollection As Collection)
+    Public Shared Sub GetSinks(ByVal lJunctionEID As Long, ByVal theGeometricNetwork As IGeometricNetwork, ByVal enforceAncillaryRole As Boolean, ByRef SinkCollection As Collection)
         Dim pFlag As IJunctionFlag
         Dim lSEID, lngUserClassID, lngUserId, lngUserSubId As Long
         Dim pNetwork As INetwork
@@ -1549,7 +1550,7 @@ Skip1:
 
     End Sub
     Public Shared Function EIDsByPath(ByVal lJunctionEID1 As Long, ByVal lJunctionEID2 As Long, ByVal pGeoNet As IGeometricNetwork, _
-                                                Optional ByVal pResultEdges As IEnumNetEID = Nothing, _
+                                                Optional ByRef pResultEdges As IEnumNetEID = Nothing, _
                                                            Optional ByVal pResultJunctions As IEnumNetEID = Nothing, _
                                                            Optional ByRef dSegmentCost As Double = 0.0#) As Boolean
 
@@ -1966,6 +1967,10 @@ Skip1:
                     If sGeometryField = "" Then GoTo NextOutLine 'Fc has no geometry field
 
                     pSpFilt.GeometryField = sGeometryField
+                    If Not pEFCurs Is Nothing Then
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pEFCurs)
+                        pEFCurs = Nothing
+                    End If
                     pEFCurs = pFCl.Search(pSpFilt, False)
                     pClickFeat = pEFCurs.NextFeature
 
