@@ -275,7 +275,9 @@ Public Class RasterHelper
     Try
       ' GetTempFileName creates an empty .tmp file and only its base name is used, which gives a
       ' name unique within the temp folder.
-      Dim shapename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+      Dim tempFileName As String = System.IO.Path.GetTempFileName
+      Dim shapename As String = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
+      System.IO.File.Delete(tempFileName)
       Dim shape As IFeatureClass = GDBHelper.CreateShapefile(path, shapename, geometry, exMessage)
       ' Any text in exMessage counts as failure here, so exMessage must be empty on entry.
       If exMessage <> "" Then Return Nothing
@@ -307,7 +309,9 @@ Public Class RasterHelper
 
       Dim pConversionOp As IConversionOp
       pConversionOp = New RasterConversionOp
-      shapename = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+      tempFileName = System.IO.Path.GetTempFileName
+      shapename = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
+      System.IO.File.Delete(tempFileName)
       ' The conversion uses whatever default environment is in force; this function sets none.
       Dim dataset2 As IRasterDataset = pConversionOp.ToRasterDataset(DirectCast(descriptor, IGeoDataset), "GRID", gridws, shapename)
       Dim activeLayerGeoDEMGrid As IRaster = dataset2.CreateDefaultRaster()
@@ -358,7 +362,8 @@ Public Class RasterHelper
       exMessage = ex.Message
       Return Nothing
     Finally
-      ' Pops the environment pushed above so later operators see the previous default again.
+      ' Pops the environment, pushed twice above, so later operators see the previous default again.
+      pRasterEnv.RestoreToPreviousDefaultEnvironment()
       pRasterEnv.RestoreToPreviousDefaultEnvironment()
     End Try
   End Function
@@ -647,8 +652,8 @@ Public Class RasterHelper
     Dim snapX As Double
     Dim snapY As Double
 
-    i = (pPoint.X - xMin) / cellX
-    j = (pPoint.Y - yMin) / cellY
+    i = CInt(Fix((pPoint.X - xMin) / cellX))
+    j = CInt(Fix((pPoint.Y - yMin) / cellY))
     ' A cell centre is the origin plus (index + 0.5) cells, e.g. xMin 0, cellX 10 and index 2 give
     ' X 25.
     snapX = xMin + (i + 0.5) * cellX
@@ -859,7 +864,7 @@ L0:
           Dim checkPoint1 As IPoint = candidateSnapPoints.Point(i)
           ' Squared distance is enough to pick the smallest and avoids a square root.
           distanceToCurve = (curvePoint.X - checkPoint1.X) * (curvePoint.X - checkPoint1.X) + (curvePoint.Y - checkPoint1.Y) * (curvePoint.Y - checkPoint1.Y)
-          If (minDistanceToCurve = 0.0) Then
+          If (i = 0) Then
             minDistanceToCurve = distanceToCurve
             snapPoint = checkPoint1
           ElseIf (distanceToCurve < minDistanceToCurve) Then
@@ -1406,7 +1411,7 @@ L0:
 
       Dim i As Long = 0
       Dim pIdentify As IIdentify = geoDEMCutLayer
-      relOp = areaGeom
+      relOp = CType(CType(areaGeom, IClone).Clone, IRelationalOperator)
       While (i <> surroundPoints.PointCount)
         Dim cellPoint As IPoint = surroundPoints.Point(i)
         If (Not relOp.Disjoint(cellPoint)) Then
@@ -1452,8 +1457,8 @@ L0:
         Dim xMin As Double = pExtent.XMin
         Dim yMin As Double = pExtent.YMin
 
-        lowestPointCellI = (lowestPoint.X - xMin) / cellSizeX
-        lowestPointCellJ = (lowestPoint.Y - yMin) / cellSizeY
+        lowestPointCellI = CInt(Fix((lowestPoint.X - xMin) / cellSizeX))
+        lowestPointCellJ = CInt(Fix((lowestPoint.Y - yMin) / cellSizeY))
 
         Dim lowestPointSnapX As Double = xMin + (lowestPointCellI + 0.5) * cellSizeX
         Dim lowestPointSnapY As Double = yMin + (lowestPointCellJ + 0.5) * cellSizeY
