@@ -76,7 +76,7 @@ Module modDSS
 
         DataTypeDescription = "Undefined"
 
-        If IsNothing(lDType) Then
+        If lDType = 0 Then
             Select Case CDTYPE
                 Case "UND" : DataTypeDescription = "Undefined"
                 Case "RTS" : DataTypeDescription = "Regular-Interval Time Series Data"
@@ -149,6 +149,7 @@ ErrorHandler:
         If Mode = "Open" Then
             Err.Description = "File Not Found"
         ElseIf Mode = "File" Then
+            FileClose(F)
             Err.Description = "Bad Catalog File"
         End If
         Err.Raise(Err.Number, , Err.Description)
@@ -363,7 +364,7 @@ ErrorHandler:
             Case "1WEEK" : DaysToAdd = (lNumIntervals * 1 * 7)
             Case "1MONTH"
                 AmountToAdd = lNumIntervals \ 12
-                FirstDay = Day(dtModifyable) + 1
+                FirstDay = Day(dtModifyable)
 
                 i = Year(dtModifyable)
                 M = VB.Month(dtModifyable)
@@ -378,6 +379,8 @@ ErrorHandler:
                     M = M + lNumIntervals Mod 12
                 End If
                 i = i + AmountToAdd
+                ' A day past the end of the new month, e.g. the 31st into April, becomes its last day.
+                If FirstDay > DateTime.DaysInMonth(i, M) Then FirstDay = DateTime.DaysInMonth(i, M)
 
                 DateTimetoDSS(CStr(M) & "/" & CStr(FirstDay) & "/" & CStr(i), sDate)
                 Exit Sub
@@ -606,6 +609,7 @@ KeyError:
     Public Sub MSDateTime2TrackDateTime(ByRef sDateTime As String, Optional ByRef sTrackDate As String = "", Optional ByRef sTrackTime As String = "")
         'Converts Date Time Strings to track date and time
         Dim MMMM, MM, dd, YYYY, HH, NN, SS As String
+        Dim dtDay As Date = CDate(sDateTime)
         HH = VB.Hour(CDate(sDateTime))
         If VB.Len(HH) < 2 Then HH = "0" & HH
         NN = VB.Minute(CDate(sDateTime))
@@ -614,16 +618,17 @@ KeyError:
         If VB.Len(SS) < 2 Then SS = "0" & SS
 
         sTrackTime = HH & ":" & NN & ":" & SS
-        ' Midnight is written as 24:00:00 while the date stays that of the input.
+        ' Midnight is written as 24:00:00 of the previous day.
         If sTrackTime = "00:00:00" Then
             sTrackTime = "24:00:00"
+            dtDay = dtDay.AddDays(-1)
         End If
 
-        dd = VB.Day(CDate(sDateTime))
+        dd = VB.Day(dtDay)
         If VB.Len(dd) < 2 Then dd = "0" & dd
         ' The full month name is upper-cased, e.g. "05 MARCH 2021".
-        MMMM = UCase(VB.Format(CDate(sDateTime), "MMMM"))
-        YYYY = VB.Year(CDate(sDateTime))
+        MMMM = UCase(VB.Format(dtDay, "MMMM"))
+        YYYY = VB.Year(dtDay)
 
         sTrackDate = dd & " " & MMMM & " " & YYYY
     End Sub
