@@ -131,10 +131,10 @@ Public Class ApConfigProfilorAH
                     pApLayer.ForInput = True
                     pApLayer.AllowNull = True
                 Next
-                lResult = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName(ConfigFileName), sMsg, sTitle, sHelpFileName, sHelpTopic, _
+                lResult = ApConfig.FindApLayers(cApLayers, ConfigNodeName, sMsg, sTitle, sHelpFileName, sHelpTopic, _
                     iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oApForm, 1)
             Else
-                MsgBox("In valid ApLayers definition node:" & vbCrLf & cApLayers.ToXMLString())
+                MsgBox("In valid ApLayers definition node:" & vbCrLf & pApLayersNode.OuterXml)
             End If
         End If
         Return lResult
@@ -303,6 +303,10 @@ Public Class ApConfigProfilorAH
                 If i = 0 Then
                     pFirstPoint = pPntCol2D.Point(0)
                 End If
+                If lStepI = -1 Then
+                    pPolyline2D = CType(CType(pPolyline2D, IClone).Clone(), IPolyline)
+                    pPolyline2D.ReverseOrientation()
+                End If
                 htCurves.Add(i, pPolyline2D)
 
             Next
@@ -316,7 +320,7 @@ Public Class ApConfigProfilorAH
                 pPntCol.AddPointCollection(pPntColTmp)
             Next
 
-            RasterGetZValues(pRaster, pPntCol, pPolyline3D2, "", nBlockSize, nBlockSize, zScale, True, 100)
+            RasterGetZValues(pRaster, pPntCol, pPolyline3D2, "", nBlockSize, nBlockSize, zScale, bInsertPoints, MaxInsertPoints)
 
             htPolyline3D.Add(0, pPolyline3D2)
 
@@ -544,10 +548,11 @@ Public Class ApConfigProfilorAH
                                                 End If
                                                 If is3DLine = True Then
                                                     pPntZ2 = New Point
+                                                    pCol = pPntZ2
                                                     pCol.ZAware = True
-                                                    pPntZ2.X = pPntTmp.X
-                                                    pPntZ2.Y = pPntTmp.Y
-                                                    pPntZ2.Z = pPntTmp.Z
+                                                    pPntZ2.X = pNewPnt.X
+                                                    pPntZ2.Y = pNewPnt.Y
+                                                    pPntZ2.Z = pPntTmp.Z + (pPnt1.Z - pPntTmp.Z) * j * dXY / dLength
                                                     pPolyline3D2Col.AddPoint(pPntZ2)
                                                 End If
 
@@ -700,7 +705,7 @@ Public Class ApConfigProfilorAH
             If (bFrom2To = False) Then
                 pcXYPLY.ReverseOrientation()
                 pAccumulLenPLY.ReverseOrientation()
-                Dim dLength As Double = pAccumulLenPLY.Length
+                Dim dLength As Double = dAccumulLen
                 Dim pPnt__1 As ESRI.ArcGIS.Geometry.IPoint
                 Dim tmpPnts As IPointCollection = New PolylineClass
                 Dim pPntTmp As ESRI.ArcGIS.Geometry.IPoint
@@ -856,11 +861,11 @@ Public Class ApConfigProfilorAH
                 htFeatures.Add(nRiverOrder, pNextFeature)
                 htRivers2D.Add(nRiverOrder, pNextFeature.Shape)
                 If bShowGraphics = True Then
-                    pProgMgr.pUtils.AddGraphicLine(CType(pFeature.ShapeCopy, ICurve), pProgMgr.pMap, 2, Nothing, 0, "tr")
+                    pProgMgr.pUtils.AddGraphicLine(CType(pNextFeature.ShapeCopy, ICurve), pProgMgr.pMap, 2, Nothing, 0, "tr")
                 End If
                 bResult = TracingViaNextDownID(pProgMgr, pNextFeature, htFeatures, htRivers2D, fcRiver, nRiverOrder, NextDownIDFld, KeyIDFld, bTracingDown, bShowGraphics)
                 If bResult = False Then
-                    Exit While
+                    Return False
                 End If
                 pNextFeature = pNextFeatureCursor.NextFeature
             End While
@@ -1069,7 +1074,7 @@ Public Class ApConfigProfilorAH
         Dim iFor, jFor As Integer
         Dim lStartTick As Long = System.DateTime.Now.Ticks
         Dim bRet As Boolean
-        Dim lSetPoints As List(Of String) = New List(Of String)(lPoints.Count - 1)
+        Dim lSetPoints As List(Of String) = New List(Of String)(lPoints.Count)
         Try
 
             pRasterProps = pRaster
@@ -1096,8 +1101,8 @@ Public Class ApConfigProfilorAH
                 lNRow = pPixelBlock.Height
                 pPixelBlock.Mask(255)
 
-                iFXBlock = CInt(Fix(System.Math.Abs(dXLLCorner / lNCol)))
-                iFYBlock = CInt(Fix(System.Math.Abs(dYUCorner / lNRow)))
+                iFXBlock = CInt(Fix(System.Math.Abs(dXLLCorner / BlockWidth)))
+                iFYBlock = CInt(Fix(System.Math.Abs(dYUCorner / BlockHeight)))
 
                 pArray = pPixelBlock.PixelData(i)
                 For Each pPoint In lPoints
@@ -1108,8 +1113,8 @@ Public Class ApConfigProfilorAH
                         jFor = CInt(Fix(Math.Abs((pPoint.Y - dExtYMax) / pCellSize)))
 
 
-                        iCol = iFor - iFXBlock * lNCol
-                        jRow = jFor - iFYBlock * lNRow
+                        iCol = iFor - iFXBlock * BlockWidth
+                        jRow = jFor - iFYBlock * BlockHeight
 
                         If jRow >= 0 Then
                             If jRow < lNRow Then
@@ -1481,6 +1486,7 @@ Public Class ApConfigProfilorAH
         If Not bRst Then bRst = PointInRect(XMin, YMax, xxMin, yyMin, xxMax, yyMax)
         If Not bRst Then bRst = PointInRect(XMax, YMax, xxMin, yyMin, xxMax, yyMax)
         If Not bRst Then bRst = PointInRect(XMax, YMin, xxMin, yyMin, xxMax, yyMax)
+        If Not bRst Then bRst = (xxMin <= XMax AndAlso XMin <= xxMax AndAlso yyMin <= YMax AndAlso YMin <= yyMax)
 
         Return bRst
     End Function
