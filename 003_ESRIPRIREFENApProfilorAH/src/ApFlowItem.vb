@@ -15,7 +15,7 @@ Public Class ApFlowItem
             Return "Q" & ReturnYear
         End Get
     End Property
-    Public Function tostring() As String
+    Public Overrides Function tostring() As String
         Return FlowName
     End Function
     Public ReadOnly Property QFieldName() As String
