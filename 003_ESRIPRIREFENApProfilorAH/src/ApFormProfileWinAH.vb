@@ -500,7 +500,7 @@ Public Class ApFormProfileWinAH
                 ' The colour index is the current series count, so each added profile gets another
                 ' colour. Past the list length it steps back by the list size once. Example: with
                 ' 35 colours and 37 series, index 2 gives Green.
-                If nAddSeries > m_lKnowColors.Count Then
+                If nAddSeries >= m_lKnowColors.Count Then
                     nColor = m_lKnowColors.Item(nAddSeries - m_lKnowColors.Count)
                 Else
                     nColor = m_lKnowColors.Item(nAddSeries)
@@ -660,7 +660,7 @@ Public Class ApFormProfileWinAH
                 If n >= 0 Or i >= 0 Then
                     If n >= 0 Then
                         pPoint = cPoints.Point(n)
-                        pPoint1 = m_cPointsZ.Point(i)
+                        pPoint1 = m_cPointsZ.Point(n)
                     Else
                         ' Point i+1 must exist, so a hit on the last index is not interpolated. A
                         ' segment of zero width is skipped so the fraction never divides by zero.
@@ -782,6 +782,7 @@ Public Class ApFormProfileWinAH
 
     Private Sub TChart1_KeyUp(sender As Object, e As KeyEventArgs) Handles TChart1.KeyUp
         If e.KeyValue = 16 Then
+            RemoveHandler Me.TChart1.KeyDown, AddressOf Me.TChart1_KeyDown
             AddHandler Me.TChart1.KeyDown, AddressOf Me.TChart1_KeyDown
             pApProgMgr.SetMsg("From TChart1_KeyUp: nTickcnt=" + nTickCnt.ToString())
 
@@ -803,7 +804,7 @@ Public Class ApFormProfileWinAH
         If pApProgMgr IsNot Nothing Then
 
             Try
-                ddslp = -1000
+                ddslp = -9999
                 Dim ndisX As Double = 0
                 Dim nx As Double
                 Dim pPoint2 As IPoint = Nothing
@@ -1003,7 +1004,11 @@ Public Class ApFormProfileWinAH
                                         bWriteOK = True
 
                                     Catch ex As Exception
-                                        sr.WriteLine(ex.ToString())
+                                        If sr IsNot Nothing Then
+                                            sr.WriteLine(ex.ToString())
+                                        Else
+                                            pApProgMgr.SetMsg(ex.ToString())
+                                        End If
                                         bWriteOK = False
                                     Finally
                                         If sr IsNot Nothing Then
@@ -1304,7 +1309,7 @@ Public Class ApFormProfileWinAH
         End If
         sFileName = System.IO.Path.Combine(sFolder, sFileName)
 
-        Me.CreateGraphics()
+        Me.CreateGraphics().Dispose()
 
         ' Define the bitmap size as same the size of  
         ' the control 
@@ -1317,6 +1322,7 @@ Public Class ApFormProfileWinAH
         b = ApConfigWork.pApProgMgr.pUtils.pUtilsSup
         b.getDateTimeAsString(False, 0, 0, 0, 0, 0, 0)
         myBitmap.Save(sFileName, System.Drawing.Imaging.ImageFormat.Png)
+        myBitmap.Dispose()
 
         Return sFileName
 
