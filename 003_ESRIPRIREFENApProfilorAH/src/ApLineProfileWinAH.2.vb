@@ -76,6 +76,17 @@ Partial Public Class ApLineProfileWinAH
     End Sub
 
     Public Sub OnDestroy() Implements ESRI.ArcGIS.Framework.IDockableWindowDef.OnDestroy
+        If m_mxDocument IsNot Nothing Then
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).NewDocument, DNewDocE
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).OpenDocument, DOpenDocE
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).MapsChanged, DMapsChangedE
+        End If
+        If m_map IsNot Nothing Then
+            RemoveHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
+        End If
+        If m_pageLayout IsNot Nothing Then
+            RemoveHandler DirectCast(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, DFocusMapChangedE
+        End If
     End Sub
 
     Public ReadOnly Property UserData() As Object Implements ESRI.ArcGIS.Framework.IDockableWindowDef.UserData
@@ -93,7 +104,13 @@ Partial Public Class ApLineProfileWinAH
         If m_mxDocument IsNot m_app.Document Then
             ' Handlers are added only when the document object differs, so repeated calls on
             ' the same document do not attach them twice.
+            If m_mxDocument IsNot Nothing Then
+                RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).NewDocument, DNewDocE
+                RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).OpenDocument, DOpenDocE
+                RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).MapsChanged, DMapsChangedE
+            End If
             m_mxDocument = CType(m_app.Document, MxDocument)
+            m_mxDoc = CType(m_app.Document, IMxDocument)
             ' Set up the events
             AddHandler DirectCast(m_mxDocument, IDocumentEvents_Event).NewDocument, DNewDocE
             AddHandler DirectCast(m_mxDocument, IDocumentEvents_Event).OpenDocument, DOpenDocE
@@ -101,12 +118,18 @@ Partial Public Class ApLineProfileWinAH
         End If
         'Check the map
         If m_map IsNot m_mxDoc.FocusMap Then
+            If m_map IsNot Nothing Then
+                RemoveHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
+            End If
             m_map = CType(m_mxDoc.FocusMap, Map)
             ' The same identity check guards the map and the layout handlers.
             AddHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
         End If
         'Check the layout
         If m_pageLayout IsNot m_mxDoc.PageLayout Then
+            If m_pageLayout IsNot Nothing Then
+                RemoveHandler DirectCast(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, DFocusMapChangedE
+            End If
             m_pageLayout = CType(m_mxDoc.PageLayout, PageLayout)
             AddHandler DirectCast(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, DFocusMapChangedE
         End If
@@ -119,6 +142,9 @@ Partial Public Class ApLineProfileWinAH
         Try
             'Check the map
             If m_map IsNot m_mxDoc.FocusMap Then
+                If m_map IsNot Nothing Then
+                    RemoveHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
+                End If
                 m_map = CType(m_mxDoc.FocusMap, Map)
                 AddHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
             End If
