@@ -83,6 +83,17 @@ Partial Public Class ApLineProfileWinAH
 
 
     Public Sub OnDestroy() Implements ESRI.ArcGIS.Framework.IDockableWindowDef.OnDestroy
+        If m_mxDocument IsNot Nothing Then
+            RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
+        End If
+        If m_map IsNot Nothing Then
+            RemoveHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
+        End If
+        If m_pageLayout IsNot Nothing Then
+            RemoveHandler CType(m_pageLayout, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
+        End If
     End Sub
 
     Public ReadOnly Property UserData() As Object Implements ESRI.ArcGIS.Framework.IDockableWindowDef.UserData
@@ -101,8 +112,13 @@ Partial Public Class ApLineProfileWinAH
     Private Sub OnNewOpenDoc()
         '>>>>>>>>>>>>>>>>>> Document Events <<<<<<<<<<<<<<<<<<<<<<
         If m_mxDocument IsNot m_app.Document Then
+            'DETACH
+            RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
             'ATTACH
             m_mxDocument = m_app.Document
+            m_mxDoc = m_app.Document
             ' The events interface cast is needed to reach the document's COM events.
             AddHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
             AddHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
@@ -111,12 +127,16 @@ Partial Public Class ApLineProfileWinAH
 
         '>>>>>>>>>>>>>>>>>> MapEvents <<<<<<<<<<<<<<<<<<<<<<
         If m_map IsNot m_mxDoc.FocusMap Then
+            'DETACH
+            RemoveHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             'ATTACH
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
         '>>>>>>>>>>>>>>>>>> Layout Events <<<<<<<<<<<<<<<<<<<<<<
         If m_pageLayout IsNot m_mxDoc.PageLayout Then
+            'DETACH
+            RemoveHandler CType(m_pageLayout, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
             'ATTACH
             m_pageLayout = m_mxDoc.PageLayout
             AddHandler CType(m_pageLayout, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
@@ -131,6 +151,8 @@ Partial Public Class ApLineProfileWinAH
         Try
             ' Only the focus map is rechecked; document and layout references are kept.
             If m_map IsNot m_mxDoc.FocusMap Then
+                'DETACH
+                RemoveHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
                 'ATTACH
                 m_map = m_mxDoc.FocusMap
                 AddHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
