@@ -114,7 +114,7 @@ Public NotInheritable Class ApProfileFreehand
             m_bitmap = New Bitmap(Me.GetType, sBmpResource)
             m_cursor = Cursors.Cross
 
-            m_pDockWin.Show(m_pDockWin.IsVisible)
+            If m_pDockWin IsNot Nothing Then m_pDockWin.Show(m_pDockWin.IsVisible)
 
         Catch ex As Exception
             System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
@@ -165,7 +165,7 @@ Public NotInheritable Class ApProfileFreehand
 
             m_pDockWin.Show(m_pDockWin.IsVisible)
         Catch ex As Exception
-
+            System.Diagnostics.Trace.WriteLine(Me.GetType.ToString & ", " & ex.ToString, m_caption)
         Finally
         End Try
     End Sub
@@ -262,8 +262,6 @@ Public NotInheritable Class ApProfileFreehand
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
 
-            m_helpTopic = "Polyline Profile"
-
             ' The window is floated only when hidden, so a position the user chose is kept
             ' while it stays open.
             If Not m_pDockWin.IsVisible Then
@@ -280,7 +278,7 @@ Public NotInheritable Class ApProfileFreehand
             End If
 
         Finally
-            If ApConfig.ProgDebugLevel And ApConfig.LogSeverity.Debug <> 0 Then _
+            If (ApConfig.ProgDebugLevel And ApConfig.LogSeverity.Debug) <> 0 Then _
                                           ApConfig.Write2Log(Me.GetType.ToString & " completed.", True, StartTime, True, "", Nothing)
             If Not m_mousecursor Is Nothing Then
                 m_mousecursor.SetCursor(1)
@@ -355,7 +353,7 @@ Public NotInheritable Class ApProfileFreehand
             ApConfigWork.apProgMgr.SetMsg(Me.GetType.ToString & ", " & ex.Message)
         Finally
             m_cursor = Cursors.Cross
-            m_mousecursor.SetCursor(1)
+            If Not m_mousecursor Is Nothing Then m_mousecursor.SetCursor(1)
         End Try
     End Sub
     Public Overrides Sub OnMouseMove(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
@@ -587,6 +585,7 @@ Public NotInheritable Class ApProfileFreehand
 
         Catch ex As Exception
             bLayersGatherIsOK = 2
+            MsgBox(Me.GetType.ToString & ", " & ex.Message, MsgBoxStyle.Information, m_caption)
         End Try
 
         Return bLayersGatherIsOK
