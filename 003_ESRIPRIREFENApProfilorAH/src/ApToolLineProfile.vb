@@ -155,7 +155,7 @@ Public NotInheritable Class ApToolLineProfile
             ' Showing with the window's current visibility keeps its state unchanged.
             m_pDockWin.Show(m_pDockWin.IsVisible)
         Catch ex As Exception
-
+            System.Diagnostics.Trace.WriteLine(ex.ToString, Me.GetType.ToString)
         End Try
     End Sub
 
@@ -376,7 +376,15 @@ Public NotInheritable Class ApToolLineProfile
                 If Not m_apLayers Is Nothing Then
                     apLayerList = m_apLayers
                 End If
-                lcx = VerifyLayers()
+                If Shift = 2 Then
+                    lcx = FindLayers(m_apLayers, 0)
+                    If lcx = 0 Then
+                        bELayersOk = True
+                        bAllLayersOk = True
+                    End If
+                Else
+                    lcx = VerifyLayers()
+                End If
                 ' VerifyLayers returns 0 on success and 2 on error. It returns 1 when the user
                 ' cancels, which aborts quietly through the "20000" marker.
                 If lcx = 2 Then
@@ -637,7 +645,7 @@ Public NotInheritable Class ApToolLineProfile
                                 pApFeatureLinel3D = xlineFeatureCur.NextFeature
                             Loop
                         Catch ex2 As Exception
-
+                            MsgBox(ex2.ToString)
                         Finally
                             ' The cursor is released once for each river line so that cursors do
                             ' not pile up. It is set to Nothing so the outer Finally does not
