@@ -378,7 +378,7 @@ Public NotInheritable Class ApToolLineProfileS
             End If
 
             pLineLayer = m_apLayers.GetApLayerByTagName("Line2Profile")
-            Dim pPrjRasterLayer As ApLayer = m_apLayers.GetApLayerByTagName("RawDEM")
+            Dim pPrjRasterLayer As ApLayer = m_apLayers.GetApLayerByTagName(k_ProfileDEM)
             Dim pXslFClayer As ApLayer = m_apLayers.GetApLayerByTagName(LN_XLine)
             pLineFLayer = pLineLayer.pLayer
             pf = pLineFLayer.FeatureClass
