@@ -279,9 +279,11 @@ Public Class AHAccumulateAttributes
             UpdateMessages(paramvalues, envMgr, errors)
             Return errors
         Catch ex As Exception
-            ' On failure the error is logged, and Nothing is returned instead of messages.
+            ' On failure the error is logged and returned as an error message.
             ApConfig.Write2Log(ex.ToString, False, -1L, True, "", Nothing)
-
+            Dim pErrMsgs As IGPMessages = New GPMessages
+            pErrMsgs.AddError(2, ex.Message)
+            Return pErrMsgs
         End Try
     End Function
 
@@ -488,8 +490,8 @@ Public Class AHAccumulateAttributes
 
             If pfClayer_Trace.FullDataPathFC <> pfClayer_Target.FullDataPathFC Then
                 exmessage = ""
-                relresult = CheckRelatedLayer(pFLayer__Trace.FeatureClass, pFLayer_Target.FeatureClass, exmessage)
-                If (relresult = -1) Then
+                If (CheckRelatedLayer(pFLayer__Trace.FeatureClass, pFLayer_Target.FeatureClass, exmessage) = -1) Then
+                    relresult = -1
                     If (exmessage = "") Then
                         exmessage = "No relationship was found between " & pfClayer_Trace.Name & " and " & pfClayer_Target.Name & "."
                     End If
@@ -621,9 +623,8 @@ Public Class AHAccumulateAttributes
             If m_iInitTool <> 0 Then
                 ' The first update switches the tool from the generic placeholder parameters to
                 ' ones built from the configuration. It then copies those configured defaults into
-                ' the leading empty parameter values. Copying stops at the first value that
-                ' already has text, so nothing the user entered is overwritten, and empty
-                ' parameters after it stay empty.
+                ' the empty parameter values. Values that already have text are skipped, so
+                ' nothing the user entered is overwritten.
                 m_iInitTool = 0
                 m_parameters = Me.ParameterInfo
                 If (Not m_parameters Is Nothing) Then
@@ -631,7 +632,7 @@ Public Class AHAccumulateAttributes
                         Dim pGPParameter3 As IGPParameter3 = paramvalues.Element(i)
                         Dim pResValue As IGPValue = m_gpUtilities.UnpackGPValue(pGPParameter3)
                         If (pResValue.GetAsText <> "") Then
-                            Exit For
+                            Continue For
                         End If
                         pGPParameter = m_parameters.Element(i)
                         pGPValue = m_gpUtilities.UnpackGPValue(pGPParameter)
@@ -665,7 +666,7 @@ Public Class AHAccumulateAttributes
                         Dim pFieldsEdit As IFieldsEdit = CType(pTable.Fields, IFieldsEdit)
                         Dim pFieldEdit As IFieldEdit = New Field
                         pFieldEdit.Name_2 = classlevelfieldvalue
-                        pFieldEdit.Type_2 = esriFieldType.esriFieldTypeInteger
+                        pFieldEdit.Type_2 = esriFieldType.esriFieldTypeDouble
                         pFieldsEdit.AddField(pFieldEdit)
                         pTable.Fields = pFieldsEdit
                     End If
@@ -685,8 +686,7 @@ Public Class AHAccumulateAttributes
     ''' <summary>
     ''' Returns 0 when both classes share a workspace path and a relationship class of pFCTrace has
     ''' pFCSource at either end, matched by alias name. Otherwise it returns -1. A workspace
-    ''' mismatch sets exmessage, while an exception is swallowed and returns -1 with exmessage
-    ''' unchanged.
+    ''' mismatch sets exmessage, while an exception returns -1 with its text in exmessage.
     ''' </summary>
     Private Function CheckRelatedLayer(ByRef pFCTrace As IFeatureClass, ByRef pFCSource As IFeatureClass, ByRef exmessage As String) As Integer
         'check if two layers have a relationship class
@@ -720,6 +720,7 @@ Public Class AHAccumulateAttributes
                 pRelClass = pEnumRelClass.Next
             Loop
         Catch ex As Exception
+            exmessage = ex.Message
         End Try
         Return outvalue
     End Function
