@@ -167,7 +167,7 @@ Public Class AHAccumulateLocalParameters
                 pGPValues.MemberDataType = pGPStringType
                 Dim pGPCodedValueDomain As New GPCodedValueDomain
                 Dim xnSources As XmlNode
-                Dim pApFields As ApFramework.ApFields
+                Dim pApFields As ApFramework.ApFields = New ApFramework.ApFields()
                 ' Only configured fields with a non-blank ACCUMULATE parameter become choices. The
                 ' field name serves as both code and label.
                 If Not (Me.m_configNodeName Is Nothing) Then
@@ -670,7 +670,7 @@ Public Class AHAccumulateLocalParameters
             For iParam = 0 To [paramArray].Length - 1
                 paramArray2 = [paramArray](iParam).Split(FieldSep.ToCharArray()) ' assuming min of tagname and datatype
                 iLenParamArray = paramArray2.Length
-                If iLenParamArray > 0 Then
+                If iLenParamArray > 2 Then
                     sParamname = sourcefieldprefix & paramArray2(0)
 
                     pNewApParam = Nothing
