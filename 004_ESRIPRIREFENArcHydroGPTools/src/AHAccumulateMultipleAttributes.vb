@@ -94,8 +94,8 @@ Public Class AHAccumulateMultipleAttributes
                 ' built without the configuration lookup and are cached in m_parametersInit. Once
                 ' it is 0, every call looks up the progress manager again and builds a fresh
                 ' array.
+                If (m_gpUtilities Is Nothing) Then m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
                 If (m_iInitTool = 0) Then
-                    If (m_gpUtilities Is Nothing) Then m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
 
                     m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
 
@@ -575,8 +575,8 @@ Public Class AHAccumulateMultipleAttributes
             Dim sOPType As String
             Dim sWeightField As String
             ' ToCharArray makes every character of ItemSep and FieldSep a separator. A row with
-            ' fewer than three tokens throws at ssenstmp(1) or ssenstmp(2). The Catch logs it, and
-            ' the entries parsed up to that point are returned.
+            ' fewer than three tokens throws at ssenstmp(1) or ssenstmp(2). The Catch logs it and
+            ' reports it through smgs, and the entries parsed up to that point are returned.
             sParamItems = sFields.Split(ItemSep.ToCharArray)
             For ii = 0 To sParamItems.Length - 1
                 ssenstmp = sParamItems(ii).Split(FieldSep.ToCharArray)
@@ -634,6 +634,7 @@ Public Class AHAccumulateMultipleAttributes
             Next
         Catch ex As Exception
             ApConfig.Write2Log("String2ApParams " & ex.Message, False, -1, True, "", Nothing)
+            smgs = "String2ApParams " & ex.Message
         End Try
 
         Return res
@@ -739,7 +740,7 @@ Public Class AHAccumulateMultipleAttributes
                         Dim parameter3 As IGPParameter3 = paramvalues.Element(i)
                         Dim gpValuevaluetable As IGPValue = m_gpUtilities.UnpackGPValue(parameter3)
                         If gpValuevaluetable.GetAsText() <> "" Then
-                            Exit For
+                            Continue For
                         End If
                         parameter0 = Me.m_parameters.Element(i)
 
