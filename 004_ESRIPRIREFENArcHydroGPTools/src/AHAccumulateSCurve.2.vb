@@ -278,8 +278,10 @@ Public Class AHAccumulateSCurve
             Return messages
 
         Catch ex As Exception
-            ' On any exception Validate returns Nothing instead of a message list.
-            Return Nothing
+            ' On any exception Validate returns a message list holding the exception text as an error.
+            Dim pErrMsgs As IGPMessages = New GPMessagesClass
+            pErrMsgs.AddError(2, ex.Message)
+            Return pErrMsgs
         End Try
     End Function
 
@@ -338,6 +340,10 @@ Public Class AHAccumulateSCurve
             ' The tool stops with no output if validation still reports an error after the inputs
             ' are replaced.
             If msg.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                For iMsg As Integer = 0 To msg.Count - 1
+                    pGPMsg = msg.GetMessage(iMsg)
+                    If pGPMsg.IsError Then message.AddError(pGPMsg.ErrorCode, pGPMsg.Description)
+                Next
                 Exit Sub
             Else
                 Dim pGPVInputSubwatershedName As IGPValue
@@ -490,7 +496,7 @@ Public Class AHAccumulateSCurve
                     pApLayer = pApLayersOut.GetApLayerByTagName("TSTARGET")
                     ' The path is TargetLocation and Name joined with a single backslash, so
                     ' TargetLocation must not end with one.
-                    pGPVOutputTimeSeries = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation & "\" & pApLayer.Name, New GPRasterLayerTypeClass, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                    pGPVOutputTimeSeries = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation & "\" & pApLayer.Name, New DETableTypeClass, esriGPParameterDirection.esriGPParameterDirectionOutput)
                     m_gpUtilities.PackGPValue(pGPVOutputTimeSeries, pGPParamO)
                     m_gpUtilities.AddToMap(pGPVOutputTimeSeries, pApLayer.Name, False, Nothing)
                     ' The full path is written back so the output parameter shows where the table
