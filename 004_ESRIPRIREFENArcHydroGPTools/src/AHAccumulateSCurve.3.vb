@@ -698,9 +698,9 @@ Public Class AHAccumulateSCurve
                 ' backslash plus Name.
                 pOutApLayer = pGeoDbLayers.GetApLayerByTagName("TSTARGET")
 
-                'creating a parameter value in raster layer format
+                'creating a parameter value in table format
                 pOutputGPValue = m_GPUtilities.CreateParameterValue( _
-                pOutApLayer.TargetLocation + "\" + pOutApLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                pOutApLayer.TargetLocation + "\" + pOutApLayer.Name, New DETableType, esriGPParameterDirection.esriGPParameterDirectionOutput)
 
                 'packing value into input parameter and adding to the map with appropriate name
                 m_GPUtilities.PackGPValue(pOutputGPValue, pGPParameter8)
@@ -708,7 +708,7 @@ Public Class AHAccumulateSCurve
                 ' Afterwards the parameter text is set to the full path of the layer.
                 m_GPUtilities.AddToMap(pOutputGPValue, pOutApLayer.Name, False, Nothing)
 
-                'passing the raster name to the output
+                'passing the table name to the output
                 pGPParameter8.Value.SetAsText( _
                     pOutApLayer.TargetLocation + "\" + pOutApLayer.Name)
 
