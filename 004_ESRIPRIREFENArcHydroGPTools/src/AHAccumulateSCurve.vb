@@ -295,7 +295,7 @@ Public Class AHAccumulateSCurve
                 Dim strDomainVaule As String = ApConfigGP.GetApLayerFullPath(pApLayer, strLayerPath)
                 ' The output value is rebuilt from the resolved full path so the parameter and the
                 ' added layer point at the table actually written.
-                gpValue_out_timeSeries_table = pGPutils2.CreateParameterValue(strDomainVaule, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                gpValue_out_timeSeries_table = pGPutils2.CreateParameterValue(strDomainVaule, New DETableType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 pGPutils2.PackGPValue(gpValue_out_timeSeries_table, oParam)
                 pGPutils2.AddToMap(gpValue_out_timeSeries_table, pApLayer.Name, False, Nothing)
                 oParam.Value.SetAsText(strDomainVaule)
