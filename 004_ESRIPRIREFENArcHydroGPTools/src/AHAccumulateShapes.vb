@@ -197,6 +197,9 @@ Public Class AHAccumulateShapes
       Return Messages
     Catch ex As Exception
       ApConfig.Write2Log(ex.ToString)
+      Dim pErrMessages As IGPMessages = New GPMessagesClass
+      pErrMessages.AddError(2, ex.Message)
+      Return pErrMessages
     End Try
 
   End Function
