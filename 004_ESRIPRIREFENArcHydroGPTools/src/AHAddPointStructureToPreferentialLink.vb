@@ -211,13 +211,16 @@ Public Class AHAddPointStructureToPreferentialLink
                 Call UpdateParameters(paramvalues, envMgr)
             End If
 
-            ' If an error is logged here, the function ends without a Return and yields Nothing
-            ' instead of a messages object.
+            ' If an error is logged here, the function returns a messages object that carries
+            ' the error.
             Dim tmpMsg As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             Call UpdateMessages(paramvalues, envMgr, tmpMsg)
             Return tmpMsg
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessages
+            errMsgs.AddError(2, ex.ToString)
+            Return errMsgs
         End Try
     End Function
 
