@@ -208,7 +208,7 @@ Public Class AHAdjCatchmentGlobal
 
             sMsg = ""
 
-            DoAdjCatchmentGlobal(pApLayers, trackcancel, message, sMsg)
+            DoAdjCatchmentGlobal(pApLayers, trackcancel, message, exMessage)
 
             If Not isFail Then
                 message.AddMessage(exMessage)
@@ -304,8 +304,10 @@ Public Class AHAdjCatchmentGlobal
                     Else
                         pApProgMgr.SetMsg(exMessage)
                     End If
+                    storeWatershed = 0
                 End If
 
+                If Not pApLayersWshp Is Nothing Then
                 For Each pApLayer As ApLayer In pApLayersWshp.Values
                     ' Target layers of polygon type become FPWSH and every other type becomes
                     ' FPPNT. Both are created with overwrite in the global geodatabase, using
@@ -331,6 +333,7 @@ Public Class AHAdjCatchmentGlobal
                 If pApFPolygonWT.FeatureCount(Nothing) > 0 Then
                     CType(pApFPolygonWT, ITable).DeleteSearchedRows(Nothing)
                     CType(pApFPolygonWTPNT, ITable).DeleteSearchedRows(Nothing)
+                End If
                 End If
             End If
 
@@ -594,6 +597,7 @@ Public Class AHAdjCatchmentGlobal
                                                 pACGridCatFeat.Shape = pACPoly
                                                 pACGridCatFeat.Store()
                                             Catch ex As Exception
+                                                ShowErrMsgGP(message, ex.ToString, -565)
                                             End Try
                                         Else 'if not found, we'll add a new agc for the lcat
                                             ' The first edge that reaches a catchment creates its
