@@ -279,6 +279,7 @@ Public Class AHAdjointCatchment
 
             'Obtain the input parameters
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
             'Load the XML file and add reference
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
