@@ -197,6 +197,9 @@ Public Class AHAdjointCatchment  'Implements the IGPFunction2 Interface
             If updateValues = True Then UpdateParameters(paramvalues, envMgr)
 
             ' Get the base validate result
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New GPUtilitiesClass
+            End If
             Dim validateMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
             ' Use the UpdateMessages method to perform any more detailed validation.
