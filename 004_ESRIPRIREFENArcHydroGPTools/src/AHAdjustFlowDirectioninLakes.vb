@@ -177,6 +177,9 @@ Public Class AHAdjustFlowDirectioninLakes
       Return msg
     Catch ex As Exception
       ApConfig.Write2Log(ex.ToString)
+      Dim errMsg As IGPMessages = New GPMessages
+      errMsg.AddError(2, ex.Message)
+      Return errMsg
     End Try
   End Function
 
