@@ -194,6 +194,7 @@ Public Class AHAdjustFlowDirectioninSinks
             ' Validate can be called before UpdateParameters, so the definitions are built on
             ' demand here.
             If m_parameters Is Nothing Then m_parameters = ParameterInfo
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
             If updateValues Then
                 UpdateParameters(paramvalues, envMgr)
             End If
