@@ -217,8 +217,10 @@ Public Class AHAssignHydroID
                 End If
             End If
             Validate = messages
-        Catch
-
+        Catch ex As Exception
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Validate = errMessages
         End Try
 
     End Function
@@ -376,7 +378,10 @@ Public Class AHAssignHydroID
             count = 0
             Do Until inputRow Is Nothing
                 If Not trackcancel Is Nothing Then
-                    If Not trackcancel.Continue Then Return
+                    If Not trackcancel.Continue Then
+                        Call m_gpUtilities.CleanupEditSession(True)
+                        Return
+                    End If
                 End If
                 If IsDBNull(inputRow.Value(hydroIDIndex)) Then
                     inputRow.Value(hydroIDIndex) = idArray(count)
