@@ -201,7 +201,10 @@ Public Class AHAssignHydroID
                 End If
             End If
             Return messages
-        Catch
+        Catch ex As Exception
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
@@ -350,7 +353,10 @@ Public Class AHAssignHydroID
             message.AddMessage("Assigning HydroID...")
 
             While Not pInRow Is Nothing
-                If Not trackcancel.Continue Then Exit Sub
+                If Not trackcancel.Continue Then
+                    Call m_gpUtilities.CleanupEditSession(True)
+                    Exit Sub
+                End If
 
                 ' Null HydroIDs are always filled. Existing values are replaced only when
                 ' overwriting. Without overwrite, the filter lets only null rows through.
