@@ -191,6 +191,7 @@ Public Class AHAssignHydroID
                 Return parameterArray
 
             Catch e As Exception
+                ApConfig.Write2Log(e.ToString, False, -1, True, "", Nothing)
             Finally
                 ' The collection runs on every call, including the early return of the cached
                 ' array.
@@ -213,6 +214,9 @@ Public Class AHAssignHydroID
 
             ' UpdateParameters runs first, so InternalValidate checks the values it has just
             ' changed.
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
+            End If
             errorMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, errorMessages)
         Catch e As Exception
@@ -253,6 +257,9 @@ Public Class AHAssignHydroID
 
             ' Execute validates without updating values. Errors are copied to the caller's
             ' messages, and the tool stops before any schema change or edit.
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
+            End If
             errorMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             If (errorMessages.IsError = True) Then
                 If message IsNot Nothing Then
@@ -356,8 +363,8 @@ Public Class AHAssignHydroID
             workSpace = inDataset.Workspace
 
             ' The view's own filter is applied first. If it yields rows, they are narrowed by
-            ' updateFilter and updated through the selection. Otherwise the whole table is
-            ' updated with updateFilter alone.
+            ' updateFilter and updated through the selection. Otherwise the empty selection
+            ' yields no rows to update.
             selset = inTable.Select(queryFilter, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, workSpace)
             If selset.Count > 0 Then
                 selset = selset.Select(updateFilter, esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, workSpace)
@@ -368,8 +375,8 @@ Public Class AHAssignHydroID
                 ' updateFilter are applied.
                 numRows = selset.Count
             Else
-                cursor = inTable.Update(updateFilter, False)
-                numRows = inTable.RowCount(updateFilter)
+                selset.Update(updateFilter, False, cursor)
+                numRows = selset.Count
             End If
 
             ' An empty target set ends the run with a warning and closes the edit session the
@@ -405,9 +412,10 @@ Public Class AHAssignHydroID
 
             While Not newRow Is Nothing
                 If Not trackcancel Is Nothing Then
-                    ' Cancelling leaves the loop before the closing CleanupEditSession call.
+                    ' Cancelling aborts the edit session before leaving the loop.
                     ' Finally still releases the cursor and filters.
                     If trackcancel.Continue = False Then
+                        m_gpUtilities.CleanupEditSession(True)
                         Exit Sub
                     End If
                 End If
