@@ -28,7 +28,7 @@ Public Class AHAssignRiverOrder
 
     Private m_metaDataFile As String = "AssignRiverOrder_archydro.xml"
     Private m_helpContextID As Long = 60020013
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilities
     Private m_parameters As IArray
     Private m_apProgMgr As ApFramework.ApProgworkMgr
     Private m_ahdName As String
@@ -222,6 +222,7 @@ Public Class AHAssignRiverOrder
 
                 Return [paramArray]
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
                 Exit Try
             Finally
                 System.GC.Collect()
