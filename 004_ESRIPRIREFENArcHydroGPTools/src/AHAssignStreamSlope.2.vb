@@ -156,6 +156,7 @@ Public Class AHAssignStreamSlope
 
             Catch ex As Exception
                 ' Any failure yields no parameter array at all rather than a partial one.
+                m_paramInfoError = ex.ToString
                 Return Nothing
             Finally
                 ' This runs on every call, success or failure, forcing collection and waiting for
@@ -170,6 +171,11 @@ Public Class AHAssignStreamSlope
         Try
             'Initialize the parameters array.
             If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
+            If m_parameters Is Nothing Then
+                Dim errMessages As IGPMessages = New GPMessages
+                errMessages.AddError(2, "Parameters could not be built: " & m_paramInfoError)
+                Return errMessages
+            End If
 
             'Check the input table.
             Dim valueTable As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
@@ -489,6 +495,7 @@ Public Class AHAssignStreamSlope
     Private m_apProgMgr As ApFramework9.ApProgWorkMgr
     Private m_ahdName As String
     Private m_ahProjName As String
+    Private m_paramInfoError As String
 
 
 #End Region
