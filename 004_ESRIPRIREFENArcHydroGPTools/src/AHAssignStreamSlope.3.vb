@@ -255,7 +255,9 @@ Public Class AHAssignStreamSlope
             End If
             Validate = pMessages
         Catch ex As Exception
-            Validate = Nothing
+            Dim pErrMessages As IGPMessages = New GPMessages
+            pErrMessages.AddError(2, ex.Message)
+            Validate = pErrMessages
         End Try
     End Function
 
@@ -331,6 +333,7 @@ Public Class AHAssignStreamSlope
             ' document and project and not the values read when ParameterInfo ran.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
             pGPValueColl = New Hashtable
