@@ -184,8 +184,11 @@ Public Class AHAssignUniqueID
             UpdateMessages(paramvalues, envMgr, errors)
             Return errors
         Catch ex As Exception
-            ' On failure the error is only logged, and Validate returns Nothing.
+            ' On failure the error is logged, and Validate returns it as an error message.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim failMessages As IGPMessages = New GPMessagesClass
+            failMessages.AddError(2, ex.ToString)
+            Return failMessages
         End Try
 
     End Function
@@ -392,6 +395,7 @@ Public Class AHAssignUniqueID
             'if no records, exit the function
             If nRows2assign = 0 Then
                 message.AddWarning("No records found for uniqueID assignment.")
+                m_gpUtilities.CleanupEditSession(False)
                 Exit Sub
             End If
 
@@ -412,6 +416,7 @@ Public Class AHAssignUniqueID
                 If Not (trackcancel Is Nothing) Then
                     ' A cancel leaves the sub at once. Finally still releases the cursor.
                     If Not trackcancel.Continue Then
+                        m_gpUtilities.CleanupEditSession(True)
                         Exit Sub
                     End If
                 End If
