@@ -143,7 +143,7 @@ Partial Public Class ApLayer
         EnumVector = FeatureLayer : ExistingMandatory = FeatureLayer : GNAT = FeatureLayer : GPFeatureLayerString = FeatureLayer
         Geodatabase_FeatureClass = FeatureLayer : INPUTLayer = FeatureLayer : ITEMLayer = FeatureLayer : Junction = FeatureLayer
         Line = FeatureLayer : LineLayer = FeatureLayer : NetworkAndMandatoryLayerType = FeatureLayer : Out = FeatureLayer
-        PolygonFeatureLayer = FeatureLayer : Polygon_Layer = FeatureLayer : Stream = FeatureLayer : TopologicalLayer = FeatureLayer
+        PolygonFeatureLayer = FeatureLayer : Polygon_Layer = FeatureLayer : Point_Layer = FeatureLayer : Stream = FeatureLayer : TopologicalLayer = FeatureLayer
         TypeJunction = FeatureLayer : ZLine3D = FeatureLayer : apFeatLayer = FeatureLayer : apFeature = FeatureLayer
         apGDBFeatureClass = FeatureLayer : apPolyFC = FeatureLayer : apSinksPolygon = FeatureLayer : apltCrossSection = FeatureLayer
         apltFeatureClassInDatabase = FeatureLayer : atFeatureclass = FeatureLayer : eLayerFeature = FeatureLayer : eLayerPolyline = FeatureLayer

@@ -472,7 +472,7 @@ Public Class AHBatchGlobalWatershedDelineation
 
             'A Point layer
             'Fields HydroID and DrainID
-            tApLayer = newLayers.Create("GlobalWatershedPoint", False, ApLayer.ApLayerType.Polygon_Layer, ApLayer.ApLayerCreation.Overwrite)
+            tApLayer = newLayers.Create("GlobalWatershedPoint", False, ApLayer.ApLayerType.Point_Layer, ApLayer.ApLayerCreation.Overwrite)
             With tApLayer.Fields
                 tehApField = .Create("HYDROID", ApField.ApFieldMustExist.CanMustExist)
                 .Add(tehApField, tehApField.TagName)
