@@ -114,7 +114,7 @@ Public Class AHBatchWatershedDelineation
                 'initialize progMgr
                 If m_iInitTool = 0 Then
                     If m_gpUtilities Is Nothing Then
-                        ' The utilities object is created only here, in config mode.
+                        ' The utilities object is created here in config mode, or in Validate if that runs first.
                         ' UpdateParameters reaches this before its own first use of m_gpUtilities.
                         m_gpUtilities = New GPUtilitiesClass
                     End If
@@ -291,8 +291,12 @@ Public Class AHBatchWatershedDelineation
                 UpdateParameters(paramvalues, envMgr)
             End If
 
-            ' Any exception in this method is logged and swallowed, and the function then returns
-            ' Nothing instead of messages.
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New GPUtilitiesClass
+            End If
+
+            ' Any exception in this method is logged, and the function then returns messages
+            ' holding that error.
             Dim messages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, messages)
             Return messages
@@ -300,6 +304,9 @@ Public Class AHBatchWatershedDelineation
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -667,7 +674,6 @@ Public Class AHBatchWatershedDelineation
             dSnapToleranceMapUnit = CType(pRster.Raster, IRasterProps).MeanCellSize.X * dSnapTolerance
 
             Dim j As Integer = ApConfigBasic.ProgDebugLevel
-            message.AddMessage("clear features=" & bClearFeatures & " DebugLevel=" & j)
             If Not message Is Nothing Then
                 If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then
                     message.AddMessage("clear features=" & bClearFeatures & " DebugLevel=" & j)
