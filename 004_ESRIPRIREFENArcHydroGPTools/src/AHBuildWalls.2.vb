@@ -270,8 +270,10 @@ Public Class AHBuildWalls
             'Tests passed - send back updated messages
             Validate = validateMsgs
         Catch ex As Exception
-            ' Any exception during validation returns Nothing instead of a message list.
-            Validate = Nothing
+            ' Any exception during validation is returned as an error message.
+            Dim errMsgs As IGPMessages = New GPMessages
+            errMsgs.AddError(2, ex.ToString())
+            Validate = errMsgs
         End Try
     End Function
 
