@@ -229,8 +229,10 @@ Public Class AHBuildWalls
 
             Return errorMessages
         Catch ex As Exception
-            ' An exception returns Nothing in place of a message list.
-            Return Nothing
+            ' An exception is returned as an error in a new message list.
+            Dim exMessages As IGPMessages = New GPMessagesClass
+            exMessages.AddError(2, ex.ToString)
+            Return exMessages
         End Try
 
     End Function
@@ -261,9 +263,9 @@ Public Class AHBuildWalls
             If bShowMessages Then
                 errorMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             End If
-            ' Execution stops without adding its own message. The validation messages themselves
-            ' are not copied into message.
+            ' Execution stops after the validation messages are copied into message.
             If errorMessages.MaxSeverity = ESRI.ArcGIS.Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddMessages(errorMessages)
                 Exit Sub
             End If
 
@@ -291,6 +293,7 @@ Public Class AHBuildWalls
 
             '-- Get the Config name and load from config file
             m_ahdName = CStr(m_geoProcessor.GetEnvironmentValue("ahdocument"))
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
 
             m_ahProjName = CStr(m_geoProcessor.GetEnvironmentValue("ahprojectname"))
 
