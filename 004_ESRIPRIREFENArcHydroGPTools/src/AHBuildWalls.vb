@@ -326,6 +326,9 @@ Public Class AHBuildWalls
             Return message
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -375,6 +378,7 @@ Public Class AHBuildWalls
             End If
             ' Execution stops here if errors remain after the DEM refill.
             If retMessage.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddMessages(retMessage)
                 Exit Sub
             End If
 
