@@ -131,9 +131,8 @@ Public Class AHBurnStreamSlope
                 Return paramArr
 
             Catch ex As Exception
-                ' Any failure while building the parameters makes the property return Nothing
-                ' instead of throwing.
-                Return Nothing
+                ' Any failure while building the parameters is passed on to the caller.
+                Throw
             Finally
 
                 ' This runs on success and failure alike, forcing a full collection and a
@@ -217,8 +216,10 @@ Public Class AHBurnStreamSlope
             Return pGPMessages
 
         Catch ex As Exception
-            ' Any exception during validation returns Nothing rather than a message list.
-            Return Nothing
+            ' Any exception during validation is returned as an error message.
+            Dim pErrMessages As IGPMessages = New GPMessages
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
         End Try
 
     End Function
