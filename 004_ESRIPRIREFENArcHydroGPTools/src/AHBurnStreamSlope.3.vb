@@ -99,7 +99,7 @@ Imports ApUniqueIDMgr
                 Return [paramArray]
 
             Catch ex As Exception
-                Return Nothing
+                Throw
             End Try
         End Get
     End Property
@@ -171,8 +171,10 @@ Imports ApUniqueIDMgr
             Return gpMessages
 
         Catch ex As Exception
-            ' Any exception yields Nothing instead of a message set.
-            Return Nothing
+            ' Any exception is returned as an error in a message set.
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
@@ -259,6 +261,7 @@ Imports ApUniqueIDMgr
             ' document rather than the one loaded when the parameters were built.
             m_ahdName = CType(m_geoProcessor.GetEnvironmentValue("ahdocument"), String)
             m_ahProjName = CType(m_geoProcessor.GetEnvironmentValue("ahprojectname"), String)
+            m_ahdName = CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
