@@ -206,6 +206,9 @@ Public Class AHCatchmentDelineation
             Return validateMsgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessages
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
@@ -446,10 +449,10 @@ Public Class AHCatchmentDelineation
                     For i = 0 To m_parameters.Count - 1
                         pParam = CType(paramvalues.Element(i), IGPParameter)
                         pGpValue = m_gpUtilities.UnpackGPValue(pParam)
-                        ' The copy stops at the first parameter that already has a value. Later
-                        ' empty parameters are left empty.
+                        ' Parameters that already have a value are skipped. Later empty
+                        ' parameters still receive their defaults.
                         If pGpValue.GetAsText <> "" Then
-                            Exit For
+                            Continue For
                         End If
                         pParam = CType(m_parameters.Element(i), IGPParameter)
                         fromGpValue = m_gpUtilities.UnpackGPValue(pParam)
