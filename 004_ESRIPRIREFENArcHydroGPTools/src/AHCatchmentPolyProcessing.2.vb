@@ -179,6 +179,11 @@ Public Class AHCatchmentPolyProcessing
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo()
             End If
+            If m_parameters Is Nothing Then
+                Dim pErrMessages As IGPMessages = New GPMessagesClass
+                pErrMessages.AddError(2, "Parameters could not be built from the Arc Hydro configuration.")
+                Return pErrMessages
+            End If
             If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
 
             '
@@ -247,6 +252,7 @@ Public Class AHCatchmentPolyProcessing
                        ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) _
     Implements IGPFunction.Execute
+        Dim bAddOutputsToMap As Boolean = m_geoProcessor.AddOutputsToMap
         Try
 
             Dim pGPMessages As IGPMessages
@@ -398,7 +404,6 @@ Public Class AHCatchmentPolyProcessing
                 End If
             End If
 
-            Dim bAddOutputsToMap As Boolean
             bAddOutputsToMap = m_geoProcessor.AddOutputsToMap
             ' Intermediate results are kept out of the map; the caller's setting is saved first so
             ' it can be restored.
@@ -412,9 +417,11 @@ Public Class AHCatchmentPolyProcessing
             ' AHTemp.gdb sits in the user's temp folder and is opened if it exists, created if
             ' not; it is kept between runs and only the intermediate feature class is deleted.
             Dim tmpWorkspace As IWorkspace = m_apProgMgr.pUtils.Try2OpenOrCreateFileGDB(strFolder, "AHTemp.gdb", 0, bCreated, Nothing, True)
-            Dim strTempGridName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
-            ' The temp feature class is named after a fresh Path.GetTempFileName result, which
-            ' also creates an empty .tmp file in the temp folder, so names do not collide between
+            Dim strTempFileName As String = System.IO.Path.GetTempFileName
+            Dim strTempGridName As String = System.IO.Path.GetFileNameWithoutExtension(strTempFileName)
+            System.IO.File.Delete(strTempFileName)
+            ' The temp feature class is named after a fresh Path.GetTempFileName result, whose
+            ' empty .tmp file is deleted at once, so names do not collide between
             ' runs in the shared AHTemp.gdb.
             strTempFullPath = tmpWorkspace.PathName + "\" + strTempGridName
             Dim pTempDataset As IDataset
@@ -504,7 +511,7 @@ Public Class AHCatchmentPolyProcessing
 
 
         Finally
-
+            m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
         End Try
     End Sub
 
