@@ -192,7 +192,9 @@ Public Class AHCatchmentPolyProcessing
 
         Catch ex As Exception
 
-            Return Nothing
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
 
         End Try
 
@@ -200,7 +202,7 @@ Public Class AHCatchmentPolyProcessing
 
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction.Execute
         Dim retval As IGPMessages
-        Dim bAddToDisplay As Boolean
+        Dim bAddToDisplay As Boolean = m_geoProcessor.AddOutputsToMap
         Dim inAppLayer As ApFramework9.ApLayer
         Dim outAppLayer As ApFramework9.ApLayer
         Dim gpInVarParam As IGPParameter
@@ -217,6 +219,7 @@ Public Class AHCatchmentPolyProcessing
         Dim bGetInputFromCache As Boolean
         Dim bOverwriteOutput As Boolean
         Dim catchDir As String
+        Dim catchName As String
         Try
             Dim pVariantArray As IVariantArray
             ' If validation of the supplied values fails, the input is replaced with the
@@ -282,12 +285,13 @@ Public Class AHCatchmentPolyProcessing
             'get ArcHydro Schema and config info
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
             catchDir = m_apProgMgr.GetVectorLocation(m_configNodeName, m_ahProjName)
 
-            outAppLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Catchment", catchDir)
+            outAppLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Catchment", catchName)
             ApConfigGP.GetOutputDataPathAndNameFromGPValue(pOutFeaGPVal, outPath, pOutFeaName, catchDir)
             'update output names
             ApConfigGP.UpdateApLayer(m_apProgMgr, outAppLayer, pOutFeaName, pOutFeaName, outPath, "")
@@ -310,7 +314,9 @@ Public Class AHCatchmentPolyProcessing
             m_geoProcessor.AddOutputsToMap = False
             ' GetTempFileName only supplies a unique base name here; the shapefile reuses it with
             ' a .shp extension in the same temp folder.
-            tempGDB = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            Dim tempFile As String = System.IO.Path.GetTempFileName
+            tempGDB = System.IO.Path.GetFileNameWithoutExtension(tempFile)
+            System.IO.File.Delete(tempFile)
             tempShapefile = System.IO.Path.GetTempPath + tempGDB + ".shp"
             Dim tempDDS As IDataset
             ' delete if exists
@@ -406,7 +412,7 @@ Public Class AHCatchmentPolyProcessing
             ' before the failure is not removed on this path.
             message.AddError(2, ex.ToString)
         Finally
-
+            m_geoProcessor.AddOutputsToMap = bAddToDisplay
         End Try
     End Sub
 
