@@ -183,7 +183,8 @@ Public Class AHCatchmentPolyProcessing
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
             ' The parameter definitions are built lazily on the first validation. An exception is
-            ' only logged, and the function then returns Nothing.
+            ' logged and returned as an error message.
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
             If m_parameters Is Nothing Then m_parameters = ParameterInfo
 
             If updateValues Then UpdateParameters(paramvalues, envMgr)
@@ -194,6 +195,9 @@ Public Class AHCatchmentPolyProcessing
             Return gpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
