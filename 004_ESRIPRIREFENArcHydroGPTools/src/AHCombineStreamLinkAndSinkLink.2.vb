@@ -215,8 +215,10 @@ Public Class AHCombineStreamLinkAndSinkLink
 
             Validate = pGPMessages
         Catch ex As Exception
-            ' On an exception the framework gets no messages at all instead of an error message.
-            Validate = Nothing
+            ' On an exception the framework gets an error message describing it.
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.Message)
+            Validate = pErrMessages
         End Try
 
     End Function
