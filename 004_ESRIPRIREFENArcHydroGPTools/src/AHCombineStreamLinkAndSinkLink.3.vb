@@ -41,6 +41,12 @@ Public Class AHCombineStreamLinkAndSinkLink
         m_helpContextID = 60030017
         m_geoProcessor = New GeoProcessor
     End Sub
+    Private Sub EnsureApProgMgr()
+        If m_apProgMgr Is Nothing Then
+            m_apProgMgr = New ApFramework9.ApProgWorkMgr
+            m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
+        End If
+    End Sub
     '======================================================
     'Interface implementation
     '======================================================
@@ -140,6 +146,7 @@ Public Class AHCombineStreamLinkAndSinkLink
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo
             End If
+            EnsureApProgMgr()
             'Call InternalValidate, the fourth arg "True" means to invoke the item's validate method
             Dim pGPMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             Dim pMsg As IGPMessage
@@ -204,7 +211,9 @@ Public Class AHCombineStreamLinkAndSinkLink
 
             Return pGPMessages
         Catch ex As Exception
-            Return Nothing
+            Dim pErrMessages As IGPMessages = New GPMessages
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
         End Try
 
 
@@ -212,6 +221,7 @@ Public Class AHCombineStreamLinkAndSinkLink
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
         Dim pGPMessages As IGPMessages
         Try
+            EnsureApProgMgr()
             'Internal validation
             pGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             Dim pMsg As IGPMessage
@@ -287,6 +297,9 @@ Public Class AHCombineStreamLinkAndSinkLink
             ' releases m_apProgMgr and sets it to Nothing at the end of every run.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            If Not m_apProgMgr Is Nothing Then
+                ReleaseComObject(m_apProgMgr)
+            End If
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
