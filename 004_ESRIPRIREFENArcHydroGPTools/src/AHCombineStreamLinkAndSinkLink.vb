@@ -251,13 +251,17 @@ Public Class AHCombineStreamLinkAndSinkLink
             If (updateValues = True) Then UpdateParameters(paramvalues, envMgr)
 
             Dim ms As ESRI.ArcGIS.Geodatabase.IGPMessages
-            ' Requires m_gpUtilities, which is created only in ParameterInfo once m_iInitTool is
-            ' 0. Normally UpdateParameters makes that happen when updateValues is True.
+            ' Requires m_gpUtilities, which is created here when no update has yet caused
+            ' ParameterInfo to create it.
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
             ms = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, ms)
             Return ms
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
