@@ -206,6 +206,9 @@ Public Class AHComputeFlows
             Return msgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
@@ -411,9 +414,9 @@ Public Class AHComputeFlows
                     ' 7, so 15 - 7 - 1 = 7 gives "C:\data". The extra 1 removes the backslash.
                     TargetPath = TargetPath.Substring(0, TargetPath.Length - names(names.Length - 1).Length - 1)
                     If ApConfigGP.CreateTargetVectorWorkspace(m_apProgMgr, FileGDBName, TargetPath) Is Nothing Then
-                        ' The error is added, but processing goes on with the same target
-                        ' location.
+                        ' The error is added and execution stops.
                         message.AddError(2, "Could not create target vector location " & TargetVectorLocation)
+                        Exit Sub
                     End If
                 End If
             End If
