@@ -138,9 +138,11 @@ Public Class AHComputeGlobalParams
                 aPFieldsNode = m_apProgMgr.GetFunctionParamNode(m_configNodeName, "WshParams", "ApFields")
                 Dim fields As ApFields
                 If Not aPFieldsNode Is Nothing Then fields = m_apProgMgr.GetApFields(aPFieldsNode)
-                For Each afield As ApFramework9.ApField In fields
-                    codedValues.AddStringCode(afield.name, afield.name)
-                Next
+                If Not fields Is Nothing Then
+                    For Each afield As ApFramework9.ApField In fields
+                        codedValues.AddStringCode(afield.name, afield.name)
+                    Next
+                End If
 
                 Dim gpMultiValueType As IGPMultiValueType
                 gpMultiValueType = New GPMultiValueType
@@ -256,8 +258,10 @@ Public Class AHComputeGlobalParams
             End If
             Return messages
         Catch ex As Exception
-            ' Any exception makes the tool return no messages instead of raising an error.
-            Return Nothing
+            ' Any exception is returned to the tool as an error message.
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(1, ex.Message)
+            Return errMessages
         End Try
     End Function
 
