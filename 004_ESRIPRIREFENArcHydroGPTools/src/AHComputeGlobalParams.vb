@@ -353,15 +353,19 @@ Public Class AHComputeGlobalParams
                                                     ' Required is what makes the field eligible for
                                                     ' adding to the feature class.
                                                     inputField2.Required = True
-                                                    inputField2.Name = paramprefix & inputField2.Name
-                                                    strInputParamField.Add(inputField2, inputField2.TagName)
+                                                    If strInputParams.GetApFieldByTagName(inputField2.TagName) Is Nothing AndAlso strInputParamField.GetApFieldByTagName(inputField2.TagName) Is Nothing Then
+                                                        inputField2.Name = paramprefix & inputField2.Name
+                                                        strInputParamField.Add(inputField2, inputField2.TagName)
+                                                    End If
                                                 End If
                                             Next
                                         End If
                                     End If
                                     relatedField.Required = True
-                                    relatedField.Name = paramprefix & relatedField.Name
-                                    strInputParamField.Add(relatedField, relatedField.TagName)
+                                    If strInputParams.GetApFieldByTagName(relatedField.TagName) Is Nothing AndAlso strInputParamField.GetApFieldByTagName(relatedField.TagName) Is Nothing Then
+                                        relatedField.Name = paramprefix & relatedField.Name
+                                        strInputParamField.Add(relatedField, relatedField.TagName)
+                                    End If
                                 End If
                             Next
                         End If
@@ -516,7 +520,7 @@ Public Class AHComputeGlobalParams
             For Each paramField In strParamsField.Values
                 If Not paramField Is Nothing Then
                     paramField.MustExist = 3
-                    apFieldsCheck.Add(apFieldCheck, apFieldCheck.TagName)
+                    apFieldsCheck.Add(paramField, paramField.TagName)
                 End If
             Next
 
