@@ -434,8 +434,11 @@ Public Class AHComputeGreenAmptParams
                 ' computation returns.
                 Dim bAddOutput As Boolean = m_geoProcessor.AddOutputsToMap
                 m_geoProcessor.AddOutputsToMap = False
-                ArcHydroOp.GreenAmptParameters(outApLayersChecked, 0, trackcancel, message, errMsg)
-                Me.m_geoProcessor.AddOutputsToMap = bAddOutput
+                Try
+                    ArcHydroOp.GreenAmptParameters(outApLayersChecked, 0, trackcancel, message, errMsg)
+                Finally
+                    Me.m_geoProcessor.AddOutputsToMap = bAddOutput
+                End Try
 
                 If errMsg <> "" Then
                     message.AddError(2, errMsg)
