@@ -453,8 +453,10 @@ Imports ESRI.ArcGIS.Carto
 
 		Catch ex As Exception
 
-			' An exception during validation yields Nothing instead of a message list.
-			Return Nothing
+			' An exception during validation yields a message list holding the error.
+			Dim errMsgs As IGPMessages = New GPMessages
+			errMsgs.AddError(2, ex.ToString)
+			Return errMsgs
 
 		End Try
 	End Function
@@ -728,8 +730,11 @@ Imports ESRI.ArcGIS.Carto
 
 			' The computation receives only the resolved layer list, so any change to tags
 			' above must match what it looks up.
-			ArcHydroOp.GreenAmptParameters(pLayerList, 0, trackcancel, message, strError)
-			m_geoProcessor.AddOutputsToMap = bOpt
+			Try
+				ArcHydroOp.GreenAmptParameters(pLayerList, 0, trackcancel, message, strError)
+			Finally
+				m_geoProcessor.AddOutputsToMap = bOpt
+			End Try
 			' Errors reported by the computation are passed on as tool errors. The map setting
 			' has already been restored at this point.
 			If strError <> "" Then
