@@ -365,8 +365,10 @@ Public Class AHComputeGreenAmptParams
 
             Validate = retValue
         Catch ex As Exception
-            ' Any exception makes Validate return Nothing instead of a set of messages.
-            Validate = Nothing
+            ' Any exception is returned to the caller as an error message.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Validate = errMessages
         End Try
     End Function
 
@@ -514,6 +516,7 @@ Public Class AHComputeGreenAmptParams
             'out features
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
@@ -612,9 +615,12 @@ Public Class AHComputeGreenAmptParams
             ' outputs it creates are not added to the map. It is restored just after the call
             ' returns.
             m_geoProcessor.AddOutputsToMap = False
-            ESRI.PRIREFEN.ApHydro.ArcHydroOp.GreenAmptParameters(outLayers, 0, trackcancel, message, errMsg)
-            ' Restores the AddOutputsToMap value that was saved before the call.
-            m_geoProcessor.AddOutputsToMap = addOutToMap
+            Try
+                ESRI.PRIREFEN.ApHydro.ArcHydroOp.GreenAmptParameters(outLayers, 0, trackcancel, message, errMsg)
+            Finally
+                ' Restores the AddOutputsToMap value that was saved before the call.
+                m_geoProcessor.AddOutputsToMap = addOutToMap
+            End Try
             If errMsg <> "" Then
                 message.AddError(2, errMsg)
                 Exit Sub
