@@ -595,10 +595,13 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
             ' Turned off while GreenAmptParameters runs.
             m_geoProcessor.AddOutputsToMap = False
 
-            ApHydro.ArcHydroOp.GreenAmptParameters(pApLayers, 0, trackcancel, message, sERr)
-            ' Restored before sERr is examined, so an error reported by the operation still
-            ' leaves the setting as it was.
-            m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
+            Try
+                ApHydro.ArcHydroOp.GreenAmptParameters(pApLayers, 0, trackcancel, message, sERr)
+            Finally
+                ' Restored before sERr is examined, so an error reported by the operation still
+                ' leaves the setting as it was.
+                m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
+            End Try
             If sERr <> "" Then
                 message.AddError(2, sERr)
             End If
