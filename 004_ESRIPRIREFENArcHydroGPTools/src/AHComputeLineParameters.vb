@@ -151,7 +151,7 @@ Public Class AHComputeLineParameters
 
 				m_paramsIndex = 2
 				'add data path
-				pOutFeatures = GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "WshParams", "DataPath", "", ""), "datapath", "Data Path", _
+				pOutFeatures = GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "GlobalPointDelineation", "DataPath", "", ""), "datapath", "Data Path", _
 													esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
 				pParaArray.Add(pOutFeatures)
 				m_DatapathIndex = 3
@@ -307,7 +307,11 @@ Public Class AHComputeLineParameters
 				m_gpUtilities.PackGPValue(pGPOutputStream, paraGPStream)
 				bCanceled = True
 			End If
-			bCanceled = False
+			If messages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+				message.AddError(2, "Input parameters not defined properly.")
+			Else
+				bCanceled = False
+			End If
 
 			If messages.GetMessage(m_lineIndex).IsError Then
 				message.AddError(2, "in_line_features not defined properly.")
@@ -574,6 +578,10 @@ Public Class AHComputeLineParameters
 			' The Finally block releases this spatial reference on every exit path.
 			pSpatialref = CType(pVarGPLine, IDEGeoDataset).SpatialReference
 			pApLayer1 = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayers, dictNetworkLayer, strErr, pSpatialref, strMsg, False)
+			If strErr <> "" Then
+				message.AddError(2, strErr)
+				Return
+			End If
 			pApLayer = pApLayer1.GetApLayerByTagName("Line")
 			' Now, run through the parameters and add if necessary
 			pFeatureLayer = CType(pApLayer.pLayer, esri.ArcGIS.Carto.IFeatureLayer)
@@ -663,7 +671,7 @@ Public Class AHComputeLineParameters
 				End If
 			Next
 
-			' strErr may still carry the message returned while resolving the layers.
+			' strErr is checked once more before the computation.
 			If strErr <> "" Then
 				message.AddError(2, strErr)
 				Return
