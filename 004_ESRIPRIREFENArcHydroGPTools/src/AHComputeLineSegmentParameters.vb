@@ -214,9 +214,9 @@ Public Class AHComputeLineSegmentParameters
                 parameters.Add(inputParameter)
                 m_paramsIndex = 2
 
-                ' The default folder is read from the DataPath entry of WshParams in the
-                ' configuration.
-                pInputLineFeatClassParam = ApConfigGP.GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "WshParams", "DataPath", "", ""), _
+                ' The default folder is read from the DataPath entry of GlobalPointDelineation in the
+                ' configuration, where Execute saves it.
+                pInputLineFeatClassParam = ApConfigGP.GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "GlobalPointDelineation", "DataPath", "", ""), _
                                                                             "datapath", "Data Path", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
                 parameters.Add(pInputLineFeatClassParam)
                 m_DatapathIndex = 3
@@ -320,7 +320,7 @@ Public Class AHComputeLineSegmentParameters
                 boolExit = True
             End If
 
-            boolExit = False
+            If boolExit AndAlso Not validateMsgs.GetMessage(m_lineIndex).IsError Then message.AddError(2, "Input parameters not defined properly.")
             'send with output setting and check for errors
             If validateMsgs.GetMessage(m_lineIndex).IsError = True Then
                 message.AddError(2, "in_line_features not defined properly.")
@@ -349,7 +349,10 @@ Public Class AHComputeLineSegmentParameters
             sParamPrefix = ""
             If inputGPV_Prefix.GetAsText <> "" Then
                 sParamPrefix = inputGPV_Prefix.GetAsText
-                IsNumeric(Left(sParamPrefix, 1))
+                If IsNumeric(Left(sParamPrefix, 1)) Then
+                    message.AddError(2, "Parameter prefix cannot start with a number.")
+                    Exit Sub
+                End If
             End If
 
             'need to get fields passed from LineParams ApField and WshParams Apfield
@@ -410,7 +413,7 @@ Public Class AHComputeLineSegmentParameters
                                         For Each pParamField As ApField In pRelated2Layer.Fields.Values
                                             Dim pDepthVelManningAPField As ApField
                                             pDepthVelManningAPField = pLineFields.GetApFieldByTagName(pParamField.TagName)
-                                            If pDepthVelManningAPField Is Nothing = False Then
+                                            If pDepthVelManningAPField Is Nothing = False AndAlso pAdditionalFields.GetApFieldByTagName(pDepthVelManningAPField.TagName) Is Nothing Then
                                                 pDepthVelManningAPField.Required = 1
                                                 pDepthVelManningAPField.Name = sParamPrefix & pDepthVelManningAPField.Name
                                                 pAdditionalFields.Add(pDepthVelManningAPField, pDepthVelManningAPField.TagName)
@@ -418,9 +421,11 @@ Public Class AHComputeLineSegmentParameters
                                         Next
                                     End If
                                 End If
-                                pAddAPField.Required = 1
-                                pAddAPField.Name = sParamPrefix & pAddAPField.Name
-                                pAdditionalFields.Add(pAddAPField, pAddAPField.TagName)
+                                If pAdditionalFields.GetApFieldByTagName(pAddAPField.TagName) Is Nothing Then
+                                    pAddAPField.Required = 1
+                                    pAddAPField.Name = sParamPrefix & pAddAPField.Name
+                                    pAdditionalFields.Add(pAddAPField, pAddAPField.TagName)
+                                End If
                             End If
                         Next
                     End If
