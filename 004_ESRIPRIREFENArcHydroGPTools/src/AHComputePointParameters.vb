@@ -161,8 +161,8 @@ Public Class AHComputePointParameters
 
                 m_paramsIndex = 1
 
-                ' The data path default is read from the WshParams node of the configuration.
-                pPointParam = GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "WshParams", "DataPath"),
+                ' The data path default is read from the GlobalPointDelineation node of the configuration, where Execute saves it.
+                pPointParam = GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "GlobalPointDelineation", "DataPath"),
                                                                 "datapath", "Data Path", esriGPParameterDirection.esriGPParameterDirectionInput,
                                                           esriGPParameterType.esriGPParameterTypeOptional)
                 [paramArray].Add(pPointParam)
@@ -268,7 +268,7 @@ Public Class AHComputePointParameters
 
             End If
 
-            bErrors = False
+            If (bErrors AndAlso Not pGPMessages.GetMessage(m_pointIndex).IsError()) Then message.AddError(2, "Input parameters not defined properly.")
 
             If (pGPMessages.GetMessage(m_pointIndex).IsError()) Then
                 message.AddError(2, "in_point_features not defined properly.")
@@ -329,6 +329,7 @@ Public Class AHComputePointParameters
             ' The multivalue text lists the chosen parameters separated by semicolons.
             ' "AREA;SLOPE" gives two entries.
             Dim prmts() As String = pointPrmtsName.Split(";"c)
+            Dim prefixedFields As New Collections.Hashtable
             Dim prmt As String
             Dim paramField As ApField
             For Each prmt In prmts
@@ -343,7 +344,7 @@ Public Class AHComputePointParameters
                     ' The prefix changes the Name of the field returned by the lookup. Prefix P1_
                     ' and name AREA give P1_AREA. The tag name stays the same and keys the
                     ' collection.
-                    paramField.Name = String.Concat(paramPrefix, paramField.Name)
+                    PrefixFieldOnce(paramField, paramPrefix, prefixedFields)
                     apPointPrmts.Add(paramField, paramField.TagName)
                 Else
                     message.AddWarning(String.Concat("Parameter ", prmt, " is not configured and will not be computed."))
@@ -372,14 +373,14 @@ Public Class AHComputePointParameters
                                                 apFrelparamrelParams = apPtPrmts.GetApFieldByTagName(fieldrelrelParams.TagName)
                                                 If (Not apFrelparamrelParams Is Nothing) Then
                                                     apFrelparamrelParams.Required = True
-                                                    apFrelparamrelParams.Name = String.Concat(paramPrefix, apFrelparamrelParams.Name)
+                                                    PrefixFieldOnce(apFrelparamrelParams, paramPrefix, prefixedFields)
                                                     Call apPointPrmtsDep.Add(apFrelparamrelParams, apFrelparamrelParams.TagName)
                                                 End If
                                             Next
                                         End If
                                     End If
                                     apRelParamField.Required = True
-                                    apRelParamField.Name = String.Concat(paramPrefix, apRelParamField.Name)
+                                    PrefixFieldOnce(apRelParamField, paramPrefix, prefixedFields)
                                     Call apPointPrmtsDep.Add(apRelParamField, apRelParamField.TagName)
                                 End If
                             Next
@@ -700,6 +701,13 @@ Public Class AHComputePointParameters
             End If
         End Try
 
+    End Sub
+
+    Private Sub PrefixFieldOnce(ByVal fld As ApField, ByVal prefix As String, ByVal done As Collections.Hashtable)
+        If (Not done.Contains(fld)) Then
+            fld.Name = String.Concat(prefix, fld.Name)
+            done.Add(fld, Nothing)
+        End If
     End Sub
 
     ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
