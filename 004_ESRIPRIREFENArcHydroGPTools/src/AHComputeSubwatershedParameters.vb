@@ -546,6 +546,10 @@ Public Class AHComputeSubwatershedParameters
             ' Released in the Finally block.
             pSpatialReference = CType(pNameGP1, IDEGeoDataset).SpatialReference
             Dim pApLayers2 As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayers, pAlternateFields, sError, pSpatialReference, sOutputs, False)
+            If Not sError = "" Then
+                message.AddError(2, sError)
+                Exit Sub
+            End If
             Dim pApLayer2 As ApLayer = pApLayers2.GetApLayerByTagName("Subwatershed")
 
             Dim pFLayer As IFeatureLayer = CType(pApLayer2.pLayer, IFeatureLayer)
@@ -642,7 +646,7 @@ Public Class AHComputeSubwatershedParameters
                 End If
             Next
 
-            ' Errors from resolving the layers are reported here, after the field additions.
+            ' Errors from resolving the layers are reported right after they are resolved.
             If Not sError = "" Then
                 message.AddError(2, sError)
                 Exit Sub
