@@ -169,11 +169,11 @@ Public Class AHComputeTcForGroupBasins
                 m_groupLongestFpIndex = 4
 
 
-                ' If anything above throws, the exception is logged and the getter returns
-                ' Nothing.
+                ' If anything above throws, the exception is logged and rethrown.
                 Return parameters
             Catch ex As Exception
                 ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+                Throw
             Finally
                 ' Forcing a collection and waiting for finalizers releases the COM wrappers
                 ' created while the parameter list was built.
@@ -194,12 +194,15 @@ Public Class AHComputeTcForGroupBasins
             If updateValues = True Then
                 UpdateParameters(paramvalues, envMgr)
             End If
-            ' If any step throws, the exception is logged and Validate returns Nothing.
+            ' If any step throws, the exception is logged and Validate returns it as an error message.
             Dim gpMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, gpMessages)
             Return gpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
