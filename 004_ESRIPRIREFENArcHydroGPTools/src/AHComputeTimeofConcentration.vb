@@ -624,6 +624,8 @@ Public Class AHComputeTimeofConcentration
             ' pSpatialReference is still Nothing if a failure happens before it is assigned,
             ' so the release is guarded.
             If Not pSpatialReference Is Nothing Then Marshal.ReleaseComObject(pSpatialReference) : pSpatialReference = Nothing
+            If Not pRasInput Is Nothing Then Marshal.ReleaseComObject(pRasInput) : pRasInput = Nothing
+            If Not pRasDataset Is Nothing Then Marshal.ReleaseComObject(pRasDataset) : pRasDataset = Nothing
         End Try
     End Sub
 
