@@ -210,8 +210,9 @@ Public Class AHComputeTimeofConcentrationforLongestFlowPath
                 Return [paramArray]
                 'done
             Catch ex As Exception
-                ' On failure the error is only logged, and the property returns Nothing.
+                ' On failure the error is logged and passed on to the caller.
                 Write2Log(ex.ToString)
+                Throw
             Finally
                 ' Forcing a collection and waiting for finalizers lets COM wrappers created while
                 ' building parameters be released. This runs on success and on failure.
@@ -233,8 +234,11 @@ Public Class AHComputeTimeofConcentrationforLongestFlowPath
 
             Return gpMessage
         Catch ex As Exception
-            ' An exception is only logged, and Nothing is returned instead of a message set.
+            ' An exception is logged and returned as an error in the message set.
             Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessagesClass()
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
     Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.UpdateParameters
