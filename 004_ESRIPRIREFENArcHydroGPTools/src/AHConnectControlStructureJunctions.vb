@@ -146,16 +146,16 @@ Public Class AHConnectControlStructureJunctions
                 m_flowDirIndex = 4
 
                 'output hydro edge
-                dpar = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydroedge_features", "Output HydroJunction Features")
+                dpar = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydroedge_features", "Output HydroEdge Features")
                 parGPArray.Add(dpar)
                 ' The derived outputs take no user input. UpdateParameters fills their schema from
                 ' the matching input.
-                m_outputJunctionIndex = 5
+                m_outputEdgeIndex = 5
 
                 'Output hydro junction
-                dpar = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydrojunction_features", "Output HydroEdge Features")
+                dpar = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydrojunction_features", "Output HydroJunction Features")
                 parGPArray.Add(dpar)
-                m_outputEdgeIndex = 6
+                m_outputJunctionIndex = 6
 
                 ParameterInfo = parGPArray
 
@@ -185,6 +185,9 @@ Public Class AHConnectControlStructureJunctions
             Return msg
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -528,7 +531,7 @@ Public Class AHConnectControlStructureJunctions
                         ' The input value is rebuilt from the feature class path and packed back
                         ' into the same input parameter, so the parameter and the added layer both
                         ' point at the updated data.
-                        inputHydroEdgesGPValue = m_gpUtilities.CreateParameterValue(pApLayer.FullDataPathFC, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
+                        inputHydroEdgesGPValue = m_gpUtilities.CreateParameterValue(pApLayer.FullDataPathFC, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
                         m_gpUtilities.PackGPValue(inputHydroEdgesGPValue, pParam2)
                         m_gpUtilities.AddToMap(inputHydroEdgesGPValue, pApLayer.Name)
                     End If
@@ -538,7 +541,7 @@ Public Class AHConnectControlStructureJunctions
                         pApLayer = pApLayersgot.GetApLayerByTagName("HydroJunction")
                         pOutFeatureLayer = CType(pApLayer.pLayer, IFeatureLayer)
                         If junctionSelectable Then pOutFeatureLayer.Selectable = junctionSelectable
-                        inputHydroJunctionsGPValue = m_gpUtilities.CreateParameterValue(pApLayer.FullDataPathFC, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
+                        inputHydroJunctionsGPValue = m_gpUtilities.CreateParameterValue(pApLayer.FullDataPathFC, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
                         m_gpUtilities.PackGPValue(inputHydroJunctionsGPValue, pParam)
                         m_gpUtilities.AddToMap(inputHydroJunctionsGPValue, pApLayer.Name)
                     End If
