@@ -179,13 +179,13 @@ Public Class AHConnectHydroJunctions : Implements IGPFunction2
 
                 ' The two derived outputs come after all seven inputs and take positions 7 and
                 ' 8.
-                parameter2 = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydroedge_features", "Output HydroJunction Features")
+                parameter2 = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydroedge_features", "Output HydroEdge Features")
                 [paramArray].Add(parameter2)
-                m_outputJunctionIndex = 7
+                m_outputEdgeIndex = 7
 
-                parameter2 = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydrojunction_features", "Output HydroEdge Features")
+                parameter2 = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_hydrojunction_features", "Output HydroJunction Features")
                 [paramArray].Add(parameter2)
-                m_outputEdgeIndex = 8
+                m_outputJunctionIndex = 8
 
                 Return [paramArray]
             Catch ex As Exception
@@ -539,7 +539,7 @@ Public Class AHConnectHydroJunctions : Implements IGPFunction2
                     If origSelectable2 = True Then tmpFeatureLayer.Selectable = origSelectable2
                     ' The value is rebuilt from the layer's data path and written back into
                     ' the input parameter before the layer is added to the map.
-                    updatedHydroEdgeBaseValue = m_gpUtilities.CreateParameterValue(TmpApLayer.FullDataPathFC, New ESRI.ArcGIS.Geoprocessing.GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
+                    updatedHydroEdgeBaseValue = m_gpUtilities.CreateParameterValue(TmpApLayer.FullDataPathFC, New ESRI.ArcGIS.Geoprocessing.GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
                     m_gpUtilities.PackGPValue(updatedHydroEdgeBaseValue, hydroEdgeParameteer)
                     m_gpUtilities.AddToMap(updatedHydroEdgeBaseValue, TmpApLayer.Name, False, Nothing)
                 End If
@@ -547,7 +547,7 @@ Public Class AHConnectHydroJunctions : Implements IGPFunction2
                     TmpApLayer = TmpApLayers.GetApLayerByTagName("HydroJunction")
                     tmpFeatureLayer1 = CType(TmpApLayer.pLayer, IFeatureLayer)
                     If origSelectable = True Then tmpFeatureLayer1.Selectable = origSelectable
-                    updatedHydroJunctionBaseValue = m_gpUtilities.CreateParameterValue(TmpApLayer.FullDataPathFC, New ESRI.ArcGIS.Geoprocessing.GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
+                    updatedHydroJunctionBaseValue = m_gpUtilities.CreateParameterValue(TmpApLayer.FullDataPathFC, New ESRI.ArcGIS.Geoprocessing.GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionInput)
                     m_gpUtilities.PackGPValue(updatedHydroJunctionBaseValue, hydroJunctionParameteer)
                     m_gpUtilities.AddToMap(updatedHydroJunctionBaseValue, TmpApLayer.Name, False, Nothing)
                 End If
