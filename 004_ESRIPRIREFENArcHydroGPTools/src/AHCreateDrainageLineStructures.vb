@@ -48,7 +48,7 @@ Public Class AHCreateDrainageLineStructures
     ''' HelpContext converts this to Integer, and the value fits in 32 bits.
     ''' </summary>
     Private m_helpContextID As Long = 60030034
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private m_parameters As IArray
     Private m_geoProcessor As GeoProcessor = New GeoProcessor
     Private m_ahdName As String
@@ -988,17 +988,21 @@ Public Class AHCreateDrainageLineStructures
                 'update riverpoint shape name
                 Dim pGPParamEditPoint As IGPParameter
                 Dim pGPValEditPoint As IGPValue
-                pGPParamEditPoint = paramvalues.Element(m_editPointIndex)
-                pGPValEditPoint = m_gpUtilities.UnpackGPValue(pGPParamEditPoint)
-                ApConfigGP.UpdateOutputProperties(pEnvMgr, pGPValDEM, pGPValEditPoint)
-                m_gpUtilities.PackGPValue(pGPValEditPoint, pGPParamEditPoint)
+                If m_editPointIndex <> m_rawDEMIndex Then
+                    pGPParamEditPoint = paramvalues.Element(m_editPointIndex)
+                    pGPValEditPoint = m_gpUtilities.UnpackGPValue(pGPParamEditPoint)
+                    ApConfigGP.UpdateOutputProperties(pEnvMgr, pGPValDEM, pGPValEditPoint)
+                    m_gpUtilities.PackGPValue(pGPValEditPoint, pGPParamEditPoint)
+                End If
 
                 Dim pGPParamRiverPoint As IGPParameter
                 Dim pGPValRiverPoint As IGPValue
-                pGPParamRiverPoint = paramvalues.Element(m_riverPointIndex)
-                pGPValRiverPoint = m_gpUtilities.UnpackGPValue(pGPParamRiverPoint)
-                ApConfigGP.UpdateOutputProperties(pEnvMgr, pGPValDEM, pGPValRiverPoint)
-                m_gpUtilities.PackGPValue(pGPValRiverPoint, pGPParamRiverPoint)
+                If m_riverPointIndex <> m_rawDEMIndex Then
+                    pGPParamRiverPoint = paramvalues.Element(m_riverPointIndex)
+                    pGPValRiverPoint = m_gpUtilities.UnpackGPValue(pGPParamRiverPoint)
+                    ApConfigGP.UpdateOutputProperties(pEnvMgr, pGPValDEM, pGPValRiverPoint)
+                    m_gpUtilities.PackGPValue(pGPValRiverPoint, pGPParamRiverPoint)
+                End If
 
                 Dim pLayers As ApLayers
                 Dim pApLayer As ApLayer
@@ -1026,6 +1030,7 @@ Public Class AHCreateDrainageLineStructures
                     .Add(pField, pField.TagName)
 
                     pField = .Create("FEATUREID", ApField.ApFieldMustExist.AFMERequired)
+                    .Add(pField, pField.TagName)
                 End With
 
                 pLayers.Add(pApLayer, pApLayer.TagName)
