@@ -361,8 +361,11 @@ Public Class AHCreateUnitPatchByNearNeighborMethod
             UpdateMessages(paramvalues, envMgr, gpMessages)
             Return gpMessages
         Catch ex As Exception
-            ' After logging, the function returns Nothing.
+            ' After logging, the error is returned to the host as a message.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(-422, "AHCreateUnitPatchByNearNeighborMethod: " & ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -403,6 +406,7 @@ Public Class AHCreateUnitPatchByNearNeighborMethod
             Double.TryParse(m_gpUtilities.UnpackGPValue(threshold).GetAsText(), thresholdvalue)
             If thresholdvalue <= 0 Then
                 message.AddError(-256, "Invalid Threshold value " & thresholdvalue & ". Threshold > 0")
+                Return
             End If
 
             ' Integer.TryParse sets fdrA to 0 when it fails, so the default of 50 must be restored
