@@ -422,7 +422,7 @@ Public Class AHCreateUnitPatchByStencilMethod
             ' A MaxSeverity of 2 or more means the dataset creation failed. The tool then exits
             ' without creating patches and reports the geoprocessor messages.
             If pGPResult.MaxSeverity >= 2 AndAlso Not message Is Nothing Then
-                message.AddMessage(ApConfigGP.ReturnGPMessages(pGPResult))
+                message.AddError(2, ApConfigGP.ReturnGPMessages(pGPResult))
                 Exit Sub
             End If
 
