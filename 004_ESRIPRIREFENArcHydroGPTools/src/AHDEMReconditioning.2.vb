@@ -283,7 +283,7 @@ Public Class AHDEMReconditioning
             inputParamValue = m_gpUtilities.UnpackGPValue(inputParam)
             'update output depends onthe in_rawdem_raster and in_agreestream_features
             If Not inputParamValue.IsEmpty Then
-                outputParam = paramvalues.Element(1)
+                outputParam = paramvalues.Element(5)
                 outputParamValue = m_gpUtilities.UnpackGPValue(outputParam)
                 ApConfigGPNoAHD.UpdateOutputProperties(envMgr, inputParamValue, outputParamValue)
                 m_gpUtilities.PackGPValue(outputParamValue, outputParam)
@@ -471,7 +471,8 @@ Public Class AHDEMReconditioning
             Dim rasterFeatureGeodataset As ESRI.ArcGIS.Geodatabase.IDataset
             ' GetTempFileName supplies a name that is unique in the temp folder. The extension is
             ' dropped so the name can serve as a grid name there.
-            Dim randomName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            Dim tempFilePath As String = System.IO.Path.GetTempFileName
+            Dim randomName As String = System.IO.Path.GetFileNameWithoutExtension(tempFilePath)
             rasterFeatureGeodataset = m_gpUtilities.OpenDatasetFromLocation(System.IO.Path.GetTempPath & randomName)
             If Not rasterFeatureGeodataset Is Nothing Then
                 ' A dataset left under that name would make the conversion below fail, so it is
@@ -514,7 +515,7 @@ Public Class AHDEMReconditioning
             Dim rasterMathOps As IMathOp = New RasterMathOps
             Dim pRasterStats As IRasterStatistics = ESRI.PRIREFEN.ApHydro.RasterHelper.GetRasterStatistics(rawDEMRasterGeodataset, sMessages)
 
-            Dim rawZmin As Double = pRasterStats.Maximum
+            Dim rawZmin As Double = pRasterStats.Minimum
             Dim flaggedNegatives As Boolean = False
             Dim offsetRasterGeodataset As IGeoDataset
             If rawZmin <= 0 Then
@@ -610,7 +611,7 @@ Public Class AHDEMReconditioning
             If flaggedNegatives Then
                 ' Removing the offset returns the burned surface to the raw DEM's vertical datum.
                 agreeDEMGeodataset = rasterMathOps.Minus(agreeDEMGeodataset, offsetRasterGeodataset)
-                rawDEMRasterGeodataset = rasterMathOps.Minus(agreeDEMGeodataset, offsetRasterGeodataset)        ' remove 'excess' that was added above to avoid negatives
+                rawDEMRasterGeodataset = rasterMathOps.Minus(rawDEMRasterGeodataset, offsetRasterGeodataset)        ' remove 'excess' that was added above to avoid negatives
             End If
 
 
@@ -661,6 +662,8 @@ Public Class AHDEMReconditioning
             Dim bUserSelectedOverWrite As Boolean = m_geoProcessor.OverwriteOutput
             ' Whether an existing output is replaced follows the geoprocessor's overwrite setting.
             pRasterDataset = ESRI.PRIREFEN.ApHydro.RasterHelper.MakePermanentGrid(agreeDEMGeodataset, agreeDEMWorkspacePath, agreeDEMLODWSMD.Name, bUserSelectedOverWrite, sMessages)
+            If rasterFeatureGeodataset.CanDelete Then rasterFeatureGeodataset.Delete()
+            System.IO.File.Delete(tempFilePath)
             If sMessages <> "" Then
                 message.AddError(2, sMessages)
                 Return
