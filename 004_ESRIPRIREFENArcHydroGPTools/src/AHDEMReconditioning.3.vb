@@ -288,7 +288,7 @@ Public Class AHDEMReconditioning
                 'output agree layer is same dir as raw dem
                 Dim value27 As IGPValue
                 Dim param27 As IGPParameter
-                param27 = CType(paramvalues.Element(1), IGPParameter)
+                param27 = CType(paramvalues.Element(5), IGPParameter)
                 value27 = m_gpUtilities.UnpackGPValue(param27)
                 ApConfigGP.UpdateOutputProperties(envMgr, value, value27)
                 m_gpUtilities.PackGPValue(value27, param27)
@@ -321,6 +321,7 @@ Public Class AHDEMReconditioning
         Dim gpMessage As IGPMessage
         Dim sMessage As String
         Dim sLayerMessage As String
+        Dim pTempDataset As IDataset = Nothing
         Try
             gpMessages = m_gpUtilities.InternalValidate(m_parameters, _
                             paramvalues, False, False, envMgr)
@@ -436,7 +437,9 @@ Public Class AHDEMReconditioning
 
             ' GetTempFileName supplies a unique base name. A dataset already using that name in
             ' the temp directory is deleted first, so the stream grid can be created under it.
-            Dim sDataName As String = Path.GetFileNameWithoutExtension(Path.GetTempFileName)
+            Dim sTempFile As String = Path.GetTempFileName
+            Dim sDataName As String = Path.GetFileNameWithoutExtension(sTempFile)
+            File.Delete(sTempFile)
             Dim lpDataset As IDataset
             lpDataset = m_gpUtilities.OpenDatasetFromLocation(Path.GetTempPath() & sDataName)
             If Not lpDataset Is Nothing Then
@@ -451,6 +454,7 @@ Public Class AHDEMReconditioning
             Dim pNewRaster As IRaster
             pNewRaster = pNewRasterDataset.CreateDefaultRaster
             lpDataset = CType(pNewRasterDataset, IDataset)
+            pTempDataset = lpDataset
 
             Dim pRasterMakerOp As IRasterMakerOp
             pRasterMakerOp = New RasterMakerOp
@@ -707,7 +711,10 @@ Public Class AHDEMReconditioning
             ' Any failure is reported as one error carrying the full exception text.
             message.AddError(2, ex.ToString)
         Finally
-
+            Try
+                If Not pTempDataset Is Nothing AndAlso pTempDataset.CanDelete Then pTempDataset.Delete()
+            Catch
+            End Try
         End Try
     End Sub
 #End Region
