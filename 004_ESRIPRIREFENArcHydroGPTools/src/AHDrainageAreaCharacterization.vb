@@ -198,12 +198,15 @@ Public Class AHDrainageAreaCharacterization
             If updateValues = True Then
                 UpdateParameters(paramvalues, envMgr)
             End If
-            ' If anything above throws, the error is only logged and Validate returns Nothing.
+            ' If anything above throws, the error is logged and returned as a validation error.
             Dim pgpMsgs As ESRI.ArcGIS.Geodatabase.IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, pgpMsgs)
             Return pgpMsgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim pErrMsgs As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            pErrMsgs.AddError(2, ex.Message)
+            Return pErrMsgs
         End Try
     End Function
 
@@ -312,6 +315,10 @@ Public Class AHDrainageAreaCharacterization
             ' Validation is repeated against m_parameters, which an earlier Validate or
             ' UpdateParameters call must have filled in.
             Dim pSeverityLevel As Integer = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr).MaxSeverity
+            If pSeverityLevel = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddError(2, "Invalid input parameters.")
+                Return
+            End If
 
             ' The manager is looked up again at run time because the map may differ from the one
             ' seen while building parameters.
@@ -421,7 +428,7 @@ Public Class AHDrainageAreaCharacterization
             outApField = outApFields.Create("SLCELEV", ApField.ApFieldMustExist.False)
             outApFields.Add(outApField, outApField.TagName)
 
-            outApField = outApFields.Create("SLCELEV", ApField.ApFieldMustExist.False)
+            outApField = outApFields.Create("SLCAREA", ApField.ApFieldMustExist.False)
             outApFields.Add(outApField, outApField.TagName)
 
             outApField = outApFields.Create("CUMAREA", ApField.ApFieldMustExist.False)
