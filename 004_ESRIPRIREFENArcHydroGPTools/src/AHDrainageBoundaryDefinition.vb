@@ -200,6 +200,7 @@ Public Class AHDrainageBoundaryDefinition
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
             If m_parameters Is Nothing Then m_parameters = ParameterInfo
             ' UpdateParameters runs before InternalValidate so that validation sees the filled-in
             ' defaults and field lists.
