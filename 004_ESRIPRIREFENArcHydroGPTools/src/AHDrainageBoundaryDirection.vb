@@ -225,6 +225,9 @@ Public Class AHDrainageBoundaryDirection
             Return pGPMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
         End Try
     End Function
     '<summary>
