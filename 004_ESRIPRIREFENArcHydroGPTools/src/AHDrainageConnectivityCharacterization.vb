@@ -250,7 +250,7 @@ Public Class AHDrainageConnectivityCharacterization
                     pApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "HydroJunction", pCatalogConnectionInString)
                 Else
                     pApLayer = New ApLayer
-                    pApLayer.TagName = "HUCJunction"  '<---- make this consistent with eariler definition
+                    pApLayer.TagName = "HydroJunction"  '<---- make this consistent with eariler definition
                     pApLayer.LayerType = ApLayer.ApLayerType.Junction
                 End If
                 gdb_HydroJunction = ApConfigGP.GetGPParameterFromApLayer(pCatalogConnectionInString, pApLayer, "out_hydrojunction_features", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeRequired, m_iInitTool)
@@ -301,6 +301,9 @@ Public Class AHDrainageConnectivityCharacterization
             ' set m_parameters. If it returns Nothing, the next call tries again.
             If Me.m_parameters Is Nothing Then
                 Me.m_parameters = ParameterInfo
+            End If
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New GPUtilities
             End If
             If updateValues = True Then  ' this is called by the ArcGIS eachtime you update the parameters, all these paramvalues will be changed by your code here
                 ' UpdateParameters runs before InternalValidate so that validation sees the values
