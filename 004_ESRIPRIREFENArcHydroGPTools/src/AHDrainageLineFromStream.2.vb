@@ -262,8 +262,10 @@ Public Class AHDrainageLineFromStream: Implements IGPFunction
             Return aMessages
 
         Catch ex As Exception
-            ' Any exception during validation returns Nothing instead of messages.
-            Return Nothing
+            ' Any exception during validation is returned as an error message.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
 
         End Try
     End Function
@@ -398,6 +400,9 @@ Public Class AHDrainageLineFromStream: Implements IGPFunction
             'get ArcHydroData path
             m_ahdName = CType(m_geoProcessor.GetEnvironmentValue("ahdocument"), String)
             m_ahProjName = CType(m_geoProcessor.GetEnvironmentValue("ahprojectname"), String)
+            If Not (m_apProgMgr Is Nothing) Then
+                Marshal.ReleaseComObject(m_apProgMgr)
+            End If
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
@@ -562,7 +567,7 @@ Public Class AHDrainageLineFromStream: Implements IGPFunction
                 apLayer = apLayers2.GetApLayerByTagName("DrainageLine")
                 ' The output value points to TargetLocation\Name of the drainage line layer
                 ' actually produced, which may differ from what the user typed.
-                aGpValue = m_gpUtilities.CreateParameterValue(apLayer.TargetLocation & "\" & apLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                aGpValue = m_gpUtilities.CreateParameterValue(apLayer.TargetLocation & "\" & apLayer.Name, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(aGpValue, aGpDrainageParam)
                 m_gpUtilities.AddToMap(aGpValue, apLayer.Name, False, Nothing)
                 ' The output parameter text is set to the produced path so the tool result shows
