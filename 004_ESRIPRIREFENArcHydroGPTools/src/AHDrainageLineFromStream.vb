@@ -259,9 +259,11 @@ Imports System.Runtime.InteropServices
             Return gpMessages
 
         Catch ex As Exception
-            ' An exception returns Nothing instead of messages, so the caller gets no validation
-            ' result.
-            Return Nothing
+            ' An exception is reported as an error in a new messages object, so the caller still
+            ' gets a validation result.
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
 
         End Try
 
@@ -492,13 +494,12 @@ Imports System.Runtime.InteropServices
             Catch ex As Exception
             End Try
 
-            If Ftable Is Nothing Then
+            If Ftable Is Nothing AndAlso Not String.IsNullOrEmpty(m_ahProjName) Then
 
                 ' This retries one level up by cutting the project name off the end of
                 ' TargetLocation. For example, "D:\h\basin.mdb\Proj" with m_ahProjName "Proj"
                 ' gives "D:\h\basin.mdb\". m_ahProjName is only set when the tools are found in
-                ' the map. If it is Nothing, .Length throws, and the outer Catch reports the
-                ' exception.
+                ' the map. If it is not set, this retry is skipped.
                 workspace = inStreamApLayer.TargetLocation.Substring(0, inStreamApLayer.TargetLocation.Length - m_ahProjName.Length)
 
                 Try
@@ -557,7 +558,7 @@ Imports System.Runtime.InteropServices
             If m_gpUtilities.CanAddToMap Then
                 pApLayer = gpApLayers.GetApLayerByTagName("DrainageLine")
                 out_drainagelineGV = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation & "\" & pApLayer.Name, _
-                                New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                                New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(out_drainagelineGV, out_drainagelineParam)
                 m_gpUtilities.AddToMap(out_drainagelineGV, pApLayer.Name, False, Nothing)
                 out_drainagelineParam.Value.SetAsText(pApLayer.TargetLocation & "\" & pApLayer.Name)
