@@ -205,6 +205,7 @@ Public Class AHDrainageLineProcessing
     End Function
     ' Execute
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction.Execute
+        Dim CurrentAddOutputsToMap As Boolean = m_geoProcessor.AddOutputsToMap
         Try
 
             Dim aIGPMessage As IGPMessage
@@ -231,6 +232,17 @@ Public Class AHDrainageLineProcessing
             Dim AHLineName As String
             Dim pDSource As ApFramework9.ApField
             Dim UseWeights As Boolean
+
+            ' The program manager is looked up again here, because Execute can run on an instance
+            ' where ParameterInfo did not run.
+            m_apProgMgr = ApConfigGPNoAHD.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
+            If m_apProgMgr Is Nothing Then
+                m_apProgMgr = New ApFramework9.ApProgWorkMgr
+                m_ahdName = ApConfig.appPath & "ArcHydroTools.xml"
+                m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
+            Else
+                m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(m_apProgMgr.pMxDoc, m_apProgMgr.pMap.Name, m_apProgMgr.pMap)
+            End If
 
             'get the IGPMession from the validate
             pGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
@@ -306,17 +318,6 @@ Public Class AHDrainageLineProcessing
             inParam = paramvalues.Element(2)
             DrainageLineGP = m_gpUtilities.UnpackGPValue(inParam)
 
-            ' The program manager is looked up again here, because Execute can run on an instance
-            ' where ParameterInfo did not run.
-            m_apProgMgr = ApConfigGPNoAHD.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
-            If m_apProgMgr Is Nothing Then
-                m_apProgMgr = New ApFramework9.ApProgWorkMgr
-                m_ahdName = ApConfig.appPath & "ArcHydroTools.xml"
-                m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
-            Else
-                m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(m_apProgMgr.pMxDoc, m_apProgMgr.pMap.Name, m_apProgMgr.pMap)
-            End If
-
             Dim gpValueCollection As Hashtable
             gpValueCollection = New Hashtable
 
@@ -374,14 +375,15 @@ Public Class AHDrainageLineProcessing
                 End If
             End If
 
-            Dim CurrentAddOutputsToMap As Boolean
             CurrentAddOutputsToMap = m_geoProcessor.AddOutputsToMap
             ' The current setting is saved before it is turned off for the temporary raster.
             m_geoProcessor.AddOutputsToMap = False
 
             ' GetTempFileName returns a unique name, which also names the temporary Con raster in
             ' the temp folder.
-            clipName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+            Dim tempFile As String = System.IO.Path.GetTempFileName()
+            clipName = System.IO.Path.GetFileNameWithoutExtension(tempFile)
+            System.IO.File.Delete(tempFile)
 
             Dim parameterArray As IVariantArray
 
@@ -410,8 +412,11 @@ Public Class AHDrainageLineProcessing
             parameterArray.Add("NO_SIMPLIFY")
             m_geoProcessor.Execute("StreamToFeature_sa", parameterArray, trackcancel)
 
+            parameterArray = New ESRI.ArcGIS.esriSystem.VarArrayClass
+            parameterArray.Add(System.IO.Path.GetTempPath() & "\" & clipName)
+            m_geoProcessor.Execute("Delete_management", parameterArray, trackcancel)
 
-            m_geoProcessor.AddOutputsToMap = True
+            m_geoProcessor.AddOutputsToMap = CurrentAddOutputsToMap
 
             pLines = CType(m_gpUtilities.OpenDatasetFromLocation(AHLineName), IFeatureClass)
 
@@ -465,7 +470,7 @@ Public Class AHDrainageLineProcessing
             ' Any exception ends the run as an error message, not as an exception to the caller.
             message.AddError(2, ex.ToString)
         Finally
-
+            m_geoProcessor.AddOutputsToMap = CurrentAddOutputsToMap
         End Try
 
     End Sub
