@@ -293,7 +293,7 @@ Public Class AHDrainageLineProcessing
             Dim projLocation As String
             projLocation = m_apProgMgr.GetVectorLocation(m_configNodeName, m_ahProjName)
             Dim drainageLineFeatureLayer As ApLayer
-            drainageLineFeatureLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "DrainageLine", projLocation)
+            drainageLineFeatureLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "DrainageLine", layerName)
             Dim outFCPath As String = Nothing
             Dim outFCName As String = Nothing
             ' projLocation is the fallback folder when the output value gives no path of its
