@@ -236,6 +236,9 @@ Public Class AHDrainageLineProcessing
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New GPUtilitiesClass
+            End If
             If m_parameters Is Nothing Then
                 m_parameters = Me.ParameterInfo
             End If
@@ -254,6 +257,9 @@ Public Class AHDrainageLineProcessing
             Return pGPMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString())
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.Message)
+            Return pErrMessages
         End Try
 
 
@@ -280,6 +286,12 @@ Public Class AHDrainageLineProcessing
             Dim ipGPValue As ESRI.ArcGIS.Geodatabase.IGPValue
             Dim sLayerName As String
 
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New GPUtilitiesClass
+            End If
+            If m_parameters Is Nothing Then
+                m_parameters = Me.ParameterInfo
+            End If
             checkMsg = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             If checkMsg.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 bOK = True
