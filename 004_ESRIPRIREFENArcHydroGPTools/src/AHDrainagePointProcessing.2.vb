@@ -165,9 +165,8 @@ Public Class AHDrainagePointProcessing
                 Return paraArray
 
             Catch ex As Exception
-                ' Any failure while building parameters gives the dialog no parameter array at
-                ' all.
-                Return Nothing
+                ' Any failure while building parameters is passed on to the caller.
+                Throw
             Finally
                 ' Runs on both the success and failure paths, so a full collection happens each
                 ' time this property is read.
@@ -271,8 +270,10 @@ Public Class AHDrainagePointProcessing
 
             Return outMessages
         Catch ex As Exception
-            ' Any exception returns Nothing instead of a message list.
-            Return Nothing
+            ' Any exception is returned as an error in the message list.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
     End Function
