@@ -201,9 +201,10 @@ Public Class AHDrainagePointProcessing
         Implements IGPFunction.Validate
         Try
 
-            ' The parameter list is built once and cached. Building it also creates m_gpUtilities
-            ' and m_apProgMgr, which the code below uses.
-            If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
+            ' The parameter list is built once and cached, and rebuilt after Execute has released
+            ' the manager. Building it also creates m_gpUtilities and m_apProgMgr, which the code
+            ' below uses.
+            If m_parameters Is Nothing OrElse m_apProgMgr Is Nothing Then m_parameters = Me.ParameterInfo
             'internal validate
             Dim msgs As IGPMessages = _
             m_gpUtilities.InternalValidate(m_parameters, paramvalues, _
@@ -331,8 +332,10 @@ Public Class AHDrainagePointProcessing
             End If
             Return msgs
         Catch ex As Exception
-            ' Any exception returns Nothing instead of messages.
-            Return Nothing
+            ' Any exception is returned to the dialog as an error message.
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.ToString)
+            Return errMsgs
         End Try
     End Function
 
@@ -343,6 +346,7 @@ Public Class AHDrainagePointProcessing
 
         Try
 
+            If m_parameters Is Nothing OrElse m_apProgMgr Is Nothing Then m_parameters = Me.ParameterInfo
             'internal validate again to get auto conversions
             'derived conversions do not work in execute
             Dim msgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
@@ -450,6 +454,7 @@ Public Class AHDrainagePointProcessing
             ' to start with a fresh manager.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            If m_apProgMgr IsNot Nothing Then Marshal.ReleaseComObject(m_apProgMgr)
             m_apProgMgr = New ApProgWorkMgrClass
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
@@ -514,7 +519,7 @@ Public Class AHDrainagePointProcessing
                 ' parameter still holds paramvalues.Element(3) from the unpacking above. The
                 ' output path is TargetLocation, a backslash, then Name, so "C:\ws.gdb" and
                 ' "DrainagePoint" give "C:\ws.gdb\DrainagePoint".
-                tablegpValue = m_gpUtilities.CreateParameterValue(apLayer.TargetLocation & "\" & apLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                tablegpValue = m_gpUtilities.CreateParameterValue(apLayer.TargetLocation & "\" & apLayer.Name, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(tablegpValue, parameter)
                 m_gpUtilities.AddToMap(tablegpValue, apLayer.Name, False, Nothing)
                 parameter.Value.SetAsText(apLayer.TargetLocation & "\" & apLayer.Name)
