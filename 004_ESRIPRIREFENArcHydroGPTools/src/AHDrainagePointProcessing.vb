@@ -22,7 +22,7 @@ Public Class AHDrainagePointProcessing
 #Region "Custom Members"
   Dim m_metaDataFile As String = "DrainagePointProcessing_archydro.xml"
   Dim m_helpContextID As Long = 60030019
-  Dim m_gpUtilities As IGPUtilities2
+  Dim m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
   Dim m_parameters As IArray
   Dim m_geoProcessor As New GeoProcessor
   Dim m_ahdName As String
