@@ -369,11 +369,11 @@ Partial Public Class AHEditComputedParameters
                     End If
 
                 End If
-                Dim xmlele_undefregion As System.Xml.XmlNode = editedflowsXMLDoc.SelectSingleNode("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" + regionType + "']" + "/Regions/Region[@name='Undefined Region']")
+                Dim xmlele_undefregion As System.Xml.XmlNode = inflowsXMLdoc.SelectSingleNode("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" + regionType + "']" + "/REGIONS/REGION[@name='Undefined Region']")
                 If Not xmlele_undefregion Is Nothing Then
                     hasUndefinedRegion = True
                     ApConfigBasic.HashtableGetValue(hashtable_undefinedregiontypes, regionType, hasUndefinedRegion, True)
-                    If editedflowsXMLDoc.SelectNodes("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" + regionType + "']" + "/Regions/Region").Count = 1 Then
+                    If inflowsXMLdoc.SelectNodes("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" + regionType + "']" + "/REGIONS/REGION").Count = 1 Then
                         isUndefinedRegionOnly = True
                         ApConfigBasic.HashtableGetValue(hashtable_warning, regionType, isUndefinedRegionOnly, True)
                     End If
@@ -441,6 +441,11 @@ Partial Public Class AHEditComputedParameters
 
                                         End If
 
+                                    End If
+                                Else
+                                    oldValue = xmlele.Attributes.Item(k).InnerXml
+                                    If oldValue <> changeValue Then
+                                        message.AddWarning("The scenario area parameter " + strAreaParam + " cannot be edited for multiple or undefined regions for region type " + regionType + ".")
                                     End If
                                 End If
                             Else
