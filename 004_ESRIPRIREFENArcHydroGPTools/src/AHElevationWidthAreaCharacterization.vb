@@ -204,6 +204,9 @@ Public Class AHElevationWidthAreaCharacterization
             Return Messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessagesClass()
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
 
 
