@@ -193,6 +193,9 @@ Public Class AHExcelToMap
 
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim pCur As ICursor = Nothing
+        Dim xlApplica As Object = Nothing
+        Dim xlWorkBook As Object = Nothing
+        Dim xSheets As Object = Nothing
 
         Try
             'get the progworkmanager
@@ -215,7 +218,7 @@ Public Class AHExcelToMap
             ' already open copy is reused instead of opened twice.
             Dim pProcs() As Process = System.Diagnostics.Process.GetProcessesByName("excel")
             Dim iProc As Integer
-            Dim xlApplica As Object = Nothing
+            xlApplica = Nothing
             'IMPORTANT: excel application object are created for each exel file, so there are more than one excel application opened even if an open file are closed manually
             For iProc = 0 To pProcs.Length - 1
                 If pProcs(iProc).MainWindowTitle.Contains(excelFile.Name) Then
@@ -228,7 +231,7 @@ Public Class AHExcelToMap
 
                         Try
                             'if this does not generate an exception, then we can use the opened file.
-                            xlApplica = Marshal.GetActiveObject("Excel.Application")
+                            xlApplica = GetObject(pGPValue.GetAsText).Application
                             Exit For
                         Catch ex As Exception
                             message.AddError(2, "Could not open the excel file " & pGPValue.GetAsText & ". Please close all open excel files and try again!")
@@ -252,7 +255,7 @@ Public Class AHExcelToMap
                 xlApplica.Visible = True
             End If
 
-            Dim xlWorkBook As Object = Nothing
+            xlWorkBook = Nothing
             ' Looking up a workbook by name throws when it is not open. The exception is
             ' ignored so the code falls through to Open with the full path.
             Try
@@ -276,7 +279,7 @@ Public Class AHExcelToMap
             Dim pGeoProcReadExcel As New GeoProcessorClass
             pGeoProcReadExcel.OverwriteOutput = True
 
-            Dim xSheets As Object = Nothing
+            xSheets = Nothing
             ' The sheet list comes from the MapToExcel function node, so both tools share one
             ' sheet configuration.
             Dim xWorkSheets As XmlNode = m_apProgMgr.GetFunctionParamNode(m_configNodeName, "MapToExcel", "WorkSheets", "", "")
@@ -286,6 +289,7 @@ Public Class AHExcelToMap
             End If
 
             For Each xSheet As XmlNode In xWorkSheets.ChildNodes
+                If xSheets IsNot Nothing Then Marshal.ReleaseComObject(xSheets)
                 xSheets = Nothing
                 ' A sheet named in the config but missing from the workbook throws here. That
                 ' sheet is skipped, and no model runs for it.
@@ -299,7 +303,7 @@ Public Class AHExcelToMap
                 If xSheets IsNot Nothing Then
 
                     'import the data stored info _cn table
-                    Dim xImportNode As XmlNode = xSheet.SelectSingleNode("//ImportExcelData")
+                    Dim xImportNode As XmlNode = xSheet.SelectSingleNode(".//ImportExcelData")
                     If xImportNode IsNot Nothing AndAlso xImportNode.InnerText = "True" Then
                         Dim xApLayers As XmlNode = xSheet.SelectSingleNode("ApLayers")
                         Dim pApLayers As ApLayers = m_apProgMgr.GetApLayers(xApLayers, "TagName")
@@ -394,7 +398,7 @@ Public Class AHExcelToMap
                     End If
 
                     'next update the model parameter. xSheets are remembered and activated at diff locations
-                    Dim xModelParams As XmlNode = xSheet.SelectSingleNode("//ModelParameters")
+                    Dim xModelParams As XmlNode = xSheet.SelectSingleNode(".//ModelParameters")
                     pVarArray = New VarArray
                     ' Values are added in child-node order, and that order becomes the model's
                     ' parameter order. Text without ";" or "=" raises an index error, which
@@ -466,6 +470,18 @@ Public Class AHExcelToMap
             If pCur IsNot Nothing Then
                 Marshal.ReleaseComObject(pCur)
                 pCur = Nothing
+            End If
+            If xSheets IsNot Nothing Then
+                Marshal.ReleaseComObject(xSheets)
+                xSheets = Nothing
+            End If
+            If xlWorkBook IsNot Nothing Then
+                Marshal.ReleaseComObject(xlWorkBook)
+                xlWorkBook = Nothing
+            End If
+            If xlApplica IsNot Nothing Then
+                Marshal.ReleaseComObject(xlApplica)
+                xlApplica = Nothing
             End If
         End Try
     End Sub
