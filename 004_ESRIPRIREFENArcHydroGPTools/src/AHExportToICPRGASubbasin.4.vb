@@ -106,7 +106,7 @@ Public Class AHExportToICPRGASubbasin
 
     ''' <summary>
     ''' The first call fills m_parameters through ParameterInfo, which also creates the utilities
-    ''' and configuration manager Execute needs. Returns Nothing on any exception.
+    ''' and configuration manager Execute needs. An exception is returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction.Validate
         Try
@@ -119,7 +119,9 @@ Public Class AHExportToICPRGASubbasin
             Return gpMessages
 
         Catch ex As Exception
-            Return Nothing
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
@@ -145,7 +147,7 @@ Public Class AHExportToICPRGASubbasin
             Dim fInfo As New IO.FileInfo(gpOutPath.GetAsText)
             Dim activeDir As String = fInfo.DirectoryName
 
-            Dim rptDir As String
+            Dim rptDir As String = ""
             'set the target directory of the file
             m_apProgMgr.SetFunctionParam(m_configNodeName, "GreenAmptCalculation", "XMLTargetDirectory", activeDir)
             ' The map's manager may be absent. When present, it gets the same folder as this
@@ -157,9 +159,11 @@ Public Class AHExportToICPRGASubbasin
 
             ' The S-curve rainfall folder is taken from the map's manager and copied into this
             ' tool's manager, so it is saved with the ahd file.
-            rptDir = ApConfigGP.ApProgMgrInMap.GetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectorySCurve")
-            'set the rptdirectory
-            m_apProgMgr.SetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectorySCurve", rptDir)
+            If Not ApConfigGP.ApProgMgrInMap Is Nothing Then
+                rptDir = ApConfigGP.ApProgMgrInMap.GetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectorySCurve")
+                'set the rptdirectory
+                m_apProgMgr.SetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectorySCurve", rptDir)
+            End If
             ' A missing or empty setting skips the copy. Otherwise the .rai files go to a RAI
             ' subfolder, e.g. D:\out gives D:\out\RAI.
             If Directory.Exists(rptDir) Then
