@@ -104,8 +104,8 @@ Public Class AHExportToICPRSCS
 				Return GPParams
 
 			Catch ex As Exception
-				' Any failure returns Nothing rather than a partial parameter list.
-				Return Nothing
+				' Any failure is passed on to the caller rather than returning a partial parameter list.
+				Throw
 			Finally
 				' This runs on every exit, including the early return when no configuration is
 				' found.
@@ -150,8 +150,10 @@ Public Class AHExportToICPRSCS
 			Validate = messages
 
 		Catch ex As Exception
-			' An exception during validation returns Nothing instead of messages.
-			Validate = Nothing
+			' An exception during validation is returned as an error message.
+			Dim errMessages As IGPMessages = New GPMessagesClass
+			errMessages.AddError(2, ex.Message)
+			Validate = errMessages
 		End Try
 
 	End Function
