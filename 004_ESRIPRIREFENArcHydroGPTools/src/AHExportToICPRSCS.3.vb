@@ -139,6 +139,7 @@ Public Class AHExportToICPRSCS
             Catch ex As Exception
                 ' Any failure while building the parameters yields Nothing instead of a partial
                 ' list.
+                System.Diagnostics.Trace.WriteLine("ExportToICPRGARainfallExcess ParameterInfo: " & ex.ToString())
                 Return Nothing
             End Try
 
