@@ -92,7 +92,7 @@ Public Class AHExportToICPRSCS
 
                 ' The default is the stored GreenAmptCalculation RAIDirectory value, which
                 ' Execute updates on each run.
-                pParameter = ApConfigGP.GetGPParameterFolder(ApConfigGP.ApProgMgrInMap.GetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectory", "", ""), "rai_path", "RAI Path - Green and Ampt Excess Rain", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
+                pParameter = ApConfigGP.GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectory", "", ""), "rai_path", "RAI Path - Green and Ampt Excess Rain", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 paramList.Add(pParameter)
 
                 'output xml 
