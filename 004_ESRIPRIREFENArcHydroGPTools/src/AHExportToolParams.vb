@@ -176,8 +176,11 @@ Public Class AHExportToolParams
             Return pValidateMessages
 
         Catch ex As Exception
-            ' On an exception, Validate returns Nothing instead of a messages object.
+            ' On an exception, Validate returns a messages object holding the error.
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim pErrorMessages As IGPMessages = New GPMessages
+            pErrorMessages.AddError(2, ex.Message)
+            Return pErrorMessages
         End Try
     End Function
 
@@ -241,6 +244,7 @@ Public Class AHExportToolParams
     End Sub
 
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
+        Dim editSessionOpen As Boolean = False
         Try
             m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
 
@@ -311,9 +315,10 @@ Public Class AHExportToolParams
             Dim pTool As IGPTool = m_geoProcessor.Open(CObj(pToolParamValue))
             Dim pToolParameters As IArray = pTool.ParameterInfo
 
-            ' Rows are created inside this edit session; CleanupEditSession is only reached
-            ' after every parameter row has been stored.
+            ' Rows are created inside this edit session; CleanupEditSession runs after every
+            ' parameter row has been stored, or in the error handler, which aborts the edits.
             m_gpUtilities.SetupEditSession(pTable)
+            editSessionOpen = True
 
             Dim pFilter As IQueryFilter = New QueryFilter
             ' The key is the tool name, "_" and the toolbox alias (e.g. tool FlowDir in alias
@@ -322,12 +327,12 @@ Public Class AHExportToolParams
             ' or older rows for the tool are not replaced.
             pFilter.WhereClause = pToolNameField.Name & " = '" & Replace(pTool.Name & "_" & pTool.Toolbox.Alias, "'", "''") & "'"
 
-            ' A failed delete is ignored and new rows are still added, so earlier rows for
-            ' this tool can remain next to the new ones.
+            ' A failed delete stops the export, so no new rows are added next to earlier
+            ' rows for this tool.
             Try
                 pTable.DeleteSearchedRows(pFilter)
             Catch
-
+                Throw
             End Try
 
             ' One row per tool parameter; a tool with no parameters only has its old rows
@@ -348,9 +353,13 @@ Public Class AHExportToolParams
 
                 pRow.Store()
             Next
+            editSessionOpen = False
             m_gpUtilities.CleanupEditSession(False)
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            If editSessionOpen Then
+                m_gpUtilities.CleanupEditSession(True)
+            End If
             message.AddError(2, ex.ToString)
         End Try
     End Sub
