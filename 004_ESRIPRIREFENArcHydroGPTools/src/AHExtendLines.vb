@@ -168,6 +168,7 @@ Public Class AHExtendLines
 
                 Return pParams
             Catch e As Exception
+                ApConfig.Write2Log(e.ToString)
             Finally
                 ' Runs after every read of this property, including the first read from Validate,
                 ' so each read pays for a full collection and finalizer wait.
@@ -237,6 +238,7 @@ Public Class AHExtendLines
 
 
                     Else 'IDEFeatureClass
+                        inFcString = inGpValue.GetAsText
                         ' A text value with a separator is first tried as a layer. It is split as
                         ' a catalog path only when no data element can be created from it.
                         If inGpValue.GetAsText.Contains("\") Then
@@ -346,7 +348,7 @@ Public Class AHExtendLines
                                 End If
                                 pOutputGPPara.Value.SetAsText(outFcString)
                             Else
-                                message.AddMessage("Copy to " & outFcString & " failed.")
+                                message.AddError(2, "Copy to " & outFcString & " failed.")
                             End If
                         Else
                             message.AddError(2, "invalid extend distance.")
@@ -421,8 +423,9 @@ Public Class AHExtendLines
 
 
         Catch ex As Exception
-            ' On any failure the result is 1 dataset unit, whatever d was.
-            dResult = 1
+            ' On any failure the error is logged and passed on to the caller.
+            ApConfig.Write2Log(ex.ToString)
+            Throw
         End Try
 
         Return dResult
