@@ -258,7 +258,11 @@ Partial Public Class AHFDWithSinks
             Return messages
 
         Catch ex As Exception
-            Return Nothing
+            If messages Is Nothing Then
+                messages = New GPMessagesClass
+            End If
+            messages.AddError(2, ex.ToString)
+            Return messages
 
         End Try
 
