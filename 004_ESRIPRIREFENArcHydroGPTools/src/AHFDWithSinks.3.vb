@@ -230,8 +230,11 @@ Public Class AHFDWithSinks
             End If
             Validate = pMessages
         Catch ex As Exception
-            ' A failure during validation returns Nothing instead of raising an exception.
-            Validate = Nothing
+            ' A failure during validation returns an error message instead of raising an exception.
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages
+            errMessages = New ESRI.ArcGIS.Geodatabase.GPMessages
+            errMessages.AddError(2, ex.Message)
+            Validate = errMessages
         End Try
     End Function
 
@@ -374,6 +377,7 @@ Public Class AHFDWithSinks
             ' parameters were built.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
 
             m_apProgMgr = New ApProgWorkMgr
 
