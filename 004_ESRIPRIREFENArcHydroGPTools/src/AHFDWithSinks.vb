@@ -59,6 +59,7 @@ Public Class AHFDWithSinks
         m_metaDataFile = "FlowDirWithSinks_archydro.xml"
         m_helpContextID = 60030011
         m_geoProcessor = New GeoProcessor
+        m_gpUtilities = New GPUtilitiesClass
 
     End Sub
 
