@@ -331,6 +331,7 @@ Public Class AHFillSinks
             gpMessage = gpMessages.GetMessage(0)
 
             If gpMessage.IsError Then
+                shouldAG = True
                 message.AddError(2, "in_dem_raster not defined properly.")
             End If
 
@@ -488,7 +489,9 @@ Public Class AHFillSinks
 
                 ' GetTempFileName supplies a unique base name for the lake grid; the extension is
                 ' dropped.
-                Dim strGridName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                Dim strTmpFileName As String = System.IO.Path.GetTempFileName()
+                Dim strGridName As String = System.IO.Path.GetFileNameWithoutExtension(strTmpFileName)
+                System.IO.File.Delete(strTmpFileName)
 
                 ' A dataset that already exists under that name in the temp folder is deleted
                 ' first, if it can be, so ToRasterDataset does not collide with it.
