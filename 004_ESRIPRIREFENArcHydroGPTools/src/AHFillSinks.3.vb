@@ -151,9 +151,13 @@ Public Class AHFillSinks
                 strValue = m_apProgMgr.GetFunctionParam(m_configNodeName, "FillSinks", "FillThreshold", "")
 
                 pGPDouble = New ESRI.ArcGIS.Geoprocessing.GPDouble
-                ' CDbl throws on an empty or non-numeric stored FillThreshold. The Catch below
-                ' then returns Nothing, so the tool exposes no parameters at all.
-                pGPDouble.Value = CDbl(strValue)
+                ' An empty stored FillThreshold leaves the value empty. CDbl throws on a non-numeric
+                ' one, and the Catch below then returns Nothing, so the tool exposes no parameters at all.
+                If strValue = "" Then
+                    CType(pGPDouble, IGPValue).SetEmpty()
+                Else
+                    pGPDouble.Value = CDbl(strValue)
+                End If
 
                 pNumericDomain = New ESRI.ArcGIS.Geoprocessing.GPNumericDomain
                 ' Fill thresholds below 1 are rejected. 1 itself is allowed.
@@ -358,6 +362,7 @@ Public Class AHFillSinks
 
             pEmptyMessage = pMessages.GetMessage(0)
             If pEmptyMessage.IsError() Then
+                bHasError = True
                 message.AddError(2, "in_dem_raster not defined properly.")
 
             End If
@@ -497,9 +502,11 @@ Public Class AHFillSinks
 
                 'make a temp dataset
                 Dim strTempRasterName As String
-                ' GetTempFileName creates a file to reserve a unique name. Only its base name is
-                ' reused as the GRID dataset name in the temp folder.
-                strTempRasterName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+                ' GetTempFileName creates a file to get a unique name. The file is removed and only
+                ' its base name is reused as the GRID dataset name in the temp folder.
+                Dim strTempFile As String = IO.Path.GetTempFileName()
+                strTempRasterName = IO.Path.GetFileNameWithoutExtension(strTempFile)
+                IO.File.Delete(strTempFile)
 
                 Dim pTempDataset As IDataset
                 pTempDataset = m_gpUtilities.OpenDatasetFromLocation(IO.Path.GetTempPath & strTempRasterName)
@@ -571,6 +578,14 @@ Public Class AHFillSinks
                 ' filled value, and cells inside them keep the original DEM elevation. So a cell
                 ' at 100 in a polygon stays 100 even where the fill would have raised it.
                 pFillRaster = con.Con(pTempGeoDataset, pFillRaster, pdemGeoDataset)
+
+                Try
+                    Dim pTempMaskDataset As IDataset = CType(pRasterDataset2, IDataset)
+                    If pTempMaskDataset.CanDelete() Then
+                        pTempMaskDataset.Delete()
+                    End If
+                Catch
+                End Try
 
 
             End If
