@@ -314,6 +314,7 @@ Public Class AHFillSinks
 
            hasError = False
            If validateMessage.GetMessage(0).IsError Then
+               hasError = True
                message.AddError(2, "Input_DEM_Raster not defined properly.")
            End If
 
