@@ -154,7 +154,7 @@ Public Class AHFindNextDownstreamJunction
 
             '---------------------------------------------------------------------------------------------------------
             ' get values and call arc hydro operation
-            If messages.GetMessage(0).IsError Then
+            If messages.GetMessage(0).IsError AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(m_junctionIndex), IGPParameter)).IsEmpty Then
 
                 'get the input junction layer
                 pGpParam = paramvalues.Element(m_junctionIndex)
