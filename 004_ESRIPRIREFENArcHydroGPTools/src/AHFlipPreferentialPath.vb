@@ -238,7 +238,7 @@ Public Class AHFlipPreferentialPath
             lLayers.Add(pNewApLayer, pNewApLayer.TagName)
 
             'update output params
-            Dim pInParam As IGPParameter = paramvalues.Element(m_hydroEdgeIndex)
+            Dim pInParam As IGPParameter = paramvalues.Element(m_preferentialPathIndex)
             Dim pGPValue As IGPValue = m_gpUtilities.UnpackGPValue(pInParam)
             ' An empty input skips the field update. The derived output is still refreshed below
             ' either way.
