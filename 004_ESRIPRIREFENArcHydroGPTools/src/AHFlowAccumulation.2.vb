@@ -353,7 +353,11 @@ Public Class AHFlowAccumulation
             Dim bAddToMap As Boolean = m_geoProcessor.AddOutputsToMap
             ' The result is forced onto the map for this run.
             m_geoProcessor.AddOutputsToMap = True
-            m_geoProcessor.Execute("FlowAccumulation_sa", fieldsVar, trackcancel)
+            Try
+                m_geoProcessor.Execute("FlowAccumulation_sa", fieldsVar, trackcancel)
+            Finally
+                m_geoProcessor.AddOutputsToMap = bAddToMap
+            End Try
 
             ' Writes the resolved path back into the output parameter so that later steps see
             ' where the raster was written.
