@@ -338,13 +338,17 @@ Public Class AHFlowAccumulation
             ' the new accumulation raster appears as a layer.
             m_geoProcessor.AddOutputsToMap = True
 
-            m_geoProcessor.Execute("FlowAccumulation_sa", varArray, trackcancel)
+            Try
+                m_geoProcessor.Execute("FlowAccumulation_sa", varArray, trackcancel)
+            Finally
+                m_geoProcessor.AddOutputsToMap = orgAddOutput
+            End Try
 
             '''''save config node
             If Not m_ahdName = "" Then
                 AHGPCore.ApConfigGP.UpdateApLayerNode(projectValue, m_apProgMgr, m_configNodeName, m_ahProjName, "FlowDirGrid")
                 AHGPCore.ApConfigGP.UpdateApLayerNode(gpOutValueName, m_apProgMgr, m_configNodeName, m_ahProjName, "FlowAccGrid")
-                outputParam.Value.SetAsText(ouputPath & "\" & pathWOExt)
+                outputParam.Value.SetAsText(CStr(IIf(ouputPath = "", pathWOExt, ouputPath & "\" & pathWOExt)))
                 m_apProgMgr.pXMLMgr.SaveNode2File(m_ahdName, m_configNodeName)
             End If
 
