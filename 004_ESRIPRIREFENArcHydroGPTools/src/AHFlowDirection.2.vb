@@ -412,7 +412,9 @@ Public Class AHFlowDirection
                ' GetTempFileName yields a unique name. Only that name, without extension, is used
                ' as a raster name in the temp folder, and any dataset already there is deleted
                ' first.
-               tmpRasterName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+               tmpRasterPath = IO.Path.GetTempFileName
+               tmpRasterName = IO.Path.GetFileNameWithoutExtension(tmpRasterPath)
+               IO.File.Delete(tmpRasterPath)
                tmpRasterPath = System.IO.Path.GetTempPath() & tmpRasterName
 
                DatasetFeaturesDs = m_gpUtilities.OpenDatasetFromLocation(tmpRasterPath)
@@ -442,7 +444,9 @@ Public Class AHFlowDirection
 
 
                'Rasterize the fence wall polygons
-               tmpRasterName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+               tmpRasterPath = IO.Path.GetTempFileName
+               tmpRasterName = IO.Path.GetFileNameWithoutExtension(tmpRasterPath)
+               IO.File.Delete(tmpRasterPath)
                tmpRasterPath = System.IO.Path.GetTempPath() & tmpRasterName
 
                DatasetFeaturesDs = m_gpUtilities.OpenDatasetFromLocation(tmpRasterPath)
@@ -490,6 +494,15 @@ Public Class AHFlowDirection
                m_geoProcessor.SetEnvironmentValue("Mask", oldMask)
 
                m_geoProcessor.SetEnvironmentValue("SnapRaster", oldSnapRaster)
+
+               'Remove the intermediate rasters
+               For Each tmpPath As String In New String() {tmpflowDirFenceGPPath, tmpRasterPath}
+                   DatasetFeaturesDs = m_gpUtilities.OpenDatasetFromLocation(tmpPath)
+                   If Not DatasetFeaturesDs Is Nothing AndAlso DatasetFeaturesDs.CanDelete Then
+                       DatasetFeaturesDs.Delete()
+                   End If
+               Next
+               DatasetFeaturesDs = Nothing
            End If
 
            m_geoProcessor.AddOutputsToMap = isOutputFeatureClass
@@ -503,9 +516,9 @@ Public Class AHFlowDirection
            If m_gpUtilities.CanAddToMap = True Then
 
                gpFlowDirValue = m_gpUtilities.CreateParameterValue(flowDirFenceGPPath, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
-               m_gpUtilities.PackGPValue(gpFlowDirValue, gpParamFlowDir)
+               m_gpUtilities.PackGPValue(gpFlowDirValue, gpParamFlowDirOutput)
                m_gpUtilities.AddToMap(gpFlowDirValue, flowDirFenceApLayer.Name, False, Nothing)
-               gpParamFlowDir.Value.SetAsText(flowDirFenceGPPath)
+               gpParamFlowDirOutput.Value.SetAsText(flowDirFenceGPPath)
 
            End If
 
