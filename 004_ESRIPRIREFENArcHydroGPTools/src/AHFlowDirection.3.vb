@@ -172,6 +172,7 @@ Public Class AHFlowDirection
         ' the fallback below needs.
         If m_parameters Is Nothing Then m_parameters = ParameterInfo
         If m_gpUtilities Is Nothing Then m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilities
+        EnsureProgMgr()
 
         errorMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
         ' If HydroDEM fails validation, the project's HydroDEM layer is put in its place and
@@ -243,6 +244,7 @@ Public Class AHFlowDirection
             If errorMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 [error] = True
             End If
+            EnsureProgMgr()
             ' An invalid HydroDEM or wall value is replaced with the layer recorded in the
             ' project, then everything is validated again. The output parameter gets no such
             ' substitution.
@@ -341,7 +343,9 @@ Public Class AHFlowDirection
                 m_gpUtilities.DecodeFeatureLayer(extWallPolyVal, extWallFClass, fClassFilter)
 
                 'save it to disk under a temp name in the temp folder
-                Dim extWallPolyRasterName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                Dim tempFileName As String = System.IO.Path.GetTempFileName
+                Dim extWallPolyRasterName As String = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
+                System.IO.File.Delete(tempFileName)
                 Dim extWallPolyRasterFullName As String = System.IO.Path.GetTempPath & extWallPolyRasterName
                 extWallPolyRasterDS = m_gpUtilities.OpenDatasetFromLocation(extWallPolyRasterFullName)
                 ' Clears any dataset already at that location so the conversion can write there.
@@ -354,6 +358,7 @@ Public Class AHFlowDirection
                 ' The temporary wall grid must not be added to the map; the user's setting is put
                 ' back right after the conversion.
                 m_geoProcessor.AddOutputsToMap = False
+                Try
                 'transform to a grid
                 Dim polygonParams As IVariantArray = New VarArray
                 ' Parameters in PolygonToRaster order: input features, value field, output raster,
@@ -369,7 +374,9 @@ Public Class AHFlowDirection
                 polygonParams.Add("")
                 polygonParams.Add(cellsize)
                 m_geoProcessor.Execute("PolygonToRaster_conversion", polygonParams, trackcancel)
-                m_geoProcessor.AddOutputsToMap = bAddToMap
+                Finally
+                    m_geoProcessor.AddOutputsToMap = bAddToMap
+                End Try
 
                 Dim extWallPolyDataset As IRasterDataset = m_gpUtilities.OpenRasterDatasetFromString(extWallPolyRasterFullName)
                 ' If the conversion produced no dataset, the flow direction grid is saved
@@ -426,11 +433,18 @@ Public Class AHFlowDirection
         Finally
 
             If Not extWallPolyRasterDS Is Nothing Then
-                extWallPolyRasterDS.CanDelete()
+                If extWallPolyRasterDS.CanDelete() Then extWallPolyRasterDS.Delete()
             End If
         End Try
         'Finished OK
         Return
+    End Sub
+
+    Private Sub EnsureProgMgr()
+        If m_apProgMgr Is Nothing Then
+            m_apProgMgr = New ApProgWorkMgr
+            m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
+        End If
     End Sub
 #End Region
 
