@@ -75,6 +75,7 @@ Public Class AHFlowDirection
 
 
         Try
+            savedMask = m_geoProcessor.GetEnvironmentValue("Mask")
 
             '1. check if all paramters have valid value
             RasterHelper.CheckSpatialAnalystLicense(strError)
