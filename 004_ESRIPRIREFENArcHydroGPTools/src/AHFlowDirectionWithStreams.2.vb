@@ -349,8 +349,10 @@ Public Class AHFlowDirectionWithStreams
             Return pMsgs
 
         Catch ex As Exception
-            ' Any exception yields Nothing instead of a message set.
-            Return Nothing
+            ' Any exception yields a message set carrying the exception text.
+            Dim pErrMsgs As IGPMessages = New GPMessagesClass
+            pErrMsgs.AddError(2, ex.ToString)
+            Return pErrMsgs
         End Try
 
 
@@ -569,11 +571,12 @@ Public Class AHFlowDirectionWithStreams
             message.AddMessage("Stepsize: " & sStepSize & " " & CDbl(sStepSize))
 
 
-            ' An empty or non-numeric StartElevation falls back to 10000. Unlike the step size, it
-            ' goes to CDbl without regional reparsing.
+            ' An empty or non-numeric StartElevation falls back to 10000. As with the step size, it
+            ' is reparsed with regional settings before CDbl.
             Dim sStartElev As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "StartElevation", "")
             sStartElev = IIf(sStartElev = "", 10000, sStartElev)
             sStartElev = IIf(IsNumeric(sStartElev), sStartElev, 10000)
+            sStartElev = ParseNumberWithRegionalSettingsDelimiter(sStartElev)
 
             message.AddMessage("Start Elevation: " & sStartElev)
 
@@ -633,7 +636,7 @@ Public Class AHFlowDirectionWithStreams
 
                 pApLayer = apLayers.GetApLayerByTagName("HydroRiverPoints")
                 sFullPath = GetApLayerFullPath(pApLayer, strLayerPath)
-                pRiverPointsGPValue = m_gpUtilities.CreateParameterValue(sFullPath, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                pRiverPointsGPValue = m_gpUtilities.CreateParameterValue(sFullPath, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(pRiverPointsGPValue, outParam5)
                 m_gpUtilities.AddToMap(pRiverPointsGPValue, pApLayer.Name, False, Nothing)
             End If
