@@ -534,7 +534,7 @@ Public Class AHFlowDirectionWithStreams
 
                 '//add Riverpoints to map
                 pLayer = pTempLayers.GetApLayerByTagName("HydroRiverPoints")
-                outGPValueRiverPoints = m_gpUtilities.CreateParameterValue(pLayer.TargetLocation & "\" & pLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                outGPValueRiverPoints = m_gpUtilities.CreateParameterValue(pLayer.TargetLocation & "\" & pLayer.Name, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(outGPValueRiverPoints, parameter5)
                 m_gpUtilities.AddToMap(outGPValueRiverPoints, pLayer.Name, False, Nothing)
             End If
