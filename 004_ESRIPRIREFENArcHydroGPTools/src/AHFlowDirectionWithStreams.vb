@@ -32,8 +32,6 @@ Public Class AHFlowDirectionWithStreams
     Private m_apProgMgr As ApProgworkMgr
     Private m_configNodeName As String
     Private m_DrainageLineIndex As Integer
-    Private m_editPointIndex As Integer
-    Private m_riverPointIndex As Integer
     Private m_flowDirIndex As Integer
     Private m_streamIndex As Integer
     Private m_streamSlopeFdrIndex As Integer
@@ -188,6 +186,9 @@ Public Class AHFlowDirectionWithStreams
             Return retVal
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
@@ -671,8 +672,6 @@ Public Class AHFlowDirectionWithStreams
             Dim pOutValue As IGPValue
             Dim StreamSlpFdrGridOut As IGPParameter
             Dim StrLinkGridOut As IGPParameter
-            Dim editPointOut As IGPParameter
-            Dim riverPointOut As IGPParameter
             Dim DrainLineFCOut As IGPParameter
 
             ' The first call switches the tool to configured mode and rebuilds the definitions
@@ -720,16 +719,6 @@ Public Class AHFlowDirectionWithStreams
                 ApConfigGP.UpdateOutputProperties(pEnvMgr, flowDirGrid, pOutValue)
                 m_gpUtilities.PackGPValue(pOutValue, StrLinkGridOut)
 
-                editPointOut = paramvalues.Element(m_editPointIndex)
-                pOutValue = m_gpUtilities.UnpackGPValue(editPointOut)
-                ApConfigGP.UpdateOutputProperties(pEnvMgr, flowDirGrid, pOutValue)
-                m_gpUtilities.PackGPValue(pOutValue, editPointOut)
-
-                riverPointOut = paramvalues.Element(m_riverPointIndex)
-                pOutValue = m_gpUtilities.UnpackGPValue(riverPointOut)
-                ApConfigGP.UpdateOutputProperties(pEnvMgr, flowDirGrid, pOutValue)
-                m_gpUtilities.PackGPValue(pOutValue, riverPointOut)
-
                 Dim papLayers As ApLayers
                 Dim pApLayer As ApLayer
                 Dim pApFields As ApFields
@@ -750,6 +739,7 @@ Public Class AHFlowDirectionWithStreams
                 pApField = pApFields.Create("TONODE", ApField.ApFieldMustExist.ePRIREFEN_NewCreate)
                 pApFields.Add(pApField, pApField.TagName)
                 pApField = pApFields.Create("FEATUREID", ApField.ApFieldMustExist.ePRIREFEN_NewCreate)
+                pApFields.Add(pApField, pApField.TagName)
                 papLayers.Add(pApLayer, pApLayer.TagName)
 
                 ' The drainage-line output parameter takes its field list from the
