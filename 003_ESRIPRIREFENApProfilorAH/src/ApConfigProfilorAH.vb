@@ -1366,8 +1366,8 @@ Public Class ApConfigProfilorAH
 
                     pPixelBlock.Mask(255)
 
-                    iFXBlock = CInt(Fix(System.Math.Abs(dXLLCorner / lNCol)))
-                    iFYBlock = CInt(Fix(System.Math.Abs(dYUCorner / lNRow)))
+                    iFXBlock = CInt(Fix(System.Math.Abs(dXLLCorner / BlockWidth)))
+                    iFYBlock = CInt(Fix(System.Math.Abs(dYUCorner / BlockHeight)))
 
                     pArray = pPixelBlock.PixelData(k)
 
@@ -1382,8 +1382,8 @@ Public Class ApConfigProfilorAH
                             bFound = dict.ContainsKey(k1)
                             If bFound = False Then
 
-                                i1 = iFor - iFXBlock * lNCol
-                                j1 = jFor - iFYBlock * lNRow
+                                i1 = iFor - iFXBlock * BlockWidth
+                                j1 = jFor - iFYBlock * BlockHeight
                                 If j1 >= 0 Then
                                     If j1 < lNRow Then
                                         If i1 >= 0 Then
