@@ -702,7 +702,7 @@ Partial Public Class HMSFunctions
 
                 If bShowGraphics Then
                     'debug
-                    pProgMgr.pUtils.AddGraphicLine(pFeature.ShapeCopy, pProgMgr.pMap, 2, Nothing, 0, "tr", False, 0, True)
+                    pProgMgr.pUtils.AddGraphicLine(pNextRiver.ShapeCopy, pProgMgr.pMap, 2, Nothing, 0, "tr", False, 0, True)
                 End If
                 bResult = TracingViaNextDownID(pProgMgr, pNextRiver, htFeatures, htRivers2D, fcRiver, nRiverOrder, NextDownIDFld, KeyIDFld, bTracingDown, bShowGraphics)
                 If Not bResult Then
