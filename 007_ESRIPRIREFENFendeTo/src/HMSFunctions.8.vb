@@ -706,7 +706,7 @@ Partial Public Class HMSFunctions
                 End If
                 bResult = TracingViaNextDownID(pProgMgr, pNextRiver, htFeatures, htRivers2D, fcRiver, nRiverOrder, NextDownIDFld, KeyIDFld, bTracingDown, bShowGraphics)
                 If Not bResult Then
-                    Exit While
+                    Return False
                 End If
 
                 pNextRiver = pRiverCursor.NextFeature
