@@ -227,11 +227,11 @@ Public Class ApConfigAHT
                 aplayer.AllowNull = True
             Next
         Else
-            MsgBox("In valid ApLayers definition node:" + ControlChars.NewLine + cApLayers.ToXMLString)
+            MsgBox("In valid ApLayers definition node:" + ControlChars.NewLine + pApLayersNode.OuterXml)
             Return False
         End If
 
-        Return ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName(ConfigFileName), sMsg, _
+        Return ApConfig.FindApLayers(cApLayers, ConfigNodeName, sMsg, _
                                                sTitle, sHelpFileName, sHelpTopic, iVerify, _
                                                iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, _
                                                iUseDescName, oApForm, 1)
