@@ -112,11 +112,11 @@ Partial Public Class ApConfigWSHP
                 oL.ForInput = True
                 oL.AllowNull = True ' Attempt to force form to show. 
             Next
-            iStatus = ApConfig.FindApLayers(oApLayers, ApConfig.ConfigNodeName(ConfigFileName), sMsg, sTitle, sHelpFileName, _
+            iStatus = ApConfig.FindApLayers(oApLayers, ConfigNodeName, sMsg, sTitle, sHelpFileName, _
                                             sHelpTopic, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, _
                                             iMinLabelWidth, dChar2Width, iUseDescName, oApForm, 1)
         Else
-            MsgBox("In valid ApLayers definition node:" & vbCrLf & oApLayers.ToXMLString())
+            MsgBox("In valid ApLayers definition node:" & vbCrLf & pApLayersNode.OuterXml)
         End If
 
         Return iStatus
