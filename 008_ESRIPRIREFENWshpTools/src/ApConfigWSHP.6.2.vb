@@ -281,10 +281,10 @@ L0:
                 pApLayer.ForInput = True
                 pApLayer.AllowNull = True
             Next
-            FindApLayersDataMgr = ApConfig.FindApLayers(pApLayers, ApConfig.ConfigNodeName(ConfigFileName), sMsg, sTitle, sHelpFileName, sHelpTopic, iVerify, iUseCustForm, _
+            FindApLayersDataMgr = ApConfig.FindApLayers(pApLayers, ConfigNodeName, sMsg, sTitle, sHelpFileName, sHelpTopic, iVerify, iUseCustForm, _
                                            nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oApForm, 1)
         Else
-            MsgBox("In valid ApLayers definition node:" & vbCrLf & pApLayers.ToXMLString)
+            MsgBox("In valid ApLayers definition node:" & vbCrLf & pApLayersNode.OuterXml)
         End If
 
     End Function
