@@ -268,7 +268,6 @@ Public NotInheritable Class ApToolLineProfileS
                     c_ToolName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.Help), "", "")
             End If
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
-            m_helpTopic = "Polyline Profile"
             ' show tools windows
 
             If Not m_pDockWin.IsVisible Then
