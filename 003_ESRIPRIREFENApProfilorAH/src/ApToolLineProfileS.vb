@@ -175,7 +175,7 @@ Public NotInheritable Class ApToolLineProfileS
             ' Passing the current visibility keeps the window in the state it was already in.
             m_pDockWin.Show(m_pDockWin.IsVisible)
         Catch ex As Exception
-
+            Trace.WriteLine(ex.ToString, MyBase.GetType.ToString)
         End Try
     End Sub
 
