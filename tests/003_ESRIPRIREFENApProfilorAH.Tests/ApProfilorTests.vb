@@ -145,6 +145,22 @@ Partial Public Class ApProfilorTests
         Assert.False(ProfileWindow().Made AndAlso ProfileWindow().IsVisible())
     End Sub
 
+    <Fact>
+    Public Sub Freehand_OnAnUnsavedMap_ALineDrawnAfterTheRefusalOnlyReportsOnTheStatusBar()
+        StartSession(False)
+        Dim tool As Host.CommandItem = Host.Session.Commands.FindItem("ESRI.PRIREFEN.ApProfilorAH.ApProfileFreehand")
+        Using w As New Host.DialogWatcher
+            tool.Click()
+            Assert.Equal({"Please save the ArcMap document before continuing."}, w.Seen.Select(Function(d) d.Text))
+        End Using
+        Dim line As IPointCollection = New PolylineClass
+        line.AddPoint(Pt(5, 5))
+        line.AddPoint(Pt(45, 5))
+        RubberLine.Pending.Enqueue(CType(line, IPolyline))
+        CType(tool.Command, ITool).OnMouseDown(1, 0, 0, 0)
+        Assert.StartsWith("ESRI.PRIREFEN.ApProfilorAH.ApProfileFreehand, ", CType(Host.Session.Application.StatusBar, ESRI.ArcGIS.Framework.StatusBar).Message)
+    End Sub
+
     ' A DEM (ESRI ASCII grid, one row of five 10-unit cells from 10 to 14) put into the focus map under a name.
     Private Shared Sub AddDem(dir As String, name As String)
         Dim asc As String = IO.Path.Combine(dir, name.ToLower() & ".asc")
