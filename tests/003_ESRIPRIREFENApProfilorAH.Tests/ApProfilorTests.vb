@@ -250,6 +250,8 @@ Partial Public Class ApProfilorTests
         ' The line's vertices on the DEM, the profile running from its end (the tool profiles from downstream).
         Dim profile As Steema.TeeChart.Styles.Series = ProfileOnTheWindow()
         Assert.Equal({14.0, 10.0}, Enumerable.Range(0, profile.Count).Select(Function(i) profile(i).Y))
+        ' Each at its distance from that end along the 40-unit line.
+        Assert.Equal({0.0, 40.0}, Enumerable.Range(0, profile.Count).Select(Function(i) profile(i).X))
         ProfileWindow().Show(False)
     End Sub
 
