@@ -165,7 +165,7 @@ Public Class AHComputeSubwatershedParameters
 
                 m_paramsIndex = 1
 
-                pInParam = ApConfigGP.GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "WshParams", "DataPath", "", ""), "datapath", "Data Path", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
+                pInParam = ApConfigGP.GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "GlobalPointDelineation", "DataPath", "", ""), "datapath", "Data Path", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeOptional)
 
                 [paramArray].Add(pInParam)
                 m_DatapathIndex = 2
