@@ -273,7 +273,7 @@ Public Class AHComputeSubwatershedParameters
                 bCancel = True
 
             End If
-            bCancel = False
+            If bCancel AndAlso Not responseValidateMessage.GetMessage(m_subWatershedIndex).IsError Then message.AddError(2, "Input parameters not defined properly.")
 
             ' Any validation error on the input stops the tool with this message.
             If responseValidateMessage.GetMessage(m_subWatershedIndex).IsError Then
