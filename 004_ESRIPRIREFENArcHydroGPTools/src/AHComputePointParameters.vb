@@ -311,6 +311,8 @@ Public Class AHComputePointParameters
             If (pInParamPrefixGPVal.GetAsText() <> "") Then
                 paramPrefix = pInParamPrefixGPVal.GetAsText()
                 If (IsNumeric(Left(paramPrefix, 1))) Then
+                    message.AddError(2, "Parameter prefix cannot start with a number.")
+                    Return
                 End If
             End If
 
