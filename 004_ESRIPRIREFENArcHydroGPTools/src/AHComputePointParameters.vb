@@ -570,6 +570,10 @@ Public Class AHComputePointParameters
             pSpRef = CType(pPointGPVal, IDEGeoDataset).SpatialReference
             Dim apLayerCoDataPoint As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName,
                                                 aplrs, dict1, dllMsg, pSpRef, dllWarnings)
+            If (dllMsg <> "") Then
+                message.AddError(2, dllMsg)
+                Return
+            End If
 
             Dim apLayerPoint As ApLayer = apLayerCoDataPoint.GetApLayerByTagName("Point")
             Dim pFLayerPoint As IFeatureLayer = apLayerPoint.pLayer
@@ -668,8 +672,7 @@ Public Class AHComputePointParameters
                     End If
                 End If
             Next
-            ' dllMsg may hold a message from GetApLayersByGPValueCollection. It is only reported
-            ' after the fields are added.
+            ' dllMsg is checked once more before the computation.
             If (dllMsg <> "") Then
                 message.AddError(2, dllMsg)
                 Return
