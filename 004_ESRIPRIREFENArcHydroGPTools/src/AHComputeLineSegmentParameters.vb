@@ -633,6 +633,10 @@ Public Class AHComputeLineSegmentParameters
             ' tag is Line.
             Dim pApLayers_Line As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayersEmpty, _
                                         GPValueTable, strError, pSr, strOutputError, False)
+            If strError <> "" Then
+                message.AddError(2, strError)
+                Exit Sub
+            End If
             Dim pApLayer_Line As ApLayer = pApLayers_Line.GetApLayerByTagName("Line")
             Dim pFeatureLayer As IFeatureLayer
             pFeatureLayer = pApLayer_Line.pLayer
@@ -721,8 +725,8 @@ Public Class AHComputeLineSegmentParameters
                 End If
             Next
 
-            ' Errors and output warnings from the layer resolution at 551 are reported only
-            ' here, after the missing fields have been added.
+            ' Errors from the layer resolution are checked once more here; its output warnings
+            ' are reported after the missing fields have been added.
             If strError <> "" Then
 
                 message.AddError(2, strError)
