@@ -87,6 +87,19 @@ Public Class GpValuesTests
         Assert.Contains("The geoprocessing tool ZonalStatisticsAsTable_sa is not available.", text)
     End Sub
 
+    ' A threshold that is not above zero is refused before the patches are sized.
+    <Fact>
+    Public Sub CreateUnitPatchByNearNeighborMethod_StopsAtAThresholdOfZero()
+        Dim dir As String = NewFolder()
+        Dim ws As IFeatureWorkspace = ArcHydroGPToolsTests.Open(dir)
+        Shapefile(ws, "FPM", esriGeometryType.esriGeometryPolygon, "ZoneID:I ValueSum:D IsValid:I", {New Object() {Square(0, 0), 1, 5.0, 1}})
+        Shapefile(ws, "FP", esriGeometryType.esriGeometryPolygon, "ZoneID:I", {New Object() {Square(0, 0), 1}})
+        Shapefile(ws, "CPP", esriGeometryType.esriGeometryPoint, "ZoneID:I", {New Object() {New Double() {5, 5}, 1}})
+        Dem(dir)
+        Dim lines As List(Of String) = Run("CreateUnitPatchByNearNeighborMethod", dir, "{0}\FPM.shp", "{0}\FP.shp", "{0}\CPP.shp", "{0}\Dem.asc", "0", "{0}\UnitPatch.shp")
+        Assert.Equal({"ERROR -256: Invalid Threshold value 0. Threshold > 0", "Failed to execute (CreateUnitPatchByNearNeighborMethod)."}, lines.Skip(1))
+    End Sub
+
     ' The patches go into a new feature dataset of the configuration's vector location (a geodatabase, set here as
     ' Set Target Locations sets it): the function makes it with the host's CreateFeatureDataset and writes the unit
     ' patch class there.
