@@ -518,7 +518,7 @@ Public Class AHStreamSegFromDrainageLine
                 pAHLayer = oAHInputLayers.GetApLayerByTagName("HydroRiverPoints")
                 ' The output path is built as TargetLocation\Name of the layer returned by the
                 ' segmentation step.
-                ipRChPointsValue = m_gpUtilities.CreateParameterValue(pAHLayer.TargetLocation & "\" & pAHLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                ipRChPointsValue = m_gpUtilities.CreateParameterValue(pAHLayer.TargetLocation & "\" & pAHLayer.Name, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(ipRChPointsValue, gpRiverPointsParameter)
                 m_gpUtilities.AddToMap(ipRChPointsValue, pAHLayer.Name, False, Nothing)
 
