@@ -204,7 +204,7 @@ Public Class AHConnectHydroJunctions : Implements IGPFunction2
 
     ''' <summary>
     ''' Returns the messages from InternalValidate. If an exception occurs, it is logged and
-    ''' Nothing is returned.
+    ''' returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -227,6 +227,9 @@ Public Class AHConnectHydroJunctions : Implements IGPFunction2
             Return internalValidate
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1L, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
