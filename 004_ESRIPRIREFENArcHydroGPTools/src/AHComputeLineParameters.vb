@@ -189,6 +189,9 @@ Public Class AHComputeLineParameters
 			Return messages
 		Catch ex As Exception
 			Write2Log(ex.ToString, False, -1, True, "", Nothing)
+			Dim errMessages As IGPMessages = New GPMessagesClass
+			errMessages.AddError(2, ex.Message)
+			Return errMessages
 		End Try
 	End Function
 
