@@ -332,8 +332,11 @@ Public Class AHComputeTimeofConcentration
             Return messages
 
         Catch ex As Exception
-            ' On exception, Validate logs and returns Nothing instead of messages.
+            ' On exception, Validate logs and returns the error as a message.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
