@@ -285,10 +285,13 @@ Public Class AHCreateDrainageLineStructures
             ' and warning to the gpMessage created in internal validation, you 
             ' need to modify updateMessage function.
             UpdateMessages(paramvalues, envMgr, gpMessages)
-            ' If an exception occurs, it is logged and Validate returns Nothing.
+            ' If an exception occurs, it is logged and Validate returns it as an error message.
             Validate = gpMessages
         Catch ex As Exception
             Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
