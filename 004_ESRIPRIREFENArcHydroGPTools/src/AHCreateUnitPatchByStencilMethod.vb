@@ -327,8 +327,11 @@ Public Class AHCreateUnitPatchByStencilMethod
             UpdateMessages(paramvalues, envMgr, goodparam)
             Return goodparam
         Catch ex As Exception
-            ' On an exception this returns Nothing after logging.
+            ' On an exception this returns the error as a message after logging.
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
