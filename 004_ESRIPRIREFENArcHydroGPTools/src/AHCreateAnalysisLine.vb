@@ -308,7 +308,7 @@ Public Class AHCreateAnalysisLine
 
     ''' <summary>
     ''' ParameterInfo is fetched only once, the first time validation runs. Any exception is logged
-    ''' and Nothing is returned in place of messages.
+    ''' and returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, _
                                           ByVal envMgr As IGPEnvironmentManager) As IGPMessages _
@@ -329,6 +329,9 @@ Public Class AHCreateAnalysisLine
             Return msg2
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 #End Region
