@@ -340,7 +340,7 @@ Public Class AHComputeSubwatershedParameters
                     ' collection stays keyed by tag name. An empty prefix leaves names
                     ' unchanged, and a prefix of "SW_" turns "Drainage_Area" into
                     ' "SW_Drainage_Area".
-                    pParam.Name = sparamprefix & pParam.Name
+                    If pTempApFields.GetApFieldByTagName(pParam.TagName) Is Nothing Then pParam.Name = sparamprefix & pParam.Name
                     pTempApFields.Add(pParam, pParam.TagName)
                 Else
                     message.AddWarning("Parameter " & vSParam & " is not configured and will not be computed.")
@@ -368,14 +368,14 @@ Public Class AHComputeSubwatershedParameters
                                                 Dim pTemp1 As ApField = apParams.GetApFieldByTagName(pRelatedApField1.TagName)
                                                 If Not pTemp1 Is Nothing Then
                                                     pTemp1.Required = True
-                                                    pTemp1.Name = sparamprefix & pTemp1.Name
+                                                    If pTempApFields.GetApFieldByTagName(pTemp1.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp1.TagName) Is Nothing Then pTemp1.Name = sparamprefix & pTemp1.Name
                                                     pTempApFields2.Add(pTemp1, pTemp1.TagName)
                                                 End If
                                             Next
                                         End If
                                     End If
                                     pTemp.Required = True
-                                    pTemp.Name = sparamprefix & pTemp.Name
+                                    If pTempApFields.GetApFieldByTagName(pTemp.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp.TagName) Is Nothing Then pTemp.Name = sparamprefix & pTemp.Name
                                     pTempApFields2.Add(pTemp, pTemp.TagName)
                                 End If
                             Next
@@ -844,7 +844,7 @@ Public Class AHComputeSubwatershedParameters
                 If pParam Is Nothing Then pParam = apParams.GetApFieldByName(vSParam)
                 If Not pParam Is Nothing Then
                     ' As in Execute, the prefix is written into the configured field itself.
-                    pParam.Name = paramprefix & pParam.Name
+                    If pTempApFields.GetApFieldByTagName(pParam.TagName) Is Nothing Then pParam.Name = paramprefix & pParam.Name
                     pTempApFields.Add(pParam, pParam.TagName)
                 End If
             Next
@@ -864,14 +864,14 @@ Public Class AHComputeSubwatershedParameters
                                                 Dim pTemp1 As ApField = apParams.GetApFieldByTagName(pRelatedApField1.TagName)
                                                 If Not pTemp1 Is Nothing Then
                                                     pTemp1.Required = True
-                                                    pTemp1.Name = paramprefix & pTemp1.Name
+                                                    If pTempApFields.GetApFieldByTagName(pTemp1.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp1.TagName) Is Nothing Then pTemp1.Name = paramprefix & pTemp1.Name
                                                     pTempApFields2.Add(pTemp1, pTemp1.TagName)
                                                 End If
                                             Next
                                         End If
                                     End If
                                     pTemp.Required = True
-                                    pTemp.Name = paramprefix & pTemp.Name
+                                    If pTempApFields.GetApFieldByTagName(pTemp.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp.TagName) Is Nothing Then pTemp.Name = paramprefix & pTemp.Name
                                     pTempApFields2.Add(pTemp, pTemp.TagName)
                                 End If
                             Next
