@@ -30,4 +30,14 @@ Public Class WshParamsTests
         Assert.Equal({0.0, 5.0, 12.0}, acc)
     End Sub
 
+    ' Compute Subwatershed Parameters prefixes each parameter it computes once: DERIVED is computed from AREA, so
+    ' choosing both with the prefix P_ gives the fields P_AREA and P_DERIVED.
+    <Fact>
+    Public Sub ComputeSubwatershedParameters_PrefixesAParameterAlsoRelatedToAnotherOnce()
+        Host.Session.Start()
+        Dim fn As ESRI.PRIREFEN.ArcHydroGPTools.AHComputeSubwatershedParameters = CType(New ESRI.PRIREFEN.ArcHydroGPTools.AHGPFunctionFactory().GetFunction("ComputeSubwatershedParameters"), ESRI.PRIREFEN.ArcHydroGPTools.AHComputeSubwatershedParameters)
+        Assert.True(fn.ParameterInfo IsNot Nothing)
+        Dim names As List(Of String) = fn.GetParamsToCompute("AREA;DERIVED", "P_").Values.Cast(Of ESRI.PRIREFEN.ApFramework.ApField)().Select(Function(f) f.Name).ToList()
+        Assert.Equal({"P_AREA", "P_DERIVED"}, names.OrderBy(Function(n) n))
+    End Sub
 End Class
