@@ -183,6 +183,28 @@ Public Class ConfigurationTests
         Assert.Contains("Model used: FillSinks_archydro", text)
     End Sub
 
+    ' The parameter functions offer as their data path the one the last run saved, GlobalPointDelineation's DataPath.
+    <Theory>
+    <InlineData("ComputeLineParameters")>
+    <InlineData("ComputeLineSegmentParameters")>
+    <InlineData("ComputePointParameters")>
+    <InlineData("ComputeSubwatershedParameters")>
+    Public Sub ParameterFunctions_OfferTheSavedDataPath(name As String)
+        Dim dir As String = Data().Replace("/", "\")
+        Host.Session.Start()
+        Dim fn As ESRI.ArcGIS.Geoprocessing.IGPFunction = New ESRI.PRIREFEN.ArcHydroGPTools.AHGPFunctionFactory().GetFunction(name)
+        Assert.True(fn.ParameterInfo IsNot Nothing)
+        Dim progMgr As ApProgworkMgr = ESRI.PRIREFEN.ArcHydroGPTools.ApConfigGP.ApProgMgrInMap
+        progMgr.SetFunctionParam(progMgr.ConfigNodeName, "GlobalPointDelineation", "DataPath", dir)
+        Try
+            Dim params As ESRI.ArcGIS.esriSystem.IArray = fn.ParameterInfo
+            Dim datapath As ESRI.ArcGIS.Geoprocessing.IGPParameter = Enumerable.Range(0, params.Count).Select(Function(i) CType(params.Element(i), ESRI.ArcGIS.Geoprocessing.IGPParameter)).Single(Function(p) p.Name = "datapath")
+            Assert.Equal(dir, datapath.Value.GetAsText())
+        Finally
+            progMgr.SetFunctionParam(progMgr.ConfigNodeName, "GlobalPointDelineation", "DataPath", "")
+        End Try
+    End Sub
+
     ' Runs the function as the host does ("{0}" stands for the data folder, written with backslashes as the host writes
     ' paths; "#" keeps the default) in the session the test started (with the layers it added to the map).
     Friend Shared Function Run(tool As String, dir As String, ParamArray values As String()) As List(Of String)
