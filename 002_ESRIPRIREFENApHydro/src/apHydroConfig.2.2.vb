@@ -123,6 +123,7 @@ Public Class ApHydroConfig
 
             If pWKSTmp Is Nothing Then
                 pError = New System.ApplicationException("Cannot create temp workspace: " & pTempWKSP)
+                Throw pError
             End If
 
             ' A snap distance of 0 uses the point as given; otherwise SnapToGrid moves it,
