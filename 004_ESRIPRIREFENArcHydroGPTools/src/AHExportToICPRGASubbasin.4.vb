@@ -93,7 +93,7 @@ Public Class AHExportToICPRGASubbasin
                 gpParameters.Add(outgp_xmlpath)
 
                 ' Element 1 is derived, so the user never fills it in.
-                outgp_xmlpath = ApConfigGP.GetGPParameterBoolean(Nothing, False, "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeDerived)
+                outgp_xmlpath = ApConfigGP.GetGPParameterBoolean(Nothing, False, "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
                 gpParameters.Add(outgp_xmlpath)
 
                 Return gpParameters
@@ -137,7 +137,10 @@ Public Class AHExportToICPRGASubbasin
         Dim soapError As String = ""
         Try
             gpMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
-            If gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then docComplete = True
+            If gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddMessages(gpMessages)
+                Exit Sub
+            End If
 
             '   Read the parameters
             Dim gpParam As IGPParameter = paramvalues.Element(0)
@@ -232,6 +235,11 @@ Public Class AHExportToICPRGASubbasin
 
             ' Reached only when both the export and the transform succeed.
             m_apProgMgr.pXMLMgr.SaveNode2File(m_ahdName, m_configNodeName)
+            docComplete = True
+            Dim outParam As IGPParameterEdit = paramvalues.Element(1)
+            Dim outBool As IGPBoolean = New GPBoolean
+            outBool.Value = docComplete
+            outParam.Value = outBool
 
 
         Catch ex As Exception
