@@ -106,7 +106,7 @@ Public Class AHExportToICPRSCS
 
     ''' <summary>
     ''' The first call fills m_parameters through ParameterInfo, which also creates the objects
-    ''' Execute needs. Returns Nothing on any exception.
+    ''' Execute needs. An exception is returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPFunction.Validate
         Try
@@ -119,7 +119,9 @@ Public Class AHExportToICPRSCS
             Return gpMessages
 
         Catch ex As Exception
-            Return Nothing
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
