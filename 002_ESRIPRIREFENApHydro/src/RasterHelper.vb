@@ -1346,6 +1346,7 @@ L0:
       Return Nothing
     Finally
       pRasterEnv.RestoreToPreviousDefaultEnvironment()
+      pRasterEnv.RestoreToPreviousDefaultEnvironment()
     End Try
   End Function
   ''' <summary>
