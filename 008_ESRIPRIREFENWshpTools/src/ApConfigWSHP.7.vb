@@ -100,8 +100,8 @@ Partial Public Class ApConfigWSHP
 			While iii <> cellNonNoDataPoints.PointCount
 				Dim curQueryPoint1 As IPoint = cellNonNoDataPoints.Point(iii)
 				sqrDist = (curvePoint.X - curQueryPoint1.X) * (curvePoint.X - curQueryPoint1.X) + (curvePoint.Y - curQueryPoint1.Y) * (curvePoint.Y - curQueryPoint1.Y)
-				' A minSqrDist of 0 marks that no candidate has been taken yet.
-				If minSqrDist = 0 Then
+				' The first candidate is the closest so far.
+				If iii = 0 Then
 					minSqrDist = sqrDist
 					snapPoint = curQueryPoint1
 				ElseIf sqrDist < minSqrDist Then
@@ -176,7 +176,7 @@ ErrHandler:
 				While iii <> cellNonNoDataPoints.PointCount
 					Dim curQueryPoint1 As IPoint = cellNonNoDataPoints.Point(iii)
 					sqrDist = (curvePoint.X - curQueryPoint1.X) * (curvePoint.X - curQueryPoint1.X) + (curvePoint.Y - curQueryPoint1.Y) * (curvePoint.Y - curQueryPoint1.Y)
-					If minSqrDist = 0 Then
+					If iii = 0 Then
 						minSqrDist = sqrDist
 						snapPoint = curQueryPoint1
 					ElseIf sqrDist < minSqrDist Then
@@ -309,7 +309,7 @@ ErrHandler:
 				While iii <> cellNonNoDataPoints.PointCount
 					Dim curQueryPoint1 As IPoint = cellNonNoDataPoints.Point(iii)
 					sqrDist = (curvePoint.X - curQueryPoint1.X) * (curvePoint.X - curQueryPoint1.X) + (curvePoint.Y - curQueryPoint1.Y) * (curvePoint.Y - curQueryPoint1.Y)
-					If minSqrDist = 0 Then
+					If iii = 0 Then
 						minSqrDist = sqrDist
 						snapPoint = curQueryPoint1
 					ElseIf sqrDist < minSqrDist Then
