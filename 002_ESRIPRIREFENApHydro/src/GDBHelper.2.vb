@@ -119,6 +119,8 @@ Partial Public Class GDBHelper
                                                Optional ByVal hasZ As String = "", Optional ByVal hasM As String = "", Optional ByVal spatialRef As ISpatialReference = Nothing, Optional ByVal addtoMap As Boolean = False) As IFeatureClass
       Dim lFeatureClass As IFeatureClass
       Dim lgpUtilities As IGPUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilities()
+      Dim lGeoProcessor As GeoProcessor = Nothing
+      Dim lcurValue As Boolean
       Try
          Dim geomTypeString As String = ReturnGeometryTypeString(geomType, exMessage)
          Dim args As IVariantArray = New VarArray()
@@ -132,10 +134,10 @@ Partial Public Class GDBHelper
          args.Add(hasZ)
          args.Add(spatialRef)
 
-         Dim lGeoProcessor = New GeoProcessor
-         ' The previous AddOutputsToMap value is restored after the run, but not when an exception
-         ' is thrown.
-         Dim lcurValue As Boolean = lGeoProcessor.AddOutputsToMap
+         lGeoProcessor = New GeoProcessor
+         ' The previous AddOutputsToMap value is restored after the run, and when an exception is
+         ' thrown.
+         lcurValue = lGeoProcessor.AddOutputsToMap
          lGeoProcessor.AddOutputsToMap = addtoMap
 
          ' Execute the tool
@@ -154,19 +156,22 @@ Partial Public Class GDBHelper
       Catch ex As Exception
          exMessage = ex.ToString
          lFeatureClass = Nothing
+         If lGeoProcessor IsNot Nothing Then lGeoProcessor.AddOutputsToMap = lcurValue
       End Try
       Return lFeatureClass
    End Function
    Public Shared Function CopyFeaturesGP(ByVal fromLayerName As String, ByVal toLayerName As String, ByRef exMessage As String, Optional ByVal addtoMap As Boolean = False) As IFeatureClass
       Dim lFeatureClass As IFeatureClass
+      Dim lGeoProcessor As GeoProcessor = Nothing
+      Dim lcurValue As Boolean
       Try
          Dim lgpUtilities As IGPUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilities()
          Dim args As IVariantArray = New VarArray()
          args.Add(fromLayerName)
          args.Add(toLayerName)
 
-         Dim lGeoProcessor As New GeoProcessor
-         Dim lcurValue As Boolean = lGeoProcessor.AddOutputsToMap
+         lGeoProcessor = New GeoProcessor
+         lcurValue = lGeoProcessor.AddOutputsToMap
          lGeoProcessor.AddOutputsToMap = addtoMap
          ' Execute the tool
          Dim pGPResult As IGeoProcessorResult
@@ -183,6 +188,7 @@ Partial Public Class GDBHelper
          Return lFeatureClass
       Catch ex As Exception
          exMessage = ex.ToString
+         If lGeoProcessor IsNot Nothing Then lGeoProcessor.AddOutputsToMap = lcurValue
       End Try
    End Function
    Public Shared Function ReturnGeometryTypeString(ByVal geometryType As esriGeometryType, ByRef exMessage As String) As String
