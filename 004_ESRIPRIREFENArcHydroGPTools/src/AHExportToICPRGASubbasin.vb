@@ -86,7 +86,7 @@ Public Class AHExportToICPRGASubbasin
 
                 ' The default folder is read from GreenAmptCalculation/RAIDirectorySCurve, which
                 ' Execute overwrites with the folder actually used.
-                tmpParam = ApConfigGP.GetGPParameterFolder(ApConfigGP.ApProgMgrInMap.GetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectorySCurve", "", ""), "rai_path", "RAI Path - Green and Ampt Parameters", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
+                tmpParam = ApConfigGP.GetGPParameterFolder(m_apProgMgr.GetFunctionParam(m_configNodeName, "GreenAmptCalculation", "RAIDirectorySCurve", "", ""), "rai_path", "RAI Path - Green and Ampt Parameters", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 paras.Add(tmpParam)
 
                 Dim tmpDsn As String
