@@ -1567,7 +1567,9 @@ L0:
           ' The extent is twice the snap distance, so every cell that can meet the search buffer
           ' is converted and the rest of the grid is not.
           pBuff = CType(pInputPoint, ITopologicalOperator).Buffer(2 * dSnapDistance)
-          Dim stringfilename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+          Dim stringfilename As String = System.IO.Path.GetTempFileName()
+          System.IO.File.Delete(stringfilename)
+          stringfilename = System.IO.Path.GetFileNameWithoutExtension(stringfilename)
 
           geoprocessor.AddOutputsToMap = False
           geoprocessor.OverwriteOutput = True
@@ -1722,8 +1724,12 @@ L0:
           ' buffered extent and output workspace.
           pConvFlowDir = New RasterConversionOp
 
-          Dim stringfilename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
-          Dim tablename As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+          Dim stringfilename As String = System.IO.Path.GetTempFileName()
+          Dim tablename As String = System.IO.Path.GetTempFileName()
+          System.IO.File.Delete(stringfilename)
+          System.IO.File.Delete(tablename)
+          stringfilename = System.IO.Path.GetFileNameWithoutExtension(stringfilename)
+          tablename = System.IO.Path.GetFileNameWithoutExtension(tablename)
           Try
             pFeatClass = pConvFlowDir.RasterDataToPointFeatureData(pGridGeo, pWorkspace, stringfilename)
           Catch exg As Exception
