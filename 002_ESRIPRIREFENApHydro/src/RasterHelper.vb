@@ -370,6 +370,8 @@ Public Class RasterHelper
 
   Public Shared Function MakePermanentGrid(ByVal raster As IRaster, ByVal workspacePath As String, ByVal saveName As String, ByVal overwrite As Boolean, ByRef exMessage As String) As IRasterDataset
     Dim pRasWS As IWorkspace
+    Dim geoProcessor As ESRI.ArcGIS.Geoprocessing.GeoProcessor = Nothing
+    Dim bClearHistory, brewrite As Boolean
     Try
       ' An empty path falls back to the geoprocessor workspace, then to its scratch workspace. If
       ' both are empty the copy is refused.
@@ -425,12 +427,12 @@ Public Class RasterHelper
       End If
 
 
-      Dim geoProcessor As New ESRI.ArcGIS.Geoprocessing.GeoProcessor
+      geoProcessor = New ESRI.ArcGIS.Geoprocessing.GeoProcessor
       Dim tcancel As ESRI.ArcGIS.esriSystem.ITrackCancel
       ' The caller's map and overwrite settings are saved so the copy adds no layer to the map,
-      ' and are put back after Execute.
-      Dim bClearHistory As Boolean = geoProcessor.AddOutputsToMap
-      Dim brewrite As Boolean = geoProcessor.OverwriteOutput
+      ' and are put back after Execute, also when it throws.
+      bClearHistory = geoProcessor.AddOutputsToMap
+      brewrite = geoProcessor.OverwriteOutput
       geoProcessor.AddOutputsToMap = False
       geoProcessor.OverwriteOutput = overwrite
       Dim pParamVarr As IVariantArray = New VarArray
@@ -446,6 +448,10 @@ Public Class RasterHelper
       Return pRASdset
     Catch ex As Exception
       exMessage = ex.ToString
+      If geoProcessor IsNot Nothing Then
+        geoProcessor.AddOutputsToMap = bClearHistory
+        geoProcessor.OverwriteOutput = brewrite
+      End If
       Return Nothing
     Finally
       If Not pRasWS Is Nothing Then
@@ -1291,6 +1297,8 @@ L0:
   ''' <remarks></remarks>
   Public Shared Function ZonalStatsAsTableGP(ByVal zonelayer As Object, ByVal zoneFieldName As String, ByVal valueRasterName As String, ByVal statTableName As String, ByRef exMessage As String, Optional ByVal addtoMap As Boolean = False) As ITable
     '' table is grid dataset
+    Dim gp As ESRI.ArcGIS.Geoprocessing.GeoProcessorClass = Nothing
+    Dim defBclearhistory As Boolean
     Try
       Dim utils As New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
       Dim arguments As IVariantArray = New ESRI.ArcGIS.esriSystem.VarArrayClass
@@ -1301,10 +1309,10 @@ L0:
       ' "DATA" makes the statistics skip NoData cells in the value raster.
       arguments.Add("DATA")
 
-      Dim gp As New ESRI.ArcGIS.Geoprocessing.GeoProcessorClass()
+      gp = New ESRI.ArcGIS.Geoprocessing.GeoProcessorClass()
 
       ' Keep the current setting so it can be restored, then set whether outputs are added to the map
-      Dim defBclearhistory As Boolean = gp.AddOutputsToMap
+      defBclearhistory = gp.AddOutputsToMap
       gp.AddOutputsToMap = addtoMap
 
 
@@ -1326,6 +1334,7 @@ L0:
 
     Catch ex As Exception
       exMessage = ex.ToString
+      If gp IsNot Nothing Then gp.AddOutputsToMap = defBclearhistory
     End Try
 
 
