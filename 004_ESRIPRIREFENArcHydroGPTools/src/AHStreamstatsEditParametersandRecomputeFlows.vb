@@ -477,12 +477,12 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
 
                 ' When the scenario has an undefined region, a flag per scenario name is kept for
                 ' the report step. A second flag records whether it is the only region.
-                If Not XmlDoc.SelectSingleNode("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" & scenarioname & "']/Regions/Region[@name='Undefined Region']") Is Nothing Then
+                If Not XMLDoc1.SelectSingleNode("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" & scenarioname & "']/REGIONS/REGION[@name='Undefined Region']") Is Nothing Then
                     haveundefinedreg = True
                     ApConfigBasic.HashtableGetValue(scenarioundefinedregionHashtable2file, scenarioname, haveundefinedreg, True)
 
                     'check if the flowxml has only 1 region and it is an undefined region
-                    If XmlDoc.SelectNodes("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" & scenarioname & "']/Regions/Region").Count = 1 Then
+                    If XMLDoc1.SelectNodes("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" & scenarioname & "']/REGIONS/REGION").Count = 1 Then
                         hasundefinedregiononlyonce = True
                         ApConfigBasic.HashtableGetValue(scenarioundefinedregOnlyHashtable2file, scenarioname, hasundefinedregiononlyonce, True)
                     End If
