@@ -581,6 +581,10 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
                                         End If
 
                                     End If
+                                Else
+                                    If valueAttrib <> paramValue Then
+                                        message.AddWarning("The scenario area parameter " & areaparamName & " cannot be edited for multiple or undefined regions for region type " & scenarioname & ".")
+                                    End If
                                 End If
                             Else
                                 If valueAttrib <> paramValue Then
