@@ -42,6 +42,35 @@ Public Class ConfigurationTests
         Assert.Equal(7, CInt(ArcHydroGPToolsTests.Rows(dir, "Catchment", "NEXTDOWNID").Single()(0)))
     End Sub
 
+    ' Each worksheet is read with its own import flag: a second sheet that imports writes its cells to the layer
+    ' while the first sheet, set not to import, leaves them.
+    <Fact>
+    Public Sub ExcelToMap_ReadsEachSheetWithItsOwnImportFlag()
+        Dim dir As String = Data()
+        TestData.Layer(ArcHydroGPToolsTests.Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NEXTDOWNID"}, {TestData.Square(0, 0, 10), 1, -1})
+        Dim path As String = IO.Path.Combine(dir, "Catchment.shp")
+        Dim cells As String = "1" & vbTab & "1" & vbTab & path.Replace("/", "\") & vbLf & "2" & vbTab & "1" & vbTab & "1" & vbLf
+        IO.File.WriteAllText(IO.Path.Combine(dir, "book.xls"), "[Sheet1]" & vbLf & cells & "2" & vbTab & "2" & vbTab & "5" & vbLf &
+                             "[Sheet2]" & vbLf & cells & "2" & vbTab & "2" & vbTab & "7" & vbLf)
+        Host.Session.Start()
+        Host.LayerLoader.Add(Host.Session.Application, path)
+        Dim progMgr As ApProgworkMgr = ESRI.PRIREFEN.ArcHydroGPTools.ApConfigGP.ApProgMgrInMap
+        Dim sheets As Xml.XmlNode = progMgr.GetFunctionParamNode(progMgr.ConfigNodeName, "MapToExcel", "WorkSheets", "", "")
+        Dim sheet1 As Xml.XmlNode = sheets.SelectSingleNode("WorkSheet[@Name='Sheet1']")
+        Dim sheet2 As Xml.XmlNode = sheet1.CloneNode(True)
+        sheet2.Attributes.GetNamedItem("Name").Value = "Sheet2"
+        sheets.AppendChild(sheet2)
+        sheet1.SelectSingleNode("ImportExcelData").InnerText = "False"
+        Try
+            Dim lines As List(Of String) = Run("ExcelToMap", dir, "{0}\book.xls")
+            Assert.Equal("Succeeded (ExcelToMap).", lines.Last())
+            Assert.Equal(7, CInt(ArcHydroGPToolsTests.Rows(dir, "Catchment", "NEXTDOWNID").Single()(0)))
+        Finally
+            sheet1.SelectSingleNode("ImportExcelData").InnerText = "True"
+            sheets.RemoveChild(sheet2)
+        End Try
+    End Sub
+
     ' The terrain profile of a line takes its elevations from the DEM TerrainProfile names, found in the data folder
     ' the user sets (GlobalPointDelineation DataPath), within the units of the global data (GlobalDataPath, HUCPoly),
     ' and writes them as the Z of the profile line; its chart picture goes to the path given (joined with backslashes).
