@@ -209,8 +209,11 @@ Public Class AHDrainageBoundaryDefinition
             UpdateMessages(paramvalues, envMgr, pGPMessages)
             Return pGPMessages
         Catch ex As Exception
-            ' On error the method returns Nothing after logging.
+            ' On error the method logs it and returns it as a validation error.
             ApConfig.Write2Log(ex.ToString)
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
         End Try
     End Function
 
