@@ -315,9 +315,11 @@ Public Class AHDrainageConnectivityCharacterization
             Me.UpdateMessages(paramvalues, envMgr, msgs)
             Return msgs
         Catch ex As Exception
-            ' On an exception the error is only logged and Validate returns Nothing instead of a
-            ' message set.
+            ' On an exception the error is logged and returned as a validation error.
             ApConfig.Write2Log(ex.ToString)
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
         End Try
     End Function
 
