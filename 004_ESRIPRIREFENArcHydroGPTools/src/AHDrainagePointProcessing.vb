@@ -226,9 +226,11 @@ Public Class AHDrainagePointProcessing
           Return gpMessages
 
       Catch ex As Exception
-          ' Errors are only logged, and the function then returns Nothing instead of a message
-          ' list.
+          ' Errors are logged and returned as an error in the message list.
           ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+          Dim pErrMessages As IGPMessages = New GPMessagesClass
+          pErrMessages.AddError(2, ex.ToString)
+          Return pErrMessages
       End Try
   End Function
   Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
