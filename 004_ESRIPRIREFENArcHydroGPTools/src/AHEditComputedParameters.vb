@@ -186,6 +186,9 @@ Partial Public Class AHEditComputedParameters
             Return errorMsgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
         End Try
     End Function
 
