@@ -169,6 +169,9 @@ Public Class AHExcelToMap
             Validate = pInitMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.ToString)
+            Validate = pErrMessages
         End Try
     End Function
 
