@@ -392,7 +392,7 @@ Public Class AHMapToExcel
                     Next
 
                     'check the RunMacros node
-                    Dim runMacroNode As XmlNode = wsNode.SelectSingleNode("//RunMacros")
+                    Dim runMacroNode As XmlNode = wsNode.SelectSingleNode(".//RunMacros")
                     If Not runMacroNode Is Nothing Then
                         For Each macroItem As XmlNode In runMacroNode
                             excelApp.Run(macroItem.InnerText)
