@@ -451,7 +451,7 @@ Public Class AHStreamSegFromDrainageLine
             'Set and add output to map
             If m_gpUtilities.CanAddToMap() Then
                 pApLayer = gpLayers.GetApLayerByTagName("HydroRiverPoints")
-                outHydrRiverPoints = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation & "\" & pApLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                outHydrRiverPoints = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation & "\" & pApLayer.Name, New GPFeatureLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(outHydrRiverPoints, cParamOutHydrRiverPoints)
                 m_gpUtilities.AddToMap(outHydrRiverPoints, pApLayer.Name, False)
 
