@@ -280,14 +280,15 @@ Partial Public Class AHThiessenPolygon
 
             Dim appath As String
             appath = m_apProgMgr.GetVectorLocation(m_configNodeName, m_ahProjName)
+            Dim layerLocation As String = Nothing
 
             'Get Layer definitions from ArcHydroConfig.xml
             'Input Parameters
             Dim in_point_ApLayer As ApFramework9.ApLayer
-            in_point_ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Point", appath)
+            in_point_ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Point", layerLocation)
 
             Dim out_thiessen_poly_ApLayer As ApFramework9.ApLayer
-            out_thiessen_poly_ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ThiessenPoly", appath)
+            out_thiessen_poly_ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ThiessenPoly", layerLocation)
 
             ' baseDataPath and outputDataName are reused. The input is written to the Point node
             ' first, then overwritten with the output location for the ThiessenPoly node.
