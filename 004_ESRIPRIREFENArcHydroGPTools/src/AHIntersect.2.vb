@@ -182,6 +182,7 @@ Public Class AHIntersect
 
         Dim msgs As IGPMessages
         Dim bDone As Boolean
+        Dim addToMap As Boolean = m_geoProcessor.AddOutputsToMap
 
         Try
             Dim param As IGPParameter
@@ -348,9 +349,9 @@ Public Class AHIntersect
             End If
 
 
-            Dim addToMap As Boolean = m_geoProcessor.AddOutputsToMap
+            addToMap = m_geoProcessor.AddOutputsToMap
             ' Forces the output onto the map while the tool runs. The caller's setting is saved
-            ' and put back after a successful run.
+            ' and put back at the end, also after an error or a cancel.
             m_geoProcessor.AddOutputsToMap = True
 
             varg = New VarArray()
@@ -507,7 +508,7 @@ Public Class AHIntersect
             message.AddError(2, ex.ToString)
             m_gpUtilities.CleanupEditSession(True)
         Finally
-
+            m_geoProcessor.AddOutputsToMap = addToMap
         End Try
 
 
