@@ -853,7 +853,7 @@ Public Class AHGreenAmptCalculation
 
                         pTargetTableLayer = pLayerList.GetApLayerByTagName("TSTARGET")
 
-                        pTargetTable = m_gpUtilities.CreateParameterValue(pTargetTableLayer.FullDataPathFC, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                        pTargetTable = m_gpUtilities.CreateParameterValue(pTargetTableLayer.FullDataPathFC, New GPTableViewType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                         m_gpUtilities.PackGPValue(pTargetTable, pTargetTableParam)
                         m_gpUtilities.AddToMap(pTargetTable, pTargetTableLayer.Name, False)
                         pTargetTableParam.Value.SetAsText(pTargetTableLayer.FullDataPathFC)
