@@ -18,7 +18,7 @@ Public Class AHLevelDEM
 
     Private m_helpContextID As Long = 60030020 ' Use this to link to help --- this is the context id of your topic.
 
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private m_parameters As IArray
     ''' <summary>
     ''' The tool reads only the OverwriteOutput and AddOutputsToMap settings from this object.
