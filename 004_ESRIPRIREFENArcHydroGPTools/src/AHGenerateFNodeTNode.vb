@@ -35,7 +35,7 @@ Public Class AHGenerateFNodeTNode
 	'required variables for a custom GP function
     Private m_metaDataFile As String = "GenerateFNodeTNode_archydro.xml" 'metadata file name
     Private m_helpContextID As Long = 60020003
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
     Private m_parameters As IArray
     Private m_geoProcessor As New ESRI.ArcGIS.Geoprocessing.GeoProcessor
 
