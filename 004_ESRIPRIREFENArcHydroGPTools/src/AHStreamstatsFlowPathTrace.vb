@@ -31,7 +31,7 @@ Public Class AHStreamstatsFlowPathTrace
 
     Private m_metaDataFile As String = "StreamstatsFlowPathTrace_archydro.xml"
     Private m_helpContextID As Long = 60060512
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private m_parameters As IArray
 
 
