@@ -19,7 +19,7 @@ Public Class AHFlowAccumulation
 
     Private m_metaDataFile As String = "FlowAccumulation_archydro.xml"
     Private m_helpContextID As Long = 60030009
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilities
     Private m_parameters As IArray
 
     Private m_apProgMgr As PRIREFEN.ApFramework.ApProgworkMgr
