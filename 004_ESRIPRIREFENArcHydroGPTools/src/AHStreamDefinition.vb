@@ -28,7 +28,7 @@ Public Class AHStreamDefinition
 
     '--the Geoprocessing utilities allow us to manage GP values _ 
     '  get information about parameters and other functionalities
-    Private m_gpUtilities As ESRI.ArcGIS.Geoprocessing.IGPUtilities2
+    Private m_gpUtilities As ESRI.ArcGIS.Geoprocessing.IGPUtilities2 = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass
     Private m_parameters As IArray
     Private m_metaDataFile As String = "StreamDefinition_archydro.xml"
     Private m_helpContextID As Long = 60030015
