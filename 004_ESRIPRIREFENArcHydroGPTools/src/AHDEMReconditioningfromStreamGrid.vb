@@ -25,7 +25,7 @@ Public Class AHDEMReconditioningfromStreamGrid
     Private m_helpContextID As Long = 60030006
 
 
-    Dim m_gpUtilities As ESRI.ArcGIS.Geoprocessing.IGPUtilities2
+    Dim m_gpUtilities As ESRI.ArcGIS.Geoprocessing.IGPUtilities2 = New ESRI.ArcGIS.Geoprocessing.GPUtilities
 
     Dim m_parameters As IArray
 
