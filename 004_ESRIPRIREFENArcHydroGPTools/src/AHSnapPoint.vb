@@ -22,7 +22,7 @@ Public Class AHSnapPoint
     ''' This is used only to read the AddOutputsToMap setting in Execute.
     ''' </summary>
     Dim m_geoProcessor As Geoprocessor = New Geoprocessor()
-    Dim m_gpUtilities As IGPUtilities2
+    Dim m_gpUtilities As IGPUtilities2 = New GPUtilities
     Dim m_parameters As IArray
 
     Dim m_metaDataFile As String = "SnapPoint_archydro.xml"
