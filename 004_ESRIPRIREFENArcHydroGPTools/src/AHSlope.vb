@@ -29,7 +29,7 @@ Public Class AHSlope
 
     Private m_metaDataFile As String = "Slope_archydro.xml"
     Private m_helpContextID As Long = 60030021
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private m_parameters As IArray
     Private m_apProgMgr As ApProgworkMgr
     Private m_configNodeName As String
