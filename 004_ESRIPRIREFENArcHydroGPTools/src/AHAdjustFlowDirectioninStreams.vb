@@ -23,7 +23,7 @@ Public Class AHAdjustFlowDirectioninStreams
 
     Dim m_metaDataFile As String = "AdjustFlowDirectionInStreams_archydro.xml" 'name of the medata file'
     Dim m_helpContextID As Long = 60030022 'the help topic ID in the help file.'
-    Dim m_gpUtilities As IGPUtilities2
+    Dim m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Dim m_parameters As IArray
     Dim m_geoProcessor As GeoProcessor = New GeoProcessorClass()
     Dim m_ahdName As String
