@@ -21,7 +21,7 @@ Public Class AHNextDownID
     ' The context ID should match a help topic in the help file.
     '
     Private m_helpContextID As Long = 60020002
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private m_parameters As IArray
     Private m_geoProcessor As GeoProcessor = New GeoProcessorClass()
     Private m_ahdName As String
