@@ -42,7 +42,7 @@ Public Class AHSetTargetLocations
 	''' call is only built once.
 	''' </summary>
 	Private Shared m_parametersInit As IArray
-	Private Shared m_gpUtilities As IGPUtilities2
+	Private Shared m_gpUtilities As IGPUtilities2 = New GPUtilities
 	Private m_geoProcessor As IGeoProcessor = New GeoProcessor()
 	''' <summary>
 	''' Stays -9999 until UpdateParameters first runs and sets it to 0. While it is non-zero,
