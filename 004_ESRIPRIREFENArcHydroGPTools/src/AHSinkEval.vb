@@ -38,7 +38,7 @@ Public Class AHSinkEval
 
 	Dim m_metaDataFile As String = "SinkEvaluation_archydro.xml"
 	Dim m_helpContextID As Long = 60030012
-	Dim m_gpUtilities As ESRI.ArcGIS.Geoprocessing.IGPUtilities2
+	Dim m_gpUtilities As ESRI.ArcGIS.Geoprocessing.IGPUtilities2 = New GPUtilitiesClass
 	Dim m_parameters As ESRI.ArcGIS.esriSystem.IArray
 	Dim m_geoProcessor As GeoProcessor = New GeoProcessor
 	Dim m_ahdName As String
