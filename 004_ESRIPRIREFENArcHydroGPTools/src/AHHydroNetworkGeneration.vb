@@ -20,7 +20,7 @@ Public Class AHHydroNetworkGeneration
     Implements IGPFunction2
     Dim m_metaDataFile As String = "HydroNetworkGeneration_archydro.xml"
     Dim m_helpContextID As Long = 60090001
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilities
     Private m_parameters As IArray
     Private m_geoProcessor As New Geoprocessor
     Private m_ahdName As String
