@@ -13,7 +13,7 @@ Public Class AHUpateRASFlow
     Implements IGPFunction2
 
     Dim m_geoProcessor As GeoProcessor = New GeoProcessor
-    Dim m_gpUtilities As IGPUtilities2
+    Dim m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Dim m_parameters As IArray
     Dim m_metaDataFile As String = "UpdateRASFlow_archydro.xml"
     Dim m_helpContextID As Long = 60060306
