@@ -515,7 +515,7 @@ Public Class AHDrainageLineFromStream: Implements IGPFunction
             Catch ex As Exception
             End Try
 
-            If aTable Is Nothing Then
+            If aTable Is Nothing AndAlso Not String.IsNullOrEmpty(m_ahProjName) Then
                 'running it with From_North only
                 streamFile = apLayer.TargetLocation.Substring(0, apLayer.TargetLocation.Length - m_ahProjName.Length)
                 Try
