@@ -421,6 +421,7 @@ Err:
 
 
         Catch ex As Exception
+            AccumulateFieldValues = Err.Number
         Finally
             If Not ftrCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(ftrCursor)
@@ -474,6 +475,7 @@ Err:
             End If
 
         Catch ex As Exception
+            AccumulateFieldValuesWeightedAverage = Err.Number
         Finally
             If Not ftrCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(ftrCursor)
