@@ -168,7 +168,7 @@ Public Class GeometryHelper
 
             ' All overlaps are merged first so the difference is computed once rather than once
             ' per feature.
-            If Not pOutputGeom.IsEmpty Then pOutputGeom = pTopoOp.Difference(pOutputGeom)
+            If Not pOutputGeom.IsEmpty Then pOutputGeom = pTopoOp.Difference(pOutputGeom) Else pOutputGeom = pPolygon
             GetIntersectedGeometry = pOutputGeom
 
         Catch ex As Exception
@@ -241,7 +241,8 @@ Public Class GeometryHelper
                 pSAFeature.Store()
             End If
         Catch ex As Exception
-
+            pSAFeature.Value(iMinElvInSA) = DBNull.Value
+            pSAFeature.Value(iMaxElvInSA) = DBNull.Value
         End Try
 
     End Sub
@@ -859,6 +860,7 @@ Public Class GeometryHelper
             pWsCollection = New dCollection
 
             Dim pWSpFilt As ISpatialFilter
+            Dim bAreaExceedThreshold As Boolean = False
             If pRaster2Wsh.FeatureCount(Nothing) > 1 AndAlso dAreaCleanupThreshold > 0 Then
                 'Read the area of the polygon containing the pourpoint.
                 pWSpFilt = New SpatialFilter
@@ -867,6 +869,7 @@ Public Class GeometryHelper
                 pWSpFilt.Geometry = pPoint
                 pAreaCursor = pRaster2Wsh.Search(pWSpFilt, False)
                 Dim pAreaRS0 As IArea = pAreaCursor.NextFeature.ShapeCopy
+                If Math.Abs(pAreaRS0.Area) >= dAreaCleanupThreshold Then bAreaExceedThreshold = True
                 If Not pAreaCursor Is Nothing Then
                     Marshal.ReleaseComObject(pAreaCursor)
                     pAreaCursor = Nothing
@@ -942,6 +945,7 @@ Public Class GeometryHelper
                 Marshal.ReleaseComObject(pFeatCursor)
                 pFeatCursor = Nothing
             End If
+            If bAreaExceedThreshold AndAlso pWshPoly IsNot Nothing Then pWshPoly = polygonCleanUpWithThreshold(pWshPoly, dAreaCleanupThreshold)
             pWsCollection.SetValue(pWshPoly, "POURWSH")
 
             pPntCursor = pRaster2Pnt.Search(Nothing, False)
@@ -1826,7 +1830,7 @@ Public Class GeometryHelper
                 If sExcludeReason <> "" Then
                     sExcludeReason = sExcludeReason & ";" & pFeature.Value(ExcludeReasonFieldIndex)
                 Else
-                    sExcludeReason = pFeature.Value(ExcludeReasonFieldIndex)
+                    If Not IsDBNull(pFeature.Value(ExcludeReasonFieldIndex)) Then sExcludeReason = pFeature.Value(ExcludeReasonFieldIndex)
                 End If
 
                 If Not IsDBNull(pFeature.Value(ExcludeCodeFieldIndex)) Then sCode = pFeature.Value(ExcludeCodeFieldIndex)
@@ -2217,7 +2221,7 @@ Public Class GeometryHelper
     Public Shared Function GetLongestGeometry(ByVal pGeomCol As IGeometryCollection) As IGeometry
 
         Dim pLongest As IGeometry
-        Dim lMaxLength As Long
+        Dim lMaxLength As Double
 
         Try
             Dim i As Integer
@@ -2233,9 +2237,9 @@ Public Class GeometryHelper
                 ' and a part that is not a curve makes the whole call return Nothing.
                 If i = 0 Then
                     pLongest = pGeom
-                    lMaxLength = CLng(pCurve.Length)
+                    lMaxLength = pCurve.Length
                 ElseIf pCurve.Length > lMaxLength Then
-                    lMaxLength = CLng(pCurve.Length)
+                    lMaxLength = pCurve.Length
                     pLongest = pGeom
                 End If
             Next
