@@ -299,7 +299,8 @@ Public Class GeometryHelper
                 pSAFeature.Store()
             End If
         Catch ex As Exception
-
+            pSAFeature.Value(iMinElvInSA) = DBNull.Value
+            pSAFeature.Value(iMaxElvInSA) = DBNull.Value
         End Try
 
     End Sub
