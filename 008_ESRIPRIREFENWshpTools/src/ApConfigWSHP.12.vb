@@ -43,7 +43,7 @@ Partial Public Class ApConfigWSHP
             Dim pGeom As IGeometry
 
 
-            Dim iLongestLength As Integer
+            Dim iLongestLength As Double
             Dim pLongestGeom As IGeometry = Nothing
             For i As Short = 0 To pGeomCol.GeometryCount - 1
                 pGeom = pGeomCol.Geometry(i)
