@@ -407,7 +407,7 @@ Partial Public Class ApConfigImpact
                 If pZoneName <> "" Then
                     pZoneName &= ";" & pFeature.Value(ExcludeReasonFieldIndex)
                 Else
-                    pZoneName = pFeature.Value(ExcludeReasonFieldIndex)
+                    If Not IsDBNull(pFeature.Value(ExcludeReasonFieldIndex)) Then pZoneName = pFeature.Value(ExcludeReasonFieldIndex)
                 End If
 
                 If (IsDBNull(pFeature.Value(ExcludeCodeFieldIndex))) = False Then
