@@ -137,6 +137,8 @@ Public Class ApHydroTests
         Assert.Equal(40.0, GDBHelper.GetStatistics(v, v.Length, ApHydroConfig.ApSummarizeOperation.ApSum))
         Assert.Equal(5.0, GDBHelper.GetStatistics(v, v.Length, ApHydroConfig.ApSummarizeOperation.ApAverage))
         Assert.Equal(2.138, GDBHelper.GetStatistics(v, v.Length, ApHydroConfig.ApSummarizeOperation.ApStandardDeviation), 3)
+        ' The mode is the value repeated most often: 4, three times.
+        Assert.Equal(4.0, GDBHelper.GetStatistics(v, v.Length, ApHydroConfig.ApSummarizeOperation.ApMode))
         ' The median sorts the values it is given: 1,3,4,8 gives the mean of the two in the middle.
         Assert.Equal(3.5, GDBHelper.GetStatistics(New Double() {8, 1, 4, 3}, 4, ApHydroConfig.ApSummarizeOperation.ApMedian))
     End Sub
