@@ -20,4 +20,19 @@ Public Class ExcludeZoneTests
         Assert.Equal(1, code)
     End Sub
 
+    <Fact>
+    Public Sub CheckExcludeZone_ZoneWithoutReasonFirst_StillReadsTheBlockingZone()
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
+        Dim fc As IFeatureClass = TestData.Shapefile(ws, "Exclude", esriGeometryType.esriGeometryPolygon, "REASON CODE:I",
+                       {New Object() {TestData.Square(0, 0), Nothing, Nothing}, New Object() {TestData.Square(0, 0), "Dam", 1}})
+        Dim pt As IPoint = New PointClass
+        pt.PutCoords(5, 5)
+        Dim bDelineate As Boolean = True
+        Dim code As Integer = -1
+        Dim reason As String = GeometryHelper.CheckExcludeZone(pt, fc, fc.FindField("REASON"), fc.FindField("CODE"), bDelineate, code)
+        Assert.False(bDelineate)
+        Assert.Equal("Dam", reason)
+        Assert.Equal(1, code)
+    End Sub
+
 End Class
