@@ -35,4 +35,15 @@ Public Class ExcludeZoneTests
         Assert.Equal(1, code)
     End Sub
 
+    ' The area left after the exclusion zones: a zone that only touches the area takes nothing from it.
+    <Fact>
+    Public Sub GetIntersectedGeometry_ZoneOnlyTouchingTheArea_KeepsTheWholeArea()
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
+        Dim fc As IFeatureClass = TestData.Shapefile(ws, "Exclude", esriGeometryType.esriGeometryPolygon, "REASON",
+                       {New Object() {TestData.Square(10, 0), "Lake"}})
+        Dim left As IGeometry = GeometryHelper.GetIntersectedGeometry(TestData.Square(0, 0, 10), fc)
+        Assert.False(left.IsEmpty)
+        Assert.Equal(100.0, CType(left, IArea).Area, 6)
+    End Sub
+
 End Class
