@@ -373,16 +373,10 @@ Partial Public Class ArcHydroOp
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeature)
                 pFeature = Nothing
             End If
-            If Not pRFeatureClass Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRFeatureClass)
-                pRFeatureClass = Nothing
-            End If
-            ' The layer is released only when it was found in the map passed; a layer that came
-            ' from TARGETLAYERS is left alone here.
-            If Not pMap Is Nothing AndAlso Not pRFlowlineLayer Is Nothing AndAlso (pApLayer Is Nothing OrElse Not pRFlowlineLayer Is pApLayer.pLayer) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRFlowlineLayer)
-                pRFlowlineLayer = Nothing
-            End If
+            ' The layer and its feature class are the map's or TARGETLAYERS' own, so they are not
+            ' released here.
+            pRFeatureClass = Nothing
+            pRFlowlineLayer = Nothing
         End Try
         Return htParams
     End Function
