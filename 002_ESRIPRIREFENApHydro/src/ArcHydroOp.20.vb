@@ -1647,6 +1647,7 @@ Partial Public Class ArcHydroOp
                                         ' cut off so the edge begins there. asRatio is False,
                                         ' so the distance is in map units.
                                         If sPt <> snapPtFullStr Then
+                                            pOutPoint = New PointClass()
                                             pathPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, snapPoint, False, pOutPoint, dDistAlongCurve, dDistFromCurve, bRightSide)
                                             pathPolyline.GetSubcurve(dDistAlongCurve, pathPolyline.Length, False, pathCurve)
                                         Else
