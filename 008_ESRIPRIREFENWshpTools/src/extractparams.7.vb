@@ -517,6 +517,7 @@ NextWshd:
                     ' theDist is the distance along the basin curve to the point nearest the
                     ' watershed point. The kept subcurve runs from the curve start up to that
                     ' point, so the path ends at the outlet.
+                    nearPoint = New PointClass
                     basinOutline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, prePoint, False, nearPoint, theDist, bAftAftr, atRight)
                     basinOutline.GetSubcurve(0, theDist, False, outputLine)
                     ' Paths shorter than a hundredth of a cell are stored with a null shape, for
