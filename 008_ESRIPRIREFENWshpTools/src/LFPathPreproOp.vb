@@ -325,7 +325,7 @@ Public Class LFPathPreproOp
                 End If
 
                 Dim pReturnGeom2 As ICurve
-                Dim pNewPoint As IPoint
+                Dim pNewPoint As IPoint = New Point
                 Dim toolNearPnt As Double
                 Dim toolNearDist As Double
                 Dim toolIsRHS As Boolean
@@ -1089,7 +1089,7 @@ Public Class LFPathPreproOp
             ' watershed, and this call then raises and is reported by the Catch.
             pMPnt1 = pGlobalLongestFlowPath.ToPoint
             Dim pLineShapeCl As ICurve
-            Dim pNewPoint As IPoint
+            Dim pNewPoint As IPoint = New Point
             Dim tool5NearPnt As Double
             Dim tool5NearDist As Double
             Dim tool5RHS As Boolean
