@@ -4,8 +4,8 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 
-' Find Next Downstream Line on a stream that splits, run again as a user reruns it; and the Green-Ampt excess rain of
-' a subwatershed, from a dry soil, written to its rain file.
+' Find Next Downstream Line on a stream that splits, run again as a user reruns it; the Green-Ampt excess rain of
+' a subwatershed, from a dry soil, written to its rain file; and an area's outlet found down its NextDownID.
 Public Class NextDownAndInfiltrationTests
     ' ApHydroTests starts the application and loads the configuration that the operations' utilities need.
     Private Shared ReadOnly Started As New ApHydroTests
@@ -86,5 +86,18 @@ Public Class NextDownAndInfiltrationTests
         Assert.StartsWith("2 ", rai(0))
         Assert.StartsWith("0.000 ", rai(2))
         Assert.StartsWith("48.000 ", rai(3))
+    End Sub
+
+    ' An area whose NextDownID is its own HydroID and that has no outlet ends the walk down the areas with -1 (no outlet).
+    <Fact>
+    Public Sub OutletByNextDownID_AreaDrainingIntoItself_EndsWithoutAnOutlet()
+        Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "Area", esriGeometryType.esriGeometryPolygon, "HYDROID:I NEXTDOWNID:I JUNCTIONID:I",
+                       {New Object() {TestData.Square(0, 0), 101, 101, Nothing}})
+        Dim area As IFeature = fc.Search(Nothing, False).NextFeature()
+        Dim outlet As Long = 0
+        Dim walk As Task(Of Long) = Task.Run(Function() GDBHelper.OutletByNextDownID(outlet, area, New FeatureLayerClass With {.FeatureClass = fc},
+                                                                                    fc.FindField("NEXTDOWNID"), "HYDROID", fc.FindField("JUNCTIONID")))
+        Assert.True(walk.Wait(30000), "The walk down the areas does not end.")
+        Assert.Equal(-1L, walk.Result)
     End Sub
 End Class
