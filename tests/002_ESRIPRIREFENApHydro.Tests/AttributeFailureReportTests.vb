@@ -50,4 +50,15 @@ Public Class AttributeFailureReportTests
         Assert.Equal("20003", result)
         Assert.NotEqual("", exMessage)
     End Sub
+
+    ' A text field cannot be summed: Accumulate Attributes, which calls this, then says it could not accumulate.
+    <Fact>
+    Public Sub AccumulateFieldValues_OfATextField_ReturnsTheError()
+        Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "Catchment", esriGeometryType.esriGeometryPolygon, "NAME",
+            {New Object() {TestData.Square(0, 0), "C1"}})
+        Dim layer As IFeatureLayer = New FeatureLayerClass With {.FeatureClass = fc}
+        CType(layer, IFeatureSelection).SelectFeatures(Nothing, esriSelectionResultEnum.esriSelectionResultNew, False)
+        Dim sum As Double = 0
+        Assert.NotEqual(0L, GDBHelper.AccumulateFieldValues(ApHydroConfig.ApSummarizeOperation.ApSum, layer, "NAME", sum))
+    End Sub
 End Class
