@@ -396,11 +396,12 @@ Public Class AHFlowDirectionWithStreams
             message.AddMessage("Stepsize: " & stepSize & " " & CDbl(stepSize))
 
             ' Read from the AssignStreamSlope section. An empty or non-numeric value falls
-            ' back to 10000. Unlike stepSize, it is not run through the regional-settings
+            ' back to 10000. As with stepSize, it is run through the regional-settings
             ' parser.
             startElevation = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "StartElevation", "", "")
             startElevation = IIf(startElevation = "", 10000, startElevation)
             startElevation = IIf(IsNumeric(startElevation), startElevation, 10000)
+            startElevation = ApConfigGP.ParseNumberWithRegionalSettingsDelimiter(startElevation)
             message.AddMessage("Start Elevation: " & startElevation)
 
             ' Any existing dataset at the adjusted flow-direction output is deleted before the
