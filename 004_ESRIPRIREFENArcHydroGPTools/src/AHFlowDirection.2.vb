@@ -218,7 +218,7 @@ Public Class AHFlowDirection
 
 
        Dim hasError As Boolean = False
-       Dim isOutputFeatureClass As Boolean
+       Dim isOutputFeatureClass As Boolean = m_geoProcessor.AddOutputsToMap
        Dim flowDirFenceGPPath As String
        Dim DatasetFeaturesDs As IDataset
        Dim gpMessages As IGPMessages
@@ -527,6 +527,7 @@ Public Class AHFlowDirection
        Finally
            m_geoProcessor.SetEnvironmentValue("Mask", oldMask)
            m_geoProcessor.SetEnvironmentValue("SnapRaster", oldSnapRaster)
+           m_geoProcessor.AddOutputsToMap = isOutputFeatureClass
            If Not fenceWallFC Is Nothing Then
                Marshal.ReleaseComObject(fenceWallFC)
                fenceWallFC = Nothing
