@@ -256,6 +256,9 @@ Public Class AHFDWithSinks
             Return gpMessages
         Catch ex As Exception
             Call ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
     Public Sub Execute(ByVal paramvalues As IArray, _
