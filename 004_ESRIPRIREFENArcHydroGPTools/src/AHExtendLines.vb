@@ -197,6 +197,9 @@ Public Class AHExtendLines
             Return retMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
