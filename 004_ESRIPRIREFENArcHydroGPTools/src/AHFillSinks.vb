@@ -238,6 +238,9 @@ Public Class AHFillSinks
 
        Catch ex As Exception
            ApConfig.Write2Log(ex.ToString)
+           Dim errMessages As IGPMessages = New GPMessages
+           errMessages.AddError(2, ex.ToString)
+           Return errMessages
        End Try
 
    End Function
