@@ -114,8 +114,11 @@ Public Class AHFindNextDownstreamJunction
             Me.UpdateMessages(paramvalues, envMgr, messagesOut)
             Return messagesOut
         Catch ex As Exception
-            ' On an exception the function returns Nothing instead of a message set.
+            ' On an exception the function returns a message set holding the error.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
     ''' <summary>
