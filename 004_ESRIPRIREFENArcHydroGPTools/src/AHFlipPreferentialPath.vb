@@ -184,8 +184,7 @@ Public Class AHFlipPreferentialPath
     End Property
 
     ''' <summary>
-    ''' Any exception is only logged, and the function then returns Nothing instead of a message
-    ''' set.
+    ''' Any exception is logged, and the function then returns it as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
                              ByVal updateValues As Boolean, _
@@ -211,6 +210,9 @@ Public Class AHFlipPreferentialPath
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
