@@ -197,12 +197,15 @@ Public Class AHFlowAccumulation
 
             UpdateMessages(paramvalues, envMgr, errorMessage)
             ' This is set only on success. If an exception occurs, it is logged and the function
-            ' returns Nothing.
+            ' returns it as an error message.
             Validate = errorMessage
 
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
 
 
