@@ -92,10 +92,10 @@ Public Class AHFillSinks
            ' tag names are built once and cached.
            Try
                'Initialize both tool validation arrays
+               If m_gpUtilities Is Nothing Then
+                   m_gpUtilities = New GPUtilitiesClass
+               End If
                If m_iInitTool = 0 Then
-                   If m_gpUtilities Is Nothing Then
-                       m_gpUtilities = New GPUtilitiesClass
-                   End If
                    ' When no manager is found in the map, the configuration is loaded from
                    ' ArcHydroTools.xml under the application path. In that case m_ahProjName
                    ' keeps whatever value it already had.
@@ -228,8 +228,7 @@ Public Class AHFillSinks
            End If
 
 
-           ' m_gpUtilities is created in ParameterInfo only when m_iInitTool is 0.
-           ' UpdateParameters sets that before calling it.
+           ' m_gpUtilities is created in ParameterInfo.
            Dim gpMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
            UpdateMessages(paramvalues, envMgr, gpMessages)
