@@ -314,10 +314,10 @@ Public Class AHFlowDirection
                 ' With m_iInitTool at 0 the program manager is loaded and defaults come from the
                 ' configuration. Otherwise placeholder layers carrying only a tag and a type are
                 ' built once and cached in m_parametersInit, and later reads return that array.
+                If m_gpUtilities Is Nothing Then
+                    m_gpUtilities = New GPUtilitiesClass()
+                End If
                 If m_iInitTool = 0 Then
-                    If m_gpUtilities Is Nothing Then
-                        m_gpUtilities = New GPUtilitiesClass()
-                    End If
                     m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
                     If m_apProgMgr Is Nothing Then
                         m_apProgMgr = New ApProgworkMgr
