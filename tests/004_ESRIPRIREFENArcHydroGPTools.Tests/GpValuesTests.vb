@@ -73,6 +73,16 @@ Public Class GpValuesTests
         Assert.Equal(Math.Sqrt(72) + 10, line.Length, 6)
     End Sub
 
+    ' A copy that fails (the output's folder is not there) is the tool's error, not a success without output.
+    <Fact>
+    Public Sub ExtendLines_ReportsAFailedCopyAsAnError()
+        Dim dir As String = NewFolder()
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Extra", esriGeometryType.esriGeometryPolyline, "HydroID:I", {New Object() {New Double() {2, 2, 8, 8}, 161}})
+        Dim lines As List(Of String) = Run("ExtendLines", dir, "{0}\Extra.shp", "All", "5 Meters", "{0}\NoSuch\ExtLines.shp")
+        Assert.Matches("^ERROR 2: Copy to .*ExtLines\.shp failed\.$", lines(lines.Count - 2))
+        Assert.Equal("Failed to execute (ExtendLines).", lines.Last())
+    End Sub
+
     ' The suitability raster gives the spatial reference; the patches are then sized by the host's zonal statistics,
     ' a Spatial Analyst tool the stand-in refuses.
     <Fact>
