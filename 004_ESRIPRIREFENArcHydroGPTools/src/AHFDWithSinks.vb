@@ -286,10 +286,9 @@ Public Class AHFDWithSinks
             msgs = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             'Log an error if InternalValidate fail
             If (msgs.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError) Then pError = True
-            ' If the HydroDEM input fails validation, its value is replaced with the layer
-            ' configured under the HydroDEM tag. DerangedPoly gets the same fallback below, but
-            ' outputs get none.
-            If msgs.GetMessage(0).IsError Then
+            ' If the HydroDEM input is empty, it takes the layer configured under the HydroDEM
+            ' tag. DerangedPoly gets the same fallback below, but outputs get none.
+            If msgs.GetMessage(0).IsError AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(0), IGPParameter)).IsEmpty Then
                 Dim param As IGPParameter
                 param = paramvalues.Element(0)
                 m_gpUtilities.UnpackGPValue(param)
@@ -300,7 +299,7 @@ Public Class AHFDWithSinks
                 m_gpUtilities.PackGPValue(inGPValue, param)
                 pError = True
             End If
-            If msgs.GetMessage(1).IsError Then
+            If msgs.GetMessage(1).IsError AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(1), IGPParameter)).IsEmpty Then
                 Dim param As IGPParameter
                 param = paramvalues.Element(1)
                 m_gpUtilities.UnpackGPValue(param)
