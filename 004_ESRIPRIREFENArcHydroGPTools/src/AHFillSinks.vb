@@ -286,9 +286,9 @@ Public Class AHFillSinks
            End If
 
            ' Message 0 is read as the DEM result and message 1 as the HydroDEM result, matching
-           ' parameter order. A failing value is replaced by the project's configured layer for
+           ' parameter order. An empty value is filled with the project's configured layer for
            ' that tag, then everything is validated again.
-           If validateMessage.GetMessage(0).IsError Then
+           If validateMessage.GetMessage(0).IsError AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(m_demIndex), IGPParameter)).IsEmpty Then
 
                ' get the ApLayer out of the pParam
                pParam = paramvalues.Element(m_demIndex)
@@ -300,7 +300,7 @@ Public Class AHFillSinks
                hasError = True
            End If
 
-           If validateMessage.GetMessage(1).IsError Then
+           If validateMessage.GetMessage(1).IsError AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(m_hydroDEMIndex), IGPParameter)).IsEmpty Then
                ' same here
                pParam = paramvalues.Element(m_hydroDEMIndex)
                m_gpUtilities.UnpackGPValue(pParam)
