@@ -111,9 +111,9 @@ Public Class AHFlowDirection
             Dim gpVHydroDEM As IGPValue
 
             ' Message positions follow the parameter order set in ParameterInfo: 0 is the DEM, 1
-            ' the output and 2 the wall features. Only the two inputs get a configured default,
-            ' and an invalid output is reported below as it is.
-            If gpGPMessages.GetMessage(0).IsError() Then
+            ' the output and 2 the wall features. Only the two inputs, when empty, get a configured
+            ' default; an invalid value is reported below as it is.
+            If gpGPMessages.GetMessage(0).IsError() AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(0), IGPParameter)).IsEmpty Then
                 gpHydroDEM = paramvalues.Element(0)
                 m_gpUtilities.UnpackGPValue(gpHydroDEM)
                 apHydroDEMLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "HydroDEM", strTargetEnvelop, True, ApLayer.ApLayerType.ApUndefined, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ApNo, ApLayer.ApHas.ApNo, Nothing)
@@ -126,7 +126,7 @@ Public Class AHFlowDirection
             Dim apSubWall As ApLayer
             Dim gpVSubWall As IGPValue
 
-            If gpGPMessages.GetMessage(2).IsError() Then
+            If gpGPMessages.GetMessage(2).IsError() AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(2), IGPParameter)).IsEmpty Then
                 gpExtWall = paramvalues.Element(2)
                 m_gpUtilities.UnpackGPValue(gpExtWall)
                 apSubWall = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ExtWallPoly", strTargetEnvelop, True, ApLayer.ApLayerType.ApUndefined, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ApNo, ApLayer.ApHas.ApNo, Nothing)
