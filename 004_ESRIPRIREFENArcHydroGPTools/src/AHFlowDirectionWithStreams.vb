@@ -233,10 +233,9 @@ Public Class AHFlowDirectionWithStreams
             Dim pGPValue As IGPValue
             Dim sError As String
 
-            ' An invalid flow-direction input is replaced with the FlowDirGrid layer
-            ' configured for the project. Error text from the lookup goes to sError and is not
-            ' reported here.
-            If (retVal.GetMessage(0).IsError) Then
+            ' An empty flow-direction input takes the FlowDirGrid layer configured for the
+            ' project. Error text from the lookup goes to sError and is not reported here.
+            If (retVal.GetMessage(0).IsError) AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(0), IGPParameter)).IsEmpty Then
                 pGpParam = paramvalues.Element(0)
                 m_gpUtilities.UnpackGPValue(pGpParam)
                 pApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "FlowDirGrid", sError, True, ApLayer.ApLayerType.ePRIREFEN_LayerType_Unknown, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ePRIREFEN_Has_Unknown, ApLayer.ApHas.ePRIREFEN_Has_Unknown, Nothing)
@@ -245,8 +244,8 @@ Public Class AHFlowDirectionWithStreams
                 bRecheck = True
             End If
 
-            ' The stream input is likewise replaced with the configured Stream layer.
-            If retVal.GetMessage(1).IsError Then
+            ' An empty stream input likewise takes the configured Stream layer.
+            If retVal.GetMessage(1).IsError AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(1), IGPParameter)).IsEmpty Then
                 pGpParam = paramvalues.Element(1)
                 m_gpUtilities.UnpackGPValue(pGpParam)
                 pApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "Stream", sError, True, ApLayer.ApLayerType.ePRIREFEN_LayerType_Unknown, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ePRIREFEN_Has_Unknown, ApLayer.ApHas.ePRIREFEN_Has_Unknown, Nothing)
