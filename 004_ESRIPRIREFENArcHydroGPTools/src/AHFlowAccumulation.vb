@@ -267,7 +267,7 @@ Public Class AHFlowAccumulation
 
 
             'try to cover the list errors. 
-            If errorMessages.GetMessage(0).IsError = True Then
+            If errorMessages.GetMessage(0).IsError = True AndAlso m_gpUtilities.UnpackGPValue(CType(paramvalues.Element(0), IGPParameter)).IsEmpty Then
 
                 idxParameter = paramvalues.Element(0)
                 m_gpUtilities.UnpackGPValue(idxParameter)
