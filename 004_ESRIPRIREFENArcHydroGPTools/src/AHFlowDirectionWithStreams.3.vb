@@ -221,7 +221,9 @@ Public Class AHFlowDirectionWithStreams
             Validate = messages
 
         Catch ex As Exception
-            Validate = Nothing
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Validate = errMessages
         End Try
 
     End Function
