@@ -74,8 +74,8 @@ Public Class AHFlowDirectionWithStreams
                 ' When configured, the program manager bound to the open map is preferred.
                 ' Only if none is found is ArcHydroTools.xml loaded from the application path,
                 ' and that call also supplies the config node name.
+                If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
                 If m_iInitTool = 0 Then
-                    If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
                     m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
                     If m_apProgMgr Is Nothing Then
                         m_apProgMgr = New ApProgworkMgr
