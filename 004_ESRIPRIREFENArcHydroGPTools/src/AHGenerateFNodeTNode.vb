@@ -262,8 +262,11 @@ Public Class AHGenerateFNodeTNode
             m_geoProcessor.AddOutputsToMap = False
             ' The node generation always receives a tracker, even when the caller passes none.
             If trackcancel Is Nothing Then trackcancel = New CancelTracker
-            Call ArcHydroOp.GenerateFromNodeToNode(pApLayerSub, ApConfigBasic.ProgDebugLevel, trackcancel, message, strWarning, strPrecisionFormat)
-            m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
+            Try
+                Call ArcHydroOp.GenerateFromNodeToNode(pApLayerSub, ApConfigBasic.ProgDebugLevel, trackcancel, message, strWarning, strPrecisionFormat)
+            Finally
+                m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
+            End Try
             If strWarning <> "" Then
                 message.AddError(2, strWarning)
                 Exit Sub
