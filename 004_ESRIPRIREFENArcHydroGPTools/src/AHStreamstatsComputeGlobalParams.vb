@@ -839,6 +839,7 @@ Public Class AHStreamstatsComputeGlobalParams
                     gpath = gpath.Substring(0, gpath.Length - spath(spath.Length - 1).Length - 1)
                     If ApConfigGP.CreateTargetVectorWorkspace(m_apProgMgr, mdbname, gpath, "", Nothing) Is Nothing Then
                         message.AddError(2, "Could not create target vector location " & psTargetLocation)
+                        Exit Sub
                     End If
                     'Else is a shapefile folder.  Not need to create it
                 End If
