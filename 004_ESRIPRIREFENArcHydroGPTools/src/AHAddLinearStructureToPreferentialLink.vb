@@ -385,12 +385,14 @@ Public Class AHAddLinearStructureToPreferentialLink
             ' runs.
             If updateValues Then UpdateParameters(paramvalues, envMgr)
 
-            ' The catch below only logs, so an exception makes Validate return Nothing.
             Dim retVal As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, retVal)
             Return retVal
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
