@@ -174,6 +174,9 @@ Public Class AHAdjustFlowDirectioninStreams
             UpdateMessages(paramvalues, envMgr, Validate)
         Catch exc As Exception
             ApConfig.Write2Log(exc.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, exc.Message)
+            Return errMsgs
         End Try
     End Function
 
