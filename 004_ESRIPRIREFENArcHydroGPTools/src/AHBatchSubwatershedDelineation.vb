@@ -173,13 +173,16 @@ Public Class AHBatchSubwatershedDelineation
             End If
 
             ' This runs the generic checks against the declared parameters. A caught exception
-            ' leaves the function returning Nothing.
+            ' is returned as an error message.
             Dim genMsg As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, genMsg)
 
             Return genMsg
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString())
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
