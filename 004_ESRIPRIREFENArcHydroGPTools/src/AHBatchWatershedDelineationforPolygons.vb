@@ -200,8 +200,10 @@ Public Class AHBatchWatershedDelineationforPolygons
             UpdateMessages(paramvalues, envMgr, editParamInfos)
             Return editParamInfos
         Catch ex As Exception
-            ' After an exception the function returns Nothing instead of a message set.
             ApConfig.Write2Log(ex.ToString, False)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
