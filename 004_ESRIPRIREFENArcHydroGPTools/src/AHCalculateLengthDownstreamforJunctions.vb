@@ -193,8 +193,10 @@ Public Class AHCalculateLengthDownstreamforJunctions
 
             Return returnMessages
         Catch ex As Exception
-            ' On failure the error is only logged and Nothing is returned as the messages.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
