@@ -159,6 +159,9 @@ Public Class AHConstruct3DLine : Implements ESRI.ArcGIS.Geoprocessing.IGPFunctio
             Return aMessages
         Catch ex As Exception
             Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
