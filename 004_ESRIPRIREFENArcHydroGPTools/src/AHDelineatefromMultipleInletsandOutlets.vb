@@ -202,8 +202,10 @@ Public Class AHDelineatefromMultipleInletsandOutlets
             UpdateMessages(paramvalues, envMgr, Messages)
             Return Messages
         Catch ex As Exception
-            ' Validation errors are only logged, and the function then returns Nothing.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
         Return Nothing
     End Function
