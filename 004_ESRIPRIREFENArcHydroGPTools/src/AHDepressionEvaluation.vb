@@ -121,13 +121,15 @@ Public Class AHDepressionEvaluation
             ' replaces it with the current values, and validation then uses those.
             If m_parameters Is Nothing Then m_parameters = ParameterInfo
             If updateValues Then UpdateParameters(paramvalues, envMgr)
-            ' If an exception occurs, it is logged and Validate returns Nothing instead of a
-            ' message list.
+            ' If an exception occurs, it is logged and returned as an error message.
             Dim msgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, msgs)
             Return msgs
         Catch ex As Exception
             Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
