@@ -131,7 +131,7 @@ Public Class AHDrainageAreaCentroid
             ' Derived values are filled in before InternalValidate, so the output path and
             ' fields it checks are the updated ones.
             If updateValues Then UpdateParameters(paramvalues, envMgr)  'This code is triggered when the parameters are updated to produce new values
-            ' If anything throws, Validate logs it and returns Nothing.
+            ' If anything throws, Validate logs it and returns it as an error message.
             Dim errors As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
             UpdateMessages(paramvalues, envMgr, errors)
@@ -139,6 +139,9 @@ Public Class AHDrainageAreaCentroid
             Return errors 'Return the results of parameter checking so the UI has something to display
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
