@@ -123,12 +123,15 @@ Public Class AHExportToICPRGASubbasin
             If updateValues Then
                 Call UpdateParameters(paramvalues, envMgr)
             End If
-            ' If anything above throws, Validate returns Nothing and the exception is only logged.
+            ' If anything above throws, the exception is logged and returned as an error message.
             Validate = m_gpUtilities.InternalValidate(Me.m_parameters, paramvalues, updateValues, True, envMgr)
 
             Call UpdateMessages(paramvalues, envMgr, Validate)
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
     'execute
