@@ -259,11 +259,13 @@ Public Class AHFlowPathParametersFrom2DLine
             '
             Me.UpdateMessages(paramvalues, envMgr, pGPMessages)
 
-            ' On an exception nothing is assigned, so Nothing is returned to the framework.
             Return pGPMessages
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
 
         End Try
 
