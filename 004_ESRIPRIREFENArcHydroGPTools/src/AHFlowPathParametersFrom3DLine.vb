@@ -167,8 +167,10 @@ Public Class AHFlowPathParametersFrom3DLine
 
             Return messages
         Catch ex As Exception
-            ' The error is only logged, so Validate returns Nothing in this case.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
