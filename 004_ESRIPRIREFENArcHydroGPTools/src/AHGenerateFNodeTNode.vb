@@ -158,8 +158,10 @@ Public Class AHGenerateFNodeTNode
             UpdateMessages(paramvalues, envMgr, msgs)
             Return msgs
         Catch ex As Exception
-            ' On failure the error is logged and Nothing is returned instead of messages.
             Call ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
