@@ -194,8 +194,10 @@ Partial Public Class AHGenerateGroupBasin
             UpdateMessages(paramvalues, envMgr, gpMessages)
             Validate = gpMessages
         Catch ex As Exception
-            ' After a logged exception, Validate returns Nothing instead of a message set.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
