@@ -189,8 +189,10 @@ Public Class AHGenerateGroupJunction
 
             Return eMessages
         Catch ex As Exception
-            ' On an exception Validate returns Nothing instead of messages.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
