@@ -217,10 +217,13 @@ Public Class AHGenerateGroupLink
             Dim resultMsgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, resultMsgs)
 
-            ' On an exception, Validate logs it and returns Nothing.
+            ' On an exception, Validate logs it and returns it as an error message.
             Return resultMsgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
