@@ -340,7 +340,7 @@ Public Class AHGenerateTR55ZoneGrid
 
             'Internally Validate
             Dim pGpMessages As IGPMessages
-            ' If anything above throws, the catch only logs it and Validate returns Nothing.
+            ' If anything above throws, the catch logs it and returns it as an error message.
             pGpMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
             'Update the messages as needed
@@ -349,6 +349,9 @@ Public Class AHGenerateTR55ZoneGrid
             Validate = pGpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString())
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
