@@ -105,7 +105,9 @@ Public Class AHGlobalBatchProcessing
             Return m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
         Catch ex As Exception
-            Return Nothing
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
