@@ -365,7 +365,7 @@ Public Class AHGreenAmptCalculation
     ''' <summary>
     ''' The parameter schema is built on the first call. When updateValues is set, UpdateParameters
     ''' refreshes the variable domains before InternalValidate runs, so validation checks against
-    ''' the current codes. After an exception the function returns Nothing.
+    ''' the current codes. After an exception the function returns it as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
 
@@ -383,6 +383,9 @@ Public Class AHGreenAmptCalculation
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
 
         End Try
     End Function
