@@ -228,8 +228,10 @@ Public Class AHGreenAmptParamRasters
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
-        ' Reached only after an exception was logged, so callers get Nothing instead of messages.
         Return Nothing
 
     End Function
