@@ -178,6 +178,9 @@ Public Class AHGroupSelectedCatchments
             Return pGPMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
