@@ -235,6 +235,9 @@ Public Class AHImportFromDSS
 
         Catch ex As Exception
             Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
