@@ -229,14 +229,17 @@ Public Class AHLevelDEM
             If updateValues Then Me.UpdateParameters(paramvalues, envMgr)
 
             ' m_gpUtilities is only created inside ParameterInfo's initialized branch, so
-            ' UpdateParameters must have run before this call. Any exception is logged and the
-            ' function returns Nothing.
+            ' UpdateParameters must have run before this call. Any exception is logged and returned
+            ' as an error message.
             Dim result As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
             Me.UpdateMessages(paramvalues, envMgr, result)
             Return result
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
