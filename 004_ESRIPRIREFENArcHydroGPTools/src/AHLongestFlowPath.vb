@@ -172,6 +172,9 @@ Public Class AHLongestFlowPath
                Return intermediateMessages
            Catch ex As Exception
                ApConfig.Write2Log(ex.ToString)
+               Dim errMsgs As IGPMessages = New GPMessagesClass
+               errMsgs.AddError(2, ex.Message)
+               Return errMsgs
            End Try
        End Function
 	Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements IGPFunction2.UpdateParameters
