@@ -177,8 +177,10 @@ Public Class AHLongestFlowPathforAdjointCatchments
             UpdateMessages(paramvalues, envMgr, validateMsgs)
             Return validateMsgs
         Catch ex As Exception
-            ' On an exception the error is only logged and the function returns Nothing.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
