@@ -174,6 +174,9 @@ Public Class AHLongestFlowPathforCatchments
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         Finally
 
         End Try
