@@ -189,8 +189,10 @@ Public Class AHLongestFlowPathforSubwatersheds
             UpdateMessages(paramvalues, envMgr, pMSgs)
             Validate = pMSgs
         Catch ex As Exception
-            ' On an exception Validate is never assigned and returns Nothing.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
