@@ -216,8 +216,10 @@ Public Class AHLongestFlowPathforWatersheds
             Return messages
 
         Catch ex As Exception
-            ' On an exception the function returns Nothing instead of a message set.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
