@@ -293,8 +293,10 @@ Public Class AHMainFlowPath
 
             Return editMessages
         Catch ex As Exception
-            ' After an exception Validate returns Nothing instead of a message set.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
