@@ -181,6 +181,9 @@ Public Class AHMapToExcel
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
 
         End Try
 
