@@ -145,7 +145,7 @@ Public Class AHNextDownID
     End Property
 
     ''' <summary>
-    ''' Returns Nothing if validation throws, because the exception is only logged.
+    ''' If validation throws, the exception is logged and returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Dim returnErrors As IGPMessages
@@ -160,6 +160,9 @@ Public Class AHNextDownID
             Return returnErrors
         Catch ex As System.Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
