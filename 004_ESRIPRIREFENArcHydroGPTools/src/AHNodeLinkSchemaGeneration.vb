@@ -174,11 +174,12 @@ Public Class AHNodeLinkSchemaGeneration
             ' Get the Validated messages
             Dim pMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, pMessages)
-            ' If anything above throws, Validate returns Nothing because this assignment is never
-            ' reached.
             Validate = pMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1L, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
