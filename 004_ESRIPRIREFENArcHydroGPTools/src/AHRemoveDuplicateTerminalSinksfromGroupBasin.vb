@@ -241,8 +241,10 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
             UpdateMessages(paramvalues, envMgr, errorMessages)
             Return errorMessages
         Catch ex As Exception
-            ' On an exception the function ends without a return value and so returns Nothing.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
