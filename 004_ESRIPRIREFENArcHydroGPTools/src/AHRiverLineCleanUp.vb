@@ -179,7 +179,7 @@ Public Class AHRiverLineCleanUp
 
     ''' <summary>
     ''' Parameters are built once and cached in m_parameters. Any exception is logged, and the
-    ''' function then returns Nothing instead of messages.
+    ''' function then returns it as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
@@ -191,6 +191,9 @@ Public Class AHRiverLineCleanUp
             Return pMessage
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
