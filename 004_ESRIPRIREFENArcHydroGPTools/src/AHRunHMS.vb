@@ -203,7 +203,7 @@ Public Class AHRunHMS
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         ' Builds the parameters if needed, applies custom updates, and runs InternalValidate
         ' against the parameter definitions before adjusting messages. An exception is logged and
-        ' Nothing is returned.
+        ' returned as an error message.
         Try
             'Make sure the pArrayOfParameters is valid
             If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
@@ -222,6 +222,9 @@ Public Class AHRunHMS
             Return pMessage
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
