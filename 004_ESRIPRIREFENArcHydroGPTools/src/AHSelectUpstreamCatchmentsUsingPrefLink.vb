@@ -181,8 +181,10 @@ Public Class AHSelectUpstreamCatchmentsUsingPrefLink
             Return gpMsgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
-        ' Any exception is only logged, and Nothing is returned in place of messages.
         Return Nothing
     End Function
 
