@@ -206,9 +206,10 @@ Public Class AHSetFlowDirection
 
             Return invalidMessages
         Catch ex As System.Exception
-            ' After an exception Validate ends without a Return and yields Nothing instead of
-            ' messages.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
