@@ -180,8 +180,10 @@ Public Class AHSetFlowDirectionUsingPreferentialLink
 
             Return messages
         Catch ex As Exception
-            ' On an exception Validate logs it and returns Nothing instead of a message set.
             Call ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
