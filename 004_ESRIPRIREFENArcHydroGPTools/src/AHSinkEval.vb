@@ -209,6 +209,9 @@ Public Class AHSinkEval
 			Return retMessage
 		Catch ex As Exception
 			Write2Log(ex.ToString)
+			Dim errMsgs As IGPMessages = New GPMessagesClass
+			errMsgs.AddError(2, ex.Message)
+			Return errMsgs
 		End Try
 	End Function
 
