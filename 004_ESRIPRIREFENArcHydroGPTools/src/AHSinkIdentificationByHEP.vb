@@ -193,8 +193,10 @@ Public Class AHSinkIdentificationByHEP
             UpdateMessages(paramvalues, envMgr, msgs)
             Return msgs
         Catch ex As Exception
-            ' On an exception, Validate returns Nothing instead of a message set.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
