@@ -224,8 +224,8 @@ Public Class AHSlope
 
             If (m_parameters Is Nothing) Then
                 ' On the first call the parameter definitions come from ParameterInfo. If it
-                ' failed and returned Nothing, the next line throws, and Validate returns Nothing
-                ' after logging.
+                ' failed and returned Nothing, the next line throws, and Validate returns the error
+                ' as a message after logging.
                 m_parameters = ParameterInfo
             End If
 
@@ -242,6 +242,9 @@ Public Class AHSlope
         Catch ex As Exception
             'Write the error message into Log File
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 #End Region
