@@ -172,8 +172,10 @@ Public Class AHSmooth3DLine
             UpdateMessages(paramvalues, envMgr, gpMessages)
             Return gpMessages
         Catch ex As Exception
-            ' After logging, Nothing is returned as the message set.
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
