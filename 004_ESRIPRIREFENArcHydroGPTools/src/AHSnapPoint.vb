@@ -229,8 +229,7 @@ Public Class AHSnapPoint
     End Property
 
     ''' <summary>
-    ''' If an exception occurs, it is logged and the function returns Nothing instead of a message
-    ''' set.
+    ''' If an exception occurs, it is logged and the function returns it as an error message.
     ''' </summary>
     Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -246,6 +245,9 @@ Public Class AHSnapPoint
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
