@@ -210,6 +210,9 @@ Public Class AHStoreAreaOutletsbyDrainagePoint
             Return outError
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
