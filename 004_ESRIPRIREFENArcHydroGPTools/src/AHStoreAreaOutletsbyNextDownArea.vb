@@ -152,8 +152,7 @@ Public Class AHStoreAreaOutletsbyNextDownArea
     End Property
 
     ''' <summary>
-    ''' If an exception is thrown, it is logged and the function returns Nothing instead of a
-    ''' message object.
+    ''' If an exception is thrown, it is logged and the function returns it as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
@@ -173,6 +172,9 @@ Public Class AHStoreAreaOutletsbyNextDownArea
             Return ms
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
