@@ -316,8 +316,9 @@ Public Class AHStreamSegFromDrainageLine
             End If
             Return gpMessages
         Catch ex As Exception
-            ' On any exception Validate returns Nothing instead of a message set.
-            Validate = Nothing
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
