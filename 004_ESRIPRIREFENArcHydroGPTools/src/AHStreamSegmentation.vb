@@ -265,7 +265,7 @@ Imports ESRI.PRIREFEN.ApHydro
     ''' <summary>
     ''' m_parameters is the reference list that InternalValidate checks against. UpdateParameters
     ''' runs first so that any defaults it fills in get validated too. On an exception the error is
-    ''' logged and Nothing is returned.
+    ''' logged and returned as a message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -281,6 +281,9 @@ Imports ESRI.PRIREFEN.ApHydro
             Return valMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
