@@ -255,8 +255,8 @@ Public Class AHStreamstatsComputeGageFlows
 
     ''' <summary>
     ''' Standard validation: the parameter list is built once, values are optionally refreshed, then
-    ''' internal validation runs and its messages are returned. Any exception is logged and Nothing
-    ''' is returned.
+    ''' internal validation runs and its messages are returned. Any exception is logged and returned
+    ''' as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Validate = Nothing
@@ -286,6 +286,9 @@ Public Class AHStreamstatsComputeGageFlows
             Validate = eMsgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
 
         End Try
 
