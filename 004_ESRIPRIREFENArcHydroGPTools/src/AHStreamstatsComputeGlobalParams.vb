@@ -231,6 +231,9 @@ Public Class AHStreamstatsComputeGlobalParams
             Return messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, , True)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, _
