@@ -192,7 +192,7 @@ Public Class AHStreamstatsComputeGlobalParamsServer
 
     ''' <summary>
     ''' Ensures the parameter definitions exist, then lets UpdateParameters adjust values before the
-    ''' internal validation sees them. An exception is logged and Nothing is returned.
+    ''' internal validation sees them. An exception is logged and returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -212,6 +212,9 @@ Public Class AHStreamstatsComputeGlobalParamsServer
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
 
         End Try
     End Function
