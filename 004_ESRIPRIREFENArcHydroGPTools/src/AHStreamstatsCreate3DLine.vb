@@ -197,6 +197,9 @@ Public Class AHStreamstatsCreate3DLine
             Return msg
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
