@@ -258,7 +258,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
     ' Returns: ESRI.ArcGIS.Geodatabase.IGPMessages
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As System.Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
-        ' On an exception the error is logged and Nothing is returned instead of messages.
+        ' On an exception the error is logged and returned as an error message.
         Try
 
             ' m_parameters is built lazily on the first validation and reused afterwards.
@@ -283,6 +283,9 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
         Catch e As Exception
 
             ApConfig.Write2Log(e.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, e.Message)
+            Return errMsgs
 
         End Try
 
