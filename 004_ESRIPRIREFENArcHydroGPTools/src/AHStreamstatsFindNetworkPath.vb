@@ -279,8 +279,10 @@ Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, By
 
 		Return re
 	Catch ex As Exception
-		' After a logged exception, Validate returns Nothing.
 		ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+		Dim errMsgs As IGPMessages = New GPMessagesClass
+		errMsgs.AddError(2, ex.Message)
+		Return errMsgs
 	End Try
 End Function
 
