@@ -238,6 +238,9 @@ Public Class AHStreamstatsGlobalWatershedDelineation
             Return messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
