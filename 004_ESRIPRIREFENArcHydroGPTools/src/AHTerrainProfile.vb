@@ -298,7 +298,7 @@ Public Class AHTerrainProfile
     End Function
     ''' <summary>
     ''' The parameter list is built once and cached in m_parameters. If an exception occurs, it
-    ''' is only logged and the function returns Nothing.
+    ''' is logged and the function returns it as an error message.
     ''' </summary>
     Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -315,6 +315,9 @@ Public Class AHTerrainProfile
             Return pMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
 
