@@ -180,8 +180,10 @@ Public Class AHUngroupSelectedcatchments
             UpdateMessages(paramvalues, envMgr, messages)
             Return messages
         Catch ex As System.Exception
-            ' On an exception Validate returns Nothing instead of a messages object.
             ApConfig.Write2Log(ex.ToString, False, -1L, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
