@@ -223,6 +223,9 @@ getParamInfoOver:
             Return Messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
