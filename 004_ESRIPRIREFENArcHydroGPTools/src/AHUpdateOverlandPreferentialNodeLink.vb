@@ -197,8 +197,10 @@ Public Class AHUpdateOverlandPreferentialNodeLink
            UpdateMessages(paramvalues, envMgr, gpMessages)
            Return gpMessages
        Catch ex As Exception
-           ' On failure the error is logged and Nothing is returned instead of messages.
            ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+           Dim errMsgs As IGPMessages = New GPMessagesClass
+           errMsgs.AddError(2, ex.Message)
+           Return errMsgs
        End Try
    End Function
 
