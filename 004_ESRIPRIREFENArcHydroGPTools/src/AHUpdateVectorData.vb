@@ -211,8 +211,10 @@ Public Class AHUpdateVectorData
 
             Return gpMsgs
         Catch ex As Exception
-            ' Errors are only logged; the function then returns Nothing.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
 
         End Try
     End Function
