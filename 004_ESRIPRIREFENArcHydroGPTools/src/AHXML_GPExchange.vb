@@ -121,8 +121,10 @@ Public Class AHXMLExchangeImport
             Return pMessages
 
         Catch ex As Exception
-            ' A failed validation is logged and Nothing is returned in place of a message list.
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
@@ -425,6 +427,9 @@ Public Class AHXMLExchangeTransform
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
