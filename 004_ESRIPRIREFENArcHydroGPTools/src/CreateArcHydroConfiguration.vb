@@ -160,7 +160,9 @@ Public Class CreateArcHydroConfiguration
             Dim pMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             Return pMessages
         Catch ex As Exception
-            Return Nothing
+            Dim errMsgs As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
