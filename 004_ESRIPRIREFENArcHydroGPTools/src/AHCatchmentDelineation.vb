@@ -199,6 +199,7 @@ Public Class AHCatchmentDelineation
                 UpdateParameters(paramvalues, envMgr)
             End If
 
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
             'Call InternalValidate, which calls UpdateMessages and checks the schema. 
             ' If InternalValidate finds errors it adds them to the messages and the tool is invalid (won't run)
             Dim validateMsgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
