@@ -122,9 +122,11 @@ Public Class AHComputeGlobalParams
                 ' Execute reads the same node to resolve the selected entries.
                 paramsNode = m_apProgMgr.GetFunctionParamNode(m_configNodeName, "WshParams", "ApFields")
                 If Not paramsNode Is Nothing Then fields = m_apProgMgr.GetApFields(paramsNode)
-                For Each field As ApField In fields.Values
-                    stateDomain.AddStringCode(field.Name, field.Name)
-                Next
+                If Not fields Is Nothing Then
+                    For Each field As ApField In fields.Values
+                        stateDomain.AddStringCode(field.Name, field.Name)
+                    Next
+                End If
 
                 Dim inParamDataType As IGPMultiValueType = New GPMultiValueType
                 inParamDataType.MemberDataType = dataType
