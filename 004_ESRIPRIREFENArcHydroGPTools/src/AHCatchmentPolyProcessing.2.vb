@@ -241,8 +241,9 @@ Public Class AHCatchmentPolyProcessing
             Return pGPMessages
 
         Catch ex As Exception
-            ' Any exception during validation returns no messages.
-            Return Nothing
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.ToString)
+            Return pErrMessages
 
         End Try
     End Function
