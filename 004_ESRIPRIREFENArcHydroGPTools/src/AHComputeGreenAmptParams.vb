@@ -240,8 +240,7 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
 
     ''' <summary>
     ''' UpdateParameters runs before InternalValidate, so the validation works on the parameters
-    ''' it has just adjusted. An exception is logged and Nothing is returned in place of
-    ''' messages.
+    ''' it has just adjusted. An exception is logged and returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As IArray, _
                     ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
@@ -262,6 +261,9 @@ Imports ESRI.PRIREFEN.GISXDE.ApUtils
             Validate = pGPMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1L, True, "", Nothing)
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
     End Function
 
