@@ -189,10 +189,13 @@ Public Class AHComputeGlobalParams
             If updateValues = True Then UpdateParameters(paramvalues, envMgr)
             Dim gpMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, gpMessages)
-            ' If anything throws, the error is logged and Nothing is returned.
+            ' If anything throws, the error is logged and returned as an error message.
             Validate = gpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
