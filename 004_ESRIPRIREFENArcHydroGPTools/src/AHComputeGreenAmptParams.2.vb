@@ -227,8 +227,10 @@ Public Class AHComputeGreenAmptParams
             UpdateMessages(paramvalues, envMgr, messages)
             Return messages
         Catch ex As Exception
-            ' On an exception the function returns Nothing instead of a message list.
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
