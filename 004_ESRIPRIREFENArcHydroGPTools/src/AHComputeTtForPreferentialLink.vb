@@ -187,8 +187,10 @@ Public Class AHComputeTtForPreferentialLink
             UpdateMessages(paramvalues, envMgr, gpMessages)
             Return gpMessages   'return value is ignored 
         Catch ex As Exception
-            ' On an exception nothing is returned; the error is only written to the log.
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
