@@ -130,7 +130,7 @@ Public Class AHExportToICPRSCS
 
     ''' <summary>
     ''' Builds m_parameters on first use. If an exception occurs it is logged and the function
-    ''' returns Nothing.
+    ''' returns it as an error message.
     ''' </summary>
     Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -151,6 +151,9 @@ Public Class AHExportToICPRSCS
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
