@@ -164,6 +164,9 @@ Public Class GPAddLatLong
             Return gpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As esriGeodatabase.IGPMessages = New esriGeodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
