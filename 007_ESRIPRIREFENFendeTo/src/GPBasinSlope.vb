@@ -163,6 +163,9 @@ Public Class GPBasinSlope
             Return msgs
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
