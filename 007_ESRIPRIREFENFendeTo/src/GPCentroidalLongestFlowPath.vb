@@ -157,7 +157,7 @@ Public Class GPCentroidalLongestFlowPath
 
     ''' <summary>
     ''' Checks the parameters and returns the validation messages. On an exception the error is
-    ''' logged and Nothing is returned.
+    ''' logged and returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -174,6 +174,9 @@ Public Class GPCentroidalLongestFlowPath
             Return messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
