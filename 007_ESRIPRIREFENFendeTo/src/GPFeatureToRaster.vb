@@ -337,6 +337,9 @@ Public Class GPFeatureToRaster
 
 		Catch ex As Exception
 			ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+			Dim errMessages As IGPMessages = New GPMessagesClass
+			errMessages.AddError(2, ex.Message)
+			Return errMessages
 		End Try
 	End Function
 
