@@ -187,6 +187,9 @@ Public Class GPGenerateAsciiGrid : Implements IGPFunction2
             Return errors
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
     Public Sub UpdateParameters(ByVal paramvalues As IArray, ByVal pEnvMgr As IGPEnvironmentManager) Implements IGPFunction2.UpdateParameters
