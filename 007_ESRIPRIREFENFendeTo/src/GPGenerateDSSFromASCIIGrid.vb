@@ -257,8 +257,10 @@ Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByV
         Return validateMsgs
     Catch ex As Exception
         Write2Log(ex.ToString)
+        Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+        errMessages.AddError(2, ex.Message)
+        Return errMessages
     End Try
-    Return Nothing
 End Function
 
 'Called after returning from the internal validate routine. 
