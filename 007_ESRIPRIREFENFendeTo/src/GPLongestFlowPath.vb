@@ -204,10 +204,13 @@ Public Class GPLongestFlowPath
             Dim messages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, messages)
 
-            ' On an exception the Catch only logs, and Validate then returns Nothing.
+            ' On an exception the Catch logs it and returns it as an error message.
             Return messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
 
