@@ -166,9 +166,11 @@ Public Class GPRiverLength
             Return pMessages
 
         Catch ex As Exception
-            ' Falling out of the Catch returns Nothing, so the caller gets no messages for this
             ' call.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
     '**************************************************************************
