@@ -177,6 +177,9 @@ Public Class GPRiverSlope
             Validate = messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
