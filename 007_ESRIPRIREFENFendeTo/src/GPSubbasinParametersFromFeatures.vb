@@ -308,8 +308,10 @@ Public Class GPSubbasinParametersFromFeatures
 
             Return messages
         Catch ex As Exception
-            ' After a logged exception Validate returns Nothing.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "")
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
     End Function
