@@ -351,6 +351,9 @@ Public Class GPSubbasinParametersFromRaster
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString(), False, -1, True, "")
+            Dim errMessages As Geodatabase.IGPMessages = New Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
