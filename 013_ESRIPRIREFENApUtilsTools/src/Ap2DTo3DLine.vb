@@ -547,7 +547,7 @@ errHandler:
             End If
 
             ' Parameters are updated before InternalValidate, so validation checks the updated
-            ' values. On an exception the error is logged and Nothing is returned.
+            ' values. On an exception the error is logged and returned as an error message.
             If updateValues Then UpdateParameters(paramvalues, envMgr)
 
             Dim results As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
@@ -557,6 +557,9 @@ errHandler:
             Return results
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
 
