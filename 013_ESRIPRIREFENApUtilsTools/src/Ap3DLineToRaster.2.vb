@@ -515,6 +515,9 @@ Public Class Ap3DLineToRaster
             Validate = pGPUtil.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
         Catch ex As Exception
             MsgBox("Convert3DLineToRaster Validate: " & ex.ToString)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 #Region "IGPFunction2 Members"
