@@ -278,11 +278,14 @@ Partial Public Class ApDomainCopy
             End If
 
             ' Validation errors are returned to the geoprocessing framework. Only unexpected
-            ' exceptions are logged, and then Nothing is returned.
+            ' exceptions are logged, and then returned as an error message.
             Validate = pGPTools.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
         Catch ex As Exception
             write2Log("ApDomainCopy: ,-210 " & ex.Message, False)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
     End Function
