@@ -393,6 +393,9 @@ Public Class ApSetUniqueID
             Validate = gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
         Catch ex As Exception
             MsgBox("Validate: " & Err.Description)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
 
