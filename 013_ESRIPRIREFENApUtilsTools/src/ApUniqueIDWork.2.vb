@@ -152,8 +152,10 @@ Public Class ApUniqueIDWork
             Validate = gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
         Catch ex As Exception
-            ' On an exception this shows a message box and returns Nothing instead of messages.
             MsgBox("Validate: " & Err.Description)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
     End Function
