@@ -207,7 +207,7 @@ Public Class FloodplainsMosaic
     End Sub
 
     ''' <summary>
-    ''' On an exception the error is logged and Nothing is returned.
+    ''' On an exception the error is logged and returned as an error message.
     ''' </summary>
     Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Try
@@ -223,6 +223,9 @@ Public Class FloodplainsMosaic
 
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
     End Function
