@@ -233,7 +233,7 @@ Public Class GPGenerateICPRLink
     ''' <summary>
     ''' Builds the parameter list on first use, optionally lets UpdateParameters adjust the values,
     ''' then runs the framework's internal validation. On an exception the error is logged and
-    ''' Nothing is returned.
+    ''' returned as an error message.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
@@ -251,6 +251,9 @@ Public Class GPGenerateICPRLink
             Return validateMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
     ''' <summary>
