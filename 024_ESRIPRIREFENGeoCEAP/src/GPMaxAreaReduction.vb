@@ -180,6 +180,9 @@ Public Class GPMaxAreaReduction
         Catch ex As Exception
 
             ApConfig.Write2Log(ex.ToString, False)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
 
