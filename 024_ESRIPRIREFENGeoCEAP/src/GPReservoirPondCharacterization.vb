@@ -199,8 +199,10 @@ Public Class GPReservoirPondCharacterization
             Return errors
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
-        Return Nothing
     End Function
 
     ''' <summary>
