@@ -180,6 +180,9 @@ Public Class GPSHRUExpansion
             Return messages
         Catch ex As System.Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
