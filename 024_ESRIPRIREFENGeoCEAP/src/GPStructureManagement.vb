@@ -158,6 +158,9 @@ Public Class GPStructureManagement
             Return messages
         Catch ex As Exception
             Call ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
