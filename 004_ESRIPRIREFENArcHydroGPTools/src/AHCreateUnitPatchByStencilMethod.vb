@@ -297,6 +297,7 @@ Public Class AHCreateUnitPatchByStencilMethod
 
 
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ParameterInfo = Nothing
             Finally
                 ' Forces collection so that COM objects created while building the parameters are
