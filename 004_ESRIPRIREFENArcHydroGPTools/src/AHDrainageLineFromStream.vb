@@ -141,6 +141,7 @@ Imports System.Runtime.InteropServices
 
                 Return paramvarray
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 Return Nothing
             Finally
                 ' Forcing a collection releases the COM objects created during the layer lookups
