@@ -199,6 +199,7 @@ Public Class AHGenerateProcessingUnits
                m_outCatIndex = 5
 
            Catch ex As Exception
+               ApConfig.Write2Log(ex.ToString)
                ' On any failure the tool exposes no parameters at all, rather than a partial
                ' list.
                ParameterInfo = Nothing
