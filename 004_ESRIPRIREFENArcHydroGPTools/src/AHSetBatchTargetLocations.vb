@@ -154,6 +154,7 @@ Public Class AHSetBatchTargetLocations
             ParameterInfo = parameters
 
         Catch ex As Exception
+            ApConfig.Write2Log(ex.ToString)
             ' Any failure yields Nothing rather than a partially built array.
             ParameterInfo = Nothing
         Finally
