@@ -250,6 +250,7 @@ Public Class AHSetTargetLocations
 			End If
 			Return parameterArray
 		Catch ex As Exception
+			ApConfig.Write2Log(ex.ToString)
 			Return Nothing
 		Finally
 			' Forces collection so the COM wrappers created while building parameters are
