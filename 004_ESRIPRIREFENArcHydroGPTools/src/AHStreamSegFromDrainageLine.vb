@@ -215,6 +215,7 @@ Public Class AHStreamSegFromDrainageLine
 
                 ParameterInfo = pAHGPParameterInfoArray
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ' On any failure the getter returns Nothing, and the tool then has no parameters.
                 ParameterInfo = Nothing
 
