@@ -280,6 +280,7 @@ Public Class AHTerrainProfile
                 ParameterInfo = workingParamArray
 
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ParameterInfo = Nothing
             Finally
 
