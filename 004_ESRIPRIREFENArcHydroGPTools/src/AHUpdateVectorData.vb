@@ -183,6 +183,7 @@ Public Class AHUpdateVectorData
 
 
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ' Any failure leaves the tool with no parameter list.
                 ParameterInfo = Nothing
 
