@@ -146,6 +146,7 @@ Public Class CreateArcHydroConfiguration
 
                 Return pParamArr
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ' Any failure while building the parameters yields Nothing, which Validate would
                 ' then store in m_parameters.
                 Return Nothing
