@@ -113,6 +113,7 @@ Public Class CreateArcHydroLocations
                 parameters.Add(param)
                 Return parameters
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ' Any setup failure leaves the tool with no parameters instead of raising.
                 Return Nothing
             End Try
