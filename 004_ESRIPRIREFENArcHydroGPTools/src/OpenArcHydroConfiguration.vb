@@ -68,6 +68,7 @@ Public Class OpenArcHydroConfiguration
 
                 ParameterInfo = parameters
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 ' Any failure while building the parameters yields Nothing, not a partial array.
                 ParameterInfo = Nothing
             End Try
