@@ -228,6 +228,7 @@ Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
             Return parameters
 
         Catch ex As Exception
+            ApConfig.Write2Log(ex.ToString)
             ' Any failure while building parameters returns Nothing. Validate then keeps
             ' m_parameters as Nothing and rebuilds on its next call.
             Return Nothing
