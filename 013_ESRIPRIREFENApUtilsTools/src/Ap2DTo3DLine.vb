@@ -523,6 +523,7 @@ errHandler:
                 End If
 
             Catch ex As Exception
+                ApConfigBasic.write2Log(ex.ToString, False)
 
             Finally
                 ' The Finally block runs on every call, including the early cached return, forcing
