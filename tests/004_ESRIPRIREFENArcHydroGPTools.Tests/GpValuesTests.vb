@@ -22,6 +22,24 @@ Public Class GpValuesTests
         Assert.Equal(2, ids.Distinct().Count())
     End Sub
 
+    ' A view whose where clause selects none of its rows (made by the host's MakeFeatureLayer) gives no row a new
+    ' HydroID, not every row of its feature class.
+    <Fact>
+    Public Sub AssignHydroID_OnAViewSelectingNoRow_LeavesTheRowsOfItsClass()
+        Dim dir As String = NewFolder()
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 7}, New Object() {Square(10, 0), 8}})
+        Host.Session.Start()
+        Dim view As String = "NoCat_" & Guid.NewGuid().ToString("N")
+        Dim args As ESRI.ArcGIS.esriSystem.IVariantArray = New ESRI.ArcGIS.esriSystem.VarArrayClass
+        args.Add(dir.Replace("/", "\") & "\Cat.shp")
+        args.Add(view)
+        args.Add("HYDROID = 9")
+        Assert.Equal(0, CInt(New GeoProcessor().Execute("MakeFeatureLayer_management", args, Nothing).MaxSeverity))
+        Dim lines As List(Of String) = Run("AssignHydroID", dir, view, "OVERWRITE_YES")
+        Assert.Equal({7, 8}, ArcHydroGPToolsTests.Rows(dir, "Cat", "HYDROID").Select(Function(r) CInt(r(0))))
+        Assert.True(lines.Last() = "Succeeded (AssignHydroID).", String.Join(vbLf, lines))
+    End Sub
+
     ' Overwrite groups catchments that already belong to a group into one new group.
     <Fact>
     Public Sub GroupSelectedCatchments_WithOverwrite_RegroupsGroupedCatchments()
