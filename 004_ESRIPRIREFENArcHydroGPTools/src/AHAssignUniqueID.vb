@@ -388,8 +388,8 @@ Public Class AHAssignUniqueID
                 ' number of rows the cursor yields.
                 nRows2assign = selectedSet.Count
             Else
-                updateRowCursor = outTable.Update(assignUIDQueryFilter, False)
-                nRows2assign = outTable.RowCount(assignUIDQueryFilter)
+                selectedSet.Update(assignUIDQueryFilter, False, updateRowCursor)
+                nRows2assign = selectedSet.Count
             End If
 
             'if no records, exit the function
