@@ -28,16 +28,19 @@ Public Class GpValuesTests
     Public Sub AssignHydroID_OnAViewSelectingNoRow_LeavesTheRowsOfItsClass()
         Dim dir As String = NewFolder()
         Shapefile(ArcHydroGPToolsTests.Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 7}, New Object() {Square(10, 0), 8}})
-        Host.Session.Start()
-        Dim view As String = "NoCat_" & Guid.NewGuid().ToString("N")
-        Dim args As ESRI.ArcGIS.esriSystem.IVariantArray = New ESRI.ArcGIS.esriSystem.VarArrayClass
-        args.Add(dir.Replace("/", "\") & "\Cat.shp")
-        args.Add(view)
-        args.Add("HYDROID = 9")
-        Assert.Equal(0, CInt(New GeoProcessor().Execute("MakeFeatureLayer_management", args, Nothing).MaxSeverity))
-        Dim lines As List(Of String) = Run("AssignHydroID", dir, view, "OVERWRITE_YES")
+        Dim lines As List(Of String) = Run("AssignHydroID", dir, View(dir, "Cat", "HYDROID = 9"), "OVERWRITE_YES")
         Assert.Equal({7, 8}, ArcHydroGPToolsTests.Rows(dir, "Cat", "HYDROID").Select(Function(r) CInt(r(0))))
         Assert.True(lines.Last() = "Succeeded (AssignHydroID).", String.Join(vbLf, lines))
+    End Sub
+
+    ' The same for Assign Unique ID: a view selecting none of its rows gives no row a new ID.
+    <Fact>
+    Public Sub AssignUniqueID_OnAViewSelectingNoRow_LeavesTheRowsOfItsClass()
+        Dim dir As String = NewFolder()
+        Shapefile(ArcHydroGPToolsTests.Open(dir), "Cat", esriGeometryType.esriGeometryPolygon, "UNIQUEID:I", {New Object() {Square(0, 0), 7}, New Object() {Square(10, 0), 8}})
+        Dim lines As List(Of String) = Run("AssignUniqueID", dir, View(dir, "Cat", "UNIQUEID = 9"), "UNIQUEID", "true")
+        Assert.Equal({7, 8}, ArcHydroGPToolsTests.Rows(dir, "Cat", "UNIQUEID").Select(Function(r) CInt(r(0))))
+        Assert.True(lines.Last() = "Succeeded (AssignUniqueID).", String.Join(vbLf, lines))
     End Sub
 
     ' Overwrite groups catchments that already belong to a group into one new group.
@@ -222,6 +225,19 @@ Public Class GpValuesTests
             IO.File.Copy(f, IO.Path.Combine(dir, IO.Path.GetFileName(f)))
         Next
         Return dir
+    End Function
+
+    ' A layer of the shapefile of that name in the folder, made by the host's MakeFeatureLayer with the where clause;
+    ' gives its name.
+    Private Shared Function View(dir As String, name As String, where As String) As String
+        Host.Session.Start()
+        Dim viewName As String = name & "_" & Guid.NewGuid().ToString("N")
+        Dim args As ESRI.ArcGIS.esriSystem.IVariantArray = New ESRI.ArcGIS.esriSystem.VarArrayClass
+        args.Add(dir.Replace("/", "\") & "\" & name & ".shp")
+        args.Add(viewName)
+        args.Add(where)
+        Assert.Equal(0, CInt(New GeoProcessor().Execute("MakeFeatureLayer_management", args, Nothing).MaxSeverity))
+        Return viewName
     End Function
 
     ' A 3D line feature class of one line with its HydroID, through the points (x, y, z).
