@@ -893,7 +893,7 @@ Public Class AHGreenAmptCalculation
             'Adding output to map
             If m_gpUtilities.CanAddToMap AndAlso Not TsTargetValue.IsEmpty Then
                 Dim tsTarget As ApLayer = resultLayers.GetApLayerByTagName("TSTARGET")
-                TsTargetValue = m_gpUtilities.CreateParameterValue(tsTarget.TargetLocation & "\" & tsTarget.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                TsTargetValue = m_gpUtilities.CreateParameterValue(tsTarget.TargetLocation & "\" & tsTarget.Name, New GPTableViewType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(TsTargetValue, tsTargetParam)
                 m_gpUtilities.AddToMap(TsTargetValue, tsTarget.Name, False, Nothing)
                 tsTargetParam.Value.SetAsText((tsTarget.TargetLocation & "\" & tsTarget.Name))
