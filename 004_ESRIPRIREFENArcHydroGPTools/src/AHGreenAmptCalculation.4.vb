@@ -934,7 +934,7 @@ Public Class AHGreenAmptCalculation
 
                 pApLayer = pUHResultApLayersColl.GetApLayerByTagName("TSTARGET")
                 'get parameter 14 to populate the results
-                tmpGPValueSynTable = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation + "\" + pApLayer.Name, New GPRasterLayerType, esriGPParameterDirection.esriGPParameterDirectionOutput)
+                tmpGPValueSynTable = m_gpUtilities.CreateParameterValue(pApLayer.TargetLocation + "\" + pApLayer.Name, New GPTableViewType, esriGPParameterDirection.esriGPParameterDirectionOutput)
                 m_gpUtilities.PackGPValue(tmpGPValueSynTable, pSynTargetParam)
                 m_gpUtilities.AddToMap(tmpGPValueSynTable, pApLayer.Name, False, Nothing)
 
