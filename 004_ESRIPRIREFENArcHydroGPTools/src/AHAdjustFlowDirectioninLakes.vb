@@ -172,6 +172,7 @@ Public Class AHAdjustFlowDirectioninLakes
       ' Runs first so that configured defaults and output properties are in place before
       ' validation.
       If updateValues Then Me.UpdateParameters(paramvalues, envMgr)
+      If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
       Dim msg As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
       Me.UpdateMessages(paramvalues, envMgr, msg)
       Return msg
