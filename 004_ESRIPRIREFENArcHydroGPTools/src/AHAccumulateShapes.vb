@@ -192,6 +192,7 @@ Public Class AHAccumulateShapes
       'if no parameters are defined, get the parameters definition from the parameterinfo
       If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
       If updateValues Then UpdateParameters(paramvalues, envMgr)
+      If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
       Dim Messages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
       Me.UpdateMessages(paramvalues, envMgr, Messages)
       Return Messages
