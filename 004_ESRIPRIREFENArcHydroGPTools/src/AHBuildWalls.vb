@@ -136,9 +136,8 @@ Public Class AHBuildWalls
         Get
             Try
                 If m_iInitTool = 0 Then
-                    ' m_gpUtilities is created only on this path. Validate and Execute therefore
-                    ' depend on ParameterInfo having run once with m_iInitTool at 0, which
-                    ' UpdateParameters arranges.
+                    ' m_gpUtilities is created on this path, or in Validate when that runs before
+                    ' ParameterInfo has run once with m_iInitTool at 0.
                     If m_gpUtilities Is Nothing Then
                         m_gpUtilities = New GPUtilitiesClass
                     End If
@@ -321,6 +320,7 @@ Public Class AHBuildWalls
                 ' properties are already in place when the values are checked.
                 Me.UpdateParameters(paramvalues, envMgr)
             End If
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
             Dim message As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             Me.UpdateMessages(paramvalues, envMgr, message)
             Return message
