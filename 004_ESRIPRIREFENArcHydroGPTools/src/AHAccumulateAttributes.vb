@@ -275,6 +275,7 @@ Public Class AHAccumulateAttributes
 
             If (updateValues) Then UpdateParameters(paramvalues, envMgr)
 
+            If (m_gpUtilities Is Nothing) Then m_gpUtilities = New GPUtilitiesClass()
             Dim errors As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, errors)
             Return errors
