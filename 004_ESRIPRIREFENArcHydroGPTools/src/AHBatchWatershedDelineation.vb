@@ -323,8 +323,7 @@ Public Class AHBatchWatershedDelineation
             Dim i As Integer
 
             ' First call only. Rebuild the definitions from config, then copy their default text
-            ' into the incoming values. Copying stops at the first parameter that already has
-            ' text, and later parameters keep whatever they hold.
+            ' into the incoming values that are empty. Parameters that already have text keep it.
             If m_iInitTool <> 0 Then
                 ' Must be set before reading ParameterInfo, or ParameterInfo returns the cached
                 ' placeholder list instead of the config-driven one.
@@ -335,7 +334,7 @@ Public Class AHBatchWatershedDelineation
                         Dim tmpGPParam As ESRI.ArcGIS.Geoprocessing.IGPParameter3 = paramvalues.Element(i)
                         Dim tmpGPValue1 As IGPValue = m_gpUtilities.UnpackGPValue(tmpGPParam)
                         If Not tmpGPValue1.GetAsText() = "" Then
-                            Exit For
+                            Continue For
                         End If
                         param = m_parameters.Element(i)
                         gpValue = m_gpUtilities.UnpackGPValue(param)
