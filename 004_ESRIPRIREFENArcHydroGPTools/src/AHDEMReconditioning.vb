@@ -40,7 +40,7 @@ Public Class AHDEMReconditioning
 
     Private m_metaDataFile As String = "DEMReconditioning_archydro.xml"
     Private m_helpContextID As Long = 60030006
-    Private m_gpUtilities As IGPUtilities2
+    Private m_gpUtilities As IGPUtilities2 = New GPUtilitiesClass
     Private m_parameters As IArray
     Private m_apProgMgr As ApProgworkMgr
     Private m_configNodeName As String
