@@ -270,8 +270,10 @@ Public Class AHAccumulateLocalParameters
             'Return the messages.
             Return pMessages
         Catch ex As Exception
-            ' On error the exception is logged and Nothing is returned instead of messages.
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
