@@ -321,8 +321,10 @@ Public Class AHAccumulateMultipleAttributes
 
             Return returnMessages
         Catch ex As Exception
-            ' On any exception the error is logged and Validate returns Nothing.
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
