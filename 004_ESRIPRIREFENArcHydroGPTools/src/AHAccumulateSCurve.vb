@@ -451,8 +451,10 @@ Public Class AHAccumulateSCurve
 
             Return mvResult
         Catch ex As Exception
-            ' On an exception the error is logged and the function returns Nothing.
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
