@@ -161,8 +161,10 @@ Public Class AHAdjCatchmentGlobal
          UpdateMessages(paramvalues, envMgr, vResults)
          Validate = vResults
       Catch ex As Exception
-         ' On an exception the failure is only logged, and Validate returns Nothing.
          Write2Log(ex.ToString, False, -1, True, "", Nothing)
+         Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+         errMessages.AddError(2, ex.Message)
+         Return errMessages
       End Try
    End Function
 
