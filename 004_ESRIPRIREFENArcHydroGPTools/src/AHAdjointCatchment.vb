@@ -190,7 +190,7 @@ Public Class AHAdjointCatchment  'Implements the IGPFunction2 Interface
             ' Initialize the out parameter
             If m_parameters Is Nothing Then
                 ' Parameters are built lazily on the first validation. If anything in this
-                ' method throws, the error is logged and the function returns Nothing.
+                ' method throws, the error is logged and returned as an error message.
                 m_parameters = ParameterInfo
             End If
             ' Use the UpdateParameters method to set the original parameter values if required.
@@ -208,6 +208,9 @@ Public Class AHAdjointCatchment  'Implements the IGPFunction2 Interface
             Return validateMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString())
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
