@@ -203,6 +203,9 @@ Public Class AHAdjustFlowDirectioninSinks
             Return gpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
