@@ -216,8 +216,10 @@ Public Class AHBatchGlobalWatershedDelineation
             UpdateMessages(paramvalues, envMgr, validateMessages)
             Return validateMessages
         Catch ex As Exception
-            ' Failures are logged and not rethrown; in that case Validate returns Nothing.
             ApConfig.Write2Log(ex.ToString(), False, -1)
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
