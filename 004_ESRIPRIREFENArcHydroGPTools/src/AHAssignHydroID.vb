@@ -221,6 +221,8 @@ Public Class AHAssignHydroID
             UpdateMessages(paramvalues, envMgr, errorMessages)
         Catch e As Exception
             ApConfig.Write2Log(e.ToString, False, -1, True, "", Nothing)
+            If errorMessages Is Nothing Then errorMessages = New GPMessagesClass
+            errorMessages.AddError(2, e.Message)
         End Try
 
         Return errorMessages
