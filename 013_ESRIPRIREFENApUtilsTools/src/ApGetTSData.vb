@@ -518,6 +518,8 @@ Public Class ApGetTSData
 
         Catch ex As Exception
             MsgBox("DownloadTimeSeriesData Validate: " + ex.ToString)
+            If errorMessages Is Nothing Then errorMessages = New GPMessagesClass
+            errorMessages.AddError(2, ex.Message)
         End Try
         Return errorMessages
     End Function
