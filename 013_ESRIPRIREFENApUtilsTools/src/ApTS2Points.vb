@@ -309,6 +309,8 @@ Imports ESRI.PRIREFEN.ApFramework
             Me.UpdateMessages(paramvalues, envMgr, re)
         Catch ex As Exception
             Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            If re Is Nothing Then re = New GPMessagesClass
+            re.AddError(2, ex.Message)
         End Try
 
         Return re
