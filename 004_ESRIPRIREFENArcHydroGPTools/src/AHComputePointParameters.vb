@@ -711,7 +711,7 @@ Public Class AHComputePointParameters
 
     End Sub
 
-    Private Sub PrefixFieldOnce(ByVal fld As ApField, ByVal prefix As String, ByVal done As Collections.Hashtable)
+    Friend Shared Sub PrefixFieldOnce(ByVal fld As ApField, ByVal prefix As String, ByVal done As Collections.Hashtable)
         If (Not done.Contains(fld)) Then
             fld.Name = String.Concat(prefix, fld.Name)
             done.Add(fld, Nothing)

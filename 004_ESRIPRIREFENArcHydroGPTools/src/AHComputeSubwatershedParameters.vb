@@ -330,6 +330,7 @@ Public Class AHComputeSubwatershedParameters
             Dim gp As GeoProcessor = New GeoProcessorClass
 
             Dim pTempApFields As ApFields = New ApFields
+            Dim prefixed As New Collections.Hashtable
             ' The multivalue string arrives from GetAsText as a semicolon-separated list. Each
             ' entry is matched by tag name first and by field name second.
             For Each vSParam As String In sparams.Split(Chr(59))
@@ -340,7 +341,7 @@ Public Class AHComputeSubwatershedParameters
                     ' collection stays keyed by tag name. An empty prefix leaves names
                     ' unchanged, and a prefix of "SW_" turns "Drainage_Area" into
                     ' "SW_Drainage_Area".
-                    If pTempApFields.GetApFieldByTagName(pParam.TagName) Is Nothing Then pParam.Name = sparamprefix & pParam.Name
+                    AHComputePointParameters.PrefixFieldOnce(pParam, sparamprefix, prefixed)
                     pTempApFields.Add(pParam, pParam.TagName)
                 Else
                     message.AddWarning("Parameter " & vSParam & " is not configured and will not be computed.")
@@ -368,14 +369,14 @@ Public Class AHComputeSubwatershedParameters
                                                 Dim pTemp1 As ApField = apParams.GetApFieldByTagName(pRelatedApField1.TagName)
                                                 If Not pTemp1 Is Nothing Then
                                                     pTemp1.Required = True
-                                                    If pTempApFields.GetApFieldByTagName(pTemp1.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp1.TagName) Is Nothing Then pTemp1.Name = sparamprefix & pTemp1.Name
+                                                    AHComputePointParameters.PrefixFieldOnce(pTemp1, sparamprefix, prefixed)
                                                     pTempApFields2.Add(pTemp1, pTemp1.TagName)
                                                 End If
                                             Next
                                         End If
                                     End If
                                     pTemp.Required = True
-                                    If pTempApFields.GetApFieldByTagName(pTemp.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp.TagName) Is Nothing Then pTemp.Name = sparamprefix & pTemp.Name
+                                    AHComputePointParameters.PrefixFieldOnce(pTemp, sparamprefix, prefixed)
                                     pTempApFields2.Add(pTemp, pTemp.TagName)
                                 End If
                             Next
@@ -839,12 +840,13 @@ Public Class AHComputeSubwatershedParameters
                 apParams = m_apProgMgr.GetApFields(oXmlNode)
             End If
             Dim pTempApFields As ApFields = New ApFields
+            Dim prefixed As New Collections.Hashtable
             For Each vSParam As String In params.Split(Chr(59))
                 Dim pParam As ApField = apParams.GetApFieldByTagName(vSParam)
                 If pParam Is Nothing Then pParam = apParams.GetApFieldByName(vSParam)
                 If Not pParam Is Nothing Then
                     ' As in Execute, the prefix is written into the configured field itself.
-                    If pTempApFields.GetApFieldByTagName(pParam.TagName) Is Nothing Then pParam.Name = paramprefix & pParam.Name
+                    AHComputePointParameters.PrefixFieldOnce(pParam, paramprefix, prefixed)
                     pTempApFields.Add(pParam, pParam.TagName)
                 End If
             Next
@@ -864,14 +866,14 @@ Public Class AHComputeSubwatershedParameters
                                                 Dim pTemp1 As ApField = apParams.GetApFieldByTagName(pRelatedApField1.TagName)
                                                 If Not pTemp1 Is Nothing Then
                                                     pTemp1.Required = True
-                                                    If pTempApFields.GetApFieldByTagName(pTemp1.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp1.TagName) Is Nothing Then pTemp1.Name = paramprefix & pTemp1.Name
+                                                    AHComputePointParameters.PrefixFieldOnce(pTemp1, paramprefix, prefixed)
                                                     pTempApFields2.Add(pTemp1, pTemp1.TagName)
                                                 End If
                                             Next
                                         End If
                                     End If
                                     pTemp.Required = True
-                                    If pTempApFields.GetApFieldByTagName(pTemp.TagName) Is Nothing AndAlso pTempApFields2.GetApFieldByTagName(pTemp.TagName) Is Nothing Then pTemp.Name = paramprefix & pTemp.Name
+                                    AHComputePointParameters.PrefixFieldOnce(pTemp, paramprefix, prefixed)
                                     pTempApFields2.Add(pTemp, pTemp.TagName)
                                 End If
                             Next
