@@ -247,7 +247,7 @@ Partial Public Class ArcHydroOp
             pFDesc.CreateFromSelectionSet((pSelectionSet), Nothing, pDrainageAreaPolygon.OIDFieldName)
             ' GetTempFileName only supplies a unique base name; the grid itself is written to the
             ' output workspace under that name.
-            strGridDA = GetTempBaseName()
+            strGridDA = RasterHelper.GetTempBaseName()
 
             If Not messages Is Nothing Then messages.AddMessage("Creating zone raster from drainage area polygons")
 
@@ -305,12 +305,12 @@ Partial Public Class ArcHydroOp
 
             Dim sLFTempFC As String
             Dim FGDB As String = "AHTemp.gdb"
-            sLFTempFC = GetTempBaseName()
+            sLFTempFC = RasterHelper.GetTempBaseName()
             pLFFileGDB = pUGN.Try2OpenOrCreateFileGDB(sTargetDir, FGDB, 0, bGDBCreated, Nothing, True)
 
             'convert raster to polygon
             Dim inletagreegate As String
-            inletagreegate = GetTempBaseName()
+            inletagreegate = RasterHelper.GetTempBaseName()
 
             s = ""
             Try
@@ -572,11 +572,5 @@ Partial Public Class ArcHydroOp
 
     End Function
 #End Region ' "Sub ComputeLongestFlowPath"
-
-    Private Shared Function GetTempBaseName() As String
-        Dim sTempFile As String = System.IO.Path.GetTempFileName
-        System.IO.File.Delete(sTempFile)
-        Return System.IO.Path.GetFileNameWithoutExtension(sTempFile)
-    End Function
 
 End Class

@@ -71,9 +71,7 @@ Partial Public Class ArcHydroOp
             If pTableTtGrid.TargetLocation <> "" Then
                 ' GetTempFileName is used only for a unique base name; the zonal table itself is
                 ' created in the raster workspace.
-                Dim strTempFile As String = System.IO.Path.GetTempFileName
-                strZonalTableName = System.IO.Path.GetFileNameWithoutExtension(strTempFile)
-                System.IO.File.Delete(strTempFile)
+                strZonalTableName = RasterHelper.GetTempBaseName()
                 strZonalTableName = strTTGridLayerName & "\" & strZonalTableName
                 Dim [paramArray] As VarArray = New VarArray
                 ' Zones come from the flow path layer's DrainID, not the basin polygons, so each

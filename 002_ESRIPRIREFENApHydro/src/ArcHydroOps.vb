@@ -470,9 +470,7 @@ Partial Public Class ArcHydroOp
 
                     concatfieldsInRasterFilePoint = pApUtilsGen.GetUniqueFeatureClassName(CType(pTempFgdbWS, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace), "InPntTemp")
                     Dim tmpFilePointGridName As String
-                    Dim tmpFilePath As String = System.IO.Path.GetTempFileName()
-                    tmpFilePointGridName = System.IO.Path.GetFileNameWithoutExtension(tmpFilePath)
-                    System.IO.File.Delete(tmpFilePath)
+                    tmpFilePointGridName = RasterHelper.GetTempBaseName()
                     'accumulation only accept the persistent grid file
                     RasterHelper.MakePermanentGrid(CType(tmpFlowRaster, ESRI.ArcGIS.Geodatabase.IRaster), tempWorkspace, tmpFilePointGridName, True, exMessage)
                     ' The extent is given as "XMin YMin XMax YMax" separated by spaces, for

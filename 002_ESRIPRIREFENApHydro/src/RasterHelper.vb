@@ -168,6 +168,16 @@ Public Class RasterHelper
   End Function
 
   ''' <summary>
+  ''' A name unique within the temp folder: GetTempFileName creates an empty .tmp file, whose base
+  ''' name is kept and which is deleted again.
+  ''' </summary>
+  Friend Shared Function GetTempBaseName() As String
+    Dim sTempFile As String = System.IO.Path.GetTempFileName
+    System.IO.File.Delete(sTempFile)
+    Return System.IO.Path.GetFileNameWithoutExtension(sTempFile)
+  End Function
+
+  ''' <summary>
   ''' Get New Temp Folder Under Temp Folder
   ''' </summary>
   ''' <returns></returns>
@@ -273,11 +283,7 @@ Public Class RasterHelper
   ''' <remarks></remarks>
   Public Shared Function ConvertGeometryToGrid(ByVal path As String, ByVal geometry As IGeometry, ByRef exMessage As String, Optional ByRef tempdir As String = "") As IRaster
     Try
-      ' GetTempFileName creates an empty .tmp file and only its base name is used, which gives a
-      ' name unique within the temp folder.
-      Dim tempFileName As String = System.IO.Path.GetTempFileName
-      Dim shapename As String = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
-      System.IO.File.Delete(tempFileName)
+      Dim shapename As String = GetTempBaseName()
       Dim shape As IFeatureClass = GDBHelper.CreateShapefile(path, shapename, geometry, exMessage)
       ' Any text in exMessage counts as failure here, so exMessage must be empty on entry.
       If exMessage <> "" Then Return Nothing
@@ -309,9 +315,7 @@ Public Class RasterHelper
 
       Dim pConversionOp As IConversionOp
       pConversionOp = New RasterConversionOp
-      tempFileName = System.IO.Path.GetTempFileName
-      shapename = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
-      System.IO.File.Delete(tempFileName)
+      shapename = GetTempBaseName()
       ' The conversion uses whatever default environment is in force; this function sets none.
       Dim dataset2 As IRasterDataset = pConversionOp.ToRasterDataset(DirectCast(descriptor, IGeoDataset), "GRID", gridws, shapename)
       Dim activeLayerGeoDEMGrid As IRaster = dataset2.CreateDefaultRaster()
@@ -1576,9 +1580,7 @@ L0:
           ' The extent is twice the snap distance, so every cell that can meet the search buffer
           ' is converted and the rest of the grid is not.
           pBuff = CType(pInputPoint, ITopologicalOperator).Buffer(2 * dSnapDistance)
-          Dim stringfilename As String = System.IO.Path.GetTempFileName()
-          System.IO.File.Delete(stringfilename)
-          stringfilename = System.IO.Path.GetFileNameWithoutExtension(stringfilename)
+          Dim stringfilename As String = GetTempBaseName()
 
           geoprocessor.AddOutputsToMap = False
           geoprocessor.OverwriteOutput = True
