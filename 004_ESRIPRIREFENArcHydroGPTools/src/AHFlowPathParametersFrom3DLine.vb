@@ -113,7 +113,7 @@ Public Class AHFlowPathParametersFrom3DLine
                 param0 = New GPParameterClass
                 param1 = New GPParameterClass
 
-                layer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "LongestFlowPath3D", layerNodeName, True, ApLayer.ApLayerType.atFeatureclass, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ahDontCare, ApLayer.ApHas.ahDontCare, Nothing)
+                layer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "LongestFlowPath3D", layerNodeName, True, ApLayer.ApLayerType.atFeatureclass, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ApLayer.ApHas.ahDontCare, ApLayer.ApHas.ahDontCare, Nothing)
                 param0 = ApConfigGP.GetGPParameterFromApLayer("", layer, "in_longestflowpath3d_features", ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, ESRI.ArcGIS.Geoprocessing.esriGPParameterType.esriGPParameterTypeRequired, 0)
                 [paramArray].Add(param0)
                 ' Execute and UpdateParameters read values through these index fields. Each must
@@ -213,7 +213,7 @@ Public Class AHFlowPathParametersFrom3DLine
             If (internalValidateMessages.GetMessage(0).IsError = True) Then
                 gpParameter = paramvalues.Element(m_longestflowpath3dIndex)
                 m_gpUtilities.UnpackGPValue(gpParameter)
-                layer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "LongestFlowPath3D", layerNodeName, True, ApLayer.ApLayerType.atFeatureclass, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ahDontCare, ApLayer.ApHas.ahDontCare, Nothing)
+                layer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "LongestFlowPath3D", layerNodeName, True, ApLayer.ApLayerType.atFeatureclass, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ApLayer.ApHas.ahDontCare, ApLayer.ApHas.ahDontCare, Nothing)
                 gpValue = ApConfigGP.GPValueFromApLayer(layerNodeName, layer, esriGPParameterDirection.esriGPParameterDirectionInput)
                 m_gpUtilities.PackGPValue(gpValue, gpParameter)
                 hasError = True
@@ -418,7 +418,7 @@ Public Class AHFlowPathParametersFrom3DLine
                 lfpApLayer = lfpApLayers.GetApLayerByTagName("LongestFlowPath3D")
 
                 Dim layer As ApLayer
-                layer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, lfpApLayer.TagName, "", True, ApLayer.ApLayerType.atFeatureclass, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ahDontCare, ApLayer.ApHas.ahDontCare, Nothing)
+                layer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, lfpApLayer.TagName, "", True, ApLayer.ApLayerType.atFeatureclass, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ApLayer.ApHas.ahDontCare, ApLayer.ApHas.ahDontCare, Nothing)
 
                 ' The derived output takes its field list from this layer definition and the
                 ' configured layer.
