@@ -1816,7 +1816,7 @@ Public Class AHGPFunctionFactory
                         .Description = "Arc Hydro Terrain Morphology - Remove Duplicate Terminal Sinks from Group Basin"
                         ' The display label can be edited without effect on lookups, because
                         ' only Name is matched.
-                        .DisplayName = "Remove Duplicate Terminal Sinks from Group BasinUpdate Preferred Edges"
+                        .DisplayName = "Remove Duplicate Terminal Sinks from Group Basin"
                         .Factory = CType(myFactory, IGPFunctionFactory)
                     End With
 
