@@ -1508,7 +1508,7 @@ Public Class AHGPFunctionFactory
                         .Name = "RemoveDuplicateTerminalSinksfromGroupBasin"
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Remove Duplicate Terminal Sinks from Group Basin"
-                        .DisplayName = "Remove Duplicate Terminal Sinks from Group BasinUpdate Preferred Edges"
+                        .DisplayName = "Remove Duplicate Terminal Sinks from Group Basin"
                         .Factory = factory
                     End With
                     Return gpName
