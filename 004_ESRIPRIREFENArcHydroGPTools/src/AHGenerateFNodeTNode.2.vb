@@ -162,8 +162,10 @@ Public Class AHGenerateFNodeTNode
             End If
             Return returnMessages
         Catch ex As Exception
-            ' Any exception during validation returns no messages.
-            Return Nothing
+            ' Any exception during validation is returned as an error message.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -275,9 +277,11 @@ Public Class AHGenerateFNodeTNode
             ' A host may pass no cancel tracker, so a new one is created and the operation always
             ' receives a non-null tracker.
             If (trackcancel Is Nothing) Then trackcancel = New CancelTracker
-            Call ArcHydroOp.GenerateFromNodeToNode(inputStreamLayer, smDist, m_apProgMgr.iProgDebug, trackcancel, message, configKeyword)
-
-            m_geoProcessor.AddOutputsToMap = savedOutputsToMap
+            Try
+                Call ArcHydroOp.GenerateFromNodeToNode(inputStreamLayer, smDist, m_apProgMgr.iProgDebug, trackcancel, message, configKeyword)
+            Finally
+                m_geoProcessor.AddOutputsToMap = savedOutputsToMap
+            End Try
 
             ' The operation reports its own failures through configKeyword rather than by throwing
             ' an exception.
