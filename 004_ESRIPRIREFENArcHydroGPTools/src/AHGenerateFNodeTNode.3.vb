@@ -331,9 +331,12 @@ Public Class AHGenerateFNodeTNode
             'outputlayer map document may have officially ended up in a wrong state sometimes because tools added layers into it. weired. so, temperally output to memory
             r_AddOutPutsToMap = m_geoProcessor.AddOutputsToMap
             m_geoProcessor.AddOutputsToMap = False
-            Call ArcHydroOp.GenerateFromNodeToNode(resultApLayer, tolerance, _
-                                m_apProgMgr.iProgDebug, trackcancel, message, errMessage)
-            m_geoProcessor.AddOutputsToMap = r_AddOutPutsToMap
+            Try
+                Call ArcHydroOp.GenerateFromNodeToNode(resultApLayer, tolerance, _
+                                    m_apProgMgr.iProgDebug, trackcancel, message, errMessage)
+            Finally
+                m_geoProcessor.AddOutputsToMap = r_AddOutPutsToMap
+            End Try
 
             If errMessage <> "" Then
                 message.AddError(2, errMessage)
