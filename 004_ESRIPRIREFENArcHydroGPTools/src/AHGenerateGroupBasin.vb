@@ -234,9 +234,9 @@ Partial Public Class AHGenerateGroupBasin
             ' InternalValidate to report.
             If gp_value.IsEmpty = False Then
                 foundLayer = ApConfigGP.GetApLayer(m_apProgMgr, Me.m_configNodeName, m_ahProjName, ahLayer.TagName, "", True, ApLayer.ApLayerType.BaseApLayer, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.None, ApLayer.ApHas.None, Nothing)
-                Dim gp_param2 As IGPParameter = gp_value
+                Dim gp_param2 As IGPParameter = gp_param
                 ApConfigGP.UpdateGPParameterWithFields(gp_param2, ahLayer, foundLayer)
-                gp_value = gp_param2
+                gp_value = gp_param2.Value
             End If
 
 
@@ -258,9 +258,9 @@ Partial Public Class AHGenerateGroupBasin
             gp_value = m_gpUtilities.UnpackGPValue(gp_param)
             If gp_value.IsEmpty = False Then
                 foundLayer = ApConfigGP.GetApLayer(m_apProgMgr, Me.m_configNodeName, m_ahProjName, ahLayer.TagName, "", True, ApLayer.ApLayerType.BaseApLayer, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.None, ApLayer.ApHas.None, Nothing)
-                Dim gp_param2 As IGPParameter = gp_value
+                Dim gp_param2 As IGPParameter = gp_param
                 ApConfigGP.UpdateGPParameterWithFields(gp_param2, ahLayer, foundLayer)
-                gp_value = gp_param2
+                gp_value = gp_param2.Value
             End If
 
             ahLayer = ahLayers.Create("SinkPoint", True)
@@ -278,9 +278,9 @@ Partial Public Class AHGenerateGroupBasin
             gp_value = m_gpUtilities.UnpackGPValue(gp_param)
             If gp_value.IsEmpty = False Then
                 foundLayer = ApConfigGP.GetApLayer(m_apProgMgr, Me.m_configNodeName, m_ahProjName, ahLayer.TagName, "", True, ApLayer.ApLayerType.BaseApLayer, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.None, ApLayer.ApHas.None, Nothing)
-                Dim gp_param2 As IGPParameter = gp_value
+                Dim gp_param2 As IGPParameter = gp_param
                 ApConfigGP.UpdateGPParameterWithFields(gp_param2, ahLayer, foundLayer)
-                gp_value = gp_param2
+                gp_value = gp_param2.Value
             End If
 
             ' The output layer is created with False, as an EditLayer with Delayed creation.
