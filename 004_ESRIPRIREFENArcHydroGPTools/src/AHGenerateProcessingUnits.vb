@@ -293,6 +293,7 @@ Public Class AHGenerateProcessingUnits
            If Not bOKBUSize Then
                sTmp = "Invalid minimum Processing Unit Area Size " & gpValue3.GetAsText & "."
                message.AddError(2, sTmp)
+               Return
            End If
 
            gpParameter5 = paramvalues.Element(m_outRiverIndex)
@@ -534,6 +535,8 @@ Public Class AHGenerateProcessingUnits
                    pGeoProcessor.Execute("DeleteField_management", v, trackcancel)
                End If
            Catch ex As Exception
+               message.AddError(-422, "AHMergePU: " & ex.ToString)
+               Return
            Finally
                pGeoProcessor.AddOutputsToMap = sAddResulttoMap
            End Try
