@@ -169,7 +169,7 @@ Public Class AHGenerateTR55ZoneGridusingLongestFlowPath
                 pOverlandFlowFieldDomain.AddType(esriFieldType.esriFieldTypeSmallInteger)
                 pOverlandFlowFieldDomain.AddType(esriFieldType.esriFieldTypeInteger)
                 ' Only these field types are accepted when a field is given instead of a value.
-                pOverlandFlowFieldDomain.AddType(esriFieldType.esriFieldTypeSmallInteger)
+                pOverlandFlowFieldDomain.AddType(esriFieldType.esriFieldTypeSingle)
                 pOverlandFlowFieldDomain.AddType(esriFieldType.esriFieldTypeDouble)
 
                 pOverlandFlowDomain.AddDomain(pNumericDomain)
@@ -353,6 +353,7 @@ Public Class AHGenerateTR55ZoneGridusingLongestFlowPath
             Dim lfpfields As ApFramework.ApFields = lfplayer.Fields
             ' DRAINID must exist on the input longest flow paths.
             Dim field As ApFramework.ApField = lfpfields.Create("DRAINID", ApFramework.ApField.ApFieldMustExist.esriApRequired)
+            lfpfields.Add(field, field.TagName)
             lfpLayers.Add(lfplayer, lfplayer.TagName)
             hsVal.Add(lfplayer.TagName, pStrmLnVal)
 
