@@ -77,6 +77,7 @@ Public Class AHGlobalBatchProcessing
 
                 Return [paramArray]
             Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString)
                 Return Nothing
             Finally
                 ' Runs on every exit, including the error path that returns Nothing.
@@ -102,6 +103,8 @@ Public Class AHGlobalBatchProcessing
     ''' </summary>
     Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
         Dim bOutputsToMap As Boolean
+        Dim geoProcessor As IGeoProcessor = Nothing
+        Dim bCancelled As Boolean = False
         Try
             'check parameters
             Dim messages As IGPMessages = Me.m_gpUtilities.InternalValidate(Me.m_parameters, paramvalues, False, False, envMgr)
@@ -150,14 +153,14 @@ Public Class AHGlobalBatchProcessing
             ' InstallDir is concatenated directly with the relative toolbox path, so it has to end
             ' with a separator.
             strArcGISDir = CType(hkLocalMachine.GetValue("InstallDir"), String)
+            hkLocalMachine.Close()
             Dim strToolboxName As String
             strToolboxName = strArcGISDir + "ArcToolbox\Toolboxes\Arc Hydro Tools.tbx"
 
-            Dim geoProcessor As IGeoProcessor
             geoProcessor = New GeoProcessor
             ' The caller's setting is saved and outputs are kept off the map during the batch. It
-            ' is restored only after the loop completes normally. A cancel or an exception returns
-            ' before the restore and before the configuration is reopened.
+            ' is restored when the run ends, including on a cancel or an exception. A cancel ends
+            ' the loop early, so the configuration is still reopened.
             bOutputsToMap = geoProcessor.AddOutputsToMap
             geoProcessor.AddOutputsToMap = False
 
@@ -175,7 +178,8 @@ Public Class AHGlobalBatchProcessing
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue() Then
                         message.AddMessage("Operation cancelled by the user!")
-                        Return
+                        bCancelled = True
+                        Exit For
                     End If
                 End If
                 ' The path is built from the folder's full name, a backslash and the grid name. A
@@ -238,9 +242,15 @@ Public Class AHGlobalBatchProcessing
             parameterArray.Add(Me.m_ahdName)
             parameterArray.Add(Me.m_ahProjName)
             geoProcessor.Execute("OpenArcHydroConfig_archydro", parameterArray, Nothing)
+            If Not bCancelled Then
+                Dim completeValue As IGPBoolean = New GPBoolean
+                completeValue.Value = True
+                Me.m_gpUtilities.PackGPValue(CType(completeValue, IGPValue), CType(paramvalues.Element(1), IGPParameter))
+            End If
         Catch ex As Exception
             message.AddError(2, ex.ToString)
         Finally
+            If Not geoProcessor Is Nothing Then geoProcessor.AddOutputsToMap = bOutputsToMap
         End Try
     End Sub
 
