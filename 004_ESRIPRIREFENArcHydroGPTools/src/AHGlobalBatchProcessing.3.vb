@@ -124,7 +124,9 @@ Public Class AHGlobalBatchProcessing : Implements IGPFunction
             Return msg
 
         Catch ex As Exception
-            Return Nothing
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Return errMsgs
         End Try
 
     End Function
@@ -134,6 +136,8 @@ Public Class AHGlobalBatchProcessing : Implements IGPFunction
                        ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
                        ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction.Execute
 
+        Dim GPExe As IGeoProcessor = Nothing
+        Dim tempAdd2Map As Boolean
         Try
             'validate
             Dim msg As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, _
@@ -166,8 +170,8 @@ Public Class AHGlobalBatchProcessing : Implements IGPFunction
             ' The HydroDEM layer name is resolved once, from the configuration loaded in
             ' ParameterInfo, and reused for every subfolder.
             Dim pPARLayer As ApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "HydroDEM", t)
-            Dim GPExe As IGeoProcessor = New GeoProcessorClass
-            Dim tempAdd2Map As Boolean = GPExe.AddOutputsToMap
+            GPExe = New GeoProcessorClass
+            tempAdd2Map = GPExe.AddOutputsToMap
             ' The outputs of every per-folder run would otherwise be added to the map. The
             ' previous setting is kept so it can be put back after the loop.
             GPExe.AddOutputsToMap = False
@@ -251,6 +255,7 @@ Public Class AHGlobalBatchProcessing : Implements IGPFunction
             ' whether the loop completed, was cancelled or threw.
             m_geoProcessor.SetEnvironmentValue("ahdocument", m_ahdName)
             m_geoProcessor.SetEnvironmentValue("ahprojectname", m_ahProjName)
+            If Not GPExe Is Nothing Then GPExe.AddOutputsToMap = tempAdd2Map
         End Try
     End Sub
 
