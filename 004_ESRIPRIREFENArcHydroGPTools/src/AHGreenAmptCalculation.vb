@@ -463,7 +463,10 @@ Public Class AHGreenAmptCalculation : Implements IGPFunction2
             End If
             ' The tool stops before reading any data when errors remain after the defaults were
             ' filled in.
-            If (msgs.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError) Then Exit Sub
+            If (msgs.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError) Then
+                message.AddError(CInt(2), "One or more parameters are not valid.")
+                Exit Sub
+            End If
 
             ' prepare parameter values
             Dim pGPVInSubwatershed As IGPValue
@@ -731,9 +734,10 @@ Public Class AHGreenAmptCalculation : Implements IGPFunction2
             If boolExportRai Then
                 ' With no folder given, exports go to a "RAI" folder next to the config file,
                 ' which is created if absent. For m_ahdName "<app>\ArcHydroTools.xml" that folder
-                ' is "<app>\RAI". m_ahdName is set only where the config was loaded from the
-                ' application path on this instance.
+                ' is "<app>\RAI". When m_ahdName is unset, the config file in the application
+                ' path is used.
                 If (pGPVInRaiFileDirectory.GetAsText = "") Then
+                    If m_ahdName Is Nothing Then m_ahdName = ApConfig.AppPath() + "ArcHydroTools.xml"
                     Dim pFInfoAhd As New FileInfo(m_ahdName)
                     Dim pDInfoRai As New DirectoryInfo(pFInfoAhd.Directory.FullName + "\RAI")
                     If (pDInfoRai.Exists = False) Then pDInfoRai.Create()
@@ -1008,9 +1012,9 @@ Public Class AHGreenAmptCalculation : Implements IGPFunction2
             End With
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
-            ' The time series table parameter (index 4) is updated with the TSTARGET field
-            ' definitions, which are the same four fields the input table declares in Execute.
-            pParam = paramvalues.Element(m_TSTableIndex)
+            ' The output time series table parameter (index 14) is updated with the TSTARGET field
+            ' definitions, which are the same four fields the output table declares in Execute.
+            pParam = paramvalues.Element(m_targetTSIndex)
             pApL = pApLayers.GetApLayerByTagName("TSTARGET")
             pApLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, _
             pApL.TagName, "", True, ApLayer.ApLayerType.EnumTable, Nothing, _
