@@ -334,8 +334,10 @@ Public Class AHGreenAmptParamRasters
             Return gpMessages
         Catch ex As Exception
 
-            ' On an exception, Validate returns Nothing instead of messages.
-            Return Nothing
+            ' On an exception, Validate returns a single error message with its full text.
+            Dim errMessages As IGPMessages = New GPMessagesClass()
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
     End Function
 
@@ -405,8 +407,9 @@ Public Class AHGreenAmptParamRasters
 
             ' This is the only stop for invalid input. Errors that remain after defaults were
             ' substituted and re-validated end the run without a message of its own; the
-            ' validation messages carry the reason.
+            ' validation messages, added to the caller's messages, carry the reason.
             If gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddMessages(gpMessages)
                 Exit Sub
             End If
 
