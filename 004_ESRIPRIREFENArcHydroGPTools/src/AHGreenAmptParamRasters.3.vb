@@ -245,10 +245,10 @@ Public Class AHGreenAmptParamRasters
             Dim message As IGPMessage
             Dim gpMessages As IGPMessages
 
-            ' m_parameters is filled here on first use and reused by Execute, which never calls
-            ' ParameterInfo. Execute therefore depends on Validate having already set
-            ' m_parameters, m_gpUtilities and the configuration fields.
-            If m_parameters Is Nothing Then
+            ' m_parameters is filled here on first use, and again once Execute has released the
+            ' manager, and is reused by Execute, which never calls ParameterInfo. Execute therefore
+            ' depends on Validate having already set m_parameters and m_gpUtilities.
+            If m_parameters Is Nothing OrElse m_apProgMgr Is Nothing Then
                 m_parameters = Me.ParameterInfo
             End If
 
@@ -391,8 +391,10 @@ Public Class AHGreenAmptParamRasters
             Return gpMessages
 
         Catch ex As Exception
-            ' An exception during validation returns Nothing instead of messages.
-            Return Nothing
+            ' An exception during validation is returned as an error message.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.ToString)
+            Return errMessages
         End Try
 
     End Function
@@ -400,6 +402,17 @@ Public Class AHGreenAmptParamRasters
         Try
             Dim pMessages As IGPMessages
             Dim refresh As Boolean
+
+            ' The document and project names are read again and a new ApProgWorkMgr is loaded for
+            ' this run; the Finally block releases it.
+            m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
+            m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
+            If Not m_apProgMgr Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_apProgMgr)
+            End If
+            m_apProgMgr = New ApFramework9.ApProgWorkMgr
+            m_configNodeName = m_apProgMgr.LoadXML(m_ahdName)
 
             ' updateValues is False here, so this pass only checks the values. Any error just
             ' marks that a second pass is needed after the fallback.
@@ -472,6 +485,7 @@ Public Class AHGreenAmptParamRasters
             ' Any error left after the fallback stops the run before a layer is built or an output
             ' written.
             If pMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddMessages(pMessages)
                 Exit Sub
             End If
 
@@ -520,13 +534,6 @@ Public Class AHGreenAmptParamRasters
             outValue5 = m_gpUtilities.UnpackGPValue(outParam5)
             inParam3 = paramvalues.Element(9)
             Dim inValue3 As IGPValue = m_gpUtilities.UnpackGPValue(inParam3)
-
-            ' The document and project names are read again and a new ApProgWorkMgr is loaded for
-            ' this run; the Finally block releases it.
-            m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
-            m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
-            m_apProgMgr = New ApFramework9.ApProgWorkMgr
-            m_configNodeName = m_apProgMgr.LoadXML(m_ahdName)
 
             'create the layers
             Dim hsTemp As Hashtable = New Hashtable
