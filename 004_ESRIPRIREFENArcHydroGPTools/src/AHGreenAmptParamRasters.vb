@@ -327,6 +327,11 @@ Public Class AHGreenAmptParamRasters
             End If
             ' Any error still present after the fallback stops the run.
             If eMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                For i As Integer = 0 To eMessages.Count - 1
+                    If eMessages.GetMessage(i).IsError Then
+                        message.AddError(2, eMessages.GetMessage(i).Description)
+                    End If
+                Next
                 Exit Sub
             End If
 
