@@ -249,6 +249,10 @@ Public Class AHGroupSelectedCatchments
 
             Dim debugLevel As Integer = ApConfigBasic.ProgDebugLevel
 
+            ' ParameterInfo makes m_gpUtilities and sets the parameter indices read below.
+            If m_gpUtilities Is Nothing Then
+                m_parameters = ParameterInfo
+            End If
             pParam = paramvalues.Element(Me.m_catchmentIndex)
             gpVal = Me.m_gpUtilities.UnpackGPValue(pParam)
 
