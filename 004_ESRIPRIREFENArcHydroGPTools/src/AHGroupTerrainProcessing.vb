@@ -273,7 +273,7 @@ Public Class AHGroupTerrainProcessing
 
             gpParameter = CType(paramvalues.Element(m_groupDEMIndex), IGPParameter)
             gpVal = m_gpUtilities.UnpackGPValue(gpParameter)
-            If (Not gpVal.IsEmpty) Then
+            If (m_groupDEMIndex <> m_demIndex AndAlso Not gpVal.IsEmpty) Then
                 ApConfigGP.UpdateOutputProperties(pEnvMgr, gpVal_Dem, gpVal)
                 Call m_gpUtilities.PackGPValue(gpVal, gpParameter)
             End If
