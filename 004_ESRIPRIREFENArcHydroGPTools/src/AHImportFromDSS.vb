@@ -278,7 +278,7 @@ Public Class AHImportFromDSS
 
                         ' FindField gives -1 for a missing field; rows are read only when both
                         ' fields are found, otherwise the domain stays empty.
-                        If hydroidFldIndex > 0 And varnameFldIndex > 0 Then
+                        If hydroidFldIndex >= 0 And varnameFldIndex >= 0 Then
 
                             pCursor = pTable2.Search(Nothing, False)
                             pRow2 = pCursor.NextRow
@@ -347,8 +347,6 @@ Public Class AHImportFromDSS
             tmpFields.Add(tmpField, tmpField.TagName)
             pLayers.Add(tsTable, tsTable.TagName)
 
-            pLayers.Add(tsTable, tsTable.TagName)
-
             Dim pOutParam As IGPParameter
             pOutParam = paramvalues.Element(m_tsTableIndex)
             ' Field names are pushed to the output only after a table has been named.
@@ -389,6 +387,11 @@ Public Class AHImportFromDSS
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction2.Execute
 
         Try
+
+            ' ParameterInfo creates m_gpUtilities and sets the parameter indices used below.
+            If m_gpUtilities Is Nothing Then
+                m_parameters = Me.ParameterInfo
+            End If
 
             ' This is the same configuration lookup as in ParameterInfo, repeated because Execute
             ' can run without it.
