@@ -170,7 +170,9 @@ Public Class AHIntersect
 
             Return msgs
         Catch ex As Exception
-            Validate = Nothing
+            Dim errMsgs As IGPMessages = New GPMessages()
+            errMsgs.AddError(2, ex.Message)
+            Validate = errMsgs
         End Try
     End Function
 
@@ -269,6 +271,7 @@ Public Class AHIntersect
             'Look to the outputs location for the geodatbase to work with
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApProgWorkMgr()
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
@@ -452,6 +455,9 @@ Public Class AHIntersect
                 ' features.
                 If Not trackcancel.Continue Then
                     errMsg = "Operation cancelled by the user!"
+                    message.AddError(2, errMsg)
+                    m_gpUtilities.CleanupEditSession(True)
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pRowCursor)
                     Return
                 End If
 
@@ -503,8 +509,7 @@ Public Class AHIntersect
 
 
         Catch ex As Exception
-            ' The full exception text is reported, and the edit session is closed with True. This
-            ' is the only place that passes True.
+            ' The full exception text is reported, and the edit session is closed with True.
             message.AddError(2, ex.ToString)
             m_gpUtilities.CleanupEditSession(True)
         Finally
