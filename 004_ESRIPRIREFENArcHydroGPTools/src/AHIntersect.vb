@@ -391,6 +391,9 @@ Public Class AHIntersect
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue() Then
                         strMsg = "Operation cancelled by the user!"
+                        m_gpUtilities.CleanupEditSession(True)
+                        Marshal.ReleaseComObject(pCursor)
+                        message.AddError(2, strMsg)
                         Return 'Early exit because user cancelled 
                     End If
                 End If
