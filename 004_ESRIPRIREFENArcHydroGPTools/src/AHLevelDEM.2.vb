@@ -133,8 +133,8 @@ Public Class AHLevelDEM
                 [paramArray].Add(param)
                 Return [paramArray]
             Catch ex As Exception
-                ' Any failure while building parameters yields Nothing instead of an exception.
-                Return Nothing
+                ' Any failure while building parameters is passed on to the caller.
+                Throw
             Finally
                 ' Forcing collection and finalization releases the COM wrappers created while
                 ' building the parameters now rather than at some later collection.
