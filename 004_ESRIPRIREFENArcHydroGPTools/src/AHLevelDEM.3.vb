@@ -272,8 +272,10 @@ Public Class AHLevelDEM
             End If
             Return gpMessages
         Catch ex As Exception
-            ' On an exception the framework gets Nothing instead of a message list.
-            Return Nothing
+            ' On an exception the framework gets a message list holding the error text.
+            Dim pErrMessages As IGPMessages = New GPMessagesClass
+            pErrMessages.AddError(2, ex.Message)
+            Return pErrMessages
         End Try
     End Function
 
