@@ -267,6 +267,10 @@ Public Class AHLongestFlowPathforSubwatersheds
             Dim retVal As esriGPMessageSeverity
             pMsgs = m_gpUtilities.InternalValidate(Me.m_parameters, CType(paramvalues, IArray), False, False, envMgr)
             retVal = pMsgs.MaxSeverity
+            If retVal = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddError(2, "Parameter validation failed.")
+                Exit Sub
+            End If
             ' This is the same lookup as in ParameterInfo. When a map manager is found,
             ' m_configNodeName keeps its earlier value and only m_ahProjName is refreshed.
             m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
