@@ -343,7 +343,8 @@ Public Class AHLongestFlowPathforWatersheds
             'Set up the ap progman
             Dim returnMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             If returnMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
-
+                message.AddError(2, "Parameter validation failed.")
+                Exit Sub
             End If
 
             ' The manager and project name are resolved again at run time with the same logic as
