@@ -194,8 +194,10 @@ Public Class AHNextDownID
 
             Return gpMessages
         Catch ex As Exception
-            ' Any exception makes Validate return Nothing instead of messages.
-            Validate = Nothing
+            ' Any exception is returned to the framework as an error message.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Validate = errMessages
         End Try
     End Function
 
