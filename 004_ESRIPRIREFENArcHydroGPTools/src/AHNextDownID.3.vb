@@ -101,7 +101,7 @@ Public Class AHNextDownID
     End Property
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
-        ' Any exception makes Validate return Nothing rather than messages.
+        ' Any exception makes Validate return a single error message with the exception text.
         Try
             Dim bErrors As Boolean
             Dim pAHLayer As ApFramework9.ApLayer
@@ -190,7 +190,9 @@ Public Class AHNextDownID
 
             Return msgs
         Catch ex As Exception
-            Validate = Nothing
+            Dim pErrMsgs As IGPMessages = New GPMessages
+            pErrMsgs.AddError(2, ex.Message)
+            Validate = pErrMsgs
         End Try
 
     End Function
@@ -253,6 +255,7 @@ Public Class AHNextDownID
             ' the state left by ParameterInfo.
             m_ahdName = CType(m_geoProcessor.GetEnvironmentValue("ahdocument"), String)
             m_ahProjName = CType(m_geoProcessor.GetEnvironmentValue("ahprojectname"), String)
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApFramework9.ApProgWorkMgr()
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
