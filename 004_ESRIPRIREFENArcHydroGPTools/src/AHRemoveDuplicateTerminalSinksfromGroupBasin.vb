@@ -65,7 +65,7 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
 
     Public ReadOnly Property DisplayName As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
         Get
-            Return "Remove Duplicate Terminal Sinks from Group BasinUpdate Preferred Edges"  'This name is shown in the ArcToolBox 
+            Return "Remove Duplicate Terminal Sinks from Group Basin"  'This name is shown in the ArcToolBox 
         End Get
     End Property
 
@@ -588,10 +588,14 @@ Public Class AHRemoveDuplicateTerminalSinksfromGroupBasin
             ' nonzero value.
             If Not outApLayersGetUniqueHydroId = 0 Then
                 ArcHydroOp.UpdateOverlandPreferentialNodeLink(pOutputApLayers, ApConfigBasic.ProgDebugLevel, trackcancel, message, errMsg)
+                If errMsg <> "" Then
+                    message.AddError(2, errMsg)
+                    Exit Sub
+                End If
                 ' The final True is passed as it stands to
                 ' AddLinearStructureToPreferentialLink.
                 ArcHydroOp.AddLinearStructureToPreferentialLink(pOutputApLayers, ApConfigBasic.ProgDebugLevel, trackcancel, message, errMsg, True)
-                ' errMsg is checked once, after both calls.
+                ' errMsg is checked after each call.
                 If errMsg <> "" Then
                     message.AddError(2, errMsg)
                     Exit Sub
