@@ -220,6 +220,8 @@ Public Class AHSDFToXML
             If outComplete <> "" Then
                 gpParamOutComplete.Value.SetAsText("False")
                 message.AddError(2, outComplete)
+            Else
+                gpParamOutComplete.Value.SetAsText("True")
             End If
         Catch ex As Exception
             ' Errors are both logged and added to the messages, so the failure shows in the tool
