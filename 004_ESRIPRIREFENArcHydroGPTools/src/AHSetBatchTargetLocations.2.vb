@@ -374,6 +374,10 @@ Public Class AHSetBatchTargetLocations
             End If
             'Resetting Vector Location
 
+            If ws Is Nothing Then
+                message.AddError(2, "Geodatabase " & gdbName & " could not be opened or created in " & dirName & ".")
+                Exit Sub
+            End If
             dirName = ws.PathName
 
             ' Both locations are stored under the map name: vectors in the geodatabase and rasters
