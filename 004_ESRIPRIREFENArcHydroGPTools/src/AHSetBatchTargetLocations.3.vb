@@ -262,6 +262,7 @@ Public Class AHSetBatchTargetLocations
             pGpMessage = outGpMessage.GetMessage(0)
             If (pGpMessage.IsError()) Then
                 message.AddError(2, "in_dem_raster not defined properly.")
+                bIsUnpacked = True
             End If
             'validate paramvalues(0)
             If bIsUnpacked Then
