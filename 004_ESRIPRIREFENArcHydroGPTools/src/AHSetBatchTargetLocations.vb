@@ -242,6 +242,7 @@ Public Class AHSetBatchTargetLocations
       'check the errors
       If validateMessages.GetMessage(0).isError Then
          message.AddError(2, "in_dem_raster not defined properly.")
+         hasError = True
       End If
 
       If hasError Then
@@ -337,6 +338,11 @@ Public Class AHSetBatchTargetLocations
             m_apProgMgr.CreateUniqueIdTables(pWS, ApFramework.ApConfigWork.C_HYDROIDTABLENAME, ApFramework.ApConfigWork.C_LAYERKEYTABLENAME, _
                                   "LAYERKEY", "HYDROID", "LAYERNAME", "")
 
+        End If
+
+        If pWS Is Nothing Then
+            message.AddError(2, "Unable to open or create the target workspace.")
+            Return
         End If
 
         'set the Betch target locations, pathname is the connection string to the database
