@@ -290,6 +290,11 @@ Public Class AHSetFlowDirection
 
             Dim debugLvl As String = ApConfigBasic.ProgDebugLevel
 
+            ' ParameterInfo sets m_gpUtilities and the index fields that are read below.
+            If m_parameters Is Nothing Then
+                m_parameters = ParameterInfo
+            End If
+
             Dim strAHEdgeLayers() As String
             Dim j As Integer
 
