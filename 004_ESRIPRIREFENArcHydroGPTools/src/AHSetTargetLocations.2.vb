@@ -119,7 +119,7 @@ Public Class AHSetTargetLocations
                                 ' and defaultconfig, compared case-insensitively.
                                 If Not grpNode.Name.ToLower = "apnconfig" And Not grpNode.Name.ToLower = "defaultconfig" Then
                                     in_appconfig_domain.AddStringCode(grpNode.Name, grpNode.Name)
-                                    If grpNode.Value = "HydroConfig" Then
+                                    If grpNode.Name = "HydroConfig" Then
                                         in_appconfig_value.Value = "HydroConfig"
                                     End If
                                 End If
@@ -249,7 +249,8 @@ Public Class AHSetTargetLocations
                 If Not m_iInitTool = 0 Then m_parametersInit = parameters
                 Return parameters
             Catch ex As Exception
-                ' Any failure while building parameters is swallowed and Nothing is returned.
+                ' Any failure while building parameters is logged and Nothing is returned.
+                ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
                 Return Nothing
             Finally
                 ' This runs on every exit from ParameterInfo, including the cached return, so each
@@ -269,6 +270,7 @@ Final:
             ' The parameter list is built lazily on the first call. UpdateParameters runs before
             ' InternalValidate so that copied defaults are validated.
             If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
+            If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
             If updateValues Then
                 UpdateParameters(paramvalues, envMgr)
             End If
@@ -323,10 +325,15 @@ Final:
                 m_ahdName = ApConfig.AppPath() + "ArcHydroTools.xml"
                 m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
             Else
-                ' When a manager is found in the map, the project name read from parameter 1 is
-                ' replaced by the map element name. The user's map choice only takes effect when
-                ' no manager is found.
-                m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(CType(m_apProgMgr.pMxDoc, IMxDocument), m_apProgMgr.pMap.Name, m_apProgMgr.pMap)
+                ' When a manager is found in the map, the map chosen in parameter 1 is replaced
+                ' by its map element name.
+                Dim pChosenMap As IMap = m_apProgMgr.pMap
+                Dim pDocMaps As IMaps = CType(m_apProgMgr.pMxDoc, IMxDocument).Maps
+                Dim iMapIdx As Integer
+                For iMapIdx = 0 To pDocMaps.Count - 1
+                    If pDocMaps.Item(iMapIdx).Name = m_ahProjName Then pChosenMap = pDocMaps.Item(iMapIdx)
+                Next iMapIdx
+                m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(CType(m_apProgMgr.pMxDoc, IMxDocument), pChosenMap.Name, pChosenMap)
             End If
             ' Locations are written to the configuration before the workspaces are opened or
             ' created. They stay recorded even if creation fails below. An empty path is neither
