@@ -251,8 +251,11 @@ Public Class AHSetTargetLocations
             Me.UpdateMessages(paramvalues, envMgr, gpMessages)
             Return gpMessages
         Catch ex As Exception
-            ' After logging, the function returns Nothing rather than a message set.
+            ' After logging, the function returns a message set holding the error.
             ApConfigBasic.write2Log(ex.ToString, False, -1, True)
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -359,6 +362,10 @@ Public Class AHSetTargetLocations
                 outGDBpartsArr = inVectorLoc.Split(separator.ToCharArray())
 
                 Dim sDir As String = inVectorLoc
+                If Not targetGDB Is Nothing Then
+                    Marshal.ReleaseComObject(targetGDB)
+                    targetGDB = Nothing
+                End If
                 targetGDB = Me.m_apProgMgr.pUtils.OpenVectorWorkSpace(sDir, 0)
                 If targetGDB Is Nothing Then
                     ' A path that cannot be opened and ends in neither suffix is left alone, and
@@ -376,8 +383,8 @@ Public Class AHSetTargetLocations
         Catch ex As Exception
             message.AddError(2, ex.ToString)
         Finally
-            ' Raster and vector handling share this variable, so only the workspace assigned last
-            ' is released here.
+            ' Raster and vector handling share this variable; the raster workspace is released
+            ' before the vector one is assigned, and the workspace assigned last is released here.
             If Not targetGDB Is Nothing Then
                 Marshal.ReleaseComObject(targetGDB)
                 targetGDB = Nothing
