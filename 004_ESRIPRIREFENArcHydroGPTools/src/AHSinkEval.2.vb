@@ -177,9 +177,10 @@ Imports System.Runtime.InteropServices
 
             Validate = returnMessages
         Catch ex As Exception
-            ' Any exception during validation makes the function return Nothing in place of a
-            ' message list.
-            Validate = Nothing
+            ' Any exception during validation is returned as an error in the message list.
+            Dim errMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Validate = errMessages
         End Try
     End Function
 
@@ -290,7 +291,7 @@ Imports System.Runtime.InteropServices
                 , _
                 ApFramework9.ApLayerCreation.apLCFeatureCreate, _
                 Nothing, _
-                esriGeometryType.esriGeometryPoint)
+                esriGeometryType.esriGeometryPolygon)
             ' These are the attributes the sink output layer is declared to carry, each as a
             ' string field.
             neededFields = inputSink.Fields
@@ -337,7 +338,7 @@ Imports System.Runtime.InteropServices
                 , _
                 ApFramework9.ApLayerCreation.apLCFeatureCreate, _
                 Nothing, _
-                esriGeometryType.esriGeometryPoint)
+                esriGeometryType.esriGeometryPolygon)
 
             neededFields = inputDArea.Fields
             neededFields.Add(neededFields.Create("HYDROID", _
