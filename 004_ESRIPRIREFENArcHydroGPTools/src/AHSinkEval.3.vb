@@ -250,8 +250,6 @@ Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal tra
         apFields.Add(apField, apField.TagName)
         apField = apFields.Create("FillArea", ApFramework9.ApFieldMustExist.ApYes, esriFieldType.esriFieldTypeString)
         apFields.Add(apField, apField.TagName)
-        apField = apFields.Create("FillArea", ApFramework9.ApFieldMustExist.ApYes, esriFieldType.esriFieldTypeString)
-        apFields.Add(apField, apField.TagName)
         apField = apFields.Create("FillVolume", ApFramework9.ApFieldMustExist.ApYes, esriFieldType.esriFieldTypeString)
         apFields.Add(apField, apField.TagName)
         apField = apFields.Create("BottomElev", ApFramework9.ApFieldMustExist.ApYes, esriFieldType.esriFieldTypeString)
@@ -287,7 +285,7 @@ Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal tra
         End If
 
         apLayer = pBasinLayers.GetApLayerByTagName("DEM")
-        Dim pApLayer As ApFramework9.ApLayer = apLayers.GetApLayerByTagName("DEM")
+        Dim pApLayer As ApFramework9.ApLayer = pBasinLayers.GetApLayerByTagName("DEM")
         ' pLayer must hold a raster layer, or the conversion throws and the run ends with the
         ' error logged below.
         Dim pRasterLayer As IRasterLayer = pApLayer.pLayer
