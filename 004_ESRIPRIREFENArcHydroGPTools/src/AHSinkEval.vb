@@ -192,8 +192,7 @@ Public Class AHSinkEval
 				m_parameters = ParameterInfo
 			End If
 
-			' UpdateParameters must run before InternalValidate. It switches to init mode,
-			' which is the only place m_gpUtilities is created.
+			' UpdateParameters must run before InternalValidate. It switches to init mode.
 			If updateValues Then
 				UpdateParameters(paramvalues, envMgr)
 			End If
