@@ -235,8 +235,11 @@ Public Class AHSinkPrescreen
 
         Catch ex As Exception
 
-            ' Any exception makes Validate return Nothing instead of messages.
-            Validate = Nothing
+            ' Any exception is returned as a single error message.
+            Dim errMsgs As IGPMessages
+            errMsgs = New GPMessages
+            errMsgs.AddError(2, ex.Message)
+            Validate = errMsgs
 
         End Try
     End Function
