@@ -181,7 +181,9 @@ Public Class AHSinkPrescreen
 
             Return gpMessages
         Catch ex As Exception
-            Return Nothing
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -257,6 +259,7 @@ Public Class AHSinkPrescreen
             ' parameters were built.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
