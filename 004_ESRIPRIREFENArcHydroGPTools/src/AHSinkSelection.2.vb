@@ -100,7 +100,9 @@ Public Class AHSinkSelection
                 pParameterArray.Add(pParameter)
                 Return pParameterArray
             Catch ex As Exception
-                ' Any failure while building parameters yields Nothing instead of a partial array.
+                ' Any failure while building parameters is logged and yields Nothing instead of a
+                ' partial array.
+                ApConfig.Write2Log(ex.ToString)
                 Return Nothing
             Finally
                 ' Runs on every read of the property, so COM wrappers created above are finalized
@@ -168,8 +170,10 @@ Public Class AHSinkSelection
             End If
             Return pGPMessages
         Catch ex As Exception
-            ' Any exception during validation returns Nothing instead of messages.
-            Return Nothing
+            ' Any exception during validation is returned as an error message.
+            Dim pErrorMessages As IGPMessages = New GPMessagesClass
+            pErrorMessages.AddError(2, ex.ToString)
+            Return pErrorMessages
         End Try
     End Function
 
