@@ -51,8 +51,8 @@ Public Class AHSinkSelection
 
     ''' <summary>
     ''' Parameter order is fixed: 0 input polygons, 1-4 thresholds, 5 overwrite flag, 6 derived
-    ''' output. Validate and Execute read them by these indexes. Any exception here yields Nothing
-    ''' instead of an array.
+    ''' output. Validate and Execute read them by these indexes. Any exception here is passed on
+    ''' to the caller.
     ''' </summary>
     Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
         Get
@@ -116,7 +116,7 @@ Public Class AHSinkSelection
 
                 Return pParameterArray
             Catch ex As Exception
-                Return Nothing
+                Throw
             End Try
         End Get
     End Property
@@ -164,8 +164,10 @@ Public Class AHSinkSelection
 
             Return gpMessages
         Catch ex As Exception
-            ' Any exception returns Nothing rather than a message set.
-            Return Nothing
+            ' Any exception is returned as an error in a message set.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
