@@ -421,7 +421,7 @@ Public Class AHStoreAreaOutletsbyNextDownArea
             pApLayer.Fields.Add(pApField, pApField.TagName)
             pApField = pApLayer.Fields.Create("NEXTDOWNID", ApField.ApFieldMustExist.apMustExist)
             pApLayer.Fields.Add(pApField, pApField.TagName)
-            pApField = pApLayer.Fields.Create("DRAINID", ApField.ApFieldMustExist.apMayExist)
+            pApField = pApLayer.Fields.Create("JUNCTIONID", ApField.ApFieldMustExist.apMayExist)
             pApLayer.Fields.Add(pApField, pApField.TagName)
 
             pApLayers.Add(pApLayer, pApLayer.TagName)
