@@ -190,9 +190,9 @@ Public Class AHStreamDefinition
                 Return paramArr
 
             Catch ex As Exception
-                ' Any failure while reading the project document or building parameters leaves the
-                ' tool with no parameter list.
-                Return Nothing
+                ' Any failure while reading the project document or building parameters is passed
+                ' on to the caller with its cause.
+                Throw
             End Try
         End Get
     End Property
