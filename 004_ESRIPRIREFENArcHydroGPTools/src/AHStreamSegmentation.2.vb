@@ -183,9 +183,9 @@ Public Class AHStreamSegmentation
                 ParameterInfo = outParameters
 
             Catch ex As Exception
-                ' Any failure while building the parameters yields Nothing instead of a partial
-                ' list.
-                ParameterInfo = Nothing
+                ' Any failure while building the parameters is passed on instead of returning a
+                ' partial list.
+                Throw
 
             Finally
                 ' Forcing a collection and waiting for finalizers lets the COM wrappers created
