@@ -130,9 +130,9 @@ Public Class AHStreamSegmentation : Implements IGPFunction
 
                 ParameterInfo = [paramArray]
             Catch ex As Exception
-                ' Any failure while reading the configuration leaves the tool with no parameter
-                ' list.
-                ParameterInfo = Nothing
+                ' Any failure while reading the configuration is passed on to the caller with its
+                ' cause.
+                Throw
             End Try
         End Get
     End Property
@@ -328,6 +328,7 @@ Public Class AHStreamSegmentation : Implements IGPFunction
             ' ParameterInfo are not relied on.
             m_ahdName = CStr(m_geoProcessor.GetEnvironmentValue("ahdocument"))
             m_ahProjName = CStr(m_geoProcessor.GetEnvironmentValue("ahprojectname"))
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 
