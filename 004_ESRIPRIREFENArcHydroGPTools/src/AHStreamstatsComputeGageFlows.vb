@@ -468,6 +468,7 @@ Public Class AHStreamstatsComputeGageFlows
                 apField = .Create("GLOBALWSHD", ApField.ApFieldMustExist.MayExist)
                 .Add(apField, apField.TagName)
                 apField = .Create("RELATEDOIDS", ApField.ApFieldMustExist.MayExist)
+                .Add(apField, apField.TagName)
 
             End With
             apLayers.Add(apLayer, apLayer.TagName)
