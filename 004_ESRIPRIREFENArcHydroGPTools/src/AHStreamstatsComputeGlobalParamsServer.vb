@@ -476,7 +476,7 @@ Public Class AHStreamstatsComputeGlobalParamsServer
                     End If
 
                     If handleFunction = False Then
-                        Dim derivedParamFunctionName As String
+                        Dim derivedParamFunctionName As String = ""
                         Dim additionalParams As dCollection = pField.GetAdditionalParams("", ";", "=", False)
                         If Not additionalParams Is Nothing Then
                             ' Prefixing with "" turns a missing LOOKUPTABLE value into an empty
@@ -595,8 +595,8 @@ Public Class AHStreamstatsComputeGlobalParamsServer
 
             For Each pField In totalfields.Values
                 If Not pField Is Nothing Then
-                    pID_field.MustExist = ApField.ApFieldMustExist.DatasetFieldCreate
-                    pFields2.Add(pID_field, pID_field.TagName)
+                    pField.MustExist = ApField.ApFieldMustExist.DatasetFieldCreate
+                    pFields2.Add(pField, pField.TagName)
                 End If
             Next
 
