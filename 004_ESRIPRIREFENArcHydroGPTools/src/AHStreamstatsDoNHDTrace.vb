@@ -47,9 +47,9 @@ Public Class AHStreamstatsDoNHDTrace
     Private m_geoProcessor As GeoProcessor = New GeoProcessor
 
     'Define index
-    Private m_globalwatershedIndex As Integer
+    Private m_globalwatershedIndex As Integer = -1
     Private m_globalwatershedpointIndex As Integer
-    Private m_outputIndex As Integer
+    Private m_outputIndex As Integer = -1
     Private m_outFlowXMLfileIndex As Integer
     Private m_xmlconfigfileIndex As Integer
     Private m_targetlocationIndex As Integer
@@ -401,7 +401,7 @@ Public Class AHStreamstatsDoNHDTrace
             appLayers.Add(pApLayer, pApLayer.TagName)
 
 
-            getDataInfo.Add(pApLayer.TagName, pGPValue)
+            getDataInfo.Add(pApLayer.TagName, m_gpUtilities.UnpackGPValue(paramvalues.Element(m_globalwatershedpointIndex)))
             Dim selLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, ApConfig.ConfigNodeName(), m_ahProjName, appLayers, getDataInfo, mstr, sourceSpatialRef)
 
             ' A non-empty mstr means the layers could not be resolved. Nothing is traced in
@@ -554,6 +554,7 @@ Public Class AHStreamstatsDoNHDTrace
             apLayers.Add(gwshedLayer, gwshedLayer.TagName)
 
             'globalwatershed
+            If m_globalwatershedIndex < 0 OrElse m_outputIndex < 0 Then Return
             globalwatershedparam = paramvalues.Element(m_globalwatershedIndex)
             globalwatershedvalue = m_gpUtilities.UnpackGPValue(globalwatershedparam)
             If globalwatershedvalue.IsEmpty = False Then
