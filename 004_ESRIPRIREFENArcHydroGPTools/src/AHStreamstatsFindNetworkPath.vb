@@ -609,7 +609,7 @@ Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, 
 			stream_defGPFeatureLayer = m_gpUtilities.UnpackGPValue(pGPParam)
 			' The output fields and properties are updated only when the watershed input has a
 			' value.
-			If stream_defGPFeatureLayer.IsEmpty = False Then
+			If stream_defGPFeatureLayer.IsEmpty = False AndAlso m_outputIndex <> m_globalwatershedIndex Then
 				pGPParam_Output = CType(paramvalues.Element(m_outputIndex), IGPParameter)
 				apLayer_basin = apLayers_basin.GetApLayerByTagName("GlobalWatershed")
 				Dim apLayer_basin_globalwatershed As ApLayer
