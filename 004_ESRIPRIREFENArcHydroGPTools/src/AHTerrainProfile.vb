@@ -598,6 +598,7 @@ Public Class AHTerrainProfile
 
             Dim iDateField As Integer = pFeatureClassZLine.Fields.FindField("DATECREATED")
             Dim iLineDesc As Integer = pFeatureClassZLine.Fields.FindField("LINEDESC")
+            Dim iIsDone As Integer = pFeatureClass3DLine.Fields.FindField("ISDONE")
             Dim iForSS As Integer = 1
             ' ForSS defaults to 1 when it is missing or not an integer. With 1 a single chart
             ' is drawn from the last sampled point list. Any other value draws one series per
@@ -615,7 +616,6 @@ Public Class AHTerrainProfile
                     If message IsNot Nothing Then message.AddMessage("Err try to delete file: " & sChartImageFileName)
                 End Try
             End If
-            ApConfigBasic.HashtableAddValue(hNeedData, "ForSS", iForSS, True)
             cgpUtilities = New GPUtilities
             ' Every CreateFeature and Store on the output class happens inside this edit
             ' session. It is closed in the Finally block without saving through this call.
@@ -631,6 +631,7 @@ Public Class AHTerrainProfile
                 ' 0.5 and 50 intervals.
                 hNeedData = New Hashtable
 
+                ApConfigBasic.HashtableAddValue(hNeedData, "ForSS", iForSS, True)
                 ApConfigBasic.HashtableAddValue(hNeedData, "XMLPATH", "", False)
                 ApConfigBasic.HashtableAddValue(hNeedData, "XMLCONFIG", sConfigNodeName, False)
 
@@ -651,15 +652,17 @@ Public Class AHTerrainProfile
                     Exit Function
                 End If
                 Try
-                    ' The table file is opened with FileMode.Create for each input line, which
-                    ' truncates any earlier content. An exception here is swallowed.
+                    ' The table file is opened with FileMode.Create for each input line. From the
+                    ' second line on the file is still open here, so the tables go on into it; a file
+                    ' that cannot be opened at all stops the run.
                     oXMLtblsw = New System.IO.StreamWriter(New System.IO.FileStream(sXMLTBLFile, System.IO.FileMode.Create))
 
 
                 Catch ex As Exception
-
+                    If oXMLtblsw Is Nothing Then Throw
                 End Try
 
+                strhuc8 = ApConfigBasic.HashtableGetValue(hDataFromZProfile, "HUCINDEXES", Nothing, True)
                 pApLayerDEMs = ApConfigBasic.HashtableGetValue(hDataFromZProfile, "ApLayersDEM", Nothing, True)
                 hPointElev = ApConfigBasic.HashtableGetValue(hDataFromZProfile, "lPointElev", Nothing, True)
 
@@ -734,6 +737,10 @@ Public Class AHTerrainProfile
                 sMapUnits = ApConfigBasic.HashtableGetValue(hDataFromZProfile, "MapUnits", Nothing, True)
 
 
+                If iIsDone >= 0 Then
+                    pFeatureOneLine.Value(iIsDone) = 1
+                    pFeatureOneLine.Store()
+                End If
                 pFeatureOneLine = fccursor.NextFeature()
 
             Loop
@@ -800,7 +807,7 @@ Public Class AHTerrainProfile
             pfrmGraph.SaveJPG(sChartImageFileName)
         Catch ex As Exception
             nTmp = -1
-            If message IsNot Nothing Then message.AddMessage("DoZProfileR: -447" & ex.ToString)
+            If message IsNot Nothing Then message.AddError(-447, "DoZProfileR: -447" & ex.ToString)
         Finally
             ' The table file is flushed and closed on every path, including an early exit or
             ' an exception.
@@ -813,7 +820,7 @@ Public Class AHTerrainProfile
                 Runtime.InteropServices.Marshal.ReleaseComObject(fccursor)
                 fccursor = Nothing
             End If
-            cgpUtilities.CleanupEditSession(False)
+            If cgpUtilities IsNot Nothing Then cgpUtilities.CleanupEditSession(False)
 
         End Try
 
