@@ -186,8 +186,10 @@ Public Class AHThiessenPolygon
             End If
             Return pGPMessages
         Catch ex As Exception
-            ' On any failure Validate returns no messages.
-            Return Nothing
+            ' On any failure Validate returns the exception as an error message.
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
     End Function
 
@@ -229,6 +231,7 @@ Public Class AHThiessenPolygon
         Dim pApField As ApFramework9.ApField
         Dim pApFieldOH As ApFramework9.ApField
         Dim inFeaturesId As String
+        Dim bEditSessionOpen As Boolean = False
 
         Try
 
@@ -378,8 +381,11 @@ Public Class AHThiessenPolygon
             ' The caller's AddOutputsToMap setting is saved, forced to True for the analysis call,
             ' then put back.
             m_geoProcessor.AddOutputsToMap = True 'weird that I have to do this
-            m_geoProcessor.Execute("CreateThiessenPolygons_analysis", paramvararray, trackcancel)
-            m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
+            Try
+                m_geoProcessor.Execute("CreateThiessenPolygons_analysis", paramvararray, trackcancel)
+            Finally
+                m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
+            End Try
 
             'join feature classes with feature classes
             outThiessenPolyfc = CType(m_gpUtilities.OpenDatasetFromLocation(outThiessenPolygon.TargetLocation & "\" & outThiessenPolygon.Name), IFeatureClass)
@@ -411,6 +417,7 @@ Public Class AHThiessenPolygon
             ' All FEATUREID writes happen inside this edit session, which is cleaned up after the
             ' loop.
             m_gpUtilities.SetupEditSession(outThiessenPolyfc)
+            bEditSessionOpen = True
 
             ' Uses a non-recycling cursor because Store is called on every feature, so each row
             ' must be its own object.
@@ -428,6 +435,7 @@ Public Class AHThiessenPolygon
                 inPointPolyFeature = inPointPolyFeatureCursor.NextFeature()
             End While
 
+            bEditSessionOpen = False
             m_gpUtilities.CleanupEditSession(False)
 
             ' Writes the resolved output path back into the output parameter so callers see the
@@ -441,6 +449,9 @@ Public Class AHThiessenPolygon
             If inPointPolyFeatureCursor IsNot Nothing Then
                 Marshal.ReleaseComObject(inPointPolyFeatureCursor)
                 inPointPolyFeatureCursor = Nothing
+            End If
+            If bEditSessionOpen Then
+                m_gpUtilities.CleanupEditSession(False)
             End If
         End Try
     End Sub
