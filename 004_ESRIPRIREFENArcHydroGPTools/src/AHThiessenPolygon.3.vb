@@ -273,6 +273,7 @@ Partial Public Class AHThiessenPolygon
             ' on.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
 
 
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
