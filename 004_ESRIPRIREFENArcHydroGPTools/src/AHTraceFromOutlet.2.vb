@@ -324,9 +324,14 @@ Public Class AHTraceFromOutlet
                 message.AddError(2, errString)
                 Exit Sub
             End If
-            Dim aMap As IMap = Nothing
-            Dim pOutletPoint As IPoint = Nothing
-            Dim outletList As Hashtable = Nothing
+            ' The trace starts at the outlet point (the first feature of the outlet point input), in the focus map, on
+            ' the network named (the trace reads its name as NetworkName, under the tool's configuration node).
+            m_gpUtilities.DecodeFeatureLayer(gpvGlobalWatershedPoint, pFeatureClass, Nothing)
+            Dim aMap As IMap = m_apProgMgr.pMap
+            Dim pOutletPoint As IPoint = CType(pFeatureClass.Search(Nothing, False).NextFeature.ShapeCopy, IPoint)
+            Dim outletList As New Hashtable
+            outletList("NetworkName") = gpvHydroNetworkName.GetAsText()
+            ESRI.PRIREFEN.ApHydro.ApConfig.ConfigNodeName = m_configNodeName
             Dim runMiniSwitch = 0
             Dim minimiSize As Integer
             'do trace from outlets.
