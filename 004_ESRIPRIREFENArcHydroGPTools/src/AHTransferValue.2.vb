@@ -238,9 +238,8 @@ Public Class AHTransferValue : Implements IGPFunction
                         toFieldsEdit.AddField(CType(newFieldToAdd, IField))
                         toDEForigTable.Fields = CType(toFieldsEdit, IFields)
                     End If
-                    m_gpUtilities.PackGPValue(newToFields, toFieldParam)
-                    ' Element 4 is out_featureclass. It gets the same edited schema as
-                    ' in_to_features, so later tools can see the transfer field.
+                    ' Element 4 is out_featureclass. It gets the edited copy of the
+                    ' in_to_features schema, so later tools can see the transfer field.
                     Dim toFieldsParamOut As IGPParameter = paramvalues.Element(4)
                     m_gpUtilities.PackGPValue(newToFields, toFieldsParamOut)
                 End If
@@ -250,8 +249,10 @@ Public Class AHTransferValue : Implements IGPFunction
             Validate = pGPMessages
 
         Catch ex As Exception
-            ' Any exception returns no messages rather than propagating out of validation.
-            Validate = Nothing
+            ' Any exception is returned as an error message rather than propagating out of validation.
+            Dim errMessages As IGPMessages = New GPMessagesClass
+            errMessages.AddError(2, ex.Message)
+            Validate = errMessages
         End Try
     End Function
 
