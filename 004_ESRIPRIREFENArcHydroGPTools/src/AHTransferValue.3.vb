@@ -202,8 +202,10 @@ Public Class AHTransferValue
             Validate = validateMessages
 
         Catch ex As Exception
-            ' A failure during validation yields Nothing instead of messages.
-            Validate = Nothing
+            ' A failure during validation is returned as an error message.
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.ToString)
+            Validate = errMessages
         End Try
     End Function
 
@@ -213,6 +215,7 @@ Public Class AHTransferValue
     ''' must have run on this instance first.
     ''' </summary>
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPFunction.Execute
+        Dim outfeats As IFeatureCursor = Nothing
         Try
             Dim retMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             Dim pMessage As IGPMessage
@@ -300,6 +303,7 @@ Public Class AHTransferValue
             ' below go to the document now in effect.
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
             m_apProgMgr = New ApProgWorkMgr
             m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
             ''new apLayer, apLayer already updated
@@ -383,7 +387,7 @@ Public Class AHTransferValue
             ' The query filter comes from the target layer, so only the features it selects or
             ' defines are updated. False asks for a non-recycling cursor, because each feature is
             ' stored in turn.
-            Dim outfeats As IFeatureCursor = fcInToFeatures.Search(inToQueryFilter, False)
+            outfeats = fcInToFeatures.Search(inToQueryFilter, False)
             Dim outFeat As IFeature = outfeats.NextFeature
 
             Dim infeats As ISet
@@ -437,6 +441,7 @@ Public Class AHTransferValue
             m_gpUtilities.CleanupEditSession(True)
             Exit Sub
         Finally
+            If Not outfeats Is Nothing Then Marshal.ReleaseComObject(outfeats)
         End Try
 
     End Sub
