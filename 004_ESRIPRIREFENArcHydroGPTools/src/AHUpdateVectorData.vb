@@ -359,7 +359,7 @@ Public Class AHUpdateVectorData
         Dim sFieldsLine As String = ""
         ' sFields is not reset per layer. A layer whose FIELDS value is empty keeps the list
         ' read for an earlier layer.
-        Dim sFields() As String
+        Dim sFields() As String = New String() {}
         Dim sWhereClause As String = ""
         Dim sWhereClauseOP As String = "AND"
         Dim bAddOutputsToMap As Boolean
