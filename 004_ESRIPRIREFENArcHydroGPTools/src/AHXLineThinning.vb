@@ -153,7 +153,7 @@ Public Class AHXLineThinning
                 ' A negative count means unset. It becomes 500 when the setting does not parse
                 ' or is still negative.
                 If m_MaxPointsLast < 0 Then
-                    sDefault = m_apProgMgr.GetFunctionParam(m_configNodeName, k_FunctionName, "FractionOfVertices", "", "")
+                    sDefault = m_apProgMgr.GetFunctionParam(m_configNodeName, k_FunctionName, k_MaxNumberOfVertices, "", "")
                     If Not Integer.TryParse(sDefault, m_MaxPointsLast) Then m_MaxPointsLast = 500
                     If m_MaxPointsLast < 0 Then m_MaxPointsLast = 500
                 End If
@@ -434,10 +434,8 @@ Public Class AHXLineThinning
             'get params
             gpParam = paramvalues.Element(m_thinningTypeIndex)
             pGPVal = m_gpUtilities.UnpackGPValue(gpParam)
-            ' The threshold comes from m_parameters, not paramvalues. UpdateParameters points
-            ' m_parameters at the last paramvalues array it saw; if it never ran, this is the
-            ' array ParameterInfo built.
-            Dim threshParam As IGPParameter = m_parameters.Element(m_ThresholdIndex)
+            ' The threshold comes from paramvalues, the values this run was given.
+            Dim threshParam As IGPParameter = paramvalues.Element(m_ThresholdIndex)
             Dim GpVal As IGPValue = m_gpUtilities.UnpackGPValue(threshParam)
             Dim sType As String = pGPVal.GetAsText
             ' Threshold text that is not numeric makes this conversion throw, and the outer
