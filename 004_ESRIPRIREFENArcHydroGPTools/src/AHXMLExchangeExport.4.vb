@@ -122,7 +122,8 @@ Public Class AHXMLExchangeExport
 
                 Return paramArr
             Catch ex As Exception
-                ' Any failure while building parameters yields Nothing instead of a partial list.
+                ' Any failure while building parameters is logged and yields Nothing instead of a partial list.
+                ApConfigBasic.write2Log(ex.ToString(), False, -1, True)
                 Return Nothing
             Finally
                 ' Runs on every exit from the getter, forcing a collection and waiting for
@@ -196,7 +197,9 @@ Public Class AHXMLExchangeExport
             ' Builds a .xml path in the temp folder from the base name of a fresh temp file. For
             ' example, "tmp1A2B.tmp" from GetTempFileName gives "<temp folder>tmp1A2B.xml", a path
             ' separate from the .tmp file that call creates.
-            tempXMLFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(Path.GetTempFileName()) & ".xml"
+            Dim tempTmpFile As String = Path.GetTempFileName()
+            tempXMLFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(tempTmpFile) & ".xml"
+            File.Delete(tempTmpFile)
             message.AddMessage("Creating temporary modified control file " & tempXMLFile & "...")
 
             Dim strError As String = ""
@@ -260,6 +263,7 @@ Public Class AHXMLExchangeExport
                     ' default given in ParameterInfo.
                     argument.Value.SetAsText("True")
                 End If
+                File.Delete(tempXMLFile)
             End If
 
         Catch ex As Exception
