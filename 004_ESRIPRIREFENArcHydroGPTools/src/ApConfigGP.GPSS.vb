@@ -48,6 +48,7 @@ Partial Public Class ApConfigGPSS
         Dim bOverWrite As Boolean
         Dim bAddToMap As Boolean
         Dim sPreSnapRaster As String = Nothing
+        Dim sPreMask As String = Nothing
         Dim i As Integer
 
         Dim sRasterFilePath As String = "%scratchworkspace%\"
@@ -73,6 +74,7 @@ Partial Public Class ApConfigGPSS
             bOverWrite = pGP.OverwriteOutput
             bAddToMap = pGP.AddOutputsToMap
             sPreSnapRaster = pGP.GetEnvironmentValue("SnapRaster")
+            sPreMask = pGP.GetEnvironmentValue("Mask")
             pGP.AddOutputsToMap = False
             ' Overwrite is needed because a rerun for the same OID writes to the same RASTERFIT
             ' and RastPnt_ names.
@@ -210,6 +212,7 @@ Partial Public Class ApConfigGPSS
                 If sPreSnapRaster <> "" Then
                     pGP.SetEnvironmentValue("SnapRaster", sPreSnapRaster)
                 End If
+                pGP.SetEnvironmentValue("Mask", sPreMask)
             End If
             GC.Collect()
             GC.WaitForPendingFinalizers()
