@@ -252,6 +252,22 @@ Partial Public Class ApConfigGPSS
 
                     If bEndLoop Then Exit For
                 Next
+                ' When the rings run out below the minimum, the disc clipped to the zone still
+                ' becomes a patch, so its area and value stay recorded.
+                If Not bEndLoop AndAlso pPolyLastBuffer IsNot Nothing Then
+                    tpoUnion = pFPatchMR.pPoly
+                    Try
+                        pPolyUnion = tpoUnion.Intersect(pPolyLastBuffer, esriGeometryDimension.esriGeometry2Dimension)
+                    Catch ex As Exception
+                        pPolyUnion = pPolyLastBuffer
+                    End Try
+                    Dim pFeatureRingPatch As IFeature = pFCUnitPatch.CreateFeature
+                    pFeatureRingPatch.Shape = pPolyUnion
+                    ApConfigWork.pApProgMgr.pUtils.SetValue(pFeatureRingPatch, "ValueSum", dTotalValue)
+                    ApConfigWork.pApProgMgr.pUtils.SetValue(pFeatureRingPatch, "FEATUREID", pFPatchMR.ZoneID)
+                    ApConfigWork.pApProgMgr.pUtils.SetValue(pFeatureRingPatch, FN_ZONEID, pFPatchMR.ZoneID)
+                    pFeatureRingPatch.Store()
+                End If
                 If bRemainingPoly Then Exit For
                 'The pPnt and pPnt0 can be retrieved from previous polyilnegon, only two condtion existed pPnt0 = pPnt or not.
                 '\Record the remaining poly.
