@@ -63,6 +63,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
         Dim pPolyTmp As IPolygon
         Dim pConnPoly As ApFPatch.ApConnPoint
         Dim pFDSet As IFeatureDataset
+        Dim sMask As String
         Try
             pGPUtility = New GPUtilities
             pGeoProcessor = New GeoProcessor
@@ -74,6 +75,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
             bAddOutputToMap = pGeoProcessor.AddOutputsToMap
             sSnapRaster = pGeoProcessor.GetEnvironmentValue("SnapRaster")
             sExtent = pGeoProcessor.GetEnvironmentValue("Extent")
+            sMask = pGeoProcessor.GetEnvironmentValue("Mask")
 
             pGeoProcessor.AddOutputsToMap = False
             ' Scratch names are keyed by patch OID, so a rerun on the same patch replaces its
@@ -150,8 +152,8 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
                 sFDName = pFDSet.Name & "\"
             End If
             ' This gives the full path of the patch class: workspace path, then feature dataset
-            ' name if there is one, then alias. For example db.gdb\FDS\Patches.
-            sFN_ZONEID = pWS.PathName & "\" & sFDName & pFCPatchMR.AliasName
+            ' name if there is one, then dataset name. For example db.gdb\FDS\Patches.
+            sFN_ZONEID = pWS.PathName & "\" & sFDName & CType(pFCPatchMR, IDataset).Name
 
             v = New VarArray
             v.Add(sFN_THIPOLYS & ";" & sFN_ZONEID)
@@ -243,10 +245,10 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
                     dSum = pRow.Value(lFN_SUMfound)
                     pPolyTmp = CType(pZoneFeat.ShapeCopy, IPolygon)
                     pConnPnt.pPoly = pPolyTmp
-                    pConnPnt.ValueSum = dSum
+                    pConnPnt.ValueSum = dSum * dMeanValue
 
-                    ' The patch ValueSum is lowered by the scaled amount while the point keeps the
-                    ' raw grid sum. With factor 2 and zone sums 100 and 150, ValueSum goes 500,
+                    ' The patch ValueSum is lowered by the scaled amount, which the point also
+                    ' keeps. With factor 2 and zone sums 100 and 150, ValueSum goes 500,
                     ' then 300, then 0.
                     pFPatchMR.ValueSum = pFPatchMR.ValueSum - dSum * dMeanValue
                     pConnPnt.IsDone = True
@@ -299,6 +301,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
                 ' Extent is restored even when the saved value was empty, which clears the patch
                 ' envelope set above.
                 pGeoProcessor.SetEnvironmentValue("Extent", sExtent)
+                pGeoProcessor.SetEnvironmentValue("Mask", sMask)
             End If
 
             If Not pCur Is Nothing Then
@@ -363,6 +366,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
         Dim pPolyTmp As IPolygon
         Dim pConnPoly As ApFPatch.ApConnPoint
         Dim pFDSet As IFeatureDataset
+        Dim sMask As String
         Try
             If Not trackCancel Is Nothing Then
                 If Not trackCancel.Continue Then
@@ -409,6 +413,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
 
             ' Extent is read before it is changed below, so Finally can restore it.
             sExtent = pGeoProcessor.GetEnvironmentValue("Extent")
+            sMask = pGeoProcessor.GetEnvironmentValue("Mask")
 
             pGeoProcessor.SetEnvironmentValue("Extent", pEnvRst.XMin & " " & pEnvRst.YMin & " " & pEnvRst.XMax & " " & pEnvRst.YMax)
 
@@ -450,7 +455,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
             If Not pFDSet Is Nothing Then
                 sFDName = pFDSet.Name & "\"
             End If
-            sFN_ZONEID = pWS.PathName & "\" & sFDName & pFCPatchMR.AliasName
+            sFN_ZONEID = pWS.PathName & "\" & sFDName & CType(pFCPatchMR, IDataset).Name
 
             v = New VarArray
             v.Add(sFN_THIPOLYS & ";" & sFN_ZONEID)
@@ -545,7 +550,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
                     dSum = pRow.Value(lFN_SUMfound)
                     pPolyTmp = CType(pZoneFeat.ShapeCopy, IPolygon)
                     pConnPnt.pPoly = pPolyTmp
-                    pConnPnt.ValueSum = dSum
+                    pConnPnt.ValueSum = dSum * dMeanValue
 
                     pFPatchMR.ValueSum = pFPatchMR.ValueSum - dSum * dMeanValue
                     pConnPnt.IsDone = True
@@ -590,6 +595,7 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
 
                 If sSnapRaster <> "" Then pGeoProcessor.SetEnvironmentValue("SnapRaster", sSnapRaster)
                 pGeoProcessor.SetEnvironmentValue("Extent", sExtent)
+                pGeoProcessor.SetEnvironmentValue("Mask", sMask)
             End If
 
             If Not pCur Is Nothing Then
