@@ -172,7 +172,7 @@ Partial Public Class ApConfigGPSS
 
     ''' <summary>
     ''' Trims each matching feature to the polygon and returns False on any error. With
-    ''' bDeleteNotIntersected set, features whose intersection is Nothing are deleted.
+    ''' bDeleteNotIntersected set, features whose intersection is Nothing or empty are deleted.
     ''' </summary>
     Public Shared Function ClipFCByPolygon(ByVal pFC As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
                                     ByVal pClipPoly As ESRI.ArcGIS.Geometry.IPolygon, _
@@ -205,7 +205,7 @@ Partial Public Class ApConfigGPSS
                 pPolyNeedCut = pFeature.ShapeCopy
                 pCutPoly = pTopoOperator.Intersect(pPolyNeedCut, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry2Dimension)
 
-                If Not pCutPoly Is Nothing Then
+                If Not pCutPoly Is Nothing AndAlso Not pCutPoly.IsEmpty Then
                     pFeature.Shape = pCutPoly
                     pFeature.Store()
                 Else
