@@ -191,7 +191,7 @@ Partial Public Class ApConfigGPSS
                 If pFieldt <> esriFieldType.esriFieldTypeGeometry _
                     AndAlso pFieldt <> esriFieldType.esriFieldTypeGeometry _
                     AndAlso pFieldt <> esriFieldType.esriFieldTypeOID _
-                    AndAlso pField.Name <> pFClass.LengthField.Name Then
+                    AndAlso (pFClass.LengthField Is Nothing OrElse pField.Name <> pFClass.LengthField.Name) Then
                     Dim AF As New ApField
                     AF.Name = pField.Name
                     AF.index = i
@@ -220,7 +220,7 @@ Partial Public Class ApConfigGPSS
             Dim qf As IQueryFilter = New QueryFilter
             ' Lines with no downstream link are the outlets. Each one is a root from which the
             ' network is walked upstream.
-            qf.WhereClause = "NEXTDOWNID< 0"
+            qf.WhereClause = TraceFldOnUpStream & "< 0"
             Dim pCursor As IFeatureCursor = pFClass.Search(qf, False)
             Dim pFeature As IFeature
 
@@ -277,14 +277,15 @@ Partial Public Class ApConfigGPSS
                                              lOIDs, _
                                                  jj, _
                                             trackcancel, iPr, messages, exMessage, debugLevel, TraceFldOnDownStream, TraceFldOnUpStream)
-                        ' The recursion reports cancellation and swallowed exceptions only through
-                        ' exMessage. They are shown as a warning, and the loop goes on with the
-                        ' next outlet.
+                        ' The recursion reports cancellation only through exMessage. It is shown
+                        ' as a warning, and no further outlets are processed.
+                        Dim bCancelled As Boolean = (exMessage = "Operation cancelled by the user!")
                         If exMessage <> "" AndAlso Not messages Is Nothing Then
 
                             messages.AddWarning(exMessage)
                             exMessage = ""
                         End If
+                        If bCancelled Then Return PseudoNodeRemoving
                     Else
 
                         If Not messages Is Nothing Then
@@ -335,6 +336,7 @@ Partial Public Class ApConfigGPSS
             ' A negative count tells the caller the run failed. Otherwise the count of outlet
             ' lines read is returned.
             fl = fl * (-1)
+            If fl = 0 Then fl = EnumReturns.SystemErr
 
             If Not messages Is Nothing Then
                 messages.AddError(-568, "PseudoNodeRemoving: " & ex.ToString)
@@ -543,9 +545,9 @@ Partial Public Class ApConfigGPSS
             End If
 
         Catch ex As Exception
-            ' The exception is kept in exMessage and the list is still returned, so callers keep
-            ' walking the other branches.
+            ' The exception is kept in exMessage and rethrown, so callers stop the walk.
             exMessage = ex.ToString
+            Throw
         Finally
             If Not pCursor Is Nothing Then
                 Marshal.ReleaseComObject(pCursor)
