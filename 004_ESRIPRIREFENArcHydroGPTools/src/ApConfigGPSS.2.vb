@@ -136,7 +136,7 @@ Partial Public Class ApConfigGPSS
             ' set, and Exit Try skips to Finally.
             If pApGeoDatabase Is Nothing Then
                 ApConfigBasic.HashtableAddValue(htParams, "GlobalDataPath_ERR", "Cannot load global workspace from " & param, False)
-                message.AddMessage("GlobalDataPath_ERR: Cannot load global Workspace from " & param)
+                If message IsNot Nothing Then message.AddMessage("GlobalDataPath_ERR: Cannot load global Workspace from " & param)
                 Exit Try
             End If
             ApConfigBasic.HashtableAddValue(htParams, K_GLOBALDATAPATH, pApGeoDatabase, False)
@@ -168,11 +168,16 @@ Partial Public Class ApConfigGPSS
                             pApLayer.TargetLocation = sDataPathLocal
                         End If
                         sDEMPath = IIf(pApLayer.TargetLocation.EndsWith("\"), pApLayer.TargetLocation, pApLayer.TargetLocation & "\") & pApLayer.Name
+                        pDEMDataset = Nothing
                         Try
                             ' If the configured path does not open, the DEM is tried by name under
                             ' the local data path. Open errors are only logged. pLayer is set only
                             ' when a dataset was obtained.
-                            pDEMDataset = pGPUtils.OpenRasterDatasetFromString(sDEMPath)
+                            Try
+                                pDEMDataset = pGPUtils.OpenRasterDatasetFromString(sDEMPath)
+                            Catch
+                                pDEMDataset = Nothing
+                            End Try
                             If pDEMDataset Is Nothing Then
                                 pDEMDataset = pGPUtils.OpenRasterDatasetFromString(sDataPathLocal & pApLayer.Name)
                             End If
@@ -250,10 +255,10 @@ Partial Public Class ApConfigGPSS
 
                 lPointElev = New List(Of PointElev)
                 ' This fallback runs when no TerrainProfile DEM is configured or none could be
-                ' opened. The whole HUC index string is appended to the local data path as a
+                ' opened. The first HUC index in the string is appended to the local data path as a
                 ' workspace folder. For example, "D:\Dem\" with index "07" gives "D:\Dem\07".
                 If ApLayersDEM Is Nothing OrElse ApLayersDEM.Count = 0 OrElse pDEMDataset Is Nothing Then
-                    sOutputSpGeocode = sDataPathLocal & sHucIndex
+                    sOutputSpGeocode = sDataPathLocal & s(0)
                     pFWRaster = apProjMgr.pUtils.OpenRasterWorkspace(sOutputSpGeocode)
 
                     pFWShapesMDS = CType(pFWRaster, IWorkspace)
@@ -295,6 +300,11 @@ Partial Public Class ApConfigGPSS
                                 message.AddMessage("doZProfile, UserPoints=" & iFromPoints)
                             End If
                         End Try
+                        If pDEMDataset Is Nothing Then
+                            ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", EnumReturns.StopProcessing, False)
+                            If message IsNot Nothing Then message.AddWarning("Supporting data not available for HUC " & sHucIndex & ".")
+                            Exit Try
+                        End If
                         ' ApLayersDEM is replaced by a one-layer collection, so the sampling loop
                         ' below reads only this dynamically loaded DEM.
                         ApLayersDEM = New ApLayers
@@ -326,10 +336,10 @@ Partial Public Class ApConfigGPSS
                         pDEMRasterLayer = CType(pApLayer.pLayer, IRasterLayer)
                         With pDEMRasterLayer
                             If Not pDEMRasterLayer Is Nothing Then
-                                ' The spatial reference comes from pDEMDataset, which is the
-                                ' dataset opened last. It is not read from the current layer, so
-                                ' every layer in the loop is compared against that one reference.
-                                pSpRefDEM = CType(pDEMDataset, IGeoDataset).SpatialReference
+                                ' The spatial reference is read from the raster of the current
+                                ' layer, so each layer in the loop is compared against its own
+                                ' reference.
+                                pSpRefDEM = CType(pDEMRasterLayer.Raster, IGeoDataset).SpatialReference
                                 Dim strSpRefs As String = ""
                                 Dim strGeoSpRefs As String = ""
                                 Dim pPolylineProjected As IPolyline
@@ -363,9 +373,9 @@ Partial Public Class ApConfigGPSS
                                 lPointElev = New List(Of PointElev)
 
                                 Dim idf As IIdentify = CType(pDEMRasterLayer, IIdentify)
-                                ' The cell size is likewise read from pDEMRaster, the raster built
-                                ' from the last opened dataset.
-                                Dim rasterProperties As IRasterProps = CType(CType(pDEMRaster, IGeoDataset), IRasterProps)
+                                ' The cell size is likewise read from the raster of the current
+                                ' layer.
+                                Dim rasterProperties As IRasterProps = CType(CType(pDEMRasterLayer.Raster, IGeoDataset), IRasterProps)
 
                                 Try
                                     ' MeanCellSize.X is used as the sampling step. If the raster
@@ -378,10 +388,9 @@ Partial Public Class ApConfigGPSS
                                 pPointCollection = CType(pPolylineProjected, IPointCollection)
 
                                 ' Distances are stations along the line. The first vertex gets 0.
-                                ' The last vertex gets pPolyline.Length, which is measured on the
-                                ' unprojected line. Inner vertices are measured along
-                                ' pPolylineProjected. When bProjectNeeded is true, the end station
-                                ' and the inner stations can therefore be in different units.
+                                ' The last vertex gets pPolylineProjected.Length. Inner vertices
+                                ' are also measured along pPolylineProjected, so all stations are
+                                ' in the same units.
                                 iFromPoints = pPointCollection.PointCount
                                 For i = 0 To iFromPoints - 1
                                     If i = 0 Then
@@ -389,7 +398,7 @@ Partial Public Class ApConfigGPSS
                                         dDistance = 0
                                     ElseIf i = iFromPoints - 1 Then
                                         pPolylineProjected.QueryToPoint(pInputPoint)
-                                        dDistance = pPolyline.Length
+                                        dDistance = pPolylineProjected.Length
                                     Else
                                         pInputPoint = pPointCollection.Point(i)
                                         pPolylineProjected.QueryPointAndDistance(ESRI.ArcGIS.Geometry.esriSegmentExtension.esriNoExtension, pInputPoint, False, pPolylinePoint, dDistance, dAngle, bBeyondEnd)
