@@ -85,11 +85,11 @@ Partial Public Class ApConfigGPSS
             If iStart < 0 Or iStart > iEnd Then
                 iStart = 0
             End If
-            If iEnd < 0 Or iEnd > lPoints.Count Then
+            If iEnd < 0 Or iEnd > lPoints.Count - 1 Then
                 iEnd = lPoints.Count - 1
             End If
 
-            For i = 0 To lPoints.Count - 1
+            For i = iStart To iEnd
                 Try
                     p = lPoints(i)
                     ' Only X and Y are copied and no spatial reference is set, so the coordinates
