@@ -255,6 +255,7 @@ Public Class CreateArcHydroConfiguration
                     GWKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Quavatro\ArcHydroGW", False)
                     Dim gwFolder As String
                     gwFolder = CType(GWKey.GetValue("Install_Path"), String)
+                    GWKey.Close()
                     appXML = gwFolder & "\GroundwaterTools.xml"
             End Select
 
@@ -339,6 +340,7 @@ Public Class CreateArcHydroConfiguration
             ' Catch.
             RegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ESRI\ArcGIS", False)
             version = CType(RegKey.GetValue("RealVersion"), String)
+            RegKey.Close()
 
             'If ArcGIS version is not 9.2, then update the environment settings
             Dim majorVersion As String = version.Substring(0, 3)
