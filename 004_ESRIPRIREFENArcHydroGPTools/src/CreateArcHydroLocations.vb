@@ -196,6 +196,7 @@ Public Class CreateArcHydroLocations
             boolChanged = False
             pMsg = aMessage.GetMessage(0)
             If pMsg.IsError Then
+                boolChanged = True
                 message.AddError(2, "in_dem_raster not defined properly.")
             End If
             pMsg = aMessage.GetMessage(1)
@@ -257,6 +258,9 @@ Public Class CreateArcHydroLocations
                             "LAYERKEY", "HYDROID", _
                             "LAYERNAME", "", _
                             "IDNAME")
+            Else
+                message.AddError(2, "Could not create or open geodatabase.")
+                Exit Sub
             End If
 
             ' Path of the "Layers" dataset, reported as the vector location. For a geodatabase at
