@@ -50,6 +50,7 @@ Module GenUtils
             ' For an empty layer the user gets a message and the function returns Nothing, not the
             ' cursor opened above.
             If iFeatCnt = 0 Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
                 MsgBox("No features are in " & pLayer.Name)
                 Exit Function
             End If
@@ -62,9 +63,10 @@ Module GenUtils
 
         Try
             'first assume sCatalogPath contains .mdb and finish the GDB name
-            Dim lind As Long = sCatalogPath.IndexOf(".")
-            ' The first dot in the whole path must be the one before a three-letter extension. For
-            ' "C:\data\hydro.mdb\Layers\Drain" the dot is at 13, the name is the first 17
+            Dim lind As Long = sCatalogPath.IndexOf(".mdb", StringComparison.OrdinalIgnoreCase)
+            If lind < 0 Then lind = sCatalogPath.IndexOf(".")
+            ' The GDB name ends at the first ".mdb" in the path (else at its first dot), a three-letter
+            ' extension. For "C:\data\hydro.mdb\Layers\Drain" the dot is at 13, the name is the first 17
             ' characters and the remainder "Layers\Drain" starts at 18.
             Dim sPathFDs As String = sCatalogPath.Substring(lind + 5)
             Dim sGDBName As String = sCatalogPath.Substring(0, lind + 4)
@@ -355,6 +357,7 @@ ErrHandler:
             pGeomDefEdit.SpatialReference = pSpaRef
             ' The OBJECTID field is added before SHAPE, so it comes first in the field list.
             pGeomDefEdit.GridCount = 1 ' use a spatial index
+            pGeomDefEdit.set_GridSize(0, dGridSize)
 
             pFieldEdit = New Field()
             pFieldEdit.Name = "OBJECTID"
@@ -415,7 +418,7 @@ ErrHandler:
                         Exit Function
                 End Select
             End If
-            If pfields Is Nothing Or pField Is Nothing Then
+            If pfields Is Nothing Then
                 Dim pFldsEdit As IFieldsEdit = New Fields
 
                 Dim pGeoDef As IGeometryDef = New GeometryDef
@@ -497,7 +500,7 @@ ErrHandler:
                     Exit Function
             End Select
         End If
-        If pfields Is Nothing Or pField Is Nothing Then
+        If pfields Is Nothing Then
             Dim pFldsEdit As IFieldsEdit = New Fields
             Dim pGeoDef As IGeometryDef = New GeometryDef
             Dim pGeoDefEdit As IGeometryDefEdit = pGeoDef
