@@ -111,6 +111,7 @@ Public Class OpenArcHydroConfiguration
             m_geoProcessor.SetEnvironmentValue("ahprojectname", m_ahProjName)
             Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ESRI\ArcGIS", False)
             Dim realVer As String = regKey.GetValue("RealVersion")
+            regKey.Close()
             ' Keeps the first three characters of the version, so "9.3.1" gives "9.3" and "10.0"
             ' gives "10.". A value shorter than three characters throws, and Execute ends through
             ' the Catch.
@@ -127,6 +128,7 @@ Public Class OpenArcHydroConfiguration
             End If
 
         Catch ex As Exception
+            message.AddError(2, ex.Message)
         Finally
         End Try
     End Sub
