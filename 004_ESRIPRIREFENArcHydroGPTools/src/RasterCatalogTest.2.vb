@@ -131,6 +131,10 @@ Public Class RasterCatalogTest
             If (gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError) Then
                 bValidateFailed = True
             End If
+            If bValidateFailed Then
+                message.AddError(2, "Parameter validation failed")
+                Exit Sub
+            End If
 
             Dim pGPParam As IGPParameter
 
