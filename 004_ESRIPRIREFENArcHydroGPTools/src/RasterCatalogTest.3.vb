@@ -157,6 +157,10 @@ Public Class RasterCatalogTest : Implements IGPFunction
                 ' run time.
                 pGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
                 If pGPMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then blnHasError = True
+                If blnHasError Then
+                    message.AddMessages(pGPMessages)
+                    Exit Sub
+                End If
 
 
                 'get the raster series layer, create a new field in it.
