@@ -152,6 +152,10 @@ Public Class RasterCatalogTest
             If ahMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 boolhasError = True
             End If
+            If boolhasError Then
+                message.AddError(2, "Parameter validation failed.")
+                Return
+            End If
 
             Dim aGPParameter As IGPParameter
             Dim in_igpval As IGPValue
