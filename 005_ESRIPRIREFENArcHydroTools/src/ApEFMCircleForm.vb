@@ -99,9 +99,9 @@ Public Class ApEFMCircleForm
                 Dim pEnv As ESRI.ArcGIS.Geometry.IEnvelope = Nothing
                 Dim dCellSize As Double = 0.0
                 Dim zUnits As Double = 0.0
-                ' CInt rounds the value returned by GetCellSize to a whole number, halves to even,
-                ' before the times ten. For example, 30.4 gives "300" and 2.5 gives "20".
-                Dim dCellx10 As Integer = CInt(ApConfig.GetCellSize(pRseLayer, pSR, pEnv, dCellSize, zUnits))
+                ' The value returned by GetCellSize is kept as a Double, with its fractional part,
+                ' before the times ten. For example, 30.4 gives "304" and 2.5 gives "25".
+                Dim dCellx10 As Double = CDbl(ApConfig.GetCellSize(pRseLayer, pSR, pEnv, dCellSize, zUnits))
                 Me.txtDist.Text = dCellx10 * 10
 
             End If
