@@ -116,7 +116,7 @@ Public Class ApEFMUnitPatch
         sMsg = ""
         ' cApLayers is still Nothing here; EFMUnitPatchR creates the collection through its ByRef
         ' argument.
-        Call EFMUnitPatchR(cApLayers, sMsg)
+        If EFMUnitPatchR(cApLayers, sMsg) <> 0 AndAlso sMsg <> "" Then MsgBox(sMsg, , m_caption)
     End Sub
     Private Function EFMUnitPatchR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         Dim cApLayer As ApLayer
