@@ -161,11 +161,13 @@ Public Class CmdFlowPathParametersfrom2DLine
             Dim sErr As String
             ' The debug level is passed through, so the computation's own logging follows the
             ' same bits as this command.
-            Call ArcHydroOp.ComputeFlowPathParametersfrom2DLine(pApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sErr)
-
-            ' The dialog is hidden before the result message, so the message box is not left
-            ' behind the spinner.
-            pProgressDlg.HideDialog()
+            Try
+                Call ArcHydroOp.ComputeFlowPathParametersfrom2DLine(pApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sErr)
+            Finally
+                ' The dialog is hidden before the result message, so the message box is not left
+                ' behind the spinner.
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             pProgressDlg = Nothing
 
@@ -178,6 +180,7 @@ Public Class CmdFlowPathParametersfrom2DLine
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
 
 
@@ -420,11 +423,13 @@ Public Class CmdFlowDirection
             pProgressDlg.CancelEnabled = True
 
 
-            Call ArcHydroOp.FlowDirection(pApLayers, pTrackCancel, Nothing, sErr)
-
-            ' The dialog is hidden before the result message, so the message box is not left
-            ' behind the spinner.
-            pProgressDlg.HideDialog()
+            Try
+                Call ArcHydroOp.FlowDirection(pApLayers, pTrackCancel, Nothing, sErr)
+            Finally
+                ' The dialog is hidden before the result message, so the message box is not left
+                ' behind the spinner.
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
 
@@ -444,6 +449,7 @@ Public Class CmdFlowDirection
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
 
 
