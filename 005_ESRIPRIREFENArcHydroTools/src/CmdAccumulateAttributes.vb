@@ -106,6 +106,7 @@ Public Class CmdAccumulateAttributes
     Public Overrides Sub OnClick()
         Dim myAccoumulateAttributesForm As FormAccumulateAttributes
         Dim Operation As ApConfigAHT.ApSummarizeOperation
+        Dim pProDlg As IProgressDialog2
         Try
             Dim msg As String
 
@@ -200,7 +201,7 @@ Public Class CmdAccumulateAttributes
             ' the dialog is owned by the application window.
             Dim pTrackCancel As ITrackCancel = New CancelTracker
             Dim pProgDlgFact As IProgressDialogFactory = New ProgressDialogFactory
-            Dim pProDlg As IProgressDialog2 = pProgDlgFact.Create(pTrackCancel, ApConfigWork.pApp.hWnd)
+            pProDlg = pProgDlgFact.Create(pTrackCancel, ApConfigWork.pApp.hWnd)
 
             pProDlg.Description = "Accumulating attributes..."
             pProDlg.Title = m_caption
@@ -224,7 +225,8 @@ Public Class CmdAccumulateAttributes
 
 
         Catch ex As Exception
-
+            If pProDlg IsNot Nothing Then pProDlg.HideDialog()
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
 
         Finally
             myAccoumulateAttributesForm = Nothing
