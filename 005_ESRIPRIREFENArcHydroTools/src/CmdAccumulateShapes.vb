@@ -185,7 +185,7 @@ Public Class CmdAccumulateShapes
                 Call MergeShapesWP(pFormAccumulateShape, pApProgMgr, iMaxLoops)
             End If
         Catch ex As Exception
-            GoTo Quit
+            MsgBox(ex.ToString, , Caption)
         Finally
             ' The dialog is closed even after an exception. The field is cleared so the next click
             ' builds a fresh form.
@@ -267,7 +267,8 @@ Quit:
             pApLayer = cLayers.GetApLayerByTagName(C_AccumulateShape)
 
             If pApLayer.pLayer Is Nothing Then
-
+                MsgBox("Target layer is not found.", MsgBoxStyle.Exclamation, m_caption)
+                GoTo Quit
             Else
                 Dim pTargetFC As IFeatureClass, pReachFC As IFeatureClass
                 Dim pSourceFC As IFeatureClass
