@@ -164,9 +164,11 @@ Public Class CmdAdjointCatchmentProcessing
             ' The two messages are handled differently. A non-empty sOpMsg stops before the output
             ' is added to the map. A non-empty sMsg is shown after the map update, in place of the
             ' success message.
-            sMsg = ArcHydroOp.AdjointCatchmentProcessing(cApLayers, 0, pTrackCancel, Nothing, sOpMsg, "")
-
-            pProgDialog2.HideDialog()
+            Try
+                sMsg = ArcHydroOp.AdjointCatchmentProcessing(cApLayers, 0, pTrackCancel, Nothing, sOpMsg, "")
+            Finally
+                pProgDialog2.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If sOpMsg <> "" Then
