@@ -96,6 +96,7 @@ Public Class CmdAdjustFlowDirectionInLakes
     End Sub
 
     Public Overrides Sub OnClick()
+        Dim pProgressDlg As ESRI.ArcGIS.Framework.IProgressDialog2 = Nothing
         Try
             Dim sMessage As String
             Dim dirRaster As IRasterDataset
@@ -149,7 +150,6 @@ Public Class CmdAdjustFlowDirectionInLakes
 
                 Dim pProgressDlgFact As IProgressDialogFactory
                 pProgressDlgFact = New ProgressDialogFactory
-                Dim pProgressDlg As ESRI.ArcGIS.Framework.IProgressDialog2
                 pProgressDlg = pProgressDlgFact.Create(pCancel, 0)
                 pProgressDlg.Description = "Adjusting flow direction in lakes..."
                 pProgressDlg.Title = m_caption
@@ -184,7 +184,9 @@ Public Class CmdAdjustFlowDirectionInLakes
             End If
 
         Catch ex As Exception
-            ' Any exception ends the command without a message to the user.
+            ' Any exception hides the progress dialog and ends the command with a message to the user.
+            If Not pProgressDlg Is Nothing Then pProgressDlg.HideDialog()
+            MsgBox(ex.Message, MsgBoxStyle.Critical, m_caption)
             GoTo Quit
         End Try
 
