@@ -146,11 +146,13 @@ Public Class CmdAdjustFlowDirectioninSinks
             pProgressDlg.Animation = esriProgressAnimationTypes.esriProgressSpiral
             pProgressDlg.CancelEnabled = True
 
-            ApHydro.ArcHydroOp.AdjustFlowDirectioninSinks(pLayers, 0, pTrackCancel, Nothing, sMsg)
-
             ' Hidden before any result or error message box is shown, so the dialog does not stay
             ' on screen over it.
-            pProgressDlg.HideDialog()
+            Try
+                ApHydro.ArcHydroOp.AdjustFlowDirectioninSinks(pLayers, 0, pTrackCancel, Nothing, sMsg)
+            Finally
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             If sMsg <> "" Then
                 Dim tmp As MsgBoxResult = MsgBox(sMsg, MsgBoxStyle.OkOnly, m_caption)
@@ -172,6 +174,7 @@ Public Class CmdAdjustFlowDirectioninSinks
             MsgBox(m_caption & " successfully completed.", vbOKOnly, m_caption)
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, m_caption)
 
         End Try
 
