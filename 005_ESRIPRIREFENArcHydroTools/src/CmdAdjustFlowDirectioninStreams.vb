@@ -147,11 +147,13 @@ Public Class CmdAdjustFlowDirectioninStreams
             pProgressDlg.Animation = esriProgressAnimationTypes.esriProgressSpiral
             pProgressDlg.CancelEnabled = True
 
-            ApHydro.ArcHydroOp.AdjustFlowDirectioninStreams(pLayers, 0, pTrackCancel, Nothing, sMsg)
-
-            ' Hidden before any result or error message box is shown, so the dialog does not stay
-            ' on screen over it.
-            pProgressDlg.HideDialog()
+            Try
+                ApHydro.ArcHydroOp.AdjustFlowDirectioninStreams(pLayers, 0, pTrackCancel, Nothing, sMsg)
+            Finally
+                ' Hidden before any result or error message box is shown, so the dialog does not stay
+                ' on screen over it.
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             If sMsg <> "" Then
                 Dim tmp As MsgBoxResult = MsgBox(sMsg, MsgBoxStyle.OkOnly, m_caption)
@@ -170,7 +172,7 @@ Public Class CmdAdjustFlowDirectioninStreams
             MsgBox(m_caption & " successfully completed.", vbOKOnly, m_caption)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Critical, m_caption)
         End Try
 
     End Sub
