@@ -93,6 +93,7 @@ Public Class CmdAssignHydroID
     ''' </summary>
     Public Overrides Sub OnClick()
         Dim oFrm As FormAssignHydroID
+        Dim pProgDialog2 As IProgressDialog2 = Nothing
 
         Try
             If Not ApConfig.XMLLoaded("ArcHydroTools.xml") Then
@@ -109,6 +110,7 @@ Public Class CmdAssignHydroID
             ' built.
             If oFrm Is Nothing Then Exit Sub
             If oFrm.bCancelled = True Then
+                oFrm.Dispose()
                 oFrm = Nothing
                 Exit Sub
             End If
@@ -187,7 +189,7 @@ Public Class CmdAssignHydroID
             ' The same tracker is passed to the dialog and to the operation, so the dialog's
             ' Cancel button reaches the operation.
             Dim pTrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel = New CancelTrackerClass
-            Dim pProgDialog2 As IProgressDialog2 = New ProgressDialogFactoryClass().Create(pTrackCancel, 0)
+            pProgDialog2 = New ProgressDialogFactoryClass().Create(pTrackCancel, 0)
             With pProgDialog2
                 .Description = "Assigning HydroIDs..."
                 .Title = m_caption
@@ -209,8 +211,10 @@ Public Class CmdAssignHydroID
             MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
 
         Catch ex As Exception
-
+            If pProgDialog2 IsNot Nothing Then pProgDialog2.HideDialog()
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         Finally
+            If oFrm IsNot Nothing Then oFrm.Dispose()
             oFrm = Nothing
         End Try
     End Sub
