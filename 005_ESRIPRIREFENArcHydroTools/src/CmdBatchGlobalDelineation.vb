@@ -162,10 +162,13 @@ Public Class CmdBatchGlobalDelineation
             pProgressDlg.Animation = esriProgressAnimationTypes.esriProgressSpiral
             pProgressDlg.CancelEnabled = True
             Dim pMsg As IGPMessages = Nothing
-            sRetMsg = ArcHydroOp.DelineateGlobalWatershedBatch(ipApLayers, ApConfigWork.pApProgMgr.ConfigNodeName, False, iDebug, pTrackCancel, pMsg, sMsg, ApConfigWork.pApProgMgr.pMap)
-            ' The dialog is hidden before the view refresh and the result message box, so it does
-            ' not stay over them.
-            pProgressDlg.HideDialog()
+            Try
+                sRetMsg = ArcHydroOp.DelineateGlobalWatershedBatch(ipApLayers, ApConfigWork.pApProgMgr.ConfigNodeName, False, iDebug, pTrackCancel, pMsg, sMsg, ApConfigWork.pApProgMgr.pMap)
+            Finally
+                ' The dialog is hidden before the view refresh and the result message box, so it does
+                ' not stay over them.
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             ApConfigWork.apProgMgr.pMxDoc.ActiveView.Refresh()
@@ -186,6 +189,7 @@ Public Class CmdBatchGlobalDelineation
                 MsgBox(m_caption & " completed with errors.", MsgBoxStyle.OkOnly, m_caption)
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, m_caption)
         End Try
 
 
