@@ -170,8 +170,11 @@ Public Class CmdBatchSubWshDelineation
                     Dim pMsg As IGPMessages = Nothing
                     ' Results come back only through sMsg. An empty sMsg is reported as success
                     ' below.
-                    ArcHydroOp.DelineateSubWatershedBatch(ipApLayers, snapDistance, ApConfigBasic.ProgDebugLevel, pTrackCancel, pMsg, sMsg)
-                    pProgressDlg.HideDialog()
+                    Try
+                        ArcHydroOp.DelineateSubWatershedBatch(ipApLayers, snapDistance, ApConfigBasic.ProgDebugLevel, pTrackCancel, pMsg, sMsg)
+                    Finally
+                        pProgressDlg.HideDialog()
+                    End Try
                     pTrackCancel = Nothing
 
                     ApConfigWork.apProgMgr.pMxDoc.ActiveView.Refresh()
@@ -185,6 +188,7 @@ Public Class CmdBatchSubWshDelineation
             End Select
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, m_caption)
         Finally
             ' Finally also runs on the Exit Sub paths, so the cursor reference is always released.
             m_mousecursor = Nothing
