@@ -105,6 +105,7 @@ Public Class CmdBatchWatershedDelineationforPolygons
     Public Overrides Sub OnClick()
         Dim Msg As String
         Dim cApLayers As ApLayers
+        Dim progressDlg As IProgressDialog2 = Nothing
 
         Try
             If (ApHydro.ApConfig.ApFrameworkLoaded(m_application, False, Me.GetType().ToString())) Then
@@ -155,7 +156,7 @@ Public Class CmdBatchWatershedDelineationforPolygons
             Dim progressDlgFact As IProgressDialogFactory = New ProgressDialogFactory
             ' The dialog shares pTrackCancel with the delineation, so its Cancel button reaches
             ' the running operation.
-            Dim progressDlg As IProgressDialog2 = progressDlgFact.Create(pTrackCancel, 0)
+            progressDlg = progressDlgFact.Create(pTrackCancel, 0)
             With progressDlg
                 .Description = "Generating watershed(s) for polygons..."
                 .Title = m_caption
@@ -222,7 +223,8 @@ Public Class CmdBatchWatershedDelineationforPolygons
 
 
         Catch ex As Exception
-
+            If progressDlg IsNot Nothing Then progressDlg.HideDialog()
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
 
     End Sub
