@@ -68,7 +68,7 @@ Partial Public Class ApLayer
         AnyType = AnyLayer
         ApInputRasterLayer = RasterLayer
         ApInputVectorLayer = FeatureLayer
-        ApLayerTypePoint = FeatureLayer
+        ApLayerTypePoint = FeatureLayer : ApLayerTypePolygon = FeatureLayer
         ApLayerTypeRaster = RasterLayer
         ApLayerType_FEATURELAY = FeatureLayer
         ApShapefileLayer = FeatureLayer

@@ -195,7 +195,7 @@ Public Class CmdBatchWshDelineation
             ' Watershed and WatershedPoint use ApLayerFromBoth with ApFieldNotNull fields; NAME
             ' and DESCRIPTION are declared as strings, while HYDROID and DRAINID take the default
             ' type.
-            cApLayer = cApLayers.Create("Watershed", CType(0, Boolean), ApLayer.ApLayerType.ApLayerTypePoint, ApLayer.ApLayerCreation.ApLayerFromBoth)
+            cApLayer = cApLayers.Create("Watershed", CType(0, Boolean), ApLayer.ApLayerType.ApLayerTypePolygon, ApLayer.ApLayerCreation.ApLayerFromBoth, Nothing, esriGeometryType.esriGeometryPolygon)
             cApFields = cApLayer.Fields
             cApField = cApFields.Create("HYDROID", ApField.ApFieldMustExist.ApFieldNotNull)
             cApFields.Add(cApField, cApField.TagName)
@@ -254,6 +254,7 @@ Public Class CmdBatchWshDelineation
         Dim dSnapNumCells As Double
         Dim pSnapStreamGrid As IRasterLayer, pRasterDataset As IRasterProps
         Dim sOutputWshed As String
+        Dim pProgDialog2 As IProgressDialog2 = Nothing
 
         Try
             'Lazy initialization, watershed process core will check if already loaded, only initialize if it is not.
@@ -320,7 +321,7 @@ Public Class CmdBatchWshDelineation
 
             'create a cancel traker and progress bar
             Dim pTrackCancel As ITrackCancel = New CancelTrackerClass
-            Dim pProgDialog2 As IProgressDialog2 = New ProgressDialogFactoryClass().Create(pTrackCancel, 0)
+            pProgDialog2 = New ProgressDialogFactoryClass().Create(pTrackCancel, 0)
             With pProgDialog2
                 .Description = "Generating watershed(s)..."
                 .Title = m_caption
@@ -350,6 +351,8 @@ Public Class CmdBatchWshDelineation
             End If
 
         Catch ex As Exception
+            If Not pProgDialog2 Is Nothing Then pProgDialog2.HideDialog()
+            MsgBox(ex.Message, MsgBoxStyle.Critical, m_caption)
         Finally
             ' Finally runs on every exit from the Try, including the early Exit Sub paths, so the
             ' cursor reference is always released.
