@@ -274,9 +274,12 @@ Public Class CmdBuildWalls
             '=========================================================================
             ' call the build walls process to create the walled DEM
             '-------------------------------------------------------------------------
-            ArcHydroOp.BuildWalls(pApLayers, innerWallHeight, innerWallBuffer, breachLineBuffer, pTrackCancel, Nothing, msg)
-            ' The dialog is hidden before any message box so it does not stay open over it.
-            pProgDialog2.HideDialog()
+            Try
+                ArcHydroOp.BuildWalls(pApLayers, innerWallHeight, innerWallBuffer, breachLineBuffer, pTrackCancel, Nothing, msg)
+            Finally
+                ' The dialog is hidden before any message box so it does not stay open over it.
+                pProgDialog2.HideDialog()
+            End Try
             pTrackCancel = Nothing
             ' A non-empty msg stops here, so the walled grid is added to the map only when
             ' BuildWalls leaves msg empty.
