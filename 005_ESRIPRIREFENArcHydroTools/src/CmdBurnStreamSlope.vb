@@ -161,15 +161,20 @@ Imports System.Windows.Forms
             End With
 
             ' A non-empty Msg marks failure, and in that case pDs is not used.
-            Dim pDs As IRasterDataset = ArcHydroOp.BurnStreamSlope(cApLayers, sStepSize, sStartElev, pTrackCancel, pGPMessages, Msg)
-            progressDlg.HideDialog()
+            Dim pDs As IRasterDataset
+            Try
+                pDs = ArcHydroOp.BurnStreamSlope(cApLayers, sStepSize, sStartElev, pTrackCancel, pGPMessages, Msg)
+            Finally
+                progressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
 
-            ' On failure the text goes only into pGPMessages with code 2, and the run ends without
-            ' adding a layer.
+            ' On failure the text goes into pGPMessages with code 2 and is shown to the user, and
+            ' the run ends without adding a layer.
             If Msg <> "" Then
                 pGPMessages.AddError(2, Msg)
+                MsgBox(Msg, MsgBoxStyle.OkOnly, m_caption)
                 Return
             End If
             ' The layer is declared as Object, so .name resolves at run time. The tag must match
