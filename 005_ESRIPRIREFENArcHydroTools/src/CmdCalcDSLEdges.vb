@@ -192,8 +192,11 @@ Imports ESRI.PRIREFEN.ApHydro
             Dim iErrorCode As Integer
             ' An empty sErr means success, and any other text is shown instead of the success
             ' message.
-            ArcHydroOp.CalculateLengthDownstreamForEdges(pLayers, sLengthField, iErrorCode, pTrackCancel, pRetGpMsg, sErr)
-            pProgressDlg.HideDialog()
+            Try
+                ArcHydroOp.CalculateLengthDownstreamForEdges(pLayers, sLengthField, iErrorCode, pTrackCancel, pRetGpMsg, sErr)
+            Finally
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             If sErr <> "" Then
                 MsgBox(sErr, , m_caption)
