@@ -191,8 +191,11 @@ Imports ESRI.PRIREFEN.ApHydro
             Dim sErr As String
             Dim iErrorCode As Integer
             ' Errors come back in sErr, where empty means success.
-            ArcHydroOp.CalculateLengthDownstreamForJunctions(pLayers, sLengthField, iErrorCode, pTrackCancel, pRetGpMsg, sErr)
-            pProgressDlg.HideDialog()
+            Try
+                ArcHydroOp.CalculateLengthDownstreamForJunctions(pLayers, sLengthField, iErrorCode, pTrackCancel, pRetGpMsg, sErr)
+            Finally
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             If sErr <> "" Then
                 MsgBox(sErr, , m_caption)
