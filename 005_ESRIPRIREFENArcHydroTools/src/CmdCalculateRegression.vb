@@ -466,6 +466,8 @@ Public Class CmdCalculateRegression
                 If Trim(Dir$(tempPath & GetXLSLocation)) = "" Then
                     ' We cound not find it, just go back to the full path
                     GetXLSLocation = tempPath & FieName
+                Else
+                    GetXLSLocation = tempPath & GetXLSLocation
                 End If
 
 
