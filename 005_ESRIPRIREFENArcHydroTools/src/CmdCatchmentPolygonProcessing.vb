@@ -116,6 +116,7 @@ Public Class CmdCatchmentPolygonProcessing
     Public Overrides Sub OnClick()
 
         Dim sMsg As String
+        Dim pProgDialog As IProgressDialog2 = Nothing
 
         Try
             ' Checked again on every click, since the file may not have been loaded when the
@@ -153,7 +154,7 @@ Public Class CmdCatchmentPolygonProcessing
             Dim trackCancel As ITrackCancel = New CancelTracker()
 
             ' 0 is passed as the parent window handle.
-            Dim pProgDialog As IProgressDialog2 = New ProgressDialogFactoryClass().Create(trackCancel, 0)
+            pProgDialog = New ProgressDialogFactoryClass().Create(trackCancel, 0)
             pProgDialog.Description = "Generating catchments..." 'localizable text
             pProgDialog.Title = m_caption 'localizable text
             pProgDialog.Animation = esriProgressAnimationTypes.esriProgressSpiral
@@ -188,6 +189,7 @@ Public Class CmdCatchmentPolygonProcessing
 
 
         Catch ex As Exception
+            If Not pProgDialog Is Nothing Then pProgDialog.HideDialog()
             MsgBox(ex.Message, vbOKOnly, m_caption)
         End Try
     End Sub
