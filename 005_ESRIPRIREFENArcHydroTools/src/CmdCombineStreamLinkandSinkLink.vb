@@ -158,8 +158,11 @@ Public Class CmdCombineStreamLinkandSinkLink
             progressDialog2.Animation = ESRI.ArcGIS.Framework.esriProgressAnimationTypes.esriProgressSpiral
             progressDialog2.CancelEnabled = True
 
-            ArcHydroOp.CombineStreamLinkAndSinkLink(pApHydroLayerS, 0, pProgressor, Nothing, sMsg)
-            progressDialog2.HideDialog()
+            Try
+                ArcHydroOp.CombineStreamLinkAndSinkLink(pApHydroLayerS, 0, pProgressor, Nothing, sMsg)
+            Finally
+                progressDialog2.HideDialog()
+            End Try
             pProgressor = Nothing
             ' A non-empty message means the merge did not succeed, and the map is left untouched.
             If Not sMsg = "" Then
@@ -183,7 +186,8 @@ Public Class CmdCombineStreamLinkandSinkLink
             MsgBox(m_caption + " successfully completed.", MsgBoxStyle.OkOnly, Me.m_caption)
 
         Catch ex As Exception
-
+            Trace.WriteLine(ex.Message)
+            MsgBox(ex.Message, MsgBoxStyle.Critical, Me.m_caption)
         End Try
 
 
