@@ -291,14 +291,14 @@ Public Class CmdComputeGlobalParameters
                     End If
                     'check for a lookup table as well
                     If pRequireLookup = False Then
-                        Dim sLookupTable As String
+                        Dim sLookupTable As String = ""
                         Dim pKeyValueString As dCollection
                         ' The additional params are parsed as "KEY=VALUE" pairs separated by ";".
                         ' Only the LOOKUPTABLE key is read here.
                         pKeyValueString = pWhereApField.GetAdditionalParams("", ";", "=", False)
                         If Not pKeyValueString Is Nothing Then
-                            ' If there are no additional params, sLookupTable stays Nothing. VB
-                            ' compares Nothing equal to "", so the lookup branch is skipped.
+                            ' If there are no additional params, sLookupTable stays "", so the
+                            ' lookup branch is skipped.
                             sLookupTable = "" & pKeyValueString.GetValueString("LOOKUPTABLE", "")
                         End If
                         If sLookupTable <> "" Then
