@@ -562,7 +562,7 @@ Public Class CmdComputeLineParameter
                 Else
                     Dim pOperator As IWSHParamOp
                     Try
-                        pOperator = TryToCreateObject(sCustOpName)
+                        pOperator = CreateObject(sCustOpName)
 
                     Catch ex As Exception
                         pOperator = Nothing
@@ -638,6 +638,8 @@ Public Class CmdComputeLineParameter
             Do While Not inFeature Is Nothing
                 If Not pTrackCancel Is Nothing Then
                     If Not pTrackCancel.Continue Then
+                        ApConfigWork.Editor.StopOperation("")
+                        ApConfigWork.Editor.StopEditing(True)
                         ComputeLineParamsWk = "Operation cancelled by the user."
                         Exit Function
                     End If
@@ -658,6 +660,9 @@ Public Class CmdComputeLineParameter
                 Dim sMsgT As String
 
                 sMsgT = ExtParametersByLine(ApConfigWork.apProgMgr, requiredApFields, sMsg, pWshParams, dSupportingData)
+                If Not CBool(sMsgT) Then
+                    Throw New ApplicationException("Line parameters could not be computed for feature " & inFeature.OID & ".")
+                End If
 
 
                 ' Only update the feature that has parameters computed. Otherwise, may need to change the output file to give better user feed back by removing such features from the file.
@@ -817,7 +822,9 @@ Public Class CmdComputeLineParameter
             If Not dWshParams Is Nothing Then
                 For Each curApField In cApFields.Values
                     Dim pOp As WshParam = CType(dWshParams.GetValue(curApField.Name), WshParam)
-                    pOp.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing, Nothing)
+                    If Not pOp Is Nothing Then
+                        pOp.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing, Nothing)
+                    End If
                 Next
             End If
 
