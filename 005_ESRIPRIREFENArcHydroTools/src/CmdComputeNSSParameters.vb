@@ -364,7 +364,7 @@ Public Class CmdComputeNSSParameters
                 Loop
 
             Catch ex As Exception
-
+                Throw
             End Try
 
             ' Releasing here frees the cursor and filter early. Setting them to Nothing keeps the
@@ -549,6 +549,7 @@ Public Class CmdComputeNSSParameters
                     End If
 
                     If Not bFound Then
+                        sLookupTable = ""
                         pLookupParams = pField.GetAdditionalParams("", ";", "=", False)
                         If Not pLookupParams Is Nothing Then
                             sLookupTable = "" & pLookupParams.GetValueString("LOOKUPTABLE", "")
@@ -805,7 +806,7 @@ Public Class CmdComputeNSSParameters
                                 Next
                             End If
                         End If
-                    ElseIf pField.ApLayers.Count = 1 Then
+                    ElseIf Not pField.ApLayers Is Nothing AndAlso pField.ApLayers.Count = 1 Then
                         pApLayersTemp = pField.ApLayers
                         If Not pApLayersTemp Is Nothing Then
                             For Each pApLayer In pApLayersTemp.Values
