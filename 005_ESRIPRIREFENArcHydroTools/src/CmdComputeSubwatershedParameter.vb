@@ -116,7 +116,7 @@ Public Class CmdComputeSubwatershedParameter
     ''' Occurs when this command is clicked
     ''' </summary>
     Public Overrides Sub OnClick()
-        ' Exceptions from setup are swallowed here, so a failed click leaves no message.
+        ' Exceptions from setup are caught here and shown to the user.
         Try
             ' make sure the configuration xml file is loaded.
             If ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
@@ -134,6 +134,7 @@ Public Class CmdComputeSubwatershedParameter
             m_pProgmgr = m_application.FindExtensionByCLSID(pUID)
             GetWSHParamsG(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"))
         Catch ex As Exception
+            MsgBox("OnClick:" & ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
     End Sub
     ''' <summary>
@@ -648,6 +649,7 @@ Public Class CmdComputeSubwatershedParameter
                                     Else
                                         ' Only the first configured layer of the field is used as
                                         ' its source.
+                                        pSoureApLayer = Nothing
                                         For Each pFoundApLayer In pApFld.ApLayers.Values
                                             pSoureApLayer = pFoundApLayer
                                             Exit For
@@ -814,6 +816,7 @@ Public Class CmdComputeSubwatershedParameter
                                 flag1 = flag1 & vbCrLf & pApFld.TagName & " : dt=" & ApConfigBasic.GetDSMsg(lStartTicks, -1, 10000000, "0", "s") & vbCrLf & flag2
                             End If
                         Catch ex As Exception
+                            bSuccessful = False
                         End Try
                     End If
                 Next
@@ -826,7 +829,9 @@ Public Class CmdComputeSubwatershedParameter
             Else
                 s = m_caption & " completed with errors." & vbCrLf & s
             End If
-            m_pProgmgr.SetMsg(s & " dt=" & ApConfigBasic.GetDSMsg(pAordC, -1, 10000000, "0.00", "s"))
+            If Not m_pProgmgr Is Nothing Then
+                m_pProgmgr.SetMsg(s & " dt=" & ApConfigBasic.GetDSMsg(pAordC, -1, 10000000, "0.00", "s"))
+            End If
             If Not pProgressDialog2 Is Nothing Then
                 pProgressDialog2.HideDialog()
             End If
