@@ -108,6 +108,7 @@ Imports ESRI.PRIREFEN.ApHydro.ArcHydroOp
 
     Public Overrides Sub OnClick()
         Dim frmtest As FormConsolidateAttributes = Nothing
+        Dim pProgressDlg As IProgressDialog2 = Nothing
         ' This holds the operation chosen on the form and is set by the option checks below.
         Dim pSumOP As ApConfigAHT.ApSummarizeOperation
         Try
@@ -126,6 +127,7 @@ Imports ESRI.PRIREFEN.ApHydro.ArcHydroOp
             End If
             ' A cancel returns before any layer is looked up.
             If frmtest.bCancelled = True Then
+                frmtest.Dispose()
                 frmtest = Nothing
                 Exit Sub
             End If
@@ -190,7 +192,7 @@ Imports ESRI.PRIREFEN.ApHydro.ArcHydroOp
             Dim pProgressDialogFact As IProgressDialogFactory = New ProgressDialogFactoryClass()
             ' The dialog shares pTrackCancel with the operation, so its cancel button reaches
             ' ConsolidateAttributes.
-            Dim pProgressDlg As IProgressDialog2 = pProgressDialogFact.Create(pTrackCancel, 0)
+            pProgressDlg = pProgressDialogFact.Create(pTrackCancel, 0)
             pProgressDlg.Description = "Consolidating attributes..."
             pProgressDlg.Title = m_caption
             pProgressDlg.Animation = 0
@@ -208,9 +210,12 @@ Imports ESRI.PRIREFEN.ApHydro.ArcHydroOp
                 MsgBox(m_caption & " successfully completed.", , m_caption)
             End If
         Catch ex As Exception
+            If pProgressDlg IsNot Nothing Then pProgressDlg.HideDialog()
+            MsgBox(ex.Message, , m_caption)
         Finally
-            ' Here Finally only drops the form reference; it neither closes the form nor refreshes
+            ' Here Finally disposes the form and drops its reference; it does not refresh
             ' the view.
+            If frmtest IsNot Nothing Then frmtest.Dispose()
             frmtest = Nothing
         End Try
     End Sub
