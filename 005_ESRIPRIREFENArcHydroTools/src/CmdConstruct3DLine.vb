@@ -140,9 +140,11 @@ Public Class CmdConstruct3DLine
             pProgDlg2.CancelEnabled = True
 
             Dim sReturnMessage As String = ""
-            ArcHydroOp.Construct3DLine(oApLayers, ApConfig.ProgDebugLevel, pCancel2, Nothing, sReturnMessage)
-
-            pProgDlg2.HideDialog()
+            Try
+                ArcHydroOp.Construct3DLine(oApLayers, ApConfig.ProgDebugLevel, pCancel2, Nothing, sReturnMessage)
+            Finally
+                pProgDlg2.HideDialog()
+            End Try
             pCancel2 = Nothing
 
             ' Any non-empty message from the operation is shown in place of the success text.
@@ -152,6 +154,7 @@ Public Class CmdConstruct3DLine
                 MsgBox(m_caption & " successfully completed.", , m_caption)
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, , m_caption)
 
         End Try
     End Sub
