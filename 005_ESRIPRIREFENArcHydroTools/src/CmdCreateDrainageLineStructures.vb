@@ -116,6 +116,7 @@ Public Class CmdCreateDrainageLineStructures
         Dim sErr As String
         Dim bClearRightAngles As Boolean
         Dim bOptUseRasterExtent As Boolean
+        Dim iprogmgr As IProgressDialog2 = Nothing
 
         Try
             'Common part
@@ -166,7 +167,6 @@ Public Class CmdCreateDrainageLineStructures
 
             End If
 
-            Dim iprogmgr As IProgressDialog2
             Dim itrackCancel As ITrackCancel
 
             Dim ivProcessingThreshold As Integer
@@ -313,6 +313,7 @@ Public Class CmdCreateDrainageLineStructures
 
             MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
         Catch ex As Exception
+            If Not iprogmgr Is Nothing Then iprogmgr.HideDialog()
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
     End Sub
