@@ -159,9 +159,11 @@ Public Class CmdCreateSinkStructures
 
             ' The cancel tracker is shared with the progress dialog, so Cancel reaches the
             ' operation.
-            ApHydro.ArcHydroOp.CreateSinkStructures(pApLayers, itrackCancel, Nothing, sErr)
-
-            iprogmgr.HideDialog()
+            Try
+                ApHydro.ArcHydroOp.CreateSinkStructures(pApLayers, itrackCancel, Nothing, sErr)
+            Finally
+                iprogmgr.HideDialog()
+            End Try
             itrackCancel = Nothing
 
 
