@@ -163,10 +163,13 @@ Public Class CmdDelineatefromMultipleInletsandOutlets
                     ' sTagNode now holds the message returned by the delineation, and it is shown
                     ' only after the zoom. lWatershedOID is the id read back from the Watershed
                     ' layer below.
-                    sTagNode = ArcHydroOp.DelineatefromMultipleInletsandOutlets(cApLayers, dSnapToleranceNumCells, lWatershedOID, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sError)
-                    ' The dialog is hidden before any message box, on both the error path and the
-                    ' success path.
-                    pStepProgressor.HideDialog()
+                    Try
+                        sTagNode = ArcHydroOp.DelineatefromMultipleInletsandOutlets(cApLayers, dSnapToleranceNumCells, lWatershedOID, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sError)
+                    Finally
+                        ' The dialog is hidden before any message box, on both the error path and the
+                        ' success path.
+                        pStepProgressor.HideDialog()
+                    End Try
                     pStepProgressor = Nothing
                     pTrackCancel = Nothing
                     If sError <> "" Then
