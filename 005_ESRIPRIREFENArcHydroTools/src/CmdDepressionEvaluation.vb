@@ -153,10 +153,13 @@ Public Class CmdDepressionEvaluation
             pStepProgressor.Animation = esriProgressAnimationTypes.esriProgressSpiral
             pStepProgressor.CancelEnabled = True
 
-            ArcHydroOP.DepressionEvaluation(ApConfigWork.apProgMgr, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), cApLayers, dZFactor, 0, pTrackCancel, Nothing, sError)
-            ' The dialog is hidden before any message box, on both the error path and the success
-            ' path.
-            pStepProgressor.HideDialog()
+            Try
+                ArcHydroOP.DepressionEvaluation(ApConfigWork.apProgMgr, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), cApLayers, dZFactor, 0, pTrackCancel, Nothing, sError)
+            Finally
+                ' The dialog is hidden before any message box, on both the error path and the success
+                ' path.
+                pStepProgressor.HideDialog()
+            End Try
             pStepProgressor = Nothing
 
             pTrackCancel = Nothing
