@@ -140,7 +140,7 @@ Partial Public Class ApConfigGPSS
             Dim pTopo As ITopologicalOperator4
             pTopo = pPolygon
             ' This simplifies the caller's polygon in place, not a copy.
-            pTopo.IsKnownSimple = True
+            pTopo.IsKnownSimple = False
             pTopo.Simplify()
 
             CheckDisadjoint = CType(pPolygon, IRelationalOperator2).Disjoint(pPolyline)
@@ -157,7 +157,8 @@ Partial Public Class ApConfigGPSS
                 Try
                     ' As a last resort, no point intersections between the polygon and the line is
                     ' treated as disjoint.
-                    If (CType(pPolygon, ITopologicalOperator).Intersect(pPolyline, esriGeometryDimension.esriGeometry0Dimension) Is Nothing) Then
+                    Dim pIntersection As IGeometry = CType(pPolygon, ITopologicalOperator).Intersect(pPolyline, esriGeometryDimension.esriGeometry0Dimension)
+                    If (pIntersection Is Nothing OrElse pIntersection.IsEmpty) Then
                         CheckDisadjoint = True
                     Else
                         CheckDisadjoint = False
