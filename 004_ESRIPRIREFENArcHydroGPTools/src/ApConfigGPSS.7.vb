@@ -13,7 +13,7 @@ Partial Public Class ApConfigGPSS
 
     ''' <summary>
     ''' Builds a full path as workspace path, then the feature dataset name if there is one,
-    ''' then the name. For a feature class the alias name is used instead of the dataset name.
+    ''' then the name. For a feature class the dataset name is used, not the alias name.
     ''' Any failure returns an empty string instead of raising.
     ''' </summary>
     Public Shared Function GetFCFullPath(ByVal pTable As ITable) As String
@@ -26,7 +26,7 @@ Partial Public Class ApConfigGPSS
             pPath = IIf(pPath.EndsWith("\"), pPath, pPath & "\")
             If TypeOf pTable Is IFeatureClass Then
                 Dim pFC As IFeatureClass = pTable
-                pName = pFC.AliasName
+                pName = CType(pFC, IDataset).Name
                 Dim pFD As IFeatureDataset = pFC.FeatureDataset
                 If Not pFD Is Nothing Then
                     Dim p As String = pFD.Name
@@ -253,10 +253,11 @@ Partial Public Class ApConfigGPSS
 
             pFCUnitPatch = pFLayerUnitPatch.FeatureClass
             Try
-                ' Existing unit patches are cleared before regeneration. A failure here is
-                ' ignored, so old rows can remain.
+                ' Existing unit patches are cleared before regeneration. A failure here
+                ' stops the run.
                 CType(pFCUnitPatch, ITable).DeleteSearchedRows(Nothing)
             Catch ex As Exception
+                Throw
             End Try
 
             pFLayerUnitPatch.Name = pFCUnitPatch.AliasName
@@ -299,9 +300,9 @@ Partial Public Class ApConfigGPSS
             ' After the join, field names are qualified by table name, so the expression must
             ' read zone-table.SUM.
             sValueField = "!" & sZoneTbl & "." & sSumField & "!"
-            ' The target field must also be qualified, here by the multi-ring class alias
+            ' The target field must also be qualified, here by the multi-ring class dataset
             ' name.
-            sVolumeField = pFCPatchMR.AliasName & ".ValueSum"
+            sVolumeField = CType(pFCPatchMR, IDataset).Name & ".ValueSum"
 
             ' ComputeVolume
             ' ComputeVolume
@@ -321,7 +322,7 @@ Partial Public Class ApConfigGPSS
             tResult = Now.Ticks
 
             sValueField = sVolumeField
-            sVolumeField = pFCPatchMR.AliasName & ".IsValid"
+            sVolumeField = CType(pFCPatchMR, IDataset).Name & ".IsValid"
             pVA = New VarArray
             pVA.Add(pFLPatchMR.Name)
             pVA.Add(sVolumeField)
@@ -376,6 +377,7 @@ Partial Public Class ApConfigGPSS
 
                 pCPatchMR = New ApFPatch(pFPatch, dMinPatchVolume)
                 pCPatchMR.OID = pFPatch.OID
+                Dim bMRFailed As Boolean = False
                 Try
 
                     'Find patches with associated MRs
@@ -403,8 +405,9 @@ Partial Public Class ApConfigGPSS
                         pFPatchMR = pFCursorRelatedPatchMR.NextFeature
                     End While
                 Catch ex As Exception
-                    ' An error ends this patch's collection early; the patch still goes on to
-                    ' unit generation with a partial list.
+                    ' An error ends this patch's collection early; the patch is then not
+                    ' passed to unit generation.
+                    bMRFailed = True
                     sMsg = "CreateUnitPatchByNNMethod: -585 " & ex.ToString
                     ApConfig.ShowMsgGP(messages, sMsg, False, False, Nothing, 15)
                 Finally
@@ -453,7 +456,9 @@ Partial Public Class ApConfigGPSS
 
                 ' Unit patches for this patch are written straight into the cleared output
                 ' class.
-                GenerateUnitPatches(pCPatchMR, pFCPatchMR, pFCPaths, pRLFitGrid, pFCUnitPatch, dMinPatchVolume, nRings, nBuffR, nMaxLoops, trackCancel, messages, debugLevel)
+                If Not bMRFailed Then
+                    GenerateUnitPatches(pCPatchMR, pFCPatchMR, pFCPaths, pRLFitGrid, pFCUnitPatch, dMinPatchVolume, nRings, nBuffR, nMaxLoops, trackCancel, messages, debugLevel)
+                End If
                 pCPatchMR.Dispose()
                 nSearched += 1
                 pFPatch = pFCursorPatch.NextFeature
