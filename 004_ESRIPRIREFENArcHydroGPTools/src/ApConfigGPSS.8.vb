@@ -96,7 +96,7 @@ Partial Public Class ApConfigGPSS
             pGP.AddOutputsToMap = False
             pGP.OverwriteOutput = True
             ' The fit grid becomes the snap raster for the tools run here. The old value is
-            ' restored in Finally only if it was not empty.
+            ' restored in Finally.
             pGP.SetEnvironmentValue("SnapRaster", pRLFitGrid.Name)
 
             Dim pRasterFitGrid As IRaster = pRLFitGrid.Raster
@@ -117,12 +117,12 @@ Partial Public Class ApConfigGPSS
             pFLUnitPatch = pApLayerUnitPatch.pLayer
 
             pFCUnitPatch = pFLUnitPatch.FeatureClass
-            ' Empties the unit patch class before the run. A failing delete is ignored and the new
-            ' rows are added to whatever remains.
+            ' Empties the unit patch class before the run. A failing delete is passed on and ends
+            ' the run.
             Try
                 DirectCast(pFCUnitPatch, ITable).DeleteSearchedRows(Nothing)
             Catch ex As Exception
-
+                Throw
             End Try
             pFLUnitPatch.Name = pFCUnitPatch.AliasName
 
@@ -245,11 +245,8 @@ Partial Public Class ApConfigGPSS
                 Try
                     Dim pSpFlt As ISpatialFilter = New SpatialFilter
                     pSpFlt.GeometryField = pFCPatchMR.ShapeFieldName
-                    ' Index intersection compares against the spatial index only. Sub-patches
-                    ' whose extent touches the parent without the polygons overlapping can
-                    ' therefore be collected as well. The connection point search below uses an
-                    ' exact intersection.
-                    pSpFlt.SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIndexIntersects
+                    ' Exact intersection is used, as in the connection point search below.
+                    pSpFlt.SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
                     pSpFlt.Geometry = pPolyParent
                     pFCurPatchMR = pFCPatchMR.Search(pSpFlt, False)
                     pFPatchMR = pFCurPatchMR.NextFeature
@@ -325,9 +322,10 @@ Partial Public Class ApConfigGPSS
             ' OUTPU 
             Return pFLUnitPatch
         Catch ex As Exception
-            ' After an exception the function still returns the unit patch layer, which may hold
-            ' part of the rows, or Nothing if the error came before it was assigned.
+            ' After an exception the function returns Nothing.
             If Not messages Is Nothing Then messages.AddWarning("CreateUnitPatchByNNMethodR: " & ex.ToString)
+            ApConfig.Write2Log("CreateUnitPatchByNNMethodR: " & ex.ToString, False, -1, True, "", Nothing)
+            Return Nothing
         Finally
             If Not pFCurConnPnts Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCurConnPnts)
@@ -344,7 +342,7 @@ Partial Public Class ApConfigGPSS
             If Not pGP Is Nothing Then
                 pGP.AddOutputsToMap = bOldAddOutput2Map
                 pGP.OverwriteOutput = bOldOverwrite
-                If strOldSnapRaster <> "" Then pGP.SetEnvironmentValue("SnapRaster", strOldSnapRaster)
+                pGP.SetEnvironmentValue("SnapRaster", strOldSnapRaster)
             End If
 
         End Try
