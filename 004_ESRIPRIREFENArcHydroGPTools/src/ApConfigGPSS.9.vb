@@ -109,6 +109,7 @@ Partial Public Class ApConfigGPSS
                 ' The remaining patches wait for the pass loop below.
                 If pFPatch.VolumeRatio <= 1 Then
                     If pFPatch.lConnPoints.Count = 1 Then
+                        pFPatchRec = pFPatch.lConnPoints(0)
                         pFPatchRec.ValueSum = pFPatch.ValueSum
                         pFPatchRec.IsDone = True
                         pFPatchRec.pPoly = pFPatch.pPoly
@@ -173,9 +174,12 @@ Partial Public Class ApConfigGPSS
                         Dim pFCPatchSub As IFeatureClass = ApConfigGP.TryToOpenFeatureClassFromString(strFNPatchMR, pGPUtilities)
 
                         'process patch with thiessen polygon
-                        ProcessUnitPatchWithThiessen(pFPatch, pFCPatchSub, pFCConnPnt, _
+                        nResult = ProcessUnitPatchWithThiessen(pFPatch, pFCPatchSub, pFCConnPnt, _
                               pRLFitGrid, pFCUnitPatch, dMinPatchVolume, nCellSize, dMeanValue, _
                                trackCancel, messages, debugLevel)
+                        If nResult <> 0 Then
+                            Return nResult
+                        End If
                     End If
                 End If
             Next
@@ -203,12 +207,13 @@ Partial Public Class ApConfigGPSS
                             nResult = ProcessUnitPatch(pFPatch, pFCPatchMR, pFCConnPnt, pRLFitGrid, pFCUnitPatch, dMinPatchVolume, _
                                                        nCellSize, dMeanValue, nRings, nBuffR, nMaxLoops, trackCancel, messages, debugLevel)
 
-                            ' bProcessed is not changed by the loop below, so every patch
-                            ' processed here is marked done after a single ProcessUnitPatch
-                            ' call.
+                            ' bProcessed is cleared by the loop below when a connection point
+                            ' is still not done, so the patch is marked done only when all its
+                            ' points are done.
                             bProcessed = True
                             For Each pFPatchRec In pFPatch.lConnPoints
                                 If Not pFPatchRec.IsDone Then
+                                    bProcessed = False
                                     Exit For
                                 End If
                             Next
@@ -255,8 +260,8 @@ Partial Public Class ApConfigGPSS
             pVarArray = New VarArray
             pVarArray.Add(pFCUnitPatch)
             pVarArray.Add(strFNIsLowerValue)
-            ' CStr formats the number with the current culture, so its decimal separator lands
-            ' in the Python expression as is.
+            ' The number is formatted with the invariant culture, so its decimal separator is
+            ' always a point in the Python expression.
             pVarArray.Add("IsOK(!" & strFPValueField & "!," & dMinPatchVolume.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
             pVarArray.Add("Python")
             ' The code block relies on vbCrLf plus four spaces to give the Python function a
@@ -444,6 +449,7 @@ Partial Public Class ApConfigGPSS
                 ' Same single-point handling as in GenerateUnitPatches_ORG: the whole patch
                 ' becomes one unit patch.
                 If pFPatchMR.lConnPoints.Count = 1 Then
+                    pFPatchRec = pFPatchMR.lConnPoints(0)
                     pFPatchRec.ValueSum = pFPatchMR.ValueSum
                     pFPatchRec.IsDone = True
                     pFPatchRec.pPoly = pFPatchMR.pPoly
