@@ -94,7 +94,7 @@ Partial Public Class ApConfigGPSS
             End If
 
             'Create Raster for each unit patch
-            Dim sFCPath As String = (pWps).PathName + "\" + sFDSName + pFCPatchMR.AliasName
+            Dim sFCPath As String = (pWps).PathName + "\" + sFDSName + CType(pFCPatchMR, IDataset).Name
             Dim pEnvelope As IEnvelope = pFPatchMR.pPoly.Envelope
             ' The extent is "XMin YMin XMax YMax" separated by spaces, e.g. "100 200 350 480".
             Dim sExtent As String = pEnvelope.XMin & " " & pEnvelope.YMin & " " & pEnvelope.XMax & " " & pEnvelope.YMax
