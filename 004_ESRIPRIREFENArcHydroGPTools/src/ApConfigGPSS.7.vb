@@ -492,9 +492,7 @@ Partial Public Class ApConfigGPSS
             If Not pGP Is Nothing Then
                 pGP.AddOutputsToMap = bAddOutputsToMap
                 pGP.OverwriteOutput = bOverwriteOutput
-                If Not sSnapRaster = "" Then
-                    pGP.SetEnvironmentValue("SnapRaster", sSnapRaster)
-                End If
+                pGP.SetEnvironmentValue("SnapRaster", sSnapRaster)
             End If
             ' A forced collection releases COM wrappers not freed explicitly above.
             System.GC.Collect()
