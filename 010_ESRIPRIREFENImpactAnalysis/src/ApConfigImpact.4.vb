@@ -98,14 +98,14 @@ Partial Public Class ApConfigImpact
             getDatasetLinearUnitConv(CType(pDEMLayer, IGeoDataset), sInput, sBaseValue, sFactor, sLinearUnit, sPUnit)
 
             If iStart < 0 Or iStart > iEnd Then iStart = 0
-            If iEnd < 0 Or iEnd > lPoints.Count Then iEnd = lPoints.Count - 1
+            If iEnd < 0 Or iEnd > lPoints.Count - 1 Then iEnd = lPoints.Count - 1
 
             Dim curPoint As PointElev
             Dim ipPoint As IPoint
             Dim pElev As ESRI.ArcGIS.Carto.IRasterIdentifyObj
             Dim pCollection As IArray
             Dim dElev As Double
-            For i As Integer = 0 To lPoints.Count - 1
+            For i As Integer = iStart To iEnd
                 Try
                     curPoint = lPoints.Item(i)
 
