@@ -51,16 +51,14 @@ Partial Public Class ArcHydroOp
                 iStart = 0
             End If
 
-            If (iEnd < 0 Or iEnd > lPoints.Count) Then
+            If (iEnd < 0 Or iEnd > lPoints.Count - 1) Then
                 iEnd = lPoints.Count - 1
             End If
 
 
-            ' loop through the entire list of points.
+            ' loop through the points from iStart to iEnd.
             Dim i As Integer
-            ' Every point in the list is processed; iStart and iEnd only feed the point count
-            ' written to the debug log.
-            For i = 0 To (lPoints.Count - 1)
+            For i = iStart To iEnd
                 ' A failing point is logged and skipped, and the rest still get elevations.
                 Try
                     ' assign the X, Y value to the point.
