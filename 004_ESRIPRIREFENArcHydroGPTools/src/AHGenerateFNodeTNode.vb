@@ -170,6 +170,7 @@ Public Class AHGenerateFNodeTNode
 		'the IGPMessages interface is used as a callback to put information messages into the standard GP dialog
 
         Try
+            If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
             Dim msgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             Dim bHasError As Boolean
             If msgs.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
