@@ -155,7 +155,10 @@ Public Class AHGlobalBatchProcessing
             Dim batchProcessingModel As String = batchModelVB(0)
             message.AddMessage("Model used: " & batchProcessingModel)
 
-            Dim ahToolboxName As String = CStr(Registry.LocalMachine.OpenSubKey("SOFTWARE\ESRI\ArcGIS", False).GetValue("InstallDir")) & "ArcToolbox\Toolboxes\Arc Hydro Tools.tbx"
+            Dim ahToolboxName As String
+            Using arcGISKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ESRI\ArcGIS", False)
+                ahToolboxName = CStr(arcGISKey.GetValue("InstallDir")) & "ArcToolbox\Toolboxes\Arc Hydro Tools.tbx"
+            End Using
 
             'Execute the geoprocessing model 
             Dim batchGeoProcessor As IGeoProcessor = New GeoProcessor
@@ -170,6 +173,7 @@ Public Class AHGlobalBatchProcessing
             Dim projectLayerName As String
             ' Only the direct subfolders are visited, not deeper levels. Cancellation is checked
             ' once before each one.
+            Try
             For Each subInfo As DirectoryInfo In globalDataDirectoryInfo.GetDirectories()
 
                 'check for cancel event
@@ -238,6 +242,7 @@ Public Class AHGlobalBatchProcessing
 
             Next
 
+            Finally
             'reset geoprocessor 
             batchGeoProcessor.AddOutputsToMap = addOutputsToMapSetting
 
@@ -249,6 +254,7 @@ Public Class AHGlobalBatchProcessing
             param2.Add(m_ahdName)
             param2.Add(m_ahProjName)
             batchGeoProcessor.Execute("OpenArcHydroConfig_archydro", param2, Nothing)
+            End Try
 
         Catch ex As Exception
             message.AddError(2, ex.ToString)
