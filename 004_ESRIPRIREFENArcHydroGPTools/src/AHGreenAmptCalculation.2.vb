@@ -777,7 +777,7 @@ Public Class AHGreenAmptCalculation
             If pDesignRainConstVal.IsEmpty Then
                 dDesignRain = 1
             Else
-                dDesignRain = pDesignRainConstVal.GetAsText
+                dDesignRain = ApConfigGP.ParseNumberWithRegionalSettingsDelimiter(pDesignRainConstVal.GetAsText)
             End If
             Dim sRaiPath As String
             Dim pInfo As IO.FileInfo
@@ -961,7 +961,7 @@ Public Class AHGreenAmptCalculation
     ''' <summary>
     ''' This method stores the live values array in m_parameters, so the later InternalValidate call
     ''' checks that array. It then rebuilds the variable domains when needed and applies the
-    ''' TSTARGET config fields to the parameter at m_TSTableIndex.
+    ''' TSTARGET config fields to the parameter at m_targetTSIndex.
     ''' </summary>
     Public Sub UpdateParameters(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal pEnvMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) Implements IGPFunction2.UpdateParameters
         Dim pCursor As ICursor
@@ -1088,7 +1088,7 @@ Public Class AHGreenAmptCalculation
             pLayers.Add(pLayer, pLayer.TagName)
 
             Dim pTargetTablePar As IGPParameter
-            pTargetTablePar = paramvalues.Element(m_TSTableIndex)
+            pTargetTablePar = paramvalues.Element(m_targetTSIndex)
 
             pLayer = pLayers.GetApLayerByTagName("TSTARGET")
 
