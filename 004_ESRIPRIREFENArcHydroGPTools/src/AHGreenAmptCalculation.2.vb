@@ -783,10 +783,11 @@ Public Class AHGreenAmptCalculation
             Dim pInfo As IO.FileInfo
 
             ' With export on and no path given, the folder "RAI" beside the config file is used
-            ' and created if missing, e.g. "<dir>\ArcHydroTools.xml" gives "<dir>\RAI". m_ahdName
-            ' is set only when the config was loaded from the application path.
+            ' and created if missing, e.g. "<dir>\ArcHydroTools.xml" gives "<dir>\RAI". When m_ahdName
+            ' is unset, the config file in the application path is used.
             If bExportRAI Then
                 If pRaiPathVal.GetAsText = "" Then
+                    If m_ahdName Is Nothing Then m_ahdName = ApConfig.AppPath & "ArcHydroTools.xml"
                     pInfo = New IO.FileInfo(m_ahdName)
                     Dim pDirInfo As IO.DirectoryInfo = New IO.DirectoryInfo(pInfo.Directory.FullName & "\RAI")
                     If Not pDirInfo.Exists Then
