@@ -513,6 +513,7 @@ Public Class AHGreenAmptCalculation
                 pGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             End If
             If pGPMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddMessages(pGPMessages)
                 Exit Sub
 
             End If
