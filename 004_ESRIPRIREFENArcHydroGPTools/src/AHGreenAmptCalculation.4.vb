@@ -450,8 +450,10 @@ Public Class AHGreenAmptCalculation
             Return gpMessages
 
         Catch ex As Exception
-            ' Any exception returns Nothing in place of a message list.
-            Return Nothing
+            ' Any exception is reported as an error in the returned message list.
+            If gpMessages Is Nothing Then gpMessages = New ESRI.ArcGIS.Geodatabase.GPMessages
+            gpMessages.AddError(2, ex.Message)
+            Return gpMessages
         End Try
 
     End Function
