@@ -645,6 +645,7 @@ Public Class AHGreenAmptCalculation
             inRAIPathValue = m_gpUtilities.UnpackGPValue(param)
 
             'Connect to ArcMap application
+            m_ahdName = ApConfig.appPath & "ArcHydroTools.xml"
             m_apProgMgr = ApConfigGPNoAHD.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
             If m_apProgMgr Is Nothing Then
                 m_apProgMgr = New ApProgWorkMgr
