@@ -87,7 +87,7 @@ Public Class AHThiessenPolygon
                 m_pointIndex = 0
 
                 ' second parameter - out_thiessen_poly_features 
-                pLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ThiessenPoly", label, True, ApLayer.ApLayerType.ApTemplateLayer, esriGeometryType.esriGeometryPoint, ApLayer.ApHas.ApHasAny, ApLayer.ApHas.ApHasAny, Nothing)
+                pLayer = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "ThiessenPoly", label, True, ApLayer.ApLayerType.ApTemplateLayer, esriGeometryType.esriGeometryPolygon, ApLayer.ApHas.ApHasAny, ApLayer.ApHas.ApHasAny, Nothing)
                 pOutputParam = ApConfigGP.GetGPParameterFromApLayer(label, pLayer, "out_thiessen_poly_features", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeRequired, 0)
                 [paramArray].Add(pOutputParam)
                 m_thiessenIndex = 1
