@@ -580,7 +580,7 @@ Public Class AHTransferValue
             ' Output properties are only updated once source features are chosen, because the
             ' added field's type is taken from the source.
             If Not fromFeatureGPValue.IsEmpty Then
-                Dim outGPFeatureParam As IGPParameter = paramvalues.Element(m_toFeatureIndex)
+                Dim outGPFeatureParam As IGPParameter = paramvalues.Element(m_outFeatureIndex)
                 Dim outGPFeatureValue As IGPValue = m_gpUtilities.UnpackGPValue(outGPFeatureParam)
                 ApConfigGP.UpdateOutputProperties(pEnvMgr, fromFeatureGPValue, outGPFeatureValue)
                 m_gpUtilities.PackGPValue(outGPFeatureValue, outGPFeatureParam)
