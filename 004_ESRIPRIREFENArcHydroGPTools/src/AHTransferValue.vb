@@ -587,8 +587,8 @@ Public Class AHTransferValue
 
                 Dim ifField As String = CType(paramvalues.Element(m_fromTransferFieldIndex), IGPParameter).Value.GetAsText
                 Dim outGPFeatureParam2 As IGPParameter = paramvalues.Element(m_toFeatureIndex)
-                ' The target value is cloned, so the schema change is made on a copy that is
-                ' then packed back.
+                ' The target value is cloned, so the schema change is made on a copy and the
+                ' target's own schema stays unedited.
                 Dim outGPFeatureValue2 As IGPValue = CType(CType(m_gpUtilities.UnpackGPValue(outGPFeatureParam2), IClone).Clone(), IGPValue)
                 Dim pDET As IDETable = m_gpUtilities.DecodeDETable(outGPFeatureValue2)
                 Dim pTempField As IField = m_gpUtilities.FindField(fromFeatureGPValue, ifField)
@@ -605,9 +605,8 @@ Public Class AHTransferValue
                         pDET.Fields = pFieldsEdit
                     End If
 
-                    ' The same edited schema is packed into both the target parameter and the
-                    ' derived output parameter, so both show the transfer field.
-                    m_gpUtilities.PackGPValue(outGPFeatureValue2, outGPFeatureParam2)
+                    ' The edited schema is packed into the derived output parameter, so it shows
+                    ' the transfer field.
                     outGPFeatureParam = paramvalues.Element(m_outFeatureIndex)
                     m_gpUtilities.PackGPValue(outGPFeatureValue2, outGPFeatureParam)
                 End If
