@@ -171,9 +171,9 @@ Public Class AHTransferValue
                 gpParam = paramvalues.Element(2)
                 Dim inToGPVAlue As IGPValue = m_gpUtilities.UnpackGPValue(gpParam)
 
-                ' The field is added to a clone of the to-features value. The clone is packed back
-                ' into parameter 2 and into the derived output 4, so the output schema shows the
-                ' transfer field.
+                ' The field is added to a clone of the to-features value. The clone is packed into
+                ' the derived output 4, so the output schema shows the transfer field, and
+                ' parameter 2 stays unedited.
                 Dim inToClone As IClone = CType(inToGPVAlue, IClone)
                 Dim cloneDETable As IGPValue = inToClone.Clone
                 Dim deTable As IDETable = m_gpUtilities.DecodeDETable(cloneDETable)
@@ -191,8 +191,6 @@ Public Class AHTransferValue
                         deFieldsEdit.AddField(deFieldEdit)
                         deTable.Fields = deFieldsEdit
                     End If
-                    m_gpUtilities.PackGPValue(cloneDETable, gpParam)
-
                     'now update field in index 4
                     Dim gpParamUpdateFIeld As IGPParameter = paramvalues.Element(4)
                     m_gpUtilities.PackGPValue(cloneDETable, gpParamUpdateFIeld)
