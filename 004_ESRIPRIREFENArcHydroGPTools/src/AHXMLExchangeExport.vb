@@ -140,7 +140,7 @@ Imports System.Xml
                             ' domain are fields that persist between calls. Without this check,
                             ' Hashtable.Add would throw on a repeated name and the domain would
                             ' gain duplicate codes.
-                            If Not m_prirefenAppsHash.ContainsKey(pXmlNode.Attributes(0).Value) Then
+                            If pXmlNode.NodeType = XmlNodeType.Element AndAlso Not m_prirefenAppsHash.ContainsKey(pXmlNode.Attributes(0).Value) Then
                                 ' Attributes are read by position: the first is the application
                                 ' name, the second is the configuration value that Execute passes
                                 ' on as ahName. Reordering the attributes in the XML swaps them.
@@ -264,7 +264,7 @@ Imports System.Xml
             ' from parameter 2.
             outputExportConfigFile = ipValue1.GetAsText
             If Not File.Exists(outputExportConfigFile) Then       ' Check if input file exists, produce error if it doesn't
-                message.AddMessage(outputExportConfigFile & " does not exist!")
+                message.AddError(2, outputExportConfigFile & " does not exist!")
                 Exit Sub
             End If
             Dim exportControlFile As String = opValue.GetAsText
@@ -320,6 +320,9 @@ Imports System.Xml
                     End If
                 Next
                 Exit Sub
+            End If
+            If File.Exists(modifiedControlFile) Then
+                File.Delete(modifiedControlFile)
             End If
             ' The derived completion flag is set only after a successful export.
             opParam = paramvalues.Element(3)
