@@ -208,6 +208,9 @@ Public Class AHXMLExchangeExport
             Return gpMessages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim errMessages As IGPMessages = New GPMessages
+            errMessages.AddError(2, ex.Message)
+            Return errMessages
         End Try
 
     End Function
@@ -222,6 +225,7 @@ Public Class AHXMLExchangeExport
         Dim controlFile As String
         Dim outExportXMLText As IGPValue = Nothing
         Dim exportXMLFile As String
+        Dim tempControlFile As String = Nothing
 
         Dim gxdeApp As GXDE = Nothing
 
@@ -251,7 +255,9 @@ Public Class AHXMLExchangeExport
             End If
 
             'create a temp.Export control xml file
-            Dim tempControlFile As String = Path.GetTempPath & Path.GetFileNameWithoutExtension(Path.GetTempFileName) & ".xml"
+            Dim tempBaseFile As String = Path.GetTempFileName
+            tempControlFile = Path.GetTempPath & Path.GetFileNameWithoutExtension(tempBaseFile) & ".xml"
+            File.Delete(tempBaseFile)
             message.AddMessage("Creating temporary modified control file " + tempControlFile + "...")
 
             Dim msgDetail As String
@@ -286,6 +292,7 @@ Public Class AHXMLExchangeExport
 
             If (Not gxdeExporter.IsIntialized) Then
                 message.AddError(2, "Exporter has not been properly initialized. Review the modified control file " + tempControlFile + ".")
+                tempControlFile = Nothing
                 Exit Try
             End If
 
@@ -324,6 +331,9 @@ Public Class AHXMLExchangeExport
             ' References are released before the wait, so they are not held during it.
             gxdeExporter = Nothing
             gxdeApp = Nothing
+            If tempControlFile IsNot Nothing AndAlso File.Exists(tempControlFile) Then
+                File.Delete(tempControlFile)
+            End If
             System.GC.WaitForPendingFinalizers()
 
         End Try
