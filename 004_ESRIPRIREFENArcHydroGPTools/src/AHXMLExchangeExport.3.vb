@@ -164,6 +164,8 @@ Public Class AHXMLExchangeExport
 
         Dim gdeInst As ESRI.PRIREFEN.GISXDE.GXDE
         Dim gdeExporter As GDEExporter
+        Dim tmpFile As String = Nothing
+        Dim tmpControlFile As String = Nothing
         Try
             Dim i As Integer
             Dim gpMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
@@ -193,7 +195,8 @@ Public Class AHXMLExchangeExport
    
             ' Only the base name of the unique temp file is used, with ".xml" added. For example,
             ' "tmp1A2B.tmp" becomes "tmp1A2B.xml" in the temp folder.
-            Dim tmpControlFile As String = Path.GetTempPath() & Path.GetFileNameWithoutExtension(Path.GetTempFileName) & ".xml"
+            tmpFile = Path.GetTempFileName
+            tmpControlFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(tmpFile) & ".xml"
             message.AddMessage("Creating temporary modified control file " & tmpControlFile & "...")
             Dim msg As String
             ' False means failure, and msg holds the error. True with text in msg means success
@@ -226,6 +229,7 @@ Public Class AHXMLExchangeExport
                 ' a file the user can inspect.
                 message.AddError(2, "Exporter has not been properly initialized. " & _
                                    "Review the modified control file " & tmpControlFile & ".")
+                tmpControlFile = Nothing
                 Return
             End If
 
@@ -265,6 +269,12 @@ Public Class AHXMLExchangeExport
             gdeExporter = Nothing
             gdeInst = Nothing
             GC.WaitForPendingFinalizers()
+            Try
+                If Not tmpFile Is Nothing Then File.Delete(tmpFile)
+                If Not tmpControlFile Is Nothing Then File.Delete(tmpControlFile)
+            Catch ex As Exception
+                ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            End Try
 
         End Try
     End Sub
