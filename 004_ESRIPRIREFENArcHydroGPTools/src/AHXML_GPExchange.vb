@@ -458,17 +458,17 @@ Public Class AHXMLExchangeTransform
             ' any extension.
             Dim strOutputGDBFile As String = OutputGDBFileParamValue.GetAsText()
 
-            ' Missing input files are reported through AddMessage, not AddError, so the tool
-            ' returns without an error and out_complete stays unset.
+            ' Missing input files are reported through AddError, so the tool returns with an
+            ' error and out_complete stays unset.
             If Not System.IO.File.Exists(strInputXMLFile) Then
-                message.AddMessage(strInputXMLFile & " does not exist!")
+                message.AddError(2, strInputXMLFile & " does not exist!")
                 Return
             End If
 
             ' This check runs only once the XML input exists, so at most one missing file is
             ' reported per run.
             If Not System.IO.File.Exists(strInputXSLFile) Then
-                message.AddMessage(strInputXSLFile & " does not exist!")
+                message.AddError(2, strInputXSLFile & " does not exist!")
                 Return
             End If
 
