@@ -132,7 +132,7 @@ Public Class AHXMLExchangeExport
                         aParamNode = nParNode.ChildNodes.Item(I)
                         ' Attributes are read by position, not by name. A duplicate application
                         ' name keeps the folder from its first node and ignores the later ones.
-                        If Not m_prirefenAppsHash.ContainsKey(aParamNode.Attributes(0).Value) Then
+                        If aParamNode.NodeType = XmlNodeType.Element AndAlso Not m_prirefenAppsHash.ContainsKey(aParamNode.Attributes(0).Value) Then
                             m_prirefenAppsHash.Add(aParamNode.Attributes(0).Value, aParamNode.Attributes(1).Value)
                             m_gpCodedValueDomain.AddStringCode(aParamNode.Attributes(0).Value, aParamNode.Attributes(0).Value)
                         End If
@@ -250,7 +250,7 @@ Public Class AHXMLExchangeExport
 
             'check input file existing
             If Not File.Exists(controlFile) Then
-                message.AddMessage(controlFile & " does not exist!")
+                message.AddError(2, controlFile & " does not exist!")
                 Exit Try
             End If
 
