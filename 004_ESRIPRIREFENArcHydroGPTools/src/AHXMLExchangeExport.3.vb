@@ -93,7 +93,7 @@ Public Class AHXMLExchangeExport
                         ' its config key. When names repeat, only the first node is kept, so
                         ' repeated ParameterInfo calls never add the same code to the domain
                         ' twice.
-                        If Not m_prirefenAppsHash.ContainsKey(appNodeTmp.Attributes(0).Value) Then
+                        If appNodeTmp.NodeType = System.Xml.XmlNodeType.Element AndAlso Not m_prirefenAppsHash.ContainsKey(appNodeTmp.Attributes(0).Value) Then
                             m_prirefenAppsHash.Add(appNodeTmp.Attributes(0).Value, appNodeTmp.Attributes(1).Value)
                             m_gpCodedValueDomain.AddStringCode(appNodeTmp.Attributes(0).Value, appNodeTmp.Attributes(0).Value)
                         End If
@@ -189,7 +189,7 @@ Public Class AHXMLExchangeExport
 
             ' This returns before any temporary control file is created.
             If Not File.Exists(inputXMLFile) Then
-                message.AddMessage(inputXMLFile & " does not exist!")
+                message.AddError(2, inputXMLFile & " does not exist!")
                 Return
             End If
    
