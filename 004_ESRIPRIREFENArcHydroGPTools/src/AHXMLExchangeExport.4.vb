@@ -75,7 +75,7 @@ Public Class AHXMLExchangeExport
                         ' The first entry for a keyword wins and later duplicates are skipped. The
                         ' hash and the domain live for the whole object, so reading ParameterInfo
                         ' again does not add the same code twice.
-                        If Not m_prirefenAppsHash.ContainsKey(childNode.attributes.item(0).text) Then
+                        If childNode.nodeType = MSXML2.DOMNodeType.NODE_ELEMENT AndAlso Not m_prirefenAppsHash.ContainsKey(childNode.attributes.item(0).text) Then
                             m_prirefenAppsHash.Add(childNode.attributes.item(0).text, childNode.attributes.item(1).text)
                             ' Each keyword is both the code name and the code value, so the chosen
                             ' parameter text is the keyword used as the hash key in Execute.
@@ -187,9 +187,8 @@ Public Class AHXMLExchangeExport
             Dim strExportControFileOut As String = gpXMLOutput.GetAsText
 
             If Not System.IO.File.Exists(strExportControFileIn) Then
-                ' A missing control file is reported as an ordinary message, not an error, and
-                ' nothing is exported.
-                message.AddMessage(strExportControFileIn & " does not exist!")
+                ' A missing control file is reported as an error, and nothing is exported.
+                message.AddError(2, strExportControFileIn & " does not exist!")
                 Exit Sub
             End If
 
