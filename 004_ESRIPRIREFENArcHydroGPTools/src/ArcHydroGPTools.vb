@@ -142,14 +142,13 @@ Public Class AHXMLExchangeTransform
 
             Dim targetfilename As String = ipsourceValue.GetAsText
             ' Only the two inputs are checked, because the target is written rather than read. A
-            ' missing input adds a plain message, not an error, and leaves the completion flag
-            ' unset.
+            ' missing input adds an error and leaves the completion flag unset.
             If Not System.IO.File.Exists(sourcefilename) Then
-                message.AddMessage(sourcefilename & " does not exist!")
+                message.AddError(2, sourcefilename & " does not exist!")
                 Exit Sub
             End If
             If Not System.IO.File.Exists(sourcexsltFileName) Then
-                message.AddMessage(sourcexsltFileName & " does not exist!")
+                message.AddError(2, sourcexsltFileName & " does not exist!")
                 Exit Sub
             End If
 
