@@ -99,6 +99,9 @@ Public Class AHSetTargetLocations
 			Else
 				' Before initialisation the cached list is reused instead of being rebuilt.
 				If (Not m_parametersInit Is Nothing) Then
+					m_rasterlocationIndex = 2
+					m_vectorlocationIndex = 3
+					m_outputCompleteIndex = 4
 					Return m_parametersInit
 				End If
 			End If
@@ -128,7 +131,7 @@ Public Class AHSetTargetLocations
 								' a choice.
 								If (tmpNode.Name.ToLower <> "apnconfig" And tmpNode.Name.ToLower <> "defaultconfig") Then
 									domainConfig1.AddStringCode(tmpNode.Name, tmpNode.Name)
-									If (tmpNode.Value = "HydroConfig") Then
+									If (tmpNode.Name = "HydroConfig") Then
 										gpString1.Value = "HydroConfig"
 									End If
 								End If
@@ -526,9 +529,9 @@ Public Class AHSetTargetLocations
 						para2 = paramvalues.Element(i)
 						value2 = m_gpUtilities.UnpackGPValue(para2)
 
-						' Copying stops at the first parameter that already has a value, so
+						' Copying stops at the first parameter that the user gave a value, so
 						' values after it are not defaulted even if they are empty.
-						If (value2.GetAsText() <> "") Then
+						If (value2.GetAsText() <> "" AndAlso para2.Altered) Then
 							Exit For
 						End If
 
