@@ -312,8 +312,8 @@ Public Class AHSetTargetLocations
 			Dim mapParam As IGPParameter = paramvalues.Element(1)
 			Dim mapValue As IGPValue = m_gpUtilities.UnpackGPValue(mapParam)
 
-			' When a program manager is found in the map, the element name it returns replaces
-			' this map name.
+			' When a program manager is found in the map, the element name of the chosen map
+			' replaces this map name.
 			m_ahProjName = mapValue.GetAsText()
 
 			m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
@@ -322,7 +322,11 @@ Public Class AHSetTargetLocations
 				m_ahdName = ApConfig.AppPath() & "ArcHydroTools.xml"
 				m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
 			Else
-				m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(m_apProgMgr.pMxDoc, m_apProgMgr.pMap.Name, m_apProgMgr.pMap)
+				Dim chosenMap As ESRI.ArcGIS.Carto.IMap = m_apProgMgr.pMap
+				For i As Integer = 0 To m_apProgMgr.pMxDoc.Maps.Count - 1
+					If (m_apProgMgr.pMxDoc.Maps.Item(i).Name = m_ahProjName) Then chosenMap = m_apProgMgr.pMxDoc.Maps.Item(i)
+				Next
+				m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(m_apProgMgr.pMxDoc, chosenMap.Name, chosenMap)
 			End If
 
 			'Check whether between schemas, enterprise, personal and file geodatabse
