@@ -299,14 +299,18 @@ Public Class AHSetTargetLocations
             Me.m_ahProjName = val2.GetAsText
 
             ' When a manager is found in the map, the project name read from parameter 1 is
-            ' replaced by the name derived from that manager's map.
+            ' replaced by the element name of the map it names.
             Me.m_apProgMgr = ApConfigGPNoAHD.GetProgMgrInMap(Me.m_configNodeName, "ArcHydroTools.xml")
             If Me.m_apProgMgr Is Nothing Then
                 m_apProgMgr = New ApFramework9.ApProgWorkMgrClass
                 m_ahdName = String.Concat(ApConfig.appPath, "ArcHydroTools.xml")
                 m_configNodeName = Me.m_apProgMgr.LoadXml(m_ahdName)
             Else
-                Me.m_ahProjName = Me.m_apProgMgr.pUtils.GetMapElementName(Me.m_apProgMgr.pMxDoc, Me.m_apProgMgr.pMap.Name, Me.m_apProgMgr.pMap)
+                Dim pChosenMap As IMap = Me.m_apProgMgr.pMap
+                For i As Integer = 0 To Me.m_apProgMgr.pMxDoc.Maps.Count - 1
+                    If Me.m_apProgMgr.pMxDoc.Maps.Item(i).Name = Me.m_ahProjName Then pChosenMap = Me.m_apProgMgr.pMxDoc.Maps.Item(i)
+                Next
+                Me.m_ahProjName = Me.m_apProgMgr.pUtils.GetMapElementName(Me.m_apProgMgr.pMxDoc, pChosenMap.Name, pChosenMap)
             End If
 
 
