@@ -551,10 +551,10 @@ Final:
                     For iIdx = 0 To iCnt - 1
                         Dim pParamOut As IGPParameter3 = CType(paramvalues.Element(iIdx), IGPParameter3)
                         pValueOut = m_gpUtilities.UnpackGPValue(pParamOut)
-                        ' Defaults are copied in order only until the first parameter that already
-                        ' has text. Everything after it is left as is, even if empty. For example,
+                        ' Defaults are copied in order only until the first parameter that the user
+                        ' gave text. Everything after it is left as is, even if empty. For example,
                         ' if index 0 is empty and index 1 has text, only index 0 is filled.
-                        If pValueOut.GetAsText <> "" Then Exit For
+                        If pValueOut.GetAsText <> "" AndAlso pParamOut.Altered Then Exit For
                         Dim pParamIn As IGPParameter = CType(m_parameters.Element(iIdx), IGPParameter)
                         pValueIn = m_gpUtilities.UnpackGPValue(pParamIn)
                         pValueOut.SetAsText(pValueIn.GetAsText)
