@@ -331,7 +331,7 @@ Public Class AHSinkEval
 
 			' 1. SinkPoly
 
-			inApL = apColl.Create("SinkPoly", False, ApLayer.ApLayerType.apGDBFeatureClass, ApLayer.ApLayerCreation.apCreateNew)
+			inApL = apColl.Create("SinkPoly", False, ApLayer.ApLayerType.apGDBFeatureClass, ApLayer.ApLayerCreation.apCreateNew, Nothing, esriGeometryType.esriGeometryPolygon)
 			With inApL.Fields
 				Dim newField As ApField
 				newField = .Create("HYDROID", ApField.ApFieldMustExist.apMustCreate) : .Add(newField, newField.TagName)
@@ -350,7 +350,7 @@ Public Class AHSinkEval
 
 			' 2. SinkDArea
 
-			inApL = apColl.Create("SinkDArea", False, ApLayer.ApLayerType.apGDBFeatureClass, ApLayer.ApLayerCreation.apCreateNew)
+			inApL = apColl.Create("SinkDArea", False, ApLayer.ApLayerType.apGDBFeatureClass, ApLayer.ApLayerCreation.apCreateNew, Nothing, esriGeometryType.esriGeometryPolygon)
 			With inApL.Fields
 				Dim newField As ApField
 				newField = .Create("HYDROID", ApField.ApFieldMustExist.apMustCreate) : .Add(newField, newField.TagName)
