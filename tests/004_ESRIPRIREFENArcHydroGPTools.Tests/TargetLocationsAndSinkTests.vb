@@ -32,4 +32,34 @@ Public Class TargetLocationsAndSinkTests
         Assert.Equal("true", complete.Value.GetAsText().ToLowerInvariant())
     End Sub
 
+    ' Set Target Locations with a map chosen other than the focus map (of the configuration the map's manager read): the
+    ' locations are recorded under the chosen map.
+    <Fact>
+    Public Sub SetTargetLocations_RecordsTheLocationsUnderTheChosenMap()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "targetloc_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Hydro.gdb"))
+        Host.Session.Start()
+        Dim mgr As ESRI.PRIREFEN.ApFramework.ApProgworkMgr = ApConfigGP.ApProgMgrInMap
+        Assert.True(mgr IsNot Nothing, "no configuration manager in the map")
+        Dim other As New ESRI.ArcGIS.Carto.Map With {.Name = "Basin2"}
+        mgr.pMxDoc.Maps.Add(other)
+        Try
+            Dim fn As IGPFunction = New AHGPFunctionFactory().GetFunction("SetTargetLocations")
+            fn.Validate(fn.ParameterInfo, True, Nothing)
+            Dim params As ESRI.ArcGIS.esriSystem.IArray = fn.ParameterInfo
+            Dim values As String() = {mgr.ConfigNodeName, "Basin2", dir.Replace("/", "\"), IO.Path.Combine(dir, "Hydro.gdb").Replace("/", "\")}
+            For i As Integer = 0 To 3
+                Dim p As IGPParameter = CType(params.Element(i), IGPParameter)
+                CType(p, IGPParameterEdit).Value = p.DataType.CreateValue(values(i))
+            Next
+            Dim messages As IGPMessages = New GPMessagesClass
+            fn.Execute(params, New ESRI.ArcGIS.Display.CancelTrackerClass(), Nothing, messages)
+            Assert.False(messages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError)
+            Assert.Equal(values(2), mgr.GetRasterLocation(mgr.ConfigNodeName, "Basin2"))
+            Assert.NotEqual(values(2), mgr.GetRasterLocation(mgr.ConfigNodeName, "Layers"))
+        Finally
+            mgr.pMxDoc.Maps.Remove(other)
+        End Try
+    End Sub
+
 End Class
