@@ -356,8 +356,10 @@ Public Class AHSetBatchTargetLocations
                 ' application's prefix and postfix constants.
                 m_apProgMgr.CreateUniqueIdTables(pworkspace, APPPRE, appPost, "LAYERKEY", "HYDROID", "LAYERNAME", "", "IDNAME")
             End If
-            ' If no workspace was opened, this line throws and the outer handler turns it into an
-            ' error message.
+            If pworkspace Is Nothing Then
+                message.AddError(2, "Geodatabase " & Gdbname & " could not be opened or created in " & location & ".")
+                Exit Sub
+            End If
             location = pworkspace.PathName
             ' Vector output goes to the geodatabase's "Layers" dataset, while raster output goes
             ' to the DEM's own folder.
