@@ -170,9 +170,12 @@ Public Class CmdAssignStreamSlope
 
             ' This call reports failure through sErrMsg rather than by throwing, and an empty
             ' string is treated as success below.
-            ArcHydroOp.AssignStreamSlope(pFeatureClass, fnodefield.Name, tnodefield.Name, pStartDFieldTN.Name, pDropDFieldTN.Name, startElevation, dropElevation, pTrackCancel, pGPMessages, sErrMsg)
-            ' The dialog is hidden before either result message box is shown.
-            pProDlg.HideDialog()
+            Try
+                ArcHydroOp.AssignStreamSlope(pFeatureClass, fnodefield.Name, tnodefield.Name, pStartDFieldTN.Name, pDropDFieldTN.Name, startElevation, dropElevation, pTrackCancel, pGPMessages, sErrMsg)
+            Finally
+                ' The dialog is hidden before either result message box is shown.
+                pProDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If sErrMsg <> "" Then
@@ -181,12 +184,13 @@ Public Class CmdAssignStreamSlope
                 MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
             End If
         Catch ex As Exception
-            ' On an exception, only the COM reference to the feature class is released, and no
+            ' On an exception, the COM reference to the feature class is released and the
             ' message is shown.
             If Not pFeatureClass Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureClass)
                 pFeatureClass = Nothing
             End If
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
     End Sub
     '-------------------------------------------------------------------------------
