@@ -151,9 +151,11 @@ Public Class cmdBasinLength
 
             ' sMsg is reused here. It comes back empty on success, and any text is shown instead
             ' of the success box.
-            ArcHydroOp.BasinLength(cApLayers, pTrackCancel, pMessage, sMsg)
-
-            pProgDlg.HideDialog()
+            Try
+                ArcHydroOp.BasinLength(cApLayers, pTrackCancel, pMessage, sMsg)
+            Finally
+                pProgDlg.HideDialog()
+            End Try
 
             'Return the output
             pTrackCancel = Nothing
@@ -164,6 +166,7 @@ Public Class cmdBasinLength
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
         Exit Sub
 
