@@ -153,9 +153,11 @@ Public Class cmdBasinLengthPoints
 
             ' sMsg is reused as the result. Empty means success, and text replaces the success
             ' box.
-            ExtractParams.BasinLengthPoints(cApLayers, pTrackCancel, pMessage, sMsg)
-
-            pProgDlg.HideDialog()
+            Try
+                ExtractParams.BasinLengthPoints(cApLayers, pTrackCancel, pMessage, sMsg)
+            Finally
+                pProgDlg.HideDialog()
+            End Try
 
             'Return the output
             pTrackCancel = Nothing
@@ -166,6 +168,7 @@ Public Class cmdBasinLengthPoints
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
         Exit Sub
 
