@@ -189,9 +189,11 @@ Public Class CmdDrainageBoundaryDefinition
 
 
             ' Both limits are passed through whether they came from the XML or the defaults.
-            Call ArcHydroOp.DrainageBoundaryDefinition(cApLayers, ProgDebugLevel, pTrackCancel, Nothing, sTemp, maxPoly2LnFeats, maxFishDiv)
-
-            pProgressDlg.HideDialog() 'Close dialog
+            Try
+                Call ArcHydroOp.DrainageBoundaryDefinition(cApLayers, ProgDebugLevel, pTrackCancel, Nothing, sTemp, maxPoly2LnFeats, maxFishDiv)
+            Finally
+                pProgressDlg.HideDialog() 'Close dialog
+            End Try
             pTrackCancel = Nothing
             pProgressDlg = Nothing
             ' A non-empty sTemp is shown in place of the success message.
