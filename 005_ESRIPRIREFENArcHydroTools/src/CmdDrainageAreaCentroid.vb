@@ -206,6 +206,7 @@ Public Class CmdDrainageAreaCentroid
             ApConfigAHT.ApplySymbology(apProgMgr, pCentroid)
             MsgBox(m_caption & " successfully completed.", , m_caption)
         Catch ex As Exception
+            MsgBox(ex.Message, , m_caption)
         End Try
     End Sub
 
