@@ -166,7 +166,7 @@ Public Class CmdDrainageAreaCharacterization
             End If
             '
         Catch ex As Exception
-            MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
     End Sub
     ''' <summary>
