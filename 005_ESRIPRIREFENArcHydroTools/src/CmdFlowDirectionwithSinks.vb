@@ -269,6 +269,7 @@ Public Class CmdFlowDirectionwithSinks
             MsgBox(m_caption & " successfully completed.", , m_caption)
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
 
     End Sub
