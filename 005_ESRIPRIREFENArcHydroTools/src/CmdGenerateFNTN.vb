@@ -148,6 +148,7 @@ Public Class CmdGenerateFNTN
                 MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
 
         End Try
     End Sub
