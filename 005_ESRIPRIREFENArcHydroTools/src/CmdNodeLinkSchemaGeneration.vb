@@ -201,6 +201,7 @@ Public Class CmdNodeLinkSchemaGeneration
             End Select
 
         Catch exp As Exception
+            MsgBox(exp.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
     End Sub
 
