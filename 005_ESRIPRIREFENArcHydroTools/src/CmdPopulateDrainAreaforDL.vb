@@ -180,6 +180,7 @@ Public Class CmdPopulateDrainAreaforDL
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
 
     End Sub
