@@ -189,6 +189,7 @@ Public Class CmdStoreAreaOutletsByDrainagePointProximity
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
 
         End Try
 
