@@ -193,6 +193,7 @@ Public Class CmdStoreAreaOutletsByJunctionIntersect
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
 
         End Try
 
