@@ -181,6 +181,7 @@ Imports ESRI.PRIREFEN.ApFramework
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
 
     End Sub
