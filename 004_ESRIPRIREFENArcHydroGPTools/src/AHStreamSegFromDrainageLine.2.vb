@@ -263,8 +263,10 @@ Public Class AHStreamSegFromDrainageLine
 
             Return m_msgs
         Catch ex As Exception
-            ' Any exception yields no messages at all rather than an error message.
-            Return Nothing
+            ' Any exception is returned as an error message.
+            Dim errMsgs As IGPMessages = New GPMessages
+            errMsgs.AddError(2, ex.ToString)
+            Return errMsgs
         End Try
 
     End Function
@@ -419,6 +421,10 @@ Public Class AHStreamSegFromDrainageLine
             Dim geoDataset As IGeoDataset = lyr.Raster
             ' The mean cell size scales the step size below.
             Dim dCellsize As Double = RasterHelper.GetMeanCellSize(geoDataset, strErr)
+            If strErr <> "" Then
+                message.AddError(2, strErr)
+                Exit Sub
+            End If
 
             Dim strStepSize As String = String.Empty
 
