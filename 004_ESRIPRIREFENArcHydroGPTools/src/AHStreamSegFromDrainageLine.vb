@@ -490,6 +490,10 @@ Public Class AHStreamSegFromDrainageLine
             Dim dCellSize As Double
             ' The mean cell size of the DEM raster is the unit for the step size below.
             dCellSize = RasterHelper.GetMeanCellSize(CType(pHydroDemGeoDat, IRaster), strErr)
+            If strErr <> "" Then
+                message.AddError(2, strErr)
+                Exit Sub
+            End If
 
             'xml tag to retrieve parameter values from
 
