@@ -426,6 +426,7 @@ Public Class AHStreamDefinition
             'create the output dataset in the gdb
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = CheckAndCreateAHD(m_ahdName)
 
             '***PREPARE XML FOR PROCESSING***
             'open the ahd file and expose it to the function
