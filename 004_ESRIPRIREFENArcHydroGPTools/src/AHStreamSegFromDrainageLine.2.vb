@@ -358,6 +358,7 @@ Public Class AHStreamSegFromDrainageLine
             'get openarhydro directory
             m_ahdName = m_geoProcessor.GetEnvironmentValue("ahdocument")
             m_ahProjName = m_geoProcessor.GetEnvironmentValue("ahprojectname")
+            m_ahdName = ApConfigGP.CheckAndCreateAHD(m_ahdName)
 
             'load config xml
             m_apProgMgr = New ApFramework9.ApProgWorkMgr
