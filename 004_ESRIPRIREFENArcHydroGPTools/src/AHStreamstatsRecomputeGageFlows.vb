@@ -398,6 +398,7 @@ Public Class AHStreamstatsRecomputeGageFlows
                 apfield = .Create("GLOBALWSHD", ApField.ApFieldMustExist.IsOptional)
                 .Add(apfield, apfield.TagName)
                 apfield = .Create("RELATEDOIDS", ApField.ApFieldMustExist.IsOptional)
+                .Add(apfield, apfield.TagName)
             End With
             aplayers.Add(aplayer, aplayer.TagName)
             inputLayerValues.Add(aplayer.TagName, globalwatershedValue)
