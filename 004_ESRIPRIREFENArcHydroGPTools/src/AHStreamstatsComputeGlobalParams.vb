@@ -345,12 +345,12 @@ Public Class AHStreamstatsComputeGlobalParams
             Dim pGeoProcessor As ESRI.ArcGIS.Geoprocessing.GeoProcessor = New ESRI.ArcGIS.Geoprocessing.GeoProcessor
             ' collect the selected parameter fields
             Dim selectedApFields As New ApFields
-            ' The multivalue arrives as tags separated by ";". Example: "A;B" gives two entries,
+            ' The multivalue arrives as field names separated by ";". Example: "A;B" gives two entries,
             ' and entries not defined in WshParams are dropped.
             Dim sSelectedParams() As String = strInParams.Split(";")
             For iParam As Integer = 0 To sSelectedParams.Length - 1
                 Dim sParamTag As String = sSelectedParams(iParam)
-                Dim selField As ApField = apFieldsExist.GetApFieldByTagName(sParamTag)
+                Dim selField As ApField = apFieldsExist.GetApFieldByName(sParamTag)
                 If selField IsNot Nothing Then
                     selectedApFields.Add(selField, selField.TagName)
                 End If
@@ -452,6 +452,7 @@ Public Class AHStreamstatsComputeGlobalParams
                     If Not bDerived Then
                         ' Additional params are parsed as "key=value" pairs separated by ";".
                         ' LOOKUPTABLE gives the TagName of a layer on the same field.
+                        sLookupTable = ""
                         Dim hl_pParams As ApFramework.dCollection = allField.GetAdditionalParams("", ";", "=", False)
                         If hl_pParams IsNot Nothing Then
                             sLookupTable = "" & hl_pParams.GetValueString("LOOKUPTABLE", "")
@@ -554,8 +555,8 @@ Public Class AHStreamstatsComputeGlobalParams
             pFieldsDef.Add(pApField, pApField.TagName)
             For Each computeField As ApField In computeApFields.Values
                 If computeField IsNot Nothing Then
-                    pApField.MustExist = ApField.ApFieldMustExist.Create
-                    pFieldsDef.Add(pApField, pApField.TagName)
+                    computeField.MustExist = ApField.ApFieldMustExist.Create
+                    pFieldsDef.Add(computeField, computeField.TagName)
                 End If
             Next
             pApLayers.Add(pGWApLayer, pGWApLayer.TagName)
