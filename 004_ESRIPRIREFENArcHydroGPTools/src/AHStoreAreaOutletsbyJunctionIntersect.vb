@@ -375,7 +375,7 @@ Public Class AHStoreAreaOutletsbyJunctionIntersect
             Dim gpvcheckedges As IGPValue
             'set the other parameters
 
-            If boolOutletInArea = False And boolOutletNearBoundary = False Then
+            If boolOutletInArea = False Or boolOutletNearBoundary = True Then
 
                 If boolOutletNearBoundary = True Then
                     pSearchToleranceParameter = paramvalues.Element(m_searchToleranceIndex)
