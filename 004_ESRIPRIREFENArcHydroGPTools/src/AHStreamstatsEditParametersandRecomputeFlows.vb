@@ -463,6 +463,7 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
                 Dim haveundefinedreg As Boolean = False
                 Dim hasundefinedregiononlyonce As Boolean = False
                 Dim applyparams As Boolean = True
+                haveMultiRegion = False
 
                 Dim NSSprojectxml As String = NSScenarioXMLHash.Item(scenarioname)
                 Dim tmpXmlDoc As New XmlDocument
@@ -482,12 +483,12 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
                 ' the report step. A second flag records whether it is the only region.
                 If Not XMLDoc1.SelectSingleNode("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" & scenarioname & "']/REGIONS/REGION[@name='Undefined Region']") Is Nothing Then
                     haveundefinedreg = True
-                    ApConfigBasic.HashtableGetValue(scenarioundefinedregionHashtable2file, scenarioname, haveundefinedreg, True)
+                    ApConfigBasic.HashtableAddValue(scenarioundefinedregionHashtable2file, scenarioname, haveundefinedreg, True)
 
                     'check if the flowxml has only 1 region and it is an undefined region
                     If XMLDoc1.SelectNodes("Streamstats/STREAMFLOWS/STREAMFLOW[@name='" & scenarioname & "']/REGIONS/REGION").Count = 1 Then
                         hasundefinedregiononlyonce = True
-                        ApConfigBasic.HashtableGetValue(scenarioundefinedregOnlyHashtable2file, scenarioname, hasundefinedregiononlyonce, True)
+                        ApConfigBasic.HashtableAddValue(scenarioundefinedregOnlyHashtable2file, scenarioname, hasundefinedregiononlyonce, True)
                     End If
 
                 End If
@@ -612,14 +613,14 @@ Partial Public Class AHStreamstatsEditParametersandRecomputeFlows
 
             Dim streamstatsHashTable As New Hashtable
 
-            ApConfigBasic.HashtableAddValue(streamstatsHashTable, "XMLSTRING", flowxmlpath, False)
+            ApConfigBasic.HashtableAddValue(streamstatsHashTable, "XMLSTRING", editedflowsxmlfile, False)
 
             If configfile <> "" Then
                 ApConfigBasic.HashtableAddValue(streamstatsHashTable, "XMLCONFIG", configfile, False)
             End If
 
-            ApConfigBasic.HashtableAddValue(streamstatsHashTable, scenarioundefinedregionHashtable2file, "HASUNDEFINEDREGION", True)
-            ApConfigBasic.HashtableAddValue(streamstatsHashTable, scenarioundefinedregOnlyHashtable2file, "ISUNDEFINEDREGION", True)
+            ApConfigBasic.HashtableAddValue(streamstatsHashTable, "HASUNDEFINEDREGION", scenarioundefinedregionHashtable2file, True)
+            ApConfigBasic.HashtableAddValue(streamstatsHashTable, "ISUNDEFINEDREGION", scenarioundefinedregOnlyHashtable2file, True)
 
             ApConfigBasic.HashtableAddValue(streamstatsHashTable, "PARAMSNOTTODISPLAY", ParamsNotToDisplay, True)
 
