@@ -377,6 +377,10 @@ Public Class AHStreamstatsGlobalWatershedDelineation
 
             Dim messages As Geodatabase.IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             Dim maxSeverity As Long = messages.MaxSeverity
+            If maxSeverity = Geodatabase.esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddError(2, "One or more parameters are not valid.")
+                Return
+            End If
 
 
             ' Prepare the Ap progMgr
