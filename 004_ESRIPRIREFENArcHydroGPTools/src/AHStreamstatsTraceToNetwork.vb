@@ -271,7 +271,7 @@ Public Class AHStreamstatsTraceToNetwork
             If results.GetMessage(0).IsError Then
                 pGPParam = paramvalues.Element(m_globalwatershedpointIndex)
                 m_gpUtilities.UnpackGPValue(pGPParam)
-                pWatershedPoint = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "GlobalWatershedPoint", sFn)
+                pWatershedPoint = ApConfigGP.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "BatchPoint", sFn)
                 pGPVal = ApConfigGP.GPValueFromApLayer(sFn, pWatershedPoint, esriGPParameterDirection.esriGPParameterDirectionInput)
                 m_gpUtilities.PackGPValue(pGPVal, pGPParam)
                 bHasError = True
