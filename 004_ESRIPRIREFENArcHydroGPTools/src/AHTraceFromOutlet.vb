@@ -169,6 +169,7 @@ Public Class AHTraceFromOutlet
                 Return [paramArray]
             Catch ex As Exception
                 ApConfig.Write2Log(ex.ToString)
+                Throw
             Finally
                 ' Forcing a collection and running the finalizers releases the COM wrappers
                 ' created while building the parameters, instead of waiting for a later GC.
