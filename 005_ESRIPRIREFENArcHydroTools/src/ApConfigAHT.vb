@@ -765,6 +765,8 @@ Public Class ApConfigAHT
                 pth = IIf(Right(pth, 1) = "\", pth, pth & "\")
                 If Trim(Dir(pth & xlsLocation)) = "" Then
                     xlsLocation = pth & rname
+                Else
+                    xlsLocation = pth & xlsLocation
                 End If
             End If
         End If
