@@ -154,15 +154,17 @@ Public Class CmdDEMReconditioning
             pProgressDlg.CancelEnabled = True
 
             Dim bUseManning As Boolean = False
-            If InStr(UCase(pLayers.GetApLayerByTagName("RawDEM").FullDataPathFC), ".GDB") > 0 Then
-                ArcHydroOp.DEMReconditioningGP(pLayers, smoothStreamBuffer, sharpDrop, smoothDrop, False, bUseManning, pTrackCancel, Nothing, sError)
-            Else
-                Call ArcHydroOp.DEMReconditioningGP(pLayers, smoothStreamBuffer, sharpDrop, smoothDrop, False, bUseManning, pTrackCancel, Nothing, sError)
-            End If
-
-            ' The dialog is hidden before any message box, so it never sits over the error or
-            ' success message.
-            pProgressDlg.HideDialog()
+            Try
+                If InStr(UCase(pLayers.GetApLayerByTagName("RawDEM").FullDataPathFC), ".GDB") > 0 Then
+                    ArcHydroOp.DEMReconditioningGP(pLayers, smoothStreamBuffer, sharpDrop, smoothDrop, False, bUseManning, pTrackCancel, Nothing, sError)
+                Else
+                    Call ArcHydroOp.DEMReconditioningGP(pLayers, smoothStreamBuffer, sharpDrop, smoothDrop, False, bUseManning, pTrackCancel, Nothing, sError)
+                End If
+            Finally
+                ' The dialog is hidden before any message box, so it never sits over the error or
+                ' success message.
+                pProgressDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             ' The operation reports failure through sError, not by throwing. A non-empty value
