@@ -188,9 +188,12 @@ Public Class CmdDrainageAreaCentroid
             pDrainArea = pApLayers.GetApLayerByTagName("DrainageArea")
             'where DrainArea is created in AHTools in ap code
             pDrainAreaLayers = pApLayers
-            DrainageAreaCentroid(pDrainAreaLayers, pDrainArea.Name, ProgDebugLevel, pcancelTracker, Nothing, sError)
-            ' The dialog is hidden before any message box, so it cannot sit over the result.
-            pprogressDlg.HideDialog()
+            Try
+                DrainageAreaCentroid(pDrainAreaLayers, pDrainArea.Name, ProgDebugLevel, pcancelTracker, Nothing, sError)
+            Finally
+                ' The dialog is hidden before any message box, so it cannot sit over the result.
+                pprogressDlg.HideDialog()
+            End Try
             pcancelTracker = Nothing
             If sError <> "" Then
                 MsgBox(sError, , m_caption)
