@@ -152,11 +152,15 @@ Public Class CmdDrainageAreaCharacterization
             Dim gpMsgs As IGPMessages = Nothing
             ' When the operation fills sMsgBox, that text is shown instead of the returned
             ' summary.
-            Dim sRet As String = ArcHydroOp.DrainageAreaCharacterization(cApLayers, ApConfigBasic.ProgDebugLevel, apt, gpMsgs, sMsgBox, sliceCount, sliceIncrement, extrusion, bOverwrite)
-            '-
-            If True Then
+            Dim sRet As String
+            Try
+                sRet = ArcHydroOp.DrainageAreaCharacterization(cApLayers, ApConfigBasic.ProgDebugLevel, apt, gpMsgs, sMsgBox, sliceCount, sliceIncrement, extrusion, bOverwrite)
+            Finally
                 ' Hide the progress dialog before any result message box appears.
                 pProgDlg.HideDialog()
+            End Try
+            '-
+            If True Then
                 apt = Nothing
             End If
             If sMsgBox <> "" Then
