@@ -161,9 +161,11 @@ Public Class CmdDrainageBoundaryCharacterization
             pProgressDlg.CancelEnabled = True
 
             ' A non-empty sTemp is shown in place of the success message.
-            Call ArcHydroOp.ElevationWidthAreaCharacterization(cApLayers, ProgDebugLevel, pTrackCancel, Nothing, sTemp, dSliceCount, dSliceIncrement, dZFactor, fExtrusion, bOverwrite)
-
-            pProgressDlg.HideDialog() 'Close dialog
+            Try
+                Call ArcHydroOp.ElevationWidthAreaCharacterization(cApLayers, ProgDebugLevel, pTrackCancel, Nothing, sTemp, dSliceCount, dSliceIncrement, dZFactor, fExtrusion, bOverwrite)
+            Finally
+                pProgressDlg.HideDialog() 'Close dialog
+            End Try
             pTrackCancel = Nothing
             If sTemp <> "" Then
                 MsgBox(sTemp, MsgBoxStyle.OkOnly, m_caption)
