@@ -193,9 +193,12 @@ Public Class CmdDrainageConnectivityCharacterization
             pApLayers = pApLayers
             ' NumOfCells and 400 are fixed values passed by position, so every run uses the
             ' same pair.
-            ArcHydroOp.DrainageConnectivityCharacterization(pApLayers, ProgDebugLevel, pcancelTracker, Nothing, sError, NumOfCells, 400)
-            ' The dialog is hidden before the refresh and before any message box.
-            pprogressDlg.HideDialog()
+            Try
+                ArcHydroOp.DrainageConnectivityCharacterization(pApLayers, ProgDebugLevel, pcancelTracker, Nothing, sError, NumOfCells, 400)
+            Finally
+                ' The dialog is hidden before the refresh and before any message box.
+                pprogressDlg.HideDialog()
+            End Try
             pcancelTracker = Nothing
 
             ' The refresh comes before the error check, so the map redraws whether or not the
