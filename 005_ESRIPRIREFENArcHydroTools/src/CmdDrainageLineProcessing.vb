@@ -178,9 +178,12 @@ Imports ESRI.ArcGIS.DataSourcesRaster
       pProgressDlg.CancelEnabled = True
 
       Dim success As Boolean
-      success = ArcHydroOp.DrainageLineProcessing(defaultLyrs, pTrackCancel, pGPMsg, retMsg)
-      ' The dialog is hidden before any message box appears.
-      pProgressDlg.HideDialog()
+      Try
+        success = ArcHydroOp.DrainageLineProcessing(defaultLyrs, pTrackCancel, pGPMsg, retMsg)
+      Finally
+        ' The dialog is hidden before any message box appears.
+        pProgressDlg.HideDialog()
+      End Try
       pProgressDlg = Nothing
       pTrackCancel = Nothing
       ' A non-empty retMsg is treated as failure, and nothing is added to the map.
