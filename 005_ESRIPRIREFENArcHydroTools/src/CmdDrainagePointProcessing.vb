@@ -169,8 +169,11 @@ Public Class CmdDrainagePointProcessing
             End With
 
             ' Drainage Point Processing: ApLayers, ApLayer.Index,gptools,gpmessages,errormsg
-            ArcHydroOp.DrainagePointProcessing(pApLayers, 0, pTrackCancel, Nothing, sMsg)
-            pStepProgressor.HideDialog()
+            Try
+                ArcHydroOp.DrainagePointProcessing(pApLayers, 0, pTrackCancel, Nothing, sMsg)
+            Finally
+                pStepProgressor.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             ' Here sMsg holds the processing error, and the output is not added to the map.
