@@ -154,11 +154,11 @@ Public Class CmdFillSinks
             End With
 
             ' fill in all sinks or within the given range
-            ArcHydroOp.FillSinks(pApLayers, bUseIsSink, bFillAll, dFillLimit, pTrackCancel, Nothing, sMsg)
-
-            ' HideDialog is reached only when FillSinks returns. An exception skips it and goes to
-            ' the Catch.
-            pStepProgressor.HideDialog()
+            Try
+                ArcHydroOp.FillSinks(pApLayers, bUseIsSink, bFillAll, dFillLimit, pTrackCancel, Nothing, sMsg)
+            Finally
+                pStepProgressor.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If sMsg <> "" Then
