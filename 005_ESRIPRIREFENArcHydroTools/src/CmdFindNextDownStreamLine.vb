@@ -158,9 +158,11 @@ Public Class CmdFindNextDownStreamLine
             ' The tool takes a single argument, the full data path of the Line feature class.
             argArray.Add(cApLayer.FullDataPathFC)
 
-            gp.Execute("FindNextDownstreamLine_archydro", argArray, trackCancel)
-
-            progDlg.HideDialog()
+            Try
+                gp.Execute("FindNextDownstreamLine_archydro", argArray, trackCancel)
+            Finally
+                progDlg.HideDialog()
+            End Try
             trackCancel = Nothing
 
 
