@@ -237,10 +237,12 @@ Public Class CmdFindNextDownstreamJunction
 
 
             ' Only sMsg is checked afterward. An empty message counts as success.
-            ArcHydroOp.FindNextDownstreamJunction(pApLayers, hydroIDField, "NextDownID", "FeatureID", CoincidentJunction, pTrkcan, Nothing, sMsg)
-
-            ' The dialog is hidden before any message box appears.
-            pProgDialog2.HideDialog()
+            Try
+                ArcHydroOp.FindNextDownstreamJunction(pApLayers, hydroIDField, "NextDownID", "FeatureID", CoincidentJunction, pTrkcan, Nothing, sMsg)
+            Finally
+                ' The dialog is hidden before any message box appears.
+                pProgDialog2.HideDialog()
+            End Try
             pTrkcan = Nothing
 
 
