@@ -173,9 +173,12 @@ Imports ESRI.ArcGIS.DataSourcesRaster
             Dim success As Boolean
             ' No GPMessages object is passed. Failure is reported through retMsg, which is checked
             ' below.
-            success = ArcHydroOp.FlowAccumulation(cApLayers, pTrackCancel, Nothing, retMsg)
-            ' The dialog is hidden before any message box appears.
-            pProgressDlg.HideDialog()
+            Try
+                success = ArcHydroOp.FlowAccumulation(cApLayers, pTrackCancel, Nothing, retMsg)
+            Finally
+                ' The dialog is hidden before any message box appears.
+                pProgressDlg.HideDialog()
+            End Try
             pProgressDlg = Nothing
             pTrackCancel = Nothing
             If retMsg <> "" Then
