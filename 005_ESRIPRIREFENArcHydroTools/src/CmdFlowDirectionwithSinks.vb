@@ -233,10 +233,13 @@ Public Class CmdFlowDirectionwithSinks
             pProDlg.CancelEnabled = True
 
             Dim cAppLayers As ApLayers = cApLayers
-            ESRI.PRIREFEN.ApHydro.ArcHydroOp.FlowDirectionWithSinks(cAppLayers, 0, pTrackCancel, Nothing, strError)
-            ' The dialog is hidden before any message box, so it does not stay over the error or
-            ' success message.
-            pProDlg.HideDialog()
+            Try
+                ESRI.PRIREFEN.ApHydro.ArcHydroOp.FlowDirectionWithSinks(cAppLayers, 0, pTrackCancel, Nothing, strError)
+            Finally
+                ' The dialog is hidden before any message box, so it does not stay over the error or
+                ' success message.
+                pProDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If strError <> "" Then
