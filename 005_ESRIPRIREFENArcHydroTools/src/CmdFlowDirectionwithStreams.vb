@@ -234,9 +234,12 @@ Public Class CmdFlowDirectionwithStreams
             pProDlg.CancelEnabled = True
 
             Dim cAppLayers As ApLayers = cApLayers
-            ESRI.PRIREFEN.ApHydro.ArcHydroOp.FlowDirectionWithStreams(cAppLayers, dFirstStepSize, dStartElev, pTrackCancel, Nothing, strError)
-            ' The dialog is hidden before any message box is shown.
-            pProDlg.HideDialog()
+            Try
+                ESRI.PRIREFEN.ApHydro.ArcHydroOp.FlowDirectionWithStreams(cAppLayers, dFirstStepSize, dStartElev, pTrackCancel, Nothing, strError)
+            Finally
+                ' The dialog is hidden before any message box is shown.
+                pProDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If strError <> "" Then
