@@ -137,8 +137,11 @@ Public Class CmdGenerateFNTN
 
             ' Error text comes back in sErrMsg. The last argument is passed as the text
             ' "0.000000", not as a number.
-            ArcHydroOp.GenerateFromNodeToNode(pApLayer, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sErrMsg, "0.000000")
-            pProgDialog.HideDialog()
+            Try
+                ArcHydroOp.GenerateFromNodeToNode(pApLayer, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sErrMsg, "0.000000")
+            Finally
+                pProgDialog.HideDialog()
+            End Try
             pTrackCancel = Nothing
             ' A string left as Nothing compares equal to "" in Visual Basic, so the run counts as
             ' successful when no error text is set.
