@@ -142,8 +142,12 @@ Public Class CmdHydroNetworkGeneration
             progDlg.CancelEnabled = True
 
             Dim sDlgCaption As String
-            Dim iRet As Integer = ApHydro.ArcHydroOp.GenerateHydroNetwork(cApLayers, networkName, 0, ApConfigBasic.ProgDebugLevel, trackCancel, Nothing, sDlgCaption)
-            progDlg.HideDialog()
+            Dim iRet As Integer
+            Try
+                iRet = ApHydro.ArcHydroOp.GenerateHydroNetwork(cApLayers, networkName, 0, ApConfigBasic.ProgDebugLevel, trackCancel, Nothing, sDlgCaption)
+            Finally
+                progDlg.HideDialog()
+            End Try
             trackCancel = Nothing
 
             ' A nonempty sDlgCaption is shown in place of the success message.
