@@ -162,10 +162,14 @@ Public Class CmdLongestFlowPath
             proBar.Animation = ESRI.ArcGIS.Framework.esriProgressAnimationTypes.esriProgressSpiral
             proBar.CancelEnabled = True
 
-            Dim iRes1 As Integer = ArcHydroOp.LongestFlowPath(cApLayers, _
-                  ApConfigBasic.ProgDebugLevel, _
-                  pCancelTracker, Nothing, sSAMessage)
-            proBar.HideDialog()
+            Dim iRes1 As Integer
+            Try
+                iRes1 = ArcHydroOp.LongestFlowPath(cApLayers, _
+                      ApConfigBasic.ProgDebugLevel, _
+                      pCancelTracker, Nothing, sSAMessage)
+            Finally
+                proBar.HideDialog()
+            End Try
             pCancelTracker = Nothing
 
             ' A message takes precedence over the return code: it is shown and nothing further
