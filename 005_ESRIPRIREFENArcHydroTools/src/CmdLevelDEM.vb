@@ -193,12 +193,15 @@ Public Class CmdLevelDEM
             proBar.Animation = ESRI.ArcGIS.Framework.esriProgressAnimationTypes.esriProgressSpiral
             proBar.CancelEnabled = True
 
-            ArcHydroOp.LevelDEM(cApLayers, _
-                 iIntFactor, _
-                 sFillFieldName, _
-                 dZFactor, _
-                 dFillElevOffset, iTotFound, pCancelTracker, Nothing, sSAMessage)
-            proBar.HideDialog()
+            Try
+                ArcHydroOp.LevelDEM(cApLayers, _
+                     iIntFactor, _
+                     sFillFieldName, _
+                     dZFactor, _
+                     dFillElevOffset, iTotFound, pCancelTracker, Nothing, sSAMessage)
+            Finally
+                proBar.HideDialog()
+            End Try
             pCancelTracker = Nothing
             '*****************************************************
 
