@@ -147,10 +147,13 @@ Public Class CmdLongestFlowPathforCatchments
                         pProgressDialog.CancelEnabled = True
 
                     End With
-                    iRet = ArcHydroOp.LongestFlowPathforCatchments(ch, ProgDebugLevel, pTrackCancel, Nothing, msg)
-                    ' The dialog is hidden before any message box, so messages are not covered by
-                    ' it.
-                    pProgressDialog.HideDialog()
+                    Try
+                        iRet = ArcHydroOp.LongestFlowPathforCatchments(ch, ProgDebugLevel, pTrackCancel, Nothing, msg)
+                    Finally
+                        ' The dialog is hidden before any message box, so messages are not covered by
+                        ' it.
+                        pProgressDialog.HideDialog()
+                    End Try
                     pTrackCancel = Nothing
 
                     ' A message is checked before the cancel code, so a cancelled run that also
