@@ -139,10 +139,13 @@ Public Class CmdLongestFlowPathforSubwatersheds
                         .CancelEnabled = True
                     End With
 
-                    iRC = ArcHydroOp.LongestFlowPathforSubwatersheds(tApLayers, ApConfigBasic.ProgDebugLevel, pCancelTracker, Nothing, sMsg)
-                    ' Hidden before any message box, so the dialog never sits over the result or
-                    ' error text.
-                    pProgDlg.HideDialog()
+                    Try
+                        iRC = ArcHydroOp.LongestFlowPathforSubwatersheds(tApLayers, ApConfigBasic.ProgDebugLevel, pCancelTracker, Nothing, sMsg)
+                    Finally
+                        ' Hidden before any message box, so the dialog never sits over the result or
+                        ' error text.
+                        pProgDlg.HideDialog()
+                    End Try
                     pCancelTracker = Nothing
 
 
