@@ -139,10 +139,13 @@ Public Class CmdLongestFlowPathforWatersheds
                         .CancelEnabled = True
                     End With
 
-                    iRC = ArcHydroOp.LongestFlowPathforWatersheds(tApLayers, ApConfigBasic.ProgDebugLevel, pCancelTracker, Nothing, sMsg)
-                    ' Hidden before any message box appears, so it never covers the result or
-                    ' error text.
-                    pProgDlg.HideDialog()
+                    Try
+                        iRC = ArcHydroOp.LongestFlowPathforWatersheds(tApLayers, ApConfigBasic.ProgDebugLevel, pCancelTracker, Nothing, sMsg)
+                    Finally
+                        ' Hidden before any message box appears, so it never covers the result or
+                        ' error text.
+                        pProgDlg.HideDialog()
+                    End Try
                     pCancelTracker = Nothing
 
 
