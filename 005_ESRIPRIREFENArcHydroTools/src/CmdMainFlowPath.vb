@@ -136,10 +136,12 @@ Public Class CmdMainFlowPath
 
             ' MainFlowPath reports failure only through sMsg. An empty sMsg is treated as success
             ' below.
-            WshpTools.ExtractParams.MainFlowPath(pApLayers, dNumCells, 0, ipTrackCancel, Nothing, sMsg)
-
-            ' The progress dialog is hidden before the result message box is shown.
-            pProgressD.HideDialog()
+            Try
+                WshpTools.ExtractParams.MainFlowPath(pApLayers, dNumCells, 0, ipTrackCancel, Nothing, sMsg)
+            Finally
+                ' The progress dialog is hidden before the result message box is shown.
+                pProgressD.HideDialog()
+            End Try
             ipTrackCancel = Nothing
 
             If sMsg <> "" Then
