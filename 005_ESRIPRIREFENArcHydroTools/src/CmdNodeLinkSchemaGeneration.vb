@@ -165,10 +165,12 @@ Public Class CmdNodeLinkSchemaGeneration
                     Dim cApGPMessages As IGPMessages = Nothing
                     Dim sRunMsg As String
 
-                    iret = ArcHydroOp.GenerateNodeLinkSchema(cApLayers, ApConfigBasic.ProgDebugLevel, pTrkcan, cApGPMessages, sRunMsg)
-
-                    ' The dialog is hidden before any message box appears.
-                    pProgDialog2.HideDialog()
+                    Try
+                        iret = ArcHydroOp.GenerateNodeLinkSchema(cApLayers, ApConfigBasic.ProgDebugLevel, pTrkcan, cApGPMessages, sRunMsg)
+                    Finally
+                        ' The dialog is hidden before any message box appears.
+                        pProgDialog2.HideDialog()
+                    End Try
                     pTrkcan = Nothing
 
                     ' A run message wins over the return code. Only code 20000 ends silently. Any
