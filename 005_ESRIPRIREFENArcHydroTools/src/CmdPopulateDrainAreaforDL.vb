@@ -158,8 +158,11 @@ Public Class CmdPopulateDrainAreaforDL
                     pProgressDialog2.Animation = esriProgressAnimationTypes.esriProgressSpiral
                     pProgressDialog2.CancelEnabled = True
 
-                    nCnt = ArcHydroOp.PopulateDrainAreaforDrainageLine(pApLayers, pTrackCancel, Nothing, sMsg0)
-                    pProgressDialog2.HideDialog()
+                    Try
+                        nCnt = ArcHydroOp.PopulateDrainAreaforDrainageLine(pApLayers, pTrackCancel, Nothing, sMsg0)
+                    Finally
+                        pProgressDialog2.HideDialog()
+                    End Try
                     pTrackCancel = Nothing
 
                     ' A return of 20000 ends the command without any message.
