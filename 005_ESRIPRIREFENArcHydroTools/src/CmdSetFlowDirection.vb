@@ -184,8 +184,11 @@ Public Class CmdSetFlowDirection : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseComm
 
             Dim pOutMsgs As IGPMessages = Nothing
             Dim sMsg As String
-            Call ArcHydroOp.SetFlowDirection(cApLayers, scase, edgetablefield, frequency, pTrackCancel, pOutMsgs, sMsg)
-            pStepPro.HideDialog()
+            Try
+                Call ArcHydroOp.SetFlowDirection(cApLayers, scase, edgetablefield, frequency, pTrackCancel, pOutMsgs, sMsg)
+            Finally
+                pStepPro.HideDialog()
+            End Try
             pTrackCancel = Nothing
             ' SetFlowDirection reports failure only through sMsg. An empty sMsg means success.
             If sMsg <> "" Then
