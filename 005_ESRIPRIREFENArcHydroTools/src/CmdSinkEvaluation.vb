@@ -180,9 +180,12 @@ Public Class CmdSinkEvaluation
             Dim pGPMessages As IGPMessages = Nothing
             ' Failures come back as text in sErr, which is checked right after the dialog is
             ' hidden.
-            ApHydro.ArcHydroOp.SinkEvaluation(pLayers, zFactor, 0, pTrackCancel, pGPMessages, sErr)
-            ' The dialog is hidden before any message box, on both success and failure.
-            pProgDlg.HideDialog()
+            Try
+                ApHydro.ArcHydroOp.SinkEvaluation(pLayers, zFactor, 0, pTrackCancel, pGPMessages, sErr)
+            Finally
+                ' The dialog is hidden before any message box, on both success and failure.
+                pProgDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             '
             If (sErr <> "") Then
