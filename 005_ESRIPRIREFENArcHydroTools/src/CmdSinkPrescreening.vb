@@ -167,8 +167,12 @@ Public Class CmdSinkPrescreening
             Dim pGPMessages As IGPMessages = Nothing
             ' Errors arrive in sErr. A non-empty returned string is shown in place of the success
             ' message at the end.
-            Dim outDirGrid As String = ApHydro.ArcHydroOp.SinkPreScreen(pLayers, dPresceenArea, 0, pTrackCancel, pGPMessages, sErr)
-            pProgDlg.HideDialog()
+            Dim outDirGrid As String
+            Try
+                outDirGrid = ApHydro.ArcHydroOp.SinkPreScreen(pLayers, dPresceenArea, 0, pTrackCancel, pGPMessages, sErr)
+            Finally
+                pProgDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
             '
             If (sErr <> "") Then
