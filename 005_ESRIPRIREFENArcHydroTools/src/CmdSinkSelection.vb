@@ -160,11 +160,13 @@ Public Class CmdSinkSelection
             .CancelEnabled = True
         End With
 
-        ArcHydroOp.SinkSelection(pApLayers, overwrite, 0, minDepth, minArea, minVolume, minDA, pTrackCancel, Nothing, sMsg)
-
-        ' The dialog is hidden before any message box so it does not stay on screen behind the
-        ' result.
-        pProgDialog2.HideDialog()
+        Try
+            ArcHydroOp.SinkSelection(pApLayers, overwrite, 0, minDepth, minArea, minVolume, minDA, pTrackCancel, Nothing, sMsg)
+        Finally
+            ' The dialog is hidden before any message box so it does not stay on screen behind the
+            ' result.
+            pProgDialog2.HideDialog()
+        End Try
         pTrackCancel = Nothing
 
         '' show results
