@@ -147,8 +147,11 @@ Public Class CmdSlope : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
                 ' msg is reused here. It was empty after the license check, so a non-empty value
                 ' now means GenerateSlope failed.
-                Call ArcHydroOp.GenerateSlope(cApLayers, outputMeasurement, trackCancel, Nothing, msg)
-                pStepPro.HideDialog()
+                Try
+                    Call ArcHydroOp.GenerateSlope(cApLayers, outputMeasurement, trackCancel, Nothing, msg)
+                Finally
+                    pStepPro.HideDialog()
+                End Try
                 trackCancel = Nothing
                 If msg <> "" Then
                     MsgBox(msg, MsgBoxStyle.OkOnly, m_caption)
