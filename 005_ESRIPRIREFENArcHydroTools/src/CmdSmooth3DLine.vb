@@ -169,8 +169,11 @@ Imports ESRI.PRIREFEN.ApFramework
             pProgressDialog2.Animation = esriProgressAnimationTypes.esriProgressSpiral
             pProgressDialog2.CancelEnabled = True
             ' An empty sOpMsg means success. Any text is shown instead of the success message.
-            ArcHydroOp.Smooth3DLine(cApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpMsg)
-            pProgressDialog2.HideDialog()
+            Try
+                ArcHydroOp.Smooth3DLine(cApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpMsg)
+            Finally
+                pProgressDialog2.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If sOpMsg <> "" Then
