@@ -173,11 +173,11 @@ Public Class CmdStoreAreaOutletsByDrainagePointProximity
             ' Unlike the junction intersect command, only the tolerance and its unit are passed.
             ' The tracker is the one the progress dialog was created with, so Cancel reaches the
             ' operation.
-            StoreAreaOutletsByDrainagePointProximity(cApLayers, searchTolerance, toleranceUnit, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpStatus)
-
-            ' Runs only if the store call returns normally. An exception goes to the empty Catch,
-            ' and neither the dialog hide nor a result message follows.
-            pProgDlg.HideDialog()
+            Try
+                StoreAreaOutletsByDrainagePointProximity(cApLayers, searchTolerance, toleranceUnit, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpStatus)
+            Finally
+                pProgDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             ' A nonempty sOpStatus is shown as returned. Empty is read as success.
