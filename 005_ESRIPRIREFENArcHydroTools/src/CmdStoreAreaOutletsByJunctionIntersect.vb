@@ -178,11 +178,11 @@ Public Class CmdStoreAreaOutletsByJunctionIntersect
 
             ' This cancel tracker is the one bound to the progress dialog, so pressing Cancel
             ' reaches the operation. An empty sOpStatus on return means success.
-            StoreAreaOutletsByJunctionIntersect(cApLayers, bOutletInArea, bOutletNearBoundary, searchTolerance, toleranceUnit, bCheckUpDownLenghts, bCheckWithinArea, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpStatus)
-
-            ' Reached only when the store call returns. An exception skips the hide and the result
-            ' message and lands in the empty Catch.
-            pProgDlg.HideDialog()
+            Try
+                StoreAreaOutletsByJunctionIntersect(cApLayers, bOutletInArea, bOutletNearBoundary, searchTolerance, toleranceUnit, bCheckUpDownLenghts, bCheckWithinArea, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpStatus)
+            Finally
+                pProgDlg.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If sOpStatus <> "" Then
