@@ -168,8 +168,11 @@ Imports ESRI.PRIREFEN.ApFramework
             pProgressDialog2.Title = m_caption
             pProgressDialog2.Animation = esriProgressAnimationTypes.esriProgressSpiral
             pProgressDialog2.CancelEnabled = True
-            ArcHydroOp.StoreAreaOutletsByNextDownstreamArea(cApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpMsg)
-            pProgressDialog2.HideDialog()
+            Try
+                ArcHydroOp.StoreAreaOutletsByNextDownstreamArea(cApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sOpMsg)
+            Finally
+                pProgressDialog2.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             ' An empty sOpMsg is the only success signal. Any text replaces the success message.
