@@ -213,12 +213,13 @@ Public Class CmdStoreFlowDirection
                 .CancelEnabled = True
             End With
 
-            ArcHydroOp.StoreFlowDirection(apEdgeLayers, "FLOWDIR", 0, pTrackCancel, Nothing, sMsg)
-
-
-            ' The dialog is hidden before any message box so it does not stay on screen behind the
-            ' result.
-            pProgDialog2.HideDialog()
+            Try
+                ArcHydroOp.StoreFlowDirection(apEdgeLayers, "FLOWDIR", 0, pTrackCancel, Nothing, sMsg)
+            Finally
+                ' The dialog is hidden before any message box so it does not stay on screen behind the
+                ' result.
+                pProgDialog2.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             '' show results
