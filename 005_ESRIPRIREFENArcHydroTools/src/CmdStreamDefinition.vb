@@ -163,8 +163,11 @@ Imports ESRI.PRIREFEN.ApHydro
             pProgressDialog2.CancelEnabled = True
             ' sMsg is empty after the license check passed, so any text now comes from
             ' StreamDefinition.
-            ArcHydroOp.StreamDefinition(cApLayers, numCells, pTrackCancel, Nothing, sMsg)
-            pProgressDialog2.HideDialog()
+            Try
+                ArcHydroOp.StreamDefinition(cApLayers, numCells, pTrackCancel, Nothing, sMsg)
+            Finally
+                pProgressDialog2.HideDialog()
+            End Try
             pTrackCancel = Nothing
 
             If sMsg <> "" Then
