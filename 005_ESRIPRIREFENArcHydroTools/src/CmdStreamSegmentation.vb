@@ -149,8 +149,11 @@ Public Class CmdStreamSegmentation
             ' The operation reports failure through sMsg instead of throwing, so a non-empty sMsg
             ' after the call means there is no output to add. The dialog is hidden before any
             ' message so it does not stay open after the run.
-            ApHydro.ArcHydroOp.StreamSegmentation(cApLayers, track, Nothing, sMsg)
-            progdialog2.HideDialog()
+            Try
+                ApHydro.ArcHydroOp.StreamSegmentation(cApLayers, track, Nothing, sMsg)
+            Finally
+                progdialog2.HideDialog()
+            End Try
             track = Nothing
 
             If sMsg <> "" Then
