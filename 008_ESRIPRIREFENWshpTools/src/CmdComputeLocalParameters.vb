@@ -712,10 +712,7 @@ Public Class CmdComputeLocalParameters
                                 Else
                                     'try to create object and assign the pParmaop
                                     Try
-                                        ' The retry with the renamed namespace happens only
-                                        ' when the first attempt throws, not when it returns
-                                        ' Nothing.
-                                        pParamOp = ApConfigBasic.TryToCreateObject(sCustomF)
+                                        pParamOp = CreateObject(sCustomF)
                                     Catch ex As Exception
                                         pParamOp = Nothing
                                         'Use previous name of WSHPTools for backward compatibility when XML file was not updated for V10.
