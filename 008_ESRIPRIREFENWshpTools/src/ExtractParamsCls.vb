@@ -178,7 +178,7 @@ Partial Public Class ExtractParams
                     Else
 
                         Try
-                            pOperator = ApConfigBasic.TryToCreateObject(sCustOpName)
+                            pOperator = CreateObject(sCustOpName)
                         Catch ex As Exception
                             pOperator = Nothing
                             ' When the configured class cannot be created, a name containing
@@ -414,7 +414,9 @@ Partial Public Class ExtractParams
                     ' Parameters are looked up by field name, so dWshParams must be keyed by the
                     ' same names as cApFields.
                     Dim pWshParam As WshParam = DirectCast(dWshParams.GetValue(pApField.Name), WshParam)
-                    pWshParam.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing, Nothing)
+                    If Not pWshParam Is Nothing Then
+                        pWshParam.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing, Nothing)
+                    End If
                 Next
             End If
 
