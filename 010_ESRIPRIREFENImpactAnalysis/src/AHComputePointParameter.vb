@@ -443,7 +443,7 @@ Public Class AHComputePointParameter
                     End If
                     Dim pOperator As IWSHParamOp
                     Try
-                        pOperator = TryToCreateObject(sLayerName)
+                        pOperator = CreateObject(sLayerName)
                     Catch ex As Exception
                         pOperator = Nothing
                         If UCase(sLayerName).Contains("WSHPTOOLS9") Then
