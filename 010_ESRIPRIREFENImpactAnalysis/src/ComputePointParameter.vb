@@ -406,11 +406,8 @@ Public Class ComputePointParameter
                     MsgBox("Custom operation CUSTOPNAME not defined in the XML for the parameter " & pApfield3.TagName & ". This parameter will not be computed.")
                 Else
                     Dim pWspParamOp As WshpTools.IWSHParamOp
-                    ' Creation failures return Nothing from TryToCreateObject without throwing.
-                    ' The Catch, and so the WSHPTOOLS9 renaming retry, is reached only when the
-                    ' created object cannot be taken as IWSHParamOp.
                     Try
-                        pWspParamOp = TryToCreateObject(strCustOpName)
+                        pWspParamOp = CreateObject(strCustOpName)
                     Catch ex As Exception
                         pWspParamOp = Nothing
                         If UCase(strCustOpName).Contains("WSHPTOOLS9") Then
@@ -645,7 +642,9 @@ Public Class ComputePointParameter
             If dWshParams IsNot Nothing Then
                 For Each pApField In cApFields.Values
                     Dim pWshParam As WshParam = dWshParams.GetValue(pApField.Name)
-                    pWshParam.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing, Nothing)
+                    If Not pWshParam Is Nothing Then
+                        pWshParam.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing, Nothing)
+                    End If
                 Next
             End If
             Return True
