@@ -460,6 +460,7 @@ Public Class AHComputeLineParameters
 						' Only a field with no DerivedParams layer gets here. LOOKUPTABLE
 						' names the tag of a layer in the field's own ApLayers, and each row
 						' of that table becomes a separate output field.
+						strLookupTbl = ""
 						pDCollection = pField.GetAdditionalParams("", ";", "=", False)
 						If Not pDCollection Is Nothing Then
 							strLookupTbl = "" & pDCollection.GetValueString("LOOKUPTABLE", "")
