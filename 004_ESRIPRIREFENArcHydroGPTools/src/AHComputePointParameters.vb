@@ -442,7 +442,7 @@ Public Class AHComputePointParameters
                     End If
                     If (fieldNotOkay = False) Then 'will use lookup table if no DerivedParams exist
                         With paramField
-                            Dim LUTableName As String
+                            Dim LUTableName As String = ""
                             Dim addPrms As dCollection
                             addPrms = .GetAdditionalParams()
                             If (Not addPrms Is Nothing) Then
