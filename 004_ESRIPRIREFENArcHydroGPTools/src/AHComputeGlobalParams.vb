@@ -422,7 +422,7 @@ Public Class AHComputeGlobalParams
                             End If
                         End If
                     End If
-                    Dim derivedTag As String
+                    Dim derivedTag As String = ""
                     If usedDerived = False Then
                         Dim adp As dCollection = paramField.GetAdditionalParams
                         ' Concatenating with "" turns a missing value into an empty string, so no
