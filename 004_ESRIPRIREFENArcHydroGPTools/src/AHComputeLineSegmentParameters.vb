@@ -482,7 +482,7 @@ Public Class AHComputeLineSegmentParameters
 
 
                         Dim pParamAdditionalProperties As dCollection
-                        Dim ApLookupTable As String
+                        Dim ApLookupTable As String = ""
                         Dim pApLayerLookup As ApLayer
                         Dim valField, nameField As ApField
                         Dim pLookupTable As ITable
