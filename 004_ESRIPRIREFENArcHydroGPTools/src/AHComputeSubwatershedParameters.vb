@@ -426,10 +426,10 @@ Public Class AHComputeSubwatershedParameters
                         End If
                     End If
                     If bProceed = False Then
-                        Dim sTable As String
+                        Dim sTable As String = ""
                         Dim pCustOp As dCollection = pApField1.GetAdditionalParams("", ";", "=", False)
-                        ' When pCustOp is Nothing, sTable stays Nothing, which VB compares
-                        ' equal to "", so the lookup branch is skipped.
+                        ' When pCustOp is Nothing, sTable stays "", so the lookup branch is
+                        ' skipped.
                         If Not pCustOp Is Nothing Then sTable = "" & pCustOp.GetValueString("LOOKUPTABLE", "")
 
                         If Not sTable = "" Then
@@ -914,7 +914,7 @@ Public Class AHComputeSubwatershedParameters
                         End If
                     End If
                     If bProceed = False Then
-                        Dim sTable As String
+                        Dim sTable As String = ""
                         Dim pCustOp As dCollection = pApField1.GetAdditionalParams("", ";", "=", False)
                         If Not pCustOp Is Nothing Then sTable = "" & pCustOp.GetValueString("LOOKUPTABLE", "")
 
