@@ -290,8 +290,10 @@ Public Class AHLevelDEM
 
             Validate = msgs
         Catch ex As Exception
-            ' Any exception during validation returns Nothing instead of messages.
-            Validate = Nothing
+            ' Any exception during validation returns a message list holding the error text.
+            Dim errMsgs As IGPMessages = New GPMessagesClass
+            errMsgs.AddError(2, ex.Message)
+            Validate = errMsgs
         End Try
 
     End Function
