@@ -370,7 +370,7 @@ Public Class AHMapToExcel
                                         RowStart = rowCounter + fieldParams.GetValueString("R", "")
                                         columnStart = CInt(fieldParams.GetValueString("C", ""))
                                         Dim fieldIndex As Integer = table.FindField(apField.Name)
-                                        If fieldIndex > 0 Then
+                                        If fieldIndex >= 0 Then
                                             Dim fValue As Object = fRow.Value(fieldIndex)
                                             ' Null attribute values are skipped, so the cell keeps
                                             ' whatever the workbook already held there.
