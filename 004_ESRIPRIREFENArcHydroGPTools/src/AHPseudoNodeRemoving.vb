@@ -185,8 +185,8 @@ Public Class AHPseudoNodeRemoving
                 End If
 
                 For Each apField In apLayer.Fields.Values
-                    ss = apLayer.Name.ToUpper
-                    If ss = "HYDROID" OrElse ss = "FROM_NODE" OrElse ss = "TONODE" OrElse ss = "NEXTDOWNID" Then
+                    ss = apField.TagName.ToUpper
+                    If ss = "HYDROID" OrElse ss = "NEXTDOWNID" Then
                         apField.MustExist = 1
                     End If
                     If ss = "FEATUREID" Then
