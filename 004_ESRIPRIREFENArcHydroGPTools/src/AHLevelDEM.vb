@@ -228,9 +228,8 @@ Public Class AHLevelDEM
             ' the lake field list are in place when checked.
             If updateValues Then Me.UpdateParameters(paramvalues, envMgr)
 
-            ' m_gpUtilities is only created inside ParameterInfo's initialized branch, so
-            ' UpdateParameters must have run before this call. Any exception is logged and returned
-            ' as an error message.
+            ' m_gpUtilities is created with the function, so no earlier call is needed. Any
+            ' exception is logged and returned as an error message.
             Dim result As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
 
             Me.UpdateMessages(paramvalues, envMgr, result)
