@@ -245,6 +245,10 @@ Public Class AHLongestFlowPath
                End If
 
                Dim errorCode As esriGPMessageSeverity = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr).MaxSeverity
+               If errorCode = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                   message.AddError(2, "Parameter validation failed.")
+                   Exit Sub
+               End If
 
 
                ' Repeats the configuration lookup from ParameterInfo so the manager and project
