@@ -261,6 +261,10 @@ Public Class AHLongestFlowPathforAdjointCatchments
             'check parameters
             parameterCheckMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr)
             maxSeverity = parameterCheckMessages.MaxSeverity
+            If maxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddError(2, "Parameter validation failed.")
+                Return
+            End If
 
             ' Same lookup as in ParameterInfo, so the configuration node and project name
             ' reflect the map at run time.
