@@ -278,6 +278,10 @@ Public Class AHLongestFlowPathforCatchments
 
             Dim pSeverity As Integer
             pSeverity = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr).MaxSeverity
+            If pSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddError(2, "Parameter validation failed.")
+                Return
+            End If
             '0 = warning, 1= error, 2 = bad parameters.
 
             m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
