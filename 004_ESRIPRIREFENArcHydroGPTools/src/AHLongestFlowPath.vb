@@ -148,6 +148,7 @@ Public Class AHLongestFlowPath
                    Return [paramArray]
                Catch ex As Exception
                    ApConfig.Write2Log(ex.ToString)
+                   Throw
                Finally
                    ' Runs pending finalizers so the COM objects created while building the
                    ' parameters are released now, not at some later collection.
