@@ -201,6 +201,7 @@ Public Class AHRecomputeFlows
 
             Catch ex As Exception
                 ApConfig.Write2Log(ex.ToString)
+                Throw
             Finally        ' ensures this code well be called despite possible error the come when exiting the code block 
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
