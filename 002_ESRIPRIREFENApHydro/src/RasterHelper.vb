@@ -171,7 +171,7 @@ Public Class RasterHelper
   ''' A name unique within the temp folder: GetTempFileName creates an empty .tmp file, whose base
   ''' name is kept and which is deleted again.
   ''' </summary>
-  Friend Shared Function GetTempBaseName() As String
+  Public Shared Function GetTempBaseName() As String
     Dim sTempFile As String = System.IO.Path.GetTempFileName
     System.IO.File.Delete(sTempFile)
     Return System.IO.Path.GetFileNameWithoutExtension(sTempFile)

@@ -418,9 +418,7 @@ Public Class AHCatchmentPolyProcessing
             ' AHTemp.gdb sits in the user's temp folder and is opened if it exists, created if
             ' not; it is kept between runs and only the intermediate feature class is deleted.
             Dim tmpWorkspace As IWorkspace = m_apProgMgr.pUtils.Try2OpenOrCreateFileGDB(strFolder, "AHTemp.gdb", 0, bCreated, Nothing, True)
-            Dim strTempFileName As String = System.IO.Path.GetTempFileName
-            Dim strTempGridName As String = System.IO.Path.GetFileNameWithoutExtension(strTempFileName)
-            System.IO.File.Delete(strTempFileName)
+            Dim strTempGridName As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
             ' The temp feature class is named after a fresh Path.GetTempFileName result, whose
             ' empty .tmp file is deleted at once, so names do not collide between
             ' runs in the shared AHTemp.gdb.

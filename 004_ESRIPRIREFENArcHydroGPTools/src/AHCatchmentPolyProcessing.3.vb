@@ -314,9 +314,7 @@ Public Class AHCatchmentPolyProcessing
             m_geoProcessor.AddOutputsToMap = False
             ' GetTempFileName only supplies a unique base name here; the shapefile reuses it with
             ' a .shp extension in the same temp folder.
-            Dim tempFile As String = System.IO.Path.GetTempFileName
-            tempGDB = System.IO.Path.GetFileNameWithoutExtension(tempFile)
-            System.IO.File.Delete(tempFile)
+            tempGDB = RasterHelper.GetTempBaseName()
             tempShapefile = System.IO.Path.GetTempPath + tempGDB + ".shp"
             Dim tempDDS As IDataset
             ' delete if exists

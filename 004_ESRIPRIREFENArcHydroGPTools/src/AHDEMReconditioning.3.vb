@@ -437,9 +437,7 @@ Public Class AHDEMReconditioning
 
             ' GetTempFileName supplies a unique base name. A dataset already using that name in
             ' the temp directory is deleted first, so the stream grid can be created under it.
-            Dim sTempFile As String = Path.GetTempFileName
-            Dim sDataName As String = Path.GetFileNameWithoutExtension(sTempFile)
-            File.Delete(sTempFile)
+            Dim sDataName As String = RasterHelper.GetTempBaseName()
             Dim lpDataset As IDataset
             lpDataset = m_gpUtilities.OpenDatasetFromLocation(Path.GetTempPath() & sDataName)
             If Not lpDataset Is Nothing Then

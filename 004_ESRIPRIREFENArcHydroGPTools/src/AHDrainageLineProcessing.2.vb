@@ -381,9 +381,7 @@ Public Class AHDrainageLineProcessing
 
             ' GetTempFileName returns a unique name, which also names the temporary Con raster in
             ' the temp folder.
-            Dim tempFile As String = System.IO.Path.GetTempFileName()
-            clipName = System.IO.Path.GetFileNameWithoutExtension(tempFile)
-            System.IO.File.Delete(tempFile)
+            clipName = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
 
             Dim parameterArray As IVariantArray
 

@@ -489,9 +489,7 @@ Public Class AHFillSinks
 
                 ' GetTempFileName supplies a unique base name for the lake grid; the extension is
                 ' dropped.
-                Dim strTmpFileName As String = System.IO.Path.GetTempFileName()
-                Dim strGridName As String = System.IO.Path.GetFileNameWithoutExtension(strTmpFileName)
-                System.IO.File.Delete(strTmpFileName)
+                Dim strGridName As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
 
                 ' A dataset that already exists under that name in the temp folder is deleted
                 ' first, if it can be, so ToRasterDataset does not collide with it.

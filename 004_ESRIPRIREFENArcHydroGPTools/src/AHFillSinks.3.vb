@@ -504,9 +504,7 @@ Public Class AHFillSinks
                 Dim strTempRasterName As String
                 ' GetTempFileName creates a file to get a unique name. The file is removed and only
                 ' its base name is reused as the GRID dataset name in the temp folder.
-                Dim strTempFile As String = IO.Path.GetTempFileName()
-                strTempRasterName = IO.Path.GetFileNameWithoutExtension(strTempFile)
-                IO.File.Delete(strTempFile)
+                strTempRasterName = RasterHelper.GetTempBaseName()
 
                 Dim pTempDataset As IDataset
                 pTempDataset = m_gpUtilities.OpenDatasetFromLocation(IO.Path.GetTempPath & strTempRasterName)

@@ -343,9 +343,7 @@ Public Class AHFlowDirection
                 m_gpUtilities.DecodeFeatureLayer(extWallPolyVal, extWallFClass, fClassFilter)
 
                 'save it to disk under a temp name in the temp folder
-                Dim tempFileName As String = System.IO.Path.GetTempFileName
-                Dim extWallPolyRasterName As String = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
-                System.IO.File.Delete(tempFileName)
+                Dim extWallPolyRasterName As String = RasterHelper.GetTempBaseName()
                 Dim extWallPolyRasterFullName As String = System.IO.Path.GetTempPath & extWallPolyRasterName
                 extWallPolyRasterDS = m_gpUtilities.OpenDatasetFromLocation(extWallPolyRasterFullName)
                 ' Clears any dataset already at that location so the conversion can write there.

@@ -255,9 +255,7 @@ Public Class AHXMLExchangeExport
             End If
 
             'create a temp.Export control xml file
-            Dim tempBaseFile As String = Path.GetTempFileName
-            tempControlFile = Path.GetTempPath & Path.GetFileNameWithoutExtension(tempBaseFile) & ".xml"
-            File.Delete(tempBaseFile)
+            tempControlFile = Path.GetTempPath & ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName() & ".xml"
             message.AddMessage("Creating temporary modified control file " + tempControlFile + "...")
 
             Dim msgDetail As String

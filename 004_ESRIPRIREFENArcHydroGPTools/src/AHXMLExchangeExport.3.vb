@@ -164,7 +164,6 @@ Public Class AHXMLExchangeExport
 
         Dim gdeInst As ESRI.PRIREFEN.GISXDE.GXDE
         Dim gdeExporter As GDEExporter
-        Dim tmpFile As String = Nothing
         Dim tmpControlFile As String = Nothing
         Try
             Dim i As Integer
@@ -195,8 +194,7 @@ Public Class AHXMLExchangeExport
    
             ' Only the base name of the unique temp file is used, with ".xml" added. For example,
             ' "tmp1A2B.tmp" becomes "tmp1A2B.xml" in the temp folder.
-            tmpFile = Path.GetTempFileName
-            tmpControlFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(tmpFile) & ".xml"
+            tmpControlFile = Path.GetTempPath() & ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName() & ".xml"
             message.AddMessage("Creating temporary modified control file " & tmpControlFile & "...")
             Dim msg As String
             ' False means failure, and msg holds the error. True with text in msg means success
@@ -270,7 +268,6 @@ Public Class AHXMLExchangeExport
             gdeInst = Nothing
             GC.WaitForPendingFinalizers()
             Try
-                If Not tmpFile Is Nothing Then File.Delete(tmpFile)
                 If Not tmpControlFile Is Nothing Then File.Delete(tmpControlFile)
             Catch ex As Exception
                 ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)

@@ -194,11 +194,9 @@ Public Class AHXMLExchangeExport
 
             Dim tempXMLFile As String
             ' Builds a .xml path in the temp folder from the base name of a fresh temp file. For
-            ' example, "tmp1A2B.tmp" from GetTempFileName gives "<temp folder>tmp1A2B.xml", a path
-            ' separate from the .tmp file that call creates.
-            Dim tempTmpFile As String = Path.GetTempFileName()
-            tempXMLFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(tempTmpFile) & ".xml"
-            File.Delete(tempTmpFile)
+            ' example, "tmp1A2B.tmp" from GetTempFileName gives "<temp folder>tmp1A2B.xml"; the .tmp
+            ' file itself is deleted.
+            tempXMLFile = Path.GetTempPath() & ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName() & ".xml"
             message.AddMessage("Creating temporary modified control file " & tempXMLFile & "...")
 
             Dim strError As String = ""

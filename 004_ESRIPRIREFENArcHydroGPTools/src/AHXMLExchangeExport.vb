@@ -272,9 +272,7 @@ Imports System.Xml
             '-----------------
             ' create new export control file
             ' produce absolute path
-            Dim tempFile As String = System.IO.Path.GetTempFileName()
-            Dim modifiedControlFile As String = System.IO.Path.GetTempPath & System.IO.Path.GetFileNameWithoutExtension(tempFile) & ".xml"
-            System.IO.File.Delete(tempFile)
+            Dim modifiedControlFile As String = System.IO.Path.GetTempPath & RasterHelper.GetTempBaseName() & ".xml"
             message.AddMessage("Creating temporary modified control file " & modifiedControlFile & "...")
             Dim errstr As String = ""
             ' False aborts with an error. True with a non-empty errstr still continues, but
