@@ -173,7 +173,7 @@ Public Class AHGlobalBatchProcessing : Implements IGPFunction
             GPExe = New GeoProcessorClass
             tempAdd2Map = GPExe.AddOutputsToMap
             ' The outputs of every per-folder run would otherwise be added to the map. The
-            ' previous setting is kept so it can be put back after the loop.
+            ' previous setting is kept so Finally can put it back.
             GPExe.AddOutputsToMap = False
 
             Dim gputils As IGPUtilities2 = New GPUtilitiesClass
@@ -243,9 +243,6 @@ Public Class AHGlobalBatchProcessing : Implements IGPFunction
 
 
             Next
-
-
-            GPExe.AddOutputsToMap = tempAdd2Map
 
         Catch ex As Exception
             ' Any exception ends the whole batch, so the remaining subfolders are not processed.

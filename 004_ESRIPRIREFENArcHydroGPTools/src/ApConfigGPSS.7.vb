@@ -252,13 +252,9 @@ Partial Public Class ApConfigGPSS
             pFLayerUnitPatch = pApLayerUnitPatch.pLayer
 
             pFCUnitPatch = pFLayerUnitPatch.FeatureClass
-            Try
-                ' Existing unit patches are cleared before regeneration. A failure here
-                ' stops the run.
-                CType(pFCUnitPatch, ITable).DeleteSearchedRows(Nothing)
-            Catch ex As Exception
-                Throw
-            End Try
+            ' Existing unit patches are cleared before regeneration. A failure here
+            ' stops the run.
+            CType(pFCUnitPatch, ITable).DeleteSearchedRows(Nothing)
 
             pFLayerUnitPatch.Name = pFCUnitPatch.AliasName
 

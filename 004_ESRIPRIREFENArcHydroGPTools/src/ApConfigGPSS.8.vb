@@ -119,11 +119,7 @@ Partial Public Class ApConfigGPSS
             pFCUnitPatch = pFLUnitPatch.FeatureClass
             ' Empties the unit patch class before the run. A failing delete is passed on and ends
             ' the run.
-            Try
-                DirectCast(pFCUnitPatch, ITable).DeleteSearchedRows(Nothing)
-            Catch ex As Exception
-                Throw
-            End Try
+            DirectCast(pFCUnitPatch, ITable).DeleteSearchedRows(Nothing)
             pFLUnitPatch.Name = pFCUnitPatch.AliasName
 
             Dim strFitGrid As String = pRLFitGrid.Name
