@@ -110,6 +110,7 @@ Public Class CmdFindNextDownStreamLine
     ''' The Find Next Downstream Line command.
     ''' </summary>
     Public Overrides Sub OnClick()
+        Dim progDlg As IProgressDialog2 = Nothing
         Try
             ' Checked again here so the config is loaded even when OnCreate did not load it.
             If Not ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml") Then
@@ -141,7 +142,7 @@ Public Class CmdFindNextDownStreamLine
 
             Dim trackCancel As ITrackCancel = New CancelTrackerClass
             Dim progDlgFact As IProgressDialogFactory = New ProgressDialogFactoryClass
-            Dim progDlg As IProgressDialog2 = progDlgFact.Create(trackCancel, 0)
+            progDlg = progDlgFact.Create(trackCancel, 0)
             progDlg.Description = "Populating NextDownID for lines..."
             progDlg.Title = MyBase.m_caption
             progDlg.Animation = esriProgressAnimationTypes.esriProgressSpiral
@@ -169,6 +170,9 @@ Public Class CmdFindNextDownStreamLine
             MsgBox(MyBase.m_caption + " successfully completed.", MsgBoxStyle.OkOnly, MyBase.m_caption)
 
         Catch exc As Exception
+            If progDlg IsNot Nothing Then
+                progDlg.HideDialog()
+            End If
             MsgBox(exc.Message, MsgBoxStyle.OkOnly, MyBase.m_caption)
         End Try
     End Sub
