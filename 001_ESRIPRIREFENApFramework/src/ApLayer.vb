@@ -96,7 +96,7 @@ Partial Public Class ApLayer
         TerrainRst = RasterLayer
         alTypeGrid = RasterLayer
         apFCLayerTargrt = FeatureLayer
-        apGeoNetEdge = FeatureLayer
+        apGeoNetEdge = FeatureLayer : apGeoNetJunction = FeatureLayer
         apLayerFeature = FeatureLayer
         apLayerGrid = RasterLayer
         apLayerRaster = RasterLayer

@@ -101,6 +101,7 @@ Public Class CmdHydroNetworkGeneration
     ''' The Hydro Network Generation command.
     ''' </summary>
     Public Overrides Sub OnClick()
+        Dim progDlg As IProgressDialog2 = Nothing
         Try
             ' Checked again here so the config is loaded even when OnCreate did not load it.
             If Not ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml") Then
@@ -135,7 +136,7 @@ Public Class CmdHydroNetworkGeneration
 
             Dim trackCancel As ITrackCancel = New CancelTrackerClass
             Dim progDlgFact As IProgressDialogFactory = New ProgressDialogFactoryClass
-            Dim progDlg As IProgressDialog2 = progDlgFact.Create(trackCancel, 0)
+            progDlg = progDlgFact.Create(trackCancel, 0)
             progDlg.Description = "Generating HydroNetwork..."
             progDlg.Title = MyBase.m_caption
             progDlg.Animation = esriProgressAnimationTypes.esriProgressSpiral
@@ -163,7 +164,11 @@ Public Class CmdHydroNetworkGeneration
             End If
             MsgBox(MyBase.m_caption + " successfully completed.", MsgBoxStyle.OkOnly, MyBase.m_caption)
 
-        Catch
+        Catch ex As Exception
+            If progDlg IsNot Nothing Then
+                progDlg.HideDialog()
+            End If
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, MyBase.m_caption)
         End Try
     End Sub
 
@@ -255,7 +260,7 @@ Public Class CmdHydroNetworkGeneration
 
             cApLayer = cApLayers.Create("HydroJunction", _
                                         False, _
-                                        ApLayer.ApLayerType.apGeoNetEdge, _
+                                        ApLayer.ApLayerType.apGeoNetJunction, _
                                         ApLayer.ApLayerCreation.apCanCreateLoadTo)
             With cApLayer.Fields
                 cApField = .Create("HYDROID", ApField.ApFieldMustExist.apMustExistCanAdd)
