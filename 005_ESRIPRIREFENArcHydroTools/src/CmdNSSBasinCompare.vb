@@ -537,7 +537,9 @@ Public Class CmdNSSBasinCompare
                 ' With an empty region no ratios are computed, and the gage row keeps whatever RQ
                 ' and QCA values were read from the gage.
                 If sRegion <> "" Then
-                    GetRQValues(cApFieldsX, cApFieldsSGS, cApFieldsX_SGS, cApFieldsAD, xlSheet, sRegion, "")
+                    If Not GetRQValues(cApFieldsX, cApFieldsSGS, cApFieldsX_SGS, cApFieldsAD, xlSheet, sRegion, "") Then
+                        strMsg = strMsg & "RQ and QCA values were not computed for gage " & sSelWsHydroID & " in region " & sRegion & "." & vbCrLf
+                    End If
                 End If
                 cApFieldsSGS.UpdateFieldsIndex(pTable)
 
@@ -776,6 +778,7 @@ Public Class CmdNSSBasinCompare
             GetRQValues = True
         Catch ex As System.Exception
             GetRQValues = False
+            ApConfig.Write2Log("GetRQValues " & sXName & ": " & ex.Message & " " & sMsg, False, -1, True, "", Nothing)
         End Try
     End Function
 #End Region
