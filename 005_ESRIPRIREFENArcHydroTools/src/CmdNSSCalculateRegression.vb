@@ -247,9 +247,6 @@ Public Class CmdNSSCalculateRegression
                      "Please select a feature before continuing.", MsgBoxStyle.OkOnly, m_caption)
                     Exit Sub
                 Else
-                    If iSelectCount = 1 Then
-                        pCursor = pFC.Search(Nothing, False)
-                    End If
                     pCursor = pFC.Search(Nothing, False)
                 End If
             ElseIf iSelectCount > 1 Then
