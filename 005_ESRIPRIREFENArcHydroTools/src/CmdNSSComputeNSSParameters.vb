@@ -315,6 +315,7 @@ Public Class CmdNSSComputeNSSParameters
 
 
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     If Not oWshdFCur Is Nothing Then
@@ -467,6 +468,8 @@ Public Class CmdNSSComputeNSSParameters
                         If bFoundDerived Then Continue For
 
                         Dim oNAval As dCollection
+                        slookuptbl = ""
+                        pLookupTable = Nothing
                         oNAval = oapfld.GetAdditionalParams("", ";", "=", False)
                         If Not oNAval Is Nothing Then
                             slookuptbl = "" & oNAval.GetValueString("LOOKUPTABLE", "")
@@ -693,7 +696,7 @@ Public Class CmdNSSComputeNSSParameters
                                 End If
                             Else
                                 'this AP_ValueFIeld has 0 or 1 apLayer
-                                If oApf.ApLayers.Count = 1 Then
+                                If Not oApf.ApLayers Is Nothing AndAlso oApf.ApLayers.Count = 1 Then
                                     cLayers = oApf.ApLayers
                                     If Not cLayers Is Nothing Then
                                         For Each oApLayer In cLayers.Values
