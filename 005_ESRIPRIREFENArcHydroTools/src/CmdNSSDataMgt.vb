@@ -134,6 +134,7 @@ Public Class CmdNSSDataMgt
             Else
                 apLayers = apLayersGages
             End If
+            If apLayers Is Nothing Then apLayers = New ApLayers
 
             For Each pApLayer As ApLayer In apLayers.Values
                 ' Unlike the batch command, every layer here is also flagged AllowNull before the
@@ -155,7 +156,7 @@ Public Class CmdNSSDataMgt
     End Sub
     ''' <summary>
     ''' Returns the CONTROLLAYERS layers plus every layer referenced by a field in NSSFIELDS.
-    ''' Exceptions are swallowed: a failure before the control layers are read returns the empty
+    ''' Exceptions are traced, not rethrown: a failure before the control layers are read returns the empty
     ''' collection created here, and a later one returns what was gathered so far.
     ''' </summary>
     Public Function GetNSSLayers() As ApLayers
@@ -178,7 +179,7 @@ Public Class CmdNSSDataMgt
                 Next
             Next
         Catch ex As Exception
-
+            System.Diagnostics.Trace.WriteLine(Me.GetType().Name + ".GetNSSLayers:" + ex.ToString)
         End Try
         Return apLayers
     End Function
