@@ -248,6 +248,7 @@ Public Class CmdNSSGageSelection
     Private Function SelectGages(ByRef cApLayers As ApLayers) As Boolean
         Dim pFeatureCursorWS As IFeatureCursor
         Dim dParams As dCollection
+        Dim Frm As FormNSSSetFields
         Dim cApField As ApField
         Try
 
@@ -311,7 +312,7 @@ Public Class CmdNSSGageSelection
                 SetDefaultRange(dParams, sRegion)
             Next
 
-            Dim Frm As New FormNSSSetFields
+            Frm = New FormNSSSetFields
             Frm.init(cApfields)
             Frm.ShowDialog()
 
@@ -378,18 +379,18 @@ Public Class CmdNSSGageSelection
 
 
                     'where clause is made with term on table from form
-                    sMin = dVal * (1 + CDbl(sCmp) / 100)
-                    sMax = dVal * (1 - CDbl(sCmp) / 100)
+                    sMin = Math.Max(dVal * (1 + CDbl(sCmp) / 100), dVal * (1 - CDbl(sCmp) / 100))
+                    sMax = Math.Min(dVal * (1 + CDbl(sCmp) / 100), dVal * (1 - CDbl(sCmp) / 100))
 
                     ' The first clause opens the expression and later ones are joined with AND.
                     ' Null values are always excluded.
                     If sSql = "" Then
-                        sSql = "(" & cApField.AliasName & ">=" & Format(CDbl(sMax), "0.00000") & _
-                            " AND " & cApField.AliasName & "<=" & Format(CDbl(sMin), "0.00000") & _
+                        sSql = "(" & cApField.AliasName & ">=" & CDbl(sMax).ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture) & _
+                            " AND " & cApField.AliasName & "<=" & CDbl(sMin).ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture) & _
                             ")" & IIf(iAllowZero = 0, " AND (" & cApField.AliasName & "<>0)", "") & " AND ( Not (" & cApField.AliasName & " is null))"
                     Else
-                        sSql = sSql & " AND " & "(" & cApField.AliasName & ">=" & Format(CDbl(sMax), "0.00000") & _
-                            " AND " & cApField.AliasName & "<=" & Format(CDbl(sMin), "0.00000") & _
+                        sSql = sSql & " AND " & "(" & cApField.AliasName & ">=" & CDbl(sMax).ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture) & _
+                            " AND " & cApField.AliasName & "<=" & CDbl(sMin).ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture) & _
                             ")" & IIf(iAllowZero = 0, " AND (" & cApField.AliasName & "<>0)", "") & " AND ( Not (" & cApField.AliasName & " is null))"
                     End If
                 End If
@@ -431,6 +432,10 @@ Public Class CmdNSSGageSelection
             If Not pFeatureCursorWS Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursorWS)
                 pFeatureCursorWS = Nothing
+            End If
+            If Not Frm Is Nothing Then
+                Frm.Dispose()
+                Frm = Nothing
             End If
             dParams = Nothing
             cApLayers = Nothing
