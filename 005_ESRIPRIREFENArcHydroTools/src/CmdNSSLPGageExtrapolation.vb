@@ -643,11 +643,13 @@ Public Class CmdNSSLPGageExtrapolation
                                             dGsArea = dTmp
                                             pGsFeature = pDFeat
                                         End If
+                                        Marshal.ReleaseComObject(pOutFeatCursor1)
                                     End If
                                 End If
                             End If
                             pDFeat = pGsPolyFeatCursor.NextFeature
                         Loop
+                        Marshal.ReleaseComObject(pGsPolyFeatCursor)
 
                         If Not (pGsFeature Is Nothing) Then
                             If ApConfigWork.pApProgMgr.GetProgDebug("", "") = 1 Then
@@ -771,6 +773,7 @@ Public Class CmdNSSLPGageExtrapolation
                             Else
                                 sMessage = "No matching gage is found within 50% of drainage area residing in the waterway."
                             End If
+                            Marshal.ReleaseComObject(pOutFeatCursor1)
 
                         Else
                             sMessage = "No matching gage is found within 50% of drainage area residing in the waterway."
