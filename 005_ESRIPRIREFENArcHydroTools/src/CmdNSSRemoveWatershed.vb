@@ -171,12 +171,18 @@ Public Class CmdNSSRemoveWatershed
                 Case 0
                     ' AllowNull lets linked layers be missing from the map. Those left without a
                     ' valid layer are skipped during deletion.
-                    pApLayers4ToBeRemoved = pApLayer4ToBeRemoved.ApLayers
-                    For Each pApLayer In pApLayers4ToBeRemoved.Values
+                    pApLayers4ToBeRemoved = New ApLayers
+                    For Each pApLayer In pApLayer4ToBeRemoved.ApLayers.Values
                         pApLayer.ForInput = True
                         pApLayer.AllowNull = True
+                        pApLayers4ToBeRemoved.Add(pApLayer, pApLayer.TagName)
                     Next pApLayer
                     nRtn = FindLayersR(pApLayers4ToBeRemoved, sMsg)
+                    ' As for the main layer: 1 ends quietly, any other value but 0 shows sMsg.
+                    If nRtn <> 0 Then
+                        If nRtn <> 1 Then ApConfigG.ShowMessage(sMsg, "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, 0, False, -1)
+                        Exit Sub
+                    End If
                     ' The main layer is added to the linked collection so RemoveWatersheds can
                     ' look it up by tag FORUSERREMOVE.
                     pApLayer = pApLayers4Remove.GetApLayerByTagName("FORUSERREMOVE")
@@ -363,6 +369,8 @@ Public Class CmdNSSRemoveWatershed
                     ' "FROMKEY=DRAINID;TOKEY=HYDROID". When absent, linked field DRAINID is
                     ' matched against main field HYDROID.
                     pApParams = pApLayer.GetAdditionalParams("", ";", "=", False)
+                    sFromKey = ""
+                    sTokey = ""
                     If pApParams IsNot Nothing Then
                         sFromKey = pApParams.GetValueString("FROMKEY", "")
                         sTokey = pApParams.GetValueString("TOKEY", "")
