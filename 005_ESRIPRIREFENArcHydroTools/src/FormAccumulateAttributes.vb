@@ -224,12 +224,12 @@ Public Class FormAccumulateAttributes
             pMap = CType(m_app.Document, IMxDocument).FocusMap
             'get the source fields collection 
             'setting source feature layer
-            pLayer = pApUtil.GetpLayerByName(pMap, cboSourceFC.SelectedItem, 0)
+            pLayer = ApConfigAHT.ReturnLayerByFeatureClassAliasName(pMap, CStr(cboSourceFC.SelectedItem))
             pFC = pLayer.FeatureClass
             pFields = pFC.Fields
             For i = 0 To pFields.FieldCount - 1
                 pField = pFields.Field(i)
-                If Not pField.Type = esriFieldType.esriFieldTypeGeometry Or pField.Type = esriFieldType.esriFieldTypeOID Then
+                If Not (pField.Type = esriFieldType.esriFieldTypeGeometry Or pField.Type = esriFieldType.esriFieldTypeOID) Then
                     cboSourceField.Items.Add(pField.Name)
                     cboSourceField.SelectedIndex = 0
                     ' The weighted average list is given the same fields as the source list.
