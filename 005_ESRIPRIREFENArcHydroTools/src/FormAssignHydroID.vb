@@ -273,6 +273,7 @@ Public Class FormAssignHydroID
             pToolTip.SetToolTip(cboWorkspace, cboWorkspace.Text)
 
         Catch ex As Exception
+            MsgBox(ex.Message, , "Assign HydroID")
         End Try
 
     End Sub
@@ -312,6 +313,13 @@ Public Class FormAssignHydroID
         m_app = app
     End Sub
 
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
+    End Sub
+
     ''' <summary>
     ''' MouseUp is handled instead of Click so the right button can be told apart. A right click
     ''' opens no help; with Shift and Ctrl held it shows configuration diagnostics.
@@ -332,7 +340,7 @@ Public Class FormAssignHydroID
                 Dim sHelpFileIniDir As String = ApConfigWork.pApProgMgr.GetProgramParam(sFormName, ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.C_APK_HELPFILEINIDIR), "")
 
                 sHelpFileIniDir = ApConfigBasic.GetPathNameWithBackSlash(sHelpFileIniDir)
-                If Not sHelpFilePath.ToUpper.StartsWith(sHelpFileIniDir.ToUpper) Then
+                If Not sHelpFilePath.ToUpper.StartsWith(sHelpFileIniDir.ToUpper) AndAlso Not System.IO.Path.IsPathRooted(sHelpFilePath) Then
                     sHelpFilePath = sHelpFileIniDir & sHelpFilePath
                 End If
             End If
