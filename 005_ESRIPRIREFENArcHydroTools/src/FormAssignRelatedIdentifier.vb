@@ -44,6 +44,13 @@ Public Class FormAssignRelatedIdentifier
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         Me.Hide()
     End Sub
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
+    End Sub
+
     Private Sub cmdHelp_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cmdHelp.MouseUp
 
         Dim sHelpFileName, sHelpTopic As String
@@ -64,7 +71,7 @@ Public Class FormAssignRelatedIdentifier
                 ' The root folder is added only when the name does not already start with it,
                 ' compared case-insensitively, so a full path is not doubled. For example, root
                 ' "Help\" with "ARCHYDRO.CHM" gives "Help\ARCHYDRO.CHM".
-                If Not (sHelpFileName.ToUpper.StartsWith(sHelpRootDir.ToUpper)) Then
+                If Not (sHelpFileName.ToUpper.StartsWith(sHelpRootDir.ToUpper)) AndAlso Not System.IO.Path.IsPathRooted(sHelpFileName) Then
                     sHelpFileName = sHelpRootDir & sHelpFileName
                 End If
             End If
@@ -144,7 +151,8 @@ Public Class FormAssignRelatedIdentifier
             If cboTargetField.Items.Count > 0 Then cboTargetField.SelectedIndex = 0
 
         Catch ex As Exception
-
+            cboTargetField.Items.Clear()
+            ApConfigBasic.ShowMsg(Me.GetType.ToString + ", " + ex.ToString)
         End Try
     End Sub
 
@@ -170,7 +178,8 @@ Public Class FormAssignRelatedIdentifier
             If cboSourceField.Items.Count > 0 Then cboSourceField.SelectedIndex = 0
 
         Catch ex As Exception
-
+            cboSourceField.Items.Clear()
+            ApConfigBasic.ShowMsg(Me.GetType.ToString + ", " + ex.ToString)
         End Try
     End Sub
 
