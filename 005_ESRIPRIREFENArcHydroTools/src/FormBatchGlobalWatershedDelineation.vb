@@ -96,9 +96,9 @@ Public Class FormBatchGlobalWatershedDelineation
     Private Sub btnBrowse_Click(sender As Object, e As EventArgs) Handles btnBrowse.Click
 
         Try
-            FolderBrowserDialog1.ShowDialog()
-
-            txtDatapath.Text = FolderBrowserDialog1.SelectedPath
+            If FolderBrowserDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                txtDatapath.Text = FolderBrowserDialog1.SelectedPath
+            End If
         Catch ex As Exception
 
         End Try
