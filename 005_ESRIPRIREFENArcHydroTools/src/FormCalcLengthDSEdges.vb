@@ -63,6 +63,7 @@ Public Class FormCalcLengthDSEdges
             ' selected.
             If Me.cboLengthField.Items.Count > 0 Then Me.cboLengthField.SelectedIndex = 0
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         End Try
     End Sub
@@ -78,6 +79,13 @@ Public Class FormCalcLengthDSEdges
         Catch ex As Exception
 
         End Try
+    End Sub
+
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
     End Sub
 
     ''' <summary>
@@ -105,7 +113,7 @@ Public Class FormCalcLengthDSEdges
                 sHelpPath = ApConfigBasic.GetPathNameWithBackSlash(sHelpPath)
                 ' Prefix the path only when it is not already there, compared case-insensitively,
                 ' so it is never added twice.
-                If Not sHelpFileName.ToUpper.StartsWith(sHelpPath.ToUpper) Then
+                If Not sHelpFileName.ToUpper.StartsWith(sHelpPath.ToUpper) AndAlso Not System.IO.Path.IsPathRooted(sHelpFileName) Then
                     sHelpFileName = sHelpPath & sHelpFileName ' prefix the installation path
                 End If
             End If
