@@ -88,6 +88,7 @@ Public Class FormCalcLengthDSJunctions
             If cboLengthField.Items.Count > 0 Then cboLengthField.SelectedIndex = 0
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         End Try
     End Sub
@@ -101,6 +102,13 @@ Public Class FormCalcLengthDSJunctions
         Catch ex As Exception
 
         End Try
+    End Sub
+
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
     End Sub
 
     ''' <summary>
@@ -125,7 +133,7 @@ Public Class FormCalcLengthDSJunctions
                 sPath = ApConfigBasic.GetPathNameWithBackSlash(sPath)
                 ' The help folder is prefixed only when the name does not already start with it,
                 ' ignoring case.
-                If Not sHelpFileName.ToUpper.StartsWith(sPath.ToUpper) Then
+                If Not sHelpFileName.ToUpper.StartsWith(sPath.ToUpper) AndAlso Not System.IO.Path.IsPathRooted(sHelpFileName) Then
                     sHelpFileName = sPath & sHelpFileName
                 End If
             End If
