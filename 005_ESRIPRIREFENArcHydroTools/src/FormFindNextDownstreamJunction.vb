@@ -90,6 +90,7 @@ Public Class FormFindNextDownstreamJunction
             End If
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         End Try
     End Sub
 
@@ -105,9 +106,16 @@ Public Class FormFindNextDownstreamJunction
         End Try
     End Sub
 
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
+    End Sub
+
     ''' <summary>
-    ''' Handled on MouseUp rather than Click so the right button can be told apart; Click never
-    ''' fires for it. A keyboard press of the button raises no MouseUp, so it opens no help.
+    ''' Handled on MouseUp rather than Click so the right button can be told apart; a keyboard
+    ''' press of the button comes through cmdHelp_Click.
     ''' </summary>
     Private Sub cmdHelp_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cmdHelp.MouseUp
         Dim sHelpTopic As String = "Find_Next_Downstream_Junction.htm"
@@ -130,7 +138,7 @@ Public Class FormFindNextDownstreamJunction
                 sHelpDir = ApConfigBasic.GetPathNameWithBackSlash(sHelpDir)
                 ' Case-insensitive, so a name that already holds the help directory is not
                 ' prefixed twice; "ARCHYDRO.CHM" becomes the directory plus "ARCHYDRO.CHM".
-                If Not sHelpFile.ToUpper.StartsWith(sHelpDir.ToUpper) Then
+                If Not sHelpFile.ToUpper.StartsWith(sHelpDir.ToUpper) AndAlso Not System.IO.Path.IsPathRooted(sHelpFile) Then
                     sHelpFile = sHelpDir & sHelpFile
                 End If
             End If
