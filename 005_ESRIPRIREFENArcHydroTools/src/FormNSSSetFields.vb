@@ -16,6 +16,7 @@ Friend Class FormNSSSetFields
         Try
 
             Me.chkSameRegion.Checked = True
+            bCancelled = True
             ResetdgvFields()
             cApFields = cApFieldsIn
             FilldgvFields(cApFields)
@@ -55,6 +56,8 @@ Friend Class FormNSSSetFields
 
             For Each cApField In cApFields.Values
                 dgvFields(0, lrow).Value = cApField.Name
+                strDefaultRange = ""
+                strFormat = ""
                 dCol = cApField.GetAdditionalParams("", ";", "=", False)
                 If Not dCol Is Nothing Then
                     strDefaultRange = CStr(dCol.GetValueString("DefaultRange", ""))
@@ -66,7 +69,11 @@ Friend Class FormNSSSetFields
                 If Trim(strDefaultRange) = "" Then strDefaultRange = "NA"
                 If strFormat = "" Then strFormat = "0.0000"
 
-                dgvFields(1, lrow).Value = Format(CDbl(cApField.Value), strFormat)
+                If IsNumeric(cApField.Value) Then
+                    dgvFields(1, lrow).Value = Format(CDbl(cApField.Value), strFormat)
+                Else
+                    dgvFields(1, lrow).Value = cApField.Value
+                End If
                 dgvFields(2, lrow).Value = strDefaultRange
                 lrow = lrow + 1
             Next cApField
@@ -120,7 +127,9 @@ Friend Class FormNSSSetFields
                     cApField = cApFields.GetApFieldByTagName(strField)
                     ' The entry is stored exactly as typed, without trimming or case change, under
                     ' the field's DefaultRange parameter.
-                    cApField.GetAdditionalParams("", ";", "=", False).SetValue(strValue, "DefaultRange")
+                    Dim dCol As ApFramework.dCollection = Nothing
+                    If Not cApField Is Nothing Then dCol = cApField.GetAdditionalParams("", ";", "=", False)
+                    If Not dCol Is Nothing Then dCol.SetValue(strValue, "DefaultRange")
 
                 End If
             Next k
