@@ -14,6 +14,7 @@ Friend Class FormSelectParameters
     Dim biniIndividual As Boolean
     Dim CallerID As Short
     Public selectionCount As Integer = 0
+    Private origRequired As New System.Collections.Generic.Dictionary(Of String, Boolean)
     Private Sub chkSelectAll_CheckStateChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkSelectAll.CheckStateChanged
         Dim nItem, nItems As Short
         Dim brequired As Boolean
@@ -39,7 +40,16 @@ Friend Class FormSelectParameters
 
     Private Sub cmdCancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdCancel.Click
         bCancelled = True
+        RestoreRequired()
         Me.Hide()
+    End Sub
+
+    Private Sub RestoreRequired()
+        If cApFields Is Nothing Then Return
+        For Each cApField As ApFramework.ApField In cApFields.Values
+            If origRequired.ContainsKey(cApField.TagName) Then cApField.Required = origRequired(cApField.TagName)
+        Next
+        origRequired.Clear()
     End Sub
 
     Public Function init(ByRef cApFieldsIn As ApFramework.ApFields, Optional ByRef CallerIDIn As Short = 0, _
@@ -50,11 +60,13 @@ Friend Class FormSelectParameters
 
         cApFields = cApFieldsIn
         lstFields.Items.Clear()
+        origRequired.Clear()
         Dim bChkAll As Boolean = True
         CallerID = CallerIDIn
 
         ' And populate checklist box with corresponding names
         For Each cApField In cApFields.Values
+            origRequired(cApField.TagName) = cApField.Required
             ' Pads the tag to 25 characters so descriptions line up in the fixed-width font, e.g.
             ' "SLOPE" (5) gets 20 spaces; a tag longer than 25 gets 5 spaces.
             If cApField.Desc <> "" And cApField.Desc <> cApField.TagName Then
@@ -87,6 +99,11 @@ Friend Class FormSelectParameters
         Dim tagName As String
         Dim parse() As String
         nRequired = 0
+        If lstFields.CheckedItems.Count = 0 And CallerID = 0 Then
+            selectionCount = 0
+            MsgBox("You need to select at least one parameter.")
+            Exit Sub
+        End If
         nItems = lstFields.Items.Count - 1
         For nItem = 0 To nItems
             ' setting all required values
@@ -103,8 +120,7 @@ Friend Class FormSelectParameters
             cApFields.GetApFieldByTagName(tagName).Required = lstFields.GetItemChecked(nItem)
         Next
         selectionCount = nRequired
-        ' Required is already written for every field before this check; only CallerID 0 insists
-        ' on a selection.
+        ' Only CallerID 0 insists on a selection.
         If nRequired = 0 And CallerID = 0 Then
             MsgBox("You need to select at least one parameter.")
             Exit Sub
