@@ -131,6 +131,13 @@ Public Class FormSetFlowDirection
 
 #Region "Helps"
 
+	Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+		' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+		If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+			cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+		End If
+	End Sub
+
 	''' <summary>
 	''' MouseUp is used because it reports the right button; a keyboard press on Help raises no
 	''' MouseUp.
@@ -160,7 +167,7 @@ Public Class FormSetFlowDirection
 
 				' The case-insensitive prefix test avoids doubling the path, e.g. "Docs\" plus
 				' "ARCHYDRO.CHM" gives "Docs\ARCHYDRO.CHM", and "DOCS\ARCHYDRO.CHM" stays as is.
-				If sHelpFileName.ToUpper.StartsWith(sDocumentPath.ToUpper) = False Then
+				If sHelpFileName.ToUpper.StartsWith(sDocumentPath.ToUpper) = False AndAlso Not System.IO.Path.IsPathRooted(sHelpFileName) Then
 					' tack on help file path name to help file
 					sHelpFileNameWithPath = sDocumentPath & sHelpFileName
 					sHelpFileName = sHelpFileNameWithPath
