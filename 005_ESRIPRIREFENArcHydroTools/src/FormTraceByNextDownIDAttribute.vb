@@ -108,7 +108,7 @@ Public Class FormTraceByNextDownIDAttribute
         Try
             Dim pUtils As New ApFramework.ApUtilsGen
             Dim pLayer As IFeatureLayer
-            Dim pMap As IMap = CType(m_app.Document, IMxDocument).FocusMap
+            Dim pMap As IMap = GetSelectedMap()
             pLayer = pUtils.GetpLayerByName(pMap, cboNextDownFC.SelectedItem, False)
             pFCTrace = pLayer.FeatureClass
             UpdateRelatedLayersList(cboNextDownFC.SelectedItem)
@@ -116,6 +116,23 @@ Public Class FormTraceByNextDownIDAttribute
         Catch ex As Exception
         End Try
     End Sub
+
+    Private Function GetSelectedMap() As IMap
+        Dim pMaps As IMaps = CType(m_app.Document, IMxDocument).Maps
+        For k As Integer = 0 To pMaps.Count - 1
+            If pMaps.Item(k).Name = cboMap.Text Then Return pMaps.Item(k)
+        Next k
+        Return CType(m_app.Document, IMxDocument).FocusMap
+    End Function
+
+    Private Function HasNextDownIDField(ByVal pMap As IMap, ByVal sName As String) As Boolean
+        Try
+            Dim pUtils As New ApFramework.ApUtilsGen
+            Return CType(pUtils.GetpLayerByName(pMap, sName, False), IFeatureLayer).FeatureClass.FindField("NEXTDOWNID") > -1
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
 
     Private Sub UpdateNextDownIDLayers()
         Dim pUtils As New ApFramework.ApUtilsGen
@@ -142,13 +159,13 @@ Public Class FormTraceByNextDownIDAttribute
                     For j = 0 To pGrpLayer.Count - 1
                         pLayerCur = pGrpLayer.Layer(j)
                         If TypeOf pLayerCur Is IFeatureLayer Then
-                            If CType(pUtils.GetpLayerByName(pMap, pLayerCur.Name, False), IFeatureLayer).FeatureClass.FindField("NEXTDOWNID") > -1 Then
+                            If HasNextDownIDField(pMap, pLayerCur.Name) Then
                                 cboNextDownFC.Items.Add(pLayerCur.Name)
                             End If
                         End If
                     Next j
                 ElseIf TypeOf pLayerCur Is IFeatureLayer Then
-                    If CType(pUtils.GetpLayerByName(pMap, pLayerCur.Name, False), IFeatureLayer).FeatureClass.FindField("NEXTDOWNID") > -1 Then cboNextDownFC.Items.Add(pLayerCur.Name)
+                    If HasNextDownIDField(pMap, pLayerCur.Name) Then cboNextDownFC.Items.Add(pLayerCur.Name)
                 End If
                 ' Items.Clear above drops the selection, so index 0 is a new selection for each
                 ' map and fires the layer handler that reloads related layers. Later passes set
@@ -169,7 +186,7 @@ Public Class FormTraceByNextDownIDAttribute
         Dim pMap As IMap
         Try
 
-            pMap = CType(m_app.Document, IMxDocument).FocusMap
+            pMap = GetSelectedMap()
             pFClass = CType(pUtils.GetpLayerByName(pMap, layername, False), IFeatureLayer).FeatureClass
             lstRelatedLayers.Items.Clear()
             pEnumRelClass = pFClass.RelationshipClasses(esriRelRole.esriRelRoleAny)
@@ -215,6 +232,13 @@ Public Class FormTraceByNextDownIDAttribute
         End Try
     End Sub
 
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
+    End Sub
+
     ''' <summary>
     ''' Handled on MouseUp so the button can be told apart. Right-click with Shift and Ctrl shows
     ''' configuration details, right-click alone does nothing, and other buttons open help.
@@ -237,7 +261,7 @@ Public Class FormTraceByNextDownIDAttribute
                 sPath = ApConfigBasic.GetPathNameWithBackSlash(sPath)
                 ' A bare file name gets the program path as prefix, e.g. "C:\Prog\" and
                 ' "ARCHYDRO.CHM" give "C:\Prog\ARCHYDRO.CHM". The comparison ignores case.
-                If Not sPathfile.ToUpper.StartsWith(sPath.ToUpper) Then
+                If Not sPathfile.ToUpper.StartsWith(sPath.ToUpper) AndAlso Not System.IO.Path.IsPathRooted(sPathfile) Then
                     sPathfile = sPath & sPathfile
                 End If
             End If
