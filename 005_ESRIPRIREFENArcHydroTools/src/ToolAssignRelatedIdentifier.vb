@@ -148,6 +148,9 @@ Public NotInheritable Class ToolAssignRelatedIdentifier
             Me.m_TargetLayer = CType(pApLayer.pLayer, IFeatureLayer)
             g_TargetFieldIndex = m_TargetLayer.FeatureClass.FindField(targetFieldName)
         Catch ex As Exception
+            Me.m_SourceLayer = Nothing
+            Me.m_TargetLayer = Nothing
+            MsgBox(Me.GetType.ToString & ", " & ex.Message, , m_caption)
         End Try
 
 
