@@ -127,6 +127,7 @@ Public NotInheritable Class ToolBatchPointGeneration
             GetLayers(cApLayers)
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
         End Try
     End Sub
 
@@ -294,6 +295,7 @@ Public NotInheritable Class ToolBatchPointGeneration
 
     Public Function ToolBatchPointGenerationWk(ByVal apLayers As ApLayers, ByVal ppoint As IPoint, ByVal title As String, ByRef errmessage As String) As Long
         Dim igpUtil2 As IGPUtilities2
+        Dim fBatchPointGen As FormBatchPointGeneration = Nothing
         Try
 
             igpUtil2 = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass()
@@ -327,7 +329,7 @@ Public NotInheritable Class ToolBatchPointGeneration
             iFldSrcType = pFCBatch.FindField(apFieldSrcType.Name)
 
             Dim pFeatureNew As IFeature
-            Dim fBatchPointGen As FormBatchPointGeneration = New FormBatchPointGeneration
+            fBatchPointGen = New FormBatchPointGeneration
 
             ' Defaults shown in the dialog: not yet batch processed, snapping on, source type
             ' Outlet.
@@ -385,13 +387,18 @@ Public NotInheritable Class ToolBatchPointGeneration
             igpUtil2.CleanupEditSession(False)
             Return 0
 
-        Catch
+        Catch ex As Exception
+            errmessage = ex.Message
+            ToolBatchPointGenerationWk = -1
             If Not igpUtil2 Is Nothing Then
                 igpUtil2.CleanupEditSession(True)
             End If
         Finally
             If Not igpUtil2 Is Nothing Then
                 igpUtil2.CleanupEditSession(False)
+            End If
+            If Not fBatchPointGen Is Nothing Then
+                fBatchPointGen.Dispose()
             End If
             ' Finally runs on every exit, including the cancel return and the 20003 return, so the
             ' temporary "BatchPoint" graphic drawn in OnMouseUp is always removed and the view
