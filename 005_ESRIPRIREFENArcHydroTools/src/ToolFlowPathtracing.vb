@@ -333,7 +333,8 @@ Public NotInheritable Class ToolFlowPathtracing
 			End With
 
 		Catch ex As Exception
-
+			errmessage = ex.Message
+			ToolFlowPathTracingWk = -1
 		Finally
 			' This runs after success, an empty result or a caught exception alike, so the
 			' temporary click graphic is always removed and the view redrawn.
