@@ -107,6 +107,7 @@ Public NotInheritable Class ToolGlobalDelineation
     Public Overrides Sub OnClick()
         Dim sMsg As String
         Try
+            m_cApLayers = Nothing
             ' The XML configuration is loaded only once per session; later clicks reuse what is
             ' already in memory.
             If ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
@@ -138,6 +139,7 @@ Public NotInheritable Class ToolGlobalDelineation
                 Else
                     ApConfigG.ShowMessage(sLayerMsg, "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1L)
                 End If
+                m_cApLayers = Nothing
                 Exit Sub
             End If
             ' The data path is saved only after layers were found, so the next session starts from
@@ -276,7 +278,11 @@ Public NotInheritable Class ToolGlobalDelineation
         ' The naming form is created up front so the Finally block can release it on every exit
         ' path.
         Dim frmDel As New FormPointDelineation
+        Dim formSnapPoint As FormSnapPoint = Nothing
         Try
+            If m_cApLayers Is Nothing Then
+                Exit Sub
+            End If
 
             Dim pView As IActiveView = ApConfigWork.apProgMgr.pMap
             Dim pPoint As IPoint = pView.ScreenDisplay.DisplayTransformation.ToMapPoint(X, Y)
@@ -285,7 +291,7 @@ Public NotInheritable Class ToolGlobalDelineation
             ' The clicked point is drawn first, so it stays visible while the snap dialog is open.
             ApConfigWork.apProgMgr.pUtils.AddGraphicPoint(pPoint, ApConfigWork.apProgMgr.pMap, 6, Nothing, 0, "pnt", True, 0, True)
 
-            Dim formSnapPoint As New FormSnapPoint
+            formSnapPoint = New FormSnapPoint
             Dim NbCellsToSnap As Integer
             Dim sNbCellsKey As String = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfigWork.pApProgMgr.ConfigNodeName, "GlobalPointDelineation", "SnapToleranceNumCells", "", "")
             ' The stored tolerance is normalised to the regional decimal separator before
@@ -422,11 +428,16 @@ Public NotInheritable Class ToolGlobalDelineation
 
                     ' The same Hashtable returned by the delineation is stored, and the new object
                     ' IDs come back ByRef for the selection below.
+                    sMsg = ""
                     ArcHydroOp.StoreDelineatedGlobalWatershed(m_cApLayers, hGWRtn, sName, sDescription, _
                                                          delineatedCatchmentOid, globalWatershedPointOid, _
                                                          ApConfigBasic.ProgDebugLevel, _
                                          Nothing, Nothing, _
                                          sMsg)
+                    If sMsg <> "" Then
+                        MsgBox(sMsg, MsgBoxStyle.OkOnly, m_caption)
+                        Exit Sub
+                    End If
                     ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "DelineationPoint")
 
                     pFeatureLayer = m_cApLayers.GetApLayerByTagName("GlobalWatershed").pLayer
@@ -454,6 +465,10 @@ Public NotInheritable Class ToolGlobalDelineation
         Catch ex As Exception
             ApConfigWork.apProgMgr.SetMsg(Me.GetType.ToString & ", " & ex.Message)
         Finally
+            If formSnapPoint IsNot Nothing Then
+                formSnapPoint.Dispose()
+            End If
+            frmDel.Dispose()
             frmDel = Nothing
         End Try
     End Sub
