@@ -150,6 +150,7 @@ Public NotInheritable Class ToolMainPathTracing : Inherits BaseTool
             m_ToNodeApField = pApLayer.Fields.GetApFieldByTagName("TONODE")
 
         Catch ex As Exception
+            ApConfigG.ShowMessage(Me.GetType.ToString & ", " & ex.Message)
         End Try
 
     End Sub
@@ -290,6 +291,10 @@ Public NotInheritable Class ToolMainPathTracing : Inherits BaseTool
                 Dim pDrainArea As Object
                 Do Until pPtF Is Nothing
                     pDrainArea = pPtF.Value(m_DrainAreaApField.index)
+                    If IsDBNull(pDrainArea) Then
+                        MsgBox("DrainArea is not populated in the " & pPolylineFC.AliasName & " feature class with OID= " & CStr(pPtF.OID) & ".", vbOKOnly, "Main Flow Path Tracing")
+                        Exit Sub
+                    End If
                     ' The first feature is compared with its own area and never replaces itself.
                     ' Example: areas 12.5 and 40.0 under the click keep the OID of the 40.0 line
                     ' as the start.
@@ -377,9 +382,17 @@ Public NotInheritable Class ToolMainPathTracing : Inherits BaseTool
                     If pPtF Is Nothing Then 'finished one hop connection
                         pPolylineFSel.Add(pMainPathF)
                         pEnv.Union(pMainPathF.Extent.Envelope)
+                        Runtime.InteropServices.Marshal.ReleaseComObject(pPolylineFCur)
                         pPolylineFCur = Nothing
                         iCount = 0
                         pMaxDrainArea = 0
+
+                        If IsDBNull(pToNodeId) Then
+                            MsgBox(m_FromNodeApField.Name & " is not populated in the " & pPolylineFC.AliasName & " feature class for the feature with OID= " & CStr(pMainPathF.OID) & ".", vbOKOnly, "Main Flow Path Tracing")
+                            pPolylineFSel.Clear()
+                            pActiveView.Refresh()
+                            Exit Sub
+                        End If
 
                         pQF = New QueryFilterClass
                         pQF.WhereClause = m_ToNodeApField.Name & " = " & pToNodeId
