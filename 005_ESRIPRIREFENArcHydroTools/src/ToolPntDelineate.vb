@@ -203,7 +203,7 @@ Imports ESRI.PRIREFEN.ApHydro
                         ' cells.
                         snapTol = 0
 
-                        Dim frm As New FormSnapPoint
+                        Using frm As New FormSnapPoint
                         Dim snapToleranceFromXML As String = _
                             ApConfigWork.pApProgMgr.GetFunctionParam(ApConfigWork.pApProgMgr.ConfigNodeName, "PointDelineation", "SnapToleranceNumCells", "", "")
                         ' The stored value is normalised to the regional decimal separator before
@@ -231,6 +231,7 @@ Imports ESRI.PRIREFEN.ApHydro
                             End If
 
                         End If
+                        End Using
                     End If
                     Dim snapToleranceInMapUnits As Double
                     ' The tolerance is converted from cells to map units with the mean X cell
@@ -259,6 +260,7 @@ Imports ESRI.PRIREFEN.ApHydro
                     If pGeomPnt Is Nothing Then
                         sErr = "The delineation did not return any point."
                         Microsoft.VisualBasic.MsgBox(sErr, 0, m_caption)
+                        Exit Sub
                     End If
 
                     Dim pMapSR As ISpatialReference2
@@ -304,17 +306,23 @@ Imports ESRI.PRIREFEN.ApHydro
                     ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "InteractiveWatershed")
                     ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "DelineationPoint")
 
-                    Dim frm1 As New FormPointDelineation
+                    Using frm1 As New FormPointDelineation
                     frm1.ShowDialog()
                     If frm1 Is Nothing Then Exit Sub
                     If frm1.bCancel Then Exit Sub
                     sName = frm1.txtName.Text
                     sDescription = frm1.txtDescription.Text
+                    End Using
                     Dim lPolygonFID As Integer
                     Dim lPointFID As Integer
                     ' lPolygonFID and lPointFID receive the object IDs of the stored features and
                     ' are used below to select them.
+                    sErr = ""
                     Call ArcHydroOp.StoreDelineatedWatershed(cApLayers, dcollPntDeleateOut, sName, sDescription, lPolygonFID, lPointFID, ApConfigBasic.ProgDebugLevel, Nothing, Nothing, sErr)
+                    If sErr <> "" Then
+                        Microsoft.VisualBasic.MsgBox(sErr, 0, m_caption)
+                        Exit Sub
+                    End If
 
                     'remove the temporary point sign
                     ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "DelineationPoint")
