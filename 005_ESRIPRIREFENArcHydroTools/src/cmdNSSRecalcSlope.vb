@@ -354,7 +354,9 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
                     pQFilter.WhereClause = "DRAINID=" & CStr(lOutID)
 
                     ' Only the first matching flow path is used.
-                    pFeature = pFCFLP3D.Search(pQFilter, False).NextFeature
+                    Dim pFCFLP As IFeatureCursor = pFCFLP3D.Search(pQFilter, False)
+                    pFeature = pFCFLP.NextFeature
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCFLP)
 
                     If Not pFeature Is Nothing Then
 
@@ -377,6 +379,7 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
 
                             pFeatureSlope = pFCSlopes.NextFeature()
                         End While
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCSlopes)
 
                         ' Both the 10 and the 85 point must exist. Otherwise the watershed is only
                         ' listed in the report.
