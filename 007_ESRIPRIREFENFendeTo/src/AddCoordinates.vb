@@ -360,12 +360,18 @@ Public Class AddCoordinates
                 hmsNodes = hmsNodes + 1
                 ' Cancellation is checked once per feature, before its values are written, so a
                 ' cancelled feature is left unchanged.
-                If Not (pTrackCancel.Continue) Then GoTo CLEANUP
+                If Not (pTrackCancel.Continue) Then
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
+                    exMessage = "Operation cancelled!"
+                    GoTo CLEANUP
+                End If
 
                 ' ShapeCopy is used so that reading X/Y and sampling the grid cannot alter the
                 ' stored node geometry.
                 identifyPoint = Link_FT.ShapeCopy
                 identArray = identify.Identify(identifyPoint)
+                Link_FT.Value(elevationIdx) = DBNull.Value
 
                 If Not identArray Is Nothing Then
                     ' Only the first Identify result is used. MapTip is parsed with CType, so
@@ -374,10 +380,10 @@ Public Class AddCoordinates
                     If ras.MapTip <> "NoData" Then
                         elev_value = CType(ras.MapTip, Double)
                         elev_value = elev_value * DEMMultiplier
+                        Link_FT.Value(elevationIdx) = elev_value
                     End If
                 End If
 
-                Link_FT.Value(elevationIdx) = elev_value
                 Link_FT.Value(NodeCanvasXIdx) = identifyPoint.X
                 Link_FT.Value(NodeCanvasYIdx) = identifyPoint.Y
                 Link_FT.Store()
@@ -411,6 +417,8 @@ Public Class AddCoordinates
             SelectError = m_hmsFunctions.GetSelectionFeatureLayer(HMSLink_FL, HMS_FTCURSOR, SelectCount, HMSLink_Collection, HMSLink_WasSelected)
             If SelectError <> 0 Then
                 exMessage = "Could not get the selection set for " & HMSLinkLayer.Name & ",Operation cancelled!"
+                ApConfigWork.Editor.StopOperation("")
+                ApConfigWork.Editor.StopEditing(False)
                 GoTo CLEANUP
             End If
 
@@ -435,7 +443,12 @@ Public Class AddCoordinates
             While Not Link_FT Is Nothing
 
                 totalLinks = totalLinks + 1
-                If Not (pTrackCancel.Continue) Then GoTo CLEANUP
+                If Not (pTrackCancel.Continue) Then
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
+                    exMessage = "Operation cancelled!"
+                    GoTo CLEANUP
+                End If
 
                 whole_link_polyline = Link_FT.ShapeCopy
                 link_from_point = whole_link_polyline.FromPoint
