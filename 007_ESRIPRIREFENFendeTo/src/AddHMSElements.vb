@@ -404,6 +404,7 @@ bye:
 
             ' Removes the temporary marker on every path, including cancel and error.
             Call m_hmsFunctions.DeleteElementsByName(m_graphCon, "ProjectPnt")
+            Call m_activeview.Refresh()
         End Try
     End Function
 End Class
