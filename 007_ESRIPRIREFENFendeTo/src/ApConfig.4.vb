@@ -201,7 +201,7 @@ Partial Public Class ApConfig
                     'if not successful save it here
                     pNode = apProgMgr.GetFunctionNode(sConfigNodeNameIn, apFunctionName, "")
                     Dim pnode3 As System.Xml.XmlNode = apProgMgr.XMLMgr.CreateNode(sLocationNodeName, Nothing, Xml.XmlNodeType.Element, Nothing)
-                    pnode3.Value = CStr(sBaseHUC)
+                    pnode3.InnerText = CStr(sBaseHUC)
                     Call apProgMgr.XMLMgr.InsertNodeUnder(pNode, pnode3, True, Nothing, Nothing, True)
 
                     apProgMgr.SetMsg("Save the data location ...")
@@ -417,7 +417,8 @@ cleaningup:
                     Exit Do
                 Else
                     If pDatasetInFDS.Type = esriDatasetType.esriDTFeatureDataset Then
-                        pDataset = GetpDatasetInFDS(pDatasetInFDS, pDatasetInFDS.Name)
+                        pDataset = GetpDatasetInFDS(pDatasetInFDS, sName)
+                        If Not pDataset Is Nothing Then Exit Do
                     End If
                 End If
 
