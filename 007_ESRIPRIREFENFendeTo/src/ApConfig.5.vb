@@ -326,7 +326,7 @@ Partial Public Class ApConfig
     ''' <summary>
     ''' Returns the feature class named TONAME in pWorkspace if it already exists, without changing
     ''' its schema. Otherwise it creates one with the source schema, renamed fields and excluded
-    ''' fields removed. Errors are swallowed, so a failed create returns Nothing with no log entry.
+    ''' fields removed. Errors are logged, and a failed create returns Nothing.
     ''' </summary>
     Public Shared Function CopyFeatureClass(ByVal pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
                                             ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, _
@@ -466,6 +466,7 @@ Partial Public Class ApConfig
             End If
 
         Catch ex As Exception
+            Write2Log("CopyFeatureClass: " & ex.ToString, True, -1, True, "")
         End Try
     End Function
     ''' <summary>
@@ -563,6 +564,7 @@ Partial Public Class ApConfig
                 bExist = True
             End If
         Catch ex As Exception
+            Write2Log("CopyFeatureClassRoot: " & ex.ToString, True, -1, True, "")
         End Try
     End Function
 #End Region
