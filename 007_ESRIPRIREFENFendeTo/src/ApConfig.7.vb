@@ -138,7 +138,7 @@ Partial Public Class ApConfig
         sName = sName.ToLower.Trim
 
         Dim pEnumDataset As IEnumDataset
-        pEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTAny)
+        pEnumDataset = pWorkspace.Datasets(DataType)
         pDataset1 = pEnumDataset.Next
         Do Until pDataset1 Is Nothing
             Dim s As String = pDataset1.Name
