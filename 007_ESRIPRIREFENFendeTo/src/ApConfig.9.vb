@@ -189,6 +189,7 @@ Partial Public Class ApConfig
                             End If
                         Else
                             'that is a length or area field
+                            bContinue = False
                         End If
                     End If
 
