@@ -25,10 +25,14 @@ Public Partial Class ApConfigGP
             Select Case layerType
                 Case ApLayer.ApLayerType.ApRaster
                     targetLocation = apLayer.TargetLocation
-                    ' The raster dataset is joined with a separator even when the location already
-                    ' ends in one. The vector branch below checks first.
+                    ' The raster dataset is joined with a separator unless the location is empty or
+                    ' already ends in one.
                     If (apLayer.TargetDataset <> "") Then
-                        targetLocation = targetLocation + "\" + apLayer.TargetDataset
+                        If targetLocation = "" OrElse targetLocation.EndsWith("\") Then
+                            targetLocation = targetLocation + apLayer.TargetDataset
+                        Else
+                            targetLocation = targetLocation + "\" + apLayer.TargetDataset
+                        End If
                     End If
                     ' With no location the value is just the alias, so it resolves as a layer name
                     ' rather than a path.
@@ -172,15 +176,18 @@ Public Partial Class ApConfigGP
             ' The AppRef object gives the running application. Each read inside ArcMap recomputes
             ' the name from the focus map and refreshes m_doc and m_map, so a set value lasts only
             ' outside ArcMap.
-            Dim appType As System.Type = System.Type.GetTypeFromProgID("esriFramework.AppRef")
-            Dim ao = System.Activator.CreateInstance(appType)
-            Dim app As IApplication = CType(ao, IApplication)
+            Try
+                Dim appType As System.Type = System.Type.GetTypeFromProgID("esriFramework.AppRef")
+                Dim ao = System.Activator.CreateInstance(appType)
+                Dim app As IApplication = CType(ao, IApplication)
 
-            If TypeOf app Is IMxApplication Then
-                m_doc = CType(app.Document, IMxDocument)
-                m_map = m_doc.FocusMap
-                m_mapElementName = apProgMgr.pUtils.GetMapElementName(m_doc, m_map.Name, m_map)
-            End If
+                If TypeOf app Is IMxApplication Then
+                    m_doc = CType(app.Document, IMxDocument)
+                    m_map = m_doc.FocusMap
+                    m_mapElementName = apProgMgr.pUtils.GetMapElementName(m_doc, m_map.Name, m_map)
+                End If
+            Catch ex As Exception
+            End Try
             Return m_mapElementName
         End Get
         Set(ByVal value As String)
@@ -269,6 +276,8 @@ Public Partial Class ApConfigGP
             End If
 
         Catch ex As Exception
+            Write2Log(ex.ToString, False, -1L, True, "")
+            Return Nothing
         Finally
         End Try
         Return m_apProgMgr
@@ -418,10 +427,10 @@ Public Partial Class ApConfigGP
                                 Else
                                     sExtension = ".gdb"
                                 End If
-                                ' Replace swaps every ".mxd" in the path, matching case. For
+                                ' Replace swaps every ".mxd" in the path, ignoring case. For
                                 ' example "C:\Work\Basin.mxd" becomes "C:\Work\Basin.gdb", or
                                 ' "C:\Work\Basin.mdb" when the location type is 0.
-                                sTemp = Replace(sTemp, ".mxd", sExtension)
+                                sTemp = Replace(sTemp, ".mxd", sExtension, 1, -1, CompareMethod.Text)
                                 If mapElementName <> "" Then
                                     targetLocation = sTemp + "\" + mapElementName
                                 Else
@@ -441,7 +450,7 @@ Public Partial Class ApConfigGP
                                 Else
                                     sExtension = ".gdb"
                                 End If
-                                sTemp = Replace(sTemp, ".mxd", sExtension)
+                                sTemp = Replace(sTemp, ".mxd", sExtension, 1, -1, CompareMethod.Text)
                                 targetLocation = sTemp
                             Case ApLayer.ApLayerType.ApRaster
                                 Dim iLocationType As Integer
@@ -453,7 +462,7 @@ Public Partial Class ApConfigGP
                                 If iLocationType = ApLayer.ApWorkspaceType.ApGeodatabaseType Then
                                     Dim sLocation As String
                                     sLocation = apProgMgr.pUtils.GetMxdFullName(apProgMgr.pApp)
-                                    targetLocation = Replace(sLocation, ".mxd", sExtension)
+                                    targetLocation = Replace(sLocation, ".mxd", sExtension, 1, -1, CompareMethod.Text)
                                 Else
                                     'On récupere le chemin du document 
                                     targetLocation = apProgMgr.pUtils.GetMxdPath(apProgMgr.pApp)
