@@ -254,7 +254,7 @@ Partial Public Class ApConfigGP
         Try
             Dim xmlnode As XmlNode ' new node added
             Dim aplayer As XmlNode
-            aplayer = GetApLayerNode(ApProgMgrInMap, configNodeName, mapElementName, tagName)
+            aplayer = GetApLayerNode(apProgMgr, configNodeName, mapElementName, tagName)
             xmlnode = aplayer
             UpdateAttribute(xmlnode, ApConfigWork.K_Name, name)
             UpdateAttribute(xmlnode, ApConfigWork.K_Alias, aliasName)
@@ -289,7 +289,7 @@ Partial Public Class ApConfigGP
 
             Dim layerNode As XmlNode
 
-            layerNode = GetApLayerNode(ApProgMgrInMap, configNodeName, mapElementName, apLayer.TagName)
+            layerNode = GetApLayerNode(apProgMgr, configNodeName, mapElementName, apLayer.TagName)
             xmlnode = layerNode
             UpdateAttribute(xmlnode, ApConfigWork.K_Name, name)
             UpdateAttribute(xmlnode, ApConfigWork.K_Alias, aliasName)
