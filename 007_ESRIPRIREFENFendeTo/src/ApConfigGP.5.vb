@@ -164,7 +164,7 @@ Partial Public Class ApConfigGP
                             ' Only a missing geodatabase equal to the default location is created;
                             ' any other missing location is an error.
                             If pDocName = pVectorName Then
-                                pWorkSpace = CreateTargetVectorWorkspace(apProgMgr, pDefaultPath, pParentPath, mapElementName, spRef)
+                                pWorkSpace = CreateTargetVectorWorkspace(apProgMgr, chnames(chnames.Length - 3), pParentPath, mapElementName, spRef)
                                 If pWorkSpace Is Nothing Then
                                     exMessage = "Cannot create output path location " & wsname & "."
                                     Return False
@@ -307,7 +307,7 @@ Partial Public Class ApConfigGP
                 ' CanCreate 0 or 1 stops here: the feature class is not opened or created and its
                 ' fields are not checked.
                 If aplayer.CanCreate = 1 Or aplayer.CanCreate = 0 Then
-                    Exit Function
+                    Return True
                 End If
                 'Load the feature class
                 Try
@@ -447,7 +447,7 @@ Partial Public Class ApConfigGP
                                     Return False
                                 End If
                                 Try
-                                    pDataElement = m_gpUtilities.CreateDataElement(gpValue.GetAsText, New GPFeatureLayerTypeClass, "")
+                                    pDataElement = m_gpUtilities.CreateDataElement(gpValue.GetAsText, New GPTableViewTypeClass, "")
                                 Catch ex As Exception
                                     pDataElement = Nothing
                                 End Try
@@ -536,7 +536,7 @@ Partial Public Class ApConfigGP
                 UpdateApLayerAndNode(apProgMgr, configNodeName, mapElementName, aplayer, pLayerName, pLayerName, pDocName, "")
                 ' The same CanCreate rule as for features applies.
                 If aplayer.CanCreate = 1 Or aplayer.CanCreate = 0 Then
-                    Exit Function
+                    Return True
                 End If
                 'Load the tableview
                 Dim pTable As ITable
@@ -657,7 +657,7 @@ Partial Public Class ApConfigGP
                                         End If
 
                                     Else
-                                        If pWorkSpace Is Nothing Then
+                                        If pWorkSpace IsNot Nothing Then
                                             exMessage = "Output path location " & wsname & " does not exist and is different from the default raster location."
                                             Return False
 
@@ -671,7 +671,7 @@ Partial Public Class ApConfigGP
                                 Dim pDefaultLoc As String = apProgMgr.GetRasterLocation((configNodeName), mapElementName)
                                 If pDefaultLoc.EndsWith("\") Then pDefaultLoc = pDefaultLoc.Substring(0, Len(pDefaultLoc) - 1)
                                 If pDocName = pDefaultLoc Then
-                                    pWorkSpace = apProgMgr.pUtils.Try2OpenOrCreateFileGDB(wsname, chnames(chnames.Length - 1), apProgMgr.pApp.hWnd, flagFromInput, Nothing, True)
+                                    pWorkSpace = apProgMgr.pUtils.Try2OpenOrCreateFileGDB(wsname.Substring(0, wsname.Length - chnames(chnames.Length - 2).Length - 1), chnames(chnames.Length - 2), apProgMgr.pApp.hWnd, flagFromInput, Nothing, True)
                                     If Not pWorkSpace Is Nothing Then
                                     Else
                                         exMessage = "Cannot create output path location " & wsname & "."
@@ -788,6 +788,9 @@ Partial Public Class ApConfigGP
                                     wsPath = pRasterPath
                                     pRasterDsName = mapElementName
                                     flaginput = apProgMgr.SetRasterLocation(configNodeName, pRasterPath, mapElementName)
+                                Else
+                                    exMessage = "Could not create default raster location " & pRasterPath & "."
+                                    Return False
                                 End If
                             End If
                         End If
