@@ -78,7 +78,7 @@ Partial Public Class ApConfigGP
             End If
 
             '//Set the coordinate system of the output data
-            outGPDataset.SpatialReference = inGPDataset.SpatialReference
+            outGPDataset.SpatialReference = spRef
 
             '//set the extent of the output data (to the extent environemnt)
             gpEnvironment = envMgr.FindEnvironment(K_ENVNAME_EXTENT)
@@ -378,8 +378,6 @@ Partial Public Class ApConfigGP
                 theVarArray.Add("")
             End If
 
-            theVarArray.Add("")
-
             If layerField.FieldWidth > 0 Then
                 theVarArray.Add(layerField.FieldWidth)
             Else
@@ -416,7 +414,7 @@ Partial Public Class ApConfigGP
             Dim newFieldEdit As ESRI.ArcGIS.Geodatabase.IFieldEdit = New Field
             newFieldEdit.Type = fieldType
             newFieldEdit.Name = fieldName
-            newFieldEdit.IsNullable = True
+            newFieldEdit.IsNullable = isNullable
             If fieldAlias <> "" Then
                 newFieldEdit.AliasName = fieldAlias
             End If
