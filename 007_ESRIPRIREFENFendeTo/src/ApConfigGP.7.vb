@@ -434,6 +434,7 @@ Partial Public Class ApConfigGP
                             ' Reset for each element. An empty targetLocation after the identity
                             ' branches means the element is queued for removal below.
                             targetLocation = ""
+                            pApLayer = Nothing
                             ' There are three identity kinds. TagName resolves through the ApLayer
                             ' configuration, LayerName through a feature layer in the map, and
                             ' TableName through a table in the map. Any other identity leaves
@@ -448,11 +449,10 @@ Partial Public Class ApConfigGP
                                     valueAttr.Value = pApLayer.AliasName
                                     targetLocation = pApLayer.TargetLocation
                                     If targetLocation = "" Then
-                                        exMessage = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
                                         If warnings = "" Then
-                                            warnings = exMessage
+                                            warnings = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
                                         Else
-                                            warnings = warnings & vbCrLf & exMessage
+                                            warnings = warnings & vbCrLf & "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
                                         End If
                                     Else
                                         Try
@@ -461,14 +461,14 @@ Partial Public Class ApConfigGP
                                             pWorkspace = Nothing
                                         End Try
                                         If pWorkspace Is Nothing Then
-                                            exMessage = "Workspace " & targetLocation & " specified for " & pApLayer.Name & " does not exist. The layer will not be exported."
+                                            Dim sWarning As String = "Workspace " & targetLocation & " specified for " & pApLayer.Name & " does not exist. The layer will not be exported."
                                             ' Cleared so that this element is removed from the
                                             ' output, like one with no target location.
                                             targetLocation = ""
                                             If warnings = "" Then
-                                                warnings = exMessage
+                                                warnings = sWarning
                                             Else
-                                                warnings = warnings & vbCrLf & exMessage
+                                                warnings = warnings & vbCrLf & sWarning
                                             End If
                                         Else
                                             Try
@@ -477,11 +477,11 @@ Partial Public Class ApConfigGP
                                                 ' warning. targetLocation is kept, so the element
                                                 ' still gets a workspace and stays in the file.
                                                 If pDataset Is Nothing Then
-                                                    exMessage = "Unable to open " & pApLayer.AliasName & " from " & targetLocation & ". The layer will not be exported."
+                                                    Dim sWarning As String = "Unable to open " & pApLayer.AliasName & " from " & targetLocation & ". The layer will not be exported."
                                                     If warnings = "" Then
-                                                        warnings = exMessage
+                                                        warnings = sWarning
                                                     Else
-                                                        warnings = warnings & vbCrLf & exMessage
+                                                        warnings = warnings & vbCrLf & sWarning
                                                     End If
                                                 End If
                                             Catch ex3 As Exception
