@@ -238,6 +238,7 @@ Partial Public Class BasinSplit
                         If Not pFeatureWater1 Is Nothing Then
                             waterID = m_utilsGen.GetHydroID(pFeatureWater1, hydroIDFld)
                             Call m_utilsGen.SetValue(pFeatureWater, nextDownIDFld, waterID)
+                            pFeatureWater.Store()
                             If ApConfigBasic.ProgDebugLevel <> 0 Then
                                 Call m_utilsGen.AddGraphicPolygon(pFeatureWater1.ShapeCopy, m_map, , , , , pRGBColor)
                             End If
