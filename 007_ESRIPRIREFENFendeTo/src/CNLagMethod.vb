@@ -269,11 +269,18 @@ Public Class CNLagMethod
             Dim longestFlFt As Double
             While Not (pFeature Is Nothing)
                 currentRecord += 1
-                If Not pCancelTracker.Continue Then Exit Function
+                If Not pCancelTracker.Continue Then
+                    exMessage = "Operation cancelled!"
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
+                    Exit Function
+                End If
                 varBinID = pFeature.Value(pFieldID)
                 ' A null HYDROID stops the whole run rather than skipping this basin.
                 If IsDBNull(varBinID) Then
                     exMessage = "Null value found for DrainID!"
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
                     GoTo getout
                 End If
                 pQfilterPoint = New QueryFilter
@@ -287,6 +294,10 @@ Public Class CNLagMethod
                 ' the user to build flow paths first.
                 If pDrainFeature Is Nothing Then
                     exMessage = "Compute flow path for the drainage area and try again!"
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pDrainCursor)
+                    pDrainCursor = Nothing
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
                     GoTo getout
                 End If
                 ' Releases each per-basin cursor right away instead of leaving one open for
