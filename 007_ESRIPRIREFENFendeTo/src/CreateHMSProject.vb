@@ -183,6 +183,9 @@ Public Class CreateHMSProject
                     'Ensure the destination file doesn't already exist
                     Dim pHMSProject As New System.IO.FileInfo(hmsProjectPath)
                     Dim pOverwrite As Boolean
+                    ' Non-numeric interval text throws here, before any existing file is deleted
+                    ' or any data file is copied.
+                    Dim lInterval As Long = CType(m_hmsFunctions.CreateHMSProject.cboInterval.Text, Long)
 
                     ' Declining leaves every existing file untouched. exMessage stays empty, so
                     ' OnClick shows nothing.
@@ -266,14 +269,11 @@ Public Class CreateHMSProject
 
                     'Create Control File
                     '------------------------------------------------------------------------
-                    'Get Form Values (Start, Interval, and End from Form)
+                    'Get Form Values (Start and End from Form; Interval is read earlier)
                     'and check for the hms control file
                     '------------------------------------------------------------------------
                     Dim dtStart As DateTime = m_hmsFunctions.CreateHMSProject.dtStart.Value
                     Dim dtEnd As DateTime = m_hmsFunctions.CreateHMSProject.dtEnd.Value
-                    ' Non-numeric interval text throws here, after the data files have already
-                    ' been copied.
-                    Dim lInterval As Long = CType(m_hmsFunctions.CreateHMSProject.cboInterval.Text, Long)
 
                     'Write the .hms/project file that describes this basin and its contents.
                     '---------------------------------------------------------------------------------
@@ -318,20 +318,18 @@ Public Class CreateHMSProject
                     Dim pControlFilePath As String = hms_location & "\" & strCurrentRunName & "_control.control"
                     Dim pControlFile As New System.IO.FileInfo(pControlFilePath)
 
-                    ' The Control entry goes into the .hms only when no control file of that name
-                    ' existed. An existing one is deleted, and in both cases the control file is
-                    ' rewritten below.
+                    ' The Control entry always goes into the .hms. An existing control file of that
+                    ' name is deleted, and in both cases the control file is rewritten below.
+                    Using tw
+                        tw.WriteLine("")
+                        tw.WriteLine("Control: " & strCurrentRunName & "_control")
+                        tw.WriteLine("     FileName: " & strCurrentRunName & "_control.control")
+                        tw.WriteLine("     Description:")
+                        tw.WriteLine("End:")
+                        tw.Flush()
+                    End Using
                     If pControlFile.Exists Then
                         pControlFile.Delete()
-                    Else
-                        Using tw
-                            tw.WriteLine("")
-                            tw.WriteLine("Control: " & strCurrentRunName & "_control")
-                            tw.WriteLine("     FileName: " & strCurrentRunName & "_control.control")
-                            tw.WriteLine("     Description:")
-                            tw.WriteLine("End:")
-                            tw.Flush()
-                        End Using
                     End If
                     tw.Close()
                     'Write fresh control file
@@ -375,12 +373,12 @@ Public Class CreateHMSProject
                                     'Remove the file if it already exists there
                                     If fiDest.Exists Then
                                         Try
+                                            fiDest.Delete()
                                         Catch ex As Exception
                                             pReportString.Append(RasterFile.Name & " already exists in the HMS project directory and could not be deleted")
                                             pReportString.Append(vbCrLf)
+                                            Continue For
                                         End Try
-
-                                        fiDest.Delete()
                                     End If
 
                                     'Copy the source file.
