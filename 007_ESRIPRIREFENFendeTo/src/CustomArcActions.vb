@@ -69,13 +69,13 @@ IMenuDef.GetItemInfo
             Case 0
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.DataMgtProjectSetup"
                 itemDef.Group = True
-            Case 2
+            Case 1
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.StartNewProject"
                 itemDef.Group = True
-            Case 3
+            Case 2
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.GenerateProject"
                 itemDef.Group = False
-            Case 4
+            Case 3
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.RemoveProject"
                 itemDef.Group = True
         End Select
@@ -84,9 +84,9 @@ IMenuDef.GetItemInfo
     Public ReadOnly Property ItemCount() As Integer Implements _
 IMenuDef.ItemCount
         Get
-            ' This must equal the highest position handled in GetItemInfo plus one. 5 covers
-            ' positions 0 to 4.
-            Return 5
+            ' This must equal the highest position handled in GetItemInfo plus one. 4 covers
+            ' positions 0 to 3.
+            Return 4
         End Get
     End Property
 
@@ -338,16 +338,16 @@ IMenuDef.GetItemInfo
             Case 8
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.LumpedBasinModel"
                 itemDef.Group = False
-            Case 10
+            Case 9
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.GridCellFile"
                 itemDef.Group = False
-            Case 11
+            Case 10
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.MenuMetModel"
                 itemDef.Group = True
-            Case 12
+            Case 11
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.CreateHMSProject"
                 itemDef.Group = False
-            Case 13
+            Case 12
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.ImportBasinFile"
                 itemDef.Group = True
         End Select
@@ -356,8 +356,8 @@ IMenuDef.GetItemInfo
     Public ReadOnly Property ItemCount() As Integer Implements _
 IMenuDef.ItemCount
         Get
-            ' 14 covers positions 0 to 13.
-            Return 14
+            ' 13 covers positions 0 to 12.
+            Return 13
         End Get
     End Property
 
