@@ -196,6 +196,9 @@ Public Class ExportShapeFiles
     Public Function ExportShapeFilesWk(ByVal apLayers As ApLayers, ByRef exMessage As String) As String
         Dim progDialog2 As ESRI.ArcGIS.Framework.IProgressDialog2
         Dim stepPro As ESRI.ArcGIS.esriSystem.IStepProgressor
+        Dim g_pGeoProc As ESRI.ArcGIS.Geoprocessing.GeoProcessor = Nothing
+        Dim resultsOn As Boolean
+        Dim resultsSaved As Boolean = False
         Try
             Dim subLayer As ApLayer = apLayers.GetApLayerByTagName("Subbasin")
             Dim riverLayer As ApLayer = apLayers.GetApLayerByTagName("River")
@@ -216,7 +219,6 @@ Public Class ExportShapeFiles
             in_val.Add(l_rastWD)
             in_val.Add(subLayer.Name)
 
-            Dim g_pGeoProc As ESRI.ArcGIS.Geoprocessing.GeoProcessor
             g_pGeoProc = New ESRI.ArcGIS.Geoprocessing.GeoProcessor()
             Dim g_pProgDialogFact As ESRI.ArcGIS.Framework.IProgressDialogFactory
             g_pProgDialogFact = New ESRI.ArcGIS.Framework.ProgressDialogFactory()
@@ -235,9 +237,10 @@ Public Class ExportShapeFiles
             stepPro.Message = "Exporting Subbasin to shape file"
             progDialog2.Animation = esriProgressAnimationTypes.esriProgressSpiral
 
-            Dim resultsOn As Boolean = g_pGeoProc.AddOutputsToMap
+            resultsOn = g_pGeoProc.AddOutputsToMap
+            resultsSaved = True
             ' Turning this off keeps the new shapefiles out of the map; the saved setting is put
-            ' back after the second export.
+            ' back when the exports end, also on failure.
             g_pGeoProc.AddOutputsToMap = False
             Dim gpResult As IGeoProcessorResult = g_pGeoProc.Execute("FeatureClassToFeatureClass_conversion", in_val, Nothing)
 
@@ -283,6 +286,7 @@ Public Class ExportShapeFiles
             exMessage = ex.ToString
             ExportShapeFilesWk = ex.ToString
         Finally
+            If resultsSaved Then g_pGeoProc.AddOutputsToMap = resultsOn
             If Not progDialog2 Is Nothing Then
                 progDialog2.HideDialog()
                 progDialog2 = Nothing
