@@ -213,6 +213,7 @@ Public Class FeaturesToRaster
                 MsgBox("SubbasinParams node under ApFunctions not defined correctly!")
                 Exit Sub
             ElseIf subbasinFieldsCollection Is Nothing = False Then
+                If commonFields Is Nothing Then commonFields = subbasinFieldsCollection
                 ' Subbasin fields are merged into the common list. A tag name already present is
                 ' skipped, so the common definition wins.
                 For Each fieldCopy In subbasinFieldsCollection.Values
@@ -313,6 +314,7 @@ Public Class FeaturesToRaster
             progressDialog2 = CType(progressDialogFact.Create(Nothing, 0), IProgressDialog2) ' Dialog to display progress
             progressDialog2.Title = Me.Caption
             progressDialog2.Animation = esriProgressAnimationTypes.esriProgressSpiral
+            Try
             Dim featureType As String
             Dim valueField As String
             Dim gpResult As IGeoProcessorResult
@@ -347,7 +349,10 @@ Public Class FeaturesToRaster
                     Next
                 End If
             Next
-            gp.AddOutputsToMap = setAddOutputsToMap
+            Finally
+                gp.AddOutputsToMap = setAddOutputsToMap
+                progressDialog2.HideDialog()
+            End Try
             ' Success is reported only when no error text was gathered.
             If errMessage = "" Then
                 MsgBox("Feature to raster conversion successfully completed!", MsgBoxStyle.Information, Caption)
