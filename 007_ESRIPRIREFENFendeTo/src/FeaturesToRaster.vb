@@ -293,6 +293,9 @@ Public Class FeaturesToRaster
             End If
 
             'concatenate the fields from the two groups
+            If t Is Nothing Then
+                t = p_paramfields
+            End If
             If Not p_paramfields Is Nothing Then
                 Dim targetField As ApField
                 ' Loss-method fields are added only when their TagName is not already present, so
@@ -413,6 +416,8 @@ Public Class FeaturesToRaster
                 progDlg.Title = Caption
                 progDlg.Animation = ESRI.ArcGIS.Framework.esriProgressAnimationTypes.esriProgressSpiral
 
+                Try
+
                 For gp_i = 0 To HMSFeaturesToRasterForms.FeaturesSelection.dgrdFeatures.Rows.Count - 2
 
                     fieldname = HMSFeaturesToRasterForms.FeaturesSelection.dgrdFeatures.Rows.Item(gp_i).Cells.Item(0).Value
@@ -445,10 +450,6 @@ Public Class FeaturesToRaster
 
                 Next
 
-                'Set the original Add Outputs to map
-                gp.AddOutputsToMap = prevAddOutputsToMap
-
-
                 ' Text left by the cell size lookup also lands in mmessage, so any such text
                 ' replaces the success message.
                 If mmessage = "" Then
@@ -457,7 +458,11 @@ Public Class FeaturesToRaster
                     MsgBox(mmessage)
                 End If
 
-                progDlg.HideDialog()
+                Finally
+                    'Set the original Add Outputs to map
+                    gp.AddOutputsToMap = prevAddOutputsToMap
+                    progDlg.HideDialog()
+                End Try
                 progDlg = Nothing
 
             End If
