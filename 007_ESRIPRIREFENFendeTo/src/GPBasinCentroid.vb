@@ -836,7 +836,7 @@ Public Class GPBasinCentroid
             If trackcancel IsNot Nothing Then
                 pStepProgressor = trackcancel
                 pStepProgressor.MinRange = 0
-                pStepProgressor.MaxRange = CInt(selCount * 2)
+                pStepProgressor.MaxRange = CInt(selCount)
                 pStepProgressor.StepValue = 1
                 pStepProgressor.Message = "Computing basin centroid.."
                 pStepProgressor.Position = 0
@@ -864,20 +864,23 @@ Public Class GPBasinCentroid
                 pRasterHelper = New RasterHelper
                 pRasterEnv = RasterHelper.SetNewDefaultEnvironment(pAccGeoDataset, exMessage, Nothing)
                 If exMessage <> "" Then
+                    pGPUtils.CleanupEditSession(False)
                     Return exMessage
                 End If
                 workspacePath = pRasterEnv.OutWorkspace.PathName
 
                 cellSize = RasterHelper.GetMeanCellSize(pAccGeoDataset, exMessage)
                 If exMessage <> "" Then
+                    pGPUtils.CleanupEditSession(False)
                     Return exMessage
                 End If
 
                 Do While pSelFeature IsNot Nothing
-                    ' Cancelling returns at once. Rows already stored in this run stay in the open
-                    ' edit session until the Finally and caller handle it.
+                    ' Cancelling returns at once. Rows already stored in this run are kept and the
+                    ' edit session is closed before returning.
                     If trackcancel IsNot Nothing AndAlso Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtils.CleanupEditSession(False)
                         Return exMessage
                     End If
 
@@ -971,11 +974,11 @@ Public Class GPBasinCentroid
                         RasterHelper.MakePermanentGrid(pZone, workspacePath, "geoZone", True, exMessage)
                     End If
 
-                    ' The statistic is Minority, the least frequent accumulation value inside that
-                    ' single zone. It is not the minimum. Every cell in the zone gets this one
+                    ' The statistic is Minimum, the smallest accumulation value inside that
+                    ' single zone. Every cell in the zone gets this one
                     ' value.
                     pMin = pZonalOp.ZonalStatistics(pZone, pAccGeoDataset, _
-                            esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinority, True)
+                            esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinimum, True)
                     If ApConfigBasic.ProgDebugLevel > 0 Then
                         RasterHelper.MakePermanentGrid(pMin, workspacePath, "geoMin", True, exMessage)
                     End If
@@ -1055,6 +1058,7 @@ Public Class GPBasinCentroid
                 Do While pSelFeature IsNot Nothing
                     If trackcancel IsNot Nothing AndAlso Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtils.CleanupEditSession(False)
                         Return exMessage
                     End If
 
@@ -1103,6 +1107,7 @@ Public Class GPBasinCentroid
                 Do While pSelFeature IsNot Nothing
                     If trackcancel IsNot Nothing AndAlso Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtils.CleanupEditSession(False)
                         Return exMessage
                     End If
 
