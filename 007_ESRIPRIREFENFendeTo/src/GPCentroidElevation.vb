@@ -332,6 +332,7 @@ Public Class GPCentroidElevation
             If (exMessage <> "") Then
                 messages.AddMessage(exMessage)
                 messages.AddWarning("Could not obtain Z factor from projection. Using a factor of 1 instead!")
+                exMessage = ""
                 ' A factor of 1.0 stores the raw cell value unchanged. The run continues with
                 ' a warning instead of failing.
                 zUnitFactor = 1.0
@@ -360,7 +361,7 @@ Public Class GPCentroidElevation
             If Not trackcancel Is Nothing Then
                 stepProg = trackcancel
                 stepProg.MinRange = 0
-                stepProg.MaxRange = iCount * 2
+                stepProg.MaxRange = iCount
                 stepProg.StepValue = 1
                 stepProg.Message = "Computing centroid elevation.."
                 stepProg.Position = 0
@@ -372,11 +373,13 @@ Public Class GPCentroidElevation
             Do Until pFeature Is Nothing
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
+                        gpUtilties.CleanupEditSession(False)
                         exMessage = "Operation cancelled by the user!"
                         CentroidElevationWk = exMessage
                         Exit Function
                     End If
                 End If
+                elevation = 0
                 ' Identify returns Nothing when the point has no raster result. In that case
                 ' no new value is read for this feature.
                 Dim pIDArray As IArray = rawRasterIdentify.Identify(pFeature.ShapeCopy)
