@@ -210,7 +210,7 @@ Public Class GPFeatureToRaster
 					' several are marked, the last one read wins.
 					For n As Integer = 0 To lossConfigNode.ChildNodes.Count - 1
 						newConfigNode = lossConfigNode.ChildNodes.Item(n)
-						If newConfigNode.Attributes.GetNamedItem("Current").InnerXml = "True" Then
+						If newConfigNode.Attributes IsNot Nothing AndAlso newConfigNode.Attributes.GetNamedItem("Current") IsNot Nothing AndAlso newConfigNode.Attributes.GetNamedItem("Current").InnerXml = "True" Then
 							paramNode = newConfigNode.SelectSingleNode("ApFields[@TagName='ApFields']")
 							If Not paramNode Is Nothing Then
 								m_lossParamApFields = m_apProgMgr.GetApFields(paramNode)
@@ -238,6 +238,7 @@ Public Class GPFeatureToRaster
 				' For example, 3 subbasin fields and 2 loss fields give indices 0 to 4. Index
 				' 0 becomes the default tag, and its field becomes m_paramApField.
 				ReDim fieldsArr(0)
+				If m_paramApFields Is Nothing Then m_paramApFields = New ApFields
 				For Each newItem In m_paramApFields.Values
 					ReDim Preserve fieldsArr(i)
 					fieldsArr(i) = newItem.TagName
