@@ -510,9 +510,9 @@ Public Class GPGenerateAsciiGrid : Implements IGPFunction2
             ' appearing at least once in the layer.
             textFile.WriteLine("ncols         " & CStr(pCellList_X.Count))
             textFile.WriteLine("nrows         " & CStr(pCellList_Y.Count))
-            textFile.WriteLine("xllcorner     " & pXMin)
-            textFile.WriteLine("yllcorner     " & pYMin)
-            textFile.WriteLine("cellsize      " & pCellSize)
+            textFile.WriteLine("xllcorner     " & pXMin.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            textFile.WriteLine("yllcorner     " & pYMin.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            textFile.WriteLine("cellsize      " & pCellSize.ToString(System.Globalization.CultureInfo.InvariantCulture))
             textFile.WriteLine("NODATA_value  -9999")
 
 
@@ -521,7 +521,7 @@ Public Class GPGenerateAsciiGrid : Implements IGPFunction2
                 progressor = trackcancel
                 progressor.MinRange = 0
                 ' The progressor advances once per written row.
-                progressor.MaxRange = pCellList_Y.Count * 2
+                progressor.MaxRange = pCellList_Y.Count
                 progressor.StepValue = 1
                 progressor.Message = "Creating ASCII grid.."
                 progressor.Position = 0
@@ -577,7 +577,7 @@ Public Class GPGenerateAsciiGrid : Implements IGPFunction2
                     End If
                     ' Each value is preceded by a space, so every row starts with one space and
                     ' values are space-separated.
-                    pOutMessage = pOutMessage & " " & pvalue
+                    pOutMessage = pOutMessage & " " & pvalue.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     ' One query and one cursor run per cell, so the cursors are released
                     ' immediately rather than left for the collector across rows × columns
