@@ -635,7 +635,7 @@ Public Class GPGenerateCNGrid
             If Not (trackcancel Is Nothing) Then
                 pStepProgressor = trackcancel
                 pStepProgressor.MinRange = 0
-                pStepProgressor.MaxRange = lSelectionSetCount * 2
+                pStepProgressor.MaxRange = lSelectionSetCount
                 pStepProgressor.StepValue = 1
                 pStepProgressor.Message = "Computing  curve number.."
                 pStepProgressor.Position = 0
@@ -656,6 +656,10 @@ Public Class GPGenerateCNGrid
 
                         'user cancels
                         exMessage = "Operation cancelled by the user!"
+                        If Not (pStepProgressor Is Nothing) Then
+                            pStepProgressor.Hide()
+                        End If
+                        gpUtilities.CleanupEditSession(False)
                         ' Cancelling sets exMessage, so Execute reports the cancellation as an
                         ' error rather than a normal finish.
                         GenerateCNGridWk = exMessage
@@ -693,17 +697,19 @@ Public Class GPGenerateCNGrid
                         ' is divided by the sum of the shares, so the shares need not add up to
                         ' 100. Example: PCTA 20, PCTB 30, PCTC 50, PCTD 0 with A 49, B 69, C 79, D
                         ' 84 gives (980 + 2070 + 3950 + 0) / 100 = 70. Shares of 0.2, 0.3, 0.5 and
-                        ' 0 give the same 70. If all four shares are zero the division is 0 / 0,
-                        ' which in Double arithmetic yields NaN rather than an exception.
+                        ' 0 give the same 70. If all four shares are zero the division would be
+                        ' 0 / 0, so the polygon is left untouched instead.
                         dSumP250 = dPCTAP250 + dPCTBP250 + dPCTCP250 + dPCTDP250
 
-                        'weight the curve numbers by the soil group percentages
-                        dCNP = (dPCTAP250 * sluAp + dPCTBP250 * sluBp + dPCTCP250 * sluCp + dPCTDP250 * sluDp) / dSumP250
+                        If dSumP250 <> 0 Then
+                            'weight the curve numbers by the soil group percentages
+                            dCNP = (dPCTAP250 * sluAp + dPCTBP250 * sluBp + dPCTCP250 * sluCp + dPCTDP250 * sluDp) / dSumP250
 
 
-                        'update CN
-                        pFeature.Value(lCN) = dCNP
-                        pFeature.Store()
+                            'update CN
+                            pFeature.Value(lCN) = dCNP
+                            pFeature.Store()
+                        End If
 
                     End If
                 End If
