@@ -580,6 +580,7 @@ Public Class GPLongestFlowPath
                 messages.AddMessage(exMessage)
                 messages.AddWarning("Could not obtain Z factor from projection. Using a factor of 1 instead!")
                 zUnitFactor = 1
+                exMessage = ""
             End If
             'set fcursor
             outfCursor = outfClass.Search(Nothing, False)
@@ -591,7 +592,7 @@ Public Class GPLongestFlowPath
 
                 stepPro = trackcancel
                 stepPro.MinRange = 0
-                stepPro.MaxRange = outfClass.FeatureCount(Nothing) * 2
+                stepPro.MaxRange = outfClass.FeatureCount(Nothing)
                 stepPro.StepValue = 1
                 stepPro.Message = "Computing longest flowpath parameters.."
                 stepPro.Position = 0
@@ -607,14 +608,15 @@ Public Class GPLongestFlowPath
                     ' already stored keep their new values.
                     If trackcancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        gpUtilities.CleanupEditSession()
                         Return exMessage
                     End If
                 End If
 
-                Dim minz As Double
-                Dim maxz As Double
-                Dim minz10 As Double
-                Dim minz85 As Double
+                Dim minz As Double = 0
+                Dim maxz As Double = 0
+                Dim minz10 As Double = 0
+                Dim minz85 As Double = 0
                 Dim slope As Double
                 Dim slope1085 As Double
 
