@@ -352,7 +352,7 @@ Public Class GPRiverAutoName
             If Not trackcancel Is Nothing Then
                 pprogressor = trackcancel
                 pprogressor.MinRange = 0
-                pprogressor.MaxRange = featureCount * 2
+                pprogressor.MaxRange = featureCount
                 pprogressor.StepValue = 1
                 pprogressor.Message = ("Computing basin slope..")
                 pprogressor.Position = 0
@@ -366,6 +366,8 @@ Public Class GPRiverAutoName
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        If Not pprogressor Is Nothing Then pprogressor.Hide()
+                        gpUtilities.CleanupEditSession(False)
                         Return exMessage
                     End If
                 End If
@@ -375,6 +377,8 @@ Public Class GPRiverAutoName
                 ' earlier features are kept.
                 If IsDBNull(hydroId) Then
                     exMessage = "HydroID is not populated for " & apTargetLayer.Name & "."
+                    If Not pprogressor Is Nothing Then pprogressor.Hide()
+                    gpUtilities.CleanupEditSession(False)
                     Return exMessage
                 End If
 
