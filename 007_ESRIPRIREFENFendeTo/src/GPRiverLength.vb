@@ -241,7 +241,10 @@ Public Class GPRiverLength
 
             Dim debug As Integer = ApConfigBasic.ProgDebugLevel
 
-            ' Relies on m_gpUtilities having been created by ParameterInfo.
+            ' m_gpUtilities is normally created by ParameterInfo; it is created here if not.
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilitiesClass()
+            End If
             Dim pOutFeatureClassParam0 As IGPParameter = paramvalues.Element(m_riverIndex)
             Dim pOutFeatureClassGPval0 As IGPValue = m_gpUtilities.UnpackGPValue(pOutFeatureClassParam0)
             Dim pHashtable As New Hashtable
@@ -356,18 +359,21 @@ Public Class GPRiverLength
             Dim pCurve As ICurve
             Dim pFeature As IFeature
 
-            ' Whole class, non-recycling cursor, opened before the edit session starts.
-            pFeatureCur = pFeatureClass.Search(Nothing, False)
-            pFeature = pFeatureCur.NextFeature
+            Dim pDone As New Hashtable
 
             pGPutility.SetupEditSession(pFeatureClass)
+
+            ' Whole class, non-recycling cursor, opened inside the edit session and reopened
+            ' after each restart; features already written are passed over.
+            pFeatureCur = pFeatureClass.Search(Nothing, False)
+            pFeature = pFeatureCur.NextFeature
 
             Dim pStepProg As IStepProgressor = Nothing
 
             If Not trackcancel Is Nothing Then
                 pStepProg = trackcancel
                 pStepProg.MinRange = 0
-                pStepProg.MaxRange = pFeatureClass.FeatureCount(Nothing) * 2
+                pStepProg.MaxRange = pFeatureClass.FeatureCount(Nothing)
                 pStepProg.StepValue = 1
                 pStepProg.Message = "Computing river length.."
                 pStepProg.Position = 0
@@ -385,24 +391,32 @@ Public Class GPRiverLength
                     ' saved.
                     If trackcancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        If Not pStepProg Is Nothing Then
+                            pStepProg.Hide()
+                        End If
+                        pGPutility.CleanupEditSession(False)
                         Return exMessage
                     End If
                 End If
                 pFeature.Value(lLengthfldIndex) = pCurve.Length
                 pFeature.Store()
+                pDone(pFeature.OID) = True
                 lCurRowNumStore = lCurRowNumStore + 1
                 ' Closing with False and reopening commits every 5000 stored rows. For example,
                 ' 12,000 features are committed as 5000, 5000 and 2000 rows, the last at the final
                 ' cleanup.
                 If lCurRowNumStore = 5000 Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+                    pFeatureCur = Nothing
                     pGPutility.CleanupEditSession(False)
                     pGPutility.SetupEditSession(pFeatureClass)
+                    pFeatureCur = pFeatureClass.Search(Nothing, False)
                     lCurRowNumStore = 0
                 End If
                 If Not pStepProg Is Nothing Then
                     pStepProg.Step()
                 End If
-                pFeature = pFeatureCur.NextFeature
+                pFeature = NextUnprocessed(pFeatureCur, pDone)
             Loop
 
             If Not pStepProg Is Nothing Then
@@ -431,6 +445,17 @@ Public Class GPRiverLength
                 pFeatureCur = Nothing
             End If
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Returns the next feature from the cursor whose OID is not in done, or Nothing.
+    ''' </summary>
+    Private Function NextUnprocessed(ByVal pFeatureCur As IFeatureCursor, ByVal done As Hashtable) As IFeature
+        Dim pFeature As IFeature = pFeatureCur.NextFeature
+        Do While Not pFeature Is Nothing AndAlso done.ContainsKey(pFeature.OID)
+            pFeature = pFeatureCur.NextFeature
+        Loop
+        Return pFeature
     End Function
 
 End Class
