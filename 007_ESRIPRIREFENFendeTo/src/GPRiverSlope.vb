@@ -413,6 +413,7 @@ Public Class GPRiverSlope
                 messages.AddMessage(exMessage)
                 messages.AddWarning("Could not obtain Z factor from projection. Using a factor of 1 instead!")
                 unitFactor = 1
+                exMessage = ""
             End If
 
             '
@@ -425,7 +426,7 @@ Public Class GPRiverSlope
                 picker = trackcancel
                 picker.MinRange = 0
                 ' Each feature steps the progressor once.
-                picker.MaxRange = riverFc.FeatureCount(Nothing) * 2
+                picker.MaxRange = riverFc.FeatureCount(Nothing)
                 picker.StepValue = 1
                 picker.Message = "Computing river slope.."
                 picker.Position = 0
@@ -440,6 +441,8 @@ Public Class GPRiverSlope
                         ' Cancellation is checked once per feature, before any raster reads.
                         ' Features stored earlier in the run keep their new values.
                         exMessage = "Operation cancelled by the user!"
+                        If Not picker Is Nothing Then picker.Hide()
+                        gpUtilities.CleanupEditSession(False)
                         RiverSlopeWk = exMessage
                         Exit Function
                     End If
@@ -452,9 +455,9 @@ Public Class GPRiverSlope
                 'From point
                 Dim fromPoint As IPoint = userCurve.FromPoint
                 Dim toPoint As IPoint = userCurve.ToPoint
-                Dim slp As Double
-                Dim elevup As Double
-                Dim elevds As Double
+                Dim slp As Double = 0
+                Dim elevup As Double = 0
+                Dim elevds As Double = 0
 
                 Dim userArray As IArray = identify.Identify(fromPoint)
 
