@@ -153,7 +153,7 @@ Public Class GPSubbasinParametersFromFeatures
                         ' Only methods marked Current="True" add fields. When fields are merged,
                         ' the first field seen for a tag name is kept and later ones with the same
                         ' tag are skipped.
-                        If lossMethodNode.Attributes.GetNamedItem("Current").InnerXml = "True" Then
+                        If lossMethodNode.Attributes IsNot Nothing AndAlso lossMethodNode.Attributes.GetNamedItem("Current") IsNot Nothing AndAlso lossMethodNode.Attributes.GetNamedItem("Current").InnerXml = "True" Then
                             paramNode = lossMethodNode.SelectSingleNode("ApFields[@TagName='ApFields']")
                             If paramNode IsNot Nothing Then
                                 Dim apFields As ApFields = m_apProgMgr.GetApFields(paramNode)
@@ -179,7 +179,7 @@ Public Class GPSubbasinParametersFromFeatures
                 If transMethodsNode IsNot Nothing Then
                     For ilayer = 0 To transMethodsNode.ChildNodes.Count - 1
                         Dim transMethodNode As XmlNode = transMethodsNode.ChildNodes.Item(ilayer)
-                        If transMethodNode.Attributes.GetNamedItem("Current").InnerXml = "True" Then
+                        If transMethodNode.Attributes IsNot Nothing AndAlso transMethodNode.Attributes.GetNamedItem("Current") IsNot Nothing AndAlso transMethodNode.Attributes.GetNamedItem("Current").InnerXml = "True" Then
                             paramNode = transMethodNode.SelectSingleNode("ApFields[@TagName='ApFields']")
                             If paramNode IsNot Nothing Then
                                 Dim apFields As ApFields = m_apProgMgr.GetApFields(paramNode)
@@ -483,6 +483,7 @@ Public Class GPSubbasinParametersFromFeatures
         Dim lCounter As Long = 0
         Dim fromParamField As Long, toParamField As Long
         Dim pFiltDataset As IDataset
+        Dim pDataCursor As ICursor = Nothing
 
         Try
             Dim apLayer As ApLayer
@@ -545,7 +546,7 @@ Public Class GPSubbasinParametersFromFeatures
                 Dim bAddOutputsToMap As Boolean = m_geoProcessor.AddOutputsToMap
                 m_geoProcessor.AddOutputsToMap = True
                 Dim pVariantArray As IVariantArray = New VarArrayClass
-                Dim outFileString As String = fcWorkspace.PathName & "\" & apLayer.TargetDataset & pParamClass.AliasName & "_" & apLayer.Name
+                Dim outFileString As String = fcWorkspace.PathName & "\" & apLayer.TargetDataset & "\" & apParamLayer.Name & "_" & apLayer.Name
                 pVariantArray.Add(pParamClass.AliasName & " ; " & pSubbasinClass.AliasName)
                 pVariantArray.Add(outFileString)
                 ' ONLY_FID keeps just the FID_<input name> key fields in the intersect output. The
@@ -597,7 +598,7 @@ Public Class GPSubbasinParametersFromFeatures
                 Dim pNewParamDataset As IDataset = pNewParamFeats
                 Dim pDataLayer As IDisplayTable = pFeaturelayer
                 Dim pDataTable As ITable = pDataLayer.DisplayTable
-                Dim pDataCursor As ICursor = pDataTable.Search(Nothing, False)
+                pDataCursor = pDataTable.Search(Nothing, False)
                 Dim pDataRow As IRow = pDataCursor.NextRow
                 Dim pOldParamArea As Double, pNewParamArea As Double
                 Dim pSubbasinArea As Double
@@ -608,6 +609,8 @@ Public Class GPSubbasinParametersFromFeatures
                     ' as an error.
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        m_gpUtilities.CleanupEditSession(False)
+                        m_geoProcessor.AddOutputsToMap = bAddOutputsToMap
                         Exit Function
                     End If
 
@@ -770,6 +773,9 @@ Public Class GPSubbasinParametersFromFeatures
             End If
             If Not pFeaturelayer Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeaturelayer)
+            End If
+            If Not pDataCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pDataCursor)
             End If
 
         End Try
