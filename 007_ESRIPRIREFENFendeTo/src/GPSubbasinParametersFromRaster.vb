@@ -162,7 +162,7 @@ Public Class GPSubbasinParametersFromRaster
                         ' Only loss and transform methods marked Current="True" contribute fields.
                         ' When several are current, their fields are merged and the first field
                         ' seen for a tag wins.
-                        If nodeLossMethod.Attributes.GetNamedItem("Current").InnerXml() = "True" Then
+                        If nodeLossMethod.Attributes IsNot Nothing AndAlso nodeLossMethod.Attributes.GetNamedItem("Current") IsNot Nothing AndAlso nodeLossMethod.Attributes.GetNamedItem("Current").InnerXml() = "True" Then
                             Dim paramApFields As ApFields
                             Dim nodeApfields As XmlNode = nodeLossMethod.SelectSingleNode("ApFields[@TagName='ApFields']")
                             If Not nodeApfields Is Nothing Then
@@ -185,7 +185,7 @@ Public Class GPSubbasinParametersFromRaster
                 If Not nodeTransformMethods Is Nothing Then
                     For nodeIndex As Integer = 0 To nodeTransformMethods.ChildNodes.Count - 1
                         Dim nodeTransformMethod As XmlNode = nodeTransformMethods.ChildNodes.Item(nodeIndex)
-                        If nodeTransformMethod.Attributes.GetNamedItem("Current").InnerXml() = "True" Then
+                        If nodeTransformMethod.Attributes IsNot Nothing AndAlso nodeTransformMethod.Attributes.GetNamedItem("Current") IsNot Nothing AndAlso nodeTransformMethod.Attributes.GetNamedItem("Current").InnerXml() = "True" Then
                             Dim paramApFields As ApFields
                             Dim nodeApfields As XmlNode = nodeTransformMethod.SelectSingleNode("ApFields[@TagName='ApFields']")
                             If Not nodeApfields Is Nothing Then
@@ -219,6 +219,7 @@ Public Class GPSubbasinParametersFromRaster
                 m_paramCompMethods = New Hashtable
                 m_paramIndices = New Hashtable
 
+                If m_paramApFields Is Nothing Then m_paramApFields = New ApFields
                 For Each paramGrid In m_paramApFields.Values
                     index = index + 1
                     Dim apLayerName As String
@@ -318,6 +319,9 @@ Public Class GPSubbasinParametersFromRaster
 
             Catch ex As Exception
                 ApConfig.Write2Log(ex.ToString(), False, -1, True, "")
+                Dim errArrays As esriSystem.IArray = New ESRI.ArcGIS.esriSystem.Array
+                errArrays.Add(ApConfigGP.GetGPParameterString("", "parameter", ex.Message, esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired))
+                Return errArrays
             Finally
                 nodeCommon = Nothing
                 nodeLossMethods = Nothing
@@ -460,8 +464,10 @@ Public Class GPSubbasinParametersFromRaster
                     With paramGrid
                         Dim dColect As dCollection = .GetAdditionalParams("", ";", "=", False)
                         apLayer = apLayers.Create(dColect.GetValueString("APLAYER", ""), True)
-                        apLayers.Add(apLayer, apLayer.TagName)
-                        hashTable.Add(apLayer.TagName, gpValue)
+                        If Not hashTable.ContainsKey(apLayer.TagName) Then
+                            apLayers.Add(apLayer, apLayer.TagName)
+                            hashTable.Add(apLayer.TagName, gpValue)
+                        End If
                     End With
                 End If
             Next
@@ -476,8 +482,10 @@ Public Class GPSubbasinParametersFromRaster
                         With paramGrid
                             Dim dColect As dCollection = .GetAdditionalParams("", ";", "=", False)
                             apLayer = apLayers.Create(dColect.GetValueString("APLAYER", ""), True)
-                            apLayers.Add(apLayer, apLayer.TagName)
-                            hashTable.Add(apLayer.TagName, gpValue)
+                            If Not hashTable.ContainsKey(apLayer.TagName) Then
+                                apLayers.Add(apLayer, apLayer.TagName)
+                                hashTable.Add(apLayer.TagName, gpValue)
+                            End If
                         End With
                     End If
 
@@ -494,8 +502,10 @@ Public Class GPSubbasinParametersFromRaster
                         With paramGrid
                             Dim dColect As dCollection = .GetAdditionalParams("", ";", "=", False)
                             apLayer = apLayers.Create(dColect.GetValueString("APLAYER", ""), True)
-                            apLayers.Add(apLayer, apLayer.TagName)
-                            hashTable.Add(apLayer.TagName, gpValue)
+                            If Not hashTable.ContainsKey(apLayer.TagName) Then
+                                apLayers.Add(apLayer, apLayer.TagName)
+                                hashTable.Add(apLayer.TagName, gpValue)
+                            End If
                         End With
                     End If
                 Next
@@ -552,7 +562,7 @@ Public Class GPSubbasinParametersFromRaster
                 progBar = trackcancel
                 progBar.MinRange = 0
                 ' The bar is stepped once per raster key, whether or not that raster was supplied.
-                progBar.MaxRange = m_paramGridTags.Count * 2
+                progBar.MaxRange = m_paramGridTags.Count
                 progBar.StepValue = 1
                 progBar.Message = "Computing subbasin parameters.."
                 progBar.Position = 0
@@ -564,8 +574,10 @@ Public Class GPSubbasinParametersFromRaster
             For Each value In m_paramGridTags.Keys
                 Dim cntFeat As Long = 0
                 ' GetTempFileName creates a file in the temp folder; only its base name is used,
-                ' to give each raster a distinct table name in the temp workspace.
-                Dim outTableName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                ' to give each raster a distinct table name in the temp workspace, and the file is deleted.
+                Dim tmpFileName As String = System.IO.Path.GetTempFileName
+                Dim outTableName As String = System.IO.Path.GetFileNameWithoutExtension(tmpFileName)
+                System.IO.File.Delete(tmpFileName)
                 outTableName = tmpGDB & "\" & outTableName
                 Dim apLayer As ApLayer = apLayers.GetApLayerByTagName(value)
                 If Not apLayer Is Nothing Then
@@ -589,6 +601,10 @@ Public Class GPSubbasinParametersFromRaster
                         ' The result table is joined on HYDROID on both sides. Its statistics then
                         ' line up with subbasin rows in the layer's display table.
                         GDBHelper.JoinTableToLayer(subbasinFlayer, pTable, apFieldHydroIDSubbasin.Name, apFieldHydroIDSubbasin.Name, exMessage)
+                        If exMessage <> "" Then
+                            SubbasinParamsWk = exMessage
+                            Exit Function
+                        End If
                         Dim pDispTable As IDisplayTable = subbasinLayer
 
                         Dim joinedshedTable As ITable = pDispTable.DisplayTable
@@ -608,6 +624,10 @@ Public Class GPSubbasinParametersFromRaster
                             ' Cancellation is checked before every feature. The function returns
                             ' at once with the cancel text in exMessage.
                             If Not trackcancel.Continue Then
+                                pGPUtilities.CleanupEditSession(False)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(cursshed)
+                                cursshed = Nothing
+                                GDBHelper.RemoveAllJoinsLayer(subbasinLayer, exMessage)
                                 exMessage = "Operation cancelled by the user!"
                                 SubbasinParamsWk = exMessage
                                 Exit Function
@@ -644,7 +664,7 @@ Public Class GPSubbasinParametersFromRaster
                             System.Runtime.InteropServices.Marshal.ReleaseComObject(cursshed)
                             cursshed = Nothing
                         End If
-                        pGPUtilities.SetupEditSession(inFeatureClass)
+                        pGPUtilities.CleanupEditSession(False)
                         ' The join is removed after each raster. The next raster's join then
                         ' starts from the plain subbasin layer, and its "<table>:<statistic>"
                         ' columns are the only joined ones.
