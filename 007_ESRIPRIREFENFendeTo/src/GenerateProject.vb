@@ -1206,6 +1206,7 @@ Public NotInheritable Class GenerateProject
         Dim projWorkspace As IWorkspace = Nothing
         Dim catchmentGridApLayer As ApLayer = Nothing
         Dim riverPathMssg As String = Nothing
+        Dim projectPointCursor As IFeatureCursor = Nothing
         Dim featureCount As Long
         Dim isInlet As Boolean
 
@@ -1931,9 +1932,9 @@ Public NotInheritable Class GenerateProject
                 If jColumn >= 0 Then pRow.Value(jColumn) = CStr(Today())
 
                 jColumn = baseHeaderTable.FindField("LASTTIME")
-                ' "hh" is a 12-hour clock with no AM/PM marker, so 14:05:09 is stored as 02:05:09.
+                ' "HH" is a 24-hour clock, so 14:05:09 is stored as 14:05:09.
                 ' LASTDATE uses the current culture's short date form.
-                If jColumn >= 0 Then pRow.Value(jColumn) = System.DateTime.Now.ToString("hh:mm:ss")
+                If jColumn >= 0 Then pRow.Value(jColumn) = System.DateTime.Now.ToString("HH:mm:ss")
 
                 pRow.Store()
 
@@ -1974,7 +1975,6 @@ Public NotInheritable Class GenerateProject
 
             ' Copy the project points into the subproject project point feature class
             Dim projectPointQueryFilter As IQueryFilter
-            Dim projectPointCursor As IFeatureCursor
             Dim projectPointFeature As IFeature
             Dim rowsToDelete As ITable
             Dim newProjectPointFeature As IFeature
@@ -2120,6 +2120,10 @@ Public NotInheritable Class GenerateProject
                 ' Subdivision uses the subbasin and river layers already held in projApLayers.
                 exMessage = HMSFunctions.SubbasinDivideByMaxCells(projApLayers, m_app, CLng(m_threshold), m_caption)
                 ApConfig.stopEditor(projWorkspace, True, "")
+                If exMessage <> "" Then
+                    GenerateProjectLayersWk = exMessage
+                    Exit Function
+                End If
 
             End If
 
@@ -2225,6 +2229,10 @@ Public NotInheritable Class GenerateProject
             If Not pFeatureCursor Is Nothing Then
                 Marshal.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
+            End If
+            If Not projectPointCursor Is Nothing Then
+                Marshal.ReleaseComObject(projectPointCursor)
+                projectPointCursor = Nothing
             End If
             If Not extractedHydroDEMGeo Is Nothing Then
                 Marshal.ReleaseComObject(extractedHydroDEMGeo)
