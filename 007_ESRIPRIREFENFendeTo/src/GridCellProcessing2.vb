@@ -207,10 +207,10 @@ Public Class GridCellProcessing2
             tmpLayer.Fields = tmpFields
             tmpLayers.Add(tmpLayer, tmpLayer.TagName)
 
-            tmpLayer = tmpLayers.Create("FlowLength", True, ApLayer.ApLayerType.AP_FEATURE_LAYER, Nothing, Nothing, esriGeometryType.esriGeometryNull, Nothing, True)
-            ' FlowLength and GridCellIntersect share the Subbasin field list object, so all three
-            ' declare NAME; the field cleanup in ModclarkWk keeps only fields named in this list.
-            tmpLayer.Fields = tmpFields
+            tmpLayer = tmpLayers.Create("FlowLength", True, ApLayer.ApLayerType.AP_RASTER_LAYER, Nothing, Nothing, esriGeometryType.esriGeometryNull, Nothing, True)
+            ' GridCellIntersect shares the Subbasin field list object, so both declare NAME; the
+            ' field cleanup in ModclarkWk keeps fields named in this list plus required fields,
+            ' MOD_AREA and FLOWLENGTH.
             tmpLayers.Add(tmpLayer, tmpLayer.TagName)
 
             tmpLayer = tmpLayers.Create("GridCellIntersect", False, ApLayer.ApLayerType.AP_FEATURE_LAYER, ApLayer.ApLayerCreation.AP_CREATE_NEW, Nothing, esriGeometryType.esriGeometryNull, Nothing, False, "GridCellIntersect" & newValue)
@@ -630,7 +630,7 @@ Public Class GridCellProcessing2
             ' direction raster.
             If flowLenRL Is Nothing Then
                 'Detected possible memory problem. Make raster layer from dataset in case
-                flowLenRb = rasterOp.FlowLength(flowDirRb, True)
+                flowLenRb = rasterOp.FlowLength(flowDirRb, False)
             Else
                 flowLenRb = flowLenRL.Raster
             End If
@@ -646,7 +646,7 @@ Public Class GridCellProcessing2
 
             mathOp = New RasterMathOps
 
-            minDistGrid = zonalOp.ZonalStatistics(subbasinFd, flowLenRb, esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinority, True)
+            minDistGrid = zonalOp.ZonalStatistics(subbasinFd, flowLenRb, esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinimum, True)
             If ApConfigBasic.ProgDebugLevel > 0 Then
                 m_utilsGen.AddRasterLayer(m_app, minDistGrid, "MinFlowLength", True, True)
             End If
@@ -758,12 +758,15 @@ Public Class GridCellProcessing2
             psOut = gridCellIntersectApLayer.Fields
 
             ' Every field whose name is absent from the GridCellIntersect ApLayer field list is
-            ' deleted. Any field to keep must be declared in that list, which is built in
-            ' ModclarkWp and may be replaced by GetApLayersByCollection.
+            ' deleted, except required fields, MOD_AREA and FLOWLENGTH. Any other field to keep
+            ' must be declared in that list, which is built in ModclarkWp and may be replaced by
+            ' GetApLayersByCollection.
             For i = 0 To maFields.FieldCount - 1
                 newName = maFields.Field(i).Name
 
-                If psOut.GetApFieldByName(newName) Is Nothing Then
+                If psOut.GetApFieldByName(newName) Is Nothing AndAlso Not maFields.Field(i).Required _
+                    AndAlso StrComp(newName, "MOD_AREA", CompareMethod.Text) <> 0 _
+                    AndAlso StrComp(newName, "FLOWLENGTH", CompareMethod.Text) <> 0 Then
                     'This field is an extra one
                     Dim tmpField As IField
 
