@@ -288,8 +288,8 @@ Public Class HMSCheckData
             txtlogFile.WriteLine("")
             txtlogFile.WriteLine("Project: " & sMapName)
             txtlogFile.WriteLine("File Creation Date: " & Date.Now.Date)
-            ' "hh" is a 12-hour clock with no AM/PM marker.
-            txtlogFile.WriteLine("File Creation Time: " & Date.Now.ToString("hh:mm:ss"))
+            ' "HH" is a 24-hour clock, so 14:05:09 is written as 14:05:09.
+            txtlogFile.WriteLine("File Creation Time: " & Date.Now.ToString("HH:mm:ss"))
 
             txtlogFile.WriteLine("")
             txtlogFile.WriteLine("Checking uniqueness of names ...")
@@ -320,7 +320,7 @@ Public Class HMSCheckData
             txtlogFile.WriteLine("End of checking project points [VIP points].")
             txtlogFile.WriteLine("")
             txtlogFile.WriteLine("")
-            txtlogFile.WriteLine("Checking Finished: " & Date.Now.ToString("hh:mm:ss"))
+            txtlogFile.WriteLine("Checking Finished: " & Date.Now.ToString("HH:mm:ss"))
             txtlogFile.WriteLine("")
 
             txtlogFile.WriteLine("")
@@ -1089,21 +1089,22 @@ Public Class HMSCheckData
                     ' throwing, so a blank value is logged and counted as one problem rather than
                     ' aborting the whole check.
                     Dim s As String = "" & pFeature.Value(pApField.index)
-                    ' After a blank TO_NODE, the FROM_NODE query below still runs. It uses lToNode
-                    ' as left by the previous reach, or 0 for the first reach.
+                    ' After a blank TO_NODE, the FROM_NODE query below is skipped and the reach
+                    ' adds no further problem.
                     If s = "" Then
                         strMsg = "  Checking River Connectivity: river oid=" & pFeature.OID & _
                         "TO_NODE field has blank value."
                         txtlogFile.WriteLine(strMsg)
                         lError = lError + 1
+                        lSum = 1
                     Else
                         lToNode = CInt(s)
+                        ' FROM_NODE is written into the where clause by name and is not declared in
+                        ' HMSCheckDataWp. If the river class lacks that column, FeatureCount throws
+                        ' and the whole check returns -1.
+                        pQueryFilter.WhereClause = "FROM_NODE=" & lToNode
+                        lSum = pFeatureClass.FeatureCount(pQueryFilter)
                     End If
-                    ' FROM_NODE is written into the where clause by name and is not declared in
-                    ' HMSCheckDataWp. If the river class lacks that column, FeatureCount throws
-                    ' and the whole check returns -1.
-                    pQueryFilter.WhereClause = "FROM_NODE=" & lToNode
-                    lSum = pFeatureClass.FeatureCount(pQueryFilter)
                     ' Exactly one downstream reach is the normal case and adds nothing. With none,
                     ' the reach is a network end and must finish at a project point of TYPE 0.
                     ' With more than one, the reach splits and is counted as a problem even though
@@ -1313,7 +1314,7 @@ Public Class HMSCheckData
                         pGeometry = pPoint
                     End If
                     pSpatialFilter.Geometry = pGeometry
-                    pSpatialFilter.GeometryField = pFeatureClass1.ShapeFieldName
+                    pSpatialFilter.GeometryField = pFeatureClass.ShapeFieldName
                     pSpatialFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
 
                     lSum = pFeatureClass.FeatureCount(pSpatialFilter)
