@@ -605,7 +605,7 @@ Public Class HMSConfig
 
     ''' <summary>
     ''' For each polygon in lFeatures, writes its HYDROID into DRAINID of intersecting fcTarget
-    ''' features and returns how many line features were stored.
+    ''' features and returns how many features were stored.
     ''' </summary>
     Public Shared Function UpdateDrainIDField(ByVal fcTarget As IFeatureClass, _
                                     ByVal lFeatures As List(Of IFeature)) As Integer
@@ -683,6 +683,8 @@ Public Class HMSConfig
                                     End If
                                 Else
                                     pHRow.Value(drainIDIndx) = sValue
+                                    pHRow.Store()
+                                    lCount = lCount + 1
                                 End If
 
 
