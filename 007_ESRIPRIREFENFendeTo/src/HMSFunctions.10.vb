@@ -156,6 +156,7 @@ Partial Public Class HMSFunctions
         Dim ApUtilsGen As New ApUtilsGen
         Dim config As New HMSConfig
         Dim iworkspace As IWorkspace = Nothing
+        Dim featureCursor As IFeatureCursor = Nothing
 
         '******************************************************************
         '*                                                                *
@@ -178,7 +179,7 @@ Partial Public Class HMSFunctions
 
             ' Selects HRAP cells that intersect the subbasin's extent envelope, not its shape, so
             ' cells outside the subbasin but inside the envelope are densified too.
-            Dim featureCursor As IFeatureCursor = SpatialQuery(hrapFC, subbasinProjExt, _
+            featureCursor = SpatialQuery(hrapFC, subbasinProjExt, _
                 ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects, _
                 numRecords)
 
@@ -355,6 +356,10 @@ Partial Public Class HMSFunctions
         Catch ex As Exception
             ApConfig.stopEditor(iworkspace, False, "")
             Return Nothing
+        Finally
+            If Not featureCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(featureCursor)
+            End If
         End Try
 
     End Function
