@@ -73,6 +73,8 @@ Partial Public Class HMSFunctions
                                     ByVal modelMethodsNode As XmlNode, _
                                     ByVal editWorkSpace As ESRI.ArcGIS.Geodatabase.IWorkspace) As Long
 
+        Dim gp As ESRI.ArcGIS.Geoprocessing.GeoProcessor
+        Dim status As Boolean
         Try
 
             Dim fromHMSInstallationFWS As IFeatureWorkspace
@@ -85,9 +87,8 @@ Partial Public Class HMSFunctions
             Dim apLayer As ApLayer
             Dim MouseCursor As ESRI.ArcGIS.Framework.IMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
 
-            Dim gp As New ESRI.ArcGIS.Geoprocessing.GeoProcessor
+            gp = New ESRI.ArcGIS.Geoprocessing.GeoProcessor
 
-            Dim status As Boolean
             ' The caller's AddOutputsToMap setting is saved here and put back after the loop,
             ' so copied tables are added to the map without changing the global setting.
             status = gp.AddOutputsToMap
@@ -135,6 +136,7 @@ Partial Public Class HMSFunctions
             MsgBox(ex.Message, , "CopyModelModelTables")
             CopyModelTables = 20003
         Finally
+            If gp IsNot Nothing Then gp.AddOutputsToMap = status
         End Try
 
     End Function
@@ -165,8 +167,6 @@ Partial Public Class HMSFunctions
                   ("TO_NODE", _
                    ApField.ApFieldMustExist.mustExist, _
                    esriFieldType.esriFieldTypeInteger)
-            rivFlds.Add(fld, fld.TagName)
-
             rivFlds.Add(fld, fld.TagName)
 
             '---------------------------------------------------------------------------------------------------------------
@@ -356,12 +356,12 @@ Partial Public Class HMSFunctions
                         End If
 
                     Else
-                        ' Layers that are not feature layers have their renderer assigned from
-                        ' the layer file's own layer, so the target layer is left as it was.
-                        fl.Renderer = fl.Renderer
+                        ' Other layers take the renderer of the layer file's own layer.
+                        fl = pLayerIn
+                        fl.Renderer = CType(layerFile.Layer, IGeoFeatureLayer).Renderer
                     End If
                 Catch ex As Exception
-                    setLayerRenderer = False
+                    Return False
                 End Try
             End If
             setLayerRenderer = True
@@ -604,8 +604,9 @@ Partial Public Class HMSFunctions
     Public Shared Function ConvertGeometryToGrid(ByVal path As String, ByVal geometry As IGeometry, ByVal cellsize As Double, ByRef exMessage As String) As IRaster
         Try
             ' GetTempFileName creates an empty file in the temp folder. Only its base name is
-            ' used here, as a unique shapefile name.
-            Dim shapefileName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+            ' used here, as a unique shapefile name; the empty file is deleted below.
+            Dim tempFileName As String = System.IO.Path.GetTempFileName()
+            Dim shapefileName As String = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
 
             'create a temporary shapefile and insert the subbasin feature
             Dim sbToDeleteFC As IFeatureClass = CreateShapefile(path, shapefileName, geometry)
@@ -627,8 +628,14 @@ Partial Public Class HMSFunctions
 
             'convert the subbasin to grid
             Dim fcToGridConversionOp As IConversionOp = New RasterConversionOp
-            ' A second temp name is drawn so the grid does not share the shapefile's name.
-            shapefileName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+            Dim rasterEnv As IRasterAnalysisEnvironment = fcToGridConversionOp
+            rasterEnv.SetCellSize(esriRasterEnvSettingEnum.esriRasterEnvValue, cellsize)
+            ' A second temp name is drawn so the grid does not share the shapefile's name. Both
+            ' empty files are deleted once both names are drawn.
+            Dim tempFileName2 As String = System.IO.Path.GetTempFileName()
+            shapefileName = System.IO.Path.GetFileNameWithoutExtension(tempFileName2)
+            System.IO.File.Delete(tempFileName)
+            System.IO.File.Delete(tempFileName2)
             Dim tempGridDS As IRasterDataset = fcToGridConversionOp.ToRasterDataset(fcDescriptor, "GRID", outputWS, shapefileName)
             Dim tempDefaultRaster As IGeoDataset = tempGridDS.CreateDefaultRaster()
 
