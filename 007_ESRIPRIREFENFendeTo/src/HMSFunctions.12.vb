@@ -76,7 +76,7 @@ Partial Public Class HMSFunctions
         Try
             reAnalysis = RasterHelper.SetNewDefaultEnvironment(inGeo, exMessage, Nothing)
             If exMessage <> "" Then
-                Return exMessage
+                Return Nothing
             End If
 
             'set extent
@@ -96,7 +96,7 @@ Partial Public Class HMSFunctions
             'convert the geometry to a grid
             Dim cRaster As IRaster = ConvertGeometryToGrid(shapePath, inGeometry, dCellSize, exMessage)
             If exMessage <> "" Then
-                Return exMessage
+                Return Nothing
             End If
 
             ' With no false raster, Con gives NoData wherever the polygon grid is false or
@@ -105,7 +105,8 @@ Partial Public Class HMSFunctions
 
             Return outConGeo
         Catch ex As Exception
-
+            exMessage = ex.Message
+            Return Nothing
         Finally
             If Not reAnalysis Is Nothing Then
                 reAnalysis.Reset()
