@@ -331,6 +331,8 @@ EH:
                             pPoly = pTopoOp.Union(pPoly)
                             pFeature2 = pPolyFeatureCursor2.NextFeature
                         End While
+                        Marshal.ReleaseComObject(pPolyFeatureCursor2)
+                        pPolyFeatureCursor2 = Nothing
 
                         pHashTable.Add(pPolyIndex, pPoly)
                     End If
@@ -339,6 +341,7 @@ EH:
             End If
 
         Catch ex As Exception
+            pHashTable = Nothing
 
         Finally
             If Not pQueryFilter Is Nothing Then
@@ -496,7 +499,6 @@ EH:
 
         Finally
             If Not pFeatureWorkspace Is Nothing Then
-                Marshal.ReleaseComObject(pFeatureWorkspace)
                 pFeatureWorkspace = Nothing
             End If
             If Not pGeoProcessor Is Nothing Then
@@ -662,8 +664,6 @@ EH:
         Finally
             If Not pQueryDef Is Nothing Then Marshal.ReleaseComObject(pQueryDef)
             If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
-            If Not pDataset Is Nothing Then Marshal.ReleaseComObject(pDataset)
-            If Not pFeatureWorkspace Is Nothing Then Marshal.ReleaseComObject(pFeatureWorkspace)
             If Not pRow Is Nothing Then Marshal.ReleaseComObject(pRow)
             pQueryDef = Nothing
             pDataset = Nothing
