@@ -57,6 +57,7 @@ Partial Public Class HMSFunctions
         Dim pTopo As ITopologicalOperator
         Dim pRelOper As IRelationalOperator
         Dim succeeded As Boolean
+        Dim bOpStarted As Boolean
         Dim msgYesNoCanc As Integer
         '
         succeeded = True
@@ -78,6 +79,7 @@ Partial Public Class HMSFunctions
                 .SpatialRel = spRel
                 .GeometryField = pFC.ShapeFieldName
                 .Geometry = pGeo
+                .WhereClause = sWhere
             End With
             pFCurs = pFC.Search(pSpaFilter, False)
             pFeat = pFCurs.NextFeature
@@ -89,15 +91,17 @@ Partial Public Class HMSFunctions
                     sTitle = IIf(sTitle = "", "Remove features.", sTitle)
                 End If
                 ' When a session is already open, this method does not start one and never calls
-                ' StopEditing. It only starts a session and an operation when editing is off.
+                ' StopEditing. It starts an operation in either case, and a session only when editing is off.
                 If pEditor.EditState = esriEditState.esriStateEditing Then
                     IsOwner = True
+                    pEditor.StartOperation()
                 Else
                     pDataset = pFC
                     pFW = pDataset.Workspace
                     pEditor.StartEditing(pFW)
                     pEditor.StartOperation()
                 End If
+                bOpStarted = True
                 If IdFieldName <> "" Then
                     ' The index is read once from the first feature. Every row comes from the same
                     ' class, so it holds for all rows. -1 means no ID is shown in the prompt.
@@ -145,7 +149,11 @@ Partial Public Class HMSFunctions
             succeeded = False
             Return ret
         Finally
-            If pEditor IsNot Nothing Then
+            If pFCurs IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCurs)
+                pFCurs = Nothing
+            End If
+            If pEditor IsNot Nothing AndAlso bOpStarted Then
                 If Not IsOwner Then
                     ' StopEditing(succeeded) saves the session started here on success and
                     ' discards it after an error.
@@ -276,6 +284,9 @@ Partial Public Class HMSFunctions
                 If Not bStartEditHere Then
                     pEditor.StartOperation()
                 End If
+            Else
+                IsOwner = True
+                bStartEditHere = True
             End If
             ' merging river part 2
             ' each set of reaches should have one upstream end and one downstream end.
@@ -494,6 +505,7 @@ Partial Public Class HMSFunctions
                 pFeatureTwo.Delete() 'delete the original lower reach feature
             End If
         Catch ex As Exception
+            Throw
         End Try
         Return pNewFeature
     End Function
@@ -711,10 +723,17 @@ ErrHandler:
                     pRow.Delete()
                     pRow = pCursor.NextRow
                 End While
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
             Next
         Catch ex As Exception
             ' -1 is returned on error, and rows deleted before the error stay deleted.
             ret = -1
+        Finally
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
         End Try
         Return ret
     End Function
