@@ -117,7 +117,7 @@ Partial Public Class HMSFunctions
                 pDownFeature = itemDE.Value
                 pDownGeom = pDownFeature.Shape
                 ' make sure that the geometry is not disjoing
-                If Not pRelOper.Equals(pDownGeom) Then
+                If Not CType(pPolyline, IRelationalOperator).Equals(pDownGeom) Then
                     If Not pRelOper.Disjoint(pDownGeom) Then
                         htUs.Add(itemDE.Key, pDownFeature)
                     End If
