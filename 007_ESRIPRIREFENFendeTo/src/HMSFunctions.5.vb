@@ -284,6 +284,7 @@ Partial Public Class HMSFunctions
             ' Exit Try jumps straight to Finally, skipping all remaining steps.
             If pRivFlowAccLayer Is Nothing Then
                 ApConfigG.ShowMessage("FlowAccGrid grid is not found.", "Contoso-GeoHMS", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1L)
+                bOK = False
                 Exit Try
             End If
 
@@ -304,6 +305,7 @@ Partial Public Class HMSFunctions
                 ApConfigG.ShowMessage("A minimum of " & iMinCellNumPerCatchment & " cells is required to flow into the selected point to start the process." & vbCrLf _
                              & "An area of " & cellnumbyPnt1 & IIf(cellnumbyPnt1 < 2, " cell ", " cells ") & "flows into your selected point." & vbCrLf _
                              & "Use the [Flow Path Tracing Tool] to identify the flow path.", "Contoso-GeoHMS", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1L)
+                bOK = False
                 Exit Try
             End If
 
@@ -400,6 +402,7 @@ Partial Public Class HMSFunctions
                 If pUniqueIDMgr Is Nothing Then
                     If Not bTManualMode Then
                         MsgBox("UniqueIDMgrExt is not loaded. ")
+                        bOK = False
                         Exit Try
                     End If
                     sMsg = "UniqueIDMgrExt is not loaded. "
@@ -497,6 +500,7 @@ Partial Public Class HMSFunctions
                     ApConfigG.ShowMessage("Not enough cells flow through your selected point:" & vbCrLf _
                                 & "An area of " & cellnumbyPnt1 & IIf(cellnumbyPnt1 < 2, " cell ", " cells ") & "flows into your selected point." & vbCrLf _
                                 & "Point(X,Y)=[" & pPt1.X & ", " & pPt1.Y & "]", "Contoso-GeoHMS", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1L)
+                    bOK = False
                     Exit Try
                 End If
                 pRgbColor = pUtils.GetRGBColor(0, 0, 255)
@@ -1042,6 +1046,10 @@ Partial Public Class HMSFunctions
 
                 'Reconstruct watershed and rivers.......
                 iHMSField = pWshDissolveFt.Fields.FindField("GRIDCODE")
+                If Not pWshDissolveFtCusor Is Nothing Then
+                    Marshal.ReleaseComObject(pWshDissolveFtCusor)
+                    pWshDissolveFtCusor = Nothing
+                End If
                 pWshDissolveFtCusor = pWshDissolveFt.Search(Nothing, False)
                 pWshDissolveFtFtr = pWshDissolveFtCusor.NextFeature
                 pQuyFile = New QueryFilter
@@ -1063,6 +1071,10 @@ Partial Public Class HMSFunctions
                     '*******************************************************
                     'Reconstruct river network.
                     pQuyFile.WhereClause = "DRAINID=" & drWshID
+                    If Not pStreamFCursor Is Nothing Then
+                        Marshal.ReleaseComObject(pStreamFCursor)
+                        pStreamFCursor = Nothing
+                    End If
                     pStreamFCursor = pStreamFts.Search(pQuyFile, False)
                     pFtsRiver = pStreamFCursor.NextFeature
                     Do Until pFtsRiver Is Nothing
@@ -1324,7 +1336,8 @@ Partial Public Class HMSFunctions
             End If
             ' The clipped flow-direction dataset is reached through its first band and deleted
             ' only if deletion is allowed. Errors here are ignored so the cleanup below still
-            ' runs.
+            ' runs. pDataset may still hold the subbasin layer's class, which is not released.
+            pDataset = Nothing
             Try
                 If Not tmpRast Is Nothing Then
                     pRasBandCol = tmpRast
