@@ -83,7 +83,7 @@ Partial Public Class HMSFunctions
                                     pFeatCurrent.Shape = pPLNext
                                     pFeatCurrent.Store()
                                     'recursive call
-                                    bContinue = TracingConnectedRiver(pFcRiverTmp, pPLNext, iHydroIDNext, iDrainIDThis, bUpStream, htRivers, lstRiverIds, dBuffDist, iLoopCnt)
+                                    bContinue = TracingConnectedRiver(pFcRiverTmp, pPLNext, iHydroIDNext, iDrainIDThis, bUpStream, htRivers, lstRiverIds, dBuffDist, iLoopCnt) And bContinue
                                 End If
                             End If
                         End If
@@ -194,7 +194,7 @@ Partial Public Class HMSFunctions
             'buffer around the line
             pBufferGeom = pTopOp.Buffer(dBufDist)
         Else
-            pBufferGeom = pPLineDrn
+            pBufferGeom = pPLineFacc
         End If
         pRelOpBuffer = pBufferGeom
 
