@@ -207,9 +207,9 @@ Partial Public Class HMSFunctions
             Dim dPartIndex As Long
             Dim dSegmentIndex As Long
             Dim bHitRightSide As Boolean
-            ' esriGeometryPartVertex hits only vertices of the river line within pSearchDist,
-            ' not points along its segments. With no vertex in range, the raw click is used.
-            Dim bHitOK As Boolean = pHitTest.HitTest(pUserPoint, pSearchDist, esriGeometryHitPartType.esriGeometryPartVertex, pResultPnt, dHitDist, dPartIndex, dSegmentIndex, bHitRightSide)
+            ' esriGeometryPartBoundary hits the nearest point along the river line within
+            ' pSearchDist. With no part of the line in range, the raw click is used.
+            Dim bHitOK As Boolean = pHitTest.HitTest(pUserPoint, pSearchDist, esriGeometryHitPartType.esriGeometryPartBoundary, pResultPnt, dHitDist, dPartIndex, dSegmentIndex, bHitRightSide)
             If bHitOK = False Then
                 pResultPnt = pUserPoint
             End If
@@ -264,6 +264,7 @@ Partial Public Class HMSFunctions
                 pResultPnt = pUserPoint
                 pGPMultiPoint = New MultipointClass
                 pGPMultiPoint.AddPoint(pResultPnt)
+                pSnapPointGrid = pRasterExtractionOp.Points(pFlowDir, pGPMultiPoint, True)
             End Try
 
             If pFlowDirCut Is Nothing Or pSnapPointGrid Is Nothing Then
@@ -659,12 +660,6 @@ Partial Public Class HMSFunctions
             ' collection.
             If Not pPointFeat Is Nothing Then
                 Marshal.ReleaseComObject(pPointFeat)
-            End If
-            If Not pRiverFClass Is Nothing Then
-                Marshal.ReleaseComObject(pRiverFClass)
-            End If
-            If Not pSubbasinFClass Is Nothing Then
-                Marshal.ReleaseComObject(pSubbasinFClass)
             End If
             If Not pRiverFeat Is Nothing Then
                 Marshal.ReleaseComObject(pRiverFeat)
