@@ -101,6 +101,8 @@ Partial Public Class HMSFunctions
 
             End If
 
+            Return Not pPointOnLine Is Nothing
+
         Catch ex As Exception
             Return False
         End Try
@@ -173,6 +175,7 @@ Partial Public Class HMSFunctions
             Dim bFlowInNodeNotYetComputeRank As Boolean
             Dim iMark As DictionaryEntry
             Dim compCount As Integer
+            Dim passRanked As ArrayList = New ArrayList ' OIDs ranked in the current pass
 
             compCount = 0 ' count ranked.
 
@@ -180,6 +183,9 @@ Partial Public Class HMSFunctions
 
                 loopcount += 1
                 'loop through pFC to know if any featuer's FromNode is the ToNode of current feature
+                If Not pCursor Is Nothing Then
+                    Marshal.ReleaseComObject(pCursor)
+                End If
                 pCursor = pFC.Search(pQF, False)
                 pFeat = pCursor.NextFeature
 
@@ -203,14 +209,19 @@ Partial Public Class HMSFunctions
                         pFeat.Value(RankFldIdx) = loopcount
                         pFeat.Store()
 
-                        ' The mark is set at once, so a downstream segment read later in the same
-                        ' cursor may see this inflow as already ranked.
-                        htCheckMark.Item(pFeat.OID) = 1
+                        ' The mark is set after the pass, so a downstream segment read later in the
+                        ' same cursor still sees this inflow as unranked.
+                        passRanked.Add(pFeat.OID)
                         compCount += 1
                     End If
 
                     pFeat = pCursor.NextFeature
                 End While
+
+                For Each rankedOID As Object In passRanked
+                    htCheckMark.Item(rankedOID) = 1
+                Next
+                passRanked.Clear()
 
                 ' Finishes once every segment has been ranked.
                 If compCount = htCheckMark.Count Then
@@ -226,6 +237,7 @@ Partial Public Class HMSFunctions
             MsgBox(Me.GetType.ToString + ex.ToString)
 
         Finally
+            RiverRank = loopcount
             If (Not pCursor Is Nothing) Then
                 Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
@@ -358,7 +370,7 @@ Partial Public Class HMSFunctions
                     If strMsg = "" Then
                         strMsg = strMsg1
                     Else
-                        strMsg = strMsg & strMsg1
+                        strMsg = strMsg & ", " & strMsg1
                     End If
                     ApConfigBasic.HashtableAddValue(htParams, HMSConfig.C_MSG, strMsg, True)
                 Else
