@@ -316,10 +316,9 @@ Partial Public Class HMSFunctions
                            Optional ByVal bProject As Boolean = False) As Long
 
         Dim pUtils As ApUtilsGen = ApConfigWork.pApProgMgr.pUtils
-        ' With Resume Next in force, a failing statement is skipped and the next one runs, so the
-        ' errhand block is reached only through the explicit GoTo statements, each of which sets
-        ' lResult to 1.
-        On Error Resume Next
+        ' A failing statement jumps to errhand with lResult 0, so its error is shown. The explicit
+        ' GoTo statements set lResult to 1 first, and no message is shown for them.
+        On Error GoTo errhand
         Dim lResult As Long, bValid As Boolean
         Dim lReturn As Long
         Dim iCount As Integer
@@ -415,8 +414,8 @@ Partial Public Class HMSFunctions
                 ' bEditing is True when an edit session was already open. Only a session started
                 ' here (bEditing False) is stopped and saved at the end.
                 If pEditor.EditState = esriEditState.esriStateNotEditing Then
-                    P2 = pFC.FeatureDataset
-                    pUtils.Try2RegisterAsVersioned(P2, True)
+                    P2 = CType(pFeatDataset, ESRI.ArcGIS.Geodatabase.IDataset)
+                    If Not P2 Is Nothing Then pUtils.Try2RegisterAsVersioned(P2, True)
                     pEditor.StartEditing(pTargetWorkSpace)
                     pEditor.StartOperation()
                     bEditing = False
