@@ -113,7 +113,7 @@ Public Class HMSLegend
 
             cApLayers = New ApLayers
             ' FindLayers returns 0 on success, 1 when ApLayers has already shown its error, and 2
-            ' on any other failure. Every nonzero value ends the click without a message. It also
+            ' on any other failure. Every nonzero value ends the click without a further message. It also
             ' replaces cApLayers with the collection it fills.
             If FindLayers(cApLayers) <> 0 Then
                 Exit Sub
@@ -157,7 +157,7 @@ Public Class HMSLegend
             cApLayer = cApLayers.Create("HMSNode", True, ApLayer.ApLayerType.featureLayer, ApLayer.ApLayerCreation.layerCacheOnly, Nothing, esriGeometryType.esriGeometryPoint)
             cApLayers.Add(cApLayer, cApLayer.TagName)
             dArgs = New dCollection
-            dArgs.Add(Me.m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.FuncNameST))
+            dArgs.Add(Me.m_caption, m_progMgr.GetResString(ApConfigWork.ApKeyConstants.FuncNameST))
             ' Spaces in the topic become underscores in the anchor, so topic "HMS Legend" gives
             ' "...Version_10.1.htm#HMS_Legend".
             dArgs.Add(ApConfig.AppPath & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS_Users_Manual_Version_10.1.htm#" & Replace(Trim(Me.m_helpTopic), " ", "_"), m_progMgr.GetResString(ApConfigWork.ApKeyConstants.HelpUrlST))
@@ -183,7 +183,10 @@ Public Class HMSLegend
             End If
         Catch ex As Exception
             ' Every exception in this block, including the two raised above, ends here as return
-            ' value 2, so the caller shows no message for them.
+            ' value 2; its message is shown here, so the caller shows none for them.
+            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then
+                ApConfig.ShowMsg(Me.GetType.ToString & ", " & ex.ToString)
+            End If
             FindLayers = 2
         End Try
     End Function
