@@ -115,7 +115,7 @@ Public Class HMSLegendRegular
 
             cApLayers = New ApLayers
             ' FindLayers returns 0 on success, 1 when ApLayers has already shown its error, and 2
-            ' on any other failure. Every nonzero value ends the click without a message. It also
+            ' on any other failure. Every nonzero value ends the click with no message from here. It also
             ' replaces cApLayers with the collection it fills.
             If FindLayers(cApLayers) <> 0 Then
                 Exit Sub
@@ -159,7 +159,7 @@ Public Class HMSLegendRegular
             cApLayer = cApLayers.Create("HMSNode", True, ApLayer.ApLayerType.featureLayer, ApLayer.ApLayerCreation.layerCacheOnly, Nothing, esriGeometryType.esriGeometryPoint)
             cApLayers.Add(cApLayer, cApLayer.TagName)
             dArgs = New dCollection
-            dArgs.Add(Me.m_caption, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.FuncNameST))
+            dArgs.Add(Me.m_caption, m_progMgr.GetResString(ApConfigWork.ApKeyConstants.FuncNameST))
             ' Because OnCreate fixes the topic to "HMS Legend", this anchor is always
             ' "...Version_10.1.htm#HMS_Legend".
             dArgs.Add(ApConfig.AppPath & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS_Users_Manual_Version_10.1.htm#" & Replace(Trim(Me.m_helpTopic), " ", "_"), m_progMgr.GetResString(ApConfigWork.ApKeyConstants.HelpUrlST))
@@ -185,7 +185,8 @@ Public Class HMSLegendRegular
             End If
         Catch ex As Exception
             ' Every exception in this block, including the two raised above, ends here as return
-            ' value 2, so the caller shows no message for them.
+            ' value 2, after its text is shown, so the caller shows no further message for them.
+            MsgBox(Me.GetType.ToString & ", " & ex.Message)
             FindLayers = 2
         End Try
     End Function
