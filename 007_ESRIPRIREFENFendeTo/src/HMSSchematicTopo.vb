@@ -453,6 +453,7 @@ Imports System.Runtime.InteropServices
                     End If
                 Else
                     bIsFromHead = False
+                    Exit Do
                 End If
                 pFeature = pClsCursor.NextFeature
             Loop
