@@ -94,6 +94,7 @@ Public Class CmdFlowPathParametersfrom3DLine
     End Sub
 
     Public Overrides Sub OnClick()
+        Dim pProgDialog As ESRI.ArcGIS.Framework.IProgressDialog2 = Nothing
         Try
             'load configuration from xml file
             If ApConfig.XMLLoaded("ArcHydroTools.xml") = False Then
@@ -129,7 +130,6 @@ Public Class CmdFlowPathParametersfrom3DLine
             ' The progress dialog below is created with this tracker, and the same tracker is
             ' passed to the computation, so Cancel in the dialog reaches it.
             Dim pTrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel = New ESRI.ArcGIS.Display.CancelTrackerClass
-            Dim pProgDialog As ESRI.ArcGIS.Framework.IProgressDialog2
             pProgDialog = New ESRI.ArcGIS.Framework.ProgressDialogFactoryClass().Create(pTrackCancel, 0)
             With pProgDialog
                 .Description = "Computing flow path parameters from 3D line..."
@@ -165,6 +165,7 @@ Public Class CmdFlowPathParametersfrom3DLine
                 MsgBox(m_caption & " successfully completed.", MsgBoxStyle.OkOnly, m_caption)
             End If
         Catch ex As Exception
+            If pProgDialog IsNot Nothing Then pProgDialog.HideDialog()
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
 
         End Try
