@@ -565,8 +565,11 @@ Public Class CmdComputeGlobalParameters
             Dim sMsg3 As String
             ' pAllApFields2 is the expanded list, so per-value lookup fields are computed rather
             ' than the parameters they replaced.
-            rtn3 = WshpTools.ExtractParams.ComputeGlobalParameters(pAHTLayers, Datapath, ApConfig.ConfigNodeName("ArcHydroTools.xml"), m_caption, False, sMsg3, strError, pAllApFields2, Datapath, ApConfigWork.pApProgMgr.pMap, "", False, pPaths1, Nothing, pTrackCancel23)
-            pdialog23.HideDialog()
+            Try
+                rtn3 = WshpTools.ExtractParams.ComputeGlobalParameters(pAHTLayers, Datapath, ApConfig.ConfigNodeName("ArcHydroTools.xml"), m_caption, False, sMsg3, strError, pAllApFields2, Datapath, ApConfigWork.pApProgMgr.pMap, "", False, pPaths1, Nothing, pTrackCancel23)
+            Finally
+                pdialog23.HideDialog()
+            End Try
             pTrackCancel23 = Nothing
 
             ' Messages from the computation are appended after any path warnings, and both are
