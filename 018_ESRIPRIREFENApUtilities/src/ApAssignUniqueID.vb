@@ -213,9 +213,11 @@ Imports ESRI.ArcGIS.esriSystem
             vStartTime = Date.Now.Ticks
             ' message is filled by reference. A non-empty value means problems are reported
             ' instead of success.
-            ApConfigUtils.AssignHydroID(pMap, ApConfigWork.apProgMgr, pLayers, vHYDROID, bOverWrite, bSelOnly, pTrackCancel, Nothing, message)
-
-            opd.HideDialog()
+            Try
+                ApConfigUtils.AssignHydroID(pMap, ApConfigWork.apProgMgr, pLayers, vHYDROID, bOverWrite, bSelOnly, pTrackCancel, Nothing, message)
+            Finally
+                opd.HideDialog()
+            End Try
             pTrackCancel = Nothing
             If (message) <> "" Then
                 ' Ticks are 100 ns, so 10,000,000 make one second. For example, 25,000,000 elapsed
@@ -229,10 +231,10 @@ Imports ESRI.ArcGIS.esriSystem
             Exit Sub
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, , m_caption)
         Finally
 
-            ' Finally runs on every exit, including the early returns and swallowed exceptions.
+            ' Finally runs on every exit, including the early returns and exceptions.
             If Not m_frmAssignHydroID Is Nothing Then
                 m_frmAssignHydroID = Nothing
             End If
