@@ -170,7 +170,7 @@ Public Class CmdLevelDEM
             ' A missing or empty IntegerFactor parameter defaults to 1000.
             sIntFactor = CStr(IIf(sIntFactor = "", 1000, sIntFactor))
 
-            iIntFactor = CLng(IIf(IsNumeric(sIntFactor), CLng(sIntFactor), 1000))
+            iIntFactor = If(IsNumeric(sIntFactor), CLng(sIntFactor), 1000L)
 
             ' The Z factor is taken from the RawDEM raster and the map. The cast fails if the
             ' RawDEM tag resolved to a non-raster layer, and that error is shown by the Catch.
