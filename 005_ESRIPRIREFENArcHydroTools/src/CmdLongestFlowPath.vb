@@ -178,12 +178,13 @@ Public Class CmdLongestFlowPath
                 MsgBox(sSAMessage, MsgBoxStyle.OkOnly, m_caption)
                 Exit Sub
             End If
-            ' Only eFunctionNoInput exits here. Any other nonzero result still reaches the refresh
-            ' and the success message.
+            ' Any nonzero result exits here. Results other than eFunctionNoInput and cancel (20000)
+            ' are reported as not completed.
             If iRes1 <> 0 Then
-                If iRes1 = eFunctionResult.eFunctionNoInput Then
-                    Exit Sub
+                If iRes1 <> eFunctionResult.eFunctionNoInput AndAlso iRes1 <> 20000 Then
+                    MsgBox(m_caption + " did not complete.", MsgBoxStyle.OkOnly, m_caption)
                 End If
+                Exit Sub
             End If
 
             ' Redraws the active view so that what LongestFlowPath wrote becomes visible.
