@@ -138,6 +138,7 @@ Public Class CmdSetFlowDirection : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseComm
             If form Is Nothing Then
                 Exit Sub
             ElseIf form.bCancelled Then
+                form.Dispose()
                 form = Nothing
                 Exit Sub
             End If
@@ -205,6 +206,7 @@ Public Class CmdSetFlowDirection : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseComm
             ' changed.
             If Not form Is Nothing Then
                 form.Close()
+                form.Dispose()
                 form = Nothing
             End If
             ApConfig.pDoc.ActiveView.Refresh()
