@@ -120,6 +120,7 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
             pForm.ShowDialog()
             If pForm Is Nothing Then Exit Sub
             If pForm.bCancelled Then
+                pForm.Dispose()
                 pForm = Nothing
                 Exit Sub
             End If
@@ -159,7 +160,9 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         Finally
+            If Not pForm Is Nothing Then pForm.Dispose()
             pForm = Nothing
         End Try
 
@@ -241,7 +244,7 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
                     pFLayer = pLyr
                     pFLayer.Selectable = False
                     ' Settings must come from OnClick first. With no trace layer stored, reading
-                    ' its name throws here and the Catch ends the click silently.
+                    ' its name throws here and the Catch ends the click with a message.
                     If pLyr.Name = ApConfigAHT.g_TraceFeatureLayer.Name Then
                         pFLayer.Selectable = True
                     End If
@@ -361,7 +364,7 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         Finally
             pPoint = Nothing
             pGeom = Nothing
@@ -602,6 +605,7 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
             pAV.Extent = pEnvelope
             pAV.Refresh()
 
+            sNextDownFld = pFLayer.FeatureClass.Fields.Field(lIDFld).Name & "/" & pFLayer.FeatureClass.Fields.Field(lNDIDFld).Name
             If colNullIDs.Count > 0 Then
                 'no attributes to honor so don't trace
                 resStr = "The following ObjectIDs represent features whose " & _
@@ -614,7 +618,13 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
             For i = 1 To colNullIDs.Count
                 resStr = resStr & colNullIDs(i) & " "
             Next
+            If colNullIDs.Count > 0 Then
+                exMessage = sExMessage
+                MsgBox(resStr, MsgBoxStyle.OkOnly, m_caption)
+            End If
         Catch ex As Exception
+            exMessage = ex.Message
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         Finally
             pFeatureSel = Nothing
             colNullIDs = Nothing
@@ -841,7 +851,7 @@ Public NotInheritable Class ToolTraceByNextDownIDAttribute
 
             'catch exceptions and returnnothing if there are any errors
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         Finally
             'Release COM objects
             pTable = Nothing
