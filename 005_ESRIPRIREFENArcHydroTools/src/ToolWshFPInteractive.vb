@@ -295,6 +295,7 @@ Public NotInheritable Class ToolWshFPInteractive
         Dim pEnvelop As IEnvelope
         Dim args As ESRI.ArcGIS.esriSystem.IVariantArray
         Dim pTrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel
+        Dim bEditOpen As Boolean = False
 
         Try
             pGPUtilies = New GPUtilitiesClass
@@ -360,6 +361,8 @@ Public NotInheritable Class ToolWshFPInteractive
 
             'if no paths could be found between in and out
             If pTraceGeoemtry.GeometryCount = 0 Then
+                errmessage = "No flow path could be traced from the clicked point!"
+                ToolWshFPInteractiveWk = 20003
                 Exit Function
             End If
 
@@ -387,6 +390,7 @@ Public NotInheritable Class ToolWshFPInteractive
             'add the flow path to the feature layer
             'Start edit session
             pGPUtilies.SetupEditSession(CType(pLongestFPFC, IClass))
+            bEditOpen = True
 
             'get the HydroID of current drainage area
             pHydroIDValue = pFeature.Value(lDrainageAreaHydroIDIdx)
@@ -438,6 +442,7 @@ Public NotInheritable Class ToolWshFPInteractive
             ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "InteractiveFp")
 
             pGPUtilies.CleanupEditSession(False)
+            bEditOpen = False
 
             'assign HydroIDs to the new flow path
             pTrackCancel = New CancelTracker
@@ -450,6 +455,8 @@ Public NotInheritable Class ToolWshFPInteractive
             CType(pGP, IGeoProcessor).Execute("AssignHydroID_archydro", args, pTrackCancel)
 
         Catch ex As Exception
+            errmessage = ex.Message
+            ToolWshFPInteractiveWk = 20003
         Finally
             ' This also runs on every early exit, so the cursor and the "FlowPathPoint" graphics
             ' are cleared and the view is redrawn whatever the outcome.
@@ -459,6 +466,10 @@ Public NotInheritable Class ToolWshFPInteractive
             End If
 
             ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "FlowPathPoint")
+            ApConfigWork.apProgMgr.pUtils.RemoveElementsByName(ApConfigWork.apProgMgr.pMap, "InteractiveFp")
+            If bEditOpen Then
+                pGPUtilies.CleanupEditSession(True)
+            End If
 
             ApConfigWork.apProgMgr.pMxDoc.ActiveView.Refresh()
         End Try
