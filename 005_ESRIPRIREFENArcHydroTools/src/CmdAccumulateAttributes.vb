@@ -186,7 +186,7 @@ Public Class CmdAccumulateAttributes
             pNetworkFCLayer = ApConfigWork.pApProgMgr.pUtils.GetpLayerByName(pMap, fLayer, False)
 
             aLayer = myAccoumulateAttributesForm.cboSourceFC.Text
-            pSourceFCLayer = ApConfigWork.pApProgMgr.pUtils.GetpLayerByName(pMap, aLayer, False)
+            pSourceFCLayer = ApConfigAHT.ReturnLayerByFeatureClassAliasName(pMap, aLayer)
             pSourceFC = pSourceFCLayer.FeatureClass
             pSourceField = myAccoumulateAttributesForm.cboSourceField.Text
 
