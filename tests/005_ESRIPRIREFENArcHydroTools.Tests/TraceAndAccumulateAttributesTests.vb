@@ -76,4 +76,44 @@ Public Class TraceAndAccumulateAttributesTests
         Assert.Equal({1.5, 2.0, 7.5}, Values(fc, "AccArea").Select(Function(v) CDbl(v)))
     End Sub
 
+    ' Lines meeting at (30, 30): 102 (area 5) and 101 (area 10, its FROMNODE empty) flow into the outlet 103
+    ' (area 20); the view shows x 0..80, y 0..60 on its 800 x 600 pixels. Returns the tool, after its click on the
+    ' toolbar; lines is the class.
+    Private Shared Function MainPathLines(ByVal app As IApplication, ByVal dir As String, ByRef lines As IFeatureClass) As ITool
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        lines = Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "HydroID:I FROMNODE:I TONODE:I DRAINAREA:D",
+                  {New Object() {New Double() {50, 50, 30, 30}, 102, 3, 2, 5.0}, New Object() {New Double() {10, 50, 30, 30}, 101, Nothing, 2, 10.0},
+                   New Object() {New Double() {30, 30, 30, 10}, 103, 2, 4, 20.0}})
+        Host.LayerLoader.Add(app, IO.Path.Combine(dir, "DrainageLine.shp"))
+        Dim env As New Envelope
+        env.PutCoords(0, 0, 80, 60)
+        CType(Host.Session.Document.FocusMap, IActiveView).ScreenDisplay.DisplayTransformation.VisibleBounds = env
+        Dim item = Host.Session.Commands.FindItem("ESRI.PRIREFEN.ArcHydroTools.ToolMainPathTracing")
+        item.Click()
+        Return CType(item.Command, ITool)
+    End Function
+
+    ' Main Flow Path Tracing from the outlet: the main path goes up to 101, whose FROMNODE is empty; the user is told
+    ' so, rather than the next search being made with no value.
+    <Fact>
+    Public Sub MainPathTracing_UpToALineWithoutFromNode_SaysSo()
+        Dim app As IApplication = Nothing
+        Dim dir As String = NewDocument(app)
+        Dim lines As IFeatureClass = Nothing
+        Dim seen As IList(Of Host.DialogWatcher.Dialog)
+        Using w As New Host.DialogWatcher()
+            AddHandler w.DialogSeen, Sub(d) Fill("frmInputs", "CBOAPINPUT1", "DrainageLine")
+            Dim tool As ITool = MainPathLines(app, dir, lines)
+            tool.OnMouseDown(1, 0, 300, 450)
+            tool.OnMouseUp(1, 0, 300, 450)
+            tool.Deactivate()
+            seen = w.Seen
+        End Using
+        Dim c As IFeatureCursor = lines.Search(Nothing, False)
+        c.NextFeature()
+        Dim oid101 As Integer = c.NextFeature().OID
+        Assert.True(seen.Any(Function(d) d.Text = "FROMNODE is not populated in the DrainageLine feature class for the feature with OID= " & oid101 & "."),
+                    String.Join(" / ", seen.Select(Function(d) d.ToString())))
+    End Sub
+
 End Class
