@@ -116,4 +116,36 @@ Public Class TraceAndAccumulateAttributesTests
                     String.Join(" / ", seen.Select(Function(d) d.ToString())))
     End Sub
 
+    ' Trace By NextDownID Attribute, downstream from line 102 whose NextDownID is empty: the trace stops there and the
+    ' user is shown the report naming that line's ObjectID.
+    <Fact>
+    Public Sub TraceByNextDownID_FromALineWithoutNextDownID_ShowsTheReport()
+        Dim app As IApplication = Nothing
+        Dim dir As String = NewDocument(app)
+        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
+        Dim lines = Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "HydroID:I NextDownID:I",
+                              {New Object() {New Double() {10, 50, 30, 30}, 101, 103}, New Object() {New Double() {50, 50, 30, 30}, 102, Nothing},
+                               New Object() {New Double() {30, 30, 30, 10}, 103, -1}})
+        Host.LayerLoader.Add(app, IO.Path.Combine(dir, "DrainageLine.shp"))
+        Dim env As New Envelope
+        env.PutCoords(0, 0, 80, 60)
+        CType(Host.Session.Document.FocusMap, IActiveView).ScreenDisplay.DisplayTransformation.VisibleBounds = env
+        Dim c As IFeatureCursor = lines.Search(Nothing, False)
+        c.NextFeature()
+        Dim oid102 As Integer = c.NextFeature().OID
+        Dim seen As IList(Of Host.DialogWatcher.Dialog)
+        Using w As New Host.DialogWatcher()
+            AddHandler w.DialogSeen, Sub(d) Fill("FormTraceByNextDownIDAttribute", "cboNextDownFC", "DrainageLine", "optDownstream", "True")
+            Dim item = Host.Session.Commands.FindItem("ESRI.PRIREFEN.ArcHydroTools.ToolTraceByNextDownIDAttribute")
+            item.Click()
+            Dim tool As ITool = CType(item.Command, ITool)
+            tool.OnMouseDown(1, 0, 400, 200)
+            tool.OnMouseUp(1, 0, 400, 200)
+            tool.Deactivate()
+            seen = w.Seen
+        End Using
+        Assert.True(seen.Any(Function(d) d.Text = "The following ObjectIDs represent features whose HydroID/NextDownID values were <Null>" & vbCrLf & oid102 & " "),
+                    String.Join(" / ", seen.Select(Function(d) d.ToString())))
+    End Sub
+
 End Class
