@@ -16,10 +16,8 @@ Public Class frmBatchDeposition
         Try
 
             FolderBrowserDialog1.Description = "Select export directory"
-            FolderBrowserDialog1.ShowDialog()
-
-            ' An empty SelectedPath keeps whatever path the text box already holds.
-            If FolderBrowserDialog1.SelectedPath <> "" Then
+            ' Cancel, or an empty SelectedPath, keeps whatever path the text box already holds.
+            If FolderBrowserDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK AndAlso FolderBrowserDialog1.SelectedPath <> "" Then
 
                 txtOutputPath.Text = FolderBrowserDialog1.SelectedPath
 
