@@ -324,8 +324,15 @@ Public Class frmAssignHydroID
         ' the form loads.
         m_app = app
     End Sub
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ' A mouse click passes MouseEventArgs and is served by MouseUp; Enter or Space does not.
+        If Not TypeOf e Is System.Windows.Forms.MouseEventArgs Then
+            cmdHelp_MouseUp(sender, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0))
+        End If
+    End Sub
+
     ''' <summary>
-    ''' Only a mouse release opens help here, so pressing the button with the keyboard does nothing.
+    ''' A mouse release opens help here; a keyboard press comes through cmdHelp_Click.
     ''' A right-click with Shift and Ctrl shows configuration details; a right-click without them
     ''' does nothing; any other button opens the help topic.
     ''' </summary>
