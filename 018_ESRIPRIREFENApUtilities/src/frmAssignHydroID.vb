@@ -354,7 +354,7 @@ Public Class frmAssignHydroID
                 ' The help folder is prefixed only when the name does not already start with it,
                 ' case-insensitively. E.g. "C:\Help\" and "ARCHYDRO.CHM" give
                 ' "C:\Help\ARCHYDRO.CHM".
-                If (Not sHelpFileName.ToUpper.StartsWith(sHelpPath.ToUpper)) Then
+                If (Not sHelpFileName.ToUpper.StartsWith(sHelpPath.ToUpper)) AndAlso Not System.IO.Path.IsPathRooted(sHelpFileName) Then
                     sHelpFileName = sHelpPath & sHelpFileName
                 End If
             End If
