@@ -441,7 +441,7 @@ Public Class frmBrowseLocation
             If sHelpFileName <> "" Then
                 sProgramPath = pProgworkMgr.GetProgramParam(sConfigKey, pProgworkMgr.GetResString(ApKeyConstants.E_DllPath), "")
                 sProgramPath = GetPathNameWithBackSlash(sProgramPath)
-                If sHelpFileName.ToUpper.StartsWith(sProgramPath.ToUpper) = False Then
+                If sHelpFileName.ToUpper.StartsWith(sProgramPath.ToUpper) = False AndAlso Not System.IO.Path.IsPathRooted(sHelpFileName) Then
                     sHelpFileName = sProgramPath & sHelpFileName
                 End If
             End If
