@@ -405,7 +405,7 @@ Public Class GPAddLatLong
             If Not trackcancel Is Nothing Then
                 pStepPro = trackcancel
                 pStepPro.MinRange = 0
-                pStepPro.MaxRange = lngSelectCount * 2
+                pStepPro.MaxRange = lngSelectCount
                 pStepPro.StepValue = 1
                 pStepPro.Message = "Adding latitude and logitude for points.."
                 pStepPro.Position = 0
@@ -442,6 +442,8 @@ Public Class GPAddLatLong
             Do While Not pFeature Is Nothing
                 If Not trackcancel.Continue() Then
                     exMessage = "Operation cancelled by the user!"
+                    gpUtilities.CleanupEditSession(False)
+                    m_gpUtilities.CleanupEditSession(False)
                     Exit Function
                 End If
 
@@ -457,16 +459,18 @@ Public Class GPAddLatLong
                 ' Y is the latitude. For example, 29.7604 splits into 29 degrees and 45.624
                 ' minutes, which is 45 minutes and 37.44 seconds, and is stored as "29_45_37".
                 pLatLonFormat.GetDMS(pPoint.Y, degVal, minVal, secVal)
-                ' Math.Round rounds to whole seconds with no carry into minutes, so 59.6
-                ' seconds is written as 60. Halves round to even: 36.5 becomes 36 and 37.5
+                ' Math.Round rounds to whole seconds, and a result of 60 is carried into
+                ' minutes. Halves round to even: 36.5 becomes 36 and 37.5
                 ' becomes 38.
                 secVal = Math.Round(secVal, 0)
+                Call CarryDMS(degVal, minVal, secVal)
                 ' The & operator turns the numbers into text. After rounding, the seconds hold
                 ' no fraction, so the text has no decimal separator.
                 pFeature.Value(latdmsCol) = degVal & "_" & minVal & "_" & secVal
 
                 pLatLonFormat.GetDMS(pPoint.X, degVal, minVal, secVal)
                 secVal = Math.Round(secVal, 0)
+                Call CarryDMS(degVal, minVal, secVal)
                 pFeature.Value(lonDMSFld) = degVal & "_" & minVal & "_" & secVal
 
                 pFeature.Store()
@@ -493,6 +497,7 @@ Public Class GPAddLatLong
             End If
             '
             gpUtilities.CleanupEditSession(False)
+            m_gpUtilities.CleanupEditSession(False)
             '
             If Not curFeature Is Nothing Then
                 ' Setting curFeature to Nothing after the release keeps the Finally block from
@@ -506,6 +511,7 @@ Public Class GPAddLatLong
             ' exMessage gets the full exception text, and Execute reports it as an error.
             gpUtilities.CleanupEditSession(True)
             exMessage = ex.ToString
+            m_gpUtilities.CleanupEditSession(True)
             Return exMessage
         Finally
             If Not curFeature Is Nothing Then
@@ -514,5 +520,16 @@ Public Class GPAddLatLong
             End If
         End Try
     End Function
+
+    Private Sub CarryDMS(ByRef degVal As Long, ByRef minVal As Long, ByRef secVal As Double)
+        If secVal >= 60 Then
+            secVal = secVal - 60
+            minVal = minVal + 1
+        End If
+        If minVal >= 60 Then
+            minVal = minVal - 60
+            If degVal < 0 Then degVal = degVal - 1 Else degVal = degVal + 1
+        End If
+    End Sub
 
 End Class
