@@ -405,7 +405,7 @@ Public Class GPBasinAutoName
                 pStepProgWSLayer = trackcancel
                 With pStepProgWSLayer
                     .MinRange = 0
-                    .MaxRange = lCount * 2
+                    .MaxRange = lCount
                     .StepValue = 1
                     .Message = "Computing basin auto name.."
                     .Position = 0
@@ -428,6 +428,8 @@ Public Class GPBasinAutoName
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        If Not pStepProgWSLayer Is Nothing Then pStepProgWSLayer.Hide()
+                        pGPUtilities.CleanupEditSession(False)
                         Return exMessage
                     End If
                 End If
@@ -439,6 +441,8 @@ Public Class GPBasinAutoName
                 ' it have already been stored.
                 If IsDBNull(hydroId) Then
                     exMessage = "HydroID is not populated for " & pSubbasinLayer.Name & "."
+                    If Not pStepProgWSLayer Is Nothing Then pStepProgWSLayer.Hide()
+                    pGPUtilities.CleanupEditSession(False)
                     Return exMessage
                 End If
 
