@@ -239,6 +239,8 @@ Public Class GPBasinSlope
 
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
         Try
+            ' ParameterInfo also creates m_gpUtilities and sets the parameter indexes read below.
+            If m_parameters Is Nothing Then m_parameters = ParameterInfo
             ' The program manager and names are resolved again so they are set for this run even
             ' if ParameterInfo did not run on this instance.
             m_apProgMgr = ApConfigGP.GetProgMgrInMap(m_configNodeName, "BrinoDor.xml")
@@ -469,9 +471,9 @@ Public Class GPBasinSlope
             If trackcancel IsNot Nothing Then
                 pStepProgressor = trackcancel
                 pStepProgressor.MinRange = 0
-                ' The range is twice the subbasin count with a step of 1. For 300 subbasins it
-                ' runs from 0 to 600.
-                pStepProgressor.MaxRange = selCount * 2
+                ' The range is the subbasin count with a step of 1. For 300 subbasins it
+                ' runs from 0 to 300.
+                pStepProgressor.MaxRange = selCount
                 pStepProgressor.StepValue = 1
                 pStepProgressor.Message = "Computing basin slope.."
                 pStepProgressor.Position = 0
@@ -492,6 +494,10 @@ Public Class GPBasinSlope
                     ' Cancellation is checked before each feature. Subbasins already stored keep
                     ' their new values, and the text goes back through exMessage.
                     If trackcancel IsNot Nothing AndAlso Not trackcancel.Continue Then
+                        If pStepProgressor IsNot Nothing Then pStepProgressor.Hide()
+                        gpUtilities.CleanupEditSession(False)
+                        zonalDataset = zonalTable
+                        If zonalDataset.CanDelete Then zonalDataset.Delete()
                         exMessage = "Operation cancelled by the user!"
                         BasinSlopeWk = exMessage : Exit Function
                     End If
@@ -539,6 +545,8 @@ Public Class GPBasinSlope
             Else
                 ' With no zonal table, no subbasin is edited and the caller gets this text as an
                 ' error.
+                If pStepProgressor IsNot Nothing Then pStepProgressor.Hide()
+                gpUtilities.CleanupEditSession(False)
                 exMessage = "ZonalStatistics function might have failed!"
                 exMessage = exMessage & vbCrLf & "Run 'Compute Local Parameters' from ArcHydro Tools."
                 BasinSlopeWk = exMessage : Exit Function
