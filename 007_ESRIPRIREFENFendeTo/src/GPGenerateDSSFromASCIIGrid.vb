@@ -220,7 +220,7 @@ Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray
             m_dssPartFIndex = 10
 
             ' This is a derived output with no user input. Execute sets it to True or False
-            ' after the converter launch.
+            ' after the converter runs.
             parColor2 = GetGPParameterBoolean(Nothing, False, "out_complete", "Output Complete", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeDerived)
             parameters.Add(parColor2)
             m_outputCompleteIndex = 11
@@ -546,17 +546,18 @@ Private Sub Ascii2GridExeute(ByVal asciiGrid As String, _
         If (Not (dataUnit = "")) Then execText = execText & " DUNIT=""" & StripQuotes(dataUnit) & """"
         If (Not (gridType = "")) Then execText = execText & " GRIDTYPE=""" & StripQuotes(gridType) & """"
 
-        Dim asc2dssGridProcess As Process
-        asc2dssGridProcess = New Process
+        Using asc2dssGridProcess As Process = New Process
         ' The converter is expected next to the application, and it runs with that folder as
         ' its working directory.
         asc2dssGridProcess.StartInfo.FileName = ApConfig.AppPath() + "asc2dssGrid.exe"
         asc2dssGridProcess.StartInfo.Arguments = execText
         asc2dssGridProcess.StartInfo.WorkingDirectory = ApConfig.AppPath()
-        ' Start returns once the converter is launched and does not wait for it. exMessage
-        ' stays empty unless the launch itself throws, so Execute sets Output Complete to True
-        ' before the conversion has run.
+        ' Start launches the converter and the call then waits for it to exit. exMessage
+        ' stays empty unless the launch throws or the converter returns a nonzero exit code.
         Dim blnStarted As Boolean = asc2dssGridProcess.Start()
+        asc2dssGridProcess.WaitForExit()
+        If (asc2dssGridProcess.ExitCode <> 0) Then exMessage = "asc2dssGrid.exe exited with code " & asc2dssGridProcess.ExitCode.ToString()
+        End Using
     Catch ex As Exception
         exMessage = (ex.ToString)
     End Try
