@@ -582,6 +582,8 @@ Public Class GPSelectHMSProcesses
                 ' keep their new values.
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
+                        If Not pStepPro Is Nothing Then pStepPro.Hide()
+                        gpUtilities.CleanupEditSession(False)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -674,6 +676,8 @@ Public Class GPSelectHMSProcesses
 
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
+                        If Not pStepPro Is Nothing Then pStepPro.Hide()
+                        gpUtilities.CleanupEditSession(False)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
