@@ -567,7 +567,7 @@ Public Class GPSelectHMSProcesses
             If Not trackcancel Is Nothing Then
                 pStepPro = trackcancel
                 pStepPro.MinRange = 0
-                pStepPro.MaxRange = selectionCount * 2
+                pStepPro.MaxRange = selectionCount
                 pStepPro.StepValue = 1
                 pStepPro.Message = "Assigning HMS process to subbasin.."
                 pStepPro.Position = 0
@@ -663,7 +663,7 @@ Public Class GPSelectHMSProcesses
             If Not trackcancel Is Nothing Then
                 pStepPro = trackcancel
                 pStepPro.MinRange = 0
-                pStepPro.MaxRange = selectionCount * 2
+                pStepPro.MaxRange = selectionCount
                 pStepPro.StepValue = 1
                 pStepPro.Message = "Assigning HMS process to river.."
                 pStepPro.Position = 0
