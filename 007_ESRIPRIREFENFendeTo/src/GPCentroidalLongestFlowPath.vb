@@ -628,7 +628,7 @@ Public Class GPCentroidalLongestFlowPath
             If Not trackcancel Is Nothing Then
                 pStepProgressor = trackcancel
                 pStepProgressor.MinRange = 0
-                pStepProgressor.MaxRange = selSubbasins * 2
+                pStepProgressor.MaxRange = selSubbasins
                 pStepProgressor.StepValue = 1
                 pStepProgressor.Message = "Computing centroidal longest flowpath.."
                 pStepProgressor.Position = 0
@@ -642,6 +642,8 @@ Public Class GPCentroidalLongestFlowPath
                 ' Execute through exMessage and is reported as an error.
                 If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue Then
                     exMessage = "Operation cancelled by the user!"
+                    If Not pStepProgressor Is Nothing Then pStepProgressor.Hide()
+                    pGPUtils1.CleanupEditSession(False)
                     Return exMessage
                 End If
 
