@@ -564,6 +564,7 @@ Public Class GPGageThiessenPolygon
                 'check if the user has clicked on cancel
                 If trackcancel.Continue = False Then
                     exMessage = "Operation cancelled by the user!"
+                    m_gpUtilities.CleanupEditSession(False)
                     Return GageThiessenWithoutEditorLicense
                 End If
                 ' A copy of the shape is used as the filter so the feature's own geometry is not
