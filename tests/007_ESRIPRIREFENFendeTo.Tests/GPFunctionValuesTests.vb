@@ -1,5 +1,6 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.FendeTo
 
 ' The values the GeoHMS geoprocessing functions write, run by name as the start's geoprocessor runs them (its
 ' ParameterInfo, the values, Validate, Execute), on shapefiles and ASCII grids made in a new folder.
@@ -57,5 +58,28 @@ Public Class GPFunctionValuesTests
         Dim lines As List(Of String) = Nothing
         RunGP("GenerateCNGrid", lines, FendeToTests.Grid("dem"), soils, IO.Path.ChangeExtension(lookup, ".dbf"), IO.Path.Combine(FendeToTests.NewFolder(), "CNGrid").Replace("/", "\"))
         Assert.Equal({65.0, 55.0}, FendeToTests.Values(soils, "CN").Select(Function(v) CDbl(v)))
+    End Sub
+
+    ' Generate ASCII Grid where the regional settings write a decimal comma: the grid's numbers keep the point that
+    ' an ASCII grid needs.
+    <Fact>
+    Public Sub GenerateASCIIGrid_WithDecimalCommaSettings_WritesDecimalPoints()
+        Dim cells = FendeToTests.Shapes("GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_Area:D CELL_X:I CELL_Y:I CN:D",
+                                        {New Object() {Square(0, 0), 100.0, 0, 0, 62.5}})
+        Dim rasters As String = FendeToTests.NewFolder(), node As String = ""
+        Dim mgr = ApConfigGP.GetProgMgrInMap(node, "BrinoDor.xml")
+        Dim element As String = mgr.pUtils.GetMapElementName(mgr.pMxDoc, mgr.pMap.Name, mgr.pMap)
+        mgr.SetRasterLocation(node, rasters)
+        mgr.SetRasterLocation(node, rasters, element)
+        IO.Directory.CreateDirectory(IO.Path.Combine(rasters, element))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim lines As List(Of String) = Nothing
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            RunGP("GenerateASCIIGrid", lines, "CN", cells)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(" 62.5", IO.File.ReadAllLines(IO.Path.Combine(rasters, element, "cn.asc")).Last())
     End Sub
 End Class
