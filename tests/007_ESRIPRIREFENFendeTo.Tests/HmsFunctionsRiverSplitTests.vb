@@ -1,0 +1,40 @@
+Imports ESRI.ArcGIS.Geometry
+
+' The river split of HMSFunctions as Delineate Batch Points reaches it: the command run as the start clicks it, its
+' layer form accepted, on data made here.
+Public Class HmsFunctionsRiverSplitTests
+    Implements IDisposable
+
+    ' A 2 x 2 ESRI ASCII grid of cells of 500 from (0, 0) in the folder given, the values row by row from the north.
+    Private Shared Function Grid(ByVal folder As String, ByVal name As String, ByVal values As String) As String
+        Dim path As String = IO.Path.Combine(folder, name & ".asc")
+        IO.File.WriteAllText(path, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 500" & vbLf & "NODATA_value -9999" & vbLf & values & vbLf)
+        Return path
+    End Function
+
+    ' Delineate Batch Points: a batch point away from the river, in a cell that 3 cells drain into (fewer than the
+    ' configured 10), is not split: it is not counted as processed and is marked failed (BATCHDONE -1), so it is not
+    ' taken as done.
+    <Fact>
+    Public Sub BatchPointsDelineate_AtAPointWithTooFewDrainingCells_CountsItNotDone()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim batch = FendeToTests.Shapes("BatchPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I NAME:S DESCRIPT:S BATCHDONE:I SNAPON:I",
+                                        {New Object() {New Double() {100, 900}, 1, "P1", "P1", 0, 0}}, d)
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 1000, 1000, 1000, 0, 0, 0}, 101}}, d),
+                      FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I DRAINID:I NEXTDOWNID:I FROM_NODE:I TO_NODE:I",
+                                          {New Object() {New Double() {600, 250, 950, 250}, 201, 101, -1, 1, 2}}, d),
+                      FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {950, 250}, 901}}, d),
+                      batch,
+                      Grid(d, "FlowDirGrid", "1 4" & vbLf & "1 1"), Grid(d, "FlowAccGrid", "3 0" & vbLf & "0 40"), Grid(d, "StreamLink", "-9999 -9999" & vbLf & "-9999 1")}
+        Dim seen = FendeToTests.Run("BatchPointsDelineate", AddressOf HmsConfigJoinsTests.OK, layers)
+        FendeToTests.AssertSeen(seen, "A minimum of 10 cells is required to flow into the selected point")
+        FendeToTests.AssertSeen(seen, "0 batch point(s) processed from 1 point(s)")
+        Assert.Equal(-1, CInt(FendeToTests.Values(batch, "BATCHDONE")(0)))
+    End Sub
+
+    ' A fresh session with the document open and an empty map after each test.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Session.Start()
+        Host.Session.OpenDocument(IO.Path.Combine(FendeToTests.Dir, "hms.mxd"))
+    End Sub
+End Class
