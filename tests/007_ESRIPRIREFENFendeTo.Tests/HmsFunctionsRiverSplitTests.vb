@@ -1,7 +1,11 @@
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Editor
+Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApFramework
 
-' The river split of HMSFunctions as Delineate Batch Points reaches it: the command run as the start clicks it, its
-' layer form accepted, on data made here.
+' The river split and merge of HMSFunctions as Delineate Batch Points and River Merge reach them: each command run as
+' the start clicks it, its layer form accepted, on data made here.
 Public Class HmsFunctionsRiverSplitTests
     Implements IDisposable
 
@@ -30,6 +34,33 @@ Public Class HmsFunctionsRiverSplitTests
         FendeToTests.AssertSeen(seen, "A minimum of 10 cells is required to flow into the selected point")
         FendeToTests.AssertSeen(seen, "0 batch point(s) processed from 1 point(s)")
         Assert.Equal(-1, CInt(FendeToTests.Values(batch, "BATCHDONE")(0)))
+    End Sub
+
+    ' River Merge of two connected rivers (shapefiles) while the user edits them: the merge leaves the user's edit
+    ' session open.
+    <Fact>
+    Public Sub RiverMerge_InTheUsersEditSession_LeavesTheSessionOpen()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim rivers = FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I NEXTDOWNID:I DRAINID:I FROM_NODE:I TO_NODE:I",
+                                         {New Object() {New Double() {100, 500, 1000, 500}, 201, 202, 101, 1, 2},
+                                          New Object() {New Double() {1000, 500, 1600, 500}, 202, -1, 102, 2, 3}}, d)
+        Dim layers = {rivers,
+                      FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I TYPE:I", {New Object() {New Double() {1600, 500}, 901, 0}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {New Double() {0, 0, 0, 1000, 2000, 1000, 2000, 0, 0, 0}, 101}}, d)}
+        Dim state As esriEditState = esriEditState.esriStateNotEditing
+        FendeToTests.Run("RiverMerge", Sub(f)
+                                           If f.GetType().Name = "frmInputs" Then
+                                               Dim m As IMap = Host.Session.Document.FocusMap
+                                               Dim river = CType(Enumerable.Range(0, m.LayerCount).Select(Function(i) m.Layer(i)).First(Function(l) l.Name = "River"), IFeatureLayer)
+                                               CType(river, IFeatureSelection).SelectFeatures(Nothing, esriSelectionResultEnum.esriSelectionResultNew, False)
+                                               ApConfigWork.Editor.StartEditing(CType(river.FeatureClass, IDataset).Workspace)
+                                           End If
+                                           HmsConfigJoinsTests.OK(f)
+                                       End Sub, layers)
+        state = ApConfigWork.Editor.EditState
+        If state = esriEditState.esriStateEditing Then ApConfigWork.Editor.StopEditing(False)
+        Assert.Equal({"202"}, FendeToTests.Values(rivers, "HYDROID").Select(Function(v) CStr(v)))
+        Assert.Equal(esriEditState.esriStateEditing, state)
     End Sub
 
     ' A fresh session with the document open and an empty map after each test.
