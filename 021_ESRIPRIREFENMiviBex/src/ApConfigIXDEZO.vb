@@ -325,7 +325,7 @@ Public Class ApConfigIXDEZO
                     End If
                 Catch ex As Exception
                     Write2Log("ApConfig.setLayerRenderer: " & ex.ToString)
-                    setLayerRenderer = False
+                    Return False
                 End Try
 
             End If
