@@ -539,7 +539,7 @@ Public Class GageWeights
             line.WriteLine("Meteorology: " + System.IO.Path.GetFileNameWithoutExtension(metFileStream.Name))
             line.WriteLine("   Description: Met model created with GARNEMEX-GeoHMS v6.0")
             line.WriteLine("   Last Modified Date: " + CType(Date.Now.Date, String))
-            line.WriteLine("   Last Modified Time: " + Date.Now.ToString("hh:mm:ss"))
+            line.WriteLine("   Last Modified Time: " + Date.Now.ToString("HH:mm:ss"))
             line.WriteLine("   Version: " & hmsVersion)
             line.WriteLine("   Unit System: " & unitSys)
             line.WriteLine("   Precipitation Method: " & precipMethod)

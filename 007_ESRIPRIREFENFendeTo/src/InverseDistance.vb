@@ -321,8 +321,8 @@ Public Class InverseDistance
             metStreamWriter.WriteLine("   Description: Met model created with GARNEMEX-GeoHMS v6.0")
             ' Date.Now.Date has a zero time, so VB's string conversion writes only the date.
             metStreamWriter.WriteLine("   Last Modified Date: " & Date.Now.Date)
-            ' "hh" is the 12-hour clock without an AM/PM marker.
-            metStreamWriter.WriteLine("   Last Modified Time: " & Date.Now.ToString("hh:mm:ss"))
+            ' "HH" is the 24-hour clock.
+            metStreamWriter.WriteLine("   Last Modified Time: " & Date.Now.ToString("HH:mm:ss"))
             metStreamWriter.WriteLine("   Version: " & version)
             metStreamWriter.WriteLine("   Unit System: " & unitSystem)
             metStreamWriter.WriteLine("   Precipitation Method: Inverse Distance Squared")

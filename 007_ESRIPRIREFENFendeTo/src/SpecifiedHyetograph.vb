@@ -320,7 +320,7 @@ Public Class SpecifiedHyetograph
             metFileWriter.WriteLine("Meteorology: " & System.IO.Path.GetFileNameWithoutExtension(newMetFileStream.Name))
             metFileWriter.WriteLine("   Description: Met model created with GARNEMEX-GeoHMS v6.0")
             metFileWriter.WriteLine("   Last Modified Date: " & Date.Now.Date)
-            metFileWriter.WriteLine("   Last Modified Time: " & Date.Now.ToString("hh:mm:ss"))
+            metFileWriter.WriteLine("   Last Modified Time: " & Date.Now.ToString("HH:mm:ss"))
             metFileWriter.WriteLine("   Version: " & versionNo)
             metFileWriter.WriteLine("   Unit System: " & unitSystemName)
             metFileWriter.WriteLine("   Precipitation Method: Specified Average")
