@@ -196,6 +196,9 @@ Imports ESRI.PRIREFEN.ApHydro
     Public Function ExportShapeFilesWk(ByVal apLayers As ApLayers, ByRef exMessage As String) As String
         Dim progressDialog2 As IProgressDialog2 = Nothing
         Dim stepProgressor As IStepProgressor = Nothing
+        Dim GP As IGeoProcessor = Nothing
+        Dim addOutputToMap As Boolean
+        Dim addOutputSaved As Boolean = False
 
         Try
             Dim apLayerSb As ApLayer = apLayers.GetApLayerByTagName("Subbasin")
@@ -212,7 +215,7 @@ Imports ESRI.PRIREFEN.ApHydro
             ' The output name is the layer name. Written into a folder, the tool creates a
             ' shapefile.
             vArray.Add(apLayerSb.Name) ' output shapefile
-            Dim GP As IGeoProcessor = New GeoProcessor()
+            GP = New GeoProcessor()
 
             progressDialog2 = CType((New ESRI.ArcGIS.Framework.ProgressDialogFactory).Create(Nothing, 0), IProgressDialog2)
             progressDialog2.Title = "Exporting Subbasin and River to shape files"
@@ -225,9 +228,10 @@ Imports ESRI.PRIREFEN.ApHydro
             stepProgressor.Message = "Exporting Subbasin to shape file"
             progressDialog2.Animation = esriProgressAnimationTypes.esriProgressSpiral
 
-            Dim addOutputToMap As Boolean = GP.AddOutputsToMap
+            addOutputToMap = GP.AddOutputsToMap
+            addOutputSaved = True
             ' The exported shapefiles are not added to the map. The caller's setting is restored
-            ' after the second run.
+            ' after the second run, also when a run throws.
             GP.AddOutputsToMap = False
             Dim gpResult As IGeoProcessorResult = GP.Execute("FeatureClassToFeatureClass_conversion", vArray, Nothing)
             ' Warnings count as success. Only error severity records the tool messages.
@@ -269,6 +273,7 @@ Imports ESRI.PRIREFEN.ApHydro
             exMessage = ex.ToString
             ExportShapeFilesWk = ex.ToString
         Finally
+            If addOutputSaved Then GP.AddOutputsToMap = addOutputToMap
             ' Covers the exception path. The normal path already set both references to Nothing,
             ' so nothing is hidden twice.
             If Not (progressDialog2 Is Nothing) Then
