@@ -248,7 +248,12 @@ Public Class ImportBatchPoints
             Dim pFname As IFeature = pEnumFeature.Next
             Do While Not pFname Is Nothing
                 k = k + 1
-                If Not pTrackCancel.Continue Then Exit Function
+                If Not pTrackCancel.Continue Then
+                    exMessage = "Operation cancelled!"
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
+                    Exit Function
+                End If
                 If pFname.Shape.GeometryType = esriGeometryType.esriGeometryPoint Then
                     ' j counts only point features, so skipped non-point features take no
                     ' generated number. k counts every selected feature and drives the progress

@@ -395,7 +395,12 @@ Imports ESRI.PRIREFEN.ApFramework
                 lHHID += 1
                 ' Cancelling with Esc is checked once per subbasin, so it takes effect between
                 ' subbasins.
-                If Not tkc.Continue Then Exit Function
+                If Not tkc.Continue Then
+                    exMessage = "Operation cancelled!"
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
+                    Exit Function
+                End If
 
                 sFieldValue = ssFeature.Value(pInputSubs_ApFld_HYDROID.index)
                 If Not IsDBNull(sFieldValue) Then

@@ -353,7 +353,12 @@ Public Class TR55SegmentsParam
             Do Until pFeature Is Nothing
                 i = i + 1
                 cntFALoop = cntFALoop + 1
-                If Not pTrackCancel.Continue Then Return exStr
+                If Not pTrackCancel.Continue Then
+                    exMessage = "Operation cancelled!"
+                    ApConfigWork.editor.StopOperation("")
+                    ApConfigWork.editor.StopEditing(False)
+                    Return exStr
+                End If
 
                 Dim idxDrain As Object = pFeature.Value(pDRAId.index)
 
