@@ -26,6 +26,19 @@ Public Class HmsProjectMenusAndCoordinatesTests
         Assert.Contains("     FileName: Run1_control.control", project)
     End Sub
 
+    ' Project Setup and HMS menus: every position the host asks for (0 to ItemCount - 1) names a command or menu.
+    <Theory>
+    <InlineData(GetType(MenuHMSProjectSetup))> <InlineData(GetType(MenuHMS))>
+    Public Sub Menu_EveryPositionNamesAnItem(ByVal menuType As Type)
+        Dim menu As IMenuDef = CType(Activator.CreateInstance(menuType), IMenuDef)
+        For i As Integer = 0 To menu.ItemCount - 1
+            Dim item As New Host.ItemDef
+            menu.GetItemInfo(i, item)
+            Assert.False(String.IsNullOrEmpty(item.ID), menuType.Name & " position " & i & " has no item")
+            Assert.True(Host.PartLoader.FindType(item.ID) IsNot Nothing, item.ID)
+        Next
+    End Sub
+
     ' A fresh session with the document open and an empty map after each test.
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Session.Start()
