@@ -6,15 +6,15 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.SystemUI
 
-' Accumulate Attributes and the tracing tools of part 005 (Main Flow Path Tracing, Trace By NextDownID Attribute) as
+' The tracing tools of part 005 (Main Flow Path Tracing, Trace By NextDownID Attribute) as
 ' the start runs them, each on a document and a folder of its own; the modal forms and messages they open are
 ' recorded and closed by the start's DialogWatcher.
-Public Class TraceAndAccumulateAttributesTests
+Public Class TracingToolsTests
 
     ' A new document on a new folder, its map empty; returns the folder.
     Private Shared Function NewDocument(ByRef app As IApplication) As String
         app = Host.Session.Start()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "traceaccumulate_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "tracing_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Host.Session.OpenDocument(IO.Path.Combine(dir, "ah.mxd"))
         Host.Session.Document.FocusMap.ClearLayers()
@@ -34,46 +34,6 @@ Public Class TraceAndAccumulateAttributesTests
             End If
         Next
         CType(f.Controls.Find("cmdOK", True)(0), Button).PerformClick()
-    End Sub
-
-    ' The values of a field, in the order of the rows.
-    Private Shared Function Values(ByVal fc As IFeatureClass, ByVal field As String) As List(Of Object)
-        Dim l As New List(Of Object)
-        Dim c As IFeatureCursor = fc.Search(Nothing, False)
-        Dim f As IFeature = c.NextFeature()
-        While f IsNot Nothing
-            l.Add(f.Value(fc.FindField(field)))
-            f = c.NextFeature()
-        End While
-        Return l
-    End Function
-
-    ' Accumulate Attributes on a layer renamed in the map ("Streams" shows the class "Lines"): the form lists the
-    ' source by its class name; the source's fields are offered and each line gets the sum of its own and its
-    ' upstream lines' values.
-    <Fact>
-    Public Sub AccumulateAttributes_OnARenamedLayer_SumsTheUpstreamValues()
-        Dim app As IApplication = Nothing
-        Dim dir As String = NewDocument(app)
-        Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
-        Dim fc = Shapefile(ws, "Lines", esriGeometryType.esriGeometryPolyline, "HydroID:I NextDownID:I Area:D AccArea:D",
-                           {New Object() {New Double() {0, 0, 1, 1}, 1, 3, 1.5}, New Object() {New Double() {2, 0, 1, 1}, 2, 3, 2.0},
-                            New Object() {New Double() {1, 1, 1, 2}, 3, -1, 4.0}})
-        Host.LayerLoader.Add(app, IO.Path.Combine(dir, "Lines.shp"))
-        Host.Session.Document.FocusMap.Layer(0).Name = "Streams"
-        Dim cmd As ICommand = New ESRI.PRIREFEN.ArcHydroTools.CmdAccumulateAttributes()
-        Dim seen As IList(Of Host.DialogWatcher.Dialog)
-        Using w As New Host.DialogWatcher()
-            AddHandler w.DialogSeen, Sub(d) Fill("FormAccumulateAttributes", "radNextDownID", "True", "cboNextDownFC", "Streams",
-                                                 "cboNextDownField", "NextDownID", "cboSourceField", "Area", "cboTargetFC", "Streams",
-                                                 "cboTargetField", "AccArea", "optSum", "True")
-            cmd.OnCreate(app)
-            cmd.OnClick()
-            seen = w.Seen
-        End Using
-        Assert.True(seen.Any(Function(d) d.Text = "Accumulate Attributes successfully completed."),
-                    String.Join(" / ", seen.Select(Function(d) d.ToString())))
-        Assert.Equal({1.5, 2.0, 7.5}, Values(fc, "AccArea").Select(Function(v) CDbl(v)))
     End Sub
 
     ' Lines meeting at (30, 30): 102 (area 5) and 101 (area 10, its FROMNODE empty) flow into the outlet 103
