@@ -433,8 +433,8 @@ foot:
 
             MakeSureDirExist(targetLocation, bCreated)
             targetLocation = IIf(Right(targetLocation, 1) = "\", targetLocation, targetLocation & "\")
-            ' An already existing target folder switches on overwrite mode, so the existence check
-            ' below is skipped for every file.
+            ' A target folder that did not exist before switches on overwrite mode, so the existence
+            ' check below is skipped for every file.
             If Not bCreated Then
                 bOverwrite = True
             End If
@@ -459,7 +459,7 @@ foot:
                             End If
                         End If
                         If bCopy Then
-                            pFileInfo.CopyTo(targetLocation & pFileInfo.Name)
+                            pFileInfo.CopyTo(targetLocation & pFileInfo.Name, bOverwrite)
                         End If
                     Next
                 End If
