@@ -388,7 +388,11 @@ Partial Public Class ApConfig
                     Editor.StopEditing(bSave)
                 End If
             Else
-                ' Edit sessions are not supported on this type of database
+                ' startEditor also opens a session and operation on this type of database
+                If Editor.EditState = esriEditState.esriStateEditing Then
+                    Editor.StopOperation(sMsg)
+                    Editor.StopEditing(bSave)
+                End If
             End If
         Catch ex As Exception
             ' Failures return False without logging, unlike startEditor.
