@@ -297,8 +297,12 @@ Partial Public Class ApConfig
                     Else
                         iFromIdx = pList.Count + 1
                         pList.Add(sFromPoint)
-                        iToIdx = pList.Count + 1
-                        pList.Add(sToPoint)
+                        If sToPoint = sFromPoint Then
+                            iToIdx = iFromIdx
+                        Else
+                            iToIdx = pList.Count + 1
+                            pList.Add(sToPoint)
+                        End If
                     End If
                     pFeature.Value(iFromFldIdx) = iFromIdx
                     pFeature.Value(iToFldIdx) = iToIdx
@@ -417,12 +421,12 @@ Partial Public Class ApConfig
         ' On failure the ByRef outputs keep the values they came in with and the count returned is
         ' 0.
         Dim iMilliSecondStart As Long = DateTime.Now.Ticks
-        Dim pFeatCur As IFeatureCursor = Nothing
+        Dim pFeatCur As ICursor = Nothing
         Dim pStatis As IDataStatistics = Nothing
         Dim iValidDataCount As Long = 0
         Dim pStatRes As IStatisticsResults = Nothing
         Try
-            pFeatCur = CType(pTable.Search(Nothing, False), IFeatureCursor)
+            pFeatCur = pTable.Search(Nothing, False)
 
             ' DataStatistics reads the whole cursor for the named field and fills all five results
             ' in one pass.
