@@ -425,10 +425,10 @@ Partial Public Class ApConfig
             If parent IsNot Nothing Then folder = parent.FullName Else folder = ""
         Catch e As ArgumentNullException
             ' Path is a null reference.
-            folder = "Path is a null reference."
+            folder = ""
         Catch e As ArgumentException
             ' Path is an empty string, contains only white spaces, or contains invalid characters.
-            folder = "Path is an empty string, contains only white spaces, or contains invalid characters."
+            folder = ""
         End Try
         Return folder
     End Function
