@@ -108,7 +108,7 @@ Partial Public Class ApConfigGP
                                 ' with map element "View1" the target is
                                 ' "C:\maps\flood.gdb\View1". With no map element name
                                 ' targetLocation is left as it was.
-                                gdb = Replace(gdb, ".mxd", ext)
+                                gdb = Replace(gdb, ".mxd", ext, 1, -1, CompareMethod.Text)
                                 If mapElementName <> "" Then
                                     targetLocation = gdb & "\" & mapElementName
                                 End If
@@ -120,7 +120,7 @@ Partial Public Class ApConfigGP
                                 Else
                                     ext = ".gdb"
                                 End If
-                                gdb = Replace(gdb, ".mxd", ext)
+                                gdb = Replace(gdb, ".mxd", ext, 1, -1, CompareMethod.Text)
 
                                 ' Feature classes go straight into the geodatabase root, with no
                                 ' map element level.
@@ -131,7 +131,7 @@ Partial Public Class ApConfigGP
 
                                     gdb = apProgMgr.pUtils.GetMxdFullName(apProgMgr.pApp)
                                     Dim ext As String = ".gdb"
-                                    targetLocation = Replace(gdb, ".mxd", ext)
+                                    targetLocation = Replace(gdb, ".mxd", ext, 1, -1, CompareMethod.Text)
                                 Else
                                     ' Rasters outside a file geodatabase go to a folder beside the
                                     ' document. The trailing backslash is removed so the join
