@@ -347,18 +347,19 @@ Partial Public Class ApConfigGP
 
     Public Shared Property MapElementName() As String
         Get
-            ' This getter has no Try block, so errors from the application, document or focus
-            ' map reach the caller.
             Dim app As ESRI.ArcGIS.Framework.IApplication
-            app = CType(Activator.CreateInstance(System.Type.GetTypeFromProgID("esriFramework.AppRef")), ESRI.ArcGIS.Framework.IApplication)
-            ' Inside ArcMap the name is recomputed on every read, and the cached document and
-            ' map are refreshed from the focus map. Elsewhere the last stored value is
-            ' returned.
-            If TypeOf app Is ESRI.ArcGIS.ArcMapUI.IMxApplication Then
-                m_doc = CType(app.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
-                m_map = m_doc.FocusMap
-                m_mapElementName = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.pUtils.GetMapElementName(m_doc, m_map.Name, m_map)
-            End If
+            Try
+                app = CType(Activator.CreateInstance(System.Type.GetTypeFromProgID("esriFramework.AppRef")), ESRI.ArcGIS.Framework.IApplication)
+                ' Inside ArcMap the name is recomputed on every read, and the cached document and
+                ' map are refreshed from the focus map. Elsewhere the last stored value is
+                ' returned.
+                If TypeOf app Is ESRI.ArcGIS.ArcMapUI.IMxApplication Then
+                    m_doc = CType(app.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
+                    m_map = m_doc.FocusMap
+                    m_mapElementName = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.pUtils.GetMapElementName(m_doc, m_map.Name, m_map)
+                End If
+            Catch ex As Exception
+            End Try
             Return m_mapElementName
         End Get
         Set(ByVal value As String)
