@@ -62,7 +62,7 @@ Partial Public Class ApConfigGP
             Else
                 sr = CType(gpEnv.Value, IGPCoordinateSystem).SpatialReference
             End If
-            pDocDS2.SpatialReference = pDocDS1.SpatialReference
+            pDocDS2.SpatialReference = sr
 
             gpEnv = envMgr.FindEnvironment(K_ENVNAME_EXTENT)
             ' The extent environment, when set, overrides the input's extent for the output.
