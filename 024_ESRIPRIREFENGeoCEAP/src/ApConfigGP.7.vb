@@ -337,7 +337,6 @@ Partial Public Class ApConfigGP
             Else
                 pParamArr.Add("")
             End If
-            pParamArr.Add("")
             If pApField.FieldWidth > 0 Then
                 pParamArr.Add(pApField.FieldWidth)
             Else
