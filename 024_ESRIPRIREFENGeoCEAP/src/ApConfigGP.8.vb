@@ -386,6 +386,7 @@ Partial Public Class ApConfigGP
                         If Not datasetNameNode Is Nothing Then
                             identityType = identityNode.Value
                             dataLocation = ""
+                            pApLayer = Nothing
                             ' Identity types are matched case-insensitively: TagName resolves
                             ' through the configured ApLayer, FN_LayerName through a map feature
                             ' layer, and TableName through a map table.
