@@ -401,11 +401,11 @@ Partial Public Class ApConfigGP
                                     dataLocation = pApLayer.TargetLocation
 
                                     If dataLocation = "" Then
-                                        exMessage = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
+                                        Dim sWarning As String = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
                                         If exMessageBuff = "" Then
-                                            exMessageBuff = exMessage
+                                            exMessageBuff = sWarning
                                         Else
-                                            exMessageBuff = exMessageBuff & vbCrLf & exMessage
+                                            exMessageBuff = exMessageBuff & vbCrLf & sWarning
                                         End If
                                     Else
 
@@ -419,14 +419,14 @@ Partial Public Class ApConfigGP
                                             pWorkspace = Nothing
                                         End Try
                                         If pWorkspace Is Nothing Then
-                                            exMessage = "Workspace " & dataLocation & " specified for " & pApLayer.Name & " does not exist. The layer will not be exported."
+                                            Dim sWarning As String = "Workspace " & dataLocation & " specified for " & pApLayer.Name & " does not exist. The layer will not be exported."
                                             ' Clearing the location sends this element down the
                                             ' removal path further on.
                                             dataLocation = ""
                                             If exMessageBuff = "" Then
-                                                exMessageBuff = exMessage
+                                                exMessageBuff = sWarning
                                             Else
-                                                exMessageBuff = exMessageBuff & vbCrLf & exMessage
+                                                exMessageBuff = exMessageBuff & vbCrLf & sWarning
                                             End If
                                         Else
                                             'if the workspace exists - confirm the dataset can be opened
@@ -436,11 +436,11 @@ Partial Public Class ApConfigGP
                                                 ' workspace id and stays in the export.
                                                 Dim appctDs As ESRI.ArcGIS.Geodatabase.IDataset = esriGPUtils2.OpenDatasetFromLocation(dataLocation & "\" & pApLayer.AliasName)
                                                 If appctDs Is Nothing Then
-                                                    exMessage = "Unable to open " & pApLayer.AliasName & " from " & dataLocation & ". The layer will not be exported."
+                                                    Dim sWarning As String = "Unable to open " & pApLayer.AliasName & " from " & dataLocation & ". The layer will not be exported."
                                                     If exMessageBuff = "" Then
-                                                        exMessageBuff = exMessage
+                                                        exMessageBuff = sWarning
                                                     Else
-                                                        exMessageBuff = exMessageBuff & vbCrLf & exMessage
+                                                        exMessageBuff = exMessageBuff & vbCrLf & sWarning
                                                     End If
                                                 End If
                                             Catch ex As Exception
