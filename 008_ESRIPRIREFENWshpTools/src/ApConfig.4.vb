@@ -213,7 +213,7 @@ Partial Public Class ApConfig
                             End If
                         End If
                         If bCopy Then
-                            f.CopyTo(targetLocation & f.Name)
+                            f.CopyTo(targetLocation & f.Name, bOverwrite)
                         End If
                     Next
                 End If
