@@ -138,7 +138,8 @@ Partial Public Class ApConfig : Inherits ApConfigWork
                     Exit Function
                 Else
                     If aDataset.Type = esriDatasetType.esriDTFeatureDataset Then
-                        GetpDatasetInFDS = GetpDatasetInFDS(aDataset, aDataset.Name)
+                        GetpDatasetInFDS = GetpDatasetInFDS(aDataset, sName)
+                        If Not GetpDatasetInFDS Is Nothing Then Exit Function
                     End If
                 End If
                 aDataset = pEnumDs.Next

@@ -375,7 +375,8 @@ Partial Public Class ApConfig
                     Exit Do
                 End If
                 If pCurDataset.Type = esriDatasetType.esriDTFeatureDataset Then
-                    GetpDatasetInFDS = GetpDatasetInFDS(pCurDataset, pCurDataset.Name)
+                    GetpDatasetInFDS = GetpDatasetInFDS(pCurDataset, sName)
+                    If Not GetpDatasetInFDS Is Nothing Then Exit Do
                 End If
                 pCurDataset = pEnumDs.Next
             Loop

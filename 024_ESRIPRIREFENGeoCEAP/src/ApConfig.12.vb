@@ -451,7 +451,8 @@ Partial Public Class ApConfig : Inherits ApConfigWork
                     Exit Do
                 Else
                     If pSubDataset.Type = esriDatasetType.esriDTFeatureDataset Then
-                        pDataset = GetpDatasetInFDS(pSubDataset, pSubDataset.Name)
+                        pDataset = GetpDatasetInFDS(pSubDataset, sName)
+                        If Not pDataset Is Nothing Then Exit Do
                     End If
                 End If
                 pSubDataset = pSubEnumDataset.Next
