@@ -736,8 +736,8 @@ Partial Public Class ApConfig
         ' this function has no Try.
         sName = sName.ToLower.Trim
         Dim pEnumDataset As IEnumDataset
-        ' Every dataset type is enumerated here, whatever DataType is passed.
-        pEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTAny)
+        ' Only datasets of DataType are enumerated (every type by default).
+        pEnumDataset = pWorkspace.Datasets(DataType)
 
         pDataset = pEnumDataset.Next
         While Not pDataset Is Nothing

@@ -124,7 +124,7 @@ Partial Public Class ApConfig
         ' Matching is case-insensitive and ignores surrounding blanks. sName must not be Nothing,
         ' since ToLower would throw here and nothing in this function catches it.
         sName = sName.ToLower.Trim
-        Dim pDatasets As IEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTAny)
+        Dim pDatasets As IEnumDataset = pWorkspace.Datasets(DataType)
         Dim pDs As IDataset = pDatasets.Next
         ' The first match in enumeration order wins. If nothing matches, the enumerator runs out
         ' and Nothing is returned.

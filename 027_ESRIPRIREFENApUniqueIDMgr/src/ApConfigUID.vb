@@ -176,7 +176,7 @@ Public Class ApConfigUID
         ' sName must not be Nothing, since ToLower would throw. Only the search name is trimmed,
         ' not the dataset names.
         sName = sName.ToLower.Trim
-        Dim pEnumDset As IEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTAny)
+        Dim pEnumDset As IEnumDataset = pWorkspace.Datasets(DataType)
         Dim pDataset As IDataset = pEnumDset.Next
         While (Not (pDataset Is Nothing))
             Dim sDname As String = pDataset.Name
