@@ -75,12 +75,16 @@ Partial Public Class ApConfig
                             nToNode += 1
                         End If
                     Else
-                        ' The first feature adds both of its ends without a lookup, so they
-                        ' become nodes 1 and 2.
+                        ' The first feature adds its ends without a lookup, so they become
+                        ' nodes 1 and 2, or node 1 alone when they meet.
                         nFromNode = lstNode.Count + 1
                         lstNode.Add(frPointKey)
-                        nToNode = lstNode.Count + 1
-                        lstNode.Add(toPointKey)
+                        If toPointKey = frPointKey Then
+                            nToNode = nFromNode
+                        Else
+                            nToNode = lstNode.Count + 1
+                            lstNode.Add(toPointKey)
+                        End If
                     End If
                     pFeat.Value(nFromNodeIdx) = nFromNode
                     pFeat.Value(nToNodeIdx) = nToNode
