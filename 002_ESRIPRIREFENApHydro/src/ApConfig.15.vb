@@ -660,7 +660,7 @@ exitproc:
         ByRef dMean As Double, _
         ByRef dSum As Double) As Long
         Dim ds As Long = System.DateTime.Now.Ticks
-        Dim pCursor As IFeatureCursor = Nothing
+        Dim pCursor As ICursor = Nothing
         Dim pDataStatistics As IDataStatistics = Nothing
         Dim pStatisticsResults As ESRI.ArcGIS.esriSystem.IStatisticsResults = Nothing
         GetStats = 0L

@@ -850,7 +850,7 @@ Partial Public Class GDBHelper
     ''' never read, and the ByRef outputs keep any values already set.
     ''' </summary>
     Public Shared Function GetStats(pTable As ITable, FieldName As String, ByRef dMax As Double, ByRef dMin As Double, ByRef dMean As Double, ByRef dSum As Double) As Long
-        Dim pCursor As IFeatureCursor = Nothing
+        Dim pCursor As ICursor = Nothing
         Dim pFeature As IFeature
         Dim lFeatCount As Integer
         Dim iTicksStarted As Long = Date.Now.Ticks

@@ -304,7 +304,7 @@ Partial Public Class ApConfig
                                     ByRef dMean As Double, _
                                     ByRef dSum As Double) As Long
         Dim lTicks As Long = DateTime.Now.Ticks
-        Dim pFeatureCursor As IFeatureCursor = Nothing
+        Dim pFeatureCursor As ICursor = Nothing
         Dim pDataStats As IDataStatistics = Nothing
         Dim lCount As Long = 0
         Dim pStatisticsResults As IStatisticsResults = Nothing

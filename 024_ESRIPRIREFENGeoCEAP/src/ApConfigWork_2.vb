@@ -191,12 +191,12 @@ Partial Public Class ApConfig
                                     ByRef dMax As Double, ByRef dMin As Double,
                                     ByRef dMean As Double, ByRef dSum As Double) As Long
         Dim lngTick As Long = Date.Now.Ticks
-        Dim pFCursor As IFeatureCursor = Nothing
+        Dim pFCursor As ICursor = Nothing
         Dim pStatistic As IDataStatistics = Nothing
         Dim nCount As Long = 0
         Dim pResults As ESRI.ArcGIS.esriSystem.IStatisticsResults = Nothing
         Try
-            pFCursor = CType(pTable.Search(Nothing, False), IFeatureCursor)
+            pFCursor = pTable.Search(Nothing, False)
 
             ' DataStatistics reads the cursor to its end, so the cursor is not reused after
             ' this call.
