@@ -544,10 +544,9 @@ Partial Public Class ApConfig
             di = System.IO.Directory.GetParent(path)
             If di IsNot Nothing Then strParentPath = di.FullName
         Catch e As ArgumentNullException
-            ' On bad input the returned string is an explanatory message, not a path.
-            strParentPath = "Path is a null reference."
+            strParentPath = ""
         Catch e As ArgumentException
-            strParentPath = "Path is an empty string, contains only white spaces, or contains invalid characters."
+            strParentPath = ""
         End Try
 
         Return strParentPath

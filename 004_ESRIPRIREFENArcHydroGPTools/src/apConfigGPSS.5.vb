@@ -110,13 +110,9 @@ Partial Public Class ApConfigGPSS
             Dim di As DirectoryInfo = Directory.GetParent(path)
             If di IsNot Nothing Then parentPath = di.FullName Else parentPath = ""
         Catch e As ArgumentNullException
-            ' On bad input this returns message text instead of a path, so callers must check the
-            ' result before using it as a folder.
-            parentPath = "Path is a null reference."
-            ' does nothing, returns a string "Path is a null reference."
+            parentPath = ""
         Catch iae As ArgumentException
-            parentPath = "Path is an empty string, contains only white spaces, or contains invalid characters."
-            ' does nothing, returns a string "Path is an empty string..."
+            parentPath = ""
         End Try
         Return parentPath
     End Function

@@ -256,13 +256,9 @@ Partial Public Class ApConfig
             Dim sdi As System.IO.DirectoryInfo = System.IO.Directory.GetParent(path)
             If sdi IsNot Nothing Then sParentPath = sdi.FullName
         Catch ex As ArgumentNullException
-            ' On bad input the return is this message text instead of a path, so callers cannot
-            ' tell the two apart by type.
-            sParentPath = "Path is a null reference."
+            sParentPath = ""
         Catch ex As ArgumentException
-            sParentPath = "Path is an empty string, " & _
-                "contains only white spaces," & _
-                " or contains invalid characters."
+            sParentPath = ""
         End Try
 
         Return sParentPath

@@ -580,11 +580,9 @@ Partial Public Class ApConfig
             Dim di As DirectoryInfo = Directory.GetParent(path)
             If di IsNot Nothing Then sParentPath = di.FullName
         Catch ex As ArgumentNullException
-            ' On a bad argument the text returned is an explanation rather than a path, so callers
-            ' cannot tell it from a parent path by type.
-            sParentPath = "Path is a null reference."
+            sParentPath = ""
         Catch ex As ArgumentException
-            sParentPath = "Path is an empty string, contains only white spaces, or contains invalid characters."
+            sParentPath = ""
         End Try
         Return sParentPath
     End Function

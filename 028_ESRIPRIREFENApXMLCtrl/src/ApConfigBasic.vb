@@ -2867,8 +2867,7 @@ Public Class ApConfigBasic
             Dim di As DirectoryInfo = Directory.GetParent(path)
             If di IsNot Nothing Then d = di.FullName Else d = ""
         Catch ex As ArgumentNullException
-            ' A Nothing path returns this message text, not Nothing or "".
-            d = "Path is a null reference."
+            d = ""
         Catch ex As ArgumentException
             d = ""
         End Try
