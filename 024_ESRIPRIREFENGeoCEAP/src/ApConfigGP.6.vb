@@ -377,6 +377,7 @@ Partial Public Class ApConfigGP
                 ' When creation is not allowed, only the location is recorded; no dataset is
                 ' opened and no fields are checked.
                 If aplayer.CanCreate = ApLayer.ApLayerCreation.No Or aplayer.CanCreate = ApLayer.ApLayerCreation.[Nothing] Then
+                    bReturn = True
                     GoTo Exithere
                 End If
 
@@ -632,6 +633,7 @@ Partial Public Class ApConfigGP
                                      outWsName, outWsName, _
                                      GpVectorValue, "")
                 If aplayer.CanCreate = ApLayer.ApLayerCreation.No Or aplayer.CanCreate = ApLayer.ApLayerCreation.[Nothing] Then
+                    bReturn = True
                     GoTo Exithere
                 End If
 
