@@ -527,7 +527,7 @@ Partial Public Class ApConfigGP
                                     GoTo Exithere
                                 Else
                                     Try
-                                        t_gp = m_gpUtilities.CreateDataElement(gpValue.GetAsText, New GPFeatureLayerType, "")
+                                        t_gp = m_gpUtilities.CreateDataElement(gpValue.GetAsText, New GPTableViewType, "")
                                     Catch ex As Exception
                                         t_gp = Nothing
                                     End Try
