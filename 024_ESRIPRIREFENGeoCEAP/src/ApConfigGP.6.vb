@@ -800,7 +800,7 @@ Partial Public Class ApConfigGP
 
                                     'And Try to create it to test
                                     pWorkspace = apProgMgr.pUtils.Try2OpenOrCreateFileGDB( _
-                                        sMapElementName, RasSplits(RasSplits.Length - 1), _
+                                        sMapElementName.Substring(0, sMapElementName.Length - RasSplits(RasSplits.Length - 2).Length - 1), RasSplits(RasSplits.Length - 2), _
                                         apProgMgr.pApp.hWnd, bCreated, Nothing, True)
                                     If Not pWorkspace Is Nothing Then
                                         GoTo RasExec
