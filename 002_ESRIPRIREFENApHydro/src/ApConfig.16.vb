@@ -314,6 +314,8 @@ Partial Public Class ApConfig
                             Else
                                 bEmpty = True
                             End If
+                        Else
+                            bEmpty = False
                         End If
                     End If
                     If bEmpty And (Not sTargetFld = "") Then

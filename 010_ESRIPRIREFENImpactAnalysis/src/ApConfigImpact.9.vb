@@ -296,6 +296,8 @@ Partial Public Class ApConfigImpact
                             Else
                                 bOK = True
                             End If
+                        Else
+                            bOK = False
                         End If
                     End If
                     If bOK And sName_new <> "" Then

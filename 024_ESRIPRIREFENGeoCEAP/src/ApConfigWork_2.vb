@@ -466,6 +466,8 @@ Partial Public Class ApConfig
                             Else
                                 bOK = True
                             End If
+                        Else
+                            bOK = False
                         End If
                     End If
                     If bOK And sNewFldName <> "" Then
