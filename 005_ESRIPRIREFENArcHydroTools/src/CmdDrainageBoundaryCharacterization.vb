@@ -121,7 +121,6 @@ Public Class CmdDrainageBoundaryCharacterization
         Dim sMsg As String
         Dim retVal As Integer
         Dim sTemp As String
-        Dim pProgressDlg As IProgressDialog2
 
         Try
             'following code is needed to initialize the proper config file
@@ -147,6 +146,7 @@ Public Class CmdDrainageBoundaryCharacterization
             'Cancel Tracker for Search function gp
             Dim pTrackCancel As ITrackCancel = New CancelTracker
             Dim pStepProgressor As IStepProgressor
+            Dim pProgressDlg As IProgressDialog2
             Dim pProgressDlgFactory As IProgressDialogFactory 'ESRI launches the progress dialog in a seperate thread
 
             'Set up a simple progress dialog
@@ -175,7 +175,6 @@ Public Class CmdDrainageBoundaryCharacterization
 
 
         Catch ex As Exception
-            If Not pProgressDlg Is Nothing Then pProgressDlg.HideDialog()
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_caption)
         End Try
     End Sub

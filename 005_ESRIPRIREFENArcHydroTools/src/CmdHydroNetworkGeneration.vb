@@ -101,7 +101,6 @@ Public Class CmdHydroNetworkGeneration
     ''' The Hydro Network Generation command.
     ''' </summary>
     Public Overrides Sub OnClick()
-        Dim progDlg As IProgressDialog2 = Nothing
         Try
             ' Checked again here so the config is loaded even when OnCreate did not load it.
             If Not ApHydro.ApConfig.XMLLoaded("ArcHydroTools.xml") Then
@@ -136,7 +135,7 @@ Public Class CmdHydroNetworkGeneration
 
             Dim trackCancel As ITrackCancel = New CancelTrackerClass
             Dim progDlgFact As IProgressDialogFactory = New ProgressDialogFactoryClass
-            progDlg = progDlgFact.Create(trackCancel, 0)
+            Dim progDlg As IProgressDialog2 = progDlgFact.Create(trackCancel, 0)
             progDlg.Description = "Generating HydroNetwork..."
             progDlg.Title = MyBase.m_caption
             progDlg.Animation = esriProgressAnimationTypes.esriProgressSpiral
@@ -165,9 +164,6 @@ Public Class CmdHydroNetworkGeneration
             MsgBox(MyBase.m_caption + " successfully completed.", MsgBoxStyle.OkOnly, MyBase.m_caption)
 
         Catch ex As Exception
-            If progDlg IsNot Nothing Then
-                progDlg.HideDialog()
-            End If
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, MyBase.m_caption)
         End Try
     End Sub
