@@ -188,7 +188,7 @@ Public Class ArcHydroToolsTests
     End Function
 
     ' The feature layer of the focus map with that name.
-    Private Shared Function MapLayer(ByVal name As String) As IFeatureLayer
+    Friend Shared Function MapLayer(ByVal name As String) As IFeatureLayer
         Dim m As IMap = Host.Session.Document.FocusMap
         For i As Integer = 0 To m.LayerCount - 1
             If m.Layer(i).Name = name Then Return CType(m.Layer(i), IFeatureLayer)
