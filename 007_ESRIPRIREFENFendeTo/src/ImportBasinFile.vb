@@ -217,6 +217,7 @@ Public Class ImportBasinFile
         Dim pTbl As ITable
         Dim outString As String
         Dim sin As StreamReader
+        Dim editStarted As Boolean = False
 
         Dim pFLyRiver As IFeatureLayer
         Dim pFLy As IFeatureLayer
@@ -303,6 +304,7 @@ Public Class ImportBasinFile
             '***************************************************************
             ApConfigWork.Editor.StartEditing(pWS)
             ApConfigWork.Editor.StartOperation()
+            editStarted = True
 
             ' Once opened, the reader is closed in the Finally block on every exit.
             sin = System.IO.File.OpenText(nssPath)
@@ -318,15 +320,15 @@ Public Class ImportBasinFile
                     Dim currentSubbasinName As String = extraString.Split(CChar(":"))(1).Trim()
                     Dim currentSubbasinID As Long = 0
                     ' If no feature has this name, or the lookup fails, the ID stays 0 and the
-                    ' model-table rows below are keyed by FeatureID 0. The returned error text is
-                    ' not checked.
+                    ' block is skipped. The returned error text is not checked.
                     GetFeatureIDFromName(pFC, apfieldsubbasinName.Name, currentSubbasinName, apfieldsubbasinHYDROID.Name, currentSubbasinID)
-                    If Not IsDBNull(currentSubbasinID) Then
+                    If currentSubbasinID <> 0 Then
                         Dim found As Boolean = False
                         ' Only assigned when the line holds a colon. On a line without one it
                         ' keeps the value from the previous line.
                         Dim actualValue As String
-                        Dim routeWithMC As Boolean
+                        Dim routeWithMC As Boolean = False
+                        Dim firstLine As Boolean = True
                         ' Reads lines until one starting with "End" or the end of the file. A
                         ' parameter is recognized only by the keyword at the start of the trimmed
                         ' line, and is written only if a method flag was set by an earlier line.
@@ -354,11 +356,11 @@ Public Class ImportBasinFile
                             If extraString.StartsWith("LossRate") Then
                                 ImportValueToTable(pFC, apfieldsubbasinName.Name, currentSubbasinName, "LossMet", actualValue, False)
 
-                                If actualValue.EndsWith("Deficit Constant") Then DeficitConstant = True
-                                If actualValue.EndsWith("SCS") Then SCS = True
+                                If actualValue.EndsWith("Deficit Constant") AndAlso Not actualValue.EndsWith("Gridded Deficit Constant") Then DeficitConstant = True
+                                If actualValue.EndsWith("SCS") AndAlso Not actualValue.EndsWith("Gridded SCS") Then SCS = True
                                 If actualValue.EndsWith("Green and Ampt") Then GandA = True
                                 If actualValue.EndsWith("Initial+Constant") Then InitialConstant = True
-                                If actualValue.EndsWith("Soil Moisture Account") Then SMA = True
+                                If actualValue.EndsWith("Soil Moisture Account") AndAlso Not actualValue.EndsWith("Gridded Soil Moisture Account") Then SMA = True
                                 If actualValue.EndsWith("Gridded Soil Moisture Account") Then GSMA = True
                                 If actualValue.EndsWith("Gridded SCS") Then GSCS = True
                                 If actualValue.EndsWith("Exponential") Then EXP = True
@@ -374,7 +376,7 @@ Public Class ImportBasinFile
                             Dim KinematicWave As Boolean
                             If extraString.StartsWith("Transform") Then
                                 ImportValueToTable(pFC, apfieldsubbasinName.Name, currentSubbasinName, "TransMet", actualValue, False)
-                                If actualValue.EndsWith("Clark") Then Clark = True
+                                If actualValue.EndsWith("Clark") AndAlso Not actualValue.EndsWith("Modified Clark") Then Clark = True
                                 If actualValue.EndsWith("Modified Clark") Then Modified_Clark = True
                                 If actualValue.EndsWith("SCS") Then SCSunitHydro = True
                                 If actualValue.EndsWith("Snyder") Then Snyder = True
@@ -389,7 +391,7 @@ Public Class ImportBasinFile
                             Dim boundedRecession As Boolean
                             If extraString.StartsWith("Baseflow") Then
                                 ImportValueToTable(pFC, apfieldsubbasinName.Name, currentSubbasinName, "BaseMet", actualValue, False)
-                                If actualValue.EndsWith("Recession") Then recession = True
+                                If actualValue.EndsWith("Recession") AndAlso Not actualValue.EndsWith("Bounded Recession") Then recession = True
                                 If actualValue.EndsWith("Monthly Constant") Then monthlyConstant = True
                                 If actualValue.EndsWith("SMA Groundwater") Then linearReservoir = True
                                 If actualValue.EndsWith("Bounded Recession") Then boundedRecession = True
@@ -437,7 +439,7 @@ Public Class ImportBasinFile
                             If InitialConstant Then
                                 If extraString.StartsWith("Percent Impervious Area") Then
                                     ImportValueToTable(pFC, apfieldsubbasinName.Name, currentSubbasinName, "PctImp", actualValue, False)
-                                    ImportValueToTable(tableLossRate_IC, "FeatureID", currentSubbasinID, "PctImp", actualValue, False)
+                                    ImportValueToTable(tableLossRate_IC, "FeatureID", currentSubbasinID, "PctImp", actualValue, True)
                                 End If
                                 If extraString.StartsWith("Initial Loss") Then
                                     ImportValueToTable(pFC, apfieldsubbasinName.Name, currentSubbasinName, "InitLoss", actualValue, False)
@@ -503,10 +505,10 @@ Public Class ImportBasinFile
                                 If extraString.StartsWith("Surface Maximum Infiltration") Then
                                     ImportValueToTable(tableLossRate_SMA, "FeatureID", currentSubbasinID, "MaxSurfI", actualValue, True)
                                 End If
-                                If extraString.StartsWith("Surface Maximum Infiltration") Then
+                                If extraString.StartsWith("Soil Maximum Infiltration") Then
                                     ImportValueToTable(tableLossRate_SMA, "FeatureID", currentSubbasinID, "MaxSoilI", actualValue, True)
                                 End If
-                                If extraString.StartsWith("Surface Maximum Storage") Then
+                                If extraString.StartsWith("Soil Maximum Storage") Then
                                     ImportValueToTable(tableLossRate_SMA, "FeatureID", currentSubbasinID, "MaxSoilS", actualValue, True)
                                 End If
                                 If extraString.StartsWith("Surface Tension Storage") Then
@@ -920,6 +922,17 @@ Public Class ImportBasinFile
                                     ImportValueToTable(tableBaseflow_BR, "FeatureID", currentSubbasinID, "FlowLimit" + CStr(rate2Count), actualValue, True)
                                 End If
                             End If
+                            ' Method flags and counters start clear for each subbasin block.
+                            If firstLine Then
+                                DeficitConstant = False : SCS = False : GandA = False : InitialConstant = False : SMA = False
+                                GSMA = False : GSCS = False : EXP = False : GDficitConstant = False
+                                Clark = False : Modified_Clark = False : SCSunitHydro = False : Snyder = False
+                                UserSpecSGraph = False : UserUH = False : KinematicWave = False
+                                onPlane1 = False : onPlane2 = False : onChannel1 = False : onChannel2 = False : onChannelMain = False
+                                recession = False : monthlyConstant = False : linearReservoir = False : boundedRecession = False
+                                rateCount = 0 : etCount = 0 : rateCntr = 0 : gw1Counter = 0 : gw2Counter = 0 : flowCounter = 0 : rate2Count = 0
+                                firstLine = False
+                            End If
                             ' END OF RECORD
                             input = sin.ReadLine()
                             If input Is Nothing Then
@@ -956,16 +969,16 @@ Public Class ImportBasinFile
                     ' Reaches are matched by name against the river feature class, and their model
                     ' rows are keyed by its HydroID.
                     GetFeatureIDFromName(pFCRiver, apfieldRiverName.Name, currentReachName, apfieldHYDROID.Name, currentReachID)
-                    If Not IsDBNull(currentReachID) Then
+                    If currentReachID <> 0 Then
                         eoBlock = False
                         Dim actualValue As String
 
-                        Dim ModMuskingumCunge As Boolean
-                        Dim KinematicWave As Boolean
-                        Dim Muskingum As Boolean
-                        Dim Lag As Boolean
-                        Dim StraddleStagger As Boolean
-                        Dim ModifiedPuls As Boolean
+                        Dim ModMuskingumCunge As Boolean = False
+                        Dim KinematicWave As Boolean = False
+                        Dim Muskingum As Boolean = False
+                        Dim Lag As Boolean = False
+                        Dim StraddleStagger As Boolean = False
+                        Dim ModifiedPuls As Boolean = False
                         While Not eoBlock
                             If extraString.Split(CChar(":")).GetUpperBound(0) > 0 Then
                                 actualValue = extraString.Split(CChar(":"))(1).Trim()
@@ -1113,6 +1126,10 @@ Public Class ImportBasinFile
             ' The full exception text, stack trace included, becomes the result that the caller
             ' shows.
             outString = ex.ToString
+            If editStarted Then
+                ApConfigWork.Editor.StopOperation("Import Basin")
+                ApConfigWork.Editor.StopEditing(False)
+            End If
         Finally
             ' Runs on every exit, including the early returns for a cancelled dialog or a missing
             ' file, when no reader has been opened.
