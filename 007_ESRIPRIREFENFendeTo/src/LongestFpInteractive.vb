@@ -124,6 +124,8 @@ Public Class LongestFpInteractive
     ''' <param name="Y">The y-coordinate</param>
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Dim exMessage As String = ""
+        ' Only the left button records a point, so only its release traces.
+        If Button <> 1 Then Exit Sub
         ' m_apLayers is set only when OnClick resolves the layers. Pressing the mouse before a
         ' successful activation ends here.
         If m_apLayers Is Nothing Then
@@ -212,6 +214,7 @@ Public Class LongestFpInteractive
             Dim ResultCollAll As dCollection = apProgMgr.GetApLayersByCollection(apLayers, inputTags)
             If ResultCollAll Is Nothing Then
                 exMessage = "Could not get input/output definition. Operation cancelled!"
+                MsgBox(exMessage, MsgBoxStyle.Information, m_caption)
                 Exit Sub
             Else
                 ' Element 0 holds the resolved layers. When it is Nothing, element 1 holds the
@@ -221,6 +224,9 @@ Public Class LongestFpInteractive
                     Dim apErr As ApError = ResultCollAll.GetValue(1)
                     If Not apErr Is Nothing Then
                         exMessage = apErr.Message
+                        If exMessage <> "" AndAlso exMessage <> CStr(20000) Then
+                            MsgBox(exMessage, MsgBoxStyle.Information, m_caption)
+                        End If
                         Exit Sub
                     End If
                 Else
@@ -385,6 +391,7 @@ Public Class LongestFpInteractive
             If MsgBox("Do you want to create a longest flow path as shown?", MsgBoxStyle.YesNo, m_caption) = MsgBoxResult.No Then
                 ' 20000 is the cancel marker. The message handlers skip any message equal to it.
                 exMessage = CStr(20000)
+                ApConfigWork.Editor.StopEditing(False)
                 Exit Function
             End If
             m_mousecursor.SetCursor(2)
