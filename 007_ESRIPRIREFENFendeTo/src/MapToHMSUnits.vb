@@ -328,9 +328,9 @@ Public Class MapToHMSUnits
                             If pFeatureClass.FindField(strSourceField) > 0 AndAlso pFeatureClass.FindField(apObjInField.Name) > 0 Then
                                 ' DIMENSION 1 is a length and 2 is an area; any other value leaves
                                 ' the field unchanged.
-                                If strDimension = 1 Then
+                                If Val(strDimension) = 1 Then
                                     'Convert to feet: can be converted to miles
-                                    strExpression = "[" & strSourceField & "] * " & feetPerUnit
+                                    strExpression = "[" & strSourceField & "] * " & feetPerUnit.ToString(System.Globalization.CultureInfo.InvariantCulture)
                                     variables1 = New VarArray
                                     variables1.Add(pFeatureClass)
                                     variables1.Add(apObjInField.Name)
@@ -339,9 +339,9 @@ Public Class MapToHMSUnits
                                     ' a second run does not compound the factor.
                                     pGeoprocessor.Execute("CalculateField_management", variables1, Nothing)
                                 End If
-                                If strDimension = 2 Then
+                                If Val(strDimension) = 2 Then
                                     'Convert to square miles: can be converted to square kilometers
-                                    strExpression = "[" & strSourceField & "] * " & squiremilesPerUnit
+                                    strExpression = "[" & strSourceField & "] * " & squiremilesPerUnit.ToString(System.Globalization.CultureInfo.InvariantCulture)
                                     variables1 = New VarArray
                                     variables1.Add(pFeatureClass)
                                     variables1.Add(apObjInField.Name)
@@ -363,9 +363,8 @@ Public Class MapToHMSUnits
                 aCursor = pTable.Search(Nothing, False)
                 atableRow = aCursor.NextRow
                 If atableRow IsNot Nothing Then
-                    ' pVectorWorkspace is now the workspace of the last converted layer, or the
-                    ' one opened from the vector location if no layer was converted.
-                    ApConfigWork.Editor.StartEditing(pVectorWorkspace)
+                    ' Editing starts on the workspace that holds the BasinHeader table.
+                    ApConfigWork.Editor.StartEditing(CType(pTable, IDataset).Workspace)
                     ApConfigWork.Editor.StartOperation()
                     fldIDX = pTable.FindField("PROJUNIT")
                     If fldIDX >= 0 Then
@@ -375,6 +374,7 @@ Public Class MapToHMSUnits
                     ApConfigWork.Editor.StopOperation("")
                     ApConfigWork.Editor.StopEditing(True)
                 End If
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(aCursor)
 
             Else
                 exMessage = "Map to HMS fields are not defined in the XML."
