@@ -66,18 +66,18 @@ Public Class MenuBasinCharacteristics : Implements IMenuDef
     End Select
   End Sub
 
-  Public ReadOnly Property Caption() As String
+  Public ReadOnly Property Caption() As String Implements IMenuDef.Caption
     Get
       Return "Characteristics"
     End Get
   End Property
-  Public ReadOnly Property ItemCount() As Integer
+  Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
     Get
       ' Eight positions, 0 to 7, are defined in GetItemInfo.
       Return 8 'Must return the correct number of items on the menu
     End Get
   End Property
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements IMenuDef.Name
     Get
       Return "BasinCharacteristics"
     End Get
