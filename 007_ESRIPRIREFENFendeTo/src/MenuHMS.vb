@@ -71,19 +71,19 @@ Public Class MenuHMS : Implements IMenuDef
     End Select
   End Sub
 
-  Public ReadOnly Property Caption() As String
+  Public ReadOnly Property Caption() As String Implements IMenuDef.Caption
     Get
       Return "HMS"
     End Get
   End Property
-  Public ReadOnly Property ItemCount() As Integer
+  Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
     Get
       ' GetItemInfo is called for each position from 0 to 13.
       Dim nItems As Integer = 14
       Return nItems 'Must return the correct number of items on the menu
     End Get
   End Property
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements IMenuDef.Name
     Get
       ' The internal name, which here is the same text as the caption.
       Return "HMS"
