@@ -54,9 +54,9 @@ Public Class MenuUtility
         Dim rKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sKeyName, True)
 
         If Not rKey Is Nothing Then
-            ' DeleteSubKey throws ArgumentException when the subkey is absent, so this relies on
+            ' DeleteSubKey is told not to throw when the subkey is absent, so this does not rely on
             ' Reg having created it.
-            rKey.DeleteSubKey(sName)
+            rKey.DeleteSubKey(sName, False)
             rKey.Close()
         End If
 
