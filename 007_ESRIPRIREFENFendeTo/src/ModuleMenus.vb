@@ -104,28 +104,28 @@ Public Class MenuHMS
             Case 8
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.LumpedBasinModel"
                 itemDef.Group = False
-            Case 10
+            Case 9
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.GridCellFile"
                 itemDef.Group = False
-            Case 11
+            Case 10
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.MenuMetModel"
                 itemDef.Group = True
-            Case 12
+            Case 11
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.CreateHMSProject"
                 itemDef.Group = False
 
-            Case 13
+            Case 12
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.ImportBasinFile"
                 itemDef.Group = True
 
         End Select
     End Sub
     ''' <summary>
-    ''' Must stay in step with GetItemInfo: 14 means positions 0 to 13 are requested.
+    ''' Must stay in step with GetItemInfo: 13 means positions 0 to 12 are requested.
     ''' </summary>
     Public ReadOnly Property ItemCount() As Integer Implements ESRI.ArcGIS.SystemUI.IMenuDef.ItemCount
         Get
-            Return 14
+            Return 13
         End Get
     End Property
     Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.SystemUI.IMenuDef.Name
