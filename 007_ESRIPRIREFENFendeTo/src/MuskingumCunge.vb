@@ -193,6 +193,7 @@ Public Class MuskingumCunge
             ' in this feature class.
             pApLayer.Fields.UpdateFieldsIndex(pRiverFlowFC)
             Dim w_dResult As Double, s_dResult As Double, n_dResult As Double
+            iRiverFID = pApLayer.Fields.GetApFieldByTagName("HYDROID").index
             iWidthFld = pApLayer.Fields.GetApFieldByTagName("CHNWIDTH").index
             iSlopeFld = pApLayer.Fields.GetApFieldByTagName("CHNSDSLP").index
             iNFld = pApLayer.Fields.GetApFieldByTagName("CHNMANN").index
@@ -269,10 +270,20 @@ Public Class MuskingumCunge
             Dim MuskingumShapeValue As String = HMSFunctions.ReturnCodedValueDomainCode2(HMSMuskingumForms.MuskingumForm.KinematicShapeDomain, HMSMuskingumForms.MuskingumForm.cboKinematicShape.Text)
             While Not (ipFtr Is Nothing)
                 j = j + 1
-                If pTrackCancel.Continue = False Then Exit Function
+                If pTrackCancel.Continue = False Then
+                    ApConfigWork.Editor.AbortOperation()
+                    ApConfigWork.Editor.StopEditing(False)
+                    HMSMuskingumForms.MuskingumForm.Close()
+                    HMSMuskingumForms.MuskingumForm = Nothing
+                    Exit Function
+                End If
                 Dim vAttrValueRs As Object = ipFtr.Value(iRiverFID)
                 If IsDBNull(vAttrValueRs) Then
                     exMessage = "Null HydroID found for " & pApLayer.AliasName & " layer!"
+                    ApConfigWork.Editor.AbortOperation()
+                    ApConfigWork.Editor.StopEditing(False)
+                    HMSMuskingumForms.MuskingumForm.Close()
+                    HMSMuskingumForms.MuskingumForm = Nothing
                     Exit Function
                 End If
                 If IsNumeric(HMSMuskingumForms.MuskingumForm.txtwidth.Text) Then ipFtr.Value(iWidthFld) = w_dResult
