@@ -359,6 +359,8 @@ Public Class PrepareDataForModelExport
 
                 ' Cancel is checked once per target table, before any of its rows are touched.
                 If Not pTrackCancel.Continue() Then
+                    ApConfig.stopEditor(geodatabase, False, "")
+                    exMessage = CStr(ApGlobals.appMessages.CancelError)
                     Exit Function
                 End If
                 ' Parameters are "KEY=value" pairs separated by ";", for example
@@ -399,6 +401,7 @@ Public Class PrepareDataForModelExport
                     sourceVal = pFeature.Value(index2)
                     If IsDBNull(sourceVal) Then
                         exMessage = "Null HydroID found for " & pApLayer.AliasName & " layer!"
+                        ApConfig.stopEditor(geodatabase, False, "")
                         Exit Function
                     End If
                     ' Rows are matched by HydroID; a source feature with no matching row is passed
