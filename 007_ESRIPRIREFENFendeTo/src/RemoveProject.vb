@@ -325,7 +325,7 @@ Public Class RemoveProject
         apField = apLayerProjectPoint.Fields.GetApFieldByTagName("PROJECTID")
         pQueryFilter = New QueryFilter
         ' Points are matched on the area feature's HYDROID. A null HYDROID skips the point step.
-        If Not IsDBNull(lProjectIDArea) Then
+        If lProjectIDArea IsNot Nothing AndAlso Not IsDBNull(lProjectIDArea) Then
           pQueryFilter.WhereClause = apField.Name & " = " & CLng(lProjectIDArea)
           pFCursor = pFeatureClassProjectPoint.Search(pQueryFilter, False)
           pFeature = pFCursor.NextFeature
