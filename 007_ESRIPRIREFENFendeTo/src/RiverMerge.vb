@@ -104,6 +104,10 @@ Partial Public Class RiverMerge
             m_mousecursor.SetCursor(2)
 
             If m_progMgr Is Nothing Then m_progMgr = ApConfigWork.apProgMgr
+            If m_progMgr Is Nothing Then
+                MsgBox("ApFramework.ApProgWorkMgr is not loaded.")
+                Exit Sub
+            End If
 
             If m_helpTopic = "" Then
                 m_helpTopic = m_progMgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "RiverMerge", ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.keyHelpTopic))
@@ -122,11 +126,6 @@ Partial Public Class RiverMerge
                 retVal = FindLayers()
             Else
                 retVal = 0
-            End If
-
-            If m_progMgr Is Nothing Then
-                MsgBox("ApFramework.ApProgWorkMgr is not loaded.")
-                Exit Sub
             End If
 
             ' FindLayers returns 2 on any failure, including missing layers, and the merge is then
