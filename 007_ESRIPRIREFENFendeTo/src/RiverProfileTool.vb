@@ -457,7 +457,7 @@ procexit:
             ' means the layers are not set up, and 1 means the user cancelled.
             If Not bELayersOk Then
                 retval = VerifyLayers()
-                If retval = 2 Then
+                If retval = 2 OrElse (retval = 0 AndAlso Not bELayersOk) Then
                     ApConfigBasic.ShowMsg("Layers (River, DEM) needed for river profiling are not properly setup.")
                     Exit Sub
                 ElseIf retval = 1 Then
@@ -657,7 +657,7 @@ procexit:
         Finally
             ' The COM references taken during the click are released whether or not it succeeded.
             If Not pFselection Is Nothing Then
-                Marshal.ReleaseComObject(pFselection)
+                pFselection = Nothing
             End If
             If Not pFCur2 Is Nothing Then
                 Marshal.ReleaseComObject(pFCur2)
