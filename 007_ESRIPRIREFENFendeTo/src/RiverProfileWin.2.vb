@@ -85,6 +85,17 @@ Partial Public Class RiverProfileWin
     End Sub
 
     Public Sub OnDestroy() Implements IDockableWindowDef.OnDestroy
+        If m_mxDocument IsNot Nothing Then
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
+        End If
+        If m_map IsNot Nothing Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
+        End If
+        If m_pageLayout IsNot Nothing Then
+            RemoveHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
+        End If
     End Sub
 
     Public ReadOnly Property UserData() As Object Implements IDockableWindowDef.UserData
@@ -98,7 +109,11 @@ Partial Public Class RiverProfileWin
         ' document is not the current one". Handlers are attached only when the object changes,
         ' which avoids subscribing the same document twice.
         If m_mxDocument Is m_app.Document = False Then 'new mxDocument, release old properties
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
             m_mxDocument = CType(m_app.Document, MxDocument)
+            m_mxDoc = m_app.Document
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
@@ -106,11 +121,13 @@ Partial Public Class RiverProfileWin
         ' A new focus map needs its own SelectionChanged subscription. The reference test keeps
         ' the current map from being subscribed again.
         If m_map Is m_mxDoc.FocusMap = False Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
 
         If m_pageLayout Is m_mxDoc.PageLayout = False Then
+            RemoveHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
             m_pageLayout = m_mxDoc.PageLayout
             AddHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
         End If
@@ -125,6 +142,7 @@ Partial Public Class RiverProfileWin
     ''' </summary>
     Private Sub OnMapsChanged()
         If m_map Is m_mxDoc.FocusMap = False Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
