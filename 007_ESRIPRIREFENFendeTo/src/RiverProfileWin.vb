@@ -67,12 +67,23 @@ Partial Public Class RiverProfileWin
             End If
 
         Catch ex As Exception
-
+            System.Diagnostics.Trace.TraceError(ex.ToString())
         End Try
 
     End Sub
 
     Public Sub OnDestroy() Implements ESRI.ArcGIS.Framework.IDockableWindowDef.OnDestroy
+        If m_mxDocument IsNot Nothing Then
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
+        End If
+        If m_map IsNot Nothing Then
+            RemoveHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
+        End If
+        If m_pageLayout IsNot Nothing Then
+            RemoveHandler DirectCast(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
+        End If
     End Sub
 
     Public ReadOnly Property UserData() As Object Implements ESRI.ArcGIS.Framework.IDockableWindowDef.UserData
@@ -86,17 +97,23 @@ Partial Public Class RiverProfileWin
     ''' changed. An unchanged object therefore never gets a second copy of the same handler.
     ''' </summary>
     Private Sub OnNewOpenDoc()
+        m_mxDoc = m_app.Document
         If m_mxDocument IsNot m_app.Document Then
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler DirectCast(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
             m_mxDocument = m_app.Document
             AddHandler DirectCast(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
             AddHandler DirectCast(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
             AddHandler DirectCast(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
         End If
         If m_map IsNot m_mxDoc.FocusMap Then
+            RemoveHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
         If m_pageLayout IsNot m_mxDoc.PageLayout Then
+            RemoveHandler DirectCast(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
             m_pageLayout = m_mxDoc.PageLayout
             AddHandler DirectCast(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
         End If
@@ -110,6 +127,7 @@ Partial Public Class RiverProfileWin
     ''' </summary>
     Private Sub OnMapsChanged()
         If m_map IsNot m_mxDoc.FocusMap Then
+            RemoveHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler DirectCast(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
