@@ -303,11 +303,13 @@ Public NotInheritable Class StartNewProject
                 Return 0
             End If
             prjLayers = CType(retCol.GetValue(CStr(0)), ApLayers)
-            ' No layers and no error leaves exMessage empty.
+            ' No layers and no error sets exMessage to "20000", which ends the command quietly.
             If prjLayers Is Nothing Then
                 apErr = CType(retCol.GetValue(CStr(1)), ApError)
                 If apErr Is Nothing Then
                     'No operation. Not defined output
+                    exMessage = CStr(20000)
+                    Return 0
                 Else
                     exMessage = apErr.Message
                     Return 0
