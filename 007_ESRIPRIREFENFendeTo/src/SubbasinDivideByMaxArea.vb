@@ -292,7 +292,7 @@ Public Class SubbasinDivideByMaxArea
             ' example, Threshold 1000 with a maximum of 200000 gives 1500/200000 = 0.0075.
             Dim subThresholdstr As String = pSubbasinLayer.GetTagValue("Threshold")
             If IsNumeric(subThresholdstr) Then
-                If CLng(subThresholdstr) > 0 Then
+                If CLng(subThresholdstr) > 0 AndAlso MaxThreshold > 0 Then
                     defaultThreshold = CLng(subThresholdstr) * 1.5 / MaxThreshold
                 Else
                     ' A zero or negative project threshold falls back to 1% of the maximum, e.g.
@@ -316,6 +316,7 @@ Public Class SubbasinDivideByMaxArea
 
             ' A cleared ThresholdForm after the dialog is treated as cancellation.
             If (HMSThresholdForms.ThresholdForm Is Nothing) Then
+                ApConfig.stopEditor(pWorkspace, False, "")
                 Return ""
             Else
                 ' Assigning text to a Long converts it implicitly. Non-numeric text throws and
