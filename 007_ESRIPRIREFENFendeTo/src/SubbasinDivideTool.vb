@@ -467,7 +467,7 @@ Partial Public Class SubbasinDivideTool
             End If
 
             '''' remove the graphics point
-            m_progMgr.pUtils.RemoveElementsByName(m_map, "UserPnt")
+            m_utilsGen.RemoveElementsByName(m_map, "UserPnt")
             m_activeview.Refresh()
         End Try
 
