@@ -201,7 +201,7 @@ Imports System.Data
             ' At least one layer must be chosen.
             apParams.Add(1, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyMinLayerSelection))
             apParams.Add(m_map.Name, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyMapName))
-            apParams.Add(HMSConfig.HMSConfigNodeName(CInt(HMSConfig.HMSConfigNodeName)), ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyConfigNode))
+            apParams.Add(HMSConfig.HMSConfigNodeName, ApConfigWork.apProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyConfigNode))
             apParams = ApConfigWork.apProgMgr.GetApLayersByCollection(apCurrentLayers, apParams)
 
             '....................................................
