@@ -48,9 +48,9 @@ Public Class ToolbarGeoHMS
         subKey = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regkey2 As RegistryKey = Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not regkey2 Is Nothing Then
-            ' DeleteSubKey throws when the subkey is absent, so unregistering requires that the
-            ' key created at registration still exist.
-            regkey2.DeleteSubKey(name)
+            ' Passing False lets unregistering proceed when the key created at registration
+            ' is absent.
+            regkey2.DeleteSubKey(name, False)
             regkey2.Close()
         End If
 
