@@ -207,7 +207,7 @@ Partial Class frmCreateHMSProject
         '
         'dtStart
         '
-        Me.dtStart.CustomFormat = "MM/dd/yyyy:hh:mm:ss"
+        Me.dtStart.CustomFormat = "MM/dd/yyyy:HH:mm:ss"
         Me.dtStart.Format = System.Windows.Forms.DateTimePickerFormat.Custom
         Me.dtStart.Location = New System.Drawing.Point(160, 147)
         Me.dtStart.Name = "dtStart"
@@ -217,7 +217,7 @@ Partial Class frmCreateHMSProject
         '
         'dtEnd
         '
-        Me.dtEnd.CustomFormat = "MM/dd/yyyy:hh:mm:ss"
+        Me.dtEnd.CustomFormat = "MM/dd/yyyy:HH:mm:ss"
         Me.dtEnd.Format = System.Windows.Forms.DateTimePickerFormat.Custom
         Me.dtEnd.Location = New System.Drawing.Point(160, 176)
         Me.dtEnd.Name = "dtEnd"
