@@ -78,6 +78,11 @@ Public Class frmCreateHMSProject
             Exit Sub
         End If
 
+        If dtEnd.Value <= dtStart.Value Then
+            MsgBox("Specify a simulation end date later than the start date!")
+            Exit Sub
+        End If
+
         bOK = True
         ' Hide rather than Close keeps the form and its control values alive, so the caller can
         ' read them once bOK is True.
