@@ -61,6 +61,7 @@ Public Class frmFeaturesToRaster
                     End If
                 End If
                 row.Cells(1).Value = workspaceStr & "\" & datasetStr
+                row.Cells(2).Value = Nothing
 
                 Dim pFC As IFeatureClass = pGxDataset.Dataset
                 m_combobox.Items.Clear()
@@ -74,7 +75,7 @@ Public Class frmFeaturesToRaster
                 m_combobox.Left = dgrdFeatures.GetCellDisplayRectangle(2, rowIndex, False).Left
                 m_combobox.Top = dgrdFeatures.GetCellDisplayRectangle(2, rowIndex, False).Top
                 ' Throws when no field passes the filter. The catch below then leaves column 1 set
-                ' but the field cell unchanged.
+                ' and the field cell empty.
                 m_combobox.SelectedIndex = 0
                 m_combobox.Width = dgrdFeatures.Columns(2).Width
                 m_combobox.Visible = True
@@ -115,15 +116,17 @@ Public Class frmFeaturesToRaster
         ' first repeated tag stops the check.
         Dim table As New Hashtable
         For i As Integer = 0 To dgrdFeatures.RowCount - 1 Step 1
+            ' The grid's empty new-row placeholder is not a row the user filled in.
+            If dgrdFeatures.Rows(i).IsNewRow Then Continue For
             For j As Integer = 0 To 3 Step 1
-                If dgrdFeatures.CurrentRow.Cells(j).Value Is Nothing Then
+                If dgrdFeatures.Rows(i).Cells(j).Value Is Nothing Then
                     MsgBox("Values can not be empty!", MsgBoxStyle.Information, Text)
                     Exit Sub
                 End If
             Next
             ' Output names longer than 13 characters are rejected, e.g. "landuse_grid1" (13)
             ' passes and "landuse_grid12" (14) does not.
-            If dgrdFeatures.CurrentRow.Cells(3).Value.ToString.Length > 13 Then
+            If dgrdFeatures.Rows(i).Cells(3).Value.ToString.Length > 13 Then
                 MsgBox("Ouput raster name can not be moe than 13 character long!", MsgBoxStyle.Information, Text)
                 Exit Sub
             End If
