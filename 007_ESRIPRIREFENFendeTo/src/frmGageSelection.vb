@@ -17,8 +17,10 @@ Public Class frmGageSelection
         For Each s In hash.Keys
             Me.cboGages.Items.Add(s)
         Next s
-        ' An empty table leaves the list empty, and selecting index 0 then throws.
-        Me.cboGages.SelectedIndex = 0
+        ' An empty table leaves the list empty, so the first gage is selected only when there is one.
+        If Me.cboGages.Items.Count > 0 Then
+            Me.cboGages.SelectedIndex = 0
+        End If
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
