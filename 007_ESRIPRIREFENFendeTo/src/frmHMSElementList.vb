@@ -28,7 +28,7 @@ Partial Public Class frmHMSElementList
 
     Public Function init() As Boolean
         ' Errors here, such as a missing file, a missing node or an empty element list, are
-        ' swallowed.
+        ' reported and init returns False.
         Try
             m_doc = apProgMgr.pMxDoc
             RerouteEvents()
@@ -48,9 +48,11 @@ Partial Public Class frmHMSElementList
             ' Selecting the first item raises SelectedIndexChanged, so init already runs the
             ' selection handler and may signal completion.
             cboElements.SelectedIndex = 0
+            init = True
 
         Catch ex As Exception
-
+            MsgBox(Me.GetType.ToString & ", " & ex.ToString)
+            init = False
         Finally
 
         End Try
