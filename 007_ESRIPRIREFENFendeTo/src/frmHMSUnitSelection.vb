@@ -28,8 +28,11 @@ Public Class frmHMSUnitSelection
         If Not m_unitDomain Is Nothing Then
             functions.PopulateComboBoxFromDomain(m_unitDomain, Me.cboUnits)
         End If
-        ' A null domain leaves the list empty, and selecting index 0 on an empty list throws.
-        cboUnits.SelectedIndex = 0
+        ' A null domain leaves the list empty, and selecting index 0 on an empty list throws,
+        ' so the first item is selected only when the list has one.
+        If cboUnits.Items.Count > 0 Then
+            cboUnits.SelectedIndex = 0
+        End If
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
