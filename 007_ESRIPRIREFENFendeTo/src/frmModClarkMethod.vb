@@ -36,6 +36,7 @@ Public Class frmModClarkMethod
             pCurrSr = Nothing
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         Finally
             ' The variables are cleared at the end of the Try, so these releases only see live
