@@ -82,6 +82,7 @@ Public Class frmProfileWin
         pApp = Nothing
     End Sub
     Private Sub frmProfileWin_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
+        If Me.Points1.Count > 0 Then Exit Sub
 
         Dim t0 As Long = System.DateTime.Now.Ticks
         Dim pPnt As IPoint
@@ -161,6 +162,7 @@ Public Class frmProfileWin
         Dim t0 As Long = System.DateTime.Now.Ticks
         '
         pApProgMgr = pApProgMgrIn
+        nSearch = nSearchIn
         pApp = pApProgMgr.pApp
         pMap = pApProgMgr.pMap
         ' The map's active view is used to redraw after graphics are removed.
@@ -408,7 +410,7 @@ Public Class frmProfileWin
             Dim dvalX As Double
             Dim pHashTable As Hashtable
             '
-            ddslp = -1000
+            ddslp = -9999
             dMap = 0
             '
             pClickedPnt = Nothing
@@ -483,7 +485,7 @@ Public Class frmProfileWin
 
                 If Not (pPnt_ Is Nothing) And Not (pPnt1_ Is Nothing) Then
                     ddx = pPnt1_.X - pPnt_.X
-                    ' Only a positive distance step gives a slope. Otherwise ddslp keeps the -1000
+                    ' Only a positive distance step gives a slope. Otherwise ddslp keeps the -9999
                     ' set above.
                     If ddx > 0 Then
                         ddy = pPnt_.Y - pPnt1_.Y
@@ -539,11 +541,15 @@ Public Class frmProfileWin
                                 ElseIf pLyr.Fields Is Nothing Then
                                     bOK = False
                                 End If
-                                Dim pFL As IFeatureLayer = pLyr.pLayer
-                                Dim pFC As IFeatureClass = pFL.FeatureClass
-                                ' Field indexes are refreshed against the layer's current feature
-                                ' class before they are checked.
-                                pLyr.Fields.UpdateFieldsIndex(pFC)
+                                Dim pFL As IFeatureLayer = Nothing
+                                Dim pFC As IFeatureClass = Nothing
+                                If bOK Then
+                                    pFL = pLyr.pLayer
+                                    pFC = pFL.FeatureClass
+                                    ' Field indexes are refreshed against the layer's current feature
+                                    ' class before they are checked.
+                                    pLyr.Fields.UpdateFieldsIndex(pFC)
+                                End If
                                 Dim pFLine As ApField
                                 If bOK Then
                                     For Each pFLine In pFieldsRiver.Values
@@ -562,7 +568,7 @@ Public Class frmProfileWin
                                 If Not (bOK) Then
                                     sMsg0 = "The split function is disabled - required fields not found." & vbNewLine
                                     sMsg0 = sMsg0 & "Check the following required fields on "
-                                    sMsg0 = sMsg0 & IIf(pLyr Is Nothing, " the line", pLyr.Name) & " layer:"
+                                    sMsg0 = sMsg0 & If(pLyr Is Nothing, " the line", pLyr.Name) & " layer:"
                                     Dim i As Integer = 0
                                     For Each pFLine In pFieldsRiver.Values
                                         i = i + 1
@@ -622,7 +628,7 @@ Public Class frmProfileWin
                                             Next i
                                             bGoodExp = True
                                         Catch ex As Exception
-                                            sw.WriteLine(ex.ToString)
+                                            If sw IsNot Nothing Then sw.WriteLine(ex.ToString)
                                             bGoodExp = False
                                         Finally
                                             If (sw IsNot Nothing) Then
