@@ -124,7 +124,9 @@ Public Class frmSelectProject
   Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
     ' OK removes the filter so all projects show again. It hides the form rather than closing it,
     ' so the shared reference stays set.
-    applyLayerFilter(m_apLayerProjectArea.pLayer, "", True, True)
+    If Not m_apLayerProjectArea Is Nothing Then
+      applyLayerFilter(m_apLayerProjectArea.pLayer, "", True, True)
+    End If
     '
     Me.Hide()
   End Sub
@@ -224,10 +226,12 @@ Public Class frmSelectProject
       pFeatLyr = Nothing
       pFeatCls = Nothing
     Catch ex As Exception
+      ApConfig.Write2Log(Me.GetType().ToString() + ", " + ex.ToString(), True, -1, True, "")
     End Try
   End Sub
 
   Private Sub chkShowAll_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkShowAll.CheckedChanged
+    If m_apLayerProjectArea Is Nothing Then Exit Sub
     Dim pFeatLyr As IFeatureLayer = m_apLayerProjectArea.pLayer
     Dim sExpression As String
     If chkShowAll.Checked Then
@@ -254,6 +258,7 @@ Public Class frmSelectProject
         m_activeView.Refresh()
       End If
     Catch ex As Exception
+      ApConfig.Write2Log(Me.GetType().ToString() + ", " + ex.ToString(), True, -1, True, "")
     End Try
     '
   End Sub
