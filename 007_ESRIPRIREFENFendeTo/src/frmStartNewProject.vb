@@ -224,6 +224,8 @@ Public Class frmStartNewProject
 
             Dim pFeatCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor = pFCProject.Search(pQfProj, False)
             Dim pFeat As ESRI.ArcGIS.Geodatabase.IFeature = pFeatCursor.NextFeature
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            pFeatCursor = Nothing
             Dim v As Object
             Dim isNewRecord As Boolean
             If Not pFeat Is Nothing Then
