@@ -155,12 +155,12 @@ Partial Public Class frmStreamThreshold
 
             'check if the value input is numeric
             If IsNumeric(txtNumberofCells.Text) = True Then
-                If CLng(txtNumberofCells.Text) <= 0 Then
+                If Math.Round(CDbl(txtNumberofCells.Text)) <= 0 Then
                     MsgBox("Enter a numeric value greater than zero for the threshold!", MsgBoxStyle.OkOnly, "Stream Threshold")
                     txtNumberofCells.Text = CStr(m_threshold)
                     txtArea.Text = Format(m_threshold * m_conversionFactor, "0.000000")
                     e.Cancel = True
-                ElseIf CLng(txtNumberofCells.Text) >= m_threshold / m_maxFlowAccFraction Then
+                ElseIf Math.Round(CDbl(txtNumberofCells.Text)) >= m_threshold / m_maxFlowAccFraction Then
                     MsgBox("Enter a numeric value less than the total drainage area in number of cells!", MsgBoxStyle.OkOnly, "Stream Threshold")
                     txtNumberofCells.Text = CStr(m_threshold)
                     txtArea.Text = Format(m_threshold * m_conversionFactor, "0.000000")
