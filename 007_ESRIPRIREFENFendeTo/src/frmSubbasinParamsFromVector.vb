@@ -63,6 +63,7 @@ Public Class frmSubbasinParamsFromVector
 
             For i = 0 To m_map.LayerCount - 1
                 pMapLayer = m_map.Layer(i)
+                Try
                 If TypeOf pMapLayer Is IFeatureLayer Then
                     pFLayer = pMapLayer
 
@@ -74,6 +75,9 @@ Public Class frmSubbasinParamsFromVector
                         End If
                     End If
                 End If
+                Catch layerEx As Exception
+                    ' A layer whose data cannot be read is skipped; the rest are still offered.
+                End Try
             Next
 
             ' Selecting the first layer fills the field list through the change handler; with no
@@ -105,7 +109,7 @@ Public Class frmSubbasinParamsFromVector
                 End If
             Next
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 End Class
