@@ -21,7 +21,7 @@ Public Class frmTerrainPreProSelection
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
-        HMSGageSelectionForms.GageSelectionForm = Nothing
+        HMSTerrainPreproSelectionForms.TerrainMethodForm = Nothing
         Me.Close()
     End Sub
 
