@@ -123,8 +123,13 @@ Partial Public Class ApConfig
                 ' When bReverse is False the angle is taken from the first-to-last chord and
                 ' written back to sina and cosa for the caller. Example: from (0,0) to (3,4), dLen
                 ' is 5, sina is 0.8 and cosa is 0.6.
-                sina = dy / dLen
-                cosa = dx / dLen
+                If dLen > 0 Then
+                    sina = dy / dLen
+                    cosa = dx / dLen
+                Else
+                    sina = 0
+                    cosa = 1
+                End If
             End If
             '
             pnewColl = New ESRI.ArcGIS.Geometry.Polyline
@@ -171,6 +176,7 @@ Partial Public Class ApConfig
             Next
 
         Catch ex As Exception
+            Write2Log("RotateLine: " + ex.ToString)
         End Try
     End Function
 
