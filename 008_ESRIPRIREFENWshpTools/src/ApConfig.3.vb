@@ -71,6 +71,7 @@ Partial Public Class ApConfig
             ' skipped.
             If mi.MemberType = MemberTypes.Property Or mi.MemberType = MemberTypes.Field Then
                 Try
+                    myObj = Nothing
                     If mi.MemberType = MemberTypes.Property Then
                         ' A read failure is swallowed so one unreadable member does not stop
                         ' the listing.
