@@ -18,7 +18,7 @@ Partial Public Class ApConfig
             pTopo = pPoint : pGeo = pTopo.Buffer(nSearchDist)
             pSpFilter = New ESRI.ArcGIS.Geodatabase.SpatialFilter
             With pSpFilter
-                .Geometry = pGeo : .GeometryField = fcLine.OIDFieldName : .SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
+                .Geometry = pGeo : .GeometryField = fcLine.ShapeFieldName : .SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
             End With
             ' A sentinel larger than any expected distance. If no feature falls within the buffer,
             ' dAway keeps this value and Nothing is returned.
@@ -75,7 +75,7 @@ Partial Public Class ApConfig
                 For Each pDic In pHash : .SetProperty(pDic.Key, pDic.Value) : Next
             End With
             Return OpenSDEWorkspace(pPropertySet)
-        Catch ex As Exception : Return Nothing
+        Catch ex As Exception : Write2Log("OpenSDEWorkspace: " & ex.ToString) : Return Nothing
         End Try
     End Function
 
@@ -83,15 +83,15 @@ Partial Public Class ApConfig
         Dim nStart As Long = Date.Now.Ticks, n As Integer = 0
         Try
             ' Every failed stop and every failed reconcile adds to the same counter n. After 52
-            ' attempts in total the sub leaves quietly with the edit session possibly still open.
+            ' attempts in total the sub logs and leaves with the edit session possibly still open.
             ' Exit Sub still runs the Finally block, so the count is logged either way.
             Do Until TryToStopEditing(pWSE, bSaveEdits) 'onlline sde editing need to change version to default to edit
-                n += 1 : If n > 51 Then Exit Sub
+                n += 1 : If n > 51 Then Write2Log("StopEditing: edit session not stopped after n" & n) : Exit Sub
                 ' pWSE is passed where an IVersion is expected. A workspace that is not versioned
                 ' fails this cast, and the exception ends in the Catch below instead of in
                 ' ReconcileWithSelf.
                 Do Until ReconcileWithSelf(pWSE)
-                    n += 1 : If n > 51 Then Exit Sub
+                    n += 1 : If n > 51 Then Write2Log("StopEditing: edit session not stopped after n" & n) : Exit Sub
                 Loop
             Loop
         Catch ex As Exception
@@ -298,7 +298,7 @@ Partial Public Class ApConfig
                 bExist = True
             End If
             Return pFClass
-        Catch ex As Exception : Return Nothing
+        Catch ex As Exception : Write2Log("CopyFeatureClass: " & ex.ToString) : Return Nothing
         End Try
     End Function
 
@@ -361,7 +361,7 @@ Partial Public Class ApConfig
                 bExist = True
             End If
             Return pFClass
-        Catch ex As Exception : Return pFClass
+        Catch ex As Exception : Write2Log("CopyFeatureClassRoot: " & ex.ToString) : Return pFClass
         End Try
     End Function
 
