@@ -130,10 +130,12 @@ Partial Public Class ApConfigWSHP
             Dim pArg As IVariantArray = New VarArray
             pArg.Add(pRasterDs)
             pArg.Add(workspacePath & "\" & saveName)
-            pGP.Execute("CopyRaster_management", pArg, Nothing)
-
-            pGP.AddOutputsToMap = bAddOutputsToMap
-            pGP.OverwriteOutput = bOverwriteOutput
+            Try
+                pGP.Execute("CopyRaster_management", pArg, Nothing)
+            Finally
+                pGP.AddOutputsToMap = bAddOutputsToMap
+                pGP.OverwriteOutput = bOverwriteOutput
+            End Try
             ' The raster is reopened from disk so the caller gets the saved dataset rather than
             ' the in-memory source.
             pOutRaster = OpenGridDataset(workspacePath, saveName, exMessage)
