@@ -380,7 +380,7 @@ errHandle:
             End If
             pGeoDataset = pEnumDataset.Next
         End While
-        Return pGeometricNetwork
+        Return Nothing
 
 errHandle:
         Return Nothing
