@@ -166,6 +166,8 @@ Partial Public Class ApConfigWSHP
             lCount = lCount + 1
             pStepPro.Message = "Assigning HydroID and GridID " & lCount & ".. " & "Hit Esc to Cancel"
         End While
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        pCursor = Nothing
         pEditor.StopOperation("HydroIDGridID")
         pEditor.StopEditing(True)
         ' Under On Error GoTo, any error would already have jumped to errHandler, so this is 0 on
@@ -175,6 +177,7 @@ Partial Public Class ApConfigWSHP
         Exit Function
 errHandler:
         If Not pStepPro Is Nothing Then pStepPro.Hide()
+        If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         If pEditor.EditState = esriEditState.esriStateEditing Then
             pEditor.StopOperation("HydroIDGridID")
             pEditor.StopEditing(False)
@@ -200,8 +203,6 @@ errHandler:
 
         pFeatureClass = CType(oApLayer.pLayer, IFeatureLayer).FeatureClass
         pWorkspace = CType(pFeatureClass, IDataset).Workspace
-        pEditor.StartEditing(pWorkspace)
-        pEditor.StartOperation()
         If sGridCode = "" Then
             bGridIDExists = False
         Else
@@ -216,6 +217,13 @@ errHandler:
                 ofields = New ApFields
                 ' This creates GridID as Double, while PopulateHydroIDGridIDDrainID creates it as
                 ' Integer.
+                oGridIDFld = ofields.Create(ApConfigWSHP.FN_GRIDID, ApField.ApFieldMustExist.Must, esriFieldType.esriFieldTypeDouble, "GridID", "GridID", 8, 0, "GridID", 0)
+                ofields.Add(oGridIDFld, oGridIDFld.Name)
+                apProgMgr.pUtils.AllFieldsOk(pApp, oApLayer, ofields, Nothing, "")
+            End If
+            lGridIDFNumTo = pFeatureClass.FindField(oGridIDFld.Name)
+            If lGridIDFNumTo < 0 Then
+                ofields = New ApFields
                 oGridIDFld = ofields.Create(ApConfigWSHP.FN_GRIDID, ApField.ApFieldMustExist.Must, esriFieldType.esriFieldTypeDouble, "GridID", "GridID", 8, 0, "GridID", 0)
                 ofields.Add(oGridIDFld, oGridIDFld.Name)
                 apProgMgr.pUtils.AllFieldsOk(pApp, oApLayer, ofields, Nothing, "")
@@ -240,6 +248,8 @@ errHandler:
             pStepPro.Position = 0
         End If
 
+        pEditor.StartEditing(pWorkspace)
+        pEditor.StartOperation()
         pCursor = pFeatureClassFrom.Search(Nothing, False)
         pFeature = pCursor.NextFeature
         lCount = 0
@@ -249,7 +259,7 @@ errHandler:
 
         While Not pFeature Is Nothing
             If pTrackCancel.Continue = False Then
-                GoTo errHandler
+                Throw New OperationCanceledException()
             End If
             lCount = lCount + 1
             pFeatureTo = pFeatureClass.CreateFeature
@@ -264,13 +274,17 @@ errHandler:
             pStepPro.Step()
             pStepPro.Message = "Copying features " & lCount & ".. " & "Hit Esc to Cancel"
         End While
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        pCursor = Nothing
 
         pStepPro.Hide()
         pEditor.StopOperation("Copy Features")
         pEditor.StopEditing(True)
         Return Err.Number
 errHandler:
+        CopyFeaturesToEmptyFeatureClass = Err.Number
         If Not pStepPro Is Nothing Then pStepPro.Hide()
+        If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
 
         If pEditor.EditState = esriEditState.esriStateEditing Then '1= is editing
             pEditor.StopOperation("HydroIDGridID")
