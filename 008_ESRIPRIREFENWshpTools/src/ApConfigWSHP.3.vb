@@ -522,6 +522,7 @@ EH:
                         End If
                         pNextRow = pCursor.NextRow
                     Loop
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
                 Else
                     ' Rows with a null link value are reported through colNullIDs, keyed by OID.
                     ' The key check avoids a duplicate-key error when the caller passes in a
@@ -565,7 +566,9 @@ EH:
         ' Returns the index of the new field, found by its name, or -1 if adding it raised an
         ' error.
         pFC.AddField(pField)
-        pFC.Update(Nothing, True).Flush()
+        Dim pUpdCursor As IFeatureCursor = pFC.Update(Nothing, True)
+        pUpdCursor.Flush()
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpdCursor)
 
         Return pFC.FindField(pField.Name)
 EH:
