@@ -201,9 +201,8 @@ Partial Public Class ApConfigWSHP
                 ' Squared distance keeps the same ordering without a square root. For example,
                 ' curvePoint (0,0) and a candidate at (30,40) give 2500.
                 dSquareDist = (curvePoint.X - pMapPt.X) * (curvePoint.X - pMapPt.X) + (curvePoint.Y - pMapPt.Y) * (curvePoint.Y - pMapPt.Y)
-                ' dMinSquareD starts at 0, the Double default, and that value marks "no minimum
-                ' yet".
-                If dMinSquareD = 0 Then
+                ' The first candidate, at i = 0, sets the starting minimum.
+                If i = 0 Then
                     dMinSquareD = dSquareDist
                     snapPoint = pMapPt
                 Else
@@ -291,7 +290,7 @@ ErrHand:
                 While i <> pUnitMPts1.PointCount
                     pMapPt = pUnitMPts1.Point(i)
                     dSquareDist = (curvePoint.X - pMapPt.X) * (curvePoint.X - pMapPt.X) + (curvePoint.Y - pMapPt.Y) * (curvePoint.Y - pMapPt.Y)
-                    If dMinSquareD = 0 Then
+                    If i = 0 Then
                         dMinSquareD = dSquareDist
                         snapPoint = pMapPt
                     Else
@@ -455,7 +454,7 @@ ErrHand:
                 While i <> pUnitMPts1.PointCount
                     pMapPt = pUnitMPts1.Point(i)
                     dSquareDist = (curvePoint.X - pMapPt.X) * (curvePoint.X - pMapPt.X) + (curvePoint.Y - pMapPt.Y) * (curvePoint.Y - pMapPt.Y)
-                    If dMinSquareD = 0 Then
+                    If i = 0 Then
                         dMinSquareD = dSquareDist
                         snapPoint = pMapPt
                     Else
