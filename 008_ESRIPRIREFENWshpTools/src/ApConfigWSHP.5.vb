@@ -573,7 +573,7 @@ Partial Public Class ApConfigWSHP
                 strMsg = "Create3DCurve error " & Err.Description
             End If
 
-            If Not messages Is Nothing Then messages.AddWarning("Create3DCurve error " & Err.ToString)
+            If Not messages Is Nothing Then messages.AddWarning("Create3DCurve error " & ex.ToString)
         Finally
 
         End Try
