@@ -91,9 +91,11 @@ ErrHandler:
             .Shape = pShape
         End With
         p = pFCursor.InsertFeature(pFeatureBuffer)
+        pFCursor.Flush()
         ' InsertFeature returns the new ObjectID, which is used to read the stored feature
         ' back.
         InsertFeat = pFClass.GetFeature(CType(p, Integer))
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
         pFCursor = Nothing
         pFeatureBuffer = Nothing
     End Function
@@ -158,15 +160,16 @@ ErrHandler:
                     ' Drops the first four characters, so a row "xml=<?xml ..." is stored as
                     ' "<?xml ..." under the name "xml".
                     sValue = Right(sCmdRow, Len(sCmdRow) - 4)
+                    dCommands.Add(sValue, sName)
                 Else
                     nParts = CType(ApConfigBasic.StringParser(sCmdRow, "=", sCommandParts), Short)
                     If nParts = 2 Then
                         sName = sCommandParts(0)
                         sValue = sCommandParts(1)
                         If n = 0 Then CmdName = sValue
+                        dCommands.Add(sValue, sName)
                     End If
                 End If
-                dCommands.Add(sValue, sName)
             Next
         End If
         ParseCommandsWithXML = CType(dCommands.Count, Short)
@@ -176,7 +179,7 @@ ErrHandler:
     End Function
 
 
-    Public Shared Sub AppendMsg(ByVal strMsgOrg As String, ByVal NewMsg As String)
+    Public Shared Sub AppendMsg(ByRef strMsgOrg As String, ByVal NewMsg As String)
         strMsgOrg = strMsgOrg & "<BR>" & NewMsg
     End Sub
 
@@ -207,11 +210,12 @@ ErrHandler:
             ' counts as success and clears exMessage.
             If gpResult.MaxSeverity < 2 Then
                 exMessage = "" 'success
+                ' The feature class is opened from path and layerName only when the tool succeeded.
+                CreateFeatureClassGP = gpUtils.OpenFeatureClassFromString(path & "\" & layerName)
             Else
                 exMessage = ApConfigWSHP.ReturnGPMessages(gpResult)
+                CreateFeatureClassGP = Nothing
             End If
-            ' The feature class is opened from path and layerName whatever the severity was.
-            CreateFeatureClassGP = gpUtils.OpenFeatureClassFromString(path & "\" & layerName)
             gp.AddOutputsToMap = orgVal
         Catch ex As Exception
             exMessage = ex.ToString
