@@ -534,7 +534,9 @@ Partial Public Class ApConfigWSHP
 
             ' GetTempFileName creates an empty .tmp file in the system temp folder, and only its
             ' base name is used as a unique raster name.
-            sRas = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            Dim sTmpFile As String = System.IO.Path.GetTempFileName
+            sRas = System.IO.Path.GetFileNameWithoutExtension(sTmpFile)
+            System.IO.File.Delete(sTmpFile)
             MakePermanentGrid(pResidenceBuf, sWsPath, sRas, True, sOutFile)
 
             s = ""
@@ -542,7 +544,7 @@ Partial Public Class ApConfigWSHP
             Try
 
                 pGpVariant = New VarArray
-                pGpVariant.Add(sWsPath & sRas)
+                pGpVariant.Add(System.IO.Path.Combine(sWsPath, sRas))
                 pGpVariant.Add(pWS.PathName & "\" & sOutFileName)
 
                 ' RasterToPoint writes one point per non-NoData cell of pResidenceBuf, so every
@@ -560,7 +562,7 @@ Partial Public Class ApConfigWSHP
                     pTmpWS1 = ApConfigWork.pApProgMgr.pUtils.OpenShapeFileWorkSpace(sWsPath, 0)
                     sOutFileName = ApConfigWork.pApProgMgr.pUtils.GetUniqueFeatureClassName(pTmpWS1, "TempInlets")
                     pGpVariant = New VarArray
-                    pGpVariant.Add(sWsPath & sRas)
+                    pGpVariant.Add(System.IO.Path.Combine(sWsPath, sRas))
                     pGpVariant.Add(pTmpWS1.PathName & "\" & sOutFileName)
                     pGeoprocessor.Execute("RasterToPoint_conversion", pGpVariant, Nothing)
                     pFeatureClass = pGPUtils.OpenFeatureClassFromString(pTmpWS1.PathName & "\" & sOutFileName)
