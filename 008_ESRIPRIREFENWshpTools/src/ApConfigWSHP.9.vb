@@ -55,6 +55,7 @@ Partial Public Class ApConfigWSHP
             End If
             pFeature = pFeatCursor.NextFeature
         Loop
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
 
         GetNextDSFeatByAttrib = pFeature
 
@@ -784,8 +785,10 @@ ProcFailed:
         ' Only the shape is set; every other field keeps the buffer's default value. The new
         ' feature is read back by the ObjectID that InsertFeature returns.
         vNewOID = pCursor.InsertFeature(pFBuff)
+        pCursor.Flush()
         InsertFeat = pFClass.GetFeature(CInt(vNewOID))
         pFBuff = Nothing
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
     End Function
     ''' <summary>
     ''' For a string like "cmd=Flow|layer=Streams", the value of the first pair, "Flow", becomes
@@ -860,6 +863,8 @@ ProcFailed:
                         If i = 0 Then
                             CmdName = vParmVal
                         End If
+                    Else
+                        Continue For
                     End If
 
                 End If
