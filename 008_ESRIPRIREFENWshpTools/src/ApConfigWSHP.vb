@@ -409,6 +409,7 @@ ErrorHandler:
         SnapToGrid = pSnapPoint
         pfeature = Nothing
         pSnapPoint = Nothing
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pfeatCur)
         pfeatCur = Nothing
         pDS = pFC
         If pDS.CanDelete Then
@@ -561,6 +562,7 @@ errorHandler:
         Dim pApFieldHydroID As ApField
         Dim pMsgCollection As Collection
         Dim pTrackCancel As ITrackCancel
+        Dim bStartedEdit As Boolean = False
 
         On Error GoTo errorhandler
 
@@ -634,6 +636,7 @@ errorHandler:
         ' written so far.
         pEditor.StartEditing(pWSTo)
         pEditor.StartOperation()
+        bStartedEdit = True
 
         IFeatureCursorTo = pFCTo.Search(Nothing, False)
         pFeatureTo = IFeatureCursorTo.NextFeature
@@ -663,10 +666,12 @@ errorHandler:
 
         Exit Function
 errorhandler:
+        PopulateHydroIDGridID = Err.Number
+        If PopulateHydroIDGridID = 0 Then PopulateHydroIDGridID = -1
 
         If Not pStepPro Is Nothing Then pStepPro.Hide()
         ' StopEditing(False) discards every HydroID and GridID written in this run.
-        If pEditor.EditState = esriEditState.esriStateEditing Then
+        If bStartedEdit AndAlso pEditor.EditState = esriEditState.esriStateEditing Then
             pEditor.StopOperation("HydroIDGridID")
             pEditor.StopEditing(False)
         End If
