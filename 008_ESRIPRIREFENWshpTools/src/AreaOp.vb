@@ -86,9 +86,9 @@ Public Class AreaOp
                                 Dim pAngularUnit As IAngularUnit = pGeographicCoordinateSystem.CoordinateUnit
                                 If pAngularUnit Is Nothing Then
                                 Else
-                                    ' For a geographic system this is the angular unit's
-                                    ' conversion factor, not metres per unit.
-                                    dUnitConvertor = pAngularUnit.ConversionFactor
+                                    ' An angular unit has no metres-per-unit factor, so the
+                                    ' area cannot be converted and the unit is treated as not set.
+                                    dUnitConvertor = -1.0
                                 End If
 
                             Case TypeOf (pSpatialref) Is IUnknownCoordinateSystem
@@ -124,9 +124,10 @@ Public Class AreaOp
                         ' Squared, this gives the acres-per-square-metre factor.
                         dAreaUnitConvertor = dUnitConvertor * 0.0157194147473753
                     ' An unhandled unit adds a message and exits before the area is written.
-                    ' iStatus stays 0, so only the message reports the problem.
+                    ' iStatus is set to 1 so callers see the failure.
                     Case Else
                         dAreaUnitConvertor = 1.0
+                        iStatus = 1
                         If ErrorMSG = "" Then
                             ErrorMSG = "Conversion to unit """ & sUnits & """ is not handled by the program.  No unit conversion was performed for the parameter " & pApField.TagName & "."
                         Else
