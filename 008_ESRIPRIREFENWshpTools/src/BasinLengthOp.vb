@@ -546,8 +546,11 @@ Public Class BasinLengthOp
             pRasterProp = CType(pGeoDS, IRasterProps)
             pCellSize = IIf(pRasterProp.MeanCellSize.X > pRasterProp.MeanCellSize.Y, pRasterProp.MeanCellSize.X, pRasterProp.MeanCellSize.Y)
 
-            GDBHelper.ReturnMetersPerLinearUnit(pGeoDS, msgReturn)
+            Dim dMetersPerUnit As Double
+            dMetersPerUnit = GDBHelper.ReturnMetersPerLinearUnit(pGeoDS, msgReturn)
+            If dMetersPerUnit = -1 Then Exit Try
             pExtractParams.GetUnitConv("MI", t, strErrMsg)
+            t = t * dMetersPerUnit
 
             Dim qfilt2 As IQueryFilter
             Dim flatHydroIDavailable As Integer
@@ -831,8 +834,9 @@ Public Class BasinLengthOp
                         End If
 
                         CPpath.Shape = pCurve2
-                        ' LENGTHMI is the path length times the "MI" factor t. For example, a
-                        ' 2000-unit path with t = 0.0005 stores 1.0.
+                        ' LENGTHMI is the path length times the "MI" factor t (metres per map
+                        ' unit times miles per metre). For example, a 2000-unit path with
+                        ' t = 0.0005 stores 1.0.
                         CPpath.Value(idxLength) = attTableLong * t
 
                         Dim unitCG As Double
@@ -846,6 +850,7 @@ Public Class BasinLengthOp
                         If Otherunits <> "" Then
                             ' update unitCG to handle a different unit for the length
                             pExtractParams.GetUnitConv(Otherunits, unitCG, strErrMsg)
+                            unitCG = unitCG * dMetersPerUnit
                         End If
 
                         ' With no UNITS parameter, unitCG stays 1 and the field gets the raw
