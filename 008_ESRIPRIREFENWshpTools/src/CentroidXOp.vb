@@ -20,17 +20,18 @@ Public Class CentroidXOp
 
     ''' <summary>
     ''' Works on the "LOCALFEATURE" watershed with the flag False, so errors are reported as
-    ''' "local". Exceptions here are only logged.
+    ''' "local". Exceptions here are logged and 1 is returned.
     ''' </summary>
     Public Function Evaluate(ByRef pApField As ApFramework.ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, Optional ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, Optional ByRef dSupportingData As dCollection = Nothing, Optional ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages = Nothing) As Short Implements IWSHParamOp.Evaluate
         Dim pWshFeature As IFeature
         Dim bglobal As Boolean = False
         Try
             pWshFeature = dSupportingData.GetValue("LOCALFEATURE")
-            ComputeCentroid(pApField, pWshFeature, dSupportingData, bglobal)
+            Return ComputeCentroid(pApField, pWshFeature, dSupportingData, bglobal)
         Catch ex As Exception
             ApConfigBasic.write2Log("CentroidXOp.execute,-37 " & ex.Message, False)
         End Try
+        Return 1
     End Function
 
 
@@ -245,7 +246,8 @@ Public Class CentroidXOp
                     ' On failure the feature is never stored and 1 is returned.
                     If pRes = False Then
                         shRes = 1
-                        GoTo skipdlayer
+                        pMFeature.Delete()
+                        Throw New Exception(sShapeMsg)
                     End If
                 End If
                 pMFeature.Store()
