@@ -37,10 +37,11 @@ Public Class CentroidYOp
         Dim bGlobal As Boolean = False
         Try
             pWshFeature = CType(dSupportingData.GetValue("LOCALFEATURE"), IFeature)
-            ComputeCentroid(pApField, pWshFeature, dSupportingData, bGlobal, messages)
+            Return ComputeCentroid(pApField, pWshFeature, dSupportingData, bGlobal, messages)
         Catch ex As Exception
             ApConfigBasic.write2Log("CentroidXOp.execute,-37 " & ex.Message, False)
         End Try
+        Return 1
     End Function
 
     ''' <summary>
@@ -224,11 +225,12 @@ Public Class CentroidYOp
                             ' only into DRAINID.
                             Call ApConfigWSHP.SetHydroID(pFeature, pIFclass, pApProgmgr.pApp, "HYDROID", True)
                             If Not pPoint Is Nothing Then
-                                ' On failure, Exit Try skips Store, and the function still writes
-                                ' MSG back below.
+                                ' On failure, the new feature is deleted, the exception skips Store,
+                                ' and the Catch adds sErrMsg to MSG.
                                 If ApConfigWSHP.SetShape(pFeature, pPoint, sErrMsg) = False Then
                                     nErrorStatus = 1
-                                    Exit Try
+                                    pFeature.Delete()
+                                    Throw New Exception(sErrMsg)
                                 End If
                             End If
 
@@ -275,6 +277,7 @@ Public Class CentroidYOp
         End Try
         ' Always written back, even on success, so the caller's accumulated message is kept.
         dSupportingData.SetValue(sMsg, "MSG")
+        Return nErrorStatus
 
     End Function
 End Class
