@@ -158,7 +158,7 @@ Public Class CmdComputeLocalParameters
 
             GetWSHParamsG(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"))
         Catch ex As Exception
-
+            MsgBox("OnClick:" & ex.ToString, vbOKOnly, m_caption)
         End Try
     End Sub
 
@@ -511,7 +511,7 @@ Public Class CmdComputeLocalParameters
                                     Next
                                 End If
                             End If 'CUSTOMTYPE
-                        Else
+                        ElseIf Not pApFld.ApLayers Is Nothing Then
                             'no additional params,all derived params will be of this type
                             If pApFld.ApLayers.Count = 1 Then
                                 Dim cALayers As ApLayers = pApFld.ApLayers
@@ -653,6 +653,7 @@ Public Class CmdComputeLocalParameters
                             ' otherwise COMPMETHOD is read, and a missing COMPMETHOD gives "".
                             s = "MEAN" '"COMPMETHOD" - Compilation Method
                             Dim dp As dCollection
+                            sApLayerKeyName = ""
                             dp = pApFld.GetAdditionalParams
                             If Not dp Is Nothing Then
                                 s = dp.GetValueString("COMPMETHOD", "")
@@ -863,6 +864,9 @@ Public Class CmdComputeLocalParameters
                     pFeature = pFeatureCursor.NextFeature
                 Loop
 
+            Else
+                GetWSHParamsG = 1
+                Return GetWSHParamsG
             End If 'pmgr nothing
             Dim sResultMsg As String
             ' MSG is read from cDataAssign after the loop and shown before the completion
