@@ -186,6 +186,7 @@ Public Class CmdDeleteAll
         Dim rtd As Long
         Dim pWorkspace As IWorkspace
         Dim pFcWatershed As IFeatureClass, pFcWatershedPoint As IFeatureClass
+        Dim bEditStarted As Boolean = False
         Try
             Call CType(New MouseCursorClass, IMouseCursor).SetCursor(2)
             pFcWatershed = CType(cApLayers.GetApLayerByTagName("GlobalWatershed").pLayer, IFeatureLayer).FeatureClass
@@ -201,6 +202,7 @@ Public Class CmdDeleteAll
                 ' point class is covered by the same session and edit operation only if it lives
                 ' in that workspace.
                 pWorkspaceEdit.StartEditing(True)
+                bEditStarted = True
                 pWorkspaceEdit.StartEditOperation()
                 Dim pTable As ITable = CType(pFcWatershed, ITable)
                 ' The count is read before DeleteSearchedRows runs; read afterwards it would
@@ -220,6 +222,10 @@ Public Class CmdDeleteAll
             ApConfig.pDoc.ActiveView.Refresh()
         Catch ex As Exception
             exMessage = ex.ToString
+            Dim pWsEdit2 As IWorkspaceEdit2 = TryCast(pWorkspace, IWorkspaceEdit2)
+            If bEditStarted AndAlso pWsEdit2 IsNot Nothing AndAlso pWsEdit2.IsInEditOperation Then pWsEdit2.AbortEditOperation()
+            Dim pWsEdit As IWorkspaceEdit = TryCast(pWorkspace, IWorkspaceEdit)
+            If bEditStarted AndAlso pWsEdit IsNot Nothing AndAlso pWsEdit.IsBeingEdited() Then pWsEdit.StopEditing(False)
         Finally
             ' The release calls run in Finally so the feature classes and workspace are released
             ' even when the deletes throw.

@@ -8,5 +8,8 @@ using ESRI.ArcGIS.Carto;
 
 namespace ESRI.ArcGIS.Geodatabase
 {
-    public interface IWorkspaceEdit2 : IWorkspaceEdit { }
+    public interface IWorkspaceEdit2 : IWorkspaceEdit
+    {
+        bool IsInEditOperation { get; }
+    }
 }

@@ -13,7 +13,7 @@ namespace ESRI.ArcGIS.Geodatabase
     /// <summary>A workspace of the stand-in: a folder. Feature classes are shapefiles, tables dBASE files, rasters
     /// ESRI ASCII grids (.asc). In a geodatabase folder (.gdb, .mdb, in-memory) the object IDs are OBJECTID from 1 and
     /// each subfolder is a feature dataset; in a plain folder they are FID (OID for tables) from 0. Editing is two flags.</summary>
-    public class Workspace : IWorkspace, IFeatureWorkspace, IWorkspace2, IWorkspaceEdit, IDataset, IWorkspaceDomains, IWorkspaceDomains2, IRasterWorkspace2, IRasterWorkspaceEx, IMultiuserWorkspaceEdit, IRelationshipClassContainer
+    public class Workspace : IWorkspace, IFeatureWorkspace, IWorkspace2, IWorkspaceEdit2, IDataset, IWorkspaceDomains, IWorkspaceDomains2, IRasterWorkspace2, IRasterWorkspaceEx, IMultiuserWorkspaceEdit, IRelationshipClassContainer
     {
         internal readonly string Root;
         internal readonly WorkspaceFactoryBase Factory;
@@ -239,6 +239,7 @@ namespace ESRI.ArcGIS.Geodatabase
         public void StopEditOperation() { inOperation = false; }
         public void AbortEditOperation() { inOperation = false; }
         public bool IsBeingEdited() { return editing; }
+        public bool IsInEditOperation { get { return inOperation; } }
         public void EnableUndoRedo() { }
         public void DisableUndoRedo() { }
         public void HasEdits(ref bool hasEdits) { hasEdits = false; }
