@@ -319,6 +319,8 @@ Public Class CmdLines3DPrepro
                     sDEMGridPath = fbDialog.SelectedPath
                 Else
                     fbDialog = Nothing
+                    strmsg = "Operation cancelled by the user!"
+                    PreprocessZLineWk = 1
                     Exit Function
                 End If
 
@@ -376,6 +378,7 @@ Public Class CmdLines3DPrepro
                 pSpatFilter.GeometryField = "SHAPE" '"SHAPE"
                 pSpatFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
 
+                If Not pFCursor2 Is Nothing Then Marshal.ReleaseComObject(pFCursor2)
                 pFCursor2 = pFCpoly.Search(pSpatFilter, False)
                 ' Only the first polygon the midpoint intersects is used; a midpoint on a shared
                 ' boundary takes whichever polygon the search returns first.
@@ -417,7 +420,11 @@ Public Class CmdLines3DPrepro
                         Else
                             pDEM = ApConfigWork.pApProgMgr.pUtils.OpenRasterDataset(sDemGrid, sDEMGridPath & sPolyName, Nothing)
                             If pDEM Is Nothing Then
-                                strmsg = "Could not find " & sDemGrid & " in " & sDEMGridPath & sPolyName & "."
+                                If strmsg = "" Then
+                                    strmsg = "Could not find " & sDemGrid & " in " & sDEMGridPath & sPolyName & "."
+                                Else
+                                    strmsg = strmsg & vbCrLf & "Could not find " & sDemGrid & " in " & sDEMGridPath & sPolyName & "."
+                                End If
                             Else
                                 pDEMRasterLayer = New RasterLayer()
                                 pDEMRasterLayer.CreateFromDataset(pDEM)
@@ -697,6 +704,7 @@ Public Class CmdLines3DPrepro
             CreateZCurve4 = bSuccess
 
         Catch ex As Exception
+            strMsg = ex.Message
         End Try
 
     End Function
