@@ -322,10 +322,11 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                 folderbrowsedialog.Description = "Select the data path to the preprocessed cataloging units"
                 folderbrowsedialog.ShowNewFolderButton = False
                 Dim errConf As System.Windows.Forms.DialogResult = folderbrowsedialog.ShowDialog()
-                ' Exit Function returns the default 0 and leaves strMsg unchanged.
+                ' Cancelling the dialog reports the cancel in strMsg and returns 1.
                 If errConf = Windows.Forms.DialogResult.Cancel Then
                     folderbrowsedialog = Nothing
-                    Exit Function
+                    strMsg = "Operation cancelled by the user!"
+                    Return 1
                 End If
                 strDataPath = folderbrowsedialog.SelectedPath
                 pWorkSpaceRaster = ApConfigWork.pApProgMgr.pUtils.OpenRasterWorkspace(strDataPath)
@@ -384,6 +385,10 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                 pSpatialFilterPolygon.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                 ' Only the first polygon the cursor returns is used. A point on a shared border
                 ' gets whichever unit comes first.
+                If Not pcuPolygonCursor Is Nothing Then
+                    Runtime.InteropServices.Marshal.ReleaseComObject(pcuPolygonCursor)
+                    pcuPolygonCursor = Nothing
+                End If
                 pcuPolygonCursor = pCUPolygonFClass.Search(pSpatialFilterPolygon, False)
 
                 Dim uniqueNameFeature As IFeature
@@ -397,7 +402,7 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
                 Else
                     'provide the DEM 
-                    Dim sUniqueName = CType(uniqueNameFeature.Value(iCUNameFldIdx), String)
+                    Dim sUniqueName = If(IsDBNull(uniqueNameFeature.Value(iCUNameFldIdx)), "", CType(uniqueNameFeature.Value(iCUNameFldIdx), String))
                     ' An empty NAME is reported and the point is skipped.
                     If sUniqueName = "" Then
                         If strMsg = "" Then
