@@ -97,7 +97,8 @@ Public Class CopyFieldOp
             If pApLayers Is Nothing Then
                 msgErr = 1
                 msg = msg & vbNewLine & "One feature class must be defined in the XML."
-                Exit Function
+                dSupportingData.SetValue(msg, "MSG")
+                Return 1
             End If
             nIn = 2
             pApProgmgr = dSupportingData.GetValue("PROGMGR")
@@ -107,7 +108,8 @@ Public Class CopyFieldOp
             If pApField.ApLayers.Count <> 1 AndAlso Not (pApField.ApLayers.Count = 2 And Not pApField.ApLayers.GetApLayerByTagName("RelatedParams") Is Nothing) Then
                 msgErr = 1
                 msg = msg & vbNewLine & "1 input layer is needed to retrieve the field value."
-                Exit Function
+                dSupportingData.SetValue(msg, "MSG")
+                Return 1
             End If
 
             Dim sApLayerName As String = ""
@@ -127,7 +129,8 @@ Public Class CopyFieldOp
             If sInputLayerTagName = "" Then
                 msgErr = 1
                 msg = msg & vbNewLine & "1 input layer is needed to copy the value from a field."
-                Exit Function
+                dSupportingData.SetValue(msg, "MSG")
+                Return 1
             End If
 
             pApInputLayer = pApLayers.GetApLayerByTagName(sInputLayerTagName)
@@ -135,7 +138,8 @@ Public Class CopyFieldOp
             If pApInputLayer Is Nothing Then
                 msgErr = 1
                 msg = msg & vbNewLine & pApField.Name & " cannot be computed. Input feature layer " & sInputLayerTagName & " is not defined in the XML."
-                Exit Function
+                dSupportingData.SetValue(msg, "MSG")
+                Return 1
             End If
             Dim pInFeatureClass As IFeatureClass
             pInFeatureClass = CType(pApInputLayer.pLayer, IFeatureLayer).FeatureClass
@@ -197,8 +201,9 @@ Public Class CopyFieldOp
                 nIn = 15
                 If nSourceFieldIndex = -1 Then
                     msgErr = 1
-                    msg = msg & vbNewLine & "Source field " & pSourceApField.Name & " not found in source feature layer " & pApInputLayer.Name & "."
-                    Exit Function
+                    msg = msg & vbNewLine & "Source field " & If(pSourceApField Is Nothing, sSourceFieldName, pSourceApField.Name) & " not found in source feature layer " & pApInputLayer.Name & "."
+                    dSupportingData.SetValue(msg, "MSG")
+                    Return 1
                 End If
                 nIn = 16
                 pApField.Value = pInCRFeature.Value(nSourceFieldIndex)
@@ -207,7 +212,8 @@ Public Class CopyFieldOp
             Else
                 msgErr = 1
                 msg = msg & vbNewLine & "Source field name not defined in the XML."
-                Exit Function
+                dSupportingData.SetValue(msg, "MSG")
+                Return 1
             End If
             nIn = 19
 
