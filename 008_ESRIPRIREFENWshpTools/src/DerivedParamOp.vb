@@ -68,7 +68,7 @@ Public Overloads Function Evaluate(ByRef pApField As ESRI.PRIREFEN.ApFramework.A
                         If Not IsNumeric(pIndexFields.GetApFieldByTagName(sParamName).Value) Then
                             lErrorCode = 1
                             sErrorMsg = "Value of supporting parameter " & sParamName & " is not populated."
-                            GoTo Validate
+                            Throw New Exception(sErrorMsg)
                         Else
                             dValue = pIndexFields.GetApFieldByTagName(sParamName).Value
                             If blIsLocalCat Then
@@ -84,28 +84,20 @@ Public Overloads Function Evaluate(ByRef pApField As ESRI.PRIREFEN.ApFramework.A
                     Else
                         lErrorCode = 1
                         sErrorMsg = "Value of supporting parameter " & sParamName & " is not populated."
-                        GoTo Validate
+                        Throw New Exception(sErrorMsg)
                     End If
 
                     If InStr(1, UCase(sEquation), UCase(sParamDelimeter & sParamName & sParamDelimeter)) > 0 Then
                         ' Replace uppercases the whole equation on every substitution, so
                         ' matching ignores case and the text stays uppercase from then on.
                         ' VBScript names are case-insensitive, so Eval is unaffected. With a
-                        ' delimiter of "%" and DA = 12.5, "0.5*%da%^2" becomes "0.5*12.5^2".
-                        sEquation = Replace(UCase(sEquation), UCase(sParamDelimeter & sParamName & sParamDelimeter), dValue)
+                        ' delimiter of "%" and DA = 12.5, "0.5*%da%^2" becomes "0.5*(12.5)^2".
+                        sEquation = Replace(UCase(sEquation), UCase(sParamDelimeter & sParamName & sParamDelimeter), "(" & dValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                     End If
 
 
                 Next
             End If
-        End If
-
-        ' dValue is turned into text with the current culture, so 12.5 can arrive as "12,5".
-        ' Every culture decimal separator in the equation is turned back into "." for Eval, so
-        ' this must run after all substitutions.
-        Dim dSep As String = System.Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator
-        If Not dSep = "." Then
-            sEquation = Replace(sEquation, dSep, ".")
         End If
 
 
@@ -142,6 +134,7 @@ Public Overloads Function Evaluate(ByRef pApField As ESRI.PRIREFEN.ApFramework.A
             Else
                 sMsg = sMsg & vbNewLine & "Error when computing parameter " & pApField.TagName & ": Error when evaluating expression " & sEquation & "."
             End If
+            dSupportingData.SetValue(sMsg, "MSG")
         End If
 
         pApField.Value = sResult
@@ -220,20 +213,15 @@ Public Overloads Function GetGlobalParameter(ByRef pApField As ESRI.PRIREFEN.ApF
                     Else
                         lErrorCode = 1
                         sErrorMsg = "Value of supporting parameter " & sParamName & " is not populated."
-                        GoTo Validate
+                        Throw New Exception(sErrorMsg)
                     End If
 
                     If InStr(1, UCase(sEquation), UCase(sParamDelimeter & sParamName & sParamDelimeter)) > 0 Then
-                        sEquation = Replace(UCase(sEquation), UCase(sParamDelimeter & sParamName & sParamDelimeter), dValue)
+                        sEquation = Replace(UCase(sEquation), UCase(sParamDelimeter & sParamName & sParamDelimeter), "(" & dValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                     End If
 
                 Next
             End If
-        End If
-
-        Dim dSep As String = System.Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator
-        If Not dSep = "." Then
-            sEquation = Replace(sEquation, dSep, ".")
         End If
 
         Dim sResult
