@@ -325,6 +325,10 @@ Public Class ElevDiff2DLineOp
                 ' Conversion runs only when UNITS is set. Otherwise both factors stay 1 and the
                 ' value is in the raster's own units.
                 pElevDiffParams.GetDatasetLinearUnitConv(pGeoDataset, sOutputUnit, dLineToRasterFactor, dFactor, sError, "")
+                If sError <> "" Then
+                    nCode = 1
+                    Exit Function
+                End If
             End If
             ' Both factors are applied together. For example, a difference of 50 with factors 1
             ' and 2 becomes 100.
@@ -356,15 +360,17 @@ Public Class ElevDiff2DLineOp
                 End If
             End If
         Finally
+            If nCode <> 0 Then
+                ComputeElevDiff = nCode
+            End If
+            If sError <> "" Then
+                sMsg = sMsg & vbCrLf & sError
+            End If
             ' MSG is written back here so that messages from early exits are kept as well.
             dSupportingData.SetValue(sMsg, "MSG")
             If Not pFeatCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
                 pFeatCursor = Nothing
-            End If
-
-            If sError <> "" Then
-                sMsg = sMsg & vbCrLf & sError
             End If
 
         End Try
