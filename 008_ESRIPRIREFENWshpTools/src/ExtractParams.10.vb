@@ -70,6 +70,7 @@ Partial Public Class ExtractParams
                 'look for the existing dataset in the table of contents, if found add it to the wshparams 
                 'as is.
                 bGotLayer = False
+                lRasterDsName = ""
                 oWshParam = New WshParam
                 dWshFieldParams = oApField.GetAdditionalParams()
                 If Not dWshFieldParams Is Nothing Then
@@ -172,7 +173,7 @@ Partial Public Class ExtractParams
                                                 ' stripped from the location. Example: "C:\data\dem"
                                                 ' has length 11, so Left keeps 11 - 3 - 1 = 7
                                                 ' characters, giving "C:\data" and dataset "dem".
-                                                If sDepTargetDat = "" And sDepTargetLoc <> "" Then
+                                                If sDepTargetDat = "" And sDepTargetLoc <> "" AndAlso InStr(sDepTargetLoc, "\") > 0 Then
                                                     nTemp = ApHydroConfig.stringparser(sDepTargetLoc, "\", sTemp)
                                                     sDepTargetDat = sTemp(nTemp - 1)
                                                     sDepTargetLoc = Left(sDepTargetLoc, Len(sDepTargetLoc) - Len(sDepTargetDat) - 1)
