@@ -58,6 +58,7 @@ Partial Public Class ExtractParams
                         nssp.XML = sXml
                         nssScenario = nssp.RuralScenarios(0)
                     Catch lExc2
+                        Throw
                     End Try
                 End Try
             Else
@@ -69,6 +70,7 @@ Partial Public Class ExtractParams
                         nssp.XML = sXml
                         nssScenario = nssp.UrbanScenarios(0)
                     Catch lExc2
+                        Throw
                     End Try
                 End Try
             End If
