@@ -259,8 +259,7 @@ Partial Class ExtractParams
 
                 ' bUrban picks the first urban scenario instead of the first rural one. If loading
                 ' throws, it is retried with every " _" replaced by " ". If the retry also throws,
-                ' NSSscenario stays Nothing, the next line raises, and the outer Catch returns
-                ' False.
+                ' that error is passed to the outer Catch, which returns False.
                 If Not bUrban Then
                     Try
                         libNSSDataBase.XML = sXMLString
@@ -270,6 +269,7 @@ Partial Class ExtractParams
                             libNSSDataBase.XML = Replace(sXMLString, " _", " ")
                             NSSscenario = CType(libNSSDataBase.RuralScenarios(0), libStreamstatsDB.nssScenario)
                         Catch ex2 As Exception
+                            Throw
                         End Try
                     End Try
                 Else
@@ -281,6 +281,7 @@ Partial Class ExtractParams
                             libNSSDataBase.XML = Replace(sXMLString, " _", " ")
                             NSSscenario = CType(libNSSDataBase.UrbanScenarios(0), libStreamstatsDB.nssScenario)
                         Catch ex2 As Exception
+                            Throw
                         End Try
                     End Try
                 End If
@@ -806,7 +807,7 @@ Partial Class ExtractParams
                                     ' flows and prediction intervals keep three.
                                     sError = CStr(ApHydroConfig.SignificantDigits(CDbl(dErrors(iIndex)), 2))
                                 End If
-                                If CDbl(sError) = 0 Then
+                                If sError <> "" AndAlso CDbl(sError) = 0 Then
                                     sError = ""
                                 End If
                                 If Not dErrorsPlus Is Nothing Then
@@ -864,7 +865,11 @@ Partial Class ExtractParams
                                 pScenarioNode = pRegionXMLDoc.SelectSingleNode("NSSproject/NSSScenario")
                                 sUserRegionName = pNum_XMLElement.GetAttribute("name")
                                 sScenarioArea = CStr(NSSscenario.GetArea(False))
+                                Dim pChildNodes As New System.Collections.Generic.List(Of System.Xml.XmlNode)
                                 For Each pNum_XMLNode In pScenarioNode.ChildNodes
+                                    pChildNodes.Add(pNum_XMLNode)
+                                Next
+                                For Each pNum_XMLNode In pChildNodes
                                     If pNum_XMLNode.Attributes.Count > 0 Then
                                         pNum_XMLNodeAtt = pNum_XMLNode.Attributes
                                         For Each pNum_XMLAttribute In pNum_XMLNodeAtt
@@ -925,7 +930,7 @@ Partial Class ExtractParams
                             End If
                             sErrorType = ApConfigBasic.HashtableGetString(htparams, "sErrorType", "")
                             sErrorTypePlus = ApConfigBasic.HashtableGetString(htparams, "sErrorTypePlus", "")
-                            sResultsXMLString = sResultsXMLString & vbCrLf & "<FLOWTYPE name=""" & CStr(vRegionKey) & """ errortype=""" & sErrorType & """"
+                            sResultsXMLString = sResultsXMLString & vbCrLf & "<FLOWTYPE name=""" & Replace(Replace(Replace(Replace(Replace(Replace(CStr(vRegionKey), "<=", "le"), "=<", "le"), "=>", "ge"), ">=", "ge"), "<", "lt"), ">", "gt") & """ errortype=""" & sErrorType & """"
                             If sErrorTypePlus = "" Then
                                 sResultsXMLString = sResultsXMLString & ">"
                             Else
@@ -1028,7 +1033,7 @@ Partial Class ExtractParams
                                         If IsNumeric(dErrors(iIndex)) Then
                                             sError = CStr(ApHydroConfig.SignificantDigits(CDbl(dErrors(iIndex)), 2))
                                         End If
-                                        If CDbl(sError) = 0 Then
+                                        If sError <> "" AndAlso CDbl(sError) = 0 Then
                                             sError = ""
                                         End If
                                         If Not dErrorsPlus Is Nothing Then
@@ -1113,8 +1118,14 @@ Partial Class ExtractParams
                                 End If
                             Next
                             sResultsXMLString = sResultsXMLString & vbCrLf & "</FLOWTYPE>"
-                            sNSSDataSource = CStr(libNSSDataBase.DB.Sources.ItemByKey(NSSscenario.UserRegions(0).Region.DataSourceID).Name)
-                            sNSSDataSourceURL = CStr(libNSSDataBase.DB.Sources.ItemByKey(NSSscenario.UserRegions(0).Region.DataSourceID).URL)
+                            NSSregion = NSSscenario.UserRegions(0).Region
+                            For i = 0 To iNRegions - 1
+                                If NSSscenario.UserRegions(i).Region.Name = CStr(vRegionKey) Then
+                                    NSSregion = NSSscenario.UserRegions(i).Region
+                                End If
+                            Next
+                            sNSSDataSource = CStr(libNSSDataBase.DB.Sources.ItemByKey(NSSregion.DataSourceID).Name)
+                            sNSSDataSourceURL = CStr(libNSSDataBase.DB.Sources.ItemByKey(NSSregion.DataSourceID).URL)
                             sResultsXMLString = sResultsXMLString & vbCrLf & "<URL>" & sNSSDataSourceURL & "</URL>"
                             sResultsXMLString = sResultsXMLString & vbCrLf & "<CITATION>" & sNSSDataSource & "</CITATION>"
                         Next
