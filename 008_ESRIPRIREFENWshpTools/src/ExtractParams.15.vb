@@ -274,7 +274,7 @@ Partial Public Class ExtractParams
                 sDataPath = pProgMgr.GetFunctionParam(ApHydro.ApConfig.ConfigNodeName(""), "GlobalPointDelineation", "DataPath", "", "")
 
                 ' The trailing backslash lets the HUC index be appended below as a subfolder.
-                DataPath = IIf(Right(sDataPath, 1) = "\", sDataPath, sDataPath & "\")
+                DataPath = IIf(sDataPath = "" OrElse Right(sDataPath, 1) = "\", sDataPath, sDataPath & "\")
 
                 If DataPath <> "" Then
                     Try
@@ -651,7 +651,7 @@ Partial Public Class ExtractParams
                             If Trim(UCase(sFieldTemp)) <> Trim(UCase("CUSTTYPE")) Then
                                 bCustomTypeOpFound = False
                                 bStandardParams = True
-                                sDatasetName = CStr(CustField1.GetValueString("DATASET", ""))
+                                If Not CustField1 Is Nothing Then sDatasetName = CStr(CustField1.GetValueString("DATASET", ""))
                                 If sDatasetName <> "" Then
                                     pRasWorkspace = IwshGeoWorkspace
                                     ' The dataset is looked up in the HUC-specific raster
@@ -751,8 +751,8 @@ Partial Public Class ExtractParams
                                         If pLocalDictionary.GetValue("MAP") Is Nothing Then
                                             pLocalDictionary.SetValue(pMap, "MAP")
                                             pLocalDictionary.SetValue(ApConfigWork.apProgMgr, "PROGMGR")
-                                            pLocalDictionary.SetValue(sDataPath & DataPath, "DataPath")
-                                            pLocalDictionary.SetValue(sDataPath, "GlobalDataPath")
+                                            pLocalDictionary.SetValue(DataPath, "DataPath")
+                                            pLocalDictionary.SetValue(sGlobalDataPath, "GlobalDataPath")
                                             pLocalDictionary.SetValue(pWshLayer, "WATERSHEDFLAYER")
                                             pLocalDictionary.SetValue(lOID, "OID")
                                             pLocalDictionary.SetValue(mOID, "MOID")
@@ -967,7 +967,7 @@ Partial Public Class ExtractParams
                 If mOID <> lOID Then
                     pRelatedOIDList = New dCollection
                     If pFeatureClass.FindField(WSHRELATEDOIDS) >= 0 Then
-                        sRelatedOIDs = CStr(pFeature.Value(pFeatureClass.FindField(WSHRELATEDOIDS)))
+                        sRelatedOIDs = "" & pFeature.Value(pFeatureClass.FindField(WSHRELATEDOIDS))
                     End If
                     If sRelatedOIDs <> "" Then
                         Dim sOIDList As String = ""
