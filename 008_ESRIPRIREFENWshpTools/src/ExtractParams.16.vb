@@ -255,6 +255,7 @@ Partial Public Class ExtractParams
                             Dim dbPathName As String = ApConfigWork.apProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "WshParams", "NSSDBDataPath", "", "")
                             If Trim(dbPathName) = "" Then dbPathName = ApConfig.AppPath() & "StreamStatsDB.mdb"
                             'open StreamStats Data Access database
+                            If Not pTextDB Is Nothing AndAlso Not pTextDB.DB.DB Is Nothing Then pTextDB.DB.DB.Close()
                             pTextDB = New nssProject
                             pTextDB.LoadNSSdatabase(dbPathName)
                             pTextDB.UserMessage("SuppressMessages", MsgBoxStyle.OkOnly, "NSS")
