@@ -53,7 +53,7 @@ Partial Public Class ExtractParams
         Dim CRegionFields As ApFields
         Dim sRegionType As String
         Dim sRegionDesc As String
-        Dim sIsWatershedArea As String
+        Dim sIsWatershedArea As String = "1"
         Dim oApHUCRegionsTableLayer As ApLayer
         Dim sRegID As String
 
@@ -149,6 +149,7 @@ Partial Public Class ExtractParams
                 pWksT = oApProgMgr.pUtils.OpenRasterWorkspace(wsname)
                 If pWksT Is Nothing Then
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Problem with raster workspace " & wsname & " set as RASTERDATAPATH.")
+                    bReturn = False
                     ' Exit Function here runs before CheckRegions is assigned, so the caller gets
                     ' Nothing rather than htParams and must read RETURNMSG from its own hashtable.
                     ' The same applies to the exits after the dataset check and in the Catch.
@@ -206,12 +207,18 @@ Partial Public Class ExtractParams
 
             ' dareas is filled with region ID keys and area values. A return of -1 means failure,
             ' and exMessage carries the reason into the warning.
-            If ApHydroConfig.GetIntersectAreas2(pFeat, pRaster, dareas, dwatershedcellarea, pFC, pWKSTmp, exMessage, conversionFactor) = -1 Then
-                If Not messages Is Nothing Then messages.AddWarning("Errors intersecting watershed and region " & oApRegionLayer.TagName & "." & vbCrLf & exMessage)
-                bReturn = False
-                CheckRegions = htParams
-                Exit Function
-            End If
+            Dim bIntersectOK As Boolean = False
+            Try
+                If ApHydroConfig.GetIntersectAreas2(pFeat, pRaster, dareas, dwatershedcellarea, pFC, pWKSTmp, exMessage, conversionFactor) = -1 Then
+                    If Not messages Is Nothing Then messages.AddWarning("Errors intersecting watershed and region " & oApRegionLayer.TagName & "." & vbCrLf & exMessage)
+                    bReturn = False
+                    CheckRegions = htParams
+                    Exit Function
+                End If
+                bIntersectOK = True
+            Finally
+                If Not bIntersectOK Then pRAEnv.RestoreToPreviousDefaultEnvironment()
+            End Try
 
             ' The analysis environment goes back to its default settings after a successful
             ' intersection.
@@ -323,9 +330,9 @@ Partial Public Class ExtractParams
                                     Else
                                         If Not messages Is Nothing Then
                                             messages.AddWarning("Cannot connect to HUCRegionsTables location " & sConnString & ".")
-                                            bReturn = False
-                                            Exit Try
                                         End If
+                                        bReturn = False
+                                        Exit Try
                                     End If
                                 Catch exOLE As Exception
                                     If Not messages Is Nothing Then messages.AddWarning("Cannot connect to HUCRegionsTables location " & sConnString & ".")
