@@ -260,6 +260,7 @@ Partial Public Class ExtractParams
                                     ' The field is looked up here by name, not by tag. Its
                                     ' description becomes the key for pColCheckWithValue, and its
                                     ' FORMAT value controls how the value is formatted.
+                                    sFormat = ""
                                     pApField = pApFieldsGlobs.GetApFieldByName(sGISParameter)
                                     If Not pApField Is Nothing Then
                                         pApDCollAdditional = pApField.GetAdditionalParams("", ";", "=", False)
@@ -326,14 +327,14 @@ Partial Public Class ExtractParams
                                 Else
                                     pFlag = -99999
                                     If Not messages Is Nothing Then
-                                        messages.AddWarning("Script " & ApConfig.AppPath() & "pyeval.py does not exist." & vbCrLf & "Condition " & sCondition & " could not be evaluated for parameter " & pApField.Name & ".")
+                                        messages.AddWarning("Script " & ApConfig.AppPath() & "pyeval.py does not exist." & vbCrLf & "Condition " & sCondition & " could not be evaluated for parameter " & If(pApField Is Nothing, sGISParameter, pApField.Name) & ".")
                                     End If
                                 End If
                             End Try
                             If pFlag = -99999 AndAlso Not messages Is Nothing Then
                                 messages.AddWarning("Could not evaluate condition " & sCondition)
                             End If
-                            If CBool(pFlag) Then
+                            If pFlag <> -99999 AndAlso CBool(pFlag) Then
                                 ' When a row's condition holds and its NSSREGIONID differs from
                                 ' the queried key, the key's weight is added to that region. For
                                 ' example, key 12 with 0.4 and region 15 with 0.6 gives region 15
