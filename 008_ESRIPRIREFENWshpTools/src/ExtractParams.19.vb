@@ -170,7 +170,7 @@ Partial Public Class ExtractParams
                     nssCommand.CommandText = sqlString
                     nssReader = nssCommand.ExecuteReader
                     While nssReader.Read()
-                        hsRegionalParmIDs.Add(nssReader.Item("PARMID"), CStr(nssReader.Item("PARMID")))
+                        hsRegionalParmIDs.Add("" & nssReader.Item("PARAMETER"), CStr(nssReader.Item("PARMID")))
                         StateInAllRegions &= " " & nssReader.Item("PARAMETER") & " " & nssReader.Item("PARAMETER")
                     End While
                     If nssReader IsNot Nothing Then
