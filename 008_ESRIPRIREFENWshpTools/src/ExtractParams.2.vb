@@ -492,7 +492,7 @@ Partial Public Class ExtractParams
                 If Unit2Miles > 0 Then
                     pArea = Unit2Miles * Unit2Miles
                 Else
-                    pArea = Unit2Miles
+                    pArea = 1
                 End If
                 pIArea = pPoly
                 ' The area comes from the caller's polygon, not the trimmed clone used for
