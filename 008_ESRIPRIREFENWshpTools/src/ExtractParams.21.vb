@@ -97,7 +97,7 @@ Partial Public Class ExtractParams
             ' failure here ends the function.
             bRet = ComputeBasinParams(pMap, lOID, mOID, LayerName, "URBNLCD01,IMPNLCD01", htParams, errString, Nothing, False, tempdir, sMessage, workspacedir)
             If (bRet = False) Then
-                Exit Function
+                Exit Try
             End If
 
             Dim oApRegionsLayers As ApFramework.ApLayers
@@ -246,7 +246,7 @@ Partial Public Class ExtractParams
 
                         bRet = ComputeBasinParams(pMap, lOID, mOID, LayerName, regionlist, htParams, errString, Nothing, False, tempdir, "", workspacedir)
                         If (bRet = False) Then
-                            Exit Function
+                            Exit Try
                         End If
 
                         htParams = ArcHydroOp.ComputeCoordReachFlows(pMap, lOID, mOID, htParams)
@@ -298,7 +298,7 @@ Partial Public Class ExtractParams
                         htParams = CheckRegions(pMap, oApRegionLayer, lOID, mOID, LayerName, htParams, bIsWaterShedPoint, bMultiEquation, wsTemp, messages, checkRegionList, bRet)
 
                         If (bRet = False) Then
-                            Exit Function
+                            Exit Try
                         End If
                         ' Results are keyed by the trimmed, upper-cased tag. This table holds the
                         ' watershed-point flag and is stored as ISUNDEFINEDREGION. oRegions holds
@@ -321,13 +321,13 @@ Partial Public Class ExtractParams
                             bRet = CheckForMultiEquationRegions(pMap, lOID, mOID, LayerName, htParams, bIsWaterShedPoint, bMultiEquation, errString, messages, tempdir)
 
                             If (bRet = False) Then
-                                Exit Function
+                                Exit Try
                             End If
                             If bIsWaterShedPoint = False Then
 
                                 bRet = GetParamsForRegions(pMap, lOID, mOID, LayerName, htParams, messages)
                                 If (bRet = False) Then
-                                    Exit Function
+                                    Exit Try
                                 End If
                                 Dim dAllParams As ApFramework.dCollection = ApFramework.ApConfigBasic.HashtableGetValue(htParams, "DALLPARAMS", Nothing, True)
                                 If dAllParams Is Nothing Then
@@ -370,11 +370,14 @@ Partial Public Class ExtractParams
 
                                 If sList <> "" Then
                                     bRet = ComputeBasinParams(pMap, lOID, mOID, LayerName, sList, htParams, errString, messages, False, tempdir, "", workspacedir)
+                                    If (bRet = False) Then
+                                        Exit Try
+                                    End If
                                 End If
 
                                 bRet = ComposeXMLString(htParams, isVAF, oApRegionLayer.TagName, messages, isUrban)
                                 If (bRet = False) Then
-                                    Exit Function
+                                    Exit Try
                                 End If
 
                                 ' CalculateFlow runs only when ComposeXMLString reported isVAF.
@@ -428,7 +431,7 @@ Partial Public Class ExtractParams
                         bRet = BuildResultXML(htParams, isVAF, pMap, lOID, mOID, LayerName, bIsWaterShedPoint, bMultiEquation, "XMLSTRING", messages, isUrban)
 
                         If (bRet = False) Then
-                            Exit Function
+                            Exit Try
                         End If
                     End If
                     i = i + 1
@@ -457,7 +460,7 @@ Partial Public Class ExtractParams
                 ApHydro.ApConfig.Write2Log("ComputeFlows: ", False, DS, True, "", Nothing)
             End If
 
-            ' The workspace is released in Finally, so it is also released on the Exit Function
+            ' The workspace is released in Finally, so it is also released on the early-exit
             ' and Exit Try paths.
             If Not wsTemp Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(wsTemp)
