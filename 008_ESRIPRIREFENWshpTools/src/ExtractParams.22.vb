@@ -221,7 +221,7 @@ Partial Public Class ExtractParams
       If CType(ApConfigBasic.HashtableGetValue(htParams, strLinearRefLayerName, Nothing, True), Integer()) IsNot Nothing Then
         htParams = FindSimilarGage(pMap, iDirection, htParams, strLayerNames, bUseRegulatedStation, bUseGageFromDifferentNetwork, strErrMsg, messages)
         If strErrMsg <> "" Then
-          messages.AddWarning(strErrMsg)
+          If messages IsNot Nothing Then messages.AddWarning(strErrMsg)
           strErrMsg = ""
         End If
         If Trim(ApConfigBasic.HashtableGetString(htParams, "UpstreamStationID", "")) <> "" Then
@@ -242,7 +242,7 @@ Partial Public Class ExtractParams
       If CType(ApConfigBasic.HashtableGetValue(htParams, strLinearRefLayerName, Nothing, True), Integer()) IsNot Nothing Then
         htParams = FindSimilarGage(pMap, iDirection, htParams, strLayerNames, bUseRegulatedStation, bUseGageFromDifferentNetwork, strErrMsg, messages)
         If strErrMsg <> "" Then
-          messages.AddWarning(strErrMsg)
+          If messages IsNot Nothing Then messages.AddWarning(strErrMsg)
           strErrMsg = ""
         End If
         If Trim(ApConfigBasic.HashtableGetString(htParams, "DownstreamStationID", "")) <> "" Then
