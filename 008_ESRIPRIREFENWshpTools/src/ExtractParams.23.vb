@@ -286,8 +286,8 @@ Partial Public Class ExtractParams
             If upstationid <> "" Then '2 means downstream gage. 1 means upstream gage.
 
                 htParams = CheckSimilarGage(pMap, bUseArea, htParams, upstationid, bUseRegulatedStation, bTreatAsDAwithin50Percent, LinearRefMsg, messages)
-                If LinearRefMsg IsNot Nothing Then
-                    messages.AddWarning(LinearRefMsg)
+                If LinearRefMsg <> "" Then
+                    If messages IsNot Nothing Then messages.AddWarning(LinearRefMsg)
                     LinearRefMsg = ""
                 End If
 
@@ -312,8 +312,8 @@ Partial Public Class ExtractParams
                 htParams = CheckSimilarGage(pMap, bUseArea, htParams, downstationid, bUseRegulatedStation, bTreatAsDAwithin50Percent, LinearRefMsg, messages)
 
 
-                If LinearRefMsg IsNot Nothing Then
-                    messages.AddWarning(LinearRefMsg)
+                If LinearRefMsg <> "" Then
+                    If messages IsNot Nothing Then messages.AddWarning(LinearRefMsg)
                     LinearRefMsg = ""
                 End If
 
