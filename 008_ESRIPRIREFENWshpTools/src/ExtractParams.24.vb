@@ -288,8 +288,8 @@ Partial Public Class ExtractParams
                 htParams = BuildTraceReport(pMap, nhdLayerstr, intdir, htParams, relaterdLayers, uploadedLayerstr, Nothing, strError, messages)
 
                 ' Report errors are added as warnings and do not stop the method.
-                If strError IsNot Nothing Then
-                    messages.AddWarning(strError)
+                If strError <> "" Then
+                    If messages IsNot Nothing Then messages.AddWarning(strError)
                     strError = ""
                 End If
             End If
