@@ -393,6 +393,9 @@ Partial Public Class ExtractParams
                                             Case "3"
                                                 sOperator = ""
                                         End Select
+                                    Else
+                                        sOperator = ""
+                                    End If
 
                                         If sOperator <> "" Then
                                             If Trim(sCurrentLayer) <> "" Then
@@ -403,12 +406,12 @@ Partial Public Class ExtractParams
                                                 ' is kept.
                                                 sSubSet = pApReachCodeField.Name & " in (" & sCurrentLayer & ") or (" & pApReachCodeField.Name & "='" & sReachCodeSql & "' and " & _
                                                             pApMeasureField.Name & sOperator & _
-                                                            dblMeasure & ")  "
+                                                            dblMeasure.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")  "
                                             Else
 
                                                 sSubSet = "(" & pApReachCodeField.Name & "='" & sReachCodeSql & "' and " & _
                                                 pApMeasureField.Name & sOperator & _
-                                                dblMeasure & ")  "
+                                                dblMeasure.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")  "
                                             End If
                                         Else
                                             If Trim(sCurrentLayer) <> "" Then
@@ -420,7 +423,6 @@ Partial Public Class ExtractParams
                                             End If
                                         End If
 
-                                    End If
                                 End If
                                 lIndex = 0
                                 Try
@@ -576,8 +578,7 @@ Partial Public Class ExtractParams
                                             If sOrder <> "-1" Then
                                                 ' Row text is keyed by its sort value with overwrite
                                                 ' on. Rows that share a sort value therefore leave
-                                                ' only the last of them in htValues, and the reorder
-                                                ' above writes that text for each of them.
+                                                ' only the last of them in htValues.
                                                 ApConfigBasic.HashtableAddValue(htValues, dblSort(lIndex + 1), sb.ToString, True)
                                             End If
                                             lIndex += 1
@@ -594,17 +595,18 @@ Partial Public Class ExtractParams
                                         If sOrder <> "-1" Then
 
                                             ' dblSort has one more slot than there are rows, and
-                                            ' slot 0 is never written, so it holds 0. That 0 sorts
-                                            ' to the front only while every sort value is
-                                            ' non-negative. Example: keys 5, 2, 9 give {0,5,2,9},
+                                            ' slot 0 is never written, so it holds 0. Sorting
+                                            ' starts at slot 1, so slot 0 stays in front and the
+                                            ' row texts in sRows move with their keys. Example: keys 5, 2, 9 give {0,5,2,9},
                                             ' sorted {0,2,5,9}, and ascending then writes the rows
                                             ' for 2, 5, 9 into lFields(1..3).
-                                            System.Array.Sort(dblSort)
+                                            Dim sRows() As String = CType(lFields.Clone(), String())
+                                            System.Array.Sort(dblSort, sRows, 1, dblSort.Length - 1)
                                             lOrder = 1
 
                                             If blSort = True Then
                                                 While Not lOrder = dblSort.Length
-                                                    lFields(lOrder) = ApConfigBasic.HashtableGetString(htValues, dblSort(lOrder), "")
+                                                    lFields(lOrder) = sRows(lOrder)
                                                     lOrder += 1
                                                 End While
                                             Else
@@ -613,7 +615,7 @@ Partial Public Class ExtractParams
                                                 ' 2 reads index 2 (5) and lOrder 3 reads index 1
                                                 ' (2); index 0 is never read.
                                                 While Not lOrder = dblSort.Length
-                                                    lFields(lOrder) = ApConfigBasic.HashtableGetString(htValues, dblSort(dblSort.Length - lOrder), "")
+                                                    lFields(lOrder) = sRows(dblSort.Length - lOrder)
                                                     lOrder += 1
                                                 End While
                                             End If
@@ -630,6 +632,12 @@ Partial Public Class ExtractParams
                                         End If
                                     Catch ex As Exception
                                         ApConfig.Write2Log("BuildTraceReport error " & ex.ToString)
+                                        If pOleDataReader IsNot Nothing Then
+                                            If Not pOleDataReader.IsClosed Then
+                                                pOleDataReader.Close()
+                                            End If
+                                            pOleDataReader = Nothing
+                                        End If
                                     End Try
                                 End If
                             End If
@@ -678,6 +686,7 @@ Partial Public Class ExtractParams
                                 sLayerPath = sProvider & "Data Source=" & sFileDir & _
                                     ";Extended Properties=""DBASE IV;"";"
                             ElseIf sExtension.Equals(".mdb") Then
+                                sProvider = "Provider=Microsoft.ACE.OLEDB.12.0;" ' Microsoft.Jet.OLEDB.4.0 does not work on x64 systems
                                 sLayerPath = sProvider & "Data Source=" & sResults & ";"
                                 sFileName = sFile(0)
                             End If
@@ -796,11 +805,11 @@ Partial Public Class ExtractParams
                                                     If Trim(sCurrentLayer) <> "" Then
                                                         sSubSet = sReachCodeName & " in (" & sCurrentLayer & ") or (" & sReachCodeName & "='" & sReachCodeSql & "' and " & _
                                                                     sMeasureName & sUploadOperator & _
-                                                                    dblMeasure & ")  "
+                                                                    dblMeasure.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")  "
                                                     Else
                                                         sSubSet = "(" & sReachCodeName & "='" & sReachCodeSql & "' and " & _
                                                         sMeasureName & sUploadOperator & _
-                                                        dblMeasure & ")  "
+                                                        dblMeasure.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")  "
                                                     End If
                                                 Else
                                                     If Trim(sCurrentLayer) <> "" Then
@@ -856,7 +865,7 @@ Partial Public Class ExtractParams
                                                                 For j = 0 To pOleDataReader2.FieldCount - 1
                                                                     If Not pOleDataReader2.GetFieldType(j).ToString = "System.Byte[]" Then
                                                                         sFieldName = pOleDataReader2.GetName(j)
-                                                                        htFieldIndex.Add(CStr(j), CStr(pOleDataReader2.GetOrdinal(sFieldName)))
+                                                                        htFieldIndex.Add(CStr(htFieldIndex.Count), CStr(pOleDataReader2.GetOrdinal(sFieldName)))
                                                                         If sfieldcurrentvalue = "" Then
                                                                             sfieldcurrentvalue = sFieldName
                                                                         Else
@@ -940,6 +949,7 @@ Partial Public Class ExtractParams
                                                     messages.AddWarning("Build Trace Report: Error building report for uploaded layer " & sFileDir2 & ": " & ex.ToString)
                                                 End If
                                             End Try
+                                            If pOleDataReader2 IsNot Nothing AndAlso Not pOleDataReader2.IsClosed Then pOleDataReader2.Close()
 
                                         Next
                                     End If
@@ -1012,7 +1022,7 @@ Partial Public Class ExtractParams
                         lIndex = 0
                         While Not pFeature Is Nothing
                             'GETTING VALUES
-                            If Not htrf Is Nothing Then
+                            If Not htrf Is Nothing AndAlso Not lFields Is Nothing Then
                                 For j = 0 To htFieldIndex.Count - 1
                                     ' Every key in htFieldIndex here is a numeric string, so no
                                     ' IsNumeric check is made.
@@ -1042,7 +1052,7 @@ Partial Public Class ExtractParams
                         End If
                         ' Stored under the upper-cased configured name plus "Fields", with
                         ' overwrite on.
-                        ApConfigBasic.HashtableAddValue(htParams, Trim(UCase(pApCurrentLayer.Name)) & "Fields", lFields, True)
+                        If Not pApCurrentLayer Is Nothing Then ApConfigBasic.HashtableAddValue(htParams, Trim(UCase(pApCurrentLayer.Name)) & "Fields", lFields, True)
                     End If
                 End If
             Next
