@@ -202,7 +202,7 @@ Partial Public Class ExtractParams
                             If sReturnMsg = "" Then
                                 sReturnMsg = sReturnMsg2
                             Else
-                                sReturnMsg = sReturnMsg & ControlChars.NewLine & sReturnMsg
+                                sReturnMsg = sReturnMsg & ControlChars.NewLine & sReturnMsg2
                             End If
                             ' Results are keyed by global watershed OID. Each value is that
                             ' watershed's parameter table after ComputeFlows has filled it.
@@ -398,7 +398,7 @@ Partial Public Class ExtractParams
                     If sReturnMsg = "" Then
                         sReturnMsg = sReturnMsg2
                     Else
-                        sReturnMsg = sReturnMsg & ControlChars.NewLine & sReturnMsg
+                        sReturnMsg = sReturnMsg & ControlChars.NewLine & sReturnMsg2
                     End If
                     ' Results are keyed by the batch point's OID, not by the FEATUREID value
                     ' written above.
