@@ -98,6 +98,7 @@ Partial Public Class ExtractParams
                 Try
                     Dim vDrainid As Object = Nothing
                     Dim otRtn As Hashtable
+                    pWatershedPolygon = Nothing
                     If idxDrainId > -1 Then vDrainid = pFtr.Value(idxDrainId)
                     ' A missing DRAINID field or a non-numeric value falls back to the OID, which
                     ' then becomes the FEATUREID key.
@@ -308,7 +309,7 @@ Partial Public Class ExtractParams
 
 
                     pFtr4 = pLine3DWbd.CreateFeature()
-                    If Not IsDBNull(igroupid) AndAlso igroupid <> -9999 Then
+                    If Not IsDBNull(igroupid) AndAlso IsNumeric(igroupid) AndAlso igroupid <> -9999 Then
                         pFtr4.Value(idxGroupId) = igroupid
                     End If
                     pFtr4.Shape = pSP
@@ -324,6 +325,9 @@ continue_while1:
                 ' Released once per inlet, including inlets skipped for empty geometry.
                 If Not pfQry3 Is Nothing Then
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(pfQry3) : pfQry3 = Nothing
+                End If
+                If Not pFCur8 Is Nothing Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur8) : pFCur8 = Nothing
                 End If
                 pFtr = pFCur.NextFeature
 
