@@ -208,6 +208,11 @@ Partial Public Class ExtractParams
                     ' on as PNTOID.
                     pWshdAtt_Cursor.WhereClause = "WSHDID=" & ApConfigBasic.HashtableGetInteger(ht_Wshd2DRAINID, intWshdOID)
 
+                    If Not pFeatPoint_Wshdcursor Is Nothing Then
+                        ReleaseComObject(pFeatPoint_Wshdcursor)
+                        pFeatPoint_Wshdcursor = Nothing
+                    End If
+
                     pFeatPoint_Wshdcursor = pFeatPoint_Wshd_WshdFClass.Search(pWshdAtt_Cursor, False)
 
                     PointFeature = pFeatPoint_Wshdcursor.NextFeature
@@ -432,6 +437,11 @@ Partial Public Class ExtractParams
                     ' Points are matched here on DRAINID, compared against the global watershed's
                     ' WSHDID value. Only the first point returned is used.
                     pWshdAtt_Cursor.WhereClause = "DRAINID=" & ApConfigBasic.HashtableGetInteger(ht_Wshd2DRAINID, intWshdOID)
+
+                    If Not pFeatPoint_Wshdcursor Is Nothing Then
+                        ReleaseComObject(pFeatPoint_Wshdcursor)
+                        pFeatPoint_Wshdcursor = Nothing
+                    End If
 
                     pFeatPoint_Wshdcursor = pFeatPoint_Wshd_WshdFClass.Search(pWshdAtt_Cursor, False)
 
