@@ -144,6 +144,7 @@ Partial Public Class ExtractParams
                     ' reads only .mdb files.
                     sNSSConn = "Provider=Microsoft.Jet.OLEDB.4.0;"
                     sNSSConn &= "Data Source=" & sNSSParam
+                    nssConn.Dispose()
                     nssConn = New OleDb.OleDbConnection()
                     nssConn.ConnectionString = sNSSConn
                     nssConn.Open()
@@ -183,7 +184,7 @@ Partial Public Class ExtractParams
                 dr = Cmd.ExecuteReader()
                 While dr.Read()
                     statKey = dr("DEPVARID")
-                    sExpDa = dr("EXPDA")
+                    sExpDa = If(IsDBNull(dr("EXPDA")), "", CStr(dr("EXPDA")))
                     mgcl = dr("STATISTICLABELID")
                     ' Labels are the keys of statCodes, so one EXPDA is held per STATISTICLABELID
                     ' across all listed regions.
@@ -234,6 +235,7 @@ Partial Public Class ExtractParams
                 Dim segValueText As String
                 Dim segIndex As Integer
                 Dim segFlows() As Double
+                Dim segOrder() As Integer
                 Dim aHt As Hashtable
                 Dim flowYears As Hashtable
                 Dim estFlows As Hashtable 'upstream estimated flows
@@ -246,6 +248,7 @@ Partial Public Class ExtractParams
                     ' and data rows start at 1.
                     segElements = New String(ustreamGageFlows.Count) {}
                     segFlows = New Double(ustreamGageFlows.Count) {}
+                    segOrder = New Integer(ustreamGageFlows.Count) {}
 
                     aHt = New Hashtable() 'report flow
                     estFlows = New Hashtable() 'upstream estimated flows
@@ -289,19 +292,20 @@ Partial Public Class ExtractParams
                             End If
 
                             segFlows(segIndex) = adjFlow
-                            ' The adjusted flow is the key that links each sorted value back to
+                            segOrder(segIndex) = segIndex
+                            ' The slot index is the key that links each sorted value back to
                             ' its row text. The seven pipe fields match the header columns.
-                            ApConfigBasic.HashtableAddValue(aHt, adjFlow, ugFlowDesc & "|" & statKey & "|" & sFlowType & "|" & exp & "|" & flow & "|" & sYear & "|" & ugFlow, False)
+                            ApConfigBasic.HashtableAddValue(aHt, segIndex, ugFlowDesc & "|" & statKey & "|" & sFlowType & "|" & exp & "|" & flow & "|" & sYear & "|" & ugFlow, False)
                         End If
                         ' Advances even when the flow is skipped, leaving that slot at 0.0.
                         segIndex += 1
                     Next
 
                     'sort flow by value
-                    Array.Sort(segFlows)
+                    Array.Sort(segFlows, segOrder, 1, segFlows.Length - 1)
                     For segIndex = 1 To segFlows.Length - 1
                         pk = segFlows(segIndex)
-                        segValueText = ApConfigBasic.HashtableGetString(aHt, pk)
+                        segValueText = ApConfigBasic.HashtableGetString(aHt, segOrder(segIndex))
                         segElements(segIndex) = segValueText
                     Next
                     segElements(0) = "Flow Category|Flow types|Flow description|Flow factor|Streamgage flows|Streamgage years of record|Estimated ungaged flows"
@@ -324,6 +328,7 @@ Partial Public Class ExtractParams
                 If dnstreamGageFlows Is Nothing = False AndAlso dnstreamGageFlows.Count > 0 Then
                     segElements = New String(dnstreamGageFlows.Count) {}
                     segFlows = New Double(dnstreamGageFlows.Count) {}
+                    segOrder = New Integer(dnstreamGageFlows.Count) {}
 
                     aHt = New Hashtable()
                     estFlows = New Hashtable()
@@ -354,16 +359,17 @@ Partial Public Class ExtractParams
                                 adjFlow = ugFlow
                             End If
                             segFlows(segIndex) = adjFlow
+                            segOrder(segIndex) = segIndex
 
-                            ApConfigBasic.HashtableAddValue(aHt, adjFlow, ugFlowDesc & "|" & statKey & "|" & sFlowType & "|" & exp & "|" & flow & "|" & sYear & "|" & ugFlow, False)
+                            ApConfigBasic.HashtableAddValue(aHt, segIndex, ugFlowDesc & "|" & statKey & "|" & sFlowType & "|" & exp & "|" & flow & "|" & sYear & "|" & ugFlow, False)
                         End If
                         segIndex += 1
                     Next
 
-                    Array.Sort(segFlows)
+                    Array.Sort(segFlows, segOrder, 1, segFlows.Length - 1)
                     For segIndex = 1 To segFlows.Length - 1
                         pk = segFlows(segIndex)
-                        segValueText = ApConfigBasic.HashtableGetString(aHt, pk)
+                        segValueText = ApConfigBasic.HashtableGetString(aHt, segOrder(segIndex))
                         segElements(segIndex) = segValueText
                     Next
                     segElements(0) = "Flow Category|Flow types|Flow description|Flow factor|Streamgage flows|Streamgage years of record|Estimated ungaged flows"
