@@ -76,11 +76,12 @@ Partial Public Class ExtractParams
                     Do Until pFeature Is Nothing
 
                         ' Elevation fields are filled one feature at a time with no query filter,
-                        ' so every feature is processed, not only those matching pQF. Each call's
-                        ' result is replaced by the next one.
+                        ' so every feature is processed, not only those matching pQF. The run
+                        ' stops at the first feature that fails.
                         ExtParametersByLaye = Me.ExtParametersByFeature(pProgmgr, pFeature, pDemRaster, cApFields,
                                         pSlpRaster, 30, ESRI.ArcGIS.GeoAnalyst.esriGeoAnalysisSlopeEnum.esriGeoAnalysisSlopePercentrise,
                                         Unit2Miles, zFactor, pSlpGE30, pSlopeGE30N, StrErr, 1, Nothing)
+                        If Not ExtParametersByLaye Then GoTo lrtBox
                         pFeature = pFeatCursor.NextFeature()
                     Loop
 
@@ -129,7 +130,7 @@ Partial Public Class ExtractParams
                     End If
 
                     pTmpRasDS = pRasterConversionOp.ToRasterDataset(pFeatLayerDesc, "GRID", cws, OutRasterName)
-                    If Not (TypeOf pTmpRasDS Is Raster) Then
+                    If Not (TypeOf pTmpRasDS Is IRasterDataset) Then
                         i = 4
                         GoTo lrtBox
                     End If
@@ -165,6 +166,7 @@ Partial Public Class ExtractParams
                             nMin = pTmpRasTab.Fields.FindField("MEAN")
                             nMax = pTmpRasTab.Fields.FindField("COUNT")
                             EleMin = pTmpRasTab.Fields.FindField("SUM")
+                            If Not pFeatCursor Is Nothing Then ReleaseComObject(pFeatCursor)
                             pFeatCursor = pFeatureClass.Search(pQF, False)
                             pFeature = pFeatCursor.NextFeature()
                             Dim nSlpFldIndex As Integer
@@ -173,6 +175,7 @@ Partial Public Class ExtractParams
                                 pQFilter = New QueryFilterClass
                                 ' A feature with no row in the table keeps its old field value.
                                 pQFilter.WhereClause = "VALUE=" & pFeature.OID
+                                If Not pCurTab Is Nothing Then ReleaseComObject(pCurTab)
                                 pCurTab = pTmpRasTab.Search(pQFilter, False)
                                 pRowTemp = pCurTab.NextRow
 
@@ -208,16 +211,17 @@ Partial Public Class ExtractParams
                     If Not AField Is Nothing Then
                         If AField.Required = True Then
                             If pSlpGE30 Is Nothing Then
-                                ' Cells strictly above the threshold become 1 and all others 0, so
+                                ' Cells at or above the threshold become 1 and all others 0, so
                                 ' the zonal mean is the steep share. The ByRef result goes back to
                                 ' the caller and is reused by the north step below.
-                                pSlpGE30 = pRasterLogical.GreaterThan(pSlpRaster, pRasterMaker.MakeConstant(CSng(demMeanSlope), True))
+                                pSlpGE30 = pRasterLogical.GreaterThanEqual(pSlpRaster, pRasterMaker.MakeConstant(CSng(demMeanSlope), True))
                             End If
                             pTmpRasTab = pZonal.ZonalStatisticsAsTable(pTmpRasDSGeo, pSlpGE30, bIgnoreNoData)
                             nMin = pTmpRasTab.Fields.FindField("MEAN")
                             nMax = pTmpRasTab.Fields.FindField("COUNT")
                             EleMin = pTmpRasTab.Fields.FindField("SUM")
                             If nMax >= 0 Then
+                                If Not pFeatCursor Is Nothing Then ReleaseComObject(pFeatCursor)
                                 pFeatCursor = pFeatureClass.Search(pQF, False)
                                 pFeature = pFeatCursor.NextFeature()
                                 Dim nSlpFldIndex As Integer
@@ -226,6 +230,7 @@ Partial Public Class ExtractParams
                                     Do Until pFeature Is Nothing
                                         pQFilter = New QueryFilterClass
                                         pQFilter.WhereClause = "VALUE=" & pFeature.OID
+                                        If Not pCurTab Is Nothing Then ReleaseComObject(pCurTab)
                                         pCurTab = pTmpRasTab.Search(pQFilter, False)
                                         pRowTemp = pCurTab.NextRow
                                         If pRowTemp Is Nothing = False Then
@@ -273,8 +278,9 @@ Partial Public Class ExtractParams
                                 'Note Slope is 0 - 90.  Only set to positive values.  MakeConstant has no data issues.
                                 pSlopeGE30N = pRasterConditional.Con(pSlopeGE30N, pSlopeGE30N, pRasterLogical.LessThanEqual(pRasterConditional.Con(pRasterLogical.GreaterThanEqual(pAspectRaster, pRasterMaker.MakeConstant(0, True)), pAspectRaster, pRasterMaker.MakeConstant(10000, True)), pRasterMaker.MakeConstant(60, True)))
                                 ' North cells take the steep flag from pSlpGE30 and all others get
-                                ' 0. This needs pSlpGE30 to be set, either passed in or built in
-                                ' the step above.
+                                ' 0. This needs pSlpGE30 to be set, either passed in, built in
+                                ' the step above, or built here.
+                                If pSlpGE30 Is Nothing Then pSlpGE30 = pRasterLogical.GreaterThanEqual(pSlpRaster, pRasterMaker.MakeConstant(CSng(demMeanSlope), True))
                                 pSlopeGE30N = pRasterConditional.Con(pSlopeGE30N, pSlpGE30, pRasterMaker.MakeConstant(0, True))
                             End If
                             pTmpRasTab = pZonal.ZonalStatisticsAsTable(pTmpRasDSGeo, pSlopeGE30N, bIgnoreNoData)
@@ -282,6 +288,7 @@ Partial Public Class ExtractParams
                             nMax = pTmpRasTab.Fields.FindField("COUNT")
                             EleMin = pTmpRasTab.Fields.FindField("SUM")
                             If nMax >= 0 And EleMin >= 0 Then
+                                If Not pFeatCursor Is Nothing Then ReleaseComObject(pFeatCursor)
                                 pFeatCursor = pFeatureClass.Search(pQF, False)
                                 pFeature = pFeatCursor.NextFeature()
                                 Dim nSlpFldIndex As Integer
@@ -289,6 +296,7 @@ Partial Public Class ExtractParams
                                 Do Until pFeature Is Nothing
                                     pQFilter = New QueryFilterClass
                                     pQFilter.WhereClause = "VALUE=" & pFeature.OID
+                                    If Not pCurTab Is Nothing Then ReleaseComObject(pCurTab)
                                     pCurTab = pTmpRasTab.Search(pQFilter, False)
                                     pRowTemp = pCurTab.NextRow
                                     If pRowTemp Is Nothing = False Then
@@ -326,6 +334,7 @@ Partial Public Class ExtractParams
                     ' own units. Without that field nothing is written.
                     nMin = pFeatureClass.Fields.FindField("SHAPE_AREA")
                     If nMin >= 0 Then
+                        If Not pFeatCursor Is Nothing Then ReleaseComObject(pFeatCursor)
                         pFeatCursor = pFeatureClass.Search(pQF, False)
                         pFeature = pFeatCursor.NextFeature()
                         Dim nAreaFldIndex As Integer
