@@ -42,6 +42,7 @@ Partial Public Class ExtractParams
         Dim pFeatClsWs As ESRI.ArcGIS.Geodatabase.IFeatureClass, pFeatSelWs As ESRI.ArcGIS.Carto.IFeatureSelection
         Dim pFeat As ESRI.ArcGIS.Geodatabase.IFeature
         Dim bFdCalculated As Boolean = False
+        Dim pAdoCon As OleDbConnection = Nothing
 
         Try
             ' The wait cursor is set only when the debug level is 0.
@@ -198,7 +199,6 @@ Partial Public Class ExtractParams
                 ' From here on, pWorkspace refers to the watershed feature class's workspace.
                 pWorkspace = CType(pFeatClsWs, ESRI.ArcGIS.Geodatabase.IDataset).Workspace
                 Dim ssql As String
-                Dim pAdoCon As OleDbConnection
                 constSQL = "SELECT states.statecode, states.state, regions.name, regions.id From States, Regions WHERE (states.statecode = regions.statecode) and ((regions.id) =272);"
                 constSQL = "Provider=Microsoft.Jet.OLEDB.4.0;"
                 constSQL = constSQL & "Data Source=" & nssDbPath
@@ -233,9 +233,8 @@ Partial Public Class ExtractParams
                 pSpFilter.SpatialRel = _
                     ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
                 Dim regionId As String = "", stateCode As String = "", regionPart As Double = 0.0, areaMainReg As Double
-                ' mainRegionId is also declared outside the feature loop. It is set only when a
-                ' feature spans more than one region, so its value carries over from one feature
-                ' to the next.
+                ' mainRegionId is also declared outside the feature loop. It is reset for each
+                ' feature and set from that feature's own region(s).
                 Dim mainRegionId As String = "", dMainReg As ApFramework.dCollection, s12 As String = ""
                 While Not pFeat Is Nothing
                     bFdCalculated = False
@@ -262,16 +261,19 @@ Partial Public Class ExtractParams
                         ' Regions stops the whole batch.
                         If DataReader.HasRows Then GoTo gotRecs
                         exmessage = "Sql " & ssql & vbCrLf & "Returns no recs on " & constSQL & "."
+                        DataReader.Close()
                         Return -1
 nextrecord:
                         stateCode = "" & DataReader("STATECODE")
+                        DataReader.Close()
                         GoTo skipGetState
 gotRecs:
-                        If Not DataReader.Read Then GoTo skipgetstate
+                        If Not DataReader.Read Then DataReader.Close() : GoTo skipgetstate
                         GoTo nextrecord
                     End If
 skipGetState:
                     regionPart = 0.0
+                    mainRegionId = ""
                     'Get the regionId from dArea
                     If dArea.Count > 1 Then
                         For Each vKey As Object In dArea.ReturnKeys
@@ -300,7 +302,7 @@ skipSetMainRegion:
                                 iArea = dArea.GetValueString(CStr(valKey), "")
                                 If Not IsNumeric(iArea) Then GoTo skipThresholdArea
                                 iFrac = iArea / regionPart
-                                If iFrac >= threshold Then GoTo skipThresholdArea
+                                If iFrac >= threshold OrElse CStr(valKey) = mainRegionId Then GoTo skipThresholdArea
                                 dMainReg.Add(iArea, CStr(valKey))
                                 ' Re-read the main region's current area on each pass, so several
                                 ' small parts all accumulate onto it.
@@ -323,6 +325,9 @@ skipThresholdArea:
                         ' be numeric.
                         For Each vKey As Object In dArea
                             regionPart += vKey
+                        Next vKey
+                        For Each vKey As Object In dArea.ReturnKeys
+                            mainRegionId = CStr(vKey)
                         Next vKey
                     End If
                     Dim dRegions As New ApFramework.dCollection
@@ -410,6 +415,10 @@ skipThresholdArea:
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
                 pFeatCur = Nothing
             End If
+            If Not pAdoCon Is Nothing Then
+                pAdoCon.Dispose()
+                pAdoCon = Nothing
+            End If
             dParams = Nothing
             pMouseCursor = Nothing
             mpExtractParams = Nothing
@@ -458,6 +467,8 @@ skipThresholdArea:
                     End If
                     sMsg &= regionId
                 End If
+                DataReader.Close()
+                pCmd.Dispose()
             Next regionId
             If sMsg <> "" Then
                 exmessage = sMsg & "."
