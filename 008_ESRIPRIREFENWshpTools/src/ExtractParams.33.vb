@@ -203,7 +203,7 @@ Partial Public Class ExtractParams
     On Error Resume Next
 
     Const PLACEHOLDER As String = "Unnamed"
-    s = "<NSSproject name=""" & PLACEHOLDER & """ state=""" & sStateID & """ analysistype=""0"" currentrural=""1"">"
+    s = "<NSSproject name=""" & PLACEHOLDER & """ state=""" & System.Security.SecurityElement.Escape("" & sStateID) & """ analysistype=""0"" currentrural=""1"">"
 
     s = s & vbCrLf + "<NSSScenario name=""Rural 1"" urban=""False"" area=""" & Format(dAreaTotal, sFormat) & """>"
 
@@ -213,7 +213,7 @@ Partial Public Class ExtractParams
       strRegionArea = CStr(dAreas.GetValueString(vKey, ""))
       strRegionName = CStr(dRegions.GetValueString(vKey, ""))
       pParams = dParams.GetValue(vKey)
-      sRegion = "<NSSRegion name=""" & strRegionName & """"
+      sRegion = "<NSSRegion name=""" & System.Security.SecurityElement.Escape("" & strRegionName) & """"
       ' The area attribute is written first, named by the field's Desc (the table's Parameter
       ' column). Without it, the raw area goes out as Drainage_Area.
       pField2 = pParams.GetApFieldByTagName(WSHAREAFLD)
@@ -222,10 +222,10 @@ Partial Public Class ExtractParams
         If IsNumeric(strRegionArea) Then
           sRegion = sRegion & " " & pField2.Desc & "=""" & Format(CDbl(strRegionArea), sFormat) & """"
         Else
-          sRegion = sRegion & " " & pField2.Desc & "=""" & strRegionArea & """"
+          sRegion = sRegion & " " & pField2.Desc & "=""" & System.Security.SecurityElement.Escape("" & strRegionArea) & """"
         End If
       Else
-        sRegion = sRegion & " " & "Drainage_Area=""" & strRegionArea & """"
+        sRegion = sRegion & " " & "Drainage_Area=""" & System.Security.SecurityElement.Escape("" & strRegionArea) & """"
       End If
       For Each pField In pParams.Values
         ' Skipped here so the area attribute is not written twice.
@@ -236,7 +236,7 @@ Partial Public Class ExtractParams
             ' values are written as they are.
             sRegion = sRegion & " " & pField.Desc & "=""" & Format(CDbl(pField.Value), sFormat) & """"
           Else
-            sRegion = sRegion & " " & pField.Desc & "=""" & pField.Value & """"
+            sRegion = sRegion & " " & pField.Desc & "=""" & System.Security.SecurityElement.Escape("" & pField.Value) & """"
           End If
         End If
       Next
