@@ -313,7 +313,7 @@ L0:
                         pAngularUnit = pGeoCS.CoordinateUnit
                         If Not pAngularUnit Is Nothing Then
                             dUnit2Miles = pUnitConvertor.Meter2OtherUnit(UnitConvertor.OtherUnit.Mile) _
-                                  * pAngularUnit.ConversionFactor()
+                                  * pGeoCS.Datum.Spheroid.SemiMajorAxis * pAngularUnit.ConversionFactor()
                         End If
                     Case TypeOf pSptRef Is IUnknownCoordinateSystem
                         dUnit2Miles = -1
@@ -343,7 +343,7 @@ L0:
                 CheckSpatialReference = False
             End If
         Else
-            CheckSpatialReference = True
+            CheckSpatialReference = Not pSptRef Is Nothing
         End If
         ' The closing instruction is added whenever StrErr is non-empty, including text supplied
         ' by the caller.
@@ -520,6 +520,7 @@ L0:
                         ' coordinate conversion.
                         dUnitConv = 1.0#
                 End Select
+                GetLinearUnitConv = True
             End If
             GoTo MacroExit
         Catch ex As Exception

@@ -3,10 +3,11 @@ using System;
 
 namespace ESRI.ArcGIS.Geometry
 {
-    /// <summary>A datum: its name and code.</summary>
+    /// <summary>A datum: its name, code and spheroid.</summary>
     public class Datum : IDatum
     {
         public string Name { get; set; } = "";
         public int FactoryCode { get; set; }
+        public ISpheroid Spheroid { get; set; } = new Spheroid();
     }
 }

@@ -12,7 +12,16 @@ namespace ESRI.ArcGIS.Geometry
         public IAngularUnit CoordinateUnit { get { return new AngularUnit(); } }
         public IDatum Datum
         {
-            get { var m = Regex.Match(Wkt ?? "", "DATUM\\[\"([^\"]*)\""); return new Datum { Name = m.Success ? m.Groups[1].Value : "" }; }
+            get
+            {
+                var m = Regex.Match(Wkt ?? "", "DATUM\\[\"([^\"]*)\"");
+                var a = Regex.Match(Wkt ?? "", "SPHEROID\\[\"[^\"]*\",([^,\\]]*)");
+                return new Datum
+                {
+                    Name = m.Success ? m.Groups[1].Value : "",
+                    Spheroid = new Spheroid { SemiMajorAxis = a.Success ? double.Parse(a.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture) : 0 }
+                };
+            }
         }
     }
 }

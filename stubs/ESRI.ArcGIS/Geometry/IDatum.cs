@@ -7,5 +7,6 @@ namespace ESRI.ArcGIS.Geometry
     {
         string Name { get; }
         int FactoryCode { get; }
+        ISpheroid Spheroid { get; }
     }
 }
