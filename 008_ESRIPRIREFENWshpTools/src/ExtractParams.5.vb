@@ -171,6 +171,7 @@ Partial Public Class ExtractParams
         ' The same filter selects the old records to remove from both the line and the point
         ' feature classes.
         pQFilter.WhereClause = "DRAINID=" & lHydrId
+        On Error GoTo 0
 
         Dim iNameField As Integer
         Dim iElevField As Integer
