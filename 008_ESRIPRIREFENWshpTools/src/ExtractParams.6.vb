@@ -133,6 +133,9 @@ Partial Public Class ExtractParams
 
                             booInputField = False
                             booInputField1 = False
+                            pFieldName_Operation = ""
+                            pFieldName_CustOpName = ""
+                            strApFields = ""
                             booInputField2 = False
                             booWeightedField = False
 
@@ -188,8 +191,10 @@ Partial Public Class ExtractParams
                                             Else
                                                 If pFeatureNew.Fields.FindField(papfield.Name) > -1 Then
                                                     pApFieldTmp = cApFields.GetApFieldByName(pFieldname_DrainArea)
+                                                    pFieldname_DrainArea = papfield.Name
                                                 ElseIf pFeatureNew.Fields.FindField(papfield.AliasName) > -1 Then
                                                     pApFieldTmp = cApFields.GetApFieldByName(pFieldname_DrainArea)
+                                                    pFieldname_DrainArea = papfield.AliasName
                                                 Else
                                                     ' When derived parameters exist the missing output
                                                     ' field is not reported, since their values go to
@@ -348,7 +353,7 @@ Partial Public Class ExtractParams
                                                             ' it cannot be created or Eval throws, the Catch
                                                             ' below supplies the value instead.
                                                             Dim results = CreateObject("MSScriptControl.ScriptControl")
-                                                            ' From here on, any exception that reaches the outer
+                                                            ' Until the evaluation ends, any exception that reaches the outer
                                                             ' handler is reported as an error in this conversion
                                                             ' expression, with the expression text, rather than
                                                             ' as a general failure.
@@ -374,6 +379,7 @@ Partial Public Class ExtractParams
                                                             End If
 
                                                         End Try
+                                                        executorcode = 0
                                                     End If
                                                     ' An empty or Nothing value leaves the existing
                                                     ' feature value untouched. tmpIDX still holds the
