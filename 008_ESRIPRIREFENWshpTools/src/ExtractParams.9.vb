@@ -182,6 +182,9 @@ Partial Public Class ExtractParams
 
             ' This comma list is used both for the report XML and for the exact
             ' "URBNLCD01,IMPNLCD01" test further down, so field order matters.
+            If cApFieldsSorted Is Nothing Then
+                cApFieldsSorted = New ApFields
+            End If
             If Not cApFieldsSorted Is Nothing Then
                 For Each pARFields As ApFramework.ApField In cApFieldsSorted.Values
                     If sAllFields = "" Then
@@ -205,6 +208,7 @@ Partial Public Class ExtractParams
                     If MsgBox("No feature is selected in layer " & _
                                ipFtrclsGlobalWatershed.AliasName & _
                                vbCrLf & "The selected parameter(s) will be calculated for each feature.", MsgBoxStyle.OkCancel) = MsgBoxResult.Cancel Then
+                        pExtGPUtilities.CleanupEditSession(True)
                         Return 20000
                     Else
                         pGBSearchFtrs = ipFtrclsGlobalWatershed.Search(Nothing, False)
@@ -290,11 +294,13 @@ Partial Public Class ExtractParams
                     If iCounter Mod iTotalStep = 0 Then
                         If trackcancel.Continue = False Then
                             exMessage = "Operation cancelled by the user!"
+                            pExtGPUtilities.CleanupEditSession(True)
                             Return 20000
                         End If
                         If Not pStepProgtor Is Nothing Then
                             strProgressorMessage = "Processing feature " & iCounter & " of " & lTotalFeatureCount & "..."
                             pStepProgtor.Message = strProgressorMessage
+                            pStepProgtor.Step()
                         End If
                     End If
                 End If
@@ -747,8 +753,9 @@ Partial Public Class ExtractParams
                                 Dim strRchcode As String = ""
                                 Dim sMeasure As String = ""
 
-                                ' LAT and LON are cleared first so that a failed point lookup
-                                ' cannot leave the previous feature's coordinates in htParams.
+                                ' LAT, LON and PNTOID are cleared first so that a failed point lookup
+                                ' cannot leave the previous feature's point values in htParams.
+                                ApConfigBasic.HashtableAddValue(htParams, "PNTOID", "", True)
                                 ApConfigBasic.HashtableAddValue(htParams, "LAT", "", True)
                                 ApConfigBasic.HashtableAddValue(htParams, "LON", "", True)
 
@@ -810,6 +817,18 @@ Partial Public Class ExtractParams
 ' Reached from the lookup failures above through GoTo and after normal processing, so messages are
 ' collected for every feature.
 WriteErrorMessage:
+                If Not pFCursorError Is Nothing Then
+                    Marshal.ReleaseComObject(pFCursorError)
+                    pFCursorError = Nothing
+                End If
+                If Not ipFResultFC Is Nothing Then
+                    Marshal.ReleaseComObject(ipFResultFC)
+                    ipFResultFC = Nothing
+                End If
+                If Not pSpatFilter Is Nothing Then
+                    Marshal.ReleaseComObject(pSpatFilter)
+                    pSpatFilter = Nothing
+                End If
                 sMsgGlobalParams = pIOArData.GetValueString("MSG", "")
                 ' The Z-unit warning is reported only once per run and without an OID header, then
                 ' cleared from MSG.
