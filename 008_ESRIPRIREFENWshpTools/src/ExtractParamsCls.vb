@@ -170,7 +170,7 @@ Partial Public Class ExtractParams
 
                     dWshParam.init(pApField.Name, sID)
 
-                    sCustOpName = dExternalParams.GetValueString("CUSTOPNAME", "")
+                    sCustOpName = If(dExternalParams Is Nothing, "", dExternalParams.GetValueString("CUSTOPNAME", ""))
                     ' A field with no CUSTOPNAME, or whose operator cannot be created, is marked
                     ' not required. It never gets an entry in dWshParams.
                     If Trim(sCustOpName) = "" Then
@@ -183,12 +183,12 @@ Partial Public Class ExtractParams
                             pOperator = Nothing
                             ' When the configured class cannot be created, a name containing
                             ' WSHPTOOLS9 is retried with that part replaced by
-                            ' ESRI.PRIREFEN.WSHPTOOLS. The whole name is upper-cased first, so the
+                            ' WSHPTOOLS. The whole name is upper-cased first, so the
                             ' retry uses an upper-case class name.
                             If UCase(sCustOpName).Contains("WSHPTOOLS9") Then
                                 Try
                                     'change custop from ESRI.PRIREFEN.WSHPTools9 to ESRI.PRIREFEN.WSHPTools
-                                    sCustOpName = Replace(UCase(sCustOpName), "WSHPTOOLS9", "ESRI.PRIREFEN.WSHPTOOLS")
+                                    sCustOpName = Replace(UCase(sCustOpName), "WSHPTOOLS9", "WSHPTOOLS")
                                     pOperator = ApConfigBasic.TryToCreateObject(sCustOpName)
                                 Catch exInner As Exception
                                     pOperator = Nothing
@@ -276,7 +276,9 @@ Partial Public Class ExtractParams
                     ' Operators read the current line feature under the "LFEATURE" key. It is
                     ' replaced before each evaluation.
                     dSupportingData.SetValue(pFeature, "LFEATURE")
-                    sMsg = ExtractParams.ExtParametersByLine(ApConfigWork.apProgMgr, cApFieldsInputs, sec, dWshParams, dSupportingData)
+                    If Not ExtractParams.ExtParametersByLine(ApConfigWork.apProgMgr, cApFieldsInputs, sec, dWshParams, dSupportingData) Then
+                        Throw New Exception("Could not compute the line parameters for feature " & lCounter & ".")
+                    End If
 
                     For Each fld In cApFieldsInputs.Values
                         ' Field indexes are resolved from the first feature and then reused, so
