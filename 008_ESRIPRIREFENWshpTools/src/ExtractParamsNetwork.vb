@@ -109,8 +109,9 @@ Partial Public Class ExtractParams
 
                     ApFramework.ApConfigWork.apProgMgr.SetMsg("Calling geoprocessing tool for  " & pField.Name)
 
-                    ' Exceptions from one field are swallowed here so the remaining required
-                    ' fields still run. Such a field gets no timing line in sTaskReport.
+                    ' Exceptions from one field are caught here and their text kept in sMsg so
+                    ' the remaining required fields still run. Such a field gets no timing line
+                    ' in sTaskReport.
                     Try
                         Dim dtStart As Long
                         Dim msg As String = ""
@@ -130,6 +131,7 @@ Partial Public Class ExtractParams
                         End If
 
                     Catch Ex As Exception
+                        sMsg = pField.Name & ": " & Ex.Message
                     End Try
                 End If
             Next
@@ -344,6 +346,7 @@ Partial Public Class ExtractParams
                         End If
 
                     Catch Ex As Exception
+                        sMsg = pField.Name & ": " & Ex.Message
                     End Try
                 End If
             Next
