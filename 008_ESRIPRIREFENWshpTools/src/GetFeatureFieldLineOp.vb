@@ -112,7 +112,7 @@ Optional ByRef dSupportingData As dCollection = Nothing) As Short Implements IWS
         Try
             If pLineFeature Is Nothing Then
                 bError = 1
-                msg = msg & vbCrLf & "Line feature used as input is not set."
+                msg = dSupportingData.GetValueString("MSG", "") & vbCrLf & "Line feature used as input is not set."
                 Exit Function
             End If
 
