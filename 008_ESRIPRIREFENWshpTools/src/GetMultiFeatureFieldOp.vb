@@ -49,10 +49,10 @@ Public Class GetMultiFeatureFieldOp
                         CType(dSupportingData.GetValue("LOCALFEATURE"), IFeature)
 
             ' The LOCALFEATURE entry is used with bGlobal False, so errors are labelled "local".
-            ' Exceptions are swallowed here, and the return value stays as last assigned.
+            ' Exceptions are caught here and reported by returning 1.
             Evaluate = GetGlobalParameter(pApField, pWshFeature, dSupportingData, bGlobal)
         Catch ex As Exception
-
+            Evaluate = 1
         End Try
 
     End Function
@@ -108,8 +108,8 @@ Public Class GetMultiFeatureFieldOp
             If (pApLayers Is Nothing) Then
                 nErrorNumber = 1
                 sMessage = sMessage & vbNewLine & "GetMultipleFeature cannot be computed. Input Layer not defined in the XML."
-                ' Exit Try jumps to Finally, which still stores the message. nResult stays 0 on
-                ' validation exits; only exceptions set it to 1.
+                ' Exit Try jumps to Finally, which still stores the message. nResult is set to 1
+                ' after the Try when nErrorNumber is set, and in the Catch for exceptions.
                 Exit Try
             Else
                 nProgressOffset = 2
@@ -415,6 +415,7 @@ Public Class GetMultiFeatureFieldOp
 
         End Try
 
+        If nErrorNumber <> 0 Then nResult = 1
         Return nResult
     End Function
 
