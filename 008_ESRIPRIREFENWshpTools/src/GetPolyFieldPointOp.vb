@@ -178,8 +178,9 @@ Public Class GetPolyFieldPointOp
             End While
 
 ' GoTo ExitSub lands here at the end of the Try block, so configuration errors skip the Catch,
-' keep the return value 0, and reach the Finally only to save their message.
+' return 1, and reach the Finally only to save their message.
 ExitSub:
+            If bMustStop = 1 Then iRetval = 1
         Catch ex As Exception
             If bMustStop = 0 Then
                 If sMsg = "" Then
@@ -203,7 +204,7 @@ ExitSub:
 
         End Try
 
-        ' Returns 1 only after an exception, otherwise 0.
+        ' Returns 1 after an exception or a configuration error, otherwise 0.
         Evaluate = iRetval
     End Function
 
