@@ -385,17 +385,17 @@ Public Class InverseDistance
                     ' coordinate lines.
                     If Not (IsDBNull(latV) Or IsDBNull(lonV)) Then
                         dms = latV.ToString.Split("_")
-                        ' Expects "deg_min_sec", for example "-97_30_36". Negative degrees
-                        ' subtract the minutes and seconds: -97 - 30/60 - 36/3600 = -97.51. Fewer
-                        ' than three parts throws, and the Catch below reports it.
-                        If dms(0) > 0 Then
+                        ' Expects "deg_min_sec", for example "-97_30_36". Degrees with a leading
+                        ' minus, "-0" too, subtract the minutes and seconds: -97 - 30/60 - 36/3600
+                        ' = -97.51. Fewer than three parts throws, and the Catch below reports it.
+                        If Not dms(0).TrimStart().StartsWith("-") Then
                             lat = dms(0) + dms(1) / 60 + dms(2) / 3600
                         Else
                             lat = dms(0) - dms(1) / 60 - dms(2) / 3600
                         End If
                         gageStreamWriter.WriteLine("     Latitude Degrees: " & lat)
                         dms = lonV.ToString.Split("_")
-                        If dms(0) > 0 Then
+                        If Not dms(0).TrimStart().StartsWith("-") Then
                             lon = dms(0) + dms(1) / 60 + dms(2) / 3600
                         Else
                             lon = dms(0) - dms(1) / 60 - dms(2) / 3600
@@ -461,7 +461,7 @@ Public Class InverseDistance
                     ' Same degree-minute-second conversion as for gages. For example "29_45_0"
                     ' gives 29 + 45/60 = 29.75.
                     dms = latV.ToString.Split("_")
-                    If dms(0) > 0 Then
+                    If Not dms(0).TrimStart().StartsWith("-") Then
                         lat = dms(0) + dms(1) / 60 + dms(2) / 3600
                     Else
                         lat = dms(0) - dms(1) / 60 - dms(2) / 3600
@@ -469,7 +469,7 @@ Public Class InverseDistance
                     metStreamWriter.WriteLine("Node Latitude Degrees: " & lat)
 
                     dms = lonV.ToString.Split("_")
-                    If dms(0) > 0 Then
+                    If Not dms(0).TrimStart().StartsWith("-") Then
                         lon = dms(0) + dms(1) / 60 + dms(2) / 3600
                     Else
                         lon = dms(0) - dms(1) / 60 - dms(2) / 3600
@@ -477,8 +477,8 @@ Public Class InverseDistance
                     metStreamWriter.WriteLine("Node Longitude Degrees: " & lon)
                     ' Each subbasin uses its own centroid as a single node with full weight.
                     metStreamWriter.WriteLine("Node Weight: " & "1.0")
+                    metStreamWriter.WriteLine("End:")
                 End If
-                metStreamWriter.WriteLine("End:")
                 pRow = pCursor.NextRow
             Loop
             If Not pCursor Is Nothing Then
@@ -509,6 +509,10 @@ Public Class InverseDistance
             If Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 Editor.StopOperation("")
                 Editor.StopEditing(False)
+            End If
+            ' The join is in place once the display table has been read, so it is removed here.
+            If Not pTable Is Nothing Then
+                GDBHelper.RemoveAllJoinsLayer(pFLayerSubbasin, exMessage)
             End If
             ' The return value is set only here. OnClick ignores it and reads exMessage instead.
             exMessage = ex.ToString
