@@ -344,6 +344,10 @@ Public Class SpecifiedHyetograph
                 ' The tracker is checked once per feature, so cancellation takes effect between
                 ' features.
                 If Not pTrackCancelMsg.Continue Then
+                    ApConfigWork.Editor.StopOperation("")
+                    ApConfigWork.Editor.StopEditing(False)
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(inFeatureCursor)
+                    inFeatureCursor = Nothing
                     Exit Function
                 End If
                 Dim SubbasinName As Object = inFeature.value(curSubbasinName.Index)
