@@ -349,6 +349,10 @@ Imports ESRI.PRIREFEN.ApFramework
 
             m_app.StatusBar.Message(0) = "Computing TR55 flow path segments.."
             ' The search runs again because the deletion pass used up the first cursor.
+            If Not featureCursor Is Nothing Then
+                Marshal.ReleaseComObject(featureCursor)
+                featureCursor = Nothing
+            End If
             pSelectedFeatures.Search(Nothing, False, featureCursor)
 
             ssFeature = featureCursor.NextFeature
