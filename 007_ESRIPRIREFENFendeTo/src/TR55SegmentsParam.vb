@@ -152,6 +152,7 @@ Public Class TR55SegmentsParam
             myApLayer = myBrinoDorLayers.Create("LongestFlowpath", True, ApLayer.ApLayerType.ApFeatureLayerType)
             myApFields = myApLayer.Fields
             myApField = myApFields.Create("DRAINID", ApField.ApFieldMustExist.apCheckNClicExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            myApFields.Add(myApField, myApField.TagName)
             ' The six segment fields receive slope ratios (FPF) and lengths in feet (FT).
             myApField = myApFields.Create("SHSLOPEFPF", ApField.ApFieldMustExist.apWillBeCreated, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
             myApFields.Add(myApField, myApField.TagName)
@@ -385,6 +386,8 @@ Public Class TR55SegmentsParam
                         If pBreakFeature Is Nothing Then
                             exMessage = exMessage & vbCrLf & "No flow path found for the selected drainage area: " & idxDrain
                         Else
+                            pSegPoint1 = Nothing
+                            pSegPoint2 = Nothing
                             Do While Not (pBreakFeature Is Nothing)
                                 ' AA ends the sheet segment and BB ends the shallow concentrated
                                 ' segment. If several points carry the same name, the last one
@@ -410,6 +413,7 @@ Public Class TR55SegmentsParam
 
                                 Dim pIDArray As ESRI.ArcGIS.esriSystem.IArray
                                 Dim pIDObj As IRasterIdentifyObj
+                                Dim bNoData As Boolean = False
 
                                 'slope and length of the sheet flow segment
                                 pIDArray = pIdentify.Identify(pShapeStreamLink.FromPoint)
@@ -417,13 +421,14 @@ Public Class TR55SegmentsParam
                                     ' Only the first identify result is read, which is the
                                     ' elevation at that location.
                                     pIDObj = pIDArray.Element(0)
-                                    ' On NoData the elevation keeps whatever value it last held,
-                                    ' which may come from an earlier segment or an earlier
-                                    ' watershed. Any other non-numeric MapTip fails the conversion
+                                    ' On NoData the flow path values are not stored. Any other
+                                    ' non-numeric MapTip fails the conversion
                                     ' and rolls back the current edit session.
                                     If pIDObj.MapTip <> "NoData" Then
                                         dValueCH = pIDObj.MapTip
                                         dValueCH *= dZFactor
+                                    Else
+                                        bNoData = True
                                     End If
                                 End If
 
@@ -433,6 +438,8 @@ Public Class TR55SegmentsParam
                                     If pIDObj.MapTip <> "NoData" Then
                                         dValueDS = pIDObj.MapTip
                                         dValueDS *= dZFactor
+                                    Else
+                                        bNoData = True
                                     End If
                                 End If
 
@@ -467,6 +474,8 @@ Public Class TR55SegmentsParam
                                     If pIDObj.MapTip <> "NoData" Then
                                         dValueDS = pIDObj.MapTip
                                         dValueDS *= dZFactor
+                                    Else
+                                        bNoData = True
                                     End If
                                 End If
 
@@ -483,6 +492,8 @@ Public Class TR55SegmentsParam
                                     If pIDObj.MapTip <> "NoData" Then
                                         dValueDS = pIDObj.MapTip
                                         dValueDS *= dZFactor
+                                    Else
+                                        bNoData = True
                                     End If
                                 End If
 
@@ -492,11 +503,15 @@ Public Class TR55SegmentsParam
                                 'compute slope 
                                 pSegSlope = (dValueCH - dValueDS) / pDistance3
                                 ' Store writes all six values together, and only when both AA and
-                                ' BB were found.
+                                ' BB were found and no elevation was NoData.
                                 pFeature2.Value(pChSlpFld.index) = pSegSlope
 
                                 pFeature2.Value(pChLenFld.index) = ((pDistance3 * Fl_MeterPerUnit) * 3.280839895)
-                                pFeature2.Store()
+                                If bNoData Then
+                                    exMessage = exMessage & vbCrLf & "NoData elevation on the flow path for the selected drainage area: " & idxDrain
+                                Else
+                                    pFeature2.Store()
+                                End If
                             End If
                             ' The shape and cursors are released on every pass to free the COM
                             ' objects before the next watershed.
