@@ -32,7 +32,7 @@ Partial Public Class ApConfig
                                             ByVal sLocationNodeName As String,
                                             ByRef sMsg As String,
                                             Optional ByVal bRefreshMap As Boolean = True) As Boolean
-        Dim bExisted As Boolean
+        Dim bExisted As Boolean = True
         Dim iCount As Integer = 0
         Dim apLayers As ApLayers = Nothing
         loadLayers = False
@@ -107,10 +107,10 @@ Partial Public Class ApConfig
                 Dim pWsAccess As IWorkspace = apProgMgr.pUtils.OpenAccessWorkSpace(Path.Combine(sFolderPath, sPath & ".mdb"), pApp.hWnd)
                 Dim pWsAI As IWorkspace = openAIWorkspace(sFolderPath)
 
-                ' Every entry is reassigned here from a match on its alias name. Matches found by
-                ' dataset name above do not carry into the loading passes.
+                ' Entries without a match by dataset name above are looked up here by their alias
+                ' name. Matches found by dataset name carry into the loading passes.
                 For Each apLayer As ApLayer In apLayers.Values
-                    apLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, apLayer.AliasName)
+                    If apLayer.pLayer Is Nothing Then apLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, apLayer.AliasName)
                 Next
 
                 Dim pRasterDataset As IRasterDataset
