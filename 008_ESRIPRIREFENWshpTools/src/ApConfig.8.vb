@@ -507,8 +507,8 @@ Partial Public Class ApConfig
         oApField.AliasName = pField.AliasName
         oApField.FieldType = pField.Type
         oApField.FieldWidth = pField.Length
-        ' The field's Precision is carried into Decimals.
-        oApField.Decimals = pField.Precision
+        ' The field's Scale is carried into Decimals.
+        oApField.Decimals = pField.Scale
         ' DomainName is filled only when the field has a domain, and it is left unset
         ' otherwise.
         If pField.Domain IsNot Nothing Then oApField.DomainName = pField.Domain.Name
