@@ -465,6 +465,7 @@ Partial Public Class ApConfig
 
             bAddOutputToMap = pGP.AddOutputsToMap
             bOverWriteOutput = pGP.OverwriteOutput
+            pGP.OverwriteOutput = True
 
             'All by Tag name.
             Dim pApEFMFunctionalPatchLayer As ApFramework.ApLayer
@@ -477,8 +478,7 @@ Partial Public Class ApConfig
             Dim pApFitGridLayer As ApFramework.ApLayer
             pApFitGridLayer = cApLayers.GetApLayerByTagName(ApConfig.LN_FITGRID)
 
-            ' Fixed scratch name. With the geoprocessor's own overwrite setting, a rerun
-            ' depends on that setting to replace it.
+            ' Fixed scratch name. Overwrite is turned on above, so a rerun replaces it.
             Dim strClipName As String = "%scratchworkspace%\FitGRD"
             Dim pVarArray As IVariantArray
             pVarArray = New VarArray
@@ -621,6 +621,7 @@ Partial Public Class ApConfig
 
         Catch ex As Exception
             Write2Log("DoGeoEFMwork60A" & ex.ToString)
+            nFailedCnt = nFailedCnt + 1
         Finally
             If Not pGP Is Nothing Then
                 pGP.AddOutputsToMap = bAddOutputToMap
