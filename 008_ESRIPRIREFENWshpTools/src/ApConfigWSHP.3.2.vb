@@ -153,9 +153,8 @@ ErrHandler:
                     If TypeOf pCLayers.Layer(j) Is IFeatureLayer Then
                         pFeatureLayer = pCLayers.Layer(j)
                         pFeatureClass = pFeatureLayer.FeatureClass
-                        ' If a feature layer has no feature class, the error handler shows a
-                        ' message and the function returns Nothing.
-                        If UCase(pFeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
+                        ' A feature layer with no feature class is skipped.
+                        If Not pFeatureClass Is Nothing AndAlso UCase(pFeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
                             pLayerCls = pFeatureLayer
                             Exit For
                         End If
@@ -166,7 +165,7 @@ ErrHandler:
             If TypeOf pMap.Layer(i) Is IFeatureLayer Then
                 pFeatureLayer = pMap.Layer(i)
                 pFeatureClass = pFeatureLayer.FeatureClass
-                If UCase(pFeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
+                If Not pFeatureClass Is Nothing AndAlso UCase(pFeatureClass.AliasName) = UCase(sFeatureClassAliasName) Then
                     Return pFeatureLayer
                 End If
             End If
