@@ -605,7 +605,8 @@ Handler:
         SimplifyGeometry = pTopoOp
         Exit Function
 Handler:
-        ' On error the input geometry is returned unsimplified.
+        ' On error the original units are put back and the input geometry is returned unsimplified.
+        If pSpatialRef IsNot Nothing AndAlso scaleFact <> 0 Then pSpatialRef.SetFalseOriginAndUnits(xOrig, yOrig, scaleFact)
         SimplifyGeometry = pInGeom
 
     End Function
