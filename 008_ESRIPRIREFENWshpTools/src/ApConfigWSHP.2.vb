@@ -32,6 +32,7 @@ Partial Public Class ApConfigWSHP
         Dim pStepPro As IStepProgressor
         Dim lGridCodeFNum As Short, lHydroIDFNum As Short, lGridIDFNum As Short, lDrainIDFNumTo As Short
         Dim oGridIDFld As ApField, oDrainIDFldFrom As ApField, oDrainIDFldTo As ApField
+        Dim bStartedEdit As Boolean = False
 
         pFC = CType(oLayer.pLayer, IFeatureLayer).FeatureClass
         pWorkspace = CType(pFC, IDataset).Workspace
@@ -133,6 +134,7 @@ Partial Public Class ApConfigWSHP
         ' discarded with StopEditing(False).
         pEditor.StartEditing(pWorkspace)
         pEditor.StartOperation()
+        bStartedEdit = True
         Dim pTrackCancel As ITrackCancel
 
         pCursor = pFC.Search(Nothing, False)
@@ -176,9 +178,11 @@ Partial Public Class ApConfigWSHP
         pStepPro.Hide()
         Exit Function
 errHandler:
+        PopulateHydroIDGridIDDrainID = Err.Number
+        If PopulateHydroIDGridIDDrainID = 0 Then PopulateHydroIDGridIDDrainID = -1
         If Not pStepPro Is Nothing Then pStepPro.Hide()
         If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
-        If pEditor.EditState = esriEditState.esriStateEditing Then
+        If bStartedEdit AndAlso pEditor.EditState = esriEditState.esriStateEditing Then
             pEditor.StopOperation("HydroIDGridID")
             pEditor.StopEditing(False)
         End If
@@ -200,6 +204,7 @@ errHandler:
         Dim bGridIDExists As Boolean
         Dim lGridCodeFNum As Short, lGridIDFNumTo As Short
         Dim oGridIDFld As ApField, ofields As ApFields
+        Dim bStartedEdit As Boolean = False
 
         pFeatureClass = CType(oApLayer.pLayer, IFeatureLayer).FeatureClass
         pWorkspace = CType(pFeatureClass, IDataset).Workspace
@@ -250,6 +255,7 @@ errHandler:
 
         pEditor.StartEditing(pWorkspace)
         pEditor.StartOperation()
+        bStartedEdit = True
         pCursor = pFeatureClassFrom.Search(Nothing, False)
         pFeature = pCursor.NextFeature
         lCount = 0
@@ -286,7 +292,7 @@ errHandler:
         If Not pStepPro Is Nothing Then pStepPro.Hide()
         If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
 
-        If pEditor.EditState = esriEditState.esriStateEditing Then '1= is editing
+        If bStartedEdit AndAlso pEditor.EditState = esriEditState.esriStateEditing Then '1= is editing
             pEditor.StopOperation("HydroIDGridID")
             pEditor.StopEditing(False)
         End If
