@@ -323,7 +323,9 @@ ErrHandler:
         Return pTopoOp
 
 ErrHandler:
-        ' On any error the input comes back as it is and no message is given.
+        ' On any error the original units are put back and the input comes back as it is, with
+        ' no message.
+        If pSpRef IsNot Nothing AndAlso dOldX <> 0 Then pSpRef.SetFalseOriginAndUnits(dFalseX, dFalseY, dOldX)
         Return pInGeom
 
     End Function
