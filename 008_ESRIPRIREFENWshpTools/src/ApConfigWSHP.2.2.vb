@@ -202,6 +202,7 @@ myerror:
 
         pStrPtFeature = Nothing
         pNewIPoint2 = Nothing
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pStrPtCursor)
         pStrPtCursor = Nothing
         pIGeoDataset = Nothing
         pDataset = pStrPtFC
