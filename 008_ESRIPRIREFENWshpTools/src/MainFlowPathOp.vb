@@ -1058,7 +1058,7 @@ QuitMFP:
             pSpatialFilterHy = New ESRI.ArcGIS.Geodatabase.SpatialFilterClass
             iMainFpIndex = 85
             pSpatialFilterHy.Geometry = pPointBuffer
-            pSpatialFilterHy.GeometryField = pMFPFC.OIDFieldName
+            pSpatialFilterHy.GeometryField = pMFPFC.ShapeFieldName
 
             ' Any CUEdge that touches the buffer is a candidate, and the loop below narrows
             ' them down.

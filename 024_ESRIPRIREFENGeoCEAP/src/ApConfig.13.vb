@@ -42,7 +42,7 @@ Partial Public Class ApConfig
             Dim pRiverNetEnv As IGeometry = CType(pPoint, ITopologicalOperator).Buffer(nSearchDist)
             Dim pSpatialFilter As ISpatialFilter = New SpatialFilterClass
             pSpatialFilter.Geometry = pRiverNetEnv
-            pSpatialFilter.GeometryField = fcLine.OIDFieldName
+            pSpatialFilter.GeometryField = fcLine.ShapeFieldName
             pSpatialFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
 
             Dim dDistAlongCurveTo As Double
