@@ -87,9 +87,8 @@ Partial Public Class ApConfig
         pApField.AliasName = pField.AliasName
         pApField.FieldType = pField.Type
         pApField.FieldWidth = pField.Length
-        ' Precision, not scale, is stored as Decimals. DomainName is set only when the field has a
-        ' domain.
-        pApField.Decimals = pField.Precision
+        ' The scale is stored as Decimals. DomainName is set only when the field has a domain.
+        pApField.Decimals = pField.Scale
         If Not pField.Domain Is Nothing Then
             pApField.DomainName = pField.Domain.Name
         End If

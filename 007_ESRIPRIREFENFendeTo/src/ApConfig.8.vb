@@ -531,9 +531,9 @@ Partial Public Class ApConfig
         pApfld.Name = pField.Name
         pApfld.AliasName = pField.AliasName
         pApfld.FieldType = pField.Type
-        ' CShort throws OverflowException for lengths or precisions above 32767.
+        ' CShort throws OverflowException for lengths or scales above 32767.
         pApfld.FieldWidth = CShort(pField.Length)
-        pApfld.Decimals = CShort(pField.Precision)
+        pApfld.Decimals = CShort(pField.Scale)
         ' DomainName is set only when the field has a domain and is otherwise left at its default.
         If Not pField.Domain Is Nothing Then
             pApfld.DomainName = pField.Domain.Name

@@ -41,7 +41,7 @@ Partial Public Class ApConfig
         pApField.AliasName = pField.AliasName
         pApField.FieldType = pField.Type
         pApField.FieldWidth = pField.Length
-        pApField.Decimals = pField.Precision
+        pApField.Decimals = pField.Scale
         If Not pField.Domain Is Nothing Then pApField.DomainName = pField.Domain.Name
         Return pApField
     End Function

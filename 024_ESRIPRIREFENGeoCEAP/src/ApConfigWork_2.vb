@@ -301,8 +301,8 @@ Partial Public Class ApConfig
         returnApField.AliasName = pField.AliasName
         returnApField.FieldType = pField.Type
         returnApField.FieldWidth = pField.Length
-        ' Field precision is stored as Decimals.
-        returnApField.Decimals = pField.Precision
+        ' Field scale is stored as Decimals.
+        returnApField.Decimals = pField.Scale
         If Not pField.Domain Is Nothing Then returnApField.DomainName = pField.Domain.Name
 
         Return returnApField
