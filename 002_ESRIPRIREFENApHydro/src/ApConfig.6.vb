@@ -45,6 +45,7 @@ Partial Public Class ApConfig
         Try
             pGPUtil = New GPUtilitiesClass
             pGP = New GeoProcessorClass
+            pGP.OverwriteOutput = True
             pLayer = cApLayers.GetApLayerByTagName(LN_FUNCTIONALPATCH)
             Dim pFL As IFeatureLayer = pLayer.pLayer
             pFeatureClass = pFL.FeatureClass

@@ -70,6 +70,7 @@ Partial Public Class ApConfig
 
             pIGPUtility = New GPUtilitiesClass
             pApGP = New GeoProcessorClass
+            pApGP.OverwriteOutput = True
 
             '1. Clip to HUC12 or DEFAULT
             pFGridLayer = cApLayers.GetApLayerByTagName(LN_FUNCTIONALPATCH).pLayer
