@@ -47,7 +47,7 @@ Partial Public Class ApConfig
         Dim lShapeType As Long
 
         Dim iLayerCount As Integer = 0
-        Dim bShpInCurrentWs As Boolean
+        Dim bShpInCurrentWs As Boolean = True
         ' An empty node name falls back to the default configuration node.
         If sConfigNodeNameIn = "" Then
             sConfigNodeNameIn = ConfigNodeName("")
@@ -124,13 +124,12 @@ Partial Public Class ApConfig
                 pWorkspaceToWrite = apProgMgr.pUtils.OpenAccessWorkSpace(System.IO.Path.Combine(sFolder, sPath & ".mdb"), pApp.hWnd)
                 pWorkspaceAI = openAIWorkspace(sFolder) 'openAI
 
-                ' This pass reassigns pLayer for every entry. The match by alias here replaces the
-                ' match by dataset name from above and decides which layers count as already
-                ' loaded.
+                ' Entries not matched by dataset name above are looked up here by alias. Matches by
+                ' dataset name are kept and count as already loaded.
                 For Each pLayer In pApLayers.Values
                     'set the layers that are already in the map
 
-                    pLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pLayer.AliasName, False)
+                    If pLayer.pLayer Is Nothing Then pLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pLayer.AliasName, False)
 
                 Next
                 ' Rasters are tried first. A layer opened as a raster already has pLayer set, so

@@ -61,7 +61,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
         Dim sName As String
         Dim iAdded As Integer = 0
 
-        bAllFound = False
+        bAllFound = True
 
 
 #If DEBUG Then
@@ -144,10 +144,10 @@ Partial Public Class ApConfig : Inherits ApConfigWork
 
                 pAICoverageWS = openAIWorkspace(sPath)
 
-                ' Layers are looked up again by alias name. This replaces any matches made earlier
-                ' by dataset name, including with Nothing.
+                ' Layers not matched by dataset name above are looked up by alias name. Matches made
+                ' by dataset name are kept.
                 For Each pAppLayer In pAppLayers.Values
-                    pAppLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pAppLayer.AliasName, False)
+                    If pAppLayer.pLayer Is Nothing Then pAppLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pAppLayer.AliasName, False)
                 Next
 
                 '' Add rasters..
