@@ -1,0 +1,68 @@
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.ApFramework
+Imports ESRI.PRIREFEN.WshpTools
+
+' The shared work of ApConfig and ApConfigWSHP on a user's lines and features.
+Public Class ApConfigWshpTests
+
+    ' A closed line ends where it starts: there is no chord to turn, so its points stay where they are.
+    <Fact>
+    Public Sub RotateLine_OfAClosedLine_KeepsItsPoints()
+        Dim line As IPointCollection = New PolylineClass
+        For Each xy As Double() In {New Double() {1, 1}, New Double() {4, 5}, New Double() {1, 1}}
+            line.AddPoint(New PointClass With {.X = xy(0), .Y = xy(1)})
+        Next
+        Dim sina, cosa As Double
+        Dim rotated As IPointCollection = CType(ApConfig.RotateLine(CType(line, IPolyline), sina, cosa), IPointCollection)
+        Assert.Equal(3, rotated.PointCount)
+        Assert.Equal(4.0, rotated.Point(1).X, 6)
+        Assert.Equal(5.0, rotated.Point(1).Y, 6)
+    End Sub
+
+    ' A point shapefile in dir with its features (shape, value of the integer field) when a field is given.
+    Private Shared Function Shapefile(dir As String, name As String, field As String, ParamArray features As Object()()) As IFeatureClass
+        Dim flds As IFieldsEdit = New FieldsClass
+        Dim gd As IGeometryDefEdit = New GeometryDefClass
+        gd.GeometryType_2 = esriGeometryType.esriGeometryPoint
+        flds.AddField(New FieldClass With {.Name_2 = "Shape", .Type_2 = esriFieldType.esriFieldTypeGeometry, .GeometryDef_2 = gd})
+        If field <> "" Then flds.AddField(New FieldClass With {.Name_2 = field, .Type_2 = esriFieldType.esriFieldTypeInteger})
+        Dim fc As IFeatureClass = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace).CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+        For Each f As Object() In features
+            Dim feat As IFeature = fc.CreateFeature()
+            feat.Shape = CType(f(0), IGeometry)
+            feat.Value(fc.FindField(field)) = f(1)
+            feat.Store()
+        Next
+        Return fc
+    End Function
+
+    ' The configured target layer names its GridID field; the new, empty class does not hold it yet: it is added,
+    ' and each copied feature carries its grid code there.
+    <Fact>
+    Public Sub CopyFeaturesToEmptyFeatureClass_WritesTheGridCodes_IntoTheGridIDFieldItAdds()
+        Host.Session.Start()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "copy008_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim source As IFeatureClass = Shapefile(dir, "Cells", "GRIDCODE",
+            New Object() {New PointClass With {.X = 1, .Y = 1}, 7}, New Object() {New PointClass With {.X = 2, .Y = 2}, 9})
+        Dim target As IFeatureClass = Shapefile(dir, "Catchment", "")
+        Dim layers As New ApLayers
+        Dim oApLayer As ApLayer = layers.Create("Catchment", False)
+        oApLayer.pLayer = New FeatureLayerClass With {.FeatureClass = target, .Name = "Catchment"}
+        oApLayer.Fields.Add(oApLayer.Fields.Create(ApConfigWSHP.FN_GRIDID, ApField.ApFieldMustExist.Must, esriFieldType.esriFieldTypeDouble, "GridID"), "GridID")
+
+        Assert.Equal(0, ApConfigWSHP.CopyFeaturesToEmptyFeatureClass(New ESRI.ArcGIS.Editor.Editor, Host.Session.Application, oApLayer, source, "GRIDCODE"))
+        Dim gridID As Integer = target.FindField("GridID")
+        Dim codes As New List(Of Integer)
+        Dim cur As IFeatureCursor = target.Search(Nothing, False)
+        Dim f As IFeature = cur.NextFeature()
+        While f IsNot Nothing
+            codes.Add(CInt(f.Value(gridID)))
+            f = cur.NextFeature()
+        End While
+        Assert.Equal({7, 9}, codes)
+    End Sub
+End Class
