@@ -21,14 +21,14 @@ Partial Public Class ApConfig
 
 #Region "Geometry functions"
     Public Overloads Shared Function SimplifyGeometry(ByVal inGeom As IGeometry, ByVal nFactor As Double) As IGeometry
+        Dim pOriX, pOriY As Double
+        Dim pTolerance As Double
+        Dim pSpatialReference As ISpatialReference = Nothing
 
         Try
 
             Dim pTopoOp As ITopologicalOperator2
-            Dim pOriX, pOriY As Double
-            Dim pTolerance As Double
             Dim newTol As Double
-            Dim pSpatialReference As ISpatialReference = Nothing
             Dim pArea As IArea
 
 
@@ -71,6 +71,7 @@ Partial Public Class ApConfig
             SimplifyGeometry = pTopoOp
 
         Catch ex As Exception
+            If pSpatialReference IsNot Nothing AndAlso pTolerance <> 0 Then pSpatialReference.SetFalseOriginAndUnits(pOriX, pOriY, pTolerance)
             SimplifyGeometry = Nothing
         Finally
         End Try

@@ -16,13 +16,14 @@ Public Class GeometryHelper
     ''' then on its own resolution.
     ''' </summary>
     Public Shared Function SimplifyGeometry(ByVal inGeom As IGeometry, ByVal precisionFactor As Double) As IGeometry
+        Dim srIn As ISpatialReference = Nothing
+        Dim falseEasting, falseNorthing, unitsPerMeter, reso As Double
         Try
             ' A zero or negative factor falls back to 100.
             If precisionFactor <= 0 Then
                 precisionFactor = 100
             End If
-            Dim srIn As ISpatialReference = inGeom.SpatialReference 'set map units to meters or feet
-            Dim falseEasting, falseNorthing, unitsPerMeter, reso As Double
+            srIn = inGeom.SpatialReference 'set map units to meters or feet
             srIn.GetFalseOriginAndUnits(falseEasting, falseNorthing, unitsPerMeter)
             ' Worked example: 1000 units per meter with the default factor 100 gives a resolution
             ' of 10. A factor of 5000 would give 0.2, which is raised to 1 on the next line.
@@ -52,7 +53,9 @@ Public Class GeometryHelper
             Return topoOp
 
         Catch ex As Exception
-            ' On any exception the input geometry object is returned as it stands.
+            ' On any exception the original units are put back and the input geometry object is
+            ' returned as it stands.
+            If srIn IsNot Nothing AndAlso unitsPerMeter <> 0 Then srIn.SetFalseOriginAndUnits(falseEasting, falseNorthing, unitsPerMeter)
             Return inGeom
         End Try
 

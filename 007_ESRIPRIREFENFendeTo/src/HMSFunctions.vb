@@ -651,14 +651,14 @@ errorhandler:
         FindNextDownstreamIDSameFCWk = strMsg
     End Function
     Public Shared Function SimplifyGeometry(ByVal inGeom As IGeometry, ByVal nFactor As Double) As IGeometry
+        Dim dXOrig, dYOrig, dTolerance, dNewTolerance As Double
+        Dim pSpatialRef As ISpatialReference = Nothing
         Try
             ' A negative factor falls back to 100. A factor of 0 leaves the spatial reference
             ' alone and only runs the three plain Simplify passes.
             If (nFactor < 0) Then
                 nFactor = 100.0
             End If
-            Dim dXOrig, dYOrig, dTolerance, dNewTolerance As Double
-            Dim pSpatialRef As ISpatialReference
             If (nFactor <> 0) Then
                 pSpatialRef = inGeom.SpatialReference
                 ' GetFalseOriginAndUnits returns the XY units, which are storage units per map
@@ -691,8 +691,9 @@ errorhandler:
             pTopoOP.Simplify()
             SimplifyGeometry = pTopoOP
         Catch ex As Exception
-            ' On any failure the input geometry is returned as it stands, and it may already
-            ' have been partly simplified.
+            ' On any failure the original units are put back and the input geometry is returned
+            ' as it stands, and it may already have been partly simplified.
+            If pSpatialRef IsNot Nothing AndAlso dTolerance <> 0 Then pSpatialRef.SetFalseOriginAndUnits(dXOrig, dYOrig, dTolerance)
             SimplifyGeometry = inGeom
         End Try
     End Function
