@@ -209,6 +209,7 @@ errorhandler:
         Dim pWorkspace As IWorkspace
         Dim i As Integer
         Dim pTrackCancel As ITrackCancel
+        Dim bStartedEdit As Boolean = False
         Try
             'make sure that we are editing the workspace
             pEditor = ApConfigWork.Editor
@@ -244,6 +245,7 @@ errorhandler:
             pUtils.Try2RegisterAsVersioned(pDataset, True)
             pEditor.StartEditing(pWorkspace)
             pEditor.StartOperation()
+            bStartedEdit = True
             'let's open the features and roll thru them
             pFcursor = pFeatureClass.Search(Nothing, False)
             pFeature = pFcursor.NextFeature
@@ -253,9 +255,10 @@ errorhandler:
             pTrackCancel = New CancelTracker
             Do While Not pFeature Is Nothing
                 ' Leaving on cancel still runs Finally with bok False, so StopEditing(False)
-                ' discards every HydroID stored so far.
+                ' discards every HydroID stored so far, and the message is returned.
                 If Not pTrackCancel.Continue() Then
-                    Exit Function
+                    strMsg = "Assigning HydroID was cancelled"
+                    GoTo errorhandler
                 End If
                 ' HydroIDs are handed out by cursor position: the n-th feature the cursor
                 ' returns gets dArray(n-1). So dArray must hold at least as many values as the
@@ -284,7 +287,7 @@ errorhandler:
             End If
             pFcursor = Nothing
             If Not pEditor Is Nothing Then
-                If pEditor.EditState = esriEditState.esriStateEditing Then
+                If bStartedEdit AndAlso pEditor.EditState = esriEditState.esriStateEditing Then
                     ' The operation is stopped before the session, so all HydroID changes form
                     ' one undo step named HydroIDGridID.
                     pEditor.StopOperation("HydroIDGridID")
