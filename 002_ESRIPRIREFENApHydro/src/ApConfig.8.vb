@@ -355,6 +355,7 @@ Partial Public Class ApConfig
             mType = mbinfo.MemberType
             If mbinfo.MemberType = MemberTypes.Property Or mbinfo.MemberType = MemberTypes.Field Then
                 Try
+                    objValue = Nothing
                     If mbinfo.MemberType = MemberTypes.Property Then
                         ' Read errors, such as on indexed or overloaded properties, are swallowed,
                         ' and the member is skipped when no value results.

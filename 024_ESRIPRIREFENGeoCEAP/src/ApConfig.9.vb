@@ -397,6 +397,7 @@ Partial Public Class ApConfig
             oType = memberInfo.MemberType
             If memberInfo.MemberType = MemberTypes.Property Or memberInfo.MemberType = MemberTypes.Field Then
                 Try
+                    oValue = Nothing
                     If memberInfo.MemberType = MemberTypes.Property Then
                         Try
                             ' A getter that throws, such as an indexed property, is not
