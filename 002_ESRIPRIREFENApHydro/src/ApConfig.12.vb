@@ -255,7 +255,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
             End With
             OpenSDEWorkspace = OpenSDEWorkspace(pPropertySet)
         Catch ex As Exception
-            ' A failure here is not logged; only a failure inside the other overload is.
+            Write2Log("OpenSDEWorkspace: " & ex.ToString, True)
             OpenSDEWorkspace = Nothing
         End Try
     End Function
@@ -268,16 +268,16 @@ Partial Public Class ApConfig : Inherits ApConfigWork
         Dim n As Integer = 0
         Try
             ' A single counter n covers both failed stop attempts and failed reconciles, and the
-            ' method returns quietly once n passes 51.
+            ' method logs and returns once n passes 51.
             While Not TryToStopEditing(pWSE, bSaveEdits)
                 n = n + 1
-                If n > 51 Then Exit Sub
+                If n > 51 Then Write2Log("StopEditing: edit session not stopped after n" & n, True) : Exit Sub
                 ' The cast throws when the workspace is not versioned. The Catch then logs it, so
                 ' such a workspace gets only one stop attempt.
                 Dim pVersion As ESRI.ArcGIS.Geodatabase.IVersion = pWSE
                 While Not ReconcileWithSelf(pVersion)
                     n = n + 1
-                    If n > 51 Then Exit Sub
+                    If n > 51 Then Write2Log("StopEditing: edit session not stopped after n" & n, True) : Exit Sub
                 End While
             End While
             ' Exit Sub inside Try still runs Finally, so the debug log of n is written on every

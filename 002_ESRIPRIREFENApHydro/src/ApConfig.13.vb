@@ -154,6 +154,7 @@ Partial Public Class ApConfig
             End If
 
         Catch ex As Exception
+            write2Log("CopyFeatureClass: " & ex.ToString, False)
             CopyFeatureClass = Nothing
         End Try
 
@@ -244,6 +245,7 @@ Partial Public Class ApConfig
             End If
 
         Catch ex As Exception
+            write2Log("CopyFeatureClassRoot: " & ex.ToString, False)
         End Try
     End Function
 

@@ -131,8 +131,7 @@ Partial Public Class ApConfig
 
             OpenSDEWorkspace = OpenSDEWorkspace(pPropertySet)
         Catch ex As Exception
-            ' Errors here return Nothing without a log entry. Failures inside the property-set
-            ' overload are logged there.
+            Write2Log("OpenSDEWorkspace: " & ex.ToString, True, -1, True, "")
             OpenSDEWorkspace = Nothing
         End Try
     End Function
@@ -149,6 +148,7 @@ Partial Public Class ApConfig
             While Not TryToStopEditing(pWSE, bSaveEdits)
                 nStopEditing = nStopEditing + 1
                 If nStopEditing > 51 Then
+                    Write2Log("StopEditing: edit session not stopped after n" & nStopEditing, True, -1, True, "")
                     Exit While
                 End If
                 ' This cast needs a versioned workspace. On a workspace that is not versioned it
@@ -159,6 +159,7 @@ Partial Public Class ApConfig
                     If nStopEditing > 51 Then
                         ' Exit Sub still runs the Finally block, so the debug count is logged
                         ' either way.
+                        Write2Log("StopEditing: edit session not stopped after n" & nStopEditing, True, -1, True, "")
                         Exit Sub
                     End If
                 End While

@@ -139,6 +139,7 @@ Partial Public Class ApConfig
             ipWorkspace = OpenSDEWorkspace(psProperty)
 
         Catch ex As Exception
+            Write2Log("OpenSDEWorkspace: " & ex.ToString, True, -1, True, "", Nothing)
             Return Nothing
         End Try
 
@@ -147,7 +148,7 @@ Partial Public Class ApConfig
     End Function
     ''' <summary>
     ''' Each failed stop is followed by self-reconcile attempts. Failed stops and failed reconciles
-    ''' both count toward n. Once n passes 51 the routine returns without logging and the edit
+    ''' both count toward n. Once n passes 51 the routine logs and returns, and the edit
     ''' session stays open. For example, one failed stop followed by 51 failed reconciles brings n
     ''' to 52 and exits.
     ''' </summary>
@@ -159,6 +160,7 @@ Partial Public Class ApConfig
             While Not TryToStopEditing(pWSE, bSaveEdits)
                 n += 1
                 If n > 51 Then
+                    Write2Log("StopEditing: edit session not stopped after n" & n, True, -1, True, "", Nothing)
                     Exit Sub
                 End If
                 Dim pVersion As IVersion
@@ -169,6 +171,7 @@ Partial Public Class ApConfig
                 While ReconcileWithSelf(pVersion) = False
                     n += 1
                     If n > 51 Then
+                        Write2Log("StopEditing: edit session not stopped after n" & n, True, -1, True, "", Nothing)
                         Exit Sub
                     End If
                 End While
@@ -473,6 +476,7 @@ NextPApLayer:
             Return pNewFC
 
         Catch ex As Exception
+            Write2Log("CopyFeatureClass: " & ex.ToString, True, -1, True, "", Nothing)
             Return Nothing
         End Try
     End Function
@@ -562,6 +566,7 @@ NextPApLayer:
             End If
 
         Catch ex As Exception
+            Write2Log("CopyFeatureClassRoot: " & ex.ToString, True, -1, True, "", Nothing)
         End Try
 
         Return pNewFC
