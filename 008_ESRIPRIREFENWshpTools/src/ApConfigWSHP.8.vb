@@ -181,11 +181,11 @@ Partial Public Class ApConfigWSHP
                 pVarArray = New VarArray
                 pVarArray.Add(pOutRaster)
                 pVarArray.Add(pRaster)
-                pVarArray.Add(pEnv.OutWorkspace.PathName & "returngr")
+                pVarArray.Add(System.IO.Path.Combine(pEnv.OutWorkspace.PathName, "returngr"))
                 ' Con_sa keeps raster values where the polygon grid has data and writes NoData
                 ' elsewhere; the result is then reopened from its path.
                 pGP.Execute("Con_sa", pVarArray, Nothing)
-                pOutRaster = pGPUtils.OpenRasterDatasetFromString(pEnv.OutWorkspace.PathName & "returngr").CreateDefaultRaster()
+                pOutRaster = pGPUtils.OpenRasterDatasetFromString(System.IO.Path.Combine(pEnv.OutWorkspace.PathName, "returngr")).CreateDefaultRaster()
                 Exit For
             Next
         Else
@@ -230,6 +230,7 @@ Partial Public Class ApConfigWSHP
                 iCount += 1
                 ' Parts with zero area are neither merged nor treated as holes.
                 If pArea.Area > 0 Then
+                    pTmpRaster = Nothing
                     On Error Resume Next
                     pTmpRaster = RasterHelper.ConvertGeometryToGrid(pEnv.OutWorkspace.PathName, pPoly, sRasterName, pEnv.OutWorkspace.PathName)
                     On Error GoTo L0
@@ -271,6 +272,7 @@ Partial Public Class ApConfigWSHP
                     ' A negative area marks a hole ring; the cells it covers are set back to
                     ' NoData in the merged output.
                     If pArea.Area < 0 Then
+                        pTmpRaster = Nothing
                         On Error Resume Next
                         pTmpRaster = RasterHelper.ConvertGeometryToGrid(pEnv.OutWorkspace.PathName, pPoly, sRasterName, pEnv.OutWorkspace.PathName)
                         On Error GoTo L0
@@ -288,6 +290,8 @@ Partial Public Class ApConfigWSHP
             End If
         End If
         extractByPolygon = pOutRaster
+        pGP.AddOutputsToMap = bAddOutputs
+        pGP.OverwriteOutput = bOverwrite
         Exit Function
 L0:
         ' Any error not covered by Resume Next ends up here: the whole input polygon is cleaned up
@@ -301,11 +305,13 @@ L0:
             pVarArray = New VarArray
             pVarArray.Add(pOutRaster)
             pVarArray.Add(pRaster)
-            pVarArray.Add(pEnv.OutWorkspace.PathName & "returngr")
+            pVarArray.Add(System.IO.Path.Combine(pEnv.OutWorkspace.PathName, "returngr"))
             pGP.Execute("Con_sa", pVarArray, Nothing)
-            pOutRaster = pGPUtils.OpenRasterDatasetFromString(pEnv.OutWorkspace.PathName & "returngr").CreateDefaultRaster()
+            pOutRaster = pGPUtils.OpenRasterDatasetFromString(System.IO.Path.Combine(pEnv.OutWorkspace.PathName, "returngr")).CreateDefaultRaster()
         End If
         extractByPolygon = pOutRaster
+        pGP.AddOutputsToMap = bAddOutputs
+        pGP.OverwriteOutput = bOverwrite
     End Function
 
     Public Shared Function GetFeatureLayer(ByRef LayerName As String) As IFeatureLayer
