@@ -134,9 +134,12 @@ Partial Public Class ApConfigWSHP
                 Dim pParameters As IVariantArray = New VarArray
                 pParameters.Add(pGridIpRD)
                 pParameters.Add(workspacePath & "\" & saveName)
-                gp.Execute("CopyRaster_management", pParameters, Nothing)
-                gp.AddOutputsToMap = bAddToMap
-                gp.OverwriteOutput = bOverwrite
+                Try
+                    gp.Execute("CopyRaster_management", pParameters, Nothing)
+                Finally
+                    gp.AddOutputsToMap = bAddToMap
+                    gp.OverwriteOutput = bOverwrite
+                End Try
 
                 ' The copy is reopened rather than taken from the tool result. A copy that was
                 ' never written comes back as Nothing.
@@ -215,7 +218,7 @@ Partial Public Class ApConfigWSHP
     ''' <summary>
     ''' Adds HUCRegionTable rows for each feature the cursor yields from the LN_CUPOLYGON layer.
     ''' Each row holds the feature's OID and name, a region ID and the area in that region. Returns
-    ''' 0 on success and 1 on an exception. Rows are only appended; existing rows are never removed
+    ''' 0 on success and 1 on a failure. Rows are only appended; existing rows are never removed
     ''' here.
     ''' </summary>
     Public Shared Function PreprocessRegions(ByVal pApProgmgr As ApProgworkMgr, ByVal cApLayers As ApLayers, ByRef exMessage As String, sTitle As String) As Long
@@ -224,6 +227,7 @@ Partial Public Class ApConfigWSHP
         Dim pRowIter As ICursor = Nothing
         Dim ws As IWorkspace = Nothing
         Dim wsEdit As IWorkspaceEdit = Nothing
+        Dim bEditing As Boolean = False
         Try
             Dim regionGridLayer As IRasterLayer = cApLayers.GetApLayerByTagName(LN_REGIONGRID).pLayer
             Dim regionGridGeoDataset As IGeoDataset = regionGridLayer.Raster
@@ -241,6 +245,7 @@ Partial Public Class ApConfigWSHP
             Dim sMsg As String = ApConfig.GetSelectionFeatureLayer(pFLayer, pCursor, pCount, pSelectionSet, isSelectedOnly)
             If sMsg <> "" Then
                 exMessage = "Could not get the selection set for " & pLayer.Name & "."
+                PreprocessRegions = 1
                 Exit Function
             End If
 
@@ -275,17 +280,19 @@ Partial Public Class ApConfigWSHP
                 ' With NoData ignored, the table has one row per region value under the polygon.
                 ' Its "Count" field is the number of cells with that value.
                 Dim regionCodeTable As ITable = New RasterZonalOpClass().ZonalStatisticsAsTable(regionGridGeoDataset, pFCDescriptor, True)
+                If Not pRowIter Is Nothing Then Marshal.ReleaseComObject(pRowIter)
                 pRowIter = regionCodeTable.Search(Nothing, False)
                 Dim pRow As IRow = pRowIter.NextRow
 
                 ws = CType(hucRegionTab, IDataset).Workspace
                 wsEdit = CType(ws, IWorkspaceEdit)
                 ApConfigWork.pApProgMgr.pUtils.Try2RegisterAsVersioned(CType(hucRegionTab, IDataset), True)
-                ' An edit session is opened only for remote database workspaces. Other workspaces
-                ' get rows stored without one.
-                If ws.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace Then
+                ' An edit session is opened only for remote database workspaces, once for all
+                ' features. Other workspaces get rows stored without one.
+                If ws.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace AndAlso Not bEditing Then
                     wsEdit.StartEditing(False)
                     wsEdit.StartEditOperation()
+                    bEditing = True
                 End If
 
                 If Not pRow Is Nothing Then
@@ -330,15 +337,20 @@ Partial Public Class ApConfigWSHP
                 pFeature = pCursor.NextFeature
             End While
 
-            If ws.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace Then
+            If bEditing Then
                 wsEdit.StopEditOperation()
                 wsEdit.StopEditing(True)
+                bEditing = False
             End If
 
             PreprocessRegions = 0
         Catch ex As Exception
             PreprocessRegions = 1
             exMessage = ex.Message
+            If bEditing Then
+                wsEdit.AbortEditOperation()
+                wsEdit.StopEditing(False)
+            End If
         Finally
             If Not pCursor Is Nothing Then
                 Marshal.ReleaseComObject(pCursor)
