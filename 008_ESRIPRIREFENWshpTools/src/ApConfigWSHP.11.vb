@@ -406,25 +406,27 @@ Partial Public Class ApConfigWSHP
         sTempGrdWks = pTmpWks.PathName
       End If
       ' Only the base name of the temp file is used, giving a grid name not yet taken in the temp
-      ' folder.
-      rasFileNameExtracted = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+      ' folder; the empty temp file itself is deleted.
+      Dim sTmpFile As String = IO.Path.GetTempFileName()
+      rasFileNameExtracted = IO.Path.GetFileNameWithoutExtension(sTmpFile)
+      IO.File.Delete(sTmpFile)
 
       Call MakePermanentGrid(pSmallWshdGeoDS, sTempGrdWks, rasFileNameExtracted, True, sErrorCollect)
 
 
-      rasFileName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+      sTmpFile = IO.Path.GetTempFileName()
+      rasFileName = IO.Path.GetFileNameWithoutExtension(sTmpFile)
+      IO.File.Delete(sTmpFile)
 
       pVariantArray = New VarArray
-      ' Paths are joined by plain concatenation, so sTempGrdWks must already end with a path
-      ' separator.
-      pVariantArray.Add(sTempGrdWks & rasFileNameExtracted)
-      pVariantArray.Add(sTempGrdWks & rasFileName)
+      pVariantArray.Add(IO.Path.Combine(sTempGrdWks, rasFileNameExtracted))
+      pVariantArray.Add(IO.Path.Combine(sTempGrdWks, rasFileName))
       ' RasterToPolygon accepts only integer rasters, so the grid is truncated first.
       gp.Execute("Int_sa", pVariantArray, Nothing)
       ApConfigWork.s = ""
       Try
         pVariantArray = New VarArray
-        pVariantArray.Add(sTempGrdWks & rasFileName)
+        pVariantArray.Add(IO.Path.Combine(sTempGrdWks, rasFileName))
         pVariantArray.Add(pWS.PathName & "\" & sTempInlets)
         ' NO_SIMPLIFY keeps the polygon outlines on cell edges, so the centroids follow the cell
         ' shapes.
@@ -439,7 +441,7 @@ Partial Public Class ApConfigWSHP
           Dim filewk1 As IWorkspace = ApConfigWork.pApProgMgr.pUtils.OpenShapeFileWorkSpace(sTempGrdWks, 0)
           sTempInlets = ApConfigWork.pApProgMgr.pUtils.GetUniqueFeatureClassName(filewk1, "TempInlets")
           pVariantArray = New VarArray
-          pVariantArray.Add(sTempGrdWks & rasFileName)
+          pVariantArray.Add(IO.Path.Combine(sTempGrdWks, rasFileName))
           pVariantArray.Add(filewk1.PathName & "\" & sTempInlets)
           pVariantArray.Add("NO_SIMPLIFY")
           gp.Execute("RasterToPolygon_conversion", pVariantArray, Nothing)
