@@ -175,12 +175,11 @@ E_Error:
             ' warnings counts as success and clears exMessage.
             If result.MaxSeverity < 2 Then
                 exMessage = ""
+                ' The feature class is opened only when the tool did not report an error.
+                CreateFeatureClassGP = gpU.OpenFeatureClassFromString(path & "\" & layerName)
             Else
                 exMessage = ReturnGPMessages(result)
             End If
-            ' This runs whether or not the tool reported an error, so callers should check
-            ' exMessage as well as the returned feature class.
-            CreateFeatureClassGP = gpU.OpenFeatureClassFromString(path & "\" & layerName)
             gp.AddOutputsToMap = addTo
 
         Catch ex As Exception

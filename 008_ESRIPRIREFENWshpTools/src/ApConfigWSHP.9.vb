@@ -878,7 +878,7 @@ ProcFailed:
 ProcFailed:
         ParseCommandsWithXML = 0
     End Function
-    Public Shared Sub AppendMsg(ByVal strMsgOrg As String, ByVal NewMsg As String)
+    Public Shared Sub AppendMsg(ByRef strMsgOrg As String, ByVal NewMsg As String)
         'Simply append a message to the passed string.  A line break is inserted in between
         'Intended for html output
         strMsgOrg = (strMsgOrg & "<BR>" & NewMsg)
