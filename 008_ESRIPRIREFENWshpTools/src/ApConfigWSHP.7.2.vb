@@ -106,6 +106,7 @@ Partial Public Class ApConfigWSHP
 
             tempFeature = tempCursor.NextFeature
         Loop
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(tempCursor)
 
         GetNextDSFeatByAttrib = tempFeature
     End Function
