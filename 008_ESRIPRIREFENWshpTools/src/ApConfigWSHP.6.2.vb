@@ -372,6 +372,7 @@ L0:
             pRow = pCursor.NextRow
 
         Loop
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
 
 
     End Sub
@@ -427,6 +428,8 @@ L0:
             If ShowProgress Then
                 ' On cancel, rows already added stay in theCollection.
                 If Not pCancelTracker.Continue() Then
+                    pStepProg.Hide()
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
                     FillIDvalCollection = esriApFrameError.iUserCancelled
                     Return FillIDvalCollection
                 End If
@@ -462,6 +465,7 @@ L0:
             End If
         Loop
         If Not pStepProg Is Nothing Then pStepProg.Hide()
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
 
         FillIDvalCollection = esriApFrameError.iSucceed
 
