@@ -360,6 +360,7 @@ L0:
             theCollection.Add(theVal, CStr(theRow.OID))
             theRow = theCursor.NextRow
         Loop
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(theCursor)
 
     End Sub
 
@@ -395,6 +396,8 @@ L0:
                 ' Esc through the CancelTracker stops the loop with esriCancel; rows already added
                 ' stay in the collection.
                 If Not pTrackCancel.Continue() Then
+                    pStepProg.Hide()
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(theCursor)
                     FillIDvalCollection = esriStatus.esriCancel
                     Exit Function
                 End If
@@ -422,6 +425,7 @@ L0:
         If Not pStepProg Is Nothing Then
             pStepProg.Hide()
         End If
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(theCursor)
         FillIDvalCollection = esriStatus.esriOK
 
     End Function
