@@ -520,9 +520,8 @@ Partial Public Class ApConfig
             XMLSerial.WriteObject(xmlWrite, Nothing, xmlFlag, "", "", obj)
             sReturn = XMLStream.SaveToString()
         Catch ex As Exception
-            ' On failure the result is the exception message and stack trace, not XML. Callers
-            ' cannot tell the two apart by type.
-            sReturn = ex.Message & ", " & ex.StackTrace
+            ' On failure the result is an empty string, not XML.
+            sReturn = ""
         End Try
         Return sReturn
     End Function
@@ -584,6 +583,7 @@ Partial Public Class ApConfig
                 CreateIDTable = False
             End If
         Catch ex As Exception
+            sMsg = sMsg & vbNewLine & ex.Message
             CreateIDTable = False
         Finally
         End Try
@@ -644,7 +644,8 @@ Partial Public Class ApConfig
                     If pLayer.Valid Then
                         ' A group or composite layer is added itself, and then its contents
                         ' are flattened after it. Nested group layers below it contribute only
-                        ' their non-group members, not themselves.
+                        ' their non-group members, not themselves. Other layers are left out
+                        ' when only group layers are asked for.
                         If TypeOf pLayer Is IGroupLayer Or _
                            TypeOf pLayer Is ICompositeLayer Then
                             If bGroupLayersOnly Then
@@ -655,7 +656,7 @@ Partial Public Class ApConfig
                             End If
 
                         Else
-                            getLayersInMap.Add(pLayer)
+                            If Not bGroupLayersOnly Then getLayersInMap.Add(pLayer)
                         End If
                     End If
                 Next
@@ -683,7 +684,7 @@ Partial Public Class ApConfig
                         ' Composite layers that are not group layers are added as single
                         ' entries at this level, without their contents.
                         If TypeOf pLayer Is IGroupLayer Then
-                            getLayersInGroupLayer = getLayersInGroupLayer(CType(pLayer, ICompositeLayer), arReturn)
+                            getLayersInGroupLayer = getLayersInGroupLayer + getLayersInGroupLayer(CType(pLayer, ICompositeLayer), arReturn)
                         Else
                             arReturn.Add(pLayer)
                             getLayersInGroupLayer = getLayersInGroupLayer + 1
