@@ -216,9 +216,8 @@ Partial Public Class ApConfig
             xmlSerializer.WriteObject(xmlWriter, Nothing, xmlFlag, "", "", obj)
             SerializeObject = xmlStream.SaveToString()
         Catch ex As Exception
-            ' On failure the returned string holds the exception message and stack trace instead
-            ' of XML.
-            SerializeObject = ex.Message & ", " & ex.StackTrace
+            ' On failure the result is an empty string, not XML.
+            SerializeObject = ""
         End Try
     End Function
 
@@ -262,6 +261,7 @@ Partial Public Class ApConfig
             End If
 
         Catch ex As Exception
+            sMsg = sMsg & vbNewLine & ex.Message
             CreateIDTable = False
         Finally
         End Try
@@ -298,8 +298,7 @@ Partial Public Class ApConfig
                     ' Invalid layers, and therefore their children, are skipped.
                     If pLayer.Valid Then
                         ' A group or composite layer is listed before its children.
-                        ' bGroupLayersOnly stops only the descent, so ordinary layers are still
-                        ' listed.
+                        ' bGroupLayersOnly stops the descent and leaves ordinary layers out.
                         If TypeOf pLayer Is IGroupLayer OrElse TypeOf pLayer Is ICompositeLayer Then
                             If bGroupLayersOnly Then
                                 aryList.Add(pLayer)
@@ -308,7 +307,7 @@ Partial Public Class ApConfig
                                 getLayersInGroupLayer(CType(pLayer, ICompositeLayer), aryList)
                             End If
                         Else
-                            aryList.Add(pLayer)
+                            If Not bGroupLayersOnly Then aryList.Add(pLayer)
                         End If
                     End If
                 Next
