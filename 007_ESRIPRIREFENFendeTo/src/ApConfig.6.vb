@@ -564,9 +564,8 @@ Partial Public Class ApConfig
             xmlSerializer.WriteObject(xmlWriter, Nothing, xmlFlag, "", "", obj)
             Return xmlStream.SaveToString
         Catch ex As Exception
-            ' On failure the error text is returned instead of XML, so callers must tell them
-            ' apart by content.
-            Return ex.Message & ", " & ex.StackTrace
+            ' On failure the result is an empty string, not XML.
+            Return ""
         End Try
     End Function
 
@@ -621,6 +620,7 @@ Partial Public Class ApConfig
                     CreateIDTable = False
                 End If
             Catch ex As Exception
+                sMsg = sMsg & vbNewLine & ex.Message
                 CreateIDTable = False
             End Try
         Finally

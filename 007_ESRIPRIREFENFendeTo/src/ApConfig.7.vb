@@ -51,8 +51,8 @@ Partial Public Class ApConfig
                     ' them.
                     If CType(pLayer, ESRI.ArcGIS.Carto.ILayer).Valid Then
                         ' A group or composite layer is added before its contents. With
-                        ' bGroupLayersOnly its contents are not expanded, but ordinary layers
-                        ' are still added either way.
+                        ' bGroupLayersOnly its contents are not expanded and ordinary layers
+                        ' are left out.
                         If TypeOf pLayer Is ESRI.ArcGIS.Carto.IGroupLayer OrElse
                            TypeOf pLayer Is ESRI.ArcGIS.Carto.ICompositeLayer Then
                             If bGroupLayersOnly = True Then
@@ -62,7 +62,7 @@ Partial Public Class ApConfig
                                 n += getLayersInGroupLayer(CType(pLayer, ESRI.ArcGIS.Carto.ICompositeLayer), arReturn)
                             End If
                         Else
-                            arReturn.Add(pLayer)
+                            If Not bGroupLayersOnly Then arReturn.Add(pLayer)
                         End If
                     End If
                 Next
