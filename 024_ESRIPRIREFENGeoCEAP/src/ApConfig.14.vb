@@ -569,9 +569,8 @@ Partial Public Class ApConfig
 
             sResults = pXmlStream.SaveToString
         Catch ex As Exception
-            ' On failure the return is the error message and stack trace instead of XML, so
-            ' callers must tell the two apart by content.
-            sResults = ex.Message & ", " & ex.StackTrace
+            ' On failure the result is an empty string, not XML.
+            sResults = ""
         End Try
         Return sResults
     End Function
@@ -609,6 +608,7 @@ Partial Public Class ApConfig
                 bCanDo = False
             End If
         Catch ex As Exception
+            sMsg = sMsg & vbNewLine & ex.Message
             bCanDo = False
         End Try
 

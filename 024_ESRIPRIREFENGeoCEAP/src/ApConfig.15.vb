@@ -47,9 +47,8 @@ Partial Public Class ApConfig
                                 getLayersInGroupLayer(CType(pLayer, ESRI.ArcGIS.Carto.ICompositeLayer), arReturn)
                             End If
                         Else ' a dataLayer
-                            ' Data layers are added in both modes, so GroupsOnly mode does not
-                            ' return groups alone.
-                            arReturn.Add(pLayer)
+                            ' Data layers are left out in GroupsOnly mode.
+                            If Not bGroupLayersOnly Then arReturn.Add(pLayer)
                         End If
                     End If
                 Next
@@ -79,7 +78,7 @@ Partial Public Class ApConfig
                     pLayerDS = pGrLayer.Layer(j)
                     If pLayerDS.Valid Then
                         If TypeOf pLayerDS Is ESRI.ArcGIS.Carto.IGroupLayer Then
-                            p1DSLayers = getLayersInGroupLayer(CType(pLayerDS, ESRI.ArcGIS.Carto.ICompositeLayer), arReturn)
+                            p1DSLayers = p1DSLayers + getLayersInGroupLayer(CType(pLayerDS, ESRI.ArcGIS.Carto.ICompositeLayer), arReturn)
                         Else
                             arReturn.Add(pLayerDS)
                             p1DSLayers = p1DSLayers + 1
