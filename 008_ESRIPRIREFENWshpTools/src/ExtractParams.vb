@@ -275,14 +275,13 @@ Partial Public Class ExtractParams
                         ' outside it.
                         pVArray.Add(pLogicalOp.IsNull(pZonalDataset))
                         pVArray.Add(pRasterMakerOp.MakeConstant(1, True))
-                        ' The name "zoneds" is appended directly to the workspace path, and the
-                        ' same string reopens the result below.
-                        pVArray.Add(pRasterAnalysisEnv.OutWorkspace.PathName & "zoneds")
+                        ' The result "zoneds" in the workspace folder is reopened below.
+                        pVArray.Add(System.IO.Path.Combine(pRasterAnalysisEnv.OutWorkspace.PathName, "zoneds"))
 
                         pGeoProc.Execute("SetNull_sa", pVArray, Nothing)
 
                         '' set each layer    esriDataSourcesGDB.RasterWorkspaceFactoryClass.OpenFromFile
-                        pGeoDataset = pGPUtils.OpenRasterDatasetFromString(pRasterAnalysisEnv.OutWorkspace.PathName & "zoneds").CreateDefaultRaster
+                        pGeoDataset = pGPUtils.OpenRasterDatasetFromString(System.IO.Path.Combine(pRasterAnalysisEnv.OutWorkspace.PathName, "zoneds")).CreateDefaultRaster
                     End If
                 End If
 
