@@ -23,8 +23,8 @@ Public Class GetFeatureFieldLineOp
     Public Const EventsId As String = "d6700b40-f32a-42eb-be5d-41e08416399b"
 
     ''' <summary>
-    ''' Reads the line feature from the LFEATURE entry of the supporting data. Any exception is
-    ''' swallowed here, and the result then stays 0.
+    ''' Reads the line feature from the LFEATURE entry of the supporting data. Any exception here
+    ''' returns 1.
     ''' </summary>
     Public Function Evaluate(ByRef pApField As ApField, _
 ByRef pRaster As IRaster, _
@@ -43,8 +43,7 @@ Optional ByRef messages As IGPMessages = Nothing) As Short Implements IWSHParamO
 
             i = GetFeatureFieldLine(pApField, pLFeature, dSupportingData)
         Catch ex As Exception
-
-
+            i = 1
         End Try
         Return i
     End Function
@@ -65,8 +64,8 @@ Optional ByRef dSupportingData As dCollection = Nothing) As Short Implements IWS
 
 
     ''' <summary>
-    ''' Returns 1 only when an exception is caught. Validation failures leave early with the default
-    ''' 0, and their text goes to the MSG entry.
+    ''' Returns 1 when a check fails or an exception is caught, else 0. The checks' text goes to the
+    ''' MSG entry.
     ''' </summary>
     Private Function GetFeatureFieldLine(ByRef pApField As ApField, ByRef pLineFeature As IFeature, ByRef dSupportingData As dCollection) As Short
         Dim msg As String
@@ -424,6 +423,7 @@ Optional ByRef dSupportingData As dCollection = Nothing) As Short Implements IWS
             GetFeatureFieldLine = 1
 
         Finally
+            If bError <> 0 Then GetFeatureFieldLine = 1
             If sErrMsg <> "" Then
                 msg = msg & vbCrLf & sErrMsg
             End If
