@@ -362,8 +362,7 @@ Public Class GetMultiPolyFieldPointOp
 
         Catch ex As Exception
             ' A set intErrFlag means a setup message was already appended; setup checks leave
-            ' through Exit Try rather than an exception, so they return 0 and report only through
-            ' MSG.
+            ' through Exit Try rather than an exception, and return 1 after the Try.
             If intErrFlag = 0 Then
                 If pNewErrMessage = "" Then
                     pNewErrMessage = "Error when computing parameter " & pApField.TagName & " for the local watershed: " & ex.Message & " line= " & intErrLocator & "."
@@ -371,7 +370,6 @@ Public Class GetMultiPolyFieldPointOp
                     pNewErrMessage = pNewErrMessage & vbCrLf & "Error when computing parameter " & pApField.TagName & ": " & ex.Message & " line= " & intErrLocator & "."
                 End If
             End If
-            ' Only exceptions make this method return 1.
             pIntErrState = 1
         Finally
             ' MSG is always written back, unchanged if nothing was appended.
@@ -383,6 +381,7 @@ Public Class GetMultiPolyFieldPointOp
                 pFeatCur = Nothing
             End If
         End Try
+        If intErrFlag <> 0 Then pIntErrState = 1
         Return pIntErrState
     End Function
 
