@@ -478,7 +478,7 @@ L0:
                             Case TypeOf pSubSptRef Is IGeographicCoordinateSystem Or TypeOf pSubSptRef Is IGeographicCoordinateSystem2
                                 pAngularUnit = CType(pSubSptRef, IGeographicCoordinateSystem).CoordinateUnit
                                 If Not pAngularUnit Is Nothing Then
-                                    dUnitConv = pAngularUnit.ConversionFactor
+                                    dUnitConv = CType(pSubSptRef, IGeographicCoordinateSystem).Datum.Spheroid.SemiMajorAxis * pAngularUnit.ConversionFactor
                                 End If
                             Case TypeOf pSubSptRef Is IUnknownCoordinateSystem
                                 dUnitConv = -1
