@@ -328,9 +328,9 @@ Partial Public Class ExtractParams
                 If FieldRequired(cApFields, GetConst(E_Const.SLOPEGE30FLD)) Or _
                       FieldRequired(cApFields, GetConst(E_Const.SLOPEGE30NFLD)) Then
                     If pSlpGE30 Is Nothing Then
-                        ' Gives 1 where slope is strictly above the threshold and 0 elsewhere. The
+                        ' Gives 1 where slope is at or above the threshold and 0 elsewhere. The
                         ' zone's SUM/COUNT is then the steep share of cells.
-                        pSlpGE30 = pMath.GreaterThan(CType(pSlpRaster, IGeoDataset), pRMakerOP.MakeConstant(nSlpValue, True))
+                        pSlpGE30 = pMath.GreaterThanEqual(CType(pSlpRaster, IGeoDataset), pRMakerOP.MakeConstant(nSlpValue, True))
                     End If
                     Fld = cApFields.GetApFieldByTagName(GetConst(E_Const.SLOPEGE30FLD))
                     If Not (Fld Is Nothing) Then
