@@ -341,7 +341,7 @@ Partial Public Class ExtractParams
                         nAreaFldIndex = pFeatCursor.Fields.FindField(AField.Name)
                         Dim nUnit As Double
                         'assume Unit2Miles is the unit-squre for Area.
-                        If Unit2Miles > 0 Then nUnit = Unit2Miles * Unit2Miles Else nUnit = Unit2Miles
+                        If Unit2Miles > 0 Then nUnit = Unit2Miles * Unit2Miles Else nUnit = 1
                         If nAreaFldIndex >= 0 Then
                             Do Until pFeature Is Nothing
                                 pFeature.Value(nAreaFldIndex) = nUnit * pFeature.Value(nMin)
