@@ -322,7 +322,8 @@ Partial Public Class ExtractParams
         End Try
     End Function
     ''' <summary>
-    ''' Returns -1 when ExportData throws, and otherwise the default value 0.
+    ''' Returns -1 when ExportData throws, and otherwise the default value 0. The reason of a failed
+    ''' export is in exMessage.
     ''' </summary>
     Public Shared Function CalculateRegression( _
                                ByRef wshFeature As gdb.IFeature, _
@@ -336,9 +337,10 @@ Partial Public Class ExtractParams
 
         Try
             ' The watershed's field values are written to the named worksheet of the workbook.
-            Call ApConfigWSHP.ExportData(wshFeature, ExcelWorkbook, apFields, worksheet, worksheetsaved, "")
+            Call ApConfigWSHP.ExportData(wshFeature, ExcelWorkbook, apFields, worksheet, worksheetsaved, exMessage)
 
         Catch ex As Exception
+            exMessage = ex.ToString
             Return -1
         End Try
 
