@@ -150,10 +150,7 @@ Partial Public Class ExtractParams
                 If pWksT Is Nothing Then
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Problem with raster workspace " & wsname & " set as RASTERDATAPATH.")
                     bReturn = False
-                    ' Exit Function here runs before CheckRegions is assigned, so the caller gets
-                    ' Nothing rather than htParams and must read RETURNMSG from its own hashtable.
-                    ' The same applies to the exits after the dataset check and in the Catch.
-                    Exit Function
+                    Return htParams
                 End If
 
                 'find region
@@ -163,7 +160,7 @@ Partial Public Class ExtractParams
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Problem with Region grid " & Trim(oApRegionLayer.Name) & _
                                                                                   "." & vbCrLf & "Grid not found in workspace " & wsname & ".")
                     bReturn = False
-                    Exit Function
+                    Return htParams
                 End If
 
                 pRaster = pRegionRasterDS.CreateDefaultRaster()
@@ -172,7 +169,7 @@ Partial Public Class ExtractParams
                 ApConfig.Write2Log("Problem with Region grid " & Trim(oApRegionLayer.Name) & ".")
                 ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Problem with Region grid " & Trim(oApRegionLayer.Name) & ".")
                 bReturn = False
-                Exit Function
+                Return htParams
             End Try
 
             'get intersection areas
