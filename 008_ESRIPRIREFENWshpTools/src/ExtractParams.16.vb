@@ -290,6 +290,7 @@ Partial Public Class ExtractParams
                                         Else
                                             ahConnString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & nssRegionsDBPath
                                         End If
+                                        dbConnection.Dispose()
                                         dbConnection = New OleDbConnection
                                         dbConnection.ConnectionString = ahConnString
                                         dbConnection.Open()

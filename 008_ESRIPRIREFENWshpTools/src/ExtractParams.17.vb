@@ -321,6 +321,7 @@ Partial Public Class ExtractParams
                                     If Right(Trim(UCase(sHUCRegionsTableLocationConnString)), 4) = ".MDB" Then
                                         'assume MDB file
                                         sConnString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sHUCRegionsTableLocationConnString
+                                        conOLE.Dispose()
                                         conOLE = New OleDbConnection
                                         conOLE.ConnectionString = sConnString
                                         conOLE.Open()

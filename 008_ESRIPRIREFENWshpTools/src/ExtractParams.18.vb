@@ -127,6 +127,7 @@ Partial Public Class ExtractParams
                         Else
                             sNSSConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sNSSStatisticsReadFromXMLFile
                         End If
+                        oleDBConnReg.Dispose()
                         oleDBConnReg = New OleDbConnection
                         oleDBConnReg.ConnectionString = sNSSConnectionString
                         oleDBConnReg.Open()

@@ -104,6 +104,7 @@ Partial Public Class ExtractParams
                     Try
                         sConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;"
                         sConnectionString = sConnectionString & "Data Source=" & sNSSAppDataPath
+                        nssConnection.Dispose()
                         nssConnection = New OleDbConnection()
                         nssConnection.ConnectionString = sConnectionString
                         nssConnection.Open()
@@ -264,6 +265,7 @@ Partial Public Class ExtractParams
                         Else
                             sConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;" & "Data Source=" & sRegionsConnection
                         End If
+                        nssConnection.Dispose()
                         nssConnection = New OleDbConnection()
                         nssConnection.ConnectionString = sConnectionString
                         nssConnection.Open()
