@@ -213,6 +213,7 @@ Partial Public Class ExtractParams
                     Try
                         constSQL = "Provider=Microsoft.ACE.OLEDB.12.0;"
                         constSQL = constSQL & "Data Source=" & nssDbPath
+                        pAdoCon.Dispose()
                         pAdoCon = New OleDbConnection
                         pAdoCon.ConnectionString = constSQL
                         pAdoCon.Open()
