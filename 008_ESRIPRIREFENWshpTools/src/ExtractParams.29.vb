@@ -152,9 +152,9 @@ Partial Public Class ExtractParams
                     Dim sMsg As String = "Could not open connection " & sNSSConn & "." & vbCrLf &
                         "Check the XML parameter " & ApConfigWork.K_ApFunction & "(WshParams)/NSSDBDataPath."
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Compute Region Gage Flows: " & sMsg, False)
-                    ' Returns Nothing to the caller, with the failure text left in htParams under
-                    ' RETURNMSG. Finally still disposes the connection.
-                    Exit Function
+                    ' Returns htParams with the failure text under RETURNMSG. Finally still
+                    ' disposes the connection.
+                    Return htParams
                 End Try
             End Try
 

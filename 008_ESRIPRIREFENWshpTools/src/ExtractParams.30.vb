@@ -589,13 +589,9 @@ Optional ByRef messages As IGPMessages = Nothing) As Hashtable
                                                                     Dim strMsg As String = "Could not open connection " & nssOleDbConnString & "." & vbCrLf & _
                                                                       "Check the XML parameter " & ApConfigWork.K_ApFunction & "(WshParams)/NSSDBDataPath."
                                                                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Find Similar Gages: " & strMsg, False)
-                                                                    ' Exit Function leaves without assigning the
-                                                                    ' function result, so the caller receives Nothing
-                                                                    ' here rather than htParams. The RETURNMSG written
-                                                                    ' just above is seen only through the caller's own
-                                                                    ' reference to the same Hashtable. The Finally block
-                                                                    ' still runs first.
-                                                                    Exit Function
+                                                                    ' htParams is returned with the RETURNMSG written
+                                                                    ' just above. The Finally block still runs first.
+                                                                    Return htParams
                                                                 End Try
                                                             End Try
                                                             If nssConn.State = ConnectionState.Open Then

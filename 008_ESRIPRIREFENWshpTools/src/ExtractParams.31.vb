@@ -142,10 +142,9 @@ Partial Public Class ExtractParams
                                               "." & vbCrLf & "Check the XML parameter " & ApConfigWork.K_ApFunction & "(" & "WshParams" & ")/" & "NSSDBDataPath."
                     Dim msgerr As String = "Find Similar Gages: " & logMsgerr
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", msgerr, False)
-                    ' Exit Function returns Nothing, not htParams, so callers find the error
-                    ' only under RETURNMSG in the table they passed in. The Finally block
+                    ' htParams is returned with the error under RETURNMSG. The Finally block
                     ' still runs.
-                    Exit Function
+                    Return htParams
 
                 End Try
 
