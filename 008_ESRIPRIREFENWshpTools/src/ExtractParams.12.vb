@@ -459,12 +459,12 @@ Partial Public Class ExtractParams
 
                         dRegionAreaTag.Add(sPrimaryNSSRegionValue, sNFFRegionName)
 
-                        sxmlstr = sxmlstr & vbCrLf & "<NSSRegion name=""" & sNFFRegionName & """" & sRegionValue & "/>"
+                        sxmlstr = sxmlstr & vbCrLf & "<NSSRegion name=""" & System.Security.SecurityElement.Escape("" & sNFFRegionName) & """" & sRegionValue & "/>"
 
                         ' Separate XML per region is built only when there is more than one region
                         ' field.
                         If pNSSDBCollectionFld.Count > 1 Then
-                            sRegionXML = sXMLStrHead & vbCrLf & "<NSSRegion name=""" & sNFFRegionName & """" & sRegionValueTest & "/>"
+                            sRegionXML = sXMLStrHead & vbCrLf & "<NSSRegion name=""" & System.Security.SecurityElement.Escape("" & sNFFRegionName) & """" & sRegionValueTest & "/>"
                             sRegionXML &= vbCrLf & "</NSSScenario>"
                             sRegionXML &= vbCrLf & "</NSSproject>"
                             ApConfig.Write2Log("test xml string " & sRegionXML, False, -1, True, "", Nothing)
