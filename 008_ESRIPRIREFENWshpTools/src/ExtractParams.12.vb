@@ -340,6 +340,7 @@ Partial Public Class ExtractParams
                                     Else
                                         sConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sNssRegionsDBPath
                                     End If
+                                    pConn.Dispose()
                                     pConn = New OleDb.OleDbConnection
                                     pConn.ConnectionString = sConn
                                     pConn.Open()

@@ -582,6 +582,7 @@ Optional ByRef messages As IGPMessages = Nothing) As Hashtable
                                                                 Try
                                                                     nssOleDbConnString = "Provider=Microsoft.Jet.OLEDB.4.0;"
                                                                     nssOleDbConnString &= "Data Source=" & NSSDBDataPath
+                                                                    nssConn.Dispose()
                                                                     nssConn = New OleDbConnection
                                                                     nssConn.ConnectionString = nssOleDbConnString
                                                                     nssConn.Open()

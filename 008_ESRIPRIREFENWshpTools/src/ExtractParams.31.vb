@@ -133,6 +133,7 @@ Partial Public Class ExtractParams
                     'If it failed try Jet
                     NSSDBConnString = "Provider=Microsoft.Jet.OLEDB.4.0;"
                     NSSDBConnString = NSSDBConnString & "Data Source=" & NSSDBPath
+                    NSSstationCon.Dispose()
                     NSSstationCon = New OleDbConnection()
                     NSSstationCon.ConnectionString = NSSDBConnString
                     NSSstationCon.Open()
