@@ -49,7 +49,7 @@ Public Class MenuHMS : Implements IMenuDef
 #Region "Menu for Tools->HMS"
 
   ''' <summary>
-  ''' Positions 4 and 11 name menu classes instead of commands, so they show as cascading submenus.
+  ''' Positions 4 and 10 name menu classes instead of commands, so they show as cascading submenus.
   ''' Those classes must also be registered. Group = True starts a separator-delimited group.
   ''' </summary>
   Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As ESRI.ArcGIS.SystemUI.IItemDef) Implements IMenuDef.GetItemInfo
@@ -63,11 +63,11 @@ Public Class MenuHMS : Implements IMenuDef
       Case 6 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.PrepareDataForModelExport" : itemDef.Group = True
       Case 7 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.ExportShapeFiles" : itemDef.Group = False
       Case 8 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.LumpedBasinModel" : itemDef.Group = False
-      Case 10 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.GridCellFile" : itemDef.Group = False
-      Case 11 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.MenuMetModel" : itemDef.Group = True
-      Case 12 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.CreateHMSProject" : itemDef.Group = False
+      Case 9 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.GridCellFile" : itemDef.Group = False
+      Case 10 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.MenuMetModel" : itemDef.Group = True
+      Case 11 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.CreateHMSProject" : itemDef.Group = False
 
-      Case 13 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.ImportBasinFile" : itemDef.Group = True
+      Case 12 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.ImportBasinFile" : itemDef.Group = True
     End Select
   End Sub
 
@@ -78,8 +78,8 @@ Public Class MenuHMS : Implements IMenuDef
   End Property
   Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
     Get
-      ' GetItemInfo is called for each position from 0 to 13.
-      Dim nItems As Integer = 14
+      ' GetItemInfo is called for each position from 0 to 12.
+      Dim nItems As Integer = 13
       Return nItems 'Must return the correct number of items on the menu
     End Get
   End Property

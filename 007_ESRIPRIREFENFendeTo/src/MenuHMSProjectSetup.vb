@@ -49,15 +49,15 @@ Public Class MenuHMSProjectSetup : Implements IMenuDef
 #Region "Menu 1 (Project Setup)"
 
   ''' <summary>
-  ''' Group = True at positions 0, 2 and 4 starts a group at each of them. Position 3 stays in the
-  ''' group begun at 2.
+  ''' Group = True at positions 0, 1 and 3 starts a group at each of them. Position 2 stays in the
+  ''' group begun at 1.
   ''' </summary>
   Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As ESRI.ArcGIS.SystemUI.IItemDef) Implements IMenuDef.GetItemInfo
     Select Case pos
       Case 0 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.DataMgtProjectSetup" : itemDef.Group = True
-      Case 2 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.StartNewProject" : itemDef.Group = True
-      Case 3 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.GenerateProject" : itemDef.Group = False
-      Case 4 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.RemoveProject" : itemDef.Group = True
+      Case 1 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.StartNewProject" : itemDef.Group = True
+      Case 2 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.GenerateProject" : itemDef.Group = False
+      Case 3 : itemDef.ID = "ESRI.PRIREFEN.FendeTo.RemoveProject" : itemDef.Group = True
     End Select
   End Sub
 
@@ -68,8 +68,8 @@ Public Class MenuHMSProjectSetup : Implements IMenuDef
   End Property
   Public ReadOnly Property ItemCount() As Integer
     Get
-      ' GetItemInfo is called for positions 0 to 4.
-      Dim nItems As Integer = 5
+      ' GetItemInfo is called for positions 0 to 3.
+      Dim nItems As Integer = 4
       Return nItems 'Must return the correct number of items on the menu
     End Get
   End Property

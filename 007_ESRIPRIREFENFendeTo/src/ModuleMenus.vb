@@ -275,31 +275,31 @@ Public Class MenuHMSProjectSetup
     End Property
 
     ''' <summary>
-    ''' Only positions 0, 2, 3 and 4 assign an item.
+    ''' Positions 0 to 3 each assign an item.
     ''' </summary>
     Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As ESRI.ArcGIS.SystemUI.IItemDef) Implements ESRI.ArcGIS.SystemUI.IMenuDef.GetItemInfo
         Select Case pos
             Case 0
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.DataMgtProjectSetup"
                 itemDef.Group = True
-            Case 2
+            Case 1
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.StartNewProject"
                 itemDef.Group = True
-            Case 3
+            Case 2
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.GenerateProject"
                 itemDef.Group = False
-            Case 4
+            Case 3
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.RemoveProject"
                 itemDef.Group = True
         End Select
     End Sub
 
     ''' <summary>
-    ''' 5 means positions 0 to 4 are requested from GetItemInfo.
+    ''' 4 means positions 0 to 3 are requested from GetItemInfo.
     ''' </summary>
     Public ReadOnly Property ItemCount() As Integer Implements ESRI.ArcGIS.SystemUI.IMenuDef.ItemCount
         Get
-            Return 5
+            Return 4
         End Get
     End Property
 
