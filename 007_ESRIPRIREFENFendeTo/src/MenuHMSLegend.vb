@@ -59,17 +59,17 @@ Public Class MenuHMSLegend : Implements IMenuDef
     End Select
   End Sub
 
-  Public ReadOnly Property Caption() As String
+  Public ReadOnly Property Caption() As String Implements IMenuDef.Caption
     Get
       Return "Toggle Legend"
     End Get
   End Property
-  Public ReadOnly Property ItemCount() As Integer
+  Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
     Get
       Return 2 'Must return the correct number of items on the menu
     End Get
   End Property
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements IMenuDef.Name
     Get
       ' Unlike the other menus, Name equals the class name.
       Return "MenuHMSLegend"

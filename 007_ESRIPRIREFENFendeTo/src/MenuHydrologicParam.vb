@@ -68,19 +68,19 @@ Public Class MenuHydrologicParam : Implements IMenuDef
     End Select
   End Sub
 
-  Public ReadOnly Property Caption() As String
+  Public ReadOnly Property Caption() As String Implements IMenuDef.Caption
     Get
       Return "Parameters"
     End Get
   End Property
-  Public ReadOnly Property ItemCount() As Integer
+  Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
     Get
       ' Twelve positions, 0 to 11. Adding an item needs both a new Case and a higher count here.
       Dim nItems As Integer = 12
       Return nItems 'Must return the correct number of items on the menu
     End Get
   End Property
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements IMenuDef.Name
     Get
       Return "HydrologicParameters"
     End Get
