@@ -44,7 +44,7 @@ Public Class MenuHMSProjectSetup
         Dim keyPath As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim TBKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
         If Not TBKey Is Nothing Then
-            TBKey.DeleteSubKey(KeyName)
+            TBKey.DeleteSubKey(KeyName, False)
             TBKey.Close()
         End If
     End Sub
@@ -125,7 +125,7 @@ Public Class MenuBasinCharacteristics
         Dim keyPath As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim TBKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
         If Not TBKey Is Nothing Then
-            TBKey.DeleteSubKey(KeyName)
+            TBKey.DeleteSubKey(KeyName, False)
             TBKey.Close()
         End If
     End Sub
@@ -210,7 +210,7 @@ Public Class MenuBasinProcessing
         Dim keyPath As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim TBKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
         If Not TBKey Is Nothing Then
-            TBKey.DeleteSubKey(KeyName)
+            TBKey.DeleteSubKey(KeyName, False)
             TBKey.Close()
         End If
     End Sub
@@ -293,7 +293,7 @@ Public Class MenuHMS
         Dim keyPath As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim TBKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
         If Not TBKey Is Nothing Then
-            TBKey.DeleteSubKey(KeyName)
+            TBKey.DeleteSubKey(KeyName, False)
             TBKey.Close()
         End If
     End Sub
@@ -397,7 +397,7 @@ Public Class MenuHMSLegend
         Dim keyPath As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim TBKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
         If Not TBKey Is Nothing Then
-            TBKey.DeleteSubKey(KeyName)
+            TBKey.DeleteSubKey(KeyName, False)
             TBKey.Close()
         End If
     End Sub
@@ -464,7 +464,7 @@ Public Class MenuHydrologicParam
         Dim keyPath As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim TBKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
         If Not TBKey Is Nothing Then
-            TBKey.DeleteSubKey(KeyName)
+            TBKey.DeleteSubKey(KeyName, False)
             TBKey.Close()
         End If
     End Sub

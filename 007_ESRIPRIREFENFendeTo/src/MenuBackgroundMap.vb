@@ -45,7 +45,7 @@ Public Class MenuBackgroundMap
 
         Dim registryKey As RegistryKey = Registry.CurrentUser.OpenSubKey(registryBase, True)
         If Not registryKey Is Nothing Then
-            registryKey.DeleteSubKey(apCat)
+            registryKey.DeleteSubKey(apCat, False)
             registryKey.Close()
         End If
     End Sub

@@ -39,8 +39,8 @@ Public Class MenuBasinCharacteristics : Implements IMenuDef
     Dim premierKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strPremier, True)
 
     If Not premierKey Is Nothing Then
-      ' DeleteSubKey throws if this subkey does not exist.
-      premierKey.DeleteSubKey(key)
+      ' False: no error if this subkey does not exist.
+      premierKey.DeleteSubKey(key, False)
       premierKey.Close()
     End If
   End Sub

@@ -37,8 +37,8 @@ Public Class MenuBasinProcessing : Implements IMenuDef
     Dim premierKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strPremier, True)
 
     If Not premierKey Is Nothing Then
-      ' Throws if the subkey was never created or was already deleted.
-      premierKey.DeleteSubKey(key)
+      ' False: no error if the subkey was never created or was already deleted.
+      premierKey.DeleteSubKey(key, False)
       premierKey.Close()
     End If
   End Sub

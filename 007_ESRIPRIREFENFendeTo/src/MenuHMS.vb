@@ -38,8 +38,8 @@ Public Class MenuHMS : Implements IMenuDef
     Dim premierKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strPremier, True)
 
     If Not premierKey Is Nothing Then
-      ' Throws if the subkey is absent.
-      premierKey.DeleteSubKey(key)
+      ' False: no error if the subkey is absent.
+      premierKey.DeleteSubKey(key, False)
       premierKey.Close()
     End If
   End Sub

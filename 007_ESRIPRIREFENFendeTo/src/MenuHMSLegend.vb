@@ -39,8 +39,8 @@ Public Class MenuHMSLegend : Implements IMenuDef
     Dim premierKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strPremier, True)
 
     If Not premierKey Is Nothing Then
-      ' Throws if the subkey does not exist.
-      premierKey.DeleteSubKey(key)
+      ' False: no error if the subkey does not exist.
+      premierKey.DeleteSubKey(key, False)
       premierKey.Close()
     End If
   End Sub

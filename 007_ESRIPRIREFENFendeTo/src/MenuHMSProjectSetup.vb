@@ -38,8 +38,8 @@ Public Class MenuHMSProjectSetup : Implements IMenuDef
     Dim premierKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strPremier, True)
 
     If Not premierKey Is Nothing Then
-      ' DeleteSubKey throws when the subkey is absent.
-      premierKey.DeleteSubKey(key)
+      ' False: no error when the subkey is absent.
+      premierKey.DeleteSubKey(key, False)
       premierKey.Close()
     End If
   End Sub

@@ -56,9 +56,8 @@ Public Class MenuHMS
 
         pKey = Registry.CurrentUser.OpenSubKey(GUID, True)
         If Not pKey Is Nothing Then
-            ' This overload throws if the subkey does not exist, so unregistering expects Reg to
-            ' have created it.
-            pKey.DeleteSubKey(regKey)
+            ' False lets unregistering go on when Reg did not create the subkey.
+            pKey.DeleteSubKey(regKey, False)
             pKey.Close()
         End If
 
@@ -178,7 +177,7 @@ Public Class MenuHMSLegend
 
         pKey = Registry.CurrentUser.OpenSubKey(GUID, True)
         If Not pKey Is Nothing Then
-            pKey.DeleteSubKey(regKey)
+            pKey.DeleteSubKey(regKey, False)
             pKey.Close()
         End If
 
@@ -262,7 +261,7 @@ Public Class MenuHMSProjectSetup
 
         pKey = Registry.CurrentUser.OpenSubKey(GUID, True)
         If Not pKey Is Nothing Then
-            pKey.DeleteSubKey(regKey)
+            pKey.DeleteSubKey(regKey, False)
             pKey.Close()
         End If
 
@@ -354,7 +353,7 @@ Public Class MenuHydrologicParam
 
         pKey = Registry.CurrentUser.OpenSubKey(GUID, True)
         If Not pKey Is Nothing Then
-            pKey.DeleteSubKey(regKey)
+            pKey.DeleteSubKey(regKey, False)
             pKey.Close()
         End If
 

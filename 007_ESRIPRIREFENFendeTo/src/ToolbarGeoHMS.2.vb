@@ -52,8 +52,8 @@ Public Class ToolbarGeoHMS
     (pathKey, True)
 
         If Not (regOptions Is Nothing) Then
-            ' Expects the subkey that Reg created under the same name.
-            regOptions.DeleteSubKey(folderName)
+            ' The subkey Reg created under the same name; False: no error if it is absent.
+            regOptions.DeleteSubKey(folderName, False)
             regOptions.Close()
         End If
     End Sub

@@ -114,8 +114,8 @@ Public Class MenuImpactAnalysis
         Dim keyStr As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim catalogKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyStr, True)
         If (Not catalogKey Is Nothing) Then
-            ' DeleteSubKey throws when the named subkey does not exist.
-            catalogKey.DeleteSubKey(command)
+            ' False: no error when the named subkey does not exist.
+            catalogKey.DeleteSubKey(command, False)
             catalogKey.Close()
         End If
     End Sub

@@ -35,7 +35,7 @@ Public Class MenuDeposition
         subKey = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         toolbarKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not toolbarKey Is Nothing Then
-            toolbarKey.DeleteSubKey(toolbarName)
+            toolbarKey.DeleteSubKey(toolbarName, False)
             toolbarKey.Close()
         End If
     End Sub

@@ -32,7 +32,7 @@ Public Class MenuDeposition
 		Dim regKeyDynamic As RegistryKey = Registry.CurrentUser.OpenSubKey(strSubKey, True)
 		If (Not regKeyDynamic Is Nothing) Then
 			' Removes the entry Reg created under the same class ID.
-			regKeyDynamic.DeleteSubKey(strPath)
+			regKeyDynamic.DeleteSubKey(strPath, False)
 			regKeyDynamic.Close()
 		End If
 	End Sub

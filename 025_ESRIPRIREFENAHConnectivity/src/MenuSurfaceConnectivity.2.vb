@@ -39,9 +39,9 @@ Public Class MenuSurfaceConnectivity
     Dim rkCatToolbars As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(CatalogToolbarsRegKey, True)
 
     If (rkCatToolbars IsNot Nothing) Then
-      ' DeleteSubKey throws if the entry is not present, for example when registration skipped it
+      ' False: no error if the entry is not present, for example when registration skipped it
       ' because the parent key was missing.
-      rkCatToolbars.DeleteSubKey(strMenuID)
+      rkCatToolbars.DeleteSubKey(strMenuID, False)
       rkCatToolbars.Close()
     End If
   End Sub

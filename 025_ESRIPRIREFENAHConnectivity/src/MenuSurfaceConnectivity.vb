@@ -59,7 +59,7 @@ Public Class MenuSurfaceConnectivity
         Dim regkey1 As RegistryKey = _
             Registry.CurrentUser.OpenSubKey(subKey, True)
         If (regkey1 IsNot Nothing) Then
-            regkey1.DeleteSubKey(keyName)
+            regkey1.DeleteSubKey(keyName, False)
             regkey1.Close()
         End If
 
