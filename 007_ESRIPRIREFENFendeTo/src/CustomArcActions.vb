@@ -613,6 +613,7 @@ Partial Public Class RiverProfileWin
                 SetupEvents()
             End If
         Catch e As Exception
+            System.Diagnostics.Trace.TraceError(e.ToString())
         End Try
 
     End Sub
@@ -620,7 +621,13 @@ Partial Public Class RiverProfileWin
 
     Public Sub OnDestroy() Implements _
        IDockableWindowDef.OnDestroy
-
+        If m_mxDocument IsNot Nothing Then
+            RemoveHandler m_mxDocument.NewDocument, AddressOf DNewDocE
+            RemoveHandler m_mxDocument.OpenDocument, AddressOf DOpenDocE
+            RemoveHandler m_mxDocument.MapsChanged, AddressOf DMapsChangedE
+        End If
+        If m_map IsNot Nothing Then RemoveHandler m_map.SelectionChanged, AddressOf DSelChangedE
+        If m_pageLayout IsNot Nothing Then RemoveHandler m_pageLayout.FocusMapChanged, AddressOf DFocusMapChangedE
     End Sub
 
     Public ReadOnly Property UserData() As System.Object Implements _
@@ -638,17 +645,23 @@ Partial Public Class RiverProfileWin
     ''' </summary>
     Private Sub OnNewOpenDoc()
         'setup events
+        m_mxDoc = CType(m_app.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
         If Not (m_mxDocument Is m_app.Document) Then
+            RemoveHandler m_mxDocument.NewDocument, AddressOf DNewDocE
+            RemoveHandler m_mxDocument.OpenDocument, AddressOf DOpenDocE
+            RemoveHandler m_mxDocument.MapsChanged, AddressOf DMapsChangedE
             m_mxDocument = CType(m_app.Document, ESRI.ArcGIS.ArcMapUI.MxDocument)
             AddHandler m_mxDocument.NewDocument, AddressOf DNewDocE
             AddHandler m_mxDocument.OpenDocument, AddressOf DOpenDocE
             AddHandler m_mxDocument.MapsChanged, AddressOf DMapsChangedE
         End If
         If Not (m_map Is m_mxDoc.FocusMap) Then
+            If m_map IsNot Nothing Then RemoveHandler m_map.SelectionChanged, AddressOf DSelChangedE
             m_map = CType(m_mxDoc.FocusMap, ESRI.ArcGIS.Carto.Map)
             AddHandler m_map.SelectionChanged, AddressOf DSelChangedE
         End If
         If Not (m_pageLayout Is m_mxDoc.PageLayout) Then
+            If m_pageLayout IsNot Nothing Then RemoveHandler m_pageLayout.FocusMapChanged, AddressOf DFocusMapChangedE
             m_pageLayout = CType(m_mxDoc.PageLayout, ESRI.ArcGIS.Carto.PageLayout)
             AddHandler m_pageLayout.FocusMapChanged, AddressOf DFocusMapChangedE
         End If
@@ -660,6 +673,7 @@ Partial Public Class RiverProfileWin
         ' This uses the same reference check as OnNewOpenDoc, so each map object gets one
         ' SelectionChanged handler.
         If Not (m_map Is m_mxDoc.FocusMap) Then
+            If m_map IsNot Nothing Then RemoveHandler m_map.SelectionChanged, AddressOf DSelChangedE
             m_map = CType(m_mxDoc.FocusMap, ESRI.ArcGIS.Carto.Map)
             AddHandler m_map.SelectionChanged, AddressOf DSelChangedE
         End If

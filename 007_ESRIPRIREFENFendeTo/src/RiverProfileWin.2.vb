@@ -81,6 +81,7 @@ Partial Public Class RiverProfileWin
                 SetupEvents()
             End If
         Catch e As Exception
+            System.Diagnostics.Trace.TraceError(e.ToString())
         End Try
     End Sub
 
