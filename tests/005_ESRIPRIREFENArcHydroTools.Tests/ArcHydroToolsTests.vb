@@ -187,15 +187,6 @@ Public Class ArcHydroToolsTests
                       depths.Select(Function(d, i) New Object() {Square(20 * i, 0), 0, d}).ToArray())
     End Function
 
-    ' The feature layer of the focus map with that name.
-    Friend Shared Function MapLayer(ByVal name As String) As IFeatureLayer
-        Dim m As IMap = Host.Session.Document.FocusMap
-        For i As Integer = 0 To m.LayerCount - 1
-            If m.Layer(i).Name = name Then Return CType(m.Layer(i), IFeatureLayer)
-        Next
-        Throw New Xunit.Sdk.XunitException("no layer " & name)
-    End Function
-
     ' The values of a field, in the order of the rows.
     Private Shared Function Values(ByVal fc As IFeatureClass, ByVal field As String) As List(Of Object)
         Dim l As New List(Of Object)
@@ -489,3 +480,15 @@ Public Class ArcHydroToolsTests
     End Sub
 
 End Class
+
+' Outside ArcHydroToolsTests, so that other test classes can call it without starting that class's session.
+Friend Module MapLayers
+    ' The feature layer of the focus map with that name.
+    Friend Function MapLayer(ByVal name As String) As IFeatureLayer
+        Dim m As IMap = Host.Session.Document.FocusMap
+        For i As Integer = 0 To m.LayerCount - 1
+            If m.Layer(i).Name = name Then Return CType(m.Layer(i), IFeatureLayer)
+        Next
+        Throw New Xunit.Sdk.XunitException("no layer " & name)
+    End Function
+End Module

@@ -25,7 +25,7 @@ Public Class NssGageSelectionAndRemoveWatershedTests
     ' The OIDs selected in a layer of the map.
     Private Shared Function Selected(ByVal name As String) As List(Of Integer)
         Dim ids As New List(Of Integer)
-        Dim e As IEnumIDs = CType(ArcHydroToolsTests.MapLayer(name), IFeatureSelection).SelectionSet.IDs
+        Dim e As IEnumIDs = CType(MapLayer(name), IFeatureSelection).SelectionSet.IDs
         Dim id As Integer = e.Next()
         While id <> -1
             ids.Add(id)
@@ -60,7 +60,7 @@ Public Class NssGageSelectionAndRemoveWatershedTests
                   Shapefile(ws, "STREAMGAGES", esriGeometryType.esriGeometryPoint, "NAME:S REGION:I DRNAREA:D",
                             {New Object() {New Double() {2, 2}, "G1", 1, 12.0}, New Object() {New Double() {5, 5}, "G2", 1, 50.0}})
               End Sub, "Watershed", "STREAMGAGES")
-        CType(ArcHydroToolsTests.MapLayer("Watershed"), IFeatureSelection).SelectFeatures(Nothing, esriSelectionResultEnum.esriSelectionResultNew, False)
+        CType(MapLayer("Watershed"), IFeatureSelection).SelectFeatures(Nothing, esriSelectionResultEnum.esriSelectionResultNew, False)
     End Sub
 
     ' Accepts the layer form with OK; the range form gets the range in its DRNAREA row and OK.
@@ -106,8 +106,8 @@ Public Class NssGageSelectionAndRemoveWatershedTests
                                       Shapefile(ws, "Watershed", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 1}, New Object() {Square(20, 0), 2}})
                                       Shapefile(ws, "WatershedPoint", esriGeometryType.esriGeometryPoint, "DRAINID:I", {New Object() {New Double() {5, 5}, 1}})
                                   End Sub, "Watershed", "WatershedPoint")
-        Dim wsh As IFeatureClass = ArcHydroToolsTests.MapLayer("Watershed").FeatureClass
-        CType(ArcHydroToolsTests.MapLayer("Watershed"), IFeatureSelection).Add(wsh.GetFeature(0))
+        Dim wsh As IFeatureClass = MapLayer("Watershed").FeatureClass
+        CType(MapLayer("Watershed"), IFeatureSelection).Add(wsh.GetFeature(0))
         Dim n As Integer = 0
         Dim seen = Click("CmdNSSRemoveWatershed", Sub(f)
                                                       If Not TypeOf f Is ESRI.PRIREFEN.ApFramework.frmInputs Then Return
