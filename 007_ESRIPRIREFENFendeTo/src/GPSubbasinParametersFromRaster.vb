@@ -573,11 +573,8 @@ Public Class GPSubbasinParametersFromRaster
             ' raster writes only its own field.
             For Each value In m_paramGridTags.Keys
                 Dim cntFeat As Long = 0
-                ' GetTempFileName creates a file in the temp folder; only its base name is used,
-                ' to give each raster a distinct table name in the temp workspace, and the file is deleted.
-                Dim tmpFileName As String = System.IO.Path.GetTempFileName
-                Dim outTableName As String = System.IO.Path.GetFileNameWithoutExtension(tmpFileName)
-                System.IO.File.Delete(tmpFileName)
+                ' A fresh temp base name gives each raster a distinct table name in the temp workspace.
+                Dim outTableName As String = RasterHelper.GetTempBaseName()
                 outTableName = tmpGDB & "\" & outTableName
                 Dim apLayer As ApLayer = apLayers.GetApLayerByTagName(value)
                 If Not apLayer Is Nothing Then

@@ -405,18 +405,14 @@ Partial Public Class ApConfigWSHP
       Else
         sTempGrdWks = pTmpWks.PathName
       End If
-      ' Only the base name of the temp file is used, giving a grid name not yet taken in the temp
-      ' folder; the empty temp file itself is deleted.
-      Dim sTmpFile As String = IO.Path.GetTempFileName()
-      rasFileNameExtracted = IO.Path.GetFileNameWithoutExtension(sTmpFile)
-      IO.File.Delete(sTmpFile)
+      ' Only the base name of a temp file is used, giving a grid name not yet taken in the temp
+      ' folder.
+      rasFileNameExtracted = RasterHelper.GetTempBaseName()
 
       Call MakePermanentGrid(pSmallWshdGeoDS, sTempGrdWks, rasFileNameExtracted, True, sErrorCollect)
 
 
-      sTmpFile = IO.Path.GetTempFileName()
-      rasFileName = IO.Path.GetFileNameWithoutExtension(sTmpFile)
-      IO.File.Delete(sTmpFile)
+      rasFileName = RasterHelper.GetTempBaseName()
 
       pVariantArray = New VarArray
       pVariantArray.Add(IO.Path.Combine(sTempGrdWks, rasFileNameExtracted))

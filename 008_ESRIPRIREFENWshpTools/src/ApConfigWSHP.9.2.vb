@@ -532,11 +532,8 @@ Partial Public Class ApConfigWSHP
                 sWsPath = pTmpWks.PathName
             End If
 
-            ' GetTempFileName creates an empty .tmp file in the system temp folder, and only its
-            ' base name is used as a unique raster name.
-            Dim sTmpFile As String = System.IO.Path.GetTempFileName
-            sRas = System.IO.Path.GetFileNameWithoutExtension(sTmpFile)
-            System.IO.File.Delete(sTmpFile)
+            ' The base name of a temp file, which is deleted again, is used as a unique raster name.
+            sRas = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
             MakePermanentGrid(pResidenceBuf, sWsPath, sRas, True, sOutFile)
 
             s = ""
