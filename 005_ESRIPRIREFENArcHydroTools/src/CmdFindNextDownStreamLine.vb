@@ -159,11 +159,9 @@ Public Class CmdFindNextDownStreamLine
             ' The tool takes a single argument, the full data path of the Line feature class.
             argArray.Add(cApLayer.FullDataPathFC)
 
-            Try
-                gp.Execute("FindNextDownstreamLine_archydro", argArray, trackCancel)
-            Finally
-                progDlg.HideDialog()
-            End Try
+            gp.Execute("FindNextDownstreamLine_archydro", argArray, trackCancel)
+
+            progDlg.HideDialog()
             trackCancel = Nothing
 
 

@@ -149,11 +149,9 @@ Public Class CmdFlowPathParametersfrom3DLine
 
             ' The whole collection is passed, not a single layer, because the computation receives
             ' both LongestFlowPath3D and Slp1085Point.
-            Try
-                ArcHydroOp.ComputeFlowPathParametersfrom3DLine(cApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sErrMsg)
-            Finally
-                pProgDialog.HideDialog()
-            End Try
+            ArcHydroOp.ComputeFlowPathParametersfrom3DLine(cApLayers, ApConfigBasic.ProgDebugLevel, pTrackCancel, Nothing, sErrMsg)
+
+            pProgDialog.HideDialog()
 
             pTrackCancel = Nothing
             pProgDialog = Nothing

@@ -359,7 +359,6 @@ Public Class FeaturesToRaster
             Else
                 MsgBox(errMessage, MsgBoxStyle.OkOnly)
             End If
-            progressDialog2.HideDialog()
             progressDialog2 = Nothing
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Information, "FeatureToRaster")
