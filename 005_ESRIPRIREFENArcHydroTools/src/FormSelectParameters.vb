@@ -120,11 +120,6 @@ Friend Class FormSelectParameters
             cApFields.GetApFieldByTagName(tagName).Required = lstFields.GetItemChecked(nItem)
         Next
         selectionCount = nRequired
-        ' Only CallerID 0 insists on a selection.
-        If nRequired = 0 And CallerID = 0 Then
-            MsgBox("You need to select at least one parameter.")
-            Exit Sub
-        End If
         bCancelled = False
         Me.Close()
     End Sub

@@ -488,7 +488,6 @@ Partial Public Class ExtractParams
                                                 ReDim lFields(intCount)
                                                 ReDim dblSort(intCount)
                                                 ReDim lOIDs(intCount - 1)
-                                                htValues = New Hashtable
                                                 j = 0
 
                                                 htFieldIndex = New Hashtable
@@ -574,12 +573,6 @@ Partial Public Class ExtractParams
                                             lFields(lIndex + 1) = sb.ToString
                                             If hasOid Then
                                                 lOIDs(lIndex) = pOleDataReader.GetValue(OidIdx)
-                                            End If
-                                            If sOrder <> "-1" Then
-                                                ' Row text is keyed by its sort value with overwrite
-                                                ' on. Rows that share a sort value therefore leave
-                                                ' only the last of them in htValues.
-                                                ApConfigBasic.HashtableAddValue(htValues, dblSort(lIndex + 1), sb.ToString, True)
                                             End If
                                             lIndex += 1
                                             sb = Nothing
