@@ -125,9 +125,8 @@ Public Class FormTraceByNextDownIDAttribute
         Return CType(m_app.Document, IMxDocument).FocusMap
     End Function
 
-    Private Function HasNextDownIDField(ByVal pMap As IMap, ByVal sName As String) As Boolean
+    Private Function HasNextDownIDField(ByVal pUtils As ApFramework.ApUtilsGen, ByVal pMap As IMap, ByVal sName As String) As Boolean
         Try
-            Dim pUtils As New ApFramework.ApUtilsGen
             Return CType(pUtils.GetpLayerByName(pMap, sName, False), IFeatureLayer).FeatureClass.FindField("NEXTDOWNID") > -1
         Catch ex As Exception
             Return False
@@ -159,13 +158,13 @@ Public Class FormTraceByNextDownIDAttribute
                     For j = 0 To pGrpLayer.Count - 1
                         pLayerCur = pGrpLayer.Layer(j)
                         If TypeOf pLayerCur Is IFeatureLayer Then
-                            If HasNextDownIDField(pMap, pLayerCur.Name) Then
+                            If HasNextDownIDField(pUtils, pMap, pLayerCur.Name) Then
                                 cboNextDownFC.Items.Add(pLayerCur.Name)
                             End If
                         End If
                     Next j
                 ElseIf TypeOf pLayerCur Is IFeatureLayer Then
-                    If HasNextDownIDField(pMap, pLayerCur.Name) Then cboNextDownFC.Items.Add(pLayerCur.Name)
+                    If HasNextDownIDField(pUtils, pMap, pLayerCur.Name) Then cboNextDownFC.Items.Add(pLayerCur.Name)
                 End If
                 ' Items.Clear above drops the selection, so index 0 is a new selection for each
                 ' map and fires the layer handler that reloads related layers. Later passes set

@@ -449,10 +449,11 @@ Partial Public Class ApConfigGP
                                     valueAttr.Value = pApLayer.AliasName
                                     targetLocation = pApLayer.TargetLocation
                                     If targetLocation = "" Then
+                                        Dim sWarning As String = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
                                         If warnings = "" Then
-                                            warnings = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
+                                            warnings = sWarning
                                         Else
-                                            warnings = warnings & vbCrLf & "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
+                                            warnings = warnings & vbCrLf & sWarning
                                         End If
                                     Else
                                         Try
