@@ -419,7 +419,9 @@ Public Class LFPathOp
                 sPntFCName = pUtils.GetUniqueFeatureClassName(pTempWorkspace, "InPntTemp")
 
                 ' The temporary file name only supplies a unique name for the permanent grid.
-                pTemp = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+                pTemp = System.IO.Path.GetTempFileName()
+                System.IO.File.Delete(pTemp)
+                pTemp = System.IO.Path.GetFileNameWithoutExtension(pTemp)
                 ApConfigWSHP.MakePermanentGrid(pResultRaster, TempRasterPath, pTemp, True, vRes)
                 Try
 
