@@ -568,7 +568,9 @@ Public Class LFPathPreproOp
                 Dim sRasterName As String
                 ' GetTempFileName creates an empty file on every call. Only its base name is used,
                 ' as the grid name.
-                tmpRasterName = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+                Dim sTmpFile As String = IO.Path.GetTempFileName
+                tmpRasterName = IO.Path.GetFileNameWithoutExtension(sTmpFile)
+                IO.File.Delete(sTmpFile)
                 ApConfigWSHP.MakePermanentGrid(pFlSAtMaxF, tempConGp, tmpRasterName, True, sRasterName)
                 Try
                     Dim v3 As IVariantArray
@@ -581,10 +583,11 @@ Public Class LFPathPreproOp
                 Catch ex2 As Exception
                     ex2.ToString()
                     pFeatureClass = Nothing
+                    Throw
                 End Try
 
-                ' When the conversion failed, pFeatureClass is Nothing, so this Search raises and
-                ' the outer Catch reports it.
+                ' When the conversion failed, its exception is passed on and the outer Catch
+                ' reports it.
                 pCursor = pFeatureClass.Search(Nothing, False)
                 pFeatureLF = pCursor.NextFeature()
                 pMPSppF = New Multipoint
@@ -1154,6 +1157,11 @@ Public Class LFPathPreproOp
 
             Dim pApLayer As ApLayer
             pApLayer = pApLayers.GetApLayerByTagName("LongestFlowPath3D")
+            Dim nDrainIdx As Integer
+            nDrainIdx = pFeatureM.Class.FindField("DRAINID")
+            If nDrainIdx >= 0 Then dSpatialRef = pFeatureM.Value(nDrainIdx)
+            If "" & dSpatialRef = "" Then nDrainIdx = pFeatureM.Class.FindField("HYDROID")
+            If "" & dSpatialRef = "" AndAlso nDrainIdx >= 0 Then dSpatialRef = pFeatureM.Value(nDrainIdx)
             nErrLineNumber = 60
             If Not pApLayer Is Nothing AndAlso Not pApLayer.pLayer Is Nothing Then
                 If pLongestFP.SpatialReference Is Nothing Then
