@@ -51,7 +51,8 @@ ProgId("ESRI.PRIREFEN.WSHPTools.LatLineOp")> Public Class LatLineOp
                         "line length from the outlet and should be defined " & _
                         "a value between 0 and 1."
                     ' The jump skips the computation but still saves the message log, and Evaluate
-                    ' returns 0 in this case.
+                    ' returns 1 in this case.
+                    iError = 1
                     GoTo CleanupAndExit
                 End If
             Else
