@@ -118,7 +118,13 @@ Public Class LineLengthLineOp
                                      TypeOf pSpatRef Is IGeographicCoordinateSystem2
                                     pAngularUnit = (CType(pSpatRef, IGeographicCoordinateSystem)).CoordinateUnit
                                     If Not pAngularUnit Is Nothing Then
-                                        iConvert = pAngularUnit.ConversionFactor
+                                        ' Angular units are not lengths, so the geodesic length is taken in metres.
+                                        If Not pLineGeo.IsEmpty Then
+                                            Dim pSRFactory As ISpatialReferenceFactory = New SpatialReferenceEnvironment
+                                            Dim pMeterUnit As ILinearUnit = CType(pSRFactory.CreateUnit(CInt(esriSRUnitType.esriSRUnit_Meter)), ILinearUnit)
+                                            iLineLength = CType(pLineGeo, IPolycurveGeodetic).LengthGeodetic(esriGeodeticType.esriGeodeticTypeGeodesic, pMeterUnit)
+                                        End If
+                                        iConvert = 1.0#
                                     End If
 
                                 Case TypeOf pSpatRef Is IUnknownCoordinateSystem

@@ -15,11 +15,15 @@ namespace ESRI.ArcGIS.Geometry
             get
             {
                 var m = Regex.Match(Wkt ?? "", "DATUM\\[\"([^\"]*)\"");
-                var a = Regex.Match(Wkt ?? "", "SPHEROID\\[\"[^\"]*\",([^,\\]]*)");
+                var a = Regex.Match(Wkt ?? "", "SPHEROID\\[\"[^\"]*\",([^,\\]]*),([^,\\]]*)");
                 return new Datum
                 {
                     Name = m.Success ? m.Groups[1].Value : "",
-                    Spheroid = new Spheroid { SemiMajorAxis = a.Success ? double.Parse(a.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture) : 0 }
+                    Spheroid = new Spheroid
+                    {
+                        SemiMajorAxis = a.Success ? double.Parse(a.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture) : 0,
+                        Flattening = a.Success && double.TryParse(a.Groups[2].Value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var inv) && inv != 0 ? 1 / inv : 0
+                    }
                 };
             }
         }

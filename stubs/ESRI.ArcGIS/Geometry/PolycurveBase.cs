@@ -8,7 +8,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>A curve of several parts (paths of a polyline, rings of a polygon); the point and segment
     /// collections run over all parts in order.</summary>
-    public abstract class PolycurveBase : GeometryBase, IPolycurve, IGeometryCollection, IPointCollection, IPointCollection2, ISegmentCollection, IZ, IHitTest
+    public abstract class PolycurveBase : GeometryBase, IPolycurve, IGeometryCollection, IPointCollection, IPointCollection2, ISegmentCollection, IZ, IHitTest, IPolycurveGeodetic
     {
         internal readonly List<CurveBase> Parts = new List<CurveBase>();
         internal abstract CurveBase NewPart();
@@ -68,6 +68,22 @@ namespace ESRI.ArcGIS.Geometry
             if (hitPoint != null) { hitPoint.PutCoords(best.X, best.Y); hitPoint.Z = best.Z; hitPoint.SpatialReference = SpatialReference; }
             hitDistance = bestD; hitPartIndex = bestPart; hitSegmentIndex = bestSeg; bRightSide = right;
             return true;
+        }
+
+        // IPolycurveGeodetic: the sum of the geodesic lengths of the segments, the coordinates taken as longitude
+        // and latitude in degrees on the spheroid of the curve's spatial reference (WGS 1984 when it names none).
+        public double LengthGeodetic(esriGeodeticType geodeticType, ILinearUnit lengthUnit)
+        {
+            var spheroid = (SpatialReference as IGeographicCoordinateSystem)?.Datum?.Spheroid as Spheroid;
+            var geodesic = spheroid == null || spheroid.SemiMajorAxis <= 0 ? GeographicLib.Geodesic.WGS84 : new GeographicLib.Geodesic(spheroid.SemiMajorAxis, spheroid.Flattening);
+            double meters = 0;
+            foreach (var pts in Lists)
+                for (int i = 0; i + 1 < pts.Count; i++)
+                {
+                    geodesic.Inverse(pts[i].Y, pts[i].X, pts[i + 1].Y, pts[i + 1].X, out double s12);
+                    meters += s12;
+                }
+            return meters / (lengthUnit == null ? 1.0 : lengthUnit.MetersPerUnit);
         }
 
         // ICurve over all parts.

@@ -3,9 +3,10 @@ using System;
 
 namespace ESRI.ArcGIS.Geometry
 {
-    /// <summary>A spheroid: its semi-major axis in meters.</summary>
+    /// <summary>A spheroid: its semi-major axis in meters and its flattening.</summary>
     public class Spheroid : ISpheroid
     {
         public double SemiMajorAxis { get; set; }
+        public double Flattening { get; set; }
     }
 }
