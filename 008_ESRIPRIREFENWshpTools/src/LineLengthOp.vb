@@ -82,7 +82,7 @@ Public Class LineLengthOp
 
             Dim slineLayerName As String
             For Each lyr As ApLayer In pApField.ApLayers.Values
-                If Trim(UCase(lyr.Name) <> Trim(UCase("RelatedParams"))) Then
+                If Trim(UCase(lyr.TagName)) <> Trim(UCase("RelatedParams")) Then
                     slineLayerName = lyr.TagName
                 End If
             Next
