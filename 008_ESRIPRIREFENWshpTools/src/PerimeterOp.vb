@@ -171,8 +171,8 @@ Public Class PerimeterOp
                         area = area * pUnitConvertor.Meter2OtherUnit(UnitConvertor.OtherUnit.Mile)
                     Case "FT"
                         area = area * pUnitConvertor.Meter2OtherUnit(UnitConvertor.OtherUnit.Foot)
-                    ' An unknown unit appends a message and exits with emSucceed while leaving the
-                    ' field value unchanged.
+                    ' An unknown unit appends a message, stores the unconverted length and exits
+                    ' with emSucceed.
                     Case Else
                         area = 1.0
                         If strGP_Message = "" Then
@@ -180,7 +180,6 @@ Public Class PerimeterOp
                         Else
                             strGP_Message = strGP_Message + vbCrLf + "Conversion to unit """ & unit & """ is not handled by the program.  No unit conversion was performed for the parameter " & pApField.TagName & "."
                         End If
-                        Exit Function
                 End Select
                 pUnitConvertor = Nothing
             End If
