@@ -256,13 +256,13 @@ Public Class Point2DLineOp
                             sPointResult = pRasterIdentifyObj.MapTip
                         Else
                             iProcessorStatus = esriprocStatus.esriProcessFailed
-                            sLongMesg = "Nodata under point along line with DrainID " & sHydroID & "."
+                            sLongMesg = sLongMesg & vbCrLf & "Nodata under point along line with DrainID " & sHydroID & "."
                             GoTo cleanup
                         End If
 
                     Else
                         iProcessorStatus = esriprocStatus.esriProcessFailed
-                        sLongMesg = sLongMesg & " No raster found under point for line with DrainID " & sHydroID & "."
+                        sLongMesg = sLongMesg & vbCrLf & "No raster found under point for line with DrainID " & sHydroID & "."
                         GoTo cleanup
                     End If
 
@@ -316,6 +316,7 @@ Public Class Point2DLineOp
                 End If
             End If
         Finally
+            If Not sZFactor = "" Then sLongMesg = sLongMesg & vbCrLf & sZFactor
             dSupportingData.SetValue(sLongMesg, "MSG")
             pInLineLayer = Nothing
             ' Releases the cursor right away instead of waiting for garbage collection, since
@@ -324,10 +325,10 @@ Public Class Point2DLineOp
                 Runtime.InteropServices.Marshal.ReleaseComObject(pLineFeatureCursor)
                 pLineFeatureCursor = Nothing
             End If
-            If Not sZFactor = "" Then sLongMesg = sLongMesg & vbCrLf & sZFactor
 
         End Try
 cleanup:
+        If iProcessorStatus = esriprocStatus.esriProcessFailed Then ExtractPointValue = iProcessorStatus
         Return ExtractPointValue
     End Function
 
