@@ -214,6 +214,8 @@ Imports System.Runtime.InteropServices.Marshal
             If IsNumeric(sTmp) = True Then
                 d3D = CDbl(sTmp)
             Else
+                iErr = 1
+                sMsg = sMsg & vbCrLf & pApField.Name & " cannot be computed. The line with DrainID= " & sMasterFeatureID & " has no usable shape."
                 Exit Function
             End If
 
@@ -246,9 +248,12 @@ Imports System.Runtime.InteropServices.Marshal
                             End If
 
                         Case TypeOf pSpRef Is IGeographicCoordinateSystem Or TypeOf pSpRef Is IGeographicCoordinateSystem2
-                            pAngularUnit = CType(pSpRef, IGeographicCoordinateSystem).CoordinateUnit
-                            If Not pAngularUnit Is Nothing Then
-                                dAreaConverionFactor = pAngularUnit.ConversionFactor
+                            ' Angular units do not measure Z, so the vertical unit is used when one is set.
+                            If TypeOf pSpRef Is ISpatialReference3 AndAlso Not CType(pSpRef, ISpatialReference3).VerticalCoordinateSystem Is Nothing Then
+                                pLinearUnit = CType(pSpRef, ISpatialReference3).VerticalCoordinateSystem.CoordinateUnit
+                                If Not pLinearUnit Is Nothing Then
+                                    dAreaConverionFactor = pLinearUnit.MetersPerUnit
+                                End If
                             End If
 
                         Case TypeOf pSpRef Is IUnknownCoordinateSystem
@@ -323,6 +328,7 @@ Imports System.Runtime.InteropServices.Marshal
         Finally
             ' Finally runs on every Exit Function, so messages from the early checks still reach
             ' the caller under MSG.
+            If iErr <> 0 Then ExtractPointValue = 1
             dSupportingData.SetValue(sMsg, "MSG")
             If sTmp2 <> "" Then
                 sMsg = sMsg & vbCrLf & sTmp2

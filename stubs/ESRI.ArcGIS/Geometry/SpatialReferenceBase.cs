@@ -6,7 +6,7 @@ namespace ESRI.ArcGIS.Geometry
 {
     /// <summary>A spatial reference kept as its name, factory code and text (.prj form), with the domain,
     /// false origin and resolution values a caller sets. It projects nothing.</summary>
-    public abstract class SpatialReferenceBase : ISpatialReference, ISpatialReference2, ISpatialReferenceResolution, ISpatialReferenceTolerance, IESRISpatialReferenceGEN, ESRI.ArcGIS.esriSystem.IClone, ISpatialReferenceInfo
+    public abstract class SpatialReferenceBase : ISpatialReference, ISpatialReference3, ISpatialReferenceResolution, ISpatialReferenceTolerance, IESRISpatialReferenceGEN, ESRI.ArcGIS.esriSystem.IClone, ISpatialReferenceInfo
     {
         public string Name { get; set; } = "Unknown";
         public string Alias { get; set; } = "";
@@ -16,6 +16,17 @@ namespace ESRI.ArcGIS.Geometry
         /// <summary>The .prj text (may be empty when the reference was made from a code without a known text).</summary>
         public string Wkt { get; set; } = "";
         public ILinearUnit ZCoordinateUnit { get; set; }
+        /// <summary>The VERTCS[...] part of the text with its unit, or null when the text has none.</summary>
+        public IVerticalCoordinateSystem VerticalCoordinateSystem
+        {
+            get
+            {
+                int i = (Wkt ?? "").IndexOf("VERTCS[", StringComparison.OrdinalIgnoreCase);
+                if (i < 0) return null;
+                var m = Regex.Match(Wkt.Substring(i), "UNIT\\[\"([^\"]*)\"\\s*,\\s*([0-9.eE+-]+)");
+                return new VerticalCoordinateSystem { CoordinateUnit = m.Success ? new LinearUnit { Name = m.Groups[1].Value, MetersPerUnit = double.Parse(m.Groups[2].Value, System.Globalization.CultureInfo.InvariantCulture) } : null };
+            }
+        }
         private double xmin = -1e9, xmax = 1e9, ymin = -1e9, ymax = 1e9, zmin = -1e9, zmax = 1e9, mmin = -1e9, mmax = 1e9;
         private double falseX = -1e9, falseY = -1e9, xyUnits = 1e4, falseZ = -1e5, zUnits = 1e4, falseM = -1e5, mUnits = 1e4;
         private bool xyPrecision;
