@@ -56,9 +56,8 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
                      Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, _
                      Optional ByRef dSupportingData As ApFramework.dCollection = Nothing, _
                      Optional ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages = Nothing) As Short Implements IWSHParamOp.Evaluate
-    ' A validation failure jumps to ExitSub with the return value still 0; only an exception
-    ' sets it to 1. The caller must read the MSG entry of dSupportingData to learn what went
-    ' wrong.
+    ' A validation failure or an exception returns 1. The caller reads the MSG entry of
+    ' dSupportingData to learn what went wrong.
     Dim errMessage As String
     Dim errorExists As Short
     Dim lCollectionStep As Short
@@ -75,8 +74,7 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
       lCollectionStep = 1
       Evaluate = 0
       errorExists = 0
-      ' Earlier messages in MSG are kept and new text is appended to them. A few failures assign
-      ' errMessage outright, which drops that earlier text.
+      ' Earlier messages in MSG are kept and new text is appended to them.
       errMessage = CStr(dSupportingData.GetValueString("MSG", ""))
       Dim pFeature As IFeature = CType(dSupportingData.GetValue("LOCALFEATURE"), IFeature)
       Dim mFeature As IFeature = CType(dSupportingData.GetValue("MFEATURE"), IFeature)
@@ -190,7 +188,7 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
       End If
       If pFe Is Nothing Then
         errorExists = 1
-        errMessage = "No corresponding " & pFClass.AliasName & " point feature found for watershed " & drainID & "."
+        errMessage = errMessage & ControlChars.NewLine & "No corresponding " & pFClass.AliasName & " point feature found for watershed " & drainID & "."
         GoTo ExitSub
       End If
       lCollectionStep = 7
@@ -203,9 +201,9 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
       ' unchanged.
       pInGeometry = CType(pFe.ShapeCopy, IPoint)
       Dim pNewGeometry As IPoint = pInGeometry
-      ' Reprojects only when both references exist and their names differ. pPolygon must be
-      ' supplied here, because its SpatialReference is read without a Nothing check.
-      If Not pInGeometry.SpatialReference Is Nothing AndAlso Not pPolygon.SpatialReference Is Nothing AndAlso pInGeometry.SpatialReference.Name <> pPolygon.SpatialReference.Name Then
+      ' Reprojects only when both references exist and their names differ. Without pPolygon
+      ' the point is used as it is.
+      If Not pInGeometry.SpatialReference Is Nothing AndAlso Not pPolygon Is Nothing AndAlso Not pPolygon.SpatialReference Is Nothing AndAlso pInGeometry.SpatialReference.Name <> pPolygon.SpatialReference.Name Then
         pNewGeometry = ApHydro.GeometryHelper.projectGeo(CType(pInGeometry, IGeometry2), pPolygon.SpatialReference, "", "")
       End If
       Dim pIdent As IIdentify = CType(pRasterLayer, IIdentify)
@@ -228,7 +226,7 @@ Imports ESRI.PRIREFEN.ApUniqueIDMgr
         Else
           lCollectionStep = 77
           errorExists = 1
-          errMessage = "Nodata under watershed point " & drainID & "."
+          errMessage = errMessage & ControlChars.NewLine & "Nodata under watershed point " & drainID & "."
           GoTo ExitSub
         End If
       End If
@@ -271,6 +269,7 @@ CreateTheExtractValue:
       End If
       lCollectionStep = 13
 ExitSub:
+      If errorExists <> 0 Then Evaluate = 1
       'End error handling
     Catch ex As Exception
       'Error message
@@ -419,7 +418,7 @@ ExitSub:
       End If
       If pFe Is Nothing Then
         errorExists = 1
-        errMessage = "No corresponding watershed point found for watershed " & drainID & "."
+        errMessage = errMessage & ControlChars.NewLine & "No corresponding watershed point found for watershed " & drainID & "."
         GoTo ExitSub
       End If
       lCollectionStep = 7
@@ -460,7 +459,7 @@ ExitSub:
           GoTo CreateTheExtractValue
         Else
           errorExists = 1
-          errMessage = "Nodata under point " & drainID & "."
+          errMessage = errMessage & ControlChars.NewLine & "Nodata under point " & drainID & "."
           GoTo ExitSub
         End If
       Else
@@ -475,7 +474,7 @@ ExitSub:
         If Trim(UCase(sRasterFileName)) <> Trim(UCase(sRasterPath)) Then
           'no raster is found
           errorExists = 1
-          errMessage = "No raster was found under point with DrainID " & drainID & "."
+          errMessage = errMessage & ControlChars.NewLine & "No raster was found under point with DrainID " & drainID & "."
           GoTo ExitSub
         End If
         '==========================================
@@ -536,12 +535,12 @@ ExitSub:
             GoTo CreateTheExtractValue
           Else
             errorExists = 1
-            errMessage = "Nodata under point " & drainID & "."
+            errMessage = errMessage & ControlChars.NewLine & "Nodata under point " & drainID & "."
             GoTo ExitSub
           End If
         Else
           errorExists = 1
-          errMessage = "No raster has been found under point with DrainID " & drainID & "."
+          errMessage = errMessage & ControlChars.NewLine & "No raster has been found under point with DrainID " & drainID & "."
           GoTo ExitSub
         End If
       End If
@@ -569,6 +568,7 @@ CreateTheExtractValue:
       End If
       lCollectionStep = 13
 ExitSub:
+      If errorExists <> 0 Then GetGlobalParameter = 1
       'End error handling
     Catch ex As Exception
       'Error message
@@ -583,10 +583,6 @@ ExitSub:
       GetGlobalParameter = 1
     Finally
 
-      If sDatasetName <> "" Then
-        errMessage = errMessage & ControlChars.NewLine & sDatasetName
-      End If
-      ' This appends the dataset text a second time when it is set.
       If sDatasetName <> "" Then
         errMessage = errMessage & ControlChars.NewLine & sDatasetName
       End If
