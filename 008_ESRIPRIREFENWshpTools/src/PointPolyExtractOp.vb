@@ -40,8 +40,8 @@ Public Class PointPolyExtractOp
 
 
     ''' <summary>
-    ''' Returns 0 on success and also when a check fails and jumps to 1000; only an exception in the
-    ''' Try returns 1. Check failures are reported only through the "MSG" entry of dSupportingData.
+    ''' Returns 0 on success, and 1 when a check fails and jumps to 1000 or an exception is raised
+    ''' in the Try. Check failures are reported through the "MSG" entry of dSupportingData.
     ''' </summary>
     Public Function Evaluate(ByRef pApField As ApField, ByRef pRaster As ESRI.ArcGIS.Geodatabase.IRaster, Optional ByRef pZonalRaster As ESRI.ArcGIS.Geodatabase.IRaster = Nothing, Optional ByRef pPolygon As ESRI.ArcGIS.Geometry.IPolygon = Nothing, Optional ByRef dSupportingData As dCollection = Nothing, Optional ByRef messages As ESRI.ArcGIS.Geodatabase.IGPMessages = Nothing) As Short Implements IWSHParamOp.Evaluate
 
@@ -180,6 +180,7 @@ Public Class PointPolyExtractOp
 
             ' The attribute index is resolved only when the polygon layer defines exactly one
             ' field. The field name is tried first, then its alias.
+            iFieldIndex = -1
             If pPolyApLayer.Fields.FieldCount = 1 Then
                 For Each pPolyApField In pPolyApLayer.Fields.Values
                     sFieldName = pPolyApField.Name
@@ -251,7 +252,7 @@ Public Class PointPolyExtractOp
 
             If pFeature Is Nothing Then
                 iResultError = 1
-                sMSG = "No corresponding " & pFeatureClass.AliasName & " point feature found for watershed " & fValue & "."
+                sMSG = sMSG & vbNewLine & "No corresponding " & pFeatureClass.AliasName & " point feature found for watershed " & fValue & "."
                 GoTo 1000
             End If
 
@@ -367,6 +368,7 @@ Public Class PointPolyExtractOp
         End Try
 
 1000:
+        If iResultError <> 0 Then iCount = 1
         Evaluate = iCount
     End Function
 
