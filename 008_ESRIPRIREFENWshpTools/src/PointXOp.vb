@@ -164,6 +164,7 @@ Public Class PointXOp
                     GoTo FINISH
                 End If
 
+                Call Marshal.ReleaseComObject(pFC)
                 pqf = New QueryFilterClass
                 pqf.WhereClause = "DrainID = " & gpOID & ""
                 pFC = pPointFc.Search(pqf, False)
@@ -172,7 +173,7 @@ Public Class PointXOp
 
             If pPtFeature Is Nothing Then
                 iErrorStatus = 1
-                sMessage = "No corresponding " & pPointFc.AliasName & " point feature found for watershed " & gpOID & "."
+                sMessage = sMessage & vbCrLf & "No corresponding " & pPointFc.AliasName & " point feature found for watershed " & gpOID & "."
                 GoTo FINISH
             End If
 
@@ -237,6 +238,7 @@ Public Class PointXOp
                 End If
 
             End If
+            iZ = 1 'Error Condition...
 
         Finally
             ' ArcObjects cursors hold data source resources until released, so release happens on
@@ -251,6 +253,7 @@ Public Class PointXOp
 ' back for the next operation.
 FINISH:
         dSupportingData.SetValue(sMessage, "MSG")
+        If iErrorStatus <> 0 Then iZ = 1
         Return iZ
     End Function
     ''' <summary>
@@ -358,7 +361,7 @@ FINISH:
 
             If pPtFeature Is Nothing Then
                 iErrorStatus = 1
-                sMessage = "No corresponding watershed point found for watershed " & pOID & "."
+                sMessage = sMessage & vbCrLf & "No corresponding watershed point found for watershed " & pOID & "."
                 GoTo FINISH
             End If
 
@@ -455,6 +458,7 @@ FINISH:
         End Try
 
 FINISH:
+        If iErrorStatus <> 0 Then iZ = 1
         Return iZ
     End Function
     ''' <summary>
