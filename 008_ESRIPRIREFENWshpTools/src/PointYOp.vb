@@ -145,6 +145,10 @@ Imports ESRI.PRIREFEN.ApWSHTool
                     GoTo JUMP
                 End If
 
+                Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                pFeatureCursor = Nothing
+                Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
+                pQueryFilter = Nothing
                 pQueryFilter = New QueryFilterClass
                 pQueryFilter.WhereClause = "DrainID = " & HydroID & ""
                 pFeatureCursor = pInputPointFeatureClass.Search(pQueryFilter, False)
@@ -167,8 +171,8 @@ Imports ESRI.PRIREFEN.ApWSHTool
 
             If pFeature Is Nothing Then
                 nError = 1
-                ' This assignment replaces any accumulated MSG text instead of appending to it.
-                sMessage = "No corresponding " & pInputPointFeatureClass.AliasName & " point feature found for watershed " & HydroID & "."
+                ' This message is appended to any accumulated MSG text.
+                sMessage = sMessage & vbCrLf & "No corresponding " & pInputPointFeatureClass.AliasName & " point feature found for watershed " & HydroID & "."
                 GoTo JUMP
             End If
 
@@ -231,6 +235,7 @@ Imports ESRI.PRIREFEN.ApWSHTool
                     sMessage = sMessage & vbCrLf & "Error when computing parameter " & pApField.TagName & ": " & ex.Message & " line= " & nStep & "."
                 End If
             End If
+            lRet = 1
         Finally
             If pFeatureCursor IsNot Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
@@ -247,13 +252,14 @@ Imports ESRI.PRIREFEN.ApWSHTool
 ' leaves the Try, so COM objects are released on every path.
 JUMP:
         dSupportingData.SetValue(sMessage, "MSG")
+        If nError <> 0 Then lRet = 1
         Evaluate = lRet
 
     End Function
 
     ''' <summary>
-    ''' Global variant of Evaluate. It looks up the point through MFEATURE only. It returns 1 only
-    ''' when an exception is caught; validation failures return 0 and report through MSG.
+    ''' Global variant of Evaluate. It looks up the point through MFEATURE only. It returns 1 when
+    ''' an exception is caught or a validation fails, and reports through MSG.
     ''' </summary>
     Public Function GetGlobalParameter(ByRef pApField As ApField, Optional ByRef pRaster As IRaster = Nothing, Optional ByRef pZonalRaster As IRaster = Nothing, Optional ByRef pPolygon As IPolygon = Nothing, Optional ByRef dSupportingData As dCollection = Nothing) As Short Implements IWSHParamOp.GetGlobalParameter
 
@@ -360,8 +366,8 @@ JUMP:
 
             If pFeature Is Nothing Then
                 nError = 1
-                ' This assignment replaces any accumulated MSG text instead of appending to it.
-                sMessage = "No corresponding watershed point found for watershed " & HydroID2 & "."
+                ' This message is appended to any accumulated MSG text.
+                sMessage = sMessage & vbCrLf & "No corresponding watershed point found for watershed " & HydroID2 & "."
                 GoTo JUMP
             End If
 
@@ -436,6 +442,7 @@ JUMP:
 ' The Finally block runs when a GoTo leaves the Try. MSG is always written back here.
 JUMP:
         dSupportingData.SetValue(sMessage, "MSG")
+        If nError <> 0 Then lRet = 1
         GetGlobalParameter = lRet
 
     End Function
