@@ -32,8 +32,8 @@ Public Class RelLineLengthOp
         ' nLineNum is a progress marker reported in the exception message to show which step
         ' failed, not a source line.
         Dim nLineNum As Short
-        ' Configuration errors set this flag and jump to GoExit but leave bGPMsgStatus at 0. Only
-        ' a missing coordinate unit or an exception returns 1.
+        ' Configuration errors set this flag and jump to GoExit, where it is turned into status 1,
+        ' as are a missing coordinate unit and an exception.
         Dim bErrorOccured As Short
         Dim pFeatCursor As IFeatureCursor
         Dim pUnitConvertor As UnitConvertor
@@ -67,8 +67,8 @@ Public Class RelLineLengthOp
                 'get load layer first
                 For Each pApLayer In pApField.ApLayers.Values
                     ' If more than one layer passes this test, the last one in the collection
-                    ' wins. This compares Name, while the count check above looks up TagName.
-                    If Trim(UCase(pApLayer.Name) <> Trim(UCase("RelatedParams"))) Then
+                    ' wins.
+                    If Trim(UCase(pApLayer.TagName)) <> Trim(UCase("RelatedParams")) Then
                         sLineLayerTagName = pApLayer.TagName
                     End If
                 Next
@@ -177,7 +177,8 @@ Public Class RelLineLengthOp
                                 Case TypeOf spatRefObj Is IGeographicCoordinateSystem, TypeOf spatRefObj Is IGeographicCoordinateSystem2
                                     angularUnit = (CType(spatRefObj, IGeographicCoordinateSystem)).CoordinateUnit
                                     If Not angularUnit Is Nothing Then
-                                        MultplyingFactor = angularUnit.ConversionFactor
+                                        depLineLength = CType(pLprojectedCurve, IPolycurveGeodetic).LengthGeodetic(esriGeodeticType.esriGeodeticTypeGeodesic, CType(CType(New SpatialReferenceEnvironmentClass(), ISpatialReferenceFactory).CreateUnit(CInt(esriSRUnitType.esriSRUnit_Meter)), ILinearUnit))
+                                        MultplyingFactor = 1.0#
                                     End If
                                 Case TypeOf spatRefObj Is IUnknownCoordinateSystem
                                     MultplyingFactor = -1.0#
@@ -205,8 +206,8 @@ Public Class RelLineLengthOp
                                 MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.Mile)
                             Case "FT"
                                 MultplyingFactor = MultplyingFactor * pUnitConvertor.Meter2OtherUnit(nOtherUnit:=UnitConvertor.OtherUnit.Foot)
-                            ' An unsupported unit adds a message and jumps past the assignment
-                            ' below. The field keeps its previous value and the status stays 0.
+                            ' An unsupported unit adds a message and stores the length without
+                            ' unit conversion. The status stays 0.
                             Case Else
                                 MultplyingFactor = 1.0#
                                 If sMsg = "" Then
@@ -216,6 +217,7 @@ Public Class RelLineLengthOp
                                     sMsg = sMsg & vbCrLf & "Conversion to unit """ & sDesUnits & """ is not handled by the program." & _
                                         "  No unit conversion was performed for the parameter " & pApField.TagName & "."
                                 End If
+                                pApField.Value = depLineLength * MultplyingFactor
                                 GoTo GoExit
                         End Select
                         pUnitConvertor = Nothing
@@ -227,6 +229,7 @@ Public Class RelLineLengthOp
             End If
 
 GoExit:
+            If bErrorOccured = 1 Then bGPMsgStatus = 1
         Catch ex As Exception
             If bErrorOccured = 0 Then
                 If sMsg = "" Then
@@ -296,7 +299,7 @@ GoExit:
             Else
                 'get load layer first
                 For Each pApLayer In pApField.ApLayers.Values
-                    If Trim(UCase(pApLayer.Name) <> Trim(UCase("RelatedParams"))) Then
+                    If Trim(UCase(pApLayer.TagName)) <> Trim(UCase("RelatedParams")) Then
                         sLineLayerTagName = pApLayer.TagName
                     End If
                 Next
@@ -354,7 +357,7 @@ GoExit:
                 Dim MultplyingFactor As Double = 1.0#
                 sDesUnits = pAdditionalParams.GetValueString("UNITS")
                 ' Same unit handling as Evaluate. -1 marks a missing coordinate unit, and an
-                ' unsupported unit leaves the field value unset with status 0.
+                ' unsupported unit stores the unconverted length with status 0.
                 If sDesUnits <> "" Then
                     MultplyingFactor = -1.0#
                     Dim spatRefObj As ISpatialReference
@@ -375,7 +378,8 @@ GoExit:
                             Case TypeOf spatRefObj Is IGeographicCoordinateSystem, TypeOf spatRefObj Is IGeographicCoordinateSystem2
                                 angularUnit = (CType(spatRefObj, IGeographicCoordinateSystem)).CoordinateUnit
                                 If Not angularUnit Is Nothing Then
-                                    MultplyingFactor = angularUnit.ConversionFactor
+                                    depLineLength = CType(pLprojectedCurve, IPolycurveGeodetic).LengthGeodetic(esriGeodeticType.esriGeodeticTypeGeodesic, CType(CType(New SpatialReferenceEnvironmentClass(), ISpatialReferenceFactory).CreateUnit(CInt(esriSRUnitType.esriSRUnit_Meter)), ILinearUnit))
+                                    MultplyingFactor = 1.0#
                                 End If
                             Case TypeOf spatRefObj Is IUnknownCoordinateSystem
                                 MultplyingFactor = -1.0#
@@ -410,6 +414,7 @@ GoExit:
                                 sMsg = sMsg & vbCrLf & "Conversion to unit """ & sDesUnits & """ is not handled by the program." & _
                                     "  No unit conversion was performed for the parameter " & pApField.TagName & "."
                             End If
+                            pApField.Value = depLineLength * MultplyingFactor
                             GoTo GoExit
                     End Select
                     pUnitConvertor = Nothing
@@ -419,6 +424,7 @@ GoExit:
                 pApField.Value = depLineLength * MultplyingFactor
             End If
 GoExit:
+            If bErrorOccured = 1 Then bGPMsgStatus = 1
         Catch ex As Exception
             If bErrorOccured = 0 Then
                 If sMsg = "" Then
