@@ -26,7 +26,7 @@ Public Class SinuosityLineOp
 
     ''' <summary>
     ''' Expects the stream line under "LFEATURE" in the supporting data. Returns 0 on success and 1
-    ''' when an exception escapes the computation.
+    ''' when the computation fails or a setting is out of range.
     ''' </summary>
     Public Function Evaluate(ByRef pApField As ESRI.PRIREFEN.ApFramework.ApField, ByRef pRaster As IRaster, Optional ByRef pZonalRaster As IRaster = Nothing, Optional ByRef pPolygon As IPolygon = Nothing, Optional ByRef dSupportingData As dCollection = Nothing, Optional ByRef messages As IGPMessages = Nothing) As Short Implements IWSHParamOp.Evaluate
         Try
@@ -86,7 +86,8 @@ Public Class SinuosityLineOp
                     iHasError = 1
                     sMessageText = sMessageText & vbNewLine & "DOWNSTREAMPOINT is defined as ratio of total line length from the outlet and should be defined a value between 0 and 1."
                     ' Exit Function still runs the Finally block, so this message is stored. The
-                    ' return value stays 0.
+                    ' return value is 1.
+                    ComputeSinuousity = 1
                     Exit Function
                 End If
             Else
@@ -99,6 +100,7 @@ Public Class SinuosityLineOp
                 If (dUpPoint < 0) Or (dUpPoint > 1) Then
                     iHasError = 1
                     sMessageText = sMessageText & vbNewLine & "UPSTREAMPOINT is defined as ratio of total line length from the outlet and should be defined a value between 0 and 1."
+                    ComputeSinuousity = 1
                     Exit Function
                 End If
             Else
@@ -127,7 +129,7 @@ Public Class SinuosityLineOp
             dStraightLength = Math.Sqrt((pPoint1.X - pPoint2.X) ^ 2 + (pPoint1.Y - pPoint2.Y) ^ 2)
             ' For example, a 1000-unit line with UPSTREAMPOINT 1 and DOWNSTREAMPOINT 0.25 gives a
             ' 750-unit stretch.
-            dReachLength = pLine.Length * (dUpPoint - dDownPoint)
+            dReachLength = pLine.Length * Math.Abs(dUpPoint - dDownPoint)
             ' Coincident end points, such as equal ratios, give -9999 instead of a division by
             ' zero.
             If dStraightLength > 0 Then
