@@ -79,8 +79,8 @@ Public Class Slope2DLineLineOp
     End Function
 
     ''' <summary>
-    ''' Writes the slope into pApField.Value and its messages into MSG. Returns 0, or 1 only when an
-    ''' exception is raised.
+    ''' Writes the slope into pApField.Value and its messages into MSG. Returns 0, or 1 when a check
+    ''' fails or an exception is raised.
     ''' </summary>
     Private Function ComputeSlope(ByRef pApField As ApFramework.ApField, ByRef pLineFeature As IFeature, ByRef dSupportingData As Object, Optional ByRef bglobal As Boolean = False) As Short
 
@@ -121,7 +121,7 @@ Public Class Slope2DLineLineOp
                     iErr = 1
                     strErrMsg = strErrMsg & vbNewLine & "DOWNSTREAMPOINT is defined as ratio of total line length from the outlet and should be defined a value between 0 and 1."
                     ' Exit Try skips the Catch block and goes straight to Finally. The message
-                    ' reaches MSG, but the function still returns 0; only an exception returns 1.
+                    ' reaches MSG, and the function returns 1.
                     Exit Try
                 End If
             Else
@@ -246,7 +246,7 @@ Public Class Slope2DLineLineOp
                             StrValDown = pRasterInd.MapTip
                         Else
                             iErr = 1
-                            strErrMsg = "Nodata under point along line with OID " & pLineFeature.OID & "."
+                            strErrMsg = strErrMsg & " Nodata under point along line with OID " & pLineFeature.OID & "."
                             Exit Try
                         End If
                     Else
@@ -265,7 +265,7 @@ Public Class Slope2DLineLineOp
                             StrValUp = pRasterInd.MapTip
                         Else
                             iErr = 1
-                            strErrMsg = "Nodata under point along line with OID " & pLineFeature.OID & "."
+                            strErrMsg = strErrMsg & " Nodata under point along line with OID " & pLineFeature.OID & "."
                             Exit Try
                         End If
                     Else
@@ -339,17 +339,18 @@ Public Class Slope2DLineLineOp
         Finally
 
             ' Runs on every path, so MSG always holds the message built so far.
-            dSupportingData.SetValue(strErrMsg, "MSG")
-
             If Not strPrjName = "" Then
                 strErrMsg = strErrMsg & vbNewLine & strPrjName
             End If
+
+            dSupportingData.SetValue(strErrMsg, "MSG")
             If Not pFeatureCusror Is Nothing Then
                 Marshal.ReleaseComObject(pFeatureCusror)
                 pFeatureCusror = Nothing
             End If
         End Try
 
+        If iErr <> 0 Then iEval = 1
         Return iEval
     End Function
 
