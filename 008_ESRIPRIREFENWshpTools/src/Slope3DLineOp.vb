@@ -340,6 +340,7 @@ Public Class Slope3DLineOp
 
         End Try
 
+        If nError <> 0 Then ComputeSlope = 1
 
         ' pCursor is still Nothing when the method leaves before the search, hence the check.
         If Not pCursor Is Nothing Then
