@@ -251,7 +251,8 @@ Public Class WshParam
                 RasEnv = pMath
 
                 Dim sTempWPath As String
-                sTempWPath = dSupportingData.GetValueString("TempLocation", "")
+                sTempWPath = ""
+                If Not dSupportingData Is Nothing Then sTempWPath = dSupportingData.GetValueString("TempLocation", "")
                 If sTempWPath <> "" Then
                     sTempWPath = IIf(Right(sTempWPath, 1) = "\", sTempWPath, sTempWPath & "\")
                     outWks = ApConfigWork.apProgMgr.pUtils.OpenRasterWorkspace(sTempWPath)
@@ -397,7 +398,7 @@ Public Class WshParam
                                             Value = CDbl(pRow.Value(iSumIndex)) / CDbl(pRow.Value(iAreaRasterIdx))
 
                                             pParamField.Value = CDbl(pRow.Value(iSumIndex)) / CDbl(pRow.Value(iAreaRasterIdx))
-                                            If (sParamType = ZPERCENT) Then
+                                            If (Trim(UCase(sParamType)) = ZPERCENT) Then
                                                 pParamField.Value = (pParamField.Value) * 100.0
                                             End If
 
@@ -473,13 +474,15 @@ Public Class WshParam
 
                             If Trim(UCase(sParamType)) = Trim(UCase(ZCUSTTYPE)) Then
                                 '----------------------------------------------------------
-                                If Not pOperator Is Nothing Then
+                                pParamField = cApFields.GetApFieldByName(srcKey)
+                                If Not pOperator Is Nothing AndAlso Not pParamField Is Nothing Then
                                     pOperator.Evaluate(pParamField, pRaster, pZonalRaster, pZonalShp, dSupportingData, messages)
                                     Value = pParamField.Value
                                     'make the data assignment
                                 End If
                             Else
                                 pParamField = cApFields.GetApFieldByName(srcKey)
+                                If pParamField Is Nothing Then Continue For
                                 addPar = pParamField.GetAdditionalParams("", ";", "=", False)
                                 Dim sLinearUnits As String = addPar.GetValueString("UNITS", "")
                                 If sLinearUnits <> "" Then
@@ -585,6 +588,9 @@ Public Class WshParam
             ' Make Expression filter 
             '-------------------------------------------------------------
 
+            For nob = 0 To nKeys - 1
+            pParamField = cApFields.GetApFieldByName(m_ArrKeys(nob))
+            If pParamField Is Nothing Then Continue For
             addPar = pParamField.GetAdditionalParams("", ";", "=", False)
             sParamType = addPar.GetValueString(WshExpression, "")
             Dim bExpEvaluated As Boolean = False
@@ -652,6 +658,8 @@ Public Class WshParam
                             If Not messages Is Nothing Then
                                 messages.AddWarning(ex1.ToString)
                             End If
+                            pMaxPars = 2
+                            Throw
                         End Try
                     End Try
                     pParamField.Value = mValue
@@ -659,6 +667,7 @@ Public Class WshParam
                 End If
 
             End If
+            Next
             Evaluate = Value
 
             Exit Function
@@ -666,20 +675,24 @@ Public Class WshParam
             If Not messages Is Nothing Then
                 messages.AddWarning("Evaluate " & ex.ToString)
             End If
-            pParamField.Value = ""
+            Dim sTagName As String = srcKey
+            If Not pParamField Is Nothing Then
+                pParamField.Value = ""
+                sTagName = pParamField.TagName
+            End If
 
             sPurpose = dSupportingData.GetValueString("MSG", "")
             If pMaxPars = 2 Then
                 If sPurpose = "" Then
-                    sPurpose = "Error when evaluating conversion expression " & sParamType & " for parameter " & pParamField.TagName & "."
+                    sPurpose = "Error when evaluating conversion expression " & sParamType & " for parameter " & sTagName & "."
                 Else
-                    sPurpose = sPurpose & vbNewLine & "Error when evaluating conversion expression " & sParamType & " for parameter " & pParamField.TagName & "."
+                    sPurpose = sPurpose & vbNewLine & "Error when evaluating conversion expression " & sParamType & " for parameter " & sTagName & "."
                 End If
             Else
                 If sPurpose = "" Then
-                    sPurpose = "Error when evaluating parameter " & pParamField.TagName & ": " & Err.Number & ", " & Err.Description & "."
+                    sPurpose = "Error when evaluating parameter " & sTagName & ": " & Err.Number & ", " & Err.Description & "."
                 Else
-                    sPurpose = sPurpose & vbNewLine & "Error when evaluating parameter " & pParamField.TagName & ": " & Err.Number & ", " & Err.Description & "."
+                    sPurpose = sPurpose & vbNewLine & "Error when evaluating parameter " & sTagName & ": " & Err.Number & ", " & Err.Description & "."
                 End If
             End If
             Evaluate = sPurpose & vbNewLine & "Ex=" & ex.Message
