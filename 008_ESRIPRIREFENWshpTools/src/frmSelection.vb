@@ -70,7 +70,9 @@ Friend Class frmSelection
             If Me.lstFields.GetItemChecked(i) = True Then i = i
 
         Next cF
-        Me.chkSelectAll.Checked = True
+        biniIndividual = True
+        Me.chkSelectAll.Checked = AllItemsSelected()
+        biniIndividual = False
     End Function
 
     Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
