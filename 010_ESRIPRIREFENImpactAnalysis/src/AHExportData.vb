@@ -259,8 +259,12 @@ Public Class AHExportData
         Dim exportFields As ApFields
         Dim ChildInteractionFacilitySequenceFeatureClass_New As IFeatureClass
         Dim ChildInteractionFacilitySequenceTable As ITable
+        Dim blnWasEditing As Boolean = False
 
         Try
+            If Not ApConfigWork.Editor Is Nothing Then
+                blnWasEditing = (ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing)
+            End If
             Dim selectedApLayer As ApLayer
             Dim apLayer As ApLayer
             Dim nameFieldIndex As String
@@ -560,9 +564,9 @@ Public Class AHExportData
             End If
             Return "Export Data successfully completed!"
         Catch ex As Exception
-            ' On failure, any open edit operation is stopped and editing ends without saving
-            ' edits.
-            If ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' On failure, an edit session begun during the export is stopped and editing ends
+            ' without saving edits.
+            If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If
