@@ -151,6 +151,7 @@ Partial Public Class AHGenerateReport
             End If
 
             If (frm.bCancel = True) Then
+                frm.Dispose()
                 frm = Nothing
                 Exit Sub
             End If
@@ -158,6 +159,7 @@ Partial Public Class AHGenerateReport
             ' The selected item text must match an ApReport TagName for the bookmark node to be
             ' found.
             m_activereportnode = frm.cboReportType.SelectedItem
+            frm.Dispose()
             nodeAH = ApConfigWork.apProgMgr.GetFunctionParamNode(ConfigNodeName("ArcHydroTools.xml"), _
                 "GenerateReport", "ApReports/ApReport[@TagName='" & m_activereportnode & "']/ApFields[@TagName='" & "Bookmarks" & "']", "", "")
 
@@ -512,7 +514,6 @@ Partial Public Class AHGenerateReport
                         varArray.Add("NULLABLE")
                         varArray.Add("")
                         varArray.Add("")
-                        varArray.Add("")
                         pGp.Execute("AddField_management", varArray, Nothing)
                         iCounter = pTableReportRef.Fields.FindField("TYPE")
                     End If
@@ -526,7 +527,6 @@ Partial Public Class AHGenerateReport
                         varArray.Add("50")
                         varArray.Add("")
                         varArray.Add("NULLABLE")
-                        varArray.Add("")
                         varArray.Add("")
                         varArray.Add("")
                         pGp.Execute("AddField_management", varArray, Nothing)
@@ -559,7 +559,6 @@ Partial Public Class AHGenerateReport
                         varArray.Add("NULLABLE")
                         varArray.Add("")
                         varArray.Add("")
-                        varArray.Add("")
                         pGp.Execute("AddField_management", varArray, Nothing)
                         iCounter = pTableReportRef.Fields.FindField("FILENAME")
                     End If
@@ -574,7 +573,6 @@ Partial Public Class AHGenerateReport
                         varArray.Add("120")
                         varArray.Add("")
                         varArray.Add("NULLABLE")
-                        varArray.Add("")
                         varArray.Add("")
                         varArray.Add("")
                         pGp.Execute("AddField_management", varArray, Nothing)
@@ -690,6 +688,7 @@ Partial Public Class AHGenerateReport
                         pFCursorReport = pFClsReport.Search(Nothing, False)
                         pRptFeature = pFCursorReport.NextFeature
                         While Not pRptFeature Is Nothing
+                            sWarningMsg = ""
                             Try
                                 iFID = pApProgMgr.pUtils.GetValue(pRptFeature, "HYDROID")
                             Catch ex As Exception
