@@ -264,7 +264,7 @@ Partial Public Class ApConfigImpact
                     pWshShpCpy = MergePolyShape(pWshFC, pAggWshFC, pfeature2, pFeatureWshPnt, sWshIDFld, sAggWshIDFld, strMsg)
                     ' When the merge returns a geometry equal to the delineated one, there is
                     ' nothing to smooth and the simplification is skipped.
-                    If Not pReOp.Equals(pWshShpCpy) Then
+                    If Not pWshShpCpy Is Nothing AndAlso Not pReOp.Equals(pWshShpCpy) Then
                         '-----------------------------------------------------------------------------------------------------------
                         'Watershed QA fix 4273: the delineated watershed must match the map based watersheds.
                         'Approximate densification gives jagged lines on very large rivers, so MergePolyShape stays unchanged
@@ -313,7 +313,7 @@ Partial Public Class ApConfigImpact
 
                 Dim pIndPolygon As IPolygon = CType(pWshTopoOp, IPolygon)
                 ' Sliver removal runs only when the threshold check above allowed it.
-                If bCheckThreshold = True Then
+                If bCheckThreshold = True AndAlso Not pWshShpCpy Is Nothing Then
                     pIndPolygon = polygonCleanUpWithThreshold(pIndPolygon, dAreaCleanupThreshold) 'quick fix to eliminate small polygons at the intersection with original WS polygon
                 End If
                 pWshTopoOp = pIndPolygon
