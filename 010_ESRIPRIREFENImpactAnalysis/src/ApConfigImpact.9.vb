@@ -25,7 +25,7 @@ Partial Public Class ApConfigImpact
 
 
     Public Shared Function CopyFeatureClass2ShapeFile(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, _
-                                                      ByVal bExist As Boolean, _
+                                                      ByRef bExist As Boolean, _
                                                       ByRef htFieldNames As Hashtable, _
                                                         ByVal dParams As ApFramework.dCollection, ByVal cExcludedFields As ApFramework.ApFields, _
                                                       Optional ByVal ShapeFieldName As String = "Shape", _
@@ -321,14 +321,14 @@ Partial Public Class ApConfigImpact
             If Not pFeatureBuffer Is Nothing Then
                 'reproject if source and output feature are different projection system 
                 Dim pDsOutput As ESRI.ArcGIS.Geodatabase.IGeoDataset = pFeatureClass
-                Dim pDsSrc As ESRI.ArcGIS.Geodatabase.IGeoDataset = pFeatureBuffer.Class
+                Dim pDsSrc As ESRI.ArcGIS.Geodatabase.IGeoDataset = pFeature.Class
                 Dim pShapeCopy As ESRI.ArcGIS.Geometry.IGeometry = pFeature.ShapeCopy
                 If (pDsOutput.SpatialReference IsNot Nothing) And _
                     (pDsSrc.SpatialReference IsNot Nothing) Then
                     If pDsOutput.SpatialReference.Name <> pDsSrc.SpatialReference.Name Then
                         Dim pOSR As ESRI.ArcGIS.Geometry.ISpatialReference = pDsOutput.SpatialReference
-                        pShapeCopy.SpatialReference = pOSR
-                        pShapeCopy = GeometryHelper.projectGeo(pShapeCopy, pDsSrc.SpatialReference, "", "")
+                        pShapeCopy.SpatialReference = pDsSrc.SpatialReference
+                        pShapeCopy = GeometryHelper.projectGeo(pShapeCopy, pOSR, "", "")
                     End If
                 End If
                 pFeatureBuffer.Shape = pShapeCopy
@@ -388,7 +388,7 @@ Partial Public Class ApConfigImpact
     ''' than an alias.
     ''' </summary>
     Public Shared Function CopyTable2ShapeFileWks(ByVal pTable As ITable, ByVal pWorkspace As IWorkspace, _
-                                                      ByVal bExist As Boolean, _
+                                                      ByRef bExist As Boolean, _
                                                   ByRef htFieldNames As Hashtable, _
                                                   ByVal dParams As ApFramework.dCollection, ByVal cExcludedFields As ApFramework.ApFields, _
                                                       Optional ByVal tablename As String = "", _
@@ -501,7 +501,7 @@ Partial Public Class ApConfigImpact
     End Function
     '*** Copy Table2Database Function
     Public Shared Function CopyTableRoot(ByVal pTable As ITable, ByVal pWorkspace As IWorkspace, _
-                                                      ByVal bExist As Boolean, _
+                                                      ByRef bExist As Boolean, _
                                                   ByVal dParams As ApFramework.dCollection, ByVal cExcludedFields As ApFramework.ApFields, _
                                                   Optional ByVal tablename As String = "") As ITable
         ' Copies a table's schema into another workspace without shortening names. No prefix or
