@@ -29,8 +29,9 @@ Public Class ApFunctions
     ''' False the items are appended.
     ''' </summary>
     Public Shared Function populateCombo(ByRef cbobox As ComboBox, ByVal pTable As ITable, ByVal valueField As String, Optional ByVal pQF As IQueryFilter = Nothing, Optional ByVal dispText As String = "", Optional ByVal bAdd As Boolean = False, Optional ByVal bReset As Boolean = True, Optional ByRef htName2OID As Hashtable = Nothing) As Integer
+        Dim pCursor As ICursor = Nothing
         Try
-            Dim pCursor As ICursor = pTable.Search(pQF, False)
+            pCursor = pTable.Search(pQF, False)
             Dim pRow As IRow = pCursor.NextRow
             Dim fID As Integer = pCursor.Fields.FindField(valueField)
             If bReset Then
@@ -59,6 +60,10 @@ Public Class ApFunctions
             End If
         Catch ex As Exception
             ApConfig.Write2Log("ApConfigImpact.populateCombo, " & ApConfigBasic.ShowMsg(ImpactUtilities.ErrorMessage(ex), MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "Warning"))
+        Finally
+            If pCursor IsNot Nothing Then
+                Marshal.ReleaseComObject(pCursor)
+            End If
         End Try
     End Function
 
@@ -508,7 +513,7 @@ Public Class ApFunctions
         Return nPolyCleaned
     End Function
 
-    Public Shared Function GetDatasetZFactor(ByVal pDataset As IGeoDataset, ByRef zFactor As Double, Optional ByVal sZUnitMsg As String = "") As Boolean
+    Public Shared Function GetDatasetZFactor(ByVal pDataset As IGeoDataset, ByRef zFactor As Double, Optional ByRef sZUnitMsg As String = "") As Boolean
         ' get z unit factor of dataset
         Dim time1 As Long = DateTime.Now.Ticks
         Dim pSpatialReference As ISpatialReference
