@@ -132,7 +132,12 @@ Public Class ImpactDelineation
     End Sub
 
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
-        Dim iRetVal As Long = ImpactDelineationWk(m_apLayers, m_title)
+        Dim iRetVal As Long
+        Try
+            iRetVal = ImpactDelineationWk(m_apLayers, m_title)
+        Catch ex As Exception
+            iRetVal = 20003
+        End Try
         ' The early exits in ImpactDelineationWk leave the Long result at its default of 0. A
         ' cancelled dialog or an unset data path therefore shows no error box here.
         If iRetVal <> 20000 And iRetVal <> 0 Then
@@ -315,11 +320,15 @@ Public Class ImpactDelineation
             Else
                 ' bCancel is how the dialog reports a cancel. Exiting here leaves the result
                 ' at 0.
-                If ImpactDel.bCancel Then Exit Function
+                If ImpactDel.bCancel Then
+                    ImpactDel.Dispose()
+                    Exit Function
+                End If
             End If
             sName = ImpactDel.txtName.Text
             sDescription = ImpactDel.txtDescription.Text
             sPM = ImpactDel.txtPM.Text
+            ImpactDel.Dispose()
             If Not (nameNode Is Nothing) Then nameNode.InnerXml = sPM
             Dim searchtolscale As Double = 80.0
             Dim tolerance As Double = 0.05
