@@ -294,6 +294,8 @@ Public Class ComputeWshdParameter
             ' xmlPath.
             If node Is Nothing = False Then
                 xmlPath = node.InnerXml
+            Else
+                Return "DataPath node not defined under GlobalPointDelineation!"
             End If
 
             'Run the ap tool
