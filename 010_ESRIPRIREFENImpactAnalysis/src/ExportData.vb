@@ -280,6 +280,7 @@ Public Class ExportData
         Dim aoiWorkspace As IWorkspace
         Dim aoiP2FeatureCursor As IFeatureCursor
         Dim aoiP2FromFourtTableCursor As ICursor
+        Dim aoiP2FromFourtCursor As IFeatureCursor
 
         Try
             Dim ApLayer As ApLayer
@@ -345,7 +346,7 @@ Public Class ExportData
                 xmlTagPath = m_ExportNodePath + "/ExportDir"
                 xmlNode = apProgMgr.XMLMgr.GetNodeByName(xmlTagPath)
                 If xmlNode Is Nothing = False Then
-                    sOutputPath = xmlNode.InnerXml
+                    sOutputPath = xmlNode.InnerText
                 End If
 
                 Dim ExportType As String = ""
@@ -377,6 +378,7 @@ Public Class ExportData
                     If ExportDataFrom.bCancel Then
                         ' A cancelled dialog returns msg unassigned. Nothing compares equal to ""
                         ' in VB, so the caller shows no message.
+                        ExportDataFrom.Dispose()
                         Return msg
                     End If
                     sOutputPath = ExportDataFrom.txtOutputPath.Text
@@ -384,7 +386,7 @@ Public Class ExportData
                     ' The chosen output path and type are written back only into nodes that
                     ' already exist in the configuration; missing nodes are not created.
                     If xmlNode Is Nothing = False Then
-                        xmlNode.InnerXml = sOutputPath
+                        xmlNode.InnerText = sOutputPath
                     End If
 
                     Dim aoiSpatialRef As ESRI.ArcGIS.Geometry.ISpatialReference
@@ -395,6 +397,7 @@ Public Class ExportData
                     ' is applied to every output class.
                     aoiSpatialRef = ExportDataFrom.m_SpatialRef
                     iExportType = ExportDataFrom.cboExportType.SelectedIndex
+                    ExportDataFrom.Dispose()
                     If Not xmlTypeNode Is Nothing Then
                         xmlTypeNode.InnerXml = iExportType
                     End If
@@ -475,6 +478,7 @@ Public Class ExportData
                                     Dim copyoiP2ThirdPolygonClass As IFeatureClass
                                     Dim aoiP2ThirdFldsFC As IFeatureClass
                                     aoiP2ThirdFldsFC = aoiP2Third.FeatureClass
+                                    apLayers.GetApLayerByTagName(OutputSubApLayer.TagName).Fields.UpdateFieldsIndex(aoiP2ThirdFldsFC)
 
                                     If iExportType = 0 Then
                                         copyoiP2ThirdPolygonClass = ApConfigImpact.CopyFeatureClass2ShapeFile(aoiP2ThirdFldsFC, aoiWorkspace, bPointAddressDerive, aoiFCMaptable, Nothing, dMapFields, , aoiName & "_", , aoiSpatialRef)
@@ -557,7 +561,6 @@ Public Class ExportData
                                                                 End If
 
                                                                 If Not aoiP2Fourth Is Nothing Then
-                                                                    Dim aoiP2FromFourtCursor As IFeatureCursor
                                                                     aoiP2FromFourtCursor = aoiP2FourthFldsFC.Search(QueryFltr, False)
                                                                     Dim aoiP2FromFourtRow As IFeature = aoiP2FromFourtCursor.NextFeature
                                                                     Do Until aoiP2FromFourtRow Is Nothing
@@ -648,6 +651,10 @@ Public Class ExportData
             If Not aoiP2FromFourtTableCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(aoiP2FromFourtTableCursor)
                 aoiP2FromFourtTableCursor = Nothing
+            End If
+            If Not aoiP2FromFourtCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(aoiP2FromFourtCursor)
+                aoiP2FromFourtCursor = Nothing
             End If
             If Not FeatCls Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(FeatCls)
