@@ -123,11 +123,11 @@ Public Class GenerateImpactTrace
             aNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(xPath, Nothing)
             ' Paths are re-read on every click. When a node is missing, the field keeps the value
             ' from an earlier click.
-            If Not aNode Is Nothing Then m_globaldatapath = aNode.InnerXml
+            If Not aNode Is Nothing Then m_globaldatapath = aNode.InnerText
 
             xPath = "FrameworkConfig/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets/ApFunctionDataset[@TagName='" & m_activenode & "']/ApFunction[@TagName='NHDTrace']/" & ApConfigWork.K_LayersNode & "[@TagName='" & layerTagName & "']/DataPath"
             aNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(xPath, Nothing)
-            If Not aNode Is Nothing Then m_networkdatapath = aNode.InnerXml
+            If Not aNode Is Nothing Then m_networkdatapath = aNode.InnerText
 
             GenerateImpactTraceWp(0)
 
@@ -400,11 +400,11 @@ Public Class GenerateImpactTrace
             If Not cuptTable Is Nothing Then
                 aCUTracePathFields = aCUTracePathTable.Fields
                 aCUTracePathFields.UpdateFieldsIndex(cuptTable)
-                cutracePathHydroID = aTracePathFields.GetApFieldByTagName("FEATUREID")
-                cutracePathSequeceID = aTracePathFields.GetApFieldByTagName("SEQUENCEID")
-                cutracePathGNIS_NAME = aTracePathFields.GetApFieldByTagName("GNIS_NAME")
-                cutracePathDISTANCE = aTracePathFields.GetApFieldByTagName("DISTANCE")
-                cutracePathCUMDIST = aTracePathFields.GetApFieldByTagName("CUMDIST")
+                cutracePathHydroID = aCUTracePathFields.GetApFieldByTagName("FEATUREID")
+                cutracePathSequeceID = aCUTracePathFields.GetApFieldByTagName("SEQUENCEID")
+                cutracePathGNIS_NAME = aCUTracePathFields.GetApFieldByTagName("GNIS_NAME")
+                cutracePathDISTANCE = aCUTracePathFields.GetApFieldByTagName("DISTANCE")
+                cutracePathCUMDIST = aCUTracePathFields.GetApFieldByTagName("CUMDIST")
             End If
 
             networkname = "HYDRO_NET"
@@ -425,7 +425,7 @@ Public Class GenerateImpactTrace
 
                 xpath = conf & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath"
                 aNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(xpath, Nothing)
-                If Not aNode Is Nothing Then aNode.InnerXml = m_globaldatapath
+                If Not aNode Is Nothing Then aNode.InnerText = m_globaldatapath
             End If
 
             ' retMsg is still unset here, which equals "" in Visual Basic, so the caller shows
@@ -443,7 +443,7 @@ Public Class GenerateImpactTrace
 
                 xpath = conf & "/ApFunction[@TagName='NHDTrace']/" & ApConfigWork.K_LayersNode & "[@TagName='" & networkname & "']/DataPath"
                 aNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(xpath, Nothing)
-                If Not aNode Is Nothing Then aNode.InnerXml = m_networkdatapath
+                If Not aNode Is Nothing Then aNode.InnerText = m_networkdatapath
             End If
 
             If m_networkdatapath = "" Or Not System.IO.Directory.Exists(m_networkdatapath) Then Return retMsg
