@@ -98,6 +98,11 @@ Partial Public Class GenerateReport
     Public Overloads Overrides Sub OnClick()
         Try
 
+            If ApConfigWork.apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
+
             ' The save check comes first, so no configuration is read for an unsaved document.
             If Not ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_app,
  "Please save the ArcMap document before continuing.", Tooltip) Then
@@ -202,8 +207,10 @@ Partial Public Class GenerateReport
                             ' reachable through the chain also becomes an input layer.
                             inField = iLayer.Fields.GetApFieldByTagName("FROMFIELD")
                             While Not inField Is Nothing
-                                If Not inField.ApLayers Is Nothing Then
-                                    For Each flayer As ApLayer In inField.ApLayers.Values
+                                Dim linkLayers As ApLayers = inField.ApLayers
+                                inField = Nothing
+                                If Not linkLayers Is Nothing Then
+                                    For Each flayer As ApLayer In linkLayers.Values
                                         ' Here the already-collected check matches by layer name,
                                         ' while the outer loop matches by tag name.
                                         testLayer = inputApLayers.GetApLayerByName(flayer.Name)
@@ -364,7 +371,9 @@ Partial Public Class GenerateReport
                 fCursor = Nothing
             End If
 
-            CreateReport(selFeature, apLayers)
+            If Not CreateReport(selFeature, apLayers) Then
+                Return ""
+            End If
            
             GenerateReportWk = "Generate Report successfully completed!"
 
@@ -398,10 +407,11 @@ Partial Public Class GenerateReport
             docFullPath = ApConfig.AppPath
             Dim strPageTitle As String = "Impact Analysis Report"
             WriteReportWithWord(pfeature, apLayers, strPageTitle, m_ReportNodePath)
+            CreateReport = True
 
         Catch ex As Exception
-            ' Errors are shown here and not passed up, so GenerateReportWk still returns its
-            ' success text.
+            ' Errors are shown here and not passed up; the False result keeps GenerateReportWk
+            ' from returning its success text.
             ApConfigBasic.ShowMsg(ImpactUtilities.ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning")
         End Try
 
