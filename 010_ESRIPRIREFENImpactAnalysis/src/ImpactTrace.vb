@@ -129,7 +129,7 @@ Public Class ImpactTrace
             ' If the node is absent, the field keeps any value from an earlier activation.
             ' ImpactTraceWk prompts when the path is empty or not a directory.
             If Not cfgNode Is Nothing Then
-                m_globaldatapath = cfgNode.InnerXml
+                m_globaldatapath = cfgNode.InnerText
             End If
 
             'locate datapath for hydronet network layer 
@@ -139,7 +139,7 @@ Public Class ImpactTrace
                         "/ApFunction[@TagName='NHDTrace']/" & ApConfigWork.K_LayersNode & "[@TagName='" & sNetworkName & "']/DataPath"
             cfgNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(pXMLNodeName)
             If Not cfgNode Is Nothing Then
-                m_networkdatapath = cfgNode.InnerXml
+                m_networkdatapath = cfgNode.InnerText
             End If
         Catch ex As Exception
             ' Exceptions whose message is 20000 are not shown, so a cancel produces no message
@@ -156,7 +156,13 @@ Public Class ImpactTrace
 
         Dim rCode As Long
 
-        rCode = Me.ImpactTraceWk(m_apLayers, m_title)
+        If m_apLayers Is Nothing Or m_point Is Nothing Then Exit Sub
+        Try
+            rCode = Me.ImpactTraceWk(m_apLayers, m_title)
+        Catch ex As Exception
+            ' ImpactTraceWk has already shown the error.
+            Exit Sub
+        End Try
         ' 0 and 20000 (cancel) raise no message; any other code is reported as a tracing error.
         If rCode <> 20000 And rCode <> 0 Then
             MsgBox("Error occurred while tracing!", MsgBoxStyle.Information, m_title)
@@ -421,6 +427,7 @@ Public Class ImpactTrace
     Public Function ImpactTraceWk(ByVal apLayers As ApFramework.ApLayers, ByVal title As String) As Long
         ' Declared outside the Try so the Finally block can release it on every exit path.
         Dim pWorkspace As IWorkspace = Nothing
+        Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor = Nothing
         Try
 
             Dim pFWLayer As ApFramework.ApLayer
@@ -449,7 +456,7 @@ Public Class ImpactTrace
                 If Not cfgNode Is Nothing Then
                     ' Writes the chosen folder into the config node that OnClick reads, so the
                     ' next activation does not prompt again.
-                    cfgNode.InnerXml = m_globaldatapath
+                    cfgNode.InnerText = m_globaldatapath
                 End If
             End If
 
@@ -476,7 +483,7 @@ Public Class ImpactTrace
 
                 cfgNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(pXMLNodeName)
                 If Not cfgNode Is Nothing Then
-                    cfgNode.InnerXml = m_networkdatapath
+                    cfgNode.InnerText = m_networkdatapath
 
                 End If
 
@@ -526,7 +533,6 @@ Public Class ImpactTrace
             'adding the tpath line to the table
             '________________________________________________________________________________________________________'
 
-            Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor
             Dim pRow As ESRI.ArcGIS.Geodatabase.IRow
 
             Dim pF2pLayer As ApFramework.ApLayer
@@ -832,17 +838,17 @@ Public Class ImpactTrace
             Else
                 pF2pLayer.Fields.UpdateFieldsIndex(F2pTable)
 
-                F2pField = pFw4Layer.Fields.GetApFieldByTagName("FEATUREID")
-                F2pField = pFw4Layer.Fields.GetApFieldByTagName("SEQUENCEID")
-                pGNIS_NameField = pFw4Layer.Fields.GetApFieldByTagName("GNIS_NAME")
-                pF2pDistanceField = pFw4Layer.Fields.GetApFieldByTagName("DISTANCE")
-                pF2pCumDistField = pFw4Layer.Fields.GetApFieldByTagName("CUMDIST")
+                F2pField = pF2pLayer.Fields.GetApFieldByTagName("FEATUREID")
+                F2pField = pF2pLayer.Fields.GetApFieldByTagName("SEQUENCEID")
+                pGNIS_NameField = pF2pLayer.Fields.GetApFieldByTagName("GNIS_NAME")
+                pF2pDistanceField = pF2pLayer.Fields.GetApFieldByTagName("DISTANCE")
+                pF2pCumDistField = pF2pLayer.Fields.GetApFieldByTagName("CUMDIST")
 
             End If
 
             'Set up console for results
 
-            If Not pCursor Is Nothing Then
+            If Not pCursor Is Nothing AndAlso Not F2pTable Is Nothing Then
                 pRow = pCursor.NextRow
                 Do Until pRow Is Nothing
                     pRow4 = pTable4.CreateRow
@@ -897,6 +903,10 @@ Public Class ImpactTrace
 
         Finally
             m_activeview.Refresh()
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
             If Not pWorkspace Is Nothing Then
                 ' Releases the workspace COM reference after each trace. The view refresh above
                 ' runs on success, early exit and failure alike.
