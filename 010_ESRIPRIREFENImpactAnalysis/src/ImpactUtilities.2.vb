@@ -34,10 +34,10 @@ Partial Public Class ImpactUtilities
                     Exit For
                 Else
                     nodes = FoundNode.Nodes
-                    FindNodeByVal(nodes, SearchValue)
+                    Dim pChild As TreeNode = FindNodeByVal(nodes, SearchValue)
                     'if the node is found, the exit the for loop, otherwise continue
-                    If IsFound Then
-                        Return FoundNode
+                    If Not pChild Is Nothing Then
+                        Return pChild
                     End If
                 End If
             Next
@@ -264,7 +264,7 @@ Partial Public Class ImpactUtilities
             If UCase(pParentnode.Text) = UCase(ImpactUtilities.ProjectsNode) Then
                 Return pParentnode
             Else
-                Call GetParentNode(pParentnode, NodeDir)
+                Return GetParentNode(pParentnode, NodeDir)
             End If
 
 
@@ -303,8 +303,11 @@ Partial Public Class ImpactUtilities
     Public Shared Function IsNodeNameUnique(ByVal ProjTreeView As TreeView, ByVal SearchName As String, Optional ByVal StartingNodeName As String = Nothing) As Boolean
         Try
             Dim pNode As TreeNode = Nothing
-            If StartingNodeName.Length > 0 Then
+            If Not String.IsNullOrEmpty(StartingNodeName) Then
                 pNode = FindNodeByVal(ProjTreeView.Nodes, StartingNodeName)
+            Else
+                'no starting node, search the whole tree
+                Return FindNodeByVal(ProjTreeView.Nodes, SearchName) Is Nothing
             End If
             If Not pNode Is Nothing Then
                 pNode = FindNodeByVal(pNode.Nodes, SearchName)
@@ -360,14 +363,15 @@ Partial Public Class ImpactUtilities
     End Function
     Public Shared Function CopyTable(ByVal pSourceTable As ITable, ByVal pTargetTable As ITable)
 
+        Dim pCursor As ICursor = Nothing
         Try
             ' A Nothing filter returns every source row.
-            Dim pCursor As ICursor = pSourceTable.Search(Nothing, False)
+            pCursor = pSourceTable.Search(Nothing, False)
             Dim pRow As IRow = pCursor.NextRow
             Do Until pRow Is Nothing
                 Dim pNewRow As IRow = pTargetTable.CreateRow
 
-                For i = 0 To pTargetTable.Fields.FieldCount - 1
+                For i = 0 To pSourceTable.Fields.FieldCount - 1
                     Dim pNewField As IField = pRow.Fields.Field(i)
                     If pNewField.Type = esriFieldType.esriFieldTypeOID Or pNewField.Type = esriFieldType.esriFieldTypeGeometry Then GoTo NEXT_FIELD
 
@@ -376,7 +380,7 @@ Partial Public Class ImpactUtilities
                         If UCase(pNewField.Name) = UCase(pOFields.Name) Then
                             Dim iRowField As Integer
                             iRowField = pNewRow.Fields.FindField(pNewField.Name)
-                            pNewRow.Value(iRowField) = pRow.Value(j)
+                            If iRowField > -1 Then pNewRow.Value(iRowField) = pRow.Value(j)
                             pNewRow.Store()
                             Exit For
 
@@ -388,16 +392,15 @@ NEXT_FIELD:
                 pRow = pCursor.NextRow
             Loop
 
+        Catch ex As Exception
+
+        Finally
             If Not pCursor Is Nothing Then
                 ' Releasing the COM cursor frees the underlying database cursor at once
                 ' instead of waiting for garbage collection.
                 Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
-
-
-        Catch ex As Exception
-
         End Try
     End Function
     Public Shared Function GetCatalogPath(ByVal pLayer As ILayer) As String
@@ -549,14 +552,16 @@ NEXT_FIELD:
     End Function
     Public Shared Function ProjectFeatureLayer(ByVal pInputFLayer As IFeatureLayer, ByVal OutGDBName As String, ByVal OutWorkspacePath As String, ByVal OutDatasetName As String, ByVal OutFlayerName As String, ByVal pOutSpatRef As ISpatialReference) As Boolean
         ProjectFeatureLayer = True
+        Dim pFeatCur As IFeatureCursor = Nothing
+        Dim pFeatInsertCur As IFeatureCursor = Nothing
         Try
-            Dim pFeatCur As IFeatureCursor = GetInFCur(pInputFLayer)
+            pFeatCur = GetInFCur(pInputFLayer)
             ' The output fields are built against the output spatial reference, and the class
             ' gets the input's shape type, so each projected geometry fits the target class.
             Dim pFlds As IFields = GetOutFlds(pInputFLayer.FeatureClass, pOutSpatRef)
             Dim pOutFC As IFeatureClass = GetOutFC(OutGDBName, OutWorkspacePath, OutDatasetName, OutFlayerName, pFlds, pInputFLayer.FeatureClass.ShapeType)
             Dim pFeatBuff As IFeatureBuffer
-            Dim pFeatInsertCur As IFeatureCursor = pOutFC.Insert(False)
+            pFeatInsertCur = pOutFC.Insert(False)
             Dim pGeom As IGeometry
             Dim pFeat As IFeature
             pFeat = pFeatCur.NextFeature
@@ -579,6 +584,9 @@ NEXT_FIELD:
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1)
             Return 0
+        Finally
+            If Not pFeatInsertCur Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatInsertCur)
+            If Not pFeatCur Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
         End Try
     End Function
     Public Shared Sub Simplify(ByVal pGeom As IGeometry)
