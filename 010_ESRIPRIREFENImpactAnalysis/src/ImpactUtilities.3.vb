@@ -125,6 +125,7 @@ Public Class ImpactUtilities
             Try
                 System.IO.File.Copy(strFile_List(i), destDir & strFile, False)
             Catch ex As Exception
+                If overWrite = False AndAlso Not System.IO.File.Exists(destDir & strFile) Then Throw
                 ' With overWrite False an existing target file is kept and the error is dropped.
                 ' With True the copy is retried with overwrite, and a second failure is not caught
                 ' here and leaves this Sub.
@@ -376,7 +377,7 @@ Public Class ImpactUtilities
             pComboBox.Sorted = IsSorted
             If SelectFirstItem = True AndAlso pComboBox.Items.Count > 0 Then pComboBox.SelectedIndex = 0
         Catch ex As Exception
-
+            ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1L)
         End Try
     End Sub
 
@@ -421,9 +422,8 @@ Public Class ImpactUtilities
             If Not SourceTable Is Nothing Then
                 Dim iField1 As Integer = SourceTable.FindField(SourceField1)
                 Dim iField2 As Integer = SourceTable.FindField(SourceField2)
-                ' FindField returns -1 for a missing field. This test also treats a field at index
-                ' 0 as absent, so neither field may be the first in the table.
-                If iField1 > 0 And iField2 > 0 Then
+                ' FindField returns -1 for a missing field, so both fields must be found.
+                If iField1 >= 0 And iField2 >= 0 Then
                     Cur = SourceTable.Search(Nothing, False)
                     Dim pRow As IRow = Cur.NextRow
                     Dim pValue As String
@@ -449,6 +449,11 @@ Public Class ImpactUtilities
             End If
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1L)
+        Finally
+            If Not Cur Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(Cur)
+                Cur = Nothing
+            End If
         End Try
     End Sub
 
@@ -460,7 +465,7 @@ Public Class ImpactUtilities
             pComboBox.Items.Clear()
             If Not SourceTable Is Nothing Then
                 Dim iField As Integer = SourceTable.FindField(SourceField)
-                If iField > 0 Then
+                If iField >= 0 Then
                     Cur = SourceTable.Search(Nothing, False)
                     Dim pRow As IRow = Cur.NextRow
                     Do While Not pRow Is Nothing
@@ -487,18 +492,23 @@ Public Class ImpactUtilities
             End If
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1L)
+        Finally
+            If Not Cur Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(Cur)
+                Cur = Nothing
+            End If
         End Try
     End Sub
     Public Shared Sub AddField2ComboBox(ByVal SourceField As String, ByVal SourceTable As ITable, ByRef pComboBox As ComboBox, Optional ByVal SelectFirstItem As Boolean = True, Optional ByVal IsSorted As Boolean = True, Optional ByVal QF As IQueryFilter = Nothing)
         Dim Cur As ICursor = Nothing
         Try
-            Dim nR As Integer = SourceTable.RowCount(QF)
+            Dim nR As Integer = If(SourceTable Is Nothing, 0, SourceTable.RowCount(QF))
             Dim pValue As String
             Dim ArrLst As New ArrayList
             pComboBox.Items.Clear()
             If Not SourceTable Is Nothing Then
                 Dim iField As Integer = SourceTable.FindField(SourceField)
-                If iField > 0 Then
+                If iField >= 0 Then
                     ' A Nothing filter returns all rows. Unlike AddUniqueFieldValues2ComboBox,
                     ' repeated values are kept.
                     Cur = SourceTable.Search(QF, False)
@@ -528,6 +538,11 @@ Public Class ImpactUtilities
             End If
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1L)
+        Finally
+            If Not Cur Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(Cur)
+                Cur = Nothing
+            End If
         End Try
     End Sub
 
@@ -566,10 +581,8 @@ Public Class ImpactUtilities
                         End Try
                         If J = 0 Then
                             sRowVal = strVal
-                        ElseIf J > 0 And J < FCou - 2 Then
+                        ElseIf J > 0 Then
                             sRowVal = sRowVal & Chr(9) & strVal
-                        ElseIf J = FCou - 2 Then
-                            sRowVal = sRowVal & Chr(9) & strVal & Chr(13)
                         End If
                     End If
                 Next
