@@ -78,9 +78,10 @@ Partial Public Class ImpactUtilities
 
                 For iFieldIndex = 0 To qFields.Length - 1
 
-                    findFieldIndex = pCur.FindField(qFields(iFieldIndex))
+                    findFieldIndex = pCur.FindField(Trim(qFields(iFieldIndex)))
 
-                    pField = pCur.Fields.Field(findFieldIndex)
+                    pField = Nothing
+                    If findFieldIndex >= 0 Then pField = pCur.Fields.Field(findFieldIndex)
 
                     If Not pField Is Nothing Then
 
@@ -162,12 +163,8 @@ Partial Public Class ImpactUtilities
                             If iCountFields = 0 Then
                                 sbuffer = sFieldValue
                             Else
-                                ' The cap counts every field of the cursor, skipped types
-                                ' included. Example: four fields, all exportable, give
-                                ' positions 0 to 3, and position 3 is not below 3, so it is
-                                ' dropped. If the OID is one of the four fields, the other
-                                ' three fit.
-                                If iCountFields > 0 And iCountFields < iColCount - 1 Then
+                                ' Every output field after the first is appended.
+                                If iCountFields > 0 Then
                                     sbuffer = sbuffer & vbTab & sFieldValue
                                 End If
                             End If
@@ -238,10 +235,9 @@ Partial Public Class ImpactUtilities
                             If iCountFields = 0 Then
                                 sbuffer = sFieldValue
                             Else
-                                ' The same cap as in the field-list version applies. With no
-                                ' skipped field types, the last field of the cursor is never
-                                ' written.
-                                If iCountFields > 0 And iCountFields < iColCount - 1 Then
+                                ' As in the field-list version, every output field after the
+                                ' first is appended.
+                                If iCountFields > 0 Then
                                     sbuffer = sbuffer & vbTab & sFieldValue
                                 End If
                             End If
@@ -473,11 +469,11 @@ Partial Public Class ImpactUtilities
     End Function
 
     Public Shared Function SumFieldInTable(ByVal MyTable As ITable, ByVal iFieldIndex As Integer, Optional ByVal QF As IQueryFilter = Nothing) As Double
+        Dim Cur As ICursor
         Try
 
             Dim pdTotal As Double
             Dim pdvalue As Double
-            Dim Cur As ICursor
             Dim Row As IRow
 
             If QF Is Nothing Then
@@ -491,8 +487,8 @@ Partial Public Class ImpactUtilities
             Row = Cur.NextRow
             While Not Row Is Nothing
                 ' A null value comes back as Nothing, and CDbl turns it into 0, so nulls add
-                ' nothing to the total. Any other conversion error leaves the loop, and the
-                ' function returns 0.
+                ' nothing to the total. Any other conversion error leaves the loop and is
+                ' passed on to the caller after the cursor is released.
                 pdvalue = CDbl(GetValueFromField(Row, iFieldIndex))
                 pdTotal = pdTotal + pdvalue
                 Row = Cur.NextRow
@@ -506,7 +502,12 @@ Partial Public Class ImpactUtilities
             Return pdTotal
 
         Catch ex As Exception
-
+            Throw
+        Finally
+            If Not Cur Is Nothing Then
+                Marshal.ReleaseComObject(Cur)
+                Cur = Nothing
+            End If
         End Try
     End Function
 
@@ -616,16 +617,14 @@ Partial Public Class ImpactUtilities
             Dim iSec As Integer ' day of year + time of day
             Dim iID As Integer ' day of year + time of day
 
-            ' Example: at 10:30 plus 250 ms this gives 37800250, and its first six digits,
-            ' 378002, are kept. Seconds are not part of the sum. The six-digit cut gives 100
-            ' ms steps after 02:46:40 and 10 ms steps before. Between 00:00 and 00:02 the text
-            ' is shorter than six characters, Substring throws, and the function returns 0.
-            iSec = CStr(((System.DateTime.Now.Hour * 60 * 60) + (System.DateTime.Now.Minute * 60)) * 1000 + System.DateTime.Now.Millisecond).Substring(0, 6)
+            ' Example: at 10:30:15 plus 250 ms this gives 378152 tenths of a second, padded
+            ' to six digits. The value steps every 100 ms through the whole day.
+            iSec = ((System.DateTime.Now.Hour * 60 * 60) + (System.DateTime.Now.Minute * 60) + System.DateTime.Now.Second) * 10 + System.DateTime.Now.Millisecond \ 100
 
-            ' Day 45 with 378002 gives 45378002. The largest possible value, 366999999, still
+            ' Day 45 with 378152 gives 45378152. The largest possible value, 366863999, still
             ' fits in an Integer. The same IDs come back every year, and calls within one step
             ' get the same ID.
-            iID = CInt(CStr(System.DateTime.Now.DayOfYear) & CStr(iSec))
+            iID = CInt(CStr(System.DateTime.Now.DayOfYear) & CStr(iSec).PadLeft(6, "0"c))
 
             Return iID
 
@@ -658,9 +657,8 @@ Partial Public Class ImpactUtilities
             sTableName = CType(pTable, IDataset).Name
 
             Dim iFieldLength As Integer
-            ' Index 0 is rejected along with -1, so the first field of a table is never
-            ' written here.
-            If FieldIndex > 0 Then
+            ' Negative indexes, such as -1 for a missing field, are rejected.
+            If FieldIndex >= 0 Then
                 sFieldName = pTable.Fields.Field(FieldIndex).Name
                 iFieldLength = pTable.Fields.Field(FieldIndex).Length
             Else
@@ -732,10 +730,10 @@ Partial Public Class ImpactUtilities
                         If WriteLog Then ApConfigBasic.ShowMsg(ErrMsg, MsgBoxStyle.OkOnly, "", False, -1L)
 
                         Dim sPartValue As String
-                        ' Over-long text keeps iFieldLength - 1 characters. Example: a
-                        ' 10-character field gets the first 9 characters. Text exactly as long
+                        ' Over-long text keeps iFieldLength characters. Example: a
+                        ' 10-character field gets the first 10 characters. Text exactly as long
                         ' as the field is stored whole.
-                        sPartValue = CStr(Value).Substring(0, iFieldLength - 1)
+                        sPartValue = CStr(Value).Substring(0, iFieldLength)
                         Row.Value(FieldIndex) = sPartValue
                         Exit Sub
                     End If
@@ -745,7 +743,7 @@ Partial Public Class ImpactUtilities
             End Select
 
         Catch ex As Exception
-            If FieldIndex > 0 Then
+            If FieldIndex >= 0 Then
                 ErrMsg = "Failed to assign value " & CStr(Value) & " to field " & sFieldName & " in table " & sTableName
                 If WriteLog Then ApConfigBasic.ShowMsg(ErrMsg, MsgBoxStyle.OkOnly, "", False, -1L)
             Else
