@@ -699,7 +699,7 @@ Partial Public Class ImpactUtilities
                 styleGrid = New DataGridTableStyle
                 ' MappingName must equal the DataTable name for the grid to apply this style.
                 styleGrid.MappingName = DataGridName
-                styleGrid.AlternatingBackColor = Color.LightGray
+                styleGrid.AlternatingBackColor = GridAlternatingColor
                 DataGrid.TableStyles.Add(styleGrid)
             Else
                 styleGrid = DataGrid.TableStyles.Item(DataGridName)
