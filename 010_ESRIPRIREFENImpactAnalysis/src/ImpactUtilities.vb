@@ -486,7 +486,7 @@ Partial Public Class ImpactUtilities
 
             If pTable Is Nothing = False Then
                 AddTable2Map = pTable
-                If IsTableInTOC(pMap, sTableName) = False Then
+                If IsTableInTOC(pMap, CType(pTable, IDataset).Name) = False Then
                     pStandaloneTable = New StandaloneTable
                     pStandaloneTable.Table = pTable
                     pTableCol.AddStandaloneTable(pStandaloneTable)
@@ -734,6 +734,7 @@ Partial Public Class ImpactUtilities
                     End If
                 Next i
             End If
+            CreateNodeByXPath = True
 
         Catch ex As Exception
         End Try
@@ -762,7 +763,7 @@ Partial Public Class ImpactUtilities
             Dim pDS As IDataset
 
             pGPUtil = New GPUtilities
-            pDS = pGPUtil.OpenFeatureClassFromString(LayerPath)
+            pDS = pGPUtil.OpenDatasetFromLocation(LayerPath)
 
             ' A feature class is passed on only when no layer with the same alias is found in the
             ' map.
