@@ -123,10 +123,10 @@ Public Class ApConfigRegWork
                 If Not bCondMet AndAlso Not oKey Is Nothing Then
                     If (SearchExt And 2) = 2 Then
 
-                        ' Reads the default value, which is Nothing when unset. A value that
-                        ' cannot convert to String throws into the Catch, which also skips
-                        ' recursion under this key.
-                        strValue = CType(oKey.GetValue(""), String)
+                        ' Reads the default value, which is Nothing when unset. A binary or
+                        ' multi-string value is treated as unset.
+                        Dim oDefault As Object = oKey.GetValue("")
+                        strValue = If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
                         If Not strValue Is Nothing Then 'child key has a default value?
                             KeyName = strValue.ToUpper 'start evaluating its values
                             Select Case ValueMatchType
@@ -163,6 +163,9 @@ Public Class ApConfigRegWork
                 End If
             Catch ex As Exception
                 write2Log("GetRegEntries2List,-123 " & ex.Message, False)
+            Finally
+                If oKey IsNot Nothing Then oKey.Close()
+                oKey = Nothing
             End Try
 
         Next
@@ -250,7 +253,8 @@ Public Class ApConfigRegWork
                 If Not bCondMet AndAlso Not oKey Is Nothing Then
                     If (SearchExt And 2) = 2 Then
 
-                        strValue = CType(oKey.GetValue(""), String)
+                        Dim oDefault As Object = oKey.GetValue("")
+                        strValue = If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
                         If Not strValue Is Nothing Then 'child key has a default value?
                             KeyName = strValue.ToUpper 'start evaluating its values
                             Select Case ValueMatchType
@@ -284,6 +288,9 @@ Public Class ApConfigRegWork
                 End If
             Catch ex As Exception
                 write2Log("GetRegEntries,-228 " & ex.Message, False)
+            Finally
+                If oKey IsNot Nothing Then oKey.Close()
+                oKey = Nothing
             End Try
 
         Next
@@ -376,7 +383,8 @@ Public Class ApConfigRegWork
                     End If
                     'further check the value of key if match the criteria {default value}
                     If Not bCondMet AndAlso Not oKey Is Nothing AndAlso (SearchExt And 2) = 2 Then
-                        strValue = CType(oKey.GetValue(""), String)
+                        Dim oDefault As Object = oKey.GetValue("")
+                        strValue = If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
                         If Not strValue Is Nothing Then 'child key has a default value?
                             KeyName = strValue.ToUpper 'start evaluating its values
                             Select Case ValueMatchType
@@ -401,6 +409,7 @@ Public Class ApConfigRegWork
                                 iCnt = dCnt(sKey)
                                 iCnt = iCnt + 1
                                 dCnt(sKey) = (iCnt)
+                                intAdded = intAdded + 1
                                 Exit For
                             End If
                         End If
@@ -415,6 +424,9 @@ Public Class ApConfigRegWork
                 End If
             Catch ex As Exception
                 write2Log("GetRegEntries,-228 " & ex.Message, False)
+            Finally
+                If oKey IsNot Nothing Then oKey.Close()
+                oKey = Nothing
             End Try
 
         Next
