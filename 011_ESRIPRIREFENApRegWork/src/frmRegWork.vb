@@ -120,6 +120,7 @@ Public Class frmRegWork
                 pfrm.ShowDialog(Me)
 
                 If pfrm.bCancel Then
+                    pfrm.Dispose()
                     Exit Sub
                 End If
                 ' Terms are split on commas without trimming, so "A, B" gives " B"; an empty box
@@ -319,6 +320,7 @@ Public Class frmRegWork
                 End If
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     Private Function RemoveDeletedItems() As Integer
@@ -377,7 +379,7 @@ Public Class frmRegWork
                     sfn = GetLogFileName("", "RegWork")
 
                     DeleteRegItems(lALL, lMsg)
-                    WriteList2File(sfn, lMsg)
+                    If Not WriteList2File(sfn, lMsg) Then Throw New IOException("Cannot write " & sfn)
                     Dim sResult As String
                     ' This is the number of items attempted; the log file lists only the ones that
                     ' succeeded.
@@ -395,6 +397,8 @@ Public Class frmRegWork
 
         Catch ex As Exception
             bGood = False
+            RemoveDeletedItems()
+            MsgBox(ex.Message)
         End Try
 
         Return bGood
@@ -485,7 +489,7 @@ Public Class frmRegWork
             For Each pEntry In lstRegItems.Items
                 lEntries.Add(pEntry.ToString)
             Next
-            WriteList2File(sFilename, lEntries)
+            If Not WriteList2File(sFilename, lEntries) Then Throw New IOException("Cannot write " & sFilename)
             If ShowMsg("Show the reg entries?", vbYesNo, "Show Results", False, -1L) = vbYes Then
                 Shell("notepad """ & sFilename & """", AppWinStyle.NormalFocus, False, -1)
             End If
