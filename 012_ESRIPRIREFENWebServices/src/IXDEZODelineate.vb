@@ -182,6 +182,8 @@ Public NotInheritable Class IXDEZODelineate
         Dim pFeature1 As IFeature
         Dim pFeature2 As IFeature
         Dim pWP As IWorkspace = Nothing
+        Dim editing As Boolean = False
+        Dim inOperation As Boolean = False
 
         Dim apNameFieldWP As ApField
         Dim apBasinField As ApField
@@ -245,8 +247,8 @@ Public NotInheritable Class IXDEZODelineate
             pPoint.Project(pGCS)
 
             'Start Web request
-            Ylatitude = pPoint.Y.ToString
-            Xlongitude = pPoint.X.ToString
+            Ylatitude = pPoint.Y.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            Xlongitude = pPoint.X.ToString(System.Globalization.CultureInfo.InvariantCulture)
             ' Longitude comes first, for example X=-97.5 and Y=30.25 give "POINT(-97.5 30.25)".
             pointParam = "POINT(" & Xlongitude & " " & Ylatitude & ")"
             ' Point indexing: the COMID and measure of the flowline at the point, asked of the service the
@@ -352,7 +354,7 @@ Public NotInheritable Class IXDEZODelineate
                             vertexLat = vertexArray(1).ToString
                             vertexXlong = vertexArray(0).ToString
                             ptGeom = New PointClass
-                            ptGeom.PutCoords(vertexXlong, vertexLat)
+                            ptGeom.PutCoords(Double.Parse(vertexXlong, System.Globalization.CultureInfo.InvariantCulture), Double.Parse(vertexLat, System.Globalization.CultureInfo.InvariantCulture))
                             ptc.AddPoint(ptGeom)
                         End If
                     Next
@@ -390,7 +392,7 @@ Public NotInheritable Class IXDEZODelineate
                             vertexLat = vertexArray(1).ToString
                             vertexXlong = vertexArray(0).ToString
                             ptGeom = New PointClass
-                            ptGeom.PutCoords(vertexXlong, vertexLat)
+                            ptGeom.PutCoords(Double.Parse(vertexXlong, System.Globalization.CultureInfo.InvariantCulture), Double.Parse(vertexLat, System.Globalization.CultureInfo.InvariantCulture))
                             ptc.AddPoint(ptGeom)
                         End If
                     Next
@@ -448,6 +450,8 @@ Public NotInheritable Class IXDEZODelineate
             'Save or Cancel?
             If MsgBox("Do you want to save the watershed?", vbYesNo, m_caption) = vbNo Then
                 'Remove temporary graphics
+                m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
+                m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
                 m_activeview.Refresh()
                 ' Declining writes nothing to the layers.
                 Exit Sub
@@ -467,7 +471,9 @@ Public NotInheritable Class IXDEZODelineate
             ' Both features are in one operation, so a single undo of "web delineation" removes
             ' both of them.
             ApConfigWork.Editor.StartEditing(pWP)
+            editing = True
             ApConfigWork.Editor.StartOperation()
+            inOperation = True
 
             ' This feature is stored before the point is created because the point's DRAINID is
             ' read from its HYDROID.
@@ -485,8 +491,10 @@ Public NotInheritable Class IXDEZODelineate
             pFeature2.Store()
 
             ApConfigWork.Editor.StopOperation("web delineation")
+            inOperation = False
             ' True saves the edits.
             ApConfigWork.Editor.StopEditing(True)
+            editing = False
 
             Dim fs As IFeatureSelection
             fs = pFLayer1
@@ -503,6 +511,8 @@ Public NotInheritable Class IXDEZODelineate
             m_activeview.Refresh()
 
         Catch ex As Exception
+            If inOperation Then ApConfigWork.Editor.AbortOperation()
+            If editing Then ApConfigWork.Editor.StopEditing(False)
             MsgBox(ex.Message, , m_caption)
         Finally
             ' Finally also runs after the Exit Sub statements inside Try, so the workspace
