@@ -192,6 +192,8 @@ Public NotInheritable Class IXDEZODelineateTopo
         Dim pFeatLayerWatSh As IFeatureLayer
         Dim pAPFieldSinu As ApField
         Dim pEnv As IEnvelope
+        Dim bEditing As Boolean = False
+        Dim bInOperation As Boolean = False
         Try
 
             Dim sRestUrl As String
@@ -300,7 +302,7 @@ Public NotInheritable Class IXDEZODelineateTopo
             m_pointGeo.Project(pOutSpatRef)
 
             ' X is written before Y, with a space between and no comma, as a WKT point.
-            sPoint = "POINT(" + m_pointGeo.X.ToString() + " " + m_pointGeo.Y.ToString() + ")"
+            sPoint = "POINT(" + m_pointGeo.X.ToString(System.Globalization.CultureInfo.InvariantCulture) + " " + m_pointGeo.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) + ")"
             Dim sUrl As String
             sUrl = sPointUrl & "?pGeometry=" & sPoint
 
@@ -384,21 +386,23 @@ Public NotInheritable Class IXDEZODelineateTopo
             Dim iPos As Integer
             Dim iPosB As Integer
             ' The navigation request asks for a JSONP reply wrapped as success(...). InStr is
-            ' 1-based, and iPos and iPosB are the first "(" and the first ")". For
+            ' 1-based, and iPos and iPosB are the first "(" and the last ")". For
             ' "success({...})" of length n, "(" is at 8 and ")" is at n, so Left keeps n-1
             ' characters and Right then keeps the n-9 characters between the brackets, which is
             ' the bare JSON.
             iPos = InStr(pageData, "(")
-            iPosB = InStr(pageData, ")")
-            ' This is only a warning. Processing continues with text cut at the first ")", so any
-            ' ")" inside the JSON truncates the document before it is parsed.
+            iPosB = InStrRev(pageData, ")")
+            ' This is only a warning. Processing continues with the text between the first "("
+            ' and the last ")".
             If iPosB <> pageData.Length Then
                 MsgBox("last parenthesis issue")
             End If
-            pageData = Left(pageData, iPosB - 1)
-            ' Right counts from the end of the text that Left already shortened, so these two
-            ' lines must stay in this order.
-            pageData = Right(pageData, iPosB - 1 - iPos)
+            If iPos > 0 AndAlso iPosB > iPos Then
+                pageData = Left(pageData, iPosB - 1)
+                ' Right counts from the end of the text that Left already shortened, so these two
+                ' lines must stay in this order.
+                pageData = Right(pageData, iPosB - 1 - iPos)
+            End If
             Dim byteArray() As Byte
             byteArray = New System.Text.ASCIIEncoding().GetBytes(pageData)
             Dim stream As New IO.MemoryStream(byteArray)
@@ -446,11 +450,11 @@ Public NotInheritable Class IXDEZODelineateTopo
                             Dim sXcoord As String
                             Dim ptGeo As IPoint
                             ' GeoJSON puts X at index 0 and Y at index 1. The strings are
-                            ' converted to Double by PutCoords.
+                            ' converted to Double before PutCoords.
                             sYcoord = (jsonArr3(1)).ToString
                             sXcoord = (jsonArr3(0)).ToString
                             ptGeo = New ESRI.ArcGIS.Geometry.Point
-                            ptGeo.PutCoords(sXcoord, sYcoord)
+                            ptGeo.PutCoords(Double.Parse(sXcoord, System.Globalization.CultureInfo.InvariantCulture), Double.Parse(sYcoord, System.Globalization.CultureInfo.InvariantCulture))
                             wsPtColl.AddPoint(ptGeo)
                         End If
 
@@ -499,7 +503,7 @@ Public NotInheritable Class IXDEZODelineateTopo
                             sYcoord = (jsonArr3(1)).ToString
                             sXcoord = (jsonArr3(0)).ToString
                             ptGeo = New ESRI.ArcGIS.Geometry.Point
-                            ptGeo.PutCoords(sXcoord, sYcoord)
+                            ptGeo.PutCoords(Double.Parse(sXcoord, System.Globalization.CultureInfo.InvariantCulture), Double.Parse(sYcoord, System.Globalization.CultureInfo.InvariantCulture))
                             wsPtColl.AddPoint(ptGeo)
                         End If
 
@@ -566,8 +570,10 @@ Public NotInheritable Class IXDEZODelineateTopo
             'add geometry graphic  - This way smaller polygons get filled too.
             m_utilsGen.AddGraphicPolygon(pWsBndryGeo, m_map, esriSimpleLineStyle.esriSLSSolid, 2, Nothing, esriSimpleFillStyle.esriSFSDiagonalCross, Nothing, "InteractiveWatershed", False, 0, True)
 
-            ' Answering No leaves both graphics on the map and saves nothing.
+            ' Answering No removes both graphics and saves nothing.
             If MsgBox("Do you want to save the watershed?", MsgBoxStyle.YesNo, m_caption) = MsgBoxResult.No Then
+                m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
+                m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
                 m_activeview.Refresh()
                 Exit Sub
             End If
@@ -593,7 +599,9 @@ Public NotInheritable Class IXDEZODelineateTopo
             ' Both features are created inside one edit operation, and StopEditing(True) saves the
             ' edits.
             ApConfigWork.Editor.StartEditing(pWS)
+            bEditing = True
             ApConfigWork.Editor.StartOperation()
+            bInOperation = True
             pWatFeat = pFeatClWatSh.CreateFeature
             pWatFeat.Value(pAPFieldW.index) = sComId
             pWatFeat.Shape = pWsBndryGeo
@@ -611,7 +619,9 @@ Public NotInheritable Class IXDEZODelineateTopo
             pFeature.Store()
 
             ApConfigWork.Editor.StopOperation("web delineation")
+            bInOperation = False
             ApConfigWork.Editor.StopEditing(True)
+            bEditing = False
             Dim pFeatSel As IFeatureSelection
 
             pFeatSel = pFeatLayerWatSh
@@ -627,6 +637,8 @@ Public NotInheritable Class IXDEZODelineateTopo
             m_activeview.Refresh()
 
         Catch ex As Exception
+            If bInOperation Then ApConfigWork.Editor.AbortOperation()
+            If bEditing Then ApConfigWork.Editor.StopEditing(False)
             MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, m_caption)
         Finally
             If Not pWS Is Nothing Then
