@@ -527,7 +527,8 @@ Public Class Ap2DTo3DLine
                 If m_iInitTool <> 0 Then m_parametersInit = pFuncParams
 
             Catch ex As Exception
-
+                ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+                pFuncParams = Nothing
 
             Finally
 
@@ -544,8 +545,8 @@ Public Class Ap2DTo3DLine
 
     ''' <summary>
     ''' Builds the parameter list on first use. When updateValues is set, it fills defaults and
-    ''' enables parameters before the standard validation runs. Returns Nothing if anything
-    ''' throws.
+    ''' enables parameters before the standard validation runs. Returns the error as an error
+    ''' message if anything throws.
     ''' </summary>
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
         Try
@@ -560,6 +561,9 @@ Public Class Ap2DTo3DLine
             Return messages
         Catch ex As Exception
             ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+            Dim pMessages As IGPMessages = New GPMessages
+            pMessages.AddError(2, ex.ToString)
+            Return pMessages
         End Try
 
     End Function
