@@ -145,7 +145,7 @@ Partial Public Class Ap3DLineToRaster
             apLayersT.Add(apLayerT, apLayerT.TagName)
             layerPropertyDic.Add(apLayerT.TagName, gpValue1)
             apLayerT = apLayersT.Create("LineRaster", False, ApLayer.ApLayerType.atRaster, ApLayer.ApLayerCreation.acIsOutputFromFunction)
-            apLayersT.Add(apLayerT.TagName, apLayerT)
+            apLayersT.Add(apLayerT, apLayerT.TagName)
             layerPropertyDic.Add(apLayerT.TagName, gpValue2)
 
             ' The call returns a new collection resolved against the configuration and the
