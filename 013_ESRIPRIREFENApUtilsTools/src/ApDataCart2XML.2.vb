@@ -31,7 +31,7 @@ Public Class ApDataCart2XML
     Private m_metaData As IMetadata3
     Private m_class As Object
     Private guid As Object
-    Private m_parameters As IGPParameterEdit
+    Private m_parameters As IArray
     ''' <summary>
     ''' This ID is paired with the help file returned by HelpFile.
     ''' </summary>
@@ -166,7 +166,7 @@ Public Class ApDataCart2XML
                 pSelSet = pTView.SelectionSet()
 
                 ' A table view may have no selection set at all; that case falls back to
-                ' exporting every row, the same as an empty selection.
+                ' exporting every row passing the filter, the same as an empty selection.
                 If (Not pSelSet Is Nothing) Then
                     nRec = pSelSet.Count()
                     If (nRec > 0) Then
@@ -174,15 +174,15 @@ Public Class ApDataCart2XML
                         pSelSet.Search(Nothing, False, pFeatCursor) ' not recycling
                     Else
                         message.AddMessage("No records selected from " + sInDataCartName + " ...:")
-                        nRec = pTable.RowCount(Nothing)
+                        nRec = pTable.RowCount(pFilter)
                         message.AddMessage("Processing " + CType(nRec, String) + " records from " + sInDataCartName + " ...")
-                        pFeatCursor = pTable.Search(Nothing, False)
+                        pFeatCursor = pTable.Search(pFilter, False)
                     End If
                 Else
                     message.AddMessage("No records selected from " + sInDataCartName + " ...>")
-                    nRec = pTable.RowCount(Nothing)
+                    nRec = pTable.RowCount(pFilter)
                     message.AddMessage("Processing " + CType(nRec, String) + " records from " + sInDataCartName + " ...")
-                    pFeatCursor = pTable.Search(Nothing, False)
+                    pFeatCursor = pTable.Search(pFilter, False)
                 End If
 
             End If
