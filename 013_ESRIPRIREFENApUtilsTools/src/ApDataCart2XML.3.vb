@@ -138,7 +138,7 @@ Imports ESRI.PRIREFEN.DalroNo
                 tblView.Table = tbl
                 pSS = tblView.SelectionSet
                 ' The view's selection set can be Nothing. That case is handled the same way as an
-                ' empty selection: the whole table is exported.
+                ' empty selection: every row passing the query filter is exported.
                 If pSS IsNot Nothing Then
                     featureCount = pSS.Count
                     If featureCount > 0 Then
@@ -146,17 +146,17 @@ Imports ESRI.PRIREFEN.DalroNo
                         pSS.Search(Nothing, False, pEnumF)
                     Else
                         message.AddMessage("No records selected from " & strInputTable & " ...:")
-                        ' Counts and searches in this branch pass Nothing as the filter, so they
-                        ' cover the whole table.
-                        featureCount = tbl.RowCount(Nothing)
+                        ' Counts and searches in this branch pass the decoded query filter, so they
+                        ' cover every row passing it.
+                        featureCount = tbl.RowCount(pQf)
                         message.AddMessage("Processing " & featureCount & " records from " & strInputTable & " ...")
-                        pEnumF = tbl.Search(Nothing, False)
+                        pEnumF = tbl.Search(pQf, False)
                     End If
                 Else
                     message.AddMessage("No records selected from " & strInputTable & " ...>")
-                    featureCount = tbl.RowCount(Nothing)
+                    featureCount = tbl.RowCount(pQf)
                     message.AddMessage("Processing " & featureCount & " records from " & strInputTable & " ...")
-                    pEnumF = tbl.Search(Nothing, False)
+                    pEnumF = tbl.Search(pQf, False)
                 End If
             End If
             ' The cursor is Nothing when the input matched neither branch or the layer branch
