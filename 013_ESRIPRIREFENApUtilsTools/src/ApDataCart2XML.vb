@@ -137,7 +137,7 @@ Public Class ApDataCart2XML
 
                 pSelectionSet = pTableView.SelectionSet
                 ' A missing selection set is treated the same as an empty selection, and all rows
-                ' are read.
+                ' passing the query filter are read.
                 If pSelectionSet IsNot Nothing Then
                     pNumSelected = pSelectionSet.Count
                     If pNumSelected > 0 Then
@@ -145,15 +145,15 @@ Public Class ApDataCart2XML
                         pSelectionSet.Search(Nothing, False, pCursor)
                     Else
                         message.AddMessage("No records selected from " & sLayerName + " ...:")
-                        pNumSelected = pTable.RowCount(Nothing)
+                        pNumSelected = pTable.RowCount(pQueryFilter)
                         message.AddMessage("Processing " & pNumSelected & " records from " & sLayerName + " ...")
-                        pCursor = pTable.Search(Nothing, False)
+                        pCursor = pTable.Search(pQueryFilter, False)
                     End If
                 Else
                     message.AddMessage("No records selected from " & sLayerName + " ...>")
-                    pNumSelected = pTable.RowCount(Nothing)
+                    pNumSelected = pTable.RowCount(pQueryFilter)
                     message.AddMessage("Processing " & pNumSelected & " records from " & sLayerName + " ...")
-                    pCursor = pTable.Search(Nothing, False)
+                    pCursor = pTable.Search(pQueryFilter, False)
                 End If
             End If
             ' Both branches can end without a cursor, and the output parameter is only read when
