@@ -48,6 +48,7 @@ Partial Public Class ApDomainCopy
                 End While
             End If
         Catch ex As Exception
+            write2Log("ApDomainCopy CopyDomains: " & ex.Message)
             ' Bit 32 logs failures only, while bit 1 logs every call in Finally, so with both
             ' bits set a failure is logged twice.
             If ((ProgDebugLevel And 32) = 32) Then
@@ -154,6 +155,7 @@ Partial Public Class ApDomainCopy
             ' On failure the exception text replaces the summary, so the message box shows the
             ' error instead of a count.
             strMsg = ex.ToString
+            message.AddError(0, ex.Message)
         Finally
             If ((ProgDebugLevel And 1) = 1) Then
                 write2Log(strMsg, False, stTime)
