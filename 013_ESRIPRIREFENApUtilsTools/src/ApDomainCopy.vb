@@ -215,6 +215,7 @@ Public Class ApDomainCopy
             Loop
             Return domCount
         Catch ex As Exception
+            ApConfig.Write2Log("ApDomainCopy CopyDomains: " & ex.Message)
             If ((ApConfigBasic.ProgDebugLevel And 32) = 32) Then
                 ApConfig.Write2Log(Me.GetType.ToString, True, timer)
             End If
