@@ -201,15 +201,15 @@ Partial Public Class ApGetTSData
                         Else
                             message.AddMessage("No records selected from " & sResult & " ...:")
 
-                            SetCount = pITable.RowCount(Nothing)
+                            SetCount = pITable.RowCount(pQFilter)
                             message.AddMessage("Processing " & SetCount & " record(s) from " & sResult & " ...")
-                            pCur = pITable.Search(Nothing, False)
+                            pCur = pITable.Search(pQFilter, False)
                         End If
                     Else
                         message.AddMessage("No records selected from " & sResult & " ...>")
-                        SetCount = pITable.RowCount(Nothing)
+                        SetCount = pITable.RowCount(pQFilter)
                         message.AddMessage("Processing " & SetCount & " record(s) from " & sResult & " ...")
-                        pCur = pITable.Search(Nothing, False)
+                        pCur = pITable.Search(pQFilter, False)
                     End If
                 End If
 
@@ -234,6 +234,7 @@ Partial Public Class ApGetTSData
                         sRequestXML = pXMLDoc.OuterXml
                     Catch ex As Exception
                         sRequestXML = ""
+                        message.AddError("-128", ex.Message)
                     End Try
                 End If
             End If
@@ -289,20 +290,21 @@ Partial Public Class ApGetTSData
                 Dim sTransFile As String
 
                 If dResult = Nothing Then
-                    message.AddWarning("Unable to download data. Returning testing database.")
-                    sTransFile = "http://dataserver.example/ApHydroWS/DBOutput/DT20100308161647.mdb"
+                    message.AddError("-128", "Unable to download data.")
+                    Exit Sub
                 Else
                     sTransFile = dResult
                 End If
                 ' Get the file name from the transfer url
                 i = sTransFile.LastIndexOf("/")
                 Dim sFileName = sTransFile.Substring(i + 1, sTransFile.Length - (i + 1))
-                Dim pWebClient As New System.Net.WebClient
+                Using pWebClient As New System.Net.WebClient
 
-                'Download the file
-                message.AddMessage("Downloading file from " & sTransFile & " to " & sDataCartFile)
+                    'Download the file
+                    message.AddMessage("Downloading file from " & sTransFile & " to " & sDataCartFile)
 
-                pWebClient.DownloadFile(sTransFile, sDataCartFile)
+                    pWebClient.DownloadFile(sTransFile, sDataCartFile)
+                End Using
 
             End If
 
@@ -312,6 +314,7 @@ ReturnNothing:
 
         Catch ex As Exception
             sResult = ex.ToString
+            message.AddError("-128", ex.Message)
         Finally
             If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then
                 ApConfig.Write2Log(sResult, False, tStart, True, "", Nothing)
@@ -542,7 +545,7 @@ ReturnNothing:
     Public ReadOnly Property HelpFile1() As String Implements IGPFunction2.HelpFile
         Get
             Dim sHelpFile As String
-            sHelpFile = sHelpFile
+            sHelpFile = HelpFile
             Return sHelpFile
         End Get
     End Property
