@@ -81,7 +81,7 @@ Partial Public Class ApGetTSData
                 If Not bUseLocalOp Then
                     sValue = apProgMgr.GetFunctionParam("HydroConfig", "DownloadTimeSeriesData", "WSURL", "")
                     If sValue <> "" Then
-                        If sValue.ToLower.StartsWith("http://") Then
+                        If sValue.ToLower.StartsWith("http://") Or sValue.ToLower.StartsWith("https://") Then
                             sWSUrl = sValue
                         End If
                     End If
@@ -191,15 +191,15 @@ Partial Public Class ApGetTSData
                             pSelectionSet.Search(Nothing, False, pRecordSet)
                         Else
                             message.AddMessage("No records selected from " & sdest & " ...:")
-                            pRecCnt = pTable.RowCount(Nothing)
+                            pRecCnt = pTable.RowCount(pQf)
                             message.AddMessage("Processing " & pRecCnt & " record(s) from " & sdest & " ...")
-                            pRecordSet = pTable.Search(Nothing, False)
+                            pRecordSet = pTable.Search(pQf, False)
                         End If
                     Else
                         message.AddMessage("No records selected from " & sdest & " ...>")
-                        pRecCnt = pTable.RowCount(Nothing)
+                        pRecCnt = pTable.RowCount(pQf)
                         message.AddMessage("Processing " & pRecCnt & " record(s) from " & sdest & " ...")
-                        pRecordSet = pTable.Search(Nothing, False)
+                        pRecordSet = pTable.Search(pQf, False)
                     End If
                 End If
                 If Not pRecordSet Is Nothing Then
@@ -221,6 +221,7 @@ Partial Public Class ApGetTSData
                         sxml = xmldoc.OuterXml
                     Catch ex As Exception
                         sxml = ""
+                        message.AddError(-128, ex.Message)
                     End Try
                 End If
             End If
@@ -267,20 +268,22 @@ Partial Public Class ApGetTSData
                 message.AddMessage("sinfo " & sparams)
                 Dim zfilename As String    'this is the full address to the file to be downloaded
                 If sparams = vbNullString Then
-                    message.AddWarning("Unable to download data. Returning testing database.")
-                    zfilename = "http://files.example/ApHydroWS/DBOutput/DT20100308161647.mdb"
+                    message.AddError(-128, "Unable to download data.")
+                    Exit Sub
                 Else
                     zfilename = sparams
                 End If
                 Dim pos As Integer = zfilename.LastIndexOf("/")
                 Dim dbname As String = zfilename.Substring(pos + 1, zfilename.Length - (pos + 1))
 
-                Dim MyClient As New System.Net.WebClient
-                message.AddMessage("Downloading file from " & zfilename & " to " & sDBName)
-                MyClient.DownloadFile(zfilename, sDBName)
+                Using MyClient As New System.Net.WebClient
+                    message.AddMessage("Downloading file from " & zfilename & " to " & sDBName)
+                    MyClient.DownloadFile(zfilename, sDBName)
+                End Using
             End If
         Catch ex As Exception
             sdest = ex.ToString
+            message.AddError(-128, ex.Message)
         Finally
             If ProgDebugLevel And 1 Then ApConfig.Write2Log(sdest, False, lTickCount, True, "")
             If Not pRecordSet Is Nothing Then
