@@ -98,7 +98,7 @@ Partial Public Class ApGetTSData
                 End If
                 If Not bUseLocalOp Then
                     sVal = ApConfig.apProgMgr.GetFunctionParam("HydroConfig", "DownloadTimeSeriesData", "WSURL", "")
-                    If sVal <> "" AndAlso sVal.ToLower.StartsWith("http://") Then
+                    If sVal <> "" AndAlso (sVal.ToLower.StartsWith("http://") OrElse sVal.ToLower.StartsWith("https://")) Then
                         strWSURL = sVal
                     End If
                 End If
@@ -194,8 +194,8 @@ Partial Public Class ApGetTSData
                     pTV.QueryFilter = pQF
                     pTV.Table = pTable
                     pSS = pTV.SelectionSet
-                    ' Without a selection set the whole table is requested, the same as an empty
-                    ' selection.
+                    ' Without a selection set every row passing the query filter is requested, the
+                    ' same as an empty selection.
                     If Not pSS Is Nothing Then
                         iNumDL = pSS.Count
                         If iNumDL > 0 Then
@@ -203,15 +203,15 @@ Partial Public Class ApGetTSData
                             pSS.Search(Nothing, False, pCursor)
                         Else
                             message.AddMessage("No records selected from " & strCurLayerName & " ...:")
-                            iNumDL = pTable.RowCount(Nothing)
+                            iNumDL = pTable.RowCount(pQF)
                             message.AddMessage("Processing " & iNumDL & " record(s) from " & strCurLayerName & " ...")
-                            pCursor = pTable.Search(Nothing, False)
+                            pCursor = pTable.Search(pQF, False)
                         End If
                     Else
                         message.AddMessage("No records selected from " & strCurLayerName & " ...>")
-                        iNumDL = pTable.RowCount(Nothing)
+                        iNumDL = pTable.RowCount(pQF)
                         message.AddMessage("Processing " & iNumDL & " record(s) from " & strCurLayerName & " ...")
-                        pCursor = pTable.Search(Nothing, False)
+                        pCursor = pTable.Search(pQF, False)
                     End If
                 End If
                 ' Without a cursor the request XML stays empty, which ends the run at the
@@ -243,11 +243,12 @@ Partial Public Class ApGetTSData
                         strInnerXML = pXMLDoc.OuterXml
                     Catch ex As Exception
                         strInnerXML = ""
+                        message.AddError("-128", "Unable to read XML file " & strCurLayerName & ": " & ex.Message)
                     End Try
                 End If
             End If
 
-            ' An empty request ends the tool without an error message.
+            ' An empty request ends the tool; only an unreadable XML file has added an error.
             If strInnerXML.Length = 0 Then
                 Exit Sub
             End If
@@ -296,10 +297,10 @@ Partial Public Class ApGetTSData
 
                 message.AddMessage("sinfo " & sinfo)
                 ' VB compares a Nothing string as equal to "", so both a missing and an empty
-                ' reply take this branch, and the download below always has an address.
+                ' reply take this branch, and the tool stops with an error before the download.
                 If sinfo = Nothing Then
-                    message.AddWarning("Unable to download data. Returning testing database.")
-                    sinfo = "http://dataserver.example/ApHydroWS/DBOutput/DT20100308161647.mdb"
+                    message.AddError("-128", "Unable to download data.")
+                    Exit Sub
                 End If
 
 
@@ -309,18 +310,20 @@ Partial Public Class ApGetTSData
 
 
                 Dim strURL As String = sinfo
-                Dim dwnLoaderDB As New System.Net.WebClient
+                Using dwnLoaderDB As New System.Net.WebClient
 
-                message.AddMessage("Downloading file from " & strURL & " to " & strTimeSeriesDirectory)
-                ' The output geodatabase path is used as the target file name, so the downloaded
-                ' database is written to that exact path.
-                dwnLoaderDB.DownloadFile(strURL, strTimeSeriesDirectory)
+                    message.AddMessage("Downloading file from " & strURL & " to " & strTimeSeriesDirectory)
+                    ' The output geodatabase path is used as the target file name, so the downloaded
+                    ' database is written to that exact path.
+                    dwnLoaderDB.DownloadFile(strURL, strTimeSeriesDirectory)
+                End Using
 
             End If
         Catch ex As Exception
             ' The exception text replaces the layer name so the Finally block logs it when bit 1
-            ' is set. Nothing is added to the tool messages, so the tool ends without an error.
+            ' is set. The error is also added to the tool messages.
             strCurLayerName = ex.ToString
+            message.AddError("-128", ex.Message)
         Finally
             If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then
                 ApConfigBasic.write2Log(strCurLayerName, False, lHandle)
