@@ -96,7 +96,7 @@ Public Class ApGetTSData
 
                 If bUseLocalOp = False Then
                     sValue = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.GetFunctionParam("HydroConfig", "DownloadTimeSeriesData", "WSURL", "", "")
-                    If sValue <> "" AndAlso sValue.ToLower().StartsWith("http://") Then
+                    If sValue <> "" AndAlso (sValue.ToLower().StartsWith("http://") OrElse sValue.ToLower().StartsWith("https://")) Then
                         sInputtedAddress = sValue
                     End If
                 End If
@@ -214,8 +214,8 @@ Public Class ApGetTSData
                     pTableView.QueryFilter = pQueryFilter
                     pTableView.Table = pTable
                     pSelSet = pTableView.SelectionSet
-                    ' A Nothing selection set is treated like an empty one, so the whole table is
-                    ' read.
+                    ' A Nothing selection set is treated like an empty one, so every row passing the
+                    ' query filter is read.
                     If Not pSelSet Is Nothing Then
                         iCount = pSelSet.Count()
                         If iCount > 0 Then
@@ -223,15 +223,15 @@ Public Class ApGetTSData
                             pSelSet.Search(Nothing, False, pCursor)
                         Else
                             message.AddMessage("No records selected from " + sLayer + " ...:")
-                            iCount = pTable.RowCount(Nothing)
+                            iCount = pTable.RowCount(pQueryFilter)
                             message.AddMessage("Processing " + CStr(iCount) + " record(s) from " + sLayer + " ...")
-                            pCursor = pTable.Search(Nothing, False)
+                            pCursor = pTable.Search(pQueryFilter, False)
                         End If
                     Else
                         message.AddMessage("No records selected from " + sLayer + " ...>")
-                        iCount = pTable.RowCount(Nothing)
+                        iCount = pTable.RowCount(pQueryFilter)
                         message.AddMessage("Processing " + CStr(iCount) + " record(s) from " + sLayer + " ...")
-                        pCursor = pTable.Search(Nothing, False)
+                        pCursor = pTable.Search(pQueryFilter, False)
                     End If
                 End If
                 ' pCursor stays Nothing when the layer decode threw or the input matched neither
@@ -260,14 +260,14 @@ Public Class ApGetTSData
                         sCarttable = pXMLDoc.OuterXml
                     Catch ex As Exception
                         sCarttable = ""
-
+                        message.AddError(-128, ex.Message)
                     End Try
                 Else
                     'do nothing
                 End If
             End If
-            ' An empty cart skips both download paths without adding an error. This happens with a
-            ' missing or unreadable XML file, or with no cursor.
+            ' An empty cart skips both download paths. This happens with a missing or unreadable
+            ' XML file, or with no cursor; only an unreadable XML file adds an error.
             If sCarttable.Length <> 0 Then
                 If bUseLocalOp Then
                     aXMLOp = New DalroNo.ApHydroOp
@@ -320,24 +320,26 @@ Public Class ApGetTSData
                     aXMLWS.DownloadData("SOAPAPI", "SOAPAPI", "user@example.com", sCarttable, sResultFile, sLayer)
                     message.AddMessage("sinfo " & sResultFile)
                     If sResultFile = Nothing Then
-                        message.AddWarning("Unable to download data. Returning testing database.")
-                        sDownloadFile = "http://dataserver.example/ApHydroWS/DBOutput/DT20100308161647.mdb"
+                        message.AddError(-128, "Unable to download data.")
+                        Exit Sub
                     Else
                         sDownloadFile = sResultFile
                     End If
                     iTemp = sDownloadFile.LastIndexOf("/")
                     sDownloadFile.Substring(iTemp + 1, sDownloadFile.Length - (iTemp + 1))
 
-                    Dim aWC As New System.Net.WebClient
-                    message.AddMessage("Downloading file from " + sDownloadFile + " to " + sOutValue)
-                    ' WebClient.DownloadFile overwrites any existing file at the output path.
-                    aWC.DownloadFile(sDownloadFile, sOutValue)
+                    Using aWC As New System.Net.WebClient
+                        message.AddMessage("Downloading file from " + sDownloadFile + " to " + sOutValue)
+                        ' WebClient.DownloadFile overwrites any existing file at the output path.
+                        aWC.DownloadFile(sDownloadFile, sOutValue)
+                    End Using
                 End If
             End If
         Catch ex As Exception
             ' The exception text replaces sLayer so that Finally writes it to the log, but only
-            ' when gpWriteLog is on. No error goes to the geoprocessing messages.
+            ' when gpWriteLog is on. The error is also added to the geoprocessing messages.
             sLayer = ex.ToString
+            message.AddError(-128, ex.Message)
         Finally
             If (ApConfigBasic.ProgDebugLevel And ESRI.PRIREFEN.ApFramework.gpDebug.gpWriteLog) = gpDebug.gpWriteLog Then
                 ApConfig.Write2Log(sLayer, False, StartXTime, True, "", Nothing)
