@@ -75,6 +75,10 @@ Public Class ApTS2Points
             If gpMessages.MaxSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 bHasError = True
             End If
+            If bHasError Then
+                message.AddError(2, "Parameter validation failed.")
+                Return
+            End If
 
             ' Uses the program manager already in the map if there is one. Otherwise it loads the
             ' default ArcHydroTools.xml from the application path, and the project name stays
@@ -150,7 +154,12 @@ Public Class ApTS2Points
             aplayers.Add(aplayer, aplayer.TagName)
             aNamegpV.Add(aplayer.TagName, pInTSTable)
 
-            Dim pvApLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, aplayers, aNamegpV, Nothing, Nothing, "", False)
+            Dim sLayerErr As String = ""
+            Dim pvApLayers As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, aplayers, aNamegpV, sLayerErr, Nothing, "", False)
+            If sLayerErr <> "" Then
+                message.AddError(2, sLayerErr)
+                Return
+            End If
 
             'END GPValueTableView to LayerFile
             aplayer = pvApLayers.GetApLayerByTagName("Point")
@@ -308,6 +317,8 @@ Public Class ApTS2Points
                 If m_iInitTool <> 0 Then m_parametersInit = [paramArray]
             Catch ex As Exception
                 'LogFile
+                ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
+                [paramArray] = Nothing
             Finally
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
@@ -537,6 +548,7 @@ Public Class ApTS2Points
                                                 bVarNameAdded = True
                                             Else
                                                 aVARID_dom.AddStringCode(iVarid, iVarid)
+                                                bVarNameAdded = True
                                             End If
                                             System.Runtime.InteropServices.Marshal.ReleaseComObject(pcrsr)
                                             pcrsr = Nothing
@@ -545,8 +557,7 @@ Public Class ApTS2Points
                                     Next
                                 End If
                             End If
-                            ' Reached when the lookup table is missing, lacks VARNAME or HYDROID,
-                            ' or none of the IDs matched a row.
+                            ' Reached when the lookup table is missing or lacks VARNAME or HYDROID.
                             If bVarNameAdded = False Then
                                 For Each iVarid In apVarID
                                     aVARID_dom.AddStringCode(iVarid, iVarid)
@@ -555,6 +566,7 @@ Public Class ApTS2Points
                         End If
                     End If
                 Catch ex As Exception
+                    ApConfig.Write2Log("UpdateParameters " & ex.ToString, False, -1, True, "", Nothing)
                 End Try
                 If aVARID_dom.CodeCount > 0 Then
                     Dim pGPParamEDIT As IGPParameterEdit3 = pVarIDParam
