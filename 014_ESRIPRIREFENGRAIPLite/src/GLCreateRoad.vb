@@ -128,7 +128,7 @@ Public NotInheritable Class GLCreateRoad
     'Occurs when this tool is created
 
     Public Overloads Overrides Sub OnCreate(ByVal hook As Object)
-        ' Any exception here is swallowed so the host can still create the tool. In that case
+        ' Any exception here is traced and not rethrown so the host can still create the tool. In that case
         ' m_pDockWin may stay Nothing, which OnMouseDown checks before using it.
         Try
             'Initial pApp by assign hook to IApplication, ie IApplication = hook
@@ -175,6 +175,7 @@ Public NotInheritable Class GLCreateRoad
             End If
 
         Catch ex As System.Exception
+            System.Diagnostics.Trace.WriteLine(Me.GetType.ToString & ", " + ex.ToString, "OnCreate")
         End Try
     End Sub
     ''' <summary>
