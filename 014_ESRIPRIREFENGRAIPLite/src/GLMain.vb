@@ -177,6 +177,7 @@ Public Class GLMain
                     If wsWork Is Nothing Then
                         ' The .mdb is created only when it cannot be opened.
                         pApProgMgr.pUtils.CreateMDBWorkSpace(System.IO.Path.GetFileName(sVectorLocation), bCreated, System.IO.Path.GetDirectoryName(sVectorLocation))
+                        wsWork = pApProgMgr.pUtils.OpenAccessWorkSpace(sVectorLocation, 0)
                     End If
                 Else
                     LocationSeparator = ".gdb"
@@ -190,10 +191,10 @@ Public Class GLMain
                                                             apProgMgr.enumProgMode.Vector, bCreated, Nothing, True), IWorkspace)
                 End If
 
-                ' If no working workspace is available, the admin geodatabase is opened as a file
-                ' geodatabase and used in its place.
+                ' If no working workspace is available, the admin workspace already opened above
+                ' is used in its place.
                 If wsWork Is Nothing Then
-                    wsWork = CType(Activator.CreateInstance(Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory")), IWorkspaceFactory2).OpenFromFile(sAdminDB, 0)
+                    wsWork = ws
                 End If
 
                 '
@@ -210,7 +211,7 @@ Public Class GLMain
                     End If
                 End If
 
-                If Not m_frmMain.Visible Then
+                If Not m_frmMain Is Nothing AndAlso Not m_frmMain.Visible Then
                     m_frmMain.Show()
                 End If
 
