@@ -42,7 +42,7 @@ Partial Public Class frmAOIList
             RerouteEvents()
 
             Me.cboAOI.SelectedIndex = 0
-            Exit Function
+            Return True
         Catch
         Finally
             bIsLoading = False
