@@ -33,11 +33,13 @@ Partial Public Class frmAOIPropertiesList
             ' Setting the index raises SelectedIndexChanged, so pComplete is notified here if it
             ' is already assigned.
             Me.cboAOI.SelectedIndex = 0
+            Return True
         Catch ex As Exception
-            'Do nothing.
+            ' Report the failure to the caller.
+            Return False
         Finally
             ' Cleared in Finally so the flag resets even when RerouteEvents or the selection
-            ' throws, since those errors are swallowed.
+            ' throws, since those errors are caught here.
             bIsLoading = False
         End Try
     End Function
