@@ -103,6 +103,11 @@ Partial Public Class MainWin
     Private Sub OnNewOpenDoc()
         ' This is a reference comparison, so the same document object is never subscribed twice.
         If m_mxDocument IsNot m_app.Document Then
+            If m_mxDocument IsNot Nothing Then
+                RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+                RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+                RemoveHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
+            End If
             m_mxDocument = m_app.Document 'Assign new mxdocument to variable
             'Connect to new document events
             AddHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
@@ -110,14 +115,18 @@ Partial Public Class MainWin
             AddHandler CType(m_mxDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
         End If
 
+        m_mxDoc = m_app.Document
+
         'Check for new focus map.
         If m_map IsNot m_mxDoc.FocusMap Then
+            If m_map IsNot Nothing Then RemoveHandler DirectCast(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler DirectCast(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
 
         'Check for new focus PageLayout
         If m_pageLayout IsNot m_mxDoc.PageLayout Then
+            If m_pageLayout IsNot Nothing Then RemoveHandler DirectCast(m_pageLayout, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
             m_pageLayout = m_mxDoc.PageLayout
             ' The page layout reports focus map switches, which lets the map subscription follow
             ' the active data frame.
@@ -130,6 +139,7 @@ Partial Public Class MainWin
     Private Sub OnMapsChanged()
         If m_map IsNot m_mxDoc.FocusMap Then
             Try
+                If m_map IsNot Nothing Then RemoveHandler DirectCast(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
                 m_map = m_mxDoc.FocusMap
                 AddHandler DirectCast(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             Catch ex As Exception
