@@ -250,10 +250,12 @@ Public Class CmdIDTransfer
                         Exit Function
                     End If
                 Else
+                    bCancel = True
                     Exit Function
                 End If
             Else
                 If Not bSilent Then MsgBox("Feature class (TSFROM, TSTO, or TSIntersect) does not exist.", MsgBoxStyle.OkOnly, "Transfer ID")
+                bCancel = True
                 Exit Function
             End If
             ' FindField returns -1 for a missing field. Every one of the six indexes must be valid
@@ -277,6 +279,7 @@ Public Class CmdIDTransfer
 
                     MsgBox(sMsg)
                 End If
+                bCancel = True
                 Exit Function
             End If
 
@@ -423,6 +426,7 @@ Public Class CmdIDTransfer
             ' Errors outside the per-feature handlers end the loop and are only written to the
             ' log. The edits made so far are still saved in Finally.
             ApConfigBasic.write2Log("DoIDTransfer,-399 " & ex.Message, False)
+            bCancel = True
         Finally
             If (Not pWorkspace Is Nothing) Then
                 If (pWorkspace.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace) Then
