@@ -268,6 +268,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
                 ' the dialog is always closed.
                 If Not fExport Is Nothing Then
                     fExport.Close()
+                    fExport.Dispose()
                     fExport = Nothing
                 End If
             End Try
