@@ -596,12 +596,12 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
         pIFeatCurDest = pTableDest.Insert(True)
         pRowBuff = pTableDest.CreateRowBuffer
 
-        ' Destination fields are looked up by the configured source field names, so the target
-        ' table must use the same names for time, value and variable id.
-        iDestTsValueFld = pTableDest.Fields.FindField(sSourceTSValueFld)
-        iDestTsTimeFld = pTableDest.Fields.FindField(sSourceTSTimeFld)
+        ' Destination fields are looked up by the fixed field names of the target table, so the
+        ' configured source field names may differ from them.
+        iDestTsValueFld = pTableDest.Fields.FindField("TSVALUE")
+        iDestTsTimeFld = pTableDest.Fields.FindField("TSTIME")
         iDestFeatureIdFld = pTableDest.Fields.FindField("FEATUREID")
-        iDestTypeIdFld = pTableDest.Fields.FindField(sSourceTSVarIdFld)
+        iDestTypeIdFld = pTableDest.Fields.FindField("VARID")
 
         Dim pCancel As ITrackCancel
 
@@ -740,7 +740,19 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
 CLEAN_UP:
         Catch ex As Exception
             ApConfigBasic.write2Log("DoValueTransfer,-620 " & ex.ToString, False)
+            bContinue = True
+            MsgBox("Transfer Value operation did not complete: " & ex.Message, MsgBoxStyle.OkOnly, m_caption)
         Finally
+            If Not pIFeatCurDest Is Nothing Then
+                Try
+                    pIFeatCurDest.Flush()
+                Catch exFlush As Exception
+                    ApConfigBasic.write2Log("DoValueTransfer,-621 " & exFlush.ToString, False)
+                    bContinue = True
+                End Try
+                Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pIFeatCurDest)
+                pIFeatCurDest = Nothing
+            End If
             If Not pWorkspaceEdit Is Nothing Then
                 pWorkspaceEdit.StopEditOperation()
                 pWorkspaceEdit.StopEditing(True)
