@@ -82,6 +82,11 @@ Public Class TSHolder
         Catch ex As Exception
             ApConfigBasic.write2Log("SetTSValues4TypeFID,-71 " & ex.Message, False)
             pValues = Nothing
+        Finally
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
         End Try
         Return pValues
     End Function ' returns a collection of values for a variable 
