@@ -143,7 +143,7 @@ ErrorHandle:
             .FromColor = pFromColor
             .ToColor = pToColor
             .Size = nSize
-            .Algorithm = iColorRampAlgorithm
+            .Algorithm = enuAlgor
 
             If sName <> "" Then
                 .Name = sName
@@ -165,6 +165,7 @@ ErrorHandle:
         Dim sTsTime As String
         Dim sTSValue As String
         Dim pField As ApField
+        Dim pCursor As ICursor
 
         Try
             Dim pQueryFilter As IQueryFilter
@@ -174,7 +175,6 @@ ErrorHandle:
             iTSVALUE = pTSTable.Fields.FindField(FD_TSValue)
             ' Both values are concatenated unquoted, so they must be numeric literals.
             pQueryFilter.WhereClause = TSVarIDField & "=" & sDataType & " AND " & m_pLinkField.ToField & "=" & sFeatureID
-            Dim pCursor As ICursor
             Dim pTSRow As IRow
             pCursor = pTSTable.Search(pQueryFilter, False)
             pTSRow = pCursor.NextRow
@@ -223,6 +223,11 @@ ErrorHandle:
 
         Catch eX As Exception
 
+        Finally
+            If pCursor IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
         End Try
         Return nCount
     End Function
@@ -310,6 +315,7 @@ ErrorHandle:
         System.Windows.Forms.Application.DoEvents()
         Dim pRow As IRow
         Dim sFID As String
+        Dim pTsCursor As ICursor
         Dim sTSValue As String
         Dim pdCol As dCollection
 
@@ -326,7 +332,6 @@ ErrorHandle:
             ' The time step is quoted and its single quotes are doubled, while sDataType goes in
             ' unquoted and must be numeric.
             pQueryFilter.WhereClause = TSVarIDField & "=" & sDataType & " AND " & TSTimeField & "='" & Replace(sTimeStep, "'", "''") & "'"
-            Dim pTsCursor As ICursor
             Dim pTSRow As IRow
 
             pTsCursor = pTableTS.Search(pQueryFilter, False)
@@ -349,11 +354,17 @@ ErrorHandle:
                 End If
                 pTSRow = pTsCursor.NextRow
             Loop
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTsCursor)
+            pTsCursor = Nothing
         End If
 
         Return pdCol
 
 dd:
+        If pTsCursor IsNot Nothing Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTsCursor)
+            pTsCursor = Nothing
+        End If
         Return Nothing
     End Function
 
@@ -371,9 +382,9 @@ dd:
 
         End If
 
-        ' The renderer is read from and written to the layer that GetFeatureLayer returns.
-        ' pFeatureLayer only supplies the feature class and shape type.
-        pGeoFeatureLayer = GetFeatureLayer()
+        ' The renderer is read from and written to pFeatureLayer, which also supplies the
+        ' feature class and shape type.
+        pGeoFeatureLayer = pFeatureLayer
         pRenderer = pGeoFeatureLayer.Renderer
         If pStartColor Is Nothing Then
             pStartColor = pApUtils.GetRGBColor(0, 0, 255)
@@ -383,7 +394,7 @@ dd:
         End If
 
         Dim pColorRamp As IAlgorithmicColorRamp
-        pColorRamp = CreateColorRamp(nBreaksCount, pStartColor, pEndColor)
+        pColorRamp = CreateColorRamp(nBreaksCount, pStartColor, pEndColor, "", iColorRampAlgorithm)
 
 
         Dim pFeatureClass As IFeatureClass
@@ -510,6 +521,10 @@ ErrorHandle:
         If strMsg <> "" Then
             EraseText(strMsg)
         End If
+        If ActiveViewEvents IsNot Nothing Then
+            CType(ActiveViewEvents, IViewManager).VerboseEvents = False
+            ActiveViewEvents = Nothing
+        End If
     End Sub
 
     Public Sub InitEvents()
@@ -618,7 +633,7 @@ ErrorHandle:
 
     End Function
 
-    Public Function GetLeadingPoint(ByVal pDisplay As IDisplay, ByVal pTextSymbol As ISimpleTextSymbol, ByVal nXLeng As Double, ByVal nYLeng As Double, ByVal strText As String, Optional ByVal xAdjFact As Double = 20, Optional ByVal yAdjFact As Double = 20, Optional ByVal xMargin As Single = 1, Optional ByVal yMargin As Single = 1) As IPoint
+    Public Function GetLeadingPoint(ByVal pDisplay As IDisplay, ByVal pTextSymbol As ISimpleTextSymbol, ByRef nXLeng As Double, ByRef nYLeng As Double, ByVal strText As String, Optional ByVal xAdjFact As Double = 20, Optional ByVal yAdjFact As Double = 20, Optional ByVal xMargin As Single = 1, Optional ByVal yMargin As Single = 1) As IPoint
 
         On Error GoTo ErrorHandle
         Dim pPoint As IPoint
