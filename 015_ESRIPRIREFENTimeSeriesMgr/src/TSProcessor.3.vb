@@ -107,6 +107,7 @@ ErrHandler:
         nMissingValue = nMinValue - (nMaxValue - nMinValue) * nPercent
 
         nMissingValue = IIf(nMissingValue < nTSMissingValue, nMissingValue, nTSMissingValue)
+        Return True
     End Function
 
     Public Function GetMaxMinMissingValuesWithTableName(ByVal TableName As String, ByVal FieldName As String, _
@@ -169,7 +170,7 @@ ErrHandler:
             ' Config keys read as MaxValue and MinValue followed by the type ID, hence the name to
             ' ID lookup. 0.5 places the missing value half a range below the minimum.
             GetMaxMinMissingValues(TSTypeName2ID(sDataType), nMaxValue, nMinValue, nMissingValue, 0.5)
-            Call SetLayerClassBreaksRenderer(sFieldName, strMsg, nMaxValue, nMinValue, nBreaks, pFeatureLayer, True, pStartColor, pEndColor, ESRI.ArcGIS.Geometry.esriShapeType.esriShapePolygon, dUpRatio)
+            Call SetLayerClassBreaksRenderer(sFieldName, sMsg, nMaxValue, nMinValue, nBreaks, pFeatureLayer, True, pStartColor, pEndColor, ESRI.ArcGIS.Geometry.esriShapeType.esriShapePolygon, dUpRatio)
             pMxDoc.UpdateContents()
         End If
         ' strMsg still holds the previous call's heading here. The old text is erased before the
@@ -191,6 +192,7 @@ ErrHandler:
         Dim pTSTable As ITable
         Dim pRow As IRow
         Dim nType As Short
+        Dim pCursor As ICursor
 
 
         Try
@@ -199,7 +201,6 @@ ErrHandler:
 
             Dim pVarField As IField
             pVarField = pTSTable.Fields.Field(pTSTable.Fields.FindField(FD_TSVARID))
-            Dim pCursor As ICursor
 
             Dim pQueryFilter As IQueryFilter = New QueryFilterClass
             ' A text type field needs the ID quoted, with embedded quotes doubled. A numeric one
@@ -250,6 +251,11 @@ ErrHandler:
 
             End If
 
+        Finally
+            If Not pCursor Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
         End Try
 
     End Function
@@ -378,6 +384,8 @@ ErrHandler:
                                 Else
                                     Call ShowMsg_Renamed(nTimeStep & " features skipped for type: " & sType & " Time:" & sTimestep)
                                 End If
+                                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                                pCursor = Nothing
 
                             Next
                             ' The count adds every step read, skipped repeats included. So the
