@@ -104,11 +104,11 @@ Partial Public Class TSProcessor
                 If nTableCnt > 2 And sFromTime <> "" Then
                     If ISFGDB = True Then
                         ' File geodatabases need the date keyword before the literal, and other
-                        ' workspaces compare against a plain quoted string. Both use the default
-                        ' Date-to-String conversion.
-                        sTimeQuery = " (" & FD_TSTIME & ">= date '" & sTimeMax & "' AND " & FD_TSTIME & "<= date '" & sTimeMin & "')"
+                        ' workspaces compare against a plain quoted string. Both use an invariant
+                        ' yyyy-MM-dd HH:mm:ss literal.
+                        sTimeQuery = " (" & FD_TSTIME & ">= date '" & sTimeMax.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND " & FD_TSTIME & "<= date '" & sTimeMin.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
                     Else
-                        sTimeQuery = " (" & FD_TSTIME & ">='" & sTimeMax & "' AND " & FD_TSTIME & "<='" & sTimeMin & "')"
+                        sTimeQuery = " (" & FD_TSTIME & ">='" & sTimeMax.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND " & FD_TSTIME & "<='" & sTimeMin.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
                     End If
                 Else
                     sTimeQuery = ""
@@ -136,8 +136,8 @@ Partial Public Class TSProcessor
                 ' Buffered insert cursor. Rows reach the table only on Flush, which runs every 10
                 ' features and once after the loop.
                 pCursor = pTable.Insert(True)
-                ' One row buffer serves every feature. Each insert sets the link value and the
-                ' matching step columns before InsertRow.
+                ' A fresh row buffer is created for each feature. Each insert sets the link value
+                ' and the matching step columns before InsertRow.
                 pRowBuf = pTable.CreateRowBuffer
 
                 While Not pRow Is Nothing
@@ -161,6 +161,7 @@ Partial Public Class TSProcessor
                         If oTimeSeries Is Nothing = False Then
                             nSteps = oTimeSeries.Count
 
+                            pRowBuf = pTable.CreateRowBuffer
                             pRowBuf.Value(m_pLinkField.lToField) = sLinkValue
                             ' Keys are time tags. Keys with no field of that TagName in pApFields
                             ' are dropped.
