@@ -185,6 +185,7 @@ Partial Public Class TSProcessor
                     dBuffer = CType(IIf(env.Width > env.Height, env.Height, env.Width), Double) / 10
 
                     pGeom2 = CType(pGeomFI, ITopologicalOperator).Buffer(-dBuffer)
+                    If pGeom2.IsEmpty Then pGeom2 = CType(pGeomFI, IGeometry2)
 
 
                     Dim strKeyFrom As String
@@ -203,7 +204,8 @@ Partial Public Class TSProcessor
 
                     pSp5.Geometry = pGeom2
                     pSp5.GeometryField = pFCFrom.ShapeFieldName
-                    ' The query uses the shrunken fragment, so only a polygon that holds the
+                    ' The query uses the shrunken fragment (or the fragment itself when shrinking
+                    ' leaves nothing), so only a polygon that holds the
                     ' fragment's interior matches. Neighbours that merely share an edge with the
                     ' fragment do not match.
                     pSp5.SpatialRel = esriSpatialRelEnum.esriSpatialRelWithin
@@ -230,6 +232,8 @@ Partial Public Class TSProcessor
 
                         pIntersectFeature = pFeatureCur.NextFeature
                     Loop
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+                    pFeatureCur = Nothing
                     'END FROM
                     '-----------------------------------
 
@@ -259,6 +263,8 @@ Partial Public Class TSProcessor
 
                         pIntersectFeature = pFeatureCur.NextFeature
                     Loop
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+                    pFeatureCur = Nothing
 
                     fInt.Store()
                     'Next feature
@@ -393,10 +399,6 @@ Partial Public Class TSProcessor
                 pWkEdit.StartEditing(False)
                 pWkEdit.StartEditOperation()
             End If
-            ' "0" clears the target table before writing. Any other value appends.
-            If strAppend = "0" Then
-                pTSTargetTable.DeleteSearchedRows(Nothing)
-            End If
 
 
             Dim iToField As Integer
@@ -420,6 +422,10 @@ Partial Public Class TSProcessor
                     Or iFCIntersectFromKey < 0 Or iFCIntersectToKey < 0 _
                     Or iFCIntersectPctFrom < 0 Or iFCIntersectPctTo < 0 Then
                 Exit Try
+            End If
+            ' "0" clears the target table before writing. Any other value appends.
+            If strAppend = "0" Then
+                pTSTargetTable.DeleteSearchedRows(Nothing)
             End If
 
 
@@ -533,8 +539,8 @@ Partial Public Class TSProcessor
 
                         dFromKey = CType(pToFeature.Value(iFCIntersectFromKey), Integer)
                         pTSHolder = New TSHolder
-                        pTSHolder.FromKey = pToFeature.Value(iFCFromShape)
-                        pTSHolder.ToKey = pToFeature.Value(iToField)
+                        pTSHolder.FromKey = pToFeature.Value(iFCIntersectFromKey)
+                        pTSHolder.ToKey = pToFeature.Value(iFCIntersectToKey)
                         pTSHolder.PctTo = pToFeature.Value(iFCIntersectPctTo)
                         pTSHolder.PctFrom = CType(pToFeature.Value(iFCIntersectPctFrom), Double)
                         ' This loads the source series of the current variable for this fragment's
@@ -544,6 +550,8 @@ Partial Public Class TSProcessor
                         pTSHolders.AddValue(pTSHolder)
                         pToFeature = pFeatureCursOut.NextFeature
                     Loop
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursOut)
+                    pFeatureCursOut = Nothing
                     For x4 = 0 To counttimes
                         strDateTime = sYears(x4)
                         dPctTO = 0.0
