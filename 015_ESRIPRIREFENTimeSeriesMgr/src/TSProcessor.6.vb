@@ -197,6 +197,7 @@ ErrHandler:
             Dim sVal As String
             Dim iProcessedCnt As Integer
             Dim dblScale As Double
+            Dim bScaleOK As Boolean
             Dim pQF As IQueryFilter
             Dim pDS As IDataset
             Dim pWS As IWorkspace
@@ -307,7 +308,9 @@ ErrHandler:
                     iTSCnt_Target = 0
                     If Not pMC Is Nothing Then pMC.SetCursor(2)
                     sVal = "" & pTargetFeat.Value(iScaleField)
-                    dblScale = CDbl(sVal)
+                    bScaleOK = IsNumeric(sVal)
+                    dblScale = 0
+                    If bScaleOK Then dblScale = CDbl(sVal)
                     iFeatureID = pTargetFeat.Value(iFeatureIDField)
                     iRegionID = 0
                     iTSCnt = 0
@@ -343,7 +346,11 @@ ErrHandler:
                         End If
                     End If
 
-                    If iTSCnt > 0 Then
+                    If iTSCnt > 0 And Not bScaleOK Then
+                        If Not oStreamWriter Is Nothing Then
+                            oStreamWriter.WriteLine("HYDROID=" & iFeatureID & ": scale value is not numeric, feature skipped")
+                        End If
+                    ElseIf iTSCnt > 0 Then
                         'First determine if the iFeatureID has existing target TS.
                         pQF_TSTarget.WhereClause = FD_FEATUREID & "=" & iFeatureID & " AND " & FD_TSVARID & "=" & nTSTypeID_Target
                         iTSCnt_Target = pTSTarget.RowCount(pQF_TSTarget)
@@ -424,7 +431,8 @@ ErrHandler:
                     End If
                     iProcessedCnt = iProcessedCnt + 1
                     ' TSCnt is the number of rows written, the existing target count when the
-                    ' feature was skipped, or 0 when no source series was found.
+                    ' feature was skipped, or 0 when no source series was found or the scale
+                    ' value is not numeric.
                     sMsg = "Process " & CStr(iProcessedCnt) & " of " & CStr(iCnt) & ". Feature: HydroID=" & CStr(iFeatureID) & " TSCnt=" & CStr(iTSCnt_Target)
                     RaiseEvent ShowMsg(sMsg)
                     pTargetFeat = pFCursor.NextFeature
@@ -629,12 +637,20 @@ ErrHandler:
                     End While
                 End If
             Catch ex As Exception
-                ' Any failure ends the feature loop. The message is logged with code -4303, and
-                ' the function still returns iCnt.
+                ' Any failure ends the feature loop. The message is logged with code -4303, open
+                ' edits are discarded, and the function returns -1.
                 ApConfigBasic.write2Log("ScaleTSValues,-4303 " & ex.Message, False)
+                If Not pEditor Is Nothing Then
+                    If pEditor.IsBeingEdited() Then
+                        pEditor.AbortEditOperation()
+                        pEditor.StopEditing(False)
+                    End If
+                    pEditor = Nothing
+                End If
+                iCnt = -1
             Finally
-                ' This runs after an exception too, so target rows stored before the failure are
-                ' saved.
+                ' After an exception the edit session has already been discarded, so only a
+                ' completed run is saved here.
                 If Not pEditor Is Nothing Then
                     pEditor.StopEditOperation()
                     pEditor.StopEditing(True)
