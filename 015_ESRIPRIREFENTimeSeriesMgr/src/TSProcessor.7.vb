@@ -117,6 +117,13 @@ Partial Public Class TSProcessor
                 RaiseEvent ShowMsg(sMsg)
                 ' Exit Function skips the Return, so the caller gets 0 when no row has this type
                 ' at all.
+                If (IsNothing(pFCursor) = False) Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
+                End If
+                If (pMCursor Is Nothing = False) Then
+                    pMCursor.SetCursor(0)
+                End If
                 Exit Function  '-- continue
             End If
             pFeature = pFCursor.NextFeature
@@ -270,8 +277,8 @@ Partial Public Class TSProcessor
 
 
     Function GetMaxMinDates(ByVal pTable As ITable, ByVal pQF As IQueryFilter, _
-            ByVal oMaxDate As Date, _
-             ByVal oMinDate As Date, Optional ByVal CompareDates As Boolean = True) As Short
+            ByRef oMaxDate As Date, _
+             ByRef oMinDate As Date, Optional ByVal CompareDates As Boolean = True) As Short
         Dim iRCnt As Double
         Dim iSkip As Double
         iRCnt = pTable.RowCount(pQF)
@@ -320,6 +327,10 @@ Partial Public Class TSProcessor
                     iR = iR + 1
                     pRowTarget = pCursor.NextRow()
                 End While
+                If (IsNothing(pCursor) = False) Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                    pCursor = Nothing
+                End If
             End If
         End If
         Return -1
@@ -331,8 +342,8 @@ Partial Public Class TSProcessor
     ''' an error occurs.
     ''' </summary>
     Function GetMaxMinValues(ByVal pTable As ITable, ByVal FieldName As String, _
-        ByVal MaxValue As String, _
-               ByVal MinValue As String, Optional ByVal sWhere As String = "") As Short
+        ByRef MaxValue As String, _
+               ByRef MinValue As String, Optional ByVal sWhere As String = "") As Short
 
         Dim pTableSort As ITableSort
         pTableSort = New TableSort
@@ -481,6 +492,10 @@ Partial Public Class TSProcessor
                 iR = iR + 1
                 pRowTarget = pCursor.NextRow()
             End While
+            If (IsNothing(pCursor) = False) Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
 
         Else
             bRet = False
