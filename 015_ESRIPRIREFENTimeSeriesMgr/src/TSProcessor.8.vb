@@ -260,6 +260,7 @@ Partial Public Class TSProcessor
                     ' the unique-time pass.
                     Dim pDStat4Time As IDataStatistics = New DataStatisticsClass
                     pDStat4Time.Field = FD_TSTIME
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pRCursor)
                     pRCursor = pTable.Search(pQDef, False) ' refresh the cursor 
                     pDStat4Time.Cursor = pRCursor
                     Dim varCV As IEnumerator = pDStat4Time.UniqueValues
@@ -458,12 +459,15 @@ errHandle:
         pStepProg.Show()
 
         Dim pFeatCls As IFeatureClass = pFeatureLayer.FeatureClass
-        If pFeatCls Is Nothing Then Exit Function
+        If pFeatCls Is Nothing Then
+            pStepProg.Hide()
+            Exit Function
+        End If
         pWorkspace = CType(pFeatCls, IDataset).Workspace
         Dim pWSEdit As IWorkspaceEdit
         Dim bEditSessionStarted As Boolean
 
-        pWSEdit = pWSEdit
+        pWSEdit = CType(pWorkspace, IWorkspaceEdit)
 
         bEditSessionStarted = pApUtils.GetWorkspaceEditStatus(pWorkspace)
 
@@ -493,7 +497,7 @@ errHandle:
             iTSJoinTimeField = pRCursor.Fields.FindField(m_pLinkField.FromField)
             ' m_pLinkField keeps this layer's field index for the link field.
             m_pLinkField.lFromField = iTSJoinTimeField
-            If iTSFromTimeField > 0 And iTSFromTimeField > 0 Then
+            If iTSFromTimeField > 0 And iTSJoinTimeField > 0 Then
                 ' From here on, a failing statement such as a row Store is skipped, and the loop
                 ' goes on with the next row.
                 On Error Resume Next
@@ -531,6 +535,7 @@ errHandle:
 
             End If
 
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pRCursor)
             'Stops the edit session
             If bEditSessionStarted = False Then pWSEdit.StopEditing(True)
 
@@ -558,6 +563,11 @@ errHandle:
             Dim pAC As IActiveView
             pAC = pProgworkMgr.pMap
             pAC.Refresh()
+            pStepProg.Hide()
+            RenderTimeSeries = True
+        Else
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pRCursor)
+            If bEditSessionStarted = False Then pWSEdit.StopEditing(False)
             pStepProg.Hide()
         End If
 
