@@ -708,12 +708,16 @@ L0:
             pClassBreaksRenderer.Field = sFieldName
             pClassBreaksRenderer.BreakCount = nBreaksCount
             For i = 0 To nBreaksCount - 1
-                ' Only polygon shapes get fill symbols. Every other shape type, lines included,
-                ' gets a marker symbol.
+                ' Polygon shapes get fill symbols and line shapes get line symbols. Every other
+                ' shape type gets a marker symbol.
                 If ShapeType = esriShapeType.esriShapeGeneralPolygon Or ShapeType = esriShapeType.esriShapePolygon Then
                     pPolyMarkerSym = New SimpleFillSymbol
                     pPolyMarkerSym.Color = pColorRamp.Color(i)
                     pSymbol = pPolyMarkerSym
+                ElseIf ShapeType = esriShapeType.esriShapeGeneralPolyline Or ShapeType = esriShapeType.esriShapePolyline Then
+                    Dim pLineSym As SimpleLineSymbol = New SimpleLineSymbol
+                    pLineSym.Color = pColorRamp.Color(i)
+                    pSymbol = pLineSym
                 Else
                     pPtMarkerSym = New SimpleMarkerSymbol
                     pPtMarkerSym.Color = pColorRamp.Color(i)
