@@ -15,10 +15,10 @@ Public Class VarDefinition
     Public varKey As String
     Public VarID As Integer
     ''' <summary>
-    ''' Overloads hides Object.ToString instead of overriding it, so a call through an Object
-    ''' reference does not return VarDesc.
+    ''' Overrides Object.ToString, so a call through an Object
+    ''' reference returns VarDesc.
     ''' </summary>
-    Public Overloads Function ToString() As String
+    Public Overrides Function ToString() As String
         Return VarDesc
     End Function
     Public Function AsString() As String
