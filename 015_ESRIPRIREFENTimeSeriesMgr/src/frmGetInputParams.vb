@@ -64,12 +64,12 @@ Friend Class frmGetInputParams
 	
 	Private Sub chkOverwrite_CheckStateChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkOverwrite.CheckStateChanged
 
-        ' Unchecked maps to Clear, not Append, so the target is emptied before writing.
+        ' Unchecked maps to Append, so the existing target data is kept.
         If chkOverwrite.CheckState = System.Windows.Forms.CheckState.Checked Then
             OpTypeValue = TSProcessor.OpType.E_Overwrite
         Else
 			
-			OpTypeValue = TSProcessor.OpType.E_Clear
+			OpTypeValue = TSProcessor.OpType.E_Append
 		End If
 	End Sub
 	
@@ -98,8 +98,8 @@ Friend Class frmGetInputParams
 			Dim sTypeDesc As String
 			
 			If retLong > 0 Then
-				new_TSTypeID = CInt(strParsed(0))
-                If IsNumeric(new_TSTypeID) Then
+                If IsNumeric(strParsed(0)) Then
+                    new_TSTypeID = CInt(strParsed(0))
                     'TSTypeID is numeric
                     sTypeDesc = strParsed(1)
                     Dim pQFilter As IQueryFilter
@@ -151,7 +151,7 @@ Friend Class frmGetInputParams
                         ApConfigTSMgr.PopulateCombo(cboTSTypeT, dTSTypes, pProgMgr, True, True, CStr(new_TSTypeID) & " [" & Trim(sTypeDesc) & "]")
                     End If
                 Else
-                    MsgBox("The id " & new_TSTypeID & " is not of numeric type.")
+                    MsgBox("The id " & strParsed(0) & " is not of numeric type.")
                 End If
             End If
 		End If
@@ -319,6 +319,7 @@ Friend Class frmGetInputParams
             ' append to riveroperations
             Dim opTypes(3) As TSProcessor.OpType
 
+            cboOpType.Items.Clear()
             cboOpType.Items.Add("OverWrite")
             opTypes(0) = TSProcessor.OpType.E_Overwrite
             cboOpType.Items.Add("Append")
@@ -334,10 +335,10 @@ Friend Class frmGetInputParams
             ApConfigTSMgr.PopulateCombo(cboTSTypeT, dTSTypes, pProgMgr, True, True, "")
 
 
-            ' Any exception above is swallowed, which can leave the combos partly filled.
+            ' Any exception above is reported, though the combos may be left partly filled.
             Exit Sub
         Catch ex As System.Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 	
