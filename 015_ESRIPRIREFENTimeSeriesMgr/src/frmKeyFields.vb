@@ -34,13 +34,13 @@ Friend Class frmKeyFields
     End Sub
 
     ''' <summary>
-    ''' Closing is refused unless OK was pressed, so the title-bar close does nothing; only Hide
+    ''' A user close is refused unless OK was pressed, so the title-bar close does nothing; only Hide
     ''' from the buttons dismisses the form, keeping its combo selections readable afterwards.
     ''' </summary>
     Private Sub frmKeyFields_FormClosing(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim Cancel As Boolean = eventArgs.Cancel
         Dim UnloadMode As System.Windows.Forms.CloseReason = eventArgs.CloseReason
-        If Not bOK Then Cancel = True
+        If Not bOK AndAlso UnloadMode = System.Windows.Forms.CloseReason.UserClosing Then Cancel = True
 
         eventArgs.Cancel = Cancel
     End Sub
