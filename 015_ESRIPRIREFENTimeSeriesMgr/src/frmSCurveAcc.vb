@@ -449,6 +449,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
                 'Do temporal variable first
                 Dim tapVar As ApLayer = cApLayers.GetApLayerByTagName(pTSProcessor.LN_VARIABLEDEFINITION)
                 pTableTSType = tapVar.pTable
+                pTableTSTypeName = tapVar.Name
 
                 Dim tap As ApLayer = cApLayers.GetApLayerByTagName(pTSProcessor.LN_TIMESERIES)
                 If (tap Is Nothing) Then
