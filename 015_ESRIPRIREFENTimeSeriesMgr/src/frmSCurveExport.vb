@@ -67,9 +67,9 @@ ErrBrowse:
         pProgMgr = pTSProcessor.pProgworkMgr
         pTableTSType = pApLayer.pTable
 
-        ' Errors from the layer lookup above still propagate; from here on they are silently
-        ' skipped.
-        On Error Resume Next
+        ' Errors from the layer lookup above still propagate; from here on they are reported
+        ' and setup continues.
+        On Error GoTo ErrInit
 
         ' Stays True unless OK passes validation, so closing the window counts as a cancel.
         bCancelled = True
@@ -98,6 +98,11 @@ ErrBrowse:
 
         ' Has no trailing backslash until OK normalizes it.
         OutputPath = sDefDir
+
+        Exit Sub
+ErrInit:
+        MsgBox("Cannot initialize the export settings: " & Err.Description, , "Export SCurve to RAI")
+        Resume Next
 
 
 
