@@ -51,6 +51,11 @@ Friend Class frmTimeSteps
     ''' </summary>
     Dim bResetting As Boolean
 
+    ''' <summary>
+    ''' Set when the last UpdateTSRenderer call raised an exception.
+    ''' </summary>
+    Dim bRenderFailed As Boolean
+
     Dim sCaption As String
 
     ''' <summary>
@@ -84,11 +89,11 @@ Friend Class frmTimeSteps
                         System.Windows.Forms.Application.DoEvents()
                         pTSProcessorIn.Write2Log("Index ApConfigTSMgr.FD_FEATUREID", False, lTime)
 
-                        lTime = Microsoft.VisualBasic.Timer
+                        lTime = System.DateTime.Now.Ticks
                         .pUtils.AddFieldIndex(pTableTS, "VARID", "")
                         pTSProcessorIn.Write2Log("Index ApConfigTSMgr.FD_TSVARID", False, lTime)
 
-                        lTime = Microsoft.VisualBasic.Timer
+                        lTime = System.DateTime.Now.Ticks
                         pTSProcessor.ProgworkMgr.SetMsg("Add index to TSTIME field...")
                         System.Windows.Forms.Application.DoEvents()
                         .pUtils.AddFieldIndex(pTableTS, "TSTIME", "")
@@ -205,7 +210,7 @@ Friend Class frmTimeSteps
 
     End Sub
     ''' <summary>
-    ''' Renders the selected step and, when Save is checked, writes it as a JPEG. On Error Resume
+    ''' Renders the selected step and, when Save is checked and rendering succeeded, writes it as a JPEG. On Error Resume
     ''' Next lets a failed step skip to the next statement, so animation keeps running.
     ''' </summary>
     Private Sub cboTSDateTime_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboTSDateTime.SelectedIndexChanged
@@ -223,7 +228,7 @@ Friend Class frmTimeSteps
         ' Flow".
         Me.Text = CStr(cboTSDateTime.SelectedIndex + 1) & " of " & sCaption
 
-        If chkSave.CheckState = CheckState.Checked Then
+        If chkSave.CheckState = CheckState.Checked AndAlso Not bRenderFailed Then
             sLayerName = GetLayerName()
             sRes = pTSProcessor.pProgworkMgr.GetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), _
                         "TimeSeriesDisplay", "Resolution", "", "")
@@ -288,6 +293,7 @@ Friend Class frmTimeSteps
     Private Sub UpdateTSRenderer(ByRef bUpdate As Boolean)
 
         Try
+            bRenderFailed = False
             Dim bImage As Boolean
             Dim iR, iG, iB, iR_End, iG_End, iB_End As Short
             Dim pStartColor, pEndColor As ESRI.ArcGIS.Display.IRgbColor
@@ -351,7 +357,7 @@ Friend Class frmTimeSteps
             ' Remembered so Timer1 continues from the step the user picked.
             iTimeStepIndex = CShort(cboTSDateTime.SelectedIndex)
         Catch
-
+            bRenderFailed = True
 
         Finally
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
@@ -571,7 +577,7 @@ Friend Class frmTimeSteps
         UpdateTSRenderer(True)
     End Sub
     Private Sub cmdUpdate_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdUpdate.Click
-        ' Any error ends the update silently.
+        ' Any error ends the update and is reported to the user.
         On Error GoTo L0
         Select Case MsgBox("Updating is a lengthy procedure, would you like to continue ?", MsgBoxStyle.OkCancel, "Display Time Series")
             Case MsgBoxResult.Ok
@@ -579,7 +585,9 @@ Friend Class frmTimeSteps
                                             cboTSDateTime.Text, CShort(cboClassCount.Text), "#", "#", bUseFullRange, bAutoUpdate)
             Case MsgBoxResult.Cancel
         End Select
+        Exit Sub
 L0:
+        MsgBox("The update did not finish: " & Err.Description, , "Display Time Series")
 
     End Sub
 
@@ -783,9 +791,10 @@ L0:
             End If
 
             bResetting = False
-            MsgBox("The process of reset is finished. ds=" & ApConfigBasic.GetDSMsg(lDTStart, -1, 100000000, "0.00", "s"), , "Display Time Series")
+            MsgBox("The process of reset is finished. ds=" & ApConfigBasic.GetDSMsg(lDTStart, -1, 10000000, "0.00", "s"), , "Display Time Series")
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
         Catch ex As Exception
+            bResetting = False
             MsgBox(ex.ToString)
         End Try
 
