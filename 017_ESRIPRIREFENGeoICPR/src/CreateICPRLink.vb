@@ -510,6 +510,9 @@ Public Class CreateICPRLink
             End If
 
         Catch ex As Exception
+            If (m_clickCount Mod 2 <> 0) Then
+                m_clickCount -= 1
+            End If
             gpUtilities.CleanupEditSession(True)
             msgReturn = ex.ToString
             CreateICPRLinksWk = CStr(20003)
