@@ -258,8 +258,10 @@ Public Class CreateICPRSeedPoint
         Dim pFtrCursor_hydroJunction As IFeatureCursor = Nothing
         Dim pFtrCursor_hydroEdge As IFeatureCursor = Nothing
         Dim pTopoOp As ITopologicalOperator = Nothing
+        Dim pGPUtilities As IGPUtilities2 = Nothing
+        Dim editSessionOpen As Boolean = False
         Try
-            Dim pGPUtilities As IGPUtilities2 = New GPUtilitiesClass
+            pGPUtilities = New GPUtilitiesClass
             Dim apLayer As ApLayer
             apLayer = m_apLayers.GetApLayerByTagName("ICPRSeedPoint")
             pFeatCls_ICPRSeedPoint = CType(apLayer.pLayer, IFeatureLayer).FeatureClass
@@ -457,6 +459,7 @@ Public Class CreateICPRSeedPoint
             ' The delete and the insert both happen inside this edit session, which is closed
             ' after Store.
             pGPUtilities.SetupEditSession(pFeatCls_ICPRSeedPoint)
+            editSessionOpen = True
 
             'The following will snap the Point to the nearest edge as well based on the current snapping options
             'For seed point feature, searchRadius option we should better use the default value so it's consistent
@@ -486,9 +489,13 @@ Public Class CreateICPRSeedPoint
             pFtr_ICPRSeedPoint.Store()
 
             pGPUtilities.CleanupEditSession(False)
+            editSessionOpen = False
 
         Catch ex As Exception
             msgReturn = ex.ToString
+            If editSessionOpen Then
+                pGPUtilities.CleanupEditSession(True)
+            End If
             Return 20003  ' err 20003 = operation cancelled
         Finally
             ' Runs on every exit, including validation returns, so the map always redraws.
