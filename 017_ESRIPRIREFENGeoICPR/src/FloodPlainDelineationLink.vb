@@ -321,6 +321,7 @@ Public NotInheritable Class FloodPlainDelineationLink
                 apFieldsOutput.Add(apField, apField.Name)
             Next
             frm.Close()
+            frm.Dispose()
             frm = Nothing
 
             ' If no variable is chosen, the run ends silently.
@@ -344,7 +345,7 @@ Public NotInheritable Class FloodPlainDelineationLink
             Dim rasterPath As String = ApConfigWork.apProgMgr.GetRasterLocation(ApConfig.ConfigNodeName("ArcHydroTools.xml"), sDocName)
 
             'Append map document name to rasterPath
-            If sDocName <> "" Then
+            If sDocName <> "" AndAlso rasterPath <> "" Then
                 ' The map name becomes a subfolder. For example, D:\Rasters and D:\Rasters\ both
                 ' give D:\Rasters\Layers for a map named Layers.
                 If Right(Trim(rasterPath), 1) <> "\" Then
@@ -376,9 +377,10 @@ Public NotInheritable Class FloodPlainDelineationLink
             MsgBox(Me.GetType.Name & ", " & ex.ToString)
             Exit Function
         Finally
-            ' This clears the form reference when the run ended before the normal close, such as
-            ' on cancel or error.
+            ' This disposes the form and clears its reference when the run ended before the normal
+            ' close, such as on cancel or error.
             If Not frm Is Nothing Then
+                frm.Dispose()
                 frm = Nothing
             End If
             ' Only a selection that the command made is cleared; a selection made by the user is
