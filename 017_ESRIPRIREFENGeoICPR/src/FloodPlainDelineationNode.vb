@@ -277,6 +277,7 @@ Public NotInheritable Class FloodPlainDelineationNode
 
                 ' The selected indices have already been copied, so the form can be closed here.
                 frmFldPicker.Close()
+                frmFldPicker.Dispose()
                 frmFldPicker = Nothing
                 ' If no field was picked, the run ends and nothing is processed.
                 If cSelApFields.Count = 0 Then GoTo TheExit
@@ -301,7 +302,7 @@ Public NotInheritable Class FloodPlainDelineationNode
                 sFFRasterDir = ApConfigWork.apProgMgr.GetRasterLocation(ApConfig.ConfigNodeName("ArcHydroTools.xml"), sCurrentMapName)
                 ' A location of D:\Rasters or D:\Rasters\ with a map named Layers both give
                 ' D:\Rasters\Layers.
-                If sCurrentMapName <> "" Then
+                If sCurrentMapName <> "" AndAlso sFFRasterDir <> "" Then
                     If Right(Trim(sFFRasterDir), 1) <> "\" Then
                         sFFRasterDir = sFFRasterDir & "\" & sCurrentMapName
                     Else
@@ -310,7 +311,7 @@ Public NotInheritable Class FloodPlainDelineationNode
                 End If
 
 
-                ' When both the location and the map name are empty, the output goes to C:\TEMP.
+                ' When the location is empty, the output goes to C:\TEMP.
                 If sFFRasterDir = "" Then sFFRasterDir = "C:\TEMP"
                 ApConfigWork.MakeSureDirectoryPathExists(sFFRasterDir)
                 ApConfigWork.MakeSureDirectoryPathExists(sTempRasterWorkspace)
@@ -335,6 +336,7 @@ TheExit:
             MsgBox(Me.GetType.Name & ", " & ex.ToString, MsgBoxStyle.OkOnly, Me.m_caption)
         Finally
             If Not frmFldPicker Is Nothing Then
+                frmFldPicker.Dispose()
                 frmFldPicker = Nothing
             End If
 
