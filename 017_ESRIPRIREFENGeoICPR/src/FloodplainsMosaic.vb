@@ -282,9 +282,10 @@ Public Class FloodplainsMosaic
 
             ' msgTitle now holds "OK" or the exception text from MosaicFloodplains.
             msgTitle = MosaicFloodplains(aFC, trackcancel, message)
+            bOK = (msgTitle = "OK")
 
             If Not bOK Then
-                message.AddMessage(msgTitle)
+                message.AddError(2, msgTitle)
             Else
                 ' The output workspace is the input feature class's workspace, where the mosaic
                 ' datasets are created.
@@ -320,7 +321,7 @@ Public Class FloodplainsMosaic
             Dim pFeature As IFeature
             Dim TSTYPEDESCfld, depthRasterfld, levelRasterfld As Integer
             ' FindField returns -1 for a missing field. Reading Value(-1) throws, which ends the
-            ' scan with only the features read so far.
+            ' run before any mosaic is built.
             TSTYPEDESCfld = pFC.Fields.FindField("TSTYPEDESC")
             depthRasterfld = pFC.Fields.FindField("DEPTHRASTERPATH")
             levelRasterfld = pFC.Fields.FindField("RASTERPATH")
@@ -330,12 +331,12 @@ Public Class FloodplainsMosaic
 
             Dim tsDesc As String
             Try
-                ' A non-recycling cursor over all rows. An exception during the scan is dropped,
-                ' and the mosaics are built from whatever was collected.
+                ' A non-recycling cursor over all rows. An exception during the scan is passed on,
+                ' and no mosaics are built.
                 pFeatureCursor = pFC.Search(Nothing, False)
                 pFeature = pFeatureCursor.NextFeature
                 Do Until pFeature Is Nothing
-                    ' tsDesc is a String, so a null TSTYPEDESC throws here and also ends the scan.
+                    ' tsDesc is a String, so a null TSTYPEDESC throws here and also ends the run.
                     tsDesc = pFeature.Value(TSTYPEDESCfld)
                     ' Features are grouped by TSTYPEDESC. Only the first feature with a given
                     ' description is kept; the raster paths of later features with the same
@@ -352,7 +353,7 @@ Public Class FloodplainsMosaic
                 Loop
 
             Catch ex As Exception
-
+                Throw
             Finally
                 ' The cursor is released even when the scan fails.
                 If Not pFeatureCursor Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
