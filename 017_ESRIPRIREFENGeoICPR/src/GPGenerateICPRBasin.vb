@@ -611,7 +611,7 @@ Public Class GPGenerateICPRBasin
                 domainCopiedFromSchema = False
 
                 'check workspace containing feat
-                wDomains = ap_icprNodeFC.FeatureDataset.Workspace
+                wDomains = CType(ap_icprNodeFC, IDataset).Workspace
                 If Not wDomains Is Nothing Then
 
                     ap_icprNodeTypeDomain = wDomains.DomainByName(ap_icprNodeTypeDomainname)
@@ -624,10 +624,12 @@ Public Class GPGenerateICPRBasin
                             wDomains = schemaWorkspace
                             ap_icprNodeTypeDomain = wDomains.DomainByName(ap_icprNodeTypeDomainname)
                             'copy the domain from schema wd
-                            CType(ap_icprNodeFC.FeatureDataset.Workspace, IWorkspaceDomains).AddDomain(ap_icprNodeTypeDomain)
-                            domainCopiedFromSchema = True
-                            If Not messages Is Nothing Then
-                                messages.AddWarning("ICPR Node Type Domain copied from Schema Database.")
+                            If Not ap_icprNodeTypeDomain Is Nothing Then
+                                CType(CType(ap_icprNodeFC, IDataset).Workspace, IWorkspaceDomains).AddDomain(ap_icprNodeTypeDomain)
+                                domainCopiedFromSchema = True
+                                If Not messages Is Nothing Then
+                                    messages.AddWarning("ICPR Node Type Domain copied from Schema Database.")
+                                End If
                             End If
                         End If
                     Else
@@ -687,7 +689,7 @@ Public Class GPGenerateICPRBasin
                 domainCopiedFromSchema = False
 
                 'check workspace containing feat
-                wDomains = ap_icprLinkFC.FeatureDataset.Workspace
+                wDomains = CType(ap_icprLinkFC, IDataset).Workspace
                 If Not wDomains Is Nothing Then
 
                     ap_icprLinkTypeDomain = wDomains.DomainByName(ap_icprLinkTypeDomainname)
@@ -700,10 +702,12 @@ Public Class GPGenerateICPRBasin
                             wDomains = schemaWorkspace
                             ap_icprLinkTypeDomain = wDomains.DomainByName(ap_icprLinkTypeDomainname)
                             'copy the domain from schema wd
-                            CType(ap_icprLinkFC.FeatureDataset.Workspace, IWorkspaceDomains).AddDomain(ap_icprLinkTypeDomain)
-                            domainCopiedFromSchema = True
-                            If Not messages Is Nothing Then
-                                messages.AddWarning("ICPR Link Type Domain copied from Schema Database.")
+                            If Not ap_icprLinkTypeDomain Is Nothing Then
+                                CType(CType(ap_icprLinkFC, IDataset).Workspace, IWorkspaceDomains).AddDomain(ap_icprLinkTypeDomain)
+                                domainCopiedFromSchema = True
+                                If Not messages Is Nothing Then
+                                    messages.AddWarning("ICPR Link Type Domain copied from Schema Database.")
+                                End If
                             End If
                         End If
                     Else
@@ -754,10 +758,11 @@ Public Class GPGenerateICPRBasin
             '
             OutTable = ap_icprBasinFC
             Try
-                ' Every run replaces the whole basin layer. A failure to delete is ignored, and
-                ' the run carries on with whatever rows remain.
+                ' Every run replaces the whole basin layer. A failure to delete stops the run.
                 OutTable.DeleteSearchedRows(Nothing)
             Catch ex As Exception
+                exMessage = ex.ToString
+                Return exMessage
 
             End Try
 
@@ -770,10 +775,10 @@ Public Class GPGenerateICPRBasin
             Dim gdbnameTmp As String
 
             tmpWorkSpace = ApHydro.RasterHelper.GetTempRasterWorkspace("")
-            ' Each GetTempFileName call yields a fresh name. Without its extension, that name is
-            ' used for a scratch feature class, so two runs do not share dataset names.
-            gdbTempName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
-            gdbPrivName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            ' Each GetTempBaseName call yields a fresh name, which is used for a scratch feature
+            ' class, so two runs do not share dataset names.
+            gdbTempName = GetTempBaseName()
+            gdbPrivName = GetTempBaseName()
 
             gdbnameTmp = "AHICPR"
 
@@ -1001,6 +1006,8 @@ Public Class GPGenerateICPRBasin
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            pGPUtilities.CleanupEditSession(True)
+                            If Not pStepProgress Is Nothing Then pStepProgress.Hide()
                             Return exMessage
                         End If
                     End If
@@ -1125,7 +1132,7 @@ Public Class GPGenerateICPRBasin
                 Dim channelSegmentGridName As String
                 ' The rasterized segments and the watershed grid are written to the temp raster
                 ' workspace, not to the scratch geodatabase.
-                channelSegmentGridName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                channelSegmentGridName = GetTempBaseName()
                 channelSegmentGridName = tmpWorkSpace + channelSegmentGridName
 
                 varInArray_tmp = New VarArray
@@ -1145,7 +1152,7 @@ Public Class GPGenerateICPRBasin
                 If Not messages Is Nothing Then messages.AddMessage("Delineating channel watersheds...")
 
                 Dim watershedName As String
-                watershedName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                watershedName = GetTempBaseName()
                 watershedName = tmpWorkSpace + watershedName
 
                 varInArray_tmp = New VarArray
@@ -1158,7 +1165,7 @@ Public Class GPGenerateICPRBasin
 
                 Dim waterShedPolyFC As String
 
-                waterShedPolyFC = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                waterShedPolyFC = GetTempBaseName()
                 waterShedPolyFC = privFGDB.PathName + "\" + waterShedPolyFC
 
                 varInArray_tmp = New VarArray
@@ -1174,7 +1181,7 @@ Public Class GPGenerateICPRBasin
                 ApConfigGP.GeoProcessor.Execute("RasterToPolygon_conversion", varInArray_tmp, trackcancel)
 
                 Dim watershedDissFC As String
-                watershedDissFC = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                watershedDissFC = GetTempBaseName()
                 watershedDissFC = privFGDB.PathName + "\" + watershedDissFC
 
                 varInArray_tmp = New VarArray
@@ -1356,7 +1363,7 @@ Public Class GPGenerateICPRBasin
                 ApConfigGP.GeoProcessor.Execute("SelectLayerByAttribute_management", varInArray_tmp, trackcancel)
 
                 Dim nonterminalBasinFCName As String
-                nonterminalBasinFCName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                nonterminalBasinFCName = GetTempBaseName()
                 nonterminalBasinFCName = privFGDB.PathName + "\" + nonterminalBasinFCName
                 varInArray_tmp = New VarArray
                 varInArray_tmp.Add("catinchannelbasin_view")
@@ -1384,7 +1391,7 @@ Public Class GPGenerateICPRBasin
                 ApConfigGP.GeoProcessor.Execute("Append_management", varInArray_tmp, Nothing)
 
 
-                symDiff_icprbasin_stagingName = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+                symDiff_icprbasin_stagingName = GetTempBaseName()
                 symDiff_icprbasin_stagingName = privFGDB.PathName + "\" + symDiff_icprbasin_stagingName
 
                 varInArray_tmp = New VarArray
@@ -1670,6 +1677,10 @@ Public Class GPGenerateICPRBasin
             System.GC.Collect()
             System.GC.WaitForPendingFinalizers()
         End Try
+    End Function
+
+    Private Function GetTempBaseName() As String
+        Return "tmp" & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
 End Class
