@@ -318,7 +318,7 @@ Public Class MainFlowPathOp
                 ' empty one both stop here.
                 If "" & oCUHyID = "" Then
                     iWarnStatus = 1
-                    strWarningMsg = strMsg & vbCrLf & "HydroID field is not populated for watershed with OID " & pLocalFeature.OID & "."
+                    strWarningMsg = "HydroID field is not populated for watershed with OID " & pLocalFeature.OID & "."
                     GoTo QuitMFP
 
                 End If
@@ -1009,11 +1009,12 @@ QuitMFP:
 
             If "" & oCUHyID = "" Then
                 iWarnStatus = 1
-                strWarningMsg = strMsg & vbCrLf & "HydroID field is not populated for watershed with OID " & pFeature.OID & "."
+                strWarningMsg = "HydroID field is not populated for watershed with OID " & pFeature.OID & "."
 
                 GoTo QuitGlobalMFP
 
             End If
+            pLFPHydroID = oCUHyID
 
             iMainFpIndex = 70
 
@@ -1071,7 +1072,7 @@ QuitMFP:
 
             If pMFPFeatureTemp Is Nothing Then
                 iWarnStatus = 1
-                strWarningMsg = strMsg & vbCrLf & "No " & pMFPFC.AliasName & " feature found under the watershed point associated to watershed with OID " & pFeature.OID & "."
+                strWarningMsg = "No " & pMFPFC.AliasName & " feature found under the watershed point associated to watershed with OID " & pFeature.OID & "."
 
                 GoTo QuitGlobalMFP
 
@@ -1089,7 +1090,7 @@ QuitMFP:
 
             ' Picks the CUEdge whose start point lies inside the half-cell buffer, which is
             ' the edge that begins at the watershed point. If only one edge is found, it is
-            ' used untested. If no tested edge starts inside the buffer, the first edge's
+            ' used untested. If no edge starts inside the buffer, the first edge's
             ' MFPID stays selected.
             Do While Not pMFPFeatureTemp Is Nothing
 
@@ -1104,6 +1105,7 @@ QuitMFP:
 
 
             Loop
+            If pRelationalOp.Contains(pMFPFeature2.FromPoint) Then oMFPIDTemp = oMFPIDTemp2
 
             If Not pMFPFCur Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pMFPFCur)
