@@ -140,7 +140,9 @@ Public Class PerimeterOp
                             Dim pAngularUnit As IAngularUnit
                             pAngularUnit = pGeodeticSpatialRef.CoordinateUnit
                             If Not pAngularUnit Is Nothing Then
-                                area = pAngularUnit.ConversionFactor
+                                ' An angular unit has no metres-per-unit factor, so the unit is
+                                ' treated as not set.
+                                area = -1
                             End If
 
                         Case TypeOf pSpatialRef Is IUnknownCoordinateSystem   'Unknown
