@@ -225,7 +225,9 @@ Public Class LineLengthOp
                         Dim pCoordUnito As IAngularUnit
                         pCoordUnito = CType(pSpatialref, IGeographicCoordinateSystem).CoordinateUnit
                         If Not pCoordUnito Is Nothing Then
-                            rVal = pCoordUnito.ConversionFactor
+                            ' An angular unit has no metres-per-unit factor, so the unit is
+                            ' treated as not set.
+                            rVal = -1
                         End If
                     ElseIf bCheckProj1 = (TypeOf pSpatialref Is IUnknownCoordinateSystem) Then
                         rVal = -1
