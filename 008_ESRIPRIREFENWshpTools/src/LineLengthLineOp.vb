@@ -166,9 +166,8 @@ Public Class LineLengthLineOp
                                         Chr(34) & " is not handled by the program.  No unit conversion was performed for the parameter " & pApField.TagName & "."
 
                                 End If
-                                ' An unrecognised unit is reported, but the call returns 0 without
-                                ' writing the field.
-                                Return iRet
+                                ' An unrecognised unit is reported, and the unconverted length is
+                                ' written.
                         End Select
                         pUnitConvertor = Nothing
                     End If
