@@ -69,6 +69,7 @@ Public Class LonLineOp
                     If dLineFractionOffset < 0 Or dLineFractionOffset > 1 Then
                         iErrorFlag = 1
                         sMsg = sMsg & vbNewLine & "POINT is defined as ratio of total line length from the outlet and should be defined a value between 0 and 1."
+                        Evaluate = 1
                         Exit Function
                     End If
                 Else
