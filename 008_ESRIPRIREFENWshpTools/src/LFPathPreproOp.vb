@@ -236,8 +236,7 @@ Public Class LFPathPreproOp
                 ' watershed point
                 If "" & pdrainageLineDRAINID = "" Then
                     nError = 1
-                    sErrorMsg = sMsg & vbNewLine & _
-                    "DrainID and HydroID fieldS are not populated for watershed with OID " & pFeatureM.OID & "."
+                    sErrorMsg = "DrainID and HydroID fieldS are not populated for watershed with OID " & pFeatureM.OID & "."
                     Exit Try
                 End If
                 nErrLineNumber = 26
