@@ -145,10 +145,10 @@ Optional ByRef dSupportingData As dCollection = Nothing) As Short Implements IWS
                 Exit Function
             End If
 
-            ' The layer named RelatedParams is skipped. Every other layer is input or output by
+            ' The layer tagged RelatedParams is skipped. Every other layer is input or output by
             ' ForInput; if two share a role, the last one read wins.
             For Each pLayer As ApLayer In pApField.ApLayers.Values
-                If Trim(UCase(pLayer.Name) <> Trim(UCase("RelatedParams"))) Then
+                If Trim(UCase(pLayer.TagName)) <> Trim(UCase("RelatedParams")) Then
                     If pLayer.ForInput Then
                         sInpLayerTagName = pLayer.TagName
                     Else
