@@ -124,10 +124,10 @@ Public Class GetMultiFeatureFieldOp
                 sMessage = sMessage & vbNewLine & "One input and one output layer needs to be defined in the XML."
                 Exit Try
             Else
-                ' Every layer not named RelatedParams is classed by ForInput. If several layers
+                ' Every layer not tagged RelatedParams is classed by ForInput. If several layers
                 ' share a role, the last one enumerated wins.
                 For Each pApLayer In pApField.ApLayers.Values
-                    If Trim(UCase(pApLayer.Name) <> Trim(UCase("RelatedParams"))) Then
+                    If Trim(UCase(pApLayer.TagName)) <> Trim(UCase("RelatedParams")) Then
                         If pApLayer.ForInput = True Then
                             sInputTagName = pApLayer.TagName
                         Else
