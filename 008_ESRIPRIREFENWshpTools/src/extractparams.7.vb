@@ -163,9 +163,9 @@ Partial Public Class ExtractParams
             Dim drainageFieldIndex As Long = lyrmfp.Fields.GetApFieldByTagName("DRAINID").index
             Dim drainageFieldName As String = lyrmfp.Fields.GetApFieldByTagName("DRAINID").name
 
-            ' The caller's tracker is replaced through ByRef; cancellation is checked once per
-            ' watershed against this new tracker.
-            trackcancel = New CancelTracker
+            ' A new tracker is created only when the caller passes none; cancellation is checked
+            ' once per watershed against it.
+            If trackcancel Is Nothing Then trackcancel = New CancelTracker
 
             ' A non-empty return message means the selection could not be read and nothing is
             ' processed.
@@ -208,6 +208,7 @@ Partial Public Class ExtractParams
             pworkspace1 = currentRasterEnv.OutWorkspace
             If tmpWorkspace Is Nothing Then
                 exMessage = ("Could not create temp workspace " & outWspaceName & "AHNetTemp.gdb.")
+                gpUtilities.CleanupEditSession(False)
                 Exit Function
             End If
             tmpDataset = CType(apUtils.GetDatasetByName(0, "", "", "Layers", esriDatasetType.esriDTFeatureDataset, tmpWorkspace), IFeatureDataset)
@@ -237,6 +238,7 @@ Partial Public Class ExtractParams
                 ApConfigWork.apProgMgr.SetMsg("Generating main flow path for feature " & globFeatcount & " of " & wtrshdFeatCount & "...")
                 If Not trackcancel.Continue Then
                     exMessage = ""
+                    gpUtilities.CleanupEditSession(False)
                     Exit Function
                 End If
 
@@ -468,6 +470,10 @@ Partial Public Class ExtractParams
                         watershedOutput = myhyp.Watershed(fdirectiongrid, featrctrDesc)
                     Catch ex As Exception
                         tempExMessage = "Error when delineating bigwatershed. Make sure the watershed point associated to watershed with OID=" & wtrshdFeat.OID & " is correct." & vbCrLf & ex.Message & "."
+                        If wtrshdClassDesc IsNot Nothing Then
+                            Marshal.ReleaseComObject(wtrshdClassDesc)
+                            wtrshdClassDesc = Nothing
+                        End If
                         GoTo NextWshd
                     End Try
 
@@ -549,6 +555,7 @@ NextWshd:
                 End If
                 wtrshdFeat = watershedCur.NextFeature
             End While
+            gpUtilities.CleanupEditSession(False)
             Dim gp As New GeoProcessorClass
             Dim pGPParamArray As New VarArray
             pGPParamArray.Add(lyrmfp.FullDataPathFC)
