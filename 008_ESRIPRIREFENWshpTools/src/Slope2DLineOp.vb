@@ -65,8 +65,8 @@ Public Class Slope2DLineOp
         End Try
     End Function
     ''' <summary>
-    ''' Returns 1 only when an exception is caught. Every other exit goes through CleanUp, so the
-    ''' Finally block always writes MSG back and releases the cursor.
+    ''' Returns 1 when a check fails or an exception is caught. The exits go through CleanUp, so
+    ''' the Finally block always writes MSG back and releases the cursor.
     ''' </summary>
     Private Function ComputeSlope(ByRef pApField As ApFramework.ApField, ByRef pMFeature As IFeature, ByRef dSupportingData As Object, Optional ByRef bglobal As Boolean = False) As Short
         Dim pApLayers As ApFramework.ApLayers
@@ -340,6 +340,7 @@ Public Class Slope2DLineOp
             End If
         End Try
 CleanUp:
+        If argsErrMsg <> 0 Then bNoError = 1
         Return bNoError
     End Function
 
