@@ -93,7 +93,7 @@ Public Class Issue46OperatorsBTests
 
     ' A ratio outside 0..1 is refused: no value, and the failure is the status the caller reads (not 0, success).
     <Theory>
-    <InlineData("SLOPE3D", "DOWNSTREAMPOINT=2")> <InlineData("SLOPELINE", "UPSTREAMPOINT=2")>
+    <InlineData("SLOPE3D", "DOWNSTREAMPOINT=2")> <InlineData("SLOPELINE", "UPSTREAMPOINT=2")> <InlineData("SLOPE2D", "DOWNSTREAMPOINT=2")>
     <InlineData("SINUOSITY", "DOWNSTREAMPOINT=2")> <InlineData("ELEV3D", "POINT=2")>
     Public Sub Operator_WithARatioOutOfRange_FailsWithoutAValue(tag As String, settings As String)
         Dim result As String() = Compute(tag, settings, Wshed).Split("|"c)
