@@ -113,7 +113,7 @@ Partial Public Class ApConfigImpact
             ' The search tolerance comes from SearchTolScale first, then one eightieth of the map
             ' extent width, then 5. An extent 8000 units wide gives 100.
             Try
-                dSearchTolScale = CDbl(ApConfigBasic.HashtableGetValue(htParams, "SearchTolScale", Nothing, True))
+                dSearchTolScale = CDbl(ApConfigBasic.HashtableGetValue(htParams, "SearchTolScale", "", True))
             Catch ex As Exception
                 Try
                     dSearchTolScale = pMapExtent.Width / 80
@@ -187,7 +187,9 @@ Partial Public Class ApConfigImpact
             Dim pHucPoly As ApLayer
 
             pGlobalLayers = ApConfigBasic.HashtableGetValue(htParams, "GLOBALLAYERS", Nothing, True)
-            pHucPoly = pGlobalLayers.GetApLayerByTagName("NetworkPoly")
+            If Not pGlobalLayers Is Nothing Then
+                pHucPoly = pGlobalLayers.GetApLayerByTagName("NetworkPoly")
+            End If
             If pHucPoly Is Nothing Then
                 pHucPoly = pApLayers.GetApLayerByTagName("NetworkPoly")
             End If
@@ -365,7 +367,7 @@ Partial Public Class ApConfigImpact
                 pNHDGeoDS = pNHDFC
                 pNHDProjection = pNHDGeoDS.SpatialReference
                 Try
-                    dSearchRadiusGeo = CDbl(ApConfigBasic.HashtableGetValue(htParams, "SearchTolScaleGeo", Nothing, True))
+                    dSearchRadiusGeo = CDbl(ApConfigBasic.HashtableGetValue(htParams, "SearchTolScaleGeo", "", True))
                 Catch ex As Exception
                     dSearchRadiusGeo = 0.05
                 End Try
@@ -394,7 +396,7 @@ Partial Public Class ApConfigImpact
                         End If
 
                         Try
-                            dSearchRadiusGeo = CDbl(ApConfigBasic.HashtableGetValue(htParams, "SearchTolScaleGeo", Nothing, True))
+                            dSearchRadiusGeo = CDbl(ApConfigBasic.HashtableGetValue(htParams, "SearchTolScaleGeo", "", True))
                         Catch ex As Exception
                             dSearchRadiusGeo = 0.05
                         End Try
@@ -439,6 +441,7 @@ Partial Public Class ApConfigImpact
                                 pPoint0 = New Point
                                 pPoint0.X = pIntersect2Line.X
                                 pPoint0.Y = pIntersect2Line.Y
+                                pPoint0.M = pIntersect2Line.M
                                 pMapIntersectPoint = pPoint0
                                 ' This OID becomes the trace start, the first trace slot in the
                                 ' upstream case, and the line whose junction is looked up.
