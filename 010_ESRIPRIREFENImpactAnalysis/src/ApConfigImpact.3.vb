@@ -269,6 +269,7 @@ Partial Public Class ApConfigImpact
                         Dim pUpStrtPntGeo As ESRI.ArcGIS.Geometry.IPoint = GetNetworkFeatureClass(pGeoNet, lUserClassID).GetFeature(a).ShapeCopy
 
                         Dim increased As Integer
+                        Dim iEndIndex As Integer = 0
                         pJuncFlag = New JunctionFlagClass
 
                         pJuncFlag.UserClassID = lUserClassID
@@ -281,7 +282,7 @@ Partial Public Class ApConfigImpact
                         ' The loop stops as soon as FindPath returns any edge. Each pass uses the
                         ' next end junction as the second flag, while pFlagJ(0) stays on the
                         ' source junction.
-                        Do Until ApConfigWork.i = pEndJunctionEIDs.Count - 1 Or increased > 0
+                        Do Until iEndIndex = pEndJunctionEIDs.Count Or increased > 0
                             pNetElements.QueryIDs(lUpStreamPoint_EID, esriElementType.esriETJunction, lUserClassID, a, b)
 
                             pJuncFlag = New JunctionFlagClass
@@ -302,6 +303,7 @@ Partial Public Class ApConfigImpact
                             ' the keys start at 1.
                             bMissInitialEdge = True
                             increased = pEdgeEIDs.Count
+                            iEndIndex += 1
 
                             lUpStreamPoint_EID = pEndJunctionEIDs.Next
                         Loop
