@@ -855,6 +855,8 @@ ExxitPoint:
             sDateTimeAsString = ApFramework.ApConfigBasic.GetDateTimeAsString(Now, bSecondNeeded, HourInt, MinInt, SecInt, MonthInt, DayInt, YearInt, Quarter)
             sDateTimeAsString = sTransIDType & sDateTimeAsString
             pPWaterfeature = fcWaterPoint.CreateFeature
+            ' Subtype defaults are applied before any attribute of the point is set.
+            CType(pPWaterfeature, IRowSubtypes).InitDefaultValues()
             pPWaterfeature.Shape = geomPourPoint
 
             ' use the tagnames found in the configuration file to support real world data import
@@ -978,12 +980,11 @@ ExxitPoint:
                 End If
             End If
 
-            ' Subtype defaults are applied before the first Store of the point.
-            CType(pPWaterfeature, IRowSubtypes).InitDefaultValues()
             pPWaterfeature.Store()
 
             ' store polygon to the watershed layer 
             pPolyFeature = fcWatershed.CreateFeature
+            CType(pPolyFeature, IRowSubtypes).InitDefaultValues()
             pPolyFeature.Shape = geomDelineatedWsh
 
             If Not pFieldCUNAME.index < 0 Then
@@ -1240,6 +1241,7 @@ ExxitPoint:
 
                                         Dim pNewPWPolygon As IPolygon
                                         pNewPWFeature = fcWatershed.CreateFeature
+                                        CType(pNewPWFeature, IRowSubtypes).InitDefaultValues()
                                         Try
                                             pNewPWPolygon = pNewPWaterShedA
 
@@ -1271,8 +1273,12 @@ ExxitPoint:
 
                                         End If
 
-                                        pNewPWFeature.Value(pFieldCUNAME.index) = sDateTimeAsString
-                                        pNewPWFeature.Value(pFieldDESC.index) = "GW" & HucIndex
+                                        If Not pFieldCUNAME.index < 0 Then
+                                            pNewPWFeature.Value(pFieldCUNAME.index) = sDateTimeAsString
+                                        End If
+                                        If Not pFieldDESC.index < 0 Then
+                                            pNewPWFeature.Value(pFieldDESC.index) = "GW" & HucIndex
+                                        End If
 
                                         If Not pFieldGLOBALWSHD Is Nothing Then
                                             If Not pFieldGLOBALWSHD.index < 0 Then
@@ -1314,12 +1320,10 @@ ExxitPoint:
 
                                         pNewPWFeature.Value(pFieldHYDROID.index) = iCHydroID
 
-                                        CType(pNewPWFeature, IRowSubtypes).InitDefaultValues()
                                         pNewPWFeature.Store()
 
                                         ' The delineated feature is stored again so its GLOBALWSHD
                                         ' change to 0 is saved.
-                                        CType(pPolyFeature, IRowSubtypes).InitDefaultValues()
                                         pPolyFeature.Store()
 
                                         ' get the merged Feature object ID
