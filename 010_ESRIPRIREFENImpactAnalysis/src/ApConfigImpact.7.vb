@@ -95,7 +95,7 @@ Partial Public Class ApConfigImpact
 
     End Function
 
-    Public Shared Function SnapToGrid(ByVal pProgmgr As ApProgworkMgr, ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByVal iOnRiver As Integer) As IPoint
+    Public Shared Function SnapToGrid(ByVal pProgmgr As ApProgworkMgr, ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByRef iOnRiver As Integer) As IPoint
         Dim pOutputDSName As String
         Dim ptimer As Long
         Dim pStrPoint As IPoint
