@@ -511,7 +511,13 @@ Partial Public Class ApConfigImpact
                             ' The whole point list is passed for each HUC raster, not only the
                             ' points inside that HUC.
                             GetPointElevations(lPoint, pRasterLayer, 0, lPoint.Count - 1, sMapUnits, dMapUnits)
+                            Marshal.ReleaseComObject(pRasterLayer) : pRasterLayer = Nothing
+                            Marshal.ReleaseComObject(pIDW) : pIDW = Nothing
+                            Marshal.ReleaseComObject(pDEMDataset) : pDEMDataset = Nothing
                         End If
+                    End If
+                    If pRasterWorkspace IsNot Nothing Then
+                        Marshal.ReleaseComObject(pRasterWorkspace) : pRasterWorkspace = Nothing : pWorkspace = Nothing
                     End If
                 Next
                 If Not bStartpoint Then
@@ -540,7 +546,7 @@ Partial Public Class ApConfigImpact
                 End If
             End If
 
-            ' Only the workspace and raster of the last HUC processed are released here.
+            ' Any workspace and raster still held are released here.
             If Not (pWorkspace Is Nothing) Then
                 Marshal.ReleaseComObject(pWorkspace) : pWorkspace = Nothing
             End If
