@@ -28,7 +28,7 @@ Partial Public Class ApConfigImpact
     ''' Returns the target class: an existing one opened by name, or a new one built from the
     ''' source's fields. Returns Nothing when an error is caught.
     ''' </summary>
-    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing, Optional ByVal OutputSpatialRef As ISpatialReference = Nothing) As IFeatureClass
+    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing, Optional ByVal OutputSpatialRef As ISpatialReference = Nothing) As IFeatureClass
 
         Dim pFeatureClassTo As IFeatureClass = Nothing
         Dim pFieldsOriginal As IFields
