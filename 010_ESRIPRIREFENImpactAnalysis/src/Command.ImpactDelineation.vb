@@ -117,7 +117,7 @@ Public Class ImpactDelineation
             ' If the node is missing, m_globaldatapath keeps its previous value, and
             ' ImpactDelineationWk then prompts for a folder when it is empty or not found.
             If (Not (datapathNode Is Nothing)) Then
-                m_globaldatapath = datapathNode.InnerXml
+                m_globaldatapath = datapathNode.InnerText
             End If
 
 
@@ -291,7 +291,7 @@ Public Class ImpactDelineation
                 If (Not (datapathNode Is Nothing)) Then
                     ' Writing the chosen folder into the config node lets the next OnClick
                     ' read it instead of prompting again.
-                    datapathNode.InnerXml = m_globaldatapath
+                    datapathNode.InnerText = m_globaldatapath
                 End If
             End If
             If m_globaldatapath = "" Or Not Directory.Exists(m_globaldatapath) Then
