@@ -143,7 +143,7 @@ Partial Public Class ApConfigImpact
             If customFunctionNode <> "" Then
                 pcFunctionNode = apProgWorkMgr.XMLMgr.GetNodeByName(customFunctionNode & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", Nothing)
                 If pcFunctionNode IsNot Nothing Then
-                    sDatapath = pcFunctionNode.InnerXml
+                    sDatapath = pcFunctionNode.InnerText
                 End If
             Else
                 sDatapath = apProgWorkMgr.GetFunctionParam(sConfigNodeName, "GlobalPointDelineation", "DataPath", "", "")
@@ -248,7 +248,7 @@ Partial Public Class ApConfigImpact
             If sHucCode <> "" Then
                 If customFunctionNode <> "" Then
                     pcFunctionNode = apProgWorkMgr.XMLMgr.GetNodeByName(customFunctionNode & "/ApFunction[@TagName='NHDTrace']/" & K_LayersNode & "[@TagName='" & sNetworkName & "']/DataPath", Nothing)
-                    sDatapath = pcFunctionNode.InnerXml
+                    sDatapath = pcFunctionNode.InnerText
                 Else
                     sDatapath = apProgWorkMgr.GetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "NHDTrace", K_LayersNode & "[@TagName='" & sNetworkName & "']/DataPath", "", "")
                 End If
