@@ -93,6 +93,10 @@ Public Class AHExportData
 
     Public Overrides Sub OnClick()
         Try
+            If ApConfigWork.apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Return
+            End If
             'check to see whether the mxd is saved or not.   
             If Not ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Tooltip, False) Then
                 Return
