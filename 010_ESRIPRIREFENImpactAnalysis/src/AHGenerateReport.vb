@@ -118,6 +118,11 @@ Partial Public Class AHGenerateReport
     Public Overrides Sub OnClick()
         Try
 
+            If ApConfigWork.apProgMgr Is Nothing Then
+                MsgBox("ApFramework is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
+
             ' The document must be saved. The report folder fallback at 395 uses the document's
             ' path.
             If ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Me.Tooltip, False) = False Then
