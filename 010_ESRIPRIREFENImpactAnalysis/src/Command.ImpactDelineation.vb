@@ -106,6 +106,7 @@ Public Class ImpactDelineation
 
             '
             Call ImpactDelineationWp(0)
+            If apProgMgr Is Nothing Then Exit Sub
             'add datapath
             Dim aNode As Xml.XmlNode = apProgMgr.XMLMgr.GetNodeByName("FrameworkConfig/" & ApConfig.ConfigNodeName("ArcHydroTools.xml") & "/ProgParams/ApFunctionConfigs/ApFunctionConfig[@Name='ImpactAnalysis']/ApFunctionDatasets")
             ' ActiveNode picks which ApFunctionDataset the DataPath and ProjectMgr lookups
