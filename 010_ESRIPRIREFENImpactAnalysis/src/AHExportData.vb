@@ -118,10 +118,12 @@ Public Class AHExportData
             frm.ShowDialog()
             If frm Is Nothing Then Return
             If frm.bCancel Then
+                frm.Dispose()
                 frm = Nothing
                 Return
             End If
             m_activeexportnode = frm.cboExportType.SelectedItem
+            frm.Dispose()
             frm = Nothing
             'get the node based on the type selected
             nodeExportType = ApConfigWork.apProgMgr.GetFunctionParamNode(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "ApExports/ApExport[@TagName='" & m_activeexportnode & "']/ApLayers", "", "")
@@ -340,6 +342,7 @@ Public Class AHExportData
             frmExportData.ShowDialog()
             If frmExportData Is Nothing Then Exit Function
             If frmExportData.bCancel Then
+                frmExportData.Dispose()
                 Exit Function
             End If
             exportfolder = frmExportData.txtOutputPath.Text
@@ -350,6 +353,7 @@ Public Class AHExportData
             Dim sr As ESRI.ArcGIS.Geometry.ISpatialReference = frmExportData.m_SpatialRef
             Dim OutputType As Integer
             OutputType = frmExportData.cboExportType.SelectedIndex
+            frmExportData.Dispose()
             ApConfigWork.apProgMgr.SetFunctionParam(ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), "ExportData", "OutputType", OutputType, "")
 
 
