@@ -290,10 +290,10 @@ Public Class ComputeWshdParameter
 
             Dim node As XmlNode
             node = apProgMgr.XMLMgr.GetNodeByName(xmlPath, Nothing)
-            ' When the DataPath node exists, its inner XML replaces the query string in
+            ' When the DataPath node exists, its text replaces the query string in
             ' xmlPath.
             If node Is Nothing = False Then
-                xmlPath = node.InnerXml
+                xmlPath = node.InnerText
             Else
                 Return "DataPath node not defined under GlobalPointDelineation!"
             End If
