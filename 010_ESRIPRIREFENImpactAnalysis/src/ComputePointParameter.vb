@@ -483,8 +483,8 @@ Public Class ComputePointParameter
                         Dim projhucGeogdb As String = spathCU & "\" & sProjDataPath & ".gdb"
                         ' The .gdb name is tried first and then .mdb. If neither exists, a message
                         ' is shown, but the point is still processed against that path.
-                        If Not System.IO.File.Exists(projhucGeogdb) Then projhucGeogdb = spathCU & "\" & sProjDataPath & ".mdb"
-                        If Not System.IO.File.Exists(projhucGeogdb) Then
+                        If Not System.IO.Directory.Exists(projhucGeogdb) Then projhucGeogdb = spathCU & "\" & sProjDataPath & ".mdb"
+                        If Not System.IO.File.Exists(projhucGeogdb) AndAlso Not System.IO.Directory.Exists(projhucGeogdb) Then
                             MsgBox("sDataPathLocalV = " & projhucGeogdb & " does not exist.")
                         End If
                         ' Indexed layers are re-resolved for every point against the data area
