@@ -328,7 +328,7 @@ Public Class ComputePointParameter
                 pNodeDataPath = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sXmlFilePath, Nothing)
 
                 If pNodeDataPath IsNot Nothing Then
-                    m_globaldatapath = pNodeDataPath.InnerXml
+                    m_globaldatapath = pNodeDataPath.InnerText
                 End If
 
                 ' The chosen folder is written into the DataPath node of the loaded configuration.
@@ -349,7 +349,7 @@ Public Class ComputePointParameter
                     pNodeDataPath = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sXmlFilePath, Nothing)
 
                     If pNodeDataPath IsNot Nothing Then
-                        pNodeDataPath.InnerXml = m_globaldatapath
+                        pNodeDataPath.InnerText = m_globaldatapath
                     End If
                 End If
 
