@@ -135,7 +135,7 @@ Partial Public Class ApConfigImpact
             If sCustomFunctionNode <> "" Then
                 pXMLNode = ApConfigWork.apProgMgr.XMLMgr.GetNodeByName(sCustomFunctionNode & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", Nothing)
                 If Not pXMLNode Is Nothing Then
-                    sDataPath = pXMLNode.InnerXml
+                    sDataPath = pXMLNode.InnerText
                 End If
             Else
                 sDataPath = pApProgworkMgr.GetFunctionParam(xmlConfigNode, "GlobalPointDelineation", "DataPath")
