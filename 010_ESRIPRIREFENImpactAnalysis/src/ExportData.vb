@@ -112,6 +112,11 @@ Public Class ExportData
     Overrides Sub OnClick()
         Try
 
+            If apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
+
             ' The command runs only on a saved document.
             If apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Me.Tooltip) = False Then Exit Sub
 
