@@ -104,6 +104,11 @@ Public Class ComputeWshdParameter
     Public Overrides Sub OnClick()
         Try
 
+            If apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
+
             ' The ArcMap document must be saved before the tool runs. An unsaved document
             ' stops here with no further work.
             If Not apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Tooltip, False) Then Return
