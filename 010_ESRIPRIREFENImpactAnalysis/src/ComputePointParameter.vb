@@ -95,6 +95,10 @@ Public Class ComputePointParameter
     End Sub
     Public Overrides Sub OnClick()
         Try
+            If ApConfigWork.apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
             ' The command runs only on a saved document.
             If ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Tooltip, False) = False Then Exit Sub
 
