@@ -100,6 +100,10 @@ Public Class GenerateImpactTrace
 
     Public Overrides Sub OnClick()
         Try
+            If ApConfigWork.apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
             ' The command does nothing until the ArcMap document has been saved.
             If Not ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Me.Tooltip, False) Then Exit Sub
             m_doc = CType(m_app.Document, IMxDocument)
