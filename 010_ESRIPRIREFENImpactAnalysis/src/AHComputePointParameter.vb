@@ -99,6 +99,10 @@ Public Class AHComputePointParameter
         Dim nodeP As XmlNode
         Dim frm As frmParameters
         Try
+            If ApConfigWork.apProgMgr Is Nothing Then
+                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
+                Exit Sub
+            End If
             ' The command refuses to run until the document has been saved.
             If Not ApConfigWork.apProgMgr.pUtils.IsDocumentSaved(m_app, "Please save the ArcMap document before continuing.", Tooltip, False) Then
                 Exit Sub
