@@ -109,6 +109,7 @@ Public Class ImpactTrace
             ' Shows the layer form and fills m_apLayers before the data paths are read. It catches
             ' its own errors, so OnClick carries on after a failure there.
             ImpactTraceWp()
+            If ApConfigWork.apProgMgr Is Nothing Then Exit Sub
 
             'globaldatapath -- Use cataloging unit subdivisions geodata path if it exists
             Dim cfgNode As Xml.XmlNode
