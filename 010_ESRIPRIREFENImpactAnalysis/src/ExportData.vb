@@ -286,8 +286,10 @@ Public Class ExportData
         Dim aoiP2FeatureCursor As IFeatureCursor
         Dim aoiP2FromFourtTableCursor As ICursor
         Dim aoiP2FromFourtCursor As IFeatureCursor
+        Dim blnWasEditing As Boolean = False
 
         Try
+            If Not ApConfigWork.Editor Is Nothing Then blnWasEditing = (ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing)
             Dim ApLayer As ApLayer
 
             Dim clsApLayer As ApLayer
@@ -622,9 +624,9 @@ Public Class ExportData
             End If
 
         Catch ex As Exception
-            ' If an edit session is open when an error occurs, the pending operation is closed and
-            ' the edits are discarded (StopEditing(False) does not save).
-            If ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' If an edit session begun during the export is open when an error occurs, the pending
+            ' operation is closed and the edits are discarded (StopEditing(False) does not save).
+            If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
 
