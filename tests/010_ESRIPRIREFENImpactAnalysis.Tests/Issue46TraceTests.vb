@@ -49,6 +49,28 @@ Partial Public Class ImpactAnalysisTests
         Assert.Equal("Generate Impact Trace", seen(1).Title)
     End Sub
 
+    ' The same folders for the Impact Trace tool: a click in the map is traced from them, without asking for them.
+    <Fact>
+    Public Sub Issue46_ImpactTrace_UsesADataFolderWithAnAmpersand()
+        Dim netPoly As Object() = {"NetworkPoly", esriGeometryType.esriGeometryPolygon, New String() {"NAME$"}, New Object()() {New Object() {TestData.Square(0, 0, 8), "CU1"}}}
+        Dim tool As New ImpactTrace
+        Dim seen = OnShipped(Function(d)
+                                 FillIn(IO.Path.Combine(d, "R&D"))
+                                 Try
+                                     Click(tool, Pick("NetworkPoly", "CUPolygon"))
+                                     Using w As New Host.DialogWatcher()
+                                         tool.OnMouseDown(1, 0, 10, 10)
+                                         Record.Exception(Sub() tool.OnMouseUp(1, 0, 10, 10))
+                                         Return w.Seen.ToList()
+                                     End Using
+                                 Finally
+                                     Unfill()
+                                 End Try
+                             End Function, CUPolygon, netPoly)
+        Assert.NotEmpty(seen)
+        Assert.DoesNotContain(seen, Function(x) x.Title = "Browse For Folder")
+    End Sub
+
     ' Export Data into a folder named "R&D": the point and its watershed are written there, and the folder is kept
     ' in the configuration as typed.
     <Fact>
@@ -77,6 +99,25 @@ Partial Public Class ImpactAnalysisTests
         Assert.Equal(out, kept)
         Assert.Single(IO.Directory.GetFiles(out, "Spill_*_ImpactPoint.shp"))
         Assert.Single(IO.Directory.GetFiles(out, "Spill_*_ImpactWatershed.shp"))
+    End Sub
+
+    ' The report folder of the configuration cannot be made (a file has its name): the command says why and does not
+    ' tell of a report made.
+    <Fact>
+    Public Sub Issue46_GenerateReport_WhoseReportIsNotWritten_DoesNotSaySoWasMade()
+        Dim location As Xml.XmlNode = Cfg("/ApFunctionDataset[@TagName='Test']/ApFunction[@TagName='GenerateReport']/ApReports/ApReport/ReportLocation")
+        Dim was As String = location.InnerText
+        Dim blocked As String = IO.Path.Combine(Folder, "blocked")
+        IO.File.WriteAllText(blocked, "")
+        location.InnerText = blocked
+        SelectSites("NAME = 'Beta'")
+        Try
+            Dim seen = Click(New GenerateReport, AddressOf PressOK)
+            Assert.Equal("Warning", seen.Last().Title)
+            Assert.DoesNotContain(seen, Function(x) x.Text = "Generate Report successfully completed!")
+        Finally
+            location.InnerText = was
+        End Try
     End Sub
 
     ' A report layer with a join field (FROMFIELD) and no joined layer configured: the report is made as
