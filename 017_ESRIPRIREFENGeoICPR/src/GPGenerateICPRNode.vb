@@ -565,8 +565,7 @@ Public Class GPGenerateICPRNode
             Dim checkIcprNodeTypeCode As Boolean
 
             ' Fallback order: the domain on the field, then a domain of that name in the target
-            ' workspace, then a copy from the schema workspace. The class must sit in a feature
-            ' dataset, because the workspace is reached through FeatureDataset.
+            ' workspace, then a copy from the schema workspace.
             If pDomain Is Nothing Then
                 ' if domain cannot be found on the ICPR Node Type field of ICPR Node Feature Class, try to get it from the database workspace.
                 '
@@ -583,7 +582,7 @@ Public Class GPGenerateICPRNode
                 ' Becomes True once a domain has been found in, or copied to, the workspace but is
                 ' not yet on the field. It triggers the assignment below.
                 checkIcprNodeTypeCode = False
-                wspDomains = CType(icprnodeFC.FeatureDataset.Workspace, IWorkspaceDomains)
+                wspDomains = CType(CType(icprnodeFC, IDataset).Workspace, IWorkspaceDomains)
 
                 If wspDomains IsNot Nothing Then
                     pDomain = wspDomains.DomainByName(domainName)
@@ -596,13 +595,15 @@ Public Class GPGenerateICPRNode
                             wspDomains = CType(pSchemaWorkspace, IWorkspaceDomains)
                             pDomain = wspDomains.DomainByName(domainName)
 
-                            wspAlterDomains = CType(icprnodeFC.FeatureDataset.Workspace, IWorkspaceDomains)
-                            wspAlterDomains.AddDomain(CType(pDomain, IDomain))
+                            If pDomain IsNot Nothing Then
+                                wspAlterDomains = CType(CType(icprnodeFC, IDataset).Workspace, IWorkspaceDomains)
+                                wspAlterDomains.AddDomain(CType(pDomain, IDomain))
 
-                            checkIcprNodeTypeCode = True
+                                checkIcprNodeTypeCode = True
 
-                            If messages IsNot Nothing Then
-                                messages.AddWarning("ICPR Node Type Domain copied from Schema Database.")
+                                If messages IsNot Nothing Then
+                                    messages.AddWarning("ICPR Node Type Domain copied from Schema Database.")
+                                End If
                             End If
                         End If
                     Else
