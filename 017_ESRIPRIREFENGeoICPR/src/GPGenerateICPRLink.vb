@@ -716,9 +716,7 @@ Public Class GPGenerateICPRLink
                 End If
                 Dim isAssigned As Boolean = False
                 Dim oSchemaWorkspace As IWorkspace
-                ' The node class must sit in a feature dataset. For a standalone class,
-                ' FeatureDataset is Nothing and the cast fails into the outer Catch.
-                Dim workspaceDomains As IWorkspaceDomains = CType(icprNodeFC.FeatureDataset.Workspace, IWorkspaceDomains)
+                Dim workspaceDomains As IWorkspaceDomains = CType(CType(icprNodeFC, IDataset).Workspace, IWorkspaceDomains)
                 If Not workspaceDomains Is Nothing Then
                     icprNodeCodeValueDomain = workspaceDomains.DomainByName(icprNodeDomainName)
                     If icprNodeCodeValueDomain Is Nothing Then
@@ -726,10 +724,12 @@ Public Class GPGenerateICPRLink
                         If Not oSchemaWorkspace Is Nothing Then
                             workspaceDomains = CType(oSchemaWorkspace, IWorkspaceDomains)
                             icprNodeCodeValueDomain = workspaceDomains.DomainByName(icprNodeDomainName)
-                            CType(icprNodeFC.FeatureDataset.Workspace, IWorkspaceDomains).AddDomain(icprNodeCodeValueDomain)
-                            isAssigned = True
-                            If Not messages Is Nothing Then
-                                messages.AddWarning("ICPR Node Type Domain copied from Schema Database.")
+                            If Not icprNodeCodeValueDomain Is Nothing Then
+                                CType(CType(icprNodeFC, IDataset).Workspace, IWorkspaceDomains).AddDomain(icprNodeCodeValueDomain)
+                                isAssigned = True
+                                If Not messages Is Nothing Then
+                                    messages.AddWarning("ICPR Node Type Domain copied from Schema Database.")
+                                End If
                             End If
                         End If
                     Else
@@ -789,7 +789,7 @@ Public Class GPGenerateICPRLink
                 End If
                 Dim isAssigned As Boolean = False
                 Dim oSchemaWorkspace As IWorkspace
-                Dim workspaceDomains As IWorkspaceDomains = CType(icprLinkFC.FeatureDataset.Workspace, IWorkspaceDomains)
+                Dim workspaceDomains As IWorkspaceDomains = CType(CType(icprLinkFC, IDataset).Workspace, IWorkspaceDomains)
                 If Not workspaceDomains Is Nothing Then
                     icprLinkCodeValueDomain = workspaceDomains.DomainByName(icprLinkDomainName)
                     If icprLinkCodeValueDomain Is Nothing Then
@@ -797,10 +797,12 @@ Public Class GPGenerateICPRLink
                         If Not oSchemaWorkspace Is Nothing Then
                             workspaceDomains = CType(oSchemaWorkspace, IWorkspaceDomains)
                             icprLinkCodeValueDomain = workspaceDomains.DomainByName(icprLinkDomainName)
-                            CType(icprLinkFC.FeatureDataset.Workspace, IWorkspaceDomains).AddDomain(icprLinkCodeValueDomain)
-                            isAssigned = True
-                            If Not messages Is Nothing Then
-                                messages.AddWarning("ICPR Link Type Domain copied from Schema Database.")
+                            If Not icprLinkCodeValueDomain Is Nothing Then
+                                CType(CType(icprLinkFC, IDataset).Workspace, IWorkspaceDomains).AddDomain(icprLinkCodeValueDomain)
+                                isAssigned = True
+                                If Not messages Is Nothing Then
+                                    messages.AddWarning("ICPR Link Type Domain copied from Schema Database.")
+                                End If
                             End If
                         End If
                     Else
