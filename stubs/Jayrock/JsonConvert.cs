@@ -1,5 +1,5 @@
 // Stands in for Jayrock.Json.Conversion.JsonConvert of the outside JSON library Jayrock: Import reads JSON text into
-// JsonObject/JsonArray/string/number/bool/Nothing; the reading is done by the served Newtonsoft.Json package.
+// JsonObject/JsonArray/string/JsonNumber/bool/Nothing; the reading is done by the served Newtonsoft.Json package.
 using System.IO;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -33,6 +33,9 @@ namespace Jayrock.Json.Conversion
                     var a = new JsonArray();
                     foreach (var v in (JArray)token) a.Add(Convert(v));
                     return a;
+                case JTokenType.Integer:
+                case JTokenType.Float:
+                    return new JsonNumber(((System.IFormattable)((JValue)token).Value).ToString(null, System.Globalization.CultureInfo.InvariantCulture));
                 case JTokenType.Null:
                 case JTokenType.Undefined:
                     return null;
