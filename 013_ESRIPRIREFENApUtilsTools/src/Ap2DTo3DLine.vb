@@ -524,7 +524,7 @@ errHandler:
 
             Catch ex As Exception
                 ApConfigBasic.write2Log(ex.ToString, False)
-
+                p = Nothing
             Finally
                 ' The Finally block runs on every call, including the early cached return, forcing
                 ' collection so that COM wrappers created here are finalised.
@@ -532,8 +532,8 @@ errHandler:
                 GC.WaitForPendingFinalizers()
             End Try
 
-            ' This is reached only when an exception was swallowed, and then returns whatever
-            ' parameters were added before the failure.
+            ' This is reached only when an exception was logged, and then returns Nothing rather
+            ' than the parameters added before the failure.
             Return p
         End Get
     End Property
