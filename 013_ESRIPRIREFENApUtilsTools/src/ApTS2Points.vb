@@ -77,6 +77,10 @@ Imports ESRI.PRIREFEN.ApFramework
 
         Try
             Dim errorSeverity As esriGPMessageSeverity = m_gpUtilities.InternalValidate(m_parameters, paramvalues, False, False, envMgr).MaxSeverity
+            If errorSeverity = esriGPMessageSeverity.esriGPMessageSeverityError Then
+                message.AddError(2, "Parameter validation failed.")
+                Return
+            End If
 
             m_apProgMgr = GetProgMgrInMap(m_configNodeName, "ArcHydroTools.xml")
             If m_apProgMgr Is Nothing Then
@@ -129,7 +133,12 @@ Imports ESRI.PRIREFEN.ApFramework
             loAPLayers.Add(loAPLayer, loAPLayer.TagName)
             loGPValueHTable.Add(loAPLayer.TagName, loGPValue1)
 
+            loErrStr = ""
             loAPLayers = GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, loAPLayers, loGPValueHTable, loErrStr, Nothing, "", False)
+            If loErrStr <> "" Then
+                message.AddError(2, loErrStr)
+                Return
+            End If
             loAPLayer = loAPLayers.GetApLayerByTagName("Point")
             Dim loPointFtLayer As IFeatureLayer = loAPLayer.pLayer
 
@@ -287,6 +296,8 @@ Imports ESRI.PRIREFEN.ApFramework
 
                 If m_iInitTool <> 0 Then m_parametersInit = loParameters
             Catch ex As Exception
+                Write2Log("ParameterInfo " & ex.ToString, False, -1, True, "", Nothing)
+                loParameters = Nothing
             Finally
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
@@ -537,6 +548,7 @@ Imports ESRI.PRIREFEN.ApFramework
                         End If
                     End If
                 Catch ex As Exception
+                    Write2Log("UpdateParameters " & ex.ToString, False, -1, True, "", Nothing)
                 End Try
                 If loCodedValueDomain.CodeCount > 0 Then
                     Dim loGPParameterEdit3 As IGPParameterEdit3 = loGPParameter1
