@@ -458,6 +458,7 @@ ExitFunc:
                 pDomain = pClone.Clone
                 If pWorkspaceDomains.DomainByName(pDomain.Name) Is Nothing Then
                     pWorkspaceDomains.AddDomain(pDomain)
+                    If Err.Number <> 0 Then write2Log("CopyDomains, " & Err.Description, False) : Err.Clear()
                     i = i + 1
                 End If
                 pDomain = pEnumDomain.Next
