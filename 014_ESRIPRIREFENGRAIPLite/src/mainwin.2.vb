@@ -81,7 +81,7 @@ Partial Public Class MainWin
 
             End If
         Catch ex As Exception
-            Dim x As String = ex.ToString
+            MsgBox("GRAIP Lite could not be set up: " & ex.ToString(), MsgBoxStyle.Exclamation, "GRAIP Lite")
         End Try
     End Sub
 
