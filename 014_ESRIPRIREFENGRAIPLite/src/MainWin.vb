@@ -103,20 +103,29 @@ Partial Public Class MainWin
     ''' </summary>
     Private Sub OnNewOpenDoc()
         If m_mxDocument Is m_app.Document = False Then
+            If Not m_mxDocument Is Nothing Then
+                RemoveHandler m_mxDocument.NewDocument, AddressOf DNewDocE
+                RemoveHandler m_mxDocument.OpenDocument, AddressOf DOpenDocE
+                RemoveHandler m_mxDocument.MapsChanged, AddressOf DMapsChangedE
+            End If
             m_mxDocument = m_app.Document
             AddHandler m_mxDocument.NewDocument, AddressOf DNewDocE
             AddHandler m_mxDocument.OpenDocument, AddressOf DOpenDocE
             AddHandler m_mxDocument.MapsChanged, AddressOf DMapsChangedE
         End If
 
+        m_mxDoc = m_app.Document
+
         ' SelectionChanged is wired to whichever map has focus, so selection events follow a focus
         ' change.
         If m_map Is m_mxDoc.FocusMap = False Then
+            If Not m_map Is Nothing Then RemoveHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf Me.DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf Me.DSelChangedE
         End If
 
         If m_pageLayout Is m_mxDoc.PageLayout = False Then
+            If Not m_pageLayout Is Nothing Then RemoveHandler CType(m_pageLayout, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).FocusMapChanged, AddressOf Me.DFocusMapChangedE
             m_pageLayout = m_mxDoc.PageLayout
             AddHandler CType(m_pageLayout, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).FocusMapChanged, AddressOf Me.DFocusMapChangedE
         End If
@@ -130,6 +139,7 @@ Partial Public Class MainWin
         ' handlers.
         If m_map Is m_mxDoc.FocusMap = False Then
             Try
+                If Not m_map Is Nothing Then RemoveHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf Me.DSelChangedE
                 m_map = m_mxDoc.FocusMap
                 AddHandler CType(m_map, ESRI.ArcGIS.Carto.IActiveViewEvents_Event).SelectionChanged, AddressOf Me.DSelChangedE
             Catch ex As Exception
