@@ -70,6 +70,7 @@ Public Class CmdSCurveAcc
         Dim pUIDWork As UID = New UIDClass()
         pUIDWork.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
         Dim docExt As ApProgworkMgr = m_pApp.FindExtensionByCLSID(pUIDWork)
+        Dim frmAcc As frmSCurveAcc = Nothing
         Try
             If docExt Is Nothing Then
                 MsgBox("ApFramework is not loaded.", , m_caption)
@@ -110,7 +111,7 @@ Public Class CmdSCurveAcc
             If pGFTLayers Is Nothing OrElse pGFTLayers.Count = 0 Then Return
 
             pTSProcessor.initFrameworkOnly(docExt)
-            Dim frmAcc As New frmSCurveAcc
+            frmAcc = New frmSCurveAcc
             frmAcc.initForm(pGFTLayers, pTSProcessor)
             frmAcc.ShowDialog()
             If frmAcc.bCancelled Then Return
@@ -123,6 +124,8 @@ Public Class CmdSCurveAcc
             MsgBox(sResult, , m_caption)
         Catch ex As Exception
             ApConfigBasic.write2Log("AccumulateSCurve " & ex.ToString)
+        Finally
+            If Not frmAcc Is Nothing Then frmAcc.Dispose()
         End Try
     End Sub
 
