@@ -132,6 +132,7 @@ Public Class CmdSCurve
         pUIDWork.Value = "ESRI.PRIREFEN.ApFramework.ApProgWorkMgr"
         Dim docExt As ApProgworkMgr = m_pApp.FindExtensionByCLSID(pUIDWork)
         Dim sw As System.IO.StreamWriter = Nothing
+        Dim frmGetSelection As frmGetInputParams = Nothing
         Try
             If docExt Is Nothing Then
                 MsgBox("ApFramework is not loaded.", , m_caption)
@@ -241,7 +242,7 @@ Public Class CmdSCurve
                 bSilent = pTSProcessor.initFrameworkOnly(docExt)
 
                 'open a form to get field selection and OpType
-                Dim frmGetSelection As New frmGetInputParams
+                frmGetSelection = New frmGetInputParams
 
                 frmGetSelection.initForm(pGFTLayers, pTSProcessor, "DesignRain")
                 frmGetSelection.ShowDialog()
@@ -291,6 +292,7 @@ Public Class CmdSCurve
                 sw.Close()
                 sw = Nothing
             End If
+            If Not frmGetSelection Is Nothing Then frmGetSelection.Dispose()
 
         End Try
     End Sub
