@@ -541,6 +541,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
             TypeIDForm = New frmTypeID()
             TypeIDForm.Init(pTSProcessor, colTypeIDs, pWorkspace)
             TypeIDForm.ShowDialog()
+            TypeIDForm.Dispose()
             'Set TypeID or quit
 
             If Me.bTypeIDSet Then
