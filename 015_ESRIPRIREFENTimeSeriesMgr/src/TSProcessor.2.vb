@@ -61,6 +61,7 @@ Partial Public Class TSProcessor
                 p.Style = esriSimpleFillStyle.esriSFSHollow
                 p.Outline = pSymbol
                 pMissingSymbol = p
+                If iShapeType = esriShapeType.esriShapePolyline Or iShapeType = esriShapeType.esriShapeGeneralPolyline Then pMissingSymbol = pSymbol
             End If
 
         End If
@@ -91,6 +92,10 @@ Partial Public Class TSProcessor
                         CType(pSimpleMarkerSymbol, ISimpleMarkerSymbol).Color = pColorRamp.Color(i - 1)
                         CType(pSimpleMarkerSymbol, ISimpleMarkerSymbol).Size = iSize
                         CType(pRenderer, IClassBreaksRenderer).Symbol(i) = CType(pSimpleMarkerSymbol, ISymbol)
+                    ElseIf iShapeType = esriShapeType.esriShapePolyline Or iShapeType = esriShapeType.esriShapeGeneralPolyline Then
+                        Dim pSimpleLineSymbol As ISimpleLineSymbol = New SimpleLineSymbolClass
+                        pSimpleLineSymbol.Color = pColorRamp.Color(i - 1)
+                        CType(pRenderer, IClassBreaksRenderer).Symbol(i) = CType(pSimpleLineSymbol, ISymbol)
                     Else
                         pSimpleFillSymbol = New SimpleFillSymbolClass
                         CType(pSimpleFillSymbol, ISimpleFillSymbol).Color = pColorRamp.Color(i - 1)
