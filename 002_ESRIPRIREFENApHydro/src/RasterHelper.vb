@@ -168,13 +168,11 @@ Public Class RasterHelper
   End Function
 
   ''' <summary>
-  ''' A name unique within the temp folder: GetTempFileName creates an empty .tmp file, whose base
-  ''' name is kept and which is deleted again.
+  ''' A unique name for a scratch dataset or file: "tmp" and eight hex digits of a new Guid. No file
+  ''' is created, so calls in a row never get the same name back.
   ''' </summary>
   Public Shared Function GetTempBaseName() As String
-    Dim sTempFile As String = System.IO.Path.GetTempFileName
-    System.IO.File.Delete(sTempFile)
-    Return System.IO.Path.GetFileNameWithoutExtension(sTempFile)
+    Return "tmp" & Guid.NewGuid().ToString("N").Substring(0, 8)
   End Function
 
   ''' <summary>

@@ -603,10 +603,8 @@ Partial Public Class HMSFunctions
 
     Public Shared Function ConvertGeometryToGrid(ByVal path As String, ByVal geometry As IGeometry, ByVal cellsize As Double, ByRef exMessage As String) As IRaster
         Try
-            ' GetTempFileName creates an empty file in the temp folder. Only its base name is
-            ' used here, as a unique shapefile name; the empty file is deleted below.
-            Dim tempFileName As String = System.IO.Path.GetTempFileName()
-            Dim shapefileName As String = System.IO.Path.GetFileNameWithoutExtension(tempFileName)
+            ' A unique temporary name for the shapefile.
+            Dim shapefileName As String = RasterHelper.GetTempBaseName()
 
             'create a temporary shapefile and insert the subbasin feature
             Dim sbToDeleteFC As IFeatureClass = CreateShapefile(path, shapefileName, geometry)
@@ -630,12 +628,8 @@ Partial Public Class HMSFunctions
             Dim fcToGridConversionOp As IConversionOp = New RasterConversionOp
             Dim rasterEnv As IRasterAnalysisEnvironment = fcToGridConversionOp
             rasterEnv.SetCellSize(esriRasterEnvSettingEnum.esriRasterEnvValue, cellsize)
-            ' A second temp name is drawn so the grid does not share the shapefile's name. Both
-            ' empty files are deleted once both names are drawn.
-            Dim tempFileName2 As String = System.IO.Path.GetTempFileName()
-            shapefileName = System.IO.Path.GetFileNameWithoutExtension(tempFileName2)
-            System.IO.File.Delete(tempFileName)
-            System.IO.File.Delete(tempFileName2)
+            ' A second temp name is drawn so the grid does not share the shapefile's name.
+            shapefileName = RasterHelper.GetTempBaseName()
             Dim tempGridDS As IRasterDataset = fcToGridConversionOp.ToRasterDataset(fcDescriptor, "GRID", outputWS, shapefileName)
             Dim tempDefaultRaster As IGeoDataset = tempGridDS.CreateDefaultRaster()
 

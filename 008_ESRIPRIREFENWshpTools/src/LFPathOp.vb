@@ -418,10 +418,8 @@ Public Class LFPathOp
                 pTempWorkspace = pUtils.OpenShapeFileWorkSpace(TempRasterPath, 0)
                 sPntFCName = pUtils.GetUniqueFeatureClassName(pTempWorkspace, "InPntTemp")
 
-                ' The temporary file name only supplies a unique name for the permanent grid.
-                pTemp = System.IO.Path.GetTempFileName()
-                System.IO.File.Delete(pTemp)
-                pTemp = System.IO.Path.GetFileNameWithoutExtension(pTemp)
+                ' The temporary name only supplies a unique name for the permanent grid.
+                pTemp = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
                 ApConfigWSHP.MakePermanentGrid(pResultRaster, TempRasterPath, pTemp, True, vRes)
                 Try
 

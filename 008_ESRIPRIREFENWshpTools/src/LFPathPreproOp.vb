@@ -565,11 +565,7 @@ Public Class LFPathPreproOp
                 nErrLineNumber = 60
                 Dim tmpRasterName As String
                 Dim sRasterName As String
-                ' GetTempFileName creates an empty file on every call. Only its base name is used,
-                ' as the grid name.
-                Dim sTmpFile As String = IO.Path.GetTempFileName
-                tmpRasterName = IO.Path.GetFileNameWithoutExtension(sTmpFile)
-                IO.File.Delete(sTmpFile)
+                tmpRasterName = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
                 ApConfigWSHP.MakePermanentGrid(pFlSAtMaxF, tempConGp, tmpRasterName, True, sRasterName)
                 Try
                     Dim v3 As IVariantArray

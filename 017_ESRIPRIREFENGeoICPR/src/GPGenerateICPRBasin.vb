@@ -777,8 +777,8 @@ Public Class GPGenerateICPRBasin
             tmpWorkSpace = ApHydro.RasterHelper.GetTempRasterWorkspace("")
             ' Each GetTempBaseName call yields a fresh name, which is used for a scratch feature
             ' class, so two runs do not share dataset names.
-            gdbTempName = GetTempBaseName()
-            gdbPrivName = GetTempBaseName()
+            gdbTempName = RasterHelper.GetTempBaseName()
+            gdbPrivName = RasterHelper.GetTempBaseName()
 
             gdbnameTmp = "AHICPR"
 
@@ -1132,7 +1132,7 @@ Public Class GPGenerateICPRBasin
                 Dim channelSegmentGridName As String
                 ' The rasterized segments and the watershed grid are written to the temp raster
                 ' workspace, not to the scratch geodatabase.
-                channelSegmentGridName = GetTempBaseName()
+                channelSegmentGridName = RasterHelper.GetTempBaseName()
                 channelSegmentGridName = tmpWorkSpace + channelSegmentGridName
 
                 varInArray_tmp = New VarArray
@@ -1152,7 +1152,7 @@ Public Class GPGenerateICPRBasin
                 If Not messages Is Nothing Then messages.AddMessage("Delineating channel watersheds...")
 
                 Dim watershedName As String
-                watershedName = GetTempBaseName()
+                watershedName = RasterHelper.GetTempBaseName()
                 watershedName = tmpWorkSpace + watershedName
 
                 varInArray_tmp = New VarArray
@@ -1165,7 +1165,7 @@ Public Class GPGenerateICPRBasin
 
                 Dim waterShedPolyFC As String
 
-                waterShedPolyFC = GetTempBaseName()
+                waterShedPolyFC = RasterHelper.GetTempBaseName()
                 waterShedPolyFC = privFGDB.PathName + "\" + waterShedPolyFC
 
                 varInArray_tmp = New VarArray
@@ -1181,7 +1181,7 @@ Public Class GPGenerateICPRBasin
                 ApConfigGP.GeoProcessor.Execute("RasterToPolygon_conversion", varInArray_tmp, trackcancel)
 
                 Dim watershedDissFC As String
-                watershedDissFC = GetTempBaseName()
+                watershedDissFC = RasterHelper.GetTempBaseName()
                 watershedDissFC = privFGDB.PathName + "\" + watershedDissFC
 
                 varInArray_tmp = New VarArray
@@ -1363,7 +1363,7 @@ Public Class GPGenerateICPRBasin
                 ApConfigGP.GeoProcessor.Execute("SelectLayerByAttribute_management", varInArray_tmp, trackcancel)
 
                 Dim nonterminalBasinFCName As String
-                nonterminalBasinFCName = GetTempBaseName()
+                nonterminalBasinFCName = RasterHelper.GetTempBaseName()
                 nonterminalBasinFCName = privFGDB.PathName + "\" + nonterminalBasinFCName
                 varInArray_tmp = New VarArray
                 varInArray_tmp.Add("catinchannelbasin_view")
@@ -1391,7 +1391,7 @@ Public Class GPGenerateICPRBasin
                 ApConfigGP.GeoProcessor.Execute("Append_management", varInArray_tmp, Nothing)
 
 
-                symDiff_icprbasin_stagingName = GetTempBaseName()
+                symDiff_icprbasin_stagingName = RasterHelper.GetTempBaseName()
                 symDiff_icprbasin_stagingName = privFGDB.PathName + "\" + symDiff_icprbasin_stagingName
 
                 varInArray_tmp = New VarArray
@@ -1677,10 +1677,6 @@ Public Class GPGenerateICPRBasin
             System.GC.Collect()
             System.GC.WaitForPendingFinalizers()
         End Try
-    End Function
-
-    Private Function GetTempBaseName() As String
-        Return "tmp" & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
 End Class
