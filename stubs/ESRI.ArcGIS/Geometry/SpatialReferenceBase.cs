@@ -23,8 +23,8 @@ namespace ESRI.ArcGIS.Geometry
             {
                 int i = (Wkt ?? "").IndexOf("VERTCS[", StringComparison.OrdinalIgnoreCase);
                 if (i < 0) return null;
-                var m = Regex.Match(Wkt.Substring(i), "UNIT\\[\"([^\"]*)\"\\s*,\\s*([0-9.eE+-]+)");
-                return new VerticalCoordinateSystem { CoordinateUnit = m.Success ? new LinearUnit { Name = m.Groups[1].Value, MetersPerUnit = double.Parse(m.Groups[2].Value, System.Globalization.CultureInfo.InvariantCulture) } : null };
+                double f = UnitFactor(out var n, Wkt.Substring(i));
+                return new VerticalCoordinateSystem { CoordinateUnit = n != "" ? new LinearUnit { Name = n, MetersPerUnit = f } : null };
             }
         }
         private double xmin = -1e9, xmax = 1e9, ymin = -1e9, ymax = 1e9, zmin = -1e9, zmax = 1e9, mmin = -1e9, mmax = 1e9;
@@ -72,10 +72,10 @@ namespace ESRI.ArcGIS.Geometry
             return s != null && s.GetType() == GetType() && s.Name == Name && s.FactoryCode == FactoryCode;
         }
         public bool IsIdentical(ESRI.ArcGIS.esriSystem.IClone other) { return ReferenceEquals(this, other); }
-        /// <summary>The number given with a UNIT[...] of the text (the last one), or 0.</summary>
-        internal double UnitFactor(out string unitName)
+        /// <summary>The number given with a UNIT[...] of the text (the last one; by default the whole .prj text), or 0.</summary>
+        internal double UnitFactor(out string unitName, string text = null)
         {
-            var ms = Regex.Matches(Wkt ?? "", "UNIT\\[\"([^\"]*)\"\\s*,\\s*([0-9.eE+-]+)");
+            var ms = Regex.Matches(text ?? Wkt ?? "", "UNIT\\[\"([^\"]*)\"\\s*,\\s*([0-9.eE+-]+)");
             unitName = "";
             if (ms.Count == 0) return 0;
             var m = ms[ms.Count - 1];
