@@ -461,6 +461,10 @@ Public Class GPGenerateICPRLink
             ' description in the link type domain. Type is the prefix written in front of the
             ' HydroID to form the link NAME. When a Name repeats, the first entry wins.
             Dim pNode As Xml.XmlNode = m_apProgMgr.GetFunctionParamNode(m_configNodeName, "ICPR", "ICPRLinks", "", "")
+            If pNode Is Nothing Then
+                message.AddError(2, "Node ApFunction(ICPR)/ICPRLinks not found in Arc Hydro configuration.")
+                Return
+            End If
             Dim i As Integer
             Dim pNode1, pNode2 As Xml.XmlNode
             For i = 0 To pNode.ChildNodes.Count - 1
@@ -983,6 +987,7 @@ Public Class GPGenerateICPRLink
                 ' Cancellation is checked once per seed point.
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
+                        gpUtil.CleanupEditSession(True)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -1140,11 +1145,18 @@ Public Class GPGenerateICPRLink
                     End If
 
                 End If
+                If Not pFeatCursor Is Nothing Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+                    pFeatCursor = Nothing
+                End If
                 icprSeed = fSeedPntCursor.NextFeature()
             End While
 
             ' Closes the edit session used for the inserts before geoprocessing tools run against
             ' the same feature classes.
+            If Not fCur Is Nothing Then
+                fCur.Flush()
+            End If
             gpUtil.CleanupEditSession(False)
 
             If Not fSeedPntCursor Is Nothing Then
