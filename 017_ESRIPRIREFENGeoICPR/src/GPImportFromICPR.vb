@@ -419,11 +419,12 @@ Public Class GPImportFromICPR
 					pInputRows.Add(pTable)
 					' The output path is built as TargetLocation plus "\" plus the table name.
 					pInputRows.Add(pNodeResultTable.TargetLocation + "\" + pNodeResultTable.Name)
-					' A failed copy is swallowed. No error is reported and the remaining
-					' datasets are still processed.
+					' A failed copy is rethrown, so the error is reported and the remaining
+					' datasets are not processed.
 					Try
 						pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
 					Catch
+						Throw
 					End Try
 				End If
 				'Import the link result table
@@ -435,6 +436,7 @@ Public Class GPImportFromICPR
 					Try
 						pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
 					Catch
+						Throw
 					End Try
 				End If
 				'Collect the node hydrograph tables
@@ -497,6 +499,7 @@ Public Class GPImportFromICPR
 					Try
 						pGeoProcessor.Execute("Merge_management", pInputRows, Nothing)
 					Catch
+						Throw
 					End Try
 				Else
 					If Not messages Is Nothing Then messages.AddWarning(pNodeHydrographTable.TargetLocation + "\" + pNodeHydrographTable.Name + " could not be deleted. Please check if the table is in use!")
@@ -523,6 +526,7 @@ Public Class GPImportFromICPR
 					Try
 						pGeoProcessor.Execute("Merge_management", pInputRows, Nothing)
 					Catch
+						Throw
 					End Try
 				Else
 					If Not messages Is Nothing Then messages.AddWarning(pLinkHydrographTable.TargetLocation + "\" + pLinkHydrographTable.Name + " could not be deleted. Please check if the table is in use!")
