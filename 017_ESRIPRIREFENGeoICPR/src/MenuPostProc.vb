@@ -205,8 +205,10 @@ Public Class ICPRFloodplains
                     End If
                     i = i + 1
                 Next
-                sb.AppendLine(Space(4) & "else:")
-                sb.AppendLine(Space(8) & "ss = ''")
+                If i > 0 Then
+                    sb.AppendLine(Space(4) & "else:")
+                    sb.AppendLine(Space(8) & "ss = ''")
+                End If
                 sb.AppendLine("")
                 sb.AppendLine(Space(4) & "return ss")
                 m_sDepthCodeBlock = sb.ToString
@@ -237,8 +239,10 @@ Public Class ICPRFloodplains
                     End If
                     i = i + 1
                 Next
-                sb.AppendLine(Space(4) & "else:")
-                sb.AppendLine(Space(8) & "ss = ''")
+                If i > 0 Then
+                    sb.AppendLine(Space(4) & "else:")
+                    sb.AppendLine(Space(8) & "ss = ''")
+                End If
                 sb.AppendLine("")
                 sb.AppendLine(Space(4) & "return ss")
                 m_sElevCodeBlock = sb.ToString
