@@ -19,6 +19,7 @@ Public Class frmICPRLinkList
     Dim mxDoc_OpenDocumentEvt As IDocumentEvents_OpenDocumentEventHandler
     Dim mxDoc_ActiveViewChanged As IDocumentEvents_ActiveViewChangedEventHandler
     Public pComplete As ESRI.ArcGIS.SystemUI.ICompletionNotify
+    Private m_pGeoICPRCmdBar As ICommandBar
 
 #Region "Form Class Events"
 
@@ -94,11 +95,17 @@ Public Class frmICPRLinkList
                 Dim pCmdBar As ICommandBar
 
                 ' Add the tool to a new command bar
-                pCmdBar = pCBar.Create("GeoICPR", esriCmdBarType.esriCmdBarTypeShortcutMenu)
+                If m_pGeoICPRCmdBar Is Nothing Then
+                    m_pGeoICPRCmdBar = pCBar.Create("GeoICPR", esriCmdBarType.esriCmdBarTypeShortcutMenu)
+                End If
+                pCmdBar = m_pGeoICPRCmdBar
 
                 Dim pComID As New UID
                 pComID.Value = "ESRI.PRIREFEN.GeoICPR.CreateICPRLink"
-                pCmd(0) = pCmdBar.Add(pComID)
+                pCmd(0) = pCmdBar.Find(pComID)
+                If pCmd(0) Is Nothing Then
+                    pCmd(0) = pCmdBar.Add(pComID)
+                End If
 
                 ' Set the new tool as the current tool
                 ApConfigWork.pApp.CurrentTool = pCmd(0)
@@ -113,6 +120,10 @@ Public Class frmICPRLinkList
                 End If
 
             Catch ex As Exception
+                MsgBox(Me.GetType.ToString & ", " & ex.ToString)
+                If Not pComplete Is Nothing Then
+                    pComplete.SetComplete()
+                End If
             End Try
 
         Catch ex As Exception

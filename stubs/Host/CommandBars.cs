@@ -35,6 +35,7 @@ namespace Host
             public ShortcutBar(CommandBars bars) { this.bars = bars; }
             public ICommandItem Add(UID Uid, object index = null) { var item = bars.FindItem(Uid); Items.Add(item); return item; }
             public ICommandItem Popup(int X = 0, int Y = 0) { return null; }
+            public ICommandItem Find(object identifier, bool noRecurse = false) { var item = bars.FindItem(identifier); return Items.Contains(item) ? item : null; }
         }
 
         public CommandItem FindItem(object identifier)

@@ -5,5 +5,6 @@ namespace ESRI.ArcGIS.Framework
     {
         ICommandItem Add(ESRI.ArcGIS.esriSystem.UID Uid, object index = null);
         ICommandItem Popup(int X = 0, int Y = 0);
+        ICommandItem Find(object identifier, bool noRecurse = false);
     }
 }
