@@ -34,6 +34,7 @@ Partial Public Class frmICPRSeedPointList
 
 
     Public pComplete As ESRI.ArcGIS.SystemUI.ICompletionNotify
+    Private m_pGeoICPRBar As ICommandBar
 
     Public Sub New()
         MyBase.New()
@@ -117,12 +118,16 @@ Partial Public Class frmICPRSeedPointList
             'Create the toolbar and add the seed point tool
             Try
                 Dim pCmdBar As ICommandBar
-                pCmdBar = pCmdBars.Create("GeoICPR", esriCmdBarType.esriCmdBarTypeToolbar)
+                If m_pGeoICPRBar Is Nothing Then
+                    m_pGeoICPRBar = pCmdBars.Create("GeoICPR", esriCmdBarType.esriCmdBarTypeToolbar)
+                End If
+                pCmdBar = m_pGeoICPRBar
                 Dim pVar As UID
                 pVar = New UIDClass
                 ' This must match the ProgID of the registered seed point command, or Add fails.
                 pVar.Value = "ESRI.PRIREFEN.GeoICPR.CreateICPRSeedPoint"
-                cmd(0) = (pCmdBar.Add(pVar))
+                cmd(0) = pCmdBar.Find(pVar)
+                If cmd(0) Is Nothing Then cmd(0) = (pCmdBar.Add(pVar))
                 ApConfigWork.pApp.CurrentTool = cmd(0)
                 ApConfigWork.apProgMgr.SetMsg("You selected: " & Me.cboICPRSeedPoint.Text)
 
@@ -134,6 +139,10 @@ Partial Public Class frmICPRSeedPointList
                 End If
 
             Catch ex As Exception
+                If Not pComplete Is Nothing Then
+                    pComplete.SetComplete()
+                End If
+                Throw
             End Try
         Catch ex As Exception
             MsgBox(MyClass.GetType().ToString & ", " & ex.ToString)
