@@ -223,8 +223,8 @@ Public NotInheritable Class ApExportDataToExcel
                 bConfigNotAvailible = True
             End If
 
-            ' The export runs only when FindLayers returns 0; returns 1 and 2 end the click
-            ' silently.
+            ' The export runs only when FindLayers returns 0; return 1 ends the click silently
+            ' and return 2 ends it after an error message.
             If FindLayers(lAppLayers) = 0 Then
                 If bConfigNotAvailible Then
                     Call ApConfigUtils.Export2ExcelSimpleR(lAppLayers)
@@ -234,7 +234,7 @@ Public NotInheritable Class ApExportDataToExcel
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, vbExclamation, "Export Dataset To Excel.")
         End Try
     End Sub
 
@@ -288,6 +288,7 @@ Public NotInheritable Class ApExportDataToExcel
 
         Catch ex As Exception
             ' The rethrown errors are caught here too, so callers only ever see the return code.
+            MsgBox(ex.Message, vbExclamation, "Export Dataset To Excel.")
             vRet = 2
         End Try
 
