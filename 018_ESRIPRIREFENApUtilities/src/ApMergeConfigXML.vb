@@ -104,7 +104,8 @@ Public NotInheritable Class ApMergeConfigXML
             End If
             Dim sInitDir As String
             Dim idx As Short
-            With New OpenFileDialog
+            Using oDlg As New OpenFileDialog
+            With oDlg
                 .Title = "Open an XML file."
                 .Filter = "xml files|*.xml|All files|*.*"
                 .FilterIndex = 1
@@ -142,6 +143,7 @@ Public NotInheritable Class ApMergeConfigXML
                     End If
                 End If
             End With
+            End Using
 
         Catch ex As Exception
             MsgBox(Me.GetType.ToString() & ", " & ex.Message)
