@@ -157,6 +157,11 @@ Public Class ApNFrmConfig
 
                     cboFunctions.Enabled = True
                 Else
+                    cboFunctions.Text = "No function configurations exist."
+                    cboFunctions.Enabled = False
+                    cboConfigs.Items.Clear()
+                    cboConfigs.Text = "No dataset configurations exist."
+                    cboConfigs.Enabled = False
                 End If
             Else
                 cboFunctions.Items.Clear()
@@ -249,10 +254,13 @@ Public Class ApNFrmConfig
     End Sub
 
     ''' <summary>
-    ''' Runs on release of any mouse button; pressing OK from the keyboard raises Click only and
-    ''' does not copy.
+    ''' Runs from the OK button's Click, whether it is pressed with the mouse or the keyboard.
     ''' </summary>
-    Private Sub cmdOK_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cmdOK.MouseUp
+    Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOK.Click
+        cmdOK_MouseUp(sender, New MouseEventArgs(MouseButtons.None, 0, 0, 0, 0))
+    End Sub
+
+    Private Sub cmdOK_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
 
         Dim lTmr0 As Long = DateTime.Now.Ticks
 
