@@ -98,9 +98,9 @@ Public NotInheritable Class ApResetTargets
         Try
 
             Dim apps As ArrayList = ApConfig.GetApplicationNames
-            ' With two or fewer application names nothing is offered and no message appears. The
+            ' With no application names nothing is offered and no message appears. The
             ' extra entry is added after this check, so it never counts toward it.
-            If apps.Count > 2 Then
+            If apps.Count > 0 Then
                 apps.Add("All Applications")
                 Dim res As String = ApConfigUtils.GetInputFromList(apps, _
                 "Select an application to reset target locations", _
