@@ -111,7 +111,7 @@ Public Class ApTransferFieldValues
             Dim cApLayersTarget As ApLayers = pApProgWork.GetApLayers(pParamNode, "TagName")
             ' After this loop, pApLayerTarget is the last target layer, and only that one is
             ' used. With no target layer, reading AdditionalParams at 111 throws, and the
-            ' outer catch ends the click with no message.
+            ' outer catch ends the click and reports the error.
             For Each pApLayerTarget In cApLayersTarget.Values
                 pApLayerTarget.ForInput = True
             Next
@@ -143,18 +143,25 @@ Public Class ApTransferFieldValues
                     Next
                 Next
                 'Validate target layer and fields
-                FindLayersR(cApLayersTarget, "Transfer Field Values")
+                sMsg = "Transfer Field Values"
+                Dim iFound As Integer = FindLayersR(cApLayersTarget, sMsg)
                 If Not cApLayersTarget Is Nothing Then
                     ' The target layer is fetched again by TagName from the collection that
                     ' FindLayersR filled. This gives the layer object resolved from the map.
                     pApLayerTarget = cApLayersTarget.GetApLayerByTagName(pApLayerTarget.TagName)
-                    sMsg = UpdateFieldValues(pApLayerTarget, cApLayerSource)
-                    MsgBox(sMsg)
+                    If pApLayerTarget Is Nothing OrElse pApLayerTarget.pLayer Is Nothing Then
+                        MsgBox("Target layer not found in map. " & sMsg)
+                    Else
+                        sMsg = UpdateFieldValues(pApLayerTarget, cApLayerSource)
+                        MsgBox(sMsg)
+                    End If
+                ElseIf iFound <> 1 Then
+                    MsgBox("Target layer not found in map. " & sMsg)
                 End If
             End If
 
         Catch ex As Exception
-
+            MsgBox(m_caption & ", " & ex.Message)
         End Try
 
     End Sub
@@ -369,7 +376,7 @@ Public Class ApTransferFieldValues
             For Each sParam In aLayerParams
                 Try
                     ' Parts are split on ";". With no field list, aParams(1) throws, and the
-                    ' inner catch skips this entry without a message.
+                    ' inner catch skips this entry and reports it in sMsg.
                     aParams = sParam.Split(";".ToCharArray) 'layerName;Fields
                     sLayerName = aParams(0)
                     pFLayer = ApConfigWork.apProgMgr.pUtils.GetpLayerByName(pMap, sLayerName, False)
@@ -398,7 +405,8 @@ Public Class ApTransferFieldValues
                             End Try
                         Next
                         ' The optional third part is the numeric value of esriSpatialRelEnum.
-                        ' Text that is not numeric leaves the relation unchanged.
+                        ' Without it, or with text that is not numeric, the relation is intersects.
+                        eSpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                         If aParams.Length > 2 Then
                             Try
                                 If Integer.TryParse(aParams(2), iField) Then
@@ -426,6 +434,11 @@ Public Class ApTransferFieldValues
                         End If
                     End If
                 Catch ex As Exception
+                    If sMsg = "" Then
+                        sMsg = sParam & " skipped: " & ex.Message
+                    Else
+                        sMsg = sMsg & vbCrLf & sParam & " skipped: " & ex.Message
+                    End If
                 End Try
             Next
         Catch ex As Exception
