@@ -279,6 +279,7 @@ Public Class frmAssignHydroID
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, , "Assign " & IDFieldName)
         End Try
     End Sub
 
