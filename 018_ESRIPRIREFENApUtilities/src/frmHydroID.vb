@@ -37,7 +37,7 @@ Friend Class frmHydroID
 
     ''' <summary>
     ''' Fills the workspace list from the target location and the layers of the focus map. Any
-    ''' exception is swallowed, so a failure leaves the dialog partly filled.
+    ''' exception is reported, and a failure may leave the dialog partly filled.
     ''' </summary>
     Public Sub init(ByVal pApp As Object, ByRef pProgMgrIn As ApProgworkMgr, ByRef dParams As dCollection)
         Dim pDoc As IMxDocument
@@ -145,6 +145,8 @@ Friend Class frmHydroID
             lvLayerKeyTable.LabelEdit = False
 
         Catch ex As Exception
+            bLoading = False
+            MsgBox("UniqueID Tables Manager init: " & ex.ToString, MsgBoxStyle.OkOnly, Me.Text)
         Finally
             pApp = Nothing
             pDoc = Nothing
@@ -172,11 +174,9 @@ Friend Class frmHydroID
                 pTargetFtrWS = CType(pCurrentWorkspace, IFeatureWorkspace)
                 pIDTable = CheckTableInWorkspace(pCurrentWorkspace, "APUNIQUEID")
                 ShowHydroIDTable(pIDTable)
-                ' When LAYERKEYTABLE is not found, lvLayerKeyTable keeps its previous rows.
+                ' When LAYERKEYTABLE is not found, lvLayerKeyTable is reset to its empty columns.
                 pIDTable = CheckTableInWorkspace(pCurrentWorkspace, "LAYERKEYTABLE")
-                If Not IsNothing(pIDTable) Then
-                    ShowLayerKeyTable(pIDTable)
-                End If
+                ShowLayerKeyTable(pIDTable)
             End If
             ToolTip1.SetToolTip(cboWorkspaces, cboWorkspaces.Text)
         End If
@@ -259,7 +259,7 @@ Friend Class frmHydroID
     Private Sub SetRegionalID(ByRef pWorkspace As IWorkspace, ByRef sRID As String)
 
         Dim pIDTable As ITable
-        Dim pFCursor As ICursor
+        Dim pFCursor As ICursor = Nothing
         Dim IDFld As Integer
         Dim pIDWorkspaceEdit As IWorkspaceEdit
         Dim bIsEditing As Boolean
@@ -316,9 +316,15 @@ Friend Class frmHydroID
             End If
 
         Catch ex As Exception
+            If Not (pIDWorkspaceEdit Is Nothing) AndAlso Not bIsEditing AndAlso pIDWorkspaceEdit.IsBeingEdited() Then
+                pIDWorkspaceEdit.StopEditing(False)
+            End If
             MsgBox("Set RegionalID: " & ex.ToString, MsgBoxStyle.OkOnly, Me.Text)
         Finally
-
+            If Not (pFCursor Is Nothing) Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                pFCursor = Nothing
+            End If
         End Try
 
     End Sub
@@ -522,8 +528,10 @@ Friend Class frmHydroID
     End Sub
 	Public Sub mnuPopupCopy_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
 
-        My.Computer.Clipboard.Clear()
-        My.Computer.Clipboard.SetText(txtTargetLocation.SelectedText)
+        If txtTargetLocation.SelectedText <> "" Then
+            My.Computer.Clipboard.Clear()
+            My.Computer.Clipboard.SetText(txtTargetLocation.SelectedText)
+        End If
 
     End Sub
 
@@ -710,6 +718,11 @@ Friend Class frmHydroID
             End If
         Catch ex As Exception
             MsgBox(Me.GetType.ToString & ", " & ex.Message)
+        Finally
+            If Not (pCursor Is Nothing) Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
         End Try
 
 FuncExit:
