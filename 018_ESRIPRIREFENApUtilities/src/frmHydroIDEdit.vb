@@ -57,7 +57,7 @@ Friend Class frmHydroIDEdit
             End If
         Next ctl
 
-        On Error Resume Next
+        On Error GoTo ErrHandler
         If bOK Then
             'validate "LastID" entry. Must be within range
             If Me.Label2.Text = "LASTID" Then
@@ -113,6 +113,10 @@ Friend Class frmHydroIDEdit
             RaiseEvent EditCompleted(True)
             Me.Close()
         End If
+        Exit Sub
+ErrHandler:
+        bOK = False
+        MsgBox(Err.Description)
     End Sub
 
     Private Sub DispMsg(ByRef FieldName As String)
