@@ -155,7 +155,7 @@ Public Class ApField
                             Select Case pProp.PropertyType.Name
                                 Case "Object" : ptype.InvokeMember(pAttribute.Name, BindingFlags.SetProperty, Nothing, Me, args, Nothing)
                                 Case "String" : pProp.SetValue(Me, pAttribute.Value, Nothing)
-                                Case "Int32", "Int16", "Integer", "Int64" : pProp.SetValue(Me, CInt(pAttribute.Value), Nothing)
+                                Case "Int32", "Int16", "Integer", "Int64" : pProp.SetValue(Me, Convert.ChangeType(CInt(pAttribute.Value), pProp.PropertyType), Nothing)
                                 Case "Single" : pProp.SetValue(Me, CSng(pAttribute.Value), Nothing)
                                 Case "Double", "Decimal" : pProp.SetValue(Me, CDbl(pAttribute.Value), Nothing)
                                 ' CDate, CSng and CDbl parse with the current culture, so text
@@ -642,6 +642,7 @@ Public Class ApField
         ' not copied.
         Return New ApField With {.AliasName = Me.AliasName, _
                                  .AdditionalParams = Me.AdditionalParams, _
+                                 .ExtraParams = Me.ExtraParams, _
                                  .AllowNull = Me.AllowNull, _
                                  .bFieldExist = bFieldExist, _
                                  .Decimals = Me.Decimals, _
