@@ -434,8 +434,8 @@ Imports System.Reflection
         End Set
     End Property
     ''' <summary>
-    ''' Only the members below are copied. ToIndex, ExtraParams, FieldOrder, ConstValue and the menu
-    ''' type keep their defaults in the copy, e.g. FieldOrder -1 and ConstValue False.
+    ''' Only the members below are copied, including ToIndex, ExtraParams, FieldOrder, ConstValue
+    ''' and the menu type.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
         Dim pObject As New ApWebField
@@ -455,6 +455,11 @@ Imports System.Reflection
         pObject.LUKeyField = LUKeyField
         pObject.LUTable = LUTable
         pObject.LUDispField = LUDispField
+        pObject.ToIndex = ToIndex
+        pObject.ExtraParams = ExtraParams
+        pObject.FieldOrder = FieldOrder
+        pObject.ConstValue = ConstValue
+        pObject.mMenuType = mMenuType
         ' Setting Text writes Desc again, so the copy's description ends up as the source's Text.
         pObject.Text = Text
         pObject.Value = Value
