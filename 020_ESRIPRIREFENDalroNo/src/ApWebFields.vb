@@ -180,8 +180,9 @@ Public Class ApWebFields
         Return pNodeElement
     End Function
     Public Function LoadXMLNode(ByVal pNode As XmlNode) As Boolean
-        ' The result stays True on every path. Failures are swallowed per attribute or child, and
-        ' a Nothing node also returns True.
+        ' The result is False when an attribute or a found child fails to load or the node is
+        ' Nothing. Failures are still swallowed per attribute or child, and a child element of no
+        ' known type is skipped.
         Dim bLoadXmlNode As Boolean = True
         Dim strPropName As String = ""
         Dim pXMLAttribute As XmlAttribute
@@ -222,7 +223,7 @@ Public Class ApWebFields
                                     pPropertyInfo.SetValue(Me, CBool(pXMLAttribute.Value), Nothing)
                             End Select
                         Catch ex As Exception
-
+                            bLoadXmlNode = False
                         End Try
                         Continue For
                     End If
@@ -248,11 +249,11 @@ Public Class ApWebFields
                                     pFieldInfo.SetValue(Me, CBool(pXMLAttribute.Value))
                             End Select
                         Catch ex As Exception
-
+                            bLoadXmlNode = False
                         End Try
                     End If
                 Catch ex As Exception
-
+                    bLoadXmlNode = False
                 End Try
             Next
 
@@ -269,9 +270,13 @@ Public Class ApWebFields
                     Catch ex As Exception
                         ' Element names are short class names, so the first lookup usually finds
                         ' no type and CreateInstance throws; this retry qualifies the name with
-                        ' the app base namespace. If this also fails, the exception leaves the
-                        ' outer Try and every later child element is skipped.
-                        pObj = Activator.CreateInstance(GetType(ApWebFields).Assembly.GetType(ApConfigBasic.GetAppNameBase & "." & pXMLNode.Name))
+                        ' the app base namespace. If this also fails, only this child element
+                        ' is skipped.
+                        Try
+                            pObj = Activator.CreateInstance(GetType(ApWebFields).Assembly.GetType(ApConfigBasic.GetAppNameBase & "." & pXMLNode.Name))
+                        Catch ex2 As Exception
+                            pObj = Nothing
+                        End Try
                     End Try
 
                     Try
@@ -295,19 +300,19 @@ Public Class ApWebFields
                                     strKey = pObj.GetType.Name
                                 End If
                                 ' Hashtable.Add throws on a duplicate key. The child is then
-                                ' dropped silently, and loading into a non-empty table drops
-                                ' entries whose keys already exist.
+                                ' dropped and the load returns False, and loading into a non-empty
+                                ' table drops entries whose keys already exist.
                                 Me.Add(strKey, pObj)
                             End If
                         End If
                     Catch ex As Exception
-
+                        bLoadXmlNode = False
                     End Try
 
                 End If
             Next
         Catch ex As Exception
-
+            bLoadXmlNode = False
         End Try
 
         Return bLoadXmlNode
@@ -413,10 +418,36 @@ Public Class ApWebFields
     End Sub
 
     ''' <summary>
-    ''' Binary deserialization requires this constructor. It restores only the Hashtable contents,
-    ''' not the fields declared in this class.
+    ''' Binary deserialization requires this constructor. It restores the Hashtable contents and
+    ''' the fields declared in this class.
     ''' </summary>
     Public Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
+        For Each pEntry As Runtime.Serialization.SerializationEntry In info
+            Select Case pEntry.Name
+                Case "ApWebFields.mName"
+                    mName = CStr(pEntry.Value)
+                Case "ApWebFields.mTagName"
+                    mTagName = CStr(pEntry.Value)
+                Case "ApWebFields.mDesc"
+                    mDesc = CStr(pEntry.Value)
+                Case "ApWebFields.mType"
+                    mType = CInt(pEntry.Value)
+                Case "ApWebFields.mExtraParams"
+                    mExtraParams = CStr(pEntry.Value)
+                Case "ApWebFields.mFieldNames"
+                    mFieldNames = CStr(pEntry.Value)
+            End Select
+        Next
+    End Sub
+
+    Public Overrides Sub GetObjectData(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("ApWebFields.mName", mName)
+        info.AddValue("ApWebFields.mTagName", mTagName)
+        info.AddValue("ApWebFields.mDesc", mDesc)
+        info.AddValue("ApWebFields.mType", mType)
+        info.AddValue("ApWebFields.mExtraParams", mExtraParams)
+        info.AddValue("ApWebFields.mFieldNames", mFieldNames)
     End Sub
 End Class
