@@ -93,6 +93,7 @@ Public Class ApXmlMgr
 					oNodeList = oDom.SelectNodes(sNodeName)
 				End If
 				If Not oNodeList Is Nothing Then
+					iTotalNodes = 0
 					For icntNode = 0 To oNodeList.Count - 1
 						oRootNode = oNodeList.Item(icntNode)
 						If Not oRootNode Is Nothing Then
@@ -122,7 +123,7 @@ L0:
 				If oXMLDoc Is Nothing Then
 					oXMLDoc = New XmlDocument
 				End If
-				If InStr(LCase(sFileName), "http://") > 0 Or InStr(LCase(sFileName), "file:///") > 0 Then
+				If InStr(LCase(sFileName), "http://") > 0 Or InStr(LCase(sFileName), "https://") > 0 Or InStr(LCase(sFileName), "file:///") > 0 Then
 					oXMLDoc.Load(sFileName)
 				Else
 					i = InStr(sFileName, "///")
@@ -453,13 +454,13 @@ L0:
 								End If
 							Next
 							If bNeedToCreate Then
-								TargetNode.AppendChild(tagNode)
+								TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(tagNode, True))
 							End If
 						Next
 
 					Else
 						For Each tagNode In sourceNodeList
-							TargetNode.AppendChild(tagNode)
+							TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(tagNode, True))
 						Next tagNode
 					End If
 				End If
@@ -758,7 +759,7 @@ L0:
 										bNeedToCreate = True
 									End If
 								Next
-								If bNeedToCreate Then TargetNode.AppendChild(tagNode)
+								If bNeedToCreate Then TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(tagNode, True))
 							Next
 						Else
 							For Each tagNode In sourceNodeList
@@ -774,14 +775,14 @@ L0:
 										bNeedToCreate = True
 									End If
 								Next
-								If bNeedToCreate Then TargetNode.AppendChild(tagNode)
+								If bNeedToCreate Then TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(tagNode, True))
 							Next
 						End If
 					ElseIf Not (TargetNode.NodeType = XmlNodeType.Comment) Then
 						' With no children on the target, deep copies of the source children are
 						' appended and the source keeps its own. A comment target takes none.
 						For Each tagNode In sourceNodeList
-							TargetNode.AppendChild(tagNode.CloneNode(True))
+							TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(tagNode, True))
 
 						Next tagNode
 					End If
@@ -894,7 +895,11 @@ l0:
 					End If
 				Else
 					sFilePath = IIf(Right(sFilePath, 1) = "/", Left(sFilePath, Len(sFilePath) - 1), sFilePath)
-					pParentNode = GetNodeByName(sFilePath, pDoc)
+					If InStr(sFilePath, "/") > 0 Then
+						pParentNode = pDoc.SelectSingleNode("//" & sFilePath)
+					Else
+						pParentNode = GetNodeByName(sFilePath, pDoc)
+					End If
 					If pParentNode Is Nothing Then
 						pParentNode = InsertNodeWithFullPath(sFilePath, Nothing, pDoc)
 					End If
@@ -941,8 +946,12 @@ L0:
 			pNode = GetNodeByName(XMLNodeName)
 			If Not pNode Is Nothing Then
 				pDoc = New XmlDocument
-				pDoc.AppendChild(pNode.CloneNode(True))
-				Me.Save(FileName, pDoc)
+				pDoc.AppendChild(pDoc.ImportNode(pNode, True))
+				If FileName <> "" Then
+					pDoc.Save(FileName)
+				Else
+					Me.Save(FileName, pDoc)
+				End If
 			End If
 			pDoc = Nothing
 			SaveNode2File = True
