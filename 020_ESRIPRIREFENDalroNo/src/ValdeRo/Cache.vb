@@ -219,19 +219,40 @@ End Class
 Public Class ArrayOfLayerCacheInfo
 
     ''' <summary>
-    ''' Serializes as a wrapper element around at most one LayerCacheInfo child. Nothing leaves the
+    ''' Serializes as a wrapper element around any number of LayerCacheInfo children. Nothing leaves the
     ''' wrapper empty.
     ''' </summary>
     Private layerCacheInfoField As LayerCacheInfo
 
+    Private layerCacheInfoItemsField() As LayerCacheInfo
+
     '''<remarks/>
-    <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+    <System.Xml.Serialization.XmlIgnoreAttribute()>  _
     Public Property LayerCacheInfo() As LayerCacheInfo
         Get
-            Return Me.layerCacheInfoField
+            If (Me.layerCacheInfoItemsField Is Nothing) OrElse (Me.layerCacheInfoItemsField.Length = 0) Then
+                Return Nothing
+            End If
+            Return Me.layerCacheInfoItemsField(0)
         End Get
         Set(ByVal value As LayerCacheInfo)
             Me.layerCacheInfoField = value
+            If value Is Nothing Then
+                Me.layerCacheInfoItemsField = Nothing
+            Else
+                Me.layerCacheInfoItemsField = New LayerCacheInfo() {value}
+            End If
+        End Set
+    End Property
+
+    '''<remarks/>
+    <System.Xml.Serialization.XmlElementAttribute("LayerCacheInfo", Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+    Public Property LayerCacheInfoItems() As LayerCacheInfo()
+        Get
+            Return Me.layerCacheInfoItemsField
+        End Get
+        Set(ByVal value As LayerCacheInfo())
+            Me.layerCacheInfoItemsField = value
         End Set
     End Property
 End Class
