@@ -146,7 +146,9 @@ InvalidOperation:
         ' untouched.
         mCol.Remove(sKey)
 
-        i = FindIndex(mkey, sKey)
+        For i = mkey.Count To 1 Step -1
+            If String.Equals(CStr(mkey.Item(i)), sKey, StringComparison.OrdinalIgnoreCase) Then Exit For
+        Next
 
         If i > 0 Then
             mkey.Remove(i)
@@ -237,13 +239,15 @@ InvalidOperation:
             End If
 
             sReturn = ""
+            Dim bFirst As Boolean = True
             ' Keys are joined in insertion order, and unkeyed entries show as empty, so keys "a",
             ' "" and "b" give "a,,b".
             For Each sIndex In mkey
 
                 sText = CStr(sIndex)
-                If sReturn = "" Then
+                If bFirst Then
                     sReturn = sText
+                    bFirst = False
                 Else
                     sReturn = sReturn & sDel & sText
                 End If
