@@ -39,6 +39,7 @@ Public Class BatchDeposition
     Private m_helpTopic As String
 
     Private m_connection As OleDbConnection
+    Private m_connString As String
 
     ''' <summary>
     ''' Each value list maps description to ID and each desc list maps ID to description.
@@ -133,6 +134,7 @@ Public Class BatchDeposition
                     End If
                 End If
             End Try
+            m_connString = connString
             Call PlotDepositionWp(0)
         Catch ex As Exception
             ApConfigBasic.ShowMsg("ApCommand activation failure: " & ex.Message, MsgBoxStyle.Exclamation, m_caption, False, -1)
@@ -250,8 +252,10 @@ Public Class BatchDeposition
         Dim pExtentCursor As IFeatureCursor
         Dim pAreaValues As New ArrayList
         Dim pAreaNames As New ArrayList
+        Dim blnWasEditing As Boolean = False
 
         Try
+            blnWasEditing = (ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing)
             Dim blnProjectFeatures As Boolean = False
             Dim pApLayer As ApLayer = apLayers.GetApLayerByTagName("StudyArea")
             Dim pFLayer As IFeatureLayer = CType(pApLayer.pLayer, IFeatureLayer)
@@ -757,6 +761,7 @@ Public Class BatchDeposition
                         adoQuery = New OleDbCommand(query, m_connection)
                         adoQuery.CommandTimeout = 0
                         recordSet = adoQuery.ExecuteReader()
+                        recordSet.Close()
                     Catch e As Exception
                         ApConfigG.ShowMessage("You need to run the function Intersect Study Area first.", m_caption, MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, 0, False, -1)
                         Exit Function
@@ -870,6 +875,7 @@ Public Class BatchDeposition
                             m_bndDescList.Clear()
                             m_groupValueList.Clear()
                             m_groupDescList.Clear()
+                            m_groupSourceIDRef.Clear()
 
                             frmSources = New frmSelectSources
 
@@ -883,8 +889,8 @@ Public Class BatchDeposition
                                 recordSet = adoQuery.ExecuteReader()
                                 While recordSet.Read()
                                     codedValue = recordSet.GetValue(0)
-                                    codedDesc = Trim(CStr(recordSet.GetValue(1)))
-                                    If Not IsDBNull(codedValue) And Not IsDBNull(codedDesc) Then
+                                    If Not IsDBNull(codedValue) And Not IsDBNull(recordSet.GetValue(1)) Then
+                                        codedDesc = Trim(CStr(recordSet.GetValue(1)))
 
                                         ' SortedList.Add throws on a duplicate key. Two sources
                                         ' with the same description or the same ID end the run,
@@ -900,6 +906,7 @@ Public Class BatchDeposition
                                         i = i + 1
                                     End If
                                 End While
+                                recordSet.Close()
                             Catch e As Exception
                                 msgReturn = e.ToString
                                 Exit Function
@@ -918,6 +925,7 @@ Public Class BatchDeposition
                                     m_bndValueList.Add(CStr(codedDesc), CType(codedValue, Long))
                                     m_bndDescList.Add(CType(codedValue, Long), CStr(codedDesc))
                                 End While
+                                recordSet.Close()
                             Catch e As Exception
                                 msgReturn = e.ToString
                                 Exit Function
@@ -941,6 +949,7 @@ Public Class BatchDeposition
                                     frmSources.lbGroupsSources.Items.Add(pGroupNameGO)
                                     frmSources.lbGroupsDomain.Items.Add(pGroupNameGO)
                                 End While
+                                recordSet.Close()
                             Catch e As Exception
                             End Try
 
@@ -961,6 +970,7 @@ Public Class BatchDeposition
                                         ' Long, so " 7" and "7" are the same member.
                                         pSource.Add(CType(Trim(CStr(codedValue)), Long), CType(codedValue, Long))
                                     End While
+                                    pSourceIDRefReader.Close()
                                     m_groupSourceIDRef.Add(CType(Trim(CStr(pGroupIDGO)), Long), pSource)
                                 Catch e As Exception
                                 End Try
@@ -1277,7 +1287,7 @@ Public Class BatchDeposition
                             Dim iCellCount As Integer
                             iCellCount = 0
                             Dim cellID As Object
-                            Dim cellIDString As String
+                            Dim cellIDString As String = ""
                             Try
                                 adoQuery = New OleDbCommand(queryCellIDs, m_connection)
                                 adoQuery.CommandTimeout = 0
@@ -1291,7 +1301,10 @@ Public Class BatchDeposition
                                     End If
                                     iCellCount = iCellCount + 1
                                 End While
+                                recordSet.Close()
                             Catch e As Exception
+                                msgReturn = e.ToString
+                                Exit Function
                             End Try
                             cellIDString = cellIDString & ")"
 
@@ -1646,6 +1659,7 @@ Public Class BatchDeposition
                                         End If
                                         iITeeChart = iITeeChart + 1
                                     End While
+                                    recordSet.Close()
                                 Catch e As Exception
                                     msgReturn = e.ToString
                                     Exit Function
@@ -1752,6 +1766,7 @@ Public Class BatchDeposition
                                                 Exit While
                                             End If
                                         End While
+                                        recordSet.Close()
                                         backgroundDepositionString = backgroundDepositionString.Replace("BoundaryID", CStr(pBndSourceID))
                                         Try
                                             adoQuery = New OleDbCommand(backgroundDepositionString, m_connection)
@@ -2240,7 +2255,7 @@ Public Class BatchDeposition
                                     ' same connection string. This lets it be joined one-to-one to
                                     ' the grid layer on Cell_ID.
                                     pPropSet = New PropertySet
-                                    pPropSet.SetProperty("CONNECTSTRING", m_connection.ConnectionString)
+                                    pPropSet.SetProperty("CONNECTSTRING", m_connString)
                                     pFWorkspace = CType(New OLEDBWorkspaceFactory, IWorkspaceFactory).Open(pPropSet, 0)
                                     iClasses = 4
                                     sClassMethod = "Natural Breaks (Jenks)"
@@ -2351,6 +2366,7 @@ Public Class BatchDeposition
                                         ' the loop goes on with the next feature.
                                         MsgBox("Plot Deposition Wk " & e.ToString, , Nothing)
                                     End Try
+                                    frmTeeChart3.Dispose()
                                 End If
                                 ' pExtentFeature is declared outside the loop, so it is released
                                 ' and cleared after each feature.
@@ -2367,11 +2383,11 @@ Public Class BatchDeposition
                                 Dim dValue As Double
                                 Dim arrayValues As New ArrayList
                                 Dim hashValues As New Hashtable
+                                Dim arrayNames As New ArrayList
                                 Dim pResultQueryFilter As IQueryFilter = New QueryFilter
                                 ' BatchGraphValues holds rows for every processed area, so this
-                                ' filter reads back only this area's rows. Names are found by
-                                ' looking up the amount in hashValues, so the amount itself is the
-                                ' key.
+                                ' filter reads back only this area's rows. Names are kept in a
+                                ' list beside the amounts and sorted together with them.
                                 pResultQueryFilter.WhereClause = apFieldAreaID.Name & "=" & CStr(selectionFeature.OID)
                                 iRowCnt = pGLayer2.RowCount(pResultQueryFilter)
                                 pRowCursor = pGLayer2.Search(pResultQueryFilter, False)
@@ -2379,9 +2395,14 @@ Public Class BatchDeposition
                                 While Not pRow Is Nothing
                                     dValue = CDbl(pRow.Value(apFieldCellValue.index))
                                     arrayValues.Add(dValue)
+                                    arrayNames.Add(pRow.Value(apFieldSourceName.index))
                                     ApConfigBasic.HashtableAddValue(hashValues, dValue, pRow.Value(apFieldSourceName.index), False)
                                     pRow = pRowCursor.NextRow
                                 End While
+                                Dim sortKeys() As Object = arrayValues.ToArray()
+                                Dim sortNames() As Object = arrayNames.ToArray()
+                                System.Array.Sort(sortKeys, sortNames)
+                                System.Array.Reverse(sortNames)
                                 ' Sort followed by Reverse puts the amounts in descending order,
                                 ' so index 0 is the largest contributor.
                                 arrayValues.Sort()
@@ -2414,31 +2435,31 @@ Public Class BatchDeposition
                                 ' 2.2, only FIRST through THIRD are filled and the other columns
                                 ' stay empty.
                                 If iRowCnt > 0 Then
-                                    pResultRow.Value(aptFirstSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(0), Nothing, True)
+                                    pResultRow.Value(aptFirstSourceName.index) = sortNames(0)
                                     pResultRow.Value(aptFirstSourceDep.index) = arrayValues(0)
                                 End If
                                 If iRowCnt > 1 Then
-                                    pResultRow.Value(aptSecondSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(1), Nothing, True)
+                                    pResultRow.Value(aptSecondSourceName.index) = sortNames(1)
                                     pResultRow.Value(aptSecondSourceDep.index) = arrayValues(1)
                                 End If
                                 If iRowCnt > 2 Then
-                                    pResultRow.Value(aptThirdSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(2), Nothing, True)
+                                    pResultRow.Value(aptThirdSourceName.index) = sortNames(2)
                                     pResultRow.Value(aptThirdSourceDep.index) = arrayValues(2)
                                 End If
                                 If iRowCnt > 3 Then
-                                    pResultRow.Value(aptFourthSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(3), Nothing, True)
+                                    pResultRow.Value(aptFourthSourceName.index) = sortNames(3)
                                     pResultRow.Value(aptFourthSourceDep.index) = arrayValues(3)
                                 End If
                                 If iRowCnt > 4 Then
-                                    pResultRow.Value(aptFifthSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(4), Nothing, True)
+                                    pResultRow.Value(aptFifthSourceName.index) = sortNames(4)
                                     pResultRow.Value(aptFifthSourceDep.index) = arrayValues(4)
                                 End If
                                 If iRowCnt > 5 Then
-                                    pResultRow.Value(aptSixthSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(5), Nothing, True)
+                                    pResultRow.Value(aptSixthSourceName.index) = sortNames(5)
                                     pResultRow.Value(aptSixthSourceDep.index) = arrayValues(5)
                                 End If
                                 If iRowCnt > 6 Then
-                                    pResultRow.Value(aptSeventhSourceName.index) = ApConfigBasic.HashtableGetValue(hashValues, arrayValues(6), Nothing, True)
+                                    pResultRow.Value(aptSeventhSourceName.index) = sortNames(6)
                                     pResultRow.Value(aptSeventhSourceDep.index) = arrayValues(6)
                                 End If
                                 pResultRow.Store()
@@ -2606,6 +2627,7 @@ Public Class BatchDeposition
                                     pExportCursor = Nothing
                                 End If
                                 If Not pOLApp Is Nothing Then
+                                    pOLApp.Quit()
                                     Marshal.ReleaseComObject(pOLApp)
                                     pOLApp = Nothing
                                 End If
@@ -2656,8 +2678,8 @@ Public Class BatchDeposition
                 Marshal.ReleaseComObject(pSysCursor)
                 pSysCursor = Nothing
             End If
-            ' StopEditing(False) ends any open edit session without saving its edits.
-            If ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' StopEditing(False) ends an edit session begun during the run without saving its edits.
+            If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If
@@ -2714,6 +2736,7 @@ Public Class BatchDeposition
                     modelBndID = OLEDBTeeChart.GetValue(0)
                     pBoundaryID.Add(modelBndID)
                 End While
+                OLEDBTeeChart.Close()
 
                 For iCnt = 0 To pBoundaryID.Count - 1
                     modelBndID = CLng(pBoundaryID.Item(iCnt))
