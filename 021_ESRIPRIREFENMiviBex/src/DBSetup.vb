@@ -100,14 +100,17 @@ Public Class DBSetup
                 Exit Function
             Else
                 If ApConfigIXDEZO.frmConnection.m_cancel Then
+                    ApConfigIXDEZO.frmConnection.Dispose()
                     ApConfigIXDEZO.frmConnection = Nothing
                 End If
             End If
         Catch ex As Exception
             'not setup
+            ApConfigBasic.ShowMsg("Setup connection failure: " & ex.Message, MsgBoxStyle.Exclamation, "Warning", False, -1)
         Finally
-            ' Runs on every path, including errors, which the Catch swallows without any message.
+            ' Runs on every path, including errors, which the Catch reports.
             ' The next click therefore never reuses a closed form.
+            If ApConfigIXDEZO.frmConnection IsNot Nothing Then ApConfigIXDEZO.frmConnection.Dispose()
             ApConfigIXDEZO.frmConnection = Nothing
         End Try
     End Function
