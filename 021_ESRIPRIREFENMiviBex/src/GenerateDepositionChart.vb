@@ -55,6 +55,7 @@ Public Class GenerateDepositionChart
     Private m_mouseCursor As IMouseCursor
     Private m_helpTopic As String
     Private m_connection As OleDbConnection
+    Private m_connString As String
     ''' <summary>
     ''' Source lists run in both directions: m_sourceValueList maps name to ID and m_sourceDescList
     ''' maps ID to name. The boundary and group pairs follow the same pattern. m_groupSourceIDRef
@@ -157,6 +158,7 @@ Public Class GenerateDepositionChart
                 End If
             End Try
 
+            m_connString = connectionString
             ' Passing 0 lets the returned message be shown to the user.
             Me.PlotDepositionWp(0)
         Catch ex As System.Exception
@@ -318,6 +320,7 @@ Public Class GenerateDepositionChart
                 ' Any failure of this probe query is taken to mean the intersect step has not been
                 ' run.
                 reader = myCommand.ExecuteReader()
+                reader.Close()
 
             Catch ex As Exception
                 ApConfigG.ShowMessage("You need to run the function Intersect Study Area first.", m_caption, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.None, System.Windows.Forms.MessageBoxDefaultButton.Button1, CType(0, System.Windows.Forms.MessageBoxOptions), False, -1)
@@ -452,6 +455,7 @@ Public Class GenerateDepositionChart
                 m_bndDescList.Clear()
                 m_groupValueList.Clear()
                 m_groupDescList.Clear()
+                m_groupSourceIDRef.Clear()
                 selectSourcesForm = New frmSelectSources
 
                 myCommand = New OleDbCommand(query, m_connection)
@@ -462,8 +466,8 @@ Public Class GenerateDepositionChart
 
                     Do While reader.Read()
                         sourceID = reader.GetValue(0)
-                        columnName = Trim(CStr(reader.GetValue(1)))
-                        If Not IsDBNull(sourceID) And Not IsDBNull(columnName) Then
+                        If Not IsDBNull(sourceID) And Not IsDBNull(reader.GetValue(1)) Then
+                            columnName = Trim(CStr(reader.GetValue(1)))
                             ' SortedList.Add throws on a duplicate key, so source names and source
                             ' IDs must each be unique. A duplicate ends the run through the Catch
                             ' below, with the exception text returned to the caller.
@@ -477,6 +481,7 @@ Public Class GenerateDepositionChart
                             countList = countList + 1
                         End If
                     Loop
+                    reader.Close()
                 Catch ex As Exception
                     msgReturn = ex.ToString
                     Exit Function
@@ -495,6 +500,7 @@ Public Class GenerateDepositionChart
                         m_bndValueList.Add(CStr(columnName), CLng(boundaryValue))
                         m_bndDescList.Add(CLng(boundaryValue), CStr(columnName))
                     Loop
+                    reader.Close()
                 Catch ex As Exception
                     msgReturn = ex.ToString
                     Exit Function
@@ -514,6 +520,7 @@ Public Class GenerateDepositionChart
                         selectSourcesForm.lbGroupsSources.Items.Add(groupName)
                         selectSourcesForm.lbGroupsDomain.Items.Add(groupName)
                     Loop
+                    reader.Close()
                 Catch ex As Exception
 
                 End Try
@@ -534,6 +541,7 @@ Public Class GenerateDepositionChart
                             sourceID = readerGroupIDRef.GetValue(0)
                             sourceIDRefList.Add(CLng(Trim(CStr(sourceID))), CLng(sourceID))
                         Loop
+                        readerGroupIDRef.Close()
                         m_groupSourceIDRef.Add(CLng(Trim(CStr(group_id))), sourceIDRefList)
                     Catch ex As Exception
 
@@ -595,7 +603,10 @@ Public Class GenerateDepositionChart
                     End If
                     i = i + 1
                 Loop
+                reader.Close()
             Catch ex As Exception
+                msgReturn = ex.ToString
+                Exit Function
             End Try
             listCellID = listCellID & ")"
 
@@ -934,6 +945,7 @@ Public Class GenerateDepositionChart
 
                     source_order = source_order + 1
                 Loop
+                reader.Close()
             Catch ex As Exception
                 msgReturn = ex.ToString
                 Exit Function
@@ -1047,6 +1059,7 @@ Public Class GenerateDepositionChart
                         End If
                         Exit Do
                     Loop
+                    reader.Close()
 
                     queryDepositionBackGround = queryDepositionBackGround.Replace("BoundaryID", CStr(boundary_ID))
 
@@ -1260,7 +1273,7 @@ Public Class GenerateDepositionChart
                 gdbSet = New PropertySet
                 ' The OLE DB workspace opens its own connection from the same connection string
                 ' that was used for the deposition queries.
-                gdbSet.SetProperty("CONNECTSTRING", m_connection.ConnectionString)
+                gdbSet.SetProperty("CONNECTSTRING", m_connString)
 
                 gdbWorkspaceFact = New OLEDBWorkspaceFactory
                 gdbWorkspace = gdbWorkspaceFact.Open(gdbSet, 0)
@@ -1298,7 +1311,7 @@ Public Class GenerateDepositionChart
                     m_doc.UpdateContents()
                     m_doc.ActiveView.Refresh()
                 Catch ex As Exception
-
+                    msgReturn = ex.ToString
                 End Try
 
             End If
@@ -1392,6 +1405,7 @@ Public Class GenerateDepositionChart
                     value = CLng(reader.GetValue(0))
                     listSources.Add(value)
                 Loop
+                reader.Close()
 
                 Dim query As String
                 Dim indexSource As Long
