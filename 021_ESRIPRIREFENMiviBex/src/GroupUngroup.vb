@@ -120,6 +120,7 @@ Public Class GroupUngroup
                     Exit Sub
                 End Try
             End Try
+            connStr.Close()
             ' This is reached only after a successful Open, so a string that failed never
             ' replaces the stored value.
             ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "ConnectionString", strConn, "")
