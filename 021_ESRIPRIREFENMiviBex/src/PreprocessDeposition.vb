@@ -120,7 +120,7 @@ Public Class PreprocessDeposition
             ' The fraction query is stored as two rows and joined with a space, so a long
             ' statement can be split across them.
             Dim strComputeFraction As String = strComputeFraction1 & " " & strComputeFraction2
-            If strComputeFraction = "" Then
+            If Trim(strComputeFraction) = "" Then
                 ApConfigG.ShowMessage("SQL query string to compute fraction is not defined in EPASQLString table in ArcHydro Schema Database!", m_caption, MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, Nothing, False, -1)
                 Return
             End If
@@ -213,8 +213,9 @@ Public Class PreprocessDeposition
 
                     numRow = numRow + 1
                 End While
+                drBoundary.Close()
             Catch ex As Exception
-
+                Throw
             End Try
             '
             If strBoundaryID <> "" Then
