@@ -386,7 +386,7 @@ ExitSub:
                         cmd.CommandTimeout = 0
                         resultCIDAID = CLng(cmd.ExecuteScalar())
                     Catch ex As Exception
-                        ex.ToString()
+                        Throw
                     End Try
                     'check whether the combination of CellID and AreaID already encoded in the AreaIntersect table
                     If resultCIDAID = 0 Then
@@ -401,7 +401,7 @@ ExitSub:
                             cmd.CommandTimeout = 0
                             rowsInserted = cmd.ExecuteNonQuery()
                         Catch ex As Exception
-                            ex.ToString()
+                            Throw
                         End Try
                     End If
                 Else
@@ -515,7 +515,7 @@ ExitSub:
                             cmd.CommandTimeout = 0
                             resultCIDAID = CLng(cmd.ExecuteScalar())
                         Catch ex As Exception
-                            ex.ToString()
+                            Throw
                         End Try
                         'check whether the combination of CellID and AreaID already encoded in the AreaIntersect table
                         If resultCIDAID = 0 Then
@@ -523,14 +523,14 @@ ExitSub:
                                 'replace the sql string with current CID and AreaID and FractionOfArea
                                 InsertCIDAIDQuery = insertAreaIntSqlQuery.Replace("CellID", intersectID)
                                 InsertCIDAIDQuery = InsertCIDAIDQuery.Replace("AreaID", areaID)
-                                InsertCIDAIDQuery = InsertCIDAIDQuery.Replace("AreaFraction", cellFraction)
+                                InsertCIDAIDQuery = InsertCIDAIDQuery.Replace("AreaFraction", cellFraction.ToString(System.Globalization.CultureInfo.InvariantCulture))
 
                                 'run the sql query to insert the cellfraction information
                                 cmd = New OleDbCommand(InsertCIDAIDQuery, m_connection)
                                 cmd.CommandTimeout = 0
                                 rowsInserted = cmd.ExecuteNonQuery()
                             Catch ex As Exception
-                                ex.ToString()
+                                Throw
                             End Try
                         End If
                         pIDSelectedCell = cellFeatureCursor.NextFeature
