@@ -34,6 +34,7 @@ Public Class frmConnection
                 Return
             End Try
         Catch ex As Exception
+            Me.txtMessage.Text = "Invalid connection string"
         End Try
     End Sub
     Private Sub btnHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnHelp.Click
