@@ -53,7 +53,7 @@ Public Class ApConfigG
                 Else
                     sTitle = System.Reflection.Assembly.GetExecutingAssembly.Location + ", " + _
                         System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
-                    r = System.Windows.Forms.MessageBox.Show(sMsg, sTitle)
+                    r = System.Windows.Forms.MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 End If
             Else
                 ' write to the log
@@ -83,7 +83,7 @@ Public Class ApConfigG
                     If Not sHelpTopic.ToLower.EndsWith(".htm") Then
                         sHelpTopic += ".htm"
                     End If
-                    nret = HtmlHelp(0, sHelpFileName & sHelpTopic, 0, 0)
+                    nret = HtmlHelp(0, sHelpFileName & "::/" & sHelpTopic, 0, 0)
                 Else
                     nret = HtmlHelp(0, sHelpFileName, 0, 0)
                 End If
@@ -131,6 +131,7 @@ Public Class ApConfigG
             If n = 0 Then
                 If bAdd Then
                     cboBox.Items.Add(sText)
+                    cboBox.SelectedIndex = cboBox.Items.Count - 1
                     nRet = -1
                 Else
                     nRet = -2
@@ -206,6 +207,10 @@ Public Class ApConfigG
                     Exit For
                 End If
             Next
+            If cFound Is Nothing Then
+                Dim arFound() As Control = cContainner.Controls.Find(sName, True)
+                If arFound.Length > 0 Then cFound = arFound(0)
+            End If
         Catch ex As Exception
             cFound = Nothing
         End Try
@@ -250,6 +255,8 @@ Public Class ApConfigG
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If ostream IsNot Nothing Then ostream.Close()
         End Try
     End Function
 
@@ -257,7 +264,7 @@ Public Class ApConfigG
     ''' load data from a saveFile
     ''' </summary>
     Public Shared Function loadFromSoap(ByVal sPath As String) As Object
-        Dim istream As FileStream
+        Dim istream As FileStream = Nothing
         Try
             istream = New FileStream(sPath, FileMode.Open)
 
@@ -271,6 +278,8 @@ Public Class ApConfigG
             Return oTemp
         Catch ex As Exception
             Return Nothing
+        Finally
+            If istream IsNot Nothing Then istream.Close()
         End Try
 
     End Function
