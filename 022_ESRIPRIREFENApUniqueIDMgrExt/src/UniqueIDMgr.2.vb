@@ -78,10 +78,10 @@ Public Shared Sub RegisterFunction(ByVal registerType As Type)
 
   Sub Shutdown() Implements IExtension.Shutdown
 
+    RemoveEvents()
+
     m_editEvents = Nothing
     m_editor = Nothing
-
-    RemoveEvents()
   End Sub
 
   Sub Startup(ByRef initializationData As Object) Implements IExtension.Startup
@@ -180,10 +180,11 @@ Public Shared Sub RegisterFunction(ByVal registerType As Type)
               ' A series with its own factory and connection draws numbers from that database.
               ' Otherwise numbers come from the feature's workspace.
               If sDBConn1 <> "" And sDBFactory1 <> "" Then
-                ' This result replaces the workspace key-table check for every later series in
-                ' this loop, not just the current one.
-                bUse1LayerKeyTable = pApUIDGen.CheckLayerKeyTable(sDBConn1, sDBFactory1, bNewLayerKey, bAddFD_LastID)
-                If bUse1LayerKeyTable Then
+                ' This result applies to the current series only. The workspace key-table check
+                ' stays in place for later series.
+                Dim bDBAddFD_LastID As Boolean = bAddFD_LastID
+                Dim bUseDBKeyTable As Boolean = pApUIDGen.CheckLayerKeyTable(sDBConn1, sDBFactory1, bNewLayerKey, bDBAddFD_LastID)
+                If bUseDBKeyTable Then
                   sIDName = pApUIDGen.GetIDName(sDBConn1, sDBFactory1, sLayerName, pUniqueID.FieldName)
                 End If
                 If sIDName = "" Then
@@ -412,7 +413,7 @@ Public Shared Sub RegisterFunction(ByVal registerType As Type)
 #End Region
 
   Public Function GetSupportedUIDs(Optional ByVal sXMLFile As String = "") As UniqueIDs
-    GetSupportedUIDs = htUniqueIDs(sXMLFile)
+    GetSupportedUIDs = htUniqueIDs
   End Function
   Public Property htUniqueIDs() As UniqueIDs
     Get
