@@ -89,9 +89,9 @@ Partial Public Class UniqueIDMgr
     End Property
 
     Public Sub Shutdown() Implements ESRI.ArcGIS.esriSystem.IExtension.Shutdown
+        RemoveEvents()
         Me.m_editEvents = Nothing
         Me.m_editor = Nothing
-        RemoveEvents()
     End Sub
 
     ''' <summary>
@@ -213,8 +213,8 @@ Partial Public Class UniqueIDMgr
                 Try
                     idxID = pTable.Fields.FindField(UIDGen.FD_IDFLDName)
                     idxLayerKey = pTable.Fields.FindField(UIDGen.FD_LayerKey)
-                    ' A -1 "not found" result or a field at index 0 makes this table be skipped.
-                    If idxID > 0 AndAlso idxLayerKey > 0 Then
+                    ' A -1 "not found" result makes this table be skipped.
+                    If idxID >= 0 AndAlso idxLayerKey >= 0 Then
                         pCursor = pTable.Search(Nothing, False)
                         pRow = pCursor.NextRow()
                         Dim uidValue As String
@@ -248,7 +248,7 @@ Partial Public Class UniqueIDMgr
             If Not pTable Is Nothing Then
                 Try
                     idxID = pTable.Fields.FindField(UIDGen.FD_IDName)
-                    If idxID > 0 Then
+                    If idxID >= 0 Then
                         pCursor = pTable.Search(Nothing, False)
                         pRow = pCursor.NextRow()
                         Dim uidValue As String
@@ -633,7 +633,7 @@ SetApUIDGen:
     End Function
 
     Public Function GetSupportedUIDs(Optional ByVal sXMLFile As String = "") As UniqueIDs
-        GetSupportedUIDs = htUniqueIDs.Item(sXMLFile)
+        GetSupportedUIDs = htUniqueIDs
     End Function
     Public Shared mUniqueIDs As UniqueIDs
 
