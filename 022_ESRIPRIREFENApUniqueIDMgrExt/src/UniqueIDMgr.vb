@@ -58,9 +58,9 @@ Partial Public Class UniqueIDMgr
     End Property
     Public Sub Shutdown() Implements IExtension.Shutdown
 
+        RemoveEvents()
         m_editEvents = Nothing
         m_editor = Nothing
-        RemoveEvents()
     End Sub
     Public Sub Startup(ByRef initializationData As Object) Implements IExtension.Startup
         Try
@@ -146,7 +146,7 @@ Partial Public Class UniqueIDMgr
                     iFDIDName = pTable.Fields.FindField(pGen.FD_IDFLDName)
                     iFDIDName2 = pTable.Fields.FindField(pGen.FD_LayerKey)
                     ' Rows are read only when both columns are found in the layer key table.
-                    If iFDIDName > 0 AndAlso iFDIDName2 > 0 Then
+                    If iFDIDName >= 0 AndAlso iFDIDName2 >= 0 Then
                         pCursor = pTable.Search(Nothing, False)
                         Dim prow As IRow = pCursor.NextRow
                         While prow IsNot Nothing
@@ -375,7 +375,7 @@ Partial Public Class UniqueIDMgr
 
     End Function
     Public Function GetSupportedUIDs(Optional ByVal sXMLFile As String = "") As UniqueIDs
-        Return CType(htUniqueIDs(sXMLFile), UniqueIDs)
+        Return htUniqueIDs
     End Function
     Public Property htUniqueIDs() As UniqueIDs
         Get
