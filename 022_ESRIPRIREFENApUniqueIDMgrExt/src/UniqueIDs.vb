@@ -67,10 +67,9 @@ Public Class UniqueIDs
 
             If Not pDoc Is Nothing Then
 
-                ' With a Nothing parent, the element becomes the document root. If the document
-                ' passed in already has a root, AppendChild throws, and the document is returned
-                ' without this collection's data.
-                ToXMLNode(pDoc, Nothing)
+                ' With no root in the document, the element becomes the document root. If the
+                ' document passed in already has a root, the element is appended under it.
+                ToXMLNode(pDoc, pDoc.DocumentElement)
             End If
 
         Catch ex As Exception
@@ -244,9 +243,13 @@ Public Class UniqueIDs
                 Catch ex As Exception
                     ' Type.GetType returns Nothing for a bare name, so CreateInstance throws and
                     ' this retries with the assembly base name as namespace. If this second lookup
-                    ' also fails, the outer Try catches it and the remaining child nodes are not
-                    ' loaded.
-                    pObject = System.Activator.CreateInstance(System.Type.GetType(getAppNameBase() & "." & pNodeLayer.Name))
+                    ' also fails, this child node is skipped and the remaining ones are loaded.
+                    Try
+                        pObject = System.Activator.CreateInstance(System.Type.GetType(getAppNameBase() & "." & pNodeLayer.Name))
+                    Catch ex2 As Exception
+                        Debug.Print(ex2.ToString)
+                        pObject = Nothing
+                    End Try
                 End Try
 
                 Try
@@ -285,9 +288,10 @@ Public Class UniqueIDs
 
         Catch ex As Exception
             Debug.Print(ex.ToString())
+            bResult = False
         End Try
 
-        ' Always True; failures while reading attributes or children only reach debug output.
+        ' Failures while reading individual attributes or children only reach debug output.
         Return bResult
     End Function
 
@@ -303,7 +307,7 @@ Public Class UniqueIDs
         Dim sName As String = Me.GetType.Name
 
         ' If the root element is not named after this type, pNode is Nothing. LoadXMLNode then
-        ' fails inside its outer Try and still returns True with nothing loaded.
+        ' fails inside its outer Try and returns False with nothing loaded.
         pNode = pDoc.SelectSingleNode(sName)
 
         Return LoadXMLNode(pNode)
