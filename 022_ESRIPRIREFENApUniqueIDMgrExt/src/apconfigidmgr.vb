@@ -59,8 +59,8 @@ Public Class ApConfigIDMgr
             Try
                 Dim manager As ResourceManager = New ResourceManager(str, System.Reflection.Assembly.GetExecutingAssembly())
 
-                Dim stream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(str)
-                Dim reader As New ResourceReader(stream)
+                Using stream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(str)
+                Using reader As New ResourceReader(stream)
                 Dim dict As IDictionaryEnumerator = reader.GetEnumerator()
 
                 While (dict.MoveNext())
@@ -76,6 +76,8 @@ Public Class ApConfigIDMgr
                     End Try
 
                 End While
+                End Using
+                End Using
             Catch re As Exception
                 i += 1
                 HashtableAddValue(hsRes, "err_res" & CStr(i), re.Message, False)
