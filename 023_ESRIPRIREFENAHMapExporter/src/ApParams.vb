@@ -82,7 +82,7 @@ Public Class ApParams
 
             For Each sKey As String In Me.Keys
                 oAppParam = Me(sKey)
-                If oAppParam.Name.ToUpper = sName Then
+                If oAppParam.RuntimeValue.ToUpper = sName Then
                     oReturnParam = oAppParam
                     Exit For
                 End If
