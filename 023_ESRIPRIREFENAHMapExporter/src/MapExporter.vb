@@ -73,22 +73,22 @@ Public Class MapExporter
             Dim paramPairs() As String
             Dim paramPair() As String
 
-            ' The whole layer string is uppercased, so keys, paths, definition expressions and
-            ' where clauses all reach ArcObjects in upper case. Split uses every character of the
+            ' Keys and paths are uppercased; definition expressions and where clauses keep their
+            ' case. Split uses every character of the
             ' separator, so "|;" splits on either one.
-            paramPairs = sMapLayers.ToUpper().Split(ItemSep.ToCharArray)
+            paramPairs = sMapLayers.Split(ItemSep.ToCharArray)
 
             cMapLayers = New ApParams
 
             For idx As Integer = 0 To paramPairs.Length - 1
-                paramPair = paramPairs(idx).ToUpper().Split(KVSep.ToCharArray)
+                paramPair = paramPairs(idx).Split(KVSep.ToCharArray)
                 ' Items with fewer than two parts are skipped. ShowSelected is read only when
                 ' there are exactly four parts, so a fifth part drops the selection.
                 If paramPair.Length >= 2 Then
                     Dim sKey, sValue, sAdditionalParams, sShowSelected As String
                     Dim cApParam As New ApParam
-                    sKey = paramPair(0)
-                    sValue = paramPair(1)
+                    sKey = paramPair(0).ToUpper()
+                    sValue = paramPair(1).ToUpper()
 
                     cApParam.Name = sKey
                     cApParam.TemplateValue = sKey
@@ -385,6 +385,7 @@ Public Class MapExporter
                         End If
                         pElement = pGraphicContainer.Next
                     End While
+                    pElement = Nothing
 
 
                     cApParam = cMapPictures(sCName)
@@ -408,14 +409,16 @@ Public Class MapExporter
                 Next
 
 
-                ' pElement holds whatever the loop left in it: the new picture when the last key
-                ' produced one. That element is sent behind the other layout graphics.
-                Dim pGraphicsContainerSelect As IGraphicsContainerSelect
-                pGraphicsContainerSelect = pGraphicContainer
-                pGraphicsContainerSelect.SelectElement(pElement)
-                Dim pElementEnum As IEnumElement
-                pElementEnum = pGraphicsContainerSelect.SelectedElements
-                pGraphicContainer.SendToBack(pElementEnum)
+                ' pElement holds the new picture when the last key produced one, else Nothing.
+                ' That element is sent behind the other layout graphics.
+                If Not pElement Is Nothing Then
+                    Dim pGraphicsContainerSelect As IGraphicsContainerSelect
+                    pGraphicsContainerSelect = pGraphicContainer
+                    pGraphicsContainerSelect.SelectElement(pElement)
+                    Dim pElementEnum As IEnumElement
+                    pElementEnum = pGraphicsContainerSelect.SelectedElements
+                    pGraphicContainer.SendToBack(pElementEnum)
+                End If
             End If
 
             ' Restarts the enumeration for the text pass.
