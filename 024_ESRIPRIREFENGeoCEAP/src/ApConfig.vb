@@ -252,7 +252,7 @@ Imports ESRI.PRIREFEN.ApFramework
     Public Const FN_VALUESUM As String = "ValueSum"
     Public Const FN_IsValid As String = "IsValid"
     Public Const FN_ValidCount As String = "ValidCount"
-    Public Const FN_ValidSum As String = "ValueSum"
+    Public Const FN_ValidSum As String = "ValidSum"
     Public Const FN_LayerName As String = "LayerName"
 
 #Region "COMPUNIT LAYER"
@@ -860,7 +860,7 @@ Imports ESRI.PRIREFEN.ApFramework
 #End Region
 
 #Region "NHDTrace Constants"
-    Public Const K_GLOBALPARAMETERS As String = "RelationshipName"
+    Public Const K_GLOBALPARAMETERS As String = "GlobalParameters"
     Public Const K_GLOBALDATAPATH As String = "GlobalDataPath"
     Public Const K_NETWORKGDBPATH As String = "NetworkGDBPath"
     Public Const K_FROMPROJECTIONFILENAME As String = "FromProjectionFileName"
