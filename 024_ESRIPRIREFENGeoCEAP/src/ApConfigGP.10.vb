@@ -329,7 +329,7 @@ Partial Public Class ApConfigGP
                                                 lHeadGridIDs.Add(MfeatUp2.GRIDID)
                                             Else
                                                 If (MfeatUp1.IsHead = 1) Then
-                                                    lHeadGridIDs.Add(MfeatUp2.GRIDID)
+                                                    lHeadGridIDs.Add(MfeatUp1.GRIDID)
                                                 End If
                                             End If
                                             pfeatUp.Store()
@@ -403,9 +403,9 @@ Partial Public Class ApConfigGP
                                     isHeadUpID = pfeatUp.Value(GridIDCat)
                                     lPolygons.Add(pfeatUp.ShapeCopy)
 
-                                    ' This tests the ISHEAD value of the downstream feature pFeat,
-                                    ' not of the upstream one being merged.
-                                    HUupFlag = CBool(pFeat.Value(idxIsHead) = 1)
+                                    ' This tests the ISHEAD value of the upstream feature being
+                                    ' merged.
+                                    HUupFlag = CBool(pfeatUp.Value(idxIsHead) = 1)
                                     If (HUupFlag = True) Then
                                         lHeadGridIDs.Add(isHeadUpID)
                                     Else
@@ -460,6 +460,7 @@ Partial Public Class ApConfigGP
                                 messages.AddError(-2651, sMsg)
                                 dt = DateTime.Now.Ticks
                             End If
+                            Throw
                         Finally
                             '
                             If pfeatUp Is Nothing = False Then
@@ -480,6 +481,10 @@ Partial Public Class ApConfigGP
                         pFeat = pFeatCursor.NextFeature
                     End While
                 End If ' end if min = 1 then
+                If (pFeatCursor Is Nothing = False) Then
+                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(pFeatCursor)
+                    pFeatCursor = Nothing
+                End If
 
                 ' Without messages, progress goes to the form and DoEvents keeps the UI responsive
                 ' during long runs.
@@ -527,6 +532,10 @@ Partial Public Class ApConfigGP
         Finally
             ' This runs on every exit, including the early returns made before the edit session
             ' was set up.
+            If (pFeatCursor Is Nothing = False) Then
+                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(pFeatCursor)
+                pFeatCursor = Nothing
+            End If
             If IsNothing(pGPUtils) = False Then pGPUtils.CleanupEditSession(False)
             If IsNothing(pCursor) = False Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
@@ -586,7 +595,7 @@ Partial Public Class ApConfigGP
 
     ''' <summary>
     ''' Unions all polygons into one new polygon. The spatial reference is taken from the first
-    ''' polygon. An empty list or a failed union returns Nothing.
+    ''' polygon. An empty list returns Nothing; a failed union throws.
     ''' </summary>
     Shared Function MergePolygonsViaUnion(lPolygons As List(Of IPolygon)) As IPolygon
         ' Merge polygons using construct union
@@ -619,7 +628,7 @@ Partial Public Class ApConfigGP
                 pGeomOut = pTopOp2
             End If
         Catch ex As Exception
-            pGeomOut = Nothing
+            Throw
         End Try
 
         Return pGeomOut
