@@ -139,13 +139,13 @@ Partial Public Class ApConfigGP
             ' A cancel while reading splitters returns before the river table is touched.
             If bCancel Then Exit Try
 
+            If NextDownFld = "" Then NextDownFld = FN_NEXTDOWNID
             ' The index supports the per-row upstream query below.
             If pApProgMgr.pUtils.FieldIndexExists(pTable, NextDownFld & K_FN_INDEX) = False Then
                 ds_MID = DateTime.Now.Ticks
                 pApProgMgr.pUtils.AddFieldIndex(pTable, NextDownFld, NextDownFld & K_FN_INDEX)
             End If
             Dim iTotalCnt As Integer = pTable.RowCount(Nothing)
-            If NextDownFld = "" Then NextDownFld = FN_NEXTDOWNID
 
             Dim OriginIDFld As Integer = pTable.Fields.FindField("HYDROID")
             Dim omitUpFld As Integer = pTable.Fields.FindField(FN_OMITUP)
@@ -257,7 +257,7 @@ Partial Public Class ApConfigGP
                     ' This counts the reaches that drain into this one, and zero means a
                     ' headwater. Each row runs this query, plus a search when the count is
                     ' nonzero, which is why the next-down field is indexed first.
-                    pQFilter.WhereClause = "NEXTDOWNID=" & OriginID
+                    pQFilter.WhereClause = NextDownFld & "=" & OriginID
                     Dim iExists As Integer = pTable.RowCount(pQFilter)
                     Dim origcpID As Integer = K_MISSINGVALUE
                     If iExists = 0 Then 'no upstream feature (headwater)
@@ -340,7 +340,7 @@ Partial Public Class ApConfigGP
                         Finally
                             If Not pRow2 Is Nothing Then
                                 Marshal.ReleaseComObject(pRow2)
-                                pRow = Nothing
+                                pRow2 = Nothing
                             End If
                             If Not pCursor2 Is Nothing Then
                                 Marshal.ReleaseComObject(pCursor2)
@@ -380,7 +380,7 @@ Partial Public Class ApConfigGP
                 sTempID = "Pass " & iPass & " Done:NotDone=" & pDoneFC.Count & ":" & pNotDoneFC.Count & ". dt=" & _
                   sMsg1 & " dtTotal=" & sMsgTmp1
                 ds_MID = DateTime.Now.Ticks
-                messages.AddMessage("Pass " & iPass & ": " & ipctr & " of " & iNoRows & " records are processed, with " & pDoneFC.Count & " recs having RiverOrder value assigned to 1. dt=" & sMsg1 & " dtTotal=" & sMsgTmp1)
+                If Not messages Is Nothing Then messages.AddMessage("Pass " & iPass & ": " & ipctr & " of " & iNoRows & " records are processed, with " & pDoneFC.Count & " recs having RiverOrder value assigned to 1. dt=" & sMsg1 & " dtTotal=" & sMsgTmp1)
                 Success = True
 
             Catch ex As Exception
@@ -416,7 +416,10 @@ Partial Public Class ApConfigGP
                     End If
                 End If
             End Try
-            If bCancel Then Exit Try
+            If bCancel OrElse Not Success Then
+                Success = False
+                Exit Try
+            End If
 
             pWS = CType(pTable, Geodatabase.IDataset).Workspace
 
@@ -841,7 +844,10 @@ Partial Public Class ApConfigGP
                     ds_MID = DateTime.Now.Ticks
                 End If
             Loop
-            If bCancel Then Exit Try
+            If bCancel Then
+                Success = False
+                Exit Try
+            End If
 
             If Not messages Is Nothing Then
                 If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then
