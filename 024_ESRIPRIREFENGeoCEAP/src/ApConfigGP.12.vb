@@ -186,13 +186,15 @@ Partial Public Class ApConfigGP : Inherits ApConfig
     Public Shared Function GetBoundingPolygonFC(ByVal sPath2Raster As String, Optional ByVal bSimplify As Boolean = False, Optional ByVal bDissolveResults As Boolean = False) As IFeatureClass
         Dim bTemp As Boolean
         Dim pBoundingPolyFC As IFeatureClass
+        Dim pGPProcessor As IGeoProcessor = Nothing
+        Dim sTempFolder As String = ""
+        Dim bDissolved As Boolean = False
         Try
             Dim pGPUtil As IGPUtilities3 = New GPUtilities
-            Dim pGPProcessor As IGeoProcessor = New GeoProcessor
+            pGPProcessor = New GeoProcessor
             Dim varArray As IVariantArray
             Dim sTempDir As String = System.IO.Path.GetTempPath
             Dim sNullRasterPath As String
-            Dim sTempFolder As String
 
             ' Each call gets its own temp subfolder, named from the current time, to hold the
             ' IsNull raster.
@@ -251,6 +253,7 @@ Partial Public Class ApConfigGP : Inherits ApConfig
                     varArray.Add("DISSOLVE_LINES")
                     pGPProcessor.Execute("Dissolve_management", varArray, Nothing)
                     pBoundingPolyFC = pGPUtil.OpenFeatureClassFromString("in_memory\BPDissolved")
+                    bDissolved = True
                 Catch ex As Exception
                     ' If the dissolve fails, the undissolved polygons are returned instead.
                     pBoundingPolyFC = pGPUtil.OpenFeatureClassFromString("in_memory\BoundingPoly")
@@ -262,6 +265,38 @@ Partial Public Class ApConfigGP : Inherits ApConfig
 
         Catch ex As Exception
 
+        Finally
+            ' The layer, the IsNull raster and its temp folder are only needed while the
+            ' polygons are built.
+            If Not pGPProcessor Is Nothing Then
+                Dim varDel As IVariantArray
+                Try
+                    varDel = New VarArrayClass
+                    varDel.Add("RBPoly")
+                    pGPProcessor.Execute("Delete_management", varDel, Nothing)
+                Catch ex As Exception
+                End Try
+                If bDissolved Then
+                    Try
+                        varDel = New VarArrayClass
+                        varDel.Add("in_memory\BoundingPoly")
+                        pGPProcessor.Execute("Delete_management", varDel, Nothing)
+                    Catch ex As Exception
+                    End Try
+                End If
+                If sTempFolder <> "" Then
+                    Try
+                        varDel = New VarArrayClass
+                        varDel.Add(sTempFolder & "NR")
+                        pGPProcessor.Execute("Delete_management", varDel, Nothing)
+                    Catch ex As Exception
+                    End Try
+                End If
+            End If
+            Try
+                If sTempFolder <> "" AndAlso Directory.Exists(sTempFolder) Then Directory.Delete(sTempFolder, True)
+            Catch ex As Exception
+            End Try
         End Try
         ' Returns Nothing if a step before the first open fails, otherwise the last feature
         ' class opened.
