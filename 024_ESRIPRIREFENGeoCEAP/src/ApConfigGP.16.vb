@@ -190,7 +190,7 @@ Partial Public Class ApConfigGP : Inherits ApConfig
 
             lCount = pPtColl.PointCount
 
-            If dBufDist = 0.0 Then
+            If dBufDist <= 0.0 Then
                 pRelOper = pPolyLine2
                 ' Only the vertices of pPolyLine1 are tested, so a crossing between two vertices
                 ' is not returned.
@@ -339,9 +339,11 @@ Partial Public Class ApConfigGP : Inherits ApConfig
                         ' if not processed then
                         lOIDs.Add(pFeature.OID)
                         ' Each nested call opens its own cursor, so the recursion depth equals the
-                        ' number of cursors open at once. The result of the nested call is not
-                        ' checked.
-                        GetUpstreamIds(lOIDs, iUSKeyValue, pFC, pApFieldDS, pApFieldUS, nLoops)
+                        ' number of cursors open at once. A failed nested call makes this call
+                        ' fail too.
+                        If Not GetUpstreamIds(lOIDs, iUSKeyValue, pFC, pApFieldDS, pApFieldUS, nLoops) Then
+                            Return False
+                        End If
                     End If
 
                     pFeature = cursor.NextFeature()
