@@ -134,10 +134,10 @@ Partial Public Class ApConfigGP
                     ' With no location and no dataset, the alias name alone is passed.
                     ' Otherwise the result is location\dataset\alias, e.g. "x.gdb\ds\Streams".
                     If (targetDataset = "") Then
-                        Return m_gpUtilities.CreateParameterValue(apLayer.AliasName, New GPRasterLayerType(), direction)
+                        Return m_gpUtilities.CreateParameterValue(apLayer.AliasName, New GPFeatureLayerType(), direction)
                     Else
                         If Not (targetDataset.EndsWith("\")) Then targetDataset = targetDataset + "\"
-                        Return m_gpUtilities.CreateParameterValue(targetDataset + apLayer.AliasName, New GPRasterLayerType(), direction)
+                        Return m_gpUtilities.CreateParameterValue(targetDataset + apLayer.AliasName, New GPFeatureLayerType(), direction)
                     End If
                 Case ApLayer.ApLayerType.Raster
                     Dim targetDataset As String = apLayer.TargetLocation
@@ -212,7 +212,7 @@ Partial Public Class ApConfigGP
             ' Starts with an empty feature layer value, which the tool fills in as a derived
             ' output.
             gpParam.Value = New ESRI.ArcGIS.Geoprocessing.GPFeatureLayer
-            gpParam.Direction = esriGPParameterDirection.esriGPParameterDirectionInput
+            gpParam.Direction = esriGPParameterDirection.esriGPParameterDirectionOutput
             gpParam.DisplayName = displayName
             gpParam.Name = paramName
             gpParam.ParameterType = esriGPParameterType.esriGPParameterTypeDerived
@@ -341,7 +341,7 @@ Partial Public Class ApConfigGP
             ' Any exception ends the function without a Return, so the caller gets Nothing.
             Return m_apProgMgr
         Catch ex As System.Exception
-
+            ApConfig.Write2Log(ex.ToString(), False, -1L, True, "", Nothing)
         End Try
     End Function
 
