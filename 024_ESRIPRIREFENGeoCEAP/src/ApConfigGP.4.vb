@@ -395,7 +395,7 @@ Partial Public Class ApConfigGP
         Try
 
 
-            Dim node As XmlNode = ApConfigGP.GetApLayerNode(ApConfigGP.ApProgMgrInMap, configNodeName, mapElementName, tagName)
+            Dim node As XmlNode = ApConfigGP.GetApLayerNode(apProgMgr, configNodeName, mapElementName, tagName)
             UpdateAttribute(node, ApConfigWork.K_Name, name)
             UpdateAttribute(node, ApConfigWork.K_Alias, aliasName)
             UpdateAttribute(node, ApConfigWork.K_TargetLocation, datapath)
@@ -418,8 +418,8 @@ Partial Public Class ApConfigGP
         Try
 
 
-            UpdateApLayer(apProgMgr, apLayer, name, name, targetLocation, targetDataset)
-            Dim node As XmlNode = ApConfigGP.GetApLayerNode(ApConfigGP.ApProgMgrInMap, configNodeName, mapElementName, apLayer.TagName)
+            UpdateApLayer(apProgMgr, apLayer, name, aliasName, targetLocation, targetDataset)
+            Dim node As XmlNode = ApConfigGP.GetApLayerNode(apProgMgr, configNodeName, mapElementName, apLayer.TagName)
             UpdateAttribute(node, ApConfigWork.K_Name, name)
             UpdateAttribute(node, ApConfigWork.K_Alias, aliasName)
             UpdateAttribute(node, ApConfigWork.K_TargetLocation, targetLocation)
