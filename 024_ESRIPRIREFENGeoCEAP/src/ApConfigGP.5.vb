@@ -257,6 +257,9 @@ Partial Public Class ApConfigGP
 
                     'To attach fields
                     aplayer.Fields = aPLayerTemp.Fields
+                Else
+                    exMessage = exMessage & "Input " & gpValue.GetAsText() & " not properly set."
+                    Return False
                 End If
 
             End If
@@ -277,6 +280,9 @@ Partial Public Class ApConfigGP
                     UpdateApLayer(apProgMgr, aplayer, strFeatureClassName, strFeatureClassName, strWorkspacePathName)
 
                     UpdateApLayerAndNode(apProgMgr, configNodeName, mapElementName, aplayer, strFeatureClassName, strFeatureClassName, strWorkspacePathName)
+                Else
+                    exMessage = exMessage & "Input " & gpValue.GetAsText() & " not properly set."
+                    Return False
                 End If
 
             End If
