@@ -414,7 +414,7 @@ Partial Public Class ApConfigGP
     Public Const K_GPUPDATE_OVERLANDPREFNODELINK_DISPLAYNAME As String = "Update Preferential Node Link Schema"
 
     Public Const K_GPREMOVE_TERMINALSINKS_NAME As String = "RemoveDuplicateTerminalSinksfromGroupBasin"
-    Public Const K_GPREMOVE_TERMINALSINKS_DISPLAYNAME As String = "Remove Duplicate Terminal Sinks from Group BasinUpdate Preferred Edges"
+    Public Const K_GPREMOVE_TERMINALSINKS_DISPLAYNAME As String = "Remove Duplicate Terminal Sinks from Group Basin"
 
     Public Const K_GPMODIFY_TERMINALSINK_NAME As String = "ModifyTerminalSinkinGroupBasin"
     Public Const K_GPMODIFY_TERMINALSINK_DISPLAYNAME As String = "Modify Terminal Sink in Group Basin"
