@@ -406,8 +406,8 @@ Public Class GPConsolidateRows
             Dim shruTable As ITable = apLayerSHRUTable.pTable
             Dim shruTableName As IDataset = CType(shruTable, IDataset)
             apLayerSHRUTable.Fields.UpdateFieldsIndex(shruTable)
-            ' This index comes from the input table but is used on rows of the copy, so the copy
-            ' must keep the input's field order.
+            ' This index comes from the input table and is taken again from the copy once it is
+            ' written, because the copy's field order may differ from the input's.
             Dim pctSubIndex As Long = shruTable.FindField(consolidateField)
             Dim modelW1DTable As ITable = apLayers.GetApLayerByTagName("SHRUModTable").pTable
             Dim modelW1DTableName As IDataset = CType(modelW1DTable, IDataset)
@@ -416,7 +416,7 @@ Public Class GPConsolidateRows
             Dim gpResult As IGeoProcessorResult
             Dim gpValueArray As IVariantArray = New VarArray
 
-            gpValueArray.Add(shruTableName.Name) 'input 
+            gpValueArray.Add(shruTableName.Workspace.PathName & "\" & shruTableName.BrowseName) 'input 
             ' The copy is written to the output table's workspace path joined with its browse
             ' name. The same path string is reused for AddField, CalculateField and DeleteField.
             gpValueArray.Add(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName)
@@ -430,6 +430,7 @@ Public Class GPConsolidateRows
             ' The handle taken before CopyRows is replaced by a fresh open of the written table,
             ' and every later edit goes to this copy.
             modelW1DTable = gpUtilities2.OpenTableFromString(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName)
+            pctSubIndex = modelW1DTable.FindField(consolidateField)
 
             Dim consolidateCodeField As String = "ConsolidateCode"
             ' The helper field is added only when missing and is dropped again at the end of a run
@@ -454,12 +455,13 @@ Public Class GPConsolidateRows
             Dim rfieldType As New Hashtable
             For i = 0 To reductionFieldsArr.GetLength(0) - 1
                 If i = 0 Then
-                    ' For fields A and B the expression reads !A! & ";" & !B!. The code value is
-                    ' later split on ';' and its parts are matched to reductionFieldsArr by
+                    ' For fields A and B the expression reads !A! + "<US>" + !B!, where <US> is the
+                    ' unit separator character ChrW(31) itself. The code value is
+                    ' later split on that character and its parts are matched to reductionFieldsArr by
                     ' position, so the field order here must match that split.
                     reductField = "!" & reductionFieldsArr(i) & "!"
                 Else
-                    reductField = reductField & " & "";"" & !" & reductionFieldsArr(i) & "!"
+                    reductField = reductField & " + """ & ChrW(31) & """ + !" & reductionFieldsArr(i) & "!"
                 End If
                 ' Every reduction field must exist on the copied table. The stored type decides
                 ' whether its value is quoted in the where clauses built below.
@@ -505,9 +507,9 @@ Public Class GPConsolidateRows
 
             While enumVar.MoveNext
                 row2consolidate = ""
-                ' A value that itself contains ';' splits into more parts than there are fields,
-                ' and reductionFieldsArr(i) then runs out of range.
-                row2consolidateArr = enumVar.Current.ToString().Split(";") 'get value into array
+                ' The code value is split on the unit separator character that joined the
+                ' field values, so a ';' inside a value does not add parts.
+                row2consolidateArr = enumVar.Current.ToString().Split(ChrW(31)) 'get value into array
                 For i = 0 To row2consolidateArr.GetLength(0) - 1
                     If i = 0 Then
                         If rfieldType.Item(reductionFieldsArr(i)) = "String" Then
@@ -601,20 +603,22 @@ Public Class GPConsolidateRows
                 ' again to visit and edit the group's rows.
                 cursor = modelW1DTable.Search(qFilter, False)
                 rowDel = cursor.NextRow
+                Dim maxKept As Boolean = False
                 While Not rowDel Is Nothing
                     consolidValue = rowDel.Value(pctSubIndex)
                     ' Rows with a null percent are neither deleted nor changed, so they remain in
                     ' the output next to the consolidated row.
                     If Not IsDBNull(consolidValue) Then
-                        ' Any row whose percent equals the group maximum keeps its place and takes
-                        ' the sum, so tied maxima all survive with the full sum. For example, 10,
-                        ' 30 and 30 leave two rows holding 70. Every other row in the group is
+                        ' The first row whose percent equals the group maximum keeps its place and
+                        ' takes the sum. For example, 10, 30 and 30 leave one row holding 70.
+                        ' Every other row in the group is
                         ' deleted.
-                        If consolidValue <> rowmax Then
+                        If maxKept OrElse consolidValue <> rowmax Then
                             rowDel.Delete()
                         Else
                             rowDel.Value(pctSubIndex) = consolidSum
                             rowDel.Store()
+                            maxKept = True
                         End If
                     End If
                     rowDel = cursor.NextRow
