@@ -483,10 +483,12 @@ Public Class GPGenerateReach
 
             Dim pClearReaTbl As ITable = CType(pReaFC, ITable)
             Try
-                ' Every run replaces all existing reaches. A failure here is ignored, so reaches
-                ' already in the table are then kept.
+                ' Every run replaces all existing reaches. A failure here stops the run, so new
+                ' reaches are not added to those already in the table.
                 pClearReaTbl.DeleteSearchedRows(Nothing)
             Catch ex As Exception
+                exMessage = ex.ToString
+                Return exMessage
             End Try
 
             gpUtils.SetupEditSession(CType(pReaFC, IClass))
@@ -523,6 +525,7 @@ Public Class GPGenerateReach
                     ' Cancel is checked once per subwatershed, before its drainage lines are
                     ' queried.
                     If Not trackcancel.Continue Then
+                        gpUtils.CleanupEditSession(True)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -534,6 +537,10 @@ Public Class GPGenerateReach
                 Dim pSpatialFilterLineCount As Long
 
                 'get the overlapping drainagelines, in ideal cases, just 1 line segment overlaps the polygon
+                If pClpFeatCur IsNot Nothing Then
+                    Marshal.ReleaseComObject(pClpFeatCur)
+                    pClpFeatCur = Nothing
+                End If
                 pClpFeatCur = GDBHelper.SpatialQuery(CType(pLineFC, IFeatureClass), pFeat.ShapeCopy, esriSpatialRelEnum.esriSpatialRelIntersects, pSpatialFilterLineCount, exMessage)
                 pClpFeat = pClpFeatCur.NextFeature
 
@@ -600,7 +607,7 @@ Public Class GPGenerateReach
                             pClpFeat = pClpFeatCur.NextFeature
                         Loop
                         ' Only the multi-line case releases this cursor here. In the single-line
-                        ' case it is replaced on the next subwatershed or released in Finally.
+                        ' case it is released before the next query or in Finally.
                         If pClpFeatCur IsNot Nothing Then
                             Marshal.ReleaseComObject(pClpFeatCur)
                             pClpFeatCur = Nothing
@@ -618,6 +625,7 @@ Public Class GPGenerateReach
                             Next i
                         End If
 
+                        If pDownStrMultiPt.PointCount > 0 Then
                         'use the distance operator
                         pPolyline = pDisOp.CostPathAsPolyline(pDownStrMultiPt, pFlowdirGrid, pFlowdirGrid)
 
@@ -637,6 +645,7 @@ Public Class GPGenerateReach
                         ' Only the one-dimensional part of the intersection is kept, so the reach
                         ' is the part of the path inside the subwatershed.
                         pClpMergePolyline = CType(CType(pFeat.ShapeCopy, ITopologicalOperator).Intersect(CType(pLongLine, IGeometry), esriGeometryDimension.esriGeometry1Dimension), IGeometry)
+                        End If
                     End If
 
                     If Not pClpMergePolyline Is Nothing Then
@@ -655,6 +664,7 @@ Public Class GPGenerateReach
                         ' The edit session is restarted after every 1000 inserted reaches. The
                         ' counter goes back to 0, so restarts happen at 1000, 2000 and so on.
                         If pCreatCount = 1000 Then
+                            pReaFeatCurIns.Flush()
                             gpUtils.CleanupEditSession(False)
                             gpUtils.SetupEditSession(CType(pReaFC, IClass))
                             pCreatCount = 0
@@ -683,6 +693,7 @@ Public Class GPGenerateReach
 
             Loop
 
+            pReaFeatCurIns.Flush()
             gpUtils.CleanupEditSession(False)
 
             If Not pStepPro Is Nothing Then pStepPro.Hide()
