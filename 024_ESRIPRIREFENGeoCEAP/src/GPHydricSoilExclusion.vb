@@ -386,6 +386,10 @@ Imports ESRI.ArcGIS.Editor
            ByRef messages As IGPMessages, ByRef exMessage As String) As String
 
         Dim gpUtilities2 As IGPUtilities2 = New GPUtilities
+        Dim gp As Geoprocessor = Nothing
+        Dim addToMap As Boolean
+        Dim tmpArcCatTableAD1 As IDataset = Nothing
+        Dim maxTableDs As IDataset = Nothing
         Try
 
             Dim sHRULayer As ApLayer = apLayers.GetApLayerByTagName("SHRUTable")
@@ -461,13 +465,13 @@ Imports ESRI.ArcGIS.Editor
                 ' paired with components from the same region.
                 whereClause = whereClause & " AND " & sHRUDs.Name & "." & regionField & " = " & soilCompDs.Name & "." & regionField
             End If
-            ' GetTempFileName gives a distinct base name on each call. Only the base name is used,
+            ' GetTempBaseName gives a distinct base name on each call. The name is used
             ' as a table name in the output workspace.
-            Dim tmpTableName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
-            Dim gp As New Geoprocessor
-            Dim addToMap As Boolean = gp.AddOutputsToMap
-            ' Intermediate tables are kept out of the map, and the setting is put back after the
-            ' final copy.
+            Dim tmpTableName As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
+            gp = New Geoprocessor
+            addToMap = gp.AddOutputsToMap
+            ' Intermediate tables are kept out of the map, and the setting is put back when the
+            ' method ends.
             gp.AddOutputsToMap = False
 
             Dim var As New VarArray
@@ -487,7 +491,7 @@ Imports ESRI.ArcGIS.Editor
             End If
 
             '=============================================================================================
-            Dim tmpTableName1 As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            Dim tmpTableName1 As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
             var = New VarArray
             var.Add(hydricExclusionDs.Workspace.PathName & "\" & tmpTableName)
             var.Add(hydricExclusionDs.Workspace.PathName & "\" & tmpTableName1)
@@ -500,10 +504,10 @@ Imports ESRI.ArcGIS.Editor
             ' Opened now so its fields can be listed for the second join and it can be deleted at
             ' the end.
             Dim tmpArcCatTableA1 As ITable = gpUtilities2.OpenTableFromString(hydricExclusionDs.Workspace.PathName & "\" & tmpTableName1)
-            Dim tmpArcCatTableAD1 As IDataset = tmpArcCatTableA1
+            tmpArcCatTableAD1 = tmpArcCatTableA1
 
             '=============================================================================================
-            Dim tmpMaxName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            Dim tmpMaxName As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
             var = New VarArray
             var.Add(hydricExclusionDs.Workspace.PathName & "\" & tmpTableName1)
             var.Add(hydricExclusionDs.Workspace.PathName & "\" & tmpMaxName)
@@ -522,7 +526,7 @@ Imports ESRI.ArcGIS.Editor
             End If
             ' ===========================================================================
             Dim maxTable As ITable = gpUtilities2.OpenTableFromString(hydricExclusionDs.Workspace.PathName & "\" & tmpMaxName)
-            Dim maxTableDs As IDataset = maxTable
+            maxTableDs = maxTable
 
             ' This string holds the field list for the second query table, not a filter. Only
             ' fields of the copied table are listed, so MAX_ does not reach the output.
@@ -549,7 +553,10 @@ Imports ESRI.ArcGIS.Editor
             Next fieldName
             ' now the MAX field
             whereClause = tmpArcCatTableAD1.Name & "." & totalPotholePctField & " = " & maxTableDs.Name & ".MAX_" & totalPotholePctField
-            Dim tempExclusionName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName)
+            If regionField <> "" Then
+                whereClause = whereClause & " AND " & tmpArcCatTableAD1.Name & "." & regionField & " = " & maxTableDs.Name & "." & regionField
+            End If
+            Dim tempExclusionName As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
             var = New VarArray
             var.Add(inputs)
             var.Add(hydricExclusionDs.Workspace.PathName & "\" & tempExclusionName) 'outTable
@@ -578,13 +585,18 @@ Imports ESRI.ArcGIS.Editor
 
             gp.AddOutputsToMap = addToMap
 
-            ' Each intermediate table is deleted only if the dataset reports it can be.
-            If tmpArcCatTableAD1.CanDelete = True Then tmpArcCatTableAD1.Delete()
-            If maxTableDs.CanDelete = True Then maxTableDs.Delete()
-
         Catch ex As Exception
             exMessage = ex.ToString
             Return exMessage
+        Finally
+            Try
+                If gp IsNot Nothing Then gp.AddOutputsToMap = addToMap
+                ' Each intermediate table is deleted only if the dataset reports it can be.
+                If tmpArcCatTableAD1 IsNot Nothing AndAlso tmpArcCatTableAD1.CanDelete = True Then tmpArcCatTableAD1.Delete()
+                If maxTableDs IsNot Nothing AndAlso maxTableDs.CanDelete = True Then maxTableDs.Delete()
+            Catch ex As Exception
+                If exMessage = "" Then exMessage = ex.ToString
+            End Try
         End Try
     End Function
 
