@@ -431,7 +431,7 @@ Public Class GPMaxAreaReduction
 
             Dim gp As Geoprocessor = New Geoprocessor
             Dim parameters As IVariantArray = New VarArrayClass
-            parameters.Add(shruDataset.Name)
+            parameters.Add(shruDataset.Workspace.PathName & "\" & shruDataset.BrowseName)
             parameters.Add(shruMODDataset.Workspace.PathName & "\" & shruMODDataset.BrowseName)
             ' The output table is replaced by a full copy of the input before any reduction. Every
             ' run therefore starts from the unmodified shares.
@@ -459,8 +459,10 @@ Public Class GPMaxAreaReduction
             statRudFields.Cursor = pCursor
             Dim enumspdat1 As System.Collections.IEnumerator = statRudFields.UniqueValues
             While enumspdat1.MoveNext
-                Dim ReduFieldValue As String = enumspdat1.Current.ToString
-                reudctionValueHash.Add(ReduFieldValue, ReduFieldValue)
+                If Not IsDBNull(enumspdat1.Current) Then
+                    Dim ReduFieldValue As String = enumspdat1.Current.ToString
+                    reudctionValueHash.Add(ReduFieldValue, ReduFieldValue)
+                End If
             End While
             If Not statRudFields Is Nothing Then
                 Marshal.ReleaseComObject(statRudFields)
@@ -480,8 +482,10 @@ Public Class GPMaxAreaReduction
 
                 Dim enumspdat2 As System.Collections.IEnumerator = statRudFields.UniqueValues
                 While enumspdat2.MoveNext
-                    Dim GroupFieldValue As String = enumspdat2.Current.ToString
-                    groupValueHash.Add(GroupFieldValue, GroupFieldValue)
+                    If Not IsDBNull(enumspdat2.Current) Then
+                        Dim GroupFieldValue As String = enumspdat2.Current.ToString
+                        groupValueHash.Add(GroupFieldValue, GroupFieldValue)
+                    End If
                 End While
             End If
 
@@ -582,6 +586,10 @@ Public Class GPMaxAreaReduction
                                 ' the query filter for deletion and as the table view definition
                                 ' for the calculation.
                                 reductionByGroupHash.Add(whereClause3, maxValue)
+                                If Not pCursor Is Nothing Then
+                                    Marshal.ReleaseComObject(pCursor)
+                                    pCursor = Nothing
+                                End If
                             End If
                         End If
                     Next
@@ -651,8 +659,8 @@ Public Class GPMaxAreaReduction
                     q2.WhereClause = pctGroupKey
                     pFeatureCursor = shruMODTable.Search(q2, False)
                     ' Counted before any deletion, so it includes the rows about to be deleted and
-                    ' any rows with a null share. Subtracting reductionCount leaves the number of
-                    ' surviving rows.
+                    ' any rows with a null share, which the loop below subtracts. Subtracting
+                    ' reductionCount then leaves the number of surviving rows with a share.
                     tableCount = shruMODTable.RowCount(q2)
                     shruFeature = pFeatureCursor.NextRow
 
@@ -674,6 +682,8 @@ Public Class GPMaxAreaReduction
                                 reductionCount += 1
                             End If
 
+                        Else
+                            tableCount -= 1
                         End If
                         shruFeature = pFeatureCursor.NextRow
                     End While
@@ -691,6 +701,11 @@ Public Class GPMaxAreaReduction
                     parameters.Add(pctGroupKey)
                     gpResult = gp.Execute("MakeTableView_management", parameters, trackcancel)
 
+                    If gpResult.MaxSeverity >= esriGPMessageSeverity.esriGPMessageSeverityError Then
+                        exMessage = GDBHelper.ReturnGPMessages(gpResult)
+                        Return exMessage
+                    End If
+
                     parameters = New VarArrayClass
                     parameters.Add(shruMODDataset.BrowseName & "_VIEW")
                     parameters.Add(pctSubField)
@@ -698,8 +713,12 @@ Public Class GPMaxAreaReduction
                     ' 50, 30 and 20 the maximum is 50, so 30 and 20 are deleted. Here 50 / (3 - 2)
                     ' = 50 is added, and the remaining row becomes 100. With shares 40, 40 and 20,
                     ' only 20 is deleted, and 20 / (3 - 1) = 10 raises each 40 to 50.
-                    parameters.Add("[" & pctSubField & "] + " & (pctReduFieldSum / (tableCount - reductionCount)))
+                    parameters.Add("[" & pctSubField & "] + " & (pctReduFieldSum / (tableCount - reductionCount)).ToString(System.Globalization.CultureInfo.InvariantCulture))
                     gpResult = gp.Execute("CalculateField_management", parameters, trackcancel)
+
+                    parameters = New VarArrayClass
+                    parameters.Add(shruMODDataset.BrowseName & "_VIEW")
+                    gp.Execute("Delete_management", parameters, trackcancel)
 
                     If gpResult.MaxSeverity >= esriGPMessageSeverity.esriGPMessageSeverityError Then
                         exMessage = GDBHelper.ReturnGPMessages(gpResult)
