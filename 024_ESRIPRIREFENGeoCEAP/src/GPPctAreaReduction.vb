@@ -452,7 +452,7 @@ Public Class GPPctAreaReduction
             Dim result As IGeoProcessorResult
 
             fields = New VarArray
-            fields.Add(pShruDs.Name)
+            fields.Add(pShruDs.Workspace.PathName & "\" & pShruDs.BrowseName)
             fields.Add(pModDs.Workspace.PathName & "\" & pModDs.BrowseName)
             ' Rows are deleted only from this copy; the source SHRU table is only searched, never
             ' changed.
@@ -646,6 +646,8 @@ Public Class GPPctAreaReduction
                             pctToAdd = pctToAdd + subfieldSumDouble
                             pModTable.DeleteSearchedRows(pDeleteQf)
                         Catch ex As Exception
+                            exMessage = ex.ToString
+                            Return exMessage
                         End Try
                     End If
                 End If
@@ -663,7 +665,7 @@ Public Class GPPctAreaReduction
             ' per class or group. fidArea is the source row count, so fidArea - removedCount is
             ' the number of rows left in the copy. For example, with 100 rows and 10 removed rows
             ' holding 4.5 in total, each remaining row gets 4.5 / 90 = 0.05 added.
-            fields.Add("[" & pctSubField & "] + " & CStr(pctToAdd / (fidArea - removedCount)))
+            fields.Add("[" & pctSubField & "] + " & (pctToAdd / (fidArea - removedCount)).ToString(System.Globalization.CultureInfo.InvariantCulture))
 
             result = gp.Execute("CalculateField_management", fields, trackcancel)
 
