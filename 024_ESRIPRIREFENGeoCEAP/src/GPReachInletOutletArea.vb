@@ -455,6 +455,7 @@ Public Class GPReachInletOutletArea
                         ' values.
                         exMessage = "Operation cancelled by the user!"
                         ReachInletOutletAreaWk = exMessage
+                        pGPUtils.CleanupEditSession(False)
                         Exit Function
                     End If
                 End If
