@@ -424,6 +424,7 @@ Public Class GPReservoirPondCharacterization
             If exMessage <> "" Then
                 message.AddError(2, exMessage)
             End If
+            exMessage = ""
             ReservoirPondCharacteristicsWk(m_apProgMgr, operationalLayers, "LakePond", ApConfigBasic.ProgDebugLevel, trackcancel, message, exMessage)
             If exMessage <> "" Then
                 message.AddError(2, exMessage)
@@ -805,6 +806,10 @@ Public Class GPReservoirPondCharacterization
                 'Check for cancel
                 If trackcancel Is Nothing = False Then
                     If trackcancel.Continue = False Then
+                        Marshal.ReleaseComObject(updateFCursor)
+                        updateFCursor = Nothing
+                        gpUtilities.CleanupEditSession(False)
+                        GDBHelper.RemoveAllJoinsLayer(fLayer, exMessage)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -857,7 +862,7 @@ Public Class GPReservoirPondCharacterization
             If progressor Is Nothing = False Then progressor.Hide()
 
             'Join Zonal Statistics table used to create subwatershed.shp to sWshedFlayer==================================
-            GDBHelper.JoinTableToLayer(outFLayer2, rpSWTb, rpFC.OIDFieldName, "VALUE", exMessage)
+            GDBHelper.JoinTableToLayer(outFLayer2, rpSWTb, sWshedFC.OIDFieldName, "VALUE", exMessage)
 
             ' =================== Calculate rp watershed area and the fraction of rp area the total drainage area ===========
 
@@ -867,11 +872,16 @@ Public Class GPReservoirPondCharacterization
             ' already closed above.
             gpUtilities.SetupEditSession(sWshedFC)
 
-            displayTable2.DisplaySelectionSet.Search(Nothing, False, fCursor)
+            If displayTable2.DisplaySelectionSet.Count = 0 Then
+                fCursor = rpSWShedTable.Search(Nothing, False)
+            Else
+                displayTable2.DisplaySelectionSet.Search(Nothing, False, fCursor)
+            End If
             Dim rowSWShed As IRow = fCursor.NextRow()
 
             counter = 0
             totalCount = displayTable2.DisplaySelectionSet.Count
+            If totalCount = 0 Then totalCount = rpSWShedTable.RowCount(Nothing)
 
             If progressor Is Nothing = False Then
                 progressor.MinRange = 0
@@ -889,6 +899,10 @@ Public Class GPReservoirPondCharacterization
                 'Check for cancel
                 If trackcancel Is Nothing = False Then
                     If trackcancel.Continue = False Then
+                        Marshal.ReleaseComObject(fCursor)
+                        fCursor = Nothing
+                        gpUtilities.CleanupEditSession(False)
+                        GDBHelper.RemoveAllJoinsLayer(sWshedFLayer, exMessage)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -900,10 +914,11 @@ Public Class GPReservoirPondCharacterization
                 ' Fraction = drained AREA / subwatershed area. For example, 2,000,000 drained in a
                 ' 5,000,000 polygon gives 0.4. Only the field for the current tag is written, so
                 ' the other pass's value stays.
-                If reservoirPondTag = "LakePond" Then
-                    feat.Value(PNDDAFRA.index) = rowSWShed.Value(rpSWShedTable.FindField(rpSWTbFD.BrowseName & ":AREA")) / pArea.Area
-                Else
-                    feat.Value(RESDAFRA.index) = rowSWShed.Value(rpSWShedTable.FindField(rpSWTbFD.BrowseName & ":AREA")) / pArea.Area
+                counterVal = rowSWShed.Value(rpSWShedTable.FindField(rpSWTbFD.BrowseName & ":AREA"))
+                If IsDBNull(counterVal) = False AndAlso reservoirPondTag = "LakePond" Then
+                    feat.Value(PNDDAFRA.index) = counterVal / pArea.Area
+                ElseIf IsDBNull(counterVal) = False Then
+                    feat.Value(RESDAFRA.index) = counterVal / pArea.Area
                 End If
 
                 feat.Store()
