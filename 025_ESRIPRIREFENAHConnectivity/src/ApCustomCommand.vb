@@ -348,6 +348,7 @@ Public Class CatJunctionConnectivity
         Dim nbLinkEvents As Long = 0
         Dim countInserts As Long = 0
         Dim sMsgs As Long
+        Dim startedEditing As Boolean = False
         Try
             'get the junction layer
             Dim pJunctionLayer As ApLayer = apLayers.GetApLayerByTagName("HydroJunction")
@@ -384,6 +385,7 @@ Public Class CatJunctionConnectivity
             m_app.StatusBar.Message(0) = "Establishing Drainage Area Junction Connectivity"
             '
             ApConfigWork.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfigWork.Editor.StartOperation()
             '
             Do Until pPolyFeature Is Nothing
@@ -405,6 +407,7 @@ Public Class CatJunctionConnectivity
                     pRowToStore.Value(junID.index) = pJunctionFeature.Value(juncID.index)
                     pRowToStore.Store()
                     countInserts = countInserts + 1
+                    nbLinkEvents = nbLinkEvents + 1
                     pJunctionFeature = pJunctionCursor.NextFeature
                 Loop
                 ' The junction cursor is released for each polygon so cursors do not pile up over
@@ -413,9 +416,9 @@ Public Class CatJunctionConnectivity
                     Marshal.ReleaseComObject(pJunctionCursor)
                     pJunctionCursor = Nothing
                 End If
-                ' nbLinkEvents is not incremented anywhere in this method, so this block runs only
-                ' while it equals 5000.
-                If nbLinkEvents = 5000 Then
+                ' nbLinkEvents counts stored rows, so this block commits once 5000 or more are
+                ' pending.
+                If nbLinkEvents >= 5000 Then
                     ApConfigWork.Editor.StopOperation("")
                     ApConfigWork.Editor.StopEditing(True)
                     ApConfigWork.Editor.StartEditing(pWorkspace)
@@ -450,7 +453,7 @@ Public Class CatJunctionConnectivity
             ' Only an exception inside the loop can leave the session open, because the normal
             ' path has already stopped editing. StopEditing(False) then discards every row stored
             ' since the session began.
-            If ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If
