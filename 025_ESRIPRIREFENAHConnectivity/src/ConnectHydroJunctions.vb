@@ -157,7 +157,7 @@ Public Class ConnectHydroJunctions
                 .Add(pApField, pApField.TagName)
                 pApField = .Create("HYDRAULIC_TYPE_DESC", ApField.ApFieldMustExist.apFRequired, esriFieldType.esriFieldTypeString)
                 .Add(pApField, pApField.TagName)
-                pApField = .Create("JUNCTION_PLACEMENT_DESC", ApField.ApFieldMustExist.apFRequired, esriFieldType.esriFieldTypeInteger)
+                pApField = .Create("JUNCTION_PLACEMENT_DESC", ApField.ApFieldMustExist.apFRequired, esriFieldType.esriFieldTypeString)
                 .Add(pApField, pApField.TagName)
                 ' CONNECTDONE and INCLUDECONNECT_DESC are optional here, but the connect loop
                 ' reads and writes CONNECTDONE.
@@ -730,6 +730,10 @@ Public Class ConnectHydroJunctions
                                     ' stay unflagged and are tried again on the next run.
                                     pFeature.Value(apFieldJunctionDone.index) = 1
                                     pFeature.Store()
+                                End If
+                                If Not pCursor Is Nothing Then
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                                    pCursor = Nothing
                                 End If
                             End If
                         End If
