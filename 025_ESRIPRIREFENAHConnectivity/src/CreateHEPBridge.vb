@@ -296,6 +296,7 @@ Public Class CreateHEPBridge
 
                     m_deleteStringHEPPoint = ""
                     m_bridgeComplete = True
+                    Return MyBase.Deactivate
 
                 Else
 
@@ -852,6 +853,7 @@ Public Class CreateHEPBridge
                     utils.CleanupEditSession(False)
 
                 End If
+                m_bridgeComplete = True
 
                 Exit Function
 
@@ -993,7 +995,9 @@ Public Class CreateHEPBridge
 
         Catch ex As Exception
 
-            ApConfig.stopEditor(ds.Workspace, False, "")
+            If ds IsNot Nothing Then
+                ApConfig.stopEditor(ds.Workspace, False, "")
+            End If
             utils.CleanupEditSession(True)
             msgReturn = ex.ToString
             Return 20003
@@ -1196,6 +1200,8 @@ Public Class CreateHEPBridge
                                 End If
 
                                 m_deleteStringHEPPoint = ""
+                                m_bridgeComplete = True
+                                ApConfigLANVANEX.BOOL_BRIDGE_FINISH = False
 
 
                                 Exit Function
@@ -1268,7 +1274,7 @@ Public Class CreateHEPBridge
 
 
                             utils.SetupEditSession(theFCLs)
-                            If (Not IsDBNull(hydroCode)) Or (Not IsDBNull(subElemIndex)) Then
+                            If (Not IsDBNull(hydroCode)) AndAlso (Not IsDBNull(subElemIndex)) Then
                                 Dim qf As ESRI.ArcGIS.Geodatabase.IQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                                 ' Finds every HEP point that carries the sub-element row's
                                 ' HYDROCODE and index, so they can be stamped with the row's
@@ -1301,6 +1307,9 @@ Public Class CreateHEPBridge
                     End If
                 End If
                 ' Resets state so the next click starts a new bridge.
+                If m_subElemEditAttributesForm IsNot Nothing Then
+                    m_subElemEditAttributesForm.Dispose()
+                End If
                 m_subElemEditAttributesForm = Nothing
                 m_bridgeComplete = True
                 m_deleteStringHEPPoint = ""
@@ -1318,6 +1327,10 @@ Public Class CreateHEPBridge
             If fCursor IsNot Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(fCursor)
                 fCursor = Nothing
+            End If
+            If m_subElemEditAttributesForm IsNot Nothing Then
+                m_subElemEditAttributesForm.Dispose()
+                m_subElemEditAttributesForm = Nothing
             End If
             If m_activeview IsNot Nothing Then
                 m_activeview.Refresh()
