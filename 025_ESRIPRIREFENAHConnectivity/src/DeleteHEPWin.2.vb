@@ -107,6 +107,9 @@ Partial Public Class DeleteHEPWin
         ' same document do not attach duplicate handlers.
         If m_mxDocument IsNot m_app.Document Then
 
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).MapsChanged, AddressOf DMapsChangedE
             m_mxDocument = m_app.Document
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, AddressOf DNewDocE
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, AddressOf DOpenDocE
@@ -116,11 +119,13 @@ Partial Public Class DeleteHEPWin
         ' this will cover when a new open document happens as well as focus 
         ' map changes and mapsadded deleted modifed ... etc
         If m_map IsNot m_mxDoc.FocusMap Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
 
         If m_pageLayout IsNot m_mxDoc.PageLayout Then
+            RemoveHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
             m_pageLayout = m_mxDoc.PageLayout
             AddHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, AddressOf DFocusMapChangedE
         End If
@@ -132,6 +137,7 @@ Partial Public Class DeleteHEPWin
     Private Sub OnMapsChanged()
 
         If m_map IsNot m_mxDoc.FocusMap Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, AddressOf DSelChangedE
         End If
