@@ -215,6 +215,7 @@ Public Class EdgeJunctionConnectivity
         Dim lEdgeJnConnCnt As Long = 0
         Dim lQueryCount As Long
         Dim founderr As Boolean
+        Dim startedEditing As Boolean = False
 
         Try
 
@@ -248,6 +249,7 @@ Public Class EdgeJunctionConnectivity
             ' Rows are written inside an edit session on the table's own workspace.
             ' StopEditing(True) after the loop saves them.
             apConfigWork.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             apConfigWork.Editor.StartOperation()
 
             Dim apFieldHydroJunction As ApField = apLayer.Fields.GetApFieldByTagName("HYDROID")
@@ -362,6 +364,7 @@ Public Class EdgeJunctionConnectivity
                     pFeatCursor1 = Nothing
                 End If
 
+                lCount = lCount + 1
                 If lCount = 5000 Then
                     apConfigWork.Editor.StopOperation("")
                     apConfigWork.Editor.StopEditing(True)
@@ -387,8 +390,8 @@ Public Class EdgeJunctionConnectivity
             Return lEdgeJnConnCnt & " connectivity established between HydroEdges and HydroJunctions!"
 
         Catch ex As Exception
-            ' On failure the exception text is returned as the result message, and the edits are
-            ' discarded in the Finally block.
+            ' On failure the exception text is returned as the result message, and the unsaved
+            ' edits are discarded in the Finally block.
             Return ex.ToString
         Finally
 
@@ -404,9 +407,9 @@ Public Class EdgeJunctionConnectivity
             End If
 
             ' Still editing here means the loop did not reach the normal stop, so the open
-            ' operation is stopped and all edits of this run are discarded. After a normal run the
-            ' session has already been saved and closed.
-            If apConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+            ' operation is stopped and the edits made since the last save are discarded. After a
+            ' normal run the session has already been saved and closed.
+            If startedEditing AndAlso apConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 apConfigWork.Editor.StopOperation("")
                 apConfigWork.Editor.StopEditing(False)
             End If
@@ -416,14 +419,14 @@ Public Class EdgeJunctionConnectivity
             System.GC.WaitForPendingFinalizers()
 
 
+            If Not pStreamWriter Is Nothing Then
+                pStreamWriter.Flush()
+                pStreamWriter.Close()
+            End If
+            If Not pFileStream Is Nothing Then
+                pFileStream.Close()
+            End If
             If (founderr = True) Then
-                If Not pStreamWriter Is Nothing Then
-                    pStreamWriter.Flush()
-                    pStreamWriter.Close()
-                End If
-                If Not pFileStream Is Nothing Then
-                    pFileStream.Close()
-                End If
                 ' The log is opened in Notepad only when some edge end touched more than one
                 ' junction.
                 Shell("notepad """ & pFileName & """", AppWinStyle.NormalFocus)
