@@ -160,6 +160,7 @@ Public Class SnapJunctions
                 If apLayersNeed.Count = 0 Then
                     msg = "Problem with input layers,Operation cancelled!"
                     ApConfigG.ShowMessage(msg, "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1)
+                    Return
                 End If
                 '
                 ' Now call the work function
@@ -211,8 +212,10 @@ Public Class SnapJunctions
         Dim countx As Long
         Dim joinJuncID As Long
         Dim strHydType As String = ""
+        Dim userEditing As Boolean = True
 
         Try
+            userEditing = ApConfigWork.Editor.EditState = esriEditState.esriStateEditing
             ' A new modal dialog is created each run, and the code continues only after it is
             ' hidden.
             ApConfigLANVANEX.FRM_SNAP = New frmSnap()
@@ -274,7 +277,7 @@ Public Class SnapJunctions
             End If
             hydroTypeFld = layer.Fields.GetApFieldByTagName("HYDRAULIC_TYPE_DESC")
             includeCnctFld = layer.Fields.GetApFieldByTagName("INCLUDECONNECT_DESC")
-            jFld = layer.Fields.GetApFieldByName("JUNCTION_PLACEMENT_DESC")
+            jFld = layer.Fields.GetApFieldByTagName("JUNCTION_PLACEMENT_DESC")
 
             'set a cursor and deal only with the selection set
             qf = New QueryFilter
@@ -373,9 +376,9 @@ Public Class SnapJunctions
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(fCursor)
                 fCursor = Nothing
             End If
-            ' Reached after errors too. If editing is still active, the operation is stopped and
-            ' editing ends without saving.
-            If ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+            ' Reached after errors too. If editing is still active and was not before the run, the
+            ' operation is stopped and editing ends without saving.
+            If Not userEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If
