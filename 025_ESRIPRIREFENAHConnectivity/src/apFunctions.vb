@@ -31,9 +31,10 @@ Imports ESRI.PRIREFEN.ApFramework
                                          Optional ByVal bReset As Boolean = True, _
                                          Optional ByRef htName2OID As Hashtable = Nothing) As Integer
 
+        Dim pCursor As ICursor = Nothing
         Try
             '---populate unique ids from the pTable into the combobox---
-            Dim pCursor As ICursor = pTable.Search(pQF, False)
+            pCursor = pTable.Search(pQF, False)
             Dim pRow As IRow = pCursor.NextRow
             ' If valueField is missing, this is -1. The first Value call then throws into the
             ' outer Catch after the combo has already been cleared.
@@ -71,6 +72,11 @@ Imports ESRI.PRIREFEN.ApFramework
 
         Catch ex As Exception
             ApConfig.Write2Log("ApConfigLANVANEX.populateCombo, " & ex.ToString(), True)
+        Finally
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
         End Try
     End Function
 
@@ -233,6 +239,7 @@ Imports ESRI.PRIREFEN.ApFramework
 
                     If i > nMaxPoints Then
                         ApConfig.Write2Log("removePoints: limitation of " & nMaxPoints & " point reached.", True, nStart)
+                        Return pPoly
                     End If
                 Loop
             End If
