@@ -658,7 +658,7 @@ Public Class frmDeleteHEPs
                                     ByRef exmessage As String, _
                                     ByRef errorCode As Integer)
 
-        ' Exceptions are swallowed here, so errorCode is left unchanged and the caller continues.
+        ' An exception sets errorCode to 20003 and puts its text in exmessage, so the caller stops.
         Try
             Dim subtypeValue As Object
             Dim subtypeName As String
@@ -751,6 +751,8 @@ Public Class frmDeleteHEPs
 
             End If
         Catch ex As Exception
+            exmessage = ex.ToString
+            errorCode = 20003
         End Try
 
     End Sub
@@ -792,8 +794,6 @@ Public Class frmDeleteHEPs
 
             hydroLayer = ApConfigBasic.HashtableGetValue(m_htDataGridViewLayer, Me.DataGridViewSelLayer.Name, Nothing, True)
 
-            gputils.SetupEditSession(hydroLayer)
-
             pOIDs = New List(Of Integer)
 
             For Each cell In Me.DataGridViewSelLayer().Rows
@@ -817,6 +817,7 @@ Public Class frmDeleteHEPs
             Next
             If oidfield.Length > 0 Then
                 oidfield.Append(")")
+                gputils.SetupEditSession(hydroLayer)
 
                 qFilter = New QueryFilter
                 ' With ticks on OIDs 3, 7 and 12, the clause becomes "<OID field> in (3,7,12)".
