@@ -73,12 +73,12 @@ Public Class frmEditAttributes
             Dim dgrdViewRow As DataGridViewRow = dgrdFeatures.Rows(rowIndex)
 
             Dim codedValDomain As ICodedValueDomain
-            If TypeOf m_objectClass Is IFeatureClass Then
+            If TypeOf m_objectClass Is IFeatureClass AndAlso rowIndex = m_pointtypeRowNumber Then
                 Dim subtypes As Esri.ArcGIS.Geodatabase.ISubtypes = CType(m_objectClass, Esri.ArcGIS.Geodatabase.ISubtypes)
 
                 Dim subtypeName As String = Nothing
-                ' For a feature class the list always comes from the point-type field's domain
-                ' under the current subtype, whichever dropdown row was clicked.
+                ' For the point-type row of a feature class the list comes from the point-type
+                ' field's domain under the current subtype.
                 Dim subtypeCode As Int64 = ReturnSubTypeCode(subtypes, m_attributesTable.Rows(m_subtypeRowNumber)("ATTRIBUTE VALUE"), subtypeName)
                 codedValDomain = CType(subtypes.Domain(subtypeCode, m_attributesTable.Rows(m_pointtypeRowNumber)("ATTRIBUTE NAME")), ICodedValueDomain)
             Else
@@ -108,13 +108,15 @@ Public Class frmEditAttributes
 
                 ' Setting SelectedIndex raises TextChanged, which hides the combo box. The caller
                 ' makes it visible again only after this returns True.
-                m_combobox.SelectedIndex = 0
+                Dim currentIndex As Integer = m_combobox.Items.IndexOf(Convert.ToString(dgrdViewRow.Cells(1).Value))
+                If currentIndex < 0 Then currentIndex = 0
+                m_combobox.SelectedIndex = currentIndex
 
                 m_combobox.Left = dgrdFeatures.GetCellDisplayRectangle(1, rowIndex, False).Left
                 m_combobox.Top = dgrdFeatures.GetCellDisplayRectangle(1, rowIndex, False).Top
-                m_combobox.SelectedIndex = 0
+                m_combobox.SelectedIndex = currentIndex
                 m_combobox.Width = dgrdFeatures.Columns(1).Width
-                ' Opening the dropdown immediately overwrites the cell with the first coded name.
+                ' Opening the dropdown writes the selected coded name to the cell.
                 dgrdViewRow.Cells(1).Value = m_combobox.Text
             End If
 
@@ -302,7 +304,7 @@ Public Class frmEditAttributes
 
                     End If
                 ElseIf valueType = "USHEP" Or valueType = "HEP" Then
-                    Dim hepFieldIndex As Int64 = m_usFeature.Fields.FindField(sourceFieldName)
+                    Dim hepFieldIndex As Int64 = If(m_usFeature Is Nothing, -1, m_usFeature.Fields.FindField(sourceFieldName))
                     If hepFieldIndex <> -1 Then
                         If Not m_usFeature Is Nothing Then
                             attribuyRow("ATTRIBUTE VALUE") = m_usFeature.Value(hepFieldIndex)
@@ -310,7 +312,7 @@ Public Class frmEditAttributes
                     End If
 
                 ElseIf valueType = "DSHEP" Then
-                    Dim hepFieldIndex As Int64 = m_dsFeature.Fields.FindField(sourceFieldName)
+                    Dim hepFieldIndex As Int64 = If(m_dsFeature Is Nothing, -1, m_dsFeature.Fields.FindField(sourceFieldName))
                     If hepFieldIndex <> -1 Then
                         If Not m_dsFeature Is Nothing Then
                             attribuyRow("ATTRIBUTE VALUE") = m_dsFeature.Value(hepFieldIndex)
