@@ -51,11 +51,13 @@ Partial Public Class frmHEPLayersList
                 ' text, not the ApLayer.
                 cboHEPLayers.Items.Add(eachApLayer.Desc)
             Next
-            ' With no configured layers, index 0 is out of range. The exception is absorbed by the
-            ' Catch, and the list stays empty with no selection.
-            cboHEPLayers.SelectedIndex = 0
+            ' With no configured layers, the list stays empty with no selection.
+            If cboHEPLayers.Items.Count > 0 Then
+                cboHEPLayers.SelectedIndex = 0
+            End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             ' Cleared in Finally so that a failed fill never leaves the form in loading state,
             ' where validateChange accepts everything.
