@@ -36,7 +36,7 @@ Imports ESRI.PRIREFEN.ApFramework
     ''' <summary>
     ''' Fills cboHEP from the Name attribute of each child of the HEPTypes node in
     ''' ArcHydroTools.xml, in file order. bIsLoading stays True until the Finally block, and any
-    ''' error is swallowed, which can leave the list partly filled.
+    ''' error is shown in a message box, and the list can be left partly filled.
     ''' </summary>
     Public Function init() As Boolean
         Try
@@ -73,6 +73,7 @@ Imports ESRI.PRIREFEN.ApFramework
             ' error is caught above.
             cboHEP.SelectedIndex = 0
         Catch ex As Exception
+            MsgBox(Me.GetType().ToString() & ", " & ex.ToString)
         Finally
             bIsLoading = False
         End Try
