@@ -85,7 +85,7 @@ Public Class ApUIDGen
     ''' <returns>Long integer value. Negative value if any errors</returns>
     ''' <remarks></remarks>
     Public Function GetNextIDWSJS(ByVal sURL As String, Optional ByVal nRecs As Integer = 1) As Integer
-        Dim wc As WebClient
+        Dim wc As WebClient = Nothing
         GetNextIDWSJS = -1
         Try
             wc = New WebClient
@@ -101,7 +101,9 @@ Public Class ApUIDGen
             ' -1505 tells a web service failure apart from the -1 default.
             GetNextIDWSJS = -1505
         Finally
-
+            If wc IsNot Nothing Then
+                wc.Dispose()
+            End If
         End Try
     End Function
     ''' <summary>
@@ -154,15 +156,26 @@ Public Class ApUIDGen
                     Dim i As Integer = CInt(Convert.ToInt64(DBCmd.ExecuteScalar()))
 
                     If i > 0 Then
+                        DBCmd.Transaction = DBConn.BeginTransaction()
+                        DBCmd.CommandText = "UPDATE " & ApConfigUID.TB_UNIQUEID & " SET " & ApConfigUID.FD_LASTID & "=" & ApConfigUID.FD_LASTID & "+@INCREMENT WHERE " & ApConfigUID.FD_IDNAME & "=@IDNAME"
+                        Dim pIncrement As DbParameter = DBCmd.CreateParameter()
+                        pIncrement.ParameterName = "@INCREMENT"
+                        pIncrement.Value = Increment
+                        DBCmd.Parameters.Add(pIncrement)
+                        Dim pIDName As DbParameter = DBCmd.CreateParameter()
+                        pIDName.ParameterName = "@IDNAME"
+                        pIDName.Value = IDName
+                        DBCmd.Parameters.Add(pIDName)
+                        DBCmd.ExecuteNonQuery()
+                        DBCmd.Parameters.Clear()
                         DBCmd.CommandText = "SELECT " & ApConfigUID.FD_LASTID & " FROM " & ApConfigUID.TB_UNIQUEID & " WHERE " & ApConfigUID.FD_IDNAME & "='" & Replace(IDName, "'", "''") & "'"
                         ' Under Option Strict Off the scalar is converted implicitly. A NULL last
                         ' ID cannot become an Integer and ends in the -138 path.
                         i = DBCmd.ExecuteScalar()
                         ' Example: a stored last ID of 100 with Increment 5 stores and returns
                         ' 105, and the caller owns IDs 101 through 105.
-                        GetNextID = i + Increment
-                        DBCmd.CommandText = "UPDATE " & ApConfigUID.TB_UNIQUEID & " SET " & ApConfigUID.FD_LASTID & "=" & Convert.ToString(i + Increment) & " WHERE " & ApConfigUID.FD_IDNAME & "='" & Replace(IDName, "'", "''") & "'"
-                        DBCmd.ExecuteNonQuery()
+                        GetNextID = i
+                        DBCmd.Transaction.Commit()
                     End If
                 End If
             End If
@@ -937,7 +950,7 @@ Public Class ApUIDGen
                 DBCmd.Dispose()
             End If
         End Try
-        Return GetIDName.Trim
+        Return ("" & GetIDName).Trim
     End Function
 
     ''' <summary>
@@ -1064,6 +1077,7 @@ Public Class ApUIDGen
             End Try
             If LKTableExist Then
                 Try
+                    DBCmd.Dispose()
                     DBCmd = DBConn.CreateCommand
                     DBCmd.CommandText = 1
                     ' WHERE 1=2 returns no rows, so the statement only tests that the IDFLDName
@@ -1081,6 +1095,9 @@ Public Class ApUIDGen
             ' On this path the ByRef flags keep whatever was set before the failure.
             Return False
         Finally
+            If DBCmd IsNot Nothing Then
+                DBCmd.Dispose()
+            End If
             If DBConn IsNot Nothing Then
                 If bOpen Then
                     If DBConn.State = ConnectionState.Open Or _
