@@ -707,14 +707,16 @@ Public Class GPGenerateICPRNode
                 ' inserted after this.
                 ApConfigGP.GeoProcessor.Execute("AssignHydroID_archydro", apGpParam, trackcancel)
 
-                apGpParam = New VarArrayClass
-                apGpParam.Add(apIcprNodeLayer.FullDataPathFC)
-                apGpParam.Add(fldIcprNodeType.Name)
-                apGpParam.Add(strStageAreaCode)
+                If pDomain IsNot Nothing Then
+                    apGpParam = New VarArrayClass
+                    apGpParam.Add(apIcprNodeLayer.FullDataPathFC)
+                    apGpParam.Add(fldIcprNodeType.Name)
+                    apGpParam.Add(strStageAreaCode)
 
-                ' Without a WHERE clause this sets TYPE on every row. At this point those are the
-                ' group nodes only.
-                ApConfigGP.GeoProcessor.Execute("CalculateField_management", apGpParam, trackcancel)
+                    ' Without a WHERE clause this sets TYPE on every row. At this point those are the
+                    ' group nodes only.
+                    ApConfigGP.GeoProcessor.Execute("CalculateField_management", apGpParam, trackcancel)
+                End If
 
                 ' Set ICPR Node Name for all new features
                 '
@@ -777,9 +779,10 @@ Public Class GPGenerateICPRNode
             Dim cnttemp As Object
             cnt = 0
             Do Until sourceFeature Is Nothing
-                ' Cancellation returns at once. The final Flush and the edit-session cleanup below
-                ' are not reached.
+                ' Cancellation returns at once. The final Flush below is not reached, and the edit
+                ' session is cleaned up as on failure.
                 If trackcancel IsNot Nothing AndAlso Not trackcancel.Continue() Then
+                    apGPUtils.CleanupEditSession(True)
                     exMessage = "Operation cancelled by the user!"
                     Return exMessage
                 End If
@@ -818,6 +821,7 @@ Public Class GPGenerateICPRNode
                                 ' old nodes are already deleted by then, and earlier inserts may
                                 ' not yet be flushed.
                                 If icprNodeTypeDomainCode Is Nothing Then
+                                    apGPUtils.CleanupEditSession(True)
                                     exMessage = "Node type " & nodeTypeOld & " not found in domain " & fldIcprNodeType.DomainName & "."
                                     Return exMessage
                                 End If
@@ -842,12 +846,11 @@ Public Class GPGenerateICPRNode
                             ' the next seed.
                             Try
                                 targetInsert.InsertFeature(fBuffer)
+                                cnt = cnt + 1
                             Catch e As Exception
                                 Dim errMes As String = e.Message
                                 messages.AddWarning(errMes)
                             End Try
-
-                            cnt = cnt + 1
 
                         End If
 
