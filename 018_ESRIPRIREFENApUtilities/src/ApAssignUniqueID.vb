@@ -126,6 +126,7 @@ Imports ESRI.ArcGIS.esriSystem
                 Exit Sub
             End If
             If m_frmAssignHydroID.bCancelled = True Then
+                m_frmAssignHydroID.Dispose()
                 m_frmAssignHydroID = Nothing
                 Exit Sub
             End If
@@ -236,6 +237,7 @@ Imports ESRI.ArcGIS.esriSystem
 
             ' Finally runs on every exit, including the early returns and exceptions.
             If Not m_frmAssignHydroID Is Nothing Then
+                m_frmAssignHydroID.Dispose()
                 m_frmAssignHydroID = Nothing
             End If
         End Try
