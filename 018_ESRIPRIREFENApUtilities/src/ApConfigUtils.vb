@@ -1475,8 +1475,17 @@ Public Class ApConfigUtils
         Catch ex As Exception
             ApConfigBasic.ShowMsg("From ExportCursor2Excel:" & ex.ToString, MsgBoxStyle.OkOnly, "", False, -1)
         End Try
-        ' Excel is left open. The count returned is the number of records read from the
-        ' cursor.
+        If Not bVisible AndAlso Not xlApp Is Nothing Then
+            Try
+                xlApp.DisplayAlerts = False
+                xlApp.Quit()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+            Catch ex As Exception
+            End Try
+            xlApp = Nothing
+        End If
+        ' A visible Excel is left open; a hidden one is closed. The count returned is the
+        ' number of records read from the cursor.
         Return iRecProcessed
     End Function
     Public Shared Function GetFormat(ByVal htFormats As Hashtable, ByVal sKey As String) As String
@@ -1709,6 +1718,10 @@ Public Class ApConfigUtils
             ' count.
             xlSheet = xlApp.Workbooks.Add.Sheets("Sheet1")
             For Each pApLayer In cApLayers.Values
+                If Not pCursor Is Nothing Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                    pCursor = Nothing
+                End If
 
                 pLayer = pApLayer.pLayer
                 If pLayer Is Nothing Then

@@ -13,6 +13,7 @@ namespace Microsoft.Office.Interop.Excel
     public interface Application
     {
         bool Visible { get; set; }
+        bool DisplayAlerts { get; set; }
         Workbooks Workbooks { get; }
         void Quit();
     }
@@ -21,6 +22,8 @@ namespace Microsoft.Office.Interop.Excel
     public class ApplicationClass : Application
     {
         public bool Visible { get; set; }
+        /// <summary>Off: closing or quitting asks nothing (part 018 quits a hidden Excel).</summary>
+        public bool DisplayAlerts { get; set; } = true;
         public Workbooks Workbooks { get; } = new Workbooks();
         public void Quit() { }
     }
