@@ -89,6 +89,7 @@ Public NotInheritable Class ApFunctionConfig
             pProgConfig.init("HydroConfig", "DFHARBB-Application", "Function Configurations", 2)
             ' ShowDialog blocks until the dialog is closed.
             pProgConfig.ShowDialog()
+            pProgConfig.Dispose()
 
         Catch ex As Exception
             ' Any failure, including in the config loading, is shown with the full exception text
