@@ -196,11 +196,11 @@ Partial Public Class ApUtilitiesTests
         f.Close()
     End Sub
 
-    ' With no more than two application configs loaded there is nothing to choose, so nothing is reset or shown.
+    ' With two application configs loaded, they are offered to choose from.
     <Fact>
-    Public Sub ResetTargets_WithFewApplications_DoesNothing()
+    Public Sub ResetTargets_WithTwoApplications_OffersThem()
         Dim app As IApplication = StartApp(NewFolder())
-        Assert.Empty(Click(New ApResetTargets, app))
+        Assert.Equal("Select an application to reset target locations", Click(New ApResetTargets, app).Single().Title)
     End Sub
 
     ' The menus and the toolbar name the part's commands and menus by ProgID.
