@@ -320,6 +320,7 @@ Public Class ApConfigIXDEZO
                             pTargetLayer.DisplayAnnotation = pSourceLayer.DisplayAnnotation
                         End If
                     Else
+                        pTargetLayer = CType(pLayerIn, IGeoFeatureLayer)
                         pSourceLayer = CType(layerFile.Layer, IGeoFeatureLayer)
                         pTargetLayer.Renderer = pSourceLayer.Renderer
                     End If
@@ -510,10 +511,10 @@ Public Class ApConfigIXDEZO
             Else
                 dMax = (Int(nMaxValue)) + (Math.Truncate(10000 * (nMaxValue - Int(nMaxValue))) / 10000) + 0.0001
             End If
-            ' When either limit is exactly zero, the current renderer is left in place and the
+            ' When both limits are exactly zero, the current renderer is left in place and the
             ' function returns False. The table of contents and the view are still refreshed
             ' below.
-            If nMaxValue <> 0 And nMinValue <> 0 Then
+            If nMaxValue <> 0 Or nMinValue <> 0 Then
                 If pColorRamp Is Nothing Then
                     Return False
                 End If
