@@ -19,7 +19,7 @@ Public Class MenuDeposition
 		' PremierToolbars is written only when it already exists; it is never created here.
 		Dim regKeyDynamic As RegistryKey = Registry.CurrentUser.OpenSubKey(strSubKey, True)
 		If (Not regKeyDynamic Is Nothing) Then
-			regKeyDynamic.CreateSubKey(strPath)
+			regKeyDynamic.CreateSubKey(strPath).Close()
 			regKeyDynamic.Close()
 		End If
 	End Sub
