@@ -21,7 +21,7 @@ Public Class MenuDeposition
         ' already exists; otherwise nothing is added.
         toolbarKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not toolbarKey Is Nothing Then
-            toolbarKey.CreateSubKey(toolbarName)
+            toolbarKey.CreateSubKey(toolbarName).Close()
             toolbarKey.Close()
         End If
     End Sub
