@@ -208,8 +208,8 @@ Public Class ApFunctions
             If pInter.IsEmpty Then
                 Dim m As Integer = 0
                 ' Trailing points are removed until the last point falls inside the first point,
-                ' or inside its buffer when dSearchTol > 0. Going past nMaxPoints only writes a
-                ' log entry on each pass and does not end the loop.
+                ' or inside its buffer when dSearchTol > 0. Going past nMaxPoints writes a log
+                ' entry and returns the original polygon.
                 Do While pInter.IsEmpty
                     m += 1
                     pPtCol.RemovePoints(pPtCol.PointCount - 1, 1)
@@ -217,6 +217,7 @@ Public Class ApFunctions
                     pInter = pTopo.Intersect(pPointLast, esriGeometryDimension.esriGeometry0Dimension)
                     If m > nMaxPoints Then
                         ApConfig.Write2Log("removePoints: limitation of " & nMaxPoints & " point reached.", , time1)
+                        Return pPoly
                     End If
                 Loop
             End If
