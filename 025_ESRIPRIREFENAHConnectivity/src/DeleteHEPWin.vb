@@ -98,6 +98,9 @@ Partial Public Class DeleteHEPWin
         ' Handlers are attached only when the object itself has changed, so the same object never
         ' receives a second copy of a handler.
         If m_mxDocument IsNot m_app.Document Then
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, DNewDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, DOpenDocE
+            RemoveHandler CType(m_mxDocument, IDocumentEvents_Event).MapsChanged, DMapsChangedE
             m_mxDocument = m_app.Document
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).NewDocument, DNewDocE
             AddHandler CType(m_mxDocument, IDocumentEvents_Event).OpenDocument, DOpenDocE
@@ -105,10 +108,12 @@ Partial Public Class DeleteHEPWin
         End If
 
         If m_map IsNot m_mxDoc.FocusMap Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
         End If
         If (m_pageLayout IsNot m_mxDoc.PageLayout) Then
+            RemoveHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, DFocusMapChangedE
             m_pageLayout = m_mxDoc.PageLayout
             AddHandler CType(m_pageLayout, IActiveViewEvents_Event).FocusMapChanged, DFocusMapChangedE
         End If
@@ -120,6 +125,7 @@ Partial Public Class DeleteHEPWin
         ' A map change renews only the focus-map selection subscription; the document and page
         ' layout subscriptions stay as they are.
         If m_map IsNot m_mxDoc.FocusMap Then
+            RemoveHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
             m_map = m_mxDoc.FocusMap
             AddHandler CType(m_map, IActiveViewEvents_Event).SelectionChanged, DSelChangedE
         End If
