@@ -573,7 +573,7 @@ Public Class GPLookupReduction
             Dim pgpIntersect As GeoProcessor
             pgpIntersect = New GeoProcessor
             variantArray = New VarArray
-            variantArray.Add(pDatasetCopy.Name)
+            variantArray.Add(pDatasetCopy.Workspace.PathName & "\" & pDatasetCopy.BrowseName)
             variantArray.Add(pDataset.Workspace.PathName & "\" & pDataset.BrowseName)
             ' A MaxSeverity of 2 or more means the copy raised an error. The geoprocessor messages
             ' are then returned and nothing is reduced.
@@ -799,6 +799,10 @@ Public Class GPLookupReduction
 
                                 pGPResult = pgpIntersect.Execute("CalculateField_management", variantArray, trackcancel)
 
+                                variantArray = New VarArray
+                                variantArray.Add(pDataset.BrowseName & "_VIEW")
+                                pgpIntersect.Execute("Delete_management", variantArray, trackcancel)
+
                             End If
 
                         Else
@@ -826,7 +830,7 @@ Public Class GPLookupReduction
                             ' Every matching row has a percentage no greater than the maximum, so
                             ' this filter picks one row of the category to survive. Rounding to 8
                             ' decimals keeps the literal in the SQL text short.
-                            pFilterForLu.WhereClause = hruClause & " AND " & pctSubField & " <= " & Math.Round(subAreaPctValue, 8)
+                            pFilterForLu.WhereClause = hruClause & " AND " & pctSubField & " <= " & Math.Round(subAreaPctValue, 8).ToString(System.Globalization.CultureInfo.InvariantCulture)
                             pUpdateCursor = pOuTable.Search(pFilterForLu, False)
                             pUpdateRow = pUpdateCursor.NextRow
 
