@@ -420,9 +420,9 @@ Public Class GPSHRUExpansion
                 joinExpression = joinExpression & " AND " & pDSetExp.Name & "." & regionField & " = " & pDSet.Name & "." & regionField
             End If
 
-            ' Only the base name of the temporary file is used, as a query table name that is
+            ' A fresh temporary base name is used as a query table name that is
             ' unlikely to clash with an existing one.
-            Dim tempName As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+            Dim tempName As String = ESRI.PRIREFEN.ApHydro.RasterHelper.GetTempBaseName()
             Dim variantArray As IVariantArray
 
             variantArray = New ESRI.ArcGIS.esriSystem.VarArray
