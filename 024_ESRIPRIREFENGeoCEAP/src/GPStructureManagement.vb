@@ -369,6 +369,8 @@ Public Class GPStructureManagement
                     ' HASSTRUCTURE value they already had.
                     If trackcancel.Continue = False Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtil.CleanupEditSession()
+                        If Not stepProgressor Is Nothing Then stepProgressor.Hide()
                         Return exMessage
                     End If
                 End If
