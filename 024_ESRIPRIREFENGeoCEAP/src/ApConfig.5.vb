@@ -325,7 +325,7 @@ Partial Public Class ApConfig
                             pV1 = New ESRI.ArcGIS.esriSystem.VarArray
                             pV1.Add(pFLCircleBestTmp.Name)
                             pV1.Add(sField)
-                            pV1.Add("IsOK(" & "!" & sValue & "!," & dLevel & ")")
+                            pV1.Add("IsOK(" & "!" & sValue & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                             pV1.Add("Python")
                             pV1.Add(sIsOK)
                             pGP.Execute("CalculateField_management", pV1, Nothing)
@@ -448,6 +448,7 @@ Partial Public Class ApConfig
             If Not pUtilsGP Is Nothing Then pUtilsGP.CleanupEditSession(False)
         End Try
 
+        Try
         ' Without a best layer nothing is copied, and Nothing is returned.
         If Not pFCircleBest Is Nothing Then
             '' We have chosen best circle patch layer
@@ -672,6 +673,13 @@ Partial Public Class ApConfig
         ' This is the feature class of the best copy, or Nothing when no best layer was chosen or
         ' the copy could not be opened.
         pOutFD = pFCSldBest
+        Finally
+            ' A failing tool above still puts the saved settings back.
+            If Not pGP Is Nothing Then
+                pGP.AddOutputsToMap = bAddOutputsToMap
+                pGP.OverwriteOutput = bOverwriteOutput
+            End If
+        End Try
 L_EXIT:
         For Each pFLTmp As ESRI.ArcGIS.Carto.IFeatureLayer In pLstCenterFL
             pMap.DeleteLayer(pFLTmp)
