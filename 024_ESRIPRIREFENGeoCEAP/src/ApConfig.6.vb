@@ -331,7 +331,7 @@ Partial Public Class ApConfig
                         End If
 
                     Catch ex As Exception
-
+                        Write2Log("DoUnitPatch60 " & sR & ": " & ex.ToString)
                     Finally
 
                         ' The join is removed and the zonal table deleted after every placement.
@@ -482,6 +482,7 @@ Partial Public Class ApConfig
 
 
 							Catch ex As Exception
+								Write2Log("DoUnitPatch60 " & pFL.Name & ": " & ex.ToString)
 							Finally
 								' Each layer's cursor is released before the next layer is
 								' searched.
