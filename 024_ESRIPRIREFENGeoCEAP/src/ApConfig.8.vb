@@ -102,6 +102,8 @@ Partial Public Class ApConfig
 
             pGPUtils = New GPUtilitiesClass
             pGP = New GeoProcessorClass
+            aOvewrite = pGP.OverwriteOutput
+            aGPAddOutputsToMap = pGP.AddOutputsToMap
 
             pFtLayer = cApLayers.GetApLayerByTagName(LN_FUNCTIONALPATCH).pLayer
             pInputPolyFC = pFtLayer.FeatureClass
@@ -133,11 +135,9 @@ Partial Public Class ApConfig
 
             'set Geoprocessor
             vArray = New VarArray
-            ' The prior GP settings are kept here and restored in Finally. Overwrite is turned on
-            ' so in_memory\BoundingPoly, the buffer output and the zonal table replace those of
-            ' earlier runs.
-            aOvewrite = pGP.OverwriteOutput
-            aGPAddOutputsToMap = pGP.AddOutputsToMap
+            ' The prior GP settings, kept when pGP was made, are restored in Finally. Overwrite is
+            ' turned on so in_memory\BoundingPoly, the buffer output and the zonal table replace
+            ' those of earlier runs.
             pGP.AddOutputsToMap = False
             pGP.OverwriteOutput = True
             '2. create a temp layer for storing Boundaing polys
@@ -318,20 +318,23 @@ Partial Public Class ApConfig
                 End If
 
                 ' FindField returns −1 when ORIG_FID is absent; then no clipping to the patch
-                ' shape happens and every lattice point of the envelope is stored. Any failure
-                ' inside the Try likewise keeps the unclipped list.
+                ' shape happens and every lattice point of the envelope is stored. A failure
+                ' inside the Try is logged and no points are stored for that patch.
+                iHydroValue = 0
                 If iOrigFID > 0 Then
                     Try
                         ' ORIG_FID holds the object ID of the input patch that produced this
                         ' envelope, linking the envelope back to its polygon and HYDROID.
                         i = pFt.Value(iOrigFID)
                         pInputPolyFt = pInputPolyFC.GetFeature(i)
-                        If iHydroID > 0 Then
+                        If iHydroID > 0 AndAlso Not IsDBNull(pInputPolyFt.Value(iHydroID)) Then
                             iHydroValue = pInputPolyFt.Value(iHydroID)
                         End If
                         pGeom = pInputPolyFt.ShapeCopy
                         pValidPointList = GetPointsInPolygon(pValidPointList, pGeom, dR)
-                    Catch ex As Exception 'error while selecting features in polygon, then leave it
+                    Catch ex As Exception 'error while selecting features in polygon, then skip this patch
+                        Write2Log("DoGeoEFMwork60A" & ex.ToString, False, -1, True, "", Nothing)
+                        pValidPointList = New List(Of IPoint)
                     End Try
                 End If
 
@@ -341,8 +344,7 @@ Partial Public Class ApConfig
 
                 For Each pL In pValidPointList
                     pEFMcentroidFt = pEFMcentroidFC.CreateFeature
-                    ' When HYDROID is not found, iHydroValue is never assigned, so FEATUREID is
-                    ' written as 0.
+                    ' When HYDROID is not found or is null, FEATUREID is written as 0.
                     If iFeatureID >= 0 Then
                         pEFMcentroidFt.Value(iFeatureID) = iHydroValue
                     End If
@@ -493,6 +495,10 @@ Partial Public Class ApConfig
         Catch ex As Exception
             Write2Log("DoGeoEFMwork60A" & ex.ToString, False, -1, True, "", Nothing)
         Finally
+            If Not pCursor Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
             If Not pGP Is Nothing Then
                 pGP.AddOutputsToMap = aGPAddOutputsToMap
                 pGP.OverwriteOutput = aOvewrite
