@@ -176,7 +176,7 @@ Partial Public Class ApConfig
 
 
         Catch ex As Exception
-
+            Write2Log("RotateLine: " & ex.ToString, False, -1L, True, "", Nothing)
         End Try
 
     End Function
