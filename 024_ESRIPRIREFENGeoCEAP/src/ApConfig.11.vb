@@ -510,9 +510,9 @@ Partial Public Class ApConfig
     ''' </summary>
     Public Shared Function SimplifyGeometry(ByVal inGeom As IGeometry, ByVal nFactor As Double) As IGeometry
         Dim pNewGeometry As IGeometry
+        Dim spatialRef As ISpatialReference = Nothing
+        Dim false_x As Double, false_y As Double, false_m As Double
         Try
-            Dim spatialRef As ISpatialReference = Nothing
-            Dim false_x As Double, false_y As Double, false_m As Double
 
             If nFactor < 0 Then nFactor = 250
 
@@ -541,7 +541,7 @@ Partial Public Class ApConfig
             topoOp.Simplify()
             pNewGeometry = CType(topoOp, IGeometry)
         Catch ex As Exception
-
+            If spatialRef IsNot Nothing AndAlso false_m <> 0 Then spatialRef.SetFalseOriginAndUnits(false_x, false_y, false_m)
             pNewGeometry = Nothing
         End Try
         Return pNewGeometry
