@@ -212,7 +212,7 @@ Partial Public Class ApConfig : Inherits ApConfigWork
                     pNode = apProgMgr.GetFunctionNode(sConfigNodeNameIn, apFunctionName, "")
                     Dim pNewNode As System.Xml.XmlNode
                     pNewNode = apProgMgr.XMLMgr.CreateNode(sLocationNodeName, Nothing, System.Xml.XmlNodeType.Element, Nothing)
-                    pNewNode.Value = sHUC
+                    pNewNode.InnerText = sHUC
                     apProgMgr.XMLMgr.InsertNodeUnder(pNode, pNewNode, True, Nothing, Nothing, True)
 
                     apProgMgr.SetMsg("Save the data location ...")
