@@ -403,8 +403,8 @@ Partial Public Class ApConfig
                     pToNPoint = polyline.ToPoint
                     iNodeF = -1
                     iNodeT = -1
-                    ' The first feature's endpoints are added without a search, so a closed first
-                    ' line gets two different node numbers.
+                    ' The first feature's endpoints are added without a search. A closed first
+                    ' line gets one node number for both ends.
                     If nCntChanges > 1 Then ' the first entry guaranteed to be unique
                         nNodes = l_NodePoints.Count - 1
                         ' The search runs from the newest node backwards and stops once both ends
@@ -423,11 +423,14 @@ Partial Public Class ApConfig
                             i -= 1
                         End While
                         ' A new from-node is added before the to-node is handled, and the search
-                        ' is not repeated. An unmatched closed line therefore gets two separate
-                        ' nodes.
+                        ' is not repeated. An unmatched closed line takes the from-node for both
+                        ' ends.
                         If iNodeF < 0 Then
                             l_NodePoints.Add(pFromNPoint)
                             iNodeF = l_NodePoints.Count
+                        End If
+                        If iNodeT < 0 AndAlso ((pToNPoint.X - pFromNPoint.X) * (pToNPoint.X - pFromNPoint.X) + (pToNPoint.Y - pFromNPoint.Y) * (pToNPoint.Y - pFromNPoint.Y)) < dMin Then
+                            iNodeT = iNodeF
                         End If
                         If iNodeT < 0 Then
                             l_NodePoints.Add(pToNPoint)
@@ -436,8 +439,12 @@ Partial Public Class ApConfig
                     Else ' 1st point 
                         l_NodePoints.Add(pFromNPoint)
                         iNodeF = l_NodePoints.Count
-                        l_NodePoints.Add(pToNPoint)
-                        iNodeT = l_NodePoints.Count
+                        If ((pToNPoint.X - pFromNPoint.X) * (pToNPoint.X - pFromNPoint.X) + (pToNPoint.Y - pFromNPoint.Y) * (pToNPoint.Y - pFromNPoint.Y)) < dMin Then
+                            iNodeT = iNodeF
+                        Else
+                            l_NodePoints.Add(pToNPoint)
+                            iNodeT = l_NodePoints.Count
+                        End If
                     End If
                     ' A missing FROM_NODE or TO_NODE field gives index -1, so this throws and
                     ' every feature is only logged.
