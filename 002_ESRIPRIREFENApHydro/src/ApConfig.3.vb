@@ -410,7 +410,7 @@ Partial Public Class ApConfig
                             aValues = New VarArray
                             aValues.Add(pFL.Name)
                             aValues.Add(sField_CL)
-                            aValues.Add("IsOK(!" & sValueField & "!," & dLevel & ")")
+                            aValues.Add("IsOK(!" & sValueField & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                             aValues.Add("Python")
                             aValues.Add(statistic_In)
                             pGeoProcessor.Execute("CalculateField_management", aValues, Nothing)
