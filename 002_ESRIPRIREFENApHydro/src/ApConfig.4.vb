@@ -447,6 +447,7 @@ Partial Public Class ApConfig
 
         End Try
 
+        Try
         ' The remaining steps run only when at least one placement was ranked.
         If Not pFCBestLayer Is Nothing Then
             sBestFL = sLayerName + "_" + sSP_Field_Ref + "_Best"
@@ -644,6 +645,13 @@ Partial Public Class ApConfig
 
             End If
         End If
+        Finally
+            ' A failing tool above still puts the saved settings back.
+            If Not pGeoProcessor Is Nothing Then
+                pGeoProcessor.AddOutputsToMap = bAddOutputsToMap_Def
+                pGeoProcessor.OverwriteOutput = bOverwrite_Def
+            End If
+        End Try
 
         ' Returns Nothing when no placement was ranked or when the copy could not be opened.
 L_EXIT:
