@@ -335,7 +335,7 @@ Partial Public Class ApConfig
                             pVarArr.Add(sVSumfD)
                             ' dLevel is written into the expression as text. For example, 0.5
                             ' gives "IsOK(!Map_Circle_0_0.ValueSum!,0.5)".
-                            pVarArr.Add("IsOK(!" & strPR4 & "!," & dLevel & ")")
+                            pVarArr.Add("IsOK(!" & strPR4 & "!," & dLevel.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
                             pVarArr.Add("Python")
                             pVarArr.Add(strBaseOnStorageCapacity)
                             pGeoProc.Execute("CalculateField_management", pVarArr, Nothing)
@@ -347,6 +347,7 @@ Partial Public Class ApConfig
                             sngDT = DateTime.Now.Ticks
                         End If
                     Catch ex As Exception
+                        Write2Log("DoUnitPatch60 " & strSuffix & ": " & ex.ToString, False, -1, True, "", Nothing)
                     Finally
                         ' This runs for every position whether or not the steps above
                         ' succeeded. It removes the join and deletes the zonal table, so only
@@ -517,6 +518,7 @@ Partial Public Class ApConfig
                             pMouseCursor.SetCursor(2)
 
                         Catch ex As Exception
+                            Write2Log("DoUnitPatch60 " & pFLay.Name & ": " & ex.ToString, False, -1, True, "", Nothing)
                         Finally
                             ' The COM cursor is released at once instead of waiting for
                             ' garbage collection.
