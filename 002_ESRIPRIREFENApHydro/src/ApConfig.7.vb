@@ -112,7 +112,8 @@ Partial Public Class ApConfig
 
             pGPUtilities2 = New GPUtilitiesClass
             pGP = New GeoProcessor
-
+            bOld_OverwriteOutput = pGP.OverwriteOutput
+            bOld_AddOutputsToMap = pGP.AddOutputsToMap
 
             'Open the required layers
             pApLayer = cApLayers.GetApLayerByTagName(LN_FUNCTIONALPATCH)
@@ -150,10 +151,7 @@ Partial Public Class ApConfig
             ' make minimum bounding geometry of each polygon
             pVarAry = New VarArrayClass
 
-            ' save output settings
-            bOld_OverwriteOutput = pGP.OverwriteOutput
-            bOld_AddOutputsToMap = pGP.AddOutputsToMap
-            ' set up output settings
+            ' set up output settings (saved when pGP was made)
             pGP.AddOutputsToMap = False
             ' Overwrite lets reruns replace in_memory\BoundingPoly and the zonal table. Both
             ' settings are put back in Finally whatever the outcome.
@@ -343,21 +341,22 @@ Partial Public Class ApConfig
                     lPartialTicks = DateTime.Now.Ticks
 
                 End If
+                iGridCodeField = 0
                 If iOrigFidField > 0 Then
                     Try
                         ' ORIG_FID ties the envelope back to the patch it came from. If any step
-                        ' here throws, every grid point is kept unfiltered.
+                        ' here throws, it is logged and the patch gets no points.
                         iCtr = pFeat.Value(iOrigFidField)
                         pUnitFeat = pEfmPatchFC.GetFeature(iCtr)
-                        ' When HYDROID is not found this is not reassigned, so FEATUREID gets the
-                        ' previous patch's value, or 0 for the first patch.
-                        If iEFMHydroIDField > 0 Then iGridCodeField = pUnitFeat.Value(iEFMHydroIDField)
+                        ' When HYDROID is not found or is null, FEATUREID gets 0.
+                        If iEFMHydroIDField > 0 AndAlso Not IsDBNull(pUnitFeat.Value(iEFMHydroIDField)) Then iGridCodeField = pUnitFeat.Value(iEFMHydroIDField)
 
                         Dim pUnitPoly As IPolygon
                         pUnitPoly = pUnitFeat.ShapeCopy
                         inPoints = GetPointsInPolygon(centerPts, pUnitPoly, dR)
                     Catch ex As Exception
-                        inPoints = centerPts
+                        Write2Log("DoGeoEFMwork60A" & ex.ToString, False, -1, True, "", Nothing)
+                        inPoints = New Generic.List(Of IPoint)
                     End Try
                 Else
                     inPoints = centerPts
