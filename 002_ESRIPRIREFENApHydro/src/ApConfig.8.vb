@@ -167,6 +167,7 @@ Partial Public Class ApConfig
                 pRotatedNewCol.AddPoint(pPntRot)
             Next
         Catch ex As Exception
+            Write2Log("RotateLine: " & ex.ToString, False, -1L, True, "", Nothing)
         End Try
         Return pRotPolyline
     End Function
