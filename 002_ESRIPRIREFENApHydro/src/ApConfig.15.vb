@@ -146,17 +146,25 @@ Partial Public Class ApConfig
                             fromNodeID = ptList.Count
 
                         End If
+                        If toNodeID < 0 AndAlso (ptTo.X - ptFrom.X) * (ptTo.X - ptFrom.X) + (ptTo.Y - ptFrom.Y) * (ptTo.Y - ptFrom.Y) <= nTol Then
+                            toNodeID = fromNodeID
+                        End If
                         If toNodeID < 0 Then
                             ptList.Add(ptTo)
                             toNodeID = ptList.Count
                         End If
                     Else ' add first point
-                        ' The first feature always gets nodes 1 and 2, even if its ends coincide.
+                        ' The first feature gets nodes 1 and 2, or node 1 for both ends of a
+                        ' closed line.
                         ptList.Add(ptFrom)
                         fromNodeID = ptList.Count
 
-                        ptList.Add(ptTo)
-                        toNodeID = ptList.Count
+                        If (ptTo.X - ptFrom.X) * (ptTo.X - ptFrom.X) + (ptTo.Y - ptFrom.Y) * (ptTo.Y - ptFrom.Y) <= nTol Then
+                            toNodeID = fromNodeID
+                        Else
+                            ptList.Add(ptTo)
+                            toNodeID = ptList.Count
+                        End If
 
                     End If
 
