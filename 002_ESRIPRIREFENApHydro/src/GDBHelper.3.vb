@@ -145,8 +145,8 @@ Partial Public Class GDBHelper
                     iFNodeIndex = -1
                     iTNodeIndex = -1
 
-                    ' The first record skips matching, so its two ends always become nodes 1 and
-                    ' 2, even when they coincide.
+                    ' The first record skips matching, so its two ends become nodes 1 and 2, or
+                    ' node 1 for both ends of a closed line.
                     If (TotalRecs > 1) Then
                         nTotal = FromPoints.Count - 1
                         ' Scans from the newest node to the oldest. When several stored nodes are
@@ -171,12 +171,14 @@ Partial Public Class GDBHelper
                         Next
 
                         ' The unmatched from end is appended before the to end, so a new from node
-                        ' always gets the lower number. The to end is never compared with a from
-                        ' end appended in this same step, so two new ends within tolerance of each
-                        ' other still become two nodes.
+                        ' always gets the lower number. An unmatched to end within tolerance of the
+                        ' from end, as on a closed line, takes the from node.
                         If (iFNodeIndex < 0) Then
                             FromPoints.Add(FNode)
                             iFNodeIndex = FromPoints.Count
+                        End If
+                        If (iTNodeIndex < 0) AndAlso (((TNode.X - FNode.X) * (TNode.X - FNode.X)) + ((TNode.Y - FNode.Y) * (TNode.Y - FNode.Y))) <= Tol Then
+                            iTNodeIndex = iFNodeIndex
                         End If
                         If (iTNodeIndex < 0) Then
                             FromPoints.Add(TNode)
@@ -185,8 +187,12 @@ Partial Public Class GDBHelper
                     Else
                         FromPoints.Add(FNode)
                         iFNodeIndex = FromPoints.Count
-                        FromPoints.Add(TNode)
-                        iTNodeIndex = FromPoints.Count
+                        If (((TNode.X - FNode.X) * (TNode.X - FNode.X)) + ((TNode.Y - FNode.Y) * (TNode.Y - FNode.Y))) <= Tol Then
+                            iTNodeIndex = iFNodeIndex
+                        Else
+                            FromPoints.Add(TNode)
+                            iTNodeIndex = FromPoints.Count
+                        End If
                     End If
 
                     ' If a node field is missing, FindField gives -1 and this assignment throws.
