@@ -404,9 +404,8 @@ Partial Public Class ApConfig
                     Dim ipn_from As Integer = -1
                     Dim ipn_To As Integer = -1
                     Dim pt As Point
-                    ' Both end points are looked up before either one is added, so a line's
-                    ' from point can never match its own to point, and a closed line still
-                    ' gets two different node numbers.
+                    ' Both end points are looked up before either one is added. A closed line
+                    ' whose ends are not yet nodes gets the from node for both ends.
                     If cnt > 1 Then
                         ' The scan runs from the newest point back, so when several stored
                         ' points lie within tolerance the most recently added one gives the
@@ -434,17 +433,24 @@ Partial Public Class ApConfig
                             ptList.Add(pFromPoint)
                             ipn_from = ptList.Count
                         End If
+                        If ipn_To < 0 AndAlso (pToPoint.X - pFromPoint.X) * (pToPoint.X - pFromPoint.X) + (pToPoint.Y - pFromPoint.Y) * (pToPoint.Y - pFromPoint.Y) < v0 Then
+                            ipn_To = ipn_from
+                        End If
                         If ipn_To < 0 Then
                             ptList.Add(pToPoint)
                             ipn_To = ptList.Count
                         End If
                     Else
-                        ' The first feature has nothing to match against, so its ends always
-                        ' become nodes 1 and 2.
+                        ' The first feature has nothing to match against, so its ends become
+                        ' nodes 1 and 2, or node 1 for both ends of a closed line.
                         ptList.Add(pFromPoint)
                         ipn_from = ptList.Count
-                        ptList.Add(pToPoint)
-                        ipn_To = ptList.Count
+                        If (pToPoint.X - pFromPoint.X) * (pToPoint.X - pFromPoint.X) + (pToPoint.Y - pFromPoint.Y) * (pToPoint.Y - pFromPoint.Y) < v0 Then
+                            ipn_To = ipn_from
+                        Else
+                            ptList.Add(pToPoint)
+                            ipn_To = ptList.Count
+                        End If
                     End If
                     pFeat.Value(ipFromNode) = ipn_from
                     pFeat.Value(ipToNode) = ipn_To
