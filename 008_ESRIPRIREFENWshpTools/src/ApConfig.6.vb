@@ -176,7 +176,7 @@ Partial Public Class ApConfig
                     pNode = apProgMgr.GetFunctionNode(sConfigNodeNameIn, apFunctionName)
                     Dim pDestinationNode As XmlNode
                     pDestinationNode = apProgMgr.XMLMgr.CreateNode(sLocationNodeName)
-                    pDestinationNode.Value = sHucNumber
+                    pDestinationNode.InnerText = sHucNumber
                     apProgMgr.XMLMgr.InsertNodeUnder(pNode, pDestinationNode)
                     apProgMgr.SetMsg("Save the data location ...")
 
