@@ -107,25 +107,32 @@ Public Class ApConfigWSAO
         sInfile = PathName & FileName
         Try
             Dim fs As FileStream = File.OpenRead(sInfile)
-            ' The whole file is read into memory. A length beyond Int32 range makes CInt
-            ' throw, which the outer Catch turns into returning FileName.
-            Dim data(CInt(fs.Length) - 1) As Byte
-            fs.Read(data, 0, data.Length)
-            fs.Close()
+            Dim data() As Byte = Nothing
+            Try
+                ' The whole file is read into memory. A length beyond Int32 range makes CInt
+                ' throw, which the outer Catch turns into returning FileName.
+                ReDim data(CInt(fs.Length) - 1)
+                fs.Read(data, 0, data.Length)
+            Finally
+                fs.Close()
+            End Try
             Dim sEntryName As String = ""
             Dim zipName As String = System.IO.Path.ChangeExtension(FileName, "zip")
             Dim ZipStrm As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = _
              New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(PathName & zipName))
-            ZipStrm.SetLevel(5)
-            PathName = ApConfigBasic.GetPathName(PathName, sEntryName, "\")
-            ' The entry name is prefixed with whatever GetPathName leaves in sEntryName.
-            Dim ze As ICSharpCode.SharpZipLib.Zip.ZipEntry = _
-            New ICSharpCode.SharpZipLib.Zip.ZipEntry(sEntryName & FileName)
+            Try
+                ZipStrm.SetLevel(5)
+                PathName = ApConfigBasic.GetPathName(PathName, sEntryName, "\")
+                ' The entry name is prefixed with whatever GetPathName leaves in sEntryName.
+                Dim ze As ICSharpCode.SharpZipLib.Zip.ZipEntry = _
+                New ICSharpCode.SharpZipLib.Zip.ZipEntry(sEntryName & FileName)
 
-            ZipStrm.PutNextEntry(ze)
-            ZipStrm.Write(data, 0, data.Length)
-            ZipStrm.Finish()
-            ZipStrm.Close()
+                ZipStrm.PutNextEntry(ze)
+                ZipStrm.Write(data, 0, data.Length)
+                ZipStrm.Finish()
+            Finally
+                ZipStrm.Close()
+            End Try
             ' Deletion runs only after the archive is closed. A failed delete is reported in
             ' sMsg but still returns the zip name.
             If bDeleteOrg = True Then
@@ -376,7 +383,7 @@ Public Class ApConfigWSAO
             sCntSql = "SELECT COUNT(*) FROM " & TsTypeInfoTable
             sMaxSql = "SELECT MAX(TSTYPEID) FROM " & TsTypeInfoTable
             sWhere = " WHERE VARIABLE IN (?)"
-            sInsertSql = "INSERT INTO TSTYPEINFO (TSTYPEID,VARIABLE) VALUES ("
+            sInsertSql = "INSERT INTO " & TsTypeInfoTable & " (TSTYPEID,VARIABLE) VALUES ("
             Dim sSQL As String
             For Each o As Object In htWSDLs.Keys
                 vDIs = ApConfigBasic.HashtableGetValue(htWSDLs, o, , True)
@@ -420,7 +427,7 @@ Public Class ApConfigWSAO
                                 ApConfigBasic.HashtableAddValue(htTypeInfo, vDI.Variable, hRet)
                             Else
                                 If Not htTypeInfo.ContainsKey(vDI.Variable) Then
-                                    Dim sSelCmd As String = "SELECT TSTYPEID FROM TSTYPEINFO" & sSQL
+                                    Dim sSelCmd As String = "SELECT TSTYPEID FROM " & TsTypeInfoTable & sSQL
                                     oCmd.CommandText = sSelCmd
                                     ' The WHERE parameter bound before the count query is
                                     ' still attached here, because this branch does not clear
