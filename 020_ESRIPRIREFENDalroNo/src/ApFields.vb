@@ -154,7 +154,7 @@ Public Class ApFields
     End Function
 
     Public Function LoadXMLNode(ByVal pNode As System.Xml.XmlNode) As Boolean
-        ' pRetValue is never set to False, so this returns True whenever no exception escapes.
+        ' pRetValue is set to False only when an exception reaches the outer catch.
         ' Failures are swallowed per attribute and per child.
         Dim pRetValue As Boolean = True
         Dim params(0) As String
@@ -293,7 +293,7 @@ Public Class ApFields
 
             Next
         Catch ex As Exception
-
+            pRetValue = False
         End Try
 
         Return pRetValue
@@ -747,10 +747,10 @@ Public Class ApFields
             Try
                 pField = pTable.Fields.Field(i)
                 pApField = New ApField
-                ' Names are always uppercased and used as the key. A second column with the
-                ' same uppercased name makes Add throw, and that column is skipped and not
-                ' counted.
-                pApField.Name = pField.Name.ToUpper
+                ' Names are uppercased when ToUppder is set and used as the key. A second
+                ' column with the same resulting name makes Add throw, and that column is
+                ' skipped and not counted.
+                pApField.Name = CStr(IIf(ToUppder, pField.Name.ToUpper, pField.Name))
                 pApField.TagName = pApField.Name
                 ' The index is the column position, so GetValues can read these rows without a
                 ' lookup.
