@@ -40,7 +40,7 @@ Public Class ApConfigG
                     Return MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 Else
                     sTitle = Assembly.GetExecutingAssembly().Location & ", " & Assembly.GetExecutingAssembly().GetName.Version.ToString
-                    Return MessageBox.Show(sMsg, sTitle)
+                    Return MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 End If
             Else
                 write2Log(sMsg)
@@ -59,7 +59,7 @@ Public Class ApConfigG
                     If Not sHelpTopic.ToLower.EndsWith(".htm") Then
                         sHelpTopic = sHelpTopic & ".htm"
                     End If
-                    sFullFileName = sHelpFileName & sHelpTopic
+                    sFullFileName = sHelpFileName & "::/" & sHelpTopic
                     OpenHelp = HtmlHelp(0, sFullFileName, 0, 0)
                 Else
                     OpenHelp = HtmlHelp(0, sHelpFileName, 0, 0)
@@ -102,6 +102,7 @@ Public Class ApConfigG
             If iLen = 0 Then
                 If bAdd Then
                     cboBox.Items.Add(sText)
+                    cboBox.SelectedIndex = cboBox.Items.Count - 1
                     CboSetText = -1
                 Else
                     CboSetText = -2
@@ -194,12 +195,14 @@ Public Class ApConfigG
             SaveToSoap = True
         Catch ex As Exception
             SaveToSoap = False
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
 
 
     End Function
     Public Shared Function loadFromSoap(ByVal sPath As String) As Object
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
         ' Open a file and deserialize the object from it in SOAP format.
         Try
             fs = New FileStream(sPath, FileMode.Open)
@@ -209,6 +212,8 @@ Public Class ApConfigG
 
         Catch ex As Exception
             loadFromSoap = Nothing
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
 
 
@@ -267,6 +272,8 @@ Public Class ApConfigG
                     Return f
                 End If
             Next
+            Dim arFound() As Control = cContainner.Controls.Find(sName, True)
+            If arFound.Length > 0 Then Return arFound(0)
         Catch ex As Exception
             Return Nothing
         End Try
