@@ -80,6 +80,7 @@ Imports System.Runtime.Serialization.Formatters.Soap
                 End If
                 mxln = oDoc.SelectNodes(sNodeName)
                 If Not mxln Is Nothing Then
+                    nTotalNodes = 0
                     For k = 0 To mxln.Count - 1
                         mNode = mxln.Item(k)
                         If Not mNode Is Nothing Then
@@ -112,7 +113,7 @@ Exit_Here:
         Try
             ' Create the XML document.
             If oXMLDoc Is Nothing Then oXMLDoc = New XmlDocument
-            If InStr(LCase(sFileName), "http://") > 0 Or InStr(LCase(sFileName), "file:///") > 0 Then
+            If InStr(LCase(sFileName), "http://") > 0 Or InStr(LCase(sFileName), "https://") > 0 Or InStr(LCase(sFileName), "file:///") > 0 Then
                 oXMLDoc.Load(sFileName)
             Else
                 nIndex = InStr(sFileName, "///")
@@ -579,12 +580,12 @@ Exit_Here:
                             End If
                         Next
                         If bInsertNode Then
-                            TargetNode.AppendChild(pSrcNode)
+                            TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(pSrcNode, True))
                         End If
                     Next
                 Else : 'insert the source childnodes into oDoc
                     For Each pSrcNode In pSrcNodeList
-                        TargetNode.AppendChild(pSrcNode)
+                        TargetNode.AppendChild(TargetNode.OwnerDocument.ImportNode(pSrcNode, True))
                     Next
                 End If
             End If
@@ -1348,8 +1349,8 @@ ExitHere:
     Public Function SaveNode2File(ByRef FileName As String, ByRef XMLNodeName As String) As Boolean
         ' The first element matching XMLNodeName anywhere becomes the root of a new document.
         ' Clone and import produce a copy, so the in-memory document is not changed. True is also
-        ' returned when nothing matches, in which case no file is written. It is returned as well
-        ' when the write fails, because Save discards its own errors.
+        ' returned when nothing matches, in which case no file is written. A failed write
+        ' returns False.
         SaveNode2File = True
         Dim pNode As XmlNode
         Dim oDoc As XmlDocument
@@ -1358,7 +1359,11 @@ ExitHere:
             If Not pNode Is Nothing Then
                 oDoc = New XmlDocument
                 oDoc.AppendChild(oDoc.ImportNode(pNode.CloneNode(True), True))
-                Me.Save(FileName, oDoc)
+                If FileName <> "" Then
+                    oDoc.Save(FileName)
+                Else
+                    Me.Save(FileName, oDoc)
+                End If
             End If
         Catch e As Exception
             SaveNode2File = False
