@@ -184,9 +184,11 @@ Public Class dCollection
         If mkey Is Nothing = False Then
             If Trim(sDel) = "" Then sDel = ","
             ReturnKeysAsString = ""
+            Dim bFirst As Boolean = True
             For Each sKey In mkey
-                If ReturnKeysAsString = "" Then
+                If bFirst Then
                     ReturnKeysAsString = sKey
+                    bFirst = False
                 Else
                     ReturnKeysAsString = ReturnKeysAsString & sDel & sKey
                 End If
