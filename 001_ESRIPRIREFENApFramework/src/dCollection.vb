@@ -214,7 +214,7 @@ Public Class dCollection
     End Sub
     ''' <summary>
     ''' Joins keys in insertion order: keys a, b, c with "; " give "a; b; c". A blank delimiter
-    ''' becomes ",". Leading empty keys leave the result empty, so no delimiter is written for them.
+    ''' becomes ",". Empty keys, leading ones too, keep their place: keys "", a give ",a".
     ''' </summary>
     Public Function ReturnKeysAsString(Optional ByVal sDel As String = ",") As String
         On Error Resume Next
@@ -225,9 +225,11 @@ Public Class dCollection
                 sDel = ","
             End If
             ReturnKeysAsString = ""
+            Dim bFirst As Boolean = True
             For Each sKey In mkey
-                If ReturnKeysAsString = "" Then
+                If bFirst Then
                     ReturnKeysAsString = sKey
+                    bFirst = False
                 Else
                     ReturnKeysAsString = ReturnKeysAsString & sDel & sKey
                 End If
