@@ -213,7 +213,7 @@ Public Class ApField
                                     Case "String"
                                         pPropertyInfo.SetValue(Me, pAttributeNode.Value, Nothing) '.SetValue
                                     Case "Int32", "Int16", "Integer", "Int64"
-                                        pPropertyInfo.SetValue(Me, CInt(pAttributeNode.Value), Nothing) '.SetValue
+                                        pPropertyInfo.SetValue(Me, Convert.ChangeType(CInt(pAttributeNode.Value), pPropertyInfo.PropertyType), Nothing) '.SetValue
                                     Case "Single"
                                         pPropertyInfo.SetValue(Me, CSng(pAttributeNode.Value), Nothing) '.SetValue
                                     Case "Double", "Decimal"
@@ -897,14 +897,15 @@ Public Class ApField
 
     ''' <summary>
     ''' Values are copied through the property getters, so fallbacks such as an empty alias become
-    ''' real values in the copy. ExtraParams, Index2, Name2, the cached XML node and the parsed
-    ''' parameters are not copied.
+    ''' real values in the copy. Index2, Name2, the cached XML node and the parsed parameters are
+    ''' not copied.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
         Dim bZIGBuggyWarning As New ApField
         With bZIGBuggyWarning
             .AliasName = Me.AliasName
             .AdditionalParams = Me.AdditionalParams
+            .ExtraParams = Me.ExtraParams
             .AllowNull = Me.AllowNull
             .bFieldExist = Me.bFieldExist
             .Decimals = Me.Decimals
