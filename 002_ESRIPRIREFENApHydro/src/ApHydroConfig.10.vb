@@ -565,8 +565,8 @@ End Class
         End Set
     End Property
     ''' <summary>
-    ''' Copies only the members listed; ConstValue, FieldOrder, ToIndex, ExtraParams and MenuType go
-    ''' back to their defaults, and the ApWebFields value is assigned, not cloned.
+    ''' Copies only the members listed, ConstValue, FieldOrder, ToIndex, ExtraParams and MenuType
+    ''' included; the ApWebFields value is assigned, not cloned.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
         Dim pWebField As New ApWebField
@@ -582,6 +582,11 @@ End Class
         pWebField.LUKeyField = Me.LUKeyField
         pWebField.LUTable = Me.LUTable
         pWebField.LUDispField = Me.LUDispField
+        pWebField.ToIndex = Me.ToIndex
+        pWebField.ExtraParams = Me.ExtraParams
+        pWebField.FieldOrder = Me.FieldOrder
+        pWebField.ConstValue = Me.ConstValue
+        pWebField.mMenuType = Me.mMenuType
         pWebField.Text = Me.Text
         pWebField.Value = Me.Value
         Return pWebField
