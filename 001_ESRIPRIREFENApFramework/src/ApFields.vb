@@ -335,11 +335,11 @@ SkipSetProperty:
                 Next
 
             Catch ex As System.Exception
-
+                bSuccess = False
             End Try
 
-            ' The result is always True, even when pNode is Nothing or nothing loads; failures
-            ' show only as missing values or entries.
+            ' The result is False when pNode is Nothing or another failure ends the load; failures
+            ' of single values or entries show only as missing values or entries.
             Return bSuccess
 
         End Function
@@ -350,7 +350,7 @@ SkipSetProperty:
 
             sName = Me.GetType.Name
             ' The root element must carry this class's type name. Otherwise pNode is Nothing and
-            ' LoadXMLNode still returns True with nothing loaded.
+            ' LoadXMLNode returns False with nothing loaded.
             pNode = pDoc.SelectSingleNode(sName)
             Return LoadXMLNode(pNode)
 
