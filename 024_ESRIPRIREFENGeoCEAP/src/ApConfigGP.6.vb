@@ -209,6 +209,7 @@ Partial Public Class ApConfigGP
 
                             '' check to see if location to create the file geodatabase exists
                             If GpVectorValue = vectorLocation2 Then
+                                m_strWorkspaceName = vecSplits(vecSplits.Length - 3)
                                 pWorkspace = CreateTargetVectorWorkspace(apProgMgr, m_strWorkspaceName, sLocation, mapElementName, spRef)
                                 If pWorkspace Is Nothing Then
                                     exMessage = "Cannot create output path location " + outfds_gp + "."
@@ -519,8 +520,10 @@ Partial Public Class ApConfigGP
                             ' As for feature classes, only the default location may be created;
                             ' any other missing workspace is an error.
                             If GpVectorValue = vectorLocation Then
+                                m_strWorkspaceName = vecSplits(vecSplits.Length - 2)
+                                sLocation = GpVectorValue.Substring(0, GpVectorValue.Length - m_strWorkspaceName.Length - 1)
                                 pWorkspace = CreateTargetVectorWorkspace( _
-                                                apProgMgr, m_strWorkspaceName, m_strMxdDirectory, "", spRef)
+                                                apProgMgr, m_strWorkspaceName, sLocation, "", spRef)
                                 If pWorkspace Is Nothing Then
                                     exMessage = "Cannot create output path location " + GpVectorValue + "."
                                     bReturn = False
@@ -939,6 +942,10 @@ RasExec:
                                     outRasterLocation = m_strGdbDirectory
                                     outRasterData = mapElementName
                                     apProgMgr.SetRasterLocation(configNodeName, m_strGdbDirectory, mapElementName)
+                                Else
+                                    exMessage = "Could not create default raster location " + m_strGdbDirectory + "."
+                                    bReturn = False
+                                    GoTo Exithere
                                 End If
                             End If
                         End If
