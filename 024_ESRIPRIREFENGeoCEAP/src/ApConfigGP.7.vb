@@ -494,9 +494,10 @@ Partial Public Class ApConfigGP
             Dim intIndex As Integer
             For intIndex = 0 To ipFields.FieldCount - 1
                 ipField = ipFields.Field(intIndex)
-                ' Only OID, SmallInteger, Double and Single fields are taken; names already in
+                ' Only OID, SmallInteger, Integer, Double and Single fields are taken; names already in
                 ' the collection are skipped.
                 If ipField.Type = esriFieldType.esriFieldTypeOID Or ipField.Type = esriFieldType.esriFieldTypeSmallInteger Or _
+                    ipField.Type = esriFieldType.esriFieldTypeInteger Or _
                     ipField.Type = esriFieldType.esriFieldTypeDouble Or ipField.Type = esriFieldType.esriFieldTypeSingle Then
                     If Not pFieldColl.bValueExist(ipField.Name, False) Then
                         intCount = intCount + 1
