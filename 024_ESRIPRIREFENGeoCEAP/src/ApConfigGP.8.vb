@@ -545,7 +545,7 @@ Partial Public Class ApConfigGP
                                         Dim attrDatasetNmNd As XmlAttribute = DirectCast(dataNode.Attributes.GetNamedItem("DatasetName"), XmlAttribute)
                                         If Not attrDatasetNmNd Is Nothing Then
                                             Dim layerName As String = attrDatasetNmNd.Value
-                                            xpathStr = "//" & apProgWrkMgr.XMLMgr.GetFullPath(aHUCFieldsNd) & "[@DatasetName='" & layerName & "']"
+                                            xpathStr = "//" & apProgWrkMgr.XMLMgr.GetFullPath(aHUCFieldsNd) & "[@DatasetName=" & XPathLiteral(layerName) & "]"
                                             ' The key is the FN_HUCFIELD value plus "|" plus the
                                             ' dataset name. Hashtable.Add throws on a repeated
                                             ' key, which the empty catch absorbs, so each pair is
@@ -565,7 +565,7 @@ Partial Public Class ApConfigGP
                                 ' An FN_HUCFIELD value of "Datasetdata" marks the element whose
                                 ' ELEMENT/ELEMENT children hold field identities. Those are
                                 ' switched to FieldName and given the field alias.
-                                If StrComp(datasetNameNode.Value, "Datasetdata", CompareMethod.Text) = 0 Then
+                                If Not datasetNameNode Is Nothing AndAlso StrComp(datasetNameNode.Value, "Datasetdata", CompareMethod.Text) = 0 Then
                                     ' you have found the table Datasetdata
                                     Dim fieldTagNameNodes As XmlNodeList = dataNode.SelectNodes("ELEMENT/ELEMENT")
                                     Dim j As Long
@@ -762,6 +762,12 @@ Partial Public Class ApConfigGP
             Return Nothing
         End Try
 
+    End Function
+
+    Private Shared Function XPathLiteral(ByVal value As String) As String
+        If Not value.Contains("'") Then Return "'" & value & "'"
+        If Not value.Contains("""") Then Return """" & value & """"
+        Return "concat('" & value.Replace("'", "',""'"",'") & "')"
     End Function
 
 
