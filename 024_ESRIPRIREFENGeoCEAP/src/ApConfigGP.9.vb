@@ -286,6 +286,7 @@ Partial Public Class ApConfigGP
         Dim pFeaturews As IFeatureWorkspace
         Dim pRasterWS As IRasterWorkspace
         Dim m_pUtils As New ApFramework.ApUtilsGen
+        Dim callerWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace = pWorkspace
 
         Dim baseDatasetName As String
         baseDatasetName = UCase(DatasetName)
@@ -392,7 +393,7 @@ Partial Public Class ApConfigGP
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(thedataset)
                 thedataset = Nothing
             End If
-            If Not pFeaturews Is Nothing Then
+            If Not pFeaturews Is Nothing AndAlso Not pFeaturews Is callerWorkspace Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeaturews)
                 pFeaturews = Nothing
             End If
@@ -608,7 +609,7 @@ Partial Public Class ApConfigGP
                     ' The end point is asked for at length plus dExt along the line extended past
                     ' its last vertex. For example, a 100-unit line with dExt = 10 is queried at
                     ' 110, which is 10 units beyond the end.
-                    shapeLenth += dExt
+                    shapeLenth = If(bAsRatio, 1.0, shapeLenth) + dExt
                     pPolyline.QueryPoint(esriSegmentExtension.esriExtendAtTo, shapeLenth, bAsRatio, endPoint)
 
                 End If
@@ -664,14 +665,15 @@ Partial Public Class ApConfigGP
                 pFeature = Nothing
             End If
 
-            ' When bit 1 of the debug level is set, sMsg is overwritten with the timing text. This
-            ' replaces any error text appended in the Catch block.
+            ' When bit 1 of the debug level is set, the timing text is appended to sMsg. Any
+            ' error text appended in the Catch block is kept.
             If (ApConfigBasic.ProgDebugLevel And 1) = 1 Then
-                sMsg = "DoExtend completed. dt=" & GetDSMsg(l1, , , "0.00", "s")
+                Dim sTime As String = "DoExtend completed. dt=" & GetDSMsg(l1, , , "0.00", "s")
+                sMsg &= sTime
                 If Not messages Is Nothing Then
-                    messages.AddMessage(sMsg)
+                    messages.AddMessage(sTime)
                 Else
-                    ApConfigWork.pApProgMgr.pUtils.SetMsg(sMsg)
+                    ApConfigWork.pApProgMgr.pUtils.SetMsg(sTime)
                 End If
             End If
         End Try
