@@ -124,6 +124,8 @@ Partial Public Class ApConfigGP
             pGP.AddOutputsToMap = False
             IsOverwriteOutput = pGP.OverwriteOutput
             pGP.OverwriteOutput = True
+            sDEMSnapRaster = CStr(pGP.GetEnvironmentValue("SnapRaster"))
+            sExtent = CStr(pGP.GetEnvironmentValue("Extent"))
 
             pGDSLayer = DirectCast(DirectCast(pApLayers.GetApLayerByTagName(LN_DEM).pLayer, IRasterLayer).Raster, IGeoDataset)
             pSpRefRaster = pGDSLayer.SpatialReference
@@ -1291,6 +1293,10 @@ Partial Public Class ApConfigGP
             If Not pQCSearch Is Nothing Then
                 Marshal.ReleaseComObject(pQCSearch)
                 pQCSearch = Nothing
+            End If
+            If Not pOutCursor Is Nothing Then
+                Marshal.ReleaseComObject(pOutCursor)
+                pOutCursor = Nothing
             End If
             If Not qFilter Is Nothing Then
                 Marshal.ReleaseComObject(qFilter)
