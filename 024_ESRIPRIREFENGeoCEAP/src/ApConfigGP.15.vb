@@ -270,8 +270,8 @@ Partial Public Class ApConfigGP
                 cellSize = GetCellSize(oFlowDirGrid)
             End If
 
-            ' A tolerance of 0 means derive one. The first choice is 10 divided by the point
-            ' class XY tolerance, so 0.01 gives 1000. If that tolerance isn't positive, half
+            ' A tolerance of 0 means derive one. The first choice is 10 times the point
+            ' class XY tolerance, so 0.01 gives 0.1. If that tolerance isn't positive, half
             ' the flow direction cell size is used, so 30 gives 15. With no grid either, 0.5
             ' is used.
             If dSearchTol = 0 Then
@@ -279,7 +279,7 @@ Partial Public Class ApConfigGP
                 Dim GeodatabaseXYTol As Double
                 GeodatabaseXYTol = GDBHelper.ReturnXYTolerance(CType(pFeatureClassXOrg, IGeoDataset), errMsg)
                 If GeodatabaseXYTol > 0 Then
-                    dSearchTol = 10.0# / GeodatabaseXYTol
+                    dSearchTol = 10.0# * GeodatabaseXYTol
                 Else
                     If cellSize > 0 Then
                         dSearchTol = cellSize / 2
@@ -468,7 +468,7 @@ Partial Public Class ApConfigGP
                     ' numLines keeps counting across all three passes, so the reporting
                     ' interval runs on from pass to pass. With 2500 points the cancel check
                     ' runs at points 1, 26, 51 and so on.
-                    If (numLines Mod nPrevProgress) = 1 Then
+                    If ((numLines - 1) Mod nPrevProgress) = 0 Then
                         strHelp = "Processing " & numLines & " of " & nNumberOfPoints & " XPoints."
                         If Not pTrackcancel Is Nothing Then
                             If Not pTrackcancel.Continue() Then
@@ -482,6 +482,7 @@ Partial Public Class ApConfigGP
                             End If
                             If pStepProgressor IsNot Nothing Then
                                 pStepProgressor.Message = strHelp
+                                pStepProgressor.Step()
                                 ' Forced collections run only on reporting steps, not for
                                 ' every point.
                                 System.GC.Collect()
@@ -559,6 +560,8 @@ Partial Public Class ApConfigGP
                                 cFeatures.Add(pFeatureX)
                                 pFeatureX = pFeatureXCursor.NextFeature()
                             End While
+                            Marshal.ReleaseComObject(pFeatureXCursor)
+                            pFeatureXCursor = Nothing
                             ' A path that crosses no analysis line gives status -819.
                             If cFeatures.Count > 0 Then
                                 pStreamLine = Line2River(cFeatures, pTempLine, pRiverPoint, pInFeature)
@@ -625,6 +628,7 @@ Partial Public Class ApConfigGP
                                 ' traced back to the point that created them.
                                 pFeatureBuffer.Value(nFeatureIDFN) = pFeature.OID
                                 pFeatureBuffer.Store()
+                                newReturnStatus = 1
                             Else
                                 newReturnStatus = -819
                             End If
@@ -638,7 +642,7 @@ Partial Public Class ApConfigGP
                         pFeature.Store()
                     End If
 
-                    If (numLines Mod nPrevProgress) = 1 Then
+                    If ((numLines - 1) Mod nPrevProgress) = 0 Then
                         strHelp = "Processing " & numLines & " of " & nNumberOfPoints & " XPoints."
                         If Not pTrackcancel Is Nothing Then
                             If Not pTrackcancel.Continue() Then
@@ -648,6 +652,7 @@ Partial Public Class ApConfigGP
                             End If
                             If pStepProgressor IsNot Nothing Then
                                 pStepProgressor.Message = strHelp
+                                pStepProgressor.Step()
                                 System.GC.Collect()
                                 System.GC.WaitForPendingFinalizers()
                             End If
@@ -778,7 +783,7 @@ Partial Public Class ApConfigGP
                         pFeature.Store()
                     End If
 
-                    If (numLines Mod nPrevProgress) = 1 Then
+                    If ((numLines - 1) Mod nPrevProgress) = 0 Then
                         strHelp = "Processing " & numLines & " of " & nNumberOfPoints & " XPoints."
                         If Not pTrackcancel Is Nothing Then
                             If Not pTrackcancel.Continue() Then
@@ -788,6 +793,7 @@ Partial Public Class ApConfigGP
                             End If
                             If pStepProgressor IsNot Nothing Then
                                 pStepProgressor.Message = strHelp
+                                pStepProgressor.Step()
                                 System.GC.Collect()
                                 System.GC.WaitForPendingFinalizers()
                             End If
