@@ -370,7 +370,8 @@ Partial Public Class ApConfig
                                 pDomain = (CType(pSchemaWS, IWorkspaceDomains)).DomainByName(pApField.DomainName)
                                 If Not pDomain Is Nothing Then
                                     pCloneD = TryCast(pDomain, IClone)
-                                    CType(pWorkspace, IWorkspaceDomains).AddDomain(pCloneD.Clone)
+                                    pDomain = CType(pCloneD.Clone, IDomain)
+                                    CType(pWorkspace, IWorkspaceDomains).AddDomain(pDomain)
                                 End If
                             End If
                         End If
