@@ -207,7 +207,8 @@ Partial Public Class ApConfig
                                     pClone = pDomain
                                     Dim pWsDomains2 As IWorkspaceDomains
                                     pWsDomains2 = pWorkspace
-                                    pWsDomains2.AddDomain(pClone.Clone)
+                                    pDomain = CType(pClone.Clone, IDomain)
+                                    pWsDomains2.AddDomain(pDomain)
                                 End If
                             End If
                         End If
