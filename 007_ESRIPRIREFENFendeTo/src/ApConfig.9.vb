@@ -65,7 +65,8 @@ Partial Public Class ApConfig
                                             pWorkspaceDomains = pWorkspace
                                             ' A clone is added so the target workspace gets its
                                             ' own copy of the schema workspace's domain.
-                                            pWorkspaceDomains.AddDomain(pClone.Clone)
+                                            pDomain = CType(pClone.Clone, IDomain)
+                                            pWorkspaceDomains.AddDomain(pDomain)
                                         Else
                                             'domain not exists
                                         End If
