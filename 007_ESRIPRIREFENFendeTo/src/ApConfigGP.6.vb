@@ -459,7 +459,8 @@ Partial Public Class ApConfigGP
                             newDomain = pWDomains.DomainByName(layerField.DomainName)
                             If Not newDomain Is Nothing Then
                                 Dim ipClone As IClone = newDomain
-                                pWSpaceDomain.AddDomain(ipClone.Clone)
+                                newDomain = CType(ipClone.Clone, IDomain)
+                                pWSpaceDomain.AddDomain(newDomain)
                             End If
                         End If
 
