@@ -269,8 +269,8 @@ Partial Public Class ApConfigGP
 
     End Function
     ''' <summary>
-    ''' Updates the ApLayer object and then the XML node found by the layer's TagName. The object
-    ''' gets name as its alias too. aliasName is written only to the node.
+    ''' Updates the ApLayer object and then the XML node found by the layer's TagName, both with
+    ''' name and aliasName.
     ''' </summary>
     Shared Function UpdateApLayerAndNode(ByRef apProgMgr As ApProgworkMgr, _
                                       ByVal configNodeName As String, _
@@ -285,7 +285,7 @@ Partial Public Class ApConfigGP
         Try
             Dim xmlnode As XmlNode ' new node added
 
-            UpdateApLayer(apProgMgr, apLayer, name, name, targetLocation, targetDataset)
+            UpdateApLayer(apProgMgr, apLayer, name, aliasName, targetLocation, targetDataset)
 
             Dim layerNode As XmlNode
 
@@ -653,6 +653,9 @@ Partial Public Class ApConfigGP
 
                     aplayer.Fields = apLayerTarget.Fields
 
+                Else
+                    exMessage = exMessage & "Input " & gpValue.GetAsText & " not properly set."
+                    Return False
                 End If
 
             End If
@@ -674,6 +677,9 @@ Partial Public Class ApConfigGP
                     UpdateApLayer(apProgMgr, aplayer, lyrName, lyrName, workspacePath, "")
                     UpdateApLayerAndNode(apProgMgr, configNodeName, mapElementName, aplayer, lyrName, lyrName, workspacePath, "")
 
+                Else
+                    exMessage = exMessage & "Input " & gpValue.GetAsText & " not properly set."
+                    Return False
                 End If
             End If
 
