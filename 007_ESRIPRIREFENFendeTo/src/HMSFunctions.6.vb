@@ -336,9 +336,9 @@ Partial Public Class HMSFunctions
         Try
             pPointColl = pPolyLine1 'need this step so far
             nPoint = pPointColl.PointCount
-            ' A distance of exactly 0 tests vertices against the line itself. Any other value,
-            ' including the default -1, tests against a buffer of pPolyLine2.
-            If dBufDist = 0 Then
+            ' A distance of 0 or less, the default -1 included, tests vertices against the line
+            ' itself. A positive value tests against a buffer of pPolyLine2.
+            If dBufDist <= 0 Then
                 pRelOpBuffer = pPolyLine2
 
                 For i = 0 To nPoint - 1
