@@ -140,32 +140,20 @@ Partial Public Class ApConfig
                             End If
                             If fromNodeID > 0 AndAlso toNodeID > 0 Then Exit For
                         Next
-                        ' add point if not found
-                        If fromNodeID < 0 Then
-                            ptList.Add(ptFrom)
-                            fromNodeID = ptList.Count
-
-                        End If
-                        If toNodeID < 0 AndAlso (ptTo.X - ptFrom.X) * (ptTo.X - ptFrom.X) + (ptTo.Y - ptFrom.Y) * (ptTo.Y - ptFrom.Y) <= nTol Then
-                            toNodeID = fromNodeID
-                        End If
-                        If toNodeID < 0 Then
-                            ptList.Add(ptTo)
-                            toNodeID = ptList.Count
-                        End If
-                    Else ' add first point
-                        ' The first feature gets nodes 1 and 2, or node 1 for both ends of a
-                        ' closed line.
+                    End If
+                    ' add point if not found; the first feature, with no search, adds its ends, one node
+                    ' for both ends of a closed line
+                    If fromNodeID < 0 Then
                         ptList.Add(ptFrom)
                         fromNodeID = ptList.Count
 
-                        If (ptTo.X - ptFrom.X) * (ptTo.X - ptFrom.X) + (ptTo.Y - ptFrom.Y) * (ptTo.Y - ptFrom.Y) <= nTol Then
-                            toNodeID = fromNodeID
-                        Else
-                            ptList.Add(ptTo)
-                            toNodeID = ptList.Count
-                        End If
-
+                    End If
+                    If toNodeID < 0 AndAlso (ptTo.X - ptFrom.X) * (ptTo.X - ptFrom.X) + (ptTo.Y - ptFrom.Y) * (ptTo.Y - ptFrom.Y) <= nTol Then
+                        toNodeID = fromNodeID
+                    End If
+                    If toNodeID < 0 Then
+                        ptList.Add(ptTo)
+                        toNodeID = ptList.Count
                     End If
 
                     pFeat.Value(fldPos1) = fromNodeID

@@ -170,29 +170,20 @@ Partial Public Class GDBHelper
                             End If
                         Next
 
-                        ' The unmatched from end is appended before the to end, so a new from node
-                        ' always gets the lower number. An unmatched to end within tolerance of the
-                        ' from end, as on a closed line, takes the from node.
-                        If (iFNodeIndex < 0) Then
-                            FromPoints.Add(FNode)
-                            iFNodeIndex = FromPoints.Count
-                        End If
-                        If (iTNodeIndex < 0) AndAlso (((TNode.X - FNode.X) * (TNode.X - FNode.X)) + ((TNode.Y - FNode.Y) * (TNode.Y - FNode.Y))) <= Tol Then
-                            iTNodeIndex = iFNodeIndex
-                        End If
-                        If (iTNodeIndex < 0) Then
-                            FromPoints.Add(TNode)
-                            iTNodeIndex = FromPoints.Count
-                        End If
-                    Else
+                    End If
+                    ' The unmatched from end is appended before the to end, so a new from node
+                    ' always gets the lower number. An unmatched to end within tolerance of the
+                    ' from end, as on a closed line, takes the from node.
+                    If (iFNodeIndex < 0) Then
                         FromPoints.Add(FNode)
                         iFNodeIndex = FromPoints.Count
-                        If (((TNode.X - FNode.X) * (TNode.X - FNode.X)) + ((TNode.Y - FNode.Y) * (TNode.Y - FNode.Y))) <= Tol Then
-                            iTNodeIndex = iFNodeIndex
-                        Else
-                            FromPoints.Add(TNode)
-                            iTNodeIndex = FromPoints.Count
-                        End If
+                    End If
+                    If (iTNodeIndex < 0) AndAlso (((TNode.X - FNode.X) * (TNode.X - FNode.X)) + ((TNode.Y - FNode.Y) * (TNode.Y - FNode.Y))) <= Tol Then
+                        iTNodeIndex = iFNodeIndex
+                    End If
+                    If (iTNodeIndex < 0) Then
+                        FromPoints.Add(TNode)
+                        iTNodeIndex = FromPoints.Count
                     End If
 
                     ' If a node field is missing, FindField gives -1 and this assignment throws.

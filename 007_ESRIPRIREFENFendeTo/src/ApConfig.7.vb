@@ -429,28 +429,17 @@ Partial Public Class ApConfig
                             End If
                             If ipn_from > 0 AndAlso ipn_To > 0 Then Exit For
                         Next
-                        If ipn_from < 0 Then
-                            ptList.Add(pFromPoint)
-                            ipn_from = ptList.Count
-                        End If
-                        If ipn_To < 0 AndAlso (pToPoint.X - pFromPoint.X) * (pToPoint.X - pFromPoint.X) + (pToPoint.Y - pFromPoint.Y) * (pToPoint.Y - pFromPoint.Y) < v0 Then
-                            ipn_To = ipn_from
-                        End If
-                        If ipn_To < 0 Then
-                            ptList.Add(pToPoint)
-                            ipn_To = ptList.Count
-                        End If
-                    Else
-                        ' The first feature has nothing to match against, so its ends become
-                        ' nodes 1 and 2, or node 1 for both ends of a closed line.
+                    End If
+                    If ipn_from < 0 Then
                         ptList.Add(pFromPoint)
                         ipn_from = ptList.Count
-                        If (pToPoint.X - pFromPoint.X) * (pToPoint.X - pFromPoint.X) + (pToPoint.Y - pFromPoint.Y) * (pToPoint.Y - pFromPoint.Y) < v0 Then
-                            ipn_To = ipn_from
-                        Else
-                            ptList.Add(pToPoint)
-                            ipn_To = ptList.Count
-                        End If
+                    End If
+                    If ipn_To < 0 AndAlso (pToPoint.X - pFromPoint.X) * (pToPoint.X - pFromPoint.X) + (pToPoint.Y - pFromPoint.Y) * (pToPoint.Y - pFromPoint.Y) < v0 Then
+                        ipn_To = ipn_from
+                    End If
+                    If ipn_To < 0 Then
+                        ptList.Add(pToPoint)
+                        ipn_To = ptList.Count
                     End If
                     pFeat.Value(ipFromNode) = ipn_from
                     pFeat.Value(ipToNode) = ipn_To

@@ -422,29 +422,20 @@ Partial Public Class ApConfig
                             If iNodeF > 0 AndAlso iNodeT > 0 Then Exit While
                             i -= 1
                         End While
-                        ' A new from-node is added before the to-node is handled, and the search
-                        ' is not repeated. An unmatched closed line takes the from-node for both
-                        ' ends.
-                        If iNodeF < 0 Then
-                            l_NodePoints.Add(pFromNPoint)
-                            iNodeF = l_NodePoints.Count
-                        End If
-                        If iNodeT < 0 AndAlso ((pToNPoint.X - pFromNPoint.X) * (pToNPoint.X - pFromNPoint.X) + (pToNPoint.Y - pFromNPoint.Y) * (pToNPoint.Y - pFromNPoint.Y)) < dMin Then
-                            iNodeT = iNodeF
-                        End If
-                        If iNodeT < 0 Then
-                            l_NodePoints.Add(pToNPoint)
-                            iNodeT = l_NodePoints.Count
-                        End If
-                    Else ' 1st point 
+                    End If
+                    ' A new from-node is added before the to-node is handled, and the search
+                    ' is not repeated. An unmatched closed line takes the from-node for both
+                    ' ends.
+                    If iNodeF < 0 Then
                         l_NodePoints.Add(pFromNPoint)
                         iNodeF = l_NodePoints.Count
-                        If ((pToNPoint.X - pFromNPoint.X) * (pToNPoint.X - pFromNPoint.X) + (pToNPoint.Y - pFromNPoint.Y) * (pToNPoint.Y - pFromNPoint.Y)) < dMin Then
-                            iNodeT = iNodeF
-                        Else
-                            l_NodePoints.Add(pToNPoint)
-                            iNodeT = l_NodePoints.Count
-                        End If
+                    End If
+                    If iNodeT < 0 AndAlso ((pToNPoint.X - pFromNPoint.X) * (pToNPoint.X - pFromNPoint.X) + (pToNPoint.Y - pFromNPoint.Y) * (pToNPoint.Y - pFromNPoint.Y)) < dMin Then
+                        iNodeT = iNodeF
+                    End If
+                    If iNodeT < 0 Then
+                        l_NodePoints.Add(pToNPoint)
+                        iNodeT = l_NodePoints.Count
                     End If
                     ' A missing FROM_NODE or TO_NODE field gives index -1, so this throws and
                     ' every feature is only logged.
