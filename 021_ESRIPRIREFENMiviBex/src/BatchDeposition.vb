@@ -2382,7 +2382,6 @@ Public Class BatchDeposition
                                 Dim pRowCursor As ICursor
                                 Dim dValue As Double
                                 Dim arrayValues As New ArrayList
-                                Dim hashValues As New Hashtable
                                 Dim arrayNames As New ArrayList
                                 Dim pResultQueryFilter As IQueryFilter = New QueryFilter
                                 ' BatchGraphValues holds rows for every processed area, so this
@@ -2396,7 +2395,6 @@ Public Class BatchDeposition
                                     dValue = CDbl(pRow.Value(apFieldCellValue.index))
                                     arrayValues.Add(dValue)
                                     arrayNames.Add(pRow.Value(apFieldSourceName.index))
-                                    ApConfigBasic.HashtableAddValue(hashValues, dValue, pRow.Value(apFieldSourceName.index), False)
                                     pRow = pRowCursor.NextRow
                                 End While
                                 Dim sortKeys() As Object = arrayValues.ToArray()
