@@ -915,10 +915,12 @@ Public Class GPReservoirPondCharacterization
                 ' 5,000,000 polygon gives 0.4. Only the field for the current tag is written, so
                 ' the other pass's value stays.
                 counterVal = rowSWShed.Value(rpSWShedTable.FindField(rpSWTbFD.BrowseName & ":AREA"))
-                If IsDBNull(counterVal) = False AndAlso reservoirPondTag = "LakePond" Then
-                    feat.Value(PNDDAFRA.index) = counterVal / pArea.Area
-                ElseIf IsDBNull(counterVal) = False Then
-                    feat.Value(RESDAFRA.index) = counterVal / pArea.Area
+                If IsDBNull(counterVal) = False Then
+                    If reservoirPondTag = "LakePond" Then
+                        feat.Value(PNDDAFRA.index) = counterVal / pArea.Area
+                    Else
+                        feat.Value(RESDAFRA.index) = counterVal / pArea.Area
+                    End If
                 End If
 
                 feat.Store()
