@@ -151,6 +151,9 @@ Public Class ApConfigBasic
             List2Replace.Add("\")
             'Replace - with _
             List2Replace.Add("-")
+            If sHelpTopic.StartsWith(g_CHMHelpTopicPrefix) Then
+                sHelpTopic = sHelpTopic.Substring(g_CHMHelpTopicPrefix.Length)
+            End If
             For Each s As String In List2Replace
                 sHelpTopic = sHelpTopic.Replace(s, "_")
             Next
@@ -309,9 +312,8 @@ Public Class ApConfigBasic
                     Else
                         m_LogFileName = LogFilePath & LogFileHD & CurDateSeg & ".log"
                     End If
-                    ' OpenOrCreate keeps an existing file, and the writer starts at offset 0.
-                    ' Reusing a fixed name therefore writes over the file from its start.
-                    fLog = New FileStream(m_LogFileName, FileMode.OpenOrCreate)
+                    ' Create replaces an existing file, so reusing a fixed name starts a new log.
+                    fLog = New FileStream(m_LogFileName, FileMode.Create)
                     wLog = New StreamWriter(fLog)
                     wLog.WriteLine(sAppName & " in " & GetDllPath() & " started @" & DateTime.Now & ", LogFileLocation: " & LogFilePath)
                     wLog.Flush()
@@ -330,7 +332,7 @@ Public Class ApConfigBasic
                     ' already ended in ".log". An exception here reaches the outer Catch and the
                     ' function returns False.
                     m_LogFileName = LogFilePath & LogFileHD & CurDateSeg & ".log"
-                    fLog = New FileStream(m_LogFileName, FileMode.OpenOrCreate)
+                    fLog = New FileStream(m_LogFileName, FileMode.Create)
                     wLog = New StreamWriter(fLog)
                     wLog.WriteLine(sAppName & " in " & GetDllPath() & " started @" & DateTime.Now & ", LogFilePath=" & LogFilePath)
                     wLog.Flush()
@@ -624,6 +626,7 @@ Public Class ApConfigBasic
     ''' No more use, use DeleteFolder instead
     Public Shared Function DeleteFolderWork(ByVal sPath As String, ByRef iDirs As Integer, ByRef iFiles As Integer, ByRef iLoops As Integer, ByVal ContentsOnly As Boolean, Optional ByVal Recursive As Boolean = True) As Boolean
         DeleteFolderWork = False
+        Dim bFailed As Boolean = False
         Dim SD As Long
         Dim SubFolders() As String
         Dim Fld As String
@@ -662,16 +665,17 @@ Public Class ApConfigBasic
             DeleteFolderWork = True
         Catch ex As Exception
             write2Log("DeleteFolderWork, -591," & ex.Message)
+            bFailed = True
             DeleteFolderWork = False
         Finally
-            ' The Finally block assigns the result last. The return value therefore reflects only
-            ' whether this final step threw.
+            ' The Finally block assigns the result last. The return value is True only when
+            ' neither the main step nor this final step threw.
             Try
                 If Not ContentsOnly Then
                     Directory.Delete(sPath)
                     iDirs = iDirs + 1
                 End If
-                DeleteFolderWork = True
+                DeleteFolderWork = Not bFailed
             Catch exx As Exception
                 DeleteFolderWork = False
             End Try
@@ -724,6 +728,7 @@ Public Class ApConfigBasic
             sName = fi.Name
             fileExt = fi.Extension
             filePath = fi.DirectoryName
+            fileNameMain = Path.GetFileNameWithoutExtension(sName)
         Catch ex As Exception
             write2Log("GetFileName,-510 " & ex.Message)
         End Try
@@ -763,6 +768,8 @@ Public Class ApConfigBasic
                 write2Log(System.Reflection.Assembly.GetExecutingAssembly().Location & " Application stopped ", True)
                 wLog.Flush()
                 wLog.Close()
+                wLog = Nothing
+                fLog = Nothing
             End If
         Catch ex As Exception
             CloseLogFile = False
@@ -1045,6 +1052,10 @@ Public Class ApConfigBasic
             RegValueSet = True
         Catch ex As Exception
             RegValueSet = False
+        Finally
+            If key IsNot Nothing Then
+                key.Close()
+            End If
         End Try
 
     End Function
@@ -1082,6 +1093,9 @@ Public Class ApConfigBasic
         Catch ex As Exception
             RegValueGet = DefaultValue
         Finally
+            If key IsNot Nothing Then
+                key.Close()
+            End If
         End Try
     End Function
 
@@ -1158,7 +1172,7 @@ Public Class ApConfigBasic
         Dim pValue As Object = Nothing
         Try
             iCount = EnumsGet(pEnum, arrNames, arrValues)
-            For i = 0 To iCount
+            For i = 0 To iCount - 1
                 If arrNames(i) = pName Then
                     pValue = arrValues(i)
                     Exit For
@@ -1227,7 +1241,7 @@ Public Class ApConfigBasic
         Dim pName As Object = Nothing
         Try
             iCount = EnumsGet(pEnum, arrNames, arrValues)
-            For i = 0 To iCount
+            For i = 0 To iCount - 1
                 If arrValues(i) = pValue Then
                     pName = arrNames(i)
                     Exit For
@@ -1455,11 +1469,11 @@ Public Class ApConfigBasic
                                     Case "String"
                                         pPI.SetValue(pObjectIn, pXMLAttribute.Value, Nothing)
                                     Case "Int32", "Int16", "Integer", "Int64"
-                                        pPI.SetValue(pObjectIn, CInt(pXMLAttribute.Value), Nothing)
+                                        pPI.SetValue(pObjectIn, Convert.ChangeType(CInt(pXMLAttribute.Value), pPI.PropertyType), Nothing)
                                     Case "Single"
                                         pPI.SetValue(pObjectIn, CSng(pXMLAttribute.Value), Nothing)
                                     Case "Double", "Decimal"
-                                        pPI.SetValue(pObjectIn, CDbl(pXMLAttribute.Value), Nothing)
+                                        pPI.SetValue(pObjectIn, Convert.ChangeType(CDbl(pXMLAttribute.Value), pPI.PropertyType), Nothing)
                                     Case "DateTime"
                                         pPI.SetValue(pObjectIn, CDate(pXMLAttribute.Value), Nothing)
                                     Case "Boolean"
@@ -1480,13 +1494,13 @@ Public Class ApConfigBasic
                                     Case "String"
                                         pFI.SetValue(pObjectIn, pXMLAttribute.Value)
                                     Case "Int32", "Int16", "Integer", "Int64"
-                                        pFI.SetValue(pObjectIn, CInt(pXMLAttribute.Value))
+                                        pFI.SetValue(pObjectIn, Convert.ChangeType(CInt(pXMLAttribute.Value), pFI.FieldType))
 
                                     Case "Single"
                                         pFI.SetValue(pObjectIn, CSng(pXMLAttribute.Value))
 
                                     Case "Double", "Decimal"
-                                        pFI.SetValue(pObjectIn, CDbl(pXMLAttribute.Value))
+                                        pFI.SetValue(pObjectIn, Convert.ChangeType(CDbl(pXMLAttribute.Value), pFI.FieldType))
 
                                     Case "DateTime"
                                         pFI.SetValue(pObjectIn, CDate(pXMLAttribute.Value))
@@ -1915,6 +1929,9 @@ Public Class ApConfigBasic
         Catch ex As Exception
             Return False
         Finally
+            If oCmd IsNot Nothing Then
+                oCmd.Dispose()
+            End If
             If oConn IsNot Nothing Then
                 If bConnOpen Then
                     If oConn.State = ConnectionState.Open OrElse oConn.State = ConnectionState.Connecting OrElse oConn.State = ConnectionState.Executing OrElse oConn.State = ConnectionState.Fetching Then
@@ -1992,8 +2009,7 @@ Public Class ApConfigBasic
     End Function
 
     ''' <summary>
-    ''' OpenOrCreate keeps an existing file and writes from its start. If the old file was longer,
-    ''' its remaining bytes stay after the new lines.
+    ''' Create replaces an existing file, so only the new lines remain.
     ''' </summary>
     Public Shared Function WriteList2File(ByVal FileName As String, ByVal cList As Generic.List(Of String)) As Boolean
         Dim s As FileStream
@@ -2001,7 +2017,7 @@ Public Class ApConfigBasic
         Dim sMsg As String
         WriteList2File = True
         Try
-            s = New FileStream(FileName, FileMode.OpenOrCreate)
+            s = New FileStream(FileName, FileMode.Create)
             sw = New StreamWriter(s)
             For Each sMsg In cList
                 sw.WriteLine(sMsg)
@@ -2027,7 +2043,7 @@ Public Class ApConfigBasic
         Dim sr As TextReader
         Dim sMsg As String
         Try
-            s = New FileStream(FileName, FileMode.Open)
+            s = New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             sr = New StreamReader(s)
 
             sMsg = sr.ReadLine()
@@ -2331,6 +2347,7 @@ Public Class ApConfigBasic
             Select Case pMemberType
                 Case MemberTypes.Property, MemberTypes.Field
                     Try
+                        oValue = Nothing
                         If pMemberType = MemberTypes.Property Then
                             Try
                                 oValue = InObject.GetType.GetProperty(sName).GetValue(InObject, Nothing)
@@ -2885,6 +2902,10 @@ Public Class ApConfigBasic
             Dim di As DirectoryInfo = New DirectoryInfo(sPath)
             If (di.Attributes And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
                 bResult = False
+            End If
+            If bResult AndAlso di.Exists Then
+                Using fs As FileStream = File.Create(Path.Combine(di.FullName, Path.GetRandomFileName()), 1, FileOptions.DeleteOnClose)
+                End Using
             End If
         Catch ex As Exception
             bResult = False
