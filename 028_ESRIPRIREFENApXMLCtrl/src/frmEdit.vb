@@ -38,7 +38,7 @@ Public Class frmEdit
         pCurrentNode = pNode
         oCurrentNode = oNodeIn
         txtName.Text = pNode.Name
-        txtValue.Text = pNode.InnerText
+        txtValue.Text = pNode.InnerXml
         bAdd = False
         Label1.Text = "NodeName:"
         Label2.Text = "Value:"
@@ -92,7 +92,7 @@ Public Class frmEdit
             If bEditText Then
                 If Not pCurrentNode Is Nothing Then
                     ' InnerXml parses the text as markup, so it must be well-formed XML. On a
-                    ' parse error the catch logs it, isDirty is not set and the form stays open.
+                    ' parse error the catch logs and shows it, isDirty is not set and the form stays open.
                     pCurrentNode.InnerXml = txtValue.Text
                     If oCurrentNode.Nodes.Count = 0 Then
                         oCurrentNode.Nodes.Add(txtValue.Text)
@@ -155,6 +155,7 @@ Public Class frmEdit
             Me.Close()
         Catch ex As Exception
              ApConfigBasic.write2Log(Me.GetType().ToString & " " & ex.ToString())
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
