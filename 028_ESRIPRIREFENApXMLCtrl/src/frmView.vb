@@ -116,6 +116,7 @@ Public Class frmView
 
             End If
         Catch ex As Exception
+            MsgBox(Me.GetType.Name & ", " & ex.Message)
         End Try
 
     End Sub
@@ -186,7 +187,7 @@ Public Class frmView
 
             Dim curItem As ListViewItem
             If bEnableEdit Then
-                curItem = lvwInfo.SelectedItems.Item(0)
+                curItem = lvwInfo.HitTest(New Drawing.Point(e.X, e.Y)).Item
                 If Not curItem Is Nothing AndAlso curItem.Text <> "" Then
                     ' Tag holds the XmlAttribute set by FilllvwInfo; Edit passes it to frmEdit.
                     pAttribute = curItem.Tag
@@ -226,7 +227,7 @@ Public Class frmView
         oEditorCtrl.Top = iTop
         oEditorCtrl.Left = iLeft
         oEditorCtrl.Height = oItem.GetBounds(ItemBoundsPortion.Entire).Height
-        oEditorCtrl.Width = oItem.GetBounds(ItemBoundsPortion.ItemOnly).Width - oItem.GetBounds(ItemBoundsPortion.Label).Width - iGap
+        oEditorCtrl.Width = oItem.GetBounds(ItemBoundsPortion.Entire).Width - oItem.GetBounds(ItemBoundsPortion.Label).Width - iGap
     End Sub
     ''' <summary>
     ''' Rebuilds the tree label, raises NodeAdded when adding, marks the configuration dirty and
@@ -359,8 +360,8 @@ Public Class frmView
             End If
             lv.HeaderStyle = ColumnHeaderStyle.Clickable
             If bWithIndex Then lv.Columns.Add("IDX", CInt(lv.Width / 10), HorizontalAlignment.Left)
-            lv.Columns.Add("NAME", Convert.ToInt32(lv.Width * NamePercent), HorizontalAlignment.Left)
-            lv.Columns.Add("VALUE", Convert.ToInt32(lv.Width * valuePercent), HorizontalAlignment.Left)
+            lv.Columns.Add(NameHeader, Convert.ToInt32(lv.Width * NamePercent), HorizontalAlignment.Left)
+            lv.Columns.Add(ValueHeader, Convert.ToInt32(lv.Width * valuePercent), HorizontalAlignment.Left)
             Dim lvw As ListViewItem
             ' OrderList is used when its count equals the table's; its keys are not checked
             ' against the table, and otherwise Hashtable order applies.
