@@ -236,7 +236,7 @@ Exit_Here:
         Dim sval1 As String
 
         If RootSection = "" Then
-            RootSection = "//"
+            RootSection = "//*"
         End If
         GetNodeByAttributeValue = Nothing
         Try
@@ -287,7 +287,7 @@ Exit_Here:
         Dim sVal1 As String
 
         If RootSection = "" Then
-            RootSection = "//"
+            RootSection = "//*"
         End If
 
         RootSection = IIf(InStr(RootSection, "//") = 0, "//" & RootSection, RootSection)
@@ -462,12 +462,12 @@ Exit_Here:
             ''XPathNavigator not those of the XmlDocument.
 
             If NodeName.Contains(":") Then
-                ' Prefix bindings are read by re-parsing oXMLDoc's OuterXml on each call. The
+                ' Prefix bindings are read by re-parsing oDoc's OuterXml on each call. The
                 ' query itself then runs against oDoc.
-                Dim xmlnstable As System.Xml.NameTable = oXMLDoc.NameTable
+                Dim xmlnstable As System.Xml.NameTable = oDoc.NameTable
                 Dim xmlnsManager As XmlNamespaceManager = New XmlNamespaceManager(xmlnstable)
 
-                Dim xpStrDoc As XPathDocument = New XPathDocument(New StringReader(oXMLDoc.OuterXml))
+                Dim xpStrDoc As XPathDocument = New XPathDocument(New StringReader(oDoc.OuterXml))
 
                 Dim xpNavi As XPathNavigator = xpStrDoc.CreateNavigator
                 ' The navigator stops at the document element, so only prefixes in scope there are
@@ -530,7 +530,7 @@ Exit_Here:
             'First update the attributes of the resident Node
             'always assuming that the source node holds the
             'latest attribute values
-            If Not TargetNode.Attributes Is Nothing Then
+            If Not TargetNode.Attributes Is Nothing AndAlso Not SourceNode.Attributes Is Nothing Then
                 nTargetLen = TargetNode.Attributes.Count
                 nSourceLen = SourceNode.Attributes.Count
                 If nSourceLen > 0 Then
@@ -746,8 +746,6 @@ Exit_Here:
                     Catch ex As Exception
                         dNodeAttributes = Nothing
                     End Try
-                Else
-                    dNodeAttributes = Nothing
                 End If
                 aNode = xDoc.CreateNode(NodeType, strNodeName, NameSpaceURI)
             Else
@@ -807,7 +805,7 @@ Exit_Here:
                     If pDocOfParentNode Is Nothing Then
                         pParentNode.AppendChild(pNodeInsert)
                     Else
-                        pParentNode.AppendChild(pDocOfParentNode.ImportNode(pNodeInsert, True))
+                        pNodeInsert = pParentNode.AppendChild(pDocOfParentNode.ImportNode(pNodeInsert, True))
                     End If
                 Else
                     If pDocOfParentNode Is Nothing Then
@@ -869,7 +867,7 @@ Exit_Here:
                             pNode = oDoc.SelectSingleNode(PreviewsSectionPath & "/" & sSection)
                         End If
                         If pNode Is Nothing Then
-                            pNode = InsertNode(PreviewsSectionPath, sSection, True)
+                            pNode = InsertNode(PreviewsSectionPath, sSection, True, XmlNodeType.Element, Nothing, oDoc)
                             If pNode Is Nothing Then
                                 ApConfigBasic.write2Log("From GetSectionNode: " & PreviewsSectionPath & "/" & sSection & " cannot be created.")
                             End If
@@ -1065,7 +1063,7 @@ Create_Children:
                                     ' below copies the source text into the target. Example:
                                     ' <a>old</a> merged with <a>new</a> leaves <a>new</a>.
                                     If pSrcNode.Name = pTgtNode.Name Then
-                                        Call UpdateAllNodes(pTargetDoc, pTgtNode, pSrcNode, "TagName")
+                                        Call UpdateAllNodes(pTargetDoc, pTgtNode, pSrcNode, KeyName)
                                         bInsertNode = False
                                         Exit For
                                     Else
@@ -1156,15 +1154,15 @@ Create_Children:
                 ' cfg/Tools. If cfg had no Tools child, a copy of the source root is appended
                 ' under cfg.
                 If MergeLevel = 0 Then
-                    Call UpdateAllNodes(TargetDoc, nodeTarget, nodeSource, KeyName)
+                    Call UpdateAllNodes(pDoc, nodeTarget, nodeSource, KeyName)
                 Else
                     Dim dummy As XmlNode
                     dummy = nodeTarget.SelectSingleNode(nodeSource.Name)
                     If dummy Is Nothing Then
                         ' not yet in the Target 'may be someone added new node. So we can't update it, for this we will simply add it. 
-                        TargetDoc.DocumentElement.AppendChild(TargetDoc.ImportNode(mnode, True))
+                        pDoc.DocumentElement.AppendChild(pDoc.ImportNode(mnode, True))
                     Else
-                        Call UpdateAllNodes(TargetDoc, dummy, nodeSource, KeyName)
+                        Call UpdateAllNodes(pDoc, dummy, nodeSource, KeyName)
                     End If
                 End If
             End If
