@@ -66,7 +66,7 @@ Public Class ApConfigG
                 End If
 
             ElseIf InStr(UCase(sHelpFileName), ".HLP") > 0 Then
-                WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
+                OpenHelp = WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
             Else
                 OpenHelp = ShellExecute(hwnd, "open", sHelpFileName, vbNullString, vbNullString, SW_SHOWNORMAL)
             End If
@@ -205,7 +205,7 @@ Public Class ApConfigG
         Dim fs As FileStream = Nothing
         ' Open a file and deserialize the object from it in SOAP format.
         Try
-            fs = New FileStream(sPath, FileMode.Open)
+            fs = New FileStream(sPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim formatter As New SoapFormatter(Nothing, New StreamingContext(StreamingContextStates.File))
             loadFromSoap = formatter.Deserialize(fs)
             fs.Close()
