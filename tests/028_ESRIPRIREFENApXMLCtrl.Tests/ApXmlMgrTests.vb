@@ -77,6 +77,55 @@ Public Class ApXmlMgrTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ApXmlMgr_WorksInTheDocumentItIsGiven_KeepsTheCallersAttributes_AndMergesIntoItsOwnDocument()
+        Dim m As New ApXmlMgr
+        m.XMLDoc.LoadXml(Config)
+        Dim other As New XmlDocument
+        other.LoadXml("<Config TagName=""Config"" />")
+        Assert.NotNull(m.GetSectionNode("Config/MapViews", other))
+        Assert.NotNull(other.SelectSingleNode("Config/MapViews"))
+        Assert.Null(m.XMLDoc.SelectSingleNode("Config/MapViews"))
+
+        Dim d As New dCollection
+        d.Add("HYDROID", "IDNAME")
+        Assert.Equal("HYDROID", m.GetAttributeValue(m.InsertNode("Config", "UniqueID", True, XmlNodeType.Element, d), "IDNAME"))
+
+        Dim src As New XmlDocument
+        src.LoadXml("<Config TagName=""Config""><Tools TagName=""Tools"" /></Config>")
+        m.MergeAll(src, Nothing)
+        Assert.NotNull(m.XMLDoc.SelectSingleNode("Config/Tools"))
+    End Sub
+
+    <Fact>
+    Public Sub FrmEdit_SavingTheTextOfANodeWithChildElements_KeepsThem()
+        Dim doc As New XmlDocument
+        doc.LoadXml("<Config><Note>keep <b>this</b> &amp; that</Note></Config>")
+        Dim pNode As XmlNode = doc.SelectSingleNode("//Note")
+        Dim shown As New List(Of String)
+        Using fEdit As New frmEdit
+            fEdit.SetNodeText(pNode, New TreeNode("Note"))
+            fEdit.Show()
+            Application.DoEvents()
+            WithDialogsClosed(shown, Function()
+                                         CType(fEdit.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                         Return True
+                                     End Function)
+            Assert.False(fEdit.Visible)
+        End Using
+        Assert.Empty(shown)
+        Assert.Equal("keep <b>this</b> &amp; that", pNode.InnerXml)
+    End Sub
+
+    <Fact>
+    Public Sub WriteList2File_WithAShorterList_LeavesOnlyTheNewLines_AndAnUnknownEnumNameIsNothing()
+        Dim sFile As String = TempFile("list.txt")
+        ApConfigBasic.WriteList2File(sFile, New List(Of String) From {"first line", "second line", "third line"})
+        ApConfigBasic.WriteList2File(sFile, New List(Of String) From {"only"})
+        Assert.Equal(New List(Of String) From {"only"}, ApConfigBasic.ReadFile2List(sFile))
+        Assert.Null(ApConfigBasic.EnumGetValue(GetType(DayOfWeek), "NoSuchDay"))
+    End Sub
+
     ' Runs work on this thread while a timer closes each modal dialog it opens (the code's own
     ' message boxes), recording each dialog's caption.
     Private Shared Function WithDialogsClosed(Of T)(shown As List(Of String), work As Func(Of T)) As T
