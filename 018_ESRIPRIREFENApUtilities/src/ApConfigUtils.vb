@@ -112,8 +112,8 @@ Public Class ApConfigUtils
                 ' columns total 110 percent.
                 lv.Columns.Add("IDX", CInt(lv.Width / 10), HorizontalAlignment.Left)
             End If
-            lv.Columns.Add("NAME", CInt(lv.Width * NamePercent), HorizontalAlignment.Left) '2 columns
-            lv.Columns.Add("VALUE", CInt(lv.Width * valuePercent), HorizontalAlignment.Left)
+            lv.Columns.Add(NameHeader, CInt(lv.Width * NamePercent), HorizontalAlignment.Left) '2 columns
+            lv.Columns.Add(ValueHeader, CInt(lv.Width * valuePercent), HorizontalAlignment.Left)
             Dim sKey As String
             Dim lvitem As ListViewItem
             ' OrderList is used only when it has exactly as many entries as htParams.
