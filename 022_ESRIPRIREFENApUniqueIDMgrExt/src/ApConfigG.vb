@@ -88,7 +88,7 @@ Public Class ApConfigG
                     nret = HtmlHelp(0, sHelpFileName, 0, 0)
                 End If
             ElseIf InStr(UCase(sHelpFileName), ".HLP") > 0 Then
-                WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
+                nret = WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
             Else
                 nret = ShellExecute(hwnd, "open", sHelpFileName, vbNullString, vbNullString, 1)
             End If
@@ -266,7 +266,7 @@ Public Class ApConfigG
     Public Shared Function loadFromSoap(ByVal sPath As String) As Object
         Dim istream As FileStream = Nothing
         Try
-            istream = New FileStream(sPath, FileMode.Open)
+            istream = New FileStream(sPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
             Dim formatter As System.Runtime.Serialization.Formatters.Soap.SoapFormatter
             formatter = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter(Nothing, _
