@@ -186,7 +186,7 @@ L0:
 			Dim icntNode As Integer
 			Dim sCompValue As String
 
-			If RootSection = "" Then RootSection = "//"
+			If RootSection = "" Then RootSection = "//*"
 			nodeList = Nothing
 			node2Return = Nothing
 
@@ -239,7 +239,7 @@ L0:
 			Dim i, iCountNode As Integer
 			Dim sCompValue As String
 
-			If RootSection = "" Then RootSection = "//"
+			If RootSection = "" Then RootSection = "//*"
 			RootSection = IIf(InStr(RootSection, "//") = 0, "//" & RootSection, RootSection)
 			node2Return = Nothing
 			Try
@@ -409,7 +409,7 @@ L0:
 				' XmlElement inside this block hold. Attribute names are compared
 				' case-sensitively; a same-named target attribute is overwritten and any other
 				' source attribute is added.
-				If Not (TargetNode.Attributes Is Nothing) Then
+				If Not (TargetNode.Attributes Is Nothing) AndAlso Not (SourceNode.Attributes Is Nothing) Then
 					iTargetAttributes = TargetNode.Attributes.Count
 					iSoruceAttributes = SourceNode.Attributes.Count
 					If iSoruceAttributes > 0 Then
@@ -625,7 +625,7 @@ L0:
 							newTagName.Add(strTmp, "TagName")
 							newTagName.Add(strTmp, "Name")
 							newTagName.Add(strTmp, "Alias")
-							pNode = InsertNode(lastNodeName, strTmp, True, , newTagName)
+							pNode = InsertNode(lastNodeName, strTmp, True, , newTagName, oDom)
 							If pNode Is Nothing Then
 								' Shows a modal message and carries on. lastNodeName still grows,
 								' so later steps query below a node that was not created.
@@ -765,10 +765,7 @@ L0:
 							For Each tagNode In sourceNodeList
 								For Each tagNameNode In targetNodeList
 									If tagNode.Name = tagNameNode.Name Then
-										' This recursion passes "TagName" rather than KeyName, so
-										' a custom key only applies at levels where duplicate
-										' names force key matching.
-										UpdateAllNodes(tagNameNode, tagNode, "TagName")
+										UpdateAllNodes(tagNameNode, tagNode, KeyName)
 										bNeedToCreate = False
 										Exit For
 									Else
