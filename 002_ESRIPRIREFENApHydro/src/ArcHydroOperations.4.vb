@@ -180,7 +180,7 @@ Partial Public Class ArcHydroOp
 
             ' Every skipped feature is written here by ObjectID, and the path is returned in the
             ' warning message.
-            _file = ApFramework.ApConfigBasic.OpenTextFileAsWriterStream(logFilePath, IO.FileMode.OpenOrCreate)
+            _file = ApFramework.ApConfigBasic.OpenTextFileAsWriterStream(logFilePath, IO.FileMode.Create)
 
             Dim pCentroidPt As ESRI.ArcGIS.Geometry.IPoint
             Dim pBasinJct As ESRI.ArcGIS.Geometry.IPoint
