@@ -689,7 +689,7 @@ Partial Public Class ArcHydroOp
                 ' The log goes to the user's temp folder. exMessage carries the warning, while the
                 ' return value stays True.
                 Dim filename As String = pathname & "NextDSJunctionErrors.log"
-                pSW = ApConfigBasic.OpenTextFileAsWriterStream(filename, FileMode.OpenOrCreate)
+                pSW = ApConfigBasic.OpenTextFileAsWriterStream(filename, FileMode.Create)
                 pSW.WriteLine(sErrMsg)
                 Dim strMsg As String = "Warning: Some HydroIDs were not assigned correctly.  NextDownIDs for those HydroIDs could not be determined." & vbCrLf & "The ObjectIDs for these junctions have been written to " & filename
 
