@@ -269,8 +269,8 @@ Public Class HMSCheckData
 
             sFileName = sProjName & "SkelConstCheck.txt"
 
-            ' OpenOrCreate does not truncate an existing file, so the old log is deleted first. If
-            ' deletion fails, text from a longer earlier log can remain after the new content.
+            ' The old log is deleted first. If deletion fails, Create still truncates it, so no text
+            ' from a longer earlier log remains after the new content.
             Try
                 Dim f As FileInfo = New FileInfo(sFileName)
                 If f.Exists Then
@@ -280,7 +280,7 @@ Public Class HMSCheckData
                 'if delete not working, check with currentFileStream.Length 
             End Try
 
-            fileStream = New FileStream(sFileName, FileMode.OpenOrCreate, FileAccess.Write)
+            fileStream = New FileStream(sFileName, FileMode.Create, FileAccess.Write)
             txtlogFile = New StreamWriter(fileStream)
 
             txtlogFile.WriteLine("HMS Consistency Checking Log")
