@@ -557,10 +557,14 @@ Partial Public Class ApConfig
 
         Try
             dsDirectory = New IO.DirectoryInfo(sPath)
-            ' Only the ReadOnly attribute is checked. Any exception, such as an unreadable path,
-            ' counts as no write access.
+            ' The ReadOnly attribute is checked, then for a folder a file is created and deleted to try the
+            ' write right. Any exception, such as an unreadable path, counts as no write access.
             If (dsDirectory.Attributes And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
                 blnResult = False
+            End If
+            If blnResult AndAlso dsDirectory.Exists Then
+                Using fs As IO.FileStream = IO.File.Create(IO.Path.Combine(dsDirectory.FullName, IO.Path.GetRandomFileName()), 1, IO.FileOptions.DeleteOnClose)
+                End Using
             End If
         Catch ex As Exception
             blnResult = False
