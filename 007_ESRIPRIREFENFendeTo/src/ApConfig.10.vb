@@ -443,10 +443,14 @@ Partial Public Class ApConfig
         Try
             'first check if it's a directory path exists or not
             dirInfo = New System.IO.DirectoryInfo(sPath)
-            ' Only the read-only attribute decides the result. Any exception while reading the
-            ' attributes yields False.
+            ' The read-only attribute is read; for a folder, a file is then created and deleted
+            ' to try the write right. Any exception yields False.
             If (dirInfo.Attributes And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
                 bResult = False
+            End If
+            If bResult AndAlso dirInfo.Exists Then
+                Using fs As IO.FileStream = IO.File.Create(IO.Path.Combine(dirInfo.FullName, IO.Path.GetRandomFileName()), 1, IO.FileOptions.DeleteOnClose)
+                End Using
             End If
 
         Catch ex As Exception
