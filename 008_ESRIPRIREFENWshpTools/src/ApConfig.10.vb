@@ -270,10 +270,14 @@ Partial Public Class ApConfig
         bResult = True
         Try
             Dim di As DirectoryInfo = New DirectoryInfo(sPath)
-            ' Only the read-only attribute is read, not file-system permissions, so True does not
-            ' prove a write will succeed. A folder that cannot be read returns False.
+            ' The read-only attribute is read, then for a folder a file is created and deleted to try the
+            ' write right. A folder that cannot be read or written returns False.
             If (di.Attributes() And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
                 bResult = False
+            End If
+            If bResult AndAlso di.Exists Then
+                Using fs As FileStream = File.Create(IO.Path.Combine(di.FullName, IO.Path.GetRandomFileName()), 1, FileOptions.DeleteOnClose)
+                End Using
             End If
         Catch
             bResult = False
