@@ -597,10 +597,14 @@ Partial Public Class ApConfig
         HasWriteAccess = True
         Try
             Dim directoryInfo As DirectoryInfo = New DirectoryInfo(sPath)
-            ' Only the read-only attribute is checked, not access permissions. Any exception, such
-            ' as a missing folder, is reported as no access.
+            ' The read-only attribute is checked, then for a folder a file is created and deleted to try the
+            ' write right. Any exception, such as a missing folder, is reported as no access.
             If ((directoryInfo.Attributes And FileAttributes.ReadOnly) = FileAttributes.ReadOnly) Then
                 HasWriteAccess = False
+            End If
+            If HasWriteAccess AndAlso directoryInfo.Exists Then
+                Using fs As FileStream = File.Create(IO.Path.Combine(directoryInfo.FullName, IO.Path.GetRandomFileName()), 1, FileOptions.DeleteOnClose)
+                End Using
             End If
         Catch ex As Exception
             HasWriteAccess = False
