@@ -52,7 +52,6 @@ Partial Public Class ImpactUtilities
 
             Dim pSingleRow As IRow
             Dim sFieldValue As String
-            Dim iColCount As Integer
             Dim sbuffer As String
             Dim iCountFields As Integer
             Dim findFieldname As String
@@ -67,7 +66,6 @@ Partial Public Class ImpactUtilities
             End If
 
             sCommaDelimitedString = ""
-            iColCount = pCur.Fields.FieldCount
 
             pSingleRow = pCur.NextRow
             While Not pSingleRow Is Nothing
@@ -164,9 +162,7 @@ Partial Public Class ImpactUtilities
                                 sbuffer = sFieldValue
                             Else
                                 ' Every output field after the first is appended.
-                                If iCountFields > 0 Then
-                                    sbuffer = sbuffer & vbTab & sFieldValue
-                                End If
+                                sbuffer = sbuffer & vbTab & sFieldValue
                             End If
                         End If
                     End If
@@ -237,9 +233,7 @@ Partial Public Class ImpactUtilities
                             Else
                                 ' As in the field-list version, every output field after the
                                 ' first is appended.
-                                If iCountFields > 0 Then
-                                    sbuffer = sbuffer & vbTab & sFieldValue
-                                End If
+                                sbuffer = sbuffer & vbTab & sFieldValue
                             End If
                         End If
                     End If
@@ -494,15 +488,8 @@ Partial Public Class ImpactUtilities
                 Row = Cur.NextRow
             End While
 
-            If Not Cur Is Nothing Then
-                Marshal.ReleaseComObject(Cur)
-                Cur = Nothing
-            End If
-
             Return pdTotal
 
-        Catch ex As Exception
-            Throw
         Finally
             If Not Cur Is Nothing Then
                 Marshal.ReleaseComObject(Cur)
@@ -617,14 +604,19 @@ Partial Public Class ImpactUtilities
             Dim iSec As Integer ' day of year + time of day
             Dim iID As Integer ' day of year + time of day
 
-            ' Example: at 10:30:15 plus 250 ms this gives 378152 tenths of a second, padded
-            ' to six digits. The value steps every 100 ms through the whole day.
-            iSec = ((System.DateTime.Now.Hour * 60 * 60) + (System.DateTime.Now.Minute * 60) + System.DateTime.Now.Second) * 10 + System.DateTime.Now.Millisecond \ 100
+            ' The clock is read once, so the day and the time come from the same moment.
+            Dim dNow As DateTime = System.DateTime.Now
 
-            ' Day 45 with 378152 gives 45378152. The largest possible value, 366863999, still
-            ' fits in an Integer. The same IDs come back every year, and calls within one step
-            ' get the same ID.
-            iID = CInt(CStr(System.DateTime.Now.DayOfYear) & CStr(iSec).PadLeft(6, "0"c))
+            ' Example: at 10:30:15 plus 250 ms this gives 378152 tenths of a second, at most
+            ' 863999, so it always fits in six digits. The value steps every 100 ms through
+            ' the whole day.
+            iSec = ((dNow.Hour * 60 * 60) + (dNow.Minute * 60) + dNow.Second) * 10 + dNow.Millisecond \ 100
+
+            ' The day of year is followed by the tenths padded to six digits. Day 45 with
+            ' 378152 gives 45378152. The largest possible value, 366863999, still fits in an
+            ' Integer. The same IDs come back every year, and calls within one step get the
+            ' same ID.
+            iID = dNow.DayOfYear * 1000000 + iSec
 
             Return iID
 
