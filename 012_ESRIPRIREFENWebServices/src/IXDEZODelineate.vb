@@ -448,17 +448,15 @@ Public NotInheritable Class IXDEZODelineate
             End If
             m_utilsGen.AddGraphicPolygon(maxGeom, m_map, esriSimpleLineStyle.esriSLSSolid, 2, Nothing, esriSimpleFillStyle.esriSFSDiagonalCross, Nothing, "InteractiveWatershed", False, 0, True)
             'Save or Cancel?
-            If MsgBox("Do you want to save the watershed?", vbYesNo, m_caption) = vbNo Then
-                'Remove temporary graphics
-                m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
-                m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
+            Dim answer As MsgBoxResult = MsgBox("Do you want to save the watershed?", vbYesNo, m_caption)
+            'Remove temporary graphics
+            m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
+            m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
+            If answer = vbNo Then
                 m_activeview.Refresh()
                 ' Declining writes nothing to the layers.
                 Exit Sub
             End If
-
-            m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
-            m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
 
             apNameFieldWP = apLayerWP.Fields.GetApFieldByTagName("NAME")
             apBasinField = apLayerWP.Fields.GetApFieldByTagName("DRAINID")

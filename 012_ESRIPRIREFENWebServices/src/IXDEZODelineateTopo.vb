@@ -570,20 +570,17 @@ Public NotInheritable Class IXDEZODelineateTopo
             'add geometry graphic  - This way smaller polygons get filled too.
             m_utilsGen.AddGraphicPolygon(pWsBndryGeo, m_map, esriSimpleLineStyle.esriSLSSolid, 2, Nothing, esriSimpleFillStyle.esriSFSDiagonalCross, Nothing, "InteractiveWatershed", False, 0, True)
 
-            ' Answering No removes both graphics and saves nothing.
-            If MsgBox("Do you want to save the watershed?", MsgBoxStyle.YesNo, m_caption) = MsgBoxResult.No Then
-                m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
-                m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
+            ' Both graphics are removed whatever the answer. Answering No saves nothing.
+            Dim answer As MsgBoxResult = MsgBox("Do you want to save the watershed?", MsgBoxStyle.YesNo, m_caption)
+            m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
+            m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
+            If answer = MsgBoxResult.No Then
                 m_activeview.Refresh()
                 Exit Sub
             End If
 
 
             'now prepare our datasets
-            m_utilsGen.RemoveElementsByName(m_map, "InteractiveWatershed")
-            m_utilsGen.RemoveElementsByName(m_map, "IXDEZOPointDel")
-
-
             ' These tags must match the fields registered for WatershedPoint in IXDEZODelineateWp.
             ' NAME and HYDROID below must match those registered for Watershed.
             pAPField = pLayer.Fields.GetApFieldByTagName("NAME")
