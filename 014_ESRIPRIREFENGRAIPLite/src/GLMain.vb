@@ -176,8 +176,7 @@ Public Class GLMain
                     wsWork = pApProgMgr.pUtils.OpenAccessWorkSpace(sVectorLocation, 0)
                     If wsWork Is Nothing Then
                         ' The .mdb is created only when it cannot be opened.
-                        pApProgMgr.pUtils.CreateMDBWorkSpace(System.IO.Path.GetFileName(sVectorLocation), bCreated, System.IO.Path.GetDirectoryName(sVectorLocation))
-                        wsWork = pApProgMgr.pUtils.OpenAccessWorkSpace(sVectorLocation, 0)
+                        wsWork = pApProgMgr.pUtils.CreateMDBWorkSpace(System.IO.Path.GetFileName(sVectorLocation), bCreated, System.IO.Path.GetDirectoryName(sVectorLocation))
                     End If
                 Else
                     LocationSeparator = ".gdb"
