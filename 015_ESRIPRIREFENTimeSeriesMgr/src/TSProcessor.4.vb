@@ -102,13 +102,15 @@ Partial Public Class TSProcessor
                 ' The time filter is only built when nTableCnt is above two. Otherwise an empty
                 ' query goes to GetTSValues4TypeFID.
                 If nTableCnt > 2 And sFromTime <> "" Then
+                    Dim sTimeMaxText As String = sTimeMax.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+                    Dim sTimeMinText As String = sTimeMin.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                     If ISFGDB = True Then
                         ' File geodatabases need the date keyword before the literal, and other
                         ' workspaces compare against a plain quoted string. Both use an invariant
                         ' yyyy-MM-dd HH:mm:ss literal.
-                        sTimeQuery = " (" & FD_TSTIME & ">= date '" & sTimeMax.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND " & FD_TSTIME & "<= date '" & sTimeMin.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
+                        sTimeQuery = " (" & FD_TSTIME & ">= date '" & sTimeMaxText & "' AND " & FD_TSTIME & "<= date '" & sTimeMinText & "')"
                     Else
-                        sTimeQuery = " (" & FD_TSTIME & ">='" & sTimeMax.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND " & FD_TSTIME & "<='" & sTimeMin.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
+                        sTimeQuery = " (" & FD_TSTIME & ">='" & sTimeMaxText & "' AND " & FD_TSTIME & "<='" & sTimeMinText & "')"
                     End If
                 Else
                     sTimeQuery = ""
@@ -136,9 +138,6 @@ Partial Public Class TSProcessor
                 ' Buffered insert cursor. Rows reach the table only on Flush, which runs every 10
                 ' features and once after the loop.
                 pCursor = pTable.Insert(True)
-                ' A fresh row buffer is created for each feature. Each insert sets the link value
-                ' and the matching step columns before InsertRow.
-                pRowBuf = pTable.CreateRowBuffer
 
                 While Not pRow Is Nothing
                     ' Cancelling jumps past the loop. Finally then deletes pTable and negates the
@@ -161,6 +160,8 @@ Partial Public Class TSProcessor
                         If oTimeSeries Is Nothing = False Then
                             nSteps = oTimeSeries.Count
 
+                            ' A fresh row buffer is created for each feature. Each insert sets the
+                            ' link value and the matching step columns before InsertRow.
                             pRowBuf = pTable.CreateRowBuffer
                             pRowBuf.Value(m_pLinkField.lToField) = sLinkValue
                             ' Keys are time tags. Keys with no field of that TagName in pApFields
