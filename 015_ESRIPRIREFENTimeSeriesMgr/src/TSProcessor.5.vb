@@ -402,7 +402,6 @@ Partial Public Class TSProcessor
 
 
             Dim iToField As Integer
-            Dim iFCFromShape As Integer
             Dim iFCToShape As Integer
             Dim iFCIntersectShape As Integer
             Dim iFCIntersectFromKey As Integer
