@@ -471,7 +471,7 @@ errHandle:
 
         bEditSessionStarted = pApUtils.GetWorkspaceEditStatus(pWorkspace)
 
-        Dim pRCursor As ICursor = pFeatCls.Search(Nothing, False)
+        Dim pRCursor As ICursor
         Dim iTSFromTimeField As Long
         Dim iTSJoinTimeField As Long
         Dim pRow As IRow
@@ -482,6 +482,7 @@ errHandle:
         lTotal = pFeatCls.FeatureCount(Nothing)
 
         If lTotal > 0 Then
+            pRCursor = pFeatCls.Search(Nothing, False)
             ' The bar steps once every 20 updated rows. For example, 1,000 features give a range
             ' of 50, and because nRowProcessed starts at 1, 1,000 updated rows produce 50 steps,
             ' at counts 20 to 1,000.
@@ -563,13 +564,11 @@ errHandle:
             Dim pAC As IActiveView
             pAC = pProgworkMgr.pMap
             pAC.Refresh()
-            pStepProg.Hide()
             RenderTimeSeries = True
         Else
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pRCursor)
             If bEditSessionStarted = False Then pWSEdit.StopEditing(False)
-            pStepProg.Hide()
         End If
+        pStepProg.Hide()
 
     End Function
     ''' <summary>
