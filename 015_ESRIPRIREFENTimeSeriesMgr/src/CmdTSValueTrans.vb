@@ -775,10 +775,6 @@ CLEAN_UP:
                 pIFeatCurS = Nothing
             End If
 
-            If Not pIFeatCurDest Is Nothing Then
-                Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pIFeatCurDest)
-                pIFeatCurDest = Nothing
-            End If
             pApProgworkMgr = Nothing
             sApResults = Nothing
 
