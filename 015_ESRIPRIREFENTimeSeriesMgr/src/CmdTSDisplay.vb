@@ -323,18 +323,9 @@ Public Class CmdTSDisplay
                 ' in .mdb gives False. Remote, file system and other workspace types stay False.
                 bIsFGdb = False
                 If pTSworkspace Is Nothing Then pTSworkspace = pWorkSpaceTS
-                If Not pTSworkspace Is Nothing Then
-                    If pTSworkspace.Type = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                        If InStr(UCase(pTSworkspace.PathName), ".MDB") > 0 Then
-                            bIsFGdb = False
-                        Else
-                            bIsFGdb = True
-                        End If
-                    ElseIf pTSworkspace.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace Then
-                        bIsFGdb = False
-                    ElseIf pTSworkspace.Type = esriWorkspaceType.esriFileSystemWorkspace Then
-                        bIsFGdb = False
-                    End If
+                If Not pTSworkspace Is Nothing AndAlso pTSworkspace.Type = esriWorkspaceType.esriLocalDatabaseWorkspace _
+                        AndAlso InStr(UCase(pTSworkspace.PathName), ".MDB") = 0 Then
+                    bIsFGdb = True
                 End If
                 ValueRange = pApProgMgr.GetFunctionParam(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), "TimeSeriesDisplay", pTSProcessor.GetParamConst(TSProcessor.ParameterConst.E_LineSize), "", "")
                 ' Line and point sizes are added only when numeric, so an empty or non-numeric
