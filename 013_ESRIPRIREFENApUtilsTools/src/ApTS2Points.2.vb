@@ -545,11 +545,10 @@ Public Class ApTS2Points
                                                 Else
                                                     aVARID_dom.AddStringCode(iVarid, iVarid)
                                                 End If
-                                                bVarNameAdded = True
                                             Else
                                                 aVARID_dom.AddStringCode(iVarid, iVarid)
-                                                bVarNameAdded = True
                                             End If
+                                            bVarNameAdded = True
                                             System.Runtime.InteropServices.Marshal.ReleaseComObject(pcrsr)
                                             pcrsr = Nothing
                                         Catch ex As Exception
