@@ -352,8 +352,6 @@ Public Class FloodplainsMosaic
                     pFeature = pFeatureCursor.NextFeature
                 Loop
 
-            Catch ex As Exception
-                Throw
             Finally
                 ' The cursor is released even when the scan fails.
                 If Not pFeatureCursor Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
