@@ -125,8 +125,7 @@ Public Class ApConfigRegWork
 
                         ' Reads the default value, which is Nothing when unset. A binary or
                         ' multi-string value is treated as unset.
-                        Dim oDefault As Object = oKey.GetValue("")
-                        strValue = If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
+                        strValue = GetDefaultValueString(oKey)
                         If Not strValue Is Nothing Then 'child key has a default value?
                             KeyName = strValue.ToUpper 'start evaluating its values
                             Select Case ValueMatchType
@@ -253,8 +252,7 @@ Public Class ApConfigRegWork
                 If Not bCondMet AndAlso Not oKey Is Nothing Then
                     If (SearchExt And 2) = 2 Then
 
-                        Dim oDefault As Object = oKey.GetValue("")
-                        strValue = If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
+                        strValue = GetDefaultValueString(oKey)
                         If Not strValue Is Nothing Then 'child key has a default value?
                             KeyName = strValue.ToUpper 'start evaluating its values
                             Select Case ValueMatchType
@@ -383,8 +381,7 @@ Public Class ApConfigRegWork
                     End If
                     'further check the value of key if match the criteria {default value}
                     If Not bCondMet AndAlso Not oKey Is Nothing AndAlso (SearchExt And 2) = 2 Then
-                        Dim oDefault As Object = oKey.GetValue("")
-                        strValue = If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
+                        strValue = GetDefaultValueString(oKey)
                         If Not strValue Is Nothing Then 'child key has a default value?
                             KeyName = strValue.ToUpper 'start evaluating its values
                             Select Case ValueMatchType
@@ -431,6 +428,14 @@ Public Class ApConfigRegWork
 
         Next
         Return intAdded
+    End Function
+    ''' <summary>
+    ''' Returns the key's default value as text: Nothing when unset, and also Nothing for a binary
+    ''' or multi-string value.
+    ''' </summary>
+    Private Shared Function GetDefaultValueString(ByVal oKey As RegistryKey) As String
+        Dim oDefault As Object = oKey.GetValue("")
+        Return If(TypeOf oDefault Is Array, Nothing, CType(oDefault, String))
     End Function
     Public Shared Function GetBaseClass(ByVal Name As String, ByRef sName As String) As String
         Dim sBaseClass As String = Name
