@@ -637,18 +637,13 @@ Public Class GPPctAreaReduction
                     If subfieldSumDouble < minPctValue Then
                         pDeleteQf = New QueryFilter
                         pDeleteQf.WhereClause = wClause
-                        Try
 
-                            ' Count before DeleteSearchedRows, while the matching rows still
-                            ' exist; pQF carries the same clause as pDeleteQf. The removed sum
-                            ' goes into pctToAdd for the final redistribution.
-                            removedCount = removedCount + pModTable.RowCount(pQF)
-                            pctToAdd = pctToAdd + subfieldSumDouble
-                            pModTable.DeleteSearchedRows(pDeleteQf)
-                        Catch ex As Exception
-                            exMessage = ex.ToString
-                            Return exMessage
-                        End Try
+                        ' Count before DeleteSearchedRows, while the matching rows still
+                        ' exist; pQF carries the same clause as pDeleteQf. The removed sum
+                        ' goes into pctToAdd for the final redistribution.
+                        removedCount = removedCount + pModTable.RowCount(pQF)
+                        pctToAdd = pctToAdd + subfieldSumDouble
+                        pModTable.DeleteSearchedRows(pDeleteQf)
                     End If
                 End If
                 If Not stepPro Is Nothing Then stepPro.Step()
