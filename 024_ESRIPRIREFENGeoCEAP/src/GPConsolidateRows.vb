@@ -406,9 +406,6 @@ Public Class GPConsolidateRows
             Dim shruTable As ITable = apLayerSHRUTable.pTable
             Dim shruTableName As IDataset = CType(shruTable, IDataset)
             apLayerSHRUTable.Fields.UpdateFieldsIndex(shruTable)
-            ' This index comes from the input table and is taken again from the copy once it is
-            ' written, because the copy's field order may differ from the input's.
-            Dim pctSubIndex As Long = shruTable.FindField(consolidateField)
             Dim modelW1DTable As ITable = apLayers.GetApLayerByTagName("SHRUModTable").pTable
             Dim modelW1DTableName As IDataset = CType(modelW1DTable, IDataset)
             'gp used to create tables
@@ -430,7 +427,9 @@ Public Class GPConsolidateRows
             ' The handle taken before CopyRows is replaced by a fresh open of the written table,
             ' and every later edit goes to this copy.
             modelW1DTable = gpUtilities2.OpenTableFromString(modelW1DTableName.Workspace.PathName & "\" & modelW1DTableName.BrowseName)
-            pctSubIndex = modelW1DTable.FindField(consolidateField)
+            ' This index is taken from the copy once it is written, because the copy's field
+            ' order may differ from the input's.
+            Dim pctSubIndex As Long = modelW1DTable.FindField(consolidateField)
 
             Dim consolidateCodeField As String = "ConsolidateCode"
             ' The helper field is added only when missing and is dropped again at the end of a run
