@@ -658,16 +658,16 @@ Public Class GPMaxAreaReduction
                     q2 = New QueryFilterClass
                     q2.WhereClause = pctGroupKey
                     pFeatureCursor = shruMODTable.Search(q2, False)
-                    ' Counted before any deletion, so it includes the rows about to be deleted and
-                    ' any rows with a null share, which the loop below subtracts. Subtracting
-                    ' reductionCount then leaves the number of surviving rows with a share.
-                    tableCount = shruMODTable.RowCount(q2)
                     shruFeature = pFeatureCursor.NextRow
 
                     While Not shruFeature Is Nothing
                         Dim pctSubValue = shruFeature.Value(shruTableField)
 
                         If Not IsDBNull(pctSubValue) Then
+                            ' Every row with a share is counted, including the rows about to be
+                            ' deleted. Subtracting reductionCount then leaves the number of
+                            ' surviving rows with a share.
+                            tableCount += 1
                             ' Only rows strictly below the maximum are deleted, so every row that
                             ' ties the maximum survives. At least one row per key therefore
                             ' remains, and the divisor in the later field calculation is at least
@@ -682,8 +682,6 @@ Public Class GPMaxAreaReduction
                                 reductionCount += 1
                             End If
 
-                        Else
-                            tableCount -= 1
                         End If
                         shruFeature = pFeatureCursor.NextRow
                     End While
