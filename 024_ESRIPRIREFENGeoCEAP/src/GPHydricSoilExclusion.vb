@@ -583,8 +583,6 @@ Imports ESRI.ArcGIS.Editor
                 Return exMessage
             End If
 
-            gp.AddOutputsToMap = addToMap
-
         Catch ex As Exception
             exMessage = ex.ToString
             Return exMessage
