@@ -269,29 +269,19 @@ Partial Public Class ApConfigGP : Inherits ApConfig
             ' The layer, the IsNull raster and its temp folder are only needed while the
             ' polygons are built.
             If Not pGPProcessor Is Nothing Then
+                Dim lDelNames As New List(Of String)
+                lDelNames.Add("RBPoly")
+                If bDissolved Then lDelNames.Add("in_memory\BoundingPoly")
+                If sTempFolder <> "" Then lDelNames.Add(sTempFolder & "NR")
                 Dim varDel As IVariantArray
-                Try
-                    varDel = New VarArrayClass
-                    varDel.Add("RBPoly")
-                    pGPProcessor.Execute("Delete_management", varDel, Nothing)
-                Catch ex As Exception
-                End Try
-                If bDissolved Then
+                For Each sDelName As String In lDelNames
                     Try
                         varDel = New VarArrayClass
-                        varDel.Add("in_memory\BoundingPoly")
+                        varDel.Add(sDelName)
                         pGPProcessor.Execute("Delete_management", varDel, Nothing)
                     Catch ex As Exception
                     End Try
-                End If
-                If sTempFolder <> "" Then
-                    Try
-                        varDel = New VarArrayClass
-                        varDel.Add(sTempFolder & "NR")
-                        pGPProcessor.Execute("Delete_management", varDel, Nothing)
-                    Catch ex As Exception
-                    End Try
-                End If
+                Next
             End If
             Try
                 If sTempFolder <> "" AndAlso Directory.Exists(sTempFolder) Then Directory.Delete(sTempFolder, True)
