@@ -872,7 +872,8 @@ Public Class GPReservoirPondCharacterization
             ' already closed above.
             gpUtilities.SetupEditSession(sWshedFC)
 
-            If displayTable2.DisplaySelectionSet.Count = 0 Then
+            totalCount = displayTable2.DisplaySelectionSet.Count
+            If totalCount = 0 Then
                 fCursor = rpSWShedTable.Search(Nothing, False)
             Else
                 displayTable2.DisplaySelectionSet.Search(Nothing, False, fCursor)
@@ -880,7 +881,6 @@ Public Class GPReservoirPondCharacterization
             Dim rowSWShed As IRow = fCursor.NextRow()
 
             counter = 0
-            totalCount = displayTable2.DisplaySelectionSet.Count
             If totalCount = 0 Then totalCount = rpSWShedTable.RowCount(Nothing)
 
             If progressor Is Nothing = False Then
