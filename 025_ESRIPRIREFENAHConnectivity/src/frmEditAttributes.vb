@@ -304,17 +304,17 @@ Public Class frmEditAttributes
 
                     End If
                 ElseIf valueType = "USHEP" Or valueType = "HEP" Then
-                    Dim hepFieldIndex As Int64 = If(m_usFeature Is Nothing, -1, m_usFeature.Fields.FindField(sourceFieldName))
-                    If hepFieldIndex <> -1 Then
-                        If Not m_usFeature Is Nothing Then
+                    If Not m_usFeature Is Nothing Then
+                        Dim hepFieldIndex As Int64 = m_usFeature.Fields.FindField(sourceFieldName)
+                        If hepFieldIndex <> -1 Then
                             attribuyRow("ATTRIBUTE VALUE") = m_usFeature.Value(hepFieldIndex)
                         End If
                     End If
 
                 ElseIf valueType = "DSHEP" Then
-                    Dim hepFieldIndex As Int64 = If(m_dsFeature Is Nothing, -1, m_dsFeature.Fields.FindField(sourceFieldName))
-                    If hepFieldIndex <> -1 Then
-                        If Not m_dsFeature Is Nothing Then
+                    If Not m_dsFeature Is Nothing Then
+                        Dim hepFieldIndex As Int64 = m_dsFeature.Fields.FindField(sourceFieldName)
+                        If hepFieldIndex <> -1 Then
                             attribuyRow("ATTRIBUTE VALUE") = m_dsFeature.Value(hepFieldIndex)
                         End If
                     End If
