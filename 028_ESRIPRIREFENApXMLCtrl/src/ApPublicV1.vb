@@ -36,12 +36,10 @@ Public Class ApConfigG
                     Dim t1 As Date = Date.Now
                     sMsg = sMsg & " ds=" & CStr((t1.Ticks - nTime) / 10 ^ 7) & "s"
                 End If
-                If sTitle <> "" Then
-                    Return MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
-                Else
+                If sTitle = "" Then
                     sTitle = Assembly.GetExecutingAssembly().Location & ", " & Assembly.GetExecutingAssembly().GetName.Version.ToString
-                    Return MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 End If
+                Return MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
             Else
                 write2Log(sMsg)
             End If
