@@ -452,7 +452,7 @@ Public Class CatJunctionConnectivity
             End If
             ' Only an exception inside the loop can leave the session open, because the normal
             ' path has already stopped editing. StopEditing(False) then discards every row stored
-            ' since the session began.
+            ' since the last save.
             If startedEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
