@@ -421,11 +421,7 @@ Public Class GPImportFromICPR
 					pInputRows.Add(pNodeResultTable.TargetLocation + "\" + pNodeResultTable.Name)
 					' A failed copy is rethrown, so the error is reported and the remaining
 					' datasets are not processed.
-					Try
-						pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
-					Catch
-						Throw
-					End Try
+					pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
 				End If
 				'Import the link result table
 				If pDataset.BrowseName.EndsWith(pHash(pLinkResultTable.TagName)) Then
@@ -433,11 +429,7 @@ Public Class GPImportFromICPR
 					pInputRows = New ESRI.ArcGIS.esriSystem.VarArray
 					pInputRows.Add(pTable)
 					pInputRows.Add(pLinkResultTable.TargetLocation + "\" + pLinkResultTable.Name)
-					Try
-						pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
-					Catch
-						Throw
-					End Try
+					pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
 				End If
 				'Collect the node hydrograph tables
 				If pDataset.BrowseName.Contains(pHash(pNodeHydrographTable.TagName)) Then
@@ -496,11 +488,7 @@ Public Class GPImportFromICPR
 					pInputRows.Add(calHydrographs)
 					pInputRows.Add(pNodeHydrographTable.TargetLocation + "\" + pNodeHydrographTable.Name)
 					pInputRows.Add(pFieldMetaTable)
-					Try
-						pGeoProcessor.Execute("Merge_management", pInputRows, Nothing)
-					Catch
-						Throw
-					End Try
+					pGeoProcessor.Execute("Merge_management", pInputRows, Nothing)
 				Else
 					If Not messages Is Nothing Then messages.AddWarning(pNodeHydrographTable.TargetLocation + "\" + pNodeHydrographTable.Name + " could not be deleted. Please check if the table is in use!")
 				End If
@@ -523,11 +511,7 @@ Public Class GPImportFromICPR
 					pInputRows.Add(observedHydrographs)
 					pInputRows.Add(pLinkHydrographTable.TargetLocation + "\" + pLinkHydrographTable.Name)
 					pInputRows.Add(pFieldMetaTable)
-					Try
-						pGeoProcessor.Execute("Merge_management", pInputRows, Nothing)
-					Catch
-						Throw
-					End Try
+					pGeoProcessor.Execute("Merge_management", pInputRows, Nothing)
 				Else
 					If Not messages Is Nothing Then messages.AddWarning(pLinkHydrographTable.TargetLocation + "\" + pLinkHydrographTable.Name + " could not be deleted. Please check if the table is in use!")
 				End If
