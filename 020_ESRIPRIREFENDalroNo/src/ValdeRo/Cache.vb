@@ -218,12 +218,6 @@ End Class
  System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.esri.com/schemas/ArcGIS/9.3")>  _
 Public Class ArrayOfLayerCacheInfo
 
-    ''' <summary>
-    ''' Serializes as a wrapper element around any number of LayerCacheInfo children. Nothing leaves the
-    ''' wrapper empty.
-    ''' </summary>
-    Private layerCacheInfoField As LayerCacheInfo
-
     Private layerCacheInfoItemsField() As LayerCacheInfo
 
     '''<remarks/>
@@ -236,7 +230,6 @@ Public Class ArrayOfLayerCacheInfo
             Return Me.layerCacheInfoItemsField(0)
         End Get
         Set(ByVal value As LayerCacheInfo)
-            Me.layerCacheInfoField = value
             If value Is Nothing Then
                 Me.layerCacheInfoItemsField = Nothing
             Else
@@ -245,6 +238,10 @@ Public Class ArrayOfLayerCacheInfo
         End Set
     End Property
 
+    ''' <summary>
+    ''' Serializes as a wrapper element around any number of LayerCacheInfo children. Nothing leaves the
+    ''' wrapper empty.
+    ''' </summary>
     '''<remarks/>
     <System.Xml.Serialization.XmlElementAttribute("LayerCacheInfo", Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
     Public Property LayerCacheInfoItems() As LayerCacheInfo()
