@@ -2399,12 +2399,11 @@ Public Class BatchDeposition
                                 End While
                                 Dim sortKeys() As Object = arrayValues.ToArray()
                                 Dim sortNames() As Object = arrayNames.ToArray()
-                                System.Array.Sort(sortKeys, sortNames)
-                                System.Array.Reverse(sortNames)
                                 ' Sort followed by Reverse puts the amounts in descending order,
                                 ' so index 0 is the largest contributor.
-                                arrayValues.Sort()
-                                arrayValues.Reverse()
+                                System.Array.Sort(sortKeys, sortNames)
+                                System.Array.Reverse(sortNames)
+                                System.Array.Reverse(sortKeys)
                                 If Not pRowCursor Is Nothing Then
                                     Marshal.ReleaseComObject(pRowCursor)
                                     pRowCursor = Nothing
@@ -2434,31 +2433,31 @@ Public Class BatchDeposition
                                 ' stay empty.
                                 If iRowCnt > 0 Then
                                     pResultRow.Value(aptFirstSourceName.index) = sortNames(0)
-                                    pResultRow.Value(aptFirstSourceDep.index) = arrayValues(0)
+                                    pResultRow.Value(aptFirstSourceDep.index) = sortKeys(0)
                                 End If
                                 If iRowCnt > 1 Then
                                     pResultRow.Value(aptSecondSourceName.index) = sortNames(1)
-                                    pResultRow.Value(aptSecondSourceDep.index) = arrayValues(1)
+                                    pResultRow.Value(aptSecondSourceDep.index) = sortKeys(1)
                                 End If
                                 If iRowCnt > 2 Then
                                     pResultRow.Value(aptThirdSourceName.index) = sortNames(2)
-                                    pResultRow.Value(aptThirdSourceDep.index) = arrayValues(2)
+                                    pResultRow.Value(aptThirdSourceDep.index) = sortKeys(2)
                                 End If
                                 If iRowCnt > 3 Then
                                     pResultRow.Value(aptFourthSourceName.index) = sortNames(3)
-                                    pResultRow.Value(aptFourthSourceDep.index) = arrayValues(3)
+                                    pResultRow.Value(aptFourthSourceDep.index) = sortKeys(3)
                                 End If
                                 If iRowCnt > 4 Then
                                     pResultRow.Value(aptFifthSourceName.index) = sortNames(4)
-                                    pResultRow.Value(aptFifthSourceDep.index) = arrayValues(4)
+                                    pResultRow.Value(aptFifthSourceDep.index) = sortKeys(4)
                                 End If
                                 If iRowCnt > 5 Then
                                     pResultRow.Value(aptSixthSourceName.index) = sortNames(5)
-                                    pResultRow.Value(aptSixthSourceDep.index) = arrayValues(5)
+                                    pResultRow.Value(aptSixthSourceDep.index) = sortKeys(5)
                                 End If
                                 If iRowCnt > 6 Then
                                     pResultRow.Value(aptSeventhSourceName.index) = sortNames(6)
-                                    pResultRow.Value(aptSeventhSourceDep.index) = arrayValues(6)
+                                    pResultRow.Value(aptSeventhSourceDep.index) = sortKeys(6)
                                 End If
                                 pResultRow.Store()
                             End If
