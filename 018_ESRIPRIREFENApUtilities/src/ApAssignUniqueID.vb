@@ -125,11 +125,7 @@ Imports ESRI.ArcGIS.esriSystem
             If m_frmAssignHydroID Is Nothing Then
                 Exit Sub
             End If
-            If m_frmAssignHydroID.bCancelled = True Then
-                m_frmAssignHydroID.Dispose()
-                m_frmAssignHydroID = Nothing
-                Exit Sub
-            End If
+            If m_frmAssignHydroID.bCancelled Then Exit Sub
 
             ' The name typed in the dialog replaces the configured one.
             vHYDROID = m_frmAssignHydroID.txtIDField.Text
