@@ -369,7 +369,7 @@ Public Class ApTransferFieldValues
         Dim pFCS As IFeatureClass
         Dim iField As Integer
         Dim sField As String
-        Dim eSpatialRel As esriSpatialRelEnum = esriSpatialRelEnum.esriSpatialRelIntersects
+        Dim eSpatialRel As esriSpatialRelEnum
         Dim cApLayers As New ApLayers
         Try
             Dim aLayerParams() As String = sParams.Split("|".ToCharArray)
@@ -407,19 +407,7 @@ Public Class ApTransferFieldValues
                         ' The optional third part is the numeric value of esriSpatialRelEnum.
                         ' Without it, or with text that is not numeric, the relation is intersects.
                         eSpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
-                        If aParams.Length > 2 Then
-                            Try
-                                If Integer.TryParse(aParams(2), iField) Then
-                                    Try
-                                        eSpatialRel = CType(iField, esriSpatialRelEnum)
-                                    Catch ex As Exception
-                                        eSpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
-                                    End Try
-                                End If
-                            Catch ex As Exception
-                                eSpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
-                            End Try
-                        End If
+                        If aParams.Length > 2 AndAlso Integer.TryParse(aParams(2), iField) Then eSpatialRel = CType(iField, esriSpatialRelEnum)
                         ' The relation is stored on the layer so that UpdateFieldValues can
                         ' build its spatial filter.
                         pApLayer.AdditionalParams = eSpatialRel
