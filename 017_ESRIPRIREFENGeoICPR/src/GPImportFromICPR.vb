@@ -419,7 +419,7 @@ Public Class GPImportFromICPR
 					pInputRows.Add(pTable)
 					' The output path is built as TargetLocation plus "\" plus the table name.
 					pInputRows.Add(pNodeResultTable.TargetLocation + "\" + pNodeResultTable.Name)
-					' A failed copy is rethrown, so the error is reported and the remaining
+					' A failed copy throws, so the error is reported and the remaining
 					' datasets are not processed.
 					pGeoProcessor.Execute("CopyRows_management", pInputRows, Nothing)
 				End If
