@@ -546,13 +546,6 @@ Partial Public Class ApConfigImpact
                 End If
             End If
 
-            ' Any workspace and raster still held are released here.
-            If Not (pWorkspace Is Nothing) Then
-                Marshal.ReleaseComObject(pWorkspace) : pWorkspace = Nothing
-            End If
-            If pIDW IsNot Nothing Then
-                Marshal.ReleaseComObject(pIDW) : pIDW = Nothing
-            End If
             pntCount = lPoint.Count
             ' An empty profile is stored as Nothing rather than an empty list.
             If pntCount = 0 Then
