@@ -170,11 +170,6 @@ Public Class AHComputePointParameter
         Dim dummyParamSource As ApLayer
         Dim dCommand As dCollection
         Try
-            If apProgMgr Is Nothing Then
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Exit Sub
-            End If
-
             pPointLayers = New ApLayers
             pPointIndexedLayers = New ApLayers
             ' First add the Point layer (always required)

@@ -163,11 +163,6 @@ Public Class AHExportData
         Dim retDictionary As dCollection
         Dim ap As ApLayer
         Try
-            If ApConfigWork.apProgMgr Is Nothing Then
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Return
-            End If
-
             apLayers = New ApLayers
             ' This flattens up to three levels into one collection: key layers, the child layers
             ' hung off their fields, and the layers hung off the child fields. Each one is flagged

@@ -212,11 +212,6 @@ Partial Public Class AHGenerateReport
         Dim errString As String
         Try
 
-            If (apProgMgr Is Nothing) Then
-                MsgBox("ApFramework is not loaded, load the framework and try again!")
-                Exit Sub
-            End If
-
             Dim pApLayers As ApLayers = New ApLayers
 
             Dim pApLayer As ApLayer

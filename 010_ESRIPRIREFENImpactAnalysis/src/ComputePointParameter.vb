@@ -154,11 +154,6 @@ Public Class ComputePointParameter
     Private Sub ComputePointParamsWp(Optional ByVal silent As Integer = 0)
         Dim strMsg As String
         Try
-            If ApConfigWork.apProgMgr Is Nothing Then
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Exit Sub
-            End If
-
             Dim apLayers As ApLayers = New ApLayers
             Dim apLayersIndexed As New ApLayers
 

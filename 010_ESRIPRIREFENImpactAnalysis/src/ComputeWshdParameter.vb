@@ -163,13 +163,6 @@ Public Class ComputeWshdParameter
 
         Try
 
-            If apProgMgr Is Nothing Then
-
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-
-                Return
-            End If
-
             'set the initial current layers to the curLayers or current layer in the document (ArcMap)
             Dim layers As New ApLayers
 

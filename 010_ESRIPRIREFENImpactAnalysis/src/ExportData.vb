@@ -185,11 +185,6 @@ Public Class ExportData
     ''' </summary>
     Private Sub ExportDataWp(ByVal silent As Integer)
         Try
-            If apProgMgr Is Nothing Then
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Exit Sub
-            End If
-
             'first get all inputs from apLayers
 
             Dim apLayers As ApLayers

@@ -149,10 +149,6 @@ Public Class GenerateImpactTrace
 
         Try
 
-            If ApConfigWork.apProgMgr Is Nothing Then
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Exit Sub
-            End If
             Dim debuglevel As Integer = IIf(ApConfigBasic.ProgDebugLevel = 0, 0, 1)
 
             Dim retMsg As String

@@ -172,12 +172,6 @@ Partial Public Class GenerateReport
         Try
        
 
-            ' This is checked on every run, because the framework manager may not be loaded.
-            If ApConfigWork.apProgMgr Is Nothing Then
-                MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Exit Sub
-            End If
-           
             Dim inputApLayers As New ApLayers
 
 
