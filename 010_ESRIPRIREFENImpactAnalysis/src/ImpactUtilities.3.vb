@@ -581,7 +581,7 @@ Public Class ImpactUtilities
                         End Try
                         If J = 0 Then
                             sRowVal = strVal
-                        ElseIf J > 0 Then
+                        Else
                             sRowVal = sRowVal & Chr(9) & strVal
                         End If
                     End If
