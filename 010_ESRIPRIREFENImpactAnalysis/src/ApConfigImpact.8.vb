@@ -311,15 +311,15 @@ Partial Public Class ApConfigImpact
 
                 pWshArea = pWshTopoOp
 
-                Dim pIndPolygon As IPolygon = CType(pWshTopoOp, IPolygon)
-                ' Sliver removal runs only when the threshold check above allowed it.
-                If bCheckThreshold = True AndAlso Not pWshShpCpy Is Nothing Then
-                    pIndPolygon = polygonCleanUpWithThreshold(pIndPolygon, dAreaCleanupThreshold) 'quick fix to eliminate small polygons at the intersection with original WS polygon
-                End If
-                pWshTopoOp = pIndPolygon
                 ' When MergePolyShape finds no watershed containing the pour point, it returns
                 ' Nothing, and no "POURWSH" entry is added.
                 If Not pWshShpCpy Is Nothing Then
+                    Dim pIndPolygon As IPolygon = CType(pWshTopoOp, IPolygon)
+                    ' Sliver removal runs only when the threshold check above allowed it.
+                    If bCheckThreshold = True Then
+                        pIndPolygon = polygonCleanUpWithThreshold(pIndPolygon, dAreaCleanupThreshold) 'quick fix to eliminate small polygons at the intersection with original WS polygon
+                    End If
+                    pWshTopoOp = pIndPolygon
                     WshDelineateFromPointAndAggWsh.SetValue(pWshTopoOp, "POURWSH")
                 End If
             End If
