@@ -474,13 +474,14 @@ Public Class ExportData
 
                                 Dim ClsOutputSubApLayer As ApLayer = clsMainField.ApLayers.GetApLayerByTagName(OutputSubApLayer.TagName)
                                 Dim aoiP2Third As IFeatureLayer
-                                aoiP2Third = apLayers.GetApLayerByTagName(OutputSubApLayer.TagName).pLayer
+                                Dim aoiP2ThirdApLayer As ApLayer = apLayers.GetApLayerByTagName(OutputSubApLayer.TagName)
+                                aoiP2Third = aoiP2ThirdApLayer.pLayer
 
                                 If Not aoiP2Third Is Nothing Then
                                     Dim copyoiP2ThirdPolygonClass As IFeatureClass
                                     Dim aoiP2ThirdFldsFC As IFeatureClass
                                     aoiP2ThirdFldsFC = aoiP2Third.FeatureClass
-                                    apLayers.GetApLayerByTagName(OutputSubApLayer.TagName).Fields.UpdateFieldsIndex(aoiP2ThirdFldsFC)
+                                    aoiP2ThirdApLayer.Fields.UpdateFieldsIndex(aoiP2ThirdFldsFC)
 
                                     If iExportType = 0 Then
                                         copyoiP2ThirdPolygonClass = ApConfigImpact.CopyFeatureClass2ShapeFile(aoiP2ThirdFldsFC, aoiWorkspace, bPointAddressDerive, aoiFCMaptable, Nothing, dMapFields, , aoiName & "_", , aoiSpatialRef)
@@ -554,7 +555,7 @@ Public Class ExportData
                                                                 ' The link value is read from the current
                                                                 ' second-level row, using that layer's index for the
                                                                 ' field that declares this link.
-                                                                fieldIndex = apLayers.GetApLayerByTagName(OutputSubApLayer.TagName).Fields.GetApFieldByTagName(aoiP2FromThird.TagName).index
+                                                                fieldIndex = aoiP2ThirdApLayer.Fields.GetApFieldByTagName(aoiP2FromThird.TagName).index
                                                                 Dim QueryFltr As IQueryFilter = New QueryFilter
                                                                 If Not IsDBNull(aoiP2FeatureRow.Value(fieldIndex)) Then
                                                                     QueryFltr.WhereClause = aoiP2FromFourtField.Name & "=" & aoiP2FeatureRow.Value(fieldIndex)
