@@ -552,25 +552,7 @@ Partial Public Class ApConfig
         Return strParentPath
     End Function
     Public Shared Function HasWriteAccess(ByVal sPath As String) As Boolean
-        Dim blnResult As Boolean = True
-        Dim dsDirectory As IO.DirectoryInfo = Nothing
-
-        Try
-            dsDirectory = New IO.DirectoryInfo(sPath)
-            ' The ReadOnly attribute is checked, then for a folder a file is created and deleted to try the
-            ' write right. Any exception, such as an unreadable path, counts as no write access.
-            If (dsDirectory.Attributes And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
-                blnResult = False
-            End If
-            If blnResult AndAlso dsDirectory.Exists Then
-                Using fs As IO.FileStream = IO.File.Create(IO.Path.Combine(dsDirectory.FullName, IO.Path.GetRandomFileName()), 1, IO.FileOptions.DeleteOnClose)
-                End Using
-            End If
-        Catch ex As Exception
-            blnResult = False
-        End Try
-
-        Return blnResult
+        Return ESRI.PRIREFEN.ApFramework.ApConfigBasic.HasWriteAccess(sPath)
     End Function
     ''' <summary>
     ''' 'determines rectangle of interest given a specific featureclass and an optional array of feature-IDs

@@ -436,27 +436,7 @@ Partial Public Class ApConfig
     '<param name="path">directory or file path</param>
     '<returns>true if write is granted</returns>
     Public Shared Function HasWriteAccess(ByVal sPath As String) As Boolean
-        Dim bResult As Boolean = True
-
-        Dim dirInfo As System.IO.DirectoryInfo
-        Dim fileInfo As System.IO.FileInfo
-        Try
-            'first check if it's a directory path exists or not
-            dirInfo = New System.IO.DirectoryInfo(sPath)
-            ' The read-only attribute is read; for a folder, a file is then created and deleted
-            ' to try the write right. Any exception yields False.
-            If (dirInfo.Attributes And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
-                bResult = False
-            End If
-            If bResult AndAlso dirInfo.Exists Then
-                Using fs As IO.FileStream = IO.File.Create(IO.Path.Combine(dirInfo.FullName, IO.Path.GetRandomFileName()), 1, IO.FileOptions.DeleteOnClose)
-                End Using
-            End If
-
-        Catch ex As Exception
-            bResult = False
-        End Try
-        Return bResult
+        Return ESRI.PRIREFEN.ApFramework.ApConfigBasic.HasWriteAccess(sPath)
     End Function
 
     ''' <summary>

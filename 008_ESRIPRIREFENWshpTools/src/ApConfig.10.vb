@@ -265,25 +265,7 @@ Partial Public Class ApConfig
 
     End Function
     Public Shared Function HasWriteAccess(ByVal sPath As String) As Boolean
-        Dim bResult As Boolean
-
-        bResult = True
-        Try
-            Dim di As DirectoryInfo = New DirectoryInfo(sPath)
-            ' The read-only attribute is read, then for a folder a file is created and deleted to try the
-            ' write right. A folder that cannot be read or written returns False.
-            If (di.Attributes() And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
-                bResult = False
-            End If
-            If bResult AndAlso di.Exists Then
-                Using fs As FileStream = File.Create(IO.Path.Combine(di.FullName, IO.Path.GetRandomFileName()), 1, FileOptions.DeleteOnClose)
-                End Using
-            End If
-        Catch
-            bResult = False
-        End Try
-
-        Return bResult
+        Return ESRI.PRIREFEN.ApFramework.ApConfigBasic.HasWriteAccess(sPath)
     End Function
     Public Overloads Shared Function GetBoundingRect(ByVal pFC As IFeatureClass, _
                                                      ByVal intIDs() As Integer) As IEnvelope

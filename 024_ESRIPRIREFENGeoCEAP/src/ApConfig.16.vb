@@ -594,22 +594,7 @@ Partial Public Class ApConfig
     '''' <returns>True/FALSE</returns>
     '''' <remarks></remarks>
     Public Shared Function HasWriteAccess(sPath As String) As Boolean
-        HasWriteAccess = True
-        Try
-            Dim directoryInfo As DirectoryInfo = New DirectoryInfo(sPath)
-            ' The read-only attribute is checked, then for a folder a file is created and deleted to try the
-            ' write right. Any exception, such as a missing folder, is reported as no access.
-            If ((directoryInfo.Attributes And FileAttributes.ReadOnly) = FileAttributes.ReadOnly) Then
-                HasWriteAccess = False
-            End If
-            If HasWriteAccess AndAlso directoryInfo.Exists Then
-                Using fs As FileStream = File.Create(IO.Path.Combine(directoryInfo.FullName, IO.Path.GetRandomFileName()), 1, FileOptions.DeleteOnClose)
-                End Using
-            End If
-        Catch ex As Exception
-            HasWriteAccess = False
-        End Try
-
+        Return ESRI.PRIREFEN.ApFramework.ApConfigBasic.HasWriteAccess(sPath)
     End Function
 
 #End Region
