@@ -217,8 +217,6 @@ Public Class RelLineLengthOp
                                     sMsg = sMsg & vbCrLf & "Conversion to unit """ & sDesUnits & """ is not handled by the program." & _
                                         "  No unit conversion was performed for the parameter " & pApField.TagName & "."
                                 End If
-                                pApField.Value = depLineLength * MultplyingFactor
-                                GoTo GoExit
                         End Select
                         pUnitConvertor = Nothing
                     End If
@@ -414,8 +412,6 @@ GoExit:
                                 sMsg = sMsg & vbCrLf & "Conversion to unit """ & sDesUnits & """ is not handled by the program." & _
                                     "  No unit conversion was performed for the parameter " & pApField.TagName & "."
                             End If
-                            pApField.Value = depLineLength * MultplyingFactor
-                            GoTo GoExit
                     End Select
                     pUnitConvertor = Nothing
                 End If
