@@ -576,8 +576,6 @@ Public Class LFPathPreproOp
                     pFeatureClass = pGp2.OpenFeatureClassFromString(pNWS.PathName & "\" & sOutShpNm)
 
                 Catch ex2 As Exception
-                    ex2.ToString()
-                    pFeatureClass = Nothing
                     Throw
                 End Try
 
