@@ -1089,9 +1089,10 @@ QuitMFP:
 
 
             ' Picks the CUEdge whose start point lies inside the half-cell buffer, which is
-            ' the edge that begins at the watershed point. If only one edge is found, it is
-            ' used untested. If no edge starts inside the buffer, the first edge's
-            ' MFPID stays selected.
+            ' the edge that begins at the watershed point. The loop tests every edge but the
+            ' last, which the line after the loop tests; that line also re-tests the edge the
+            ' loop stopped on, with the same result. If no edge starts inside the buffer, the
+            ' first edge's MFPID stays selected, so a single edge is selected either way.
             Do While Not pMFPFeatureTemp Is Nothing
 
                 If pRelationalOp.Contains(pMFPFeature2.FromPoint) Then
