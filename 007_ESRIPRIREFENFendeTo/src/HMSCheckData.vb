@@ -277,7 +277,6 @@ Public Class HMSCheckData
                     f.Delete()
                 End If
             Catch ex As Exception
-                'if delete not working, check with currentFileStream.Length 
             End Try
 
             fileStream = New FileStream(sFileName, FileMode.Create, FileAccess.Write)
