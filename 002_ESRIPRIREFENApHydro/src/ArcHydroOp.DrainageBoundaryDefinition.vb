@@ -628,7 +628,7 @@ Partial Public Class ArcHydroOp
             dTime = DateTime.Now.Ticks
             If messages IsNot Nothing Then messages.AddMessage("Assigning FeatureID1 and FeatureID2 (dt= " & ApConfigBasic.GetDSMsg(dStartTime, -1, 10000000, "0", "s") & ")")
 
-            Dim nBndFCount As Long = CType(addFC, ITable).RowCount(Nothing)
+            Dim nBndFCount As Long = addFC.RowCount(Nothing)
 
             Dim nStepValue As Integer
             If pStepProgressor IsNot Nothing Then
@@ -659,7 +659,7 @@ Partial Public Class ArcHydroOp
             Dim valueRightFID As Object
 
             'Update cursor for Boundaries
-            pBndUpdateCursor = CType(addFC, ITable).Update(Nothing, False)
+            pBndUpdateCursor = addFC.Update(Nothing, False)
             Dim pUpdateRowM As IRow
 
             Dim idxLeftFID As Long
@@ -668,10 +668,10 @@ Partial Public Class ArcHydroOp
             Dim idxIsIncludedFld As Integer
 
             pUpdateRowM = pBndUpdateCursor.NextRow
-            idxLeftFID = CType(addFC, ITable).FindField("LEFT_FID")
-            idxRightFID = CType(addFC, ITable).FindField("RIGHT_FID")
-            idxHydroIDFld = CType(addFC, ITable).FindField(pBndHydroIDField.Name)
-            idxIsIncludedFld = CType(addFC, ITable).FindField(pBndIsIncludedField.Name)
+            idxLeftFID = addFC.FindField("LEFT_FID")
+            idxRightFID = addFC.FindField("RIGHT_FID")
+            idxHydroIDFld = addFC.FindField(pBndHydroIDField.Name)
+            idxIsIncludedFld = addFC.FindField(pBndIsIncludedField.Name)
 
             If messages IsNot Nothing Then messages.AddMessage("Processing " & nBndFCount & " Drainage Boundary feature(s)...(dt= " & ApConfigBasic.GetDSMsg(dStartTime, -1, 10000000, "0", "s") & ")")
             Dim ncount As Integer = 0

@@ -110,7 +110,7 @@ Partial Public Class ArcHydroOp
 
             Dim rasterHelperInstance As New RasterHelper
 
-            rasterEnv = RasterHelper.SetNewDefaultEnvironment(CType(flowDirGrid, IGeoDataset), layerName, Nothing)
+            rasterEnv = RasterHelper.SetNewDefaultEnvironment(flowDirGrid, layerName, Nothing)
 
             'create polyline of pseudo nodes
             Dim apSinkWatershedPolyLayer As ApLayer
@@ -209,7 +209,7 @@ Partial Public Class ArcHydroOp
             Dim newFlowDirGrid As IGeoDataset
 
             extractionOperation = New RasterExtractionOpClass
-            newFlowDirGrid = CType(flowDirGrid, IGeoDataset)
+            newFlowDirGrid = flowDirGrid
             pointsGeoData = extractionOperation.Points(newFlowDirGrid, tempStreamPoints, True)
             ' The flow direction grid is used as both the cost and the back link raster, so each
             ' path follows flow direction downstream from its seed cell until it reaches NoData or

@@ -191,7 +191,7 @@ Partial Public Class ArcHydroOp
                         If fillAll Then
                             pArr.Add("")
                         Else
-                            pArr.Add(CDbl(fillLimit))
+                            pArr.Add(fillLimit)
                         End If
 
                         gp.Execute("Fill_sa", pArr, trackCancel)
@@ -232,7 +232,7 @@ Partial Public Class ArcHydroOp
                     If fillAll Then
                         pArr.Add("")
                     Else
-                        pArr.Add(CDbl(fillLimit))
+                        pArr.Add(fillLimit)
                     End If
 
                     gp.Execute("Fill_sa", pArr, trackCancel)

@@ -372,7 +372,7 @@ Partial Public Class ArcHydroOp
                 htLayerNames.Add("AdjointCatchment", "AdjointCatchment")
                 Dim key As String, newLayer As ApLayer
                 For Each key In htLayerNames.Keys
-                    AssignedTagName = progMgr.GetFunctionParam(proc_root, "GlobalPointDelineation", CStr(key))
+                    AssignedTagName = progMgr.GetFunctionParam(proc_root, "GlobalPointDelineation", key)
                     If AssignedTagName <> "" Then
                         ' Create sets the tag to the key, and Name holds the dataset name read
                         ' from config.

@@ -320,7 +320,7 @@ Partial Public Class ArcHydroOp
             pEnvMaxExtent.Expand(cellSize * 3, cellSize * 3, False)
 
             ' Set up environment analysis values
-            apUtilGen.SetAnalysisEnvironment(DirectCast(gdsDem, IGeoDataset), pEnvMaxExtent)
+            apUtilGen.SetAnalysisEnvironment(gdsDem, pEnvMaxExtent)
 
             ' Minimum flow direction codes
             Dim nullIndexByFDCodes(0) As Integer
@@ -367,7 +367,7 @@ Partial Public Class ArcHydroOp
             fcDescGrpHydroID = New FeatureClassDescriptor()
             ' Reuses the SINK junction selection made at the start, so pSelectionSet has to stay
             ' alive until here.
-            fcDescGrpHydroID.CreateFromSelectionSet(DirectCast(pSelectionSet, ISelectionSet), Nothing, fcJunction.OIDFieldName)
+            fcDescGrpHydroID.CreateFromSelectionSet(pSelectionSet, Nothing, fcJunction.OIDFieldName)
             ' Limits ReturnFlowDirectionBowl to the expanded group sink grid.
             pRasterAnalysisEnv.Mask = expandOrigGrpSinkDataset
             pRasterAnalysisEnv.SetAsNewDefaultEnvironment()

@@ -614,7 +614,7 @@ Partial Public Class ArcHydroOp
                     Dim flowElements As Collection
                     flowElements = New Collection
                     resultCode = GDBHelper.FindFlowElementsById(pTraceFLayer, _
-                                                                CType(pTargetFeat, IFeature), _
+                                                                pTargetFeat, _
                                                                 idxHydroID, idxNextDownID, True, _
                                                                 lookupTable, idxLookupSearchValue, flowElements)
                 Else

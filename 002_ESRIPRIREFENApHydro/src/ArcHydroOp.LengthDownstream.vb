@@ -276,7 +276,7 @@ Partial Public Class ArcHydroOp
                                     ' The cache is filled only after a successful calculation. Any
                                     ' failure aborts the whole run with "20003" instead of writing
                                     ' a partial value.
-                                    pLengthDownColl.Add(CDbl(minLengthDown), CStr(pFromEID))
+                                    pLengthDownColl.Add(minLengthDown, CStr(pFromEID))
                                 End If
                             End If
                             pToEID = NetworkHelper.GetEndJunctionEID(pEdgeEID, pGeoNetwork, True)
@@ -294,7 +294,7 @@ Partial Public Class ArcHydroOp
                                     pJunctionEIDCounter = pJunctionEIDCounter + 1
                                     ReDim Preserve junctionLengths(pJunctionEIDCounter)
                                     junctionLengths(pJunctionEIDCounter) = minLengthDown
-                                    pLengthDownColl.Add(CDbl(minLengthDown), CStr(pToEID))
+                                    pLengthDownColl.Add(minLengthDown, CStr(pToEID))
                                 End If
                             End If
                         Next pEdgeEIDCounter

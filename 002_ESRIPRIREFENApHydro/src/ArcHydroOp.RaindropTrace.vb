@@ -623,7 +623,7 @@ Partial Public Class ArcHydroOp
                                             If Not pHUCPolySpRef2.Name = pSpRef.Name Then
                                                 pPolyLine.SpatialReference = pHUCPolySpRef2
                                                 pPolyLine.Project(pSpRef)
-                                                pPolyLine2 = CType(pPolyLine, IPolyline)
+                                                pPolyLine2 = pPolyLine
                                             End If
                                         End If
                                     End If

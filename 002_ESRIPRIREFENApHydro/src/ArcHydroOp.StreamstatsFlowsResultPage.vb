@@ -1179,7 +1179,7 @@ Partial Public Class ArcHydroOp
 
           fso.WriteLine("<td valign=top style='padding:.75pt .75pt .75pt .75pt'>")
           fso.WriteLine("<p class=MsoNormal align=right style='text-align:right'>")
-          fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(CDbl(totalsum), 4)) + "<o:p></o:p></span></p>")
+          fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(totalsum, 4)) + "<o:p></o:p></span></p>")
           fso.WriteLine("</td>")
           fso.WriteLine("</tr>")
 
@@ -1225,7 +1225,7 @@ Partial Public Class ArcHydroOp
 
           fso.WriteLine("<td valign=top style='padding:.75pt .75pt .75pt .75pt'>")
           fso.WriteLine("<p class=MsoNormal align=right style='text-align:right'>")
-          fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(CDbl(dischargetotal), 4)) + "<o:p></o:p></span></p>")
+          fso.WriteLine("<span style='font-size:9.0pt;font-family:Tahoma;color:black'>&nbsp;" + CStr(System.Math.Round(dischargetotal, 4)) + "<o:p></o:p></span></p>")
           fso.WriteLine("</td>")
 
           fso.WriteLine("</tr>")

@@ -287,7 +287,7 @@ Partial Public Class ArcHydroOp
                     parameters = New VarArrayClass()
                     parameters.Add(lfpTR55.Name & "_zone3")
                     parameters.Add(lfpTR55TC.Name)
-                    parameters.Add(CStr(TT))
+                    parameters.Add(TT)
                     parameters.Add("PYTHON")
                     gp.Execute("CalculateField_management", parameters, trackcancel)
                     ' The zone-3 layer is dropped once its TC is set. A failing delete is
@@ -399,7 +399,7 @@ Partial Public Class ArcHydroOp
                     parameters = New VarArrayClass()
                     parameters.Add(lfpTR55Zone1_TT)
                     parameters.Add(lfpTR55TC.Name)
-                    parameters.Add(CStr(TT))
+                    parameters.Add(TT)
                     parameters.Add("PYTHON")
                     gp.Execute("CalculateField_management", parameters, trackcancel)
 

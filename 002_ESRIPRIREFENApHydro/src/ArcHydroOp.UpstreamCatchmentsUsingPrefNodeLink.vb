@@ -762,8 +762,8 @@ Partial Public Class ArcHydroOp
             exMessage = ex.ToString
         Finally
             If Not gp Is Nothing Then
-                gp.AddOutputsToMap = CType(addOutputsToMap, Boolean)
-                gp.OverwriteOutput = CType(overwriteOutput, Boolean)
+                gp.AddOutputsToMap = addOutputsToMap
+                gp.OverwriteOutput = overwriteOutput
                 gp.SetEnvironmentValue("qualifiedFieldNames", oldVal)
             End If
             If Not qf Is Nothing Then

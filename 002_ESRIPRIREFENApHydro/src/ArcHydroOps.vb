@@ -163,7 +163,7 @@ Partial Public Class ArcHydroOp
                 stepProgressor.Show()
             End If
 
-            pEnv = RasterHelper.SetNewDefaultEnvironment(CType(pDirGeoDataset, ESRI.ArcGIS.Geodatabase.IGeoDataset), exMessage)
+            pEnv = RasterHelper.SetNewDefaultEnvironment(pDirGeoDataset, exMessage)
             Dim tempWorkspace, tempName As String
             tempWorkspace = pEnv.OutWorkspace.PathName
             Dim tempWKS As ESRI.ArcGIS.Geodatabase.IWorkspace = pEnv.OutWorkspace
@@ -372,7 +372,7 @@ Partial Public Class ArcHydroOp
                         ' The upstream end (FromPoint) of the chosen catchment path is traced over
                         ' the full flow direction grid. The grid is passed as both the
                         ' cost-distance and the backlink input.
-                        geoLFPCatCostPath = pDistanceOp.CostPathAsPolyline(pPointCol, CType(pDirGeoDataset, ESRI.ArcGIS.Geodatabase.IGeoDataset), CType(pDirGeoDataset, ESRI.ArcGIS.Geodatabase.IGeoDataset)).Geometry(0)
+                        geoLFPCatCostPath = pDistanceOp.CostPathAsPolyline(pPointCol, pDirGeoDataset, pDirGeoDataset).Geometry(0)
                         ' The 1-D intersection keeps only the part of the traced path that lies
                         ' inside the subwatershed polygon.
                         pIntersectCurve = CType(pFeature_SW.ShapeCopy, ITopologicalOperator2).Intersect(geoLFPCatCostPath, esriGeometryDimension.esriGeometry1Dimension)
@@ -553,7 +553,7 @@ Partial Public Class ArcHydroOp
                 ' stops the next subwatershed from inheriting this one's extent.
                 If Not pEnv Is Nothing Then
                     pEnv.RestoreToPreviousDefaultEnvironment()
-                    pEnv = RasterHelper.SetNewDefaultEnvironment(CType(pDirGeoDataset, ESRI.ArcGIS.Geodatabase.IGeoDataset), exMessage, tempWKS)
+                    pEnv = RasterHelper.SetNewDefaultEnvironment(pDirGeoDataset, exMessage, tempWKS)
                 End If
                 If pGp Is Nothing = False Then
                     pGp.SetEnvironmentValue("Extent", inExtent)
