@@ -599,8 +599,8 @@ Partial Public Class ArcHydroOp
             If pFeatureCursor IsNot Nothing Then
                 pFeature = pFeatureCursor.NextFeature
                 While Not pFeature Is Nothing
-                    ApConfigBasic.HashtableAddValue(htLeftFeats, CType(pFeature.OID, Object), CType(pFeature.Value(pDrainAreaHydroIDFld), Object), False)
-                    ApConfigBasic.HashtableAddValue(htIspitted, CType(pFeature.OID, Object), CType(pFeature.Value(pDrainAreaIsPittedFld), Object), False)
+                    ApConfigBasic.HashtableAddValue(htLeftFeats, CType(pFeature.OID, Object), pFeature.Value(pDrainAreaHydroIDFld), False)
+                    ApConfigBasic.HashtableAddValue(htIspitted, CType(pFeature.OID, Object), pFeature.Value(pDrainAreaIsPittedFld), False)
                     pFeature = pFeatureCursor.NextFeature
                 End While
             End If

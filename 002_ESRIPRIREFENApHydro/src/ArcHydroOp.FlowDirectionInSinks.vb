@@ -363,7 +363,7 @@ Partial Public Class ArcHydroOp
                 End If
             End If
 
-            Dim sinkWatershedRaster As IRaster = CType(sinkWshRaster.CreateDefaultRaster, IRaster)
+            Dim sinkWatershedRaster As IRaster = sinkWshRaster.CreateDefaultRaster
             rasterStats = RasterHelper.GetRasterStatistics(sinkWatershedRaster, exMessage)
             If Not rasterStats.IsValid Then
                 rasterStats.Recalculate()

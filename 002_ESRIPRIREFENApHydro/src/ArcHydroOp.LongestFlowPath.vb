@@ -57,13 +57,13 @@ Partial Public Class ArcHydroOp
 
             Dim lyrDrainageArea As ApLayer
             lyrDrainageArea = apLayers.GetApLayerByTagName("DrainageArea")
-            Dim pDrainLayer As ILayer = CType(lyrDrainageArea.pLayer, ILayer)
+            Dim pDrainLayer As ILayer = lyrDrainageArea.pLayer
             Dim pDrainAreaFtLayer As IFeatureLayer = pDrainLayer
             Dim pDrainAreaFtClass As IFeatureClass = pDrainAreaFtLayer.FeatureClass
 
             Dim lyrLongestFlowPath As ApLayer
             lyrLongestFlowPath = apLayers.GetApLayerByTagName("LongestFlowPath")
-            Dim pLongestFlowPathLayer As ILayer = CType(lyrLongestFlowPath.pLayer, ILayer)
+            Dim pLongestFlowPathLayer As ILayer = lyrLongestFlowPath.pLayer
             Dim pLongestFlowPathFtLayer As IFeatureLayer = pLongestFlowPathLayer
             Dim pLongestFlowPathFtClass As IFeatureClass = pLongestFlowPathFtLayer.FeatureClass
 
