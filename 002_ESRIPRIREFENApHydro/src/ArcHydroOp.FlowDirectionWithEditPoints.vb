@@ -253,8 +253,7 @@ Partial Public Class ArcHydroOp
             Dim Dest As String = strPtsApLayer.TargetLocation + strPtsApLayer.TargetDataset
             RasterHelper.MakePermanentGrid(pRaster, Dest, strPtsApLayer.Name, True, exMessage)
 
-            Dim pRasDs As IRasterDataset = util.OpenRasterDataset(pFeatApLayer.Name, pFeatApLayer.TargetLocation, Nothing)
-            Return pRasDs
+            Return util.OpenRasterDataset(pFeatApLayer.Name, pFeatApLayer.TargetLocation, Nothing)
 
             'Exception handling
         Catch ex As Exception
