@@ -26,7 +26,7 @@ Partial Public Class ArcHydroOp
         ByRef trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByRef messages As IGPMessages,
         ByRef exMessage As String) As String
 
-        Dim P4Success As String
+        Dim successMessage As String
         Dim pStepProgressor As IStepProgressor
         Dim pFCur As IFeatureCursor
         Dim lRecCnt As Long
@@ -186,17 +186,17 @@ Partial Public Class ArcHydroOp
                             strSnapOrig = pGPTemp.GetEnvironmentValue("SnapRaster")
                             pGPTemp.SetEnvironmentValue("SnapRaster", layer.FullDataPathFC)
 
-                            Dim p4BatchOutGrd As String
+                            Dim batchOutGrd As String
                             ' GetTempFileName is used only to get a unique base name; the raster
                             ' itself is written under strTempDir.
-                            p4BatchOutGrd = IO.Path.GetTempFileName
-                            IO.File.Delete(p4BatchOutGrd)
-                            p4BatchOutGrd = IO.Path.GetFileNameWithoutExtension(p4BatchOutGrd)
-                            p4BatchOutGrd = strTempDir + p4BatchOutGrd
+                            batchOutGrd = IO.Path.GetTempFileName
+                            IO.File.Delete(batchOutGrd)
+                            batchOutGrd = IO.Path.GetFileNameWithoutExtension(batchOutGrd)
+                            batchOutGrd = strTempDir + batchOutGrd
                             paramvalues = New ESRI.ArcGIS.esriSystem.VarArray
                             paramvalues.Add(pApPolyLayer.Name & "_ML" & pFeat.OID)
                             paramvalues.Add(pPolyFC.OIDFieldName)
-                            paramvalues.Add(p4BatchOutGrd)
+                            paramvalues.Add(batchOutGrd)
                             paramvalues.Add("CELL_CENTER")
                             paramvalues.Add("NONE")
                             paramvalues.Add(layer.FullDataPathFC)
@@ -214,15 +214,15 @@ Partial Public Class ArcHydroOp
                             pGPTemp.SetEnvironmentValue("Extent", strExtentOrig)
 
                             exMessage = ""
-                            Dim F5RetGeom = WshDelineateFromAggWshForPolygons(pFlowDirPtr, layer.FullDataPathFC,
-                                p4BatchOutGrd, exMessage, strTempDir)
+                            Dim retGeom = WshDelineateFromAggWshForPolygons(pFlowDirPtr, layer.FullDataPathFC,
+                                batchOutGrd, exMessage, strTempDir)
 
                             ' Success is signalled only by exMessage still being empty. It is
                             ' cleared before each polygon is delineated.
                             If exMessage = "" Then
                                 Dim newWshdPt As IFeature
                                 newWshdPt = pWshdPtr.CreateFeature
-                                newWshdPt.Shape = F5RetGeom
+                                newWshdPt.Shape = retGeom
 
                                 Dim oIDVal As Object = pFeat.OID
                                 ' FEATUREID takes the polygon's HYDROID when it is numeric, and
@@ -320,9 +320,9 @@ Partial Public Class ArcHydroOp
                 Dim lntCnt As Integer
                 lntCnt = lRecCnt
 
-                ' P4Success is still Nothing here, so the result is the count line plus a line
+                ' successMessage is still Nothing here, so the result is the count line plus a line
                 ' break, for example "3 batch polygon(s) processed from 5 polygon(s)".
-                P4Success = lcChangeCnt & " batch polygon(s) processed from " & lntCnt & " polygon(s)" & vbCrLf & P4Success
+                successMessage = lcChangeCnt & " batch polygon(s) processed from " & lntCnt & " polygon(s)" & vbCrLf & successMessage
                 '   this saves all edits
                 pGPUtilities2.CleanupEditSession(False)
 
@@ -333,7 +333,7 @@ Partial Public Class ArcHydroOp
                     pGPUtilities2.CleanupEditSession(True)
                 End If
 
-                P4Success = ""
+                successMessage = ""
                 exMessage = ex.Message
             Finally
 
@@ -348,7 +348,7 @@ Partial Public Class ArcHydroOp
             End Try
             ' The outer Try discards any further exception, and the function returns whatever was
             ' assigned.
-            DelineateBatchWatershedforPolygons = P4Success
+            DelineateBatchWatershedforPolygons = successMessage
 
         Catch ex As Exception
 
@@ -367,8 +367,8 @@ Partial Public Class ArcHydroOp
         ByRef WshdOid As Integer, ByVal debug As Integer, ByRef trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByRef messages As IGPMessages, ByRef exMessage As String) As String
 
         Dim pFCursor As IFeatureCursor
-        Dim p9aTempGDB As String
-        Dim p9aWrkSpc As IWorkspace
+        Dim tempGDBPath As String
+        Dim tempWrkSpc As IWorkspace
         Dim bExcl As Boolean
 
         Dim pGrid As IGeoDataset
@@ -394,10 +394,10 @@ Partial Public Class ArcHydroOp
             pGPUtilities = New ESRI.ArcGIS.Geoprocessing.GPUtilities
             '----------------------------------------------------------------------------------------------------------
             ' set up the Arc Hydro Temporary Workspace (19_HYDROSPACE_DB: ArcHydroTools Temporary Geodatabase)
-            p9aTempGDB = RasterHelper.GetTempRasterWorkspace("")
+            tempGDBPath = RasterHelper.GetTempRasterWorkspace("")
 
             ' Temporary file geodatabase used by SnapToGrid as its work area.
-            p9aWrkSpc = CType(apUtil.Try2OpenOrCreateFileGDB(p9aTempGDB, "AHTemp.gdb", 0, bExcl, Nothing, True), IWorkspace)
+            tempWrkSpc = CType(apUtil.Try2OpenOrCreateFileGDB(tempGDBPath, "AHTemp.gdb", 0, bExcl, Nothing, True), IWorkspace)
 
 
 
@@ -539,7 +539,7 @@ Partial Public Class ArcHydroOp
                 ' Otherwise, if the points was manually added then first we need to snap it to the stream grid
                 If cellvalue = 0 And (Not IsDBNull(pFeat.Value(pIdxOnRiver)) AndAlso pFeat.Value(pIdxOnRiver) = 1) Then
 
-                    pIPt4Grd = RasterHelper.SnapToGrid(pPt, pGrid, pMCS, p9aWrkSpc, cellvalue, Nothing, True, 0)
+                    pIPt4Grd = RasterHelper.SnapToGrid(pPt, pGrid, pMCS, tempWrkSpc, cellvalue, Nothing, True, 0)
 
                 End If
 
@@ -644,17 +644,17 @@ Partial Public Class ArcHydroOp
             pGPTemp.SetEnvironmentValue("Extent", strExtentTemp)
             strSnapOrig = pGPTemp.GetEnvironmentValue("SnapRaster")
             pGPTemp.SetEnvironmentValue("SnapRaster", layer.FullDataPathFC)
-            Dim p4BatchOutGrd As String
-            p4BatchOutGrd = IO.Path.GetTempFileName
-            IO.File.Delete(p4BatchOutGrd)
-            p4BatchOutGrd = IO.Path.GetFileNameWithoutExtension(p4BatchOutGrd)
+            Dim batchOutGrd As String
+            batchOutGrd = IO.Path.GetTempFileName
+            IO.File.Delete(batchOutGrd)
+            batchOutGrd = IO.Path.GetFileNameWithoutExtension(batchOutGrd)
             ' The raster is placed in the temp raster workspace path, not inside AHTemp.gdb.
-            p4BatchOutGrd = p9aTempGDB + p4BatchOutGrd
+            batchOutGrd = tempGDBPath + batchOutGrd
             paramvalues = New ESRI.ArcGIS.esriSystem.VarArray
             paramvalues.Add(pApWatershedPointlayer.Name & "_ML")
             ' Cells take the SRCTYPE value, so the raster keeps outlets (0) apart from inlets.
             paramvalues.Add(pSourceTypeWpt.Name)
-            paramvalues.Add(p4BatchOutGrd)
+            paramvalues.Add(batchOutGrd)
             paramvalues.Add("")
             paramvalues.Add("")
             ' The cell size is the larger flow-direction cell dimension computed above.
@@ -669,12 +669,12 @@ Partial Public Class ArcHydroOp
             pGPTemp.SetEnvironmentValue("SnapRaster", strSnapOrig)
             pGPTemp.SetEnvironmentValue("Extent", strExtentOrig)
 
-            Dim F5RetGeom = WatershedDelineateForPoints(p9aTempGDB, p4BatchOutGrd, pFlowDirPtr, _
+            Dim retGeom = WatershedDelineateForPoints(tempGDBPath, batchOutGrd, pFlowDirPtr, _
                layer.FullDataPathFC, exMessage)
 
 
             ' A missing geometry counts as failure whether or not exMessage was set.
-            If F5RetGeom Is Nothing Then
+            If retGeom Is Nothing Then
                 If exMessage <> "" Then
                     exMessage = "Watershed could not be delineated from the outlet points." & vbCrLf & exMessage
                 Else
@@ -709,7 +709,7 @@ Partial Public Class ArcHydroOp
                     Exit Function
                 End If
                 pGPUtilities.SetupEditSession(pLWatershedPolygon)
-                pGeoDataset = F5RetGeom
+                pGeoDataset = retGeom
 
                 pNewFeat = pLWatershedPolygon.CreateFeature
                 pNewFeat.Shape = pGeoDataset
@@ -764,9 +764,9 @@ Partial Public Class ArcHydroOp
                 Marshal.ReleaseComObject(pQFilter4AHSave)
                 pQFilter4AHSave = Nothing
             End If
-            If Not p9aWrkSpc Is Nothing Then
-                Marshal.ReleaseComObject(p9aWrkSpc)
-                p9aWrkSpc = Nothing
+            If Not tempWrkSpc Is Nothing Then
+                Marshal.ReleaseComObject(tempWrkSpc)
+                tempWrkSpc = Nothing
             End If
 
 
