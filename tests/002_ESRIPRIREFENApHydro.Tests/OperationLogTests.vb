@@ -4,8 +4,8 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.ApHydro
 
-' Issue 50: a log that an operation writes under a fixed name holds only the lines of its last run.
-Public Class Issue50StreamTests
+' A log that an operation writes under a fixed name holds only the lines of its last run.
+Public Class OperationLogTests
     ' ApHydroTests starts the application and loads the configuration that the operations' utilities need.
     Private Shared ReadOnly Started As New ApHydroTests
 
