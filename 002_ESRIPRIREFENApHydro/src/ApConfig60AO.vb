@@ -407,8 +407,8 @@ Partial Public Class ApConfig
             End If
 
             pTempLayer = New FeatureLayerClass
-            CType(pTempLayer, IFeatureLayer).FeatureClass = pGeo_FC
-            CType(pTempLayer, IFeatureLayer).Name = pGeo_FC.AliasName
+            pTempLayer.FeatureClass = pGeo_FC
+            pTempLayer.Name = pGeo_FC.AliasName
 
 
             ' The result is added to the focus map only if one existed when the method started.

@@ -275,7 +275,7 @@ Partial Public Class ArcHydroOp
             Dim pPnt As IPnt = New PntClass
             pPnt.SetCoords(pRasterProps.width, pRasterProps.height)
             Dim pPixBlock As IPixelBlock = pRawPix.CreatePixelBlock(pPnt)
-            Dim meanCS As Double = DirectCast(pRasterProps, IRasterProps).MeanCellSize.X
+            Dim meanCS As Double = pRasterProps.MeanCellSize.X
 
 
             Dim pNewFDRds As IRasterDataset = ESRI.PRIREFEN.ApHydro.RasterHelper.MakePermanentGrid(flowDirRaster, outputPath, outFdrName, True, exMessage)
@@ -326,7 +326,7 @@ Partial Public Class ArcHydroOp
             editOpen = True
             For Each aLine In lineIDHash.Keys
 
-                rivPtColl = DirectCast(lineIDHash(CLng(aLine)), IPointCollection)
+                rivPtColl = DirectCast(lineIDHash(aLine), IPointCollection)
                 ' -1 means interate 0 to pFeati.PointCount -2
                 ' then  adjust the cell  pNextPt is in 
                 For kI = 0 To rivPtColl.PointCount - 2
@@ -353,7 +353,7 @@ Partial Public Class ArcHydroOp
 
                         'output new points
                         pFeaBuffer.Shape = CType(nextPt, IGeometry)
-                        pFeaBuffer.Value(CInt(lineIDindex)) = hydroIDHash(CLng(aLine))
+                        pFeaBuffer.Value(CInt(lineIDindex)) = hydroIDHash(aLine)
                         pFcursor.InsertFeature(pFeaBuffer)
                     End If
                 Next kI

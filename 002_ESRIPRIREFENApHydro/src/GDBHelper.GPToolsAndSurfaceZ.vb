@@ -383,13 +383,13 @@ Partial Public Class GDBHelper
                partPoints.AddPoint(pPoint)
                outNewList = New Polyline
                DirectCast(outNewList, IZAware).ZAware = True
-               DirectCast(outNewList, IPointCollection).AddPoint(pPoint)
+               outNewList.AddPoint(pPoint)
                lVertexCounter = lVertexCounter + 1
                pPointsEnum.QueryNext(pPoint, partIndex, pointIndex)
                ' outNewList now runs from this vertex to the next one, and the next pass densifies
                ' along it. After the last vertex the enumerator yields an empty point, which ends
                ' the loop.
-               DirectCast(outNewList, IPointCollection).AddPoint(pPoint)
+               outNewList.AddPoint(pPoint)
             End While
 
             pOut3DGeomColl.AddGeometryCollection(partPoints)

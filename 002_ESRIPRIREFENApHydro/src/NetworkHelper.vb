@@ -1091,7 +1091,7 @@ ByRef exMessage As String) As Boolean
                 Dim ahighRanges(lFWcount - 1) As Object
                 'loop filters
                 For ptrlNWDS = 0 To (lFWcount - 1)
-                    JunctionFilters.GetFilterRange(esriElementType.esriETJunction, CType(ptrlNWDS, Integer), alowRanges(ptrlNWDS), ahighRanges(ptrlNWDS))
+                    JunctionFilters.GetFilterRange(esriElementType.esriETJunction, ptrlNWDS, alowRanges(ptrlNWDS), ahighRanges(ptrlNWDS))
                 Next
 
                 ' The ranges are passed by their first element, the usual way COM takes an array,
@@ -1124,7 +1124,7 @@ ByRef exMessage As String) As Boolean
                 Dim ahighRanges(lFWcount - 1) As Object
 
                 For ptrlNWDS = 0 To (lFWcount - 1)
-                    JunctionFilters.GetFilterRange(esriElementType.esriETEdge, CType(ptrlNWDS, Integer), alowRanges(ptrlNWDS), ahighRanges(ptrlNWDS))
+                    JunctionFilters.GetFilterRange(esriElementType.esriETEdge, ptrlNWDS, alowRanges(ptrlNWDS), ahighRanges(ptrlNWDS))
                 Next
                 pNWW.SetFilterType(esriElementType.esriETEdge, eESRIWeightT, bAND)
                 pNWW.SetFilterRanges(esriElementType.esriETEdge, lFWcount, alowRanges(0), ahighRanges(0))
@@ -1867,7 +1867,7 @@ Skip1:
                 Dim pNetFeat As INetworkFeature = CType(pFeat, INetworkFeature)
                 ' Only the first EID is returned, so for a complex edge this is one of several
                 ' elements. Non-network features give 0.
-                GetFeatureEID = CType(pNetFeat.GeometricNetwork.Network, INetElements).GetEIDs(CType(pFeat, IFeature).Class.ObjectClassID, CType(pFeat, IFeature).OID, eElType).Next()
+                GetFeatureEID = CType(pNetFeat.GeometricNetwork.Network, INetElements).GetEIDs(pFeat.Class.ObjectClassID, pFeat.OID, eElType).Next()
             End If
         Catch ex As Exception
 
@@ -2411,7 +2411,7 @@ NextOutLine:
     End Function
     Public Shared Function GetFeatureEIDs2(ByVal pFeat As IFeature, ByVal eElType As esriElementType, ByVal pNetwork As INetwork) As IEnumNetEID
         Try
-            GetFeatureEIDs2 = CType(pNetwork, INetElements).GetEIDs(CType(pFeat, IFeature).Class.ObjectClassID, CType(pFeat, IFeature).OID, eElType)
+            GetFeatureEIDs2 = CType(pNetwork, INetElements).GetEIDs(pFeat.Class.ObjectClassID, pFeat.OID, eElType)
 
         Catch ex As Exception
 
@@ -2482,7 +2482,7 @@ NextOutLine:
 
             ' The sub ID picks one element of a complex edge, so the geometry returned is that
             ' element's part, not the whole feature.
-            Return CType(toFeat, IEdgeFeature).GeometryForEdgeElement(CType(lngUID, Integer))
+            Return toFeat.GeometryForEdgeElement(CType(lngUID, Integer))
         Catch ex As Exception
 
         End Try
@@ -2820,7 +2820,7 @@ NextOutLine:
                         GetNetworkFeatureClass(pGeoNet, lUserClassID)
                         ' lUserClassID, lCID and lOID now describe the lEdgeToNodeEID junction and
                         ' are used for the source flag.
-                        pNetElements.QueryIDs(CType(lEdgeToNodeEID, Integer), esriElementType.esriETJunction, lUserClassID, lCID, lOID)
+                        pNetElements.QueryIDs(lEdgeToNodeEID, esriElementType.esriETJunction, lUserClassID, lCID, lOID)
                         Dim eSearchPoint As IPoint
                         eSearchPoint = CType(GetNetworkFeatureClass(pGeoNet, lUserClassID).GetFeature(CType(lCID, Integer)).ShapeCopy, IPoint)
                         Dim pToNodeEID As Long = pGeoNet.EdgeElement(eSearchPoint)
