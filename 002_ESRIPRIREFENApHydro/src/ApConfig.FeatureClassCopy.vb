@@ -28,7 +28,7 @@ Partial Public Class ApConfig
     Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
 
         Dim sFDName As String = ""
-        Dim token As TrnFields = Nothing
+        Dim cTrnFields As TrnFields = Nothing
         Dim aField As ApField
         Dim iFieldIndex As Long
         Dim toName As String = ""
@@ -39,7 +39,7 @@ Partial Public Class ApConfig
             ' Options come from dParams: TRNFIELDS renames, SPATIALREF, TONAME, FDNAME and
             ' CONFIGKEYWORD. A spatial reference passed as an argument wins over SPATIALREF.
             If Not dParams Is Nothing Then
-                token = dParams.GetValue("TRNFIELDS")
+                cTrnFields = dParams.GetValue("TRNFIELDS")
                 If pSpRefIn Is Nothing Then
                     pSpRefIn = dParams.GetValue("SPATIALREF")
                 End If
@@ -65,9 +65,9 @@ Partial Public Class ApConfig
                 ' copied fields
                 toFields = pClone4.Clone()
 
-                If Not token Is Nothing Then
+                If Not cTrnFields Is Nothing Then
                     Dim trnField As TrnField
-                    For Each trnField In token
+                    For Each trnField In cTrnFields
                         iFieldIndex = toFields.FindField(trnField.FromField)
                         If iFieldIndex >= 0 Then
                             Dim pField As IField
@@ -166,7 +166,7 @@ Partial Public Class ApConfig
     Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
         ' copy feature class using template filed tokens
         CopyFeatureClassRoot = Nothing
-        Dim token As TrnFields = Nothing
+        Dim cTrnFields As TrnFields = Nothing
         Dim trnField As TrnField
         Dim toName As String = ""
         Dim sFDName As String = ""
@@ -179,7 +179,7 @@ Partial Public Class ApConfig
             Dim pUtils As ApUtilsGen = apProgMgr.pUtils
 
             If Not dParams Is Nothing Then
-                token = dParams.GetValue("TRNFIELDS")
+                cTrnFields = dParams.GetValue("TRNFIELDS")
                 If pSpRefIn Is Nothing Then
                     pSpRefIn = dParams.GetValue("SPATIALREF")
                 End If
@@ -201,9 +201,9 @@ Partial Public Class ApConfig
                 ' copied fields
                 Dim tmpFields As IFields = pClone.Clone()
 
-                If Not token Is Nothing Then
+                If Not cTrnFields Is Nothing Then
                     Dim pField As IField
-                    For Each trnField In token
+                    For Each trnField In cTrnFields
                         iFieldIndex = tmpFields.FindField(trnField.FromField)
                         If iFieldIndex >= 0 Then
                             pField = tmpFields.Field(iFieldIndex)

@@ -766,8 +766,8 @@ Partial Public Class GDBHelper
                 pGeoProc.Execute("Dissolve_management", pVariant, Nothing)
                 pGeoProc.AddOutputsToMap = bOutputToMap
 
-                Dim dsUtlis As New ApFramework.ApUtilsGen
-                Return CType(dsUtlis.GetDatasetByName(ApFramework.ApUtilsGen.ApSubObjectType.ESRI_DataElement, _
+                Dim dsUtils As New ApFramework.ApUtilsGen
+                Return CType(dsUtils.GetDatasetByName(ApFramework.ApUtilsGen.ApSubObjectType.ESRI_DataElement, _
                                                       "", "", outputName, _
                                                       ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTFeatureClass, workspace), IFeatureClass)
 

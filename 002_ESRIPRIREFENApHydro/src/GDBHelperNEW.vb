@@ -9,12 +9,12 @@ Partial Public Class GDBHelper
     Public Shared Function SelectFeaturesByLocationGP(ByVal inputName As String, ByVal selectLayerName As String, ByVal overlapType As String, ByRef exMessage As String) As Boolean
         Try
             Dim gpSelfByLoc As Geoprocessing.GeoProcessorClass = Nothing
-            Dim andToOutput As Boolean
+            Dim bAddOutputsToMap As Boolean
             Try
                 gpSelfByLoc = New Geoprocessing.GeoProcessorClass
                 ' The current AddOutputsToMap setting is saved so that the selection run does
                 ' not add output to the map. It is put back after Execute.
-                andToOutput = gpSelfByLoc.AddOutputsToMap
+                bAddOutputsToMap = gpSelfByLoc.AddOutputsToMap
                 gpSelfByLoc.AddOutputsToMap = False
                 Dim v As IVariantArray
                 v = New ESRI.ArcGIS.esriSystem.VarArrayClass
@@ -25,11 +25,11 @@ Partial Public Class GDBHelper
                 v.Add(selectLayerName)
 
                 gpSelfByLoc.Execute("SelectLayerByLocation_management", v, Nothing)
-                gpSelfByLoc.AddOutputsToMap = andToOutput
+                gpSelfByLoc.AddOutputsToMap = bAddOutputsToMap
                 Return True
             Catch ex As Exception
                 exMessage = ex.ToString()
-                If gpSelfByLoc IsNot Nothing Then gpSelfByLoc.AddOutputsToMap = andToOutput
+                If gpSelfByLoc IsNot Nothing Then gpSelfByLoc.AddOutputsToMap = bAddOutputsToMap
                 Return False
             End Try
         Catch ex As Exception

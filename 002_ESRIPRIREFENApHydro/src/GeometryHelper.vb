@@ -315,8 +315,8 @@ Public Class GeometryHelper
         ' True only means ExtractByPolygon did not throw. pRasterClip can still be Nothing, which
         ' callers check.
         Try
-            Dim prRobj As New ApFramework.ApUtilsGen
-            pRasterClip = prRobj.ExtractByPolygon(pRasGDS, pSAPoly, 6, 0)
+            Dim pUtil As New ApFramework.ApUtilsGen
+            pRasterClip = pUtil.ExtractByPolygon(pRasGDS, pSAPoly, 6, 0)
             TryToExtractPolygon = True
         Catch ex As Exception
             TryToExtractPolygon = False

@@ -1020,7 +1020,7 @@ ByRef exMessage As String) As Boolean
         ' edge filters, weights and indeterminate flow setting, and places the junction flags. It
         ' returns Nothing when any step fails, and callers test for that.
         Try
-            Dim ptrlNWDS As Integer
+            Dim iRange As Integer
 
             'check on UtilityNetworkAnalysisExt
             Dim pUNwExt As IUtilityNetworkAnalysisExt = CType(CreateObject("esriEditorExt.UtilityNetworkAnalysisExt"), IUtilityNetworkAnalysisExt)
@@ -1090,8 +1090,8 @@ ByRef exMessage As String) As Boolean
                 Dim alowRanges(lFWcount - 1) As Object
                 Dim ahighRanges(lFWcount - 1) As Object
                 'loop filters
-                For ptrlNWDS = 0 To (lFWcount - 1)
-                    JunctionFilters.GetFilterRange(esriElementType.esriETJunction, ptrlNWDS, alowRanges(ptrlNWDS), ahighRanges(ptrlNWDS))
+                For iRange = 0 To (lFWcount - 1)
+                    JunctionFilters.GetFilterRange(esriElementType.esriETJunction, iRange, alowRanges(iRange), ahighRanges(iRange))
                 Next
 
                 ' The ranges are passed by their first element, the usual way COM takes an array,
@@ -1123,8 +1123,8 @@ ByRef exMessage As String) As Boolean
                 Dim alowRanges(lFWcount - 1) As Object
                 Dim ahighRanges(lFWcount - 1) As Object
 
-                For ptrlNWDS = 0 To (lFWcount - 1)
-                    JunctionFilters.GetFilterRange(esriElementType.esriETEdge, ptrlNWDS, alowRanges(ptrlNWDS), ahighRanges(ptrlNWDS))
+                For iRange = 0 To (lFWcount - 1)
+                    JunctionFilters.GetFilterRange(esriElementType.esriETEdge, iRange, alowRanges(iRange), ahighRanges(iRange))
                 Next
                 pNWW.SetFilterType(esriElementType.esriETEdge, eESRIWeightT, bAND)
                 pNWW.SetFilterRanges(esriElementType.esriETEdge, lFWcount, alowRanges(0), ahighRanges(0))
