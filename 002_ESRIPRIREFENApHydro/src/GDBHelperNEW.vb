@@ -168,8 +168,7 @@ Partial Public Class GDBHelper
             ' The relationship name joins the two aliases, e.g. "Poles" and "Lines" give
             ' "PolesToLines". originPK is read from primaryClass and originFK from
             ' foreignClass.
-            Dim reClass As IRelationshipClass = relFact.Open(primaryClass.AliasName + "To" + foreignClass.AliasName, primaryClass, originPK, foreignClass, originFK, "forward", "backward", cardinality)
-            Return reClass
+            Return relFact.Open(primaryClass.AliasName + "To" + foreignClass.AliasName, primaryClass, originPK, foreignClass, originFK, "forward", "backward", cardinality)
         Catch ex As Exception
             exMessage = ex.ToString() + "," + ex.StackTrace
             Return Nothing
