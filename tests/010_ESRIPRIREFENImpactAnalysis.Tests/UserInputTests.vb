@@ -5,7 +5,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ImpactAnalysis
 
-' Issue 46: the trace, export and report jobs on input a user gives them: a data or export folder whose name holds
+' The trace, export and report jobs on input a user gives them: a data or export folder whose name holds
 ' an ampersand, a layer form cancelled before a click in the map, a report layer with a join field and no joined
 ' layer.
 Partial Public Class ImpactAnalysisTests
@@ -13,7 +13,7 @@ Partial Public Class ImpactAnalysisTests
     ' The trace tool, its layer form cancelled, then a click in the map: nothing is traced and nothing escapes
     ' the mouse handler to the host.
     <Fact>
-    Public Sub Issue46_ImpactTrace_ClickAfterTheLayerFormIsCancelled_TracesNothing()
+    Public Sub ImpactTrace_ClickAfterTheLayerFormIsCancelled_TracesNothing()
         Dim tool As New ImpactTrace
         Dim thrown As Exception = Nothing
         OnShipped(Function(d)
@@ -35,7 +35,7 @@ Partial Public Class ImpactAnalysisTests
     ' The data folders set up in a folder named "R&D": Generate Impact Trace reads them as they were saved and goes
     ' on to the network units, without asking for the folders again.
     <Fact>
-    Public Sub Issue46_GenerateImpactTrace_UsesADataFolderWithAnAmpersand()
+    Public Sub GenerateImpactTrace_UsesADataFolderWithAnAmpersand()
         Dim netPoly As Object() = {"NetworkPoly", esriGeometryType.esriGeometryPolygon, New String() {"NAME$"}, New Object()() {New Object() {TestData.Square(0, 0, 8), "CU1"}}}
         Dim seen = OnShipped(Function(d)
                                  FillIn(IO.Path.Combine(d, "R&D"))
@@ -51,7 +51,7 @@ Partial Public Class ImpactAnalysisTests
 
     ' The same folders for the Impact Trace tool: a click in the map is traced from them, without asking for them.
     <Fact>
-    Public Sub Issue46_ImpactTrace_UsesADataFolderWithAnAmpersand()
+    Public Sub ImpactTrace_UsesADataFolderWithAnAmpersand()
         Dim netPoly As Object() = {"NetworkPoly", esriGeometryType.esriGeometryPolygon, New String() {"NAME$"}, New Object()() {New Object() {TestData.Square(0, 0, 8), "CU1"}}}
         Dim tool As New ImpactTrace
         Dim seen = OnShipped(Function(d)
@@ -74,7 +74,7 @@ Partial Public Class ImpactAnalysisTests
     ' Export Data into a folder named "R&D": the point and its watershed are written there, and the folder is kept
     ' in the configuration as typed.
     <Fact>
-    Public Sub Issue46_ExportData_WritesIntoAFolderWithAnAmpersand()
+    Public Sub ExportData_WritesIntoAFolderWithAnAmpersand()
         Dim point As Object() = {"ImpactPoint", esriGeometryType.esriGeometryPoint, New String() {"NAME$", "HYDROID", "DRAINID"}, New Object()() {New Object() {New PointClass With {.X = 1.5, .Y = 0.5}, "Spill", 31, 1}}}
         Dim shed As Object() = {"ImpactWatershed", esriGeometryType.esriGeometryPolygon, New String() {"HYDROID", "NAME$"}, New Object()() {New Object() {TestData.Square(0, 0, 2), 1, "W1"}}}
         Dim out As String = Nothing
@@ -104,7 +104,7 @@ Partial Public Class ImpactAnalysisTests
     ' The report folder of the configuration cannot be made (a file has its name): the command says why and does not
     ' tell of a report made.
     <Fact>
-    Public Sub Issue46_GenerateReport_WhoseReportIsNotWritten_DoesNotSaySoWasMade()
+    Public Sub GenerateReport_WhoseReportIsNotWritten_DoesNotSaySoWasMade()
         Dim location As Xml.XmlNode = Cfg("/ApFunctionDataset[@TagName='Test']/ApFunction[@TagName='GenerateReport']/ApReports/ApReport/ReportLocation")
         Dim was As String = location.InnerText
         Dim blocked As String = IO.Path.Combine(Folder, "blocked")
@@ -123,7 +123,7 @@ Partial Public Class ImpactAnalysisTests
     ' A report layer with a join field (FROMFIELD) and no joined layer configured: the report is made as
     ' without it, and the command comes back.
     <Fact>
-    Public Sub Issue46_GenerateReport_ReportLayerWithAJoinFieldAndNoJoinedLayer_IsMade()
+    Public Sub GenerateReport_ReportLayerWithAJoinFieldAndNoJoinedLayer_IsMade()
         IO.File.WriteAllText(IO.Path.Combine(Folder, "impact.txt"), "[[TITLE]]" & vbLf & "Site: [[SITE]]" & vbLf)
         Dim fields As Xml.XmlNode = Cfg("/ApFunctionDataset[@TagName='Test']/ApFunction[@TagName='GenerateReport']/ApReports/ApReport/ApFields/ApField[@TagName='SITE']/ApLayers/ApLayer/ApFields")
         Dim join As Xml.XmlElement = fields.OwnerDocument.CreateElement("ApField")

@@ -1,4 +1,4 @@
-' Issue 46: what the mends of the part's export and configuration code keep, run as the host runs the jobs.
+' The part's export and configuration code on a failing export, run as the host runs the jobs.
 Partial Public Class ImpactAnalysisTests
 
     ' The user edits the sites while exporting; the export of a profile that names two key layers fails (it is
