@@ -8,7 +8,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.TimeSeriesMgr
 
-' Issue 46, the time series processor: the display's step tables, the scaled curves and the value transfer.
+' The time series processor: the display's step tables, the scaled curves and the value transfer.
 Partial Public Class TimeSeriesMgrTests
 
     ' The rows of a dBASE table in dir, each "name=value ..." over the given fields, in table order.

@@ -1,5 +1,5 @@
-' Issue 46: Scale Design SCurve with "Overwrite Existing" unchecked on its form appends to the target table and keeps
-' its rows; before, it cleared every row of the target type, those of areas not in the run too.
+' Scale Design SCurve with "Overwrite Existing" unchecked on its form appends to the target table and keeps its rows
+' of the target type, those of areas not in the run too.
 Partial Public Class TimeSeriesMgrTests
 
     <Fact>
