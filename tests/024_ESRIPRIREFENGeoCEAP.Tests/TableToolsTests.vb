@@ -1,11 +1,11 @@
-' Issue 48: 024's table tools on small dBASE tables, run as the host's geoprocessor runs them.
+' 024's table tools on small dBASE tables, run as the host's geoprocessor runs them.
 ' Runs after the other tests of the part, alone: each run of a tool starts the session anew, which empties the map.
-<CollectionDefinition("Issue48GPTools", DisableParallelization:=True)>
-Public Class Issue48GPToolsCollection
+<CollectionDefinition("TableTools", DisableParallelization:=True)>
+Public Class TableToolsCollection
 End Class
 
-<Collection("Issue48GPTools")>
-Public Class Issue48GPToolsTests
+<Collection("TableTools")>
+Public Class TableToolsTests
 
     ' A SHRU table the map does not hold (picked from its folder) is still copied by each tool that copies it.
     <Theory>

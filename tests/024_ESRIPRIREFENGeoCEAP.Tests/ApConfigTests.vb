@@ -1,5 +1,5 @@
-' Issue 48: 024's ApConfig on small shapefiles.
-Public Class Issue48ApConfigTests
+' 024's ApConfig on small shapefiles.
+Public Class ApConfigTests
 
     ' A closed line, the first one and a later one whose ends are not yet nodes, starts and ends at one node.
     <Fact>

@@ -1,11 +1,11 @@
-' Issue 48: ApConfigGP's numeric field list and river order on small shapefiles, as 004's tools call them. Runs
+' ApConfigGP's numeric field list and river order on small shapefiles, as 004's tools call them. Runs
 ' alone, after the other tests of the part: each starts the session anew.
-<CollectionDefinition("Issue48ApConfigGP", DisableParallelization:=True)>
-Public Class Issue48ApConfigGPCollection
+<CollectionDefinition("ApConfigGP", DisableParallelization:=True)>
+Public Class ApConfigGPCollection
 End Class
 
-<Collection("Issue48ApConfigGP")>
-Public Class Issue48ApConfigGPTests
+<Collection("ApConfigGP")>
+Public Class ApConfigGPTests
 
     ' The numeric fields offered for a feature class include its long integer fields.
     <Fact>
