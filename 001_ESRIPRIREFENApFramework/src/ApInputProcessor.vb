@@ -2111,7 +2111,7 @@ ExitHere:
                                                                                          oApLayer.HasM,
                                                                                          oApLayer.HasZ,
                                                                                          0)
-                            CType(pFLayer, ESRI.ArcGIS.Carto.IFeatureLayer).FeatureClass = pTargetTable
+                            pFLayer.FeatureClass = pTargetTable
                             pFLayer.Name = IIf(oApLayer.AliasName = "", oApLayer.Name, oApLayer.AliasName)
                             pApProgMgr.pMap.AddLayer(CType(pFLayer, ESRI.ArcGIS.Carto.ILayer))
                             oApLayer.pLayer = pFLayer
