@@ -229,7 +229,7 @@ Public Class CmdIDTransfer
             Dim pFromFC As IFeatureClass
             Dim pToFC As IFeatureClass
 
-            pIntersectFC = CType(pIntersectLayer, IFeatureLayer).FeatureClass
+            pIntersectFC = pIntersectLayer.FeatureClass
             pFromFC = pFromLayer.FeatureClass
             pToFC = pToLayer.FeatureClass
 

@@ -71,7 +71,7 @@ Public Class TSHolder
                             lCount = lCount + 1
                             pTSValue = New TSValue
                             pTSValue.Value = CDbl(ValueStr)
-                            pTSValue.TSDateTime = CDate(dTS)
+                            pTSValue.TSDateTime = dTS
                             pTSValue.sDateTime = TimeStr
                             pValues.AddValue(pTSValue, dTS, True)
                         End If

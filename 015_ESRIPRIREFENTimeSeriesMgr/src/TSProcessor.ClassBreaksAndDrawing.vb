@@ -89,8 +89,8 @@ Partial Public Class TSProcessor
                         pSimpleMarkerSymbol = New SimpleMarkerSymbolClass
                         ' Colour i-1 is read from the ramp, so the ramp must hold at least
                         ' nBreaksCount colours.
-                        CType(pSimpleMarkerSymbol, ISimpleMarkerSymbol).Color = pColorRamp.Color(i - 1)
-                        CType(pSimpleMarkerSymbol, ISimpleMarkerSymbol).Size = iSize
+                        pSimpleMarkerSymbol.Color = pColorRamp.Color(i - 1)
+                        pSimpleMarkerSymbol.Size = iSize
                         CType(pRenderer, IClassBreaksRenderer).Symbol(i) = CType(pSimpleMarkerSymbol, ISymbol)
                     ElseIf iShapeType = esriShapeType.esriShapePolyline Or iShapeType = esriShapeType.esriShapeGeneralPolyline Then
                         Dim pSimpleLineSymbol As ISimpleLineSymbol = New SimpleLineSymbolClass
@@ -98,7 +98,7 @@ Partial Public Class TSProcessor
                         CType(pRenderer, IClassBreaksRenderer).Symbol(i) = CType(pSimpleLineSymbol, ISymbol)
                     Else
                         pSimpleFillSymbol = New SimpleFillSymbolClass
-                        CType(pSimpleFillSymbol, ISimpleFillSymbol).Color = pColorRamp.Color(i - 1)
+                        pSimpleFillSymbol.Color = pColorRamp.Color(i - 1)
                         CType(pRenderer, IClassBreaksRenderer).Symbol(i) = CType(pSimpleFillSymbol, ISymbol)
                     End If
 
