@@ -295,11 +295,11 @@ Partial Public Class ApConfigGP
 
                         datapath = dataset.Workspace.PathName
                         gdbname = ""
-                        dsname = CType(dataset, IDataset).Name
+                        dsname = dataset.Name
                     Else
                         datapath = dataset.Workspace.PathName
                         gdbname = CType(fds, IDataset).Name
-                        dsname = CType(dataset, IDataset).Name
+                        dsname = dataset.Name
                     End If
                 End If
             End If

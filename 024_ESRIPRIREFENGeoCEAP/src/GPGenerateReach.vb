@@ -541,7 +541,7 @@ Public Class GPGenerateReach
                     Marshal.ReleaseComObject(pClpFeatCur)
                     pClpFeatCur = Nothing
                 End If
-                pClpFeatCur = GDBHelper.SpatialQuery(CType(pLineFC, IFeatureClass), pFeat.ShapeCopy, esriSpatialRelEnum.esriSpatialRelIntersects, pSpatialFilterLineCount, exMessage)
+                pClpFeatCur = GDBHelper.SpatialQuery(pLineFC, pFeat.ShapeCopy, esriSpatialRelEnum.esriSpatialRelIntersects, pSpatialFilterLineCount, exMessage)
                 pClpFeat = pClpFeatCur.NextFeature
 
                 ' With no intersecting drainage line, only a message is written and no reach is

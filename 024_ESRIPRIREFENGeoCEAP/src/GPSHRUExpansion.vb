@@ -174,7 +174,7 @@ Public Class GPSHRUExpansion
 
             'After calling UpdateParameters(), call UpdateMessages() to 
             'validate any new changes in geoprocessing environment or input parameter values
-            Dim messages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, CType(updateValues, Boolean), True, envMgr)
+            Dim messages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, messages)
 
             Return messages
