@@ -231,8 +231,7 @@ ErrHand:
             sPath = My.Application.Info.DirectoryPath
         End If
         sPath = ApConfigBasic.GetPathNameWithBackSlash(sPath)
-        Dim TestWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace = CreateMDBWorkSpace(sName, bExist, sPath)
-        Return TestWorkspace
+        Return CreateMDBWorkSpace(sName, bExist, sPath)
     End Function
 
     ''' <summary>

@@ -172,8 +172,7 @@ Partial Public Class ApUtilsGen
             cFields = New Generic.List(Of String)
         End If
 
-        Dim pTable As ESRI.ArcGIS.Geodatabase.ITable = CreatepTable(pWorkspace, sTableName, cFields)
-        Return pTable
+        Return CreatepTable(pWorkspace, sTableName, cFields)
 
     End Function
     Public Function ApFields2cFields(ByRef pApFields As ApFields) As Generic.List(Of String)
