@@ -344,8 +344,7 @@ Partial Public Class ApConfig
 
     Public Shared ReadOnly Property helpFileName() As String
         Get
-            Dim sFilename As String = m_HelpFileName
-            Return sFilename
+            Return m_HelpFileName
         End Get
     End Property
 

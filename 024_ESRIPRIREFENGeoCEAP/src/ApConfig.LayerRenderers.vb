@@ -407,8 +407,7 @@ Partial Public Class ApConfig
             dMapUnit2OutUnit = dMapUnit2OutUnit * Meter2OtherUnit(eOutUnit)
             Return bFlag
         Catch ex As Exception
-            Dim bFlag As Boolean = False
-            Return bFlag
+            Return False
 
         Finally
             If Not pSpRef Is Nothing Then

@@ -689,8 +689,7 @@ Partial Public Class ApConfigGP
     Public Shared Function OpenFeatureClass(ByRef pGPUtiles As IGPUtilities2, ByVal sFCPath As String, Optional ByVal messages As IGPMessages = Nothing) As IFeatureClass
         Try
             ' Open the line feature class if exist        
-            Dim pFC As IFeatureClass = pGPUtiles.OpenFeatureClassFromString(sFCPath)
-            Return pFC
+            Return pGPUtiles.OpenFeatureClassFromString(sFCPath)
         Catch ex As Exception
             If Not messages Is Nothing Then
                 messages.AddMessage("input dataset: " + sFCPath + " does not exist.")

@@ -74,8 +74,7 @@ Partial Public Class ApConfigGP
             Try
                 ' The class is opened even when the tool reported errors. If opening fails, the
                 ' tool messages are replaced by this exception text.
-                Dim pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass = pGpUtil.OpenFeatureClassFromString(path & "\" & layerName)
-                Return pFeatureClass
+                Return pGpUtil.OpenFeatureClassFromString(path & "\" & layerName)
 
             Catch ex As Exception
                 exMessage = ex.Message & " Could not open layer " & path & "\" & layerName & "."

@@ -333,8 +333,7 @@ Public Class GPMaxAreaReduction
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim functionName As ESRI.ArcGIS.esriSystem.IName = FullName
-            Return functionName
+            Return FullName
         End Get
     End Property
 

@@ -345,8 +345,7 @@ Public Class GPPctAreaReduction
 
     Public ReadOnly Property FullName1() As IName
         Get
-            Dim re As IName = FullName
-            Return re
+            Return FullName
         End Get
     End Property
 

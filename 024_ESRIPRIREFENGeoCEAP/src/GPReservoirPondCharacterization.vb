@@ -467,8 +467,7 @@ Public Class GPReservoirPondCharacterization
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim fullnameTemp As ESRI.ArcGIS.esriSystem.IName = Me.FullName
-            Return fullnameTemp
+            Return Me.FullName
         End Get
     End Property
 

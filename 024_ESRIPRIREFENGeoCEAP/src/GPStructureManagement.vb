@@ -464,8 +464,7 @@ Public Class GPStructureManagement
 
     Public ReadOnly Property FullName1() As IName Implements IGPFunction2.FullName
         Get
-            Dim pName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
 
