@@ -340,8 +340,7 @@ Imports ESRI.ArcGIS.Editor
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim funcName As IName = FullName
-            FullName1 = funcName
+            FullName1 = FullName
         End Get
     End Property
 

@@ -339,9 +339,7 @@ Public Class GPReachInletOutletArea
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim aName As ESRI.ArcGIS.esriSystem.IName
-            aName = FullName
-            FullName1 = aName
+            FullName1 = FullName
         End Get
     End Property
 

@@ -516,9 +516,7 @@ Public Class GPSHRUExpansion
     End Sub
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim pMyName As IName
-            pMyName = FullName
-            Return pMyName
+            Return FullName
         End Get
     End Property
     Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
