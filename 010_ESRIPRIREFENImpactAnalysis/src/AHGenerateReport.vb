@@ -398,7 +398,7 @@ Partial Public Class AHGenerateReport
         Dim reportName As String
         Dim iFID As Integer
         Dim iCounter As Integer
-        Dim bCreateReportSuccess As Integer = 0
+        Dim iCreateReportResult As Integer = 0
 
         Try
 
@@ -619,12 +619,12 @@ Partial Public Class AHGenerateReport
 
                         ' Unlike the two loops below, this branch does not append sWarningMsg to
                         ' the summary.
-                        bCreateReportSuccess = CreateReport(pRptFeature, apLayers, reportFileLocation & reportName, sWarningMsg)
-                        If bCreateReportSuccess = 20003 Then 'operation cancelled 20003
+                        iCreateReportResult = CreateReport(pRptFeature, apLayers, reportFileLocation & reportName, sWarningMsg)
+                        If iCreateReportResult = 20003 Then 'operation cancelled 20003
                             Exit Function
                         End If
                         SaveToReportRefTable(pTableReportRef, reportCode, iFID, sReportTypeDisplayName, reportName, reportFileLocation)
-                        rtnString = rtnString & vbCrLf & reportName & " - " & CStr(bCreateReportSuccess)
+                        rtnString = rtnString & vbCrLf & reportName & " - " & CStr(iCreateReportResult)
                         If Not pFCursorReport Is Nothing Then
                             ' The cursor is set to Nothing after release so the Finally blocks at
                             ' 646 and 668 do not release it a second time.
@@ -653,12 +653,12 @@ Partial Public Class AHGenerateReport
                             reportName = reportType & "_" & IIf(reportCode = "", iFID, reportCode) & "_"
                             reportName &= ApFramework.ApConfigBasic.GetDateTimeAsString(Date.Now, True, 0, 0, 0, 0, 0, 0, 0).Substring(0, 14) & ".docx"
 
-                            bCreateReportSuccess = CreateReport(pRptFeature, apLayers, reportFileLocation & reportName, sWarningMsg)
-                            rtnString = rtnString & vbCrLf & reportName & " - " & CStr(bCreateReportSuccess)
-                            If bCreateReportSuccess = -1 AndAlso sWarningMsg <> "" Then
+                            iCreateReportResult = CreateReport(pRptFeature, apLayers, reportFileLocation & reportName, sWarningMsg)
+                            rtnString = rtnString & vbCrLf & reportName & " - " & CStr(iCreateReportResult)
+                            If iCreateReportResult = -1 AndAlso sWarningMsg <> "" Then
                                 rtnString = rtnString & " Warning: " & sWarningMsg
                             End If
-                            If bCreateReportSuccess = 20003 Then 'operation cancelled 20003
+                            If iCreateReportResult = 20003 Then 'operation cancelled 20003
                                 ' Same cancel rule as the single-feature branch. The summary line
                                 ' for this feature has already been appended, but it is discarded
                                 ' because the function returns Nothing.
@@ -700,15 +700,15 @@ Partial Public Class AHGenerateReport
                             reportCode = pApProgMgr.pUtils.GetValue(pRptFeature, "REPORTCODE")
                             reportName = reportType & "_" & IIf(reportCode = "", iFID, reportCode) & "_"
                             reportName &= ApFramework.ApConfigBasic.GetDateTimeAsString(Date.Now, True, 0, 0, 0, 0, 0, 0, 0).Substring(0, 14) & ".docx"
-                            bCreateReportSuccess = CreateReport(pRptFeature, apLayers, reportFileLocation & reportName, sWarningMsg)
-                            If bCreateReportSuccess = 20003 Then 'operation cancelled 20003
+                            iCreateReportResult = CreateReport(pRptFeature, apLayers, reportFileLocation & reportName, sWarningMsg)
+                            If iCreateReportResult = 20003 Then 'operation cancelled 20003
                                 ' Here the cancel check comes before the summary line is appended.
                                 ' Either way the caller shows nothing on cancel.
                                 Exit Function
                             End If
                             SaveToReportRefTable(pTableReportRef, reportCode, iFID, sReportTypeDisplayName, reportName, reportFileLocation)
-                            rtnString = rtnString & vbCrLf & reportName & " - " & CStr(bCreateReportSuccess)
-                            If bCreateReportSuccess = -1 AndAlso sWarningMsg <> "" Then
+                            rtnString = rtnString & vbCrLf & reportName & " - " & CStr(iCreateReportResult)
+                            If iCreateReportResult = -1 AndAlso sWarningMsg <> "" Then
                                 rtnString = rtnString & " Warning: " & sWarningMsg
                             End If
                             pRptFeature = pFCursorReport.NextFeature
