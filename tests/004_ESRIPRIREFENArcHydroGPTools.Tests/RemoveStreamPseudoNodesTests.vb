@@ -1,8 +1,8 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Jobs of 004 mended in issue 40, run as the host's geoprocessor runs them on small shapefiles each test makes.
-Public Class LevelAndLongestFlowPathTests
+' Remove Stream Pseudo Nodes, run as the host's geoprocessor runs it on a small stream layer the test makes.
+Public Class RemoveStreamPseudoNodesTests
 
     ' Remove Stream Pseudo Nodes follows the lines by HYDROID and NEXTDOWNID: a stream without NEXTDOWNID is refused
     ' with the field's name, not processed as no line and reported as succeeded.
