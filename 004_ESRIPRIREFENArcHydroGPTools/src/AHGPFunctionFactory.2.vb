@@ -651,7 +651,7 @@ Public Class AHGPFunctionFactory
                         ' DisplayName and Description can change freely. Name cannot, because
                         ' GetFunction, GetFunctionNames and saved models all match on it.
                         .DisplayName = "Set Target Locations"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SetBatchTargetLocations"
@@ -661,7 +661,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Arc Hydro Setup"
                         .Description = "Arc Hydro Set Batch Target Locations"
                         .DisplayName = "Set Batch Target Locations"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateArcHydroConfig"
@@ -671,7 +671,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Arc Hydro Setup"
                         .Description = "Arc Hydro New Arc Hydro Configuration function"
                         .DisplayName = "Create Arc Hydro Configuration"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "OpenArcHydroConfig"
@@ -681,7 +681,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Arc Hydro Setup"
                         .Description = "Arc Hydro Open Arc Hydro Configuration function"
                         .DisplayName = "Open Arc Hydro Configuration"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateTargetLocations"
@@ -691,7 +691,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Arc Hydro Setup"
                         .Description = "Arc Hydro Create Arc Hydro Locations"
                         .DisplayName = "Create Target Locations"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateDrainageLineStructures"
@@ -701,7 +701,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Create Drainage Line Structures"
                         .DisplayName = "Create Drainage Line Structures"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DEMReconditioning"
@@ -711,7 +711,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro DEM Reconditioning function"
                         .DisplayName = "DEM Reconditioning"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DEMReconditioningfromStreamGrid"
@@ -721,7 +721,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro DEM Reconditioning from Stream Grid function"
                         .DisplayName = "DEM Reconditioning from Stream Grid"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FillSinks"
@@ -731,7 +731,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Fill Sinks function"
                         .DisplayName = "Fill Sinks"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlowDirection"
@@ -741,7 +741,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Flow Direction function"
                         .DisplayName = "Flow Direction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlowDirWithSinks"
@@ -751,7 +751,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Flow Direction with Sinks function"
                         .DisplayName = "Flow Direction with Sinks"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AdjustFlowDirectioninSinks"
@@ -761,7 +761,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Adjust Flow Direction in Sinks function"
                         .DisplayName = "Adjust Flow Direction in Sinks"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AdjustFlowDirectioninLakes"
@@ -771,7 +771,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Adjust Flow Direction in Lakes function"
                         .DisplayName = "Adjust Flow Direction in Lakes"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AssignStreamSlope"
@@ -781,7 +781,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Assign Stream Slope function"
                         .DisplayName = "Assign Stream Slope"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BurnStreamSlope"
@@ -791,7 +791,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Burn Stream Slope function"
                         .DisplayName = "Burn Stream Slope"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SinkPrescreen"
@@ -801,7 +801,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Sink Prescreen function"
                         .DisplayName = "Sink Prescreening"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SinkEvaluation"
@@ -811,7 +811,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Sink Evaluation function"
                         .DisplayName = "Sink Evaluation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DepressionEvaluation"
@@ -821,7 +821,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Depression Evaluation function"
                         .DisplayName = "Depression Evaluation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SinkSelection"
@@ -831,7 +831,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Sink Selection function"
                         .DisplayName = "Sink Selection"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlowAccumulation"
@@ -841,7 +841,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Flow Accumulation function"
                         .DisplayName = "Flow Accumulation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamDefinition"
@@ -851,7 +851,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Stream Definition function"
                         .DisplayName = "Stream Definition"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamSegmentation"
@@ -861,7 +861,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Stream Segmentation function"
                         .DisplayName = "Stream Segmentation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageLineProcessing"
@@ -871,7 +871,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Drainage Line Processing function"
                         .DisplayName = "Drainage Line Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CatchmentGridDelineation"
@@ -881,7 +881,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Catchment Grid Delineation function"
                         .DisplayName = "Catchment Grid Delineation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CatchmentPolyProcessing"
@@ -891,7 +891,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Catchment Polygon Processing function"
                         .DisplayName = "Catchment Polygon Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AdjointCatchment"
@@ -901,7 +901,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Adjoint Catchment Processing function"
                         .DisplayName = "Adjoint Catchment Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AccumulateShapes"
@@ -911,7 +911,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Accumulate Shapes function"
                         .DisplayName = "Accumulate Shapes"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GlobalAdjointCatchmentProcessing"
@@ -921,7 +921,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Global Adjoint Catchment Processing function"
                         .DisplayName = "Global Adjoint Catchment Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "LevelDEM"
@@ -931,7 +931,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Level DEM function"
                         .DisplayName = "Level DEM"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageLineFromStream"
@@ -941,7 +941,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro DrainageLine from Stream function"
                         .DisplayName = "Drainage Line from Stream"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "RiverLineCleanUp"
@@ -951,7 +951,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro River Line Cleanup function"
                         .DisplayName = "River Line Cleanup"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamSegmentationFromDrainageLine"
@@ -961,7 +961,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro StreamLink from DrainageLine function"
                         .DisplayName = "Stream Segmentation from Drainage Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CombineStreamLinkAndSinkLink"
@@ -971,7 +971,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Combine StreamLink and SinkLink function"
                         .DisplayName = "Combine Stream Link and Sink Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainagePointProcessing"
@@ -981,7 +981,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro DrainagePoint processing function"
                         .DisplayName = "Drainage Point Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AdjustFlowDirectionInStreams"
@@ -991,7 +991,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Adjust Flow Direction in Streams function"
                         .DisplayName = "Adjust Flow Direction in Streams"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlowDirectionWithStreams"
@@ -1001,7 +1001,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Flow Direction with Stream function"
                         .DisplayName = "Flow Direction with Streams"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BuildWalls"
@@ -1011,7 +1011,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Build Walls function"
                         .DisplayName = "Build Walls"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "LongestFlowPathForCatchments"
@@ -1021,7 +1021,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Longest Flow Path for Catchments function"
                         .DisplayName = "Longest Flow Path for Catchments"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "LongestFlowPathForAdjointCatchments"
@@ -1031,7 +1031,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Longest Flow Path for Adjoint Catchments function"
                         .DisplayName = "Longest Flow Path for Adjoint Catchments"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "Slope"
@@ -1041,7 +1041,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Slope function"
                         .DisplayName = "Slope"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExtendLines"
@@ -1051,7 +1051,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Arc Hydro Extend Lines function"
                         .DisplayName = "Extend Lines"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BatchDendriticTerrainPrepro"
@@ -1063,7 +1063,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing Workflows"
                         .Description = "Arc Hydro Global batch terrain preprocessing function"
                         .DisplayName = "Batch Dendritic Terrain Preprocessing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BatchProcessing"
@@ -1073,7 +1073,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing Workflows"
                         .Description = "Arc Hydro Batch processing function"
                         .DisplayName = "Batch Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AssignHydroID"
@@ -1083,7 +1083,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Assign HydroID function"
                         .DisplayName = "Assign HydroID"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AssignUniqueID"
@@ -1093,7 +1093,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Assign UniqueID function"
                         .DisplayName = "Assign UniqueID"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AccumulateAttributes"
@@ -1103,7 +1103,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Accumulate Attributes function"
                         .DisplayName = "Accumulate Attributes"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AccumulateMultipleAttributes"
@@ -1113,7 +1113,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Accumulate Multiple Attributes function"
                         .DisplayName = "Accumulate Multiple Attributes"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AccumulateLocalParameters"
@@ -1123,7 +1123,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Accumulate Local Parameters function"
                         .DisplayName = "Accumulate Local Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FindNextDownstreamLine"
@@ -1133,7 +1133,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Find Next Downstream Line function"
                         .DisplayName = "Find Next Downstream Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateFNodeTNode"
@@ -1145,7 +1145,7 @@ Public Class AHGPFunctionFactory
                         ' Display names may hold slashes, hyphens and spaces. Only Name has to
                         ' stay the compact key.
                         .DisplayName = "Generate From/To Node for Lines"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CalculateLengthDownstreamForEdges"
@@ -1155,7 +1155,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Calculate Length Downstream for Edges"
                         .DisplayName = "Calculate Length Downstream for Edges"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CalculateLengthDownstreamForJunctions"
@@ -1165,7 +1165,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Calculate Length Downstream for Junctions"
                         .DisplayName = "Calculate Length Downstream for Junctions"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FindNextDownstreamJunction"
@@ -1175,7 +1175,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Find Next Downstream Junction"
                         .DisplayName = "Find Next Downstream Junction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StoreAreaOutletsbyNextDownArea"
@@ -1185,7 +1185,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Store Area Outlets by Next Downstream Area"
                         .DisplayName = "Store Area Outlets by Next Downstream Area"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StoreAreaOutletsbyDrainagePoint"
@@ -1195,7 +1195,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Store Area Outlets by Drainage Point Proximity"
                         .DisplayName = "Store Area Outlets by Drainage Point Proximity"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StoreAreaOutletsbyJunctionIntersect"
@@ -1205,7 +1205,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Store Area Outlets by Junction Intersect"
                         .DisplayName = "Store Area Outlets by Junction Intersect"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeGlobalParameters"
@@ -1215,7 +1215,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Compute Global Parameters function"
                         .DisplayName = "Compute Global Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeSubwatershedParameters"
@@ -1225,7 +1225,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Compute Subwatershed Parameters function"
                         .DisplayName = "Compute Subwatershed Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeLineSegmentParameters"
@@ -1235,7 +1235,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Compute Line Segment Parameters function"
                         .DisplayName = "Compute Line Segment Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeLineParameters"
@@ -1245,7 +1245,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Compute Line Parameters function"
                         .DisplayName = "Compute Line Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputePointParameters"
@@ -1255,7 +1255,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Compute Point Parameters function"
                         .DisplayName = "Compute Point Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AssignRiverOrder"
@@ -1265,7 +1265,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Attribute Tools"
                         .Description = "Arc Hydro Assign River Order function"
                         .DisplayName = "Assign River Order"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateThiessenPolygons"
@@ -1275,7 +1275,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Arc Hydro Create Thiessen Polygons function"
                         .DisplayName = "Create Thiessen Polygons"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "IntersectAreas"
@@ -1285,7 +1285,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Arc Hydro Intersect Areas function"
                         .DisplayName = "Intersect Areas"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "WeightedAverage"
@@ -1295,7 +1295,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Arc Hydro Weighted Average function"
                         .DisplayName = "Weighted Average"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateProcessingUnits"
@@ -1305,7 +1305,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Arc Hydro Generate Processing Units function"
                         .DisplayName = "Generate Processing Units"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateUnitPatchByNearNeighborMethod"
@@ -1315,7 +1315,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Create Unit Patch By Near Neighbor Method"
                         .DisplayName = "Create Unit Patch By Near Neighbor Method"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateUnitPatchByStencilMethod"
@@ -1325,7 +1325,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Create Unit Patch By Stencil Method"
                         .DisplayName = "Create Unit Patch By Stencil Method"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateGreenAmptParamRasters"
@@ -1335,7 +1335,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro Green and Ampt Parameter Rasters function"
                         .DisplayName = "Create Green and Ampt Parameter Rasters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeGreenAmptParameters"
@@ -1345,7 +1345,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro Green and Ampt Parameters function"
                         .DisplayName = "Compute Green and Ampt Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeGreenAmptExcessRain"
@@ -1355,7 +1355,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro Green and Ampt Calculation function"
                         .DisplayName = "Compute Green and Ampt Excess Rainfall"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExportToICPRGAParams"
@@ -1365,7 +1365,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro Export to ICPR GA Subbasin Info function"
                         .DisplayName = "Export to ICPR Green and Ampt Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExportToICPRGARainfallExcess"
@@ -1375,7 +1375,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro Export to ICPR Impervious SCS function"
                         .DisplayName = "Export to ICPR Green and Ampt Rainfall Excess"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AccumulateIncrementalTimeSeries"
@@ -1385,7 +1385,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro Accumulate Incremental Time Series function"
                         .DisplayName = "Accumulate Incremental TimeSeries"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateTR55ZoneGrid"
@@ -1395,7 +1395,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Generate TR55 Zone Grid"
                         .DisplayName = "Generate TR55 Zone Grid"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeTimeofConcentration"
@@ -1405,7 +1405,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Compute Time of Concentration"
                         .DisplayName = "Compute Time of Concentration"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DefineTR55ZonesforLongestFlowPath"
@@ -1415,7 +1415,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Define TR55 Zones for Longest Flow Path"
                         .DisplayName = "Define TR55 Zones for Longest Flow Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeTimeofConcentrationforLongestFlowPath"
@@ -1425,7 +1425,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Compute Time of Concentration for Longest Flow Path"
                         .DisplayName = "Compute Time of Concentration for Longest Flow Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeTtPreferentialLink"
@@ -1435,7 +1435,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Compute Travel Time for Preferential Link"
                         .DisplayName = "Compute Travel Time for Preferential Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ComputeTcGroupBasin"
@@ -1445,7 +1445,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Compute Travel Time for Group Basin"
                         .DisplayName = "Compute Time of Concentration for Group Basin"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "RunHMS"
@@ -1455,7 +1455,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Run HMS"
                         .DisplayName = "Run HMS"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "UpdateRASFlow"
@@ -1465,7 +1465,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Update RAS Flow"
                         .DisplayName = "Update RAS Flow"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "RunRAS"
@@ -1475,7 +1475,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Run RAS"
                         .DisplayName = "Run RAS"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SDFToXML"
@@ -1485,7 +1485,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "SDF to XML"
                         .DisplayName = "SDF to XML"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExportToDSS"
@@ -1495,7 +1495,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Export to DSS"
                         .DisplayName = "Export to DSS"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ImportFromDSS"
@@ -1505,7 +1505,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Import from DSS"
                         .DisplayName = "Import from DSS"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExportToXML"
@@ -1515,7 +1515,7 @@ Public Class AHGPFunctionFactory
                         .Category = "GIS Data Exchange"
                         .Description = "Arc Hydro GIS Data Exchange - Export"
                         .DisplayName = "Export GIS Data to XML"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "TransformXML"
@@ -1525,7 +1525,7 @@ Public Class AHGPFunctionFactory
                         .Category = "GIS Data Exchange"
                         .Description = "Arc Hydro GIS Data Exchange - Transform"
                         .DisplayName = "Transform XML"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ImportFromXML"
@@ -1535,7 +1535,7 @@ Public Class AHGPFunctionFactory
                         .Category = "GIS Data Exchange"
                         .Description = "Arc Hydro GIS Data Exchange - Import"
                         .DisplayName = "Import from XML"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExportToolParameters"
@@ -1545,7 +1545,7 @@ Public Class AHGPFunctionFactory
                         .Category = "GIS Data Exchange"
                         .Description = "Arc Hydro Export Tool Parameters function"
                         .DisplayName = "Export Tool Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "MapToExcel"
@@ -1555,7 +1555,7 @@ Public Class AHGPFunctionFactory
                         .Category = "GIS Data Exchange"
                         .Description = "Arc Hydro Map To Excel function"
                         .DisplayName = "Map to Excel"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ExcelToMap"
@@ -1565,7 +1565,7 @@ Public Class AHGPFunctionFactory
                         .Category = "GIS Data Exchange"
                         .Description = "Arc Hydro Excel To Map function"
                         .DisplayName = "Excel to Map"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageBoundaryDefinition"
@@ -1575,7 +1575,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Drainage Boundary Definition"
                         .DisplayName = "Drainage Boundary Definition"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageBoundaryDirection"
@@ -1585,7 +1585,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Drainage Boundary Direction"
                         .DisplayName = "Drainage Boundary Direction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CrossSectionDirection"
@@ -1595,7 +1595,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Cross Section Direction"
                         .DisplayName = "Cross Section Direction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageConnectivityCharacterization"
@@ -1605,7 +1605,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Drainage Connectivity Characterization"
                         .DisplayName = "Drainage Connectivity Characterization"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageAreaCharacterization"
@@ -1615,7 +1615,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Drainage Area Characterization"
                         .DisplayName = "Drainage Area Characterization"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ElevationWidthAreaCharacterization"
@@ -1625,7 +1625,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - EWA Characterization"
                         .DisplayName = "Elevation-Width-Area Characterization"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StationElevationCharacterization"
@@ -1635,7 +1635,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - SE Characterization"
                         .DisplayName = "Station-Elevation Characterization"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageBoundarySmoothing"
@@ -1645,7 +1645,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Drainage Boundary Smoothing"
                         .DisplayName = "Drainage Boundary Smoothing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ConnectControlStructureJunctions"
@@ -1655,7 +1655,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Connect Control Structure Junctions"
                         .DisplayName = "Connect Control Structure Junctions"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ConnectHydroJunctions"
@@ -1665,7 +1665,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Connect Hydro Junctions"
                         .DisplayName = "Connect HydroJunctions"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SinkIdentificationByHEP"
@@ -1675,7 +1675,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Identify Sinks Using HEP"
                         .DisplayName = "Sink Identification by HEP"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DefineOverlandPreferentialNodeLink"
@@ -1685,7 +1685,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Define Overland Preferential Node Link"
                         .DisplayName = "Define Overland Preferential Node Link Schema"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AddLinearStructureHydroEdgesToPreferentialLink"
@@ -1695,7 +1695,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Add Linear Structure to Preferential Link"
                         .DisplayName = "Add Linear Structure HydroEdges to Preferential Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "AddPointStructureHydroEdgesToPreferentialLink"
@@ -1705,7 +1705,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Add Point Structure to Preferential Link"
                         .DisplayName = "Add Point Structure HydroEdges to Preferential Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlipPreferentialPath"
@@ -1715,7 +1715,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Flip Preferential Path"
                         .DisplayName = "Flip Preferential Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SelectUpstreamCatchmentsUsingPreferentialLink"
@@ -1725,7 +1725,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Select Upstream Catchments Using Preferential Node Link"
                         .DisplayName = "Select Upstream Catchments using Preferential Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GroupSelectedCatchments"
@@ -1735,7 +1735,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Group Selected Catchments"
                         .DisplayName = "Group Selected Catchments"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "UngroupSelectedCatchments"
@@ -1745,7 +1745,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Ungroup Selected Catchments"
                         .DisplayName = "Ungroup Selected Catchments"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateGroupBasin"
@@ -1755,7 +1755,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Generate Group Basin"
                         .DisplayName = "Generate Group Basin"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateGroupJunction"
@@ -1765,7 +1765,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Generate Group Junction"
                         .DisplayName = "Generate Group Junction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GroupTerrainProcessing"
@@ -1775,7 +1775,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Group Terrain Processing"
                         .DisplayName = "Group Terrain Processing"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateGroupLink"
@@ -1785,7 +1785,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Generate Group Link"
                         .DisplayName = "Generate Group Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "UpdatePreferentialNodeLink"
@@ -1795,7 +1795,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Update Overland Preferential Node Link"
                         .DisplayName = "Update Preferential Node Link Schema"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SetFlowDirectionUsingPreferentialLink"
@@ -1805,7 +1805,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Set Flow Direction to HydroEdges using Preferential Links"
                         .DisplayName = "Set Flow Direction Using Preferential Link"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "RemoveDuplicateTerminalSinksfromGroupBasin"
@@ -1817,7 +1817,7 @@ Public Class AHGPFunctionFactory
                         ' The display label can be edited without effect on lookups, because
                         ' only Name is matched.
                         .DisplayName = "Remove Duplicate Terminal Sinks from Group Basin"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ModifyTerminalSinkinGroupBasin"
@@ -1827,7 +1827,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Morphology"
                         .Description = "Arc Hydro Terrain Morphology - Modify Terminal Sink in Group Basin"
                         .DisplayName = "Modify Terminal Sink in Group Basin"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "HydroNetworkGeneration"
@@ -1837,7 +1837,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Network Tools"
                         .Description = "Arc Hydro Network Tools - Hydro Network Generation"
                         .DisplayName = "Hydro Network Generation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "NodeLinkSchemaGeneration"
@@ -1847,7 +1847,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Network Tools"
                         .Description = "Arc Hydro Network Tools - Node Link Schema Generation"
                         .DisplayName = "Node Link Schema Generation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SetFlowDirection"
@@ -1857,7 +1857,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Network Tools"
                         .Description = "Arc Hydro Network Tools - Set Flow Direction"
                         .DisplayName = "Set Flow Direction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StoreFlowDirection"
@@ -1867,7 +1867,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Network Tools"
                         .Description = "Arc Hydro Network Tools - Store Flow Direction"
                         .DisplayName = "Store Flow Direction"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "WatershedDelineation"
@@ -1877,7 +1877,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Watershed Delineation"
                         .DisplayName = "Watershed Delineation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BatchWatershedDelineation"
@@ -1887,7 +1887,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Batch Watershed Delineation"
                         .DisplayName = "Batch Watershed Delineation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BatchSubwatershedDelineation"
@@ -1897,7 +1897,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Batch Subwatershed Delineation"
                         .DisplayName = "Batch Subwatershed Delineation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BatchGlobalWatershedDelineation"
@@ -1907,7 +1907,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Batch Global Watershed Delineation"
                         .DisplayName = "Batch Global Watershed Delineation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "BatchWatershedDelineationForPolygons"
@@ -1917,7 +1917,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Batch Watershed Delineation for Polygons"
                         .DisplayName = "Batch Watershed Delineation for Polygons"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DelineateFromMultipleInletsAndOutlets"
@@ -1927,7 +1927,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Delineate from Multiple Inlets and Outlets"
                         .DisplayName = "Delineate from Multiple Inlets and Outlets"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "DrainageAreaCentroid"
@@ -1937,7 +1937,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Drainage Area Centroid"
                         .DisplayName = "Drainage Area Centroid"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "LongestFlowPath"
@@ -1947,7 +1947,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Longest Flow Path"
                         .DisplayName = "Longest Flow Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "LongestFlowPathForWatersheds"
@@ -1957,7 +1957,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Longest Flow Path for Watersheds"
                         .DisplayName = "Longest Flow Path for Watersheds"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "LongestFlowPathForSubwatersheds"
@@ -1967,7 +1967,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Longest Flow Path for Subwatersheds"
                         .DisplayName = "Longest Flow Path for Subwatersheds"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "MainFlowPath"
@@ -1977,7 +1977,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Main Flow Path"
                         .DisplayName = "Main Flow Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "Construct3DLine"
@@ -1987,7 +1987,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Construct 3D Line"
                         .DisplayName = "Construct 3D Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "Smooth3DLine"
@@ -1997,7 +1997,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Smooth 3D Line"
                         .DisplayName = "Smooth 3D Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlowPathParametersFrom2DLine"
@@ -2007,7 +2007,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Flow Path Parameters from 2D Line"
                         .DisplayName = "Flow Path Parameters from 2D Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "FlowPathParametersFrom3DLine"
@@ -2017,7 +2017,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Arc Hydro Watershed Processing - Flow Path Parameters from 3D Line"
                         .DisplayName = "Flow Path Parameters from 3D Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "RemoveStreamPseudoNodes"
@@ -2027,7 +2027,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Stream Pseudo Node Removing"
                         .DisplayName = "Remove Stream Pseudo Nodes"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "CreateAnalysisLine"
@@ -2037,7 +2037,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Watershed Processing"
                         .Description = "Create Analysis Line"
                         .DisplayName = "Create Analysis Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 ' The order of Cases does not group tools; Category does. These cases come
@@ -2049,7 +2049,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Compute Flows"
                         .DisplayName = "Compute Flows"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "RecomputeFlows"
@@ -2059,7 +2059,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Recompute Flows"
                         .DisplayName = "Recompute Flows"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "EditComputedParameters"
@@ -2069,7 +2069,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Edit Computed Parameters"
                         .DisplayName = "Edit Computed Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "TraceFromOutlet"
@@ -2079,7 +2079,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Trace from Outlet"
                         .DisplayName = "Trace from Outlet"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsComputeStreamgageFlows"
@@ -2089,7 +2089,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Compute Streamgage Flows"
                         .DisplayName = "Streamstats Compute Streamgage Flows"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsRecomputeStreamgageFlows"
@@ -2099,7 +2099,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Recompute Streamgage Flows"
                         .DisplayName = "Streamstats Recompute Streamgage Flows"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsDoNHDTrace"
@@ -2109,7 +2109,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Do NHD Trace"
                         .DisplayName = "Streamstats Do NHD Trace"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsFindNetworkPath"
@@ -2119,7 +2119,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Find Network Path"
                         .DisplayName = "Streamstats Find Network Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsTracetoNetwork"
@@ -2129,7 +2129,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Trace to Network"
                         .DisplayName = "Streamstats Trace to Network"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsFlowPathTrace"
@@ -2139,7 +2139,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Flow Path Trace"
                         .DisplayName = "Streamstats Flow Path Trace"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsCreate3DLine"
@@ -2149,7 +2149,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Create 3D Line"
                         .DisplayName = "Streamstats Create 3D Line"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "UpdateVectorData"
@@ -2159,7 +2159,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Update Vector Data"
                         .DisplayName = "Update Vector Data"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "TerrainProfile"
@@ -2169,7 +2169,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Utility"
                         .Description = "Terrain Profile"
                         .DisplayName = "Terrain Profile"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 ' Although it sits among utility cases, this tool is filed under "Terrain
@@ -2181,7 +2181,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Terrain Preprocessing"
                         .Description = "Stream QC"
                         .DisplayName = "Stream QC"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "ThinCrossSection"
@@ -2191,7 +2191,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "X-Line Thining"
                         .DisplayName = "Thin Cross-Section"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 ' The Streamstats tools carry the "H&H Modeling" category, so they share that
@@ -2203,7 +2203,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Streamstats Global Watershed Delineation"
                         .DisplayName = "Streamstats Global Watershed Delineation"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsGlobalParameters"
@@ -2213,7 +2213,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Streamstats Compute Global Parameters"
                         .DisplayName = "Streamstats Global Parameters"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsGlobalParametersServer"
@@ -2223,7 +2223,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Streamstats Compute Global Parameters Server"
                         .DisplayName = "Streamstats Global Parameters Server"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "StreamstatsEditParametersandRecomputeFlows"
@@ -2233,7 +2233,7 @@ Public Class AHGPFunctionFactory
                         .Category = "H&H Modeling"
                         .Description = "Arc Hydro H&H Modeling - Streamstats Edit Parameters and Recompute Flows Server"
                         .DisplayName = "Streamstats Edit Parameters and Recompute Flows"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "GenerateFlowPath"
@@ -2243,7 +2243,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Point Characterization"
                         .Description = "Arc Hydro Point Characterization - Generate Flow Path"
                         .DisplayName = "Generate Flow Path"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 Case "SnapPoint"
@@ -2253,7 +2253,7 @@ Public Class AHGPFunctionFactory
                         .Category = "Point Characterization"
                         .Description = "Arc Hydro Point Characterization - Snap Point"
                         .DisplayName = "Snap Point"
-                        .Factory = CType(myFactory, IGPFunctionFactory)
+                        .Factory = myFactory
                     End With
 
                 ' The return value is myGPName, which no Case has set by this point, so the
