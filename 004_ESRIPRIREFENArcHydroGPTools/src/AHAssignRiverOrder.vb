@@ -80,7 +80,7 @@ Public Class AHAssignRiverOrder
                 pName = factory.GetFunctionName("AssignRiverOrder")
             Catch
             End Try
-            Return CType(pName, ESRI.ArcGIS.esriSystem.IName)
+            Return pName
         End Get
     End Property
 

@@ -61,7 +61,7 @@ Public Class AHCatchmentDelineation
         Get
             Dim nameObject As ESRI.ArcGIS.esriSystem.IName = _
             CType(New AHGPFunctionFactory, IGPFunctionFactory).GetFunctionName("CatchmentGridDelineation")
-            Return CType(nameObject, IName)
+            Return nameObject
         End Get
     End Property
     Public Function GetRenderer(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer

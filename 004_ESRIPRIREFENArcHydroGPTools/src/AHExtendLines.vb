@@ -334,7 +334,7 @@ Public Class AHExtendLines
                                 Dim pOutFC As ESRI.ArcGIS.Geodatabase.IFeatureClass = Me.m_gpUtilities.OpenFeatureClassFromString(outFcString)
                                 ' The distance is converted with the output class's units, since
                                 ' that is the data DoExtend edits.
-                                Dim inDistance As Double = GetDistanceInMapUnits(pOutFC, inUnits, CDbl(d))
+                                Dim inDistance As Double = GetDistanceInMapUnits(pOutFC, inUnits, d)
                                 ApConfigGP.DoExtend(pOutFC, extendType, inDistance, _
                                                     False, trackcancel, message, extendDistance)
                                 Dim pOutputGPPara As ESRI.ArcGIS.Geoprocessing.IGPParameter

@@ -135,7 +135,7 @@ Public Class AHLongestFlowPathforCatchments
                 ' The output is index 2 because it is the third parameter added.
                 m_longestFlowPathIndex = 2
 
-                Return CType(pParameterArray, IArray)
+                Return pParameterArray
             Catch ex As Exception
                 ApConfig.Write2Log(ex.ToString, False, -1, True, "", Nothing)
             Finally

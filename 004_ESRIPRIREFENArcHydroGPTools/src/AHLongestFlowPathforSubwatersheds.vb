@@ -185,7 +185,7 @@ Public Class AHLongestFlowPathforSubwatersheds
             If updateValues = True Then
                 UpdateParameters(paramvalues, envMgr)
             End If
-            Dim pMSgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, CType(paramvalues, IArray), updateValues, True, envMgr)
+            Dim pMSgs As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             UpdateMessages(paramvalues, envMgr, pMSgs)
             Validate = pMSgs
         Catch ex As Exception
@@ -265,7 +265,7 @@ Public Class AHLongestFlowPathforSubwatersheds
             End If
             Dim pMsgs As IGPMessages
             Dim retVal As esriGPMessageSeverity
-            pMsgs = m_gpUtilities.InternalValidate(Me.m_parameters, CType(paramvalues, IArray), False, False, envMgr)
+            pMsgs = m_gpUtilities.InternalValidate(Me.m_parameters, paramvalues, False, False, envMgr)
             retVal = pMsgs.MaxSeverity
             If retVal = esriGPMessageSeverity.esriGPMessageSeverityError Then
                 message.AddError(2, "Parameter validation failed.")

@@ -55,7 +55,7 @@ Public Class AHLongestFlowPathforWatersheds
             ' The name looked up here must equal the string returned by Name, or the factory will
             ' not resolve this tool.
             Dim factoryName As ESRI.ArcGIS.esriSystem.IName = CType(New AHGPFunctionFactory(), ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory).GetFunctionName("LongestFlowPathForWatersheds")
-            Return CType(factoryName, ESRI.ArcGIS.esriSystem.IName)
+            Return factoryName
         End Get
     End Property
 

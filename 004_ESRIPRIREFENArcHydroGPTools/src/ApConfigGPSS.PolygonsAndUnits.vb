@@ -146,7 +146,7 @@ Partial Public Class ApConfigGPSS
             pSpatialRef = pGeoData.SpatialReference
             ' Geographic or missing references give -1, because only a projected system has a
             ' linear unit.
-            If CType(pSpatialRef, ESRI.ArcGIS.Geometry.ISpatialReference) Is Nothing Or (Not TypeOf pSpatialRef Is ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem) Then
+            If pSpatialRef Is Nothing Or (Not TypeOf pSpatialRef Is ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem) Then
                 sMsg = System.String.Format("Please specify the spatial reference for the dataset!")
                 Return -1
             End If
@@ -154,7 +154,7 @@ Partial Public Class ApConfigGPSS
             pPrjCoord = pSpatialRef
             pLinearUnit = pPrjCoord.CoordinateUnit
 
-            If CType(pLinearUnit, ESRI.ArcGIS.Geometry.ILinearUnit) Is Nothing Then
+            If pLinearUnit Is Nothing Then
                 sMsg = String.Format("Spatial reference does not have linear unit.")
                 Return -1
             End If

@@ -192,9 +192,9 @@ Partial Public Class ApConfigGPSS
                             End If
                         End Try
                         If Not pDEMDataset Is Nothing Then
-                            pDEMRaster = CType(pDEMDataset, IRasterDataset).CreateDefaultRaster
+                            pDEMRaster = pDEMDataset.CreateDefaultRaster
                             pDEMRasterLayer = New RasterLayer
-                            pDEMRasterLayer.CreateFromDataset(CType(pDEMDataset, IRasterDataset))
+                            pDEMRasterLayer.CreateFromDataset(pDEMDataset)
                             pApLayer.pLayer = pDEMRasterLayer
                         End If
                     Next
@@ -308,9 +308,9 @@ Partial Public Class ApConfigGPSS
                         ' ApLayersDEM is replaced by a one-layer collection, so the sampling loop
                         ' below reads only this dynamically loaded DEM.
                         ApLayersDEM = New ApLayers
-                        pDEMRaster = CType(pDEMDataset, IRasterDataset).CreateDefaultRaster
+                        pDEMRaster = pDEMDataset.CreateDefaultRaster
                         pDEMRasterLayer = New RasterLayer
-                        pDEMRasterLayer.CreateFromDataset(CType(pDEMDataset, IRasterDataset))
+                        pDEMRasterLayer.CreateFromDataset(pDEMDataset)
                         HUCPolyLayer.pLayer = pDEMRasterLayer
                         ApLayersDEM.Add(HUCPolyLayer, HUCPolyLayer.TagName)
                     End If
