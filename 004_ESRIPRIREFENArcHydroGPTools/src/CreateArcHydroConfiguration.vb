@@ -156,7 +156,7 @@ Public Class CreateArcHydroConfiguration
 
     Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
-            If m_parameters Is Nothing Then m_parameters = CType(Me.ParameterInfo, IArray)
+            If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
 
             Dim pMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
             Return pMessages
