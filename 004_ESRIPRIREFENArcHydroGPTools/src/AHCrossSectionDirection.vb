@@ -48,8 +48,8 @@ Public Class AHCrossSectionDirection
 
     Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim pEnv As IGPFunctionFactory = New AHGPFunctionFactory
-            Return pEnv.GetFunctionName("CrossSectionDirection")
+            Dim factory As IGPFunctionFactory = New AHGPFunctionFactory
+            Return factory.GetFunctionName("CrossSectionDirection")
 
         End Get
     End Property

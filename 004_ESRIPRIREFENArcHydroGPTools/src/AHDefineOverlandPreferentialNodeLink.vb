@@ -59,8 +59,8 @@ Public Class AHDefineOverlandPreferentialNodeLink
 
     Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim aName As IGPFunctionFactory = New ArcHydroGPTools.AHGPFunctionFactory
-            Return aName.GetFunctionName("DefineOverlandPreferentialNodeLink")
+            Dim factory As IGPFunctionFactory = New ArcHydroGPTools.AHGPFunctionFactory
+            Return factory.GetFunctionName("DefineOverlandPreferentialNodeLink")
         End Get
     End Property
 

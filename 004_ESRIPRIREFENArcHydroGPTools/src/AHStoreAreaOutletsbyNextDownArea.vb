@@ -56,8 +56,8 @@ Public Class AHStoreAreaOutletsbyNextDownArea
         Get
             ' The factory looks up the function by Name, so Name has to match the entry the
             ' factory knows.
-            Dim factroyRelDir As IGPFunctionFactory = New AHGPFunctionFactory
-            Return CType(factroyRelDir.GetFunctionName(Me.Name), IName)
+            Dim factory As IGPFunctionFactory = New AHGPFunctionFactory
+            Return CType(factory.GetFunctionName(Me.Name), IName)
         End Get
     End Property
 
