@@ -92,11 +92,11 @@ Public Class AHAssignStreamSlope
                 m_StreamIndex = 0
 
                 'Number to to be used at the start elevation location
-                Dim iStart As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "StartElevation")
+                Dim sStartElev As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "StartElevation")
                 ' IIf evaluates both branches and returns an Object, which goes back into the
                 ' String. Empty or non-numeric config text falls back to 10000.
-                iStart = IIf(iStart = "", 10000, iStart)
-                iStart = IIf(IsNumeric(iStart), iStart, 10000)
+                sStartElev = IIf(sStartElev = "", 10000, sStartElev)
+                sStartElev = IIf(IsNumeric(sStartElev), sStartElev, 10000)
 
 
                 Dim pLongvalueS As IGPLong
@@ -105,7 +105,7 @@ Public Class AHAssignStreamSlope
                 ' CLng rounds fractional text to the nearest even whole number, for example
                 ' "10000.5" becomes 10000. Text outside the Long range throws, the Catch below
                 ' logs it, and the property returns Nothing.
-                pLongvalueS.Value = CLng(iStart)
+                pLongvalueS.Value = CLng(sStartElev)
                 pNumericDomain = New GPNumericDomainClass
                 ' A configured default below 10000 is still used as the value. It is not raised to
                 ' the limit here.
@@ -125,16 +125,16 @@ Public Class AHAssignStreamSlope
                 m_StartElevIndex = 1
 
                 'drop elevation between start and end elevation
-                Dim iDropElev As String
-                iDropElev = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "DropElevation")
-                iDropElev = IIf(iDropElev = "", 10, iDropElev)
+                Dim sDropElev As String
+                sDropElev = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "DropElevation")
+                sDropElev = IIf(sDropElev = "", 10, sDropElev)
                 ' Same fallback as the start elevation, with a default of 10 that also serves as
                 ' the domain's low limit.
-                iDropElev = IIf(IsNumeric(iDropElev), iDropElev, 10)
+                sDropElev = IIf(IsNumeric(sDropElev), sDropElev, 10)
 
                 Dim pLongvalueD As IGPLong
                 pLongvalueD = New GPLongClass
-                pLongvalueD.Value = CLng(iDropElev)
+                pLongvalueD.Value = CLng(sDropElev)
 
                 pNumericDomain = New GPNumericDomainClass
                 pNumericDomain.LowLimit = 10

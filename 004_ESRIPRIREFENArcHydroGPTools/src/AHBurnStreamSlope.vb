@@ -329,20 +329,20 @@ Public Class AHBurnStreamSlope
             ' empty or non-numeric value falls back to 0.75, and the text is then parsed with
             ' the regional decimal delimiter, so "0,75" and "0.75" both work depending on
             ' locale.
-            Dim dStepSize As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "BurnStreamSlope", "StepSize", "", "")
-            dStepSize = IIf(dStepSize = "", 0.75, dStepSize)
-            dStepSize = IIf(IsNumeric(dStepSize), dStepSize, 0.75)
-            dStepSize = ApConfigGP.ParseNumberWithRegionalSettingsDelimiter(dStepSize)
+            Dim sStepSize As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "BurnStreamSlope", "StepSize", "", "")
+            sStepSize = IIf(sStepSize = "", 0.75, sStepSize)
+            sStepSize = IIf(IsNumeric(sStepSize), sStepSize, 0.75)
+            sStepSize = ApConfigGP.ParseNumberWithRegionalSettingsDelimiter(sStepSize)
 
             ' The start elevation is read from the AssignStreamSlope entry, not
             ' BurnStreamSlope. It falls back to 10000 when the value is empty or non-numeric.
-            Dim dStartElev As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "StartElevation", "", "")
-            dStartElev = IIf(dStartElev = "", 10000, dStartElev)
-            dStartElev = IIf(IsNumeric(dStartElev), dStartElev, 10000)
+            Dim sStartElev As String = m_apProgMgr.GetFunctionParam(m_configNodeName, "AssignStreamSlope", "StartElevation", "", "")
+            sStartElev = IIf(sStartElev = "", 10000, sStartElev)
+            sStartElev = IIf(IsNumeric(sStartElev), sStartElev, 10000)
 
             ' msg comes back non-empty on failure and is reported as a tool error.
             Call ApHydro.ArcHydroOp.BurnStreamSlope(pApLayers2, _
-                                                    CDbl(dStepSize), CDbl(dStartElev), trackcancel, message, msg)
+                                                    CDbl(sStepSize), CDbl(sStartElev), trackcancel, message, msg)
 
             If msg <> "" Then
                 message.AddError(2, msg)

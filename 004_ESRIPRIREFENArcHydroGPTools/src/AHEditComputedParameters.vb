@@ -531,8 +531,8 @@ Partial Public Class AHEditComputedParameters
                     Dim xmlele3 As System.Xml.XmlElement
                     For Each xmlele3 In xmlnodelist2
                         If xmlele3.Name = "NSSproject" Then
-                            Dim nAssocScenarioXML As String = xmlele3.OuterXml
-                            ApConfigBasic.HashtableAddValue(hashtable_regnssproject, strRegType, nAssocScenarioXML, True)
+                            Dim sAssocScenarioXML As String = xmlele3.OuterXml
+                            ApConfigBasic.HashtableAddValue(hashtable_regnssproject, strRegType, sAssocScenarioXML, True)
                             Continue For
                         ElseIf xmlele3.Name = "REGIONS" Then
                             Continue For

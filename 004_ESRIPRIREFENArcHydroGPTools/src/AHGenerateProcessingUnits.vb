@@ -242,7 +242,7 @@ Public Class AHGenerateProcessingUnits
 
    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
        Dim pGeoProcessor As ESRI.ArcGIS.Geoprocessing.IGeoProcessor
-       Dim sAddResulttoMap As Boolean
+       Dim bAddResulttoMap As Boolean
        Dim strMsg As String
        Dim pLastTickCount As Long = DateTime.Now.Ticks
        Dim bresults As Boolean
@@ -467,7 +467,7 @@ Public Class AHGenerateProcessingUnits
                ' A separate GeoProcessor is used so the intermediate outputs of the steps below
                ' are not added to the map. The original setting is restored in Finally.
                pGeoProcessor = New ESRI.ArcGIS.Geoprocessing.GeoProcessor
-               sAddResulttoMap = pGeoProcessor.AddOutputsToMap
+               bAddResulttoMap = pGeoProcessor.AddOutputsToMap
                pGeoProcessor.AddOutputsToMap = False
                Dim v As New VarArrayClass
                v.Add(pApLayerArea.FullDataPathFC)
@@ -538,7 +538,7 @@ Public Class AHGenerateProcessingUnits
                message.AddError(-422, "AHMergePU: " & ex.ToString)
                Return
            Finally
-               pGeoProcessor.AddOutputsToMap = sAddResulttoMap
+               pGeoProcessor.AddOutputsToMap = bAddResulttoMap
            End Try
            ' Get the layer's file path and use it as a parameter value.
            If m_gpUtilities.CanAddToMap() Then

@@ -425,11 +425,11 @@ Public Class AHStreamstatsTraceToNetwork
             Dim TraceTypeid As Integer
             TraceTypeid = CType(ApConfigWork.EnumGetValue(GetType(ApConfigGP.TraceType), sTraceType), Integer)
 
-            Dim bItemNum As Integer
+            Dim debugLevel As Integer
 
             ' After the trace, outputs are looked up by the same tag names used when they were
             ' registered.
-            doStreamstatsTracetoNetwork(pInputApLayers, ConfigNodeName, Params, TraceTypeid, bItemNum, trackcancel, message, msg)
+            doStreamstatsTracetoNetwork(pInputApLayers, ConfigNodeName, Params, TraceTypeid, debugLevel, trackcancel, message, msg)
             Dim pLine3DApLayer As ApLayer = pInputApLayers.GetApLayerByTagName("Line3D")
             Dim pPathToNetworkApLayer As ApLayer = pInputApLayers.GetApLayerByTagName("PathtoNetwork3d")
             Dim pIntersectPointApLayer As ApLayer = pInputApLayers.GetApLayerByTagName("IntersectPoint")
