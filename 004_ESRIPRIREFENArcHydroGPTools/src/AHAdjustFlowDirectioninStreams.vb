@@ -340,8 +340,7 @@ Public Class AHAdjustFlowDirectioninStreams
     Public Function createRasterWorkspace(ByVal pathName As String) As IRasterWorkspace2
         Dim workspaceFactory As IWorkspaceFactory = CType(New RasterWorkspaceFactoryClass(), IWorkspaceFactory)
         Dim workspace As IWorkspace = workspaceFactory.OpenFromFile(pathName, 0)
-        Dim rasterWorkspace As IRasterWorkspace2 = CType(workspace, IRasterWorkspace2)
-        Return rasterWorkspace
+        Return CType(workspace, IRasterWorkspace2)
     End Function
 
     Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName

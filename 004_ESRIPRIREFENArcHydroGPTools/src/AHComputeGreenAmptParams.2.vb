@@ -101,8 +101,7 @@ Public Class AHComputeGreenAmptParams
 
     ReadOnly Property HelpFile() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
         Get
-            Dim aPHSHelpFileName As String = "arc_hydro_toolbox.chm"
-            Return aPHSHelpFileName
+            Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 

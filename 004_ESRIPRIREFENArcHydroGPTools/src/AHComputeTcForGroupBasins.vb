@@ -492,8 +492,7 @@ Public Class AHComputeTcForGroupBasins
 
     Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim toolFullName As IName = Me.FullName
-            Return toolFullName
+            Return Me.FullName
         End Get
     End Property
 

@@ -557,8 +557,7 @@ Public Class AHExportToDSS
 
     Private ReadOnly Property IGPFunction_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim pName As ESRI.ArcGIS.esriSystem.IName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
 

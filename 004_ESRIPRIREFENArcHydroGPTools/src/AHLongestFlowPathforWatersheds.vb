@@ -54,8 +54,7 @@ Public Class AHLongestFlowPathforWatersheds
         Get
             ' The name looked up here must equal the string returned by Name, or the factory will
             ' not resolve this tool.
-            Dim factoryName As ESRI.ArcGIS.esriSystem.IName = CType(New AHGPFunctionFactory(), ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory).GetFunctionName("LongestFlowPathForWatersheds")
-            Return factoryName
+            Return CType(New AHGPFunctionFactory(), ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory).GetFunctionName("LongestFlowPathForWatersheds")
         End Get
     End Property
 

@@ -480,8 +480,7 @@ Public Class AHMapToExcel
 
     Private ReadOnly Property IGPFunction_FullName() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim pName As IName = Me.FullName
-            Return pName
+            Return Me.FullName
         End Get
     End Property
 

@@ -70,8 +70,7 @@ Public Class AHPseudoNodeRemoving
     End Property
 
     Public Function GetRenderer(ByVal gpParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
-        Dim pObj As Object = Nothing
-        Return pObj
+        Return Nothing
     End Function
 
     Public ReadOnly Property HelpContext() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
@@ -98,8 +97,7 @@ Public Class AHPseudoNodeRemoving
 
     Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
         Get
-            Dim pUID As ESRI.ArcGIS.esriSystem.UID = Nothing
-            Return pUID
+            Return Nothing
         End Get
     End Property
 

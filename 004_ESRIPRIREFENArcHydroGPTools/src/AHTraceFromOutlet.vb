@@ -450,8 +450,7 @@ Public Class AHTraceFromOutlet
             gpFuncFactory = New AHGPFunctionFactory
             ' The factory lookup uses the same string as Name. Both must change together or the
             ' tool's name object cannot be resolved.
-            Dim name As IName = gpFuncFactory.GetFunctionName("TraceFromOutlet")
-            Return name
+            Return gpFuncFactory.GetFunctionName("TraceFromOutlet")
         End Get
     End Property
 

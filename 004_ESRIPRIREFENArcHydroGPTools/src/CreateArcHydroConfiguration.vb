@@ -158,8 +158,7 @@ Public Class CreateArcHydroConfiguration
         Try
             If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
 
-            Dim pMessages As IGPMessages = m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
-            Return pMessages
+            Return m_gpUtilities.InternalValidate(m_parameters, paramvalues, updateValues, True, envMgr)
         Catch ex As Exception
             Dim errMsgs As ESRI.ArcGIS.Geodatabase.IGPMessages = New ESRI.ArcGIS.Geodatabase.GPMessagesClass
             errMsgs.AddError(2, ex.Message)
