@@ -912,15 +912,15 @@ Public Class AHStreamstatsComputeGlobalParamsServer
             ' example, "C:\out\res.gdb" gives the name "res.gdb" and the folder "C:\out". Any
             ' other path is passed on unchanged.
             If targetlocvalue <> "" Then
-                Dim lcdd() As String = targetlocvalue.Split("\")
+                Dim targetlocParts() As String = targetlocvalue.Split("\")
                 Dim targetlocstrpath As String = targetlocvalue
                 If Not m_apProgMgr.pUtils.OpenVectorWorkSpace(targetlocvalue, 0) Is Nothing Then
 
                     'Shapefile
                 ElseIf targetlocvalue.ToLower.EndsWith(".mdb") Or targetlocvalue.ToLower.EndsWith(".gdb") Then
                     'FileGDB or Geodatabase - create if not existing
-                    Dim targetlocNamestr As String = lcdd(lcdd.Length - 1)
-                    targetlocstrpath = targetlocstrpath.Substring(0, targetlocstrpath.Length - lcdd(lcdd.Length - 1).Length - 1)
+                    Dim targetlocNamestr As String = targetlocParts(targetlocParts.Length - 1)
+                    targetlocstrpath = targetlocstrpath.Substring(0, targetlocstrpath.Length - targetlocParts(targetlocParts.Length - 1).Length - 1)
 
                     Dim targetGws As IFeatureWorkspace = CreateTargetVectorWorkspace(m_apProgMgr, targetlocNamestr, targetlocstrpath, "", Nothing)
                     ' A failed creation adds an error but does not stop the run.
