@@ -301,11 +301,11 @@ Public Class AHAdjustFlowDirectioninStreams
             End If
 
             'Call the main function to do the calculation.'
-            Dim pro As Integer = m_apProgMgr.GetProgDebug(m_configNodeName, "")
+            Dim progDebugLevel As Integer = m_apProgMgr.GetProgDebug(m_configNodeName, "")
             ' The debug level is set globally before the calculation so that the operation
             ' runs at the level configured for this node.
-            ApConfigBasic.ProgDebugLevel = pro
-            ArcHydroOp.AdjustFlowDirectioninStreams(layers, pro, trackcancel, message, errMessage)
+            ApConfigBasic.ProgDebugLevel = progDebugLevel
+            ArcHydroOp.AdjustFlowDirectioninStreams(layers, progDebugLevel, trackcancel, message, errMessage)
             If errMessage <> "" Then
                 message.AddError(2, errMessage)
                 Exit Sub

@@ -383,14 +383,14 @@ Public Class AHExtendLines
 
     ''' <summary>
     ''' Converts a distance given in InUnit into the units of pFC's dataset. With the default d of 1
-    ''' it returns the factor for one input unit. For example, with dUnitConv 0.3048 and d 30, ddd
+    ''' it returns the factor for one input unit. For example, with dUnitConv 0.3048 and d 30, dMeters
     ''' is 9.144; a dDatasetUnitConv of 1 leaves 9.144, and one of 0.3048 gives 30.
     ''' </summary>
     Shared Function GetDistanceInMapUnits(ByVal pFC As IFeatureClass, ByVal InUnit As ESRI.ArcGIS.esriSystem.esriUnits, Optional ByVal d As Double = 1) As Double
         Dim dUnitConv As Double 'user defined distance to meter
         Dim pGeoD As IGeoDataset
         Dim dDatasetUnitConv As Double 'dataset unit to meter
-        Dim ddd As Double ' in user defined distance to dataset unit
+        Dim dMeters As Double ' in user defined distance to dataset unit
         Dim dResult As Double 'inDistance  result in unit of dataset
         Try
 
@@ -419,10 +419,10 @@ Public Class AHExtendLines
             End Select
 
             'get distance by dataset unit.
-            ddd = d * dUnitConv
+            dMeters = d * dUnitConv
             ' A zero dDatasetUnitConv makes this Double division give Infinity rather than throw,
             ' so the Catch below does not cover it.
-            dResult = ddd * (1 / dDatasetUnitConv)
+            dResult = dMeters * (1 / dDatasetUnitConv)
 
 
         Catch ex As Exception

@@ -205,7 +205,7 @@ Public Class AHRiverLineCleanUp
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
         Dim beginTicks As Long = DateTime.Now.Ticks
         Dim project_start_time As Long = DateTime.Now.Ticks
-        Dim aoic As ISpatialReference
+        Dim spRef As ISpatialReference
 
         Try
             Dim paramUnpacked As IGPValue
@@ -227,7 +227,7 @@ Public Class AHRiverLineCleanUp
             Dim strMsg As String
             Dim pApLayers As ESRI.PRIREFEN.ApFramework.ApLayers
 
-            pApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, cApLayers, cDstValues, strMsg, aoic, "", False)
+            pApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, cApLayers, cDstValues, strMsg, spRef, "", False)
             ' A non-empty message means layer resolution failed. The message becomes an error
             ' and Execute stops.
             If strMsg <> "" Then
@@ -249,7 +249,7 @@ Public Class AHRiverLineCleanUp
 
             ' Released whether or not resolution succeeded, and only when it was set. Clearing
             ' the variable keeps it from being released twice.
-            If Not aoic Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(aoic) : aoic = Nothing
+            If Not spRef Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(spRef) : spRef = Nothing
 
         End Try
 
