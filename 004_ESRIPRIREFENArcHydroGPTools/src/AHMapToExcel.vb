@@ -59,10 +59,10 @@ Public Class AHMapToExcel
 
     ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim factroryPSI As IGPFunctionFactory
-            factroryPSI = New AHGPFunctionFactory
+            Dim factory As IGPFunctionFactory
+            factory = New AHGPFunctionFactory
 
-            Return factroryPSI.GetFunctionName("MapToExcel")
+            Return factory.GetFunctionName("MapToExcel")
 
         End Get
     End Property
