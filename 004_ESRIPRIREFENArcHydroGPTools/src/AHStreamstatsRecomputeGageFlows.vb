@@ -363,8 +363,7 @@ Public Class AHStreamstatsRecomputeGageFlows
                 ' until another file replaces it.
                 ESRI.PRIREFEN.ApHydro.ApConfig.initConfig(xmlconfigfile)
                 'the default node name is Ap
-                Dim conifgn As String = ApConfigWork.GetConfigNodeName(xmlconfigfile)
-                ESRI.PRIREFEN.ApHydro.ApConfig.ConfigNodeName = conifgn
+                ESRI.PRIREFEN.ApHydro.ApConfig.ConfigNodeName = ApConfigWork.GetConfigNodeName(xmlconfigfile)
             End If
 
             'if the config file is defined already, and is different from the input one,
