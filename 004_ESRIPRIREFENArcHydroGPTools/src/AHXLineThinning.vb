@@ -609,10 +609,10 @@ Public Class AHXLineThinning
                 bApplyDefault = True
                 If Not gpVal.IsEmpty Then
                     ThinningType = ApConfig.EnumGetValue(GetType(ApConfig.LineThinningType), StrMaxVal)
-                    If ThinningType = 0 Then
+                    If ThinningType = ApConfig.LineThinningType.MaxNumberOfVertices Then
                         gpMaxVal.SetAsText(m_MaxPointsLast)
                         m_gpUtilities.PackGPValue(gpMaxVal, ParamMaxVal)
-                    ElseIf ThinningType = 1 Then
+                    ElseIf ThinningType = ApConfig.LineThinningType.FractionOfVertices Then
                         gpMaxVal.SetAsText(m_FrcOfPointsLast)
                         m_gpUtilities.PackGPValue(gpMaxVal, ParamMaxVal)
                     Else
@@ -633,10 +633,10 @@ Public Class AHXLineThinning
                 'not change type
                 If Not gpMaxVal.IsEmpty Then
                     ThinningType = ApConfig.EnumGetValue(GetType(ApConfig.LineThinningType), StrMaxVal)
-                    If ThinningType = 0 Then
+                    If ThinningType = ApConfig.LineThinningType.MaxNumberOfVertices Then
                         If CType(gpMaxVal.GetAsText, Double) < 1 Then gpMaxVal.SetAsText(100)
                         m_MaxPointsLast = gpMaxVal.GetAsText
-                    ElseIf ThinningType = 1 Then
+                    ElseIf ThinningType = ApConfig.LineThinningType.FractionOfVertices Then
                         If CType(gpMaxVal.GetAsText, Double) >= 1 Then gpMaxVal.SetAsText(0.35)
                         m_FrcOfPointsLast = gpMaxVal.GetAsText
                     Else
