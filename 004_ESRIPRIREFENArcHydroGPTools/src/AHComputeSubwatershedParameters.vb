@@ -500,7 +500,7 @@ Public Class AHComputeSubwatershedParameters
                                                     Dim pNewApLayer As ApLayer = New ApLayer
                                                     pNewApLayer = pApField1.ApLayers.Create("DerivedParams", True)
                                                     pNewApLayer.Fields = pTempApFields3
-                                                    pApField1.ApLayers.Add(pNewApLayer, CStr(pNewApLayer.TagName))
+                                                    pApField1.ApLayers.Add(pNewApLayer, pNewApLayer.TagName)
                                                 End If
 
                                                 If Not pCursor Is Nothing Then
@@ -973,7 +973,7 @@ Public Class AHComputeSubwatershedParameters
                                                     Dim pNewApLayer As ApLayer = New ApLayer
                                                     pNewApLayer = pApField1.ApLayers.Create("DerivedParams", True)
                                                     pNewApLayer.Fields = pTempApFields3
-                                                    pApField1.ApLayers.Add(pNewApLayer, CStr(pNewApLayer.TagName))
+                                                    pApField1.ApLayers.Add(pNewApLayer, pNewApLayer.TagName)
                                                 End If
 
                                                 If Not pCursor Is Nothing Then

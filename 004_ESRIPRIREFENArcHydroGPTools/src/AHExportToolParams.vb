@@ -288,7 +288,7 @@ Public Class AHExportToolParams
             pApLayers.Add(pApLayer, pApLayer.TagName)
             ' The output value is keyed by the layer tag name so the collection lookup can
             ' pair it with the ToolParams definition.
-            outputvalues.Add(CStr(pApLayer.TagName), pOutputValue)
+            outputvalues.Add(pApLayer.TagName, pOutputValue)
 
             Dim pResultMessage As String = ""
             Dim pApLayers2 As ApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, pApLayers, outputvalues, pResultMessage, Nothing, "", False)
