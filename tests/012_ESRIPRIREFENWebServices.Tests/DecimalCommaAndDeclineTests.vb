@@ -4,7 +4,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.WebServices
 
-' Issue 46: the delineation tools on a machine whose locale writes a decimal comma, and a declined watershed.
+' The delineation tools on a machine whose locale writes a decimal comma, and a declined watershed.
 Partial Public Class WebServicesTests
 
     ' Runs the action under the German locale (decimal comma), as on such a machine.
