@@ -1,11 +1,11 @@
-' Issue 46: the data cart tools take only the rows the user selected, and an unreadable cart file fails the download.
+' The data cart tools take only the rows the user selected, and an unreadable cart file fails the download.
 ' Runs after the other tests of the part, alone: each run of a tool starts the session anew, which empties the map.
-<CollectionDefinition("Issue46", DisableParallelization:=True)>
-Public Class Issue46Collection
+<CollectionDefinition("DataCart", DisableParallelization:=True)>
+Public Class DataCartCollection
 End Class
 
-<Collection("Issue46")>
-Public Class Issue46Tests
+<Collection("DataCart")>
+Public Class DataCartTests
 
     Private Shared Function NewDir() As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aput46_" & Guid.NewGuid().ToString("N"))
