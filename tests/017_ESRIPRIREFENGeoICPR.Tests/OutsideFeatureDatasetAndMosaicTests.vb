@@ -1,7 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-' Issue 46: the Generate ICPR functions on classes that sit outside a feature dataset, and Mosaic Floodplains'
+' The Generate ICPR functions on classes that sit outside a feature dataset, and Mosaic Floodplains'
 ' failure reported as an error.
 Partial Public Class GeoICPRTests
 

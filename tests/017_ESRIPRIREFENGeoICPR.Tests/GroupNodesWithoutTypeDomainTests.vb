@@ -1,4 +1,4 @@
-' Issue 48: Generate ICPR Node with group nodes where no node type domain is found anywhere.
+' Generate ICPR Node with group nodes where no node type domain is found anywhere.
 Partial Public Class GeoICPRTests
 
     ' The group nodes and the seeds become nodes without TYPE, instead of the run failing after the old nodes went.
