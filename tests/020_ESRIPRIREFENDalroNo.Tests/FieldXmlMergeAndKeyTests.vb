@@ -2,9 +2,9 @@ Imports System.IO
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.PRIREFEN.DalroNo
 
-' Issue 48: a field read back from its XML keeps its width, a merge takes in the new elements of
+' A field read back from its XML keeps its width, a merge takes in the new elements of
 ' another document, a found node is saved, and a key set again in another case keeps the keys in step.
-Public Class Issue48DalroNoTests
+Public Class FieldXmlMergeAndKeyTests
 
     <Fact>
     Public Sub ApField_ReadBackFromItsXml_KeepsItsWidth()

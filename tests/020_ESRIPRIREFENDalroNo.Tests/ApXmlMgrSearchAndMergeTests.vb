@@ -1,8 +1,8 @@
 Imports ESRI.PRIREFEN.DalroNo
 
-' Issue 50: ApXmlMgr searches the whole document for an empty root section, merges text beside a
+' ApXmlMgr searches the whole document for an empty root section, merges text beside a
 ' keyless element, keeps a custom key at every level, and creates section levels in the given document.
-Public Class Issue50XmlTests
+Public Class ApXmlMgrSearchAndMergeTests
 
     <Fact>
     Public Sub ApXmlMgr_EmptyRootSection_SearchesTheWholeDocument()
