@@ -5,14 +5,14 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApUniqueIDMgrExt
 
-' Issue 48: once the editor shuts the extension down, new features get no more IDs from it.
+' Once the editor shuts the extension down, new features get no more IDs from it.
 ' Runs alone, after the other tests of the part: the ID generator is shared.
-<CollectionDefinition("Issue48", DisableParallelization:=True)>
-Public Class Issue48Collection
+<CollectionDefinition("ShutDownWithEditor", DisableParallelization:=True)>
+Public Class ShutDownWithEditorCollection
 End Class
 
-<Collection("Issue48")>
-Public Class Issue48UniqueIDMgrTests
+<Collection("ShutDownWithEditor")>
+Public Class ShutDownWithEditorTests
 
     <Fact>
     Public Sub UniqueIDMgr_ShutDownWithTheEditor_StampsNoMoreIDs()
