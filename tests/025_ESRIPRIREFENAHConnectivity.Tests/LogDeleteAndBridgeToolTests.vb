@@ -1,4 +1,4 @@
-' Issue 48: the log of Edge Junction Connectivity, the edit session of the HEP Editor's Delete and leaving the bridge tool.
+' The log of Edge Junction Connectivity, the edit session of the HEP Editor's Delete and leaving the bridge tool.
 Partial Public Class AHConnectivityTests
 
     ' A normal run (no edge end on two junctions) closes its log, so the log holds its heading lines.
