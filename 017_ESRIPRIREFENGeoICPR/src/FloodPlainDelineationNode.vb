@@ -515,7 +515,7 @@ TheExit:
                 GoTo TheExit
             End If
 
-            frmForm = CType(frmApForm, frmFloodplainDelineationNode)
+            frmForm = frmApForm
             ' The checkbox value is passed back to the caller for the delineation step.
             includedisconnected = frmForm.chkIncludeDisconnected.Checked
 TheExit:

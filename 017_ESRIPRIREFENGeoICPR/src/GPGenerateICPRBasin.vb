@@ -1121,7 +1121,7 @@ Public Class GPGenerateICPRBasin
                 ' example, a grid from (100, 200) to (500, 800) gives "100 200 500 800". Clipping
                 ' every raster step to the flow direction grid keeps the outputs the same size as
                 ' that grid.
-                extent2 = CStr(CType(ap_flowDirGridDS, IGeoDataset).Extent.XMin) + " " + CStr(CType(ap_flowDirGridDS, IGeoDataset).Extent.YMin) + " " + CStr(CType(ap_flowDirGridDS, IGeoDataset).Extent.XMax) + " " + CStr(CType(ap_flowDirGridDS, IGeoDataset).Extent.YMax)
+                extent2 = CStr(ap_flowDirGridDS.Extent.XMin) + " " + CStr(ap_flowDirGridDS.Extent.YMin) + " " + CStr(ap_flowDirGridDS.Extent.XMax) + " " + CStr(ap_flowDirGridDS.Extent.YMax)
                 ApConfigGP.GeoProcessor.SetEnvironmentValue("Extent", extent2)
                 ' Setting the snap raster to the flow direction grid lines up the rasterized
                 ' segments with the flow direction cells. Without it, Watershed_sa would read seed
