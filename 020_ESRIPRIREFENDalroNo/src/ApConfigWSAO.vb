@@ -633,7 +633,7 @@ Public Class ApConfigWSAO
             ' The DATABASE property is the folder of the shapefiles, given with a trailing
             ' backslash. Returns Nothing on failure.
             sLocation = IIf(Right(sLocation, 1) = "\", sLocation, sLocation & "\")
-            pPropset.SetProperty("DATABASE", CType(sLocation, Object))
+            pPropset.SetProperty("DATABASE", sLocation)
             Dim pWorkspaceFactory As IWorkspaceFactory = New ShapefileWorkspaceFactory
 
             pWorkspace = pWorkspaceFactory.Open(pPropset, hParentHwnd)

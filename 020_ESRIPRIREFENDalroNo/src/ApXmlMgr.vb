@@ -660,7 +660,7 @@ L0:
 			End If
 			If intNodeType = XmlNodeType.Text Then
 				pNode = oDom.CreateTextNode("")
-				CreateNode = CType(pNode, XmlNode)
+				CreateNode = pNode
 			Else
 
 				newNode = oDom.CreateNode(intNodeType, sNodeName, "")

@@ -541,7 +541,7 @@ InvalidOperation:
             Dim lRet As Boolean
             lRet = True
             For Each sValue In CollectionIn
-                If IsNumeric(CStr(sValue)) Then
+                If IsNumeric(sValue) Then
                 Else
                     lRet = False
                     Exit For
