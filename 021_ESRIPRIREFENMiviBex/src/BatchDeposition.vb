@@ -695,22 +695,22 @@ Public Class BatchDeposition
 
                     strXMin = frmTeeChart.txtPieChartXMin.Text
                     If IsNumeric(strXMin) Then
-                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartXMin", CStr(strXMin), "")
+                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartXMin", strXMin, "")
                     End If
 
                     strYMin = frmTeeChart.txtPieChartYMin.Text
                     If IsNumeric(strYMin) Then
-                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartYMin", CStr(strYMin), "")
+                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartYMin", strYMin, "")
                     End If
 
                     strXMax = frmTeeChart.txtPieChartXMax.Text
                     If IsNumeric(strXMax) Then
-                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartXMax", CStr(strXMax), "")
+                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartXMax", strXMax, "")
                     End If
 
                     strYMax = frmTeeChart.txtPieChartYMax.Text
                     If IsNumeric(strYMax) Then
-                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartYMax", CStr(strYMax), "")
+                        ApConfigWork.apProgMgr.SetFunctionParam(ApConfig.ConfigNodeName("ArcHydroTools.xml"), "MiviBex", "PieChartYMax", strYMax, "")
                     End If
 
                     blnShowHeaders = frmTeeChart.CheckUsePieChartHeaders.Checked
