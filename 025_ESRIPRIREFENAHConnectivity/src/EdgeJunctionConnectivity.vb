@@ -241,7 +241,7 @@ Public Class EdgeJunctionConnectivity
             Dim pDataset As IDataset = CType(pTable, IDataset)
             Dim pWorkspace As IWorkspace = pDataset.Workspace
 
-            m_utilsGen.Try2RegisterAsVersioned(CType(pDataset, IDataset), True)
+            m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
             'this part of code did not work when the EdgeJnConn table was loaded for the 1st time,
             'so it is placed after versioning the table. This is to avoid the conflict message
             m_mouseCursor.SetCursor(2)
