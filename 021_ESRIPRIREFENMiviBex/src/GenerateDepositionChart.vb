@@ -140,7 +140,7 @@ Public Class GenerateDepositionChart
                     ApConfigIXDEZO.frmConnection = New frmConnection
                     ApConfigIXDEZO.frmConnection.ShowDialog()
                     If (ApConfigIXDEZO.frmConnection Is Nothing) Then
-                        MsgBox("SQL Connection string to the database is not defined in the XML!", 0, m_caption)
+                        MsgBox("SQL Connection string to the database is not defined in the XML!", MsgBoxStyle.OkOnly, m_caption)
                         Exit Sub
                     End If
                     If (ApConfigIXDEZO.frmConnection.m_cancel = True) Then
@@ -150,7 +150,7 @@ Public Class GenerateDepositionChart
                     connectionString = Trim(ApConfigIXDEZO.frmConnection.cboConnString.Text)
                     ApConfigIXDEZO.frmConnection = Nothing
                     If connectionString = "" Then
-                        MsgBox("SQL Connection string to the database is not defined.", 0, m_caption)
+                        MsgBox("SQL Connection string to the database is not defined.", MsgBoxStyle.OkOnly, m_caption)
                         Exit Sub
                     End If
                     m_connection = New OleDbConnection(connectionString)
