@@ -410,12 +410,10 @@ Public NotInheritable Class ApProfileFreehand
     ''' </summary>
     Public Function GetPolylineFromMouseClicks(ByVal activeView As ESRI.ArcGIS.Carto.IActiveView) As ESRI.ArcGIS.Geometry.IPolyline
         Dim screen As ESRI.ArcGIS.Display.IScreenDisplay
-        Dim geom As ESRI.ArcGIS.Geometry.IGeometry
         Dim rubberline As ESRI.ArcGIS.Display.IRubberBand
         screen = activeView.ScreenDisplay
         rubberline = New ESRI.ArcGIS.Display.RubberLine
-        geom = rubberline.TrackNew(screen, Nothing)
-        Return geom
+        Return rubberline.TrackNew(screen, Nothing)
     End Function
 
 #End Region
