@@ -374,8 +374,7 @@ errHandler:
 
     Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
-            Dim sName = "PointTSValueto3DLine"
-            Return sName
+            Return "PointTSValueto3DLine"
         End Get
     End Property
 

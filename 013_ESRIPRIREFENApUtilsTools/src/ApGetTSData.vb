@@ -416,8 +416,7 @@ Public Class ApGetTSData
     'Overrode HelpFile.  Can be used to provide help to the function.
     Public ReadOnly Property HelpFile() As String
         Get
-            Dim sHelpFile As String = "arc_hydro_toolbox.chm"
-            Return sHelpFile
+            Return "arc_hydro_toolbox.chm"
         End Get
     End Property
 
