@@ -21,11 +21,9 @@ Public Class GLRoadTreatments
     End Property
 
     Public Function GetRoadTreatments() As List(Of GLRoadTreatment)
-        Dim lTreatments As New List(Of GLRoadTreatment)
         ' Builds a new list holding the same treatment objects, so callers can add or remove
         ' entries without changing the stored list.
-        lTreatments = Me.lRoadTreatments.[Select](Function(o) o).ToList()
-        Return lTreatments
+        Return Me.lRoadTreatments.[Select](Function(o) o).ToList()
     End Function
 
 
