@@ -541,8 +541,7 @@ Public Class GPGenerateICPRLink
 
     Public ReadOnly Property FullName1 As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim pFullName As ESRI.ArcGIS.esriSystem.IName = FullName
-            Return pFullName
+            Return FullName
         End Get
     End Property
 
