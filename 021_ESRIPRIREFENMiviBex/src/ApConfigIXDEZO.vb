@@ -781,7 +781,6 @@ L0:
                 Optional ByVal sName As String = "", _
                 Optional ByVal enuAlgor As esriColorRampAlgorithm = esriColorRampAlgorithm.esriLabLChAlgorithm) As IAlgorithmicColorRamp
         Dim pColorRamp As New AlgorithmicColorRampClass, bSuccess As Boolean
-        Dim iColorRamp As IAlgorithmicColorRamp
         ' Both ends default only when pFromColor is missing. A given pFromColor is used with
         ' pToColor as passed.
         If pFromColor Is Nothing Then
@@ -798,8 +797,7 @@ L0:
             If sName <> "" Then .Name = sName
             .CreateRamp(bSuccess)
         End With
-        iColorRamp = pColorRamp
-        Return iColorRamp
+        Return pColorRamp
     End Function
     ''' <summary>
     ''' Builds a two-part ramp, start to middle and middle to end, with nSize colours in total.
