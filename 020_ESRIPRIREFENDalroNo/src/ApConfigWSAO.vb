@@ -246,12 +246,12 @@ Public Class ApConfigWSAO
                     ' Any source field carrying a geometry definition reconfigures the
                     ' existing shape field. That field is always set to point, with no M
                     ' values and the given spatial reference.
-                    Dim pGeoFeldEdit As IGeometryDefEdit
-                    pGeoFeldEdit = pGeoField.GeometryDef
-                    pGeoFeldEdit.GeometryType = esriGeometryType.esriGeometryPoint
-                    pGeoFeldEdit.HasM = False
-                    pGeoFeldEdit.GridCount = 1
-                    pGeoFeldEdit.SpatialReference = pSpRef
+                    Dim pGeometryDefEdit As IGeometryDefEdit
+                    pGeometryDefEdit = pGeoField.GeometryDef
+                    pGeometryDefEdit.GeometryType = esriGeometryType.esriGeometryPoint
+                    pGeometryDefEdit.HasM = False
+                    pGeometryDefEdit.GridCount = 1
+                    pGeometryDefEdit.SpatialReference = pSpRef
                 ElseIf (pField.Type = ValdeRo.esriFieldType.esriFieldTypeOID) Then
 
                 Else

@@ -86,7 +86,7 @@ Public Class ApFields
         Dim pMemberInfoDictionary As MemberInfo
         Dim sMemberName As String = ""
         Dim pField As System.Reflection.FieldInfo
-        Dim sProprityGet As String = ""
+        Dim sPropertyGet As String = ""
         Dim oVar As Object = Nothing
         If pDoc Is Nothing Then
             pDoc = New Xml.XmlDocument
@@ -113,10 +113,10 @@ Public Class ApFields
                         End If
 
                         ' An attribute is written only when IsTypeObject returns False, and it
-                        ' takes the text left in sProprityGet.
-                        If IsTypeObject(oVar, sProprityGet) = False Then
+                        ' takes the text left in sPropertyGet.
+                        If IsTypeObject(oVar, sPropertyGet) = False Then
                             pAttr = pDoc.CreateAttribute(sMemberName)
-                            pAttr.Value = sProprityGet
+                            pAttr.Value = sPropertyGet
                             pEleNew.Attributes.Append(pAttr)
                         End If
 

@@ -131,7 +131,7 @@ Public Class ApWebFields
                 'Process Properties
                 pMemberInfo = pMemberInfos(I)
                 sPropName = pMemberInfo.Name
-                Dim pMeberTypes As MemberTypes = pMemberInfo.MemberType
+                Dim pMemberTypes As MemberTypes = pMemberInfo.MemberType
                 ' Public properties and fields become attributes. A getter that throws, such as
                 ' the indexer, only loses its own attribute.
                 If (pMemberInfo.MemberType = MemberTypes.Property) Or (pMemberInfo.MemberType = MemberTypes.Field) Then

@@ -390,7 +390,7 @@ L0:
 		Public Sub UpdateNodes(ByRef TargetNode As XmlNode, ByRef SourceNode As XmlNode, Optional ByVal KeyName As String = "TagName")
 
 			Dim iTargetAttributes As Short
-			Dim iSoruceAttributes As Short
+			Dim iSourceAttributes As Short
 			Dim tagNameNode As XmlNode
 			Dim sourceNodeList As XmlNodeList, targetNodeList As XmlNodeList
 			Dim namedNodeMap As XmlElement
@@ -411,9 +411,9 @@ L0:
 				' source attribute is added.
 				If Not (TargetNode.Attributes Is Nothing) AndAlso Not (SourceNode.Attributes Is Nothing) Then
 					iTargetAttributes = TargetNode.Attributes.Count
-					iSoruceAttributes = SourceNode.Attributes.Count
-					If iSoruceAttributes > 0 Then
-						For iSrcAttributeIndex = 0 To iSoruceAttributes - 1
+					iSourceAttributes = SourceNode.Attributes.Count
+					If iSourceAttributes > 0 Then
+						For iSrcAttributeIndex = 0 To iSourceAttributes - 1
 							If iTargetAttributes > 0 Then
 								For iTgtAttributeIndex = 0 To iTargetAttributes - 1
 									If SourceNode.Attributes.Item(iSrcAttributeIndex).Name = TargetNode.Attributes.Item(iTgtAttributeIndex).Name Then
@@ -679,7 +679,7 @@ L0:
 		End Function
 		Public Sub UpdateAllNodes(ByRef TargetNode As XmlNode, ByRef SourceNode As XmlNode, Optional ByVal KeyName As String = "TagName")
 			Dim iTargetAttributes As Short
-			Dim iSoruceAttributes As Short
+			Dim iSourceAttributes As Short
 			Dim tagNameNode As XmlNode
 			Dim sourceNodeList As XmlNodeList, targetNodeList As XmlNodeList
 			Dim namedNodeMap As XmlElement
@@ -706,9 +706,9 @@ L0:
 				If Not (TargetNode.Attributes Is Nothing) Then
 					iTargetAttributes = TargetNode.Attributes.Count
 					If Not SourceNode.Attributes Is Nothing Then
-						iSoruceAttributes = SourceNode.Attributes.Count
-						If iSoruceAttributes > 0 Then
-							For iSrcAttributeIndex = 0 To iSoruceAttributes - 1
+						iSourceAttributes = SourceNode.Attributes.Count
+						If iSourceAttributes > 0 Then
+							For iSrcAttributeIndex = 0 To iSourceAttributes - 1
 								If iTargetAttributes > 0 Then
 									For iTgtAttributeIndex = 0 To iTargetAttributes - 1
 										If SourceNode.Attributes.Item(iSrcAttributeIndex).Name = TargetNode.Attributes.Item(iTgtAttributeIndex).Name Then
@@ -732,8 +732,8 @@ L0:
 					End If
 				Else
 					If Not SourceNode.Attributes Is Nothing Then
-						iSoruceAttributes = SourceNode.Attributes.Count
-						For iSrcAttributeIndex = 0 To iSoruceAttributes - 1
+						iSourceAttributes = SourceNode.Attributes.Count
+						For iSrcAttributeIndex = 0 To iSourceAttributes - 1
 							namedNodeMap.SetAttribute(SourceNode.Attributes.Item(iSrcAttributeIndex).Name, SourceNode.Attributes.Item(iSrcAttributeIndex).Value)
 						Next
 					End If
