@@ -841,8 +841,8 @@ L0:
             pMultipartColorRamp.Ramp(0) = pAlgColorRamp1
             pMultipartColorRamp.Ramp(1) = pAlgColorRamp2
             pMultipartColorRamp.Size = nSize
-            Dim bSucess As Boolean = True
-            pMultipartColorRamp.CreateRamp(bSucess)
+            Dim bSuccess As Boolean = True
+            pMultipartColorRamp.CreateRamp(bSuccess)
             Return pMultipartColorRamp
 
         Catch ex As Exception

@@ -271,7 +271,7 @@ Public Class BatchDeposition
             Dim apExtentLayer As ApLayer = apLayers.GetApLayerByTagName("ExtentLayer")
             Dim pExtentFLayer As IFeatureLayer = CType(apExtentLayer.pLayer, IFeatureLayer)
             Dim pExtentFc As IFeatureClass
-            Dim pGDength As IGeoDataset
+            Dim pExtentGeoDataset As IGeoDataset
             Dim pGArea As IGeoDataset
             Dim pExtentSpatialRef As ISpatialReference2
             Dim pStudyAreaSpatialRef As ISpatialReference2
@@ -279,10 +279,10 @@ Public Class BatchDeposition
 
             If Not pExtentFLayer Is Nothing Then
                 pExtentFc = pExtentFLayer.FeatureClass
-                pGDength = CType(pExtentFc, IGeoDataset)
+                pExtentGeoDataset = CType(pExtentFc, IGeoDataset)
                 pGArea = CType(pFc, IGeoDataset)
 
-                pExtentSpatialRef = CType(pGDength.SpatialReference, ISpatialReference2)
+                pExtentSpatialRef = CType(pExtentGeoDataset.SpatialReference, ISpatialReference2)
                 pStudyAreaSpatialRef = CType(pGArea.SpatialReference, ISpatialReference2)
                 Dim bSpatialRefSame As Boolean
                 If Not pExtentSpatialRef Is Nothing And Not pStudyAreaSpatialRef Is Nothing Then
@@ -293,7 +293,7 @@ Public Class BatchDeposition
                     End If
                 End If
 
-                ApConfig.getDatasetLinearUnitConv(pGDength, ApConfigBasic.OtherUnit.Kilometer, dLengthConv, 1, "", "")
+                ApConfig.getDatasetLinearUnitConv(pExtentGeoDataset, ApConfigBasic.OtherUnit.Kilometer, dLengthConv, 1, "", "")
 
                 ' A lookup result of -1 is treated as a factor of 1, so extent areas stay in the
                 ' dataset's own units.
