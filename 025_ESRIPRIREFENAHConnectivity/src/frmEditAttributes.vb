@@ -151,9 +151,9 @@ Public Class frmEditAttributes
             m_dataSet.Tables.Add(m_attributesTable)
 
             For Each apField As ApField In m_apFields.Values
-                Dim attribuyRow As DataRow = m_attributesTable.NewRow
+                Dim attributeRow As DataRow = m_attributesTable.NewRow
 
-                attribuyRow("ATTRIBUTE NAME") = apField.Name
+                attributeRow("ATTRIBUTE NAME") = apField.Name
 
                 ' AdditionalParams is read as "key=value" pairs split on ";": the first gives the
                 ' value type, the second the source field, the third the read-only flag. A pair
@@ -167,26 +167,26 @@ Public Class frmEditAttributes
                     If Not m_selectedFeature Is Nothing Then
                         Dim index As Int64 = m_selectedFeature.Fields.FindField(sourceFieldName)
                         If index <> -1 Then
-                            attribuyRow("ATTRIBUTE VALUE") = m_selectedFeature.Value(index)
+                            attributeRow("ATTRIBUTE VALUE") = m_selectedFeature.Value(index)
                         End If
 
                         ' A junction ID applies only to point selections and an edge ID only to
                         ' polyline selections. Other geometries get the literal text "Null".
                         If apField.TagName = "JUNCTIONID" Then
                             If m_selectedFeature.Shape.GeometryType <> ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint Then
-                                attribuyRow("ATTRIBUTE VALUE") = "Null"
+                                attributeRow("ATTRIBUTE VALUE") = "Null"
                             End If
                         End If
 
                         If apField.TagName = "HYDROEDGEID" Then
                             If m_selectedFeature.Shape.GeometryType <> ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline Then
-                                attribuyRow("ATTRIBUTE VALUE") = "Null"
+                                attributeRow("ATTRIBUTE VALUE") = "Null"
                             End If
                         End If
                     End If
 
                 ElseIf valueType = "SubElementType" Then
-                    attribuyRow("ATTRIBUTE VALUE") = ApConfigLANVANEX.FRM_HEPLIST.cboHEP.Text
+                    attributeRow("ATTRIBUTE VALUE") = ApConfigLANVANEX.FRM_HEPLIST.cboHEP.Text
                     ' PointType rows look up the subtype through this row number, so the
                     ' SubElementType field must come before the PointType field in m_apFields.
                     m_subtypeRowNumber = rowIndexCount
@@ -197,13 +197,13 @@ Public Class frmEditAttributes
                         StrComp(ApConfigLANVANEX.FRM_HEPLIST.cboHEP.Text, "BARREL", CompareMethod.Text) = 0 Then
 
                         If m_upstream = True Then
-                            attribuyRow("ATTRIBUTE VALUE") = "Upstream Invert of Culvert"
+                            attributeRow("ATTRIBUTE VALUE") = "Upstream Invert of Culvert"
                         Else
-                            attribuyRow("ATTRIBUTE VALUE") = "Downstream Invert of Culvert"
+                            attributeRow("ATTRIBUTE VALUE") = "Downstream Invert of Culvert"
                         End If
 
                     ElseIf StrComp(ApConfigLANVANEX.FRM_HEPLIST.cboHEP.Text, "WEIR", CompareMethod.Text) = 0 Then
-                        attribuyRow("ATTRIBUTE VALUE") = "Weir Crest"
+                        attributeRow("ATTRIBUTE VALUE") = "Weir Crest"
                     Else
                         ' Rows keyed in m_comboHash get the dropdown on click. Keys are the grid
                         ' row indices, which match the DataTable rows because rows are added in
@@ -222,7 +222,7 @@ Public Class frmEditAttributes
                             Dim codedValDomain = CType(subtypes.Domain(subtypeCode, apField.Name), ICodedValueDomain)
 
                             If Not codedValDomain Is Nothing Then
-                                attribuyRow("ATTRIBUTE VALUE") = codedValDomain.Name(0)
+                                attributeRow("ATTRIBUTE VALUE") = codedValDomain.Name(0)
                             End If
                         End If
                     End If
@@ -274,20 +274,20 @@ Public Class frmEditAttributes
                         End If
 
                         If Not IsDBNull(m_subelementIndexCount) Then
-                            attribuyRow("ATTRIBUTE VALUE") = m_subelementIndexCount
+                            attributeRow("ATTRIBUTE VALUE") = m_subelementIndexCount
                         End If
                     End If
 
                 ElseIf valueType = "RawDEM" Then
-                    attribuyRow("ATTRIBUTE VALUE") = m_elevation
+                    attributeRow("ATTRIBUTE VALUE") = m_elevation
                 ElseIf valueType = "HydroID" Then
-                    attribuyRow("ATTRIBUTE VALUE") = m_hydroID
+                    attributeRow("ATTRIBUTE VALUE") = m_hydroID
                 ElseIf valueType = "Domain" Then
                     Dim domainFieldIndex As Int64 = m_objectClass.Fields.FindField(sourceFieldName)
                     Dim codedValDomain = CType(m_objectClass.Fields.Field(domainFieldIndex).Domain, ICodedValueDomain)
 
                     If Not codedValDomain Is Nothing Then
-                        attribuyRow("ATTRIBUTE VALUE") = codedValDomain.Name(0)
+                        attributeRow("ATTRIBUTE VALUE") = codedValDomain.Name(0)
                         m_comboHash.Add(rowIndexCount, rowIndexCount)
                     Else
                         ' When the field has no domain of its own, the configured domain name is
@@ -296,7 +296,7 @@ Public Class frmEditAttributes
                         If domainName <> "" Then
                             codedValDomain = CType(workspaceDomain.DomainByName(domainName), ICodedValueDomain)
                             If Not codedValDomain Is Nothing Then
-                                attribuyRow("ATTRIBUTE VALUE") = codedValDomain.Name(0)
+                                attributeRow("ATTRIBUTE VALUE") = codedValDomain.Name(0)
                                 m_comboHash.Add(rowIndexCount, rowIndexCount)
                                 ApConfigBasic.HashtableAddValue(m_domainHash, CStr(rowIndexCount), domainName, True)
                             End If
@@ -307,7 +307,7 @@ Public Class frmEditAttributes
                     If Not m_usFeature Is Nothing Then
                         Dim hepFieldIndex As Int64 = m_usFeature.Fields.FindField(sourceFieldName)
                         If hepFieldIndex <> -1 Then
-                            attribuyRow("ATTRIBUTE VALUE") = m_usFeature.Value(hepFieldIndex)
+                            attributeRow("ATTRIBUTE VALUE") = m_usFeature.Value(hepFieldIndex)
                         End If
                     End If
 
@@ -315,7 +315,7 @@ Public Class frmEditAttributes
                     If Not m_dsFeature Is Nothing Then
                         Dim hepFieldIndex As Int64 = m_dsFeature.Fields.FindField(sourceFieldName)
                         If hepFieldIndex <> -1 Then
-                            attribuyRow("ATTRIBUTE VALUE") = m_dsFeature.Value(hepFieldIndex)
+                            attributeRow("ATTRIBUTE VALUE") = m_dsFeature.Value(hepFieldIndex)
                         End If
                     End If
                 ElseIf valueType = "HEPLine" Then
@@ -343,14 +343,14 @@ Public Class frmEditAttributes
                                 End If
                             End If
 
-                            attribuyRow("ATTRIBUTE VALUE") = featureValue
+                            attributeRow("ATTRIBUTE VALUE") = featureValue
                         End If
                     End If
                 End If
 
                 Dim isReadOnly As String = ((paramList(2)).Split("="c))(1)
 
-                m_attributesTable.Rows.Add(attribuyRow)
+                m_attributesTable.Rows.Add(attributeRow)
                 ' Accepting changes leaves every row Unchanged, so later edits are the only
                 ' pending changes.
                 m_attributesTable.AcceptChanges()
