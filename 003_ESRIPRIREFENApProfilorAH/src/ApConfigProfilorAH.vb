@@ -706,7 +706,6 @@ Public Class ApConfigProfilorAH
                 pcXYPLY.ReverseOrientation()
                 pAccumulLenPLY.ReverseOrientation()
                 Dim dLength As Double = dAccumulLen
-                Dim pPnt__1 As ESRI.ArcGIS.Geometry.IPoint
                 Dim tmpPnts As IPointCollection = New PolylineClass
                 Dim pPntTmp As ESRI.ArcGIS.Geometry.IPoint
                 For i = 0 To cLZPoints.PointCount - 1
@@ -714,9 +713,8 @@ Public Class ApConfigProfilorAH
                     pPntTmp = New ESRI.ArcGIS.Geometry.Point()
                     pPntTmp.X = dLength - pPnt.X
                     pPntTmp.Y = pPnt.Y
-                    pPnt__1 = pPntTmp
 
-                    tmpPnts.AddPoint(pPnt__1)
+                    tmpPnts.AddPoint(pPntTmp)
                 Next
                 cLZPoints = tmpPnts
             End If
