@@ -471,8 +471,8 @@ Public Class GenerateDepositionChart
                             ' SortedList.Add throws on a duplicate key, so source names and source
                             ' IDs must each be unique. A duplicate ends the run through the Catch
                             ' below, with the exception text returned to the caller.
-                            m_sourceValueList.Add(CStr(columnName), CLng(sourceID))
-                            m_sourceDescList.Add(CLng(sourceID), CStr(columnName))
+                            m_sourceValueList.Add(columnName, CLng(sourceID))
+                            m_sourceDescList.Add(CLng(sourceID), columnName)
                             selectSourcesForm.lbContributors.Items.Add(columnName)
                             selectSourcesForm.lbDomain.Items.Add(columnName)
                             ' Every source starts preselected in the domain list. countList is the
@@ -497,8 +497,8 @@ Public Class GenerateDepositionChart
                         boundaryValue = reader.GetValue(0)
                         columnName = Trim(CStr(reader.GetValue(1)))
                         selectSourcesForm.cboBndSource.Items.Add(reader.GetValue(1))
-                        m_bndValueList.Add(CStr(columnName), CLng(boundaryValue))
-                        m_bndDescList.Add(CLng(boundaryValue), CStr(columnName))
+                        m_bndValueList.Add(columnName, CLng(boundaryValue))
+                        m_bndDescList.Add(CLng(boundaryValue), columnName)
                     Loop
                     reader.Close()
                 Catch ex As Exception
