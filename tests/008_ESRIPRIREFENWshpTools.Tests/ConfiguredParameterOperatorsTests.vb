@@ -9,7 +9,7 @@ Imports ESRI.PRIREFEN.WshpTools
 ' watershed Other (HYDROID 2, DRAINID 2) that no gage or stream belongs to, the 3D stream Stream (drawn downstream from
 ' (2.5, 0.5, 60) to (0.5, 0.5, 40), DRAINID 1), the gage Gage ((1.5, 0.5), DRAINID 1) and the grid Dem (rows 10 20 30 /
 ' 40 50 60).
-Public Class Issue46OperatorsBTests
+Public Class ConfiguredParameterOperatorsTests
 
     Private Shared ReadOnly Folder As String = MakeData()
     Private Shared Wshed, Other, Stream, Gage As IFeature
@@ -47,7 +47,7 @@ Public Class Issue46OperatorsBTests
     End Function
 
     Private Shared Function MakeData() As String
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ops46b008_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "cfgops008_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         Wshed = Add(ws, "Wshed", esriGeometryType.esriGeometryPolygon, Shape(Of PolygonClass)(False, 0, 0, 0, 2, 3, 2, 3, 0, 0, 0), "HYDROID", 1, "DRAINID", 1, "REGION", 4)

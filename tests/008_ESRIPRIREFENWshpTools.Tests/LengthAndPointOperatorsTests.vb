@@ -4,11 +4,11 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApFramework
 Imports ESRI.PRIREFEN.WshpTools
 
-' Issue 46: the length and point operators evaluated as ExtractParams does, on a small data folder in geographic
+' The length and point operators evaluated as ExtractParams does, on a small data folder in geographic
 ' NAD 1983: the watershed Wshed (the rectangle (0, 0)-(3, 2), HYDROID 1), the stream Stream (from (2.5, 0.5) to
 ' (0.5, 0.5), DRAINID 1), the meridian line Meridian (from (0, 0) to (0, 1)) and the grid Dem (3 x 2 cells of 1, the
 ' cell under the stream's start without data).
-Public Class Issue46OperatorsATests
+Public Class LengthAndPointOperatorsTests
 
     Private Shared Wshed, Stream, Meridian As IFeature
     Private Shared ReadOnly Folder As String = MakeData()
@@ -47,7 +47,7 @@ Public Class Issue46OperatorsATests
     End Function
 
     Private Shared Function MakeData() As String
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "issue46a008_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "lenpt008_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactoryClass().OpenFromFile(dir, 0), IFeatureWorkspace)
         Dim gcs As ISpatialReference = New SpatialReferenceEnvironmentClass().CreateGeographicCoordinateSystem(esriSRGeoType.esriSRGeo_NAD1983)
