@@ -432,7 +432,7 @@ Partial Public Class ApConfig
             ' in one pass.
             pStatis = New DataStatistics
             pStatis.Field = FieldName
-            pStatis.Cursor = CType(pFeatCur, ICursor)
+            pStatis.Cursor = pFeatCur
 
             pStatRes = pStatis.Statistics
             dMax = pStatRes.Maximum

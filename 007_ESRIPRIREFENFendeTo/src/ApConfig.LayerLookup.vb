@@ -49,7 +49,7 @@ Partial Public Class ApConfig
                     Dim pLayer As ESRI.ArcGIS.Carto.ILayer = CType(pMap.Layer(i), ESRI.ArcGIS.Carto.ILayer)
                     ' Layers reporting Valid = False are skipped together with anything inside
                     ' them.
-                    If CType(pLayer, ESRI.ArcGIS.Carto.ILayer).Valid Then
+                    If pLayer.Valid Then
                         ' A group or composite layer is added before its contents. With
                         ' bGroupLayersOnly its contents are not expanded and ordinary layers
                         ' are left out.
@@ -82,14 +82,14 @@ Partial Public Class ApConfig
         Try
             Dim pLayer As ESRI.ArcGIS.Carto.ILayer = CType(pLayerIn, ESRI.ArcGIS.Carto.ILayer)
 
-            If CType(pLayer, ESRI.ArcGIS.Carto.ILayer).Valid Then
-                Dim pGLayer As ESRI.ArcGIS.Carto.ICompositeLayer = CType(pLayerIn, ESRI.ArcGIS.Carto.ICompositeLayer)
+            If pLayer.Valid Then
+                Dim pGLayer As ESRI.ArcGIS.Carto.ICompositeLayer = pLayerIn
                 Dim cnt As Integer = pGLayer.Count
                 Dim i As Integer
                 Dim pLayerI As ESRI.ArcGIS.Carto.ILayer
                 For i = 0 To cnt - 1
                     pLayerI = CType(pGLayer.Layer(i), ESRI.ArcGIS.Carto.ILayer)
-                    If CType(pLayerI, ESRI.ArcGIS.Carto.ILayer).Valid Then
+                    If pLayerI.Valid Then
                         ' Nested group layers are flattened, so only their leaf layers are
                         ' added, unlike the top-level group in getLayersInMap. A composite
                         ' layer that is not a group layer is added as a single entry and not

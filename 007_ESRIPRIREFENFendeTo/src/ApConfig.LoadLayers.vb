@@ -192,7 +192,7 @@ Partial Public Class ApConfig
 
                 'set the function parameter
                 vRet = apProgMgr.SetFunctionParam(sConfigNodeNameIn, _
-                        apFunctionName, sLocationNodeName, CStr(sBaseHUC), "")
+                        apFunctionName, sLocationNodeName, sBaseHUC, "")
 
                 ' The HUC is stored as a function parameter. If that fails, it is written as a new
                 ' element under the function node instead.
@@ -200,7 +200,7 @@ Partial Public Class ApConfig
                     'if not successful save it here
                     pNode = apProgMgr.GetFunctionNode(sConfigNodeNameIn, apFunctionName, "")
                     Dim pnode3 As System.Xml.XmlNode = apProgMgr.XMLMgr.CreateNode(sLocationNodeName, Nothing, Xml.XmlNodeType.Element, Nothing)
-                    pnode3.InnerText = CStr(sBaseHUC)
+                    pnode3.InnerText = sBaseHUC
                     Call apProgMgr.XMLMgr.InsertNodeUnder(pNode, pnode3, True, Nothing, Nothing, True)
 
                     apProgMgr.SetMsg("Save the data location ...")

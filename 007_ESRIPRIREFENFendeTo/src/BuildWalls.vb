@@ -146,7 +146,7 @@ Public NotInheritable Class BuildWalls
             GPTool.Validate(arrVariantsHappened, False, Nothing)
 
             Dim m_bResult As Boolean = True
-            Dim cmdHelper2 As IGPToolCommandHelper2 = CType(cmdHelper, IGPToolCommandHelper2)
+            Dim cmdHelper2 As IGPToolCommandHelper2 = cmdHelper
             ' m_bResult comes back False when the dialog does not finish successfully, and nothing
             ' is written to the config.
             cmdHelper2.InvokeModal(m_application.hWnd, arrVariantsHappened, m_bResult, CType(Nothing, IGPMessages))

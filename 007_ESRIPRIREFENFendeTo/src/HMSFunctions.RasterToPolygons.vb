@@ -743,8 +743,8 @@ EH:
         Try
             ' If SortValue returns Nothing, it converts to 0. If it returns -9999, that value
             ' takes part in the comparison as it is.
-            Dim MaxFromNode As Integer = SortValue(CType(pTable, ITable), CStr(FromNodeField), False, Nothing)
-            Dim MaxToNode As Integer = SortValue(CType(pTable, ITable), CStr(ToNodeField), False, Nothing)
+            Dim MaxFromNode As Integer = SortValue(pTable, FromNodeField, False, Nothing)
+            Dim MaxToNode As Integer = SortValue(pTable, ToNodeField, False, Nothing)
             If MaxFromNode > MaxToNode Then
                 Return MaxFromNode + 1
             Else

@@ -218,13 +218,13 @@ Partial Public Class HMSFunctions
             ' The analysis extent is the subbasin envelope, snapped to the flow direction
             ' cells through the third SetExtent argument.
             pFDirLengthGrid = RasterHelper.SetNewDefaultEnvironment(CType(pFlowDir, IGeoDataset), sCommonMask, Nothing)
-            CType(pFDirLengthGrid, IRasterAnalysisEnvironment). _
+            pFDirLengthGrid. _
                 SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, pWatershedPolygon.Envelope, pFlowDir)
 
             Dim ptTempEnv As IEnvelope
 
             If (ApConfigBasic.ProgDebugLevel > 0) Then
-                CType(pFDirLengthGrid, IRasterAnalysisEnvironment). _
+                pFDirLengthGrid. _
                     GetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, ptTempEnv)
                 pProgMgr.pUtils.DrawExtent(ptTempEnv, pMap, True, "ExtentRect", True)
             End If
@@ -245,10 +245,10 @@ Partial Public Class HMSFunctions
             ' The environment is rebuilt after the extraction, so the point extraction and
             ' Watershed use the same extent and whatever sCommonMask holds now.
             pFDirLengthGrid = RasterHelper.SetNewDefaultEnvironment(CType(pFlowDir, IGeoDataset), sCommonMask, Nothing)
-            CType(pFDirLengthGrid, IRasterAnalysisEnvironment). _
+            pFDirLengthGrid. _
                 SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, pWatershedPolygon.Envelope, pFlowDir)
             If (ApConfigBasic.ProgDebugLevel > 0) Then
-                CType(pFDirLengthGrid, IRasterAnalysisEnvironment). _
+                pFDirLengthGrid. _
                     GetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, ptTempEnv)
                 pProgMgr.pUtils.DrawExtent(ptTempEnv, pMap, True, "ExtentRect", True)
             End If
@@ -287,7 +287,7 @@ Partial Public Class HMSFunctions
 
             ''  Do Watershed
             pFDirLengthGrid = RasterHelper.SetNewDefaultEnvironment(CType(pFlowDir, IGeoDataset), sCommonMask, Nothing)
-            CType(pFDirLengthGrid, IRasterAnalysisEnvironment). _
+            pFDirLengthGrid. _
                 SetExtent(esriRasterEnvSettingEnum.esriRasterEnvValue, pWatershedPolygon.Envelope, pFlowDir)
 
             Dim pHydroOp As IHydrologyOp
@@ -649,8 +649,8 @@ Partial Public Class HMSFunctions
             ' The mask is cleared and the environment reset, so the subbasin extent and mask
             ' are not left on this environment for later raster work.
             If pFDirLengthGrid IsNot Nothing Then
-                CType(pFDirLengthGrid, IRasterAnalysisEnvironment).Mask = Nothing
-                CType(pFDirLengthGrid, IRasterAnalysisEnvironment).Reset()
+                pFDirLengthGrid.Mask = Nothing
+                pFDirLengthGrid.Reset()
             End If
             ' Runs on every exit, including the early Returns after the dialog, so callers
             ' always get strMsg back under C_MSG.

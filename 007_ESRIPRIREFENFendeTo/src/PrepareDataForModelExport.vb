@@ -150,8 +150,8 @@ Public Class PrepareDataForModelExport
                 If apTables Is Nothing Then
                     Dim errorObject As ESRI.PRIREFEN.ApFramework.ApError = CType(nodewiseValidateParamsCollection.GetValue(1), _
                     ESRI.PRIREFEN.ApFramework.ApError)
-                    If Not (CType(errorObject, PRIREFEN.ApFramework.ApError) Is Nothing) Then
-                        exMessage = CType(errorObject, PRIREFEN.ApFramework.ApError).Message
+                    If Not (errorObject Is Nothing) Then
+                        exMessage = errorObject.Message
                         Return
                     End If
                 Else
