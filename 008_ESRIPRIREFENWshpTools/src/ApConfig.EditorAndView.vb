@@ -452,7 +452,7 @@ Partial Public Class ApConfig
                     pRing = pGeomCollection.Geometry(i)
                     vCurLength = CLng(pRing.Length)
                     If vCurLength <> vLength Then
-                        pGeomCollection.RemoveGeometries(CInt(i), 1)
+                        pGeomCollection.RemoveGeometries(i, 1)
 
                     End If
                 Next

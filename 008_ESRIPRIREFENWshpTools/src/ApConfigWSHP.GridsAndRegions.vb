@@ -237,7 +237,7 @@ Partial Public Class ApConfigWSHP
             Dim cellArea As Double = pRasterProps.MeanCellSize.X * pRasterProps.MeanCellSize.Y
 
             Dim pLayer As IFeatureLayer = CType(cApLayers.GetApLayerByTagName(LN_CUPOLYGON).pLayer, ESRI.ArcGIS.Carto.IFeatureLayer)
-            Dim pFeatCls As ESRI.ArcGIS.Geodatabase.IFeatureClass = CType(CType(pLayer, IFeatureLayer).FeatureClass, IFeatureClass)
+            Dim pFeatCls As ESRI.ArcGIS.Geodatabase.IFeatureClass = pLayer.FeatureClass
             Dim pFLayer As IFeatureLayer = pLayer
 
             Dim pSelectionSet As ESRI.ArcGIS.Geodatabase.ISelectionSet = Nothing

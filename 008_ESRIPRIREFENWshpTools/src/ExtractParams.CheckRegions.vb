@@ -493,7 +493,7 @@ Partial Public Class ExtractParams
                 ' copy are used.
                 Dim dRegionsAreas3 As New dCollection
                 For Each sRegID In dareas.ReturnKeys
-                    dRegionsAreas3.Add(CStr(sRegID), sRegID)
+                    dRegionsAreas3.Add(sRegID, sRegID)
                 Next
 
                 If bUseLargestRegionOnly = False Then
@@ -560,7 +560,7 @@ Partial Public Class ExtractParams
                     ' Every region except the largest is folded into it, leaving a single entry in
                     ' dareas.
                     For Each sRegID In dRegionsAreas3.ReturnKeys
-                        If CStr(sRegID) <> sMaxAreaReg Then
+                        If sRegID <> sMaxAreaReg Then
                             dAreaInRegion = CDbl(dareas.GetValueString(sRegID, ""))
                             If Not messages Is Nothing Then messages.AddMessage("region " & sRegID & " removed and added to largest area " & sMaxAreaReg)
                             dMaxArea += dAreaInRegion
@@ -669,8 +669,8 @@ Partial Public Class ExtractParams
                 For Each sRegID In dareas.ReturnKeys
                     Dim sArea As String
                     Dim oApPC As ApField
-                    sArea = dareas.GetValueString(CStr(sRegID), "")
-                    oApPC = CRegionFields.Create(CStr(sRegID), ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
+                    sArea = dareas.GetValueString(sRegID, "")
+                    oApPC = CRegionFields.Create(sRegID, ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString)
                     ' An area that is not numeric gets no entry in CRegionFields.
                     If IsNumeric(sArea) Then
                         ' The conversion factor is linear, so areas scale by its square. With a
@@ -687,14 +687,14 @@ Partial Public Class ExtractParams
                     ' the copy is enumerated.
                     Dim dRegionsAreas_conv As New dCollection
                     For Each sRegID In dRegionsAreas.ReturnKeys
-                        dRegionsAreas_conv.Add(dRegionsAreas.GetValueString(CStr(sRegID), ""), CStr(sRegID))
+                        dRegionsAreas_conv.Add(dRegionsAreas.GetValueString(sRegID, ""), sRegID)
                     Next
                     For Each sRegID In dRegionsAreas_conv.ReturnKeys
                         Dim sArea As String
-                        sArea = dRegionsAreas_conv.GetValueString(CStr(sRegID), "")
+                        sArea = dRegionsAreas_conv.GetValueString(sRegID, "")
                         If IsNumeric(sArea) Then
                             sArea = CType(CDbl(sArea) * dUnitFromConv * dUnitFromConv, String)
-                            dRegionsAreas.SetValue(sArea, CStr(sRegID))
+                            dRegionsAreas.SetValue(sArea, sRegID)
                         End If
                     Next
                 End If

@@ -263,7 +263,7 @@ Partial Public Class ExtractParams
                                     ' The operator is stored before the inputs are checked, so
                                     ' a parameter with missing inputs still carries its
                                     ' operator.
-                                    oWshParam.pOperator = CType(oWshOperator, IWSHParamOp)
+                                    oWshParam.pOperator = oWshOperator
                                     Dim aplayersDepOp As ApLayers = oApField.ApLayers
                                     Dim bHaveInputs As Boolean = True
                                     If Not aplayersDepOp Is Nothing Then

@@ -214,7 +214,7 @@ Partial Public Class ExtractParams
                                 ' Cells at or above the threshold become 1 and all others 0, so
                                 ' the zonal mean is the steep share. The ByRef result goes back to
                                 ' the caller and is reused by the north step below.
-                                pSlpGE30 = pRasterLogical.GreaterThanEqual(pSlpRaster, pRasterMaker.MakeConstant(CSng(demMeanSlope), True))
+                                pSlpGE30 = pRasterLogical.GreaterThanEqual(pSlpRaster, pRasterMaker.MakeConstant(demMeanSlope, True))
                             End If
                             pTmpRasTab = pZonal.ZonalStatisticsAsTable(pTmpRasDSGeo, pSlpGE30, bIgnoreNoData)
                             nMin = pTmpRasTab.Fields.FindField("MEAN")
@@ -280,7 +280,7 @@ Partial Public Class ExtractParams
                                 ' North cells take the steep flag from pSlpGE30 and all others get
                                 ' 0. This needs pSlpGE30 to be set, either passed in, built in
                                 ' the step above, or built here.
-                                If pSlpGE30 Is Nothing Then pSlpGE30 = pRasterLogical.GreaterThanEqual(pSlpRaster, pRasterMaker.MakeConstant(CSng(demMeanSlope), True))
+                                If pSlpGE30 Is Nothing Then pSlpGE30 = pRasterLogical.GreaterThanEqual(pSlpRaster, pRasterMaker.MakeConstant(demMeanSlope, True))
                                 pSlopeGE30N = pRasterConditional.Con(pSlopeGE30N, pSlpGE30, pRasterMaker.MakeConstant(0, True))
                             End If
                             pTmpRasTab = pZonal.ZonalStatisticsAsTable(pTmpRasDSGeo, pSlopeGE30N, bIgnoreNoData)

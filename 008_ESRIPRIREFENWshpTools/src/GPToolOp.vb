@@ -443,7 +443,7 @@ Public Class GPToolOp
                                     LineNumber = 200
                                     If Not pApfldtemp Is Nothing Then
                                         LineNumber = 210
-                                        pApfldtemp.Value = CStr(vResValue)
+                                        pApfldtemp.Value = vResValue
                                     End If
                                 End If
                             Next
