@@ -111,7 +111,7 @@ Public Class InverseDistance
             Dim pApLayer As ApLayer, pApFields As ApFields, pApField As ApField
 
             pApLayers = New ApLayers
-            pApLayer = pApLayers.Create("Subbasin", True, CType(0, ApLayer.ApLayerType), CType(0, ApLayer.ApLayerCreation))
+            pApLayer = pApLayers.Create("Subbasin", True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("NAME", ApField.ApFieldMustExist.apYes)
             pApFields.Add(pApField, pApField.TagName)
@@ -119,7 +119,7 @@ Public Class InverseDistance
             pApFields.Add(pApField, pApField.TagName)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pApLayers.Create("Centroid", True, CType(0, ApLayer.ApLayerType), CType(0, ApLayer.ApLayerCreation))
+            pApLayer = pApLayers.Create("Centroid", True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("DRAINID", ApField.ApFieldMustExist.apYes)
             pApFields.Add(pApField, pApField.TagName)
@@ -129,7 +129,7 @@ Public Class InverseDistance
             pApFields.Add(pApField, pApField.TagName)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pApLayers.Create("GagePoint", True, CType(0, ApLayer.ApLayerType), CType(0, ApLayer.ApLayerCreation))
+            pApLayer = pApLayers.Create("GagePoint", True, ApLayer.ApLayerType.FeatureLayer, ApLayer.ApLayerCreation.E_CanNotCreate)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("NAME", ApField.ApFieldMustExist.apYes)
             pApFields.Add(pApField, pApField.TagName)

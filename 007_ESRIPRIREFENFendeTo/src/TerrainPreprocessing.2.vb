@@ -188,7 +188,7 @@ Public Class TerrainPreprocessing
             apLayers = New ApFramework.ApLayers
             ' The tag "DEM" must match the tag that TerrainPreprocessingWk looks up with
             ' GetApLayerByTagName.
-            Dim demLayer As ApFramework.ApLayer = apLayers.Create("DEM", True, ApFramework.ApLayer.ApLayerType.ApTypeRaster, CType(0, ApFramework.ApLayer.ApLayerCreation))
+            Dim demLayer As ApFramework.ApLayer = apLayers.Create("DEM", True, ApFramework.ApLayer.ApLayerType.ApTypeRaster, ApFramework.ApLayer.ApLayerCreation.E_CanNotCreate)
             apLayers.Add(demLayer, demLayer.TagName)
 
             Dim dcLayers As dCollection
