@@ -321,7 +321,7 @@ Partial Public Class ApConfigWSHP
           Try
             ' The clamped curvature is cut into 100 classes, and FlowLength below uses them as a
             ' weight, so lengths here are weighted distances rather than map distances.
-            pGeoTemp = pReclassOp.Slice(pGeoZonalStatistic, CType(1, esriGeoAnalysisSliceEnum), 100)
+            pGeoTemp = pReclassOp.Slice(pGeoZonalStatistic, esriGeoAnalysisSliceEnum.esriGeoAnalysisSliceEqualInterval, 100)
             lCheckPT = 170
             pGeoFlowLength = pHydroOp.FlowLength(pGeoTempFD, True, pGeoTemp)
             lCheckPT = 180

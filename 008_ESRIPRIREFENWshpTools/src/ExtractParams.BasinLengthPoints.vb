@@ -230,7 +230,7 @@ Partial Public Class ExtractParams
                         pTempFeature.Value(idxBasinLengthPoint_1) = DrainId_1
                         ' The point near the path's start gets source type 1, and the point near
                         ' its end gets 0.
-                        pTempFeature.Value(idxBasinLengthPoint_2) = CType(1, hydro.ApHydroConfig.SrcType) 'Source type
+                        pTempFeature.Value(idxBasinLengthPoint_2) = hydro.ApHydroConfig.SrcType.Inlet 'Source type
                         pTempFeature.Store()
 
                         Dim pTempFeature2 As gdb.IFeature = pfBasinLengthPoint.CreateFeature
@@ -258,7 +258,7 @@ Partial Public Class ExtractParams
                         End If
                         pTempFeature2.Shape = pToPoint
                         pTempFeature2.Value(idxBasinLengthPoint_1) = DrainId_1
-                        pTempFeature2.Value(idxBasinLengthPoint_2) = CType(0, hydro.ApHydroConfig.SrcType) 'Source type
+                        pTempFeature2.Value(idxBasinLengthPoint_2) = hydro.ApHydroConfig.SrcType.Outlet 'Source type
                         pTempFeature2.Store()
                     End If
                 End If

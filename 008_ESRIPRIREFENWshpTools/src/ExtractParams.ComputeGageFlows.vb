@@ -66,7 +66,7 @@ Partial Public Class ExtractParams
       pApProgMgr = ApConfigWork.apProgMgr
       pXmlNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "GageFlows", ApConfigWork.K_LayersNode, "", "")
       If pXmlNode Is Nothing Then
-        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", CType(3, ApHydroConfig.EnumReturns), False)
+        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
         ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "NetworkLayers node for network " & strNetworkName & " not found.", False)
         Exit Try
       End If
@@ -125,7 +125,7 @@ Partial Public Class ExtractParams
         End If
       End If
       If Not bFound Then
-        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", CType(4, ApHydroConfig.EnumReturns), False)
+        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.LayerNotFound, False)
         ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "WatershedPoint layer not found.", False)
         ApConfig.Write2Log("doNHDTraceFromOID: Watershed Point layer not found.", False, -1, True, "", Nothing)
         Exit Try
@@ -184,8 +184,8 @@ Partial Public Class ExtractParams
 
       pXmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
       If pXmlNode Is Nothing Then
-        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", CType(3, ApHydroConfig.EnumReturns), False)
-        ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(CType(3, ApHydroConfig.EnumReturns)) & ",WshParams"), False)
+        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
+        ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(ApHydroConfig.EnumReturns.ConfigNodeNotFound) & ",WshParams"), False)
         ApConfig.Write2Log("doComputeGageFlows: ApFields node not found.", True, -1, True, "", Nothing)
         Exit Try
       End If
@@ -279,7 +279,7 @@ Partial Public Class ExtractParams
 
       pXmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "WshParams", ApConfigWork.K_LayersNode & "[@TagName='RegionLayers']", "", "")
       If pXmlNode Is Nothing Then
-        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", CType(3, ApHydroConfig.EnumReturns), False)
+        ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.ConfigNodeNotFound, False)
         ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", "Region layers node not found.", False)
         Exit Try
       End If
