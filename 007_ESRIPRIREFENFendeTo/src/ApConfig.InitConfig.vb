@@ -178,9 +178,7 @@ Partial Public Class ApConfig
     Public Shared ReadOnly Property helpFileName() As String
         Get
 
-            Dim sHelpFileName As String = m_HelpFileName
-
-            Return sHelpFileName
+            Return m_HelpFileName
         End Get
     End Property
 

@@ -133,8 +133,7 @@ Partial Public Class ApConfigGP
             End If
             ' Opening is tried whatever the tool's severity. After an exception the function falls
             ' through and returns Nothing.
-            Dim pDS As ESRI.ArcGIS.Geodatabase.IDataset = pGPUtils.OpenDatasetFromLocation(apLayer.TargetLocation & "\" & apLayer.Name)
-            Return pDS
+            Return pGPUtils.OpenDatasetFromLocation(apLayer.TargetLocation & "\" & apLayer.Name)
         Catch ex As Exception
             exMessage = ex.ToString
         End Try

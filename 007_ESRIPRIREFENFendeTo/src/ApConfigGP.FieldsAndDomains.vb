@@ -229,8 +229,7 @@ Partial Public Class ApConfigGP
             gpCodedValueDomain.AddCode(gpTrue, trueString)
             gpCodedValueDomain.AddCode(gpFalse, falseString)
 
-            Dim gpDomain As IGPDomain = gpCodedValueDomain
-            Return gpDomain
+            Return gpCodedValueDomain
         Catch ex As Exception
             Return Nothing
         End Try
@@ -245,8 +244,7 @@ Partial Public Class ApConfigGP
                 gpCodedValueDomain.AddStringCode(indivValue, indivValue)
             Next
 
-            Dim gpDomain As IGPDomain = gpCodedValueDomain
-            Return gpDomain
+            Return gpCodedValueDomain
         Catch ex As Exception
             Return Nothing
         End Try
@@ -287,8 +285,7 @@ Partial Public Class ApConfigGP
             gpFieldDomain.AddType(esriFieldType.esriFieldTypeSingle)
             gpFieldDomain.AddType(esriFieldType.esriFieldTypeSmallInteger)
 
-            Dim gpDomain As IGPDomain = gpFieldDomain
-            Return gpDomain
+            Return gpFieldDomain
         Catch ex As Exception
 
         End Try

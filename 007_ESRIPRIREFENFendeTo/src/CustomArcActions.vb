@@ -253,8 +253,7 @@ IMenuDef.GetItemInfo
 IMenuDef.ItemCount
         Get
             ' 7 covers positions 0 to 6.
-            Dim Count As Integer = 7
-            Return Count
+            Return 7
         End Get
     End Property
 

@@ -565,8 +565,7 @@ Public Class GPBasinCentroid
 
     ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim pName As IName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
 

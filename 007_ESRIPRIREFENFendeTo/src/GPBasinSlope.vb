@@ -345,8 +345,7 @@ Public Class GPBasinSlope
     'Returns the fully qualified name of the geoprocessing function.
     Public ReadOnly Property FullName1() As IName Implements IGPFunction2.FullName
         Get
-            Dim name As IName = Me.FullName
-            Return name
+            Return Me.FullName
         End Get
     End Property
 

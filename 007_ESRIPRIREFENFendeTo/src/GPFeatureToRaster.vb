@@ -636,8 +636,7 @@ Public Class GPFeatureToRaster
 
 	ReadOnly Property FullName1() As IName
 		Get
-			Dim retval As IName = FullName
-			Return retval
+			Return FullName
 		End Get
 	End Property
 

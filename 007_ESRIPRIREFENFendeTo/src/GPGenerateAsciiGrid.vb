@@ -323,8 +323,7 @@ Public Class GPGenerateAsciiGrid : Implements IGPFunction2
     End Sub
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim pName As IName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
     Public ReadOnly Property HelpContext1() As Integer

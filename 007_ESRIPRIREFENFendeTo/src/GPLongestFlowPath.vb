@@ -472,8 +472,7 @@ Public Class GPLongestFlowPath
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim fullname As IName = Me.FullName
-            Return fullname
+            Return Me.FullName
         End Get
     End Property
 

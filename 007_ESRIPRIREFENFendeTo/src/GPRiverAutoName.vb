@@ -283,8 +283,7 @@ Public Class GPRiverAutoName
 
     ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim functionName As ESRI.ArcGIS.esriSystem.IName = Me.FullName
-            Return functionName
+            Return Me.FullName
         End Get
     End Property
 

@@ -310,8 +310,7 @@ Public Class GPRiverLength
     End Sub
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim pP As IName = FullName
-            Return pP
+            Return FullName
         End Get
     End Property
     Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext

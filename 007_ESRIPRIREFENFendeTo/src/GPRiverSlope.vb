@@ -332,8 +332,7 @@ Public Class GPRiverSlope
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim fn As IName = FullName
-            Return fn
+            Return FullName
         End Get
     End Property
 

@@ -454,8 +454,7 @@ Public Class GPSelectHMSProcesses
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName
         Get
-            Dim functionName As ESRI.ArcGIS.esriSystem.IName = FullName
-            Return functionName
+            Return FullName
         End Get
     End Property
 

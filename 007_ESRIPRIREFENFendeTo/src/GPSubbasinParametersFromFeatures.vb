@@ -818,8 +818,7 @@ Public Class GPSubbasinParametersFromFeatures
 
     ReadOnly Property FullName1() As IName
         Get
-            Dim pName As IName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
 

@@ -61,8 +61,7 @@ Partial Public Class HMSFunctions
             fieldEdit.GeometryDef_2 = geometryDef
             fieldsEdit.AddField(field)
 
-            Dim fc As IFeatureClass = fwSpace.CreateFeatureClass(shapeName, fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
-            Return fc
+            Return fwSpace.CreateFeatureClass(shapeName, fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
         Catch ex As Exception
 
         End Try
@@ -101,9 +100,7 @@ Partial Public Class HMSFunctions
 
             ' With no false raster, Con gives NoData wherever the polygon grid is false or
             ' NoData.
-            Dim outConGeo As IGeoDataset = conOp.Con(cRaster, inGeo)
-
-            Return outConGeo
+            Return conOp.Con(cRaster, inGeo)
         Catch ex As Exception
             exMessage = ex.Message
             Return Nothing
