@@ -713,8 +713,7 @@ tonext:
         ' The input is trimmed first, and * allows zero characters, so "", "   " and " ab1 "
         ' all pass. Only ASCII letters and digits match, and a Nothing argument throws on
         ' Trim.
-        Dim stringIsValid As Boolean = stringRegEx.Match(str.Trim).Success
-        Return stringIsValid
+        Return stringRegEx.Match(str.Trim).Success
     End Function
 
 End Class
