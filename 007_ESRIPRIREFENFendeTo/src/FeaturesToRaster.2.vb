@@ -253,7 +253,7 @@ Public Class FeaturesToRaster
             Dim gp As IGeoProcessor = New GeoProcessor()
             Dim parameters As IVariantArray
             Dim refData As String = HMSFeaturesToRasterForms.FeaturesSelection.txtRefRaster.Text
-            Dim outCellSize As String = CType(HMSFeaturesToRasterForms.FeaturesSelection.txtCellsize.Text, String)
+            Dim outCellSize As String = HMSFeaturesToRasterForms.FeaturesSelection.txtCellsize.Text
             ' A blank or non-numeric cell size is passed on as "", so the tool uses its default
             ' unless the reference raster supplies one.
             If Not IsNumeric(outCellSize) Then outCellSize = ""
