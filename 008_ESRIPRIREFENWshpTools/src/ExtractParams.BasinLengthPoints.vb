@@ -212,7 +212,7 @@ Partial Public Class ExtractParams
                         ' moved to another cell only when CheckClosestCells returns False.
                         Dim pValues As gis.IArray = CType(pDestLayer, proj.IIdentify).Identify(pToPoint)
                         If Not pValues Is Nothing Then
-                            Dim sValue As String = CType(CType(pValues.Element(0), proj.IRasterIdentifyObj).MapTip, String)
+                            Dim sValue As String = CType(pValues.Element(0), proj.IRasterIdentifyObj).MapTip
                             If Not IsNumeric(sValue) Then
                                 If UCase(sValue) = "NODATA" Then
                                     Call ApConfigWSHP.SnapToClosestCellWithinPoly1(pToPoint, pLongestFlowPath.FromPoint, pDestLayer, dGridDeltaX)
@@ -242,7 +242,7 @@ Partial Public Class ExtractParams
                         pValues = CType(pDestLayer, proj.IIdentify).Identify(pToPoint)
 
                         If Not pValues Is Nothing Then
-                            Dim sValue As String = CType(CType(pValues.Element(0), proj.IRasterIdentifyObj).MapTip, String)
+                            Dim sValue As String = CType(pValues.Element(0), proj.IRasterIdentifyObj).MapTip
                             If Not IsNumeric(sValue) Then
                                 If UCase(sValue) = "NODATA" Then
                                     Call ApConfigWSHP.SnapToClosestCellWithinPoly1(pToPoint, pLongestFlowPath.ToPoint, pDestLayer, dGridDeltaX)
