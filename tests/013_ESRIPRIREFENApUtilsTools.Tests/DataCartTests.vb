@@ -8,7 +8,7 @@ End Class
 Public Class DataCartTests
 
     Private Shared Function NewDir() As String
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "aput46_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "datacart_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Return dir
     End Function

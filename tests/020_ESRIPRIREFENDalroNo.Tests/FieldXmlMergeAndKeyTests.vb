@@ -26,7 +26,7 @@ Public Class FieldXmlMergeAndKeyTests
         mgr.Merge(incoming)
         Assert.Equal("<Config><Layer TagName=""A"" Color=""blue"" /><Layer TagName=""B"" /></Config>", mgr.XMLDoc.OuterXml)
 
-        Dim sFile As String = Path.Combine(Path.GetTempPath(), "i48_" & Guid.NewGuid().ToString("N") & ".xml")
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "fieldxml_" & Guid.NewGuid().ToString("N") & ".xml")
         Assert.True(mgr.SaveNode2File(sFile, "Config"))
         Assert.Contains("TagName=""B""", File.ReadAllText(sFile))
     End Sub

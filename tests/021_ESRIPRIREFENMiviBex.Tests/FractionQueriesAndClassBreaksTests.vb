@@ -9,7 +9,7 @@ Partial Public Class MiviBexTests
     ' A deposition map whose lowest total is 0 still gets its class breaks.
     <Fact>
     Public Sub SetLayerClassBreaksRenderer_ClassifiesTotalsFromZero()
-        Dim layer As ESRI.ArcGIS.Carto.IFeatureLayer = AddGridLayer("Zero48")
+        Dim layer As ESRI.ArcGIS.Carto.IFeatureLayer = AddGridLayer("ZeroGrid")
         Dim fc As ESRI.ArcGIS.Geodatabase.IFeatureClass = layer.FeatureClass
         Dim f As ESRI.ArcGIS.Geodatabase.IFieldEdit = New ESRI.ArcGIS.Geodatabase.FieldClass
         f.Name_2 = "Total_Value" : f.Type_2 = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble

@@ -16,7 +16,7 @@ Public Class ShutDownWithEditorTests
 
     <Fact>
     Public Sub UniqueIDMgr_ShutDownWithTheEditor_StampsNoMoreIDs()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "uid48_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "shutdown_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(dir)
         AppDomain.CurrentDomain.SetData("DataDirectory", dir)
         Using c As DbConnection = DbProviderFactories.GetFactory("System.Data.SQLite").CreateConnection()
