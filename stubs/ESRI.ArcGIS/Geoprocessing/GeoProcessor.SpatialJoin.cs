@@ -71,7 +71,7 @@ namespace ESRI.ArcGIS.Geoprocessing
 
         /// <summary>Adds the attribute fields of the input to the output fields (a name already there gets "_1", and where
         /// that is there too "_12", "_13", ...: a second join's HYDROID next to the first's HYDROID and HYDROID_1 is
-        /// HYDROID_12, as 002's ArcHydroOp.37.vb reads it): the pairs (output field name, input field position).</summary>
+        /// HYDROID_12, as 002's ArcHydroOp.DuplicateTerminalSinksFromGroupBasin.vb reads it): the pairs (output field name, input field position).</summary>
         private static KeyValuePair<string, int>[] Copy(ITable input, Fields fields)
         {
             var pairs = new List<KeyValuePair<string, int>>();
