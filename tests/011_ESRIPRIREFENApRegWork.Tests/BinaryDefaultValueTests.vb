@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Imports ESRI.PRIREFEN.ApRegWork
 
-' Issue 46: a key whose default value is binary data is searched below like any other key.
+' A key whose default value is binary data is searched below like any other key.
 Partial Public Class RegWorkTests
 
     ' Root\binary (default value binary) holds Root\binary\<term>_hit: the search finds the subkey.
