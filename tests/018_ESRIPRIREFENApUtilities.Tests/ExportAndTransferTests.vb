@@ -1,9 +1,9 @@
-' Issue 48: faults of the part's jobs that a run shows.
+' Faults of Export to Excel and Transfer Field Values that a run shows.
 Partial Public Class ApUtilitiesTests
 
     ' Unconfigured export of a layer, then a table without a selection: the table's own rows are exported.
     <Fact>
-    Public Sub Issue48_ExportToExcel_ExportsATableAfterALayer()
+    Public Sub ExportToExcel_ExportsATableAfterALayer()
         Dim dir As String = NewFolder()
         Dim app As ESRI.ArcGIS.Framework.IApplication = StartApp(dir)
         AddPolygons(app, dir, "Parcels", "A", "B", "C")
@@ -21,7 +21,7 @@ Partial Public Class ApUtilitiesTests
 
     ' Sources "SourceA;NAME;4|SourceB;NAME": SourceA touches the target (relation 4), SourceB, with no relation, takes intersects.
     <Fact>
-    Public Sub Issue48_TransferFieldValues_ASourceWithoutRelationTakesIntersects()
+    Public Sub TransferFieldValues_ASourceWithoutRelationTakesIntersects()
         Dim dir As String = NewFolder()
         Dim app As ESRI.ArcGIS.Framework.IApplication = StartApp(dir)
         AddPolygons(app, dir, "TargetLayer", "")
