@@ -1,4 +1,4 @@
-' Issue 48: the definition and selection clauses of a layer reach the layer with the case of their text literals.
+' The definition and selection clauses of a layer reach the layer with the case of their text literals.
 Partial Public Class MapExporterTests
 
     <Fact>
