@@ -259,33 +259,33 @@ Public Class CmdFlowPathParametersfrom2DLine
             Dim sHelpfile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
 
             Dim sHelpTopic As String = m_caption
-            Dim iNhelpTopic As Integer = 1
-            Dim iNreadConfig As Integer = 1
-            Dim iNFormType As Integer = 0
-            Dim lLeft As Integer = 5
-            Dim lTop As Integer = 100
-            Dim iWidth As Integer = 60
-            Dim dZoom As Double = 0.8
-            Dim bAllowSkip As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iUseCustForm As Integer = 0
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
             Dim pApForm As ApForm = Nothing
-            ' iNFormType is fixed at 0, so pApForm stays Nothing and bAllowSkip stays 1. The
+            ' iUseCustForm is fixed at 0, so pApForm stays Nothing and iUseDescName stays 1. The
             ' other branch runs only if that value is changed.
-            If iNFormType = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iNFormType = 1 Then
-                    bAllowSkip = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    bAllowSkip = 0 ' skip the whole group
+                    iUseDescName = 0 ' skip the whole group
                 End If
             End If
 
             ' The lookup's return code becomes this function's result unchanged, so callers
             ' must treat 1 as a cancel and any other nonzero value as an error.
-            FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, ss, sHelpfile, sHelpTopic, iNhelpTopic, iNFormType, iNreadConfig,
-                                                    lLeft, lTop, iWidth, dZoom, bAllowSkip, pApForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, ss, sHelpfile, sHelpTopic, iVerify, iUseCustForm, nCols,
+                                                    iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             ' An exception maps to 2 rather than 1, so the caller shows sMsg instead of
@@ -492,31 +492,31 @@ Public Class CmdFlowDirection
             Dim sConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpfile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sHelpTopic As String = m_caption
-            Dim iNhelpTopic As Integer = 1
-            Dim iNreadConfig As Integer = 1
-            ' iNFormType is fixed at 0, so pApForm stays Nothing and bAllowSkip stays 1 below.
-            Dim iNFormType As Integer = 0
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            ' iUseCustForm is fixed at 0, so pApForm stays Nothing and iUseDescName stays 1 below.
+            Dim iUseCustForm As Integer = 0
 
-            Dim lLeft As Integer = 5
-            Dim lTop As Integer = 100
-            Dim iWidth As Integer = 60
-            Dim dZoom As Double = 0.8
-            Dim bAllowSkip As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
             Dim pApForm As ApForm = Nothing
-            If iNFormType = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iNFormType = 1 Then
-                    bAllowSkip = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    bAllowSkip = 0 ' skip the whole group
+                    iUseDescName = 0 ' skip the whole group
                 End If
             End If
 
-            FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, ss, sHelpfile, sHelpTopic, iNhelpTopic, iNFormType, iNreadConfig,
-                                                    lLeft, lTop, iWidth, dZoom, bAllowSkip, pApForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, ss, sHelpfile, sHelpTopic, iVerify, iUseCustForm, nCols,
+                                                    iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             ' An exception maps to 2 rather than 1, so OnClick shows sMsg instead of treating

@@ -212,7 +212,7 @@ Public Class CmdAdjointCatchmentProcessing
 
         Dim pApLayer As ApLayer
         Dim pField As ApField
-        Dim m_Index As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim pProgWkMgr As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -276,33 +276,33 @@ Public Class CmdAdjointCatchmentProcessing
             Dim sFunctionDescription As String = m_caption
             ' These values go to FindApLayers by position, so their order must follow its
             ' parameter list.
-            Dim iLyrDupOffset As Integer = 1
-            Dim iIncludeTables As Integer = 1
-            Dim iUseSelectedLyr4Param As Integer = 5
-            Dim iMaxLines As Integer = 100
-            Dim iMaxLineFlds As Integer = 60
-            Dim dToler As Double = 0.8
-            Dim iNameType As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
             Dim oDlg As ApForm = Nothing
 
-            ' m_Index is always 0 here, so oDlg stays Nothing and the list is filled with all
+            ' iUseCustForm is always 0 here, so oDlg stays Nothing and the list is filled with all
             ' available layers.
-            If m_Index = 0 Then
+            If iUseCustForm = 0 Then
                 oDlg = Nothing 'Nothing will fill the listbox with all available layers
             Else
                 'only has the narrowed down list
                 oDlg = New ApUserForm
-                If m_Index = 1 Then
-                    iNameType = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iNameType = 0
+                    iUseDescName = 0
                 End If
             End If
 
             'this uses dictionary CaseInsensitive so all matching is not case-sensitive
             'if layer required passed is empty, the oDlg = nothing and lst box will be filled by the passed cApLayers
-            iCode = ApConfig.FindApLayers(cApLayers, sNodeName, sMsg, sFunctionName, sHelpFileName, sFunctionDescription, iLyrDupOffset, m_Index, iIncludeTables, iUseSelectedLyr4Param, iMaxLines, iMaxLineFlds, dToler, iNameType, oDlg, 1)
+            iCode = ApConfig.FindApLayers(cApLayers, sNodeName, sMsg, sFunctionName, sHelpFileName, sFunctionDescription, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oDlg, 1)
 
         Catch ex As Exception
             ' Exceptions become ErrWithMessage with a prefixed text, so OnClick shows the message

@@ -202,7 +202,7 @@ Quit:
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         Dim T1 As Double
         Dim pApLayerTmp As ApLayer
-        Dim iLoadOpt As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             T1 = Date.Now().Ticks
             Dim pApHydroConfig As ApProgworkMgr = apProgMgr
@@ -226,18 +226,18 @@ Quit:
             Call cApLayers.Add(pApLayerTmp, pApLayerTmp.TagName)
 
             Dim pForm As ApForm = Nothing
-            Dim iShowForm As Integer = 1
-            If iLoadOpt = 0 Then
+            Dim iUseDescName As Integer = 1
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New ApUserForm
-                If iLoadOpt = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
-            FindLayersR = ApConfig.FindApLayers(cApLayers, GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iLoadOpt, 1, 5, 100, 60, 0.8, iShowForm, pForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pForm, 1)
 
         Catch ex As Exception
             ' The "FindLayers,-192" prefix marks an exception raised while building or resolving

@@ -191,7 +191,7 @@ Public Class CmdAdjustFlowDirectioninSinks
         Dim pApLayer As ApFramework.ApLayer
         ' Kept at 0, so the conditional arguments passed to FindApLayers resolve to 1 and Nothing,
         ' and no ApUserForm is created.
-        Dim optStrict As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
 
         Try
@@ -224,7 +224,7 @@ Public Class CmdAdjustFlowDirectioninSinks
 
             'send it to layermanager 
 
-            Return ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, optStrict, 1, 5, 100, 60, 0.8, If(optStrict = 0, 1, If(optStrict = 1, 1, 0)), If(optStrict = 0, Nothing, New ApUserForm), 1)
+            Return ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, If(iUseCustForm = 0, 1, If(iUseCustForm = 1, 1, 0)), If(iUseCustForm = 0, Nothing, New ApUserForm), 1)
 
         Catch ex As Exception
             sMsg = "FindLayers,-192 " + ex.Message

@@ -200,7 +200,7 @@ Public Class CmdAssignStreamSlope
         Dim fnr As Integer = 0  'function result.   0=OK 1="Cancel" 
         Dim pApLayer As ApLayer
         Dim pCApField As ApField
-        Dim fLayerCreate As Integer = 1 'true
+        Dim iUseCustForm As Integer = 1 'true
         Dim sT As String
 
         Try
@@ -231,29 +231,29 @@ Public Class CmdAssignStreamSlope
             Dim frmCaption As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim fileName As String = ApConfig.getExePath + ApConfigAHT.helpFileName
             Dim frmMsg As String = m_caption
-            Dim iNumOfStartLayers As Integer = 1
-            Dim fLayerAddField As Integer = 1   'true
-            Dim iNumOfExtraLayers As Integer = 5
-            Dim iFormWidthPercent As Integer = 100
-            Dim iLabelWidth As Integer = 60
-            Dim dFormRatio As Double = 0.8
-            Dim fLayerAddField2 As Integer = 1 'true
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1   'true
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1 'true
             ' 630-4, create form, set form.has main Layer, set form.General Layers, set form.extra layers
             Dim frm As ApForm = Nothing
 
-            ' fLayerCreate is always 1 here, so a FormAssignStreamSlope is always created and
-            ' fLayerAddField2 stays 1.
-            If fLayerCreate = 0 Then
+            ' iUseCustForm is always 1 here, so a FormAssignStreamSlope is always created and
+            ' iUseDescName stays 1.
+            If iUseCustForm = 0 Then
                 frm = Nothing
                 ' 631-2.Set form
 
             Else
                 frm = New FormAssignStreamSlope
                 ' 631-3. Set the general layers and extra layers
-                If fLayerCreate = 1 Then
-                    fLayerAddField2 = 1    'true 
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1    'true 
                 Else
-                    fLayerAddField2 = 0    'false
+                    iUseDescName = 0    'false
                 End If
             End If
 
@@ -261,8 +261,8 @@ Public Class CmdAssignStreamSlope
             ' If frm is given then it will pop up the form.
 
             fnr = ApConfig.FindApLayers(cApLayers, frmCaption, sMsg, _
-            frmMsgTitle, fileName, frmMsg, iNumOfStartLayers, fLayerCreate, fLayerAddField, _
-            iNumOfExtraLayers, iFormWidthPercent, iLabelWidth, dFormRatio, fLayerAddField2, frm, 1)
+            frmMsgTitle, fileName, frmMsg, iVerify, iUseCustForm, nCols, _
+            iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, frm, 1)
 
 
             ' Cancelling the form returns 1 whatever FindApLayers returned, and the caller exits

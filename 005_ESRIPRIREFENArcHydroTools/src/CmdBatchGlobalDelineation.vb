@@ -209,7 +209,7 @@ Public Class CmdBatchGlobalDelineation
         Dim pApField As ApField
         Dim pApProgMgr As ApProgworkMgr
 
-        Dim iAddBatchPoint As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim frmBatch As FormBatchGlobalWatershedDelineation
 
         Try
@@ -280,17 +280,17 @@ Public Class CmdBatchGlobalDelineation
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sTitle As String = m_caption
-            Dim iCheckLayers As Integer = 1
-            Dim iCheckFields As Integer = 1
-            Dim iNumCols As Integer = 5
-            Dim iColWidth As Integer = 100
-            Dim iRowHeight As Integer = 60
-            Dim dSplitRatio As Double = 0.8
-            Dim iShowForm As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            ' iAddBatchPoint is fixed at 1, so this branch always builds the batch form. pForm is
+            ' iUseCustForm is fixed at 1, so this branch always builds the batch form. pForm is
             ' therefore never Nothing when bCancelled is read after FindApLayers.
-            If iAddBatchPoint = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New FormBatchGlobalWatershedDelineation
@@ -298,15 +298,15 @@ Public Class CmdBatchGlobalDelineation
                 ' The form is prefilled with the path saved by the previous OnClick.
                 dataPath = pApProgMgr.GetFunctionParam(sConfigNode, "GlobalPointDelineation", "DataPath")
                 frmBatch.txtDatapath.Text = dataPath
-                If iAddBatchPoint = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
-            ' iAddBatchPoint is passed in the user-form argument position, and pForm is the batch
+            ' iUseCustForm is passed in the user-form argument position, and pForm is the batch
             ' form built above.
-            iRet = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sTitle, iCheckLayers, iAddBatchPoint, iCheckFields, iNumCols, iColWidth, iRowHeight, dSplitRatio, iShowForm, pForm, 1)
+            iRet = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sTitle, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm, 1)
             ' On cancel the result becomes 1 and the path is not read back, so OnClick exits
             ' without saving a path.
             If pForm.bCancelled Then

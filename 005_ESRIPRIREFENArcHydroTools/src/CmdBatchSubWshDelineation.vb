@@ -207,7 +207,7 @@ Public Class CmdBatchSubWshDelineation
         Dim pApLayer As ApLayer
         Dim pApField As ApField
         Dim pApProgMgr As ApProgworkMgr
-        Dim iUserForm As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             pApProgMgr = ApConfigWork.apProgMgr
@@ -270,27 +270,27 @@ Public Class CmdBatchSubWshDelineation
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sTitle As String = m_caption
-            Dim iCheckLayers As Integer = 1
-            Dim iCheckFields As Integer = 1
-            Dim iNumCols As Integer = 5
-            Dim iColWidth As Integer = 100
-            Dim iRowHeight As Integer = 60
-            Dim dSplitRatio As Double = 0.8
-            Dim iShowForm As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            ' iUserForm is fixed at 0, so pForm is always Nothing. Cancellation therefore shows
+            ' iUseCustForm is fixed at 0, so pForm is always Nothing. Cancellation therefore shows
             ' only in the value FindApLayers returns.
-            If iUserForm = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New ApUserForm
-                If iUserForm = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
-            iRet = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sTitle, iCheckLayers, iUserForm, iCheckFields, iNumCols, iColWidth, iRowHeight, dSplitRatio, iShowForm, pForm, 1)
+            iRet = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sTitle, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm, 1)
 
         Catch ex As Exception
             ' Any exception yields 2 with the "FindLayers,-192 " prefix, and OnClick shows the

@@ -126,16 +126,16 @@ Public Class CmdBatchWshDelineation
         Dim cApLayer As ApLayer = Nothing
         Dim cApField As ApField = Nothing
         Dim cApFields As ApFields
-        ' With iRasterCreation at 0 no starting form is created and pStartingForm stays Nothing,
+        ' With iUseCustForm at 0 no starting form is created and pStartingForm stays Nothing,
         ' so the return code comes only from FindApLayers or the Catch.
-        Dim iRasterCreation As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Dim sTitle As String = m_caption
-        Dim iTemp_Xref As Integer = 1
-        Dim iDefaultGridSizeThreshold As Integer = 1
-        Dim k_ApLayerType As Integer = 5
-        Dim iMaxFileNameLength As Integer = 100
-        Dim iMaxShortNameLength As Integer = 60
-        Dim dMaxRatio As Double = 0.8
+        Dim iVerify As Integer = 1
+        Dim nCols As Integer = 1
+        Dim iGap As Integer = 5
+        Dim iMinInputWidth As Integer = 100
+        Dim iMinLabelWidth As Integer = 60
+        Dim dChar2Width As Double = 0.8
         Dim bOkToCreate As Integer = 1
         Dim pStartingForm As ApForm = Nothing
 
@@ -219,18 +219,18 @@ Public Class CmdBatchWshDelineation
             'Setup parameters for FindApLayers
             Dim sCFGFullFilename As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & helpFileName
-            Dim iOkToCreate As Integer = bOkToCreate
-            If (iRasterCreation = 0) Then
+            Dim iUseDescName As Integer = bOkToCreate
+            If (iUseCustForm = 0) Then
                 pStartingForm = Nothing
             Else
                 pStartingForm = New ApUserForm()
-                If (iRasterCreation = 1) Then
-                    iOkToCreate = 1
+                If (iUseCustForm = 1) Then
+                    iUseDescName = 1
                 Else
-                    iOkToCreate = 0
+                    iUseDescName = 0
                 End If
             End If
-            bReturn = ApConfig.FindApLayers(cApLayers, sCFGFullFilename, sMsg, sTitle, sHelpFile, m_caption, iTemp_Xref, iRasterCreation, iDefaultGridSizeThreshold, k_ApLayerType, iMaxFileNameLength, iMaxShortNameLength, dMaxRatio, iOkToCreate, pStartingForm, 1)
+            bReturn = ApConfig.FindApLayers(cApLayers, sCFGFullFilename, sMsg, sTitle, sHelpFile, m_caption, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pStartingForm, 1)
 
         Catch ex As Exception
             bReturn = 2 'RTN_CODE_FATAL_ERROR

@@ -126,17 +126,17 @@ Public Class CmdBuildWalls
         Dim cApLayer As ApLayer = Nothing
         Dim k As Integer
         k = 1
-        ' iRasterCreation is fixed at 1 through k, so the branch below always builds a
-        ' FormBuildWalls as the starting form and iOkToCreate is always 1; pStartingForm is
+        ' iUseCustForm is fixed at 1 through k, so the branch below always builds a
+        ' FormBuildWalls as the starting form and iUseDescName is always 1; pStartingForm is
         ' therefore set when bCancelled is read.
-        Dim iRasterCreation As Integer = k
+        Dim iUseCustForm As Integer = k
         Dim sTitle As String = m_caption
-        Dim i_Xref As Integer = 1
-        Dim iDefaultGridSizeThreshold As Integer = 1
-        Dim k_ApLayerType As Integer = 5
-        Dim iMaxFileNameLength As Integer = 100
-        Dim iMaxShortNameLength As Integer = 60
-        Dim dMaxRatio As Double = 0.8
+        Dim iVerify As Integer = 1
+        Dim nCols As Integer = 1
+        Dim iGap As Integer = 5
+        Dim iMinInputWidth As Integer = 100
+        Dim iMinLabelWidth As Integer = 60
+        Dim dChar2Width As Double = 0.8
         Dim bOkToCreate As Integer = 1
         Dim pStartingForm As ApForm = Nothing
         Dim cFormBuildWalls As FormBuildWalls
@@ -174,19 +174,19 @@ Public Class CmdBuildWalls
             'Setup parameters for FindApLayers
             Dim sCFGFullFilename As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & helpFileName
-            Dim iOkToCreate As Integer = bOkToCreate
-            If (iRasterCreation = 0) Then
+            Dim iUseDescName As Integer = bOkToCreate
+            If (iUseCustForm = 0) Then
                 pStartingForm = Nothing
             Else
                 cFormBuildWalls = New FormBuildWalls()
                 pStartingForm = cFormBuildWalls
-                If (iRasterCreation = 1) Then
-                    iOkToCreate = 1
+                If (iUseCustForm = 1) Then
+                    iUseDescName = 1
                 Else
-                    iOkToCreate = 0
+                    iUseDescName = 0
                 End If
             End If
-            bReturn = ApConfig.FindApLayers(cApLayers, sCFGFullFilename, sMsg, sTitle, sHelpFile, m_caption, i_Xref, iRasterCreation, iDefaultGridSizeThreshold, k_ApLayerType, iMaxFileNameLength, iMaxShortNameLength, dMaxRatio, iOkToCreate, pStartingForm, 1)
+            bReturn = ApConfig.FindApLayers(cApLayers, sCFGFullFilename, sMsg, sTitle, sHelpFile, m_caption, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pStartingForm, 1)
             ' Cancel is taken from the form, not from the FindApLayers result, so a cancel on the
             ' form returns 1 and OnClick exits without a message.
             If pStartingForm.bCancelled Then

@@ -205,10 +205,10 @@ Imports System.Windows.Forms
 
         Dim pApLayer As ApLayer
         Dim pField As ApField
-        Dim listen As Integer = 1 'Default Layer Options "A" Listen to Map Selections 
-        ' iModality is fixed at 0, so the branch below always leaves oUserForm as Nothing and
-        ' iShowForm at 1.
-        Dim iModality As Integer = 0
+        Dim iVerify As Integer = 1 'Default Layer Options "A" Listen to Map Selections 
+        ' iUseCustForm is fixed at 0, so the branch below always leaves oUserForm as Nothing and
+        ' iUseDescName at 1.
+        Dim iUseCustForm As Integer = 0
         Try
 
             Dim pApp As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -241,15 +241,15 @@ Imports System.Windows.Forms
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             Dim oUserForm As ApForm = Nothing
-            Dim iShowForm As Integer = 1
-            If iModality = 0 Then
+            Dim iUseDescName As Integer = 1
+            If iUseCustForm = 0 Then
                 oUserForm = Nothing
             Else
                 oUserForm = New ApUserForm
-                If iModality = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
@@ -259,14 +259,14 @@ Imports System.Windows.Forms
                                             m_caption, _
                                             ApHydro.ApConfig.getExePath & helpFileName, _
                                             m_caption, _
-                                            listen, _
-                                            iModality, _
+                                            iVerify, _
+                                            iUseCustForm, _
                                             1, _
                                             5, _
                                             100, _
                                             60, _
                                             0.8, _
-                                            iShowForm, _
+                                            iUseDescName, _
                                             oUserForm, _
                                             1)
 

@@ -365,16 +365,16 @@ Public Class CmdCalculateRegression
         Dim sMsgTitle As String
         Dim sHelpFileLocal As String
         Dim sDisp As String
-        Dim lTemplateType As Integer
-        Dim lDisplayType As Integer
-        Dim iRowSize As Integer
-        Dim iColSize As Integer
-        Dim iMaxSingleCheck As Integer
-        Dim dMaxCheckRatio As Double
-        Dim iNewLayerCols As Integer
+        Dim iVerify As Integer
+        Dim iUseCustForm As Integer
+        Dim iGap As Integer
+        Dim iMinInputWidth As Integer
+        Dim iMinLabelWidth As Integer
+        Dim dChar2Width As Double
+        Dim nCols As Integer
         Dim pForm As ApForm = Nothing
         Dim pApProgWork As ApProgworkMgr
-        Dim param1 As Integer
+        Dim iUseDescName As Integer
         Dim pFields As ApFields
 
         Try
@@ -392,23 +392,23 @@ Public Class CmdCalculateRegression
             sMsgTitle = m_caption
             sHelpFileLocal = ApConfig.getExePath & ApConfigAHT.helpFileName
             sDisp = m_caption
-            lTemplateType = 1
-            lDisplayType = 0
-            iRowSize = 5
-            iColSize = 100
-            iMaxSingleCheck = 60
-            dMaxCheckRatio = 0.8
-            iNewLayerCols = 1
+            iVerify = 1
+            iUseCustForm = 0
+            iGap = 5
+            iMinInputWidth = 100
+            iMinLabelWidth = 60
+            dChar2Width = 0.8
+            nCols = 1
             pForm = Nothing
-            param1 = 1
+            iUseDescName = 1
             ' Display type 0 passes no form to FindApLayers.
-            If lDisplayType = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             End If
 
             lngRet = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName, sMsg, _
-                                sMsgTitle, sHelpFileLocal, sDisp, lTemplateType, lDisplayType, iNewLayerCols, iRowSize, _
-                                iColSize, iMaxSingleCheck, dMaxCheckRatio, param1, pForm)
+                                sMsgTitle, sHelpFileLocal, sDisp, iVerify, iUseCustForm, nCols, iGap, _
+                                iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm)
 
             Return lngRet
         Catch ex As Exception

@@ -186,7 +186,7 @@ Public Class CmdCatchmentGridDelineation
         '2 = can create necessary layer.
 
         Dim pApLayer As ApLayer
-        Dim iUDlgType As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
 
         Try
@@ -217,34 +217,34 @@ Public Class CmdCatchmentGridDelineation
             Dim sConfigXMLFile As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sProcess2Msg As String = m_caption
-            Dim iAddLayer2Map As Integer = 1
-            Dim iOptional As Integer = 1
-            Dim iMandatory As Integer = 5
-            Dim iWinTitleHeight As Integer = 100
-            Dim iTocHeight As Integer = 60
-            Dim dTocPart As Double = 0.8
-            Dim bShowButtons As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim cfUserForm As ApForm = Nothing
-            ' iUDlgType is fixed at 0 above, so no user form is built and bShowButtons keeps its
+            ' iUseCustForm is fixed at 0 above, so no user form is built and iUseDescName keeps its
             ' default. The other branches only take effect if that value changes.
-            If iUDlgType = 0 Then
+            If iUseCustForm = 0 Then
                 'do not display UserDlg
                 cfUserForm = Nothing
             Else
                 'display UserDlg
                 cfUserForm = New ApUserForm
-                If iUDlgType = 1 Then
-                    bShowButtons = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    bShowButtons = 0
+                    iUseDescName = 0
                 End If
             End If
 
             FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigXMLFile, sMsg, sFindAllMsg, sHelpFile, sProcess2Msg,
-                                                iAddLayer2Map, iUDlgType,
-                                                iOptional, iMandatory,
-                                                iWinTitleHeight, iTocHeight,
-                                                dTocPart, bShowButtons, cfUserForm, 1)
+                                                iVerify, iUseCustForm,
+                                                nCols, iGap,
+                                                iMinInputWidth, iMinLabelWidth,
+                                                dChar2Width, iUseDescName, cfUserForm, 1)
 
         Catch ex As Exception
             ' Any exception becomes result 2 so the caller shows sMsg. The prefix marks where the

@@ -242,31 +242,31 @@ Public Class CmdCombineStreamLinkandSinkLink
             sNodeName = GetConfigNodeName("ArcHydroTools.xml")
             sHelpFilePath = ApConfig.getExePath + helpFileName
             sTitle = MyBase.m_caption
-            Dim iDebug As Integer = 1
-            Dim iLayerSelectionMode As Integer = 0
-            Dim iPrecisionTraceJunction As Integer = 5
-            Dim iPrecisionTraceReach As Integer = 100
-            Dim iPrecisionSearchSize As Integer = 60
-            Dim dMatchPercent As Double = 0.8
-            Dim iRecommendedLayerLevel As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iUseCustForm As Integer = 0
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iVerify As Integer = 1
             Dim pApForm As ApForm = Nothing
-            Dim iReturnLayer As Integer = 1
+            Dim iUseDescName As Integer = 1
             ' The mode is fixed at 0, so the form branch does not run with these values. Mode 1
             ' would return layers; other modes would not.
-            If iLayerSelectionMode = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iLayerSelectionMode = 1 Then
-                    iReturnLayer = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iReturnLayer = 0
+                    iUseDescName = 0
                 End If
             End If
             iChk = ApConfig.FindApLayers(cApLayers, sNodeName, sMsg, _
-                    sCaption, sHelpFilePath, sTitle, iRecommendedLayerLevel, _
-                    iLayerSelectionMode, iDebug, iPrecisionTraceJunction, iPrecisionTraceReach, iPrecisionSearchSize, _
-                    dMatchPercent, iReturnLayer, pApForm, 1)
+                    sCaption, sHelpFilePath, sTitle, iVerify, _
+                    iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, _
+                    dChar2Width, iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             iChk = 2

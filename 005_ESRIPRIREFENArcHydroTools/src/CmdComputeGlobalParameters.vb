@@ -644,26 +644,26 @@ Public Class CmdComputeGlobalParameters
 
             Dim pForm1 As ApForm
 
-            Dim iUseGUI As Integer
-            iUseGUI = 1
+            Dim iUseCustForm As Integer
+            iUseCustForm = 1
 
-            Dim iGroupMain, iReqDataType, iReqDataSrcType, iMaxMatch, iMaxMatchLayer As Integer
-            Dim iminScore As Double
-            iGroupMain = 1
-            iReqDataType = 1
-            iReqDataSrcType = 5
-            iMaxMatch = 100
-            iMaxMatchLayer = 60
-            iminScore = 0.8
+            Dim iVerify, nCols, iGap, iMinInputWidth, iMinLabelWidth As Integer
+            Dim dChar2Width As Double
+            iVerify = 1
+            nCols = 1
+            iGap = 5
+            iMinInputWidth = 100
+            iMinLabelWidth = 60
+            dChar2Width = 0.8
 
-            Dim iAddToMap1 As Integer
-            iAddToMap1 = 1
+            Dim iUseDescName As Integer
+            iUseDescName = 1
 
             ' Initialise the progress form and show the form if utilising the Graphical User Interface (GUI).
             pForm1 = Nothing
-            ' iUseGUI is fixed at 1, so the form is always created. The cancel check after
+            ' iUseCustForm is fixed at 1, so the form is always created. The cancel check after
             ' FindApLayers depends on that.
-            If iUseGUI = 0 Then
+            If iUseCustForm = 0 Then
                 ' We aren't using the GUI, so don't show the progress form.
 
                 pForm1 = Nothing
@@ -680,17 +680,17 @@ Public Class CmdComputeGlobalParameters
                 thisform1.txtGlobalDatapath.Text = Datapath
 
                 ' Default the Add To Map to false.
-                If iUseGUI = 1 Then
-                    iAddToMap1 = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iAddToMap1 = 0
+                    iUseDescName = 0
                 End If
             End If
             '************************************************
             '******************Test Layers - Workspace*******
             '************************************************
 
-            rtn1 = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption1, sHelp1, msg2, iGroupMain, iUseGUI, iReqDataType, iReqDataSrcType, iMaxMatch, iMaxMatchLayer, iminScore, iAddToMap1, pForm1, 1)
+            rtn1 = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption1, sHelp1, msg2, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm1, 1)
 
             ' Cancelling the form returns 1 whatever FindApLayers returned.
             If pForm1.bCancelled Then

@@ -397,38 +397,38 @@ Public Class CmdComputeLineParameter
             lineApLayer.Fields = apFieldsLine
             cApLayers.Add(lineApLayer, lineApLayer.TagName)
 
-            Dim FL_FL As Integer = 0
+            Dim iUseCustForm As Integer = 0
 
             Dim sTitle As String = m_caption
             Dim sXMLConfigFilePath As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sFormTitle As String = m_caption
-            Dim iDebugLevel As Integer = 0
-            Dim iLayerAutoSel As Integer = 1
-            Dim lSize As Integer = 5
-            Dim iFormSizeX As Integer = 100
-            Dim iFormSizeY As Integer = 60
-            Dim dFormScaleY As Double = 0.8
-            Dim iInputUserFilter As Integer = 1
+            Dim iVerify As Integer = 0
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
             Dim apForm_sc As ApForm = Nothing
-            ' With FL_FL at 0 no ApUserForm is built and Nothing is passed as the form.
-            Select Case FL_FL
+            ' With iUseCustForm at 0 no ApUserForm is built and Nothing is passed as the form.
+            Select Case iUseCustForm
                 Case 0
                     apForm_sc = Nothing
                 Case Else
                     apForm_sc = New ApUserForm
-                    If FL_FL = 1 Then
-                        iInputUserFilter = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iInputUserFilter = 0
+                        iUseDescName = 0
                     End If
 
             End Select
 
             IFL_O = ApConfig.FindApLayers(cApLayers, sXMLConfigFilePath, sMsg, sTitle, sHelpFile, sFormTitle, _
-                                          iDebugLevel, FL_FL, iLayerAutoSel, lSize, iFormSizeX, _
-                                          iFormSizeY, dFormScaleY, iInputUserFilter, apForm_sc, 1)
+                                          iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, _
+                                          iMinLabelWidth, dChar2Width, iUseDescName, apForm_sc, 1)
 
             FindLayersR = IFL_O
 

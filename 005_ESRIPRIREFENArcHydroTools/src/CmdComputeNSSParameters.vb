@@ -970,10 +970,10 @@ Public Class CmdComputeNSSParameters
         Dim iStartTime As Long
         iStartTime = Date.Now.Ticks
 
-        Dim iRet As Integer
-        Dim iMin As Integer
+        Dim iUseCustForm As Integer
+        Dim iVerify As Integer
         FindLayersR = 0
-        iRet = 0
+        iUseCustForm = 0
         Dim pProg As ApProgworkMgr
         Dim pApLayer As ApLayer
         Dim pApFields As ApFields
@@ -981,12 +981,12 @@ Public Class CmdComputeNSSParameters
         Dim sCaption As String
         Dim sMsgPath As String
         Dim sForm As String
-        Dim iBtnA As Integer
-        Dim iBtnB As Integer
-        Dim iBtnC As Integer
-        Dim iBtnD As Integer
-        Dim dExt As Double
-        Dim iCancel As Integer
+        Dim nCols As Integer
+        Dim iGap As Integer
+        Dim iMinInputWidth As Integer
+        Dim iMinLabelWidth As Integer
+        Dim dChar2Width As Double
+        Dim iUseDescName As Integer
         Dim pForm As ApForm
 
         Try
@@ -1025,21 +1025,21 @@ Public Class CmdComputeNSSParameters
             sCaption = Me.m_caption
             sMsgPath = ApConfig.getExePath & ApConfigAHT.helpFileName
             sForm = Me.m_caption
-            iMin = 1
-            iBtnA = 1
-            iBtnB = 5
-            iBtnC = 100
-            iBtnD = 60
-            dExt = 0.8
-            iCancel = 1
+            iVerify = 1
+            nCols = 1
+            iGap = 5
+            iMinInputWidth = 100
+            iMinLabelWidth = 60
+            dChar2Width = 0.8
+            iUseDescName = 1
             pForm = Nothing
-            If iRet = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             End If
 
             FindLayersR = ApConfig.FindApLayers(cApLayers,
             ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sMsgPath, sForm, _
-            iMin, iRet, iBtnA, iBtnB, iBtnC, iBtnD, dExt, iCancel, pForm)
+            iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm)
 
         Catch ex As Exception
             ' Any exception returns 2, which the caller treats as a failure and shows the message.

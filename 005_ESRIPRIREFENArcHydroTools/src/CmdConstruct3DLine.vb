@@ -201,28 +201,28 @@ Public Class CmdConstruct3DLine
             Dim v2 As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")          'configuration node name
             Dim v7 As String = ApConfig.getExePath() & ApConfigAHT.helpFileName     'help file path
             Dim v8 As String = m_caption
-            Dim vMain As Integer = 1                        'if main DEM is included, vMain =1
-            Dim vClip As Integer = 1                        'if extent to clip is included, vClip = 1
-            Dim v3 As Integer = 5                           'rows for col
-            Dim v4 As Integer = 100                          'left space of the form in the beginning
-            Dim v5 As Integer = 60                         'up space of the form in the beginning
-            Dim v6 As Double = 0.8                          'form height rate
-            Dim v9 As Integer = 1                           'if has Extent.
+            Dim iVerify As Integer = 1                        'if main DEM is included, iVerify =1
+            Dim nCols As Integer = 1                        'if extent to clip is included, nCols = 1
+            Dim iGap As Integer = 5                           'rows for col
+            Dim iMinInputWidth As Integer = 100                          'left space of the form in the beginning
+            Dim iMinLabelWidth As Integer = 60                         'up space of the form in the beginning
+            Dim dChar2Width As Double = 0.8                          'form height rate
+            Dim iUseDescName As Integer = 1                           'if has Extent.
             Dim pForm As ApForm = Nothing
 
             ' To show an ApUserForm, iCheckBox must differ from eCheckBoxNone. eCheckBoxRadioBtnA
-            ' then sets v9 to 1, and any other value sets it to 0.
+            ' then sets iUseDescName to 1, and any other value sets it to 0.
             If iCheckBox = ApConfigOp.eCheckBoxNone Then
                 pForm = Nothing
             Else
                 pForm = New ApUserForm
                 If iCheckBox = ApConfigOp.eCheckBoxRadioBtnA Then
-                    v9 = 1
+                    iUseDescName = 1
                 Else
-                    v9 = 0
+                    iUseDescName = 0
                 End If
             End If
-            iReturn = ApConfig.FindApLayers(cApLayers, v2, sMsg, v1, v7, v8, vMain, iCheckBox, vClip, v3, v4, v5, v6, v9, pForm, 1)
+            iReturn = ApConfig.FindApLayers(cApLayers, v2, sMsg, v1, v7, v8, iVerify, iCheckBox, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm, 1)
 
         Catch ex As Exception
             iReturn = eFunctionReturn.eFncRtnCallError

@@ -332,9 +332,9 @@ Public Class CmdCreateDrainageLineStructures
         'Single layers
         Dim pFl As ApLayer
         Dim pFd As ApField
-        Dim iShowModeUI As Integer
+        Dim iUseCustForm As Integer
 
-        iShowModeUI = 1 'apShowInput
+        iUseCustForm = 1 'apShowInput
 
         Dim pForm As FormDrainageLineStructures
         Dim pApTool As ApProgworkMgr
@@ -392,31 +392,31 @@ Public Class CmdCreateDrainageLineStructures
             Dim sConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & helpFileName
             Dim sHelpCaption As String = m_caption
-            Dim iOption1 As Integer = 1
-            Dim iOption2 As Integer = 1
-            Dim iOption3 As Integer = 5
-            Dim iOption4 As Integer = 100
-            Dim iOption5 As Integer = 60
-            Dim dOption6 As Double = 1
-            Dim iFormMode As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 1
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            If iShowModeUI = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
-                ' With iShowModeUI fixed at 1, the form is always created. The DirectCast below
+                ' With iUseCustForm fixed at 1, the form is always created. The DirectCast below
                 ' relies on it being a FormDrainageLineStructures.
                 pApForm = New FormDrainageLineStructures
-                If iShowModeUI = 1 Then
-                    iFormMode = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iFormMode = 0
+                    iUseDescName = 0
                 End If
             End If
 
             'Show UI
             iRes = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, sTitle, sHelpFile, sHelpCaption, _
-                                        iOption1, iShowModeUI, iOption2, iOption3, iOption4, iOption5, dOption6, _
-                                        iFormMode, pApForm, 1)
+                                        iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, _
+                                        iUseDescName, pApForm, 1)
 
             'Button bCancel pressed
             If pApForm.bCancelled Then

@@ -191,10 +191,10 @@ Public Class CmdCreateSinkStructures
         Dim iRes As Integer = 0
         'Single layers
         Dim pFl As ApLayer
-        Dim iShowModeUI As Integer
+        Dim iUseCustForm As Integer
 
         ' With mode 0 no form is built, so pApForm is passed to FindApLayers as Nothing.
-        iShowModeUI = 0 'apNoShow
+        iUseCustForm = 0 'apNoShow
 
         Dim pApTool As ApProgworkMgr
 
@@ -245,28 +245,28 @@ Public Class CmdCreateSinkStructures
             Dim sConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & helpFileName
             Dim sHelpCaption As String = m_caption
-            Dim iOption1 As Integer = 1
-            Dim iOption2 As Integer = 1
-            Dim iOption3 As Integer = 5
-            Dim iOption4 As Integer = 100
-            Dim iOption5 As Integer = 60
-            Dim dOption6 As Double = 0.8
-            Dim iFormMode As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            If iShowModeUI = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iShowModeUI = 1 Then
-                    iFormMode = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iFormMode = 0
+                    iUseDescName = 0
                 End If
             End If
 
             iRes = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, sTitle, sHelpFile, sHelpCaption, _
-                                        iOption1, iShowModeUI, iOption2, iOption3, iOption4, iOption5, dOption6, _
-                                        iFormMode, pApForm, 1)
+                                        iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, _
+                                        iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             iRes = 2

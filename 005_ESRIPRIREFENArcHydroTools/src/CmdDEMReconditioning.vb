@@ -201,7 +201,7 @@ Public Class CmdDEMReconditioning
         Dim iret As Integer = 0
 
         Dim pApLayer As ApFx.ApLayer
-        Dim iformType As Integer = 1 '0- create a modeless form; 1-create a modal form
+        Dim iUseCustForm As Integer = 1 '0- create a modeless form; 1-create a modal form
         Dim AHFormDEMReconditioning As FormDEMReconditioning
 
         Try
@@ -225,22 +225,22 @@ Public Class CmdDEMReconditioning
             Dim sTitle As String = m_caption
             Dim sConfigNode As String = ApFx.ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
-            Dim iModal As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApFx.ApForm = Nothing
-            ' With iformType fixed at 1, pForm is always a FormDEMReconditioning and the form is
+            ' With iUseCustForm fixed at 1, pForm is always a FormDEMReconditioning and the form is
             ' modal. bCancelled below is read without a Nothing check.
-            If iformType = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New FormDEMReconditioning
-                If iformType = 1 Then
-                    iModal = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iModal = 0
+                    iUseDescName = 0
                 End If
             End If
 
-            iret = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sTitle, sHelpFile, m_caption, 1, iformType, 1, 5, 100, 60, 0.8, iModal, pForm, 1)
+            iret = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sTitle, sHelpFile, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pForm, 1)
             If pForm.bCancelled Then 'user cancelled
                 iret = 1
                 ' Exit Try still runs Finally, and the function then returns 1.

@@ -241,7 +241,7 @@ Public Class CmdDelineatefromMultipleInletsandOutlets
 
         Dim eApFindStatus As ApLayer.ApFindStatus
         Dim pProgbar As ProgressBar
-        Dim iGISCreationMode As Integer
+        Dim iUseCustForm As Integer
         Try
             Dim pProgMgr = ApConfigWork.apProgMgr
             ' A collection passed in is reused. The tags added here are the names OnClick later
@@ -300,20 +300,20 @@ Public Class CmdDelineatefromMultipleInletsandOutlets
             pApFields.Add(pApField, pApField.TagName)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            If iGISCreationMode = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New ApUserForm
-                If iGISCreationMode = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
-            iReturn = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iGISCreationMode, 1, 5, 100, 60, 0.8, iShowForm, pForm, 1) '0-No 1-YES
-            If iGISCreationMode > 0 Then
+            iReturn = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pForm, 1) '0-No 1-YES
+            If iUseCustForm > 0 Then
                 Dim oUserForm As ApUserForm = CType(pForm, ApUserForm)
                 sMsg = "The Text you enntered: " & oUserForm.txtCust.Text
                 sMsg = sMsg & vbCrLf & "oUserForm.rbAM.Checked " & oUserForm.rbAM.Checked & vbCrLf & "oUserForm.rbPM.Checked " & oUserForm.rbPM.Checked

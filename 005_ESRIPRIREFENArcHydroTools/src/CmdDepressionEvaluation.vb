@@ -196,7 +196,7 @@ Public Class CmdDepressionEvaluation
         Dim pApLayer As ApLayer
         Dim pApField As ApField
 
-        Dim iGISCreationMode As Integer
+        Dim iUseCustForm As Integer
         Try
             Dim pProgMgr = ApConfigWork.apProgMgr
             If cApLayers Is Nothing Then cApLayers = New ApLayers
@@ -247,19 +247,19 @@ Public Class CmdDepressionEvaluation
             pApField = pApFields.Create("GRIDID", , esriFieldType.esriFieldTypeInteger)
             pApFields.Add(pApField, pApField.TagName)
 
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            If iGISCreationMode = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New ApUserForm
-                If iGISCreationMode = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
-            iReturn = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iGISCreationMode, 1, 5, 100, 60, 0.8, iShowForm, pForm, 1) '0-No 1-YES
+            iReturn = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pForm, 1) '0-No 1-YES
 
         Catch ex As Exception
             ' Any exception becomes code 2 with the prefix "FindLayers,-192", and OnClick shows

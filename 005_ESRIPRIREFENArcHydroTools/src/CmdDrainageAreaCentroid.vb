@@ -223,7 +223,7 @@ Public Class CmdDrainageAreaCentroid
         Dim cApField As ApField
         ' With addid 0 no user form is built and FindApLayers receives Nothing. The other
         ' branches and the message box after the lookup run only when addid is non-zero.
-        Dim addid As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim apProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -263,30 +263,30 @@ Public Class CmdDrainageAreaCentroid
             Dim sTitle As String = m_caption
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sCaption As String = m_caption
-            Dim iOption1 As Integer = 1
-            Dim iOption2 As Integer = 1
-            Dim iOption3 As Integer = 5
-            Dim iOption4 As Integer = 100
-            Dim iOption5 As Integer = 60
-            Dim dOption6 As Double = 0.8
-            Dim iShowForm As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim oUserForm As ApForm = Nothing
-            If addid = 0 Then
+            If iUseCustForm = 0 Then
                 oUserForm = Nothing
             Else
                 oUserForm = New ApUserForm
-                If addid = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
             ' FindApLayers takes these options by position. Reordering the arguments changes
             ' which setting each value feeds.
-            lReply = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sTitle, sHelpFile, sCaption, iOption1, addid, iOption2, iOption3, iOption4, iOption5, dOption6, iShowForm, oUserForm, 1)
+            lReply = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sTitle, sHelpFile, sCaption, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oUserForm, 1)
 
-            If addid > 0 Then
+            If iUseCustForm > 0 Then
                 Dim oForm As ApUserForm = CType(oUserForm, ApUserForm)
                 sMsg = "The Text you enntered: " & oForm.txtCust.Text
                 sMsg = sMsg & vbCrLf & "oUserForm.rbAM.Checked " & oForm.rbAM.Checked & vbCrLf & "oUserForm.rbPM.Checked " & oForm.rbPM.Checked

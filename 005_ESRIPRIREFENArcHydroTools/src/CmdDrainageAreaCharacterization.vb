@@ -186,7 +186,7 @@ Public Class CmdDrainageAreaCharacterization
         Dim iRet As Integer
         Dim cApLayer As ApLayer
         Dim cApField As ApField
-        Dim uIniForm As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim cFD As FormDrainageAreaCharacterization
         Dim sTmp As String
         '
@@ -247,30 +247,30 @@ Public Class CmdDrainageAreaCharacterization
             Dim sXMLFile As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sTitle As String = m_caption
-            Dim bReuse As Integer = 1
-            Dim uFindBy As Integer = 1
-            Dim nWidth As Integer = 100
-            Dim nHeight As Integer = 60
-            Dim nSplit As Double = 0.8
-            Dim iDockForm As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             '
             'the DockableWindow
             Dim cForm As FormDrainageAreaCharacterization = Nothing
-            ' uIniForm is always 1 here, so a docked form is always created.
-            Select Case uIniForm
+            ' iUseCustForm is always 1 here, so a docked form is always created.
+            Select Case iUseCustForm
                 Case 0
                     cForm = Nothing
                 Case Else
                     cForm = New FormDrainageAreaCharacterization
-                    If (uIniForm = 1) Then
-                        iDockForm = 1
+                    If (iUseCustForm = 1) Then
+                        iUseDescName = 1
                     Else
-                        iDockForm = 0
+                        iUseDescName = 0
                     End If
             End Select
             ' cForm is read after this call, for the cancel flag and for the extrusion, slice and
             ' overwrite settings.
-            iRet = ApConfig.FindApLayers(cApLayers, sXMLFile, sMsg, sTitle, sHelpFile, sFunctionName, bReuse, uIniForm, uFindBy, 5, nWidth, nHeight, nSplit, iDockForm, cForm, 1)
+            iRet = ApConfig.FindApLayers(cApLayers, sXMLFile, sMsg, sTitle, sHelpFile, sFunctionName, iVerify, iUseCustForm, nCols, 5, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, cForm, 1)
             If cForm.bCancelled Then
                 iRet = 1
             Else

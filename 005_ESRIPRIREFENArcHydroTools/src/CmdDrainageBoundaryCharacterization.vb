@@ -212,15 +212,15 @@ Public Class CmdDrainageBoundaryCharacterization
         Dim pFormParam As ApFramework.ApForm
         Dim pFormUI As FormDrainageBoundaryCharacterization
         Dim tempstr As String
-        Dim iFixedFormType As Integer
-        Dim iFormShow As Integer
+        Dim iUseCustForm As Integer
+        Dim iUseDescName As Integer
 
         lTicks = Now.Ticks
         FindLayersR = 0
         bRequestLayers = False
         ' A value of 1 makes the block below create FormDrainageBoundaryCharacterization and show
         ' it. That is why pFormParam is never Nothing when bCancelled is read.
-        iFixedFormType = 1
+        iUseCustForm = 1
 
         Try
             With apProgMgr
@@ -263,19 +263,19 @@ Public Class CmdDrainageBoundaryCharacterization
                 iFld = cApLayers.Add(cApLayer, cApLayer.TagName)
 
                 'call into aphydro either using Form (aform) = botton
-                iFormShow = 1
-                If iFixedFormType = 0 Then
+                iUseDescName = 1
+                If iUseCustForm = 0 Then
                     pFormParam = Nothing
                 Else
                     pFormParam = New FormDrainageBoundaryCharacterization
-                    If iFixedFormType = 1 Then
-                        iFormShow = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iFormShow = 0
+                        iUseDescName = 0
                     End If
                 End If
 
-                FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, getExePath & ApConfigAHT.helpFileName, m_caption, 1, iFixedFormType, 1, 5, 100, 60, 0.8, iFormShow, pFormParam, 1)
+                FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pFormParam, 1)
 
 
                 ' A cancel replaces whatever FindApLayers returned with 1, which OnClick treats as

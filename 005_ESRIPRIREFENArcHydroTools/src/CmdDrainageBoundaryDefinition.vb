@@ -245,15 +245,15 @@ Public Class CmdDrainageBoundaryDefinition
         Dim bRequestLayers As Boolean
         Dim lTicks As Long
         Dim pFormParam As ApFramework.ApForm
-        Dim iFixedFormType As Integer
-        Dim iFormShow As Integer
+        Dim iUseCustForm As Integer
+        Dim iUseDescName As Integer
 
         lTicks = Now.Ticks
         FindLayersR = 0
         bRequestLayers = False
         ' A value of 0 leaves pFormParam as Nothing, so FindApLayers gets no custom form and no
         ' cancel check follows it.
-        iFixedFormType = 0
+        iUseCustForm = 0
 
         Try
             With apProgMgr
@@ -308,20 +308,20 @@ Public Class CmdDrainageBoundaryDefinition
                 iFld = cApLayers.Add(cApLayer, cApLayer.TagName)
 
                 'call into aphydro either using Form (aform) = botton
-                iFormShow = 1
-                If iFixedFormType = 0 Then
+                iUseDescName = 1
+                If iUseCustForm = 0 Then
                     pFormParam = Nothing
                 Else
                     pFormParam = New ApUserForm
-                    If iFixedFormType = 1 Then
-                        iFormShow = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iFormShow = 0
+                        iUseDescName = 0
                     End If
                 End If
 
                 ' The FindApLayers result is returned unchanged and OnClick interprets it.
-                FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, getExePath & ApConfigAHT.helpFileName, m_caption, 1, iFixedFormType, 1, 5, 100, 60, 0.8, iFormShow, pFormParam, 1)
+                FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pFormParam, 1)
 
             End With
         Catch ex As Exception

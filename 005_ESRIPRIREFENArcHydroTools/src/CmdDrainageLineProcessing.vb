@@ -223,7 +223,7 @@ Imports ESRI.ArcGIS.DataSourcesRaster
     Dim lRetVal As Integer = ApConfig.eApFindLayers.ApFindLayersOK
     Dim pApLayer As ApLayer
     Dim pApField As ApField
-    Dim type As Integer = 0
+    Dim iUseCustForm As Integer = 0
 
     lStartTime = DateTime.Now.Ticks
 
@@ -262,30 +262,30 @@ Imports ESRI.ArcGIS.DataSourcesRaster
       Dim strConfigFile As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
       Dim strHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
       Dim strFromForm As String = m_caption
-      Dim bCreateNew As Integer = 1
+      Dim iVerify As Integer = 1
 
-      Dim bUseDefaultConfig As Integer = 1
-      Dim iLimit As Integer = 5
-      Dim iSteps As Integer = 100
-      Dim iSecondsMax As Integer = 60
-      Dim dPercentLimitMatch As Double = 0.8
-      Dim bRecursively As Integer = 1
+      Dim nCols As Integer = 1
+      Dim iGap As Integer = 5
+      Dim iMinInputWidth As Integer = 100
+      Dim iMinLabelWidth As Integer = 60
+      Dim dChar2Width As Double = 0.8
+      Dim iUseDescName As Integer = 1
       Dim myForm As ApForm
 
-      If type = 0 Then
+      If iUseCustForm = 0 Then
         myForm = Nothing
       Else
         myForm = New ApUserForm
-        If type = 1 Then
-          bRecursively = 1
+        If iUseCustForm = 1 Then
+          iUseDescName = 1
         Else
-          bRecursively = 0
+          iUseDescName = 0
         End If
       End If
 
       lRetVal = ApConfig.FindApLayers(cApLayers, strConfigFile, sMsg, strCall, _
-              strHelpFile, strFromForm, bCreateNew, type, bUseDefaultConfig, _
-              iLimit, iSteps, iSecondsMax, dPercentLimitMatch, bRecursively, myForm, 1)
+              strHelpFile, strFromForm, iVerify, iUseCustForm, nCols, _
+              iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, myForm, 1)
 
 
     Catch ex As Exception

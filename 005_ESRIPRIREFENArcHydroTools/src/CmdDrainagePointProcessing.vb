@@ -217,7 +217,7 @@ Public Class CmdDrainagePointProcessing
         Dim lTime1 As Long
         Dim cApLayer As ApLayer, cApFld As ApField
         Dim pApMxdoc As ApProgworkMgr
-        Dim iShowFlag As Integer
+        Dim iUseCustForm As Integer
 
         lTime1 = Now().Ticks   ' take current time in ticks
         FindLayersR = 0        ' nothing wrong
@@ -269,34 +269,34 @@ Public Class CmdDrainagePointProcessing
             '  Optional ByVal sHelpURL As String = "", | help file URL
             '  Optional ByVal sCaption As String = "Data Layers", | form caption
             '  Optional ByVal iStartRow As Integer = 1,  | which row to start
-            '  Optional ByVal iShowFlag As Integer = 0, | 0 show all relevant layers, 1=just show thoses exist
+            '  Optional ByVal iUseCustForm As Integer = 0, | 0 show all relevant layers, 1=just show thoses exist
             '  Optional ByVal iAllowChange As Integer = 1, | 0=just show thoses in cApLayers, 1=allow add more layers
             '  Optional ByVal iColCntMain As Integer = 5, | number of columns in a row in main layers
             '  Optional ByVal iTotalWidth As Integer = 100, | percentage width of total columns in a row
             '  Optional ByVal iHeightBase As Integer = 60, | number of pixels for each row
             '  Optional ByVal dRowScale As Double = 0.8, | scaling from HeightBase for each row
-            '  Optional ByVal iButtonFlag As Integer = 1, | 1=show all buttons (ok, cancel"
+            '  Optional ByVal iUseDescName As Integer = 1, | 1=show all buttons (ok, cancel"
             '  Optional ByVal pApForm As ApForm = Nothing, | form to use for running find
             '  Optional ByVal iSuppressMsg As Integer = 0) As Integer '0=normal; 1=suppress any error message
-            iShowFlag = 0
-            Dim iButtonFlag As Integer = 1
+            iUseCustForm = 0
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            ' iShowFlag is fixed at 0 here, so no form is passed and iButtonFlag stays 1. The
+            ' iUseCustForm is fixed at 0 here, so no form is passed and iUseDescName stays 1. The
             ' other branch never runs.
-            If iShowFlag = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iShowFlag = 1 Then
-                    iButtonFlag = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iButtonFlag = 0
+                    iUseDescName = 0
                 End If
             End If
             ' Arguments after the help path: start row 1, show all relevant layers (0), allow
             ' adding layers (1), 5 columns, 100% width, 60-pixel rows scaled by 0.8. The final 1
             ' suppresses messages, so the caller reports sMsg.
-            FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iShowFlag, 1, 5, 100, 60, 0.8, iButtonFlag, pApForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pApForm, 1)
 
 
         Catch ex As Exception

@@ -202,14 +202,14 @@ Public Class CmdFillSinks
         Dim lTime1 As Long
         Dim cApLayer As ApLayer
         Dim pApMxdoc As ApProgworkMgr
-        Dim iShowFlag As Integer
+        Dim iUseCustForm As Integer
         Dim pForm As FormFillSinks
 
         lTime1 = Now().Ticks   ' take current time in ticks
         FindLayersR = 0        ' nothing wrong
         ' This is fixed at 1, so FormFillSinks is always shown and always supplies the options
         ' read below.
-        iShowFlag = 1
+        iUseCustForm = 1
         Try
             '   find layers
             pApMxdoc = ApConfigWork.apProgMgr
@@ -234,19 +234,19 @@ Public Class CmdFillSinks
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
             ' Ask for option first
-            Dim iButtonFlag As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            If iShowFlag = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New FormFillSinks
-                If iShowFlag = 1 Then
-                    iButtonFlag = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iButtonFlag = 0
+                    iUseDescName = 0
                 End If
             End If
-            FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iShowFlag, 1, 5, 100, 60, 0.8, iButtonFlag, pApForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pApForm, 1)
             ' Cancel is detected from the form's flag, whatever FindApLayers returned, and
             ' reported as 1.
             If Not pApForm Is Nothing AndAlso pApForm.bCancelled Then
@@ -254,7 +254,7 @@ Public Class CmdFillSinks
                 Return FindLayersR
             End If
 
-            ' This cast relies on iShowFlag being 1. With 0, pApForm is Nothing, and reading the
+            ' This cast relies on iUseCustForm being 1. With 0, pApForm is Nothing, and reading the
             ' controls would raise an exception that is caught as error 2.
             pForm = CType(pApForm, FormFillSinks)
             fillAll = pForm.radFillAll.Checked

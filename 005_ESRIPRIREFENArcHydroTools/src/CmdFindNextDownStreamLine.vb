@@ -184,7 +184,7 @@ Public Class CmdFindNextDownStreamLine
         FindLayersR = 0
         Dim cApLayer As ApLayer
         Dim cApField As ApField
-        Dim llHide As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim oProgMgr = ApConfigWork.apProgMgr
@@ -207,22 +207,22 @@ Public Class CmdFindNextDownStreamLine
             End With
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim oFormApLayers As ApForm = Nothing
-            ' llHide is 0 here, so no form is built, oFormApLayers stays Nothing and iShowForm
+            ' iUseCustForm is 0 here, so no form is built, oFormApLayers stays Nothing and iUseDescName
             ' stays 1.
-            If llHide = 0 Then
+            If iUseCustForm = 0 Then
                 oFormApLayers = Nothing
             Else
                 oFormApLayers = New ApUserForm
-                If llHide = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
-            Dim iRetApConnect As Integer = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath + ApConfigAHT.helpFileName, m_caption, 1, llHide, 1, 5, 100, 60, 0.8, iShowForm, oFormApLayers, 1)
+            Dim iRetApConnect As Integer = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath + ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, oFormApLayers, 1)
 
             FindLayersR = iRetApConnect
         Catch exc As Exception

@@ -285,7 +285,7 @@ Public Class CmdFindNextDownstreamJunction
         iRes = mdForm.Success
         Dim cApLayer As ApLayer
         Dim cApField As ApField
-        Dim iSubbasinRequired As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             Dim cApProgWork As ApProgworkMgr
             cApProgWork = ApConfigWork.apProgMgr
@@ -319,7 +319,7 @@ Public Class CmdFindNextDownstreamJunction
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
             'Subbasin Layer
-            If iSubbasinRequired = 0 Then
+            If iUseCustForm = 0 Then
                 cApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.ehtNone, ApLayer.ApLayerCreation.ehtLayerBrowseFromMap, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
                 cApLayers.Add(cApLayer, cApLayer.TagName)
             End If
@@ -332,21 +332,21 @@ Public Class CmdFindNextDownstreamJunction
             cApLayer = cApLayers.Create("HMSNode", False, ApLayer.ApLayerType.ehtNone, ApLayer.ApLayerCreation.ehtLayerMakeFromTemplate, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, True, "HMSNode")
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            ' With iSubbasinRequired at 0, no user form is passed and iShowForm stays 1.
-            If iSubbasinRequired = 0 Then
+            ' With iUseCustForm at 0, no user form is passed and iUseDescName stays 1.
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iSubbasinRequired = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
-            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, "Testing Input Layers.", ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iSubbasinRequired, 1, 5, 100, 60, 0.8, iShowForm, pApForm, 1)
+            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, "Testing Input Layers.", ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pApForm, 1)
 
         Catch exp As Exception
             iRes = 2

@@ -286,7 +286,7 @@ Public Class CmdFlowDirectionwithSinks
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As PRIREFEN.ApFramework.ApLayers, ByRef sMsg As String) As Integer
         Dim iRes As Integer = 0
-        Dim iUIMode As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             '
@@ -368,30 +368,30 @@ Public Class CmdFlowDirectionwithSinks
             Dim sHelpFilePath As String = ApConfig.getExePath & helpFileName
             sMsg = ""
 
-            Dim iCreatesAllOK As Integer = 1
-            Dim bUseRecreationFlag As Integer = 1
-            Dim bPromptToCreate As Integer = 5
-            Dim bPromptDestinationWS As Integer = 100
-            Dim iToleranceWindowLength As Integer = 60
-            Dim dDeletedPcntMax As Double = 0.8
-            Dim bPromptUser As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim cForm1 As PRIREFEN.ApFramework.ApForm = Nothing
 
-            ' iUIMode is 0 in this method, so no form is built and FindApLayers receives Nothing
+            ' iUseCustForm is 0 in this method, so no form is built and FindApLayers receives Nothing
             ' for cForm1.
-            If iUIMode = 0 Then
+            If iUseCustForm = 0 Then
                 cForm1 = Nothing
             Else
                 cForm1 = New PRIREFEN.ArcHydroTools.ApUserForm 'This opens the Form used for this tool
 
-                If iUIMode = 1 Then
-                    bPromptUser = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    bPromptUser = 0
+                    iUseDescName = 0
                 End If
             End If
 
-            iRes = PRIREFEN.ApHydro.ApConfig.FindApLayers(cApLayers, sConfig, sMsg, sCapTionR, sHelpFilePath, m_caption, iCreatesAllOK, iUIMode, bUseRecreationFlag, bPromptToCreate, bPromptDestinationWS, iToleranceWindowLength, dDeletedPcntMax, bPromptUser, cForm1, 1)
+            iRes = PRIREFEN.ApHydro.ApConfig.FindApLayers(cApLayers, sConfig, sMsg, sCapTionR, sHelpFilePath, m_caption, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, cForm1, 1)
 
         Catch ex As Exception
             ' vbCancel equals DialogResult.Cancel (2), so OnClick shows sMsg instead of

@@ -168,7 +168,7 @@ Public Class CmdGenerateFNTN
         Dim found As Integer = 0
         Dim pApLayer As ApLayer
         Dim pField As ApField
-        Dim lUserEnv As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim p As IProgressor
@@ -196,27 +196,27 @@ Public Class CmdGenerateFNTN
             Dim sHelpTitle As String = m_caption
             ' These matching settings go to FindApLayers unchanged and are identical to those in
             ' CmdFlowPathParametersfrom3DLine.
-            Dim lGoBackLevel As Integer = 1
-            Dim lShowFeatureClassNamesWithLayerName As Integer = 1
-            Dim lHasOccFields As Integer = 5
-            Dim lHasOccFieldsMinimum As Integer = 100
-            Dim lMaxAllFieldOccurOnThis As Integer = 60
-            Dim dFoundFuzzyMinAccepted As Double = 0.8
-            Dim lCanFieldsBeExtra As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim userform As ApFramework.ApForm = Nothing
-            ' With lUserEnv at 0, no form is passed and lCanFieldsBeExtra stays 1. Any other value
+            ' With iUseCustForm at 0, no form is passed and iUseDescName stays 1. Any other value
             ' creates an ApUserForm, and only the value 1 keeps extra fields allowed.
-            If lUserEnv = 0 Then
+            If iUseCustForm = 0 Then
                 userform = Nothing
             Else 'process through userform
                 userform = New ApUserForm
-                If lUserEnv = 1 Then
-                    lCanFieldsBeExtra = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    lCanFieldsBeExtra = 0
+                    iUseDescName = 0
                 End If
             End If
-            found = ApConfig.FindApLayers(cApLayers, sConfigName, sMsg, tag, sHelpPathFileName, sHelpTitle, lGoBackLevel, lUserEnv, lShowFeatureClassNamesWithLayerName, lHasOccFields, lHasOccFieldsMinimum, lMaxAllFieldOccurOnThis, dFoundFuzzyMinAccepted, lCanFieldsBeExtra, userform, 1)
+            found = ApConfig.FindApLayers(cApLayers, sConfigName, sMsg, tag, sHelpPathFileName, sHelpTitle, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, userform, 1)
 
         Catch ex As Exception
             ' Mapping any exception to 2 makes OnClick show this message, which starts with

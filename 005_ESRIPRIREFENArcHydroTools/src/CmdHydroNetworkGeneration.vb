@@ -177,10 +177,10 @@ Public Class CmdHydroNetworkGeneration
         FindLayersR = 0
         Dim cApLayer As ApLayer
         Dim cApField As ApField
-        ' llHide is 1, so a FormHydroNetworkGeneration is built and shown (iShowForm 1). The
-        ' network name is read from that form, so with llHide 0 the form would be Nothing, reading
+        ' iUseCustForm is 1, so a FormHydroNetworkGeneration is built and shown (iUseDescName 1). The
+        ' network name is read from that form, so with iUseCustForm 0 the form would be Nothing, reading
         ' txtNetworkName would throw, and the Catch would return 2.
-        Dim llHide As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim frmHydroNetwork As FormHydroNetworkGeneration
 
         Try
@@ -278,22 +278,22 @@ Public Class CmdHydroNetworkGeneration
             End With
             cApLayers.Add(cApLayer, cApLayer.TagName)
 
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim oFormApLayers As ApForm = Nothing
-            If llHide = 0 Then
+            If iUseCustForm = 0 Then
                 oFormApLayers = Nothing
             Else
                 oFormApLayers = New FormHydroNetworkGeneration
-                If llHide = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
             'need to set flag to true or else layer wont have data open properly
             'need to also set gnratt and nettype as required else ApHydroGeoNet layer is generated!!!
-            Dim iRetApConnect As Integer = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath + ApConfigAHT.helpFileName, m_caption, 1, llHide, 1, 5, 100, 60, 0.8, iShowForm, oFormApLayers, 1)
+            Dim iRetApConnect As Integer = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath + ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, oFormApLayers, 1)
             If Not IsNothing(oFormApLayers) Then
                 ' A cancelled form returns 1 before the name is read, so OnClick ends without any
                 ' message.
@@ -304,7 +304,7 @@ Public Class CmdHydroNetworkGeneration
                 End If
             End If
             ' The cast holds because oFormApLayers is always a FormHydroNetworkGeneration when
-            ' llHide is nonzero.
+            ' iUseCustForm is nonzero.
             frmHydroNetwork = oFormApLayers
             networkName = frmHydroNetwork.txtNetworkName.Text
 

@@ -242,7 +242,7 @@ Public Class CmdLevelDEM
 
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim iDlgType As Integer = 1
+        Dim iUseCustForm As Integer = 1
         '-20140707-
         Dim DlgLevelDem As FormLevelDEM
         Try
@@ -285,36 +285,36 @@ Public Class CmdLevelDEM
             Dim sConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim helpFileName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim helpFileChapter As String = m_caption
-            Dim iTopLayersPanel As Integer = 1
+            Dim iVerify As Integer = 1
 
-            Dim iTopWsPanel As Integer = 1
-            Dim iLeftApLayerMargin As Integer = 5
-            Dim iWidth As Integer = 100
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
 
-            Dim iRowIncrement As Integer = 60
-            Dim iLeftBrowseButtonMargin As Double = 0.8
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
 
-            Dim iDisplayProperty As Integer = 1  'displayProperties.UnderStanding + displayProperties.Action
+            Dim iUseDescName As Integer = 1  'displayProperties.UnderStanding + displayProperties.Action
             Dim userForm As ApForm = Nothing
 
-            ' iDlgType is 1 here, so FormLevelDEM is always built and iDisplayProperty stays 1.
-            Select Case iDlgType
+            ' iUseCustForm is 1 here, so FormLevelDEM is always built and iUseDescName stays 1.
+            Select Case iUseCustForm
                 Case 0  'No Dialog at all
                     userForm = Nothing
 
                 Case Else  'Level DEM dialog
                     userForm = New FormLevelDEM
-                    If iDlgType = 1 Then
-                        iDisplayProperty = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iDisplayProperty = 0
+                        iUseDescName = 0
                     End If
             End Select
 
             iNumNeeded = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, _
                                                titleTxt, helpFileName, helpFileChapter, _
-                                               iTopLayersPanel, iDlgType, iTopWsPanel, _
-                                               iLeftApLayerMargin, iWidth, iRowIncrement, iLeftBrowseButtonMargin, iDisplayProperty, _
+                                               iVerify, iUseCustForm, nCols, _
+                                               iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, _
                                                userForm, 1)
 
 

@@ -209,7 +209,7 @@ Public Class CmdLongestFlowPath
 
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim iRes As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
 
         Try
@@ -257,31 +257,31 @@ Public Class CmdLongestFlowPath
             Dim sConfigNodeName As String = ApConfig.ConfigNodeName("ArcHydroTools.xml")
             Dim helpFileName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim helpFileChapter As String = m_caption
-            Dim iTopLayersPanel As Integer = 1
+            Dim iVerify As Integer = 1
 
-            Dim iTopWsPanel As Integer = 1
-            Dim iLeftApLayerMargin As Integer = 5
-            Dim iWidth As Integer = 100
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
 
-            Dim iRowIncrement As Integer = 60
-            Dim iLeftBrowseButtonMargin As Double = 0.8
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
 
-            Dim iDisplayProperty As Integer = 1  'displayProperties.UnderStanding + displayProperties.Action
+            Dim iUseDescName As Integer = 1  'displayProperties.UnderStanding + displayProperties.Action
             Dim userForm As ApForm = Nothing
 
-            ' iRes is 0 here, so no form is built and FindApLayers receives Nothing with dialog
+            ' iUseCustForm is 0 here, so no form is built and FindApLayers receives Nothing with dialog
             ' type 0.
-            Select Case iRes
+            Select Case iUseCustForm
                 Case 0  'No Dialog at all
                     userForm = Nothing
 
 
                 Case Else  'Dialog with GDB and related WS
                     userForm = New ApUserForm
-                    If iRes = 1 Then
-                        iDisplayProperty = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iDisplayProperty = 0
+                        iUseDescName = 0
                     End If
 
             End Select
@@ -290,13 +290,13 @@ Public Class CmdLongestFlowPath
             ' eFunctionResult codes.
             iNumNeeded = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, _
                                          titleTxt, helpFileName, helpFileChapter, _
-                                         iTopLayersPanel, iRes, iTopWsPanel, _
-                                         iLeftApLayerMargin, iWidth, iRowIncrement, iLeftBrowseButtonMargin, iDisplayProperty, _
+                                         iVerify, iUseCustForm, nCols, _
+                                         iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, _
                                          userForm, 1)
 
             ' Runs only when the dialog type is above 0, and then requires userForm to be an
             ' ApUserForm.
-            If iRes > 0 Then
+            If iUseCustForm > 0 Then
                 Dim OuserForm As ApUserForm = userForm
                 sMsg = "The Text you enntered: " + OuserForm.txtCust.Text
                 sMsg = sMsg & vbCrLf & "oUserForm.rbAM.Checked " & CType(OuserForm.rbAM.Checked, String) & vbCrLf & _

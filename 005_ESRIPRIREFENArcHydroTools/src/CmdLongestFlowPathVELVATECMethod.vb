@@ -208,14 +208,14 @@ Public Class CmdLongestFlowPathVELVATECMethod
             Dim sFormCaption As String = "Testing Input Layers."
             Dim sInstructFileName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sCaption As String = m_caption
-            Dim nRasters As Integer = 0
-            Dim iStartExtractLayersIndex = 1
-            Dim iRasterSpace As Integer = 5
+            Dim iVerify As Integer = 0
+            Dim nCols = 1
+            Dim iGap As Integer = 5
 
-            Dim nfieldWidth As Integer = 100
-            Dim nFieldHeight As Integer = 60
-            Dim dSplitPercWidth As Double = 0.8
-            Dim iMustSelectLayers As Integer = 1
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim oForm As ApForm = Nothing
             ' A Nothing form makes FindApLayers use its standard form. Any nonzero choice supplies
             ' an ApUserForm, which is read back after the dialog closes.
@@ -224,12 +224,12 @@ Public Class CmdLongestFlowPathVELVATECMethod
             Else
                 oForm = New ApUserForm
                 If iUseCust = 1 Then
-                    iMustSelectLayers = 1
+                    iUseDescName = 1
                 Else
-                    iMustSelectLayers = 0
+                    iUseDescName = 0
                 End If
             End If
-            nError = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sFormCaption, sInstructFileName, sCaption, nRasters, iUseCust, iStartExtractLayersIndex, iRasterSpace, nfieldWidth, nFieldHeight, dSplitPercWidth, iMustSelectLayers, oForm, 1)
+            nError = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sFormCaption, sInstructFileName, sCaption, iVerify, iUseCust, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oForm, 1)
 
             ' The form is read and closed only in the custom modes, because oForm is Nothing when
             ' iUseCust is 0.

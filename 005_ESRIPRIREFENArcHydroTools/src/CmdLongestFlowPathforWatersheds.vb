@@ -269,12 +269,12 @@ CancelbyUser:
             Dim cTitle As String = m_caption
             Dim cHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim cHelpTopic As String = m_caption
-            Dim iWorkspace As Integer = ApConstants.hydWorkspace_Work
-            Dim iSaveLayerDefs As Integer = ApConstants.hydLayer_Ask
-            Dim iMustExist As Integer = ApConstants.hydMustExist_Yes
-            Dim iFindLayers As Integer = ApConstants.hydFindLayers_Yes
-            Dim iCheckFields As Integer = ApConstants.hydCheckFields_Yes
-            Dim dThreshold As Double = 0.8
+            Dim iVerify As Integer = ApConstants.hydWorkspace_Work
+            Dim nCols As Integer = ApConstants.hydLayer_Ask
+            Dim iGap As Integer = ApConstants.hydMustExist_Yes
+            Dim iMinInputWidth As Integer = ApConstants.hydFindLayers_Yes
+            Dim iMinLabelWidth As Integer = ApConstants.hydCheckFields_Yes
+            Dim dChar2Width As Double = 0.8
             Dim iDefaultTemplate As Integer = ApConstants.hydAddNewLayers_Yes
             Dim oCustomForm As ApForm = Nothing
 
@@ -292,8 +292,8 @@ CancelbyUser:
                 End If
             End If
             iRC = ApConfig.FindApLayers(cApLayers, ConfigNodeName(ApConfigAHT.strConfig), sMsg,
-                                    cTitle, cHelpFile, cHelpTopic, iWorkspace, iUseForm, iSaveLayerDefs,
-                                    iMustExist, iFindLayers, iCheckFields, dThreshold, iDefaultTemplate, oCustomForm, 1)
+                                    cTitle, cHelpFile, cHelpTopic, iVerify, iUseForm, nCols,
+                                    iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iDefaultTemplate, oCustomForm, 1)
 
             If iUseForm > 0 Then
                 Dim oUserForm As ApUserForm = CType(oCustomForm, ApUserForm)

@@ -234,22 +234,22 @@ Public Class CmdMainFlowPath
             Dim sCaption As String = m_caption
             Dim sInstructFileName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sFormCaption As String = m_caption
-            Dim nRasters As Integer = 0
-            Dim iStartExtractLayersIndex = 1
-            Dim iRasterSpace = 5
-            Dim nfieldWidth = 100
-            Dim nFieldHeight = 60
-            Dim dSplitPercWidth = 0.8
-            Dim iMustSelectLayers = 1
+            Dim iVerify As Integer = 0
+            Dim nCols = 1
+            Dim iGap = 5
+            Dim iMinInputWidth = 100
+            Dim iMinLabelWidth = 60
+            Dim dChar2Width = 0.8
+            Dim iUseDescName = 1
             Dim oForm As ApForm = Nothing
             If iUseCust = 0 Then
                 oForm = Nothing
             Else
                 oForm = New FormMainFlowPath
                 If iUseCust = 1 Then
-                    iMustSelectLayers = 1
+                    iUseDescName = 1
                 Else
-                    iMustSelectLayers = 0
+                    iUseDescName = 0
                 End If
             End If
 
@@ -263,7 +263,7 @@ Public Class CmdMainFlowPath
             ' The box is filled before the dialog opens, so the user sees the saved or default
             ' threshold.
             frm.txtNumCells.Text = sNumCells
-            nError = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sFormCaption, sInstructFileName, sCaption, nRasters, iUseCust, iStartExtractLayersIndex, iRasterSpace, nfieldWidth, nFieldHeight, dSplitPercWidth, iMustSelectLayers, oForm, 1)
+            nError = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sFormCaption, sInstructFileName, sCaption, iVerify, iUseCust, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oForm, 1)
             ' On cancel this returns 1 before the text is read, so numCells keeps the caller's
             ' value.
             If oForm.bCancelled Then Return 1

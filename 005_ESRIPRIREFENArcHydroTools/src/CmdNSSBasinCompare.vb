@@ -147,7 +147,7 @@ Public Class CmdNSSBasinCompare
         Dim cApLayer As ApLayer
         Dim cApFields As ApFields
         Dim cApField As ApField
-        Dim iDebug As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             Dim cProgWrkMgr As ApProgworkMgr = ApConfigWork.apProgMgr
             cApLayers = New ApLayers
@@ -161,7 +161,7 @@ Public Class CmdNSSBasinCompare
 
             cApLayer = cApLayers.Create("STREAMGAGES", True, ApLayer.ApLayerType.eFeatureLayer, ApLayer.ApLayerCreation.eFindThenCreate, cApFields, esriGeometryType.esriGeometryPoint)
             cApLayers.Add(cApLayer, cApLayer.TagName)
-            iFindLaysRet = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 0, iDebug, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
+            iFindLaysRet = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 0, iUseCustForm, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
         Catch ex As System.Exception
             ' Returning 2 makes OnClick show the exception text.
             iFindLaysRet = 2

@@ -165,7 +165,7 @@ Public Class CmdNSSBatchRegression
         pCurrentTime = System.DateTime.Now.Ticks
         FindLayersR = 0
         Dim pApLayer As ApLayer
-        Dim iStage As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim sCaption As String = m_caption
@@ -179,7 +179,7 @@ Public Class CmdNSSBatchRegression
             Dim apLayersCtls As ApLayers = ApConfigWork.pApProgMgr.GetApLayers(xmlNodeFuncParams, "TagName")
 
             Dim oPreviousForm As ApForm = Nothing
-            If iStage = 0 Then oPreviousForm = Nothing
+            If iUseCustForm = 0 Then oPreviousForm = Nothing
 
             cApLayers = New ApLayers
             pApLayer = apLayersCtls.GetApLayerByTagName("Watershed")
@@ -209,7 +209,7 @@ Public Class CmdNSSBatchRegression
                 ' All three layers are flagged as inputs before the lookup.
                 pApLayer.ForInput = True
             Next
-            FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, m_caption, 0, iStage, 1, 5, 100, 60, 0.8, 1, oPreviousForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, m_caption, 0, iUseCustForm, 1, 5, 100, 60, 0.8, 1, oPreviousForm, 1)
 
         Catch ex As Exception
             FindLayersR = 2

@@ -343,25 +343,25 @@ Public Class CmdNSSCalculateRegression
             sCaption = MyBase.m_caption
             sHelpFilePath = ApConfig.getExePath + helpFileName
             sTitle = MyBase.m_caption
-            Dim iDebug As Integer = 1
-            Dim iLayerSelectionMode As Integer = 0
-            Dim iPrecisionTraceJunction As Integer = 5
-            Dim iPrecisionTraceReach As Integer = 100
-            Dim iPrecisionSearchSize As Integer = 60
-            Dim dMatchPercent As Double = 0.8
-            Dim iRecommendedLayerLevel As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iUseCustForm As Integer = 0
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iVerify As Integer = 1
             Dim pApForm As ApForm = Nothing
-            Dim iReturnLayer As Integer
+            Dim iUseDescName As Integer
             ' Mode 0 means no selection form is passed. The remaining settings are fixed values
             ' handed to FindApLayers unchanged.
-            If iLayerSelectionMode = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             End If
-            iReturnLayer = 1
+            iUseDescName = 1
             iChk = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, _
-                    sCaption, sHelpFilePath, sTitle, iRecommendedLayerLevel, _
-                    iLayerSelectionMode, iDebug, iPrecisionTraceJunction, iPrecisionTraceReach, iPrecisionSearchSize, _
-                    dMatchPercent, iReturnLayer, pApForm, 1)
+                    sCaption, sHelpFilePath, sTitle, iVerify, _
+                    iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, _
+                    dChar2Width, iUseDescName, pApForm, 1)
         Catch ex As Exception
             iChk = 2
             sMsg = "FindLayers,-192 " + ex.Message

@@ -856,7 +856,7 @@ Public Class CmdNSSComputeNSSParameters
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         Dim tick1 As Long = DateTime.Now.Ticks
-        Dim iProcessedCount As Integer = 0 'number of layers processed
+        Dim iUseCustForm As Integer = 0 'number of layers processed
         Dim iCount As Integer = 0 'number of layers validated
         Try
             Dim oApPPmgr As ApProgworkMgr
@@ -901,18 +901,18 @@ Public Class CmdNSSComputeNSSParameters
             Dim sCaption As String = m_caption
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sHelpTopic As String = m_caption
-            Dim iMode As Integer = 1
-            Dim iSequence As Integer = 1
-            Dim iClone As Integer = 5
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
 
-            Dim iFieldExist As Integer = 100
+            Dim iMinInputWidth As Integer = 100
 
-            Dim iFieldLine As Integer = 60
-            Dim dFieldCutoff As Double = 0.8
-            Dim iMinPass As Integer = 1
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim UserF As ApForm = Nothing
-            If iProcessedCount = 0 Then UserF = Nothing
-            iCount = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sHelpTopic, iMode, iProcessedCount, iSequence, iClone, iFieldExist, iFieldLine, dFieldCutoff, iMinPass, UserF, 1)
+            If iUseCustForm = 0 Then UserF = Nothing
+            iCount = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sHelpTopic, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, UserF, 1)
 
         Catch ex As Exception
             ' OnClick treats 2 like any other unexpected value and shows this message.

@@ -139,7 +139,7 @@ Public Class CmdNSSGageSelection
         Dim apProgMgr As ApProgworkMgr
 
         Dim apFieldMustExist As Integer = ApField.ApFieldMustExist.mustexist_none
-        Dim iMode As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             apProgMgr = ApConfigWork.apProgMgr
@@ -194,13 +194,13 @@ Public Class CmdNSSGageSelection
             Dim sHelpTopic As String = m_caption
 
             Dim bTopLayerOnly As Integer = 0
-            Dim iIsiMode As Integer = 1
+            Dim nCols As Integer = 1
             Dim iFlags As Integer = ApConfig.ApFieldFindFlags.ApFlag_LayerSort
             'MXD stuff
-            Dim iStartAtMXD As Integer = 1
-            Dim iSkipMXDifLayerFound As Integer = iIsiMode
+            Dim iVerify As Integer = 1
+            Dim iSkipMXDifLayerFound As Integer = nCols
             Dim iSkipMXD As Integer = 0
-            Dim iWritePrj As Integer = iSkipMXD
+            Dim iGap As Integer = iSkipMXD
             Dim iUseMXD As Integer = 1
             'Replaces layers in the MXD
             Dim iOverrideMXD As Integer = 0
@@ -209,13 +209,13 @@ Public Class CmdNSSGageSelection
 
             Dim iLogLevel As Integer = 1
 
-            Dim iWidth As Integer = 100
-            Dim iHeight As Integer = 60
-            Dim dInFormFraction As Double = 0.8
-            Dim iStartApFieldSort As Integer = 1
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim form As ApForm = Nothing 'Not used any more, always recreated
             ' A null form lets FindApLayers create its dialog when it needs one.
-            If iMode = 0 Then form = Nothing 'feed the (null form), meaning creates one the first time it is needed
+            If iUseCustForm = 0 Then form = Nothing 'feed the (null form), meaning creates one the first time it is needed
 
             iRes = ApConfig.FindApLayers( _
                      cApLayers, _
@@ -224,14 +224,14 @@ Public Class CmdNSSGageSelection
                      sMxd, _
                      sHelpFile, _
                     sHelpTopic, _
-                    iStartAtMXD, _
-                    iMode, _
-                    iIsiMode, _
-                    iWritePrj, _
-                    iWidth, _
-                    iHeight, _
-                    dInFormFraction, _
-                    iStartApFieldSort, _
+                    iVerify, _
+                    iUseCustForm, _
+                    nCols, _
+                    iGap, _
+                    iMinInputWidth, _
+                    iMinLabelWidth, _
+                    dChar2Width, _
+                    iUseDescName, _
                     form, _
                     1 _
                         )

@@ -152,26 +152,26 @@ Public Class CmdNSSLPGageExtrapolation
         Dim cApLayer As ApFramework.ApLayer
         Dim cApField As ApFramework.ApField
         Dim cApFields As ApFramework.ApFields
-        Dim nSelect As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             Dim m_pProgmgr As ApFramework.ApProgworkMgr = ApFramework.ApConfigWork.apProgMgr
             Dim sCaption As String = m_caption
             Dim sHelpFile As String = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sContext As String = m_caption
             Dim pEnvFrm As ApFramework.ApForm
-            Dim nMinLayers As Integer = 0 '最小数量，如果小于此数量就是错误
-            Dim nMinSelectedLayers As Integer = 1 'MinSelectedLayers 必须最小选取此数量 
-            Dim nMaxSelectedLayers As Integer = 5 'MinSelectedLayers 最大选取此数量
-            Dim nMinSelectedLayers1 As Integer = 100 'MinSelectedLayers 必须最小选取此数量 
-            Dim nMaxSelectedLayers1 As Integer = 60 'MinSelectedLayers 最大选取此数量
+            Dim iVerify As Integer = 0 '最小数量，如果小于此数量就是错误
+            Dim nCols As Integer = 1 'MinSelectedLayers 必须最小选取此数量 
+            Dim iGap As Integer = 5 'MinSelectedLayers 最大选取此数量
+            Dim iMinInputWidth As Integer = 100 'MinSelectedLayers 必须最小选取此数量 
+            Dim iMinLabelWidth As Integer = 60 'MinSelectedLayers 最大选取此数量
             Dim nFrequencyFlow As String() = New String() {"2", "5", "10", "25", "50", "100"}
-            Dim dAreaFraction As Double = 0.8
-            Dim nShowHelp As Integer = 1
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim sFieldName As String
 
             Dim cLayerFields As ApFramework.ApFields
 
-            If nSelect = 0 Then
+            If iUseCustForm = 0 Then
                 pEnvFrm = Nothing
             End If
             ' Layer definitions come from configuration when available. Otherwise the watershed,
@@ -256,7 +256,7 @@ Public Class CmdNSSLPGageExtrapolation
 
             cApLayer.Fields = cLayerFields
 
-            nRet = ApHydro.ApConfig.FindApLayers(cApLayers, ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sContext, nMinLayers, nSelect, nMinSelectedLayers, nMaxSelectedLayers, nMinSelectedLayers1, nMaxSelectedLayers1, dAreaFraction, nShowHelp, pEnvFrm, 1)
+            nRet = ApHydro.ApConfig.FindApLayers(cApLayers, ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sContext, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pEnvFrm, 1)
 
         Catch ex As Exception
             nRet = 2

@@ -210,7 +210,7 @@ Public Class CmdNSSRemoveWatershed
 
         Dim pApParams As ApParams
         Dim TryCounter As Integer = 0
-        Dim LoadedApLayersCount As Integer
+        Dim iUseCustForm As Integer
         '-----------------------------------------------------------------
 
         Try
@@ -224,7 +224,7 @@ Public Class CmdNSSRemoveWatershed
 
             nRtn = ApHydro.ApConfig.FindApLayers(cApLayers, ApHydro.ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, _
             sCaption, sHelpFilename, sCaption, 0, _
-            LoadedApLayersCount, _
+            iUseCustForm, _
             1, 5, _
             100, 60, 0.8, 1, Nothing, 1)
             '------------------------------------------------------

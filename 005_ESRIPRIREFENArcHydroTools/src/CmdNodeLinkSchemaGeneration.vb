@@ -222,7 +222,7 @@ Public Class CmdNodeLinkSchemaGeneration
         iRes = mdForm.Success
         Dim cApLayer As ApLayer
         Dim cApField As ApField
-        Dim iSubbasinRequired As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             Dim cApProgWork As ApProgworkMgr
             cApProgWork = ApConfigWork.apProgMgr
@@ -302,22 +302,22 @@ Public Class CmdNodeLinkSchemaGeneration
             Dim sTitle As String = m_caption
             ' This replaces m_caption only as the form title. Messages still use m_caption.
             sTitle = "Node Link Schema Generation"
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            ' iSubbasinRequired is 0 here, so no user form is passed and iShowForm stays 1.
-            If iSubbasinRequired = 0 Then
+            ' iUseCustForm is 0 here, so no user form is passed and iUseDescName stays 1.
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If iSubbasinRequired = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
             ' The tag names used in each Add call are the keys OnClick looks layers up by.
-            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, sTitle, 1, iSubbasinRequired, 1, 5, 100, 60, 0.8, iShowForm, pApForm, 1)
+            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName, sTitle, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pApForm, 1)
 
         Catch exp As Exception
             iRes = 2

@@ -195,7 +195,7 @@ Public Class CmdPopulateDrainAreaforDL
         Dim dt As Long = Date.Now.Ticks
         Dim nRtn As Integer = 0
 
-        Dim TryCounter As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
 
             Dim pApProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -242,7 +242,7 @@ Public Class CmdPopulateDrainAreaforDL
             '------------------------------------------------------
             nRtn = ApHydro.ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), sMsg, _
                                                  m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption, 1, _
-                                                      TryCounter, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
+                                                      iUseCustForm, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
 
 
         Catch ex As Exception

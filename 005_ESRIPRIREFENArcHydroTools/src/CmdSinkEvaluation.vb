@@ -231,7 +231,7 @@ Public Class CmdSinkEvaluation
         Dim iResult As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim iDialogChoice As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             Dim pApLayers As ApProgworkMgr = ApConfigWork.apProgMgr
             If cApLayers Is Nothing Then cApLayers = New ApLayers
@@ -269,29 +269,29 @@ Public Class CmdSinkEvaluation
             Dim ConfgNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim HelpPathName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sUsage As String = m_caption
-            Dim iNumDEM As Integer = 1
-            Dim iNumFEst As Integer = 1
-            Dim iNumFEx As Integer = 5
-            Dim iNumMEst As Integer = 100
-            Dim iNumMEx As Integer = 60
-            Dim dCacheSizeFactor As Double = 0.8
-            Dim iCustomOpt As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pCustomForm As ApForm = Nothing
-            ' iDialogChoice is always 0 here, so no custom form is passed and iCustomOpt stays 1.
-            If iDialogChoice = 0 Then
+            ' iUseCustForm is always 0 here, so no custom form is passed and iUseDescName stays 1.
+            If iUseCustForm = 0 Then
                 pCustomForm = Nothing
             Else
                 pCustomForm = New ApUserForm()
-                If iDialogChoice = 1 Then
-                    iCustomOpt = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iCustomOpt = 0
+                    iUseDescName = 0
                 End If
             End If
 
             ' FindApLayers resolves each tag to a layer or a new output path, and its return value
             ' becomes this function's result.
-            iResult = ApConfig.FindApLayers(cApLayers, ConfgNodeName, sMsg, caption, HelpPathName, sUsage, iNumDEM, iDialogChoice, iNumFEst, iNumFEx, iNumMEst, iNumMEx, dCacheSizeFactor, iCustomOpt, pCustomForm, 1)
+            iResult = ApConfig.FindApLayers(cApLayers, ConfgNodeName, sMsg, caption, HelpPathName, sUsage, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pCustomForm, 1)
 
         Catch ex As Exception
             ' Any exception turns into result 2, so the caller shows this message instead of

@@ -218,8 +218,8 @@ Public Class CmdSinkPrescreening
         'make sure we have all layers
         Dim iResult As Integer = 0
         Dim pApLayer As ApLayer
-        ' The value is 1, so the custom form is always created and iCustomOpt stays 1.
-        Dim iDialogChoice As Integer = 1
+        ' The value is 1, so the custom form is always created and iUseDescName stays 1.
+        Dim iUseCustForm As Integer = 1
         Dim pForm As FormSinkPrescreening
         Try
             Dim pApLayers As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -239,26 +239,26 @@ Public Class CmdSinkPrescreening
             Dim ConfgNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim HelpPathName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sUsage As String = m_caption
-            Dim iNumDEM As Integer = 1
-            Dim iNumFEst As Integer = 1
-            Dim iNumFEx As Integer = 5
-            Dim iNumMEst As Integer = 100
-            Dim iNumMEx As Integer = 60
-            Dim dCacheSizeFactor As Double = 0.8
-            Dim iCustomOpt As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pCustomForm As ApForm = Nothing
-            If iDialogChoice = 0 Then
+            If iUseCustForm = 0 Then
                 pCustomForm = Nothing
             Else
                 pCustomForm = New FormSinkPrescreening()
-                If iDialogChoice = 1 Then
-                    iCustomOpt = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iCustomOpt = 0
+                    iUseDescName = 0
                 End If
             End If
 
-            iResult = ApConfig.FindApLayers(cApLayers, ConfgNodeName, sMsg, caption, HelpPathName, sUsage, iNumDEM, iDialogChoice, iNumFEst, iNumFEx, iNumMEst, iNumMEx, dCacheSizeFactor, iCustomOpt, pCustomForm, 1)
+            iResult = ApConfig.FindApLayers(cApLayers, ConfgNodeName, sMsg, caption, HelpPathName, sUsage, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pCustomForm, 1)
             ' A cancelled form forces result 1, whatever FindApLayers returned, so the caller
             ' exits silently.
             If pCustomForm.bCancelled = True Then

@@ -187,9 +187,9 @@ Public Class CmdSinkSelection
         Dim iResult As Integer = 0
         Dim apLayer As ApFramework.ApLayer
         Dim apField As ApFramework.ApField
-        ' FORM_OPTION is fixed at 1, so pForm is always a modal FormSinkSelection. The cast at
+        ' iUseCustForm is fixed at 1, so pForm is always a modal FormSinkSelection. The cast at
         ' theform = pForm relies on that.
-        Dim FORM_OPTION As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim theform As FormSinkSelection
         Dim txtValue As String
 
@@ -216,21 +216,21 @@ Public Class CmdSinkSelection
 
                 Dim sConfigName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
                 Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
-                Dim iModal As Integer = 1
+                Dim iUseDescName As Integer = 1
                 Dim pForm As ApFramework.ApForm = Nothing
-                If FORM_OPTION = 0 Then
+                If iUseCustForm = 0 Then
                     pForm = Nothing
                 Else
                     pForm = New FormSinkSelection
-                    If FORM_OPTION = 1 Then
-                        iModal = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iModal = 0
+                        iUseDescName = 0
                     End If
                 End If
                 iResult = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigName, sMsg, _
                                     m_caption, sHelpFile, m_caption, _
-                                    1, FORM_OPTION, 1, 5, 100, 60, 0.8, iModal, pForm, 1)
+                                    1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, pForm, 1)
 
                 ' A cancelled form overrides whatever FindApLayers returned.
                 If pForm.bCancelled Then

@@ -202,38 +202,38 @@ Public Class CmdSlope : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
             Dim cConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim helpFilename As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim helptopic As String = Me.m_caption
-            Dim FormHeightInputLayers As Integer = 1
-            Dim TimeSleept As Integer = 5
-            Dim FormStartPosX As Integer = 100
-            Dim FormStartPosY As Integer = 60
-            Dim dFormPercentHeight As Double = 0.8
-            Dim bCloseForms_If_Successfull As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iVerifyWhenNull As Integer = 1
 
-            Dim iModCount As Integer = 1
+            Dim iVerify As Integer = 1
             '
             ' open layers form
             '
             'ApConfig.FindApLayers() requires a form2 so it can hide it before executing
             ' when it completes it sets the form.bCancelled
             'FindApLayers sets frmCanceled = True if form.FormCancel True
-            Dim iCreateDialog As Integer = 1
+            Dim iUseCustForm As Integer = 1
             ' <> 0 then dialogcreated =1
-            Dim iOptionDialog As Integer
-            ' iCreateDialog is 1, so form2 is always a FormSlope and iOptionDialog is 1. Later
+            Dim iUseDescName As Integer
+            ' iUseCustForm is 1, so form2 is always a FormSlope and iUseDescName is 1. Later
             ' lines read form2.bCancelled and cast form2 to FormSlope on that basis.
             Dim form2 As ApForm = Nothing
-            If iCreateDialog = 0 Then
+            If iUseCustForm = 0 Then
                 form2 = Nothing
             Else
                 form2 = New FormSlope()
-                If iCreateDialog = 1 Then
-                    iOptionDialog = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iOptionDialog = 0
+                    iUseDescName = 0
                 End If
             End If
-            FindLayersR = ApConfig.FindApLayers(cApLayers, cConfigNodeName, sMsg, cformtitle, helpFilename, helptopic, iModCount, iCreateDialog, FormHeightInputLayers,
-                                             TimeSleept, FormStartPosX, FormStartPosY, dFormPercentHeight, iOptionDialog, form2, bCloseForms_If_Successfull)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, cConfigNodeName, sMsg, cformtitle, helpFilename, helptopic, iVerify, iUseCustForm, nCols,
+                                             iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, form2, iVerifyWhenNull)
             ' A cancel replaces whatever FindApLayers returned with 1, so OnClick exits without a
             ' message.
             If form2.bCancelled = True Then

@@ -173,16 +173,16 @@ Public Class CmdSlopeGE30N
         'local variables to functions
         Dim sHelpFile As String
         Dim sTitle As String
-        Dim iMaxNoRecs As Integer, iMinNoRecs As Integer
-        Dim iMinNoFields As Integer
-        Dim iAllowUserInput As Integer
+        Dim iGap As Integer, iMinInputWidth As Integer
+        Dim iMinLabelWidth As Integer
+        Dim iUseDescName As Integer
         Dim pForm As ApForm
         Const iWhatToShow As Integer = 1 '=1 list all pApLayer.AplayerTagNane found', 2 show checks for pApFields ... , =ApFindLayerWhatToShow.All
-        Dim dMinimumLikely As Double
+        Dim dChar2Width As Double
         '
         Const iFunctionNo As Integer = -192
         ' When this is 0, Subbasin is added and pForm stays Nothing.
-        Dim iAllowParamForm As Integer = 0
+        Dim iUseCustForm As Integer = 0
         '
         Try
             Dim pApHydro As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -220,7 +220,7 @@ Public Class CmdSlopeGE30N
             pApLayer.AllowNull = False
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
-            If (iAllowParamForm = 0) Then
+            If (iUseCustForm = 0) Then
                 'Sub-basin 
                 pApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.Unknown, _
                                             ApLayer.ApLayerCreation.None, _
@@ -250,32 +250,32 @@ Public Class CmdSlopeGE30N
             ' No separator is added between the exe path and the help file name.
             sHelpFile = ApConfig.getExePath + ApConfigAHT.helpFileName
             Dim sCaption As String = m_caption
-            Dim bExact As Integer = 1, iReqired As Integer = 1
+            Dim iVerify As Integer = 1, nCols As Integer = 1
             ''''''''''''''''''''Revised 3/7-9/2008''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             'allow max. no. records to allow = 5
-            iMaxNoRecs = 5
+            iGap = 5
 
             'allow min no. recs >= 100
-            iMinNoRecs = 100
+            iMinInputWidth = 100
 
-            'min no. min fields verification iMinNoFields as percent of the sum of existing and required
-            iMinNoFields = 60
+            'min no. min fields verification iMinLabelWidth as percent of the sum of existing and required
+            iMinLabelWidth = 60
 
             ' At 0.8, a candidate scoring 0.85 is accepted and one scoring 0.75 is rejected. The
             ' highest score wins among several.
-            dMinimumLikely = 0.8 'get all layer >= 80%, if multiple layers then get layer with highest score
-            iAllowUserInput = 1
+            dChar2Width = 0.8 'get all layer >= 80%, if multiple layers then get layer with highest score
+            iUseDescName = 1
 
             'allow a form
-            If (iAllowParamForm = 0) Then
-                ' Without a form, iAllowUserInput stays 1.
+            If (iUseCustForm = 0) Then
+                ' Without a form, iUseDescName stays 1.
                 pForm = Nothing
             Else
                 pForm = New ApUserForm()
-                If (iAllowParamForm = 1) Then
-                    iAllowUserInput = 1
+                If (iUseCustForm = 1) Then
+                    iUseDescName = 1
                 Else
-                    iAllowUserInput = 0
+                    iUseDescName = 0
                 End If
             End If
 
@@ -283,9 +283,9 @@ Public Class CmdSlopeGE30N
             'just be sure to assign the correct value to pApLayer.AllowNull = FALSE for those that are required
 
             iFound = ApConfig.FindApLayers(cApLayers, sConfigXML, sMsg, sTitle, _
-                                       sHelpFile, sCaption, bExact, iAllowParamForm, _
-                                       iReqired, iMaxNoRecs, iMinNoRecs, iMinNoFields, _
-                                        dMinimumLikely, iAllowUserInput, pForm, iWhatToShow)
+                                       sHelpFile, sCaption, iVerify, iUseCustForm, _
+                                       nCols, iGap, iMinInputWidth, iMinLabelWidth, _
+                                        dChar2Width, iUseDescName, pForm, iWhatToShow)
 
 
         Catch ex As Exception

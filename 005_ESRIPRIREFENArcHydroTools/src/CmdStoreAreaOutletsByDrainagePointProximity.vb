@@ -209,7 +209,7 @@ Public Class CmdStoreAreaOutletsByDrainagePointProximity
         Dim iRes As Integer = 0
         Dim locLayer As ApLayer
         Dim locField As ApField
-        Dim iDialog As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim cForm As FormStoreAreaOutletsbyDrainagePointProximity
 
         Try
@@ -258,23 +258,23 @@ Public Class CmdStoreAreaOutletsByDrainagePointProximity
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sContextID As String = m_caption
-            Dim iControlsCount As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim rForm As ApForm = Nothing
-            If iDialog = 0 Then
+            If iUseCustForm = 0 Then
                 rForm = Nothing
             Else
                 rForm = New FormStoreAreaOutletsbyDrainagePointProximity
-                If iDialog = 1 Then
-                    iControlsCount = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iControlsCount = 0
+                    iUseDescName = 0
                 End If
             End If
 
             ' The same rForm instance supplies the tolerance and unit read after this call.
-            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sContextID, 1, iDialog, 1, 5, 100, 60, 0.8, iControlsCount, rForm, 1)
+            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sContextID, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, rForm, 1)
 
-            ' rForm is dereferenced unconditionally, so iDialog must stay nonzero. Cancelling
+            ' rForm is dereferenced unconditionally, so iUseCustForm must stay nonzero. Cancelling
             ' overrides any FindApLayers result with 1, which OnClick exits on without a message.
             If rForm.bCancelled = True Then
                 iRes = 1

@@ -218,7 +218,7 @@ Public Class CmdStoreAreaOutletsByJunctionIntersect
         Dim iRes As Integer = 0
         Dim locLayer As ApLayer
         Dim locField As ApField
-        Dim iDialog As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim cForm As FormStoreAreaOutletsbyJunctionIntersect
 
         Try
@@ -253,24 +253,24 @@ Public Class CmdStoreAreaOutletsByJunctionIntersect
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sContextID As String = m_caption
-            Dim iControlsCount As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim rForm As ApForm = Nothing
-            If iDialog = 0 Then
+            If iUseCustForm = 0 Then
                 rForm = Nothing
             Else
                 rForm = New FormStoreAreaOutletsbyJunctionIntersect
-                If iDialog = 1 Then
-                    iControlsCount = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iControlsCount = 0
+                    iUseDescName = 0
                 End If
             End If
 
             ' rForm is passed in so that the options read below come from the same form instance
             ' the layers were picked on.
-            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sContextID, 1, iDialog, 1, 5, 100, 60, 0.8, iControlsCount, rForm, 1)
+            iRes = ApHydro.ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sContextID, 1, iUseCustForm, 1, 5, 100, 60, 0.8, iUseDescName, rForm, 1)
 
-            ' rForm is read without a null check, so iDialog must stay nonzero. A cancelled dialog
+            ' rForm is read without a null check, so iUseCustForm must stay nonzero. A cancelled dialog
             ' replaces any code from FindApLayers with 1, and OnClick treats 1 as a silent exit.
             If rForm.bCancelled = True Then
                 iRes = 1

@@ -228,30 +228,30 @@ Imports ESRI.PRIREFEN.ApFramework
             '----------------------------------------------------------------
             'Step 2. Find input layers with above information
             '----------------------------------------------------------------
-            Dim iDebugLevel As Integer = 0
+            Dim iUseCustForm As Integer = 0
 
             Dim sTitle As String = Me.m_caption
             Dim sHelpFileFullPath As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sDlgCaption As String = Me.m_caption
-            Dim iLayerFindMode As Integer = enumApLayerFindMode.VIEW_NONFC_DB_ONLY
-            Dim iMinLayerViewNeeded As Integer = 1
-            Dim iMaxLayerViewNeeded As Integer = 5
-            Dim iMinFCType As Integer = 100 'Supposed to be checked layerType, but only one AHTools GP should be polygon + centroid (limited to 1 layer) or points
-            Dim iMaxFCType As Integer = 60
-            Dim dLevelofConfidence As Double = 0.8
-            Dim iMultiSelectOK As Integer = 1
+            Dim iVerify As Integer = enumApLayerFindMode.VIEW_NONFC_DB_ONLY
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100 'Supposed to be checked layerType, but only one AHTools GP should be polygon + centroid (limited to 1 layer) or points
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
             Dim frm As ApForm = Nothing
             ' At debug level 0 FindApLayers gets no form, so the multi-select setting is not used.
-            If iDebugLevel = 0 Then
+            If iUseCustForm = 0 Then
                 frm = Nothing
             Else
                 frm = New ApUserForm
-                If iDebugLevel = 1 Then iMultiSelectOK = 1 Else iMultiSelectOK = 0
+                If iUseCustForm = 1 Then iUseDescName = 1 Else iUseDescName = 0
             End If
             iReturn = ApConfig.FindApLayers(cApLayers, ApConfigWork.GetConfigNodeName(ApConfigAHT.sXMLFileName), sMsg, sTitle, _
-                                            sHelpFileFullPath, sDlgCaption, iLayerFindMode, iDebugLevel, iMinLayerViewNeeded, _
-                                            iMaxLayerViewNeeded, iMinFCType, iMaxFCType, dLevelofConfidence, iMultiSelectOK, frm, enumApFunctionErrorCode.GPTOOL)
+                                            sHelpFileFullPath, sDlgCaption, iVerify, iUseCustForm, nCols, _
+                                            iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, frm, enumApFunctionErrorCode.GPTOOL)
 
         Catch ex As Exception
             ' Exceptions become ERROR_CODE with a "FindLayers,-192" prefix, which OnClick then

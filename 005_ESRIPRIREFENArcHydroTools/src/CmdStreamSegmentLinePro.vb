@@ -132,7 +132,7 @@ Public Class CmdStreamSegmentLinePro
         '2 = can create necessary layer.
 
         Dim pApLayer As ApLayer
-        Dim iUDlgType As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             'Continue with the main body of the function
@@ -167,7 +167,7 @@ Public Class CmdStreamSegmentLinePro
             pApLayer.AllowNull = False
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
-            If iUDlgType = 0 Then
+            If iUseCustForm = 0 Then
                 pApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.Lyr, ApLayer.ApLayerCreation.CanNotCreate, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
                 cApLayers.Add(pApLayer, pApLayer.TagName)
             End If
@@ -187,33 +187,33 @@ Public Class CmdStreamSegmentLinePro
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sProcess2Msg As String = m_caption
 
-            Dim iAddLayer2Map As Integer = 1
-            Dim iOptional As Integer = 1
-            Dim iMandatory As Integer = 5
-            Dim iWinTitleHeight As Integer = 100
-            Dim iTocHeight As Integer = 60
-            Dim dTocPart As Double = 0.8
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
 
-            Dim bShowButtons As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim cfUserForm As ApForm = Nothing
-            If iUDlgType = 0 Then
+            If iUseCustForm = 0 Then
                 'do not display UserDlg
                 cfUserForm = Nothing
             Else
                 'display UserDlg
                 cfUserForm = New ApUserForm
-                If iUDlgType = 1 Then
-                    bShowButtons = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    bShowButtons = 0
+                    iUseDescName = 0
                 End If
             End If
 
             FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigXMLFile, sMsg, sFindAllMsg, sHelpFile, sProcess2Msg,
-                                                iAddLayer2Map, iUDlgType,
-                                                iOptional, iMandatory,
-                                                iWinTitleHeight, iTocHeight,
-                                                dTocPart, bShowButtons, cfUserForm, 1)
+                                                iVerify, iUseCustForm,
+                                                nCols, iGap,
+                                                iMinInputWidth, iMinLabelWidth,
+                                                dChar2Width, iUseDescName, cfUserForm, 1)
 
         Catch ex As Exception
             FindLayersR = 2

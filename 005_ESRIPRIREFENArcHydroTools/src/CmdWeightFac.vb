@@ -132,7 +132,7 @@ Public Class CmdWeightFac
         Dim cApLayer As ApLayer
         Dim cApField As ApField
         Dim pApFlds As ApFields
-        Dim iFindType As Integer = 0 '0=normal, 1 only check if it can do something with the layer  
+        Dim iUseCustForm As Integer = 0 '0=normal, 1 only check if it can do something with the layer  
 
         Try
             Dim pApPro As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -172,8 +172,8 @@ Public Class CmdWeightFac
             cApLayer = cApLayers.Create("TerrainLayer", True, ApLayer.ApLayerType.AnyType)
             cApLayer.AllowNull = False
             cApLayers.Add(cApLayer, cApLayer.TagName)
-            ' iFindType is fixed at 0 above, so Subbasin is always part of the list.
-            If iFindType = 0 Then
+            ' iUseCustForm is fixed at 0 above, so Subbasin is always part of the list.
+            If iUseCustForm = 0 Then
                 cApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.FeatureClass, ApLayer.ApLayerCreation.NoCreation, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
                 cApLayers.Add(cApLayer, cApLayer.TagName)
             End If
@@ -190,26 +190,26 @@ Public Class CmdWeightFac
             Dim sCaption As String = m_caption
             ' These values go to FindApLayers by position, so their order must stay in step with
             ' its parameter list.
-            Dim iOption1 As Integer = 1
-            Dim iOption2 As Integer = 1
-            Dim iOption3 As Integer = 5
-            Dim iOption4 As Integer = 100
-            Dim iOption5 As Integer = 60
-            Dim dOption As Double = 0.8
-            Dim iUseForm As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            If iFindType = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New ApUserForm
-                If iFindType = 1 Then
-                    iUseForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iUseForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
-            iChk = ApConfig.FindApLayers(cApLayers, sNodeName, sMsg, sTitle, sHelpFile, sCaption, iOption1, iFindType, iOption2, iOption3, iOption4, iOption5, dOption, iUseForm, pForm, 1)
+            iChk = ApConfig.FindApLayers(cApLayers, sNodeName, sMsg, sTitle, sHelpFile, sCaption, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm, 1)
 
         Catch ex As Exception
 

@@ -170,7 +170,7 @@ Public NotInheritable Class ToolAssignRelatedIdentifier
         Dim dStartTime As Double = DateTime.Now.Ticks
         Dim iRet As mdlGlobal.eTaskReturnStates = 0 'default success
         ' This is fixed at 1, so the form below is always created and shown.
-        Dim iLayerCreationType As Integer = 1 'all,none,default
+        Dim iUseCustForm As Integer = 1 'all,none,default
         Dim pFormAR As FormAssignRelatedIdentifier
 
         Try
@@ -189,16 +189,16 @@ Public NotInheritable Class ToolAssignRelatedIdentifier
 
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpPath As String = ApConfig.getExePath & helpFileName
-            Dim iShowForm As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            If iLayerCreationType = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 pForm = New FormAssignRelatedIdentifier(m_application)
-                If iLayerCreationType = 1 Then
-                    iShowForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iShowForm = 0
+                    iUseDescName = 0
                 End If
             End If
 
@@ -209,12 +209,12 @@ Public NotInheritable Class ToolAssignRelatedIdentifier
             m_caption, _
             sHelpPath, _
             m_caption, 1, _
-            iLayerCreationType, _
+            iUseCustForm, _
             1, 5, 100, 60, 0.8, _
-            iShowForm, _
+            iUseDescName, _
             pForm, 1)
 
-            ' pForm is never Nothing here, since iLayerCreationType is 1.
+            ' pForm is never Nothing here, since iUseCustForm is 1.
             If pForm.bCancelled Then
                 iRet = eTaskReturnStates.cRTN_USERABORT
                 Return iRet

@@ -221,7 +221,7 @@ Public NotInheritable Class ToolBatchPointGeneration
         Dim t0 As Long
         t0 = Date.Now.Ticks
         FindLayersR = 0
-        Dim iFormLocationTo As Integer
+        Dim iUseCustForm As Integer
         Try
             Dim pProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
             Dim pApLayer As ApLayer
@@ -253,38 +253,38 @@ Public NotInheritable Class ToolBatchPointGeneration
             Dim sXMLFile As String
             Dim sHelp As String
             Dim sCaption As String
-            Dim iXMLFileLocation, iAllExistTypeToUse As Integer
-            Dim iMdiViewWidthTopPercent, iMdiViewHeightLeftPercent, dMdiViewHtWidthRatio As Integer
-            Dim bDoNotShowTable As Integer
+            Dim iVerify, nCols As Integer
+            Dim iGap, iMinInputWidth, iMinLabelWidth As Integer
+            Dim iUseDescName As Integer
 
             sTitle = m_caption
             sXMLFile = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             sHelp = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
             sCaption = m_caption
-            iXMLFileLocation = 0 ' internal to executable path
-            iAllExistTypeToUse = 1
-            iMdiViewWidthTopPercent = 5
-            iMdiViewHeightLeftPercent = 100
-            dMdiViewHtWidthRatio = 60
-            Dim dStartLeftPercent As Double = 0.8
-            bDoNotShowTable = 1
+            iVerify = 0 ' internal to executable path
+            nCols = 1
+            iGap = 5
+            iMinInputWidth = 100
+            iMinLabelWidth = 60
+            Dim dChar2Width As Double = 0.8
+            iUseDescName = 1
             Dim pApForm As ApForm = Nothing
 
-            If (iFormLocationTo = 0) Then
+            If (iUseCustForm = 0) Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If (iFormLocationTo = 1) Then
-                    bDoNotShowTable = 1
+                If (iUseCustForm = 1) Then
+                    iUseDescName = 1
                 Else
-                    bDoNotShowTable = 0
+                    iUseDescName = 0
                 End If
             End If
 
             ' FindApLayers sets sMsg, and its return value becomes the result of FindLayersR.
-            FindLayersR = ApHydro.ApConfig.FindApLayers(cApLayers, sXMLFile, sMsg, sTitle, sHelp, sCaption, iXMLFileLocation, iFormLocationTo, _
-                                    iAllExistTypeToUse, iMdiViewWidthTopPercent, iMdiViewHeightLeftPercent, dMdiViewHtWidthRatio, dStartLeftPercent, _
-                                        bDoNotShowTable, pApForm, 1)
+            FindLayersR = ApHydro.ApConfig.FindApLayers(cApLayers, sXMLFile, sMsg, sTitle, sHelp, sCaption, iVerify, iUseCustForm, _
+                                    nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, _
+                                        iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             FindLayersR = 2

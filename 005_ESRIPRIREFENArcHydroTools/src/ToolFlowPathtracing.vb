@@ -199,7 +199,7 @@ Public NotInheritable Class ToolFlowPathtracing
 		Dim lRet As Integer = 0
 		Dim pApLayer As ApLayer
 
-		Dim userFormMode As Integer = 0
+		Dim iUseCustForm As Integer = 0
 
 		Try
 
@@ -216,26 +216,26 @@ Public NotInheritable Class ToolFlowPathtracing
 			Dim sArg2 As String = GetConfigNodeName("ArcHydroTools.xml")
 			Dim sArg3 As String = ApConfig.getExePath & ApConfigAHT.helpFileName
 			Dim sArg4 As String = m_caption
-			Dim lArg5 As Integer = 0 'ifch4+ch6 then flag would be shown
-			Dim lArg6 As Integer = 1 'lXSecNum
-			Dim lArg7 As Integer = 5 'lProicessXsecInt
-			Dim lArg8 As Integer = 100
-			Dim lArg9 As Integer = 60
-			Dim dArg10 As Double = 0.8
-			Dim lArg11 As Integer = 1
+			Dim iVerify As Integer = 0 'ifch4+ch6 then flag would be shown
+			Dim nCols As Integer = 1 'lXSecNum
+			Dim iGap As Integer = 5 'lProicessXsecInt
+			Dim iMinInputWidth As Integer = 100
+			Dim iMinLabelWidth As Integer = 60
+			Dim dChar2Width As Double = 0.8
+			Dim iUseDescName As Integer = 1
 			Dim ApfrmArg3 As ApForm = Nothing
-			If userFormMode = 0 Then
+			If iUseCustForm = 0 Then
 				ApfrmArg3 = Nothing
 			Else
 				ApfrmArg3 = New ApUserForm
-				If userFormMode = 1 Then
-					lArg11 = 1
+				If iUseCustForm = 1 Then
+					iUseDescName = 1
 				Else
-					lArg11 = 0
+					iUseDescName = 0
 				End If
 			End If
 
-			lRet = ApConfig.FindApLayers(cApLayers, sArg2, sMsg, sArg1, sArg3, sArg4, lArg5, userFormMode, lArg6, lArg7, lArg8, lArg9, dArg10, lArg11, ApfrmArg3, 1)
+			lRet = ApConfig.FindApLayers(cApLayers, sArg2, sMsg, sArg1, sArg3, sArg4, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, ApfrmArg3, 1)
 
 		Catch ex As Exception
 			lRet = 2

@@ -157,9 +157,9 @@ Public NotInheritable Class ToolGlobalDelineation
         Dim cApLayer As ApLayer
         Dim cApField As ApField
 
-        ' cMode is fixed at 1, so the form branch always runs and idForm is set before it is read
+        ' iUseCustForm is fixed at 1, so the form branch always runs and idForm is set before it is read
         ' after FindApLayers.
-        Dim cMode As Integer = 1
+        Dim iUseCustForm As Integer = 1
             Try
                 Dim cApGP As ApProgworkMgr = ApConfigWork.apProgMgr
                 If cApLayers Is Nothing Then
@@ -215,30 +215,30 @@ Public NotInheritable Class ToolGlobalDelineation
                 Dim idXMLFile As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
                 Dim idHelpFileFullName As String = ApConfig.getExePath & ApConfigAHT.helpFileName
                 Dim idHelpString As String = Me.m_caption
-                Dim idMode As Integer = 1
-                Dim idCreateLayerType As Integer = 1
-                Dim idCreateLayerMode As Integer = 5
-                Dim idCreateLayerDefaultClass As Integer = 100
-                Dim idCreateLayerDefaultRaster As Integer = 60
-                Dim idRasterizeDefaultDEMRasterFactor As Double = 0.8
-                Dim idCreateAsDataLayerDefault As Integer = 1
+                Dim iVerify As Integer = 1
+                Dim nCols As Integer = 1
+                Dim iGap As Integer = 5
+                Dim iMinInputWidth As Integer = 100
+                Dim iMinLabelWidth As Integer = 60
+                Dim dChar2Width As Double = 0.8
+                Dim iUseDescName As Integer = 1
                 Dim idForm As ApForm = Nothing
-                If cMode = 0 Then
+                If iUseCustForm = 0 Then
                     idForm = Nothing
-                Else 'cMode=1
+                Else 'iUseCustForm=1
                     idForm = New FormGlobalWatershedDelineation
-                    If cMode = 1 Then
-                        idCreateAsDataLayerDefault = 1 'has checkbox, default is to create as data layers
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1 'has checkbox, default is to create as data layers
                     Else
-                        idCreateAsDataLayerDefault = 0 'has checkbox, default is to NOT create as data layers
+                        iUseDescName = 0 'has checkbox, default is to NOT create as data layers
                     End If
                 End If
                 ' FindApLayers sets the return value, but a cancel on the form overrides it with
                 ' 1.
                 FindLayersR = ApConfig.FindApLayers(cApLayers, idXMLFile, sMsg, idCaption, idHelpFileFullName, idHelpString _
-                                            , idMode, cMode, idCreateLayerType, idCreateLayerMode, idCreateLayerDefaultClass _
-                                            , idCreateLayerDefaultRaster, idRasterizeDefaultDEMRasterFactor _
-                                            , idCreateAsDataLayerDefault, idForm, 1)
+                                            , iVerify, iUseCustForm, nCols, iGap, iMinInputWidth _
+                                            , iMinLabelWidth, dChar2Width _
+                                            , iUseDescName, idForm, 1)
                 If idForm.bCancelled Then
                     FindLayersR = 1      'was user cancel
                 Else

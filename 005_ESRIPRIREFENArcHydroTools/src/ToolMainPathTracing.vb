@@ -160,8 +160,8 @@ Public NotInheritable Class ToolMainPathTracing : Inherits BaseTool
         Dim iStatus As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        ' With iSelectMethod left at 0, no selection form is built and pApForm stays Nothing.
-        Dim iSelectMethod As Integer = 0
+        ' With iUseCustForm left at 0, no selection form is built and pApForm stays Nothing.
+        Dim iUseCustForm As Integer = 0
         Try
             Dim pApp = ApConfigWork.apProgMgr
             'must have a featurelayer with field added...
@@ -183,23 +183,23 @@ Public NotInheritable Class ToolMainPathTracing : Inherits BaseTool
             Dim sXMLDocPath As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath() & ApConfigAHT.helpFileName
             Dim asTitle As String = m_caption
-            Dim asLabels As Integer = 1
-            Dim iInitialCollapseState As Integer = 1
-            Dim iMinCount As Integer = 5
-            Dim iMaxCount As Integer = 100
-            Dim iMaxColWidth As Integer = 60
-            Dim dFormWidthFac As Double = 0.8
-            Dim iListType As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            If iSelectMethod = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm()
-                If (iSelectMethod = 1) Then iListType = 1 Else iListType = 0
+                If (iUseCustForm = 1) Then iUseDescName = 1 Else iUseDescName = 0
             End If
-            iStatus = ApConfig.FindApLayers(cApLayers, sXMLDocPath, sMsg, frmTitle, sHelpFile, asTitle, asLabels, iSelectMethod, _
-                                  iInitialCollapseState, iMinCount, iMaxCount, _
-                                  iMaxColWidth, dFormWidthFac, iListType, pApForm, 1)
+            iStatus = ApConfig.FindApLayers(cApLayers, sXMLDocPath, sMsg, frmTitle, sHelpFile, asTitle, iVerify, iUseCustForm, _
+                                  nCols, iGap, iMinInputWidth, _
+                                  iMinLabelWidth, dChar2Width, iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             ' Any status other than 0 or 1 makes OnClick show sMsg to the user.

@@ -367,7 +367,7 @@ Imports ESRI.PRIREFEN.ApHydro
         Dim lFound As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim iRes As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim myap As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -441,13 +441,13 @@ Imports ESRI.PRIREFEN.ApHydro
             Dim sLocalConFile As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelp As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sC As String = m_caption
-            Dim iFDebug As Integer = 0
-            Dim iCanSaveLayDef As Integer = 1
-            Dim iCol As Integer = 5
-            Dim iWidth As Integer = 100
-            Dim iHeight As Integer = 60
+            Dim iVerify As Integer = 0
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
             Dim dChar2Width As Double = 0.8
-            Dim iDistance As Integer = 1
+            Dim iUseDescName As Integer = 1
             Dim frmThis As ApForm = Nothing
             lFound = ApConfig.FindApLayers( _
                 cApLayers, _
@@ -456,14 +456,14 @@ Imports ESRI.PRIREFEN.ApHydro
                 sT, _
                 sHelp, _
                 sC, _
-                iFDebug, _
-                iRes, _
-                iCanSaveLayDef, _
-                iCol, _
-                iWidth, _
-                iHeight, _
+                iVerify, _
+                iUseCustForm, _
+                nCols, _
+                iGap, _
+                iMinInputWidth, _
+                iMinLabelWidth, _
                 dChar2Width, _
-                iDistance, _
+                iUseDescName, _
                 frmThis, _
                 iVerifyWhenNull)
 

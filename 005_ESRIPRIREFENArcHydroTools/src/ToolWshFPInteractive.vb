@@ -196,7 +196,7 @@ Public NotInheritable Class ToolWshFPInteractive
         Dim iRetVal As Integer = 0
 
         Dim pApLayer As ApLayer
-        Dim iBuild As Integer = 0 '0 is not shown, 1 is cache shown
+        Dim iUseCustForm As Integer = 0 '0 is not shown, 1 is cache shown
         Dim pApField As ApField
         Dim pApFields As ApFields
 
@@ -232,27 +232,27 @@ Public NotInheritable Class ToolWshFPInteractive
             Dim sXMLfile As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sHelpnamespace As String = m_caption
-            Dim ihelpctx As Integer = 0
+            Dim iVerify As Integer = 0
             'User form only - the class name can be different for different application.
-            Dim iAppMode As Integer = 1 '1 user UI, 2:  loop  automation, 3.. 
-            Dim iNameBuildOption As Integer = 5
-            Dim iPreference As Integer = 100
-            Dim iTimeOut As Integer = 60
-            Dim dOverlapThreshold As Double = 0.8
-            Dim bSearchAll As Integer = 1
+            Dim nCols As Integer = 1 '1 user UI, 2:  loop  automation, 3.. 
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            If iBuild = 0 Then 'not shown
+            If iUseCustForm = 0 Then 'not shown
                 pApForm = Nothing
             Else '
                 pApForm = New ApUserForm
-                If iBuild = 1 Then 'vbb cache shown
-                    bSearchAll = 1
+                If iUseCustForm = 1 Then 'vbb cache shown
+                    iUseDescName = 1
                 Else
-                    bSearchAll = 0
+                    iUseDescName = 0
                 End If
             End If
             'Find the ApLayer
-            iRetVal = ApConfig.FindApLayers(cApLayers, sXMLfile, sMsg, sTitle, sHelpFile, sHelpnamespace, ihelpctx, iBuild, iAppMode, iNameBuildOption, iPreference, iTimeOut, dOverlapThreshold, bSearchAll, pApForm, 1)
+            iRetVal = ApConfig.FindApLayers(cApLayers, sXMLfile, sMsg, sTitle, sHelpFile, sHelpnamespace, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pApForm, 1)
         Catch ex As Exception
             ' Any exception becomes code 2 so the caller shows sMsg rather than treating the
             ' search as done or canceled.

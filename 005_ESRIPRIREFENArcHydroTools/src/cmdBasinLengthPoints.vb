@@ -184,7 +184,7 @@ Public Class cmdBasinLengthPoints
         FindLayersR = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim lApForm As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             Dim ApDoc As ApDocument = ApConfigWork.apProgMgr
             If cApLayers Is Nothing Then
@@ -230,26 +230,26 @@ Public Class cmdBasinLengthPoints
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sInfo As String = m_caption
-            Dim lHelpID As Integer = 1
-            Dim lWizardID As Integer = 1
-            Dim lCCMaxRetry As Integer = 5
-            Dim lCCRetryDelay As Integer = 100
-            Dim lCCMaxDelay As Integer = 60
-            Dim dCCMaxDelayFactor As Double = 0.8
-            Dim lApAskUser As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pApUserForm As ApForm = Nothing
-            ' lApForm is 0, so no form is created and lApAskUser stays 1.
-            If lApForm = 0 Then
+            ' iUseCustForm is 0, so no form is created and iUseDescName stays 1.
+            If iUseCustForm = 0 Then
                 pApUserForm = Nothing
             Else
                 pApUserForm = New ApUserForm()
-                If lApForm = 1 Then
-                    lApAskUser = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    lApAskUser = 0
+                    iUseDescName = 0
                 End If
             End If
-            FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sInfo, lHelpID, lApForm, lWizardID, lCCMaxRetry, lCCRetryDelay, lCCMaxDelay, dCCMaxDelayFactor, lApAskUser, pApUserForm, 1)
+            FindLayersR = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, sCaption, sHelpFile, sInfo, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pApUserForm, 1)
             Exit Function
         Catch ex As Exception
             ' A value of 2 is not the silent 1, so the caller shows this message.

@@ -182,7 +182,7 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
 
         Dim startTime As Long = DateTime.Now.Ticks
 
-        Dim nMsgType As Integer 'find type of messages to show as MsgBoxes
+        Dim iUseCustForm As Integer 'find type of messages to show as MsgBoxes
         Dim pApProgMgr As ApProgworkMgr
 
         Try
@@ -222,7 +222,7 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
             Next
 
             iMsg = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, m_caption, ApConfig.getExePath & ApConfigAHT.helpFileName, m_caption,
-                                0, nMsgType, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
+                                0, iUseCustForm, 1, 5, 100, 60, 0.8, 1, Nothing, 1)
         Catch ex As Exception
             ' 2 makes OnClick show the message instead of returning silently.
             iMsg = 2

@@ -442,7 +442,7 @@ Public Class ApTransferFieldValues
         'Find layer object and return objCol
         Dim iStartTicks As Long = Now.Ticks
         Dim iCnt As Integer = 0
-        Dim iVerbose As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             'get Map name and Layername
             Dim pApProgWork As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -454,15 +454,15 @@ Public Class ApTransferFieldValues
             Dim sFunctionName As String = "Transfer Field Values"
             Dim sHelpFile As String = ApConfig.getExePath & ApConfig.helpFileName
             Dim sCaption As String = m_caption
-            Dim pFunctionpApLayerIDX As Integer = 1
-            Dim iMapIDX As Integer = 1
-            Dim iFNSIDX As Integer = 5
-            Dim minSearchInPercent As Integer = 100
-            Dim minResponseInSeconds As Integer = 60
-            Dim minConfidencePercent As Double = 0.8
-            Dim iVerboseLevel As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
-            iCnt = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ApUtilitiesConfig.xml"), sMsg, sFunctionName, sHelpFile, sCaption, pFunctionpApLayerIDX, iVerbose, iMapIDX, iFNSIDX, minSearchInPercent, minResponseInSeconds, minConfidencePercent, iVerboseLevel, Nothing)
+            iCnt = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ApUtilitiesConfig.xml"), sMsg, sFunctionName, sHelpFile, sCaption, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, Nothing)
 
         Catch ex As Exception
             iCnt = 2
