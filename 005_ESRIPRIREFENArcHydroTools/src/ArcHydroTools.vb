@@ -278,7 +278,7 @@ Public Class CmdFlowPathParametersfrom2DLine
                 If iUseCustForm = 1 Then
                     iUseDescName = 1
                 Else
-                    iUseDescName = 0 ' skip the whole group
+                    iUseDescName = 0
                 End If
             End If
 
@@ -511,7 +511,7 @@ Public Class CmdFlowDirection
                 If iUseCustForm = 1 Then
                     iUseDescName = 1
                 Else
-                    iUseDescName = 0 ' skip the whole group
+                    iUseDescName = 0
                 End If
             End If
 

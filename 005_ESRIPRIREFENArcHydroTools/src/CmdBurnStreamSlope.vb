@@ -205,7 +205,7 @@ Imports System.Windows.Forms
 
         Dim pApLayer As ApLayer
         Dim pField As ApField
-        Dim iVerify As Integer = 1 'Default Layer Options "A" Listen to Map Selections 
+        Dim iVerify As Integer = 1
         ' iUseCustForm is fixed at 0, so the branch below always leaves oUserForm as Nothing and
         ' iUseDescName at 1.
         Dim iUseCustForm As Integer = 0

@@ -206,7 +206,7 @@ Public Class CmdCatchmentPolygonProcessing
         Dim cApLayer As ApLayer
         Dim cApField As ApField
         Dim pApFlds As ApFields
-        Dim iUseCustForm As Integer = 0 '0=normal, 1 only check if it can do something with the layer  
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim pApPro As ApProgworkMgr = ApConfigWork.apProgMgr

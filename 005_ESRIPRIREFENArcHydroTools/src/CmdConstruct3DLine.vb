@@ -201,13 +201,13 @@ Public Class CmdConstruct3DLine
             Dim v2 As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")          'configuration node name
             Dim v7 As String = ApConfig.getExePath() & ApConfigAHT.helpFileName     'help file path
             Dim v8 As String = m_caption
-            Dim iVerify As Integer = 1                        'if main DEM is included, iVerify =1
-            Dim nCols As Integer = 1                        'if extent to clip is included, nCols = 1
-            Dim iGap As Integer = 5                           'rows for col
-            Dim iMinInputWidth As Integer = 100                          'left space of the form in the beginning
-            Dim iMinLabelWidth As Integer = 60                         'up space of the form in the beginning
-            Dim dChar2Width As Double = 0.8                          'form height rate
-            Dim iUseDescName As Integer = 1                           'if has Extent.
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
 
             ' To show an ApUserForm, iCheckBox must differ from eCheckBoxNone. eCheckBoxRadioBtnA

@@ -294,7 +294,7 @@ Public Class CmdLevelDEM
             Dim iMinLabelWidth As Integer = 60
             Dim dChar2Width As Double = 0.8
 
-            Dim iUseDescName As Integer = 1  'displayProperties.UnderStanding + displayProperties.Action
+            Dim iUseDescName As Integer = 1
             Dim userForm As ApForm = Nothing
 
             ' iUseCustForm is 1 here, so FormLevelDEM is always built and iUseDescName stays 1.

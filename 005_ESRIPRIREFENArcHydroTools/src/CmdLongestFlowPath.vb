@@ -266,7 +266,7 @@ Public Class CmdLongestFlowPath
             Dim iMinLabelWidth As Integer = 60
             Dim dChar2Width As Double = 0.8
 
-            Dim iUseDescName As Integer = 1  'displayProperties.UnderStanding + displayProperties.Action
+            Dim iUseDescName As Integer = 1
             Dim userForm As ApForm = Nothing
 
             ' iUseCustForm is 0 here, so no form is built and FindApLayers receives Nothing with dialog

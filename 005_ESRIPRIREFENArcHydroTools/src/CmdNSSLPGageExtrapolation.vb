@@ -159,11 +159,11 @@ Public Class CmdNSSLPGageExtrapolation
             Dim sHelpFile As String = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sContext As String = m_caption
             Dim pEnvFrm As ApFramework.ApForm
-            Dim iVerify As Integer = 0 '最小数量，如果小于此数量就是错误
-            Dim nCols As Integer = 1 'MinSelectedLayers 必须最小选取此数量 
-            Dim iGap As Integer = 5 'MinSelectedLayers 最大选取此数量
-            Dim iMinInputWidth As Integer = 100 'MinSelectedLayers 必须最小选取此数量 
-            Dim iMinLabelWidth As Integer = 60 'MinSelectedLayers 最大选取此数量
+            Dim iVerify As Integer = 0
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
             Dim nFrequencyFlow As String() = New String() {"2", "5", "10", "25", "50", "100"}
             Dim dChar2Width As Double = 0.8
             Dim iUseDescName As Integer = 1

@@ -266,7 +266,7 @@ Public Class CmdSlopeGE30
 
             ' A candidate scoring 0.85 qualifies and one scoring 0.75 does not. Among several
             ' qualifying layers, the highest score wins.
-            dChar2Width = 0.8 'get all layer >= 80%, if multiple layers then get layer with highest score
+            dChar2Width = 0.8
             iUseDescName = 1
 
             'allow a form

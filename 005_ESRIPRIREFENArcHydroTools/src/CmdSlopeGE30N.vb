@@ -263,7 +263,7 @@ Public Class CmdSlopeGE30N
 
             ' At 0.8, a candidate scoring 0.85 is accepted and one scoring 0.75 is rejected. The
             ' highest score wins among several.
-            dChar2Width = 0.8 'get all layer >= 80%, if multiple layers then get layer with highest score
+            dChar2Width = 0.8
             iUseDescName = 1
 
             'allow a form

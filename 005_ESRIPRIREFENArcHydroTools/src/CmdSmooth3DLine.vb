@@ -240,7 +240,7 @@ Imports ESRI.PRIREFEN.ApFramework
             Dim iVerify As Integer = enumApLayerFindMode.VIEW_NONFC_DB_ONLY
             Dim nCols As Integer = 1
             Dim iGap As Integer = 5
-            Dim iMinInputWidth As Integer = 100 'Supposed to be checked layerType, but only one AHTools GP should be polygon + centroid (limited to 1 layer) or points
+            Dim iMinInputWidth As Integer = 100
             Dim iMinLabelWidth As Integer = 60
             Dim dChar2Width As Double = 0.8
             Dim iUseDescName As Integer = 1

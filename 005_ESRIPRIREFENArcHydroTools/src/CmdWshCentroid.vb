@@ -143,7 +143,7 @@ Public Class CmdWshCentroid
         Dim cApLayer As ApLayer
         Dim cApField As ApField
         Dim pApFlds As ApFields
-        Dim iUseCustForm As Integer = 0 '0=normal, 1 only check if it can do something with the layer  
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim pApPro As ApProgworkMgr = ApConfigWork.apProgMgr

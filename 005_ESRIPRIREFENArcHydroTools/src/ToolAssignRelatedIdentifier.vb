@@ -170,7 +170,7 @@ Public NotInheritable Class ToolAssignRelatedIdentifier
         Dim dStartTime As Double = DateTime.Now.Ticks
         Dim iRet As mdlGlobal.eTaskReturnStates = 0 'default success
         ' This is fixed at 1, so the form below is always created and shown.
-        Dim iUseCustForm As Integer = 1 'all,none,default
+        Dim iUseCustForm As Integer = 1
         Dim pFormAR As FormAssignRelatedIdentifier
 
         Try

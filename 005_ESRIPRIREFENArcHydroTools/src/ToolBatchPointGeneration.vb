@@ -261,7 +261,7 @@ Public NotInheritable Class ToolBatchPointGeneration
             sXMLFile = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             sHelp = ApHydro.ApConfig.getExePath & ApConfigAHT.helpFileName
             sCaption = m_caption
-            iVerify = 0 ' internal to executable path
+            iVerify = 0
             nCols = 1
             iGap = 5
             iMinInputWidth = 100

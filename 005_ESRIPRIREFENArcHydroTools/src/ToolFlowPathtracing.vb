@@ -216,9 +216,9 @@ Public NotInheritable Class ToolFlowPathtracing
 			Dim sArg2 As String = GetConfigNodeName("ArcHydroTools.xml")
 			Dim sArg3 As String = ApConfig.getExePath & ApConfigAHT.helpFileName
 			Dim sArg4 As String = m_caption
-			Dim iVerify As Integer = 0 'ifch4+ch6 then flag would be shown
-			Dim nCols As Integer = 1 'lXSecNum
-			Dim iGap As Integer = 5 'lProicessXsecInt
+			Dim iVerify As Integer = 0
+			Dim nCols As Integer = 1
+			Dim iGap As Integer = 5
 			Dim iMinInputWidth As Integer = 100
 			Dim iMinLabelWidth As Integer = 60
 			Dim dChar2Width As Double = 0.8

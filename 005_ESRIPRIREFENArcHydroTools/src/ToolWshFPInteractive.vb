@@ -196,7 +196,7 @@ Public NotInheritable Class ToolWshFPInteractive
         Dim iRetVal As Integer = 0
 
         Dim pApLayer As ApLayer
-        Dim iUseCustForm As Integer = 0 '0 is not shown, 1 is cache shown
+        Dim iUseCustForm As Integer = 0
         Dim pApField As ApField
         Dim pApFields As ApFields
 
@@ -234,7 +234,7 @@ Public NotInheritable Class ToolWshFPInteractive
             Dim sHelpnamespace As String = m_caption
             Dim iVerify As Integer = 0
             'User form only - the class name can be different for different application.
-            Dim nCols As Integer = 1 '1 user UI, 2:  loop  automation, 3.. 
+            Dim nCols As Integer = 1
             Dim iGap As Integer = 5
             Dim iMinInputWidth As Integer = 100
             Dim iMinLabelWidth As Integer = 60

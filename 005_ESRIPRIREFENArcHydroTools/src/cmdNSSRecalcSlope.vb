@@ -182,7 +182,7 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
 
         Dim startTime As Long = DateTime.Now.Ticks
 
-        Dim iUseCustForm As Integer 'find type of messages to show as MsgBoxes
+        Dim iUseCustForm As Integer
         Dim pApProgMgr As ApProgworkMgr
 
         Try
