@@ -94,14 +94,14 @@ Public Class ApEFMCircleForm
                 AndAlso pApLayer.CandidateLayers.Count > 0 Then
 
                 ''--set text box to cell size times 10
-                Dim pRseLayer As IRasterLayer = pApLayer.CandidateLayers.GetApLayerByName(Me.cboApInput2.Items(cboApInput2.SelectedIndex).ToString()).pLayer
+                Dim pRasterLayer As IRasterLayer = pApLayer.CandidateLayers.GetApLayerByName(Me.cboApInput2.Items(cboApInput2.SelectedIndex).ToString()).pLayer
                 Dim pSR As ESRI.ArcGIS.Geometry.ISpatialReference = Nothing
                 Dim pEnv As ESRI.ArcGIS.Geometry.IEnvelope = Nothing
                 Dim dCellSize As Double = 0.0
                 Dim zUnits As Double = 0.0
                 ' The value returned by GetCellSize is kept as a Double, with its fractional part,
                 ' before the times ten. For example, 30.4 gives "304" and 2.5 gives "25".
-                Dim dCellx10 As Double = CDbl(ApConfig.GetCellSize(pRseLayer, pSR, pEnv, dCellSize, zUnits))
+                Dim dCellx10 As Double = CDbl(ApConfig.GetCellSize(pRasterLayer, pSR, pEnv, dCellSize, zUnits))
                 Me.txtDist.Text = dCellx10 * 10
 
             End If

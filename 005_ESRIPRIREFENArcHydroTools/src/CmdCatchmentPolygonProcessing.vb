@@ -178,12 +178,12 @@ Public Class CmdCatchmentPolygonProcessing
             Dim gpUtilities3 As IGPUtilities2 = New GPUtilities
             ' The tag must match the one created in FindLayersR. The output is opened from its
             ' data path because it was registered as creatable.
-            Dim pagsL As ApLayer = cApLayers.GetApLayerByTagName("Catchment")
-            Dim pfc As IFeatureClass = gpUtilities3.OpenFeatureClassFromString(pagsL.FullDataPathFC)
+            Dim pCatchmentApLayer As ApLayer = cApLayers.GetApLayerByTagName("Catchment")
+            Dim pfc As IFeatureClass = gpUtilities3.OpenFeatureClassFromString(pCatchmentApLayer.FullDataPathFC)
 
-            ApConfigWork.apProgMgr.pUtils.AddFeatureLayer(ApConfigWork.pApp, pfc, pagsL.Name, True, True)
+            ApConfigWork.apProgMgr.pUtils.AddFeatureLayer(ApConfigWork.pApp, pfc, pCatchmentApLayer.Name, True, True)
             'apply symbology
-            ApConfigAHT.ApplySymbology(ApConfigWork.apProgMgr, pagsL, False)
+            ApConfigAHT.ApplySymbology(ApConfigWork.apProgMgr, pCatchmentApLayer, False)
 
             MsgBox(m_caption & " successfully completed.", vbOKOnly, m_caption)
 

@@ -564,61 +564,61 @@ Public Class CmdNSSComputeNSSParameters
                                 ' required, domain. Each type branch adds exactly four values so
                                 ' the later arguments stay in place. DOUBLE puts width in
                                 ' precision and decimals in scale, while TEXT uses only length.
-                                Dim pGEventArgsc As IVariantArray = New VarArray()
-                                pGEventArgsc.Add(pLayer_ws.FullDataPathFC)
-                                pGEventArgsc.Add(oapfld.Name)
+                                Dim pAddFieldArgs As IVariantArray = New VarArray()
+                                pAddFieldArgs.Add(pLayer_ws.FullDataPathFC)
+                                pAddFieldArgs.Add(oapfld.Name)
                                 Select Case oapfld.FieldType
                                     Case esriFieldType.esriFieldTypeDouble
-                                        pGEventArgsc.Add("DOUBLE")
-                                        pGEventArgsc.Add(oapfld.FieldWidth)
-                                        pGEventArgsc.Add(oapfld.Decimals)
-                                        pGEventArgsc.Add("")
+                                        pAddFieldArgs.Add("DOUBLE")
+                                        pAddFieldArgs.Add(oapfld.FieldWidth)
+                                        pAddFieldArgs.Add(oapfld.Decimals)
+                                        pAddFieldArgs.Add("")
                                     Case esriFieldType.esriFieldTypeString
-                                        pGEventArgsc.Add("TEXT")
-                                        pGEventArgsc.Add("")
-                                        pGEventArgsc.Add("")
-                                        pGEventArgsc.Add(oapfld.FieldWidth)
+                                        pAddFieldArgs.Add("TEXT")
+                                        pAddFieldArgs.Add("")
+                                        pAddFieldArgs.Add("")
+                                        pAddFieldArgs.Add(oapfld.FieldWidth)
                                     Case esriFieldType.esriFieldTypeDate
-                                        pGEventArgsc.Add("DATE")
-                                        pGEventArgsc.Add("")
-                                        pGEventArgsc.Add("")
-                                        pGEventArgsc.Add("")
+                                        pAddFieldArgs.Add("DATE")
+                                        pAddFieldArgs.Add("")
+                                        pAddFieldArgs.Add("")
+                                        pAddFieldArgs.Add("")
                                     Case esriFieldType.esriFieldTypeInteger
-                                        pGEventArgsc.Add("LONG")
-                                        pGEventArgsc.Add(oapfld.FieldWidth)
-                                        pGEventArgsc.Add("")
-                                        pGEventArgsc.Add("")
+                                        pAddFieldArgs.Add("LONG")
+                                        pAddFieldArgs.Add(oapfld.FieldWidth)
+                                        pAddFieldArgs.Add("")
+                                        pAddFieldArgs.Add("")
                                     Case esriFieldType.esriFieldTypeSmallInteger
-                                        pGEventArgsc.Add("SHORT")
-                                        pGEventArgsc.Add(oapfld.FieldWidth)
-                                        pGEventArgsc.Add("")
-                                        pGEventArgsc.Add("")
+                                        pAddFieldArgs.Add("SHORT")
+                                        pAddFieldArgs.Add(oapfld.FieldWidth)
+                                        pAddFieldArgs.Add("")
+                                        pAddFieldArgs.Add("")
                                     Case esriFieldType.esriFieldTypeSingle
                                         ' Single fields and any type not listed above are created
                                         ' as DOUBLE.
-                                        pGEventArgsc.Add("DOUBLE")
-                                        pGEventArgsc.Add(oapfld.FieldWidth)
-                                        pGEventArgsc.Add(oapfld.Decimals)
-                                        pGEventArgsc.Add("")
+                                        pAddFieldArgs.Add("DOUBLE")
+                                        pAddFieldArgs.Add(oapfld.FieldWidth)
+                                        pAddFieldArgs.Add(oapfld.Decimals)
+                                        pAddFieldArgs.Add("")
                                     Case Else
-                                        pGEventArgsc.Add("DOUBLE")
-                                        pGEventArgsc.Add(oapfld.FieldWidth)
-                                        pGEventArgsc.Add(oapfld.Decimals)
-                                        pGEventArgsc.Add("")
+                                        pAddFieldArgs.Add("DOUBLE")
+                                        pAddFieldArgs.Add(oapfld.FieldWidth)
+                                        pAddFieldArgs.Add(oapfld.Decimals)
+                                        pAddFieldArgs.Add("")
                                 End Select
 
-                                pGEventArgsc.Add(oapfld.AliasName)
+                                pAddFieldArgs.Add(oapfld.AliasName)
                                 ' Fields are always created nullable, whatever oapfld.AllowNull
                                 ' says. The empty value that follows leaves the required flag at
                                 ' the tool default.
-                                pGEventArgsc.Add("NULLABLE")
+                                pAddFieldArgs.Add("NULLABLE")
 
-                                pGEventArgsc.Add("")
-                                pGEventArgsc.Add(oapfld.DomainName)
+                                pAddFieldArgs.Add("")
+                                pAddFieldArgs.Add(oapfld.DomainName)
                                 ' A severity of 2 is an error. The command stops at the first
                                 ' field that fails, and fields already added stay on the watershed
                                 ' layer.
-                                If pgp.Execute("AddField_management", pGEventArgsc, Nothing).MaxSeverity >= 2 Then
+                                If pgp.Execute("AddField_management", pAddFieldArgs, Nothing).MaxSeverity >= 2 Then
                                     sMsg = "Cannot create field " & oapfld.Name & "."
                                     MsgBox(sMsg, , m_caption)
                                     Exit Sub

@@ -64,14 +64,14 @@ Public Class FormComputeGlobalParameters
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
         ''
-        Dim mysLoc As New System.Drawing.Point
+        Dim ptPos As New System.Drawing.Point
         Dim sWorkFormCaption As String = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
 
         ' A missing or empty title falls back to the default caption.
         sWorkFormCaption = IIf(sWorkFormCaption = "", "Select input layers", sWorkFormCaption)
         Me.Text = sWorkFormCaption
         ' Always returns the default location (0, 0).
-        Return mysLoc
+        Return ptPos
     End Function
 #End Region
 

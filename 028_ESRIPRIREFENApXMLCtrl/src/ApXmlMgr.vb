@@ -1094,7 +1094,7 @@ Create_Children:
     End Sub
     Public Function HasDuplicateNodeNames(ByRef pNode As XmlNode) As Boolean
         Dim pNodeList As XmlNodeList, pChildNode As XmlNode
-        Dim hashatble As New Hashtable
+        Dim htNames As New Hashtable
         Dim nLen As Short
         HasDuplicateNodeNames = False
         Try
@@ -1104,8 +1104,8 @@ Create_Children:
             ' <a>x<b/>y</a> has two "#text" children and returns True, which switches
             ' UpdateAllNodes to key matching.
             For Each pChildNode In pNodeList
-                If ApConfigBasic.HashtableGetValue(hashatble, pChildNode.Name, Nothing, True) Is Nothing Then
-                    hashatble.Add(pChildNode.Name, pChildNode.Name)
+                If ApConfigBasic.HashtableGetValue(htNames, pChildNode.Name, Nothing, True) Is Nothing Then
+                    htNames.Add(pChildNode.Name, pChildNode.Name)
                 Else
                     HasDuplicateNodeNames = True
                 End If
