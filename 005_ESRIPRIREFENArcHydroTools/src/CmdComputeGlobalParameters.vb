@@ -601,8 +601,6 @@ Public Class CmdComputeGlobalParameters
     ''' result.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ESRI.PRIREFEN.ApFramework.ApLayers, ByRef Datapath As String, ByRef sMsg As String) As Integer
-        Dim pCount42 As Long
-        pCount42 = Date.Now.Ticks
 
         'API: FindLayers
         Dim rtn1 As Integer

@@ -234,7 +234,6 @@ Public Class CmdNSSFloodFrequency
             Dim mxdPath As String
             Dim WORKBOOK As String
             Dim sCaption As String
-            Dim XLStried As Boolean
             Dim headRows As Integer
 
             mxdPath = pApProgMgr.pUtils.GetMxdPath(pApProgMgr.pApp)

@@ -193,8 +193,6 @@ Public NotInheritable Class ToolFlowPathtracing
 	''' exception becomes 2, with the message prefixed "FindLayers,-192".
 	''' </summary>
 	Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-		Dim dd As System.DateTime = System.DateTime.Now
-		Dim pToa As Long = dd.Ticks
 
 		Dim lRet As Integer = 0
 		Dim pApLayer As ApLayer

@@ -370,7 +370,6 @@ Imports ESRI.PRIREFEN.ApHydro
         Dim iUseCustForm As Integer = 0
 
         Try
-            Dim myap As ApProgworkMgr = ApConfigWork.apProgMgr
             If cApLayers Is Nothing Then
                 cApLayers = New ApLayers
             End If

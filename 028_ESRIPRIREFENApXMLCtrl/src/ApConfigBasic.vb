@@ -1448,7 +1448,6 @@ Public Class ApConfigBasic
         Dim pPI As System.Reflection.PropertyInfo
         Dim t As Type
         Dim pParams(0) As Object
-        Dim iov(0) As Integer
 
         Try
             t = pObjectIn.GetType

@@ -492,7 +492,6 @@ NullCollection:
         Dim StringCount As Integer
         Dim X As Integer
         Dim CollResult As Integer
-        Dim Arrayput()
 
         If CollectionIn Is Nothing Then
             CollResult = 1
@@ -500,7 +499,6 @@ NullCollection:
         Else
 
             StringCount = CollectionIn.Count
-            ReDim Arrayput(0 To StringCount - 1)
             If IsNumericCollection(CollectionIn) Then
                 ReDim nArray(0 To StringCount - 1)
                 X = 0
@@ -594,7 +592,6 @@ qh_Quicksort:
         Dim StringCount As Integer
         Dim X As Integer
         Dim CollResult As Integer
-        Dim Arrayput()
 
         If CollectionIn Is Nothing Then
             CollResult = 1
@@ -602,7 +599,6 @@ qh_Quicksort:
         Else
 
             StringCount = CollectionIn.Count
-            ReDim Arrayput(0 To StringCount - 1)
             If IsNumericCollection(CollectionIn) Then
                 ReDim nArray(0 To StringCount - 1)
                 X = 0

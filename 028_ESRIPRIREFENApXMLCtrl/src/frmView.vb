@@ -52,7 +52,6 @@ Public Class frmView
 
     Sub HandleCtxMenu(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        Dim sAnser As String
         Dim lbl As String
         Try
             If TypeOf sender Is ContextMenuStrip Then
