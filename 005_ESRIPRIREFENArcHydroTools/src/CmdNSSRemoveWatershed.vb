@@ -343,7 +343,7 @@ Public Class CmdNSSRemoveWatershed
             pDataset = pFClass
             pWorkspace = pDataset.Workspace
             pWorkspaceEdit = pWorkspace
-            ApConfigWork.pApUtilsGen.Try2RegisterAsVersioned(DirectCast(pDataset, IDataset), True)
+            ApConfigWork.pApUtilsGen.Try2RegisterAsVersioned(pDataset, True)
             ' False means the session keeps no undo/redo stack.
             pWorkspaceEdit.StartEditing(False)
             pWorkspaceEdit.StartEditOperation()

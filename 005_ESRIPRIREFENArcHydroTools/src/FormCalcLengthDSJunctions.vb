@@ -80,7 +80,7 @@ Public Class FormCalcLengthDSJunctions
             i = 0
             For Each sFieldName In pFldDic
 
-                Me.cboLengthField.Items.Add(CStr(sFieldName))
+                Me.cboLengthField.Items.Add(sFieldName)
 
             Next
             ' With no edge class or no field left, the combo stays empty and nothing is

@@ -335,7 +335,7 @@ Public Class ApSyncLayerTags
         pElementProp.Name = sMapName
         Dim pGraphicsConta As ESRI.ArcGIS.Carto.IGraphicsContainer
         pGraphicsConta = CType(pMxDoc_.PageLayout, ESRI.ArcGIS.Carto.IGraphicsContainer)
-        pGraphicsConta.AddElement(CType(pMapElement, ESRI.ArcGIS.Carto.IElement), 0)
+        pGraphicsConta.AddElement(pMapElement, 0)
 
         If bAsActiveView = True Then
             pMxDoc_.ActiveView = CType(pNewMap, ESRI.ArcGIS.Carto.IActiveView)

@@ -468,7 +468,7 @@ Public Class dCollection
         Else
             IsNumericCollection = True
             For Each CheckValue In CollectionIn
-                If IsNumeric(CStr(CheckValue)) = False Then
+                If IsNumeric(CheckValue) = False Then
                     IsNumericCollection = False
                     Exit For
                 End If
