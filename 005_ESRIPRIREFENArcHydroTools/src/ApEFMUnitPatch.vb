@@ -127,7 +127,7 @@ Public Class ApEFMUnitPatch
         ' of ticks in one second; an elapsed 25,000,000 ticks is 2.50 s.
         Dim dStartTickCount As Long = DateTime.Now.Ticks
         EFMUnitPatchR = 0
-        Dim iNumInVar As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Try
             cApProgMgr = apProgMgr
             If cApLayers Is Nothing Then
@@ -149,11 +149,11 @@ Public Class ApEFMUnitPatch
                 .Add(cApField, cApField.TagName)
             End With
             cApLayers.Add(cApLayer, cApLayer.TagName)
-            ' iNumInVar is fixed at 1, so the form is always created; with 0 no form is built and
+            ' iUseCustForm is fixed at 1, so the form is always created; with 0 no form is built and
             ' the parameter block below is skipped.
-            Dim ApFrm As ApForm = If(iNumInVar = 0, Nothing, New ApEFMUnitPatchForm)
-            EFMUnitPatchR = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, "Unit Patch Input Layers.", getExePath & ApConfigAHT.helpFileName, m_caption, 1, iNumInVar, 1, 5, 100, 60, 0.8, 0, ApFrm, ApProgworkMgr.FindApLayersForm.ModelDockableWindowType.ApModelDockableForm_1)
-            If EFMUnitPatchR = 0 AndAlso iNumInVar > 0 Then
+            Dim ApFrm As ApForm = If(iUseCustForm = 0, Nothing, New ApEFMUnitPatchForm)
+            EFMUnitPatchR = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, "Unit Patch Input Layers.", getExePath & ApConfigAHT.helpFileName, m_caption, 1, iUseCustForm, 1, 5, 100, 60, 0.8, 0, ApFrm, ApProgworkMgr.FindApLayersForm.ModelDockableWindowType.ApModelDockableForm_1)
+            If EFMUnitPatchR = 0 AndAlso iUseCustForm > 0 Then
                 ' This conversion relies on ApFrm being the ApEFMUnitPatchForm created above.
                 Dim EFMUnitPatchForm As ApEFMUnitPatchForm = ApFrm
                 Dim dMaxR As Double

@@ -189,9 +189,9 @@ Public Class CmdLongestFlowPathforCatchments
         Dim pApLay As ApLayer
         Dim pApFlds As ApFields
         Dim pApFld As ApField
-        Dim icnt As Integer
+        Dim iUseCustForm As Integer
         Dim pForm As ApForm
-        icnt = 0
+        iUseCustForm = 0
         Try
             Dim cApp = apProgMgr
             If cApLayers Is Nothing Then
@@ -227,45 +227,45 @@ Public Class CmdLongestFlowPathforCatchments
             Dim sHelpFile As String
             Dim sCaption As String
             Dim sMatch As String
-            Dim bCheckSysLayers As Integer
-            Dim bCheckViewActiveDF As Integer
-            Dim iMaxLayers As Integer
-            Dim iMinLayers As Integer
-            Dim iMinPercent As Integer
-            Dim dMinAutoSelectPercent As Double
+            Dim iVerify As Integer
+            Dim nCols As Integer
+            Dim iGap As Integer
+            Dim iMinInputWidth As Integer
+            Dim iMinLabelWidth As Integer
+            Dim dChar2Width As Double
 
-            Dim bAutoFind As Integer
+            Dim iUseDescName As Integer
             sCaption = m_caption 'the name displayed on TitleBar of ApForm
             sHelpFile = ApConfig.getExePath & ApConfigAHT.helpFileName
             sMatch = m_caption 'print in log to provide context
-            bCheckSysLayers = 1
-            bCheckViewActiveDF = 1
-            iMaxLayers = 5
-            iMinLayers = 100
-            iMinPercent = 60
-            dMinAutoSelectPercent = 0.8
-            bAutoFind = 1
+            iVerify = 1
+            nCols = 1
+            iGap = 5
+            iMinInputWidth = 100
+            iMinLabelWidth = 60
+            dChar2Width = 0.8
+            iUseDescName = 1
 
-            Select Case icnt
+            Select Case iUseCustForm
                 Case 0
                     pForm = Nothing
                 Case Else
                     pForm = New ApUserForm
-                    If icnt = 1 Then
-                        bAutoFind = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        bAutoFind = 0
+                        iUseDescName = 0
                     End If
             End Select
 
             ' cApLayers is passed by reference and filled in with the layers that were found. sMsg
             ' carries any message back to OnClick.
             iRet = FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), _
-           sMsg, sCaption, sHelpFile, sMatch, bCheckSysLayers, icnt, _
-           bCheckViewActiveDF, iMaxLayers, iMinLayers, iMinPercent, dMinAutoSelectPercent, _
-           bAutoFind, pForm, 1)
+           sMsg, sCaption, sHelpFile, sMatch, iVerify, iUseCustForm, _
+           nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, _
+           iUseDescName, pForm, 1)
 
-            If icnt > 0 Then
+            If iUseCustForm > 0 Then
                 Dim oUserForm As ApUserForm
                 oUserForm = pForm
 

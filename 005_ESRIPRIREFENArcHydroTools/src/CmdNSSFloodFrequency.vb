@@ -142,7 +142,7 @@ Public Class CmdNSSFloodFrequency
         Dim datestart As Long = Now.Ticks
 
         Dim status As Integer = 0
-        Dim appType As Integer = 0  'standalone
+        Dim iUseCustForm As Integer = 0
         Try
             Dim aptoolsMgr As ApProgworkMgr = apProgMgr
             Dim cApLayer As ApLayer
@@ -167,17 +167,17 @@ Public Class CmdNSSFloodFrequency
             Dim sDescription As String = m_caption
             Dim sFilePath As String = getExePath & helpFileName
             Dim sHelpTopic As String = m_caption
-            Dim helpContextId As Integer = 0
-            Dim ShowState As Integer = 1 'normalShow
-            Dim UserType As Integer = 5   'rethink 1 is arc
-            Dim TitleFontSize As Integer = 100  '100%
-            Dim ContentFontSize As Integer = 60
-            Dim dTooltipWidthFactor As Double = 0.8
-            Dim btnOKVisible As Integer = 1
+            Dim iVerify As Integer = 0
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim oApForm As ApForm = Nothing
-            If appType = 0 Then oApForm = Nothing
+            If iUseCustForm = 0 Then oApForm = Nothing
 
-            status = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, sDescription, sFilePath, sHelpTopic, helpContextId, appType, ShowState, UserType, TitleFontSize, ContentFontSize, dTooltipWidthFactor, btnOKVisible, oApForm, 1)
+            status = FindApLayers(cApLayers, ConfigNodeName("ArcHydroTools.xml"), sMsg, sDescription, sFilePath, sHelpTopic, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oApForm, 1)
 
         Catch ex As Exception
             ' Status 2 routes the caller to the error branch with this message.

@@ -177,7 +177,7 @@ Public Class CmdSlopeGE30N
         Dim iMinLabelWidth As Integer
         Dim iUseDescName As Integer
         Dim pForm As ApForm
-        Const iWhatToShow As Integer = 1 '=1 list all pApLayer.AplayerTagNane found', 2 show checks for pApFields ... , =ApFindLayerWhatToShow.All
+        Const iVerifyWhenNull As Integer = 1
         Dim dChar2Width As Double
         '
         Const iFunctionNo As Integer = -192
@@ -285,7 +285,7 @@ Public Class CmdSlopeGE30N
             iFound = ApConfig.FindApLayers(cApLayers, sConfigXML, sMsg, sTitle, _
                                        sHelpFile, sCaption, iVerify, iUseCustForm, _
                                        nCols, iGap, iMinInputWidth, iMinLabelWidth, _
-                                        dChar2Width, iUseDescName, pForm, iWhatToShow)
+                                        dChar2Width, iUseDescName, pForm, iVerifyWhenNull)
 
 
         Catch ex As Exception
