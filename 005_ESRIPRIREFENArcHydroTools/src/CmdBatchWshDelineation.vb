@@ -136,7 +136,6 @@ Public Class CmdBatchWshDelineation
         Dim iMinInputWidth As Integer = 100
         Dim iMinLabelWidth As Integer = 60
         Dim dChar2Width As Double = 0.8
-        Dim bOkToCreate As Integer = 1
         Dim pStartingForm As ApForm = Nothing
 
         Try
@@ -219,7 +218,7 @@ Public Class CmdBatchWshDelineation
             'Setup parameters for FindApLayers
             Dim sCFGFullFilename As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & helpFileName
-            Dim iUseDescName As Integer = bOkToCreate
+            Dim iUseDescName As Integer = 1
             If (iUseCustForm = 0) Then
                 pStartingForm = Nothing
             Else

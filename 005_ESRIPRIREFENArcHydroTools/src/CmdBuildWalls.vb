@@ -124,12 +124,10 @@ Public Class CmdBuildWalls
 
         Dim bReturn As Integer = 0 '0, sucess or 1, user input OK but wants to cancel, 2 fatal erros
         Dim cApLayer As ApLayer = Nothing
-        Dim k As Integer
-        k = 1
-        ' iUseCustForm is fixed at 1 through k, so the branch below always builds a
+        ' iUseCustForm is fixed at 1, so the branch below always builds a
         ' FormBuildWalls as the starting form and iUseDescName is always 1; pStartingForm is
         ' therefore set when bCancelled is read.
-        Dim iUseCustForm As Integer = k
+        Dim iUseCustForm As Integer = 1
         Dim sTitle As String = m_caption
         Dim iVerify As Integer = 1
         Dim nCols As Integer = 1
@@ -137,7 +135,6 @@ Public Class CmdBuildWalls
         Dim iMinInputWidth As Integer = 100
         Dim iMinLabelWidth As Integer = 60
         Dim dChar2Width As Double = 0.8
-        Dim bOkToCreate As Integer = 1
         Dim pStartingForm As ApForm = Nothing
         Dim cFormBuildWalls As FormBuildWalls
 
@@ -174,7 +171,7 @@ Public Class CmdBuildWalls
             'Setup parameters for FindApLayers
             Dim sCFGFullFilename As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath & helpFileName
-            Dim iUseDescName As Integer = bOkToCreate
+            Dim iUseDescName As Integer = 1
             If (iUseCustForm = 0) Then
                 pStartingForm = Nothing
             Else

@@ -193,21 +193,10 @@ Public Class CmdNSSGageSelection
             Dim sHelpFile As String = ApConfig.getExePath & ApConfigAHT.helpFileName
             Dim sHelpTopic As String = m_caption
 
-            Dim bTopLayerOnly As Integer = 0
             Dim nCols As Integer = 1
-            Dim iFlags As Integer = ApConfig.ApFieldFindFlags.ApFlag_LayerSort
-            'MXD stuff
             Dim iVerify As Integer = 1
-            Dim iSkipMXDifLayerFound As Integer = nCols
-            Dim iSkipMXD As Integer = 0
-            Dim iGap As Integer = iSkipMXD
-            Dim iUseMXD As Integer = 1
-            'Replaces layers in the MXD
-            Dim iOverrideMXD As Integer = 0
-            Dim bCloseActiveMxd As Boolean = False
-            Dim iAddLayers2Mxd As Integer = 1
+            Dim iGap As Integer = 0
 
-            Dim iLogLevel As Integer = 1
 
             Dim iMinInputWidth As Integer = 100
             Dim iMinLabelWidth As Integer = 60
