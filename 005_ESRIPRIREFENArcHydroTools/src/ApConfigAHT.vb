@@ -152,7 +152,6 @@ Public Class ApConfigAHT
     Public Shared Function FindLayers(ByRef cApLayers As ApLayers, _
                                    ByVal sHelpTopic As String, ByRef sMsg As String) As Integer
 
-        Dim tick As Long = System.DateTime.Now.Ticks
         Dim istatus As Integer = 0
         Dim iUseCustForm As Integer = 0
         'Use this for debugging 1

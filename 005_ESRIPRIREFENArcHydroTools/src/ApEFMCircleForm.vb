@@ -111,7 +111,6 @@ Public Class ApEFMCircleForm
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim i As Long = DateTime.Now.Ticks
         Try
             '-----Check the consistency of the output names
             If Not pProcessor.OutputNamesOK(Me.TxtOutputs) Then Exit Sub

@@ -189,7 +189,6 @@ Public Class CmdFlowPathParametersfrom2DLine
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
-        Dim dStartTime As Long = Date.Now.Ticks
 
         '---find the layers and set the properties.
         FindLayersR = 0
@@ -458,7 +457,6 @@ Public Class CmdFlowDirection
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
-        Dim dStartTime As Long = Date.Now.Ticks
 
         '---find the layers and set the properties.
         FindLayersR = 0

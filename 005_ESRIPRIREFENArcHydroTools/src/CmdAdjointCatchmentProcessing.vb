@@ -207,7 +207,6 @@ Public Class CmdAdjointCatchmentProcessing
     ''' any error text in sMsg. When cApLayers is Nothing, a new collection is created.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim dSTime As Long = DateTime.Now.Ticks
         Dim iCode As Integer = enumFindLayer.Success
 
         Dim pApLayer As ApLayer

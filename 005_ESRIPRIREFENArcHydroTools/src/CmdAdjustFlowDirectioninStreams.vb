@@ -182,7 +182,6 @@ Public Class CmdAdjustFlowDirectioninStreams
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApFramework.ApLayers, ByRef sMsg As String) As Integer
 
-        Dim lastTime As Long = DateTime.Now.Ticks
         Dim ilret As Integer = 0
         Dim ipret As Integer
         Dim pApLayer As ApFramework.ApLayer

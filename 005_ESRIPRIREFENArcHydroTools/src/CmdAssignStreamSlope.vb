@@ -196,7 +196,6 @@ Public Class CmdAssignStreamSlope
     '-------------------------------------------------------------------------------
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef startElevation As Double, ByRef dropElevation As Double, ByRef sMsg As String) As Integer
 
-        Dim tStart As Long = Date.Now.Ticks     'Unit is 100 nanoseconds
         Dim fnr As Integer = 0  'function result.   0=OK 1="Cancel" 
         Dim pApLayer As ApLayer
         Dim pCApField As ApField

@@ -203,7 +203,6 @@ Public Class CmdBatchGlobalDelineation
     ''' form.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef dataPath As String, ByRef sMsg As String) As Integer
-        Dim t As Long = DateTime.Now.Ticks
         Dim iRet As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

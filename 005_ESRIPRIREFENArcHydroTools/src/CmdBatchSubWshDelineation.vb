@@ -202,7 +202,6 @@ Public Class CmdBatchSubWshDelineation
     ''' exception.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim t As Long = DateTime.Now.Ticks
         Dim iRet As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

@@ -235,13 +235,11 @@ Public Class CmdBatchWatershedDelineationforPolygons
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
-        Dim lTicks As Long = Date.Now.Ticks
         FindLayersR = 0
 
         Dim pApLayer As ApLayer
         Dim pField As ApField
 
-        Dim Listen As Integer = apConst.conListenYes 'Default Layer Options "A" Listen to Map Selections 
 
         Try
 

@@ -200,7 +200,6 @@ Imports System.Windows.Forms
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
-        Dim lTicks As Long = Date.Now.Ticks
         FindLayersR = 0
 
         Dim pApLayer As ApLayer

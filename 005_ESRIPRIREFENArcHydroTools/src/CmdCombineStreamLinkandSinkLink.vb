@@ -200,7 +200,6 @@ Public Class CmdCombineStreamLinkandSinkLink
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
-        Dim lTickCount As Long = Now.Ticks
 
         Dim iChk As Integer = 0
         Try

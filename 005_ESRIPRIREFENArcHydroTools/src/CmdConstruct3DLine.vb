@@ -167,7 +167,6 @@ Public Class CmdConstruct3DLine
     ''' message prefixed "FindLayers,-192".
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim iStartEndTicks As Long = Now.Ticks
         Dim iReturn As Integer = eFunctionReturn.eFncRtnSuccess
 
         Dim pApLayer As ApLayer

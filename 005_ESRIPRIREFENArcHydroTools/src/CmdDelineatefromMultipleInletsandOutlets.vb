@@ -233,7 +233,6 @@ Public Class CmdDelineatefromMultipleInletsandOutlets
     Private Function FindLayersR(ByRef cApLayers As ApLayers, _
                                        ByRef sMsg As String _
                                      ) As Integer
-        Dim lCurTime As Long = Date.Now.Ticks
         Dim iReturn As Integer = 0
         Dim iRC As Integer
         Dim pApLayer As ApLayer

@@ -191,7 +191,6 @@ Public Class CmdDepressionEvaluation
     Private Function FindLayersR(ByRef cApLayers As ApLayers, _
                                        ByRef sMsg As String _
                                      ) As Integer
-        Dim lCurTime As Long = Date.Now.Ticks
         Dim iReturn As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

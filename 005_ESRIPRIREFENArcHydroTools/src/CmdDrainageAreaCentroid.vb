@@ -217,7 +217,6 @@ Public Class CmdDrainageAreaCentroid
     'this is different from ApConfig.FindApLayers
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         Dim lReply As Integer
-        Dim lt As Long = System.DateTime.Now.Ticks
         FindLayersR = 0
         Dim cApLayer As ApLayer
         Dim cApField As ApField

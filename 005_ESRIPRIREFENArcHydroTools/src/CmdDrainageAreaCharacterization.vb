@@ -181,7 +181,6 @@ Public Class CmdDrainageAreaCharacterization
         'returns 0, 1, 2 ok, cancel and error,0-continue, 1-cancel, 2 err, messagebox already shown and so no need to show msgbox
         'pass back cApLayers with needed layers
         'pass back show field indices to sort layers with
-        Dim ticksBeg As Long = Now.Ticks
         '
         Dim iRet As Integer
         Dim cApLayer As ApLayer

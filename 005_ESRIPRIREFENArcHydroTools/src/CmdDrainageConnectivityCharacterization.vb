@@ -223,7 +223,6 @@ Public Class CmdDrainageConnectivityCharacterization
     'this is different from ApConfig.FindApLayers
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         Dim lReply As Integer
-        Dim lt As Long = System.DateTime.Now.Ticks
         FindLayersR = 0
         Dim cApLayer As ApLayer
         Dim cApField As ApField

@@ -180,7 +180,6 @@ Public Class CmdFindNextDownStreamLine
     ''' text in sMsg.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim lngStart As Long = Date.Now.Ticks
         FindLayersR = 0
         Dim cApLayer As ApLayer
         Dim cApField As ApField

@@ -290,7 +290,6 @@ Public Class CmdFlowDirectionwithSinks
 
         Try
             '
-            Dim tick_start As Long = Date.Now.Ticks
             Dim apProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
 
             If cApLayers Is Nothing Then

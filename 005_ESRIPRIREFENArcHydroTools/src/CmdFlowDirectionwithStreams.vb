@@ -282,7 +282,6 @@ Public Class CmdFlowDirectionwithStreams
 
         Try
             '
-            Dim tick_start As Long = Date.Now.Ticks
             Dim apProgMgr As ApProgworkMgr = ApConfigWork.apProgMgr
 
             ' A collection passed in is kept and extended rather than replaced.

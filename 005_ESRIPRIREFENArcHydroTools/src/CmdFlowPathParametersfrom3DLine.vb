@@ -176,7 +176,6 @@ Public Class CmdFlowPathParametersfrom3DLine
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
-        Dim nowTime As Long = DateTime.Now.Ticks
         Dim found As Integer = 0
         Dim pApLayer As ApLayer
         Dim pField As ApField

@@ -173,7 +173,6 @@ Public Class CmdHydroNetworkGeneration
     ''' with the exception text in sMsg.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef networkName As String, ByRef sMsg As String) As Integer
-        Dim lngStart As Long = Date.Now.Ticks
         FindLayersR = 0
         Dim cApLayer As ApLayer
         Dim cApField As ApField

@@ -236,7 +236,6 @@ Public Class CmdLevelDEM
                                 ByRef dFillElevOffset As Double, _
                                  ByRef sMsg As String) As Integer
 
-        Dim startTicks As Long = DateTime.Now.Ticks
         Dim iNumNeeded As Integer = 0
 
 

@@ -204,7 +204,6 @@ Public Class CmdLongestFlowPath
     Private Function FindLayersR(ByRef cApLayers As ApLayers, _
                                 ByRef sMsg As String) As Integer
 
-        Dim startTicks As Long = DateTime.Now.Ticks
         Dim iNumNeeded As Integer = 0
 
         Dim pApLayer As ApLayer

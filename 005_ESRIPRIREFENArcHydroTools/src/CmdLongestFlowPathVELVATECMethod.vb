@@ -151,7 +151,6 @@ Public Class CmdLongestFlowPathVELVATECMethod
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
 
         Dim nError As Integer = 0 'Default=no error
-        Dim i1ApLayer As Long = Date.Now.Ticks
         Dim oApLayer As ApLayer
         Dim oApField As ApField
         Dim oUserForm As ApUserForm

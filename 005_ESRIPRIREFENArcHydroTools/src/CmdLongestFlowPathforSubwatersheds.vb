@@ -185,7 +185,6 @@ CancelbyUser:
     ''' text in sMsg on an exception.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim tDate As Int64 = DateTime.Now.Ticks
         Dim iRC As Integer = hydRC_Success
         Dim tApLayer As ApLayer
         Dim tApField As ApField

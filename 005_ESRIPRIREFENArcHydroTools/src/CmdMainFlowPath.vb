@@ -161,7 +161,6 @@ Public Class CmdMainFlowPath
         ' Returns 0 on success, 1 when the form was cancelled, 2 after an exception, and otherwise
         ' the FindApLayers result.
         Dim nError As Integer = 0 'Default=no error
-        Dim i1ApLayer As Long = Date.Now.Ticks
         Dim oApLayer As ApLayer
         Dim oApField As ApField
         ' Fixed at 1, so FormMainFlowPath is always created and layer selection is required. The

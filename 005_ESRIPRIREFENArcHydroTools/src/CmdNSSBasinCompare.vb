@@ -142,7 +142,6 @@ Public Class CmdNSSBasinCompare
     End Sub
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim pt1 As Int64 = DateTime.Now.Ticks
         Dim iFindLaysRet As Integer = 0
         Dim cApLayer As ApLayer
         Dim cApFields As ApFields

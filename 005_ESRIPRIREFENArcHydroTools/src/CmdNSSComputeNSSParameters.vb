@@ -855,7 +855,6 @@ Public Class CmdNSSComputeNSSParameters
     ''' message when an exception occurs.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim tick1 As Long = DateTime.Now.Ticks
         Dim iUseCustForm As Integer = 0
         Dim iCount As Integer = 0 'number of layers validated
         Try

@@ -139,7 +139,6 @@ Public Class CmdNSSFloodFrequency
     End Sub
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim datestart As Long = Now.Ticks
 
         Dim status As Integer = 0
         Dim iUseCustForm As Integer = 0

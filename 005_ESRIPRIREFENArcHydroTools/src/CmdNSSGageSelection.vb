@@ -127,7 +127,6 @@ Public Class CmdNSSGageSelection
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, Optional ByRef sMsg As String = "") As Integer
 
-        Dim lTicks As Long = Date.Now.Ticks
         Dim iRes As Integer = 0
         'step 1 : find the layer : find the AllAPfields collection from the xml file and merge the apfields collections together
 

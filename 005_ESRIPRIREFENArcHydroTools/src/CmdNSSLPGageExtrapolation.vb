@@ -146,7 +146,6 @@ Public Class CmdNSSLPGageExtrapolation
     ''' sMsg set for display. 2 is returned on exception.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApFramework.ApLayers, ByRef sMsg As String) As Integer
-        Dim lngCountStart As Long = Date.Now.Ticks
 
         Dim nRet As Integer = 0
         Dim cApLayer As ApFramework.ApLayer

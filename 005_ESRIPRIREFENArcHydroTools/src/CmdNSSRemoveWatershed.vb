@@ -204,7 +204,6 @@ Public Class CmdNSSRemoveWatershed
     ''' gives 2 and a message starting "FindLayers,-192".
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim dt As Long = Date.Now.Ticks
         Dim nRtn As Integer = 0
 
 

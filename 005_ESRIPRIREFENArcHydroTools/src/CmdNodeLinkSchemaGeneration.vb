@@ -216,7 +216,6 @@ Public Class CmdNodeLinkSchemaGeneration
     ''' "FindLayers,-192" on an exception.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim lTimeStart As Long = DateTime.Now.Ticks
 
         Dim iRes As Integer
         iRes = mdForm.Success

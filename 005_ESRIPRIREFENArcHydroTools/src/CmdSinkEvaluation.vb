@@ -225,7 +225,6 @@ Public Class CmdSinkEvaluation
     ''' when the user cancels, and 2 on an exception.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim sStartT As Long = Date.Now.Ticks
         '
         'make sure we have all layers
         Dim iResult As Integer = 0

@@ -213,7 +213,6 @@ Public Class CmdSinkPrescreening
     ''' on an exception.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef prescreenArea As Double, ByRef sMsg As String) As Integer
-        Dim sStartT As Long = Date.Now.Ticks
         '
         'make sure we have all layers
         Dim iResult As Integer = 0

@@ -183,7 +183,6 @@ Public Class CmdSinkSelection
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApFramework.ApLayers, ByRef minDepth As Double, ByRef minArea As Double, ByRef minVolume As Double, ByRef minDA As Double, ByRef overwrite As Boolean, ByRef sMsg As String) As Integer
 
-        Dim lngTick As Long = Date.Now.Ticks
         Dim iResult As Integer = 0
         Dim apLayer As ApFramework.ApLayer
         Dim apField As ApFramework.ApField

@@ -180,7 +180,6 @@ Public Class CmdSlope : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
     ''' an exception, or the FindApLayers result otherwise.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef outputMeasurement As String, ByRef sMsg As String) As Integer
-        Dim dStart As Long = DateTime.Now.Ticks 'to check timing
         FindLayersR = 0
 
         Dim pApWork As ApProgWorkmgr = ApConfigWork.apProgMgr

@@ -164,7 +164,6 @@ Public Class CmdSlopeGE30
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         ' This builds the set of expected project layers and hands it to ApConfig.FindApLayers. It
         ' returns that call's result, or 2 if an exception occurs.
-        Dim lTicks As Long = Date.Now.Ticks
         Dim iFound As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

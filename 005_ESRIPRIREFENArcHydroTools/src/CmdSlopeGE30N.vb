@@ -164,7 +164,6 @@ Public Class CmdSlopeGE30N
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         ' This describes the expected project layers and passes them to ApConfig.FindApLayers. It
         ' returns that result, or 2 on an exception.
-        Dim lTicks As Long = Date.Now.Ticks
         Dim iFound As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

@@ -195,7 +195,6 @@ Imports ESRI.PRIREFEN.ApFramework
     ''' is not SUCCESS.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim dStartTime As Long = Now.Ticks
 
         Dim iReturn As Integer = enumApFunctionErrorCode.SUCCESS 'Returns,Long: 0=Success; 1=Cancelled; 2=Error. 
 

@@ -205,7 +205,6 @@ Public Class CmdStoreAreaOutletsByDrainagePointProximity
                                   ByRef toleranceUnit As String,
                                   ByRef sMsg As String) As Integer
 
-        Dim lDebug As Long = DateTime.Now.Ticks
         Dim iRes As Integer = 0
         Dim locLayer As ApLayer
         Dim locField As ApField

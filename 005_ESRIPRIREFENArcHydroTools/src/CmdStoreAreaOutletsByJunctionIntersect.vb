@@ -214,7 +214,6 @@ Public Class CmdStoreAreaOutletsByJunctionIntersect
                          ByRef bCheckWithinArea As Boolean,
                          ByRef sMsg As String) As Integer
 
-        Dim lDebug As Long = DateTime.Now.Ticks
         Dim iRes As Integer = 0
         Dim locLayer As ApLayer
         Dim locField As ApField

@@ -194,7 +194,6 @@ Imports ESRI.PRIREFEN.ApFramework
     ''' FindApLayers. It returns an enumApFunctionErrorCode and sets sMsg on error.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim dStartTime As Long = Now.Ticks
 
         Dim iReturn As Integer = enumApFunctionErrorCode.SUCCESS 'Returns,Long: 0=Success; 1=Cancelled; 2=Error. 
 

@@ -201,7 +201,6 @@ Imports ESRI.PRIREFEN.ApHydro
     ''' Besides resolving the layers, this returns the threshold read from the form in numCells.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef numCells As Double, ByRef sMsg As String) As Integer
-        Dim dStartTime As Long = Now.Ticks
 
         Dim iReturn As Integer = enumApFunctionErrorCode.SUCCESS 'Returns,Long: 0=Success; 1=Cancelled; 2=Error. 
 

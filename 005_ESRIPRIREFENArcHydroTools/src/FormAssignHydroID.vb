@@ -288,7 +288,6 @@ Public Class FormAssignHydroID
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim dTicks As Long = Date.Now.Ticks
         Try
 
             ' OK with nothing selected keeps the dialog open and bCancelled unchanged.

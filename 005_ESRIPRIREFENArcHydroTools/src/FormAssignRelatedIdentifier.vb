@@ -12,7 +12,6 @@ Public Class FormAssignRelatedIdentifier
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Try
-            Dim lTimePassed As Int64 = Date.Now.Ticks
 
             'perform some essential checking first, in case derived class does not perform any checking.
             Try

@@ -7,7 +7,6 @@ Public Class FormBatchGlobalWatershedDelineation
 
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim time0 As Long = DateTime.Now.Ticks
         Try
             ' Invalid output names leave the dialog open, with bOk and bCancelled untouched.
             If Not pProcessor.OutputNamesOK(TxtOutputs) Then

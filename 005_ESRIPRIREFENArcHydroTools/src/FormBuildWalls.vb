@@ -9,7 +9,6 @@ Public Class FormBuildWalls
     Inherits ApForm
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim pt1 As Long = DateTime.Now.Ticks
 
         Try
             ' Bad output names keep the dialog open with both flags unchanged.

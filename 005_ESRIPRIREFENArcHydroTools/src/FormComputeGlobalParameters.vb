@@ -3,7 +3,6 @@ Imports ESRI.PRIREFEN.ApFramework
 Public Class FormComputeGlobalParameters
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim nTic As Long = Now.Ticks
         Try
             ' Validate user inputs
             If Not pProcessor.OutputNamesOK(TxtOutputs) Then

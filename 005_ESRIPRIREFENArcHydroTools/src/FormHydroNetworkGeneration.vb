@@ -18,7 +18,6 @@ Public Class FormHydroNetworkGeneration
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim l1 As Long = DateTime.Now.Ticks
 
         Try
             If Not (pProcessor.OutputNamesOK(TxtOutputs)) Then
@@ -113,7 +112,6 @@ Public Class FormHydroNetworkGeneration
         ' If applications input processor has completed
         ' successfully, close the form
 
-        Dim l1 As Long = DateTime.Now.Ticks
 
         Try
 

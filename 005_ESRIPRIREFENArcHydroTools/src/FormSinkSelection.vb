@@ -3,7 +3,6 @@ Public Class FormSinkSelection
     Inherits ESRI.PRIREFEN.ApFramework.ApForm
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim ticks As Long = Date.Now.Ticks
 
         Try
             ' Rejected output names leave the dialog open and both flags unchanged.

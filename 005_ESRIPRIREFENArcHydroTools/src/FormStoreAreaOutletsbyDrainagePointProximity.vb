@@ -7,7 +7,6 @@ Public Class FormStoreAreaOutletsbyDrainagePointProximity
 
 
     Private Sub cmdOK_Click(sender As System.Object, e As System.EventArgs) Handles cmdOK.Click
-        Dim t1 As Long = Date.Now.Ticks
         Try
 
             'validate criteria

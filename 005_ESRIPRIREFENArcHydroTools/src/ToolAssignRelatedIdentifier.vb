@@ -167,7 +167,6 @@ Public NotInheritable Class ToolAssignRelatedIdentifier
     ByRef sMsg As String) As Integer 'return 0,1,2 =success,usercanceled,fail
 
         Dim pApLayer As ApLayer
-        Dim dStartTime As Double = DateTime.Now.Ticks
         Dim iRet As mdlGlobal.eTaskReturnStates = 0 'default success
         ' This is fixed at 1, so the form below is always created and shown.
         Dim iUseCustForm As Integer = 1

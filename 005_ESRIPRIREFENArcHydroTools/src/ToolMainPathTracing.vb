@@ -156,7 +156,6 @@ Public NotInheritable Class ToolMainPathTracing : Inherits BaseTool
     End Sub
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim startTick As Long = System.DateTime.Now.Ticks
         Dim iStatus As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

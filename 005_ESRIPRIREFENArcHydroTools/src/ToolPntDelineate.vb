@@ -363,7 +363,6 @@ Imports ESRI.PRIREFEN.ApHydro
     ''' sMsg. A Nothing cApLayers is replaced by a new collection.
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String, Optional ByVal iVerifyWhenNull As Integer = 1) As Integer
-        Dim lF As Long = Date.Now.Ticks
         Dim lFound As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

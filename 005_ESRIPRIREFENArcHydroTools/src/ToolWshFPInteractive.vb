@@ -191,8 +191,6 @@ Public NotInheritable Class ToolWshFPInteractive
 #Region "FindLayersR"
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        'use current date and time as a unique identifier to mark the created layers.
-        Dim lTick As Long = DateTime.Now.Ticks
         Dim iRetVal As Integer = 0
 
         Dim pApLayer As ApLayer

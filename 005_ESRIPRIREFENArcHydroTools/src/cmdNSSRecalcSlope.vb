@@ -180,7 +180,6 @@ Imports ESRI.PRIREFEN.ArcHydroTools.HydroGlobals
         Dim cApLayerFields As ApFields
         Dim nodeLayerNames As XmlNode
 
-        Dim startTime As Long = DateTime.Now.Ticks
 
         Dim iUseCustForm As Integer
         Dim pApProgMgr As ApProgworkMgr

@@ -902,7 +902,6 @@ Public Class ApConfigUtils
     ''' else append a clone of the source node.
     ''' </remarks>
     Public Shared Function CopyConfigNodes(ByVal pProgMgr As ApProgworkMgr, ByVal AppNodeS As String, ByVal FunctionName As String, ByVal FunctionConfigName As String, ByVal AppNodeT As String, Optional ByVal ConfigLevel As Integer = 0, Optional ByRef sMsg As String = "") As Integer
-        Dim t As Long = DateTime.Now.Ticks
         Dim strNode As String
         Dim apFunctionConfigNodeS As XmlNode
         Dim pTNodeCol As XmlNodeList
@@ -1069,7 +1068,6 @@ Public Class ApConfigUtils
         Return i
     End Function
     Public Shared Function ExportApLayers2Excel(ByVal cApLayers As ApLayers, Optional ByVal htParams As Hashtable = Nothing) As Boolean
-        Dim t As Long = DateTime.Now.Ticks
         Dim pApLayer As ApLayer
         Dim pLayer As ILayer
         Dim pFLayer As IFeatureLayer
@@ -1132,7 +1130,6 @@ Public Class ApConfigUtils
     ''' <returns>Number of records exported.</returns>
     ''' <remarks>htParams contains the excel file information</remarks>
     Public Shared Function ExportFeatureLayer2Excel(ByVal pFLayer As IFeatureLayer, ByVal htParams As Hashtable, Optional ByVal pApFields As ApFields = Nothing) As Integer
-        Dim t As Long = DateTime.Now.Ticks
         Dim pCursor As ICursor = Nothing
         Dim pSelSet As ISelectionSet
         Dim pFClass As IFeatureClass
@@ -1167,7 +1164,6 @@ Public Class ApConfigUtils
     ''' <returns>Number of records exported.</returns>
     ''' <remarks></remarks>
     Public Shared Function ExportTable2Excel(ByVal pTable As ITable, ByVal htParams As Hashtable, Optional ByVal pApFields As ApFields = Nothing) As Integer
-        Dim t As Long = DateTime.Now.Ticks
         Dim nCnt As Integer
         Dim nRecs As Integer
         Try
@@ -1198,7 +1194,6 @@ Public Class ApConfigUtils
     '''</remarks>
     Public Shared Function ExportCursor2Excel(ByVal pCursor As ICursor, ByVal htParams As Hashtable, ByVal nCnt As Integer, _
            Optional ByVal bFldAsRow As Boolean = True, Optional ByVal pApFields As ApFields = Nothing) As Integer
-        Dim t As Long = DateTime.Now.Ticks
         Dim pApField As ApField
         Dim xlApp As Object
         Dim xlWorkBook As Object
@@ -1537,7 +1532,6 @@ Public Class ApConfigUtils
     ''' <returns>true the property exists and retrieve the property value without error. </returns>
     ''' <remarks></remarks>
     Public Shared Function GetExcelParams(ByVal pApField As ApField, ByRef nFldIndex As Integer, ByRef nRow As Integer, ByRef nCol As Integer, ByRef sFormat As String) As Boolean
-        Dim t As Long = DateTime.Now.Ticks
         Dim pColl As dCollection
         Dim sValue As String
         Dim bOK As Boolean = False
@@ -1578,7 +1572,6 @@ Public Class ApConfigUtils
         Return bOK
     End Function
     Public Shared Function GetHtParamsLocal(ByVal pApLayer As ApLayer, ByVal htParams As Hashtable) As Hashtable
-        Dim t As Long = DateTime.Now.Ticks
         Dim retHT As New Hashtable
         Dim de As DictionaryEntry
         Dim pColl As dCollection
@@ -1642,7 +1635,6 @@ Public Class ApConfigUtils
     Public Shared Sub ResetDefaultLocation(ByVal pApp As IApplication, ByVal pApProgMgr As ApProgworkMgr, _
                    Optional ByVal sConfigName As String = "All Applications", _
                    Optional ByVal arAppNodes As ArrayList = Nothing)
-        Dim t As Long = DateTime.Now.Ticks
         Dim m_application As IMxDocument = CType(pApp.Document, IMxDocument)
         ' An empty name means HydroConfig.
         If sConfigName = "" Then

@@ -110,7 +110,6 @@ Public NotInheritable Class ApExportDataToExcel
         m_helpTopic = "::/ARCHYDRO_rtf/" + Strings.Replace(Trim(m_helpTopic), " ", "_")
     End Sub
     Public Overrides Sub OnClick()
-        Dim dCurTicks As Long = DateTime.Now.Ticks
         Dim xConfignode As XmlNode
         Dim xLayersNode As XmlNode = Nothing
         Dim xNode1 As System.Xml.XmlNode

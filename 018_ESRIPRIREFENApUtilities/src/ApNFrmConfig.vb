@@ -34,7 +34,6 @@ Public Class ApNFrmConfig
     ''' </summary>
     Public Sub init(Optional ByVal NodeName As String = "", Optional ByVal FunctionName As String = "", Optional ByVal Title As String = "Function Configurations", Optional ByVal ConfigLevel As Int32 = 1)
 
-        Dim lTmr0 As Long = DateTime.Now.Ticks
 
         Dim alist As ArrayList
         Dim j As Int32
@@ -95,7 +94,6 @@ Public Class ApNFrmConfig
 
     Private Sub cboApplications_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboApplications.SelectedIndexChanged
 
-        Dim lTmr0 As Long = DateTime.Now.Ticks
         If bLoading Then
             Exit Sub
         Else
@@ -190,7 +188,6 @@ Public Class ApNFrmConfig
 
     Private Sub cboFunctions_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboFunctions.SelectedIndexChanged
 
-        Dim lTmr0 As Long = DateTime.Now.Ticks
 
         Dim apProgMgr As ApProgworkMgr
         Dim sConfigPath As String
@@ -262,7 +259,6 @@ Public Class ApNFrmConfig
 
     Private Sub cmdOK_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
 
-        Dim lTmr0 As Long = DateTime.Now.Ticks
 
         Dim apProgMgr As ApProgworkMgr
         Dim iLevel As Int32
@@ -302,7 +298,6 @@ Public Class ApNFrmConfig
 
     Private Sub cmdHelp_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cmdHelp.MouseUp
 
-        Dim lTmr0 As Long = DateTime.Now.Ticks
         Dim apProgMgr As ApProgworkMgr
 
         Try

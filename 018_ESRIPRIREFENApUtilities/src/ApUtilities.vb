@@ -440,7 +440,6 @@ Public Class ApTransferFieldValues
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
         'Find layer object and return objCol
-        Dim iStartTicks As Long = Now.Ticks
         Dim iCnt As Integer = 0
         Dim iUseCustForm As Integer = 0
         Try

@@ -232,7 +232,6 @@ Public Class MapExporter
 
         Dim pMapReader As MapReader = Nothing
         Dim pExportor As IExport = Nothing
-        Dim lDisplayMessageIDs As Long = DateTime.Now.Ticks
 
         Try
 

@@ -1016,7 +1016,6 @@ Public Class ApConfigBasic
         ByVal Value As Object) As Boolean
 
         'Exists and Open the key
-        Dim SD As Long = DateTime.Now.Ticks
         Dim key As RegistryKey = Nothing
         RegValueSet = True
         Try
@@ -1068,7 +1067,6 @@ Public Class ApConfigBasic
            ByVal DefaultValue As Object) As Object
 
         'Exists and Open the key
-        Dim SD As Long = DateTime.Now.Ticks
         Dim key As RegistryKey = Nothing
         RegValueGet = Nothing
         Try
@@ -1106,7 +1104,6 @@ Public Class ApConfigBasic
     Public Shared Function RegValueGetString(ByVal RegRoot As E_REGROOT, ByVal SubKey As String, ByVal KeyName As Object, _
                ByVal DefaultValue As Object) As Object
 
-        Dim SD As Long = DateTime.Now.Ticks
         Dim sValue As String
         Try
             sValue = RegValueGet(RegRoot, SubKey, KeyName, DefaultValue)
@@ -1164,7 +1161,6 @@ Public Class ApConfigBasic
     ''' when an exception occurs.
     ''' </summary>
     Public Shared Function EnumGetValue(ByVal pEnum As Type, ByVal pName As Object) As Object
-        Dim SD As Long = DateTime.Now.Ticks
         Dim arrNames As Array = Nothing
         Dim arrValues As Array = Nothing
         Dim i As Integer

@@ -26,7 +26,6 @@ Public Class ApConfigG
                                        Optional ByVal options As Windows.Forms.MessageBoxOptions = CType(0, MessageBoxOptions),
                                        Optional ByVal bAddTime As Boolean = False,
                                        Optional ByVal nTime As Long = -1) As DialogResult
-        Dim lT As Long = Date.Now.Ticks
         Try
             If Not bSilent Then
                 If bAddTime Then
@@ -83,7 +82,6 @@ Public Class ApConfigG
     ''' <param name="bAdd">Add string if it doesn't exist</param>
     ''' <returns>>-1 if add, >=0 index if matched, -2 no match, -3 error</returns>
     Public Shared Function CboSetText(ByRef cboBox As ComboBox, ByVal sText As String, Optional ByVal bCaseSensitive As Boolean = False, Optional ByVal bAdd As Boolean = False) As Integer
-        Dim lT As Long = Date.Now.Ticks
         Dim i, iLen, iMatchedIdx As Integer
         Dim sTarget As String
         Dim bMatched As Boolean = False
