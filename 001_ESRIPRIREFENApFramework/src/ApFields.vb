@@ -59,7 +59,6 @@ ProgId("ESRI.PRIREFEN.ApFramework.ApFields")> _
         End Function
 
         Public Function ToXMLDoc(Optional ByVal pDoc As XmlDocument = Nothing) As XmlDocument
-            Dim sTime As Long = Date.Now.Ticks
             Dim pXmlNode As XmlNode = Nothing
 
             Try
@@ -81,7 +80,6 @@ ProgId("ESRI.PRIREFEN.ApFramework.ApFields")> _
                    ByVal pNodeParent As XmlNode, _
                    Optional ByVal ToXMLSaveTypeIn As Integer = 7) _
                    As XmlNode
-            Dim sTime As Long = Date.Now.Ticks
             Dim pXmlNode As XmlNode = Nothing
             Dim pXmlElement As XmlElement
             Dim pXmlAttribute As XmlAttribute

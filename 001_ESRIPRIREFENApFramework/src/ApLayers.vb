@@ -75,7 +75,6 @@ Public Class ApLayers
     ''' Returns an ApLayers object as an Xml Document
     ''' </summary>
     Public Function ToXMLDoc(Optional ByVal pDoc As System.Xml.XmlDocument = Nothing) As System.Xml.XmlDocument
-        Dim Tick_now As Long = Date.Now.Ticks
         Dim pXMLNode As System.Xml.XmlNode
         Try
             ' A document is always returned. If serialization throws, the exception is swallowed
@@ -100,7 +99,6 @@ Public Class ApLayers
     ''' 7 sets both bits.
     ''' </summary>
     Public Function ToXMLNode(ByVal pDoc As System.Xml.XmlDocument, ByVal pNodeParent As System.Xml.XmlNode, Optional ByVal ToXMLSaveTypeIn As Integer = 7) As System.Xml.XmlNode
-        Dim Tick_now As Long = Date.Now.Ticks
         Dim bSaved As Boolean
         Dim pNode As System.Xml.XmlNode = Nothing
         Dim pElement As System.Xml.XmlElement

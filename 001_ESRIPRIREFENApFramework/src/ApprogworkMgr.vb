@@ -242,7 +242,6 @@ Partial Public Class ApProgworkMgr
     ''' and when it is loaded.
     ''' </summary>
     Public Sub Load(ByVal Stream As ESRI.ArcGIS.esriSystem.IVariantStream) Implements ESRI.ArcGIS.esriSystem.IPersistVariant.Load
-        Dim t As Int64 = System.DateTime.Now.Ticks
         Dim root1 As Xml.XmlNode
         Dim sXML As String
         Dim bContinue As Boolean

@@ -244,7 +244,6 @@ Public Class frmInputs
     End Function
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
         Dim iResultcode%
-        Dim lTicks As Int64 = DateTime.Now.Ticks
 
         Try
             ' Rejected output names leave the form open with the flags unchanged.

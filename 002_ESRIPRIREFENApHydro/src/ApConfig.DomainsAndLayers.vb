@@ -49,7 +49,6 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function CodedDomain2Hashtable(ByVal pCVDomain As ICodedValueDomain) As Hashtable
-        Dim dT As Long = Date.Now.Ticks
         Dim iCode As Long
         Dim iName As String
         Dim cValue As String
@@ -83,7 +82,6 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function GetDomainValue(ByVal pDomain As IDomain, ByVal sCodeName As String) As String
-        Dim dT As Long = Date.Now.Ticks
         Dim i As Integer
         Dim pCVDomain As ICodedValueDomain
         Dim cName As String
@@ -110,7 +108,6 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function GetDomainName(ByVal pDomain As IDomain, ByVal sCodeValue As String) As String
-        Dim dT As Long = Date.Now.Ticks
         Dim i As Integer
         Dim pCVDomain As ICodedValueDomain
         Dim cName As String
@@ -285,7 +282,6 @@ Partial Public Class ApConfig
 
     End Function
     Public Shared Function getLayersInMap(ByVal pMap As IMap, Optional ByVal bGroupLayersOnly As Boolean = False, Optional ByVal bDatasetName As Boolean = False) As ArrayList
-        Dim dT As Long = Date.Now.Ticks
         Dim iLayerCount As Integer
         Dim aryList As New ArrayList
         Try
@@ -516,7 +512,6 @@ Partial Public Class ApConfig
     End Function
     Public Shared Function FindApLayers(ByRef cApLayers As ApLayers, ByVal dParams As dCollection, ByRef sMsg As String) As Integer
 
-        Dim dT As Long = Date.Now.Ticks
         Dim errCur As ApError
         Dim col As dCollection
         Try

@@ -253,7 +253,6 @@ Partial Public Class ApConfig
                                          Optional ByVal htNames As Hashtable = Nothing) As IRow
         Dim pRowNew As IRow = Nothing
         Try
-            Dim lTime1 As Long = DateTime.Now.Ticks
             Dim iDestFieldCount As Integer
             Dim idx As Integer, j As Integer
             Dim bEmpty As Boolean

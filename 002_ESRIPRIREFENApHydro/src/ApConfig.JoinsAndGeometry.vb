@@ -221,7 +221,6 @@ Partial Public Class ApConfig
 
     Public Shared Function MakeCircle(ByVal pPoint As IPoint, ByVal dr As Double, Optional nPoints As Integer = 36) As IPolygon
         Dim nStep As Single
-        Dim startTickCount As Long = DateTime.Now.Ticks
         Dim PI As Double = Math.PI / 180
         Dim ix, iy As Double
         Dim idx As Integer
@@ -333,7 +332,6 @@ Partial Public Class ApConfig
 
     Public Shared Function ToDescString(ByVal InObject As Object, ByVal nSpaces As Integer, _
     ByVal iLevel As Integer, Optional ByVal iIndex As Integer = -1) As String
-        Dim startTickCount As Long = DateTime.Now.Ticks
         Dim OutString As String = ""
         Dim objValue As Object = Nothing
         Dim cName As String = InObject.GetType.Name

@@ -103,7 +103,6 @@ Partial Public Class ApConfig
         Dim nCntAdded As Integer
 
         Dim k As Integer = 0
-        Dim t1 As Long = Date.Now.Ticks
         Dim dt2 As Long = Date.Now.Ticks
         Dim nCntValid_Best As Integer = 0
         Dim dCX As Double = 0

@@ -56,7 +56,6 @@ Partial Public Class ApConfig
     ''' </summary>
     Public Shared Function ConstructCirclesDXDY(ByVal pFLPolygon As IFeatureLayer, ByRef pFCCenterPoint As IFeatureClass, ByVal dR As Double, ByVal ddx As Double, ByVal ddy As Double, ByVal dLevel As Double, ByVal Path2Circles As String, ByRef nCircles As Integer, Optional ByVal debugLevel As Integer = 15, Optional ByRef trackCancel As ITrackCancel = Nothing, Optional ByRef messages As IGPMessages = Nothing) As IFeatureClass
         Dim lt As Integer = 0
-        Dim lt0 As Long = Date.Now.Ticks
         Dim lt00 As Long = Date.Now.Ticks
         Dim pFeatureCur As IFeatureCursor = Nothing
         Dim pFcCirc As IFeatureClass = Nothing

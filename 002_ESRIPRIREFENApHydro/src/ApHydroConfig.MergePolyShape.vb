@@ -317,7 +317,6 @@ Partial Public Class ApHydroConfig
                                          Optional ByVal htNames As Hashtable = Nothing) As Boolean
 
         Const cFxName As String = "CopyRow2Table"
-        Dim time As Long = DateTime.Now.Ticks
 
         Try
 

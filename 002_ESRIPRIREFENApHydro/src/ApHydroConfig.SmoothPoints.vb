@@ -32,7 +32,6 @@ Partial Public Class ApHydroConfig
     ''' split point.
     ''' </summary>
     Public Shared Function SmoothListofPoints(ByVal lPoints As List(Of PointElev), ByRef lSmoothedPoints As List(Of PointElev), Optional ByVal strMsg As String = "", Optional ByVal bReverse As Boolean = False, Optional ByVal lFinalReversingPoint As Integer = -1) As Boolean
-        Dim lTicks As Long = DateTime.Now.Ticks
         Dim lReversePoints As List(Of PointElev) = Nothing
         Dim lSmoothedReversePoints As List(Of PointElev) = Nothing
         Try

@@ -355,7 +355,6 @@ continueloop:
 
     Public Function GetExcludedFields() As String()
         Dim asVals As String()
-        Dim ldate As Long = Date.Now.Ticks
         asVals = Nothing
         Try
 
@@ -378,7 +377,6 @@ continueloop:
 
     Public Function GetExtraParams(Optional ByVal ParamSep As String = ";", Optional KeyValSep As String = "=") As Hashtable
         Dim pHash As Hashtable = New Hashtable, asParamVals As String(), sVal As String, sKey As String
-        Dim ldate As Long = Date.Now.Ticks
         Try
 
             ' A blank separator falls back to the default. A Nothing separator throws on Trim and

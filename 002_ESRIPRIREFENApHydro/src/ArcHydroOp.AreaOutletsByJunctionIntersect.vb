@@ -482,7 +482,6 @@ CleanUpAndExit:
     ''' </summary>
     Public Shared Function doGlobalDelineation(ByVal x As Double, ByVal y As Double, ByVal pMap As IMap, ByVal htParams As Hashtable) As Hashtable
 
-        Dim dtStart As Long = Date.Now.Ticks
 
         Dim hTable As Hashtable = Nothing
         Try

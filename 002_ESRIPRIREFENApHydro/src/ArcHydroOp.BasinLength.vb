@@ -648,7 +648,6 @@ errorHandler:
     ''' <remarks>string returnCode= htReturnValues("code") </remarks>
     Public Function doGlobalDelineation(ByVal x As Double, ByVal y As Double, ByVal pMap As IMap, _
         ByVal bNeedProjection As Boolean, ByVal htParams As Hashtable) As Hashtable
-        Dim dateStart As Long = DateTime.Now.Ticks
         Dim pPoint As IPoint
         Dim htReturnValues As Hashtable
         Try

@@ -22,7 +22,6 @@ Partial Public Class ArcHydroOp
 
         ' Snaps each selected or listed batch point and returns "N point(s) processed." On an
         ' exception it returns the exception message, which also goes to exMessage.
-        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim lTicks As Long = DateTime.Now.Ticks
         ' Declared outside Try so Finally can release the cursor on every exit path.
         Dim pFCursor As IFeatureCursor = Nothing

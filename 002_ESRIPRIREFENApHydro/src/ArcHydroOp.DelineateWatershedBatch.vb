@@ -486,7 +486,6 @@ Partial Public Class ArcHydroOp
     ''' the batch does not stop.
     ''' </summary>
     Public Overloads Shared Function DelineateWatershedBatch(ByVal apLayers As ApLayers, ByVal clearfeatures As Boolean, ByVal dSnapDist As Double, ByVal debug As Integer, ByRef trackcancel As ITrackCancel, ByRef messages As IGPMessages, ByRef exMessage As String) As String
-        Dim ds As Long = Date.Now.Ticks
         Dim ddt As Long = Date.Now.Ticks
         Dim pFeatureCursor As IFeatureCursor
         Dim pWatershedFC As IFeatureClass

@@ -10,7 +10,6 @@ Partial Public Class ArcHydroOp
   ''' after any exception.
   ''' </summary>
   Public Shared Function MakeHTMLResultPageForStreamstatsFlows(ByRef htParams As Hashtable) As Integer
-    Dim thetime As Long = System.DateTime.Now.Ticks
     Dim iRet As Integer
     Dim htRegionArea As New Hashtable
     ' This table maps each STREAMFLOW "name" attribute to a drainage area. It is filled while

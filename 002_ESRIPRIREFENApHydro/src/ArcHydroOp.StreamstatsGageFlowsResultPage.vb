@@ -21,7 +21,6 @@ Partial Public Class ArcHydroOp
     ''' RETURNMSG.
     ''' </summary>
     Public Shared Function MakeHTMLResultPageForStreamstatsGageFlows(ByRef htParams As Hashtable) As Integer
-        Dim dtStart As Long = DateTime.Now.Ticks
         Dim drainageArea As String = ""
         Dim arrValue As String()
         Dim UpstreamDownstream As String

@@ -254,7 +254,6 @@ Partial Public Class ArcHydroOp
         ByVal htParams As Hashtable, _
         Optional ByVal sLinearRefLayer As String = "") As Hashtable
 
-        Dim dsStart As Long = Date.Now.Ticks
 
         Try
             Dim pLayer As IFeatureLayer
@@ -300,7 +299,6 @@ Partial Public Class ArcHydroOp
         ByVal htParams As Hashtable, _
         Optional ByVal sLinearRefLayer As String = "") As Hashtable
 
-        Dim dsStart As Long = Date.Now.Ticks
 
         Dim sCode As String
         Dim dMeasure As Double

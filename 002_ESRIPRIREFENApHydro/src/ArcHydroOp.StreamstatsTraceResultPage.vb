@@ -30,7 +30,6 @@ Partial Public Class ArcHydroOp
     ''' </summary>
     Public Shared Function MakeHTMLTraceResultPageforStreamstats(ByVal htParams As Hashtable)
 
-        Dim rowVal As Long = DateTime.Now.Ticks
         Dim iStatus As Integer
         Dim sw As TextWriter = Nothing
 

@@ -32,7 +32,6 @@ Partial Public Class ArcHydroOp
   ''' </summary>
     Public Shared Function MakeTraceResultStringforStreamstats(htParams As Hashtable) As String
 
-        Dim startTicks As Long = DateTime.Now.Ticks
 
         Dim nhdLayerNames As New ArrayList()
 

@@ -274,7 +274,6 @@ Partial Public Class ArcHydroOp
     ''' Errors are swallowed and nothing is returned, so the result is always 0.
     ''' </summary>
     Shared Function HashtableAddValue(htParams As Hashtable, key As Object, value As Object, Optional bOverwrite As Boolean = False) As Integer
-        Dim StartTicks As Long = DateTime.Now.Ticks
         Try
             If htParams.ContainsKey(key) Then
                 If bOverwrite Then
@@ -288,7 +287,6 @@ Partial Public Class ArcHydroOp
         End Try
     End Function
     Public Shared Function Test(ByVal htParams As Hashtable) As Hashtable
-        Dim StartTicks As Long = DateTime.Now.Ticks
         Dim pSDEWks As IWorkspace
         pSDEWks = ApConfig.OpenSDEWorkspace(htParams.Item("SDECON"), ";", "=")
         ' Hashtable.Add throws if SDEWORKSPACE is already present.
@@ -301,7 +299,6 @@ Partial Public Class ArcHydroOp
     ''' <returns></returns>
     ''' <remarks></remarks>
     Function OpenSDE() As IWorkspace
-        Dim StartTicks As Long = DateTime.Now.Ticks
         Try
             ' The TargetDataPath setting is split on ";" into pairs and on "=" into key and value;
             ' each pair becomes one SDE connection property.

@@ -36,7 +36,6 @@ Partial Public Class GDBHelper
         Dim pFeat As IFeature
         Dim nTotal As Integer = 0
         Dim nTotal2 As Integer = 0
-        Dim NowTicks As Long = Date.Now.Ticks
         Dim NodeDict As System.Collections.Generic.Dictionary(Of ESRI.ArcGIS.Geometry.WKSPoint, Integer)
         Dim Tol As Double = 0
         Dim FieldIndx As Integer
@@ -233,7 +232,6 @@ Partial Public Class GDBHelper
         Dim pFeat As IFeature
         Dim nTotal As Integer = 0
         Dim nTotal2 As Integer = 0
-        Dim NowTicks As Long = Date.Now.Ticks
         Dim NodeDict As System.Collections.Generic.Dictionary(Of String, Integer)
         Dim Tol As Double = 0
         Dim FieldIndx As Integer
@@ -266,7 +264,6 @@ Partial Public Class GDBHelper
         Dim pNodePt As ESRI.ArcGIS.Geometry.IPoint
         Dim sNode As String
         Dim sCrossPoint As String
-        Dim iTicksStarted As Long = Date.Now.Ticks
         Dim pQueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter
 
         Try
@@ -446,7 +443,6 @@ Partial Public Class GDBHelper
         Dim pFeat As IFeature
         Dim nTotal As Integer = 0
         Dim nTotal2 As Integer = 0
-        Dim NowTicks As Long = Date.Now.Ticks
         Dim NodeDict As System.Collections.Generic.List(Of String)
         Dim Tol As Double = 0
         Dim FieldIndx As Integer
@@ -479,7 +475,6 @@ Partial Public Class GDBHelper
         Dim pNodePt As ESRI.ArcGIS.Geometry.IPoint
         Dim sNode As String
         Dim sCrossPoint As String
-        Dim iTicksStarted As Long = Date.Now.Ticks
         Dim pQueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter
         Dim nPrintStep As Integer
         Dim dMsg As String
@@ -670,7 +665,6 @@ Partial Public Class GDBHelper
         Dim pFeat As IFeature
         Dim nTotal As Integer = 0
         Dim nTotal2 As Integer = 0
-        Dim NowTicks As Long = Date.Now.Ticks
         Dim PointDict As System.Collections.Generic.Dictionary(Of String, Integer)
         Dim Tol As Double = 0
         Dim FieldIndx As Integer
@@ -693,7 +687,6 @@ Partial Public Class GDBHelper
         Dim nPrint As Integer
         Dim t1 As Date = Date.Now()
         Dim sPoint As String
-        Dim iTicksStarted As Long = Date.Now.Ticks
         Dim lTicks As Long
         Dim nTotalCount As Integer
 
@@ -850,7 +843,6 @@ Partial Public Class GDBHelper
         Dim pCursor As ICursor = Nothing
         Dim pFeature As IFeature
         Dim lFeatCount As Integer
-        Dim iTicksStarted As Long = Date.Now.Ticks
         Dim i As Integer, nIndx As Integer
         Dim nStep = 0
         Dim pFields As IFields

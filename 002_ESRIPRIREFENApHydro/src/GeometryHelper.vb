@@ -1163,7 +1163,6 @@ Public Class GeometryHelper
     ''' </summary>
     Public Shared Function doProjection(ByVal pGeom As IGeometry, ByVal ipToSpRef As ISpatialReference, ByVal ipFromSpRef As ISpatialReference2) As IGeometry
 
-        Dim startTicks As Long = DateTime.Now.Ticks
         Dim projectedGeom As IGeometry
 
         Try
@@ -1181,7 +1180,6 @@ Public Class GeometryHelper
 
     Public Shared Function doProjection1(ByVal ppoint As IPoint, ByVal ipToSpRef As ISpatialReference, Optional ByVal ipFromSpRef As ISpatialReference2 = Nothing, Optional ByVal FromProjText As String = "", Optional ByVal FromProjFileName As String = "", Optional ByRef messages As IGPMessages = Nothing) As IPoint
 
-        Dim startTicks As Long = DateTime.Now.Ticks
         Dim pGeomSR As ISpatialReferenceFactory
         Dim exists As Boolean
         Dim outGeom As ESRI.ArcGIS.Geometry.IGeometry

@@ -1222,7 +1222,6 @@ Public Class ApConfigProfilorAH
         Dim bSet As Boolean
         Dim pPointCol As IPointCollection
         Dim iFor, jFor As Integer
-        Dim lStartTick As Long = System.DateTime.Now.Ticks
         Dim bRet As Boolean
         Dim k As Integer = 0
         pRasterProps = pRaster

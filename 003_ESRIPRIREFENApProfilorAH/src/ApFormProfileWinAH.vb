@@ -113,7 +113,6 @@ Public Class ApFormProfileWinAH
     ''' its data is replaced.
     ''' </summary>
     Private Sub frmProfileWin_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Dim nTic As Long = DateTime.Now.Ticks
         Dim nx As Double, ny As Double
         Dim i As Long
         Dim pP As IPoint
@@ -154,7 +153,6 @@ Public Class ApFormProfileWinAH
     ''' 19.99. This gives the chart a line before setPoints is called. Exceptions are ignored.
     ''' </summary>
     Private Sub loadSampleData()
-        Dim nTic As Long = DateTime.Now.Ticks
         Dim nx As Double, ny As Double
         Dim i As Long
         Dim pP As IPoint
@@ -196,7 +194,6 @@ Public Class ApFormProfileWinAH
     Public Sub init(pApProgMgrIn As ApProgworkMgr, nSearchIn As Double)
 
         Try
-            Dim nTic As Long = DateTime.Now.Ticks
 
             pApProgMgr = pApProgMgrIn
             pApp = pApProgMgr.pApp
@@ -220,7 +217,6 @@ Public Class ApFormProfileWinAH
     ''' discharges, both keyed by return year. Errors are logged, not raised.
     ''' </summary>
     Public Sub setPoints(cPointsZIn As IPointCollection, cPointsIn As IPointCollection, dApFlowItems As Dictionary(Of Integer, List(Of ApFlowItem)), dApFlowItemQ As Dictionary(Of Integer, List(Of ApFlowItem)), Optional bAdd As Boolean = False)
-        Dim nTic As Long = DateTime.Now.Ticks
         pAreaPolygon = Nothing
         Dim i As Integer, n As Integer, t As Integer
         Dim pS1 As Series
@@ -606,7 +602,6 @@ Public Class ApFormProfileWinAH
 
 
     Private Sub TChart1_MouseMove(sender As Object, e As MouseEventArgs) Handles TChart1.MouseMove
-        Dim nTic As Long = DateTime.Now.Ticks
         Dim i As Integer, n As Integer
         Dim pPoint As IPoint, pPoint1 As IPoint
         Dim sMsg As String
@@ -794,7 +789,6 @@ Public Class ApFormProfileWinAH
     End Sub
 
     Private Sub TChart1_MouseUp(sender As Object, e As MouseEventArgs) Handles TChart1.MouseUp
-        Dim nTic As Long = DateTime.Now.Ticks
         Dim i As Integer, n As Integer
         Dim pPoint As IPoint, pPoint1 As IPoint
         Dim sMsg As String
@@ -1421,7 +1415,6 @@ Public Class ApFormProfileWinAH
     End Sub
 
     Public Sub setPointsFH(cPointsZIn As IPointCollection, cPointsIn As IPointCollection, Optional bAdd As Boolean = False)
-        Dim nTic As Long = DateTime.Now.Ticks
         pAreaPolygon = Nothing
         Dim i As Integer, n As Integer, t As Integer
         Dim pS1 As Series
@@ -1574,7 +1567,6 @@ Public Class ApFormProfileWinAH
     End Sub
 
     Private Sub TChart2_MouseMove(sender As Object, e As MouseEventArgs) Handles TChart2.MouseMove
-        Dim nTic As Long = DateTime.Now.Ticks
         Dim ptPos As System.Drawing.Point
         Dim iSeriesIndex As Integer = -1
         If pApProgMgr IsNot Nothing Then
@@ -1607,7 +1599,6 @@ Public Class ApFormProfileWinAH
     End Sub
 
     Private Sub TChart2_MouseUp(sender As Object, e As MouseEventArgs) Handles TChart2.MouseUp
-        Dim nTic As Long = DateTime.Now.Ticks
 
         Dim ptPos As System.Drawing.Point
         Dim iSeriesIndex As Integer = -1

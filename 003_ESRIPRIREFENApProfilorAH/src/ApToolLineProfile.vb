@@ -287,7 +287,6 @@ Public NotInheritable Class ApToolLineProfile
     ''' </summary>
     ''' <remarks></remarks>
     Public Overrides Function Deactivate() As Boolean
-        Dim t1 As Long = DateTime.Now.Ticks
 
         ' OnClick runs VerifyLayers again on the next activation and rebuilds the layer list.
         m_apLayers = Nothing
@@ -297,7 +296,6 @@ Public NotInheritable Class ApToolLineProfile
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Dim t1 As Long = DateTime.Now.Ticks
 
-        Dim t2 As Long = DateTime.Now.Ticks
         Dim layerBasic As ApLayer
         Dim layerDEM As ApLayer
         Dim featureLayer As IFeatureLayer

@@ -290,7 +290,6 @@ Public NotInheritable Class ApToolLineProfileS
         End Try
     End Sub
     Public Overrides Function Deactivate() As Boolean
-        Dim lTimeStrd As Long = DateTime.Now.Ticks
         m_apLayers = Nothing
         Return True
     End Function
@@ -304,7 +303,6 @@ Public NotInheritable Class ApToolLineProfileS
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Dim lTimeStart As Long = DateTime.Now.Ticks
 
-        Dim lTimeStrd As Long = DateTime.Now.Ticks
 
         Dim pLineLayer As ApLayer
         Dim pLineFLayer As IFeatureLayer

@@ -170,8 +170,6 @@ Public Class AHAdjCatchmentGlobal
 
    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
 
-        Dim ticksStart As Long = Now.Ticks
-        Dim ticksMark As Long = Now.Ticks
         Dim isFail As Boolean
         Dim exMessage As String
         Dim pSR As ISpatialReference
@@ -234,7 +232,6 @@ Public Class AHAdjCatchmentGlobal
     ''' </summary>
     Public Shared Function DoAdjCatchmentGlobal(ByVal cApLayers As ApLayers, Optional ByRef trackcancel As ITrackCancel = Nothing, Optional ByRef message As IGPMessages = Nothing, Optional ByRef exMessage As String = "") As Integer
 
-        Dim ticksStart As Long = Now.Ticks
         Dim ticksMark As Long = Now.Ticks
         Dim pCUWCFeatCur As IFeatureCursor
         Dim pCurRReachFeats As IFeatureCursor

@@ -373,7 +373,6 @@ Public Class AHCreateUnitPatchByNearNeighborMethod
         ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, _
         ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, _
         ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
-        Dim startTickCount As Long = DateTime.Now.Ticks
         Dim pSpatialRef As ISpatialReference = Nothing
 
         Try

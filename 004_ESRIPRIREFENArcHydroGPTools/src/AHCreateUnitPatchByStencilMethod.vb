@@ -338,7 +338,6 @@ Public Class AHCreateUnitPatchByStencilMethod
 
     Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Dim startTime As Long = DateTime.Now.Ticks  ' Measures start time of this functions
-        Dim lastTime As Long = DateTime.Now.Ticks
         ' execute
         Dim strMessage As String
         Dim lStatus As Boolean

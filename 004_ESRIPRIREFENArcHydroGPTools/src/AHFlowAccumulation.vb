@@ -88,7 +88,6 @@ Public Class AHFlowAccumulation
             Dim FlowDirGridLayer As PRIREFEN.ApFramework.ApLayer
             Dim FlowAccGridLayer As PRIREFEN.ApFramework.ApLayer
 
-            Dim curTime As Long = DateTime.Now.Ticks
             Dim workspace As String
 
             Try

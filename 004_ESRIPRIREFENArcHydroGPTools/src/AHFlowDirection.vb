@@ -301,7 +301,6 @@ Public Class AHFlowDirection
 
     Public ReadOnly Property ParameterInfo() As IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
         Get
-            Dim startTime As Long = DateTime.Now.Ticks
             Dim apLayerName As String
             Try
 

@@ -270,7 +270,6 @@ Public Class AHPseudoNodeRemoving
         ' The start time is kept in ticks of 100 ns. The summary divides by 10,000,000 to get
         ' seconds, so 25,000,000 ticks gives 2.50 with format "0.00".
         Dim dtStart As Long = System.DateTime.Now.Ticks
-        Dim dtEnd As Long = System.DateTime.Now.Ticks
         If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilities
         Dim ahSpatialRef As ISpatialReference = Nothing
         Dim totalCount As Integer

@@ -203,8 +203,6 @@ Public Class AHRiverLineCleanUp
     End Function
 
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
-        Dim beginTicks As Long = DateTime.Now.Ticks
-        Dim project_start_time As Long = DateTime.Now.Ticks
         Dim spRef As ISpatialReference
 
         Try

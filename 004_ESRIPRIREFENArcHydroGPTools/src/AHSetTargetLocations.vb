@@ -78,7 +78,6 @@ Public Class AHSetTargetLocations
 
 	Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
 	Get
-		Dim dtime As Long = DateTime.Now.Ticks
 		Try
 			' Live mode: read the real configurations and maps. This needs the program
 			' manager, which is found in the map or loaded from the default XML.

@@ -341,8 +341,6 @@ Public Class AHTerrainProfile
     End Sub
 
     Sub Execute(ByVal paramvalues As IArray, ByVal TrackCancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
-        Dim startTick As Long = System.DateTime.Now.Ticks
-        Dim endTick As Long = System.DateTime.Now.Ticks
         Dim nCategories As Integer = 0
         Dim nValues As Integer = 0
         Dim strErrorMessage As String = ""

@@ -225,8 +225,6 @@ Public Class AHUpdateVectorData
     End Sub
 
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
-        Dim tickSt As Long = DateTime.Now.Ticks
-        Dim ticks As Long = DateTime.Now.Ticks
         Dim emsg As String
         Dim pMapUnits As ESRI.ArcGIS.Geometry.ISpatialReference
         Dim pSCnode As System.Xml.XmlNode

@@ -374,8 +374,6 @@ Public Class AHXLineThinning
     End Function
 
     Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
-        Dim ticks As Long = DateTime.Now.Ticks
-        Dim ticks2 As Long = DateTime.Now.Ticks
         If m_gpUtilities Is Nothing Then m_gpUtilities = New GPUtilitiesClass
         '*****function parameters***
         Dim bOverwriteCurrentValue As Boolean

@@ -41,8 +41,6 @@ Partial Public Class ApConfigGPSS
                                                         Optional ByRef messages As IGPMessages = Nothing, Optional ByVal debugLevel As Integer = 0) As Integer
         Dim nFCount As Integer = 0
 
-        Dim dT0 As Long = DateTime.Now.Ticks
-        Dim dt1 As Long = DateTime.Now.Ticks
 
         Dim pGP As IGeoProcessor = Nothing
         Dim bOverWrite As Boolean

@@ -67,7 +67,6 @@ Partial Public Class ApConfigGPSS
 
         ' Tick counters for timing. tStart0 covers the whole run, and tStart1 is reset for
         ' each pass.
-        Dim tStart As Long = DateTime.Now.Ticks
         Dim tStart1 As Long = DateTime.Now.Ticks
         Dim tStart0 As Long = DateTime.Now.Ticks
         Dim tStartAll As Long = DateTime.Now.Ticks

@@ -185,7 +185,6 @@ Partial Public Class ApConfigGPSS
         Dim pVA As IVariantArray
         Dim pGPUtilities As IGPUtilities2
         Dim pGP As IGeoProcessor
-        Dim dOldTick As Long = Now.Ticks
         Dim tResult As Long = Now.Ticks
         Dim sMsg As String
         Dim pFLayerUnitPatch As IFeatureLayer

@@ -39,7 +39,6 @@ Partial Public Class ApConfigGPSS
                                               ByVal iStart As Integer, ByVal iEnd As Integer, _
                                               Optional ByVal outUnit As String = "Meter", _
                                               Optional ByRef message As IGPMessages = Nothing) As Boolean
-        Dim ticks As Long = DateTime.Now.Ticks
         Dim pDEMIdentify As IIdentify
         Dim p As PointElev
         Dim pPoint As IPoint
@@ -195,7 +194,6 @@ Partial Public Class ApConfigGPSS
                                          Optional ByVal ipFromSpRef As ISpatialReference2 = Nothing,
                                          Optional ByVal FromProjText As String = "",
                                          Optional ByVal FromProjFileName As String = "") As IGeometry
-        Dim ticks As Long = DateTime.Now.Ticks
         Dim pReturnPoint As IGeometry = Nothing
         Dim iFac As ISpatialReferenceFactory
         Try
@@ -246,7 +244,6 @@ Partial Public Class ApConfigGPSS
     Public Function doProjection1(ByVal ppoint As IPoint, ByVal ipToSpRef As ISpatialReference, _
                                   Optional ByVal ipFromSpRef As ISpatialReference2 = Nothing, _
                                   Optional ByVal FromProjText As String = "", Optional ByVal FromProjFileName As String = "") As IPoint
-        Dim ticks As Long = DateTime.Now.Ticks
         Dim pReturnPoint As IGeometry = Nothing
         Dim iFac As ISpatialReferenceFactory
         Try

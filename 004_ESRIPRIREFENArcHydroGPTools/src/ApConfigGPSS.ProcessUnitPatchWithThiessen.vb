@@ -29,7 +29,6 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
                                            Optional ByRef trackCancel As ITrackCancel = Nothing, _
                                            Optional ByRef messages As IGPMessages = Nothing, _
                                            Optional ByVal debugLevel As Integer = 0) As Integer
-        Dim dT1 As Long = DateTime.Now.Ticks
 
         Dim pGeoProcessor As IGeoProcessor
         Dim pGPUtility As IGPUtilities2 'Geoprocessor utility functions
@@ -332,7 +331,6 @@ Partial Public Class ApConfigGPSS 'to handle GPSS specific process
                                                Optional ByRef trackCancel As ITrackCancel = Nothing, _
                                                Optional ByRef messages As IGPMessages = Nothing, _
                                                 Optional ByVal debugLevel As Integer = 0) As Integer
-        Dim dT1 As Long = DateTime.Now.Ticks
 
         Dim pGeoProcessor As IGeoProcessor
         Dim pGPUtility As IGPUtilities2 'Geoprocessor utility functions

@@ -31,7 +31,6 @@ Partial Public Class ApConfig
         GetClosestFeature = Nothing
         Dim feature As IFeature
         Dim dMin As Double
-        Dim time_start As Long = DateTime.Now.Ticks
         Try
             Dim pTopo As ITopologicalOperator = pPoint
             ' The buffer only limits which features the query returns. The ranking below uses the
@@ -93,7 +92,6 @@ Partial Public Class ApConfig
     ''' Nothing.
     ''' </summary>
     Public Shared Function OpenSDEWorkspace(ByVal pPropertySet As IPropertySet) As IWorkspace
-        Dim time_start As Long = DateTime.Now.Ticks
         Try
             Dim pFact As IWorkspaceFactory
             pFact = New SdeWorkspaceFactory
@@ -113,7 +111,6 @@ Partial Public Class ApConfig
     Public Shared Function OpenSDEWorkspace(ByVal strProperties As String, _
                                       Optional ByVal Deliminator As String = ";", _
                                       Optional ByVal KeyValueSep As String = "=") As IWorkspace
-        Dim time_start As Long = DateTime.Now.Ticks
         Dim connectionProps As Hashtable = New Hashtable()
         Try
             ' Empty separators fall back to the defaults, because an empty delimiter could not
@@ -228,7 +225,6 @@ Partial Public Class ApConfig
                                 pApProgMgr As ApProgworkMgr, _
                                 Optional pFWorkspace As IFeatureWorkspace = Nothing, _
                                 Optional pRWorkspace As IRasterWorkspace2 = Nothing) As Integer
-        Dim time_start As Long = DateTime.Now.Ticks
         Dim nproc As Integer
         Dim pApLayer As ApLayer
         Try
@@ -298,7 +294,6 @@ Partial Public Class ApConfig
     Public Shared Function GetpLayersViaFramework(ByVal pMap As IMap, _
                                     ByRef cApLayers As ApLayers, _
                                     ByVal pApProgMgr As ApProgworkMgr) As Integer
-        Dim time_start As Long = DateTime.Now.Ticks
 
 
         Dim pLayer As ILayer

@@ -39,7 +39,6 @@ Partial Public Class ApConfig
                                           Optional bDatasetName As Boolean = False) As ArrayList
         Dim i As Integer = 0
         Dim n As Integer = 0
-        Dim cnt As Long = DateTime.Now.Ticks
 
         Dim arReturn As ArrayList = New ArrayList
         Try
@@ -320,7 +319,6 @@ Partial Public Class ApConfig
                                                   ByRef sMsg As String) As Integer
         Dim p As ApError
         Dim dOut As dCollection
-        Dim t As Long = DateTime.Now.Ticks
         Try
             dOut = pApProgMgr.GetApLayersByCollection(cApLayers, dParams)
             ' cApLayers is replaced by whatever the lookup returns, Nothing included.

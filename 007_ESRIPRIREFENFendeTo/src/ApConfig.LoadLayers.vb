@@ -234,7 +234,6 @@ cleaningup:
     ''' on error, the list is empty.
     ''' </summary>
     Public Shared Function GetApplicationNames() As System.Collections.ArrayList
-        Dim l1 As Long = Now.Ticks
         Dim aryNames As System.Collections.ArrayList
         'Set element fields in arraylist for comoboxes
         Dim pnode As System.Xml.XmlNode
@@ -397,7 +396,6 @@ cleaningup:
         Return pDataset
     End Function
     Public Shared Function GetpDatasetInFDS(ByVal pFeatureDataset As IFeatureDataset, ByVal sName As String) As IDataset
-        Dim l1 As Long = Now.Ticks
         Dim pDataset As IDataset = Nothing
         Dim pDatasetInFDS As IDataset
         Dim pEnumDatasetInFD As ESRI.ArcGIS.Geodatabase.IEnumDataset

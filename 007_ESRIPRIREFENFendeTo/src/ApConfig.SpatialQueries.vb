@@ -115,7 +115,6 @@ Partial Public Class ApConfig
     End Function
     Public Shared Function CopyRow2Table(ByVal pTable As ITable, ByVal pRow As IRow, Optional ByVal cApExcludedFields As ApFields = Nothing, Optional ByVal htNames As Hashtable = Nothing) As Boolean
         Dim bContinue As Boolean
-        Dim lcf As Long = System.DateTime.Now.Ticks
 
         Dim pFeat As IFeature
         Dim pFeat2 As IFeature

@@ -41,7 +41,6 @@ Partial Public Class ApConfig
        ByVal ShapeXFld As String, _
        ByVal ShapeYFld As String, _
        ByVal htParams As Hashtable) As Integer
-        Dim dtStart As Long = DateTime.Now.Ticks
         Dim pCursor As ICursor = Nothing
         Dim ndx As Long
         Dim htFieldIndex As New Hashtable
@@ -400,7 +399,6 @@ Partial Public Class ApConfig
         Return pSelectionSet
     End Function
     Public Shared Function CodedDomain2Hashtable(ByVal pCVDomain As ICodedValueDomain) As Hashtable
-        Dim dtStart As Long = DateTime.Now.Ticks
         Dim sName As String
         Dim sVal As String
         Dim i As Long
@@ -435,7 +433,6 @@ Partial Public Class ApConfig
     End Function
     Public Shared Function GetDomainValue(ByVal pDomain As IDomain, _
                 ByVal sCodeName As String) As String
-        Dim dtStart As Long = DateTime.Now.Ticks
         Dim pCVDomain As ICodedValueDomain
         Dim i As Integer
         Dim sName As String
@@ -460,7 +457,6 @@ Partial Public Class ApConfig
     End Function
     Public Shared Function GetDomainName(ByVal pDomain As IDomain, _
             ByVal sCodeValue As String) As String
-        Dim dtStart As Long = DateTime.Now.Ticks
         Dim pCVDomain As ICodedValueDomain
         Dim i As Integer
         Dim sVal As String

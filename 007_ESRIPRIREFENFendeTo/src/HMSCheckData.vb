@@ -1481,7 +1481,6 @@ Public Class HMSCheckData
     ''' </summary>
     Public Function CheckUniqueID(ByVal inTable As ITable, ByVal FieldName As String, ByVal arList As ArrayList, Optional ByRef sMsg As String = "") As Integer
 
-        Dim t1 As Long = System.DateTime.Now.Ticks
         Dim iIndex As Integer
         Dim fieldType As esriFieldType
         Dim strApos As String = ""

@@ -714,7 +714,6 @@ Public Class HMSConfig
     End Function
 
     Overloads Public Shared Function FindLayers(ByRef cApLayers As ApLayers, ByVal sHelpTopic As String, ByRef sMsg As String) As Integer
-        Dim lStartTicks As Long = DateTime.Now.Ticks
         FindLayers = 0
         Dim iVerify As Integer = 0
 

@@ -108,7 +108,6 @@ Partial Public Class HMSFunctions
     Public Shared Function getSurPoints(pPointUser As IPoint, dCellSize As Double, nSteps As Integer) As ArrayList
         Dim arPoints As New ArrayList
 
-        Dim iStartTime As Long = DateTime.Now.Ticks
         Dim nCount As Integer, dDistCheck As Double
         Try
 

@@ -199,7 +199,6 @@ Public Class RiverProfileTool
 
 
     Public Overrides Function Deactivate() As Boolean
-        Dim starttime As Long = DateTime.Now.Ticks
 
         ' Drops the cached layer set. OnClick rebuilds it through VerifyLayers the next time the
         ' tool is chosen.

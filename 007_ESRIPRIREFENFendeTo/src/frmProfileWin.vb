@@ -84,7 +84,6 @@ Public Class frmProfileWin
     Private Sub frmProfileWin_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
         If Me.Points1.Count > 0 Then Exit Sub
 
-        Dim t0 As Long = System.DateTime.Now.Ticks
         Dim pPnt As IPoint
         Dim pMypoints1, pMypoints2 As Steema.TeeChart.Styles.Series
         Dim X, Y As Double
@@ -121,7 +120,6 @@ Public Class frmProfileWin
     ''' example Y = 19.99 at X = 25. setPoints clears the series and replaces them.
     ''' </summary>
     Private Sub loadSampleData()
-        Dim t0 As Long = System.DateTime.Now.Ticks
         Dim pPnt As IPoint
         Dim pMypoints1, pMypoints2 As Steema.TeeChart.Styles.Series
         Dim X, Y As Double
@@ -159,7 +157,6 @@ Public Class frmProfileWin
     ''' </summary>
     Public Sub init(ByVal pApProgMgrIn As ApProgworkMgr, ByVal nSearchIn As Double)
         '
-        Dim t0 As Long = System.DateTime.Now.Ticks
         '
         pApProgMgr = pApProgMgrIn
         nSearch = nSearchIn
@@ -176,7 +173,6 @@ Public Class frmProfileWin
     ''' the map location of the vertex at the same index.
     ''' </summary>
     Public Sub setPoints(cPointsZIn As IPointCollection, cPointsIn As IPointCollection, cApLayers As ApLayers, pFCRiver As IFeatureClass)
-        Dim t0 As Long = System.DateTime.Now.Ticks
         '
         Dim pPnt As IPoint
         Dim pMypoints1, pMypoints2 As Steema.TeeChart.Styles.Series
@@ -256,7 +252,6 @@ Public Class frmProfileWin
         End Try
     End Sub
     Private Sub TChart1_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TChart1.MouseMove
-        Dim t0 As Long = System.DateTime.Now.Ticks
         If pApProgMgr Is Nothing Then
             Exit Sub
         End If
@@ -391,7 +386,6 @@ Public Class frmProfileWin
     ''' not from bShiftKeyDown.
     ''' </summary>
     Private Sub TChart1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TChart1.MouseUp
-        Dim t0 As Long = System.DateTime.Now.Ticks
         If pApProgMgr Is Nothing Then
             Exit Sub
         End If

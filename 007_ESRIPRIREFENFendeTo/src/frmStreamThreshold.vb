@@ -72,7 +72,6 @@ Partial Public Class frmStreamThreshold
     ''' Nothing happens without a spatial reference.
     ''' </summary>
     Private Sub updateArea(ByVal iUpdateType As Integer)
-        Dim lStartTiming As Long = DateTime.Now.Ticks
 
         Try
 

@@ -7,7 +7,6 @@ Partial Public Class ApConfig
 
     Public Shared Function GetClosestFeature(ByVal pPoint As ESRI.ArcGIS.Geometry.IPoint, ByVal fcLine As ESRI.ArcGIS.Geodatabase.IFeatureClass, ByVal nSearchDist As Double, _
                                              ByRef dAway As Double) As ESRI.ArcGIS.Geodatabase.IFeature
-        Dim nStart As Long = Date.Now.Ticks
         Dim pGeo As ESRI.ArcGIS.Geometry.IGeometry, pCurve As ESRI.ArcGIS.Geometry.ICurve
         Dim fCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor = Nothing
         Dim pFeature As ESRI.ArcGIS.Geodatabase.IFeature, pFeatureReturn As ESRI.ArcGIS.Geodatabase.IFeature = Nothing
@@ -50,7 +49,6 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function OpenSDEWorkspace(ByVal pPropertySet As ESRI.ArcGIS.esriSystem.IPropertySet) As ESRI.ArcGIS.Geodatabase.IWorkspace
-        Dim nStart As Long = Date.Now.Ticks
         Dim pSdeWSF As ESRI.ArcGIS.Geodatabase.IWorkspaceFactory, pSdeWS As ESRI.ArcGIS.Geodatabase.IWorkspace
         Try
             pSdeWSF = New ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactory() : pSdeWS = pSdeWSF.Open(pPropertySet, 0)
@@ -62,7 +60,6 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function OpenSDEWorkspace(ByVal strProperties As String, Optional ByVal Deliminator As String = ";", Optional ByVal KeyValueSep As String = "=") As ESRI.ArcGIS.Geodatabase.IWorkspace
-        Dim nStart As Long = Date.Now.Ticks
         Dim pHash As New Hashtable, pDic As DictionaryEntry
         Dim pPropertySet As ESRI.ArcGIS.esriSystem.IPropertySet
         Try
@@ -137,7 +134,6 @@ Partial Public Class ApConfig
                                       Optional ByVal pFWorkspace As ESRI.ArcGIS.Geodatabase.IFeatureWorkspace = Nothing, Optional ByVal pRWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2 = Nothing) As Integer
         '1. open all layers in maps
         '2. open all layers from database
-        Dim nStart As Long = Date.Now.Ticks
         Dim TC As Integer
         Dim pApLayer As ApLayer, pFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, pFLayer As ESRI.ArcGIS.Carto.IFeatureLayer, pLayer As ESRI.ArcGIS.Carto.ILayer, pRasFClass As ESRI.ArcGIS.Geodatabase.IRaster, pRasFL As ESRI.ArcGIS.Geodatabase.IRasterDataset, pRasLayer As ESRI.ArcGIS.Carto.RasterLayer
         Try
@@ -188,7 +184,6 @@ Partial Public Class ApConfig
     ''' </summary>
     Public Shared Function GetpLayersViaFramework(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByRef cApLayers As ApLayers, ByVal pApProgMgr As ApProgworkMgr) As Integer
         '1. open all layers in maps
-        Dim nStart As Long = Date.Now.Ticks
         Dim TC As Integer
         Dim pApLayer As ApLayer, pLayer As ESRI.ArcGIS.Carto.ILayer
         Try

@@ -254,7 +254,6 @@ Partial Public Class ApConfig
                                         ByRef sMsg As String _
                                         ) As Integer
         Dim pApError As ApError
-        Dim lTicks1 As Long = DateTime.Now.Ticks
         Dim dRes As dCollection
 
         Try

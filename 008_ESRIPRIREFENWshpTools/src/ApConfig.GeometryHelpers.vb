@@ -241,7 +241,6 @@ Partial Public Class ApConfig
         Dim pPointNew, pPointNew0 As ESRI.ArcGIS.Geometry.IPoint
         Dim pPointC As IPointCollection
         Dim deg2rad As Double = Math.PI / 180
-        Dim ddtick As Long = Date.Now.Ticks
         MakeCircle = Nothing
         pPointNew0 = Nothing
         Try

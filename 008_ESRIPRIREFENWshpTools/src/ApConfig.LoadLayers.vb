@@ -203,7 +203,6 @@ Partial Public Class ApConfig
     ''' program manager or no root node, or when an error occurs.
     ''' </summary>
     Public Shared Function GetApplicationNames() As ArrayList
-        Dim iStartTick As Long = DateTime.Now.Ticks
         GetApplicationNames = New ArrayList
         Try
             If Not apProgMgr Is Nothing Then
@@ -242,7 +241,6 @@ Partial Public Class ApConfig
 
 
     Private Shared Sub iniConstants()
-        Dim iStartTick As Long = DateTime.Now.Ticks
         ' With Resume Next, a failed lookup leaves that constant as it was and moves on to the
         ' next one.
         On Error Resume Next
@@ -359,7 +357,6 @@ Partial Public Class ApConfig
     ''' dataset. Errors are logged and Nothing is returned.
     ''' </summary>
     Public Shared Function GetpDatasetInFDS(ByVal pFeatureDataset As IFeatureDataset, ByVal sName As String) As IDataset
-        Dim iStartTick As Long = DateTime.Now.Ticks
         Dim pCurDataset As IDataset
         GetpDatasetInFDS = Nothing
         Try

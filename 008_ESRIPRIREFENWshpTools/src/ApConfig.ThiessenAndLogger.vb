@@ -37,7 +37,6 @@ Partial Public Class ApConfig
         End Set
     End Property
     Public Shared Function ToDescString(ByVal InObject As Object, ByVal nSpaces As Integer, ByVal iLevel As Integer, Optional ByVal iIndex As Integer = -1) As String
-        Dim dStartTime As Long = DateTime.Now.Ticks
         ToDescString = ""
         Dim myObj As Object = Nothing
         Dim aboType As String = ""

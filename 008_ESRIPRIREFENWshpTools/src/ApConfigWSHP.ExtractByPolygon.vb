@@ -47,7 +47,6 @@ Partial Public Class ApConfigWSHP
 #End Region
 #Region "infrastructure functions "
     Public Shared Function FindLayers(ByRef cApLayers As ApLayers, ByVal sHelpTopic As String, ByRef sMsg As String) As Integer
-        Dim T0 As Long = Date.Now.Ticks
         Dim iStat As Integer = 0
         Dim iUseCustForm As Integer = 0
         Try

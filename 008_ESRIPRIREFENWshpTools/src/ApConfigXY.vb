@@ -295,7 +295,6 @@ Partial Public Class ApConfig
     ''' </remarks>
     Public Shared Function CodedDomain2Hashtable(ByVal pCVDomain As ICodedValueDomain) As Hashtable
 
-        Dim lTimeStart As Long = System.DateTime.Now.Ticks
         Dim HT As New Hashtable
         Dim i As Long
         Dim sName, sValue As String
@@ -356,7 +355,6 @@ Partial Public Class ApConfig
         Dim pCVDomain As ICodedValueDomain
         Dim sDescription As String
         Dim sName As String
-        Dim lTimeStart As Long = System.DateTime.Now.Ticks
 
         Try
             GetDomainValue = sCodeName
@@ -396,7 +394,6 @@ Partial Public Class ApConfig
         Dim pCVDomain As ICodedValueDomain
         Dim sDescription As String
         Dim sName As String
-        Dim lTimeStart As Long = System.DateTime.Now.Ticks
 
         Try
             GetDomainName = sCodeValue
@@ -631,7 +628,6 @@ Partial Public Class ApConfig
     Public Shared Function getLayersInMap(ByVal pMap As IMap, _
                     Optional ByVal bGroupLayersOnly As Boolean = False, _
                     Optional ByVal bDatasetName As Boolean = False) As ArrayList
-        Dim lTimeStart As Long = System.DateTime.Now.Ticks
         getLayersInMap = New ArrayList
         Try
             Dim i, nCount As Integer

@@ -128,7 +128,6 @@ Public Class CmdDeleteAll
 #End Region
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim lTickCount As Long = Date.Now.Ticks
 
         Dim rtd As Integer = 0
         Dim pApLayer As ApLayer

@@ -157,7 +157,6 @@ Public Class CmdLines3DPrepro
     End Sub
 
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim startTime As Long = System.DateTime.Now.Ticks
         FindLayersR = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField

@@ -29,7 +29,6 @@ Partial Public Class ExtractParams
     Optional ByRef bIsRegulated As Boolean = False, Optional ByRef exmessage As String = "", Optional ByRef messages As IGPMessages = Nothing) As Hashtable
 
 
-        Dim t_Start As Long = DateTime.Now.Ticks
         Dim lDebugStatus As Long
         Dim pCur As ICursor
         Dim aryGage() As String

@@ -145,7 +145,6 @@ Public Class CmdRegionsPrepro
     Private Function FindLayersR( _
   ByRef cApLayers As ApLayers, _
   ByRef sMsg As String) As Integer
-        Dim TimerBefore As Long = DateTime.Now.Ticks
         Dim iDebug As Integer = 0
         Dim pApLayer As ApLayer
         Dim pField As ApField

@@ -231,7 +231,6 @@ Partial Public Class ApConfigImpact
     Public Shared Function CopyRow2Table(ByVal pTable As ITable, ByVal pRow As IRow, _
                                          Optional ByVal cApExcludedFields As ApFramework.ApFields = Nothing, _
                                          Optional ByVal htNames As Hashtable = Nothing) As Boolean
-        Dim l As Long = Date.Now.Ticks
         Try
             Dim pFeatureClass As IFeatureClass
             Dim pRowBuffer As IRow

@@ -100,7 +100,6 @@ Partial Public Class ApConfigImpact
     ''' <remarks>IPoint</remarks>
     Public Shared Function doProjection(ByVal ppoint As ESRI.ArcGIS.Geometry.IPoint, ByVal ipToSpRef As ESRI.ArcGIS.Geometry.ISpatialReference, Optional ByVal ipFromSpRef As  _
         ESRI.ArcGIS.Geometry.ISpatialReference2 = Nothing, Optional ByVal FromProjText As String = "", Optional ByVal FromProjFileName As String = "") As ESRI.ArcGIS.Geometry.IPoint
-        Dim lDateTimer As Long = Date.Now.Ticks
         Dim pProjectedGeo As ESRI.ArcGIS.Geometry.IGeometry = Nothing
         Try
             ' The source reference is taken in this order: ipFromSpRef, then FromProjText, then

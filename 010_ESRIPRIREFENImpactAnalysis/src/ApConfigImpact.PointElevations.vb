@@ -28,7 +28,6 @@ Partial Public Class ApConfigImpact
                                         ByVal ipToSpRef As ISpatialReference,
                                         Optional ByVal ipFromSpRef As ISpatialReference2 = Nothing,
                                         Optional FromProjText As String = "", Optional ByVal FromProjFileName As String = "") As IGeometry
-        Dim startTime As Long = DateTime.Now.Ticks
         Try
             If ipFromSpRef Is Nothing Then
                 Dim pSpRefFact As ISpatialReferenceFactory
@@ -85,7 +84,6 @@ Partial Public Class ApConfigImpact
                                 Optional ByVal outUnit As String = "Meter",
                                 Optional ByVal dOutputUnitInMeter As Double = 1.0) As Boolean
 
-        Dim startTime As Long = DateTime.Now.Ticks
         Dim bRet As Boolean = True
         Try
             ' Sets Z of each point from the terrain raster cell under it and rescales S in place.

@@ -54,7 +54,6 @@ Partial Public Class ApConfigImpact
         Dim cufeature As IFeature
         Dim sRowarr As System.Text.StringBuilder
         Dim pForwardNetLine As IPolyline
-        Dim lTS As Long = Date.Now.Ticks
         Dim dIntersectMeasure As Double = 0
         Dim bReachCodeExisits As Boolean = False
         Dim sReach As String = ""

@@ -630,7 +630,6 @@ Public Class ApFunctions
     ''' </summary>
     Public Shared Function GetMapUnitsName(ByVal intMapUnits As ESRI.ArcGIS.esriSystem.esriUnits, Optional ByVal bAbbreviated As Boolean = False) As String
         '   obtains the current Map Units
-        Dim time1 As Long = DateTime.Now.Ticks
         Dim strOutput As String = ""
         Try
             If Not bAbbreviated Then

@@ -171,7 +171,6 @@ Public NotInheritable Class IXDEZODelineateTopo
     ''' m_apLayers having been filled by IXDEZODelineateWp when the tool was clicked.
     ''' </summary>
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
-        Dim nowticks As Long = DateTime.Now.Ticks
         Dim m_pointGeo As IPoint
         Dim pStatusBar As IStatusBar = Nothing
         Dim sComId As String = ""

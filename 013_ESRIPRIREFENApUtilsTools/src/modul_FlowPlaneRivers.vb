@@ -102,7 +102,6 @@ Imports ESRI.ArcGIS.esriSystem
     End Sub
 
     Private Function FindLayersR(ByRef cApLayers As ApFramework.ApLayers, ByRef sMsg As String) As Integer
-        Dim dtNow As Long = DateTime.Now.Ticks
         Dim retValue As Integer = 0
         Dim pApLayer As ApFramework.ApLayer
         Dim iFind As Integer = 0

@@ -427,7 +427,6 @@ Public NotInheritable Class GLCreateRoad
     ''' next activation.
     ''' </summary>
     Public Overrides Function Deactivate() As Boolean
-        Dim startTime As Long = System.DateTime.Now.Ticks
         m_apLayers = Nothing
         Return True
 

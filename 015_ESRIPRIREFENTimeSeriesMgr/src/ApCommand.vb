@@ -132,7 +132,6 @@ Public Class ApCommand
         End If
     End Sub
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef sMsg As String) As Integer
-        Dim meTick As Long = DateTime.Now.Ticks
         Dim retValue As Integer = 0
         Try
             Dim qaMode As Integer = CObj(apProgMgr).RunMode

@@ -152,7 +152,6 @@ Partial Public Class TSProcessor
                         ' A blank link value skips the lookup but still counts toward i and the
                         ' progress message.
                         If sLinkValue = "" Then GoTo L1
-                        Dim x As Int64 = System.DateTime.Now.Ticks
 
                         oTimeSeries = GetTSValues4TypeFID(sDataType, sLinkValue, sMaxVal, sMinVal, sTSVal, pTableTS, sTimeQuery)
 

@@ -363,7 +363,6 @@ TheExit:
     ''' </summary>
     Private Function FindLayersR(ByRef cApLayers As ApLayers, ByRef includedisconnected As Boolean, ByRef sMsg As String) As Integer
 
-        Dim lTickStart As Long = System.DateTime.Now.Ticks
 
         Dim iRet As Integer = 0
         Dim cApLayer As ApLayer

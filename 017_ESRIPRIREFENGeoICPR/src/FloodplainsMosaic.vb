@@ -231,8 +231,6 @@ Public Class FloodplainsMosaic
     End Function
 
     Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages)
-        Dim startTick0 As Long = Date.Now.Ticks
-        Dim startTick As Long = Date.Now.Ticks
         Dim pSpatialRef As ISpatialReference = Nothing
 
         Try
@@ -314,7 +312,6 @@ Public Class FloodplainsMosaic
                                 Optional ByRef message As IGPMessages = Nothing) As String
         Dim durationString As String
         Dim msg As String = "OK"
-        Dim startTick0 As Long = Date.Now.Ticks
         Dim startTick As Long = Date.Now.Ticks
         Try
             Dim pFeatureCursor As IFeatureCursor

@@ -6,7 +6,6 @@ Public Class frmFloodplainDelineationNode
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
 
-        Dim ts As Long = Date.Now.Ticks
         Try
             'Check Output names
             If Not pProcessor.OutputNamesOK(TxtOutputs) Then

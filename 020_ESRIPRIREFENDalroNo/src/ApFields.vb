@@ -59,7 +59,6 @@ Public Class ApFields
         Return pDoc.OuterXml
     End Function
     Public Function ToXMLDoc(Optional ByVal pDoc As System.Xml.XmlDocument = Nothing) As System.Xml.XmlDocument
-        Dim lStart As Long = DateTime.Now.Ticks
         Try
             ' A new document is made when none is passed in. Exceptions are swallowed, so the
             ' document may come back partly filled.
@@ -76,7 +75,6 @@ Public Class ApFields
     End Function
 
     Public Function ToXMLNode(ByVal pDoc As System.Xml.XmlDocument, ByVal pNodeParent As System.Xml.XmlNode) As System.Xml.XmlNode
-        Dim lStart As Long = DateTime.Now.Ticks
 
         Dim pEleNew As Xml.XmlElement
 

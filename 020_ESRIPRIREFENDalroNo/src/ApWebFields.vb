@@ -89,7 +89,6 @@ Public Class ApWebFields
         Return pDoc.OuterXml
     End Function
     Public Function ToXMLDoc(Optional ByVal pDoc As Xml.XmlDocument = Nothing) As Xml.XmlDocument
-        Dim vTicks As Long = Date.Now.Ticks
         Try
             If pDoc Is Nothing Then
                 pDoc = New Xml.XmlDocument
@@ -106,7 +105,6 @@ Public Class ApWebFields
     End Function
     Public Function ToXMLNode(ByVal pDoc As XmlDocument, ByVal pNodeParent As XmlNode) As XmlNode
         ' In level Element class name, Attributes are public properties
-        Dim vTicks As Long = Date.Now.Ticks
         Dim pNodeElement As XmlNode = Nothing
         If pDoc Is Nothing Then
             pDoc = New XmlDocument

@@ -58,7 +58,6 @@ Public Class UniqueIDs
     ''' <returns>Xml文件</returns>
     ''' <remarks></remarks>
     Public Function ToXMLDoc(Optional ByVal pDoc As XmlDocument = Nothing) As XmlDocument
-        Dim dtNow As Long = DateTime.Now.Ticks
         Try
 
             If pDoc Is Nothing Then
@@ -87,7 +86,6 @@ Public Class UniqueIDs
     ''' <returns>Xml節點</returns>
     ''' <remarks></remarks>
     Public Function ToXMLNode(ByVal pDoc As System.Xml.XmlDocument, ByVal pNodeParent As System.Xml.XmlNode) As XmlNode
-        Dim dtNow As Long = DateTime.Now.Ticks
         Dim pNode As System.Xml.XmlNode = Nothing
         Dim pElement As System.Xml.XmlElement
         Dim sName As String

@@ -22,7 +22,6 @@ Partial Public Class ApConfig
     ''' found.
     ''' </summary>
     Public Shared Function CopyTable2FC(ByVal pFC As IFeatureClass, ByVal pTable As ITable, ByVal bDeleteExistingRecords As Boolean, ByVal ShapeXFld As String, ByVal ShapeYFld As String, ByVal htParams As Hashtable) As Integer
-        Dim ldTick0 As Long = Date.Now.Ticks
         Dim pFeature As IFeature
         Dim pCursor As ICursor = Nothing
         Dim pRow As IRow
@@ -396,7 +395,6 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function CodedDomain2Hashtable(ByVal pCVDomain As ICodedValueDomain) As Hashtable
-        Dim ldTick0 As Long = Date.Now.Ticks
         Dim i As Long
         Dim sCode As String, sName As String
         Dim myHash As New Hashtable
@@ -434,7 +432,6 @@ Partial Public Class ApConfig
     ''' the name "High". No match, a non-coded domain or an error returns the input unchanged.
     ''' </summary>
     Public Shared Function GetDomainValue(ByVal pDomain As IDomain, ByVal sCodeName As String) As String
-        Dim ldTick0 As Long = Date.Now.Ticks
         Dim pCVDomain As ICodedValueDomain
         Dim sName As String, sVal As String
         Dim i As Integer
@@ -463,7 +460,6 @@ Partial Public Class ApConfig
     ''' Inverse of GetDomainValue. Codes are compared as trimmed upper-case strings.
     ''' </summary>
     Public Shared Function GetDomainName(ByVal pDomain As IDomain, ByVal sCodeValue As String) As String
-        Dim ldTick0 As Long = Date.Now.Ticks
         Dim pCVDomain As ICodedValueDomain
         Dim sName As String, sVal As String
         Dim i As Integer

@@ -245,7 +245,6 @@ Partial Public Class ApConfig
     ''' tenth lands at (X, Y + 100).
     ''' </summary>
     Public Shared Function MakeCircle(pPoint As IPoint, dr As Double, Optional nPoints As Integer = 36) As IPolygon
-        Dim ndt As Long = DateTime.Now.Ticks
         '----------------------------------------------------------------------
         ' 05 Oct 2018   for gaps in climate zone,    replace the MakeCircleEq function
         ' Make a Polygon Ring (circle)
@@ -359,7 +358,6 @@ Partial Public Class ApConfig
     ''' iLevel 1 give a 2-space header and 4-space members.
     ''' </summary>
     Public Shared Function ToDescString(InObject As Object, ByVal nSpaces As Integer, ByVal iLevel As Integer, Optional ByVal iIndex As Integer = -1) As String
-        Dim ndt As Long = DateTime.Now.Ticks
         '-----------------------------------------------------------------------------------------------------------
         '   Function:       ToDescString
         '

@@ -25,7 +25,6 @@ Partial Public Class ApConfig
             Optional ByVal bGroupLayersOnly As Boolean = False, Optional ByVal bDatasetName As Boolean = False) As ArrayList
         ' Invalid layers are skipped. Any exception ends the scan, and the layers gathered so far
         ' are still returned.
-        Dim dTime0 As Int64 = Date.Now.Ticks
         Dim pLayer As ILayer
         Dim arReturn As New ArrayList
         Dim i As Integer
@@ -305,7 +304,6 @@ Partial Public Class ApConfig
     ''' neither layers nor an error came back. Any other error is rethrown and caught below.
     ''' </summary>
     Public Shared Function FindApLayers(ByRef cApLayers As ApFramework.ApLayers, ByVal dParams As ApFramework.dCollection, ByRef sMsg As String) As Integer
-        Dim dTime0 As Int64 = Date.Now.Ticks
         Dim iRes As Integer
         Dim pAPLayers As ApFramework.dCollection
         Dim pApError As ApFramework.ApError

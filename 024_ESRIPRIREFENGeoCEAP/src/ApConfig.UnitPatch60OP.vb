@@ -52,7 +52,6 @@ Partial Public Class ApConfig
         Dim pQF As IQueryFilter
         Dim sFldNameNew As String = "SUM"
         ' Ticks are used to report elapsed time; 10,000,000 ticks are one second.
-        Dim nTicksStart As Long = DateTime.Now.Ticks
         Dim nTicks As Long = DateTime.Now.Ticks
         Dim pMouse As ESRI.ArcGIS.Framework.IMouseCursor = New ESRI.ArcGIS.Framework.MouseCursorClass()
         ' Both start at MinValue so the first candidate layer always becomes best, even with zero

@@ -31,7 +31,6 @@ Partial Public Class ApConfig
     Public Shared Function GetClosestFeature(ByVal pPoint As IPoint, ByVal fcLine As IFeatureClass, _
     ByVal nSearchDist As Double, ByRef dAway As Double) As IFeature
 
-        Dim lTime As Long = Date.Now.Ticks
         Dim pFeatCur As IFeatureCursor = Nothing
         Dim pClosestFeat As IFeature = Nothing
 
@@ -95,7 +94,6 @@ Partial Public Class ApConfig
     ''' Nothing. A window handle of 0 gives any connection prompt no parent window.
     ''' </summary>
     Public Shared Function OpenSDEWorkspace(ByVal pPropertySet As IPropertySet) As IWorkspace
-        Dim lTime As Long = Date.Now.Ticks
         Dim ipWorkspace As IWorkspace
 
         Try
@@ -115,7 +113,6 @@ Partial Public Class ApConfig
     Public Shared Function OpenSDEWorkspace(ByVal strProperties As String, _
                                             Optional ByVal Deliminator As String = ";", _
                                             Optional ByVal KeyValueSep As String = "=") As IWorkspace
-        Dim lTime As Long = Date.Now.Ticks
         Dim hs As New Hashtable
         Dim psProperty As PropertySet
         Dim enumKV As DictionaryEntry
@@ -246,7 +243,6 @@ Partial Public Class ApConfig
     Optional ByVal pFWorkspace As IFeatureWorkspace = Nothing, _
     Optional ByVal pRWorkspace As IRasterWorkspace2 = Nothing) As Integer
 
-        Dim lTime As Long = Date.Now.Ticks
         Dim aryLayerNames As ArrayList ' keeps track of layers that have already been retrieved so that they are not retrieved again
         Dim nLoaded As Integer
         Try
@@ -320,7 +316,6 @@ NextPApLayer:
     ''' Same map lookup as the first pass of GetPLayers, without the workspace fallback.
     ''' </summary>
     Public Shared Function GetpLayersViaFramework(ByVal pMap As IMap, ByRef cApLayers As ApFramework.ApLayers, ByVal pApProgMgr As ApFramework.ApProgworkMgr) As Integer
-        Dim lTime As Long = Date.Now.Ticks
         Dim aryLayerNames As ArrayList ' keeps track of layers that have already been retrieved so that they are not retrieved again
         Dim nLoaded As Integer
         Try

@@ -35,8 +35,6 @@ Partial Public Class ApConfigGP
                                               Optional ByVal debugLevel As Integer = 0) As Integer
         Dim nRet As Integer = 0
         Dim numLines As Integer = 0
-        Dim ticksBeg As Long = DateTime.Now.Ticks
-        Dim ticksEnd As Long = DateTime.Now.Ticks
         Dim pGPUtilities As IGPUtilities2
         Dim pGP As IGeoProcessor
         Dim bSAOut As Boolean

@@ -418,7 +418,6 @@ Partial Public Class ApConfig
     Public Shared Function CopyRow2Table(pTable As ITable, pRow As IRow, _
                                          Optional cApExcludedFields As ApFields = Nothing, _
                         Optional htNames As Hashtable = Nothing) As IRow
-        Dim lngTick As Long = Date.Now.Ticks
         Dim pFC As IFeatureClass = Nothing, pNewRow As IRow = Nothing
         Dim pNewFeat As IFeature, pFields As IFields, nFldIdx As Integer
         Dim pFeature As IFeature

@@ -676,7 +676,6 @@ Imports ESRI.PRIREFEN.ApFramework
     ''' Any esriUnits value not listed returns an empty string.
     ''' </summary>
     Public Shared Function GetMapUnitsName(ByVal intMapUnits As esriUnits, Optional ByVal bAbbreviated As Boolean = False) As String
-        Dim tickStart As Long = DateTime.Now.Ticks
         Dim sUnitsName As String = ""
         Try
             If bAbbreviated = False Then
