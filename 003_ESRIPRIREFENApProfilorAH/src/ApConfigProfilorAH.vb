@@ -79,7 +79,7 @@ Public Class ApConfigProfilorAH
             Const nCols As Integer = 1
             Const iGap As Integer = 5     'variable gap '
             Const iMinInputWidth As Integer = 100
-            Const iMinLinkLabelWidth As Integer = 110
+            Const iMinLabelWidth As Integer = 110
             Const dChar2Width As Double = 0.85
             Dim iUseDescName As Integer = 1  'Use GENDescription for label instaedof GENName
             Dim oApForm As ApForm = Nothing
@@ -100,7 +100,7 @@ Public Class ApConfigProfilorAH
             End If
 
             lResult = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, sTitle, sHelpFileName, sHelpTopic, _
-                iSkipVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLinkLabelWidth, dChar2Width, iUseDescName, oApForm)
+                iSkipVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, oApForm)
 
 
         Catch ex As Exception

@@ -988,20 +988,20 @@ Public NotInheritable Class ApToolLineProfile
 
             Dim sConfigFileName As String = m_caption
 
-            Dim forInput As Integer = 1
-            Dim forOutput As Integer = 1
-            Dim loadOrder As Integer = 5
-            Dim geoType As Integer = 100
-            Dim icon As Integer = 60
-            Dim pixelSize As Double = 0.8
-            Dim showOptions As Integer = 1
-            Const bIsSearchLast As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
+            Const iVerifyWhenNull As Integer = 1
             Dim apForm As ApForm = Nothing
             ' verbose is forced to 1, so the input form is always shown whatever the caller
             ' passes.
             verbose = 1
 
-            showOptions = 1
+            iUseDescName = 1
             If verbose = 0 Then
                 apForm = Nothing
             Else
@@ -1012,8 +1012,8 @@ Public NotInheritable Class ApToolLineProfile
                 }
             End If
             lFound = ApConfig.FindApLayers(m_apLayers, ApConfig.ConfigNodeName("ApProfilorAH.Config"), initFname,
-                              msg, strHelpFile, sConfigFileName, forInput, verbose, forOutput,
-                              loadOrder, geoType, icon, pixelSize, showOptions, apForm, bIsSearchLast)
+                              msg, strHelpFile, sConfigFileName, iVerify, verbose, nCols,
+                              iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, apForm, iVerifyWhenNull)
             ' The form results are read only when it was shown and the layer search succeeded.
             ' bFrom2To is True when "from downstream" is unchecked.
             If lFound = 0 AndAlso verbose > 0 Then
