@@ -715,13 +715,13 @@ Public Class HMSConfig
 
     Overloads Public Shared Function FindLayers(ByRef cApLayers As ApLayers, ByVal sHelpTopic As String, ByRef sMsg As String) As Integer
         FindLayers = 0
-        Dim iVerify As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Dim pApp As ApProgworkMgr
         Dim sTitle As String
         Dim sHelpFileName As String
-        Dim LabelCol As Integer
-        Dim InputCol As Integer
+        Dim iVerify As Integer
+        Dim nCols As Integer
         Dim iGap As Integer
         Dim iMinInputWidth As Integer
         Dim iMinLabelWidth As Integer
@@ -734,8 +734,8 @@ Public Class HMSConfig
             sTitle = "Data Management."
             sHelpFileName = getExePath() + helpFileName
 
-            LabelCol = 1
-            InputCol = 1
+            iVerify = 1
+            nCols = 1
             iGap = 5
             iMinInputWidth = 100
             iMinLabelWidth = 100
@@ -744,11 +744,11 @@ Public Class HMSConfig
             oApForm = Nothing
             sConfigNodeName = HMSConfigNodeName
 
-            If iVerify = 0 Then
+            If iUseCustForm = 0 Then
                 oApForm = Nothing
             Else
                 oApForm = New ApUserForm
-                If iVerify = 1 Then
+                If iUseCustForm = 1 Then
                     iUseDescName = 1
                 Else
                     iUseDescName = 0
@@ -758,7 +758,7 @@ Public Class HMSConfig
 
             FindLayers = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg _
                 , sTitle,
-                sHelpFileName, sHelpTopic, LabelCol, iVerify, InputCol, iGap, iMinInputWidth, iMinLabelWidth, _
+                sHelpFileName, sHelpTopic, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, _
                 dChar2Width, iUseDescName, oApForm, 1)
 
         Catch ex As Exception
