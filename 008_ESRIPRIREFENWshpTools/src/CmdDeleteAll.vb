@@ -131,7 +131,7 @@ Public Class CmdDeleteAll
 
         Dim rtd As Integer = 0
         Dim pApLayer As ApLayer
-        Dim iNotValueChoice As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             If cApLayers Is Nothing Then
@@ -148,30 +148,30 @@ Public Class CmdDeleteAll
             Dim sConfigNode As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfigWork.pApProgMgr.GetProgramParam(sConfigNode, ApConfigWork.K_DllPath, "") & "\" & ApConfigWSHP.helpFileName
             Dim sToolName As String = Me.m_caption
-            Dim iParam1 As Integer = 1
-            Dim iParam2 As Integer = 1
-            Dim iParam3 As Integer = 5
-            Dim iParam4 As Integer = 100
-            Dim iParam5 As Integer = 60
-            Dim dParam6 As Double = 0.8
-            Dim iParentForm As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm = Nothing
-            ' iNotValueChoice is 0 at this point, so no user selection form is passed to
+            ' iUseCustForm is 0 at this point, so no user selection form is passed to
             ' FindApLayers.
-            If iNotValueChoice = 0 Then
+            If iUseCustForm = 0 Then
                 pForm = Nothing
             Else
                 'form to show the existing layers for user to select
                 pForm = New ApUserForm
-                If iNotValueChoice = 1 Then
-                    iParentForm = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iParentForm = 0
+                    iUseDescName = 0
                 End If
 
             End If
             rtd = ApConfig.FindApLayers(cApLayers, sConfigNode, sMsg, _
-                                                sTitle, sHelpFile, sToolName, iParam1, iNotValueChoice, iParam2, iParam3, iParam4, iParam5, dParam6, iParentForm, pForm, 1)
+                                                sTitle, sHelpFile, sToolName, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm, 1)
         Catch ex As Exception
             ' Any exception becomes code 2, so OnClick shows sMsg rather than exiting silently.
             rtd = 2

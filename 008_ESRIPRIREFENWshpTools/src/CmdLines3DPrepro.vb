@@ -160,7 +160,7 @@ Public Class CmdLines3DPrepro
         FindLayersR = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim i As Integer = 0
+        Dim iUseCustForm As Integer = 0
         Try
             With apProgMgr
                 If cApLayers Is Nothing Then
@@ -195,30 +195,30 @@ Public Class CmdLines3DPrepro
                 Dim sConfigNodeName As String = GetConfigNodeName("ArcHydroTools.xml") 'ConfigNodeName
                 Dim sHelpFile As String = pApProgMgr.GetProgramParam(sConfigNodeName, K_DllPath, "") & "\" & ApConfigWSHP.helpFileName 'HelpFile
                 Dim sVersion As String = m_caption 'Version
-                Dim iStartLayerNumber As Integer = 1  'StartLayerNumber
-                Dim iEndLayerNumber As Integer = 1  'EndLayerNumber
-                Dim iSaveLayersNumber As Integer = 5  'SaveLayersNumber
-                Dim iSelectNumber As Integer = 100  'SelectNumber
-                Dim iInputShapeType As Integer = 60  'InputShapeType
-                Dim dCoordinateTolerance As Double = 0.8 'CoordinateTolerance
-                Dim iVersionCapability As Integer = 1
+                Dim iVerify As Integer = 1  'Verify
+                Dim nCols As Integer = 1  'Cols
+                Dim iGap As Integer = 5  'Gap
+                Dim iMinInputWidth As Integer = 100  'MinInputWidth
+                Dim iMinLabelWidth As Integer = 60  'MinLabelWidth
+                Dim dChar2Width As Double = 0.8 'Char2Width
+                Dim iUseDescName As Integer = 1
                 Dim m_ApForm As ApForm = Nothing 'ApReviewForm2
 
-                ' i is 0 here, so FindApLayers receives no form.
-                If i = 0 Then
+                ' iUseCustForm is 0 here, so FindApLayers receives no form.
+                If iUseCustForm = 0 Then
                     m_ApForm = Nothing
                 Else
                     m_ApForm = New ApUserForm
-                    If i = 1 Then
-                        iVersionCapability = 1
+                    If iUseCustForm = 1 Then
+                        iUseDescName = 1
                     Else
-                        iVersionCapability = 0
+                        iUseDescName = 0
                     End If
                 End If
 
                 ' 0 means all layers were found, 1 means a layer was not found and the command
                 ' stops quietly, and any other value is an error shown from sMsg.
-                FindLayersR = FindApLayers(cApLayers, sConfigNodeName, sMsg, sTitle, sHelpFile, sVersion, iStartLayerNumber, i, iEndLayerNumber, iSaveLayersNumber, iSelectNumber, iInputShapeType, dCoordinateTolerance, iVersionCapability, m_ApForm, 1)
+                FindLayersR = FindApLayers(cApLayers, sConfigNodeName, sMsg, sTitle, sHelpFile, sVersion, iVerify, iUseCustForm, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, m_ApForm, 1)
 
             End With
 

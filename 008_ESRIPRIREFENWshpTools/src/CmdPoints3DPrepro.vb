@@ -219,12 +219,12 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                 Dim sHelpFile As String = ApConfigWork.pApProgMgr.GetProgramParam(sConfigFileName, ApConfigWork.K_DllPath, "") & _
                     "\" & ApConfigWSHP.helpFileName
                 Dim sProgressTitle As String = m_caption
-                Dim uUsage As Integer = 1 'globals.glApUsage
-                Dim uMin As Integer = 1     'one layer
-                Dim uMax As Integer = 5     'one layer each type only 5 
-                Dim iLayerX As Integer = 100
-                Dim iLayerY As Integer = 60
-                Dim dScale As Double = 0.8
+                Dim iVerify As Integer = 1 'globals.glApUsage
+                Dim nCols As Integer = 1     'one layer
+                Dim iGap As Integer = 5     'one layer each type only 5 
+                Dim iMinInputWidth As Integer = 100
+                Dim iMinLabelWidth As Integer = 60
+                Dim dChar2Width As Double = 0.8
                 Dim uCreateScratch As Integer = 1
                 Dim ApForm As ApForm = Nothing
                 If glApUsage = ApUsage.ApNone Then
@@ -237,7 +237,7 @@ Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
                         uCreateScratch = 0
                     End If
                 End If
-                iRet = ApConfig.FindApLayers(cApLayers, sConfigFileName, sMsg, sTitle, sHelpFile, sProgressTitle, uUsage, glApUsage, uMin, uMax, iLayerX, iLayerY, dScale, uCreateScratch, ApForm, 1)
+                iRet = ApConfig.FindApLayers(cApLayers, sConfigFileName, sMsg, sTitle, sHelpFile, sProgressTitle, iVerify, glApUsage, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, uCreateScratch, ApForm, 1)
                 FindLayersR = iRet
             End With 'apProgMgr
             Exit Try

@@ -148,7 +148,7 @@ Public Class CmdRegionsPrepro
         Dim iDebug As Integer = 0
         Dim pApLayer As ApLayer
         Dim pField As ApField
-        Dim apDebugLevel As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim pAppProgmgr As ApProgworkMgr = ApConfigWork.apProgMgr
@@ -187,30 +187,30 @@ Public Class CmdRegionsPrepro
             Dim sConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFilename As String = ApConfigWork.pApProgMgr.GetProgramParam(sConfigNodeName, ApConfigWork.K_DllPath, "") & "\" & ApConfigWSHP.helpFileName
             Dim sFormCaption As String = m_caption
-            Dim dStep As Integer = 1
-            Dim dStop As Integer = 1
-            Dim dHeight As Integer = 5
-            Dim dWidth As Integer = 100
-            Dim iDebugLevel As Integer = 60
-            Dim SplitterDist As Double = 0.8
-            Dim bHideFieldSelection As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
-            ' With apDebugLevel 0, no form is passed and no layer selection dialog is built. At 1
+            ' With iUseCustForm 0, no form is passed and no layer selection dialog is built. At 1
             ' a form is created with field selection hidden; higher levels show it.
-            If apDebugLevel = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm
-                If apDebugLevel = 1 Then
-                    bHideFieldSelection = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    bHideFieldSelection = 0
+                    iUseDescName = 0
                 End If
             End If
 
             iDebug = ApConfig.FindApLayers(cApLayers, sConfigNodeName, _
-            sMsg, sCaption, sHelpFilename, sFormCaption, dStep, apDebugLevel, dStop, _
-            dHeight, dWidth, iDebugLevel, SplitterDist, bHideFieldSelection, pApForm, 1)
+            sMsg, sCaption, sHelpFilename, sFormCaption, iVerify, iUseCustForm, nCols, _
+            iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pApForm, 1)
 
         Catch ex As Exception
             ' A thrown error maps to 2, so OnClick shows sMsg rather than exiting silently.
