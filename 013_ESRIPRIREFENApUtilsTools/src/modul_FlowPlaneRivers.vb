@@ -116,17 +116,17 @@ Imports ESRI.ArcGIS.esriSystem
             Dim sWindTitle As String = MyBase.m_caption
             Dim bAllowLayerSelection As ApConfig.eAllowLayerSelection = True
             Dim iLayerSelection As ApConfig.eLayerselection = ApConfig.eLayerselection.SingleLayerSelection
-            Dim iOptions As Integer = 1
-            Dim iToolTips As Integer = 5
-            Dim iHeight As Integer = 100
-            Dim iWidth As Integer = 60
-            Dim dLayerActivePercentage As Double = 0.8
-            Dim iLoadingLayerAddType As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pForm As ApForm
             pForm = Nothing
-            Dim retval As Integer = 1
+            Dim iVerifyWhenNull As Integer = 1
 
-            retValue = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sWindTitle, bAllowLayerSelection, iLayerSelection, iOptions, iToolTips, iHeight, iWidth, dLayerActivePercentage, iLoadingLayerAddType, pForm, retval)
+            retValue = ApConfig.FindApLayers(cApLayers, ApConfig.ConfigNodeName("ArcHydroTools.xml"), sMsg, sCaption, sHelpFile, sWindTitle, bAllowLayerSelection, iLayerSelection, nCols, iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, pForm, iVerifyWhenNull)
             ' The layer is read back by the tag it was added under, after the selection has run.
             pApLayer = cApLayers.GetApLayerByTagName("MapServiceLayer")
 
