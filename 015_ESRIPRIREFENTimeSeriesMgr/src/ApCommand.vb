@@ -175,15 +175,15 @@ Public Class ApCommand
             Dim sConfigNodeName As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sHelpFile As String = ApConfig.getExePath + ApConfigTSMgr.helpFileName
             Dim sTitle As String = Me.m_caption
-            Dim minNumPairs As Integer = 1
-            Dim allowNull As Integer = 1
-            Dim minFields As Integer = 5
-            Dim maxFields As Integer = 100
-            Dim maxFileNameLength As Integer = 60
-            Dim colWidthPct As Double = 0.8
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
             Dim pApForm As ApForm
 
-            Dim qPrompt As Integer = 1
+            Dim iUseDescName As Integer = 1
             ' Mode 0 uses no form, mode 1 shows the form with a prompt, and any other mode shows
             ' the form without one.
             If qaMode = 0 Then
@@ -191,13 +191,13 @@ Public Class ApCommand
             Else
                 pApForm = New ApUserForm
                 If qaMode = 1 Then
-                    qPrompt = 1
+                    iUseDescName = 1
                 Else
-                    qPrompt = 0
+                    iUseDescName = 0
                 End If
             End If
-            retValue = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, sUserMsg, sHelpFile, sTitle, minNumPairs, qaMode, allowNull, minFields, maxFields, _
-                             maxFileNameLength, colWidthPct, qPrompt, apForm:=pApForm)
+            retValue = ApConfig.FindApLayers(cApLayers, sConfigNodeName, sMsg, sUserMsg, sHelpFile, sTitle, iVerify, qaMode, nCols, iGap, iMinInputWidth, _
+                             iMinLabelWidth, dChar2Width, iUseDescName, apForm:=pApForm)
         Catch ex As Exception
             ' Any exception returns 2, and sMsg carries its text; otherwise the result of
             ' FindApLayers is returned unchanged.

@@ -148,7 +148,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
         Dim retFindLayers As Integer = 0
         Dim pApLayer As ApLayer
         Dim pApField As ApField
-        Dim iStat As Integer = 0
+        Dim iUseCustForm As Integer = 0
 
         Try
             Dim pApProgMgr As ApProgworkMgr
@@ -182,7 +182,7 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
             pApLayer.AllowNull = False
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
-            If iStat = 0 Then
+            If iUseCustForm = 0 Then
                 'SubBasin
                 pApLayer = cApLayers.Create("Subbasin", True, ApLayer.ApLayerType.FeatureLayer, Nothing, Nothing, esriGeometryType.esriGeometryPolygon)
                 cApLayers.Add(pApLayer, pApLayer.TagName)
@@ -197,30 +197,30 @@ Namespace ESRI.PRIREFEN.TimeSeriesMgr
             Dim sModuleDescription As String = "Testing Input Layers."
             Dim sTopicPart As String = ApConfig.getExePath + ApConfigTSMgr.helpFileName
             Dim sTitle As String = m_caption
-            Dim iSteps As Integer = 1
-            Dim iMaxCnt As Integer = 1
-            Dim iMaxFCCnt As Integer = 5
-            Dim iXPos As Integer = 100
-            Dim iYPos As Integer = 60
-            Dim dWndSize As Double = 0.8
-            Dim iHolderCnt As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
             Dim pApForm As ApForm = Nothing
 
-            If iStat = 0 Then
+            If iUseCustForm = 0 Then
                 pApForm = Nothing
             Else
                 pApForm = New ApUserForm()
-                If iStat = 1 Then
-                    iHolderCnt = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iHolderCnt = 0
+                    iUseDescName = 0
                 End If
             End If
 
             retFindLayers = ApConfig.FindApLayers( _
                                     cApLayers, ApConfig.get_ConfigNodeName("ArcHydroTools.xml"), sMsg, sModuleDescription, _
-                                    sTopicPart, sTitle, iSteps, iStat, iMaxCnt, _
-                                    iMaxFCCnt, iXPos, iYPos, dWndSize, iHolderCnt, _
+                                    sTopicPart, sTitle, iVerify, iUseCustForm, nCols, _
+                                    iGap, iMinInputWidth, iMinLabelWidth, dChar2Width, iUseDescName, _
                                     pApForm, 1)
         Catch ex As System.Exception
             ' Any exception yields 2, with the message prefixed for the caller.
