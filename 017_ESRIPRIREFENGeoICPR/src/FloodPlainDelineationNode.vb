@@ -370,7 +370,7 @@ TheExit:
         Dim cFields As ApFields
         Dim cField As ApField
 
-        Dim iStep As Integer = 1
+        Dim iUseCustForm As Integer = 1
         Dim frmForm As frmFloodplainDelineationNode
 
 
@@ -477,24 +477,24 @@ TheExit:
             Dim sHelpTopicLocation As String = ApConfigWork.GetConfigNodeName("ArcHydroTools.xml")
             Dim sAppHelpFile As String = ApConfig.getExePath & ApConfig.helpFileName
             Dim sTitle As String = m_caption
-            Dim iProgrammedMaxScale As Integer = 1
-            Dim iProgrammedAutoLabel As Integer = 1
-            Dim iProgrammedLabelPlacement As Integer = 5
-            Dim iProgrammedShowVisibleRange As Integer = 100
-            Dim iProgrammedHideSearchFieldInfo As Integer = 60
-            Dim dblDMAFC As Double = 0.8
-            Dim iProgrammedCreateFeatureLayer As Integer = 1
+            Dim iVerify As Integer = 1
+            Dim nCols As Integer = 1
+            Dim iGap As Integer = 5
+            Dim iMinInputWidth As Integer = 100
+            Dim iMinLabelWidth As Integer = 60
+            Dim dChar2Width As Double = 0.8
+            Dim iUseDescName As Integer = 1
 
             Dim frmApForm As frmFloodplainDelineationNode
 
-            If iStep = 0 Then
+            If iUseCustForm = 0 Then
                 frmApForm = Nothing
             Else
                 frmApForm = New frmFloodplainDelineationNode
-                If iStep = 1 Then
-                    iProgrammedCreateFeatureLayer = 1
+                If iUseCustForm = 1 Then
+                    iUseDescName = 1
                 Else
-                    iProgrammedCreateFeatureLayer = 0
+                    iUseDescName = 0
                 End If
             End If
 
@@ -504,11 +504,11 @@ TheExit:
             sTitle = Replace(sTitle, ")", "", , , CompareMethod.Binary)
 
             iRet = ApConfig.FindApLayers(cApLayers, sHelpTopicLocation, sMsg, sCaption, sAppHelpFile, sTitle, _
-                                             iProgrammedMaxScale, iStep, iProgrammedAutoLabel, iProgrammedLabelPlacement, _
-                                             iProgrammedShowVisibleRange, iProgrammedHideSearchFieldInfo, dblDMAFC, _
-                                             iProgrammedCreateFeatureLayer, frmApForm, 1)
+                                             iVerify, iUseCustForm, nCols, iGap, _
+                                             iMinInputWidth, iMinLabelWidth, dChar2Width, _
+                                             iUseDescName, frmApForm, 1)
 
-            ' iStep is 1, so frmApForm is always created and bCancelled can be read here.
+            ' iUseCustForm is 1, so frmApForm is always created and bCancelled can be read here.
             If frmApForm.bCancelled Then
                 iRet = 1
                 GoTo TheExit
