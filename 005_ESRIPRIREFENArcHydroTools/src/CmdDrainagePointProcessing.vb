@@ -269,13 +269,13 @@ Public Class CmdDrainagePointProcessing
             '  Optional ByVal sHelpURL As String = "", | help file URL
             '  Optional ByVal sCaption As String = "Data Layers", | form caption
             '  Optional ByVal iStartRow As Integer = 1,  | which row to start
-            '  Optional ByVal iUseCustForm As Integer = 0, | 0 show all relevant layers, 1=just show thoses exist
+            '  Optional ByVal iShowFlag As Integer = 0, | 0 show all relevant layers, 1=just show thoses exist
             '  Optional ByVal iAllowChange As Integer = 1, | 0=just show thoses in cApLayers, 1=allow add more layers
             '  Optional ByVal iColCntMain As Integer = 5, | number of columns in a row in main layers
             '  Optional ByVal iTotalWidth As Integer = 100, | percentage width of total columns in a row
             '  Optional ByVal iHeightBase As Integer = 60, | number of pixels for each row
             '  Optional ByVal dRowScale As Double = 0.8, | scaling from HeightBase for each row
-            '  Optional ByVal iUseDescName As Integer = 1, | 1=show all buttons (ok, cancel"
+            '  Optional ByVal iButtonFlag As Integer = 1, | 1=show all buttons (ok, cancel"
             '  Optional ByVal pApForm As ApForm = Nothing, | form to use for running find
             '  Optional ByVal iSuppressMsg As Integer = 0) As Integer '0=normal; 1=suppress any error message
             iUseCustForm = 0
