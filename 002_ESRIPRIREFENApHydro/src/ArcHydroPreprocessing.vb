@@ -123,7 +123,7 @@ Partial Public Class ArcHydroOp
                 Dim pnt2 As IPoint
                 For Each aLine As Long In lineIDHash.Keys
                     Dim rivPtFeatClass As IPointCollection = _
-                        DirectCast(lineIDHash(CLng(aLine)), IPointCollection)
+                        DirectCast(lineIDHash(aLine), IPointCollection)
                     ' -1 means interate 0 to pFeati.PointCount -2
                     ' then  adjust the cell  pNextPt is in 
                     For kI = 0 To rivPtFeatClass.PointCount - 2
@@ -174,7 +174,7 @@ Partial Public Class ArcHydroOp
                                 pFeaBuffer.Shape = CType(pNewPt, IGeometry)
                                 ' LINKID takes the HydroID stored for the line in hydroIDHash,
                                 ' which is keyed by the same line ID as lineIDHash.
-                                pFeaBuffer.Value(CInt(lineIDindex)) = hydroIDHash(CLng(aLine))
+                                pFeaBuffer.Value(CInt(lineIDindex)) = hydroIDHash(aLine)
                                 pFcursor.InsertFeature(pFeaBuffer)
                                 featureCount = featureCount + 1
                                 ' The insert cursor buffers features. Flushing every 5000 inserts
