@@ -117,10 +117,9 @@ namespace ESRI.PRIREFEN.GISXDE.Workspace
             }
             else  if (nodeName == GXDEConstants.ConfigXmlSchema.CoverageNodeName)
             {
-                // The coverage node is typed Geodatabase here, unlike the other constructor, and
-                // its attribute is read by the node name.
+                // The coverage node is typed Geodatabase here, unlike the other constructor.
                 m_Type = GDEWorkspaceType.Geodatabase;
-                string coveragePath = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.CoverageNodeName);
+                string coveragePath = XMLFile.SafeGetAttribute(node, GXDEConstants.ConfigXmlSchema.CoveragePathAttrName);
                 m_WSConnParams = WSConnectionParamsFactory.getCoverageConnection(coveragePath);
             }
             else  if (nodeName == GXDEConstants.ConfigXmlSchema.ShapfileNodeName)
