@@ -88,6 +88,10 @@ Public Class AHGPFunctionFactory
                     Return New AHAdjCatchmentGlobal
                 Case "LevelDEM"
                     Return New AHLevelDEM
+                Case "DrainageLineFromStream"
+                    Return New AHDrainageLineFromStream
+                Case "StreamSegmentationFromDrainageLine"
+                    Return New AHStreamSegFromDrainageLine
                 Case "CombineStreamLinkAndSinkLink"
                     Return New AHCombineStreamLinkAndSinkLink
                 Case "DrainagePointProcessing"
