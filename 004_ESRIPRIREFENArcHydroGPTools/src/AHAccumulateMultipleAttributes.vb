@@ -380,6 +380,10 @@ Public Class AHAccumulateMultipleAttributes
             Dim sTargetField As String
             Dim summarizeOp As ApConfigGP.ApSummarizeOperation
             Dim targetValueinput As ESRI.ArcGIS.Geodatabase.IGPValue
+            ' The value table's rows ("layer field operation target weight") give the source, weight
+            ' and target fields; the targets go into the source layer, from which the output derives.
+            Dim sRows() As String = m_gpUtilities.UnpackGPValue(paramvalues.Element(m_attributesIndex)).GetAsText.Split(";"c)
+            targetValueinput = sourceValueinput
 
             Dim tableNames As Hashtable = New Hashtable
             Dim TheApLayers As New ApLayers
@@ -404,13 +408,19 @@ Public Class AHAccumulateMultipleAttributes
             'second table is static just use with value tables
             pApLayer = TheApLayers.Create("SourceLayer", True)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create(sSourceField, ApField.ApFieldMustExist.MUSTEXIST)
-            pApFields.Add(pApField, pApField.TagName)
-
-            If summarizeOp = ApConfigGP.ApSummarizeOperation.ApWeightedAverage Then
-                pApField = pApFields.Create(sWeightField, ApField.ApFieldMustExist.MUSTEXIST)
+            For Each sRow As String In sRows
+                Dim sCols() As String = (sRow & " # # # #").Split(" "c)
+                sSourceField = sCols(1)
+                sWeightField = sCols(4)
+                summarizeOp = If(sWeightField <> "#" AndAlso sWeightField <> "", ApConfigGP.ApSummarizeOperation.ApWeightedAverage, ApConfigGP.ApSummarizeOperation.ApSum)
+                pApField = pApFields.Create(sSourceField, ApField.ApFieldMustExist.MUSTEXIST)
                 pApFields.Add(pApField, pApField.TagName)
-            End If
+
+                If summarizeOp = ApConfigGP.ApSummarizeOperation.ApWeightedAverage Then
+                    pApField = pApFields.Create(sWeightField, ApField.ApFieldMustExist.MUSTEXIST)
+                    pApFields.Add(pApField, pApField.TagName)
+                End If
+            Next
 
             TheApLayers.Add(pApLayer, pApLayer.TagName)
             tableNames.Add(pApLayer.TagName, sourceValueinput)
@@ -419,8 +429,11 @@ Public Class AHAccumulateMultipleAttributes
             pApLayer = TheApLayers.Create("TargetLayer", True)
             pApFields = pApLayer.Fields
             ' The target field is created as Double when the layer does not already have it.
-            pApField = pApFields.Create(sTargetField, ApField.ApFieldMustExist.CREATEIFNOTEXIST, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
-            pApFields.Add(pApField, pApField.TagName)
+            For Each sRow As String In sRows
+                sTargetField = (sRow & " # # # #").Split(" "c)(3)
+                pApField = pApFields.Create(sTargetField, ApField.ApFieldMustExist.CREATEIFNOTEXIST, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
+                pApFields.Add(pApField, pApField.TagName)
+            Next
 
             TheApLayers.Add(pApLayer, pApLayer.TagName)
             tableNames.Add(pApLayer.TagName, targetValueinput)
