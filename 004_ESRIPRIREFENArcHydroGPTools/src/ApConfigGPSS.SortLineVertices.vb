@@ -190,7 +190,7 @@ Partial Public Class ApConfigGPSS
                                         ByVal htLines As Hashtable, _
                                         ByVal pPointFrom As IPoint, _
                                         ByVal pPointTo As IPoint, _
-                                        ByVal htLineVerticesSorted As Hashtable) As IPolyline
+                                        ByRef htLineVerticesSorted As Hashtable) As IPolyline
 
         Dim pReturnPolyLine As IPolyline = Nothing
         Try
