@@ -794,7 +794,8 @@ Partial Public Class ApConfigGPSS
                         For Each nSplitOID In aInheritE
                             If nSplitOID <> -1 Then
                                 If bSingleRelationship Then
-                                    pSet = pRelClass.GetObjectsRelatedToObject(pFeatureTarget00)
+                                    oFeatureTarget00 = pFCTrace.GetFeature(nSplitOID)
+                                    pSet = pRelClass.GetObjectsRelatedToObject(oFeatureTarget00)
                                     pSet2 = pRelClass.GetObjectsRelatedToObject(oFeatureTarget00)
                                     If pSet.Count > 0 And pSet2.Count > 0 Then
                                         pFeatureSource = pSet.Next()

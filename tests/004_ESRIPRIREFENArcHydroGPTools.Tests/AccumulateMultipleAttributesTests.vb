@@ -18,4 +18,32 @@ Public Class AccumulateMultipleAttributesTests
         Assert.Equal({0, 5, 12}, ArcHydroGPToolsTests.Rows(dir, "Cat", "ACC").Select(Function(r) If(IsDBNull(r(0)), 0, CInt(r(0)))))
     End Sub
 
+    ' Through catchments related to the lines: line 1 splits (Line_FS) into lines 2 and 3, line 4 also flows into line
+    ' 3. Catchment 3 takes its own area, all of catchment 4's and half of catchment 1's (1 + 10 + 50); the catchment
+    ' with object ID 0 belongs to no line.
+    <Fact>
+    Public Sub AccumulateMultipleAttributes_GivesEachLinkOfASplitItsShare()
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = ShapefileWorkspace(dir)
+        Dim ln As esriGeometryType? = esriGeometryType.esriGeometryPolyline
+        Layer(ws, "Line", ln, {"HYDROID", "NEXTDOWNID"}, {Seg(0, 2), 1, 2}, {Seg(1, 1), 2, -1}, {Seg(2, 1), 3, -1}, {Seg(3, 2), 4, 3})
+        Layer(ws, "Line_FS", Nothing, {"FEATUREID", "NEXTDOWNID"}, {1, 2}, {1, 3})
+        Layer(ws, "Cat", esriGeometryType.esriGeometryPolygon, {"HYDROID", "DRAINID", "AREA"},
+              {Square(9, 9, 1), 99, 99, 0}, {Square(3, 0, 1), 4, 4, 10}, {Square(1, 0, 1), 2, 2, 1}, {Square(2, 0, 1), 3, 3, 1}, {Square(0, 0, 1), 1, 1, 100})
+        CType(ws, IRelationshipClassContainer).CreateRelationshipClass("LineCat", CType(ws.OpenFeatureClass("Line"), IObjectClass), CType(ws.OpenFeatureClass("Cat"), IObjectClass), "Cat", "Line",
+            esriRelCardinality.esriRelCardinalityOneToMany, esriRelNotification.esriRelNotificationNone, False, False, Nothing, "HYDROID", "", "DRAINID", "")
+        Dim lines As New List(Of String)
+        Host.Session.Start()
+        Host.Geoprocessor.Run("AccumulateMultipleAttributes", New List(Of String) From {dir.Replace("/", "\") & "\Line.shp", "NEXTDOWNID", dir.Replace("/", "\") & "\Cat.shp", "Cat AREA SUM ACC #"}, AddressOf lines.Add)
+        Assert.True(lines.Last() = "Succeeded (AccumulateMultipleAttributes).", String.Join(vbLf, lines))
+        Assert.Equal(61.0, CDbl(ArcHydroGPToolsTests.Rows(dir, "Cat", "ACC")(3)(0)))
+    End Sub
+
+    Private Shared Function Seg(x As Double, y As Double) As IGeometry
+        Dim pc As IPointCollection = New PolylineClass
+        pc.AddPoint(New PointClass With {.X = x, .Y = y})
+        pc.AddPoint(New PointClass With {.X = x, .Y = y - 1})
+        Return CType(pc, IGeometry)
+    End Function
+
 End Class
