@@ -300,14 +300,14 @@ Partial Public Class ArcHydroOp
                 If Not (messages Is Nothing) Then messages.AddMessage("Computing travel time for shallow concentrated flow - paved")
                 vArr = New VarArray
                 ' Velocity is the coefficient times the square root of slope; with s = 0.04 and
-                ' 16.1345 that is 3.23 ft/s, so a 10 ft cell takes about 0.00086 h.
-                vArr.Add("(" & Chr(34) & tempDir & "length2" & Chr(34) & ")/(3600 * 16.1345 * Power(" & Chr(34) & slopeLayer.FullDataPathFC & Chr(34) & ",0.5))")
+                ' 20.3282 that is 4.07 ft/s, so a 10 ft cell takes about 0.00068 h.
+                vArr.Add("(" & Chr(34) & tempDir & "length2" & Chr(34) & ")/(3600 * 20.3282 * Power(" & Chr(34) & slopeLayer.FullDataPathFC & Chr(34) & ",0.5))")
                 vArr.Add(tempDir & "zone2TtPvdGeo")
                 gp.Execute("RasterCalculator_sa", vArr, trackcancel)
 
                 If Not (messages Is Nothing) Then messages.AddMessage("Computing travel time for shallow concentrated flow - unpaved")
                 vArr = New VarArray
-                vArr.Add("(" & Chr(34) & tempDir & "length2" & Chr(34) & ")/(3600 * 20.3282 * Power(" & Chr(34) & slopeLayer.FullDataPathFC & Chr(34) & ",0.5))")
+                vArr.Add("(" & Chr(34) & tempDir & "length2" & Chr(34) & ")/(3600 * 16.1345 * Power(" & Chr(34) & slopeLayer.FullDataPathFC & Chr(34) & ",0.5))")
                 vArr.Add(tempDir & "zn2TtUnpvdGeo")
                 gp.Execute("RasterCalculator_sa", vArr, trackcancel)
 
