@@ -451,10 +451,10 @@ Partial Public Class ArcHydroOp
                         messages.AddMessage("Computing travel time for shallow concentrated flow - paved")
                     End If
                     parameters = New VarArrayClass
-                    ' Per-cell time in hours is the cell flow length over 3600 × 16.1345 ×
+                    ' Per-cell time in hours is the cell flow length over 3600 × 20.3282 ×
                     ' slope^0.5. Example: a 10 ft cell at slope 0.04 gives 10 / (3600 ×
-                    ' 16.1345 × 0.2) ≈ 0.00086 h.
-                    parameters.Add("(""" & tempRasterWorkspace & "length2"")/" & "(3600 * " & "16.1345" & " * " & "Power(" & """" & SlopeGrid.FullDataPathFC & """" & ",0.5))")
+                    ' 20.3282 × 0.2) ≈ 0.00068 h.
+                    parameters.Add("(""" & tempRasterWorkspace & "length2"")/" & "(3600 * " & "20.3282" & " * " & "Power(" & """" & SlopeGrid.FullDataPathFC & """" & ",0.5))")
                     parameters.Add(tempRasterWorkspace & "zone2TtPvdGeo")
                     gp.Execute("RasterCalculator_sa", parameters, trackcancel)
 
@@ -462,9 +462,9 @@ Partial Public Class ArcHydroOp
                         messages.AddMessage("Computing travel time for shallow concentrated flow - unpaved")
                     End If
                     parameters = New VarArrayClass
-                    ' Same per-cell time with the 20.3282 coefficient. The Con below picks one
+                    ' Same per-cell time with the 16.1345 coefficient. The Con below picks one
                     ' of the two grids for each cell.
-                    parameters.Add("(""" & tempRasterWorkspace & "length2"")/" & "(3600 * " & "20.3282" & " * " & "Power(" & """" & SlopeGrid.FullDataPathFC & """" & ",0.5))")
+                    parameters.Add("(""" & tempRasterWorkspace & "length2"")/" & "(3600 * " & "16.1345" & " * " & "Power(" & """" & SlopeGrid.FullDataPathFC & """" & ",0.5))")
                     parameters.Add(tempRasterWorkspace & "zn2TtUnpvdGeo")
                     gp.Execute("RasterCalculator_sa", parameters, trackcancel)
 
@@ -475,7 +475,7 @@ Partial Public Class ArcHydroOp
                     parameters.Add(tempRasterWorkspace + "zn2TtUnpvdGeo")
                     parameters.Add("")
                     ' Where SurfaceGrid equals 1, pavedCond is 1 and the cell takes the
-                    ' 16.1345 result from zone2TtPvdGeo. Everywhere else it takes the 20.3282
+                    ' 20.3282 result from zone2TtPvdGeo. Everywhere else it takes the 16.1345
                     ' result from zn2TtUnpvdGeo.
                     gp.Execute("Con_sa", parameters, trackcancel)
 
