@@ -621,14 +621,14 @@ Partial Public Class ArcHydroOp
                                             pFlowLineSlope = (pElevationUS - pElevationDS) * pTimeFactor / (pCurveIntDiff.Length * pTimeFactor)
                                             pFlowLineSlope = Math.Abs(pFlowLineSlope)
 
-                                            ' PAVED = 1 uses 16.1345·√S and any other non-null
-                                            ' value uses 20.3282·√S, in ft/s. At S = 0.01 these
-                                            ' give 1.613 and 2.033 ft/s.
+                                            ' PAVED = 1 uses 20.3282·√S and any other non-null
+                                            ' value uses 16.1345·√S, in ft/s. At S = 0.01 these
+                                            ' give 2.033 and 1.613 ft/s.
                                             If avgCs = 1 Then
                                                 '*** paved
-                                                avgVel = (16.1345 * pFlowLineSlope ^ 0.5)
-                                            Else
                                                 avgVel = (20.3282 * pFlowLineSlope ^ 0.5)
+                                            Else
+                                                avgVel = (16.1345 * pFlowLineSlope ^ 0.5)
                                             End If
 
                                             If Double.IsNaN(pFlowLineSlope) Then
