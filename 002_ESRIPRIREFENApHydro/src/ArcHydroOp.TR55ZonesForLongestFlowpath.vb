@@ -36,7 +36,7 @@ Partial Public Class ArcHydroOp
         Dim addoutputstomap As Boolean
         Dim overwritedata As Boolean
         Dim gdbCreated As Boolean
-        Dim unitFactor As Double
+        Dim unitFactor As Double = 1
         Dim pCursor As IFeatureCursor = Nothing
         Try
             Dim gputil As IGPUtilities2 = New GPUtilitiesClass
@@ -239,8 +239,9 @@ Partial Public Class ArcHydroOp
                 If LFPOverlandDistancefield > -1 Then
                     Dim overlandvalue As String = "" & pFC.Value(LFPOverlandDistancefield)
                     If IsNumeric(overlandvalue) Then
-                        ' The field value is divided by unitFactor before it is used as a
-                        ' distance along the curve. A non-numeric value stops the whole run.
+                        ' The field value is divided by unitFactor (1: a field holds linear units,
+                        ' as a numeric overlandDistance does) before it is used as a distance
+                        ' along the curve. A non-numeric value stops the whole run.
                         overlandD = CType(overlandvalue, Double) / unitFactor
                     Else
                         exMessage = "Overland distance field " + overlandDistance + " not populated for Drainage area feature associated to longest flow path feature " + CStr(pFC.OID) + " in layer " + lflpLayer.Name + "."
