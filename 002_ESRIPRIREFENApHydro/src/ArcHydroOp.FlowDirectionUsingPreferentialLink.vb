@@ -840,7 +840,7 @@ Partial Public Class ArcHydroOp
                 variantAry = New VarArray
                 variantAry.Add(gdbPath & "edgeduplicate")
                 variantAry.Add("edgeduplWithDigitized")
-                variantAry.Add("edgeduplicate.EdgeOK = 1 AND edgeduplicate.DRAINID = edgeduplicate.FEATUREID2")
+                variantAry.Add("EdgeOK = 1 AND DRAINID = FEATUREID2")
                 gp.Execute("MakeFeatureLayer_management", variantAry, trackcancel)
 
                 If Not messages Is Nothing Then
