@@ -908,7 +908,7 @@ Partial Public Class ArcHydroOp
                     variantAry = New VarArray
                     variantAry.Add(pApLayerHydroEdge.Name & "_ML4")
                     variantAry.Add(pApLayerHydroEdge.Name & "." & pApFieldGroupFDR.Name)
-                    variantAry.Add("2")
+                    variantAry.Add("1")
                     variantAry.Add("PYTHON")
                     gp.Execute("CalculateField_management", variantAry, trackcancel)
 
@@ -929,7 +929,7 @@ Partial Public Class ArcHydroOp
                     variantAry = New VarArray
                     variantAry.Add(pApLayerHydroEdge.Name & "_ML4")
                     variantAry.Add(pApLayerHydroEdge.Name & "." & pApFieldGroupFDR.Name)
-                    variantAry.Add("1")
+                    variantAry.Add("2")
                     variantAry.Add("PYTHON")
                     gp.Execute("CalculateField_management", variantAry, trackcancel)
 
