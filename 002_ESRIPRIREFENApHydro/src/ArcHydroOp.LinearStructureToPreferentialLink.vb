@@ -257,8 +257,8 @@ Partial Public Class ArcHydroOp
 
             ndProcessed = New Hashtable
             newLinkQueries = New Hashtable
-            fcurPN = preferentialNodeFC.Insert(True)
-            fcurPL = prefrentialLinkFC.Insert(True)
+            fcurPN = preferentialNodeFC.Insert(False)
+            fcurPL = prefrentialLinkFC.Insert(False)
             pTable = CType(preferentialNodeFC, ITable)
             pTablePL = CType(prefrentialLinkFC, ITable)
 
@@ -696,9 +696,9 @@ Partial Public Class ArcHydroOp
                                 ' Counted per candidate link between different areas, including
                                 ' ones found to exist already.
                                 flushCount += 1
-                                ' Every 5000 candidates the buffered rows of both insert cursors
-                                ' are written. Rows still in an insert buffer are not seen by
-                                ' RowCount or Search.
+                                ' Every 5000 candidates both insert cursors are flushed. They are
+                                ' opened unbuffered, so each row is written as it is inserted and
+                                ' the RowCount and Search checks above already see it.
                                 If flushCount = 5000 Then
                                     fcurPL.Flush()
                                     fcurPN.Flush()
@@ -750,7 +750,7 @@ Partial Public Class ArcHydroOp
             If Not stepProg Is Nothing Then
                 stepProg.Hide()
             End If
-            ' Buffered rows must be written before the edit session closes and before
+            ' Both insert cursors are flushed before the edit session closes and before
             ' AssignHydroID reads the classes.
             If Not fcurPL Is Nothing Then
                 fcurPL.Flush()
