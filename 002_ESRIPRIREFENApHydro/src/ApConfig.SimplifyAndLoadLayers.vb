@@ -220,10 +220,10 @@ Partial Public Class ApConfig
 
             Dim strPath As String = ""
 
-            Dim bStat As Boolean
+            Dim bStat As Boolean = True
 
             Dim fileCount As Long = 2
-            ' Without a config node, bStat stays False and the folder dialog is shown.
+            ' Without a config node there is no layer list, so bStat stays True and nothing is loaded.
             If Not pNode Is Nothing Then
                 pDatasetFileInfor = apProgMgr.GetApLayers(pNode, "TagName")
                 bStat = True
