@@ -201,7 +201,7 @@ Partial Public Class ArcHydroOp
             pArea = pRaster.MeanCellSize.X * pRaster.MeanCellSize.Y
 
             Dim currentFeature As Long = 0
-            Dim pTrackCancel As New CancelTracker
+            Dim pTrackCancel As ITrackCancel = If(trackcancel, New CancelTracker)
             pWSFeature = pCatFCur.NextFeature 'watershed feature
             While Not pWSFeature Is Nothing
                 '---update for cancel button---
