@@ -25,7 +25,7 @@ Partial Public Class ApConfig
     ''' builds a field copy (renamed, minus excluded fields) and creates the class, inside a
     ''' feature dataset when one is named. Any exception makes it return Nothing.
     ''' </summary>
-    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
+    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
 
         Dim sFDName As String = ""
         Dim cTrnFields As TrnFields = Nothing
@@ -163,7 +163,7 @@ Partial Public Class ApConfig
     ''' Same steps as CopyFeatureClass, except that the new class is always created at the
     ''' workspace root, never inside a feature dataset.
     ''' </summary>
-    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
+    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
         ' copy feature class using template filed tokens
         CopyFeatureClassRoot = Nothing
         Dim cTrnFields As TrnFields = Nothing
