@@ -121,7 +121,7 @@ Partial Public Class ApHydroConfig
         ApConfigBasic.HashtableAddValue(htReturnMsg, EnumReturns.Success, "success")
         ApConfigBasic.HashtableAddValue(htReturnMsg, EnumReturns.HucUnitNotFound, "HUC Polygon not found.")
     End Sub
-    Public Shared Function SnapToGrid(ByVal pProgmgr As ApProgworkMgr, ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByVal iOnRiver As Integer) As IPoint
+    Public Shared Function SnapToGrid(ByVal pProgmgr As ApProgworkMgr, ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByRef iOnRiver As Integer) As IPoint
         Dim pSnapPoinrt As IPoint
 
         Dim dStart As Long = DateTime.Now.Ticks

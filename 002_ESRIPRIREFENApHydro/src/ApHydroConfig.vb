@@ -301,7 +301,7 @@ Partial Public Class ApHydroConfig
 #End Region
 
     Public Shared Function SnapToGrid(ByVal pProgmgr As ApProgworkMgr, ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, _
-                                      ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByVal iOnRiver As Integer) As IPoint
+                                      ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByRef iOnRiver As Integer) As IPoint
         Dim starttime As Long = System.DateTime.Now.Ticks
         Dim pReturnPoint As IPoint
         Dim pConvOp As IConversionOp

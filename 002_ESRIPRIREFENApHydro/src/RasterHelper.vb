@@ -1532,7 +1532,7 @@ L0:
   ''' input within dSnapDistance, or else pInputPoint itself. Errors during the search are swallowed
   ''' and give the same fallback.
   ''' </summary>
-  Public Shared Function SnapToGridGP(ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByVal iOnRiver As Integer) As IPoint
+  Public Shared Function SnapToGridGP(ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal pWorkspace As IWorkspace, ByRef iOnRiver As Integer) As IPoint
     'Snap to bowl
     Dim pSnapPoint As IPoint
     Dim dTime As Long
