@@ -58,6 +58,7 @@ Partial Public Class ArcHydroOp
             XMLCoordReach = ApConfigBasic.HashtableGetString(htparams, "CoordReachChar", "")
             urb = ApConfigBasic.HashtableGetString(htparams, "URBNLCD01", "")
             imp = ApConfigBasic.HashtableGetString(htparams, "IMPNLCD01", "")
+            areaTagName = ApConfigBasic.HashtableGetString(htparams, "AREATAG", "")
             ' An empty stored report marks the first region, so this header and the opening
             ' STREAMFLOWS tag are written once. Clearing RESULTXMLSTRING between regions would
             ' repeat them.
