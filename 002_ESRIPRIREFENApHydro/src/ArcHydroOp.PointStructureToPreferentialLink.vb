@@ -259,8 +259,8 @@ Partial Public Class ArcHydroOp
                 pHydroJunctionCursor = Nothing
             End If
 
-            pPfLink_NodeFtrCur = pFtCls_PfLink_Node.Insert(True)
-            pPfLink_LineFtrCur = pFtCls_PFLine.Insert(True)
+            pPfLink_NodeFtrCur = pFtCls_PfLink_Node.Insert(False)
+            pPfLink_LineFtrCur = pFtCls_PFLine.Insert(False)
             Dim pTbl_PfLink_Node As ITable = pFtCls_PfLink_Node
             Dim pTbl_PfLink_Line As ITable = pFtCls_PFLine
             pGPUtil.SetupEditSession(pFtCls_PFLine)
@@ -760,9 +760,9 @@ Partial Public Class ArcHydroOp
 
                             lProgressCounter = lProgressCounter + 1
 
-                            ' Both insert cursors were opened buffered (Insert(True)), so rows are
-                            ' written out only on Flush. Flushing every 500 handled junctions
-                            ' limits the buffer size.
+                            ' Both insert cursors are flushed every 500 handled junctions. They
+                            ' are opened unbuffered (Insert(False)), so each row is written as it
+                            ' is inserted and the RowCount and Search checks above already see it.
                             If lProgressCounter = 500 Then
                                 pPfLink_LineFtrCur.Flush()
                                 pPfLink_NodeFtrCur.Flush()
