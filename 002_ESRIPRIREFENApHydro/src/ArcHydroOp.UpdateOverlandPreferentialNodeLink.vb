@@ -281,9 +281,10 @@ Partial Public Class ArcHydroOp
             ' edit session.
             Call pGeoProcessor2.SetupEditSession(pHydroEdgeFClass)
 
-            ' These are buffered insert cursors. Rows reach the tables only on Flush, which
-            ' happens every 5000 catchments and once at the end.
-            pPreferrentialNodeFCursor = pPreferrentialNodeFClass.Insert(True)
+            ' The node cursor is unbuffered, so the node checks below see the nodes inserted
+            ' earlier in this run. The link cursor is buffered: its rows reach the table only on
+            ' Flush, which happens every 5000 catchments and once at the end.
+            pPreferrentialNodeFCursor = pPreferrentialNodeFClass.Insert(False)
             pPreferentialLinkFCursor = pPreferentialLinkFClass.Insert(True)
 
             pProcessedCatList = New Hashtable
@@ -993,7 +994,8 @@ Partial Public Class ArcHydroOp
                     End If
                     pCatPairList = Nothing
 
-                    ' Buffered inserts are flushed every 5000 catchments.
+                    ' Both cursors are flushed every 5000 catchments; only the link cursor is
+                    ' buffered.
                     iCounter = iCounter + 1
                     If iCounter = 5000 Then
                         pPreferrentialNodeFCursor.Flush()
@@ -1004,8 +1006,8 @@ Partial Public Class ArcHydroOp
                 End If
             Next
 
-            ' The buffers must be flushed before the edit session closes and before AssignHydroID
-            ' reads the tables.
+            ' The link cursor's buffer must be flushed before the edit session closes and before
+            ' AssignHydroID reads the tables.
             If Not pPreferentialLinkFCursor Is Nothing Then pPreferentialLinkFCursor.Flush()
             If Not pPreferrentialNodeFCursor Is Nothing Then pPreferrentialNodeFCursor.Flush()
 
