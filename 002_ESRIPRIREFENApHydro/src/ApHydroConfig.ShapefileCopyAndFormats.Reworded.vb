@@ -23,7 +23,7 @@ Public Class ApHydroConfig
     ''' An existing class of that name is returned as is, with no field changes and no new
     ''' htFieldNames entries. Any error returns Nothing.
     ''' </summary>
-    Public Shared Function CopyFeatureClass2ShapeFile(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByRef htFieldNames As Hashtable, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal ShapeFieldName As String = "Shape") As IFeatureClass
+    Public Shared Function CopyFeatureClass2ShapeFile(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByRef htFieldNames As Hashtable, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal ShapeFieldName As String = "Shape") As IFeatureClass
         Try
             Dim pOutFeatureClass As IFeatureClass
             If ShapeFieldName = "" Then

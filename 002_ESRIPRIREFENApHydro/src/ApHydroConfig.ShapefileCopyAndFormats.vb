@@ -23,7 +23,7 @@ Partial Public Class ApHydroConfig
 
 
     'n30a: revised heavily to using dCollection type parameters
-    Public Shared Function CopyFeatureClass2ShapeFile(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByRef htFieldNames As Hashtable, _
+    Public Shared Function CopyFeatureClass2ShapeFile(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByRef htFieldNames As Hashtable, _
             dParams As dCollection, cExcludedFields As ApFields, Optional ByVal ShapeFieldName As String = "Shape") As IFeatureClass
         Dim pOutFC As IFeatureClass = Nothing
         Try
