@@ -326,7 +326,7 @@ Partial Public Class ApConfig
     ''' </summary>
     Public Shared Function CopyFeatureClass(ByVal pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
                                             ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, _
-                                            ByVal bExist As Boolean, _
+                                            ByRef bExist As Boolean, _
                                             ByVal dParams As dCollection, _
                                             ByVal cExcludedFields As ApFields, _
                                             Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
@@ -471,7 +471,7 @@ Partial Public Class ApConfig
     ''' </summary>
     Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
                                             ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, _
-                                            ByVal bExist As Boolean, _
+                                            ByRef bExist As Boolean, _
                                             ByVal dParams As dCollection, _
                                             ByVal cExcludedFields As ApFields, _
                                             Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
