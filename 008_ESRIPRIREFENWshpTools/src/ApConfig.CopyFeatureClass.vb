@@ -202,7 +202,7 @@ Partial Public Class ApConfig
     End Function
 
     Public Shared Function CopyFeatureClass(ByVal pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
-                                            ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal bExist As Boolean, _
+                                            ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByRef bExist As Boolean, _
                                             ByVal dParams As ApFramework.dCollection, _
                                             ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ESRI.ArcGIS.Geometry.ISpatialReference = Nothing) As ESRI.ArcGIS.Geodatabase.IFeatureClass
         '1. open feature dataset with name; if does not exist, then create feature dataset
@@ -302,7 +302,7 @@ Partial Public Class ApConfig
     ''' never used.
     ''' </summary>
     Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, _
-                                            ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal bExist As Boolean, _
+                                            ByVal pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByRef bExist As Boolean, _
                                             ByVal dParams As ApFramework.dCollection, _
                                             ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ESRI.ArcGIS.Geometry.ISpatialReference = Nothing) As ESRI.ArcGIS.Geodatabase.IFeatureClass
         '1. open feature dataset with name; if does not exist, then create feature dataset
