@@ -352,7 +352,7 @@ NextPApLayer:
     ''' return Nothing without logging. dParams keys are TRNFIELDS, SPATIALREF, TONAME, FDNAME and
     ''' CONFIGKEYWORD.
     ''' </summary>
-    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
                 ByVal dParams As PRIREFEN.ApFramework.dCollection, _
                 ByVal cExcludedFields As PRIREFEN.ApFramework.ApFields, _
                 Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
@@ -479,7 +479,7 @@ NextPApLayer:
     ''' Works like CopyFeatureClass but always creates at the workspace root, ignoring FDNAME and
     ''' any source feature dataset. Exceptions are swallowed and pNewFC is returned as it stood.
     ''' </summary>
-    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
                 ByVal dParams As PRIREFEN.ApFramework.dCollection, _
                 ByVal cExcludedFields As PRIREFEN.ApFramework.ApFields, _
                 Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
