@@ -245,9 +245,9 @@ Partial Public Class ArcHydroOp
             ' This builds a spatial index over the drainage lines, which is queried for the
             ' nearest distance when splitting at pseudo nodes.
             newFeatureIndex = New FeatureIndexClass
-            ' Because trackcancel is ByRef, this replaces the caller's tracker, and the later
-            ' geoprocessing calls use this new one.
-            trackcancel = New CancelTracker
+            ' A tracker is made here only when the caller passed none; the caller's tracker is
+            ' kept for the index build and the later geoprocessing calls.
+            If trackcancel Is Nothing Then trackcancel = New CancelTracker
             dummyIndexQuery = CType(newFeatureIndex, IIndexQuery2)
             newFeatureIndex.FeatureClass = drainageLineFeatureClass
             newFeatureIndex.OutputSpatialReference(drainageLineFeatureClass.ShapeFieldName) = firstPointStreamSpatialRef.SpatialReference
