@@ -311,8 +311,8 @@ Partial Public Class GDBHelper
             Dim prefNodeHydroID As Object
 
             ' Use insertcursor for preferLink to speedup and won't create duplicate preferLink
-            prefNodeFCur = prefNodeFC.Insert(True)
-            prefLinkFCur = prefLinkFC.Insert(True)
+            prefNodeFCur = prefNodeFC.Insert(False)
+            prefLinkFCur = prefLinkFC.Insert(False)
             prefNodeTable = prefNodeFC
             prefLinkSTable = prefLinkFC
             geoUtil.SetupEditSession(prefLinkFC)
@@ -897,9 +897,10 @@ Partial Public Class GDBHelper
 
                             coveredEdges = coveredEdges + 1
 
-                            ' coveredEdges counts processed junctions, not edges. The periodic
-                            ' Flush writes buffered nodes and links so later node counts and
-                            ' duplicate-link searches include them.
+                            ' coveredEdges counts processed junctions, not edges. Both insert
+                            ' cursors are opened unbuffered (Insert(False)), so each node and link
+                            ' is written as it is inserted and the node counts and duplicate-link
+                            ' searches above already see it; they are also flushed here.
                             If (coveredEdges = 500) Then
 
                                 prefLinkFCur.Flush()
