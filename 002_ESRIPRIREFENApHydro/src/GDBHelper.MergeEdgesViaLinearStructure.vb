@@ -235,8 +235,9 @@ Partial Public Class GDBHelper
             Dim processedPreFeatOIDHash As Hashtable
             processedPreFeatOIDHash = New Hashtable
 
-            ' Buffered insert cursors; rows are written on Flush.
-            sinkFtrCrsr = prefNodeFC.Insert(True)
+            ' The node cursor is unbuffered, so the DRAINID counts below see the nodes inserted
+            ' earlier in this run. The link cursor is buffered; its rows are written on Flush.
+            sinkFtrCrsr = prefNodeFC.Insert(False)
             prefLinkCrsr = prefLinkFC.Insert(True)
 
             Dim prefNodeTable As ITable
@@ -848,8 +849,8 @@ Partial Public Class GDBHelper
                                     newLinkCount += 1
                                 End If
                                 commitCount += 1
-                                ' Inserts are buffered and flushed every 5000 checked pairs; the
-                                ' rest are flushed after the loop.
+                                ' Both cursors are flushed every 5000 checked pairs and once after
+                                ' the loop; only the link cursor is buffered.
                                 If commitCount = 5000 Then
                                     prefLinkCrsr.Flush()
                                     sinkFtrCrsr.Flush()
