@@ -142,9 +142,9 @@ Public Class GageWeights
             pApLayer = pApLayers.Create("GagePoly", True, ApLayer.ApLayerType.FeatureLayer)
 
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("CANVASX", ApField.ApFieldMustExist.EmptyFieldIsValid, esriFieldType.esriFieldTypeDouble)
+            pApField = pApFields.Create("NAME", ApField.ApFieldMustExist.FieldIsNullble, esriFieldType.esriFieldTypeString)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("CANVASY", ApField.ApFieldMustExist.EmptyFieldIsValid, esriFieldType.esriFieldTypeDouble)
+            pApField = pApFields.Create("HYDROID", ApField.ApFieldMustExist.FieldIsNullble, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(pApField, pApField.TagName)
             pApField = pApFields.Create("FROMCANVASX", ApField.ApFieldMustExist.EmptyFieldIsValid, esriFieldType.esriFieldTypeDouble)
             pApFields.Add(pApField, pApField.TagName)
