@@ -342,6 +342,10 @@ Public Class GageWeights
                 overWrite = True
             End If
 
+            hmsVersion = ApConfigWork.apProgMgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "HMSModel", "HMSVersion", "", "")
+            ' Falls back to 3.4.0 when no HMS version is configured.
+            hmsVersion = IIf(hmsVersion = "", "3.4.0", hmsVersion)
+
             If (overWrite) Then
                 gageFileStream = New FileStream(gagePath, FileMode.OpenOrCreate, FileAccess.Write)
                 line1 = New StreamWriter(CType(gageFileStream, Stream))
@@ -527,9 +531,6 @@ Public Class GageWeights
             Dim counter As Long = 0
             Dim cancelTracker1 As ITrackCancel
             cancelTracker1 = New ESRI.ArcGIS.Display.CancelTracker
-            hmsVersion = ApConfigWork.apProgMgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "HMSModel", "HMSVersion", "", "")
-            ' Falls back to 3.4.0 when no HMS version is configured.
-            hmsVersion = IIf(hmsVersion = "", "3.4.0", hmsVersion)
 
             Dim precipMethod As String = ApConfigWork.apProgMgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "Weighted Gage", "PrecipitationMethod", "", "")
             ' Falls back to "Weighted Gages" when no method is configured.

@@ -26,6 +26,21 @@ Public Class GageWeightsTests
         Assert.Equal({"   Gage: G1", "   Volume Weight: 1"}, metLines.Skip(at + 1).Take(2).ToArray())
     End Sub
 
+    ' Gage Weights: the gage file's header names the configured HMS version, as the met file's does.
+    <Fact>
+    Public Sub GageWeights_GageFileHeaderNamesTheHmsVersion()
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "W1", 1}}),
+                      FendeToTests.Shapes("GagePoly", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "G1", 11}})}
+        Dim met As String = IO.Path.Combine(FendeToTests.NewFolder(), "weights.met")
+        FendeToTests.Run("GageWeights", Sub(f)
+                                            HmsConfigJoinsTests.OK(f)
+                                            If TypeOf f Is frmMetFileSelection Then FendeToTests.Fill(f, "btnOK", "txtMetFile", met)
+                                        End Sub, layers)
+        Dim version As String = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "HMSModel", "HMSVersion", "", "")
+        Assert.NotEqual("", version)
+        Assert.Equal("     Version: " & version, IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))(1))
+    End Sub
+
     ' A fresh session with the document open and an empty map after each test.
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Session.Start()
