@@ -315,10 +315,10 @@ Partial Public Class HMSFunctions
                         Dim tempArea As IArea = CType(featureFC.ShapeCopy, IArea)
 
                         featureFC.Value(cell_idID) = Val(FCCellID)
-                        ' The first strip keeps the HRAP cell's own HRAP_X, and the last adds 39.
-                        ' The same rule applies to CELL_Y.
-                        featureFC.Value(cell_xID) = Val(hrap_x + ihrap_x - 1)
-                        featureFC.Value(cell_yID) = Val(hrap_y + ihrap_y - 1)
+                        ' Subcells are indexed on a grid 40 times finer than HRAP's: HRAP_X 10 gives
+                        ' CELL_X 400 to 439 and HRAP_X 11 starts at 440. The same rule applies to CELL_Y.
+                        featureFC.Value(cell_xID) = Val(hrap_x * ModClarkDensifyFactor + ihrap_x - 1)
+                        featureFC.Value(cell_yID) = Val(hrap_y * ModClarkDensifyFactor + ihrap_y - 1)
                         featureFC.Value(cell_areaID) = tempArea.Area
                         featureFC.Store()
 
@@ -349,8 +349,9 @@ Partial Public Class HMSFunctions
 
             ApConfig.stopEditor(iworkspace, True, "")
 
+            ' The cell size saved is a subcell's, the unit of CELL_X and CELL_Y.
             ApConfigWork.apProgMgr.SetFunctionParam(HMSConfig.HMSConfigNodeName, _
-            "GridCellProcess", "CellSize", CStr(4762.5), "")
+            "GridCellProcess", "CellSize", CStr(4762.5 / ModClarkDensifyFactor), "")
 
             Return rainGridFC
         Catch ex As Exception
