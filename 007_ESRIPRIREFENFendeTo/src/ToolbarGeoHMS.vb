@@ -99,18 +99,18 @@ Public Class ToolbarGeoHMS
             Case 11
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.LongestFpInteractive"
                 itemDef.Group = False
-            Case 14
+            Case 12
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.RiverSplitTool"
                 itemDef.Group = False
-            Case 15
+            Case 13
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.HMSElementList"
                 itemDef.Group = False
 
-            Case 16
+            Case 14
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.AddHMSElements"
                 itemDef.Group = False
 
-            Case 17
+            Case 15
                 itemDef.ID = "ESRI.PRIREFEN.FendeTo.Help"
                 itemDef.Group = False
         End Select
@@ -122,7 +122,7 @@ Public Class ToolbarGeoHMS
     ''' </summary>
     Public ReadOnly Property Itemcount() As Integer Implements ESRI.ArcGIS.SystemUI.IToolBarDef.ItemCount
         Get
-            Return 19
+            Return 16
         End Get
     End Property
 

@@ -2,7 +2,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.PRIREFEN.FendeTo
 
-' Create HMS Project run twice, the HMS menus as the host builds them, and Add Coordinates on a node off the DEM's data:
+' Create HMS Project run twice, the HMS menus and toolbar as the host builds them, and Add Coordinates on a node off the DEM's data:
 ' each run from its command as the start clicks it, its forms filled or accepted, on data made here.
 Public Class HmsProjectMenusAndCoordinatesTests
     Implements IDisposable
@@ -36,6 +36,17 @@ Public Class HmsProjectMenusAndCoordinatesTests
             menu.GetItemInfo(i, item)
             Assert.False(String.IsNullOrEmpty(item.ID), menuType.Name & " position " & i & " has no item")
             Assert.True(Host.PartLoader.FindType(item.ID) IsNot Nothing, item.ID)
+        Next
+    End Sub
+
+    ' The GeoHMS toolbar as the host builds it: every position from 0 to Itemcount - 1 names a command or menu.
+    <Fact>
+    Public Sub Toolbar_EveryPositionNamesAnItem()
+        Dim bar As IToolBarDef = New ToolbarGeoHMS
+        For i As Integer = 0 To bar.Itemcount - 1
+            Dim item As New Host.ItemDef
+            bar.GetItemInfo(i, item)
+            Assert.False(String.IsNullOrEmpty(item.ID), "toolbar position " & i & " has no item")
         Next
     End Sub
 
