@@ -12,31 +12,19 @@ Public Class SnapToGridTests
         Assert.NotNull(ApHydroTests.App)
     End Sub
 
-    Private Shared Function StreamGrid(ByRef ws As IWorkspace) As IGeoDataset
+    <Fact>
+    Public Sub SnapToGrid_AndSnapToGridGP_SayThePointIsNotOnTheRiver()
         Dim dir As String = Nothing
-        ws = CType(TestData.ShapefileWorkspace(dir), IWorkspace)
+        Dim ws As IWorkspace = CType(TestData.ShapefileWorkspace(dir), IWorkspace)
         IO.File.WriteAllText(IO.Path.Combine(dir, "Str.asc"), "ncols 3" & vbLf & "nrows 3" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "NODATA_value -9999" & vbLf & "-9999 1 -9999" & vbLf & "-9999 1 -9999" & vbLf & "-9999 1 -9999" & vbLf)
         Dim msg As String = ""
-        Return CType(RasterHelper.OpenGridDataset(dir & "\", "Str.asc", msg).CreateDefaultRaster(), IGeoDataset)
-    End Function
-
-    <Fact>
-    Public Sub SnapToGrid_SaysThePointIsNotOnTheRiver()
-        Dim ws As IWorkspace = Nothing
-        Dim grid As IGeoDataset = StreamGrid(ws)
+        Dim grid As IGeoDataset = CType(RasterHelper.OpenGridDataset(dir & "\", "Str.asc", msg).CreateDefaultRaster(), IGeoDataset)
         Dim point As IPoint = New PointClass With {.X = 5, .Y = 15}
         Dim iOnRiver As Integer = 1
         Assert.Same(point, ApHydroConfig.SnapToGrid(ApConfigWork.apProgMgr, point, grid, 20, ws, iOnRiver))
         Assert.Equal(0, iOnRiver)
-    End Sub
-
-    <Fact>
-    Public Sub SnapToGridGP_WithNoSnapDistance_SaysThePointIsNotOnTheRiver()
-        Dim ws As IWorkspace = Nothing
-        Dim grid As IGeoDataset = StreamGrid(ws)
-        Dim point As IPoint = New PointClass With {.X = 5, .Y = 15}
-        Dim iOnRiver As Integer = 1
+        iOnRiver = 1
         Assert.Same(point, RasterHelper.SnapToGridGP(point, grid, 0, ws, iOnRiver))
         Assert.Equal(0, iOnRiver)
     End Sub
