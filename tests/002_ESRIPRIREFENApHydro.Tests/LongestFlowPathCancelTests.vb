@@ -22,23 +22,18 @@ Public Class LongestFlowPathCancelTests
         fdr.CreateFromFilePath(IO.Path.Combine(dir, "Fdr.asc"))
         Dim lfp As IFeatureClass = TestData.Shapefile(ws, "Lfp", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {})
         Dim layers As New ApLayers
-        For Each l As Object() In {New Object() {"Catchment", TestData.Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I GRIDID:I", {New Object() {TestData.Square(0, 0), 1, 1}}), "HYDROID", "GRIDID"},
-                                   New Object() {"AdjointCatchment", TestData.Shapefile(ws, "AdjCat", esriGeometryType.esriGeometryPolygon, "HYDROID:I DRAINID:I", {}), "HYDROID", "DRAINID"},
-                                   New Object() {"DrainageLine", TestData.Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {}), "DRAINID"},
-                                   New Object() {"Watershed", TestData.Shapefile(ws, "Watershed", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {TestData.Square(0, 0), 1}}), "HYDROID"},
-                                   New Object() {"WatershedPoint", TestData.Shapefile(ws, "WatershedPoint", esriGeometryType.esriGeometryPoint, "DRAINID:I", {}), "DRAINID"},
-                                   New Object() {"LongestFlowPathAdjCat", TestData.Shapefile(ws, "LfpAdj", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {}), "DRAINID"},
-                                   New Object() {"LongestFlowPath", lfp, "DRAINID"},
-                                   New Object() {"FlowDirGrid", Nothing}}
-            Dim layer As ApLayer = layers.Create(CStr(l(0)), True)
-            layer.pLayer = If(l(1) Is Nothing, CType(fdr, ILayer), New FeatureLayerClass With {.FeatureClass = CType(l(1), IFeatureClass)})
-            layer.Name = If(l(1) Is Nothing, "Fdr", CType(l(1), IDataset).Name)
-            layer.TargetLocation = dir
-            For Each t As String In l.Skip(2)
-                layer.Fields.Add(layer.Fields.Create(t, ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeInteger, t), t)
-            Next
-            layers.Add(layer, CStr(l(0)))
-        Next
+        PointStructureLinkTests.AddLayer(layers, "Catchment", dir, TestData.Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I GRIDID:I", {New Object() {TestData.Square(0, 0), 1, 1}}), "HYDROID", "GRIDID")
+        PointStructureLinkTests.AddLayer(layers, "AdjointCatchment", dir, TestData.Shapefile(ws, "AdjCat", esriGeometryType.esriGeometryPolygon, "HYDROID:I DRAINID:I", {}), "HYDROID", "DRAINID")
+        PointStructureLinkTests.AddLayer(layers, "DrainageLine", dir, TestData.Shapefile(ws, "DrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {}), "DRAINID")
+        PointStructureLinkTests.AddLayer(layers, "Watershed", dir, TestData.Shapefile(ws, "Watershed", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {TestData.Square(0, 0), 1}}), "HYDROID")
+        PointStructureLinkTests.AddLayer(layers, "WatershedPoint", dir, TestData.Shapefile(ws, "WatershedPoint", esriGeometryType.esriGeometryPoint, "DRAINID:I", {}), "DRAINID")
+        PointStructureLinkTests.AddLayer(layers, "LongestFlowPathAdjCat", dir, TestData.Shapefile(ws, "LfpAdj", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {}), "DRAINID")
+        PointStructureLinkTests.AddLayer(layers, "LongestFlowPath", dir, lfp, "DRAINID")
+        Dim grid As ApLayer = layers.Create("FlowDirGrid", True)
+        grid.pLayer = fdr
+        grid.Name = "Fdr"
+        grid.TargetLocation = dir
+        layers.Add(grid, "FlowDirGrid")
 
         ' The user pressed cancel in the tool's progress dialog.
         Dim tracker As New CancelTracker

@@ -26,7 +26,7 @@ Public Class AccumulateMultipleAttributesTests
         Dim dir As String = Nothing
         Dim ws As IFeatureWorkspace = ShapefileWorkspace(dir)
         Dim ln As esriGeometryType? = esriGeometryType.esriGeometryPolyline
-        Layer(ws, "Line", ln, {"HYDROID", "NEXTDOWNID"}, {Seg(0, 2), 1, 2}, {Seg(1, 1), 2, -1}, {Seg(2, 1), 3, -1}, {Seg(3, 2), 4, 3})
+        Layer(ws, "Line", ln, {"HYDROID", "NEXTDOWNID"}, {ConfigurationTests.Line(0, 2, 0, 1), 1, 2}, {ConfigurationTests.Line(1, 1, 1, 0), 2, -1}, {ConfigurationTests.Line(2, 1, 2, 0), 3, -1}, {ConfigurationTests.Line(3, 2, 3, 1), 4, 3})
         Layer(ws, "Line_FS", Nothing, {"FEATUREID", "NEXTDOWNID"}, {1, 2}, {1, 3})
         Layer(ws, "Cat", esriGeometryType.esriGeometryPolygon, {"HYDROID", "DRAINID", "AREA"},
               {Square(9, 9, 1), 99, 99, 0}, {Square(3, 0, 1), 4, 4, 10}, {Square(1, 0, 1), 2, 2, 1}, {Square(2, 0, 1), 3, 3, 1}, {Square(0, 0, 1), 1, 1, 100})
@@ -38,12 +38,4 @@ Public Class AccumulateMultipleAttributesTests
         Assert.True(lines.Last() = "Succeeded (AccumulateMultipleAttributes).", String.Join(vbLf, lines))
         Assert.Equal(61.0, CDbl(ArcHydroGPToolsTests.Rows(dir, "Cat", "ACC")(3)(0)))
     End Sub
-
-    Private Shared Function Seg(x As Double, y As Double) As IGeometry
-        Dim pc As IPointCollection = New PolylineClass
-        pc.AddPoint(New PointClass With {.X = x, .Y = y})
-        pc.AddPoint(New PointClass With {.X = x, .Y = y - 1})
-        Return CType(pc, IGeometry)
-    End Function
-
 End Class

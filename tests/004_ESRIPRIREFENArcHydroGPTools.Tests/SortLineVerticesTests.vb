@@ -8,18 +8,10 @@ Public Class SortLineVerticesTests
     ' sorted line of each of them, by its OID.
     <Fact>
     Public Sub SortLineVertices_GivesTheCallerTheSortedLineOfEachOID()
-        Dim lines As New Hashtable From {{1L, Line(0, 0, 10, 0)}, {2L, Line(10, 0, 20, 0)}}
+        Dim lines As New Hashtable From {{1L, ConfigurationTests.Line(0, 0, 10, 0)}, {2L, ConfigurationTests.Line(10, 0, 20, 0)}}
         Dim sorted As New Hashtable
         Dim path As IPolyline = ApConfigGPSS.SortLineVertices(New List(Of Long) From {1L, 2L}, lines, New PointClass With {.X = 2, .Y = 0}, New PointClass With {.X = 15, .Y = 0}, sorted)
         Assert.Equal(13.0, path.Length, 6)
         Assert.Equal({1L, 2L}, sorted.Keys.Cast(Of Long)().OrderBy(Function(k) k))
     End Sub
-
-    Private Shared Function Line(x1 As Double, y1 As Double, x2 As Double, y2 As Double) As IPolyline
-        Dim pc As IPointCollection = New PolylineClass
-        pc.AddPoint(New PointClass With {.X = x1, .Y = y1})
-        pc.AddPoint(New PointClass With {.X = x2, .Y = y2})
-        Return CType(pc, IPolyline)
-    End Function
-
 End Class

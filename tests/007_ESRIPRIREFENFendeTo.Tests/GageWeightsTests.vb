@@ -6,9 +6,10 @@ Public Class GageWeightsTests
     Implements IDisposable
 
     ' Gage Weights with the intersect of an earlier run in the subbasins' folder (reused, so the host's Intersect tool
-    ' is not needed): the met file names each gage polygon and, under its subbasin, the gage with its weight.
+    ' is not needed): the met file names each gage polygon and, under its subbasin, the gage with its weight; the gage
+    ' file's header names the configured HMS version, as the met file's does.
     <Fact>
-    Public Sub GageWeights_WritesEachGageByItsName()
+    Public Sub GageWeights_WritesEachGageByItsName_AndTheHmsVersion()
         Dim folder As String = FendeToTests.NewFolder()
         Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "W1", 1}}, folder),
                       FendeToTests.Shapes("GagePoly", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "G1", 11}}, folder)}
@@ -24,18 +25,6 @@ Public Class GageWeightsTests
         Assert.True(Array.IndexOf(metLines, "Gage: G1") > 0, String.Join(" / ", seen.Select(Function(d) d.ToString())) & " // " & String.Join(" / ", metLines))
         Dim at As Integer = Array.IndexOf(metLines, "Subbasin: W1")
         Assert.Equal({"   Gage: G1", "   Volume Weight: 1"}, metLines.Skip(at + 1).Take(2).ToArray())
-    End Sub
-
-    ' Gage Weights: the gage file's header names the configured HMS version, as the met file's does.
-    <Fact>
-    Public Sub GageWeights_GageFileHeaderNamesTheHmsVersion()
-        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "W1", 1}}),
-                      FendeToTests.Shapes("GagePoly", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {Square(0, 0), "G1", 11}})}
-        Dim met As String = IO.Path.Combine(FendeToTests.NewFolder(), "weights.met")
-        FendeToTests.Run("GageWeights", Sub(f)
-                                            HmsConfigJoinsTests.OK(f)
-                                            If TypeOf f Is frmMetFileSelection Then FendeToTests.Fill(f, "btnOK", "txtMetFile", met)
-                                        End Sub, layers)
         Dim version As String = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "HMSModel", "HMSVersion", "", "")
         Assert.NotEqual("", version)
         Assert.Equal("     Version: " & version, IO.File.ReadAllLines(IO.Path.ChangeExtension(met, ".gage"))(1))
