@@ -553,10 +553,10 @@ Partial Public Class ApUtilsGen
             iYear = CShort(strTokens(2)) ' windows will except a two digit year
             If Not (iMonth > 0 And iMonth < 13) Then ChkDate = False
             If ChkDate Then
-               ' A two-digit year is taken as 19xx. Only years 1901 to 2009 are accepted, both
-               ' ends exclusive of 1900 and 2010.
+               ' A two-digit year is taken as 19xx. Only years 1901 to 2099 are accepted, both
+               ' ends exclusive of 1900 and 2100.
                If iYear < 100 Then iYear += 1900
-               If Not (iYear > 1900 And iYear < 2010) Then ChkDate = False
+               If Not (iYear > 1900 And iYear < 2100) Then ChkDate = False
             End If
             If ChkDate Then
                Select Case iMonth

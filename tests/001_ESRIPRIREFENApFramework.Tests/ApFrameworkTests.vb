@@ -199,6 +199,13 @@ Public Class ApFrameworkTests
     End Sub
 
     <Fact>
+    Public Sub ChkDate_ADateAfter2009_IsValid()
+        Dim year As Short
+        Assert.True(New ApUtilsGen().ChkDate("02/29/2024", year))
+        Assert.Equal(2024S, year)
+    End Sub
+
+    <Fact>
     Public Sub LicenceChecks_AnswerNotAvailable()
         Dim utils As New ApUtilsGen
         Assert.False(utils.IsLicensed(esriProductCode.esriProductCodeProfessional))
