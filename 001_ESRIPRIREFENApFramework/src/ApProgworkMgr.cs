@@ -3009,12 +3009,12 @@ namespace ESRI.PRIREFEN.ApFramework
 
                 vOk = true;
                 // An unsaved document resolves to a temporary path containing ".tmp". In that case
-                // the user is asked to save first, the method returns true, and no location is
+                // the user is asked to save first, the method returns false, and no location is
                 // stored.
                 if (Strings.InStr(ApConfigWork.MXDPath, ".tmp", CompareMethod.Binary) > 0)
                 {
                     Interaction.MsgBox("Please save the ArcMap session before continuing.\r\nUse File->Save to save.", MsgBoxStyle.OkOnly, null);
-                    return bResult;
+                    return false;
                 }
                 strDataSetType = pUtils.GetMxdName(ref m_pApp);
                 strDataSetType = Strings.LCase(strDataSetType);

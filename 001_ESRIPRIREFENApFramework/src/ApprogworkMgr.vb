@@ -2636,6 +2636,7 @@ OK:
             ' save first, because default locations are built from the document's folder.
             If InStr(ApConfigWork.MXDPath, ".tmp") > 0 Then
                 MsgBox("Please save the ArcMap session before continuing." & vbCrLf & "Use File->Save to save.")
+                bOK = False
                 GoTo OK
             End If
 

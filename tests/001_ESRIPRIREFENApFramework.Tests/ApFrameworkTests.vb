@@ -199,6 +199,18 @@ Public Class ApFrameworkTests
     End Sub
 
     <Fact>
+    Public Sub VerifyTargetLocation_OnAnUnsavedMap_AsksToSaveAndFails()
+        Dim dir As String = IO.Path.Combine(NewFolder(), "untitled.tmp")
+        IO.Directory.CreateDirectory(dir)
+        Dim mgr As ApProgworkMgr = StartManager(dir)
+        mgr.LoadXml(WriteHydroConfig(dir, dir))
+        Using w As New Host.DialogWatcher
+            Assert.False(mgr.VerifyTargetLocation(0, "HydroConfig"))
+            Assert.Contains(w.Seen, Function(d) d.Text.Contains("Please save the ArcMap session"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ChkDate_ADateAfter2009_IsValid()
         Dim year As Short
         Assert.True(New ApUtilsGen().ChkDate("02/29/2024", year))
