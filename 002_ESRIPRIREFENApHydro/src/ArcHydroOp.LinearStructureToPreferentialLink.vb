@@ -550,10 +550,11 @@ Partial Public Class ArcHydroOp
                                             pFeatChild.Store()
                                             pFeature.Value(fieldFlowdir.index) = 2
                                             pFeature.Store()
-                                            ' CLng throws on a null DRAINID; the exception reaches
-                                            ' the outer Catch and ends the run.
-                                            hydroID2InAttribute = CLng(pFeatChild.Value(fieldDrainID.index))
-                                            If Not IsDBNull(hydroID2InAttribute) Then
+                                            ' A null DRAINID leaves -1, as for the start
+                                            ' structure, and no downstream node is made.
+                                            hydroID2InAttribute = -1
+                                            If Not IsDBNull(pFeatChild.Value(fieldDrainID.index)) Then
+                                                hydroID2InAttribute = CLng(pFeatChild.Value(fieldDrainID.index))
                                                 If Not catchmentList.ContainsKey(hydroID2InAttribute) Then
                                                     pQueryFilter = New QueryFilter
                                                     pQueryFilter.WhereClause = fieldHydroID.Name & " = " & CStr(hydroID2InAttribute)
