@@ -526,7 +526,7 @@ Partial Public Class ApHydroConfig
     ''' Walks the network from pRow and returns every connected row in one direction, without
     ''' including pRow itself unless a cycle leads back to it. Upstream, it finds rows whose down-ID
     ''' field equals the current row's ID. Downstream, it finds rows whose ID equals the current
-    ''' row's down ID. Returns Nothing for a null pRow or on any exception.
+    ''' row's down ID. Returns Nothing for a null pRow or on any exception, which goes to the log.
     ''' </summary>
     Public Shared Function TraceByIDs(ByVal pRow As IRow, ByVal lIDFld As Long, ByVal lDownIDFld As Long, ByVal bUpstream As Boolean, ByVal pSplitTable As ITable, ByVal lFeatureIDFld As Long, _
                 Optional ByVal colNullIDs As Collection = Nothing, Optional ByRef htsortedID As Hashtable = Nothing) As ESRI.ArcGIS.esriSystem.ISet
@@ -675,6 +675,7 @@ Partial Public Class ApHydroConfig
             Next
             Return pRowSet
         Catch ex As Exception
+            ApConfig.Write2Log("TraceByIDs " & ex.ToString(), True)
         Finally
             pUpTable = Nothing
             pRowToTbl = Nothing

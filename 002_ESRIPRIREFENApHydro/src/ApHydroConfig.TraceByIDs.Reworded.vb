@@ -185,7 +185,7 @@ Imports ESRI.PRIREFEN
             TraceByIDs = pOutSet
             Return TraceByIDs
         Catch ex As Exception
-
+            Write2Log("TraceByIDs " & ex.ToString, True)
         Finally
             ' The return value is already set, so clearing pOutSet here leaves the returned set
             ' intact.

@@ -2,8 +2,8 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.PRIREFEN.ApHydro
 
-' Results of ApHydroConfig that a user reads: the lines traced to a raindrop point, a smoothed profile and the
-' formatted parameter values of a report.
+' Results of ApHydroConfig that a user reads: the lines traced to a raindrop point, a failed trace's log line, a
+' smoothed profile and the formatted parameter values of a report.
 Public Class HydroConfigResultTests
 
     Private Shared Function Pt(x As Double, y As Double) As IPoint
@@ -37,6 +37,16 @@ Public Class HydroConfigResultTests
         Assert.Equal(10.0, east.Point(1).X)
         Assert.Equal(2, north.PointCount)
         Assert.Equal(10.0, north.Point(1).Y)
+    End Sub
+
+    <Fact>
+    Public Sub TraceOnLinesWithoutANextDownIDField_WritesItsFailureToTheLog()
+        ' ApHydroTests starts the application, whose ApConfig.init opens the log.
+        Assert.NotNull(ApHydroTests.App)
+        Dim fc As IFeatureClass = Nothing
+        Dim oids As List(Of Long) = Lines({New Double() {0, 0, 10, 0}}, fc)
+        Assert.Null(ApHydroConfig.TraceByIDs(fc.GetFeature(CInt(oids(0))), fc.FindField("HYDROID"), fc.FindField("NEXTDOWNID"), True, Nothing, -1))
+        Assert.Contains("TraceByIDs ", IO.File.ReadAllText(ApConfig.pApLogger.LogFileName))
     End Sub
 
     <Fact>
