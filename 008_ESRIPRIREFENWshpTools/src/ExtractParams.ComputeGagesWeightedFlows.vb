@@ -45,10 +45,10 @@ Partial Public Class ExtractParams
                 Dim cnt1 As Integer = 1
                 Dim cnt As Integer = 0
 
-                ' Only statistics listed under the same name by both gages are counted when sizing
-                ' the arrays.
+                ' Statistics the downstream gage lists under the same name, or with a trailing "W"
+                ' added or removed as the retry below accepts, are counted when sizing the arrays.
                 For Each sitem As String In htUpstreamStationGageFlow.Keys
-                    If htDownstreamStationGageFlow.ContainsKey(sitem) Then cnt += 1
+                    If htDownstreamStationGageFlow.ContainsKey(sitem) OrElse htDownstreamStationGageFlow.ContainsKey(If(sitem.EndsWith("W"), Left(sitem, Len(sitem) - 1), sitem & "W")) Then cnt += 1
                 Next
 
                 ' Slot 0 is reserved for the header row, and data rows start at index 1.

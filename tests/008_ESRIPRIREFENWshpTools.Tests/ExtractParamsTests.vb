@@ -105,4 +105,17 @@ Public Class ExtractParamsTests
             func.RemoveChild(globals)
         End Try
     End Sub
+
+    ' Weighted flows between two gages where the downstream gage lists a statistic only with a "W" suffix added (Q10W
+    ' for Q10), which the weighting accepts: each statistic gets its row instead of the table being lost.
+    <Fact>
+    Public Sub GagesWeightedFlows_AStatisticWithTheWSuffixDownstream_GetsItsRow()
+        Dim ht As New Hashtable From {{"AREA2MI", 200.0}, {"UpstreamStationArea", 100.0}, {"DownstreamStationArea", 300.0},
+            {"UpstreamStationGageFlows", New Hashtable From {{"Q2", "50"}, {"Q10", "80"}}},
+            {"DownstreamStationGageFlows", New Hashtable From {{"Q2", "210"}, {"Q10W", "300"}}}}
+        ExtractParams.ComputeGagesWeightedFlows(Nothing, True, True, ht)
+        Dim rows As String() = CType(ht("WeightedFlows"), String())
+        Assert.Equal(3, rows.Length)
+        Assert.Contains(rows, Function(r) r.StartsWith("|Q10|"))
+    End Sub
 End Class
