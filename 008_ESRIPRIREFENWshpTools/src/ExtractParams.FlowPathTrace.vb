@@ -383,7 +383,7 @@ continue_while1:
             ' own.
             If lOID <> mOID Then
                 Dim xNode As XmlNode = ApConfigWork.apProgMgr.GetFunctionParamNode( _
-                        CStr(ApConfigWork.pApProgMgr.ConfigNodeName(CInt("StreamStats.xml"))), "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
+                        CStr(ApConfig.ConfigNodeName("StreamStats.xml")), "WshParams", ApConfigWork.K_Fields & "[@TagName='ApFields']", "", "")
                 If xNode Is Nothing Then
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNCODE", ApHydroConfig.EnumReturns.LayerNotFound, False)
                     ApConfigBasic.HashtableAddValue(htParams, "RETURNMSG", ApConfigBasic.EnumGetName(GetType(ApHydroConfig.EnumReturns), CStr(ApHydroConfig.EnumReturns.LayerNotFound) & ",WshParams"), False)

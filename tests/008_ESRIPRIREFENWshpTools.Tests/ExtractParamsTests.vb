@@ -118,4 +118,14 @@ Public Class ExtractParamsTests
         Assert.Equal(3, rows.Length)
         Assert.Contains(rows, Function(r) r.StartsWith("|Q10|"))
     End Sub
+
+    ' ComputeParams for a watershed point whose OID differs from the point it was delineated from: the watershed-area
+    ' parameter is looked up under the StreamStats configuration and the result XML is built.
+    <Fact>
+    Public Sub ComputeParams_WithTwoDifferentOIDs_BuildsTheResultXML()
+        Dim map As New ESRI.ArcGIS.Carto.Map
+        ApConfig.initConfig("ArcHydroTools.xml")
+        Dim ht As Hashtable = New ExtractParams().ComputeParams(map, 1, 2, "GlobalWatershed", "AREA", New Hashtable)
+        Assert.Contains("<OID>1</OID>", ApConfigBasic.HashtableGetString(ht, "RESULTXMLSTRING"))
+    End Sub
 End Class
