@@ -433,9 +433,9 @@ Partial Public Class ApConfig
             End With
 
             pWorkspaceName = New WorkspaceName
-            ' The output workspace name reuses pWS's path, with a factory picked by workspace
+            ' The output workspace name reuses pWS's path, with a factory picked by (.gdb path and) workspace
             ' type. For any other workspace type, no ProgID is set.
-            If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then pWorkspaceName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+            If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then pWorkspaceName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then pWorkspaceName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriRemoteDatabaseWorkspace Then pWorkspaceName.WorkspaceFactoryProgID = "esriCore.SdeWorkspaceFactory"
 

@@ -711,7 +711,7 @@ Partial Public Class GDBHelper
 
             ' Only these three workspace types set a factory ProgID for the output name.
             If workspace.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                pWorkspaceName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+                pWorkspaceName.WorkspaceFactoryProgID = If(LCase(workspace.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
             ElseIf workspace.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
                 pWorkspaceName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"
             ElseIf workspace.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriRemoteDatabaseWorkspace Then

@@ -211,7 +211,7 @@ Partial Public Class ApConfig
             ' The output workspace name is built from the input workspace's type and path. For
             ' any other workspace type no factory ProgID is set.
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                pWSName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+                pWSName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
             End If
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
                 pWSName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"

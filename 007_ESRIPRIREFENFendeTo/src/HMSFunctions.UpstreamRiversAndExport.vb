@@ -405,9 +405,9 @@ hell:
             End With
 
             pOutputWSName = New WorkspaceName
-            ' The workspace type picks the factory ProgID. Any other type leaves it unset.
+            ' The workspace type (and a .gdb path) picks the factory ProgID. Any other type leaves it unset.
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                pOutputWSName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+                pOutputWSName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
             End If
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
                 pOutputWSName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"

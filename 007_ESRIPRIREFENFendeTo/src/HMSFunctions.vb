@@ -735,10 +735,10 @@ errorhandler:
         ' Create workspace name
         Dim pWSName As IWorkspaceName
         pWSName = New WorkspaceName
-        ' The factory ProgID follows the workspace type of pWS, so the output is created with
+        ' The factory ProgID follows the workspace type (and .gdb path) of pWS, so the output is created with
         ' a matching factory at pWS.PathName.
         If (pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace) Then
-            pWSName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+            pWSName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
 
         End If
         If (pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace) Then

@@ -122,7 +122,7 @@ Partial Public Class ApConfig
                 ' Only local database, file system and remote database workspaces get a
                 ' factory ProgID; for any other workspace type the ProgID is left unset.
                 If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                    pWorkspaceName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+                    pWorkspaceName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
                 End If
                 If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
                     pWorkspaceName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"

@@ -110,10 +110,11 @@ Partial Public Class ApConfigWSHP
 
         End With
         pWSName = New WorkspaceName
-        ' The factory ProgID follows the workspace type: local database uses Access, file system
-        ' uses shapefile, remote uses SDE. The output is written at the input workspace's path.
+        ' The factory ProgID follows the workspace type: local database uses the file geodatabase
+        ' factory for a .gdb path and Access otherwise, file system uses shapefile, remote uses SDE.
+        ' The output is written at the input workspace's path.
         If (pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace) Then
-            pWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.AccessWorkspaceFactory.1"
+            pWSName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory.1", "esriDataSourcesGDB.AccessWorkspaceFactory.1")
         End If
         If (pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace) Then
             pWSName.WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory.1"

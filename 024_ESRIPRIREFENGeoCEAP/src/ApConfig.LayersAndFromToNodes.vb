@@ -204,7 +204,7 @@ Partial Public Class ApConfig
                 ' Only local, file-system and remote workspaces get a factory ProgID. Any other
                 ' workspace type leaves it unset.
                 If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                    pWSName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+                    pWSName.WorkspaceFactoryProgID = If(LCase(pWS.PathName).EndsWith(".gdb"), "esriDataSourcesGDB.FileGDBWorkspaceFactory", "esriCore.AccessWorkspaceFactory")
                 End If
                 If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
                     pWSName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"
