@@ -92,6 +92,8 @@ Public Class GPToolOp
         Dim pOutFC As ITable
         Dim pOutQFilter As IQueryFilter
         Dim pFeature As IRow
+        Dim sWshLclFClayer As String
+        Dim bGpAddOutputsTomap As Boolean
 
         Try
             iError = 0
@@ -142,7 +144,7 @@ Public Class GPToolOp
             Dim pGPresult As IGeoProcessorResult
 
             ' Keeps the caller's setting so it can be restored after the run.
-            Dim bgpaddOutputsTomap As Boolean = gp.AddOutputsToMap
+            bGpAddOutputsTomap = gp.AddOutputsToMap
             LineNumber = 20
 
             Dim spathUnzip As String
@@ -200,7 +202,6 @@ Public Class GPToolOp
             ssubbasinFC = pdatasetname.Workspace.PathName & "\" & sFDname & "\" & pdatasetname.Name
             LineNumber = 40
 
-            Dim sWshLclFClayer As String
             Try
                 pArgArrayAll = New VarArray
                 ' The watershed layer is preferred. The catalog path is only used when no layer
@@ -518,6 +519,22 @@ Public Class GPToolOp
             iError = 1
 
         Finally
+            ' After a failed tool, a missing result or id column or an exception, the "wshed_ML1"
+            ' layer is deleted here and the setting put back, so a later call can create the
+            ' layer again under the same name.
+            If Not gp Is Nothing Then
+                If (iret = 1 Or iError = 1) AndAlso sWshLclFClayer <> "" Then
+                    Try
+                        Dim pArgArrayDel As IVariantArray = New VarArray
+                        pArgArrayDel.Add(sWshLclFClayer)
+                        gp.Execute("Delete_management", pArgArrayDel, Nothing)
+                    Catch eDelete As Exception
+                    End Try
+                End If
+                If bGpAddOutputsTomap = True Then
+                    gp.AddOutputsToMap = True
+                End If
+            End If
             ' Releasing the row, cursor and filter right away frees the locks the cursor holds on
             ' the result data.
             If Not pOutQFilter Is Nothing Then

@@ -142,4 +142,14 @@ Public Class OperatorsTests
     Public Sub Operator_WithoutSpatialAnalystOrGeoprocessing_EndsWithTheCodesMessage(tag As String, result As String)
         Assert.Equal(result, Compute(tag).Split(ChrW(13), ChrW(10))(0))
     End Sub
+
+    ' The geoprocessing operator's tool fails (Buffer): its one-feature layer wshed_ML1 is deleted all the same, so
+    ' the next run can make it again; deleting it once more finds nothing.
+    <Fact>
+    Public Sub GeoprocessingOperator_WhoseToolFails_DeletesItsLayer()
+        Compute("GPRESULT")
+        Dim args As ESRI.ArcGIS.esriSystem.IVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
+        args.Add("wshed_ML1")
+        Assert.ThrowsAny(Of Exception)(Function() New ESRI.ArcGIS.Geoprocessing.GeoProcessor().Execute("Delete_management", args, Nothing))
+    End Sub
 End Class
