@@ -214,8 +214,8 @@ Partial Public Class ApConfigGP : Inherits ApConfig
             varArray.Add(IIf(bSimplify, "SIMPLIFY", "NO_SIMPLIFY"))
             varArray.Add("")
             pGPProcessor.Execute("RasterToPolygon_conversion", varArray, Nothing)
-            ' Reopened after the deletes below, so this handle only matters if a later step
-            ' throws.
+            ' Reopened after the deletes below; if a later step throws, Nothing is returned
+            ' instead.
             pBoundingPolyFC = pGPUtil.OpenFeatureClassFromString("in_memory\BoundingPoly")
 
             Dim sBP4Select As String = "RBPoly"
@@ -264,7 +264,8 @@ Partial Public Class ApConfigGP : Inherits ApConfig
             End If
 
         Catch ex As Exception
-
+            ' A failed step returns Nothing, not a class that may still hold the NoData polygons.
+            pBoundingPolyFC = Nothing
         Finally
             ' The layer, the IsNull raster and its temp folder are only needed while the
             ' polygons are built.
@@ -288,8 +289,7 @@ Partial Public Class ApConfigGP : Inherits ApConfig
             Catch ex As Exception
             End Try
         End Try
-        ' Returns Nothing if a step before the first open fails, otherwise the last feature
-        ' class opened.
+        ' Returns Nothing if any step fails, otherwise the last feature class opened.
         Return pBoundingPolyFC
     End Function
 
