@@ -62,6 +62,7 @@ Public Class AHGlobalBatchProcessing
                     Me.m_ahdName = ApConfig.appPath + "ArcHydroTools.xml"
                     Me.m_configNodeName = m_apProgMgr.LoadXml(Me.m_ahdName)
                 Else
+                    Me.m_ahdName = ApConfig.appPath + "ArcHydroTools.xml"
                     Me.m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(m_apProgMgr.pMxDoc, m_apProgMgr.pMap.Name, m_apProgMgr.pMap)
                 End If
                 Dim [paramArray] As IArray
@@ -235,8 +236,7 @@ Public Class AHGlobalBatchProcessing
             'reset the outputs to the geoprocessor
             geoProcessor.AddOutputsToMap = bOutputsToMap
             ' Reopens the configuration file and project captured when ParameterInfo ran. If no
-            ' manager was found in the map, m_ahProjName was never set. If one was found,
-            ' m_ahdName was never set.
+            ' manager was found in the map, m_ahProjName was never set.
             message.AddMessage("Reset original Arc Hydro configuration " + m_ahdName + " and project " + m_ahProjName + ".")
             parameterArray = New VarArray
             parameterArray.Add(Me.m_ahdName)

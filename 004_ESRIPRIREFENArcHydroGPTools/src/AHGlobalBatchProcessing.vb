@@ -61,6 +61,7 @@ Public Class AHGlobalBatchProcessing
                     m_ahdName = String.Concat(ApConfig.AppPath(), "ArcHydroTools.xml")
                     m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
                 Else
+                    m_ahdName = String.Concat(ApConfig.AppPath(), "ArcHydroTools.xml")
                     m_ahProjName = m_apProgMgr.pUtils.GetMapElementName(m_apProgMgr.pMxDoc, m_apProgMgr.pMap.Name, m_apProgMgr.pMap)
                 End If
 

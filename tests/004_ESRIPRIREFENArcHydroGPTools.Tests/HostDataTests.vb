@@ -84,6 +84,8 @@ Public Class HostDataTests
         Host.Geoprocessor.Run("BatchDendriticTerrainPrepro", {dir.Replace("/", "\")}.ToList(), AddressOf lines.Add)
         ' The grid it looks for is the one the configuration names for the batch (HydroDEM, or the model's own input).
         Assert.Contains(lines, Function(l) l.StartsWith("WARNING: ") AndAlso l.EndsWith(" does not exist in directory " & IO.Path.Combine(dir, "area1") & ". area1 was not processed."))
+        ' Then it opens again the configuration file of the map's program manager.
+        Assert.True("Succeeded (BatchDendriticTerrainPrepro)." = lines.Last(), String.Join(vbLf, lines))
     End Sub
 
     ' The map's layer goes into the workbook's sheet as configured; the workbook is saved to its file.
