@@ -276,7 +276,7 @@ Public Class ApConfigUtils
         End If
     End Sub
 
-    Public Shared Sub VerifyDigit(ByVal KeyAscii As Integer)
+    Public Shared Sub VerifyDigit(ByRef KeyAscii As Integer)
         ' Make sure user enters numeric key in text box
         If KeyAscii <> Keys.Back Then
             ' Only '0' to '9' (ASCII 48 to 57) and Backspace are accepted as digit keys.

@@ -203,6 +203,15 @@ Partial Public Class ApUtilitiesTests
         Assert.Equal("Select an application to reset target locations", Click(New ApResetTargets, app).Single().Title)
     End Sub
 
+    ' A key handler that calls VerifyDigit drops the key it zeroes: a letter is zeroed, a digit kept.
+    <Fact>
+    Public Sub VerifyDigit_ZeroesALetterForTheKeyHandler()
+        Dim letter As Integer = Asc("a"c), digit As Integer = Asc("5"c)
+        ApConfigUtils.VerifyDigit(letter)
+        ApConfigUtils.VerifyDigit(digit)
+        Assert.Equal({0, Asc("5"c)}, {letter, digit})
+    End Sub
+
     ' The menus and the toolbar name the part's commands and menus by ProgID.
     <Fact>
     Public Sub MenusAndToolbar_NameThePartsCommands()
