@@ -184,9 +184,8 @@ Public NotInheritable Class ApMergeConfigXML
                 MergeXML = 4
                 Exit Try
             End If
-            ' A base node with no children gets nothing merged. The user is told the configuration
-            ' is empty.
-            If Not oNodes Is Nothing AndAlso oNodes.Count > 0 Then
+            ' A base node with no children has no node of that name, so the loaded root is added.
+            If Not oNodes Is Nothing Then
                 Dim oConfigNode As Xml.XmlNode = Nothing
                 Dim oNode As Xml.XmlNode
                 Dim i As Integer

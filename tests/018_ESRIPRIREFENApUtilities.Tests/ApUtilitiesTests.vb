@@ -203,6 +203,24 @@ Partial Public Class ApUtilitiesTests
         Assert.Equal("Select an application to reset target locations", Click(New ApResetTargets, app).Single().Title)
     End Sub
 
+    ' Merging a file into a map whose configuration's base node has no child yet adds the file's root under it.
+    <Fact>
+    Public Sub MergeConfigXML_AddsTheRootToAnEmptyBaseNode()
+        Dim app As IApplication = StartApp(NewFolder())
+        Dim mgr As ApProgworkMgr = ApConfigWork.pApProgMgr
+        mgr.XMLInMXD = New Xml.XmlDocument
+        mgr.XMLInMXD.LoadXml("<FrameworkConfig />")
+        Dim cmd As New ApMergeConfigXML
+        cmd.OnCreate(app)
+        Dim file As New Xml.XmlDocument
+        file.LoadXml("<MergedApp><ProgParams /></MergedApp>")
+        Using w As New Host.DialogWatcher()
+            GetType(ApMergeConfigXML).GetMethod("MergeXML", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(cmd, {file})
+            Assert.Equal("ConfigNode: MergedApp is added to the Configuration XML.", w.Seen.Single().Text)
+        End Using
+        Assert.NotNull(mgr.XMLInMXD.SelectSingleNode("FrameworkConfig/MergedApp/ProgParams"))
+    End Sub
+
     ' A key handler that calls VerifyDigit drops the key it zeroes: a letter is zeroed, a digit kept.
     <Fact>
     Public Sub VerifyDigit_ZeroesALetterForTheKeyHandler()
