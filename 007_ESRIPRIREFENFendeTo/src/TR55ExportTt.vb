@@ -235,8 +235,10 @@ Public Class TR55ExportTt
         Dim apLayerLongestFlowpath As ApLayer
         Dim apFld As ApField
         Dim sNew As String
+        Dim blnWasEditing As Boolean = False
 
         Try
+            If Not ApConfigWork.Editor Is Nothing Then blnWasEditing = (ApConfigWork.Editor.EditState = esriEditState.esriStateEditing)
             apLayer = apLayers.GetApLayerByTagName("Subbasin")
             pFLayer = apLayer.pLayer
             pFClass = pFLayer.FeatureClass
@@ -548,9 +550,9 @@ Public Class TR55ExportTt
             exMessage = m_caption & " successfully completed."
 
         Catch ex As Exception
-            ' If an edit session is active when an error occurs, its operation is stopped and
-            ' editing ends without saving edits.
-            If ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+            ' If an edit session begun during the export is active when an error occurs, its
+            ' operation is stopped and editing ends without saving edits.
+            If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If

@@ -180,6 +180,30 @@ Public Class HmsConfigJoinsTests
         Next
     End Sub
 
+    ' TR55 Export to Excel failing (the configured sheet is not in the workbook) while the user edits the subbasins:
+    ' the export, which edits nothing, leaves the user's edit session open.
+    <Fact>
+    Public Sub TR55ExportTt_FailingInTheUsersEditSession_LeavesTheSessionOpen()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I NAME:S", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, "W1"}}, d),
+                      FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I SHLENGTHFT:D SHSLOPEFPF:D CONSHLENGTHFT:D CONSHSLOPEFPF:D CHLENGTHFT:D CHSLOPEFPF:D", {New Object() {New Double() {0, 5, 10, 5}, 101, 100.0, 0.02, 300.0, 0.01, 850.5, 0.005}}, d)}
+        Dim configured As String = Nothing
+        Dim seen = FendeToTests.Run("TR55ExportTt", Sub(f)
+                                                        Dim mgr = ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr
+                                                        If f.GetType().Name = "frmInputs" AndAlso configured Is Nothing Then
+                                                            configured = mgr.GetFunctionParam(HMSConfig.HMSConfigNodeName, "TR55ExportTt", "XLSWorkSheet", "", "")
+                                                            mgr.SetFunctionParam(HMSConfig.HMSConfigNodeName, "TR55ExportTt", "XLSWorkSheet", "NoSuchSheet", "")
+                                                            ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.StartEditing(CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IWorkspace))
+                                                        End If
+                                                        OK(f)
+                                                    End Sub, layers)
+        ESRI.PRIREFEN.ApFramework.ApConfigWork.apProgMgr.SetFunctionParam(HMSConfig.HMSConfigNodeName, "TR55ExportTt", "XLSWorkSheet", configured, "")
+        Dim state = ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.EditState
+        If state = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.StopEditing(False)
+        FendeToTests.AssertSeen(seen, "Invalid index: NoSuchSheet")
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, state)
+    End Sub
+
     ' HMS Schematic: its new HMSNode and HMSLink layers (of the active project, 999 by default) are made in the vector
     ' location: a junction at the end of each river and a node at each centroid; a reach along each river and a link
     ' from each centroid to its subbasin's outlet.
