@@ -129,7 +129,7 @@ Partial Public Class RiverMerge
             End If
 
             ' FindLayers returns 2 on any failure, including missing layers, and the merge is then
-            ' skipped without a message here.
+            ' skipped without a message here (FindLayers has shown it).
             If retVal = 0 Then
                 mergeRivers(m_hmsFunctions, m_apLayers)
             End If
@@ -215,13 +215,16 @@ Partial Public Class RiverMerge
                 Else
                     pError = New ApplicationException("")
                 End If
-                ' Caught just below and turned into a return value of 2, so this message text goes
-                ' no further.
+                ' Caught just below, shown there and turned into a return value of 2.
                 Throw pError
             End If
 
 
         Catch ex As Exception
+            ' As in OnClick, a message of exactly "20000" (the user cancelled the form) is not shown.
+            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then
+                MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+            End If
             FindLayers = 2
         End Try
 
