@@ -236,8 +236,10 @@ Public Class HMSCheckData
         Dim fileStream As FileStream = Nothing
         Dim tStart As Long
         tStart = DateTime.Now.Ticks
+        Dim blnWasEditing As Boolean = False
 
         Try
+            If Not ApConfigWork.Editor Is Nothing Then blnWasEditing = (ApConfigWork.Editor.EditState = esriEditState.esriStateEditing)
             ' Each check result follows the same rule: 0 means no problems, a positive value is a
             ' problem count, and a negative value means the check hit a runtime error.
             Dim c1, c2, c3, c4, c5 As Integer
@@ -388,8 +390,9 @@ Public Class HMSCheckData
 
         Catch ex As Exception
 
-            ' On an exception, an open edit session is stopped without saving its edits.
-            If ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+            ' On an exception, an edit session begun during the check is stopped without saving its
+            ' edits.
+            If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If
@@ -434,8 +437,10 @@ Public Class HMSCheckData
         Dim fWorkspace As IFeatureWorkspace
         Dim iFeatureCursor As IFeatureCursor
         Dim eProgDialog As IStepProgressor
+        Dim blnWasEditing As Boolean = False
 
         Try
+            If Not ApConfigWork.Editor Is Nothing Then blnWasEditing = (ApConfigWork.Editor.EditState = esriEditState.esriStateEditing)
             Dim Cursor As IMouseCursor
             Dim i As Integer
             Dim strError As String
@@ -640,9 +645,9 @@ Public Class HMSCheckData
             If Not eProgDialog Is Nothing Then
                 eProgDialog.Hide()
             End If
-            'stop editing
+            'stop editing (only an edit session begun during the check)
             If Not ApConfigWork.Editor Is Nothing Then
-                If ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+                If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                     ApConfigWork.Editor.StopOperation("")
                     ApConfigWork.Editor.StopEditing(False)
                 End If

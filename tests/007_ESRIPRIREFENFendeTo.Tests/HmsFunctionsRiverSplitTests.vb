@@ -63,6 +63,25 @@ Public Class HmsFunctionsRiverSplitTests
         Assert.Equal(esriEditState.esriStateEditing, state)
     End Sub
 
+    ' Check Data of a river, a subbasin, a centroid and a project point while the user edits them: the check, which
+    ' edits nothing, leaves the user's edit session open.
+    <Fact>
+    Public Sub HMSCheckData_InTheUsersEditSession_LeavesTheSessionOpen()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim layers = {FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "NAME:S HYDROID:I DRAINID:I TO_NODE:I", {New Object() {New Double() {0, 8, 10, 5}, "R1", 201, 101, 2}}, d),
+                      FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "NAME:S HYDROID:I", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, "W1", 101}}, d),
+                      FendeToTests.Shapes("Centroid", esriGeometryType.esriGeometryPoint, "DRAINID:I", {New Object() {New Double() {5, 5}, 101}}, d),
+                      FendeToTests.Shapes("ProjectPoint", esriGeometryType.esriGeometryPoint, "NAME:S HYDROID:I TYPE:I", {New Object() {New Double() {10, 5}, "P1", 901, 0}}, d)}
+        Dim seen = FendeToTests.Run("HMSCheckData", Sub(f)
+                                                        If f.GetType().Name = "frmInputs" AndAlso ApConfigWork.Editor.EditState <> esriEditState.esriStateEditing Then ApConfigWork.Editor.StartEditing(CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IWorkspace))
+                                                        HmsConfigJoinsTests.OK(f)
+                                                    End Sub, layers)
+        Dim state As esriEditState = ApConfigWork.Editor.EditState
+        If state = esriEditState.esriStateEditing Then ApConfigWork.Editor.StopEditing(False)
+        FendeToTests.AssertSeen(seen, "LogFile=")
+        Assert.Equal(esriEditState.esriStateEditing, state)
+    End Sub
+
     ' A fresh session with the document open and an empty map after each test.
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Session.Start()
