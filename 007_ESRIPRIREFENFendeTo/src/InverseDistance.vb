@@ -205,9 +205,11 @@ Public Class InverseDistance
         Dim gageStreamWriter As StreamWriter
         Dim isNewGageFile As Boolean
         Dim outMessage As String
+        Dim blnWasEditing As Boolean = False
 
         'get the layers and the fields
         Try
+            If Not Editor Is Nothing Then blnWasEditing = (Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing)
             pApLayerGage = apLayers.GetApLayerByTagName("GagePoint")
             pFLayerGage = pApLayerGage.pLayer
             pFClassGage = pFLayerGage.FeatureClass
@@ -505,8 +507,8 @@ Public Class InverseDistance
             End If
 
         Catch ex As Exception
-            ' If an edit session is open, it is stopped without saving edits.
-            If Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' If an edit session begun during the run is open, it is stopped without saving edits.
+            If Not blnWasEditing AndAlso Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 Editor.StopOperation("")
                 Editor.StopEditing(False)
             End If
