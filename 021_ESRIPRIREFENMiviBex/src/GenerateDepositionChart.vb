@@ -277,7 +277,9 @@ Public Class GenerateDepositionChart
         Dim featureCursor As IFeatureCursor
         Dim cellValueArray As New ArrayList
         Dim sourceDescArray As New ArrayList
+        Dim blnWasEditing As Boolean = False
         Try
+            If Not ApConfigWork.Editor Is Nothing Then blnWasEditing = (ApConfigWork.Editor.EditState = esriEditState.esriStateEditing)
             Dim studyareaApLayer As ApLayer
 
             studyareaApLayer = apLayers.GetApLayerByTagName("StudyArea")
@@ -1344,9 +1346,9 @@ Public Class GenerateDepositionChart
                 cursor = Nothing
             End If
 
-            ' An open edit session is ended with StopEditing(False), which discards its unsaved
-            ' edits.
-            If ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
+            ' An edit session begun during the run is ended with StopEditing(False), which discards
+            ' its unsaved edits.
+            If Not blnWasEditing AndAlso ApConfigWork.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfigWork.Editor.StopOperation("")
                 ApConfigWork.Editor.StopEditing(False)
             End If
