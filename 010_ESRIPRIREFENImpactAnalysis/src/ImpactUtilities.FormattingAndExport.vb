@@ -518,9 +518,6 @@ Partial Public Class ImpactUtilities
         Try
             ' Original Code from the ESRI GIS Developer's Guide UserVBNet/MakeBackgroundTransparent
             Dim sourceBitmap As New Bitmap(sExportFileName)
-            ' RawFormat is read before the source is disposed. The result is saved in the same
-            ' format it was read in, so a .bmp stays a .bmp.
-            Dim sourceFormat As System.Drawing.Imaging.ImageFormat = sourceBitmap.RawFormat
             Dim bitMap1 As New Bitmap(sourceBitmap)
             ' The copy in bitMap1 is taken and the file-backed bitmap is disposed first, because
             ' GDI+ keeps the source file locked while it is open. Without this the delete and save
@@ -530,11 +527,11 @@ Partial Public Class ImpactUtilities
             ' and set it as its transparent color
             Dim color1 As Color = bitMap1.GetPixel(1, 1)
             bitMap1.MakeTransparent(color1)
-            ' save the file
+            ' save the file as a GIF under the same name (a BMP would lose the transparency)
             If File.Exists(sExportFileName) Then
                 File.Delete(sExportFileName)
             End If
-            bitMap1.Save(sExportFileName, sourceFormat)
+            bitMap1.Save(sExportFileName, System.Drawing.Imaging.ImageFormat.Gif)
         Catch ex As Exception
         End Try
     End Function

@@ -257,6 +257,22 @@ Public Class ImpactAnalysisTests
         Assert.Equal("Beta", fc.GetFeature(fc.Search(Nothing, False).NextFeature().OID).Value(fc.FindField("NAME")))
     End Sub
 
+    ' The exported map's background, the colour of its corner, is made transparent: the picture is written again
+    ' as a GIF, a format that can keep the transparency (a BMP cannot).
+    <Fact>
+    Public Sub MakeBackgroundTransparent_WritesTheExportedBmpAgainAsAGif()
+        Dim file As String = IO.Path.Combine(Folder, "map.bmp")
+        Using bmp As New Drawing.Bitmap(4, 4)
+            Using g As Drawing.Graphics = Drawing.Graphics.FromImage(bmp) : g.Clear(Drawing.Color.White) : End Using
+            bmp.SetPixel(2, 2, Drawing.Color.Black)
+            bmp.Save(file, Drawing.Imaging.ImageFormat.Bmp)
+        End Using
+        ImpactUtilities.MakeBackgroundTransparent(file)
+        Using result As New Drawing.Bitmap(file)
+            Assert.Equal(Drawing.Imaging.ImageFormat.Gif.Guid, result.RawFormat.Guid)
+        End Using
+    End Sub
+
     ' The report of the selected feature: Word fills the template's bookmarks (TITLE, SITE from the report
     ' layer) and adds the bookmark the template lacks, OWNER, which has no value: the command names it.
     <Fact>
