@@ -677,7 +677,7 @@ Public Class CmdComputeSubwatershedParameter
 
                                 Else
                                     Try
-                                        pOp = ApConfigBasic.TryToCreateObject(sMsg)
+                                        pOp = CreateObject(sMsg)
                                     Catch ex As Exception
                                         pOp = Nothing
                                         ' On retry, the whole class name is upper-cased before the
