@@ -521,9 +521,9 @@ Public Class GPToolOp
         Finally
             ' After a failed tool, a missing result or id column or an exception, the "wshed_ML1"
             ' layer is deleted here and the setting put back, so a later call can create the
-            ' layer again under the same name.
-            If Not gp Is Nothing Then
-                If (iret = 1 Or iError = 1) AndAlso sWshLclFClayer <> "" Then
+            ' layer again under the same name. A run that succeeded has done both already.
+            If Not gp Is Nothing AndAlso (iret = 1 Or iError = 1) Then
+                If sWshLclFClayer <> "" Then
                     Try
                         Dim pArgArrayDel As IVariantArray = New VarArray
                         pArgArrayDel.Add(sWshLclFClayer)
