@@ -367,9 +367,9 @@ Public Class AHExcelToMap
                                                 c = rowColParams.GetValueString("C", "")
                                                 xCell = xSheets.Cells(r, c)
                                                 value = xCell
-                                                ' A field is written only when its current value is
-                                                ' not null. Rows whose field is null keep that null.
-                                                If Not IsDBNull(pRow.Value(index)) And Not IsDBNull(value) Then
+                                                ' A field is written only when its cell holds a value.
+                                                ' An empty cell leaves the field as it is.
+                                                If value.Value IsNot Nothing AndAlso Not IsDBNull(value.Value) Then
                                                     pRow.Value(index) = value.Value
                                                     pRow.Store()
                                                 End If

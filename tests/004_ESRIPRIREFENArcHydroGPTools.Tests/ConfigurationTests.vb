@@ -42,6 +42,21 @@ Public Class ConfigurationTests
         Assert.Equal(7, CInt(ArcHydroGPToolsTests.Rows(dir, "Catchment", "NEXTDOWNID").Single()(0)))
     End Sub
 
+    ' A field still empty takes its cell's value, and a field whose cell is empty keeps its value.
+    <Fact>
+    Public Sub ExcelToMap_FillsEmptyFields_AndKeepsFieldsWhoseCellIsEmpty()
+        Dim dir As String = Data()
+        TestData.Layer(ArcHydroGPToolsTests.Open(dir), "Catchment", esriGeometryType.esriGeometryPolygon, {"HYDROID", "NEXTDOWNID"}, {TestData.Square(0, 0, 10), 1, DBNull.Value})
+        Dim path As String = IO.Path.Combine(dir, "Catchment.shp")
+        IO.File.WriteAllText(IO.Path.Combine(dir, "book.xls"), "[Sheet1]" & vbLf & "1" & vbTab & "1" & vbTab & path.Replace("/", "\") & vbLf &
+                             "2" & vbTab & "2" & vbTab & "7" & vbLf)
+        Host.Session.Start()
+        Host.LayerLoader.Add(Host.Session.Application, path)
+        Assert.Equal("Succeeded (ExcelToMap).", Run("ExcelToMap", dir, "{0}\book.xls").Last())
+        Dim row As Object() = ArcHydroGPToolsTests.Rows(dir, "Catchment", "HYDROID", "NEXTDOWNID").Single()
+        Assert.Equal({1, 7}, row.Select(Function(v) CInt(v)))
+    End Sub
+
     ' Each worksheet is read with its own import flag: a second sheet that imports writes its cells to the layer
     ' while the first sheet, set not to import, leaves them.
     <Fact>
