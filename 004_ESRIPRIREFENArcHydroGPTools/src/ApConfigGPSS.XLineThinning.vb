@@ -111,6 +111,8 @@ Partial Public Class ApConfigGPSS
             pGeoProc.AddOutputsToMap = False
             bOverwriteOut = pGeoProc.OverwriteOutput
             pGeoProc.OverwriteOutput = True
+            strSnapRasterOld = CStr(pGeoProc.GetEnvironmentValue("SnapRaster"))
+            strExtentOld = CStr(pGeoProc.GetEnvironmentValue("Extent"))
 
             'check that input features have a Z
             pFCXLine3D = pFLXLine3D.FeatureClass
