@@ -142,7 +142,7 @@ Public Class AHUpateRASFlow
                                                     m_ahProjName, "XSCutLines", _
                                                     layerName, True, _
                                                     ApLayer.ApLayerType.eLayerFeature, _
-                                                    esriGeometryType.esriGeometryPoint, _
+                                                    esriGeometryType.esriGeometryPolyline, _
                                                     ApLayer.ApHas.eDontCare, ApLayer.ApHas.eDontCare, Nothing)
                 Else
                     pApLayer = New ApLayer

@@ -137,6 +137,17 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.Equal("Flow Title=f" & vbLf, IO.File.ReadAllText(IO.Path.Combine(dir, "p.f01")))
     End Sub
 
+    ' Once the function reads its configuration, its cross-section cut lines parameter takes line layers, as cut lines
+    ' are, where the configuration names no such layer.
+    <Fact>
+    Public Sub UpdateRASFlow_TakesPolylineCutLines()
+        Host.Session.Start()
+        Dim fn As ESRI.ArcGIS.Geoprocessing.IGPFunction2 = New AHGPFunctionFactory().GetFunction("UpdateRASFlow")
+        fn.UpdateParameters(fn.ParameterInfo, Nothing)
+        Dim cutLines As ESRI.ArcGIS.Geoprocessing.IGPParameter = CType(fn.ParameterInfo.Element(1), ESRI.ArcGIS.Geoprocessing.IGPParameter)
+        Assert.Equal(esriGeometryType.esriGeometryPolyline, CType(cutLines.Domain, GPFeatureClassDomainClass).Types.Single())
+    End Sub
+
     ' Runs the start program as a user does, in a process of its own; gives the lines it prints.
     Private Shared Function RunHost(ParamArray args As String()) As List(Of String)
         Dim exe As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Host.Session).Assembly.Location), "Host.exe")
