@@ -244,7 +244,7 @@ Partial Public Class ApConfigGPSS
                         pRelatedConnPoint = pConnPoint.RelatedPoint
                         Dim dNewVolume As Double
                         Dim bDone As Boolean
-                        If Not pRelatedConnPoint Is Nothing AndAlso pRelatedConnPoint.IsDone Then
+                        If Not pRelatedConnPoint Is Nothing AndAlso pRelatedConnPoint.IsDone AndAlso processingType = PatchProcessingType.SingleUnitWithVolume Then
                             Dim pFeaUnitsPCon As IFeature
                             Dim pNewPoly As IPolygon
                             ' Value still needed from this patch once the finished neighbour unit
