@@ -405,7 +405,7 @@ Partial Public Class ApConfigGPSS
                                         ' whole disc, not just the last ring.
                                         pOldPatchPoly = pTopo.Intersect(pPolyRadiusPrev, esriGeometryDimension.esriGeometry2Dimension)
 
-                                        If processingType = PatchProcessingType.SingleUnitWithVolume Then
+                                        If processingType = PatchProcessingType.SingleUnitWithVolume AndAlso Not pConnPoint.RelatedPoint Is Nothing AndAlso pConnPoint.RelatedPoint.IsDone Then
                                             pConnPoint.ValueSum = dPntPGASum
                                             pConnPoint.pPoly = pOldPatchPoly
                                             If Not pConnPoint.RelatedPoint Is Nothing AndAlso pConnPoint.RelatedPoint.IsDone Then
