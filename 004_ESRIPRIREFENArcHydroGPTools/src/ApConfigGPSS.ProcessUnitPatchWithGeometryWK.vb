@@ -249,9 +249,10 @@ Partial Public Class ApConfigGPSS
                             Dim pNewPoly As IPolygon
                             ' Value still needed from this patch once the finished neighbour unit
                             ' is counted: a minimum of 100 and a neighbour sum of 40 leave 60.
-                            ' Zero or less means the neighbour alone reaches the minimum.
+                            ' Zero or less means the neighbour alone reaches the minimum; then, or
+                            ' when the patch holds less than that, the neighbour is written alone.
                             dNewVolume = dMinPatchVolume - pRelatedConnPoint.ValueSum
-                            If dNewVolume > 0 Then
+                            If dNewVolume > 0 AndAlso .ValueSum >= dNewVolume Then
                                 If processingType = PatchProcessingType.SingleUnitWithVolume Then
                                     'One of the connecting unit patches has not been processed
                                     pPntTo = pConnPoint.pPoint

@@ -29,10 +29,20 @@ Partial Public Class ArcHydroGPToolsTests
         Assert.Equal(250 - patch.ValueSum, sums.Sum())
     End Sub
 
+    ' A unit with volume for a done neighbour (40) that needs more than the patch holds (300 - 40 > 250): the
+    ' neighbour's remainder, which its own patch left to this one, is written as it is.
+    <Fact>
+    Public Sub ProcessUnitPatchWithGeometryWK_SingleUnitWithVolume_WhenThePatchHoldsTooLittle_WritesTheDoneNeighbour()
+        Dim neighbour As New ApFPatch.ApConnPoint(New PointClass With {.X = 10, .Y = 5}, 2, 2) With
+            {.IsDone = True, .ValueSum = 40, .pPoly = CType(TestData.Square(10, 0, 10), IPolygon)}
+        Dim patch As ApFPatch = Nothing
+        Assert.Equal({40.0}, UnitPatchSums(neighbour, ApConfigGPSS.PatchProcessingType.SingleUnitWithVolume, patch, 300))
+    End Sub
+
     ' A 10 by 10 patch of 25 fitting points of 10 each (250), with a connecting point on its right side related to the
-    ' neighbour given, processed in the mode given (units of at least 100, cells of 2, a mean of 2.5): the ValueSum of
-    ' each unit patch written.
-    Private Shared Function UnitPatchSums(neighbour As ApFPatch.ApConnPoint, mode As ApConfigGPSS.PatchProcessingType, ByRef patch As ApFPatch) As List(Of Double)
+    ' neighbour given, processed in the mode given (units of at least the minimum, cells of 2, a mean of 2.5): the
+    ' ValueSum of each unit patch written.
+    Private Shared Function UnitPatchSums(neighbour As ApFPatch.ApConnPoint, mode As ApConfigGPSS.PatchProcessingType, ByRef patch As ApFPatch, Optional minimum As Double = 100) As List(Of Double)
         Host.Session.Start()
         Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
         Dim points As New List(Of Object())
@@ -44,9 +54,9 @@ Partial Public Class ArcHydroGPToolsTests
         Dim fitPoints As IFeatureClass = TestData.Shapefile(ws, "FitPnt", esriGeometryType.esriGeometryPoint, "gridcode:D", points.ToArray())
         Dim units As IFeatureClass = TestData.Shapefile(ws, "UnitPatch", esriGeometryType.esriGeometryPolygon, "ValueSum:D FEATUREID:I ZoneID:I", New Object()() {})
         Dim patches As IFeatureClass = TestData.Shapefile(ws, "Patch", esriGeometryType.esriGeometryPolygon, "ValueSum:D", {New Object() {TestData.Square(0, 0), 250.0}})
-        patch = New ApFPatch(patches.GetFeature(0), 1, 100)
+        patch = New ApFPatch(patches.GetFeature(0), 1, minimum)
         Dim conn As New ApFPatch.ApConnPoint(New PointClass With {.X = 10, .Y = 5}, 1, 1) With {.RelatedPoint = neighbour}
-        ApConfigGPSS.ProcessUnitPatchWithGeometryWK(patch, fitPoints, units, 100, 2, 2.5, 0, , , conn, mode)
+        ApConfigGPSS.ProcessUnitPatchWithGeometryWK(patch, fitPoints, units, minimum, 2, 2.5, 0, , , conn, mode)
         Dim sums As New List(Of Double)
         Dim c As IFeatureCursor = units.Search(Nothing, False)
         Dim f As IFeature = c.NextFeature()
