@@ -208,7 +208,7 @@ Public Class CmdAssignStreamSlope
             ' The caller passes Nothing, so a new collection is built on each click.
             If cApLayers Is Nothing Then cApLayers = New ApLayers
             '630-3. Create ApLayer
-            pApLayer = cApLayers.Create("Stream", True, ApLayer.ApLayerType.tLayerFeature, ApLayer.ApLayerCreation.cLayerCreateFeatureClass, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            pApLayer = cApLayers.Create("Stream", True, ApLayer.ApLayerType.tLayerFeature, ApLayer.ApLayerCreation.cLayerCreateFeatureClass, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             Dim pTApFields As ApFields = pApLayer.Fields
 
             ' FROMNODE and TONODE are integer fields that must already exist on the stream layer.
