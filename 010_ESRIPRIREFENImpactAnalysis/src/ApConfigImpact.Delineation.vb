@@ -939,7 +939,8 @@ ExxitPoint:
 
                 ' The distance check runs in the linear reference class's spatial reference. A
                 ' horizontal offset of dCellSize × pCleanupThreshold is projected there and
-                ' measured. For example, 30 × 10 gives a 300-unit offset before projection.
+                ' measured; in the same reference it is the search distance as it stands. For
+                ' example, 30 × 10 gives a 300-unit offset before projection.
                 If bFlexibleCheck = True Then
                     pPointCol.SpatialReference = pSWSRef2
 
@@ -958,7 +959,10 @@ ExxitPoint:
                     dcentralPP.ToPoint = pToPointCol
 
                     distanceDeviation = dcentralPP.Length
+                Else
+                    distanceDeviation = dCellSize * pCleanupThreshold
                 End If
+                pNearestFeature = ApHydro.GeometryHelper.GetLinearReference(pPointCol, pFClassLinearRef1, distanceDeviation, dDistanceFromCurve, pNewPoint1)
 
                 If Not pNearestFeature Is Nothing Then
 
