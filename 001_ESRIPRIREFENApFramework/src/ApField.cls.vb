@@ -206,9 +206,10 @@ Public Class ApField
                     If pPropertyInfo IsNot Nothing Then
                         If pPropertyInfo.CanWrite Then
                             Try
-                                ' Conversion is chosen by the type's short name. A member whose
-                                ' type name is not listed, such as the esriFieldType enum behind
-                                ' FieldType, is left unchanged.
+                                ' Conversion is chosen by the type's short name; an enum, such as
+                                ' the esriFieldType behind FieldType, is parsed from its saved
+                                ' number or name. A member of any other unlisted type is left
+                                ' unchanged.
                                 Select Case pPropertyInfo.PropertyType.Name
                                     Case "String"
                                         pPropertyInfo.SetValue(Me, pAttributeNode.Value, Nothing) '.SetValue
@@ -224,6 +225,8 @@ Public Class ApField
                                         pPropertyInfo.SetValue(Me, CBool(pAttributeNode.Value), Nothing) '.SetValue
                                     Case "Object"
                                         pTp.InvokeMember(pAttributeNode.Name, Reflection.BindingFlags.SetProperty, Nothing, Me, _Params, Nothing)
+                                    Case Else
+                                        If pPropertyInfo.PropertyType.IsEnum Then pPropertyInfo.SetValue(Me, [Enum].Parse(pPropertyInfo.PropertyType, pAttributeNode.Value), Nothing)
                                 End Select
                             Catch ex As Exception
 

@@ -148,10 +148,10 @@ Public Class ApField
                         ' skipped here.
                         If Not pProp.CanWrite() Then Continue For
                         Try
-                            ' Dispatch is on the CLR type name. Any type not listed, including
-                            ' enum types such as esriFieldType, matches no case and the member
-                            ' keeps its value. A failed conversion is swallowed for that attribute
-                            ' only.
+                            ' Dispatch is on the CLR type name; an enum such as esriFieldType is
+                            ' parsed from its saved number or name. Any other type not listed
+                            ' matches no case and the member keeps its value. A failed conversion
+                            ' is swallowed for that attribute only.
                             Select Case pProp.PropertyType.Name
                                 Case "Object" : ptype.InvokeMember(pAttribute.Name, BindingFlags.SetProperty, Nothing, Me, args, Nothing)
                                 Case "String" : pProp.SetValue(Me, pAttribute.Value, Nothing)
@@ -162,6 +162,7 @@ Public Class ApField
                                 ' written under another culture may fail to convert.
                                 Case "DateTime" : pProp.SetValue(Me, CDate(pAttribute.Value), Nothing)
                                 Case "Boolean" : pProp.SetValue(Me, CBool(pAttribute.Value), Nothing)
+                                Case Else : If pProp.PropertyType.IsEnum Then pProp.SetValue(Me, [Enum].Parse(pProp.PropertyType, pAttribute.Value), Nothing)
                             End Select
                         Catch ex1 As Exception
                         End Try

@@ -132,6 +132,16 @@ Public Class ApFrameworkTests
     End Sub
 
     <Fact>
+    Public Sub ApField_ReadBackFromItsXml_KeepsItsFieldType()
+        Dim f As ApField = New ApFields().Create("AREA", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble)
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml(f.ToXMLString())
+        Dim pBack As New ApField
+        pBack.LoadXMLNode(doc.DocumentElement)
+        Assert.Equal(esriFieldType.esriFieldTypeDouble, pBack.FieldType)
+    End Sub
+
+    <Fact>
     Public Sub GetApLayersByCollection_BindsTheShapefileLayerOfTheMap_AndChecksItsFields()
         Dim dir As String = NewFolder()
         Dim mgr As ApProgworkMgr = StartManager(dir)

@@ -2,7 +2,7 @@ Imports System.IO
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.PRIREFEN.DalroNo
 
-' A field read back from its XML keeps its width, a merge takes in the new elements of
+' A field read back from its XML keeps its width and type, a merge takes in the new elements of
 ' another document, a found node is saved, and a key set again in another case keeps the keys in step.
 Public Class FieldXmlMergeAndKeyTests
 
@@ -14,6 +14,16 @@ Public Class FieldXmlMergeAndKeyTests
         Dim pBack As New ApField
         pBack.LoadXMLNode(doc.DocumentElement)
         Assert.Equal(20S, pBack.FieldWidth)
+    End Sub
+
+    <Fact>
+    Public Sub ApField_ReadBackFromItsXml_KeepsItsFieldType()
+        Dim f As ApField = New ApFields().Create("AREA", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble)
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml(f.ToXMLString())
+        Dim pBack As New ApField
+        pBack.LoadXMLNode(doc.DocumentElement)
+        Assert.Equal(esriFieldType.esriFieldTypeDouble, pBack.FieldType)
     End Sub
 
     <Fact>
