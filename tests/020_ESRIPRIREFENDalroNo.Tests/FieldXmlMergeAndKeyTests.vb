@@ -7,23 +7,14 @@ Imports ESRI.PRIREFEN.DalroNo
 Public Class FieldXmlMergeAndKeyTests
 
     <Fact>
-    Public Sub ApField_ReadBackFromItsXml_KeepsItsWidth()
+    Public Sub ApField_ReadBackFromItsXml_KeepsItsWidthAndType()
         Dim f As ApField = New ApFields().Create("SITE", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeString, "SiteCode", "", 20)
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(f.ToXMLString())
         Dim pBack As New ApField
         pBack.LoadXMLNode(doc.DocumentElement)
         Assert.Equal(20S, pBack.FieldWidth)
-    End Sub
-
-    <Fact>
-    Public Sub ApField_ReadBackFromItsXml_KeepsItsFieldType()
-        Dim f As ApField = New ApFields().Create("AREA", ApField.ApFieldMustExist.E_Yes, esriFieldType.esriFieldTypeDouble)
-        Dim doc As New Xml.XmlDocument
-        doc.LoadXml(f.ToXMLString())
-        Dim pBack As New ApField
-        pBack.LoadXMLNode(doc.DocumentElement)
-        Assert.Equal(esriFieldType.esriFieldTypeDouble, pBack.FieldType)
+        Assert.Equal(esriFieldType.esriFieldTypeString, pBack.FieldType)
     End Sub
 
     <Fact>
