@@ -40,8 +40,8 @@ Public Class MapExporter
     ''' <summary>
     ''' String entry point. Layer items are KEY;VALUE[;DEFINITION[;SELECTION]], text items are
     ''' KEY;VALUE, picture items are KEY;PATH;XMIN;YMIN;XMAX;YMAX, and the extent is
-    ''' XMIN;YMIN;XMAX;YMAX. Returns the output path, or the exception message if parsing throws. A
-    ''' Nothing sMapLayers throws and also returns a message.
+    ''' XMIN;YMIN;XMAX;YMAX. Returns the output path, or the exception message if parsing or the
+    ''' export throws. A Nothing sMapLayers throws and also returns a message.
     ''' </summary>
     Public Function ExportMap(ByVal MxtFile As String,
                               ByVal outputFile As String,
@@ -215,8 +215,8 @@ Public Class MapExporter
 
     ''' <summary>
     ''' Opens the template or uses pMxDoc, then repoints layers, replaces pictures and text, sets
-    ''' the extent and exports. Exceptions in the body are not rethrown. The resolved output path
-    ''' comes back whether or not a file was written.
+    ''' the extent and exports. Exceptions in the body are not rethrown: the resolved output path
+    ''' comes back when the file was written, the exception message when not.
     ''' </summary>
     Public Function ExportMap(ByVal MxtFile As String,
                               ByVal outputFile As String,
@@ -467,7 +467,7 @@ Public Class MapExporter
                 outputFile = System.IO.Path.GetTempPath() & outputFile
             End If
 
-            ' An unrecognized extension throws here, so nothing is written but the path is still
+            ' An unrecognized extension throws here, so nothing is written and its message is
             ' returned.
             pExportor = getExporter(outputFile, resolution)
 
@@ -496,6 +496,7 @@ Public Class MapExporter
             pExportor.Cleanup()
 
         Catch ex As Exception
+            Return ex.Message
         Finally
             ' FinishExporting is called again here, so cleanup also runs when an earlier step
             ' threw. Its errors are ignored, and Cleanup and release still run.

@@ -90,11 +90,11 @@ Public Class MapExporterTests
     Public Sub ExportMap_WritesNothingForMissingTemplateUnknownFormatOrNoLayers()
         Dim exporter As New MapExporter
         Dim name = "map023_" & Guid.NewGuid().ToString("N")
-        ' No document and no template file: nothing is written, the name comes back as given.
-        Assert.Equal(name & ".pdf", exporter.ExportMap(IO.Path.Combine(IO.Path.GetTempPath(), "none.mxt"), name & ".pdf", "", "", "", ""))
+        ' No document and no template file: nothing is written, the failure comes back.
+        Assert.StartsWith("Cannot find the MxtFile", exporter.ExportMap(IO.Path.Combine(IO.Path.GetTempPath(), "none.mxt"), name & ".pdf", "", "", "", ""))
         Assert.False(IO.File.Exists(IO.Path.GetTempPath() & name & ".pdf"))
         ' Only the listed extensions export (".jpeg" is not one of them).
-        Assert.Equal(IO.Path.GetTempPath() & name & ".jpeg", exporter.ExportMap("", name & ".jpeg", "", "", "", "", pMxDoc:=New MxDocument))
+        Assert.Equal("format not recognized", exporter.ExportMap("", name & ".jpeg", "", "", "", "", pMxDoc:=New MxDocument))
         Assert.False(IO.File.Exists(IO.Path.GetTempPath() & name & ".jpeg"))
         ' Without a layer string the parsing fails and its message comes back.
         Assert.StartsWith("Object reference not set to an instance of an object", exporter.ExportMap("", name & ".pdf", Nothing, "", "", ""))
