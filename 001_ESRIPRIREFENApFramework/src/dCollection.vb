@@ -23,7 +23,7 @@ Public Class dCollection
     Private mkey As List(Of String)
 
     ''' <summary>
-    ''' Always returns True, even when the add fails. A duplicate key, compared case-insensitively
+    ''' Returns False when the add fails. A duplicate key, compared case-insensitively
     ''' by Collection, throws inside mCol.Add. That skips mkey.Add and leaves both lists unchanged.
     ''' </summary>
     Public Function Add(ByVal objNewMember As Object, ByVal sKey As String) As Boolean
@@ -38,7 +38,7 @@ Public Class dCollection
             ' Must stay after the mCol.Add calls so that a rejected key never reaches mkey.
             mkey.Add(sKey)
         Catch ex As Exception
-
+            Return False
         End Try
 
 
@@ -48,7 +48,7 @@ Public Class dCollection
     ''' <summary>
     ''' Removes and then re-adds, so the value moves to the end of the enumeration order. The
     ''' removal result is overwritten, so a missing key is not an error. Both callees catch their
-    ''' own errors and Add returns True, so this returns True.
+    ''' own errors and Add, with the key removed, returns True, so this returns True.
     ''' </summary>
     Public Function SetValue(ByRef objNewMember As Object, ByVal sKey As String) As Boolean
         Dim bReturn As Boolean = True

@@ -13,7 +13,7 @@ Public Class dCollection
     Private mCol As Collection 'local collection
     Private mkey As List(Of String)
     ''' <summary>
-    ''' Always returns True, even when the Collection rejects a duplicate key; that exception skips
+    ''' Returns False when the Collection rejects a duplicate key; that exception skips
     ''' mkey.Add, so keys and values stay one-to-one. An empty key stores the value without a key
     ''' but still records "" in mkey, which keeps the pairing.
     ''' </summary>
@@ -26,13 +26,15 @@ Public Class dCollection
             End If
             mkey.Add(sKey)
         Catch ex As Exception
+            Return False
         End Try
         Add = True
     End Function
 
     ''' <summary>
     ''' Replaces a value by removing and re-adding it, so it moves to the end of the order. The
-    ''' result comes from Add and is therefore always True, so a missing key is not reported.
+    ''' result comes from Add, which finds the key removed and returns True, so a missing key is
+    ''' not reported.
     ''' </summary>
     Public Function SetValue(ByRef objNewMember As Object, ByVal sKey As String) As Boolean
         SetValue = True

@@ -228,6 +228,14 @@ Public Class ApFrameworkTests
     End Sub
 
     <Fact>
+    Public Sub DCollection_AddUnderAKeyAlreadyThere_ReturnsFalseAndKeepsTheFirstValue()
+        Dim d As New dCollection
+        Assert.True(d.Add("HYDROID", "IDNAME"))
+        Assert.False(d.Add("OTHER", "IDNAME"))
+        Assert.Equal("HYDROID", d.GetValue("IDNAME"))
+    End Sub
+
+    <Fact>
     Public Sub LicenceChecks_AnswerNotAvailable()
         Dim utils As New ApUtilsGen
         Assert.False(utils.IsLicensed(esriProductCode.esriProductCodeProfessional))

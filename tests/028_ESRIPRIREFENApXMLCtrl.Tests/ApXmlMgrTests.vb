@@ -98,6 +98,14 @@ Public Class ApXmlMgrTests
     End Sub
 
     <Fact>
+    Public Sub DCollection_AddUnderAKeyAlreadyThere_ReturnsFalseAndKeepsTheFirstValue()
+        Dim d As New dCollection
+        Assert.True(d.Add("HYDROID", "IDNAME"))
+        Assert.False(d.Add("OTHER", "IDNAME"))
+        Assert.Equal("HYDROID", d.GetValue("IDNAME"))
+    End Sub
+
+    <Fact>
     Public Sub FrmEdit_SavingTheTextOfANodeWithChildElements_KeepsThem()
         Dim doc As New XmlDocument
         doc.LoadXml("<Config><Note>keep <b>this</b> &amp; that</Note></Config>")
