@@ -64,12 +64,12 @@ Partial Public Class ApConfigWSHP
                         sR = 15
                         sC = 11
 
-                    ' MDBPATH and TABLENAME both map to row 33, column 2.
+                    ' MDBPATH maps to row 33 and TABLENAME to the row below it, both in column 2.
                     Case "MDBPATH"
                         sR = 33
                         sC = 2
                     Case "TABLENAME"
-                        sR = 33
+                        sR = 34
                         sC = 2
 
                     Case "HYDROID"

@@ -362,7 +362,7 @@ Partial Public Class ApConfigWSHP
                         Case "A4" : sRow = 15 : sCol = 9
                         Case "A5" : sRow = 15 : sCol = 11
                         Case "MDBPATH" : sRow = 33 : sCol = 2
-                        Case "TABLENAME" : sRow = 33 : sCol = 2
+                        Case "TABLENAME" : sRow = 34 : sCol = 2
                         Case "HYDROID" : sRow = 3 : sCol = 2
                     End Select
                 End If

@@ -65,4 +65,18 @@ Public Class ApConfigWshpTests
         End While
         Assert.Equal({7, 9}, codes)
     End Sub
+
+    ' The regression sheet's database path and table name where the configuration gives them no cell: each goes to
+    ' its own fixed cell, so the table name does not overwrite the path.
+    <Fact>
+    Public Sub GetFieldRowColumn_OfThePathAndTheTableName_GivesTwoCells()
+        Dim fields As New ApFields
+        Dim cells As New List(Of String)
+        For Each tag As String In {"MDBPATH", "TABLENAME"}
+            Dim r, c As Short
+            ApConfigWSHP.GetFieldRowColumn(fields.Create(tag, ApField.ApFieldMustExist.E_Check, esriFieldType.esriFieldTypeString), r, c)
+            cells.Add(r & "," & c)
+        Next
+        Assert.Equal({"33,2", "34,2"}, cells)
+    End Sub
 End Class
