@@ -385,8 +385,8 @@ ErrHand:
 
     End Function
     ''' <summary>
-    ''' Same ring search, but only points with both offsets non-zero are tested. Level 1 tests just
-    ''' the four diagonals, and level 2 tests 16 points.
+    ''' Same ring search, but the point under snapPoint itself is not tested. Level 1 tests its eight
+    ''' neighbours, and level 2 tests 24 points.
     ''' </summary>
     Public Shared Function SnapToClosestOtherCellWithinPoly1(ByRef snapPoint As ESRI.ArcGIS.Geometry.IPoint, ByVal curvePoint As ESRI.ArcGIS.Geometry.IPoint, _
                                         ByVal geoDEMCutLayer As ESRI.ArcGIS.Carto.IRasterLayer, ByVal cellSize As Double) As Boolean
@@ -415,8 +415,8 @@ ErrHand:
             pUnitMPts1 = New ESRI.ArcGIS.Geometry.Multipoint
             For j = -iLevel To iLevel
                 For k = -iLevel To iLevel
-                    ' This drops the whole row and column through snapPoint, not only the centre.
-                    If Not (j = 0) And Not (k = 0) Then
+                    ' This drops only the centre.
+                    If Not (j = 0) Or Not (k = 0) Then
                         pMapPt1 = New ESRI.ArcGIS.Geometry.Point
                         pMapPt1.X = x + j * cellSize
                         pMapPt1.Y = y + k * cellSize

@@ -276,9 +276,8 @@ ErrHandler:
 			For i = -k To k
 				For j = -k To k
 
-					' Keeps only cells off both the row and the column through snapPoint. For k =
-					' 1 that is just the four diagonal corners.
-					If i <> 0 And j <> 0 Then
+					' Keeps every cell of the square but the one under snapPoint itself.
+					If i <> 0 Or j <> 0 Then
 						newGridPoint = New Point
 						newGridPoint.X = xLoc + i * cellSize
 						newGridPoint.Y = yLoc + j * cellSize

@@ -79,4 +79,20 @@ Public Class ApConfigWshpTests
         Next
         Assert.Equal({"33,2", "34,2"}, cells)
     End Sub
+
+    ' A point snapped to an isolated data cell of the grid moves to the closest other data cell: here the one two
+    ' cells to its right, on its own row, rather than the farther one on the diagonal.
+    <Fact>
+    Public Sub SnapToClosestOtherCellWithinPoly1_FindsTheCellOnItsRow()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "snap008_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim n As String = "-9999 -9999 -9999 -9999"
+        IO.File.WriteAllText(IO.Path.Combine(dir, "Dem.asc"), "ncols 5" & vbLf & "nrows 5" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf &
+                             n & " 9" & vbLf & n & " -9999" & vbLf & "-9999 -9999 5 -9999 7" & vbLf & n & " -9999" & vbLf & n & " -9999" & vbLf)
+        Dim dem As New RasterLayer
+        dem.CreateFromFilePath(IO.Path.Combine(dir, "Dem.asc"))
+        Dim p As IPoint = New PointClass With {.X = 2.5, .Y = 2.5}
+        Assert.True(ApConfigWSHP.SnapToClosestOtherCellWithinPoly1(p, New PointClass With {.X = 2.5, .Y = 2.5}, dem, 1))
+        Assert.Equal("4.5,2.5", p.X & "," & p.Y)
+    End Sub
 End Class
