@@ -204,7 +204,7 @@ Partial Public Class ExtractParams
                                 sComment = ApConfigBasic.HashtableGetString(htLableandDesc, CStr(sitem), "")
 
                                 sstationYears = ApConfigBasic.HashtableGetString(htGageYears, CStr(sitem), "")
-                                ssRegyears = ApConfigBasic.HashtableGetString(htRegrYears, CStr(sitem), "")
+                                ssRegyears = ApConfigBasic.HashtableGetString(htRegrYears, CStr(ApConfigBasic.HashtableGetString(htStationNames, CStr(sitem), sitem)), "")
                                 sWeightedDesc = ""
                                 If IsNumeric(sstationYears) And IsNumeric(ssRegyears) Then
                                     ' Equivalent years here are the plain sum of the gage and

@@ -119,6 +119,17 @@ Public Class ExtractParamsTests
         Assert.Contains(rows, Function(r) r.StartsWith("|Q10|"))
     End Sub
 
+    ' Weighted flows of a single gage that lists a statistic with the "W" suffix (Q10W for the regression's Q10): the
+    ' equivalent years add the regression's years of Q10 to the gage's, instead of coming out blank.
+    <Fact>
+    Public Sub GagesWeightedFlows_OneGageWithTheWSuffix_AddsTheRegressionYears()
+        Dim ht As New Hashtable From {{"AREA2MI", 110.0}, {"UpstreamStationArea", 100.0},
+            {"UpstreamGageEstimatedFlows", New Hashtable From {{"Q10W", "80"}}}, {"UpstreamGageYears", New Hashtable From {{"Q10W", "20"}}},
+            {"RegressionFlows", New Hashtable From {{"Q10", "100"}}}, {"RegressionYears", New Hashtable From {{"Q10", "10"}}}}
+        ExtractParams.ComputeGagesWeightedFlows(Nothing, True, False, ht)
+        Assert.EndsWith("|30", CType(ht("WeightedFlows"), String())(1))
+    End Sub
+
     ' ComputeParams for a watershed point whose OID differs from the point it was delineated from: the watershed-area
     ' parameter is looked up under the StreamStats configuration and the result XML is built.
     <Fact>
