@@ -221,6 +221,7 @@ Public Class GPToolOp
                 pGPresult = gp.Execute("MakeFeatureLayer_management", pArgArrayAll, Nothing)
 
             Catch ex As Exception
+                iret = 1
                 slog = slog & vbCrLf & ex.ToString
                 GoTo cleanup
             End Try

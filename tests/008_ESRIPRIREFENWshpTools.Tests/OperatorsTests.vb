@@ -83,8 +83,9 @@ Public Class OperatorsTests
     End Function
 
     ' The parameter as the configuration defines it, its datasets found in the data folder the way ExtractParams
-    ' finds them, evaluated by its operator: the value, or the message when the operator gives one.
-    Private Shared Function Compute(tag As String) As String
+    ' finds them (and the watershed layer where one is given), evaluated by its operator: the value, or the message when the
+    ' operator gives one.
+    Private Shared Function Compute(tag As String, Optional watershedLayer As Object = Nothing) As String
         ApConfig.initConfig("ArcHydroTools.xml")
         Dim mgr As ApProgworkMgr = ApConfigWork.pApProgMgr
         Dim node As Xml.XmlNode = mgr.GetFunctionParamNode(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), "WshParams", "ApFields[@TagName='ApFields']")
@@ -100,6 +101,7 @@ Public Class OperatorsTests
         data.Add("1", "OID") : data.Add("1", "MOID") : data.Add(Folder, "TempLocation") : data.Add(Folder, "DATAPATH")
         data.Add(Wshed, "LOCALFEATURE") : data.Add(Wshed, "MFEATURE") : data.Add(Stream, "LFEATURE") : data.Add(Gage, "PFEATURE")
         fields.GetApFieldByTagName("AREA").Value = 6
+        If watershedLayer IsNot Nothing Then data.Add(watershedLayer, "WATERSHEDFLAYER")
         Dim op As IWSHParamOp = CType(ApConfigBasic.TryToCreateObject(field.GetAdditionalParams().GetValueString("CUSTOPNAME")), IWSHParamOp)
         Dim status As Short = op.Evaluate(field, Nothing, Nothing, CType(Wshed.ShapeCopy, IPolygon), data)
         Return status & "|" & CStr(field.Value) & "|" & data.GetValueString("MSG", "")
@@ -151,5 +153,12 @@ Public Class OperatorsTests
         Dim args As ESRI.ArcGIS.esriSystem.IVariantArray = New ESRI.ArcGIS.esriSystem.VarArray
         args.Add("wshed_ML1")
         Assert.ThrowsAny(Of Exception)(Function() New ESRI.ArcGIS.Geoprocessing.GeoProcessor().Execute("Delete_management", args, Nothing))
+    End Sub
+
+    ' The geoprocessing operator's one-feature layer cannot be made (the watershed layer given has lost its data): the
+    ' run says so in its message instead of ending as if it had succeeded.
+    <Fact>
+    Public Sub GeoprocessingOperator_WhoseLayerCannotBeMade_SaysSo()
+        Assert.StartsWith("0||Error when computing parameter GPRESULT for the local watershed:", Compute("GPRESULT", New ESRI.ArcGIS.Carto.FeatureLayerClass))
     End Sub
 End Class
