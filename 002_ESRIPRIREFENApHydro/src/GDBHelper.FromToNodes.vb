@@ -132,6 +132,7 @@ Partial Public Class GDBHelper
                     If trackcancel.Continue() = False Then
                         If Not messages Is Nothing Then messages.AddWarning("Operation cancelled by the user!")
                         ' A cancel returns the number of records reached so far, not a node count.
+                        pGPUtilities2.CleanupEditSession(False)
                         Return TotalRecs
                     End If
                 End If
@@ -209,6 +210,7 @@ Partial Public Class GDBHelper
             pGPUtilities2.CleanupEditSession(False)
             SetFromToNode = FromPoints.Count
         Catch ex As Exception
+            If Not pGPUtilities2 Is Nothing Then pGPUtilities2.CleanupEditSession(True)
             If Not messages Is Nothing Then messages.AddMessage("SetFromToNode,_3049 " & ex.ToString)
         Finally
             If Not rstCursor Is Nothing Then
@@ -403,6 +405,7 @@ Partial Public Class GDBHelper
             If Not NodeDict Is Nothing Then
                 SetFromToNodeDict = NodeDict.Count
             End If
+            If Not pGPUtilities2 Is Nothing Then pGPUtilities2.CleanupEditSession(True)
             exMessage = "SetFromToNode,_3049 " & ex.ToString
             If Not messages Is Nothing Then messages.AddMessage(exMessage)
         Finally
@@ -625,6 +628,7 @@ Partial Public Class GDBHelper
             If Not NodeDict Is Nothing Then
                 SetFromToNodeList = NodeDict.Count
             End If
+            If Not pGPUtilities2 Is Nothing Then pGPUtilities2.CleanupEditSession(True)
             exMessage = "SetFromToNode,_3049 " & ex.ToString
             If Not messages Is Nothing Then messages.AddMessage(exMessage)
         Finally

@@ -20,6 +20,17 @@ Public Class ApConfigDataEditTests
         Assert.NotEqual(CInt(second.Value(fc.FindField("FROM_NODE"))), CInt(second.Value(fc.FindField("TO_NODE"))))
     End Sub
 
+    ' GDBHelper's SetFromToNode cancelled in its progress dialog closes the edit session it opened on the reaches.
+    <Fact>
+    Public Sub GDBHelperSetFromToNode_Cancelled_ClosesItsEditSession()
+        Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "Reach", esriGeometryType.esriGeometryPolyline, "FROM_NODE:I TO_NODE:I",
+            {New Object() {New Double() {0, 0, 10, 0}}})
+        Dim tracker As New ESRI.ArcGIS.Display.CancelTracker
+        tracker.Cancel()
+        GDBHelper.SetFromToNode(fc, 0, tracker, Nothing, "")
+        Assert.False(CType(CType(fc, IDataset).Workspace, IWorkspaceEdit).IsBeingEdited())
+    End Sub
+
     <Fact>
     Public Sub GetClosestFeature_GivesTheDistanceOfTheFeatureItReturns()
         Dim fc As IFeatureClass = TestData.Shapefile(TestData.ShapefileWorkspace(), "River", esriGeometryType.esriGeometryPolyline, "HYDROID:I",
