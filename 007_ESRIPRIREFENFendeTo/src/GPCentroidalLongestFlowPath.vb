@@ -664,6 +664,7 @@ Public Class GPCentroidalLongestFlowPath
                     ' not processed.
                     If intFeat Is Nothing Then
                         exMessage = "Compute flow path for the drainage area and try again!"
+                        pGPUtils1.CleanupEditSession(False)
                         Return exMessage
                     End If
                     If Not intCursor Is Nothing Then
@@ -679,6 +680,7 @@ Public Class GPCentroidalLongestFlowPath
                     ' path does.
                     If pCentroidPoint Is Nothing Then
                         exMessage = "Compute centroid for the drainage area and try again!"
+                        pGPUtils1.CleanupEditSession(False)
                         Return exMessage
                     End If
                     If Not pCentroidFCursor Is Nothing Then

@@ -48,6 +48,21 @@ Public Class GPFunctionValuesTests
         Assert.Equal({20.0, 0.0}, FendeToTests.Values(rivers, "ELEVDS").Select(Function(v) CDbl(v)))
     End Sub
 
+    ' Centroidal Longest Flowpath on a subbasin (in the map) that has no longest flow path: the run stops at its message,
+    ' and the edit session it opened on the subbasins' workspace is closed.
+    <Fact>
+    Public Sub CentroidalLongestFlowpath_SubbasinWithoutFlowPath_ClosesItsEditSession()
+        Dim d As String = FendeToTests.NewFolder()
+        Dim subbasins = FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {Square(0, 0), 101}}, d)
+        Dim centroids = FendeToTests.Shapes("Centroid", esriGeometryType.esriGeometryPoint, "HYDROID:I DRAINID:I", {New Object() {New Double() {5, 5}, 1, 101}}, d)
+        Dim paths = FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {}, d)
+        Dim layer = CType(Host.LayerLoader.Add(FendeToTests.StartApp(), subbasins), ESRI.ArcGIS.Carto.IFeatureLayer)
+        Dim lines As List(Of String) = Nothing
+        RunGP("CentroidalLongestFlowpath", lines, layer.Name, centroids, paths, IO.Path.Combine(d, "CLFP.shp").Replace("/", "\"))
+        Assert.True(lines.Any(Function(l) l.Contains("Compute flow path for the drainage area")), String.Join(" / ", lines))
+        Assert.False(CType(CType(layer.FeatureClass, IDataset).Workspace, IWorkspaceEdit).IsBeingEdited())
+    End Sub
+
     ' Generate CN Grid: a polygon whose four soil group shares are all 0 has no weighted CN; it keeps the CN it holds
     ' (as a polygon with a land use missing from the lookup does) instead of getting 0 / 0.
     <Fact>
