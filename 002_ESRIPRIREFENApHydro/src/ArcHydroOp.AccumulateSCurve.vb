@@ -226,15 +226,15 @@ Partial Public Class ArcHydroOp
                     MyoutputTime = pTSTrow.Value(tstimeField.index)
                     MyoutputAccumulatedTimeSeriesValue = pTSTrow.Value(tsValueField.index)
 
-                    ' Output times are taken only from the first subwatershed read. Every later
-                    ' subwatershed is written against that same time index, position by position.
+                    ' Each subwatershed's output times are kept under its HydroID and position, so
+                    ' every value is written at the time it was read with.
                     If cntIDs = 0 Then
                         If startDate = "" Then
                             startDate = MyoutputTime
                         End If
-                        TSHash.Add(counter, MyoutputTime) 'Store list of output times for reuse
                         counter = counter + 1
                     End If
+                    TSHash.Add(pCurrentFeature & "," & cntTSTime, MyoutputTime) 'Store list of output times for reuse
                     ' Running sum of increments. For example, values 2, 3 and 5 are stored as 2, 5
                     ' and 10.
                     AccumulatedVal = AccumulatedVal + MyoutputAccumulatedTimeSeriesValue
@@ -342,10 +342,8 @@ Partial Public Class ArcHydroOp
 
                     pTargetTSBuffer.Value(featureTSTField.index) = pCurrentFeature
                     pTargetTSBuffer.Value(varidTSTField.index) = targetTSTypeID
-                    ' TSHash keys are Long counters 0, 1, 2 and so on, matching the Long loop
-                    ' variable. The value at position cnt of any subwatershed gets the first
-                    ' subwatershed's cnt-th time.
-                    pTargetTSBuffer.Value(tstimeTSTField.index) = TSHash.Item(cnt)
+                    ' The value at position cnt gets the time of this subwatershed's cnt-th row.
+                    pTargetTSBuffer.Value(tstimeTSTField.index) = TSHash.Item(pCurrentFeature & "," & cnt)
 
 
                     pTargetTSBuffer.Value(tsValueTSTField.index) = HydroIDTSTH(cnt)
