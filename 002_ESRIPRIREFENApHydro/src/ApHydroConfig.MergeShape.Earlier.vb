@@ -331,6 +331,7 @@ Partial Public Class ApHydroConfig
                         ' In related-class mode, the first related source feature supplies
                         ' HydroID, GridID, NextDownID and OID. With several related features,
                         ' their shapes are unioned into one polygon.
+                        If pRelationshipClass Is Nothing Then Throw New Exception("No relationship was found between " & pFCTracing.AliasName & " and " & pFCSource.AliasName & ".")
                         pSet = pRelationshipClass.GetObjectsRelatedToObject(pFTr)
                         If pSet.Count > 0 Then
                             pFtrSrc = CType(pSet.Next(), IFeature)

@@ -267,8 +267,8 @@ Partial Public Class ApHydroConfig
             End If
 
             ' A relationship class must link the tracing layer to the source layer, on either
-            ' its origin or its destination side, matched by alias name. If none matches,
-            ' pRelationshipClass ends up Nothing.
+            ' its origin or its destination side, matched by alias name. If none matches, the
+            ' run stops with that error at the first tracing feature.
             If bHasSourceLayer Then
                 'Get the relationship class for tracing layer
                 pEnumRelClass = pFCTracing.RelationshipClasses(esriRelRole.esriRelRoleAny)
@@ -371,6 +371,7 @@ Partial Public Class ApHydroConfig
                     'get HydroID from source layer
                     If bHasSourceLayer Then
                         Dim pEnumObjects As ISet
+                        If pRelationshipClass Is Nothing Then Throw New Exception("No relationship was found between " & pFCTracing.AliasName & " and " & pFCSource.AliasName & ".")
                         pEnumObjects = pRelationshipClass.GetObjectsRelatedToObject(pTraceLayerFeature)
                         If pEnumObjects.Count > 0 Then
                             pSourceFeature = pEnumObjects.Next

@@ -28,4 +28,18 @@ Public Class MergeShapeTests
         Assert.Equal({100.0, 100.0, 300.0}, {1, 2, 3}.Select(Function(id) If(area.ContainsKey(id), area(id), 0.0)))
     End Sub
 
+    ' Source polygons of another class than the traced one, with no relationship class between them: the run stops
+    ' with that error.
+    <Fact>
+    Public Sub ASourceNotRelatedToTheTracedClass_StopsTheRunWithThatError()
+        ' The application and its framework manager, as the host starts them.
+        Assert.NotNull(ApHydroTests.App)
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
+        Dim reaches = TestData.Shapefile(ws, "Reaches", esriGeometryType.esriGeometryPolygon, "HYDROID:I NEXTDOWNID:I", {New Object() {TestData.Square(0, 0), 1, -1}})
+        Dim areas = TestData.Shapefile(ws, "Areas", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {TestData.Square(0, 0), 1}})
+        Dim acc = TestData.Shapefile(ws, "Acc", esriGeometryType.esriGeometryPolygon, "FEATUREID:I", {})
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() ApHydroConfig.MergeShape(ApConfigWork.pApProgMgr, reaches, areas, acc, Nothing, "NEXTDOWNID", 0, True, False, "FEATUREID", Nothing, Nothing, False))
+        Assert.Equal("No relationship was found between Reaches and Areas.", ex.Message)
+    End Sub
+
 End Class
