@@ -422,6 +422,8 @@ Partial Public Class ArcHydroOp
                 If Not pRelClass Is Nothing Then
                     selectionSet = pRelClass.GetObjectsRelatedToObject(CType(pTargetFeat, IObject))
                     selectionSet.Reset()
+                Else
+                    Throw New Exception("No relationship was found between " & pTargetFC.AliasName & " and " & sourceFC.AliasName & ".")
                 End If
 
                 If selectionSet.Count > 0 Then

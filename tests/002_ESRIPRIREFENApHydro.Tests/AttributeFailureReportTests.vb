@@ -49,6 +49,7 @@ Public Class AttributeFailureReportTests
                                                                 False, ApHydroConfig.ApSummarizeOperation.ApSum, Nothing, Nothing, exMessage)
         Assert.Equal("20003", result)
         Assert.NotEqual("", exMessage)
+        Assert.Equal("No relationship was found between Catchment and DrainageLine.", exMessage)
     End Sub
 
     ' A text field cannot be summed: Accumulate Attributes, which calls this, then says it could not accumulate.
