@@ -58,7 +58,12 @@ Public Class GPFunctionValuesTests
         Dim paths = FendeToTests.Shapes("LongestFlowPath", esriGeometryType.esriGeometryPolyline, "DRAINID:I", {}, d)
         Dim layer = CType(Host.LayerLoader.Add(FendeToTests.StartApp(), subbasins), ESRI.ArcGIS.Carto.IFeatureLayer)
         Dim lines As List(Of String) = Nothing
-        RunGP("CentroidalLongestFlowpath", lines, layer.Name, centroids, paths, IO.Path.Combine(d, "CLFP.shp").Replace("/", "\"))
+        Try
+            RunGP("CentroidalLongestFlowpath", lines, layer.Name, centroids, paths, IO.Path.Combine(d, "CLFP.shp").Replace("/", "\"))
+        Finally
+            ' The framework manager the tool found in that document is let go, as StartApp does, for the tests after.
+            GetType(ApConfigGP).GetField("m_apProgMgr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        End Try
         Assert.True(lines.Any(Function(l) l.Contains("Compute flow path for the drainage area")), String.Join(" / ", lines))
         Assert.False(CType(CType(layer.FeatureClass, IDataset).Workspace, IWorkspaceEdit).IsBeingEdited())
     End Sub

@@ -112,7 +112,8 @@ Partial Public Class TimeSeriesMgrTests
     End Sub
 
     ' The menu's Accumulate SCurve item: the incremental rain (type 2) of each subwatershed between the dates is
-    ' summed step by step into type 5; the day after the range and the other type are left out.
+    ' summed step by step into type 5, at that subwatershed's own days (12's series starts a day later); the day after
+    ' the range and the other type are left out.
     <Fact>
     Public Sub AccumulateSCurveMenuItem_WritesTheRunningSumsOfEachSubwatershed()
         Dim dir As String = NewFolder()
@@ -120,7 +121,7 @@ Partial Public Class TimeSeriesMgrTests
         AddPolygons(app, dir, "Subwatershed", {"HYDROID"}, {TestData.Square(0, 0, 10), 11}, {TestData.Square(10, 0, 10), 12})
         AddTable(app, dir, "TSTABLE", TSFields.Concat({"TSTIME_DBL", esriFieldType.esriFieldTypeDouble}).ToArray(),
                  New Object() {11, 2, #1/1/2020#, 0.5, 43831.0}, New Object() {11, 2, #1/2/2020#, 0.7, 43832.0}, New Object() {11, 2, #1/9/2020#, 5.0, 43839.0},
-                 New Object() {12, 2, #1/1/2020#, 0.2, 43831.0}, New Object() {12, 2, #1/2/2020#, 0.4, 43832.0}, New Object() {12, 6, #1/1/2020#, 3.0, 43831.0})
+                 New Object() {12, 2, #1/2/2020#, 0.4, 43832.0}, New Object() {12, 6, #1/1/2020#, 3.0, 43831.0})
         AddTable(app, dir, "VariableDefinition", {"HYDROID", esriFieldType.esriFieldTypeInteger, "VARNAME", esriFieldType.esriFieldTypeString, "TIMESTEP", esriFieldType.esriFieldTypeInteger,
                  "TIMEUNITS", esriFieldType.esriFieldTypeString, "DATATYPE", esriFieldType.esriFieldTypeInteger},
                  New Object() {2, "Rain", 1, "Day", 3}, New Object() {5, "Accumulated rain", 1, "Day", 2}, New Object() {6, "Stage", 1, "Day", 1})
@@ -130,23 +131,6 @@ Partial Public Class TimeSeriesMgrTests
 
         Assert.Contains(seen, Function(d) d.Title = "Accumulate SCurve" AndAlso d.Text.Contains("Source TS Type:"))
         Assert.Equal("Accumulate SCurve: Accumulate SCurve completed successfully!", seen.Last().ToString())
-        Assert.Equal({"11 5 01/01 0.5", "11 5 01/02 1.2", "12 5 01/01 0.2", "12 5 01/02 0.6"}, TargetRows(dir))
-    End Sub
-
-    ' A subwatershed whose series starts a day later than the first one read: its sums are written at its own days.
-    <Fact>
-    Public Sub AccumulateSCurve_WritesEachSubwatershedsSumsAtItsOwnTimes()
-        Dim dir As String = NewFolder()
-        Dim app As IApplication = StartSession(dir)
-        AddPolygons(app, dir, "Subwatershed", {"HYDROID"}, {TestData.Square(0, 0, 10), 11}, {TestData.Square(10, 0, 10), 12})
-        AddTable(app, dir, "TSTABLE", TSFields.Concat({"TSTIME_DBL", esriFieldType.esriFieldTypeDouble}).ToArray(),
-                 New Object() {11, 2, #1/1/2020#, 0.5, 43831.0}, New Object() {11, 2, #1/2/2020#, 0.7, 43832.0}, New Object() {12, 2, #1/2/2020#, 0.4, 43832.0})
-        AddTable(app, dir, "VariableDefinition", {"HYDROID", esriFieldType.esriFieldTypeInteger, "VARNAME", esriFieldType.esriFieldTypeString, "TIMESTEP", esriFieldType.esriFieldTypeInteger,
-                 "TIMEUNITS", esriFieldType.esriFieldTypeString, "DATATYPE", esriFieldType.esriFieldTypeInteger},
-                 New Object() {2, "Rain", 1, "Day", 3}, New Object() {5, "Accumulated rain", 1, "Day", 2})
-
-        ClickItem(TestData.Items(New MenuTS).Single(Function(id) id.EndsWith(".CmdSCurveAcc")), "cboTSTypeS", "2 [Rain]", "cboTSTypeT", "5 [Accumulated rain]", "txtStartDate", "01/01/2020", "txtEndDate", "01/02/2020")
-
         Assert.Equal({"11 5 01/01 0.5", "11 5 01/02 1.2", "12 5 01/02 0.4"}, TargetRows(dir))
     End Sub
 
