@@ -44,7 +44,8 @@ Partial Public Class ArcHydroGPToolsTests
     ' ValueSum of each unit patch written.
     Private Shared Function UnitPatchSums(neighbour As ApFPatch.ApConnPoint, mode As ApConfigGPSS.PatchProcessingType, ByRef patch As ApFPatch, Optional minimum As Double = 100) As List(Of Double)
         Host.Session.Start()
-        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace()
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
         Dim points As New List(Of Object())
         For x As Integer = 1 To 9 Step 2
             For y As Integer = 1 To 9 Step 2
@@ -57,13 +58,6 @@ Partial Public Class ArcHydroGPToolsTests
         patch = New ApFPatch(patches.GetFeature(0), 1, minimum)
         Dim conn As New ApFPatch.ApConnPoint(New PointClass With {.X = 10, .Y = 5}, 1, 1) With {.RelatedPoint = neighbour}
         ApConfigGPSS.ProcessUnitPatchWithGeometryWK(patch, fitPoints, units, minimum, 2, 2.5, 0, , , conn, mode)
-        Dim sums As New List(Of Double)
-        Dim c As IFeatureCursor = units.Search(Nothing, False)
-        Dim f As IFeature = c.NextFeature()
-        While f IsNot Nothing
-            sums.Add(CDbl(f.Value(units.FindField("ValueSum"))))
-            f = c.NextFeature()
-        End While
-        Return sums
+        Return Rows(dir, "UnitPatch", "ValueSum").Select(Function(r) CDbl(r(0))).ToList()
     End Function
 End Class
