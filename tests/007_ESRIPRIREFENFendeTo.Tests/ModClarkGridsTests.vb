@@ -12,7 +12,7 @@ Public Class ModClarkGridsTests
     ' Builds the rain grid of the HRAP cells given (HRAP_X, HRAP_Y, then x0, y0 of a 100 x 100 cell) over their extent;
     ' returns each subcell's "CELL_X CELL_Y" and the cell size it saved (the configuration's own is put back).
     Private Shared Function HrapGrid(ByVal cells As Integer()(), ByRef cellSize As String) As List(Of String)
-        Dim app = Host.Session.Start()
+        Dim app = FendeToTests.StartApp()
         Dim schema As String = FendeToTests.NewFolder()
         FendeToTests.Shapes("HRAP_Alb", esriGeometryType.esriGeometryPolygon, "HRAP_X:I HRAP_Y:I",
                             cells.Select(Function(c) New Object() {New Double() {c(2), c(3), c(2), c(3) + 100, c(2) + 100, c(3) + 100, c(2) + 100, c(3), c(2), c(3)}, c(0), c(1)}).ToArray(), schema)
