@@ -87,6 +87,7 @@ Public Class GPFunctionValuesTests
         Dim cells = FendeToTests.Shapes("GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_Area:D CELL_X:I CELL_Y:I CN:D",
                                         {New Object() {Square(0, 0), 100.0, 0, 0, 62.5}})
         Dim rasters As String = FendeToTests.NewFolder(), node As String = ""
+        FendeToTests.StartApp()
         Dim mgr = ApConfigGP.GetProgMgrInMap(node, "BrinoDor.xml")
         Dim element As String = mgr.pUtils.GetMapElementName(mgr.pMxDoc, mgr.pMap.Name, mgr.pMap)
         mgr.SetRasterLocation(node, rasters)
