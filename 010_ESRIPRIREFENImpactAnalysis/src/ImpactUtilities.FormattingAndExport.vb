@@ -580,11 +580,11 @@ Partial Public Class ImpactUtilities
                                 ByVal newHeight As Single) As String
         Try
             Dim bmp As Bitmap = New Bitmap(inputBitmapPath)
-            Dim pictureBoxHeightInches As Single = CSng(bmp.Width / dpiX)
-            Dim pictureBoxWidthInches As Single = CSng(bmp.Height / dpiY)
-            ' The ratio compares newHeight with the bitmap width in inches. For example, 960 px at
-            ' dpiX 96 is 10 in, so newHeight 5 gives 0.5 and the output is 480 px wide with the
-            ' height also halved.
+            Dim pictureBoxHeightInches As Single = CSng(bmp.Height / dpiY)
+            Dim pictureBoxWidthInches As Single = CSng(bmp.Width / dpiX)
+            ' The ratio compares newHeight with the bitmap height in inches. For example, 960 px at
+            ' dpiY 96 is 10 in, so newHeight 5 gives 0.5 and the output is 480 px high with the
+            ' width also halved.
             Dim ratio As Single = CSng(newHeight / pictureBoxHeightInches)
 
             Dim bmp2 As Bitmap = New Bitmap(CInt(bmp.Width * ratio), CInt(bmp.Height * ratio))

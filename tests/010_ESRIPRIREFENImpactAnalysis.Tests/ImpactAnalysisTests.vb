@@ -273,6 +273,17 @@ Public Class ImpactAnalysisTests
         End Using
     End Sub
 
+    ' A picture resized to a height (in inches at the given dots per inch) gets that height, its width in
+    ' proportion: 200 x 100 pixels at 100 dpi (2 x 1 in) made 0.5 in high is 100 x 50 pixels.
+    <Fact>
+    Public Sub ResizeImage_ScalesToTheRequestedHeight()
+        Dim file As String = IO.Path.Combine(Folder, "wide.bmp")
+        Using bmp As New Drawing.Bitmap(200, 100) : bmp.Save(file, Drawing.Imaging.ImageFormat.Bmp) : End Using
+        Using result As New Drawing.Bitmap(ImpactUtilities.ResizeImage(file, 100, 100, 0.5))
+            Assert.Equal({100, 50}, {result.Width, result.Height})
+        End Using
+    End Sub
+
     ' The report of the selected feature: Word fills the template's bookmarks (TITLE, SITE from the report
     ' layer) and adds the bookmark the template lacks, OWNER, which has no value: the command names it.
     <Fact>
