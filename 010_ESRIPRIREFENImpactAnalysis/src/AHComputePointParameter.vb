@@ -570,6 +570,9 @@ cont:
                 End If
                 dParams.SetValue(pPointFeature, "PFEATURE")
                 sOut = ExtParametersByPoint(apProgMgr, cApFields, sMsg, pApField2Operator, dParams)
+                If Not CBool(sOut) Then
+                    Throw New ApplicationException("Point parameters could not be computed for feature " & pPointFeature.OID & ".")
+                End If
                 For Each pApField In cApFields.Values
                     If pApField.Required Then
                         ' The field position is looked up once and cached on the field for all

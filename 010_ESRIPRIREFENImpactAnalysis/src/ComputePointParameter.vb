@@ -511,6 +511,9 @@ Public Class ComputePointParameter
 
                 Dim sMsg As String
                 sMsg = ExtParametersByPoint(ApConfigWork.apProgMgr, cApFields, strMsg, dBasinParams2, dBasinParams)
+                If Not CBool(sMsg) Then
+                    Throw New ApplicationException("Point parameters could not be computed for feature " & pfeature.OID & ".")
+                End If
 
                 For Each pApfield In cApFields.Values
                     ' A field index is looked up once, on the first feature, and then reused for
