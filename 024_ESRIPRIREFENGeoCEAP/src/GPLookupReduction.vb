@@ -752,9 +752,10 @@ Public Class GPLookupReduction
                                 statsObjc.Field = pctSubField
                                 statsObjc.Cursor = pUpdateCursor
                                 dataStatistics = statsObjc.Statistics
-                                ' Example: source rows hold 10 and 5, so the sum is 15, and target
-                                ' rows hold 20 and 30, so the maximum is 30. The first target row
-                                ' returned then gets 45, whichever row that is.
+                                ' The maximum of the target rows is read here, but the row written
+                                ' below takes the sum on top of its own percentage. Example: source
+                                ' rows hold 10 and 5, so the sum is 15, and target rows hold 20 and
+                                ' 30; the first target row returned, say the one of 20, gets 35.
                                 subAreaPctValue = dataStatistics.Maximum
 
                                 If Not pUpdateCursor Is Nothing Then
@@ -765,8 +766,11 @@ Public Class GPLookupReduction
                                 pUpdateCursor = pOuTable.Search(pFilterForLu, False)
                                 pUpdateRow = pUpdateCursor.NextRow
                                 If (Not pUpdateRow Is Nothing) Then
-                                    ' Only one target row is written. Any other target rows keep
-                                    ' their old values.
+                                    ' Only one target row is written, its own percentage (a null one
+                                    ' counts as zero) plus the sum. Any other target rows keep their
+                                    ' old values.
+                                    subAreaPctValue = 0
+                                    If Not IsDBNull(pUpdateRow.Value(subFieldIndex)) Then subAreaPctValue = pUpdateRow.Value(subFieldIndex)
                                     pUpdateRow.Value(subFieldIndex) = subAreaPctValue + sumSubFieldValue
                                     pUpdateRow.Store()
                                 End If
