@@ -730,18 +730,6 @@ Public Class GPLookupReduction
                             End If
                             If consolidate Then
 
-                                Dim oidQF As IQueryFilter
-                                oidQF = New QueryFilter
-                                oidQF.WhereClause = hruClauseForLu
-                                Try
-                                    ' Source rows are deleted before any target row is looked up.
-                                    ' If no target row exists, their percentages are not added
-                                    ' anywhere. A failed delete is ignored and the loop continues.
-                                    pOuTable.DeleteSearchedRows(oidQF)
-                                Catch ex As Exception
-
-                                End Try
-
                                 'Filters for updating the record that receives the consolidated value
                                 pFilterForLu.WhereClause = hruClause
                                 pUpdateCursor = pOuTable.Search(pFilterForLu, False)
@@ -778,6 +766,21 @@ Public Class GPLookupReduction
                                 If Not pUpdateCursor Is Nothing Then
                                     Marshal.ReleaseComObject(pUpdateCursor)
                                     pUpdateCursor = Nothing
+                                End If
+
+                                If (Not pUpdateRow Is Nothing) Then
+                                    Dim oidQF As IQueryFilter
+                                    oidQF = New QueryFilter
+                                    oidQF.WhereClause = hruClauseForLu
+                                    Try
+                                        ' Source rows are deleted only once a target row holds their
+                                        ' sum. If no target row exists, they stay as they are. A
+                                        ' failed delete ends the run with its error.
+                                        pOuTable.DeleteSearchedRows(oidQF)
+                                    Catch ex As Exception
+                                        exMessage = ex.ToString
+                                        Return exMessage
+                                    End Try
                                 End If
 
                             Else
@@ -853,12 +856,13 @@ Public Class GPLookupReduction
                                 oidQF = New QueryFilter
                                 ' The kept row is excluded by OID, so all other rows of the same
                                 ' category, and of the same group when grouping applies, are
-                                ' removed.
+                                ' removed. A failed delete ends the run with its error.
                                 oidQF.WhereClause = hruClause & " AND " & pOuTable.OIDFieldName & " <> " & pUpdateRow.OID
                                 Try
                                     pOuTable.DeleteSearchedRows(oidQF)
                                 Catch ex As Exception
-
+                                    exMessage = ex.ToString
+                                    Return exMessage
                                 End Try
                             End If
 

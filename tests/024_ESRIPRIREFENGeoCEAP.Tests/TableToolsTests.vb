@@ -36,15 +36,16 @@ Public Class TableToolsTests
     End Sub
 
     ' Lookup reduction, consolidating: the share of the source category goes to the first row of the target category
-    ' on top of that row's own share (A 50 onto B 20); the other target row keeps its own.
+    ' on top of that row's own share (A 50 onto B 20); the other target row keeps its own. A source category whose
+    ' target has no row (D to C) keeps its rows.
     <Fact>
     Public Sub LookupReduction_AddsTheSourceShareToATargetRow()
         Dim dir As String = Nothing
         Dim ws As ESRI.ArcGIS.Geodatabase.IFeatureWorkspace = ShapefileWorkspace(dir)
-        Layer(ws, "SHRU", Nothing, {"PCT", "REDU$"}, {50, "A"}, {20, "B"}, {30, "B"})
-        Layer(ws, "LU", Nothing, {"REDU$", "TOVAL$"}, {"A", "B"})
+        Layer(ws, "SHRU", Nothing, {"PCT", "REDU$"}, {50, "A"}, {20, "B"}, {30, "B"}, {10, "D"})
+        Layer(ws, "LU", Nothing, {"REDU$", "TOVAL$"}, {"A", "B"}, {"D", "C"})
         Assert.Equal("Succeeded (LookupReduction).", Run("LookupReduction", dir, {"SHRU", "LU"}, "{0}\SHRU.dbf", "REDU", "PCT", "{0}\LU.dbf", "TOVAL", "{0}\Look.dbf").Last())
-        Assert.Equal("B 70|B 30", Rows(dir, "Look", "REDU PCT"))
+        Assert.Equal("B 70|B 30|D 10", Rows(dir, "Look", "REDU PCT"))
     End Sub
 
     ' Hydric soil exclusion by region: a row is kept where it holds the largest hydric share of its own region.
