@@ -339,6 +339,7 @@ Partial Public Class ArcHydroOp
                 If pGeoNetwork Is Nothing Then
                     exMessage = "No geometric network found for tracing..."
                     If Not messages Is Nothing Then messages.AddWarning(exMessage)
+                    helper.CleanupEditSession(True)
                     Return exMessage
                 End If
 

@@ -66,4 +66,25 @@ Public Class PointStructureLinkTests
         ' The edge ending in no catchment has no flow direction to take from one.
         Assert.Equal(0, CInt(edges.GetFeature(1).Value(edges.FindField("FLOWDIR"))))
     End Sub
+
+    ' A linear structure whose from point starts a pipe, on shapefiles (no geometric network to trace): the run ends
+    ' with its warning and leaves no edit session open on the workspace.
+    <Fact>
+    Public Sub AddLinearStructure_WithNoGeometricNetwork_ClosesItsEditSession()
+        Dim dir As String = Nothing
+        Dim ws As IFeatureWorkspace = TestData.ShapefileWorkspace(dir)
+        Dim layers As New ApLayers
+        AddLayer(layers, "HydroEdge", dir, TestData.Shapefile(ws, "HydroEdge", esriGeometryType.esriGeometryPolyline, "DRAINID:I ISPREF:I FTYPE FLOWDIR:I",
+            {New Object() {New Double() {20, 10, 10, 10}, 1, 1, "Linear Structure", 0}, New Object() {New Double() {20, 10, 25, 10}, 2, 0, "Pipe", 0}}),
+            "DRAINID", "ISPREFERRED=ISPREF", "FTYPE", "FLOWDIR")
+        AddLayer(layers, "SinkPoint", dir, TestData.Shapefile(ws, "SinkPoint", esriGeometryType.esriGeometryPoint, "HYDROID:I", {New Object() {New Double() {10, 10}, 111}}), "HYDROID")
+        AddLayer(layers, "Catchment", dir, TestData.Shapefile(ws, "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:I", {New Object() {TestData.Square(0, 0), 1}}), "HYDROID")
+        AddLayer(layers, "PreferentialNode", dir, TestData.Shapefile(ws, "PrefNode", esriGeometryType.esriGeometryPoint, "HYDROID:I SINKID:I DRAINID:I", {}), "HYDROID", "SINKID", "DRAINID")
+        Dim links As IFeatureClass = TestData.Shapefile(ws, "PrefLink", esriGeometryType.esriGeometryPolyline, "HYDROID:I FNID:I TNID:I FEATUREID1:I FEATUREID2:I ISFLIPPED:I", {})
+        AddLayer(layers, "PreferentialLink", dir, links, "HYDROID", "FNID", "TNID", "FEATUREID1", "FEATUREID2", "ISFLIPPED")
+
+        Dim exMessage As String = ""
+        Assert.Equal("No geometric network found for tracing...", ArcHydroOp.AddLinearStructureToPreferentialLink(layers, 0, Nothing, Nothing, exMessage))
+        Assert.False(CType(CType(links, IDataset).Workspace, IWorkspaceEdit).IsBeingEdited())
+    End Sub
 End Class
