@@ -239,8 +239,11 @@ Partial Public Class ArcHydroOp
                         If Not trackcancel Is Nothing Then
                             If trackcancel.Continue = False Then
                                 exMessage = "Operation cancelled by the user!"
-                                ' Cancelling returns at once, and the Finally block still releases
-                                ' the cursor, network and editor.
+                                ' Cancelling saves the rows stored so far and ends the edit
+                                ' session, as the end of the layer does; the Finally block still
+                                ' releases the cursor, network and editor.
+                                pEditor.StopEditOperation()
+                                pEditor.StopEditing(True)
                                 Return CStr(20000)
                             End If
                         End If
@@ -268,6 +271,8 @@ Partial Public Class ArcHydroOp
                                 minLengthDown = NetworkHelper.CalcDSLength(pFromEID, pGeoNetwork, dependentLevel, True, pFeadcollection, 0, bCalcError)
                                 If bCalcError = True Then
                                     exMessage = "An error occurred while processing JunctionEID " & CStr(pFromEID)
+                                    pEditor.StopEditOperation()
+                                    pEditor.StopEditing(False)
                                     Return CStr(20003)
                                 Else
                                     pJunctionEIDCounter = pJunctionEIDCounter + 1
@@ -275,7 +280,7 @@ Partial Public Class ArcHydroOp
                                     junctionLengths(pJunctionEIDCounter) = minLengthDown
                                     ' The cache is filled only after a successful calculation. Any
                                     ' failure aborts the whole run with "20003" instead of writing
-                                    ' a partial value.
+                                    ' a partial value, discarding the layer's edits as the Catch does.
                                     pLengthDownColl.Add(minLengthDown, CStr(pFromEID))
                                 End If
                             End If
@@ -289,6 +294,8 @@ Partial Public Class ArcHydroOp
                                 minLengthDown = NetworkHelper.CalcDSLength(pToEID, pGeoNetwork, dependentLevel, True, pFeadcollection, 0, bCalcError)
                                 If bCalcError = True Then
                                     exMessage = "An error occurred while processing JunctionEID " & CStr(pToEID)
+                                    pEditor.StopEditOperation()
+                                    pEditor.StopEditing(False)
                                     Return CStr(20003)
                                 Else
                                     pJunctionEIDCounter = pJunctionEIDCounter + 1
