@@ -580,6 +580,8 @@ Partial Public Class ArcHydroOp
                         If Not trackcancel Is Nothing Then
                             If trackcancel.Continue = False Then
                                 exMessage = "Operation cancelled by the user!"
+                                pEditor.StopEditOperation()
+                                pEditor.StopEditing(True)
                                 Return CStr(20000)
                             End If
                         End If
@@ -601,9 +603,12 @@ Partial Public Class ArcHydroOp
 
 
                             ' The error flag is checked only for rows with a nonzero EID. Any
-                            ' failure stops the run with "20003" before the row is stored.
+                            ' failure stops the run with "20003" before the row is stored, and
+                            ' the layer's edits are discarded as the Catch does.
                             If bCalcError = True Then
                                 exMessage = "An error occurred while processing JunctionEID " & CStr(pJunctionEID)
+                                pEditor.StopEditOperation()
+                                pEditor.StopEditing(False)
                                 Return CStr(20003)
                             End If
                         End If
