@@ -387,6 +387,9 @@ Public Class CatJunctionConnectivity
             ApConfigWork.Editor.StartEditing(pWorkspace)
             startedEditing = True
             ApConfigWork.Editor.StartOperation()
+            ' The pairs of an earlier run are removed first, so a run on the same data does not
+            ' append a second set.
+            pDajConnTable.DeleteSearchedRows(Nothing)
             '
             Do Until pPolyFeature Is Nothing
                 ' ShapeCopy gives the query its own geometry, so the feature's stored shape is not
@@ -397,8 +400,6 @@ Public Class CatJunctionConnectivity
                 pJunctionCursor = ApConfig.SpatialQuery(pHydroJunctionFC, pPolyGEO, esriSpatialRelEnum.esriSpatialRelContains, sMsgs)
                 pJunctionFeature = pJunctionCursor.NextFeature
                 Do Until pJunctionFeature Is Nothing
-                    ' No existing rows are checked or deleted, so each run appends a full set of
-                    ' pairs to DAJnConn.
                     pRowToStore = pDajConnTable.CreateRow
                     ' FEATUREID holds the drainage area's HYDROID, not its ObjectID. For example,
                     ' area HYDROID 12 containing junctions 40 and 41 yields rows (12,40) and

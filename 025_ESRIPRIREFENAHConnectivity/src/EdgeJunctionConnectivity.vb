@@ -251,6 +251,9 @@ Public Class EdgeJunctionConnectivity
             apConfigWork.Editor.StartEditing(pWorkspace)
             startedEditing = True
             apConfigWork.Editor.StartOperation()
+            ' The rows of an earlier run are removed first, so a run on the same data does not
+            ' append a second set.
+            pTable.DeleteSearchedRows(Nothing)
 
             Dim apFieldHydroJunction As ApField = apLayer.Fields.GetApFieldByTagName("HYDROID")
             Dim apFieldHydroEdge As ApField = apLayer1.Fields.GetApFieldByTagName("HYDROID")

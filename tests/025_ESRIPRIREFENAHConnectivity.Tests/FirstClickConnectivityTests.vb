@@ -1,5 +1,5 @@
 ' Connectivity jobs of 025 clicked first in a session's document (no other command of the part before them):
-' they load their configuration themselves, and their output tables get a row per pair.
+' they load their configuration themselves, and their output tables get a row per pair, also after a second run.
 Partial Public Class AHConnectivityTests
 
     ' Drainage Area Junction Connectivity: OK on its layer form writes one DAJnConn row (FEATUREID = the area's
@@ -22,7 +22,7 @@ Partial Public Class AHConnectivityTests
 
     ' A document c.mxd beside its geodatabase c.gdb, a map of the junctions at (1,1) and (3,1) and of the layer named
     ' (drainage areas 301 and 302 around them, or edge 201 from one to the other), and the command of that layer
-    ' clicked with its layer form accepted.
+    ' clicked twice (a run on the same data again) with its layer form accepted.
     Private Shared Function Connectivity(layer As String) As String
         Host.Session.Start()
         Dim dir As String = Folder()
@@ -48,7 +48,9 @@ Partial Public Class AHConnectivityTests
             Host.LayerLoader.Add(Host.Session.Application, IO.Path.Combine(dir, n & ".shp"))
         Next
         Using w As Host.DialogWatcher = AcceptingTheLayerForm()
-            Host.Session.Commands.FindItem(P & If(layer = "HydroEdge", "EdgeJunctionConnectivity", "CatJunctionConnectivity")).Click()
+            For i As Integer = 1 To 2
+                Host.Session.Commands.FindItem(P & If(layer = "HydroEdge", "EdgeJunctionConnectivity", "CatJunctionConnectivity")).Click()
+            Next
         End Using
         Return dir
     End Function
