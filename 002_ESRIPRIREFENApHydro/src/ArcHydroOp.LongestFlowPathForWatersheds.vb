@@ -33,7 +33,7 @@ Partial Public Class ArcHydroOp
     ''' </summary>
     Public Shared Function LongestFlowPathforWatersheds(ByVal apLayers As ApLayers, ByVal debug As Integer, ByRef trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByRef messages As IGPMessages, ByRef exMessage As String) As Integer
         ' Returns 0 when done, 20000 on cancel, and 20003 when a selection, field or related
-        ' feature is missing. For the last two, exMessage says which.
+        ' feature is missing or an error ends the run. For the last two, exMessage says which.
         Dim pCatFCur As IFeatureCursor
         Dim nfeature As Long
         Dim cselset As ISelectionSet
@@ -600,6 +600,7 @@ Partial Public Class ArcHydroOp
             If Not pGPUtil Is Nothing Then
                 pGPUtil.CleanupEditSession(True)
             End If
+            Return 20003
         Finally
             ' The saved geoprocessor settings are restored on success, cancel, early return
             ' and error alike.
