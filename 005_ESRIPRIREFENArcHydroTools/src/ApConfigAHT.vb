@@ -329,10 +329,11 @@ Public Class ApConfigAHT
                     Dim lIndex As Integer = pRSTAttribTable.FindField("VALUE")
                     'get each unique value in the grid attribute table
                     Dim vValue As Object
+                    Dim pRSTCursor As ICursor = pRSTAttribTable.Search(Nothing, False)
                     For i = 0 To iCount - 1
-                        vValue = pRSTAttribTable.GetRow(i).Value(lIndex)
+                        vValue = pRSTCursor.NextRow().Value(lIndex)
                         ' Rows whose VALUE is not numeric get no class. The class index is still
-                        ' the row index, so index numbers can skip.
+                        ' the row's position in the table, so index numbers can skip.
                         If IsNumeric(vValue) Then
                             pRasterUniqueClassRenderer.AddValue(0, i, vValue)
                         End If
