@@ -3299,11 +3299,11 @@ OK:
 
             If InStr(sConfig, ApConfigWork.K_RootNodeName) > 0 Then
                 s = sConfig & "/" & ApConfigWork.K_MapViews _
-                    & "/" & RawMapName & "/" & ApConfigWork.K_ProgParams & "/" & ApConfigWork.K_ApFunctions & "/" & ApConfigWork.K_ApFunction
+                    & "/" & ApConfigWork.K_MapView & "[@TagName='" & RawMapName & "']/" & ApConfigWork.K_ProgParams & "/" & ApConfigWork.K_ApFunctions & "/" & ApConfigWork.K_ApFunction
 
             Else
                 s = ApConfigWork.K_RootNodeName & "/" & sConfig & "/" & ApConfigWork.K_MapViews _
-                    & "/" & RawMapName & "/" & ApConfigWork.K_ProgParams & "/" & ApConfigWork.K_ApFunctions & "/" & ApConfigWork.K_ApFunction
+                    & "/" & ApConfigWork.K_MapView & "[@TagName='" & RawMapName & "']/" & ApConfigWork.K_ProgParams & "/" & ApConfigWork.K_ApFunctions & "/" & ApConfigWork.K_ApFunction
 
             End If
             pNode = Me.oXMLMgr.GetNodeByAttributeValue(s, ApConfigWork.K_TagName, FunctionName)

@@ -118,6 +118,19 @@ Public Class ApFrameworkTests
         Assert.Equal(dir, mgr.GetVectorLocation("HydroConfig"))
     End Sub
 
+    ' A function asked for by a map is copied under the map's MapView the first time, and found there after.
+    <Fact>
+    Public Sub GetFunctionNode_ForAMap_CopiesTheFunctionUnderTheMapOnce()
+        Dim dir As String = NewFolder()
+        IO.File.WriteAllText(IO.Path.Combine(dir, "flood.xml"),
+            "<FrameworkConfig TagName='FrameworkConfig'>" & String.Format(HydroConfigXml, dir) & "</FrameworkConfig>")
+        Dim mgr As ApProgworkMgr = StartManager(dir)
+
+        Dim first As Xml.XmlNode = mgr.GetFunctionNode("HydroConfig", "FillSinks", "Flood Map")
+        Assert.Same(first, mgr.GetFunctionNode("HydroConfig", "FillSinks", "Flood Map"))
+        Assert.Equal(1, mgr.XMLMgr.XMLDoc.SelectNodes("//MapView[@TagName='Flood_Map']//ApFunction[@TagName='FillSinks']").Count)
+    End Sub
+
     <Fact>
     Public Sub ALayerDefinitionsAdditionalParamsElement_ReachesTheLayersParameters()
         Dim dir As String = NewFolder()
