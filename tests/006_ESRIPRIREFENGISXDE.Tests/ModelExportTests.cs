@@ -59,6 +59,28 @@ namespace GISXDE.Tests
         }
 
         [Fact]
+        public void AChildWithItsOwnDatasetNameReadsItsOwnDataset()
+        {
+            using (var d = new TestData())
+            {
+                IFeatureClass roads = Roads(d);
+                IFeatureClass rivers = ((IFeatureWorkspace)((IDataset)roads).Workspace).CreateFeatureClass("rivers", roads.Fields, null, null, esriFeatureType.esriFTSimple, "Shape", "");
+                IFeature nile = rivers.CreateFeature();
+                nile.Shape = TestData.Line(0, 0, 1, 1);
+                nile[rivers.FindField("NAME")] = "Nile";
+                nile.Store();
+                string name = "<ELEMENT Name='NAME' Origin='Data' DataSource='Value' DataProperty='Value' Identity='FieldName' IdentityValue='NAME'/>";
+                File.WriteAllText(d.Config, "<ROOT Name='GXDEDATA'><WORKSPACE Name='Workspace1'><GEODATABASE Database_Location='" + d.Source + "'/></WORKSPACE>" +
+                    "<ELEMENT Name='DATA' DataLocation='Workspace1' DatasetName='roads'><ELEMENT Name='ROADS'><ELEMENT Name='ROAD'>" + name + "</ELEMENT></ELEMENT>" +
+                    "<ELEMENT Name='RIVERS' DatasetName='rivers'><ELEMENT Name='RIVER'>" + name + "</ELEMENT></ELEMENT></ELEMENT></ROOT>");
+
+                XmlDocument doc = Export(d, GXDEConstants.ExportThreadDefaultStackSize);
+                Assert.Equal(new[] { "Main", "Side" }, doc.SelectNodes("//ROADS/ROAD/NAME").Cast<XmlNode>().Select(n => n.InnerText));
+                Assert.Equal(new[] { "Nile" }, doc.SelectNodes("//RIVERS/RIVER/NAME").Cast<XmlNode>().Select(n => n.InnerText));
+            }
+        }
+
+        [Fact]
         public void EscapesAQuoteInTheAttributeOfTheOnlyRecord()
         {
             using (var d = new TestData())

@@ -222,9 +222,10 @@ namespace ESRI.PRIREFEN.GISXDE.Model
             {
                 foreach (GDEElement gdeElt in GDEElt.Elements)
                 {
-                    // Every child takes the parent's dataset name here, not only the children with
-                    // an empty one. Each (name, location) pair is registered as a dataset.
-                    gdeElt.DatasetName = GDEElt.DatasetName;
+                    // Only the children with an empty dataset name take the parent's; the others
+                    // keep their own. Each (name, location) pair is registered as a dataset.
+                    if (gdeElt.DatasetName.Length == 0)
+                        gdeElt.DatasetName = GDEElt.DatasetName;
                     GXDEDataset oDataset = new GXDEDataset();
                     oDataset.Name = gdeElt.DatasetName;
                     oDataset.WorkspaceName = gdeElt.DataLocation;
