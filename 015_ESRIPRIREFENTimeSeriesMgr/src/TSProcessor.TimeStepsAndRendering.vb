@@ -436,8 +436,9 @@ errHandle:
 
 
     ''' <summary>
-    ''' Writes to DispFieldName of each feature the value pList gives for its link field value. It
-    ''' then applies class breaks to the layer on that field and redraws the map.
+    ''' Writes to DispFieldName of each feature the value pList gives for its link field value: the
+    ''' feature's value at sTimeStep in the time series table, from GetTSValues4TypeTime. It then
+    ''' applies class breaks to the layer on that field and redraws the map.
     ''' </summary>
     Public Function RenderTimeSeries(ByVal sDataType As String, ByVal sTimeStep As String, _
                                      ByVal nBreaksCount As Integer, Optional ByVal sTimeStepPrefix As String = "#", _
@@ -510,7 +511,7 @@ errHandle:
 
                 GetMaxMinMissingValues(sDataType, dMinValue, dMaxValue, dMissingValue, 1.0F)
 
-                Dim pList As dCollection = New dCollection
+                Dim pList As dCollection = GetTSValues4TypeTime(sDataType, sTimeStep, sTimeStepPrefix, sTimeStepSuffix, dMinValue, dMaxValue, dMissingValue, pProgworkMgr.pUtils.OpenTable(pWorkspace, TimeSeriesTableName, ""))
 
                 pRow = pRCursor.NextRow
                 Dim nRowProcessed As Long = 1
