@@ -222,12 +222,13 @@ ErrorHandle:
                     pTSRow = pCursor.NextRow
                 Loop
                 ' The row is stored once, after every time step is written. An exception before
-                ' this point leaves it unstored, and the count so far is still returned.
+                ' this point leaves it unstored, and -1 is returned.
                 pRow.Store()
             End If
 
         Catch eX As Exception
-
+            ApConfigBasic.write2Log("UpdatingTSValues4TypeFID " & eX.Message, False)
+            nCount = -1
         Finally
             If pCursor IsNot Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
