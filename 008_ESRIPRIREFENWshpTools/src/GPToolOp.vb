@@ -433,11 +433,13 @@ Public Class GPToolOp
                                 ' Geometry, OID and the id fields are skipped. Every other result
                                 ' column is copied into the derived parameter whose Desc equals
                                 ' the column name, and columns with no such parameter are ignored.
+                                ' A null value is not copied, so that parameter keeps its 0.
                                 If pfieldTemp.Type <> esriFieldType.esriFieldTypeGeometry And _
                                 pfieldTemp.Type <> esriFieldType.esriFieldTypeOID And _
                                 UCase(pfieldTemp.Name) <> "HYDROID" And _
                                 UCase(pfieldTemp.Name) <> "DRAINID" And _
-                                UCase(pfieldTemp.Name) <> "FEATUREID" Then
+                                UCase(pfieldTemp.Name) <> "FEATUREID" AndAlso _
+                                Not IsDBNull(pFeature.Value(ifld)) Then
                                     LineNumber = 170
                                     vResValue = pFeature.Value(pFeature.Fields.FindField(pfieldTemp.Name))
                                     LineNumber = 180
@@ -451,7 +453,8 @@ Public Class GPToolOp
                             Next
                             Exit While
                         Else
-                            If lResultValueField > -1 Then
+                            ' A null result is not copied, so the parameter keeps its 0.
+                            If lResultValueField > -1 AndAlso Not IsDBNull(pFeature.Value(lResultValueField)) Then
                                 pApField.Value = CStr(pFeature.Value(lResultValueField))
                             End If
                         End If
