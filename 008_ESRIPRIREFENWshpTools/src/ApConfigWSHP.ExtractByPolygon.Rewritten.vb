@@ -391,10 +391,6 @@ L0:
                             Optional ByRef NumericValue As Object = Nothing, _
                             Optional ByRef ShowProgress As Boolean = False) As Short
 
-        ' A failing row is skipped without notice. A duplicate or null ID makes Add fail, so that
-        ' row is dropped and the first value for a key wins.
-        On Error Resume Next
-
         Dim aValue As Object
         Dim outVal As Object
         Dim pCursor As ICursor
@@ -455,7 +451,11 @@ L0:
                 outVal = NumericValue
             End If
 
+            ' A duplicate or null ID makes Add fail, so that row is dropped and the first value for
+            ' a key wins. Any other error (the search, a field index, a row read) is raised.
+            On Error Resume Next
             theCollection.Add(outVal, theKey)
+            On Error GoTo 0
 
             pRow = pCursor.NextRow
             If ShowProgress Then

@@ -365,10 +365,6 @@ L0:
 
     Public Shared Function FillIDvalCollection(ByRef pTable As ITable, ByRef IDFieldIndex As Integer, ByRef ValFieldIndex As Integer, ByRef theCollection As Collection, Optional ByRef NullValue As Object = Nothing, Optional ByRef NegValue As Object = Nothing, Optional ByRef NonNumericValue As Object = Nothing, Optional ByRef NumericValue As Object = Nothing, Optional ByRef ShowProgress As Boolean = False) As Short
 
-        ' With Resume Next a failing Add is skipped, whether from a duplicate ID key or an ID that
-        ' CStr cannot convert such as DBNull. The first row for an ID wins and the call still
-        ' returns esriOK.
-        On Error Resume Next
         Dim theCursor As ICursor
         theCursor = pTable.Search(Nothing, False)
 
@@ -413,7 +409,12 @@ L0:
             End If
             If Not IsNumeric(theV0) And Not IsNothing(NonNumericValue) Then theVal = NonNumericValue
             If IsNumeric(theV0) And Not IsNothing(NumericValue) Then theVal = NumericValue
+            ' With Resume Next a failing Add is skipped, whether from a duplicate ID key or an ID
+            ' that CStr cannot convert such as DBNull: the first row for an ID wins. Any other
+            ' error (the search, a field index, a row read) is raised to the caller.
+            On Error Resume Next
             theCollection.Add(theVal, CStr(theID))
+            On Error GoTo 0
             theRow = theCursor.NextRow
             If ShowProgress Then
                 iCount += 1

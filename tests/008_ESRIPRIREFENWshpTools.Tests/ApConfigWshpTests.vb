@@ -80,6 +80,17 @@ Public Class ApConfigWshpTests
         Assert.Equal({"33,2", "34,2"}, cells)
     End Sub
 
+    ' The values of a field the table lacks (its index -1, as GetFieldIndex gives it): the failing read is raised,
+    ' not skipped with every row's value left empty and success returned.
+    <Fact>
+    Public Sub FillIDvalCollection_OfAFieldTheTableLacks_Raises()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "fill008_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim table As ITable = CType(Shapefile(dir, "Gages", "STAID", New Object() {New PointClass With {.X = 1, .Y = 1}, 7}), ITable)
+        Dim values As New Collection
+        Assert.ThrowsAny(Of Exception)(Function() ApConfigWSHP.FillIDvalCollection(table, table.FindField("STAID"), ApConfigWSHP.GetFieldIndex(table, "REGION"), values))
+    End Sub
+
     ' A point snapped to an isolated data cell of the grid moves to the closest other data cell: here the one two
     ' cells to its right, on its own row, rather than the farther one on the diagonal.
     <Fact>
