@@ -292,7 +292,7 @@ FINISH:
 
             stp = 3
             'This operator requires that one input layer be present in the pApField object
-            If pApField.ApLayers.Count = 1 OrElse (pApField.ApLayers.Count = 3 And Not IsNothing(pApField.ApLayers.GetApLayerByTagName("RelatedParams"))) Then
+            If pApField.ApLayers.Count = 1 OrElse (pApField.ApLayers.Count = 2 And Not IsNothing(pApField.ApLayers.GetApLayerByTagName("RelatedParams"))) Then
             Else
                 iErrorStatus = 1
                 sMessage = sMessage & vbCrLf & "1 input layer is needed for the input point."

@@ -287,8 +287,8 @@ JUMP:
             Dim pUtilities As ApUtilities = pApProgmgr.pUtils
             nStep = 3
 
-            ' Accepts exactly one layer, or three layers when one of them is tagged RelatedParams.
-            If pApField.ApLayers.Count <> 1 AndAlso Not (pApField.ApLayers.Count = 3 And pApField.ApLayers.GetApLayerByTagName("RelatedParams") IsNot Nothing) Then
+            ' Accepts exactly one layer, or two layers when one of them is tagged RelatedParams.
+            If pApField.ApLayers.Count <> 1 AndAlso Not (pApField.ApLayers.Count = 2 And pApField.ApLayers.GetApLayerByTagName("RelatedParams") IsNot Nothing) Then
                 nError = 1
                 sMessage = sMessage & vbCrLf & "1 input layer is needed for the input point."
                 GoTo JUMP

@@ -60,8 +60,8 @@ Public Class ConfiguredParameterOperatorsTests
 
     ' The parameter as the configuration defines it, with the given settings put in its AdditionalParams (replacing
     ' the configuration's value of the same key), evaluated for the watershed (local, or global) by its operator:
-    ' status|value|MSG, where MSG held msg before.
-    Private Shared Function Compute(tag As String, settings As String, wsh As IFeature, Optional isGlobal As Boolean = False, Optional withPolygon As Boolean = True, Optional msg As String = "") As String
+    ' status|value|MSG, where MSG held msg before. With related, its layers also hold a RelatedParams layer.
+    Private Shared Function Compute(tag As String, settings As String, wsh As IFeature, Optional isGlobal As Boolean = False, Optional withPolygon As Boolean = True, Optional msg As String = "", Optional related As Boolean = False) As String
         ApConfig.initConfig("ArcHydroTools.xml")
         Dim mgr As ApProgworkMgr = ApConfigWork.pApProgMgr
         Dim fields As ApFields = mgr.GetApFields(mgr.GetFunctionParamNode(ApConfigWork.GetConfigNodeName("ArcHydroTools.xml"), "WshParams", "ApFields[@TagName='ApFields']"))
@@ -77,6 +77,7 @@ Public Class ConfiguredParameterOperatorsTests
                 ApConfig.FindpLayer4ApLayerWithoutMap(l, "", Folder)
             Next
         End If
+        If related Then field.ApLayers.Add(New ApLayer With {.TagName = "RelatedParams", .Name = "RelatedParams"}, "RelatedParams")
         Dim data As New dCollection
         data.Add(msg, "MSG") : data.Add(mgr, "PROGMGR") : data.Add(fields, "CAPFIELDS") : data.Add("%", "PARAMDELIMITER")
         data.Add("1", "OID") : data.Add("1", "MOID") : data.Add(Folder, "TempLocation") : data.Add(Folder, "DATAPATH")
@@ -113,6 +114,14 @@ Public Class ConfiguredParameterOperatorsTests
         Assert.Equal("", result(1))
         Assert.StartsWith("Earlier message." & vbCrLf, result(2))
         Assert.Contains("found for watershed 2.", result(2))
+    End Sub
+
+    ' A point parameter configured with its point layer and a RelatedParams layer is computed for the global watershed
+    ' as for the local one, not refused for having two layers.
+    <Theory>
+    <InlineData("GAGEX", "1.5")> <InlineData("GAGEY", "0.5")>
+    Public Sub PointOperator_WithARelatedParamsLayer_ComputesTheGlobalValue(tag As String, value As String)
+        Assert.Equal("0|" & value & "|", Compute(tag, "", Wshed, isGlobal:=True, related:=True))
     End Sub
 
     ' The elevation at the gage is read also when the caller gives no polygon (as the line and point computations do).
