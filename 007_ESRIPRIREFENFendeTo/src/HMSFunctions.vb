@@ -422,6 +422,8 @@ errorhandler:
                 If Not pTrackCancel.Continue() Then
                     lErr = 20000
                     strMsg = "Operation cancelled by the user!"
+                    pEditor.StopOperation("DrainID")
+                    pEditor.StopEditing(False)
                     GoTo errorhandler
                 End If
 
@@ -433,6 +435,8 @@ errorhandler:
                 If IsDBNull(pval) Then
                     lErr = 20003
                     strMsg = "Null value found for GRIDCODE"
+                    pEditor.StopOperation("DrainID")
+                    pEditor.StopEditing(False)
                     GoTo errorhandler
                 End If
 

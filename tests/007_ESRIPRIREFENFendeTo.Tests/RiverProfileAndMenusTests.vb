@@ -44,6 +44,19 @@ Partial Public Class HmsConfigJoinsTests
         Assert.Equal(esriEditState.esriStateNotEditing, ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.EditState)
     End Sub
 
+    ' Generate Project's DrainID step (HMSFunctions.PopulateDrainID) on a subbasin whose GRIDCODE is empty: it stops at
+    ' its message, and the edit session it opened on the rivers is closed, not left open with its edits.
+    <Fact>
+    Public Sub PopulateDrainID_OnANullGridCode_StopsItsEditSession()
+        Dim d As String = FendeToTests.NewFolder()
+        FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I DRAINID:I GRIDCODE:I", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, 0, Nothing}}, d)
+        FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "DRAINID:I GRID_CODE:I", {New Object() {New Double() {0, 5, 10, 5}, 0, 1}}, d)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
+        Dim layers = {"Subbasin", "River"}.Select(Function(n) New ESRI.PRIREFEN.ApFramework.ApLayer With {.Name = n, .pLayer = New ESRI.ArcGIS.Carto.FeatureLayer With {.FeatureClass = ws.OpenFeatureClass(n)}}).ToArray()
+        Assert.Equal("Null value found for GRIDCODE", New HMSFunctions().PopulateDrainID(FendeToTests.StartApp(), layers(0), layers(1)))
+        Assert.Equal(esriEditState.esriStateNotEditing, ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.EditState)
+    End Sub
+
     ' A 2 x 2 flow accumulation grid of cells of 10 from (0, 0) draining 100000 cells, so the form proposes 1000.
     Private Shared Function AccumulationGrid() As String
         Dim path As String = IO.Path.Combine(FendeToTests.NewFolder(), "FlowAccGrid.asc")
