@@ -584,6 +584,9 @@ errorhandler:
             pTrackCancel = New CancelTracker
             Do While Not pFeature Is Nothing
                 If Not pTrackCancel.Continue() Then
+                    pEditor.StopOperation("NEXTDOWN")
+                    pEditor.StopEditing(False)
+                    FindNextDownstreamIDSameFCWk = "Operation cancelled by the user!"
                     Exit Function
                 End If
                 j = j + 1
@@ -594,6 +597,8 @@ errorhandler:
                 ' A single null node value stops the whole run at that segment.
                 If bIsNull1 Or bIsNull2 Then
                     strMsg = "Null value found,Operation cancelled!"
+                    pEditor.StopOperation("NEXTDOWN")
+                    pEditor.StopEditing(False)
                     GoTo errorhandler
                 End If
 

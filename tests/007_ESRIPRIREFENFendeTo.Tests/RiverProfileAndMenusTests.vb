@@ -51,11 +51,28 @@ Partial Public Class HmsConfigJoinsTests
         Dim d As String = FendeToTests.NewFolder()
         FendeToTests.Shapes("Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID:I DRAINID:I GRIDCODE:I", {New Object() {New Double() {0, 0, 0, 10, 10, 10, 10, 0, 0, 0}, 101, 0, Nothing}}, d)
         FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "DRAINID:I GRID_CODE:I", {New Object() {New Double() {0, 5, 10, 5}, 0, 1}}, d)
-        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(d, 0), IFeatureWorkspace)
-        Dim layers = {"Subbasin", "River"}.Select(Function(n) New ESRI.PRIREFEN.ApFramework.ApLayer With {.Name = n, .pLayer = New ESRI.ArcGIS.Carto.FeatureLayer With {.FeatureClass = ws.OpenFeatureClass(n)}}).ToArray()
-        Assert.Equal("Null value found for GRIDCODE", New HMSFunctions().PopulateDrainID(FendeToTests.StartApp(), layers(0), layers(1)))
+        Assert.Equal("Null value found for GRIDCODE", New HMSFunctions().PopulateDrainID(FendeToTests.StartApp(), ApLayerOf(d, "Subbasin"), ApLayerOf(d, "River")))
         Assert.Equal(esriEditState.esriStateNotEditing, ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.EditState)
     End Sub
+
+    ' Generate Project's NextDownID step (HMSFunctions.FindNextDownstreamIDSameFCWk) on a river whose TO_NODE is empty:
+    ' it stops at its message, and the edit session it opened on the rivers is closed.
+    <Fact>
+    Public Sub FindNextDownstreamID_OnANullNode_StopsItsEditSession()
+        Dim d As String = FendeToTests.NewFolder()
+        FendeToTests.Shapes("River", esriGeometryType.esriGeometryPolyline, "HYDROID:I NEXTDOWNID:I FROM_NODE:I TO_NODE:I", {New Object() {New Double() {0, 5, 10, 5}, 201, 0, 1, Nothing}}, d)
+        Dim river = ApLayerOf(d, "River")
+        river.Fields.Add(river.Fields.Create("HYDROID"))
+        river.Fields.Add(river.Fields.Create("NEXTDOWNID"))
+        Assert.Equal("Null value found,Operation cancelled!", New HMSFunctions().FindNextDownstreamIDSameFCWk(FendeToTests.StartApp(), river, "Generate Project"))
+        Assert.Equal(esriEditState.esriStateNotEditing, ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.EditState)
+    End Sub
+
+    ' The layer of a shapefile of the folder, as the part's layer form binds it.
+    Private Shared Function ApLayerOf(ByVal folder As String, ByVal name As String) As ESRI.PRIREFEN.ApFramework.ApLayer
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(folder, 0), IFeatureWorkspace)
+        Return New ESRI.PRIREFEN.ApFramework.ApLayer With {.Name = name, .pLayer = New ESRI.ArcGIS.Carto.FeatureLayer With {.FeatureClass = ws.OpenFeatureClass(name)}}
+    End Function
 
     ' A 2 x 2 flow accumulation grid of cells of 10 from (0, 0) draining 100000 cells, so the form proposes 1000.
     Private Shared Function AccumulationGrid() As String
