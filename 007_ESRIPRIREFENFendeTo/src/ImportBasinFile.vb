@@ -278,6 +278,7 @@ Public Class ImportBasinFile
             Dim tableLossRate_GSMA As ITable = m_utilsGen.OpenTable(pWS, "LossRate_GriddedSMA", "")
             Dim tableLossRate_GSCS As ITable = m_utilsGen.OpenTable(pWS, "LossRate_GriddedSCS", "")
             Dim tableLossRate_EXP As ITable = m_utilsGen.OpenTable(pWS, "LossRate_Exponential", "")
+            pTbl = m_utilsGen.OpenTable(pWS, "LossRate_GriddedDeficitConstant", "")
             Dim tablTransf_Clark As ITable = m_utilsGen.OpenTable(pWS, "Transform_Clark", "")
             Dim tablTransf_ModClark As ITable = m_utilsGen.OpenTable(pWS, "Transform_ModClark", "")
             Dim tablTransf_SCS As ITable = m_utilsGen.OpenTable(pWS, "Transform_SCS", "")
