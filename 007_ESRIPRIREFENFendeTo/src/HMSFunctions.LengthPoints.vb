@@ -88,7 +88,7 @@ Partial Public Class HMSFunctions
     ''' Drapes each 2D line on the DEM layer, building a Z-aware copy whose vertices take their Z
     ''' from the raster cell under them.
     ''' </summary>
-    Shared Function Get3DPolylinesIndex(ByVal htPolyline2D As Hashtable, ByVal htPolyline3D As Hashtable, ByVal pProgmgr As ApProgworkMgr, _
+    Shared Function Get3DPolylinesIndex(ByVal htPolyline2D As Hashtable, ByRef htPolyline3D As Hashtable, ByVal pProgmgr As ApProgworkMgr, _
                                        ByVal pDEMLayer As ESRI.ArcGIS.Carto.IRasterLayer, Optional zScale As Double = -1) As Boolean
         Dim k As Integer
 
@@ -175,7 +175,7 @@ Partial Public Class HMSFunctions
     ''' Same as Get3DPolylinesIndex, but it walks every Hashtable entry and keeps its key, so keys
     ''' need not be sequential Integers.
     ''' </summary>
-    Shared Function Get3DPolylines(ByVal htPolyline2D As Hashtable, ByVal htPolyline3D As Hashtable, ByVal pProgmgr As ApProgworkMgr, _
+    Shared Function Get3DPolylines(ByVal htPolyline2D As Hashtable, ByRef htPolyline3D As Hashtable, ByVal pProgmgr As ApProgworkMgr, _
                                        ByVal pDEMLayer As ESRI.ArcGIS.Carto.IRasterLayer, Optional zScale As Double = -1) As Boolean
 
 

@@ -68,6 +68,23 @@ Partial Public Class HmsConfigJoinsTests
         Assert.Equal(esriEditState.esriStateNotEditing, ESRI.PRIREFEN.ApFramework.ApConfigWork.Editor.EditState)
     End Sub
 
+    ' River Profile's draping (HMSFunctions.Get3DPolylinesIndex) given no table for the draped lines: it makes one and
+    ' hands it back, the line's vertices with the DEM's elevations (cells of 10: 10 20 / 30 40).
+    <Fact>
+    Public Sub Get3DPolylinesIndex_GivenNoTable_HandsBackTheDrapedLines()
+        Dim dem As New ESRI.ArcGIS.Carto.RasterLayer
+        dem.CreateFromFilePath(FendeToTests.Grid("HydroDEM"))
+        Dim line As IPointCollection = New Polyline, a As IPoint = New Point, b As IPoint = New Point
+        a.PutCoords(5, 15)
+        b.PutCoords(15, 5)
+        line.AddPoint(a)
+        line.AddPoint(b)
+        Dim draped As Hashtable = Nothing
+        Assert.True(HMSFunctions.Get3DPolylinesIndex(New Hashtable From {{0, line}}, draped, Nothing, dem, 1))
+        Dim points = CType(draped(0), IPointCollection)
+        Assert.Equal({10.0, 40.0}, {points.Point(0).Z, points.Point(1).Z})
+    End Sub
+
     ' The layer of a shapefile of the folder, as the part's layer form binds it.
     Private Shared Function ApLayerOf(ByVal folder As String, ByVal name As String) As ESRI.PRIREFEN.ApFramework.ApLayer
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactoryClass().OpenFromFile(folder, 0), IFeatureWorkspace)
