@@ -33,7 +33,7 @@ Partial Public Class HMSFunctions
                                         ByVal sdissolveName As String, _
                                         ByVal pWSTemp As IWorkspace, _
                                         ByVal dissolveField As String, _
-                                        ByVal sMsg As String) As IFeatureLayer
+                                        ByRef sMsg As String) As IFeatureLayer
         'Purpose: Use GP to Dissolve Features
         'Inputs:    pApp - ArcMap Application object
         '           sInputName - Input feature dataset name
