@@ -348,7 +348,7 @@ Public Class ApConfigProfilorAH
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function Get3DPolylinesIndex(ByVal htPolyline2D As Hashtable, _
-                                         ByVal htPolyline3D As Hashtable, _
+                                         ByRef htPolyline3D As Hashtable, _
                                          ByVal pProgmgr As ApProgworkMgr, _
                                          ByVal pDEMLayer As IRasterLayer, _
                                          Optional ByVal zScale As Double = -1, _
