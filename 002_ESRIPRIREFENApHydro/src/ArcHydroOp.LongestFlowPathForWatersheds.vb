@@ -209,6 +209,7 @@ Partial Public Class ArcHydroOp
                 ' Cancel is checked once per watershed and returns 20000.
                 If Not pTrackCancel.Continue Then
                     exMessage = "Operation cancelled by the user!"
+                    pGPUtil.CleanupEditSession(False)
                     Return 20000
                 End If
 
@@ -217,6 +218,7 @@ Partial Public Class ArcHydroOp
                 ' so a null value stops the run.
                 If IsDBNull(curHydroID) = True Then
                     exMessage = "HydroID is not assigned to the drainage feature!"
+                    pGPUtil.CleanupEditSession(True)
                     Return 20003
                 End If
 
@@ -254,6 +256,7 @@ Partial Public Class ArcHydroOp
                     pPointFeat = pCurPoint.NextFeature
                     If pPointFeat Is Nothing Then 'the function may be interupt because of non-found point
                         exMessage = "No corresponding watershed point found for watershed!"
+                        pGPUtil.CleanupEditSession(True)
                         Return 20003
                     End If
                     If Not pCurPoint Is Nothing Then ReleaseComObject(pCurPoint) : pCurPoint = Nothing
@@ -271,6 +274,7 @@ Partial Public Class ArcHydroOp
                     If Not pFCurCat Is Nothing Then ReleaseComObject(pFCurCat) : pFCurCat = Nothing
                     If pCFeat Is Nothing Then 'the function may be interupt because of non-found catchment
                         exMessage = "No corresponding catchment found for watershed!"
+                        pGPUtil.CleanupEditSession(True)
                         Return 20003
                     End If
 
@@ -295,6 +299,7 @@ Partial Public Class ArcHydroOp
                     If Not pFCurdl Is Nothing Then ReleaseComObject(pFCurdl) : pFCurdl = Nothing
                     If pDlfeat Is Nothing Then 'the function may be interupt because of non-found watershed
                         exMessage = "No corresponding drainage line found for watershed!"
+                        pGPUtil.CleanupEditSession(True)
                         Return 20003
                     End If
 
@@ -360,6 +365,7 @@ Partial Public Class ArcHydroOp
                                 'get the LongestFlow path from the Adjointcatchment attribute
                                 If pFeatureAdj Is Nothing Then  'the function may be interupt because of non-found feature
                                     exMessage = "No corresponding adjoint flow path found for watershed!"
+                                    pGPUtil.CleanupEditSession(True)
                                     Return 20003
                                 End If
 
