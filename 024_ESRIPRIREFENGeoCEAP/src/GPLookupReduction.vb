@@ -732,25 +732,9 @@ Public Class GPLookupReduction
 
                                 'Filters for updating the record that receives the consolidated value
                                 pFilterForLu.WhereClause = hruClause
-                                pUpdateCursor = pOuTable.Search(pFilterForLu, False)
-                                Dim statsObjc As IDataStatistics
-                                Dim dataStatistics As IStatisticsResults
-
-                                statsObjc = New DataStatistics
-                                statsObjc.Field = pctSubField
-                                statsObjc.Cursor = pUpdateCursor
-                                dataStatistics = statsObjc.Statistics
-                                ' The maximum of the target rows is read here, but the row written
-                                ' below takes the sum on top of its own percentage. Example: source
-                                ' rows hold 10 and 5, so the sum is 15, and target rows hold 20 and
-                                ' 30; the first target row returned, say the one of 20, gets 35.
-                                subAreaPctValue = dataStatistics.Maximum
-
-                                If Not pUpdateCursor Is Nothing Then
-                                    Marshal.ReleaseComObject(pUpdateCursor)
-                                    pUpdateCursor = Nothing
-                                End If
-
+                                ' Example: source rows hold 10 and 5, so the sum is 15, and target
+                                ' rows hold 20 and 30; the first target row returned, say the one
+                                ' of 20, gets 35.
                                 pUpdateCursor = pOuTable.Search(pFilterForLu, False)
                                 pUpdateRow = pUpdateCursor.NextRow
                                 If (Not pUpdateRow Is Nothing) Then
